@@ -1,0 +1,274 @@
+Namespace ARKWE
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class frmAdditionalMailSettings
+    Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.components = New System.ComponentModel.Container()
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(frmAdditionalMailSettings))
+        Me.DividerLayout = New System.Windows.Forms.TableLayoutPanel()
+        Me.HeaderPanel = New System.Windows.Forms.Panel()
+        Me.HeaderLabel = New System.Windows.Forms.Label()
+        Me.HeaderIcon = New System.Windows.Forms.PictureBox()
+        Me.MailSubjectBox = New System.Windows.Forms.TextBox()
+        Me.ToAddressBox = New System.Windows.Forms.TextBox()
+        Me.FromAddressBox = New System.Windows.Forms.TextBox()
+        Me.SmtpServerBox = New System.Windows.Forms.TextBox()
+        Me.SubjectLabel = New System.Windows.Forms.Label()
+        Me.MailBodyBox = New System.Windows.Forms.RichTextBox()
+        Me.Infotip = New System.Windows.Forms.ToolTip(Me.components)
+        Me.OkButton = New System.Windows.Forms.Button()
+        Me.ToLabel = New System.Windows.Forms.Label()
+        Me.FromLabel = New System.Windows.Forms.Label()
+        Me.SmtpServerLabel = New System.Windows.Forms.Label()
+        Me.CancelActionButton = New System.Windows.Forms.Button()
+        Me.FooterLayout = New System.Windows.Forms.TableLayoutPanel()
+        Me.ButtonLayout = New System.Windows.Forms.TableLayoutPanel()
+        Me.HeaderPanel.SuspendLayout()
+        CType(Me.HeaderIcon, System.ComponentModel.ISupportInitialize).BeginInit()
+        Me.ButtonLayout.SuspendLayout()
+        Me.SuspendLayout()
+        '
+        'DividerLayout
+        '
+        Me.DividerLayout.CellBorderStyle = System.Windows.Forms.TableLayoutPanelCellBorderStyle.OutsetPartial
+        Me.DividerLayout.ColumnCount = 1
+        Me.DividerLayout.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
+        Me.DividerLayout.Dock = System.Windows.Forms.DockStyle.Top
+        Me.DividerLayout.Location = New System.Drawing.Point(0, 50)
+        Me.DividerLayout.Name = "TableLayoutPanel3"
+        Me.DividerLayout.RowCount = 1
+        Me.DividerLayout.RowStyles.Add(New System.Windows.Forms.RowStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
+        Me.DividerLayout.Size = New System.Drawing.Size(356, 5)
+        Me.DividerLayout.TabIndex = 25
+        '
+        'HeaderPanel
+        '
+        Me.HeaderPanel.BackColor = System.Drawing.Color.White
+        Me.HeaderPanel.Controls.Add(Me.HeaderLabel)
+        Me.HeaderPanel.Controls.Add(Me.HeaderIcon)
+        Me.HeaderPanel.Dock = System.Windows.Forms.DockStyle.Top
+        Me.HeaderPanel.Location = New System.Drawing.Point(0, 0)
+        Me.HeaderPanel.Name = "Panel1"
+        Me.HeaderPanel.Size = New System.Drawing.Size(356, 50)
+        Me.HeaderPanel.TabIndex = 24
+        '
+        'HeaderLabel
+        '
+        Me.HeaderLabel.Location = New System.Drawing.Point(64, 9)
+        Me.HeaderLabel.Name = "Label5"
+        Me.HeaderLabel.Size = New System.Drawing.Size(263, 29)
+        Me.HeaderLabel.TabIndex = 1
+        Me.HeaderLabel.Text = "You can customize the SMTP Server, From and To address, Subject and body of the e" & _
+            "-mail message."
+        '
+        'HeaderIcon
+        '
+        Me.HeaderIcon.Dock = System.Windows.Forms.DockStyle.Left
+        Me.HeaderIcon.ErrorImage = Nothing
+        Me.HeaderIcon.Image = CType(resources.GetObject("PictureBox1.Image"), System.Drawing.Image)
+        Me.HeaderIcon.Location = New System.Drawing.Point(0, 0)
+        Me.HeaderIcon.Name = "PictureBox1"
+        Me.HeaderIcon.Size = New System.Drawing.Size(49, 50)
+        Me.HeaderIcon.SizeMode = System.Windows.Forms.PictureBoxSizeMode.CenterImage
+        Me.HeaderIcon.TabIndex = 0
+        Me.HeaderIcon.TabStop = False
+        '
+        'MailSubjectBox
+        '
+        Me.MailSubjectBox.Location = New System.Drawing.Point(96, 156)
+        Me.MailSubjectBox.Name = "txtmailsubject"
+        Me.MailSubjectBox.Size = New System.Drawing.Size(251, 20)
+        Me.MailSubjectBox.TabIndex = 23
+        Me.MailSubjectBox.Text = "Report generated by Admin Report Kit for Windows Enterprise v9.0."
+        '
+        'ToAddressBox
+        '
+        Me.ToAddressBox.BackColor = System.Drawing.Color.White
+        Me.ToAddressBox.Location = New System.Drawing.Point(96, 126)
+        Me.ToAddressBox.Name = "txtToaddress"
+        Me.ToAddressBox.Size = New System.Drawing.Size(251, 20)
+        Me.ToAddressBox.TabIndex = 22
+        '
+        'FromAddressBox
+        '
+        Me.FromAddressBox.Location = New System.Drawing.Point(96, 93)
+        Me.FromAddressBox.Name = "txtfromaddress"
+        Me.FromAddressBox.Size = New System.Drawing.Size(251, 20)
+        Me.FromAddressBox.TabIndex = 21
+        '
+        'SmtpServerBox
+        '
+        Me.SmtpServerBox.Location = New System.Drawing.Point(96, 61)
+        Me.SmtpServerBox.Name = "txtSmtpServer"
+        Me.SmtpServerBox.Size = New System.Drawing.Size(251, 20)
+        Me.SmtpServerBox.TabIndex = 20
+        '
+        'SubjectLabel
+        '
+        Me.SubjectLabel.AutoSize = True
+        Me.SubjectLabel.Location = New System.Drawing.Point(44, 156)
+        Me.SubjectLabel.Name = "Label4"
+        Me.SubjectLabel.Size = New System.Drawing.Size(46, 13)
+        Me.SubjectLabel.TabIndex = 19
+        Me.SubjectLabel.Text = "S&ubject:"
+        '
+        'MailBodyBox
+        '
+        Me.MailBodyBox.Location = New System.Drawing.Point(8, 188)
+        Me.MailBodyBox.Name = "rchmailbody"
+        Me.MailBodyBox.Size = New System.Drawing.Size(339, 161)
+        Me.MailBodyBox.TabIndex = 18
+        '
+        'Infotip
+        '
+        Me.Infotip.IsBalloon = True
+        Me.Infotip.ToolTipIcon = System.Windows.Forms.ToolTipIcon.Info
+        '
+        'OkButton
+        '
+        Me.OkButton.Anchor = System.Windows.Forms.AnchorStyles.None
+        Me.OkButton.Location = New System.Drawing.Point(3, 3)
+        Me.OkButton.Name = "OK_Button"
+        Me.OkButton.Size = New System.Drawing.Size(67, 23)
+        Me.OkButton.TabIndex = 0
+        Me.OkButton.Text = "OK"
+        '
+        'ToLabel
+        '
+        Me.ToLabel.AutoSize = True
+        Me.ToLabel.Location = New System.Drawing.Point(54, 126)
+        Me.ToLabel.Name = "Label3"
+        Me.ToLabel.Size = New System.Drawing.Size(23, 13)
+        Me.ToLabel.TabIndex = 17
+        Me.ToLabel.Text = "&To:"
+        '
+        'FromLabel
+        '
+        Me.FromLabel.AutoSize = True
+        Me.FromLabel.Location = New System.Drawing.Point(46, 96)
+        Me.FromLabel.Name = "Label2"
+        Me.FromLabel.Size = New System.Drawing.Size(33, 13)
+        Me.FromLabel.TabIndex = 16
+        Me.FromLabel.Text = "&From:"
+        '
+        'SmtpServerLabel
+        '
+        Me.SmtpServerLabel.AutoSize = True
+        Me.SmtpServerLabel.Location = New System.Drawing.Point(5, 64)
+        Me.SmtpServerLabel.Name = "Label1"
+        Me.SmtpServerLabel.Size = New System.Drawing.Size(74, 13)
+        Me.SmtpServerLabel.TabIndex = 15
+        Me.SmtpServerLabel.Text = "S&MTP Server:"
+        '
+        'CancelActionButton
+        '
+        Me.CancelActionButton.Anchor = System.Windows.Forms.AnchorStyles.None
+        Me.CancelActionButton.DialogResult = System.Windows.Forms.DialogResult.Cancel
+        Me.CancelActionButton.Location = New System.Drawing.Point(76, 3)
+        Me.CancelActionButton.Name = "Cancel_Button"
+        Me.CancelActionButton.Size = New System.Drawing.Size(67, 23)
+        Me.CancelActionButton.TabIndex = 1
+        Me.CancelActionButton.Text = "Cancel"
+        '
+        'FooterLayout
+        '
+        Me.FooterLayout.CellBorderStyle = System.Windows.Forms.TableLayoutPanelCellBorderStyle.OutsetPartial
+        Me.FooterLayout.ColumnCount = 1
+        Me.FooterLayout.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
+        Me.FooterLayout.Location = New System.Drawing.Point(-7, 355)
+        Me.FooterLayout.Name = "TableLayoutPanel2"
+        Me.FooterLayout.RowCount = 1
+        Me.FooterLayout.RowStyles.Add(New System.Windows.Forms.RowStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
+        Me.FooterLayout.Size = New System.Drawing.Size(370, 3)
+        Me.FooterLayout.TabIndex = 14
+        '
+        'ButtonLayout
+        '
+        Me.ButtonLayout.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
+        Me.ButtonLayout.ColumnCount = 2
+        Me.ButtonLayout.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
+        Me.ButtonLayout.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
+        Me.ButtonLayout.Controls.Add(Me.OkButton, 0, 0)
+        Me.ButtonLayout.Controls.Add(Me.CancelActionButton, 1, 0)
+        Me.ButtonLayout.Location = New System.Drawing.Point(209, 362)
+        Me.ButtonLayout.Name = "TableLayoutPanel1"
+        Me.ButtonLayout.RowCount = 1
+        Me.ButtonLayout.RowStyles.Add(New System.Windows.Forms.RowStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
+        Me.ButtonLayout.Size = New System.Drawing.Size(146, 29)
+        Me.ButtonLayout.TabIndex = 13
+        '
+        'frmAdditionalMailSettings
+        '
+        Me.AcceptButton = Me.OkButton
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.CancelButton = Me.CancelActionButton
+        Me.ClientSize = New System.Drawing.Size(356, 391)
+        Me.Controls.Add(Me.DividerLayout)
+        Me.Controls.Add(Me.HeaderPanel)
+        Me.Controls.Add(Me.MailSubjectBox)
+        Me.Controls.Add(Me.ToAddressBox)
+        Me.Controls.Add(Me.FromAddressBox)
+        Me.Controls.Add(Me.SmtpServerBox)
+        Me.Controls.Add(Me.SubjectLabel)
+        Me.Controls.Add(Me.MailBodyBox)
+        Me.Controls.Add(Me.ToLabel)
+        Me.Controls.Add(Me.FromLabel)
+        Me.Controls.Add(Me.SmtpServerLabel)
+        Me.Controls.Add(Me.FooterLayout)
+        Me.Controls.Add(Me.ButtonLayout)
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
+        Me.MaximizeBox = False
+        Me.MinimizeBox = False
+        Me.Name = "frmAdditionalMailSettings"
+        Me.ShowInTaskbar = False
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
+        Me.Text = "Additional E-mail Settings"
+        Me.HeaderPanel.ResumeLayout(False)
+        CType(Me.HeaderIcon, System.ComponentModel.ISupportInitialize).EndInit()
+        Me.ButtonLayout.ResumeLayout(False)
+        Me.ResumeLayout(False)
+        Me.PerformLayout()
+
+    End Sub
+    Friend WithEvents DividerLayout As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents HeaderPanel As System.Windows.Forms.Panel
+    Friend WithEvents HeaderLabel As System.Windows.Forms.Label
+    Friend WithEvents HeaderIcon As System.Windows.Forms.PictureBox
+    Friend WithEvents MailSubjectBox As System.Windows.Forms.TextBox
+    Friend WithEvents ToAddressBox As System.Windows.Forms.TextBox
+    Friend WithEvents FromAddressBox As System.Windows.Forms.TextBox
+    Friend WithEvents SmtpServerBox As System.Windows.Forms.TextBox
+    Friend WithEvents SubjectLabel As System.Windows.Forms.Label
+    Friend WithEvents MailBodyBox As System.Windows.Forms.RichTextBox
+    Public WithEvents Infotip As System.Windows.Forms.ToolTip
+    Friend WithEvents OkButton As System.Windows.Forms.Button
+    Friend WithEvents ToLabel As System.Windows.Forms.Label
+    Friend WithEvents FromLabel As System.Windows.Forms.Label
+    Friend WithEvents SmtpServerLabel As System.Windows.Forms.Label
+    Friend WithEvents CancelActionButton As System.Windows.Forms.Button
+    Friend WithEvents FooterLayout As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents ButtonLayout As System.Windows.Forms.TableLayoutPanel
+
+End Class
+End Namespace

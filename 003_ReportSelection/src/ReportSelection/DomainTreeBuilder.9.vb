@@ -1,0 +1,311 @@
+Option Strict Off
+Option Explicit On
+
+Imports ARKWECommon
+Imports WelraTor
+
+Namespace ReportSelection
+Partial Module DomainTreeBuilder
+
+    ''' <summary>
+    ''' Shows the report for the current tab, choosing between stored results and fresh collection.
+    ''' ReportGenerated and ReportStatus are filled for the caller, and ShowDialog True skips the
+    ''' stored-data check.
+    ''' </summary>
+    Public Sub ShowReport_Old(ABForced As Boolean, ShowDialog As Boolean, ByRef ReportGenerated As String, ByRef ReportStatus As String)
+        ' Any failing statement is skipped and execution continues, so outputs a failed call
+        ' should set keep their previous values.
+        On Error Resume Next
+        Dim cbo As FolderEnumerationForm
+        Dim strQuery As String = ""
+        Dim sCaption As String = ""
+        Dim objReporting As Object
+        Dim lngHND As Integer, blnTBs As Boolean, blnGo As Boolean, blnIsCmp As Boolean, lngCount As Integer
+        Dim strDBHost As String, strDBTable As String
+        Dim enumMode As Short, bln_DCCheck As Boolean, bln_ServerCheck As Boolean, bln_WSCheck As Boolean
+        Dim sHost As String = ""
+        Dim strCustomDomain As String
+        Dim var As Object = Nothing
+        Dim strProfileName As String = ""
+        Dim sDBName As String
+        Dim GStr_Resource As String
+        Dim obj As DataHandler = MainModule.GObj_DataHandler
+
+        ' Without a report form there is no grid to fill; returning here happens before any window
+        ' lock is taken.
+        If obj.GFrm Is Nothing Then Exit Sub
+
+        ' Removes the previous report's columns so they are not shown while the new data loads.
+        obj.GFrm.Grd1.ColumnCount = 0
+        obj.GFrm.Grd1.Refresh()
+        ' Kept for the Policies collection, which takes the window handle.
+        lngHND = obj.GFrm.Handle.ToInt32()
+
+        ' Stored results are looked up only when the caller did not ask for the dialog, and only
+        ' for these tabs and resources.
+        If Not ShowDialog And (obj.GStr_Tab = "Resources-Folders" Or obj.GStr_Tab = "Resources-Files" Or obj.GStr_Tab = "Domains-Summary" Or obj.GStr_Tab = "Domains-Shares" Or obj.GStr_Tab = "Domains-Applications" Or obj.GStr_Resource = "NetworkConfigurations" Or obj.GStr_Resource = "OSInfos" Or obj.GStr_Resource = "PrinterInfos" Or obj.GStr_Resource = "HardwareInfos" Or obj.GStr_Resource = "IEConfigurations" Or obj.GStr_Resource = "DisplayConfigurations" Or obj.GStr_Resource = "ComputerStatusInfos" Or obj.GStr_Resource = "EnvironmentInfos") Then
+            If obj.GStr_Tab = "Resources-Folders" Then
+                Dim strReportStatusQuery As String = String.Empty, strReportDateQuery As String = String.Empty
+                If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                    ' Resource status rows are keyed by UNC host name, e.g. host SRV is stored as
+                    ' \\SRV.
+                    strReportStatusQuery = "Select ReportStatus from tblStatus Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Folders")
+                    strReportDateQuery = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Folders")
+                Else
+                    strReportStatusQuery = "Select ReportStatus from [" & ADConnectionManager.GetSQLTablesName() & "ResourcetblStatus] Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Folders")
+                    strReportDateQuery = "Select ReportStatus,ReportDate from [" & ADConnectionManager.GetSQLTablesName() & "ResourcetblStatus] Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Folders")
+                End If
+                ' ShowDialog becomes True when no status row exists, which routes to the
+                ' collection dialog below. IIf evaluates both DbName and SingleSQLDbName before
+                ' picking one.
+                ShowDialog = Not HasData(strReportStatusQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")))
+                If Not ShowDialog Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus) Else GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus)
+                    ' Runs after the status read so it sees the stored ReportGenerated value.
+                    MakeForcedRefresh(ReportGenerated, ShowDialog, ABForced)
+                End If
+            ElseIf obj.GStr_Tab = "Resources-Files" Then
+                Dim strReportStatusQuery As String = String.Empty, strReportDateQuery As String = String.Empty
+                If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                    strReportStatusQuery = "Select ReportStatus from tblStatus Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Files")
+                    strReportDateQuery = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Files")
+                Else
+                    strReportStatusQuery = "Select ReportStatus from [" & ADConnectionManager.GetSQLTablesName() & "ResourcetblStatus] Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Files")
+                    strReportDateQuery = "Select ReportStatus,ReportDate from [" & ADConnectionManager.GetSQLTablesName() & "ResourcetblStatus] Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Files")
+                End If
+                ShowDialog = Not HasData(strReportStatusQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")))
+                If Not ShowDialog Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus) Else GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus)
+                    MakeForcedRefresh(ReportGenerated, ShowDialog, ABForced)
+                End If
+            ElseIf obj.GStr_Tab = "Domains-Summary" Or obj.GStr_Tab = "Domains-Shares" Or obj.GStr_Tab = "Domains-Applications" Then
+                ' Takes the text after the first dash, e.g. "Domains-Shares" has its dash at 8, so
+                ' Mid from 9 gives "Shares", the ReportName stored in the status table.
+                GStr_Resource = Mid(obj.GStr_Tab, InStr(obj.GStr_Tab, "-") + 1)
+                Dim strReportStatusQuery As String = String.Empty, strReportDateQuery As String = String.Empty
+                If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                    strReportStatusQuery = "Select ReportStatus from tblStatus Where Src=" & Quotes(obj.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource)
+                    strReportDateQuery = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes(obj.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource)
+                ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then
+                    strReportStatusQuery = "Select ReportStatus from [" & ADConnectionManager.GetSQLTablesName() & "StandardDomtblStatus] Where Src=" & Quotes(obj.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource)
+                    strReportDateQuery = "Select ReportStatus,ReportDate from [" & ADConnectionManager.GetSQLTablesName() & "StandardDomtblStatus] Where Src=" & Quotes(obj.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource)
+                End If
+                ShowDialog = Not HasData(strReportStatusQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Domains"), obj.SingleSQLDbName("Domains")))
+                If Not ShowDialog Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Domains"), obj.SingleSQLDbName("Domains")), ReportGenerated, ReportStatus) Else GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Domains"), obj.SingleSQLDbName("Domains")), ReportGenerated, ReportStatus)
+                    MakeForcedRefresh(ReportGenerated, ShowDialog, ABForced)
+                End If
+            ElseIf obj.GStr_Resource = "EnvironmentInfos" Then
+                GStr_Resource = Mid(obj.GStr_Tab, InStr(obj.GStr_Tab, "-") + 1)
+                ShowDialog = Not HasData("Select ReportStatus from [tblStatus] Where Src=" & Quotes(obj.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource), obj.DbName(obj.GStr_Resource))
+            End If
+        End If
+
+        If obj.GStr_Resource = "Events" And ShowDialog Then
+        ElseIf obj.GStr_Resource = "Resources" And ShowDialog Then
+
+            If obj.GStr_Tab = "Resources-Folders" Or obj.GStr_Tab = "Resources-Files" Then
+                cbo = New FolderEnumerationForm()
+                If obj.GStr_Tab = "Resources-Folders" Then
+                    cbo.objectType = AppConstants.PermissionObjectType.ObjectTypeFolders
+                ElseIf obj.GStr_Tab = "Resources-Files" Then
+                    cbo.objectType = AppConstants.PermissionObjectType.ObjectTypeFiles
+                End If
+                cbo.DomainName = obj.GstrCustomDomainName
+                ' LockWindowUpdate stops the form repainting; passing 0 releases the lock again.
+                LockWindowUpdate(obj.GFrm.Handle.ToInt32())
+                cbo = Nothing
+                LockWindowUpdate(0)
+                obj.GFrm.Refresh()
+                ' Cancelling the dialog makes blnGo and ABForced False, so no collection runs.
+                blnGo = Not obj.GFrm.IsCancelled : ABForced = Not obj.GFrm.IsCancelled
+            End If
+
+        ElseIf obj.GStr_Resource = "Domains" And ShowDialog Then
+            If obj.GStr_Tab = "Domains-Summary" Or obj.GStr_Tab = "Domains-Shares" Or obj.GStr_Tab = "Domains-Applications" Then
+                frmSelectHosts.GStrDomain = obj.GstrCustomDomainName
+                ' A tab name without a dash is passed whole.
+                If obj.GStr_Tab.Contains("-") Then
+                    frmSelectHosts.DomainbasedTabName = Mid(obj.GStr_Tab, InStr(obj.GStr_Tab, "-") + 1)
+                Else
+                    frmSelectHosts.DomainbasedTabName = obj.GStr_Tab
+                End If
+                ' Modal; the scan choices are read only after the dialog closes.
+                frmSelectHosts.ShowDialog()
+                enumMode = frmSelectHosts.sScanOption
+                strProfileName = frmSelectHosts.sScanProfileName
+                bln_DCCheck = frmSelectHosts.blnDCCheck
+                bln_ServerCheck = frmSelectHosts.blnServerCheck
+                bln_WSCheck = frmSelectHosts.blnWorkstationCheck
+                ' Dropping the default instance means the next call gets a fresh dialog with reset
+                ' values.
+                My.Forms.frmSelectHosts = Nothing : LockWindowUpdate(0)
+                obj.GFrm.Refresh()
+                blnGo = Not obj.GFrm.IsCancelled : ABForced = Not obj.GFrm.IsCancelled
+            End If
+        ElseIf obj.GStr_Resource = "EnvironmentInfos" And ShowDialog Then
+        End If
+        ' Painting stays locked during collection and is released before the grid is filled.
+        LockWindowUpdate(obj.GFrm.Handle.ToInt32())
+
+        Cursor.Current = Cursors.WaitCursor
+        blnTBs = False
+        ' Lets pending messages run so the wait cursor shows before the long collection.
+        Application.DoEvents()
+        If Not blnTBs Then
+            ' Domain reports use the domain; host reports have an empty domain and use the host.
+            strDBHost = IIf(Len(obj.GStr_Domain) = 0, obj.GStr_Host, obj.GStr_Domain)
+            ' Drops the last character of the resource name, e.g. "Resources" gives "Resource",
+            ' the name passed to CreateObjectForWelraTor.
+            strDBTable = Left(obj.GStr_Resource, Len(obj.GStr_Resource) - 1)
+
+            ' Removes the C, V and F flags from the previous run, before the result flags are
+            ' appended again after collection.
+            obj.GFrm.Tag = Replace(obj.GFrm.Tag, "C", "")
+            obj.GFrm.Tag = Replace(obj.GFrm.Tag, "V", "")
+            obj.GFrm.Tag = Replace(obj.GFrm.Tag, "F", "")
+            ' Late-bound, so the property names set below are resolved only at run time.
+            objReporting = CreateObjectForWelraTor(strDBTable)
+            ' Set on the shared handler before it is handed to the reporting object on the next
+            ' line.
+            If ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then MainModule.GObj_DataHandler.Gstr_TableTimeStamp = SetTimeStamp(obj.GStr_Resource)
+            objReporting.GObj_DataHandler = MainModule.GObj_DataHandler
+
+            If obj.GStr_Resource = "Events" Then
+            ElseIf obj.GStr_Resource = "Registrys" Then
+            ElseIf obj.GStr_Resource = "Resources" And (obj.GStr_Tab = "Resources-Folders" Or obj.GStr_Tab = "Resources-Files") Then
+                objReporting.ListOfShares = obj.GFrm.ListOfShares
+                objReporting.ListOption = obj.GFrm.ListOption
+                objReporting.ListWhat = obj.GFrm.ListWhat
+                objReporting.Enumerate = obj.GFrm.Enumerate
+                objReporting.SubFolderLevel = obj.GFrm.SubFolderLevel
+                objReporting.HideIdenticalPermissions = obj.GFrm.HideIdenticalPermissions
+                If ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then objReporting.Gstr_TableTimeStamp = "Resource"
+                blnIsCmp = True
+                ' blnIsCmp is preset True so the grid is filled even without collecting; a
+                ' cancelled dialog only loads the stored collection date.
+                If blnGo Then blnIsCmp = objReporting.Collect(sCaption, ABForced, ReportGenerated) Else GetReportCollectionDate(obj.GStr_Tab, ReportGenerated, ReportStatus)
+
+            ElseIf obj.GStr_Resource = "Domains" And (obj.GStr_Tab = "Domains-Summary" Or obj.GStr_Tab = "Domains-Shares" Or obj.GStr_Tab = "Domains-Applications") Then
+                objReporting.ConnectionMGRObject = AppConstants.gobjConnectionMGR
+                strCustomDomain = MainModule.GObj_DataHandler.GStr_Domain
+                ' Stored credentials for the domain go to the reporting object; without a
+                ' connection entry it gets Nothing for both.
+                If CBool(AppConstants.gobjConnectionMGR.GetConnectionObject(strCustomDomain, var)) Then
+                    objReporting.ConnectAsUserName = var.GetInfo(AppConstants.ConnectionProperty.ConMGRPropertyUserName)
+                    objReporting.ConnectAsUserPassword = var.GetInfo(AppConstants.ConnectionProperty.ConMGRPropertyPassword)
+                    var = Nothing
+                Else
+                    objReporting.ConnectAsUserName = Nothing
+                    objReporting.ConnectAsUserPassword = Nothing
+                End If
+                blnIsCmp = True
+                objReporting.BackEndDatabase = ADConnectionManager.BackEndDatabase
+                If ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then objReporting.Gstr_TableTimeStamp = "StandardDom"
+                ' With enumeration mode 1 and scan option 0, the whole-domain computer list is
+                ' saved first and enumMode becomes 1, so Collect below receives 1.
+                If ADConnectionManager.EnumerationMode = 1 Then
+                    If enumMode = 0 Then
+                        If obj.GStr_Tab <> "Domains-Trust" Then
+                            If Not obj.GFrm.IsCancelled Then
+                                If blnGo Then
+                                    ADConnectionManager.SaveComputerListForADEntireDomainScan(strCustomDomain, obj.DbName(obj.GStr_Resource), MainModule.GObj_DataHandler.SingleSQLDbName(obj.GStr_Resource), bln_DCCheck, bln_ServerCheck, bln_WSCheck)
+                                    enumMode = 1
+                                End If
+                            End If
+
+                        End If
+                    End If
+                End If
+                ' The reporting object gets the global enumeration mode, while the local enumMode,
+                ' which may have changed above, goes to Collect as its own argument.
+                objReporting.EnumMode = ADConnectionManager.EnumerationMode
+                blnIsCmp = True
+                If blnGo Then
+                    Dim strUserName As String = String.Empty, strPassword As String = String.Empty
+                    ' Collect gets the credentials from this lookup, separate from the connection
+                    ' manager values set above.
+                    ADConnectionManager.GetUserNamePasswordForDomain(strCustomDomain, strUserName, strPassword)
+                    blnIsCmp = objReporting.Collect(strUserName, strPassword, sCaption, ABForced, enumMode, strProfileName, ReportGenerated)
+                Else
+                    GetReportCollectionDate(obj.GStr_Tab, ReportGenerated, ReportStatus)
+                End If
+                ' A cancelled domain dialog with no saved server list for the domain removes that
+                ' domain's rows from every table of the tab, and its status row, so no partial
+                ' report remains.
+                If blnGo = False AndAlso obj.GFrm.IsCancelled Then
+                    Dim strSqlCmd As String = String.Empty
+                    If ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then strSqlCmd = ADConnectionManager.GetSQLTablesName() & "MainDB"
+                    If ADConnectionManager.EnumerationMode = 1 Then
+                        ' Single quotes in the domain are doubled so the name stays one SQL
+                        ' literal, e.g. a'b becomes 'a''b'. Rows here mean servers were already
+                        ' saved for this domain, and then nothing is deleted.
+                        If Not HasData("Select * from [" & ADConnectionManager.GetSQLTablesName() & strSqlCmd & "tblADServers] where DomainName='" & Replace(strCustomDomain, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess, ARKWECommon.mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
+                            If obj.GStr_Tab <> "Domains-Trust" Then
+                                ' UBound is read once; GetTables is called again for each table
+                                ' name.
+                                For lngCount = 0 To UBound(GetTables(obj.GStr_Tab))
+                                    If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                                        Zap(GetTables(obj.GStr_Tab)(lngCount), obj.DbName("."), "DomainName=" & Quotes(obj.GStr_Domain))
+                                    Else
+                                        ZapSQLTable(GetTables(obj.GStr_Tab)(lngCount), obj.SingleSQLDbName("."), "DomainName=" & Quotes(obj.GStr_Domain))
+                                    End If
+                                Next lngCount
+                                If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                                    Zap("tblStatus", obj.DbName("."), "Src=" & Quotes(obj.GStr_Domain) & " And ReportName=" & Quotes(obj.CollectionKey()))
+                                Else
+                                    ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & obj.GetTableResName(".") & "tblStatus]", obj.SingleSQLDbName("."), "Src=" & Quotes(obj.GStr_Domain) & " And ReportName=" & Quotes(obj.CollectionKey()))
+                                End If
+                            End If
+                        End If
+                    End If
+                End If
+            ElseIf obj.GStr_Resource = "Policies" Then
+                blnIsCmp = objReporting.Collect(sCaption, ABForced, lngHND)
+            ElseIf obj.GStr_Resource = "Resources" And Not (obj.GStr_Tab = "Resources-Folders" Or obj.GStr_Tab = "Resources-Files") Then
+                sDBName = String.Empty
+                blnIsCmp = objReporting.Collect(sCaption, ABForced, ReportGenerated)
+            End If
+
+            ' Unlocked before the grid fills so the form can repaint the new data.
+            LockWindowUpdate(0)
+            obj.GFrm.BringToFront()
+            obj.GFrm.Refresh()
+            Application.DoEvents()
+
+            ' The grid, query and database name are updated only when collection reports success;
+            ' the report date is set in either case.
+            If blnIsCmp Then
+                If sCaption = "Canceled" Then obj.GFrm.Tag = obj.GFrm.Tag & "C"
+                If sCaption = "Done" Then obj.GFrm.Tag = obj.GFrm.Tag & "D"
+                If objReporting.IsCustomized Then obj.GFrm.Tag = obj.GFrm.Tag & "V"
+                If objReporting.IsFiltered Then obj.GFrm.Tag = obj.GFrm.Tag & "F"
+
+                If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                    FillDGrid(obj.GGrid, objReporting.Query, obj.DbName("."), "", False, True)
+                ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then
+                    FillDGridSQL(obj.GGrid, objReporting.Query, obj.SingleSQLDbName("."), "", False, True)
+                End If
+                obj.GFrm.ReportViewerSQLQuery = objReporting.Query
+                obj.GFrm.ReportDBName = MainModule.GObj_DataHandler.DbName(".")
+                obj.GFrm.ReportDate = ReportGenerated
+            End If
+
+            objReporting.GObj_DataHandler = Nothing
+            objReporting = Nothing
+            obj.GFrm.Enabled = True
+            obj.GFrm.ReportDate = ReportGenerated
+            If obj.GStr_Resource = "Events" Then obj.GStr_Host = sHost
+            Cursor.Current = Cursors.Default
+            SetStatus()
+            ' Clears only this local reference; the shared handler in MainModule stays, which is
+            ' why the last line goes through MainModule.
+            obj = Nothing
+        End If
+        LockWindowUpdate(0)
+        ' sHost is never reassigned after its empty start value, so every call leaves the
+        ' handler's host empty, also when the block above does not run.
+        MainModule.GObj_DataHandler.GStr_Host = sHost
+    End Sub
+End Module
+End Namespace

@@ -1,0 +1,83 @@
+Namespace ReportSelection
+Partial Class PermissionWizardForm
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents BrowseButton As System.Windows.Forms.Button
+    Public WithEvents Label9 As System.Windows.Forms.Label
+    Friend WithEvents RefreshButton As System.Windows.Forms.Button
+    Public WithEvents frFolders As System.Windows.Forms.Panel
+    Friend WithEvents ExportButton As System.Windows.Forms.Button
+    Public WithEvents Label10 As System.Windows.Forms.Label
+    Friend WithEvents ReportTypeCombo As System.Windows.Forms.ComboBox
+    Friend WithEvents ResetButton As System.Windows.Forms.Button
+    Public WithEvents chkIncludeSID As System.Windows.Forms.CheckBox
+    Public WithEvents chkIncludeMembership As System.Windows.Forms.CheckBox
+    Friend WithEvents SelectSharesButton As System.Windows.Forms.Button
+    Public WithEvents cmdImportFolderUNCPathFromFile As System.Windows.Forms.Button
+    Public WithEvents chkHideIdenticalPermissions As System.Windows.Forms.CheckBox
+    Public WithEvents chkSelectAllFolders As System.Windows.Forms.CheckBox
+    Public WithEvents cmdEditFolderSettings As System.Windows.Forms.Button
+    Public WithEvents txtFolderPath As System.Windows.Forms.TextBox
+    Public WithEvents cmdAddFolder As System.Windows.Forms.Button
+    Public WithEvents lvwFolders As System.Windows.Forms.ListView
+    Public WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents StatusLabel As System.Windows.Forms.Label
+    Friend WithEvents MainLayoutPanel As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents ServerLabel As System.Windows.Forms.Label
+    Public WithEvents Label3 As System.Windows.Forms.Label
+    Public WithEvents cmdShowAccounts As System.Windows.Forms.Button
+    Public WithEvents chkUser As System.Windows.Forms.CheckBox
+    Public WithEvents chkGlobalGroup As System.Windows.Forms.CheckBox
+    Public WithEvents chkLocalGroup As System.Windows.Forms.CheckBox
+    Friend WithEvents DomainCombo As System.Windows.Forms.ComboBox
+    Friend WithEvents ApplyButton As System.Windows.Forms.Button
+    Friend Shadows WithEvents HelpButton As System.Windows.Forms.Button
+    Friend WithEvents PrintButton As System.Windows.Forms.Button
+    Friend WithEvents SearchTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents NoteLabel As System.Windows.Forms.Label
+    Public WithEvents tvwBuiltinReport As System.Windows.Forms.TreeView
+    Public WithEvents lblInfo As System.Windows.Forms.Label
+    Friend WithEvents FilterTextBox As System.Windows.Forms.TextBox
+    Friend WithEvents FolderToolTip As System.Windows.Forms.ToolTip
+    Friend WithEvents OptionsGroup As System.Windows.Forms.GroupBox
+    Friend WithEvents AccountToolTip As System.Windows.Forms.ToolTip
+    Friend WithEvents SelectAllButton As System.Windows.Forms.Button
+    Friend WithEvents ClearButton As System.Windows.Forms.Button
+    Friend WithEvents SaveButton As System.Windows.Forms.Button
+    Friend WithEvents PreviewButton As System.Windows.Forms.Button
+    Friend WithEvents ReportToolTip As System.Windows.Forms.ToolTip
+    Public WithEvents fraReportSelection As System.Windows.Forms.Panel
+    Public WithEvents Frame12 As System.Windows.Forms.GroupBox
+    Friend WithEvents LogoPictureBox As System.Windows.Forms.PictureBox
+    Friend WithEvents IconPictureBox As System.Windows.Forms.PictureBox
+    Public WithEvents cmdAddAccntToList As System.Windows.Forms.Button
+    Friend WithEvents SelectionLabel As System.Windows.Forms.Label
+    Friend WithEvents ToolbarButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents SortCombo As System.Windows.Forms.ComboBox
+    Friend WithEvents MainToolStrip As System.Windows.Forms.ToolStrip
+    Friend WithEvents BackButton As System.Windows.Forms.Button
+    Public WithEvents lvwAccountsList As System.Windows.Forms.ListView
+    Friend WithEvents AccountCountLabel As System.Windows.Forms.Label
+    Friend WithEvents AllAccountsRadio As System.Windows.Forms.RadioButton
+    Public WithEvents cmdClose As System.Windows.Forms.Button
+    Public WithEvents cmdOK As System.Windows.Forms.Button
+    Public WithEvents cmdCancel As System.Windows.Forms.Button
+    Public WithEvents frUserListServerSelection As System.Windows.Forms.Panel
+    Friend WithEvents FolderRadio As System.Windows.Forms.RadioButton
+    Friend WithEvents GroupRadio As System.Windows.Forms.RadioButton
+    Public WithEvents tvwUserListServers As System.Windows.Forms.TreeView
+    Public WithEvents img16by16 As System.Windows.Forms.ImageList
+    Public WithEvents tvwSelected As System.Windows.Forms.TreeView
+    Public WithEvents lblUserSelection As System.Windows.Forms.Label
+    Public WithEvents lblBanner As System.Windows.Forms.Label
+    Friend WithEvents ButtonLayoutPanel As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents ProgressLabel As System.Windows.Forms.Label
+    Friend WithEvents WarningLabel As System.Windows.Forms.Label
+    Friend WithEvents ReportCombo As System.Windows.Forms.ComboBox
+    Public WithEvents frSelectAccounts As System.Windows.Forms.Panel
+    Public WithEvents cmdRemoveAccntFromList As System.Windows.Forms.Button
+    Public WithEvents lvwSelectedAccounts As System.Windows.Forms.ListView
+    Public WithEvents Label6 As System.Windows.Forms.Label
+    Public WithEvents lblShareSelection As System.Windows.Forms.Label
+End Class
+End Namespace

@@ -1,0 +1,18 @@
+using Pelvera.Common.Serialization;
+using Pelvera.AzureManagementSuite.Common;
+using Microsoft.WindowsAPICodePack.Taskbar;
+using Pelvera.AzureManagementSuite;
+using System.Windows;
+
+namespace Azure_Management_Suite
+{
+    /// <summary>
+    /// Has no members beyond an empty constructor.
+    /// </summary>
+    class CommonHelper
+    {
+        public CommonHelper()
+        {
+        }
+    }
+}

@@ -1,0 +1,6 @@
+namespace Azure_Management_Suite.Resources
+{
+    public partial class Dictionary
+    {
+    }
+}

@@ -1,0 +1,39 @@
+using System.Collections.Generic;
+
+namespace Azure_Management_Suite_Collection
+{
+    public class UsagePayload
+    {
+        public List<UsageAggregate> value { get; set; }
+    }
+
+    public class UsageAggregate
+    {
+        public string id { get; set; }
+        public string name { get; set; }
+        public string type { get; set; }
+        public Properties properties { get; set; }
+    }
+    public class InstanceDataType
+    {
+        [Newtonsoft.Json.JsonProperty("Microsoft.Resources")]
+        public MicrosoftResourcesDataType MicrosoftResources { get; set; }
+    }
+    public class MicrosoftResourcesDataType
+    {
+        public string resourceUri { get; set; }
+        public IDictionary<string, string> tags { get; set; }
+        public IDictionary<string, string> additionalInfo { get; set; }
+        public string location { get; set; }
+        public string partNumber { get; set; }
+        public string orderNumber { get; set; }
+    }
+    public class InfoFields
+    {
+        public string meteredRegion { get; set; }
+        public string meteredService { get; set; }
+        public string project { get; set; }
+        public string meteredServiceType { get; set; }
+        public string serviceInfo1 { get; set; }
+    }
+}

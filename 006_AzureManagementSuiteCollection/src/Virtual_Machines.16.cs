@@ -1,0 +1,167 @@
+using Microsoft.Azure.Common.OData;
+using Microsoft.WindowsAzure.Management.Compute.Models;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Data;
+using System.IO;
+using System.Linq;
+using System.Net.Http;
+using System.Net.Http.Headers;
+using System.Text;
+using System.Threading.Tasks;
+using Pelvera.Enterprise.Services.Logging;
+using static Azure_Management_Suite_Collection.Constants.ConstantValues;
+
+namespace Azure_Management_Suite_Collection
+{
+    public partial class Virtual_Machines : CommonClass
+    {
+        //ASM -----------------------------------------------------------------------
+
+        public async Task GetClassicVMPassowrd(string accessToken)
+        {
+            CloudServices ObjCloudServices = new CloudServices();
+            StringBuilder strQuery = new StringBuilder();
+            string strACaption = ",";
+            strACaption += Fun_S(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+            dynamic objConnection = null;
+            string strpwd = "";
+            try
+            {
+                try
+                {
+                    objConnection = GetObjectofDatabase(DatabaseName, "GetClassicVMPassowrd");
+                    List<Tuple<string, string>> lsthostservice = await ObjCloudServices.GetHostedServices(kvpSubscription.Key, accessToken);
+                    foreach (var service in lsthostservice)
+                    {
+                        HostedServiceGetDetailedResponse dd = ObjCloudServices.GetDetailedHostedServices(kvpSubscription, accessToken, service.Item1);
+                        foreach (var deployment in dd.Deployments)
+                        {
+                            IEnumerable<Microsoft.WindowsAzure.Management.Compute.Models.Role> roles = deployment.Roles.Cast<Microsoft.WindowsAzure.Management.Compute.Models.Role>();
+                            IEnumerable<Microsoft.WindowsAzure.Management.Compute.Models.Role> filteredrols = roles.Where(objRole => objRole != null);
+                            foreach (var objRole in filteredrols)
+                            {
+                                RoleInstance objRoleInstance = deployment.RoleInstances.First(roleInsatnce => roleInsatnce.RoleName == objRole.RoleName);
+                                strQuery.Clear();
+                                string URI = string.Format("/subscriptions/{0}/resourceGroups/{1}/providers/Microsoft.ClassicCompute/virtualMachines/{2}?api-version=2016-04-01",
+                                kvpSubscription.Key, service.Item2, objRole.RoleName);
+
+                                var dclsrc = GetJson("https://management.azure.com" + URI, accessToken);
+                                string strproperty = dclsrc["properties"].ToString();
+                                dclsrc = JObject.Parse(strproperty);
+                                string strextensions = dclsrc["extensions"].ToString();
+                                List<VMClassiCExtensionValue> lstvmexpends = JsonConvert.DeserializeObject<List<VMClassiCExtensionValue>>(strextensions);
+                                List<VMClassiCExtensionValue> vmexpends = lstvmexpends.Where(VMAccess => VMAccess.extension == "VMAccessAgent").ToList();
+                                try
+                                {
+                                    foreach (var e in vmexpends)
+                                    {
+                                        Dictionary<Microsoft.Azure.Management.Resources.Models.DeploymentExtended, Microsoft.Azure.Management.Resources.Models.DeploymentOperation> dd1 = await GetAllDeploymentOpeationsDetails(accessToken, kvpSubscription.Key, service.Item2, e.extension);
+                                        e.parameters.Public.TryGetValue("UserName", out strpwd);
+                                        foreach (var r in dd1)
+                                        {
+                                            strQuery.Clear();
+                                            var objDeploymentExtended = r.Key;
+                                            var objDeploymentOperation = r.Value;
+                                            var startTime = objDeploymentExtended.Properties.Timestamp.AddHours(-1);
+
+                                            var filter = FilterString.Generate<Microsoft.Azure.Insights.Models.EventData>(eventData =>
+                                                eventData.EventTimestamp >= startTime &&
+                                                eventData.EventTimestamp <= objDeploymentExtended.Properties.Timestamp &&
+                                                eventData.ResourceId == objDeploymentOperation.Properties.TargetResource.Id);
+                                            var Azureevents = await GetEventsForResourceProvider(filter, kvpSubscription.Key, accessToken);
+                                            var evnt = Azureevents[0];
+                                            strQuery.Append("Insert Into " + TableName + "(" + Fields + ",[Deployment Name],[Status Recorded as on])"
+                                            + " Values (");
+                                            var strAppend = Fun_S(objRole.RoleName) + "," + Fun_S(objRoleInstance.PowerState.ToString()) + "," + Fun_S("Classic Model") + "," + Fun_S(strpwd) +
+                                            "," + Fun_S(objDeploymentExtended.Properties.ProvisioningState.ToString()) +
+                                            "," + Fun_S(evnt.Caller) + "," + Fun_S(objDeploymentExtended.Properties.Timestamp.ToString("yyyy-MM-dd HH:mm:ss")) + "," + Fun_S(service.Item2) + "," + Fun_S(kvpSubscription.Value)
+                                            + "," + Fun_S(kvpSubscription.Key) + "," + Fun_S(objDeploymentExtended.Name);
+
+                                            strQuery.Append(strAppend + strACaption + ")");
+
+                                            ExecuteQuery(strQuery.ToString(), objConnection, "GetClassicVMPassowrd");
+                                        }
+                                    }
+                                }
+                                catch (Exception ex)
+                                {
+                                    LogService.WriteToLog(MODULE_NAME, "GetClassicVMPassowrd", ex.Message.ToString());
+
+                                }
+                            }
+                        }
+                    }
+                }
+                catch (Exception ex)
+                {
+                    LogService.WriteToLog(MODULE_NAME, "GetClassicVMPassowrd - Main", ex.Message.ToString());
+                }
+
+            }
+            finally
+            {
+
+                if (objConnection != null)
+                    objConnection.Close();
+
+            }
+        }
+
+        //ARM     -----------------------------------------------------------------------
+
+        public async Task<List<Microsoft.Azure.Insights.Models.EventData>> GetEventsForResourceProvider(string filter,
+       string subscriptionID, string accessToken)
+        {
+            var odataQuery = new Microsoft.Rest.Azure.OData.ODataQuery<Microsoft.Azure.Insights.Models.EventData>();
+
+            List<Microsoft.Azure.Insights.Models.EventData> resultList = new List<Microsoft.Azure.Insights.Models.EventData>();
+            try
+            {
+                BearerToken token = new BearerToken(accessToken);
+                var client = new Microsoft.Azure.Insights.InsightsClient(token);
+                client.SubscriptionId = subscriptionID;
+                odataQuery.Filter = filter;
+
+                var eventsListResult = await client.Events.ListAsync(odataQuery);
+                resultList.AddRange(eventsListResult);
+                var nextPageLink = eventsListResult.NextPageLink;
+                while (!string.IsNullOrEmpty(nextPageLink))
+                {
+                    try
+                    {
+                        var pageResult = client.Events.ListNext(nextPageLink);
+                        resultList.AddRange(pageResult);
+                        nextPageLink = pageResult.NextPageLink;
+                    }
+                    catch (Exception ex)
+                    {
+                        LogService.WriteToLog(MODULE_NAME, "GetEventsForResourceProvider", ex.Message.ToString());
+                        nextPageLink = null;
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                LogService.WriteToLog(MODULE_NAME, "GetEventsForResourceProvider - Main", ex.Message.ToString());
+            }
+            return resultList;
+        }
+        public async Task<string> Get(string URI, string accessToken)
+        {
+            using (var client = new HttpClient())
+            {
+                client.DefaultRequestHeaders.Authorization =
+                    new AuthenticationHeaderValue("Bearer", accessToken);
+
+                string url = URI;
+                using (var stream = await client.GetStreamAsync(url))
+                using (var reader = new StreamReader(stream))
+                    return await reader.ReadToEndAsync();
+            }
+        }
+    }
+}

@@ -1,0 +1,259 @@
+using System;
+using System.Text;
+using System.Linq;
+using System.Data;
+using System.Data.SQLite;
+using System.Data.SqlClient;
+using System.Net.Http;
+using System.Windows;
+using System.Threading.Tasks;
+using System.Windows.Forms;
+using System.Collections.Generic;
+using System.Security.Cryptography;
+
+using Newtonsoft;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using Pelvera.Enterprise.Services.Logging;
+using Microsoft.Azure;
+using Microsoft.Azure.Management.Compute;
+using Microsoft.Azure.Management.Compute.Models;
+using Microsoft.Azure.Management.Network.Models;
+using Microsoft.Azure.Management.Storage;
+using Microsoft.Azure.Management.Storage.Models;
+
+using Microsoft.Azure.ActiveDirectory.GraphClient.Extensions;
+using Microsoft.IdentityModel.Clients.ActiveDirectory;
+
+using Azure_Management_Suite_Common;
+using static Azure_Management_Suite_Common.Common;
+using RestSharp;
+using Microsoft.Rest;
+using System.Net.Http.Headers;
+using Microsoft.Rest.Azure;
+using System.Runtime.CompilerServices;
+using Hyak.Common;
+
+using Microsoft.WindowsAzure.Management;
+using Microsoft.WindowsAzure.Management.Network;
+using Microsoft.WindowsAzure.Management.Compute;
+using Microsoft.WindowsAzure.Management.Sql;
+using Microsoft.WindowsAzure.Management.Storage;
+using System.Threading.Tasks.Dataflow;
+using Microsoft.WindowsAzure.Storage.Blob;
+using Microsoft.WindowsAzure.Management.Compute.Models;
+
+namespace Azure_Management_Suite_Collection
+{
+    public partial class Virtual_Machines : CommonClass
+    {
+        private async Task GetVMStorageProfileDetails()
+        {
+            bool IsDatabaseConnectionOpened = false;
+            SQLiteConnection conn = null;
+            SqlConnection SQLconn = null;
+            try
+            {
+                LogService.WriteToLog(MODULE_NAME, "GetVMStorageProfileDetails", new string[] { "Selected Report: " + ReportName });
+                Generatedon = DateTime.Now;
+
+                int maxSessionID = GetMaxIDOfDatabase(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
+                maxSessionID = maxSessionID + 1;
+                SessionIndex = maxSessionID;
+
+                await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
+
+                if (BackEndDatabase == DatabaseOption.SQLite)
+                {
+                    IsDatabaseConnectionOpened = OpenSQLiteConnection(DatabaseName, "GetVMStorageProfileDetails", ref conn);
+                }
+                else if (BackEndDatabase == DatabaseOption.SQLDatabase)
+                {
+                    IsDatabaseConnectionOpened = OpenSQLConnection(DatabaseName, ref SQLconn, "GetVMStorageProfileDetails");
+                }
+
+                if (IsDatabaseConnectionOpened == true)
+                {
+                    await DisplayStatus.AppendProgressStatus("", "Enumerating Subscription Details...");
+
+                    GetSubscriptionIdName();
+
+                    string sAccessToken = await GetToken(clientId, redirectClientUri, strTenantName, false);
+                    string accessToken = sAccessToken;
+
+                    AccessTokenCredentials tokenCredentials = new AccessTokenCredentials(accessToken);
+
+                    Dictionary<string, string> DictSubscription = await GetallSubscriptions(accessToken);
+
+                    string CommonValues = "," + maxSessionID + "," + QuoteValue(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")) + "";
+                    foreach (var SubscriptionDetail in DictSubscription)
+                    {
+                        await DisplayStatus.AppendProgressStatus("", "Collecting Virtual Machines for the " + SubscriptionDetail.Value + " Subscription");
+
+                        var client = new ComputeManagementClient(tokenCredentials);
+                        client.SubscriptionId = SubscriptionDetail.Key;
+
+                        IPage<Microsoft.Azure.Management.Compute.Models.VirtualMachine> virtualMachines = client.VirtualMachines.ListAll();
+
+                        sbLog = new StringBuilder();
+                        foreach (var VM in virtualMachines)
+                        {
+                            if (DisplayStatus.IsCanceled) return;
+
+                            QueryDataTable.Rows.Clear();
+                            int returnValue = 0;
+
+                            // Resource Group collection
+                            string VMId = VM.Id;
+                            string ResourceGroupName = GetResourceGroupName("resourceGroups", VMId);
+                            string Location = VM.Location;
+                            string VMName = VM.Name;
+                            StorageProfile storageProfile = VM.StorageProfile;
+
+                            string RequestURI = "";
+                            JObject getVM = null;
+                            string VMStatus = "";
+
+                            RequestURI = string.Format("https://management.azure.com//subscriptions/{0}/resourceGroups/{1}/providers/Microsoft.Compute/virtualMachines/{2}/InstanceView?api-version=2016-03-30", SubscriptionDetail.Key, ResourceGroupName.ToLower(), VMName);
+                            getVM = GetApiData(RequestURI, sAccessToken);
+                            VMStatus = ReadJson(getVM, "statuses");
+
+                            VMClassicDetails lstvm = new VMClassicDetails();
+                            lstvm.subscriptionName = SubscriptionDetail.Value;
+                            lstvm.subscriptionId = SubscriptionDetail.Key;
+                            lstvm.ResourceGroupName = ResourceGroupName;
+                            lstvm.VMName = VMName;
+                            lstvm.VMStatus = VMStatus;
+
+                            GetGenaralDetails(ref returnValue, lstvm, storageProfile);
+                            GetOperatingSystemDisk(ref returnValue, lstvm, storageProfile);
+                            GetDataDisks(ref returnValue, lstvm, storageProfile);
+
+                            foreach (DataRow dr in QueryDataTable.Rows)
+                            {
+                                sbLog.Clear();
+                                sbLog.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
+                                string iField = "";
+                                foreach (object item in dr.ItemArray)
+                                {
+                                    string sItem = "";
+                                    if (item is System.DBNull)
+                                        sItem = "";
+                                    else
+                                        sItem = item.ToString();
+
+                                    iField = iField + QuoteValue(sItem) + ",";
+                                }
+
+                                iField = iField.TrimEnd(',');
+                                sbLog.Append(iField + CommonValues + ")");
+
+                                if (BackEndDatabase == DatabaseOption.SQLite)
+                                {
+                                    ExecuteSQLiteQuery(sbLog.ToString(), conn, "GetVMStorageProfileDetails");
+                                }
+                                else if (BackEndDatabase == DatabaseOption.SQLDatabase)
+                                {
+                                    ExecuteSQLQuery(sbLog.ToString(), SQLconn, "GetVMStorageProfileDetails");
+                                }
+                            }
+                        }
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                LogService.WriteToLog(MODULE_NAME, "GetVMStorageProfileDetails", new string[] { ex.Message });
+
+            }
+            finally
+            {
+                if (BackEndDatabase == DatabaseOption.SQLite)
+                {
+                    CloseSQLiteConnection(conn);
+                }
+                else if (BackEndDatabase == DatabaseOption.SQLDatabase)
+                {
+                    CloseSQLConnection(SQLconn);
+                }
+
+            }
+        }
+
+        async Task GetListVM(string accessToken, KeyValuePair<string, string> kvpSubscriptionId)
+        {
+            try
+            {
+                await DisplayStatus.AppendProgressStatus("", "Collecting Virtual Machines for the " + kvpSubscriptionId.Value + " Subscription");
+                await GetResourceGroupVM(accessToken, kvpSubscriptionId);
+                await GetALLVM(accessToken, kvpSubscriptionId);
+            }
+            catch (Exception ex)
+            {
+                LogService.WriteToLog(MODULE_NAME, "GetListVM", new string[] { ex.Message });
+
+            }
+            finally
+            {
+            }
+        }
+        async Task GetResourceGroupVM(string accessToken, KeyValuePair<string, string> strSubscriptionId)
+        {
+            StringBuilder InsertQuery = new StringBuilder();
+            string ResourceGroupName = "";
+            string OSType = "";
+            dynamic DatabaseObject = null;
+            string Adminuser = "";
+            try
+            {
+                string SubscriptionInfo = "," + SessionIndex + "," + QuoteValue(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+
+                DatabaseObject = GetObjectofDatabase(DatabaseName, "GetResourceGroupVM");
+
+                IPage<Microsoft.Azure.Management.Compute.Models.VirtualMachine> virtualMachines = await GetVirtualMachineList(accessToken, strSubscriptionId.Key);
+                foreach (var VM in virtualMachines)
+                {
+                    if (DisplayStatus.IsCanceled) break;
+
+                    InsertQuery.Clear();
+                    ResourceGroupName = GetResourceGroupName("resourceGroups", VM.Id);
+
+                    OSType = GetOSForVM(strSubscriptionId.Key, ResourceGroupName, VM.Name, accessToken);
+
+                    OSProfile objOSProfile = VM.OsProfile;
+                    if (objOSProfile != null)
+                    {
+                        Adminuser = objOSProfile.AdminUsername;
+                    }
+                    else
+                    {
+                        Adminuser = "";
+                    }
+
+                    InsertQuery.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on])" + " Values (");
+                    string vlTier = String.Format("{0},{1},{2},{3},{4},{5},{6},{7},{8}",
+                        QuoteValue(VM.Name),
+                        QuoteValue(OSType),
+                        QuoteValue(VM.Location),
+                        QuoteValue(""),
+                        QuoteValue("Resource Model"),
+                        QuoteValue(Adminuser),
+                        QuoteValue(ResourceGroupName),
+                        QuoteValue(strSubscriptionId.Value),
+                        QuoteValue(strSubscriptionId.Key));
+                    InsertQuery.Append(vlTier + SubscriptionInfo + ")");
+                    ExecuteQuery(InsertQuery.ToString(), DatabaseObject, "GetResourceGroupVM");
+                }
+            }
+            catch (Exception ex)
+            {
+                LogService.WriteToLog(MODULE_NAME, "GetResourceGroupVM", new string[] { ex.Message });
+            }
+            finally
+            {
+                ExecuteDisposeQuery(DatabaseObject, "GetResourceGroupVM");
+                InsertQuery.Clear();
+            }
+        }
+    }
+}

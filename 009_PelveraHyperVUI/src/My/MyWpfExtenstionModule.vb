@@ -1,0 +1,295 @@
+Namespace My
+    ''' <summary>
+    ''' HideModuleName lets callers write My.Windows, My.Computer and so on without naming this
+    ''' module.
+    ''' </summary>
+    <Global.Microsoft.VisualBasic.HideModuleName()> _
+    Friend Module MyWpfExtenstionModule
+        ''' <summary>
+        ''' ThreadSafeObjectProvider keeps one instance per thread, so code on a worker thread gets
+        ''' its own Computer, User, Windows and Log rather than the UI thread's.
+        ''' </summary>
+        Private s_Computer As New MyProject.ThreadSafeObjectProvider(Of Global.Microsoft.VisualBasic.Devices.Computer)
+        Private s_User As New MyProject.ThreadSafeObjectProvider(Of Global.Microsoft.VisualBasic.ApplicationServices.User)
+        Private s_Windows As New MyProject.ThreadSafeObjectProvider(Of MyWindows)
+        Private s_Log As New MyProject.ThreadSafeObjectProvider(Of Global.Microsoft.VisualBasic.Logging.Log)
+
+        Friend ReadOnly Property Application() As Global.Pelvera.Hyper_V.UI.Application
+            Get
+                ' Returns Nothing when no WPF Application exists, and throws InvalidCastException
+                ' if Application.Current is a different Application class.
+                Return CType(Global.System.Windows.Application.Current, Global.Pelvera.Hyper_V.UI.Application)
+            End Get
+        End Property
+
+        Friend ReadOnly Property Computer() As Global.Microsoft.VisualBasic.Devices.Computer
+            Get
+                Return s_Computer.GetInstance()
+            End Get
+        End Property
+
+        Friend ReadOnly Property User() As Global.Microsoft.VisualBasic.ApplicationServices.User
+            Get
+                Return s_User.GetInstance()
+            End Get
+        End Property
+
+        Friend ReadOnly Property Log() As Global.Microsoft.VisualBasic.Logging.Log
+            Get
+                Return s_Log.GetInstance()
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Because Windows comes from a per-thread provider, a window fetched here on a background
+        ''' thread is not the one the UI thread sees.
+        ''' </summary>
+        Friend ReadOnly Property Windows() As MyWindows
+            <Global.System.Diagnostics.DebuggerHidden()> _
+            Get
+                Return s_Windows.GetInstance()
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The attribute names the factory and dispose methods as strings, so Create__Instance__
+        ''' and Dispose__Instance__ must keep these exact names.
+        ''' </summary>
+        <Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows"), _
+         Global.System.ComponentModel.EditorBrowsable(Global.System.ComponentModel.EditorBrowsableState.Never)> _
+        Friend NotInheritable Class MyWindows
+            Public m_AddHost As Global.Pelvera.Hyper_V.UI.AddHost
+            Public m_DataCollector As Global.Pelvera.Hyper_V.UI.DataCollector
+            Public m_frmAddCounters As Global.Pelvera.Hyper_V.UI.frmAddCounters
+            Public m_HostWindow As Global.Pelvera.Hyper_V.UI.HostWindow
+            Public m_LiveWindow As Global.Pelvera.Hyper_V.UI.LiveWindow
+            Public m_MainWindow As Global.Pelvera.Hyper_V.UI.MainWindow
+            Public m_PerformanceWindow As Global.Pelvera.Hyper_V.UI.PerformanceWindow
+            Public m_Scheduler As Global.Pelvera.Hyper_V.UI.Scheduler
+            Public m_WCounterSelection As Global.Pelvera.Hyper_V.UI.WCounterSelection
+            Public m_WCustomize As Global.Pelvera.Hyper_V.UI.WCustomize
+            Public m_WdomainSelection As Global.Pelvera.Hyper_V.UI.WdomainSelection
+
+            ''' <summary>
+            ''' Each thread starts with Nothing here and builds its own table, so the constructor
+            ''' check below only sees windows created on the same thread.
+            ''' </summary>
+            <Global.System.ThreadStatic()> _
+            Private Shared s_WindowBeingCreated As Global.System.Collections.Hashtable
+
+            ''' <summary>
+            ''' Every window property follows this pattern: the getter creates the window on first
+            ''' access and then returns the same object. Closing the window does not clear the
+            ''' field, so a closed window keeps being returned until the property is set to Nothing.
+            ''' </summary>
+            Public Property AddHost() As Global.Pelvera.Hyper_V.UI.AddHost
+                Get
+                    m_AddHost = Create__Instance__(m_AddHost)
+                    Return m_AddHost
+                End Get
+                Set(ByVal value As Global.Pelvera.Hyper_V.UI.AddHost)
+                    ' Assigning the current instance does nothing; any other non-Nothing value is
+                    ' rejected, so callers can only clear the cached window, never replace it.
+                    If value Is m_AddHost Then Return
+                    If value IsNot Nothing Then
+                        Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    End If
+                    ' Clearing only drops the reference; the window itself is not closed here.
+                    Dispose__Instance__(Of Global.Pelvera.Hyper_V.UI.AddHost)(m_AddHost)
+                End Set
+            End Property
+
+            Public Property DataCollector() As Global.Pelvera.Hyper_V.UI.DataCollector
+                Get
+                    m_DataCollector = Create__Instance__(m_DataCollector)
+                    Return m_DataCollector
+                End Get
+                Set(ByVal value As Global.Pelvera.Hyper_V.UI.DataCollector)
+                    If value Is m_DataCollector Then Return
+                    If value IsNot Nothing Then
+                        Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    End If
+                    Dispose__Instance__(Of Global.Pelvera.Hyper_V.UI.DataCollector)(m_DataCollector)
+                End Set
+            End Property
+
+            Public Property frmAddCounters() As Global.Pelvera.Hyper_V.UI.frmAddCounters
+                Get
+                    m_frmAddCounters = Create__Instance__(m_frmAddCounters)
+                    Return m_frmAddCounters
+                End Get
+                Set(ByVal value As Global.Pelvera.Hyper_V.UI.frmAddCounters)
+                    If value Is m_frmAddCounters Then Return
+                    If value IsNot Nothing Then
+                        Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    End If
+                    Dispose__Instance__(Of Global.Pelvera.Hyper_V.UI.frmAddCounters)(m_frmAddCounters)
+                End Set
+            End Property
+
+            Public Property HostWindow() As Global.Pelvera.Hyper_V.UI.HostWindow
+                Get
+                    m_HostWindow = Create__Instance__(m_HostWindow)
+                    Return m_HostWindow
+                End Get
+                Set(ByVal value As Global.Pelvera.Hyper_V.UI.HostWindow)
+                    If value Is m_HostWindow Then Return
+                    If value IsNot Nothing Then
+                        Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    End If
+                    Dispose__Instance__(Of Global.Pelvera.Hyper_V.UI.HostWindow)(m_HostWindow)
+                End Set
+            End Property
+
+            Public Property LiveWindow() As Global.Pelvera.Hyper_V.UI.LiveWindow
+                Get
+                    m_LiveWindow = Create__Instance__(m_LiveWindow)
+                    Return m_LiveWindow
+                End Get
+                Set(ByVal value As Global.Pelvera.Hyper_V.UI.LiveWindow)
+                    If value Is m_LiveWindow Then Return
+                    If value IsNot Nothing Then
+                        Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    End If
+                    Dispose__Instance__(Of Global.Pelvera.Hyper_V.UI.LiveWindow)(m_LiveWindow)
+                End Set
+            End Property
+
+            Public Property MainWindow() As Global.Pelvera.Hyper_V.UI.MainWindow
+                Get
+                    m_MainWindow = Create__Instance__(m_MainWindow)
+                    Return m_MainWindow
+                End Get
+                Set(ByVal value As Global.Pelvera.Hyper_V.UI.MainWindow)
+                    If value Is m_MainWindow Then Return
+                    If value IsNot Nothing Then
+                        Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    End If
+                    Dispose__Instance__(Of Global.Pelvera.Hyper_V.UI.MainWindow)(m_MainWindow)
+                End Set
+            End Property
+
+            Public Property PerformanceWindow() As Global.Pelvera.Hyper_V.UI.PerformanceWindow
+                Get
+                    m_PerformanceWindow = Create__Instance__(m_PerformanceWindow)
+                    Return m_PerformanceWindow
+                End Get
+                Set(ByVal value As Global.Pelvera.Hyper_V.UI.PerformanceWindow)
+                    If value Is m_PerformanceWindow Then Return
+                    If value IsNot Nothing Then
+                        Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    End If
+                    Dispose__Instance__(Of Global.Pelvera.Hyper_V.UI.PerformanceWindow)(m_PerformanceWindow)
+                End Set
+            End Property
+
+            Public Property Scheduler() As Global.Pelvera.Hyper_V.UI.Scheduler
+                Get
+                    m_Scheduler = Create__Instance__(m_Scheduler)
+                    Return m_Scheduler
+                End Get
+                Set(ByVal value As Global.Pelvera.Hyper_V.UI.Scheduler)
+                    If value Is m_Scheduler Then Return
+                    If value IsNot Nothing Then
+                        Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    End If
+                    Dispose__Instance__(Of Global.Pelvera.Hyper_V.UI.Scheduler)(m_Scheduler)
+                End Set
+            End Property
+
+            Public Property WCounterSelection() As Global.Pelvera.Hyper_V.UI.WCounterSelection
+                Get
+                    m_WCounterSelection = Create__Instance__(m_WCounterSelection)
+                    Return m_WCounterSelection
+                End Get
+                Set(ByVal value As Global.Pelvera.Hyper_V.UI.WCounterSelection)
+                    If value Is m_WCounterSelection Then Return
+                    If value IsNot Nothing Then
+                        Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    End If
+                    Dispose__Instance__(Of Global.Pelvera.Hyper_V.UI.WCounterSelection)(m_WCounterSelection)
+                End Set
+            End Property
+
+            Public Property WCustomize() As Global.Pelvera.Hyper_V.UI.WCustomize
+                Get
+                    m_WCustomize = Create__Instance__(m_WCustomize)
+                    Return m_WCustomize
+                End Get
+                Set(ByVal value As Global.Pelvera.Hyper_V.UI.WCustomize)
+                    If value Is m_WCustomize Then Return
+                    If value IsNot Nothing Then
+                        Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    End If
+                    Dispose__Instance__(Of Global.Pelvera.Hyper_V.UI.WCustomize)(m_WCustomize)
+                End Set
+            End Property
+
+            Public Property WdomainSelection() As Global.Pelvera.Hyper_V.UI.WdomainSelection
+                Get
+                    m_WdomainSelection = Create__Instance__(m_WdomainSelection)
+                    Return m_WdomainSelection
+                End Get
+                Set(ByVal value As Global.Pelvera.Hyper_V.UI.WdomainSelection)
+                    If value Is m_WdomainSelection Then Return
+                    If value IsNot Nothing Then
+                        Throw New Global.System.ArgumentException("Property can only be set to Nothing")
+                    End If
+                    Dispose__Instance__(Of Global.Pelvera.Hyper_V.UI.WdomainSelection)(m_WdomainSelection)
+                End Set
+            End Property
+
+            <Global.System.Diagnostics.DebuggerHidden()> _
+            Private Shared Function Create__Instance__(Of T As {New, Global.System.Windows.Window})(ByVal Instance As T) As T
+                If Instance Is Nothing Then
+                    If s_WindowBeingCreated IsNot Nothing Then
+                        ' A type already recorded for this thread makes the call throw instead of
+                        ' constructing again, which stops a window's constructor from reaching its
+                        ' own My.Windows property.
+                        If s_WindowBeingCreated.ContainsKey(GetType(T)) Then
+                            Throw New Global.System.InvalidOperationException("The window cannot be accessed via My.Windows from the Window constructor.")
+                        End If
+                    Else
+                        s_WindowBeingCreated = New Global.System.Collections.Hashtable()
+                    End If
+                    s_WindowBeingCreated.Add(GetType(T), Nothing)
+                    Return New T()
+                End If
+                Return Instance
+            End Function
+
+            <Global.System.Diagnostics.DebuggerHidden()> _
+            Private Sub Dispose__Instance__(Of T As Global.System.Windows.Window)(ByRef instance As T)
+                ' ByRef is required so the caller's field itself becomes Nothing; nothing is
+                ' disposed or closed.
+                instance = Nothing
+            End Sub
+
+            <Global.System.Diagnostics.DebuggerHidden(), _
+             Global.System.ComponentModel.EditorBrowsable(Global.System.ComponentModel.EditorBrowsableState.Never)> _
+            Public Sub New()
+                MyBase.New()
+            End Sub
+
+            <Global.System.ComponentModel.EditorBrowsable(Global.System.ComponentModel.EditorBrowsableState.Never)> _
+            Public Overrides Function Equals(ByVal o As Object) As Boolean
+                Return MyBase.Equals(o)
+            End Function
+
+            <Global.System.ComponentModel.EditorBrowsable(Global.System.ComponentModel.EditorBrowsableState.Never)> _
+            Public Overrides Function GetHashCode() As Integer
+                Return MyBase.GetHashCode()
+            End Function
+
+            <Global.System.ComponentModel.EditorBrowsable(Global.System.ComponentModel.EditorBrowsableState.Never)> _
+            Friend Overloads Function [GetType]() As Global.System.Type
+                Return GetType(MyWindows)
+            End Function
+
+            <Global.System.ComponentModel.EditorBrowsable(Global.System.ComponentModel.EditorBrowsableState.Never)> _
+            Public Overrides Function ToString() As String
+                Return MyBase.ToString()
+            End Function
+        End Class
+    End Module
+End Namespace

@@ -1,0 +1,4 @@
+Partial Public Class VMSettingsReport
+    Inherits System.Windows.Controls.UserControl
+
+End Class

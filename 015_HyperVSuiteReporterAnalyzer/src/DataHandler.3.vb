@@ -1,0 +1,76 @@
+Imports Hyper_V_Suite_Common.mGlob
+Partial Public Class DataHandler
+#Region "DB Functions"
+    Private Function CheckColumn(ByVal DBFile As String, ByRef TabName As String) As Boolean
+        Dim cat, Tbl As Object
+        Dim objConn As Object = Nothing
+        Dim FieldFound As Boolean = False
+        ' An empty path returns False without creating any ADOX objects.
+        If Len(DBFile) = 0 Then Exit Function
+        cat = CreateObject("ADOX.Catalog")
+        Tbl = CreateObject("ADOX.Table")
+        If OpenDBConnectionEx(objConn, DBFile) = True Then
+            cat.ActiveConnection = objConn
+            For Each Tbl In cat.Tables
+                ' Only entries of type TABLE count, so a view or system table with that name is
+                ' not reported.
+                If Tbl.Type = "TABLE" Then
+                    If Tbl.Name = TabName Then
+                        FieldFound = True
+                    End If
+                End If
+            Next
+            cat = Nothing
+            Tbl = Nothing
+            objConn = Nothing
+        End If
+        CloseDBConnectionEx(objConn)
+        Return FieldFound
+    End Function
+
+    Private Function CheckTable(ByVal DBFile As String, ByRef TabName As String, _
+  ByRef Field_Name As String) As Boolean
+        On Error GoTo Found_Error
+        Dim objConn As Object = Nothing
+        Dim objRec As Object = Nothing
+        Dim bReturn As Boolean = True
+        If OpenDBConnectionEx(objConn, DBFile) = True Then
+            ' Names are joined unquoted, so a name needing brackets fails to open and yields
+            ' False.
+            If OpenRecordsetEx(objConn, objRec, "Select " & Field_Name & " from " & TabName) = True Then
+                bReturn = True
+            Else
+                bReturn = False
+            End If
+        Else
+            bReturn = False
+        End If
+        CloseRecordsetEx(objRec)
+        CloseDBConnectionEx(objConn)
+        objConn = Nothing
+        objRec = Nothing
+        Return bReturn
+Found_Error:
+        ' Only this error code clears the result; otherwise bReturn keeps its value from when the
+        ' error was raised.
+        If Err.Number = -2147217904 Then
+            bReturn = False
+        End If
+        If IsNothing(objRec) = False Then
+            ' State 0 means already closed.
+            If objRec.State <> 0 Then
+                objRec.Close()
+            End If
+            objRec = Nothing
+        End If
+        If IsNothing(objConn) = False Then
+            If objConn.State <> 0 Then
+                objConn.Close()
+            End If
+            objConn = Nothing
+        End If
+        Return bReturn
+    End Function
+#End Region
+
+End Class
