@@ -53,7 +53,7 @@ Partial Public Class ADConnectionManager
                     objADDomainCollection = objADForest.Domains()
                     For Each objADDomain In objADDomainCollection
                         strDomainName = String.Empty
-                        strDomainName = GetNetBiosDomainName(objADDomain.Name.ToString())
+                        strDomainName = GetNetBiosDomainName(objADDomain.Name.ToString(), String.Empty, String.Empty, String.Empty)
                         If BackEndDatabase = 0 Then
                             strSql = "Select * from [tblADDomains] where DomainName=" & Quotes(strDomainName)
                         Else
@@ -441,7 +441,7 @@ Partial Public Class ADConnectionManager
                 objDatarowColl = ForestConnectionTable.Select("[DC Name]=" & Quotes(strDCName))
                 For Each objdatarow In objDatarowColl
                     processupdater.OnProcessStatusUpdate("Loading connection information...")
-                    ConnectInfo.OperationMode = op_Mode.Modify
+                    ConnectInfo.OperationMode = frmForestEnumeration.Mode.Edit
                     ' When column 1 holds "1", DCName is left unset in ConnectInfo.
                     If Not String.Equals(objdatarow(1).ToString, "1", StringComparison.InvariantCultureIgnoreCase) Then
                         ConnectInfo.DCName = objdatarow(0).ToString

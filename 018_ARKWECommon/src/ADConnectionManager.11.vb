@@ -181,7 +181,7 @@ L1:
                     If Not String.IsNullOrEmpty(strservername) Then
                         Dim server As String = "\\" & strservername
                         Dim intret As Boolean
-                        intret = InSQMZ(server, 0, True)
+                        intret = WNetCancelConnection2(server, 0, True)
 
                         If intret <> 0 Then
                             MakeBindingInvisibleMode = True

@@ -442,7 +442,7 @@ Partial Public Class ADConnectionManager
                     strServer = String.Empty
                     strServer = strPDCName
                     If Not String.IsNullOrEmpty(strServer) Then
-                        blnResult = InSQMZ("\\" & strServer, 0, True) <> 0
+                        blnResult = WNetCancelConnection2("\\" & strServer, 0, True) <> 0
                     End If
                 End If
             ElseIf ParentWindow IsNot Nothing Then

@@ -418,7 +418,7 @@ Partial Public Class ADConnectionManager
                     strDomain = strPDC
                     If (Not String.IsNullOrEmpty(strDomain)) Then
                         Dim strpath As String = "\\" + strDomain
-                        MakeBinding = (InSQMZ(strpath, 0, True) <> 0)
+                        MakeBinding = (WNetCancelConnection2(strpath, 0, True) <> 0)
                     End If
                 End If
             Else

@@ -275,7 +275,7 @@ Partial Public Class ADConnectionManager
         Try
 
             Dim frmForestEnum As New frmForestEnumeration
-            frmForestEnum.OperationMode = OperationMode.NEW
+            frmForestEnum.OperationMode = frmForestEnumeration.Mode.Create
             Dim Dr As Windows.Forms.DialogResult = frmForestEnum.ShowDialog
             If Dr = Windows.Forms.DialogResult.OK Then
                 LoadExistingForestConnection(dgGrid)

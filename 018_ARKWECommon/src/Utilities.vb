@@ -281,6 +281,7 @@ Public Class Utilities
     Private Declare Auto Function WNetCancelConnection2 Lib "mpr.dll" (ByVal lpName As String, ByVal dwFlags As Integer, ByVal fForce As Boolean) As Integer
 
     Public Declare Unicode Function NetShareEnum Lib "netapi32.dll" (ByVal ServerName As String, ByVal level As Integer, ByRef BufPtr As IntPtr, ByVal prefmaxbufferlen As Integer, ByRef entriesread As Integer, ByRef totalentries As Integer, ByRef resume_handle As Integer) As Integer
+    Private Const ERROR_ACCESS_DENIED As Integer = 5
     Public Declare Unicode Function NetUserEnum Lib "netapi32.dll" (ByVal ServerName As String, ByVal level As Integer, ByVal Filter As Integer, ByRef BufPtr As IntPtr, ByVal prefmaxbufferlen As Integer, ByRef entriesread As Integer, ByRef totalentries As Integer, ByRef resume_handle As Integer) As Integer
     Public Declare Unicode Function NetLocalGroupEnum Lib "netapi32.dll" (ByVal ServerName As String, ByVal level As Integer, ByRef BufPtr As IntPtr, ByVal prefmaxbufferlen As Integer, ByRef entriesread As Integer, ByRef totalentries As Integer, ByRef resume_handle As Integer) As Integer
     Public Declare Unicode Function NetGroupEnum Lib "netapi32.dll" (ByVal ServerName As String, ByVal level As Integer, ByRef BufPtr As IntPtr, ByVal prefmaxbufferlen As Integer, ByRef entriesread As Integer, ByRef totalentries As Integer, ByRef resume_handle As Integer) As Integer

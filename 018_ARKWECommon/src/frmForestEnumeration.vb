@@ -62,7 +62,7 @@ Public Class frmForestEnumeration
         ' editing.
         chkStoreApplet.Checked = True
         If ConnectInfo IsNot Nothing Then
-            If ConnectInfo.OperationMode = ForestConnectSelInfo.Mode.Edit Then
+            If ConnectInfo.OperationMode = Mode.Edit Then
                 MakeEditSelection()
             End If
         End If
@@ -226,7 +226,7 @@ Public Class frmForestEnumeration
                         If ADConnectionManager.ForestTempProfileTable.Rows.Count > 0 Then
                             Dim row As DataRow = Nothing
                             If ConnectInfo IsNot Nothing Then
-                                If ConnectInfo.OperationMode = ForestConnectSelInfo.Mode.Edit Then
+                                If ConnectInfo.OperationMode = Mode.Edit Then
                                     ' DataRowCollection.Find needs a primary key on the table. The
                                     ' lookup key is the DC name being edited, and column 2 of the
                                     ' row holds the password.
@@ -337,7 +337,7 @@ Public Class frmForestEnumeration
     Public Sub MakeEditSelection()
         Dim bIsNTADFlag As Boolean = False
         Try
-            If ConnectInfo.OperationMode = ForestConnectSelInfo.Mode.Edit Then
+            If ConnectInfo.OperationMode = Mode.Edit Then
                 txtDomainName.Text = ConnectInfo.DCName
                 txtDomainName.ReadOnly = True
                 If bIsNTADFlag = True Then
@@ -443,7 +443,7 @@ Public Class frmForestEnumeration
                     If Not ConnectInfo Is Nothing Then
                         ' The grid reload flag is True only when an existing connection is being
                         ' edited.
-                        If Me.ConnectInfo.OperationMode = ForestConnectSelInfo.Mode.Edit Then
+                        If Me.ConnectInfo.OperationMode = Mode.Edit Then
                             bIsGridDataLoad = True
                         End If
                     End If
@@ -484,7 +484,7 @@ Public Class frmForestEnumeration
                     Else
                         Dim row As DataRow = Nothing
                         If ADConnectionManager.ForestTempProfileTable.Rows.Count > 0 Then
-                            If ConnectInfo.OperationMode = ForestConnectSelInfo.Mode.Edit Then
+                            If ConnectInfo.OperationMode = Mode.Edit Then
                                 row = ADConnectionManager.ForestTempProfileTable.Rows.Find(ConnectInfo.DCName)
                             End If
                             If Not row Is Nothing Then

@@ -2119,7 +2119,7 @@ L1:
             Else
                 ' SHGetFolderPath needs a buffer of at least MAX_PATH (260) characters. 300 leaves
                 ' room.
-                Dim sAppDataPath As New Text.StringBuilder(300)
+                Dim sAppDataPath As New System.Text.StringBuilder(300)
                 Const CSIDL_COMMON_DOCUMENTS As Integer = &H2E
                 SHGetFolderPath(System.IntPtr.Zero, CSIDL_COMMON_DOCUMENTS, System.IntPtr.Zero, 0, sAppDataPath)
                 strAppPath = IO.Path.Combine(sAppDataPath.ToString, APPDATA_FOLDER)

@@ -1,5 +1,5 @@
-Imports SELLETOCommon
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon
+Imports ARKWECommon.ADConnectionManager
 Imports Microsoft.Win32
 Imports System.DirectoryServices
 Imports System.DirectoryServices.AccountManagement

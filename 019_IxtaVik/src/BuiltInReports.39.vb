@@ -1,8 +1,7 @@
 #Region "Imports Directives"
 Imports System.IO
 Imports System.Runtime.InteropServices
-Imports System.Runtime.InteropServices.UCOMIConnectionPoint
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports System.Xml
 Imports System.DirectoryServices
 Imports System.Text.RegularExpressions
@@ -32,11 +31,9 @@ Partial Public Class BuiltinReports
 
 #Region "Constants"
     '   Constants
-    Public Const ALLOW_ONLY As String = "Allow"
-    ''' <summary>
-    ''' Text placed before the permissions in the Security column, as in "Deny - ...".
-    ''' </summary>
-    Public Const DENY_ONLY As String = "Deny"
+    ' <summary>
+    ' Text placed before the permissions in the Security column, as in "Deny - ...".
+    ' </summary>
 #End Region
 
 #Region "Collect groups and getting there members"

@@ -1,7 +1,7 @@
 Imports System.Management
 Imports System.DirectoryServices
 Imports System.DirectoryServices.AccountManagement
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports CollectionAgent
 
 ''' <summary>

@@ -1,7 +1,7 @@
 Imports System.DirectoryServices
 Imports System.Text
-Imports SELLETOCommon
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon
+Imports ARKWECommon.mGlob
 Imports DataExtensions
 
 Partial Public Class BuiltinReports
@@ -9,18 +9,12 @@ Partial Public Class BuiltinReports
     Private mstrAuthenticateLogin As String
     Private mstrAuthenticatePassword As String
     Private mblnCancelScan As Boolean
-    ''' <summary>
-    ''' Suffixes appended to a SID or account key in the rights dictionaries. The "NI" forms,
-    ''' $AllowNI and $DenyNI, are kept as separate entries alongside these.
-    ''' </summary>
-    Public Const ALLOW As String = "$Allow"
-    Public Const DENY As String = "$Deny"
+    ' <summary>
+    ' Suffixes appended to a SID or account key in the rights dictionaries. The "NI" forms,
+    ' $AllowNI and $DenyNI, are kept as separate entries alongside these.
+    ' </summary>
     Private mblnUseCurrentCredentials As Boolean
 
-    Public Property TimeStampName As String
-    Public Property AssignedServerName As String
-    Public Property AssignedDomainName As String
-    Public Property ReportId As String
 
     ''' <summary>
     ''' Merges the four rights strings ($Allow, $AllowNI, $Deny, $DenyNI) stored under the source

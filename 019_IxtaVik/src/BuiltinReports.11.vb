@@ -2,19 +2,17 @@ Imports System.Text
 Imports System.Security.Principal
 Imports System.Security.AccessControl
 Imports System.Runtime.InteropServices
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon.mGlob
 
 Partial Public Class BuiltinReports
 
 
 #Region "Effective permissions"
-    ''' <summary>
-    ''' Suffixes added to a SID to form the keys of the permission dictionaries. For SID
-    ''' "S-1-5-32-544" the four keys read are "S-1-5-32-544$Allow", "S-1-5-32-544$Deny",
-    ''' "S-1-5-32-544$AllowNI" and "S-1-5-32-544$DenyNI".
-    ''' </summary>
-    Public Const ALLOW As String = "$Allow"
-    Public Const DENY As String = "$Deny"
+    ' <summary>
+    ' Suffixes added to a SID to form the keys of the permission dictionaries. For SID
+    ' "S-1-5-32-544" the four keys read are "S-1-5-32-544$Allow", "S-1-5-32-544$Deny",
+    ' "S-1-5-32-544$AllowNI" and "S-1-5-32-544$DenyNI".
+    ' </summary>
     Public Function GetAccountSid(ByVal username As String, ByVal systemname As String) As String
         Dim pSid As IntPtr
         Dim ptrSid As IntPtr

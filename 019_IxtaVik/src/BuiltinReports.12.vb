@@ -13,36 +13,13 @@ Imports System.ComponentModel
 Imports System.Collections.Generic
 Imports System.Data.OleDb
 Imports IxtaVik.ProcessingDlg
-Imports SELLETOCommon
+Imports ARKWECommon
 #End Region
 
 Partial Public Class BuiltinReports
 
-#Region "API Declarations"
-    <DllImport("Netapi32.dll", EntryPoint:="NetGroupGetUsers", CharSet:=CharSet.Auto, SetLastError:=True)> _
-   Private Shared Function NetGroupGetUsers( _
-      <MarshalAs(UnmanagedType.LPWStr)> ByVal ServerName As String, _
-      <MarshalAs(UnmanagedType.LPWStr)> ByVal GroupName As String, _
-      ByVal iLevel As Integer, _
-      ByRef bufptr As IntPtr, _
-      ByVal prefmaxlen As Integer, _
-      ByRef entriesread As Integer, _
-      ByRef totalentries As Integer, _
-      ByVal hResume As IntPtr) As Integer
-    End Function
-
-    Public Declare Unicode Function NetApiBufferFree Lib "netapi32.dll" (ByVal BufPtr As IntPtr) As Integer
-
-    <DllImport("Netapi32.dll", EntryPoint:="NetUserGetLocalGroups", CharSet:=CharSet.Auto, SetLastError:=True)> _
-    Private Shared Function NetUserGetLocalGroups(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef p0 As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef p1 As String, ByVal p2 As Int32, ByVal p3 As Int32, ByRef p4 As IntPtr, ByVal p5 As Int32, ByRef p6 As Int32, ByRef p7 As Int32) As Int32
-    End Function
-#End Region
-
     Dim DomainUserName, DomainUserPassword As String
     Dim bReportCollectionCanceled As Boolean
-    Public Property AssignedServerName As String
-    Public Property AssignedDomainController As String
-    Public Property IsInteractive As String
     Dim bOnlyLocalAccInNetwork As Boolean
 
 #Region "Checks the whether the custom user is member of local custom group"

@@ -1,5 +1,5 @@
-Imports SELLETOCommon
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon
+Imports ARKWECommon.mGlob
 Imports System.DirectoryServices
 Imports System.Management
 Imports Microsoft.Win32
@@ -18,19 +18,15 @@ Partial Public Class BuiltinReports
     ''' </summary>
     Private srcfoldername As String
 
-    ''' <summary>
-    ''' These are the key suffixes for inherited ACEs. Explicit ACEs use the same text with "NI"
-    ''' appended, written inline as literals. Renaming these constants means changing the "$AllowNI"
-    ''' and "$DenyNI" literals to match.
-    ''' </summary>
-    Public Const ALLOW As String = "$Allow"
-    Public Const DENY As String = "$Deny"
-    ''' <summary>
-    ''' Written in place of real inheritance data for a root directory when identical permissions
-    ''' are not hidden.
-    ''' </summary>
-    Public Const SAME_AS_PARENT As String = "Same as parent"
-    Public Const YES As String = "Yes"
+    ' <summary>
+    ' These are the key suffixes for inherited ACEs. Explicit ACEs use the same text with "NI"
+    ' appended, written inline as literals. Renaming these constants means changing the "$AllowNI"
+    ' and "$DenyNI" literals to match.
+    ' </summary>
+    ' <summary>
+    ' Written in place of real inheritance data for a root directory when identical permissions
+    ' are not hidden.
+    ' </summary>
     ''' <summary>
     ''' Only its Count is read here, to choose between the row-by-row and bulk department inserts.
     ''' </summary>

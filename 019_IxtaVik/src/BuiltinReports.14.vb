@@ -4,22 +4,20 @@ Imports System.Security.Principal
 Imports System.Management
 Imports System.DirectoryServices
 Imports System.IO
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.BuiltinReportHelperFunctions
+Imports ARKWECommon.mGlob
+Imports ARKWECommon.BuiltinReportHelperFunctions
 Imports System.DirectoryServices.AccountManagement
 
 Partial Public Class BuiltinReports
-    ''' <summary>
-    ''' Key suffix for inherited Allow entries. The permission dictionaries below are keyed by the
-    ''' account's SID string followed by a suffix; explicit (not inherited) Allow entries use
-    ''' "$AllowNI".
-    ''' </summary>
-    Public Const ALLOW As String = "$Allow"
-    ''' <summary>
-    ''' Key suffix for inherited Deny entries; explicit Deny entries use "$DenyNI". A SID string
-    ''' never contains "$", so the SID and the suffix can always be told apart again.
-    ''' </summary>
-    Public Const DENY As String = "$Deny"
+    ' <summary>
+    ' Key suffix for inherited Allow entries. The permission dictionaries below are keyed by the
+    ' account's SID string followed by a suffix; explicit (not inherited) Allow entries use
+    ' "$AllowNI".
+    ' </summary>
+    ' <summary>
+    ' Key suffix for inherited Deny entries; explicit Deny entries use "$DenyNI". A SID string
+    ' never contains "$", so the SID and the suffix can always be told apart again.
+    ' </summary>
 
     ''' <summary>
     ''' Reads the folder's access rules and sorts them by account kind: users, groups or aliases,

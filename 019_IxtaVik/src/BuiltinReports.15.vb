@@ -13,17 +13,15 @@ Partial Public Class BuiltinReports
     ''' <remarks></remarks>
     Private mArkACEList As Dictionary(Of String, List(Of String))
 
-    ''' <summary>
-    ''' TO create a permission entry that has been ALLOW entry
-    ''' </summary>
-    ''' <remarks></remarks>
-    Public Const ALLOW As String = "$Allow"
+    ' <summary>
+    ' TO create a permission entry that has been ALLOW entry
+    ' </summary>
+    ' <remarks></remarks>
 
-    ''' <summary>
-    ''' To create a permission entry that has been DENY entry
-    ''' </summary>
-    ''' <remarks></remarks>
-    Public Const DENY As String = "$Deny"
+    ' <summary>
+    ' To create a permission entry that has been DENY entry
+    ' </summary>
+    ' <remarks></remarks>
 
 #Region "GENERATE REPORT FOR SPECIFIED FILE"
 

@@ -1,23 +1,19 @@
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Partial Public Class BuiltinReports
 
     Private YLHfmZ As String
-    ''' <summary>
-    ''' Key suffixes that mark inherited allow and deny entries in the permission dictionaries.
-    ''' Non-inherited entries use "$AllowNI" and "$DenyNI" instead.
-    ''' </summary>
-    Public Const ALLOW As String = "$Allow"
-    Public Const DENY As String = "$Deny"
-    ''' <summary>
-    ''' Written as both the inherited-from text and the permission message for objects reported as
-    ''' taking their rights from the parent.
-    ''' </summary>
-    Public Const SAME_AS_PARENT As String = "Same as parent"
-    Public Const YES As String = "Yes"
+    ' <summary>
+    ' Key suffixes that mark inherited allow and deny entries in the permission dictionaries.
+    ' Non-inherited entries use "$AllowNI" and "$DenyNI" instead.
+    ' </summary>
+    ' <summary>
+    ' Written as both the inherited-from text and the permission message for objects reported as
+    ' taking their rights from the parent.
+    ' </summary>
 
     'Purpose - Seperate Principals From AceList Using Dictionary
-    Private Sub SeperatePrincipalsFromAceListUsingDictionary(ByRef strServerName As String, ByRef strShareName As String, ByRef strFolderPath As String, ByRef strServerNameFromPath As String, ByRef strFolderNameFromPath As String)
+    Private Sub SeperatePrincipalsFromAceListUsingDictionary__DUP(ByRef strServerName As String, ByRef strShareName As String, ByRef strFolderPath As String, ByRef strServerNameFromPath As String, ByRef strFolderNameFromPath As String)
         Dim objDirSecFolder As Security.AccessControl.DirectorySecurity = Nothing
         Dim objACLs As Security.AccessControl.AuthorizationRuleCollection = Nothing
         Dim strSid As String = String.Empty

@@ -3,30 +3,25 @@ Imports System.Runtime.InteropServices
 Imports System.Security.AccessControl
 Imports System.Security.Principal
 Imports System.Text
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.mReg
+Imports ARKWECommon.mGlob
+Imports ARKWECommon.mReg
 Imports System.IO
 Imports System.DirectoryServices.AccountManagement
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Partial Public Class BuiltinReports
-    ''' <summary>
-    ''' These are suffixes appended to a SID to form keys in the basic permission dictionary. Adding
-    ''' "NI" gives the second key read for the same SID, for example "&lt;SID&gt;$DenyNI".
-    ''' </summary>
-    Public Const ALLOW As String = "$Allow"
-    Public Const DENY As String = "$Deny"
-    ''' <summary>
-    ''' A translated name equal to this, ignoring case, is logged as an account that could not be
-    ''' translated.
-    ''' </summary>
-    Public Const UNKNOWN_ACCOUNT As String = "Unknown Account"
-    ''' <summary>
-    ''' These are the ACE type names expected in Acetypes. Any other name is ignored by the Select
-    ''' Case in SearchEntriesForPrincipalPermissions1.
-    ''' </summary>
-    Public Const ALLOW_ONLY As String = "Allow"
-    Public Const DENY_ONLY As String = "Deny"
+    ' <summary>
+    ' These are suffixes appended to a SID to form keys in the basic permission dictionary. Adding
+    ' "NI" gives the second key read for the same SID, for example "&lt;SID&gt;$DenyNI".
+    ' </summary>
+    ' <summary>
+    ' A translated name equal to this, ignoring case, is logged as an account that could not be
+    ' translated.
+    ' </summary>
+    ' <summary>
+    ' These are the ACE type names expected in Acetypes. Any other name is ignored by the Select
+    ' Case in SearchEntriesForPrincipalPermissions1.
+    ' </summary>
 
     ''' <summary>
     ''' Writes one row per call into the folder security table. Each call opens and closes its own

@@ -1,27 +1,20 @@
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon.mGlob
 Imports DatabaseModule
-Imports SELLETOCommon
+Imports ARKWECommon
 Partial Public Class BuiltinReports
-    ''' <summary>
-    ''' These suffixes are appended to a SID to form the dictionary keys. The not-inherited keys add
-    ''' "NI", for example SID &amp; "$AllowNI".
-    ''' </summary>
-    Public Const ALLOW As String = "$Allow"
-    Public Const DENY As String = "$Deny"
-    Public Const NOTINHERITED As String = "NI"
-    ''' <summary>
-    ''' YES and NO mark whether a stored row is inherited. They go paired with "I" and NOTINHERITED
-    ''' respectively.
-    ''' </summary>
-    Public Const YES As String = "Yes"
-    Public Const NO As String = "No"
+    ' <summary>
+    ' These suffixes are appended to a SID to form the dictionary keys. The not-inherited keys add
+    ' "NI", for example SID &amp; "$AllowNI".
+    ' </summary>
+    ' <summary>
+    ' YES and NO mark whether a stored row is inherited. They go paired with "I" and NOTINHERITED
+    ' respectively.
+    ' </summary>
 
-    ''' <summary>
-    ''' These values are matched against the Acetypes entries and passed on as InheritanceType. They
-    ''' also choose which pair of key suffixes is read.
-    ''' </summary>
-    Public Const ALLOW_ONLY As String = "Allow"
-    Public Const DENY_ONLY As String = "Deny"
+    ' <summary>
+    ' These values are matched against the Acetypes entries and passed on as InheritanceType. They
+    ' also choose which pair of key suffixes is read.
+    ' </summary>
 
     ''' <summary>
     ''' For each ace type, reads the basic permissions stored under SID &amp; "$Allow"/"$AllowNI" or

@@ -1,7 +1,7 @@
 Imports System.Text
 Imports System.Data.SqlClient
 Imports System.Runtime.InteropServices
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports System.Data.OleDb
 Imports System.IO
 
@@ -13,17 +13,15 @@ Partial Public Class BuiltinReports
 
 #Region "Constants"
 
-    ''' <summary>
-    ''' Variable for Applied Status for Same as Parent
-    ''' </summary>
-    ''' <remarks></remarks>
-    Public Const SAME_AS_PARENT As String = "Same as parent"
+    ' <summary>
+    ' Variable for Applied Status for Same as Parent
+    ' </summary>
+    ' <remarks></remarks>
 
-    ''' <summary>
-    ''' Value for Inherited status
-    ''' </summary>
-    ''' <remarks></remarks>
-    Public Const YES As String = "Yes"
+    ' <summary>
+    ' Value for Inherited status
+    ' </summary>
+    ' <remarks></remarks>
 
 #End Region
 

@@ -5,9 +5,9 @@ Imports System.IO
 Imports System.Security.Permissions
 Imports System.Security.Principal
 Imports System.Management
-Imports SELLETOCommon
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.gdatService
+Imports ARKWECommon
+Imports ARKWECommon.mGlob
+Imports ARKWECommon.gdatService
 
 
 Partial Public Class BuiltinReports

@@ -3,31 +3,25 @@ Imports System.Text
 Imports System.DirectoryServices
 Imports System.DirectoryServices.AccountManagement
 Imports System.Security.AccessControl
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon.mGlob
 Imports Microsoft.Win32
-Imports SELLETOCommon.ListViewSorter
+Imports ARKWECommon.ListViewSorter
 
 Partial Public Class BuiltinReports
 
-    ''' <summary>
-    ''' Suffixes appended to a principal's SID text to build dictionary keys, giving a key such as
-    ''' "S-1-5-32-544$Allow". The non-inherited keys use the literals "$AllowNI" and "$DenyNI". SID
-    ''' text never contains "$", so a key can't collide with another principal's key.
-    ''' </summary>
-    Public Const ALLOW = "$Allow"
-    Public Const DENY = "$Deny"
-    ''' <summary>
-    ''' Passed to WriteAllFilesWithPermissions as the inherited flag. YES goes with the inherited
-    ''' keys ($Allow, $Deny) and NO with the non-inherited ones ($AllowNI, $DenyNI).
-    ''' </summary>
-    Public Const YES = "Yes"
-    Public Const NO = "No"
-    ''' <summary>
-    ''' The InheritanceType values that SearchAllItemsForFullControlPermissions accepts. Any other
-    ''' value writes nothing.
-    ''' </summary>
-    Public Const ALLOW_ONLY = "Allow"
-    Public Const DENY_ONLY = "Deny"
+    ' <summary>
+    ' Suffixes appended to a principal's SID text to build dictionary keys, giving a key such as
+    ' "S-1-5-32-544$Allow". The non-inherited keys use the literals "$AllowNI" and "$DenyNI". SID
+    ' text never contains "$", so a key can't collide with another principal's key.
+    ' </summary>
+    ' <summary>
+    ' Passed to WriteAllFilesWithPermissions as the inherited flag. YES goes with the inherited
+    ' keys ($Allow, $Deny) and NO with the non-inherited ones ($AllowNI, $DenyNI).
+    ' </summary>
+    ' <summary>
+    ' The InheritanceType values that SearchAllItemsForFullControlPermissions accepts. Any other
+    ' value writes nothing.
+    ' </summary>
     ''' <summary>
     ''' Reads every access rule of one file and sorts it by principal type (group/alias, user,
     ''' well-known SID), by Allow or Deny ACE, and by inherited or explicit. The resulting nine

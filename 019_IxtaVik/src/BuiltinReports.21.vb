@@ -1,25 +1,18 @@
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Partial Public Class BuiltinReports
 
 #Region " Fields - Constants"
-    ''' <summary>
-    ''' Suffix appended to a SID to form the dictionary key for inherited allow entries.
-    ''' </summary>
-    Public Const ALLOW As String = "$Allow"
-    Public Const DENY As String = "$Deny"
-    ''' <summary>
-    ''' Compared, ignoring case, with the inheritance type to choose the not-inherited permission
-    ''' lists.
-    ''' </summary>
-    Public Const NOTINHERITED As String = "NI"
-    ''' <summary>
-    ''' Value written to the Inherited column for entries found under the inherited keys.
-    ''' </summary>
-    Public Const YES As String = "Yes"
-    Public Const NO As String = "No"
-    Public Const ALLOW_ONLY As String = "Allow"
-    Public Const DENY_ONLY As String = "Deny"
+    ' <summary>
+    ' Suffix appended to a SID to form the dictionary key for inherited allow entries.
+    ' </summary>
+    ' <summary>
+    ' Compared, ignoring case, with the inheritance type to choose the not-inherited permission
+    ' lists.
+    ' </summary>
+    ' <summary>
+    ' Value written to the Inherited column for entries found under the inherited keys.
+    ' </summary>
 
 #End Region
 

@@ -1,8 +1,8 @@
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon.mGlob
 Imports System.IO
-Imports SELLETOCommon.ADConnectionManager
-Imports SELLETOCommon.ListViewColumnSorter
-Imports SELLETOCommon.Utilities
+Imports ARKWECommon.ADConnectionManager
+Imports ARKWECommon.ListViewColumnSorter
+Imports ARKWECommon.Utilities
 Imports System.Threading
 Imports System.Runtime.InteropServices
 Imports System.Security.AccessControl
@@ -12,20 +12,13 @@ Imports System.Security.Principal
 
 Partial Public Class BuiltinReports
 
-    Public Const ALLOW As String = "$Allow"
-
-    Public Const DENY As String = "$Deny"
-
-    Public Const SAME_AS_PARENT As String = "Same as parent"
-
-    Public Const YES As String = "Yes"
-
-    Public Const NO As String = "No"
 
 
-    Public Const ALLOW_ONLY As String = "Allow"
 
-    Public Const DENY_ONLY As String = "Deny"
+
+
+
+
 
 #Region "Advanced permissions codes"
     Public Function SearchForAdvancedPermissions_backup(ByVal PresentBaseInheritedPermissions As List(Of String), _

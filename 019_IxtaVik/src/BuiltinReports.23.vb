@@ -1,9 +1,9 @@
 #Region " Namespace Import "
 
-Imports SELLETOCommon
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.Utilities
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon
+Imports ARKWECommon.mGlob
+Imports ARKWECommon.Utilities
+Imports ARKWECommon.ADConnectionManager
 
 Imports System.Text
 Imports System.Threading
@@ -19,15 +19,10 @@ Partial Public Class BuiltinReports
 
 #Region " Public Constants "
 
-    Public Const YES As String = "Yes"
-    Public Const NO As String = "No"
-    ''' <summary>
-    ''' The membership lookup is skipped only when the resolved name equals this text exactly.
-    ''' </summary>
-    Public Const UNKNOWN_ACCOUNT As String = "Unknown Account"
+    ' <summary>
+    ' The membership lookup is skipped only when the resolved name equals this text exactly.
+    ' </summary>
 
-    Public Const ALLOW_ONLY As String = "Allow"
-    Public Const DENY_ONLY As String = "Deny"
 
 #End Region
 

@@ -4,14 +4,9 @@ Imports System.Runtime.InteropServices
 Imports System.Security.AccessControl
 Imports System.Security.Principal
 Imports System.Text
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Partial Public Class BuiltinReports
-    Public Const YES As String = "Yes"
-    Public Const NO As String = "No"
-    Public Const UNKNOWN_ACCOUNT As String = "Unknown Account"
-    Public Const ALLOW_ONLY As String = "Allow"
-    Public Const DENY_ONLY As String = "Deny"
 
     Private Sub ProcessFileAceList(ByVal isdirectory As Boolean, ByRef LogicalPath As String, ByRef FolderName As String, ByRef strActualPath As String, ByVal strnoserver As String)
 
@@ -523,7 +518,7 @@ Partial Public Class BuiltinReports
     End Function
 
 
-    Private Function FilterOnlyGroupsFromGivenGroup(ByVal DirEntrypath As String, ByVal GroupNameWithOutDNPath As String, ByRef GroupNameWithDNPath As String, ByRef LstGroupNames As List(Of String)) As Boolean
+    Private Function FilterOnlyGroupsFromGivenGroup__DUP(ByVal DirEntrypath As String, ByVal GroupNameWithOutDNPath As String, ByRef GroupNameWithDNPath As String, ByRef LstGroupNames As List(Of String)) As Boolean
         Dim blngroupResultFound As Boolean = False
         Dim groupHolder As String = String.Empty
         Dim GroupTypeInfo As Integer

@@ -1,6 +1,6 @@
 Option Strict Off
 Imports Microsoft.Win32
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon.mGlob
 Imports System.Runtime.InteropServices
 Imports System.IO
 Imports System.Security.Principal
@@ -15,12 +15,6 @@ Imports System.DirectoryServices.AccountManagement
 Imports System.Windows.Forms
 
 Partial Public Class BuiltinReports
-    Public Const ALLOW As String = "$Allow"
-    Public Const DENY As String = "$Deny"
-    Public Const SAME_AS_PARENT As String = "Same as parent"
-    Public Const YES As String = "Yes"
-    Public Const ALLOW_ONLY As String = "Allow"
-    Public Const DENY_ONLY As String = "Deny"
 
     Public Function GetLocalCustomGroupMemberhip(ByVal ServerName As String, ByVal GroupName As String) As List(Of String)
         Dim er As Integer = 0

@@ -3,7 +3,7 @@ Imports System.ServiceProcess
 Imports System.Management
 Imports System.DirectoryServices
 Imports System.Windows.Forms
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports DirectoryServices = System.DirectoryServices
 Imports System.DirectoryServices.ActiveDirectory
 Imports System.Security.Permissions
@@ -20,13 +20,10 @@ Imports System.Drawing
 Imports System.Runtime.InteropServices.Marshal
 Partial Public Class BuiltinReports
 
-    ''' <summary>
-    ''' Suffixes appended to a SID to form the rights keys. Inherited rules use these as they are;
-    ''' rules set directly on the folder add "NI" to them.
-    ''' </summary>
-    Public Const SUCCESS As String = "$Success"
-    Public Const ALL As String = "$ALL"
-    Public Const FAILURE As String = "$Failure"
+    ' <summary>
+    ' Suffixes appended to a SID to form the rights keys. Inherited rules use these as they are;
+    ' rules set directly on the folder add "NI" to them.
+    ' </summary>
 #Region "Auditing"
     ''' <summary>
     ''' Reads the audit entries (SACL) of one folder and sorts each rule into dictionaries by
@@ -34,7 +31,7 @@ Partial Public Class BuiltinReports
     ''' that builds the report rows. Nothing is returned, and a failure is only logged. The ByRef
     ''' arguments are not reassigned here; they are passed on unchanged to the sorter.
     ''' </summary>
-    Private Sub SeperateBasicandSpecialPermFromAceListForFolder(ByRef AccountType As String, ByRef SubAccountType As String, ByRef FolderPath As String, ByRef SubFilename As String, ByRef SubfolderName As String)
+    Private Sub SeperateBasicandSpecialPermFromAceListForFolder__DUP(ByRef AccountType As String, ByRef SubAccountType As String, ByRef FolderPath As String, ByRef SubFilename As String, ByRef SubfolderName As String)
         Dim dacl As DirectorySecurity = Nothing
         Dim rulesauditbk As AuthorizationRuleCollection = Nothing
 

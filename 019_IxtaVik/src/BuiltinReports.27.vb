@@ -1,4 +1,4 @@
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon.mGlob
 Imports System.Data.SqlClient
 Imports System.DirectoryServices
 Imports System.Text
@@ -6,27 +6,17 @@ Imports System.Security.AccessControl
 Imports System.Security.Principal
 
 Partial Public Class BuiltinReports
-    ''' <summary>
-    ''' SUCCESS, FAILURE and ALL serve two purposes. They are the key suffixes appended to a SID in
-    ''' the permission dictionaries, and they are the InheritanceType values that select a case in
-    ''' SearchForAuditAdvancedPermissions. Keys for explicit entries add "NI" directly, as in
-    ''' "$SuccessNI", and these are written out as literals. The "_ONLY" strings, YES, NO and
-    ''' NOTINHERITED are the values stored with each inserted row.
-    ''' </summary>
-    Public Const SUCCESS As String = "$Success"
-    Public Const ALL As String = "$ALL"
-    Public Const ALL_ONLY As String = "All"
-    Public Const FAILURE As String = "$Failure"
-    Public Const SUCCESS_ONLY As String = "Success"
-    Public Const FAILURE_ONLY As String = "Failure"
-    Public Const NOTINHERITED As String = "NI"
-    Public Const YES As String = "Yes"
-    Public Const NO As String = "No"
-    ''' <summary>
-    ''' This is compared, ignoring case, with the translated account name to detect a SID that could
-    ''' not be turned back into an account.
-    ''' </summary>
-    Public Const UNKNOWN_ACCOUNT As String = "Unknown Account"
+    ' <summary>
+    ' SUCCESS, FAILURE and ALL serve two purposes. They are the key suffixes appended to a SID in
+    ' the permission dictionaries, and they are the InheritanceType values that select a case in
+    ' SearchForAuditAdvancedPermissions. Keys for explicit entries add "NI" directly, as in
+    ' "$SuccessNI", and these are written out as literals. The "_ONLY" strings, YES, NO and
+    ' NOTINHERITED are the values stored with each inserted row.
+    ' </summary>
+    ' <summary>
+    ' This is compared, ignoring case, with the translated account name to detect a SID that could
+    ' not be turned back into an account.
+    ' </summary>
 
 #Region "PermissionDictionaries"
 #End Region
@@ -34,7 +24,7 @@ Partial Public Class BuiltinReports
 #Region "SearchForSpecificUsersPermissionFromDictionary()"
     'This function will search the audit entries for basic permissions
     'to get the audit info using ACE matches.
-    Private Sub SearchForSpecificUsersPermissionFromDictionary(ByRef UserSidDict As Dictionary(Of String, String), ByRef UserBasicPermDict As Dictionary(Of String, String), ByRef UserAdvancedPermsDict As Dictionary(Of String, String), ByRef GroupSidDict As Dictionary(Of String, String), ByRef GroupBasicPermDict As Dictionary(Of String, String), ByRef GroupAdvancedPermsDict As Dictionary(Of String, String), ByRef WellKnownSidDict As Dictionary(Of String, String), ByRef WellKnownBasicPermDict As Dictionary(Of String, String), ByRef WellKnownAdvancedPermsDict As Dictionary(Of String, String), ByRef strFoldername As String, ByRef strShareFolderName As String, ByVal strFolderpath As String, ByVal strServerName As String, ByVal strReserved As String, ByVal ItemObjectType As String)
+    Private Sub SearchForSpecificUsersPermissionFromDictionary__DUP(ByRef UserSidDict As Dictionary(Of String, String), ByRef UserBasicPermDict As Dictionary(Of String, String), ByRef UserAdvancedPermsDict As Dictionary(Of String, String), ByRef GroupSidDict As Dictionary(Of String, String), ByRef GroupBasicPermDict As Dictionary(Of String, String), ByRef GroupAdvancedPermsDict As Dictionary(Of String, String), ByRef WellKnownSidDict As Dictionary(Of String, String), ByRef WellKnownBasicPermDict As Dictionary(Of String, String), ByRef WellKnownAdvancedPermsDict As Dictionary(Of String, String), ByRef strFoldername As String, ByRef strShareFolderName As String, ByVal strFolderpath As String, ByVal strServerName As String, ByVal strReserved As String, ByVal ItemObjectType As String)
         Dim strTemp1 As String
         Dim strTemp2 As String
         Dim strTemp3 As String

@@ -1,7 +1,7 @@
 Imports System.DirectoryServices.AccountManagement
 Imports System.Security.AccessControl
 Imports System.Windows
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports System.DirectoryServices
 Imports System.Security.Principal
 Imports System.Management
@@ -11,41 +11,29 @@ Imports System.Text
 Partial Public Class BuiltinReports
 
     'Constants of User-rights reports
-    Public Const ALLOW As String = "$Allow"
-    ''' <summary>
-    ''' The $-prefixed constants are key suffixes. A dictionary key is the SID followed by one of
-    ''' them, so "S-1-1-0" with ALLOW gives "S-1-1-0$Allow".
-    ''' </summary>
-    Public Const DENY As String = "$Deny"
+    ' <summary>
+    ' The $-prefixed constants are key suffixes. A dictionary key is the SID followed by one of
+    ' them, so "S-1-1-0" with ALLOW gives "S-1-1-0$Allow".
+    ' </summary>
 
     'Constants of Auditing-reports
-    Public Const SUCCESS As String = "$Success"
-    ''' <summary>
-    ''' The $-prefixed SUCCESS, ALL and FAILURE are dictionary key suffixes. The plain ALL_ONLY,
-    ''' SUCCESS_ONLY and FAILURE_ONLY are the outcome labels handed to the row writer. Keep each
-    ''' pair distinct, because the suffix and the label are never swapped in the calls below.
-    ''' </summary>
-    Public Const ALL As String = "$ALL"
-    Public Const ALL_ONLY As String = "All"
-    Public Const FAILURE As String = "$Failure"
-    Public Const SUCCESS_ONLY As String = "Success"
-    Public Const FAILURE_ONLY As String = "Failure"
-    ''' <summary>
-    ''' Appended after an outcome suffix to form the key of the not-inherited entry, e.g. "S-1-1-0"
-    ''' + "$Failure" + "NI" gives "S-1-1-0$FailureNI". The same text is also passed to the row
-    ''' writer as the origin marker, opposite "I" for inherited rows.
-    ''' </summary>
-    Public Const NOTINHERITED As String = "NI"
-    ''' <summary>
-    ''' YES goes with the inherited rows and NO with the not-inherited rows in every call to
-    ''' SearchForAuditAllFilesFolderPermission.
-    ''' </summary>
-    Public Const YES As String = "Yes"
-    Public Const NO As String = "No"
-    ''' <summary>
-    ''' Passed as an outcome label in place of FAILURE_ONLY by one call in the failure branch.
-    ''' </summary>
-    Public Const DENY_ONLY As String = "Deny"
+    ' <summary>
+    ' The $-prefixed SUCCESS, ALL and FAILURE are dictionary key suffixes. The plain ALL_ONLY,
+    ' SUCCESS_ONLY and FAILURE_ONLY are the outcome labels handed to the row writer. Keep each
+    ' pair distinct, because the suffix and the label are never swapped in the calls below.
+    ' </summary>
+    ' <summary>
+    ' Appended after an outcome suffix to form the key of the not-inherited entry, e.g. "S-1-1-0"
+    ' + "$Failure" + "NI" gives "S-1-1-0$FailureNI". The same text is also passed to the row
+    ' writer as the origin marker, opposite "I" for inherited rows.
+    ' </summary>
+    ' <summary>
+    ' YES goes with the inherited rows and NO with the not-inherited rows in every call to
+    ' SearchForAuditAllFilesFolderPermission.
+    ' </summary>
+    ' <summary>
+    ' Passed as an outcome label in place of FAILURE_ONLY by one call in the failure branch.
+    ' </summary>
 
 #Region " NTFS, Printer, Registry Audit Reports"
 

@@ -3,9 +3,9 @@ Imports System.DirectoryServices.AccountManagement
 Imports System.Security
 Imports System.Security.AccessControl
 Imports System.Windows.Forms
-Imports SELLETOCommon.NativeMethods
+Imports ARKWECommon.NativeMethods
 Imports System.ServiceProcess
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports System.Data.OleDb
 Imports System.Security.Cryptography
 Imports WindowsInstaller
@@ -15,26 +15,15 @@ Partial Public Class BuiltinReports
 
 #Region "CONSTANTS"
 
-    ''' <summary>
-    ''' Values starting with "$" are key suffixes appended to a SID to look up permission
-    ''' dictionaries. The unprefixed values are labels written into report rows.
-    ''' </summary>
-    Public Const DENY As String = "$Deny"
-    Public Const SUCCESS As String = "$Success"
-    Public Const ALL As String = "$ALL"
-    Public Const ALL_ONLY As String = "All"
-    Public Const FAILURE As String = "$Failure"
-    Public Const SUCCESS_ONLY As String = "Success"
-    Public Const FAILURE_ONLY As String = "Failure"
+    ' <summary>
+    ' Values starting with "$" are key suffixes appended to a SID to look up permission
+    ' dictionaries. The unprefixed values are labels written into report rows.
+    ' </summary>
 
-    ''' <summary>
-    ''' NOTINHERITED is used both as a key suffix, appended after the kind suffix, and as the
-    ''' row tag for not-inherited rows. YES and NO fill the inherited column.
-    ''' </summary>
-    Public Const NOTINHERITED As String = "NI"
-    Public Const YES As String = "Yes"
-    Public Const NO As String = "No"
-    Public Const DENY_ONLY As String = "Deny"
+    ' <summary>
+    ' NOTINHERITED is used both as a key suffix, appended after the kind suffix, and as the
+    ' row tag for not-inherited rows. YES and NO fill the inherited column.
+    ' </summary>
 
 #End Region
 

@@ -2,8 +2,8 @@ Option Strict Off
 Option Explicit On
 
 Imports System.Windows.Forms
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon.mGlob
+Imports ARKWECommon.ADConnectionManager
 Imports IxtaVik.mInfo
 Imports System.IO
 Imports System.Management
@@ -25,10 +25,9 @@ Partial Public Class BuiltinReports
     Private _stat_lbl_Second As TextBox
     Private _stat_lbl1_Second As TextBox
 
-    ''' <summary>
-    ''' Stored as the owner when the owner SID resolves to no name.
-    ''' </summary>
-    Public Const UNKNOWN_ACCOUNT As String = "Unknown Account"
+    ' <summary>
+    ' Stored as the owner when the owner SID resolves to no name.
+    ' </summary>
 
     ''' <summary>
     ''' "N" selects the second text box pair in ShowStatus.

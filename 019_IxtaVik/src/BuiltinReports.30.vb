@@ -7,34 +7,27 @@ Imports System.Runtime.InteropServices
 Imports System.Security.AccessControl
 Imports Microsoft.VisualBasic.FileIO
 Imports System.DirectoryServices
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Partial Public Class BuiltinReports
 
-    ''' <summary>
-    ''' Dictionary keys are a SID followed by one of these suffixes. For a SID S, S$Allow and S$Deny
-    ''' hold the inherited entries, and S$AllowNI and S$DenyNI (the suffix followed by NOTINHERITED)
-    ''' hold the explicit ones. The basic and the advanced dictionaries use the same keys.
-    ''' </summary>
-    Public Const ALLOW As String = "$Allow"
-    Public Const DENY As String = "$Deny"
-    ''' <summary>
-    ''' The "$AllowNI" and "$DenyNI" keys are written as literals below rather than built from
-    ''' ALLOW, DENY and this constant, so changing any of the three does not change them.
-    ''' </summary>
-    Public Const NOTINHERITED As String = "NI"
-    ''' <summary>
-    ''' These fill the inherited column of a written row: YES always goes with the literal "I", and
-    ''' NO always goes with NOTINHERITED.
-    ''' </summary>
-    Public Const YES As String = "Yes"
-    Public Const NO As String = "No"
-    ''' <summary>
-    ''' These are the values expected in Acetypes and InheritanceType. Any other string matches no
-    ''' Case and is skipped without a log entry.
-    ''' </summary>
-    Public Const ALLOW_ONLY As String = "Allow"
-    Public Const DENY_ONLY As String = "Deny"
+    ' <summary>
+    ' Dictionary keys are a SID followed by one of these suffixes. For a SID S, S$Allow and S$Deny
+    ' hold the inherited entries, and S$AllowNI and S$DenyNI (the suffix followed by NOTINHERITED)
+    ' hold the explicit ones. The basic and the advanced dictionaries use the same keys.
+    ' </summary>
+    ' <summary>
+    ' The "$AllowNI" and "$DenyNI" keys are written as literals below rather than built from
+    ' ALLOW, DENY and this constant, so changing any of the three does not change them.
+    ' </summary>
+    ' <summary>
+    ' These fill the inherited column of a written row: YES always goes with the literal "I", and
+    ' NO always goes with NOTINHERITED.
+    ' </summary>
+    ' <summary>
+    ' These are the values expected in Acetypes and InheritanceType. Any other string matches no
+    ' Case and is skipped without a log entry.
+    ' </summary>
     ''' <summary>
     ''' For each ACE type in Acetypes, this collects the basic rights SearchObjectSID holds under
     ''' the inherited and explicit keys. It then hands them to the advanced pass and, after it, to

@@ -1,9 +1,9 @@
 Imports System.IO
 Imports System.Security.AccessControl
 
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.mDbOperation
-Imports SELLETOCommon.mCollection
+Imports ARKWECommon.mGlob
+Imports ARKWECommon.mDbOperation
+Imports ARKWECommon.mCollection
 
 Partial Public Class BuiltinReports
 
@@ -21,11 +21,9 @@ Partial Public Class BuiltinReports
     Private strFileAccessTableName As String
 
     'Values written for the permission columns
-    Public Const SAME_AS_PARENT As String = "Same as parent"
-    ''' <summary>
-    ''' YES is written as the action for the same-as-parent rows.
-    ''' </summary>
-    Public Const YES As String = "Yes"
+    ' <summary>
+    ' YES is written as the action for the same-as-parent rows.
+    ' </summary>
 
 
     'Dictionary variable to store the essentialpermissions of the folder

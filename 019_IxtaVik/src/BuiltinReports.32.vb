@@ -1,26 +1,23 @@
 Imports System.IO
 Imports System.Security.AccessControl
 Imports System.Security.Principal
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Partial Public Class BuiltinReports
 
 #Region "Config File Read"
-    ''' <summary>
-    ''' These suffixes are appended to a SID string to build dictionary keys for inherited rules.
-    ''' The explicit-rule keys append "NI" to the same text as literals ("$SuccessNI", "$FailureNI",
-    ''' "$ALLNI"). Changing a constant here without changing the matching literals splits one SID's
-    ''' entries across unrelated keys.
-    ''' </summary>
-    Public Const SUCCESS As String = "$Success"
-    ''' <summary>
-    ''' Suffix for rules that audit both success and failure at once.
-    ''' </summary>
-    Public Const ALL As String = "$ALL"
-    ''' <summary>
-    ''' Suffix for rules that audit failures only.
-    ''' </summary>
-    Public Const FAILURE As String = "$Failure"
+    ' <summary>
+    ' These suffixes are appended to a SID string to build dictionary keys for inherited rules.
+    ' The explicit-rule keys append "NI" to the same text as literals ("$SuccessNI", "$FailureNI",
+    ' "$ALLNI"). Changing a constant here without changing the matching literals splits one SID's
+    ' entries across unrelated keys.
+    ' </summary>
+    ' <summary>
+    ' Suffix for rules that audit both success and failure at once.
+    ' </summary>
+    ' <summary>
+    ' Suffix for rules that audit failures only.
+    ' </summary>
 #End Region
 
 #Region "NTFS Aceslist report for file"
@@ -35,7 +32,7 @@ Partial Public Class BuiltinReports
     ''' chain, including inside the report calls, is logged and swallowed. Such a path therefore
     ''' yields no report output, and no error reaches the caller.
     ''' </summary>
-    Private Sub SeperateBasicandSpecialPermFromAceFileListForFile(ByRef strServerName As String, ByRef strServerGroup As String, ByRef rowList As String, ByRef strServerType As String, ByRef strServerOS As String)
+    Private Sub SeperateBasicandSpecialPermFromAceFileListForFile__DUP(ByRef strServerName As String, ByRef strServerGroup As String, ByRef rowList As String, ByRef strServerType As String, ByRef strServerOS As String)
         Dim objFileDirectorySecurity As FileSecurity = Nothing
         Dim objAuditRules As AuthorizationRuleCollection = Nothing
         Dim memberType As String = String.Empty
@@ -676,16 +673,6 @@ Partial Public Class BuiltinReports
         End Try
     End Sub
 #End Region
-
-#End Region
-
-#Region " AssignedServerName "
-
-    ''' <summary>
-    ''' Written on each call for the path being read, so after several paths it names the server of
-    ''' the last one.
-    ''' </summary>
-    Public Property AssignedServerName() As String
 
 #End Region
 

@@ -15,24 +15,15 @@ Partial Public Class BuiltinReports
     Private m_TableName2 As String
     Private txtCancelReport As TextBox
 #Region "Public Members"
-    ''' <summary>
-    ''' Suffixes appended to a SID to form the keys of the permission dictionaries. Adding
-    ''' NOTINHERITED gives the not-inherited key, for example SUCCESS &amp; NOTINHERITED =
-    ''' "$SuccessNI".
-    ''' </summary>
-    Public Const SUCCESS As String = "$Success"
-    Public Const ALL As String = "$ALL"
-    ''' <summary>
-    ''' ALL_ONLY, SUCCESS_ONLY and FAILURE_ONLY are the audit-type labels written into report
-    ''' rows. YES and NO fill the inherited column.
-    ''' </summary>
-    Public Const ALL_ONLY As String = "All"
-    Public Const FAILURE As String = "$Failure"
-    Public Const SUCCESS_ONLY As String = "Success"
-    Public Const FAILURE_ONLY As String = "Failure"
-    Public Const NOTINHERITED As String = "NI"
-    Public Const YES As String = "Yes"
-    Public Const NO As String = "No"
+    ' <summary>
+    ' Suffixes appended to a SID to form the keys of the permission dictionaries. Adding
+    ' NOTINHERITED gives the not-inherited key, for example SUCCESS &amp; NOTINHERITED =
+    ' "$SuccessNI".
+    ' </summary>
+    ' <summary>
+    ' ALL_ONLY, SUCCESS_ONLY and FAILURE_ONLY are the audit-type labels written into report
+    ' rows. YES and NO fill the inherited column.
+    ' </summary>
 
 #End Region
 

@@ -1,19 +1,13 @@
 Imports System.IO
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Partial Public Class BuiltinReports
     Private mblnReportIsTerminated As Boolean
     Private UpdateFunc As String
-    ''' <summary>
-    ''' "$Allow" and "$Deny" are appended to a SID to build keys of the holding dictionaries.
-    ''' "$AllowNI" and "$DenyNI" are the not inherited forms, used as literals below.
-    ''' </summary>
-    Public Const ALLOW As String = "$Allow"
-    Public Const DENY As String = "$Deny"
-    Public Const YES As String = "Yes"
-    Public Const NO As String = "No"
-    Public Const ALLOW_ONLY As String = "Allow"
-    Public Const DENY_ONLY As String = "Deny"
+    ' <summary>
+    ' "$Allow" and "$Deny" are appended to a SID to build keys of the holding dictionaries.
+    ' "$AllowNI" and "$DenyNI" are the not inherited forms, used as literals below.
+    ' </summary>
 
 #Region "Supporting functions"
 

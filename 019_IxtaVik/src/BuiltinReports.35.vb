@@ -5,7 +5,7 @@ Imports System.IO
 Imports System.Security.Principal
 Imports System.DirectoryServices
 Imports System.DirectoryServices.ActiveDirectory
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Partial Public Class BuiltinReports
 #Region " Variables / Properties "
@@ -15,20 +15,13 @@ Partial Public Class BuiltinReports
     Private ShareFoldersTable As String
     Private ShareStatusPermTable As String
 
-    ''' <summary>
-    ''' ALLOW and DENY are dictionary key suffixes that follow the SID. ALLOW_ONLY and DENY_ONLY are
-    ''' the ACE type names matched against Acetypes.
-    ''' </summary>
-    Public Const ALLOW As String = "$Allow"
-    Public Const DENY As String = "$Deny"
-    ''' <summary>
-    ''' NOTINHERITED is the inheritance marker for not-inherited rows. Inherited rows use "I".
-    ''' </summary>
-    Public Const NOTINHERITED As String = "NI"
-    Public Const YES As String = "Yes"
-    Public Const NO As String = "No"
-    Public Const ALLOW_ONLY As String = "Allow"
-    Public Const DENY_ONLY As String = "Deny"
+    ' <summary>
+    ' ALLOW and DENY are dictionary key suffixes that follow the SID. ALLOW_ONLY and DENY_ONLY are
+    ' the ACE type names matched against Acetypes.
+    ' </summary>
+    ' <summary>
+    ' NOTINHERITED is the inheritance marker for not-inherited rows. Inherited rows use "I".
+    ' </summary>
 #End Region
 
 #Region " Collect Permisions and Perform Report Functions "

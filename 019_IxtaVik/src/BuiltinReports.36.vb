@@ -2,8 +2,8 @@ Imports System.DirectoryServices
 Imports System.DirectoryServices.AccountManagement
 Imports System.Data.Odbc
 Imports System.Data.OleDb
-Imports SELLETOCommon
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon
+Imports ARKWECommon.mGlob
 Imports System.IO
 Imports System.Security.AccessControl
 

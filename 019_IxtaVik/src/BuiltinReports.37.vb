@@ -21,12 +21,6 @@ Partial Public Class BuiltinReports
     ''' </summary>
     Private mtxtCancelSignal As TextBox
 
-    Public Const SAME_AS_PARENT As String = "Same as parent"
-    Public Const YES As String = "Yes"
-    Public Const NO As String = "No"
-    Public Const UNKNOWN_ACCOUNT As String = "Unknown Account"
-    Public Const ALLOW_ONLY As String = "Allow"
-    Public Const DENY_ONLY As String = "Deny"
     Private mblnHasAccessRights As Boolean
     Private marrShareFolders() As Object
     Private marrIsEnumerateFolder() As Object
@@ -72,19 +66,19 @@ Partial Public Class BuiltinReports
             If Not objProcessingDlg.IsScheduleMode Then
                 Dim objBackgroundWorker As New mThread
                 ProcessingDialog.mBackGroundWorker = New BackgroundWorker
-                AddHandler ProcessingDialog.mBackGroundWorker.DoWork, AddressOf BackgroundWorker_DoWork
+                AddHandler ProcessingDialog.mBackGroundWorker.DoWork, AddressOf Worker_DoWork
                 ' Function call to perform cleanup after thread has completed 
-                AddHandler ProcessingDialog.mBackGroundWorker.RunWorkerCompleted, AddressOf BackgroundWorker_RunWorkerCompleted
+                AddHandler ProcessingDialog.mBackGroundWorker.RunWorkerCompleted, AddressOf objProcessingDlg_RunWorkerCompleted
                 If Not ProcessingDialog.mBackGroundWorker.IsBusy Then
                     ProcessingDialog.mBackGroundWorker.RunWorkerAsync()
                 Else
                     SELLETOCommon.mGlob.WriteToLog(Err.Number, "BackgroundWorker is Busy", "Built-in Reports", "PrepareReport")
                 End If
-                objBackgroundWorker.span = New Helpers.ProgressForm
+                objBackgroundWorker.span = New ProgressForm
                 If objBackgroundWorker.span.InvokeRequired Then
                     objBackgroundWorker.span.Invoke(New MethodInvoker(AddressOf objBackgroundWorker.run))
                 Else
-                    objBackgroundWorker.span = New Helpers.ProgressForm
+                    objBackgroundWorker.span = New ProgressForm
                 End If
             Else
                 Select Case mstrTabName

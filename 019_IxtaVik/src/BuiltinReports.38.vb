@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices
 Imports System.Data.SqlClient
-Imports SELLETOCommon
-Imports SELLETOCommon.Utilities
+Imports ARKWECommon
+Imports ARKWECommon.Utilities
 Imports System.DirectoryServices
 Imports System.Management
 Imports System.IO

@@ -1,4 +1,4 @@
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon.mGlob
 Imports System.Security.Principal
 Imports System.DirectoryServices
 Imports System.DirectoryServices.AccountManagement
@@ -30,11 +30,10 @@ Partial Public Class BuiltinReports
 #End Region
 
 #Region "Private Constant, Api, enum and structures"
-    ''' <summary>
-    ''' The text TranslateAccountSid puts in strAcc when a SID resolves to an empty name. It is
-    ''' public so callers can test for it.
-    ''' </summary>
-    Public Const UNKNOWN_ACCOUNT As String = "Unknown Account"
+    ' <summary>
+    ' The text TranslateAccountSid puts in strAcc when a SID resolves to an empty name. It is
+    ' public so callers can test for it.
+    ' </summary>
 
 #End Region
 

@@ -2,9 +2,9 @@ Imports System.ComponentModel
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
-Imports SELLETOCommon.Utilities
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon.Utilities
+Imports ARKWECommon.mGlob
+Imports ARKWECommon.ADConnectionManager
 Imports System.DirectoryServices
 Imports System.DirectoryServices.AccountManagement
 Imports System.Management
@@ -250,7 +250,7 @@ Partial Public Class BuiltinReports
     End Sub
 
 
-    Private Sub objProcessingDlg_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles objProcessingDlg.RunWorkerCompleted
+    Private Sub objProcessingDlg_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         Dim strReportStatus As String = String.Empty
         Dim strReportFinishedDate As String = String.Empty
 
@@ -293,7 +293,7 @@ Partial Public Class BuiltinReports
         Me.objProcessingDlg.EnableCancelButton(False)
     End Sub
 
-    Private Sub Worker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles objProcessingDlg.DoWork
+    Private Sub Worker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
         ' The worker is kept in a shared field on ProcessingDialog so other code can reach the
         ' running worker.
         ProcessingDialog.mBackGroundWorker = DirectCast(sender, System.ComponentModel.BackgroundWorker)

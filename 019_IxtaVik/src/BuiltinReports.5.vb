@@ -1,5 +1,5 @@
 Imports System.Data.SqlClient
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon.mGlob
 Imports System.Security.Principal
 Imports System.Security.AccessControl
 Imports System.ServiceProcess

@@ -3,7 +3,7 @@ Imports System.Security.Principal
 Imports System.IO
 Imports System.Security.AccessControl
 Imports System.DirectoryServices
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Partial Public Class BuiltinReports
     ''' <summary>
@@ -16,12 +16,9 @@ Partial Public Class BuiltinReports
     Private isCanceling As Boolean
     Private ReportTable As String
 
-    ''' <summary>
-    ''' Written to the report for files that take their rights from the parent folder.
-    ''' </summary>
-    Public Const SAME_AS_PARENT As String = "Same as parent"
-    Public Const YES As String = "Yes"
-    Public Const UNKNOWN_ACCOUNT As String = "Unknown Account"
+    ' <summary>
+    ' Written to the report for files that take their rights from the parent folder.
+    ' </summary>
 
     Private IsUnderDomain As Boolean
 

@@ -1,12 +1,7 @@
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Partial Public Class BuiltinReports
     Private reportTableName As String
-    Public Const ALLOW As String = "$Allow"
-    Public Const DENY As String = "$Deny"
-    Public Const SAME_AS_PARENT As String = "Same as parent"
-    Public Const YES As String = "Yes"
-    Public Const UNKNOWN_ACCOUNT As String = "Unknown Account"
     ''' <summary>
     ''' Keyed by account name. The first list element is tried as the place to resolve the account's
     ''' SID, with the root level as the fallback. Only read for Report225.

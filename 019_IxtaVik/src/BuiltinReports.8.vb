@@ -1,8 +1,6 @@
 Partial Public Class BuiltinReports
 
     Private MtFKiZ As String
-    Public Const ALLOW As String = "$Allow"
-    Public Const DENY As String = "$Deny"
 
     Private Function StoreFileProperties(ByVal tableName As String, ByVal hostName As String, ByVal shareName As String, ByVal resourceName As String, ByVal resourceType As String, ByVal uncPath As String, ByVal owner As String) As Boolean
         Dim connection As Object = Nothing

@@ -5,19 +5,16 @@ Imports System.Security
 Imports System.Security.AccessControl
 Imports System.Security.Principal
 Imports System.Text
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon.mGlob
 
 Partial Public Class BuiltinReports
 
 #Region "Public Constants & Enumerators"
     '' Constants
-    Public Const ALLOW = "$Allow"
-    Public Const DENY = "$Deny"
-    ''' <summary>
-    ''' A resolved name equal to this, ignoring case, is logged as an account that could not be
-    ''' translated.
-    ''' </summary>
-    Public Const UNKNOWN_ACCOUNT As String = "Unknown Account"
+    ' <summary>
+    ' A resolved name equal to this, ignoring case, is logged as an account that could not be
+    ' translated.
+    ' </summary>
 #End Region
 
 #Region "Private Variables"

@@ -8,7 +8,7 @@ Imports IxtaVik.ADAccount
 Imports System.DirectoryServices.AccountManagement
 Imports System.Management
 Imports System.Text
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Imports System.Security.AccessControl
 
@@ -18,17 +18,14 @@ Partial Public Class BuiltinReports
     ''' Every save in this file writes to this table; it is read here, never set.
     ''' </summary>
     Private mReportTableName As String
-    ''' <summary>
-    ''' Suffix for inherited allow text in a permission key; explicit rules use the literal
-    ''' "$AllowNI" and "$DenyNI".
-    ''' </summary>
-    Public Const ALLOW As String = "$Allow"
-    Public Const DENY As String = "$Deny"
-    ''' <summary>
-    ''' Compared case-insensitively against resolved names to detect a SID that could not be
-    ''' translated.
-    ''' </summary>
-    Public Const UNKNOWN_ACCOUNT As String = "Unknown Account"
+    ' <summary>
+    ' Suffix for inherited allow text in a permission key; explicit rules use the literal
+    ' "$AllowNI" and "$DenyNI".
+    ' </summary>
+    ' <summary>
+    ' Compared case-insensitively against resolved names to detect a SID that could not be
+    ' translated.
+    ' </summary>
     ''' <summary>
     ''' SID keys of accounts to resolve for Report224; each list's first entry is tried as the
     ''' domain for the lookup. It is read here, not filled.

@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Partial Public Class BuiltinReports
     Private Const ModuleName As String = "Built-in Reports"
@@ -160,7 +160,7 @@ Partial Public Class BuiltinReports
    ByVal DomainName As String, _
    ByVal Reserved1 As Integer, _
    ByVal SiteName As String, _
-   ByVal Flag As DSGETDCNAME_FLAGS, _
+   ByVal Flag As DsGetDcNameFlags, _
    ByRef Result As IntPtr) As Integer
 
     'User local groups
@@ -522,7 +522,7 @@ Partial Public Class BuiltinReports
         g_strFolderSecurityTable = strTableName2
         g_blnHideIdenticalPermissions = blnHideIdenticalPermissons
         objProcessingDlg = New ProcessingDialog()
-        Dim frmProgress As New Internal.frmWorking()
+        Dim frmProgress As New frmProgressDialog()
         frmProgress.Text = "Working"
         objProcessingDlg.ProgressDialog = frmProgress
         ' Progress bar and Cancel button are hidden and disabled, so the user cannot cancel from

@@ -1,18 +1,16 @@
 Option Strict Off
 Option Explicit On
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.Utilities
+Imports ARKWECommon.mGlob
+Imports ARKWECommon.Utilities
 Imports System.Data.SqlClient
 
 
 Partial Public Class BuiltinReports
 
-    ''' <summary>
-    ''' Written in place of real user and security values for special folders. YES marks that row as
-    ''' inherited.
-    ''' </summary>
-    Public Const SAME_AS_PARENT As String = "Same as parent"
-    Public Const YES As String = "Yes"
+    ' <summary>
+    ' Written in place of real user and security values for special folders. YES marks that row as
+    ' inherited.
+    ' </summary>
 
     Private Sub GetListedSubFilePermissions(ByVal strComputerName As String, ByVal Targetdirectory As String, ByVal chkboxBuiltinreports As Boolean, ByVal bytquerytype As Int64, ByVal lbhidesamperm As Boolean, ByVal strDomainName As String)
         Dim Ccounts As SELLETOCommon.ConnectAsInfo
@@ -554,7 +552,7 @@ Partial Public Class BuiltinReports
     '--------------------------
     ' Function   StoreBasicFileSecuirtySQL
     '--------------------------------
-    Private Function StoreBasicFileSecuirtySQL(ByVal strTablename As String, ByVal strServer As String, ByVal strfileGroup As String, ByVal strObjectName As String, ByVal strObjectPath As String, ByVal strUser As String, ByVal strSecurity As String, ByVal strInherited As String, ByVal strApplyTo As String, ByVal strAccountType As String, ByVal strAccessType As String, ByVal strSID As String, ByVal strMemberOf As String) As Boolean
+    Private Function StoreBasicFileSecuirtySQL__DUP(ByVal strTablename As String, ByVal strServer As String, ByVal strfileGroup As String, ByVal strObjectName As String, ByVal strObjectPath As String, ByVal strUser As String, ByVal strSecurity As String, ByVal strInherited As String, ByVal strApplyTo As String, ByVal strAccountType As String, ByVal strAccessType As String, ByVal strSID As String, ByVal strMemberOf As String) As Boolean
         ' SQL Server counterpart of StoreFileSecurity. The twelve columns and their values must
         ' stay in matching order.
         Dim bCheck As Boolean

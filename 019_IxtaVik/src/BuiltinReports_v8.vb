@@ -8,7 +8,7 @@ Imports System.Runtime.InteropServices
 Imports System.Security.AccessControl
 Imports System.Text
 Imports System.ServiceProcess
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Partial Public Class BuiltinReports
 
@@ -17,21 +17,14 @@ Partial Public Class BuiltinReports
 
 
 #Region "Constants Declaration"
-    ''' <summary>
-    ''' "$Allow" and "$Deny" are appended to a SID to form the inherited dictionary keys, and
-    ''' explicit keys add NOTINHERITED, e.g. SID &amp; "$AllowNI". ALLOW_ONLY and DENY_ONLY are the
-    ''' ace-type values matched in Select Case.
-    ''' </summary>
-    Public Const ALLOW As String = "$Allow"
-    Public Const DENY As String = "$Deny"
-    Public Const NOTINHERITED As String = "NI"
-    ''' <summary>
-    ''' YES is passed with inherited report rows and NO with explicit ones.
-    ''' </summary>
-    Public Const YES As String = "Yes"
-    Public Const NO As String = "No"
-    Public Const ALLOW_ONLY As String = "Allow"
-    Public Const DENY_ONLY As String = "Deny"
+    ' <summary>
+    ' "$Allow" and "$Deny" are appended to a SID to form the inherited dictionary keys, and
+    ' explicit keys add NOTINHERITED, e.g. SID &amp; "$AllowNI". ALLOW_ONLY and DENY_ONLY are the
+    ' ace-type values matched in Select Case.
+    ' </summary>
+    ' <summary>
+    ' YES is passed with inherited report rows and NO with explicit ones.
+    ' </summary>
 #End Region
 #End Region
 
@@ -40,7 +33,7 @@ Partial Public Class BuiltinReports
 
 #Region "Code for Search all items"
 
-    Private Sub SearchAllItemsPermissionFromDictionary(ByRef ExistingSIDs1 As Dictionary(Of String, String), ByRef ExistingBasicPerms1 As Dictionary(Of String, String), ByRef ExistingAdvancePerms1 As Dictionary(Of String, String), ByRef ExistingSIDs2 As Dictionary(Of String, String), ByRef ExistingBasicPerms2 As Dictionary(Of String, String), ByRef ExistingAdvancePerms2 As Dictionary(Of String, String), ByRef ExistingSIDs3 As Dictionary(Of String, String), ByRef ExistingBasicPerms3 As Dictionary(Of String, String), ByRef ExistingAdvancePerms3 As Dictionary(Of String, String), ByRef ShareName As String, ByRef ShareFolderName As String, FolderPath As String, ServerName As String, UserName As String, ObjectType As String)
+    Private Sub SearchAllItemsPermissionFromDictionary__DUP(ByRef ExistingSIDs1 As Dictionary(Of String, String), ByRef ExistingBasicPerms1 As Dictionary(Of String, String), ByRef ExistingAdvancePerms1 As Dictionary(Of String, String), ByRef ExistingSIDs2 As Dictionary(Of String, String), ByRef ExistingBasicPerms2 As Dictionary(Of String, String), ByRef ExistingAdvancePerms2 As Dictionary(Of String, String), ByRef ExistingSIDs3 As Dictionary(Of String, String), ByRef ExistingBasicPerms3 As Dictionary(Of String, String), ByRef ExistingAdvancePerms3 As Dictionary(Of String, String), ByRef ShareName As String, ByRef ShareFolderName As String, FolderPath As String, ServerName As String, UserName As String, ObjectType As String)
         Dim strUserName As String = String.Empty
         Dim strFolderpath As String = String.Empty
         Dim strSearchObjectSID As String = String.Empty

@@ -1,10 +1,10 @@
 Imports System.ComponentModel
 Imports System.Windows.Forms
 Imports System.IO
-Imports SELLETOCommon
-Imports SELLETOCommon.clsMain
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon
+Imports ARKWECommon.clsMain
+Imports ARKWECommon.mGlob
+Imports ARKWECommon.ADConnectionManager
 Imports System.Management
 
 ''' <summary>

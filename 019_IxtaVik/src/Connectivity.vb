@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports Microsoft.Win32
 Imports System.Runtime.InteropServices
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon.mGlob
 
 
 ''' <summary>

@@ -1,8 +1,8 @@
 Imports System.Runtime.InteropServices
 Imports System.Management
 Imports System.IO
-Imports SELLETOCommon
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon
+Imports ARKWECommon.ADConnectionManager
 
 Imports IxtaVik.modGlobal
 

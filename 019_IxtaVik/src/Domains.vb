@@ -1,8 +1,8 @@
-Imports SELLETOCommon
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.Utilities
-Imports SELLETOCommon.oCommon
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon
+Imports ARKWECommon.mGlob
+Imports ARKWECommon.Utilities
+Imports ARKWECommon.oCommon
+Imports ARKWECommon.ADConnectionManager
 Imports IxtaVik.ServiceBaseInfo
 Imports IxtaVik.oDCBase
 Imports IxtaVik.mGlobals

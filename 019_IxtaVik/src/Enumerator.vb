@@ -1,4 +1,4 @@
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports System.ComponentModel
 Imports System.DirectoryServices
 Imports System.DirectoryServices.AccountManagement

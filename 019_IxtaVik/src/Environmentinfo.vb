@@ -1,4 +1,4 @@
-Imports SELLETOCommon
+Imports ARKWECommon
 
 ''' <summary>
 ''' This class collects environment settings for each host in a domain host list. It reads each

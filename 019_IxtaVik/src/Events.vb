@@ -1,6 +1,6 @@
 Imports System.Data.OleDb
-Imports SELLETOCommon
-Imports SELLETOCommon.Utilities
+Imports ARKWECommon
+Imports ARKWECommon.Utilities
 Imports System.Management
 Imports System.Diagnostics
 Imports System.Diagnostics.Eventing.Reader
@@ -11,7 +11,7 @@ Imports System.Security.Principal
 Imports System.DirectoryServices
 Imports System.Windows.Forms
 
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon.ADConnectionManager
 
 ''' <summary>
 ''' Collects event log entries into the report table named after mstrTabName, either from a live log

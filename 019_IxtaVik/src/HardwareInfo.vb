@@ -1,6 +1,6 @@
 Imports System.ComponentModel
-Imports SELLETOCommon
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon
+Imports ARKWECommon.mGlob
 Imports IxtaVik.Helpers
 Imports IxtaVik.Helpers.mDeclarations
 Imports IxtaVik.Helpers.mFunctions

@@ -1,4 +1,4 @@
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports System.Management
 Imports Microsoft.Win32
 Imports System.DirectoryServices

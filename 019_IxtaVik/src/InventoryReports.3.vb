@@ -1,4 +1,4 @@
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports System.Management
 Imports System.IO
 Imports System.DirectoryServices

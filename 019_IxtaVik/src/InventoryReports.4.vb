@@ -8,7 +8,7 @@ Imports Microsoft.Win32
 
 Imports System.Data.OleDb
 Imports System.Windows.Forms
-Imports SELLETOCommon
+Imports ARKWECommon
 
 #End Region
 

@@ -5,8 +5,8 @@ Imports System
 Imports System.Management
 Imports System.Collections.Generic
 Imports System.Data.SqlClient
-Imports SELLETOCommon
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon
+Imports ARKWECommon.ADConnectionManager
 
 Partial Public Class InventoryReports
 	Inherits SELLETOCommon.DataCollectionBase

@@ -1,5 +1,5 @@
 Imports IxtaVik.b
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports System.IO
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
@@ -13,7 +13,7 @@ Partial Public Class InventoryReports
     Private mstrProfileName As String
     Private mHWDesc As Object
 
-    Private Sub GetHardwareSummary(ByVal intRptType As Int16, ByVal strComputerName As String)
+    Private Sub GetHardwareSummary__DUP(ByVal intRptType As Int16, ByVal strComputerName As String)
         On Error Resume Next
 
         Dim colAdapters() As String

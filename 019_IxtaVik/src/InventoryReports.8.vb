@@ -4,9 +4,9 @@ Option Explicit On
 Imports System.Management
 Imports System.Text
 Imports Microsoft.Win32
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.clsADO
-Imports SELLETOCommon.mDBTypeConversion
+Imports ARKWECommon.mGlob
+Imports ARKWECommon.clsADO
+Imports ARKWECommon.mDBTypeConversion
 Imports IxtaVik.mGeneral
 Imports b.HYMIw
 Imports System.Text.RegularExpressions
@@ -285,7 +285,7 @@ Partial Public Class InventoryReports
     ''' Installer entries take their name from regProductsKey. Others count as updates or as
     ''' programs with an UninstallString. A Nothing uninstall key returns the list unchanged.
     ''' </summary>
-    Private Function GetInstalledProgramsFromKey(ByVal regUninstallKey As RegistryKey, _
+    Friend Shared Function GetInstalledProgramsFromKey(ByVal regUninstallKey As RegistryKey, _
                                                  ByVal regProductsKey As RegistryKey, _
                                                  ByVal lstPrograms As List(Of InstalledProgram), _
                                                  ByVal blnIncludeUpdates As Boolean) As List(Of InstalledProgram)

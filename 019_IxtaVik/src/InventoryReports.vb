@@ -5,13 +5,13 @@ Imports System.Windows.Forms
 Imports System.DirectoryServices
 Imports System.Threading.Tasks
 Imports System.Management
-Imports SELLETOCommon.Inifiles
-Imports SELLETOCommon.VISCOMLib_NET4
-Imports SELLETOCommon.mGlob.APIFunctions
-Imports SELLETOCommon
-Imports SELLETOCommon.Utilities
-Imports SELLETOCommon.ADConnectionManager
-Imports SELLETOCommon.WMIBridge.SMSResultEnum
+Imports ARKWECommon.Inifiles
+Imports ARKWECommon.VISCOMLib_NET4
+Imports ARKWECommon.mGlob.APIFunctions
+Imports ARKWECommon
+Imports ARKWECommon.Utilities
+Imports ARKWECommon.ADConnectionManager
+Imports ARKWECommon.WMIBridge.SMSResultEnum
 
 Partial Public Class InventoryReports
     Inherits DataCollectionBase

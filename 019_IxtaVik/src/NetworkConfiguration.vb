@@ -1,5 +1,5 @@
 Imports System.ComponentModel  ''To load the Background Worker
-Imports SELLETOCommon
+Imports ARKWECommon
 
 ''' <summary>
 ''' Data collector for the NetworkConfigurations report. The caller sets the connection and filter

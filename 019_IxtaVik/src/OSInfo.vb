@@ -2,7 +2,7 @@ Imports System.DirectoryServices
 Imports System.IO
 Imports Microsoft.Win32
 Imports System.Management
-Imports SELLETOCommon
+Imports ARKWECommon
 
 ''' <summary>
 ''' COM callers create this class by the ProgId below, so renaming that ProgId breaks them.
@@ -117,7 +117,7 @@ Public Class OSInfo
             lstrScanProfileName = strScanProfileName
 
             objProcessingDlg = New ProcessingDialog
-            Dim objProgressDialog As New SELLETOCommon.ProgressDialog
+            Dim objProgressDialog As New ProgressDialog
             objProcessingDlg.ProgressDialog = objProgressDialog
             objProcessingDlg.DataCollectorObject = Me
             ' IsInteractive = "N" marks a scheduled run. Any other value, including an unset one,
@@ -151,7 +151,7 @@ errHandler:
             objProcessingDlg.SetReportDescription("Preparing to collect report...")
             Cursor.Current = Cursors.Default
             If Not objProcessingDlg.IsScheduleMode Then
-                Dim objProgressDialog As SELLETOCommon.ProgressDialog
+                Dim objProgressDialog As ProgressDialog
                 ' A new worker is created for each run and stored in
                 ' ProcessingDialog.mBackGroundWorker. Both handlers are attached before
                 ' RunWorkerAsync, so the completion cannot be raised before it is wired.
@@ -159,11 +159,11 @@ errHandler:
                 AddHandler ProcessingDialog.mBackGroundWorker.DoWork, AddressOf mBackGroundWorker_DoWork
                 AddHandler ProcessingDialog.mBackGroundWorker.RunWorkerCompleted, AddressOf mBackGroundWorker_RunWorkerCompleted
                 ProcessingDialog.mBackGroundWorker.RunWorkerAsync()
-                objProgressDialog = New SELLETOCommon.ProgressDialog
+                objProgressDialog = New ProgressDialog
                 If objProgressDialog.InvokeRequired Then
-                    objProgressDialog.Invoke(New MethodInvoker(Sub() objProgressDialog = New SELLETOCommon.ProgressDialog))
+                    objProgressDialog.Invoke(New MethodInvoker(Sub() objProgressDialog = New ProgressDialog))
                 Else
-                    objProgressDialog = New SELLETOCommon.ProgressDialog
+                    objProgressDialog = New ProgressDialog
                 End If
             Else
                 ' Only these two tab names collect anything. Any other name goes straight to

@@ -9,7 +9,7 @@ Imports System.Text
 Imports System.Windows.Forms
 Imports Microsoft.Win32
 Imports System.Globalization
-Imports SELLETOCommon
+Imports ARKWECommon
 
 ''' <summary>
 ''' Reads one policy area from the host named in mstrHostName and writes each setting as a row in
@@ -2006,7 +2006,7 @@ ErrHandler:
     End Function
 
 
-    Private Sub mBackGroundWorker_RunWorkerCompleted(sender As Object, ByVal e As ComponentModel.RunWorkerCompletedEventArgs) Handles mBackGroundWorker.RunWorkerCompleted
+    Private Sub mBackGroundWorker_RunWorkerCompleted(sender As Object, ByVal e As RunWorkerCompletedEventArgs) Handles mBackGroundWorker.RunWorkerCompleted
         Dim newObject As Object = Nothing
         Dim selectedItem As Object = Nothing
         Dim strDateDataCollectionCompleted As String = String.Empty

@@ -1,8 +1,8 @@
 Option Strict Off
 Option Explicit On
 
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon.mGlob
+Imports ARKWECommon.ADConnectionManager
 Imports IxtaVik.Utilities
 Imports IxtaVik.Utilities.mDataCollection
 Imports System.ComponentModel

@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 
 ''' <summary>
-''' This class drives a frmDataProgress window from worker threads. Every update is ignored until
+''' This class drives a frmProgressDialog window from worker threads. Every update is ignored until
 ''' ShowDialog or ShowDialog_WithParent marks the window visible.
 ''' </summary>
 Public Class ProcessingDialog
@@ -9,7 +9,7 @@ Public Class ProcessingDialog
     Private mblnDialogVisible As Boolean
     Public Event onReportCollectionCanceled()
     Public mblnCollectionCanceled As Boolean = False
-    Private WithEvents objProgressDlg As frmDataProgress
+    Private WithEvents objProgressDlg As frmProgressDialog
     Private mblnDialogInitialized As Boolean
     Private mblnCancelButtonEnabled As Boolean
     Private mblnCancelButtonVisible As Boolean
@@ -25,14 +25,14 @@ Public Class ProcessingDialog
     Public Sub ShowProgressBar(ByVal blnShow As Boolean)
         If Not objProgressDlg Is Nothing Then
             If mblnDialogVisible Then
-                If objProgressDlg.pbCurrent.InvokeRequired Then
-                    objProgressDlg.pbCurrent.BeginInvoke(Sub()
+                If objProgressDlg.pbrProgress.InvokeRequired Then
+                    objProgressDlg.pbrProgress.BeginInvoke(Sub()
                                                              mblnProgressVisible = blnShow
-                                                             objProgressDlg.pbCurrent.Visible = blnShow
+                                                             objProgressDlg.pbrProgress.Visible = blnShow
                                                          End Sub)
                 Else
                     mblnProgressVisible = blnShow
-                    objProgressDlg.pbCurrent.Visible = blnShow
+                    objProgressDlg.pbrProgress.Visible = blnShow
                 End If
             End If
         End If
@@ -46,9 +46,9 @@ Public Class ProcessingDialog
                 If mblnDialogVisible Then
                     ' The bar always runs from 0 to 100 because SetProgress feeds it a percentage,
                     ' whatever positive value is passed in.
-                    objProgressDlg.pbCurrent.Minimum = 0
-                    objProgressDlg.pbCurrent.Maximum = 100
-                    objProgressDlg.pbCurrent.Value = 0
+                    objProgressDlg.pbrProgress.Minimum = 0
+                    objProgressDlg.pbrProgress.Maximum = 100
+                    objProgressDlg.pbrProgress.Value = 0
                 End If
             End If
         End If
@@ -76,11 +76,11 @@ ErrorHandler:
             ' dividing by zero.
             If lngCompleted >= 0 And lngTotal > 0 Then
                 If Not objProgressDlg Is Nothing Then
-                    If objProgressDlg.lblMessage.InvokeRequired Then
+                    If objProgressDlg.lblCurrentProcessDescription.InvokeRequired Then
                         Dim lngCurrent As Integer
                         Dim sValue As String
                         Dim strLabel As String
-                        objProgressDlg.lblMessage.BeginInvoke(Sub()
+                        objProgressDlg.lblCurrentProcessDescription.BeginInvoke(Sub()
                                                                   ' The visibility flag is checked when the posted
                                                                   ' update runs on the UI thread, so updates still
                                                                   ' queued after CloseDialog are dropped.
@@ -89,7 +89,7 @@ ErrorHandler:
                                                                       ' 37.5 and shows 38, while 5 of 8 gives 62.5 and
                                                                       ' shows 62.
                                                                       lngCurrent = Math.Round((lngCompleted * 100) / lngTotal)
-                                                                      objProgressDlg.pbCurrent.Value = lngCurrent
+                                                                      objProgressDlg.pbrProgress.Value = lngCurrent
                                                                       ' The title is rewritten only when the whole
                                                                       ' percentage changes, not on every finished item.
                                                                       If mlngCurrentProgressBarPercentage <> lngCurrent Then
@@ -98,12 +98,12 @@ ErrorHandler:
                                                                           objProgressDlg.Text = sValue
                                                                       End If
                                                                       strLabel = "Finished " & lngCompleted & " of " & lngTotal
-                                                                      objProgressDlg.lblMessage.Text = strLabel
-                                                                      objProgressDlg.lblMessage.Refresh()
+                                                                      objProgressDlg.lblCurrentProcessDescription.Text = strLabel
+                                                                      objProgressDlg.lblCurrentProcessDescription.Refresh()
                                                                   End If
                                                               End Sub)
                     Else
-                        objProgressDlg.lblMessage.Text = ""
+                        objProgressDlg.lblCurrentProcessDescription.Text = ""
                     End If
                 End If
             End If
@@ -153,7 +153,7 @@ ErrorHandler:
             Return objProgressDlg
         End Get
         Set(ByVal value As Object)
-            ' The value is converted to frmDataProgress on assignment, so any other type throws
+            ' The value is converted to frmProgressDialog on assignment, so any other type throws
             ' InvalidCastException. Because the field is WithEvents, replacing it moves the event
             ' handlers to the new form.
             objProgressDlg = value
@@ -201,13 +201,13 @@ ErrorHandler:
     Public Sub SetReportDescription(ByVal strDescription As String)
         If Not objProgressDlg Is Nothing Then
             If mblnDialogVisible Then
-                If objProgressDlg.txtCurrentReportName.InvokeRequired Then
-                    objProgressDlg.txtCurrentReportName.BeginInvoke(Sub()
-                                                                        objProgressDlg.txtCurrentReportName.Text = strDescription
-                                                                        objProgressDlg.txtCurrentReportName.Refresh()
+                If objProgressDlg.txtOverallProcessDescription.InvokeRequired Then
+                    objProgressDlg.txtOverallProcessDescription.BeginInvoke(Sub()
+                                                                        objProgressDlg.txtOverallProcessDescription.Text = strDescription
+                                                                        objProgressDlg.txtOverallProcessDescription.Refresh()
                                                                     End Sub)
                 Else
-                    objProgressDlg.txtCurrentReportName.Text = strDescription
+                    objProgressDlg.txtOverallProcessDescription.Text = strDescription
                 End If
             End If
         End If
@@ -215,14 +215,14 @@ ErrorHandler:
     Public Sub SetReportItemDescription(ByVal strDescription As String)
         If Not objProgressDlg Is Nothing Then
             If mblnDialogVisible Then
-                If objProgressDlg.lblMessage.InvokeRequired Then
-                    objProgressDlg.lblMessage.BeginInvoke(Sub()
-                                                              objProgressDlg.lblMessage.Text = strDescription
-                                                              objProgressDlg.lblMessage.Refresh()
+                If objProgressDlg.lblCurrentProcessDescription.InvokeRequired Then
+                    objProgressDlg.lblCurrentProcessDescription.BeginInvoke(Sub()
+                                                              objProgressDlg.lblCurrentProcessDescription.Text = strDescription
+                                                              objProgressDlg.lblCurrentProcessDescription.Refresh()
                                                           End Sub)
                 Else
-                    objProgressDlg.lblMessage.Text = strDescription
-                    objProgressDlg.lblMessage.Refresh()
+                    objProgressDlg.lblCurrentProcessDescription.Text = strDescription
+                    objProgressDlg.lblCurrentProcessDescription.Refresh()
                 End If
             End If
         End If
@@ -260,7 +260,7 @@ ErrorHandler:
         Dim txtReportNameIndicator As RichTextBox = Nothing
         If Not objProgressDlg Is Nothing Then
             If mblnDialogVisible Then
-                txtReportNameIndicator = objProgressDlg.txtIndicatorReportName
+                txtReportNameIndicator = objProgressDlg.txtOverallProcessDescription
             End If
         End If
         Return txtReportNameIndicator
@@ -297,7 +297,7 @@ ErrorHandler:
         Dim lngHWND As Integer = 0
         If Not objProgressDlg Is Nothing Then
             If mblnDialogVisible Then
-                lngHWND = objProgressDlg.txtIndicatorReportName.Handle.ToInt32()
+                lngHWND = objProgressDlg.txtOverallProcessDescription.Handle.ToInt32()
             End If
         End If
         Return lngHWND

@@ -2,7 +2,7 @@ Imports System.Text
 Imports System.Runtime.InteropServices
 Imports System.ComponentModel
 Imports System.Windows.Forms
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports System.Management
 Imports System.ServiceProcess
 

@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports System.Runtime.InteropServices
 Imports System.Security.Principal
 Imports System.Windows.Forms
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Public Class SupportInfo
 

@@ -3,7 +3,7 @@ Imports System.Management
 Imports System.DirectoryServices
 Imports System.Data.Odbc
 Imports System.Data.OleDb
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports Microsoft.Win32
 Imports Microsoft.Win32.SafeHandles
 Partial Module mFunctions

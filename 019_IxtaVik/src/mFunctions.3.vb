@@ -5,16 +5,12 @@ Imports System.IO
 Imports System.Data.Odbc
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports System.Management
 Partial Module mFunctions
 
 #Region " Constants "
 
-    ''' <summary>
-    ''' Passed as the options argument of Execute in ZapSQLTable.
-    ''' </summary>
-    Public Const OS_TYPE_WINDOWS_2008_SERVER As Integer = &H80
 
 #End Region
 

@@ -7,7 +7,7 @@ Imports System.DirectoryServices.AccountManagement
 Imports System.Management
 Imports System.Windows.Forms
 Imports Microsoft.Win32
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports System.ServiceProcess
 Imports System.Diagnostics
 Imports System.Net.NetworkInformation

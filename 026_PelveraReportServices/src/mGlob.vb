@@ -61,4 +61,45 @@ Public Module mGlob
         Catch
         End Try
     End Function
+    ''' <summary>
+    ''' Highlight helpers of the Append methods: each tells whether a cell value stands in its list
+    ''' (case-insensitive) and, on a match, sets the caller's flag, which stays set for the call.
+    ''' A list that is Nothing matches nothing. strHeader names the column being tested.
+    ''' </summary>
+    Public Function IsListContaningItem(ByVal strValue As String, ByVal lstItems As List(Of String), ByVal strHeader As String, ByRef IsMatched As Boolean) As Boolean
+        If lstItems Is Nothing OrElse String.IsNullOrEmpty(strValue) Then Return False
+        If lstItems.Exists(Function(strItem) String.Equals(strItem, strValue, StringComparison.InvariantCultureIgnoreCase)) Then
+            IsMatched = True
+            Return True
+        End If
+        Return False
+    End Function
+    Public Function IsListContaningPermissioons(ByVal strValue As String, ByVal lstPermissions As List(Of String), ByVal strHeader As String, ByRef IsMatched As Boolean) As Boolean
+        Return IsListContaningItem(strValue, lstPermissions, strHeader, IsMatched)
+    End Function
+    Public Function IsListContaningselectedAccounts(ByVal strValue As String, ByVal lstAccounts As List(Of String), ByVal strHeader As String, ByRef IsMatched As Boolean) As Boolean
+        Return IsListContaningItem(strValue, lstAccounts, strHeader, IsMatched)
+    End Function
+    ''' <summary>
+    ''' Compare-ACL match of one cell against one key; when Columnkey is given, only that column is
+    ''' tested.
+    ''' </summary>
+    Public Function IsListContaningValue(ByVal strValue As String, ByVal strKey As String, ByVal strHeader As String, ByVal Columnkey As String, ByRef IsMatched As Boolean) As Boolean
+        If Not String.IsNullOrEmpty(Columnkey) AndAlso Not String.Equals(strHeader, Columnkey, StringComparison.InvariantCultureIgnoreCase) Then Return False
+        If String.Equals(strValue, strKey, StringComparison.InvariantCultureIgnoreCase) Then
+            IsMatched = True
+            Return True
+        End If
+        Return False
+    End Function
+    ''' <summary>
+    ''' Text of the "Highlight Comments" cell for the flags set by the helpers above.
+    ''' </summary>
+    Public Function GetHighlightcomments(ByVal IsItemHighlighted As Boolean, ByVal IsPermissionHighlighted As Boolean, ByVal IsAccountSelected As Boolean) As String
+        Dim lstComments As New List(Of String)
+        If IsItemHighlighted Then lstComments.Add("Highlighted item")
+        If IsPermissionHighlighted Then lstComments.Add("Highlighted permission")
+        If IsAccountSelected Then lstComments.Add("Selected account")
+        Return String.Join("; ", lstComments)
+    End Function
 End Module

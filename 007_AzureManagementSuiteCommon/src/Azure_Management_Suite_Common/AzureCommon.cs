@@ -9,7 +9,6 @@ using System.Runtime.Serialization.Formatters;
 using System.Runtime.Serialization.Formatters.Soap;
 using System.Windows.Controls.Primitives;
 using System.Xml.Serialization;
-using SELLETO.Azure;
 
 
 namespace Azure_Management_Suite_Common

@@ -32,10 +32,10 @@ namespace Azure_Management_Suite_Common
 
             AuthenticationResult tokenResult= null;
 
-            string authority = "https://login.microsoftonline.com/" + strTenantName;
+            string authority = AzureSdkStandIn.Endpoints.Authority(strTenantName);
             // The cache path here is fixed, unlike the per-tenant Token\<tenant>.dat files used by
             // the other methods, so tokens cached here are not found by GetAccessToken.
-            AuthenticationContext currentContext = new AuthenticationContext(authority, new FileCache("D:\\Azure Management Suite\\Azure Management Suite\\Azure Management Suite\\bin\\Debug\\Token.dat"));
+            AuthenticationContext currentContext = new AuthenticationContext(authority, false, new FileCache("D:\\Azure Management Suite\\Azure Management Suite\\Azure Management Suite\\bin\\Debug\\Token.dat"));
             bool blnCatch = false;
             try
             {
@@ -87,8 +87,8 @@ namespace Azure_Management_Suite_Common
             try
             {
                 strtokenpath = Product.CurrentPath("Token", true) + "\\" + strTenantName+".dat";
-                string authority = "https://login.microsoftonline.com/" + strTenantName;
-                currentContext = new AuthenticationContext(authority, new FileCache(strtokenpath));
+                string authority = AzureSdkStandIn.Endpoints.Authority(strTenantName);
+                currentContext = new AuthenticationContext(authority, false, new FileCache(strtokenpath));
 
                 // PromptBehavior.Never means this succeeds only from the per-tenant cache (or a
                 // silent refresh); otherwise it throws, the message is logged and an empty string
@@ -115,10 +115,9 @@ namespace Azure_Management_Suite_Common
             {
                 string filepath = Product.CurrentPath("Token", true) + "\\" + Tenantname + ".dat";
                 var authClient = new HttpClient();
-                // Uses the login.windows.net authority while the other methods use
-                // login.microsoftonline.com; the cache file is still keyed only by tenant name.
-                string authority = string.Format("https://login.windows.net/{0}", Tenantname);
-                var authContext = new AuthenticationContext(authority, new FileCache(filepath));
+                // The cache file is keyed only by tenant name.
+                string authority = AzureSdkStandIn.Endpoints.Authority(Tenantname);
+                var authContext = new AuthenticationContext(authority, false, new FileCache(filepath));
                 AuthenticationResult Result =  await authContext.AcquireTokenAsync("https://management.azure.com/", ClientId,redirectURI, new Microsoft.IdentityModel.Clients.ActiveDirectory.PlatformParameters(PromptBehavior.Never));
 
                 strAccessToken = Result.AccessToken.ToString();
@@ -143,8 +142,8 @@ namespace Azure_Management_Suite_Common
             try
             {
                 
-                authority = "https://login.microsoftonline.com/" + strTenantName;
-                context = new Microsoft.IdentityModel.Clients.ActiveDirectory.AuthenticationContext(authority);
+                authority = AzureSdkStandIn.Endpoints.Authority(strTenantName);
+                context = new Microsoft.IdentityModel.Clients.ActiveDirectory.AuthenticationContext(authority, false);
                 credential = new ClientCredential(clientId , clientsecret );
                 // The token is discarded; success only proves the client id and secret are
                 // accepted by the tenant. No file cache is given, so nothing is written to disk.
@@ -167,8 +166,8 @@ namespace Azure_Management_Suite_Common
             {
                 strtokenpath = Product.CurrentPath("Token", true) + "\\" + strTenantName + ".dat";
 
-                string authority = "https://login.microsoftonline.com/" + strTenantName;
-                currentContext = new AuthenticationContext(authority, new FileCache(strtokenpath));
+                string authority = AzureSdkStandIn.Endpoints.Authority(strTenantName);
+                currentContext = new AuthenticationContext(authority, false, new FileCache(strtokenpath));
 
                 // Always prompts, and the result is stored in the per-tenant cache file so later
                 // GetAccessToken calls can run without a prompt.

@@ -41,7 +41,7 @@ namespace Azure_Management_Suite_Common
 
                 // IsEval is set from the global eval type after CheckEval, so it must follow that
                 // call to see the current licence state.
-                if (Valuestore.gFennodexEvalType == Valuestore.FENNODEXEvalType.Eval)
+                if (Valuestore.gFennodexEvalType == Valuestore.FENNODEXEvalType.FennodexEvalTypeEval)
                 {
                     objExportSettingsInfo.IsEval = true;
                 }
@@ -84,7 +84,7 @@ namespace Azure_Management_Suite_Common
                 }
                 else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
-                    objReportServicesMain.ExportReportsInteractivewithSQL(_objViewer, strQuery, strDatabaseName, Common.SQLServerName, mGlob.AuthenticationMode.Windows, Common.SQLServerUserName, Common.SQLServerUserPassword, false, null, "", null, null, null, false, null, "", null, false);
+                    objReportServicesMain.ExportReportsInteractivewithSQL(_objViewer, strQuery, strDatabaseName, Common.SQLServerName, mGlob.AuthenticationMode.WindowsAuthentication, Common.SQLServerUserName, Common.SQLServerUserPassword, false, null, "", null, null, null, false, null, "", null, false);
                 }
 
                 objReportServicesMain.EndCustomExportprocess(_objViewer, ExportSettingsFilePath);
@@ -177,7 +177,7 @@ namespace Azure_Management_Suite_Common
                 }
                 else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
-                    objMailer.ShowEmailDialog(objMailer.MakeQueryForMultiple(objExportSettingsInfo.SQLQueryListExpEmail), mGlob.AuthenticationMode.Windows, strDBFullPath, Common.SQLServerName, Common.SQLServerUserName, Common.SQLServerUserPassword, false, null, "", null, null, null, false, null, "", "", Valuestore.gstrLicenseType);
+                    objMailer.ShowEmailDialog(objMailer.MakeQueryForMultiple(objExportSettingsInfo.SQLQueryListExpEmail), mGlob.AuthenticationMode.WindowsAuthentication, strDBFullPath, Common.SQLServerName, Common.SQLServerUserName, Common.SQLServerUserPassword, false, null, "", null, null, null, false, null, "", "", Valuestore.gstrLicenseType);
                 }
             }
             catch (Exception ex)
@@ -242,7 +242,7 @@ namespace Azure_Management_Suite_Common
                 }
                 else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
-                    objScheduleExporter.ScheduleReportExportSQL(_objViewer, strQuery, strDatabaseName, Common.SQLServerName, mGlob.AuthenticationMode.Windows, Common.SQLServerUserName, Common.SQLServerUserPassword, false, null, "", null, null, null, false, null, "", false);
+                    objScheduleExporter.ScheduleReportExportSQL(_objViewer, strQuery, strDatabaseName, Common.SQLServerName, mGlob.AuthenticationMode.WindowsAuthentication, Common.SQLServerUserName, Common.SQLServerUserPassword, false, null, "", null, null, null, false, null, "", false);
                 }
 
                 objScheduleExporter.EndCustomExportprocess(_objViewer, ExportSettingsFilePath);
@@ -309,7 +309,7 @@ namespace Azure_Management_Suite_Common
                 }
                 else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
-                    objMailer.SendMailInScheduleMode(ToAddress, mailSubject, mailBody, strExportformat, blnIsZip, objMailer.MakeQueryForMultiple(objExportSettingsInfo.SQLQueryListExpEmail), mGlob.AuthenticationMode.Windows, strDBFullPath, Common.SQLServerName, Common.SQLServerUserName, Common.SQLServerUserPassword, ref strError, false, null, "", null, null, null, false, null, "", "", Valuestore.gstrLicenseType);
+                    objMailer.SendMailInScheduleMode(ToAddress, mailSubject, mailBody, strExportformat, blnIsZip, objMailer.MakeQueryForMultiple(objExportSettingsInfo.SQLQueryListExpEmail), mGlob.AuthenticationMode.WindowsAuthentication, strDBFullPath, Common.SQLServerName, Common.SQLServerUserName, Common.SQLServerUserPassword, ref strError, false, null, "", null, null, null, false, null, "", "", Valuestore.gstrLicenseType);
                 }
             }
             catch (Exception ex)

@@ -81,6 +81,45 @@ Public Interface Field20
 
 End Interface
 
+''' <summary>
+''' Base of the ADO collections: the item count.
+''' </summary>
+<System.Runtime.InteropServices.ComImportAttribute(), _
+ System.Runtime.InteropServices.GuidAttribute("00000512-0000-0010-8000-00AA006D2EA4"), _
+ System.Runtime.InteropServices.TypeIdentifierAttribute()> _
+Public Interface _Collection
+    <System.Runtime.InteropServices.DispIdAttribute(1)> _
+    ReadOnly Property Count() As Integer
+End Interface
+
+''' <summary>
+''' Base of the ADO objects; nothing of it is called here.
+''' </summary>
+<System.Runtime.InteropServices.ComImportAttribute(), _
+ System.Runtime.InteropServices.GuidAttribute("00000534-0000-0010-8000-00AA006D2EA4"), _
+ System.Runtime.InteropServices.TypeIdentifierAttribute()> _
+Public Interface _ADO
+End Interface
+
+''' <summary>
+''' The recordset as the exports read it: its Fields, EOF and MoveNext.
+''' </summary>
+<System.Runtime.InteropServices.ComImportAttribute(), _
+ System.Runtime.InteropServices.GuidAttribute("00000556-0000-0010-8000-00AA006D2EA4"), _
+ System.Runtime.InteropServices.TypeIdentifierAttribute()> _
+Public Interface Recordset
+    Inherits _ADO
+
+    <System.Runtime.InteropServices.DispIdAttribute(0)> _
+    ReadOnly Property Fields() As <System.Runtime.InteropServices.MarshalAsAttribute(System.Runtime.InteropServices.UnmanagedType.Interface)> Fields
+
+    <System.Runtime.InteropServices.DispIdAttribute(1006)> _
+    ReadOnly Property EOF() As Boolean
+
+    <System.Runtime.InteropServices.DispIdAttribute(1018)> _
+    Sub MoveNext()
+End Interface
+
 End Namespace
 Namespace Global.ActiveDs
 

@@ -1,7 +1,7 @@
 Option Explicit On
 Imports IxtaVik
-Imports SELLETOCommon
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon
+Imports ARKWECommon.mGlob
 Imports System.Net.NetworkInformation
 Imports System.DirectoryServices
 Imports System.Runtime.InteropServices
@@ -9,12 +9,10 @@ Imports System.ServiceProcess
 Imports System.Text
 Imports System.Windows.Forms
 
-Namespace Global.WindowsDataCom
 Partial Module mFunctions
 
 #Region "Public Constants"
 
-    Public Const OS_TYPE_WINDOWS_2008_SERVER As Integer = &H80
 
 #End Region
 
@@ -356,4 +354,3 @@ errHandler:
 #End Region
 
 End Module
-End Namespace

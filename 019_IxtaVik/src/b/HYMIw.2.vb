@@ -12,18 +12,11 @@ Imports System.ServiceProcess
 Imports System.DirectoryServices.AccountManagement
 Imports System.Runtime.InteropServices
 
-Namespace Global.b
-Partial Module HYMIw
-    ''' <summary>
-    ''' Codes returned by GetOSType. Each is a single bit, and GetOSType also returns the unnamed
-    ''' codes 4, 8, 16 and 256, so any new code must avoid all ten values.
-    ''' </summary>
-    Public Const OS_TYPE_WINDOWS_2003_SERVER As Integer = 32
-    Public Const OS_TYPE_WINDOWS_VISTA As Integer = 64
-    Public Const OS_TYPE_WINDOWS_2008_SERVER As Integer = 128
-    Public Const OS_TYPE_WINDOWS_2008_SERVER_R2 As Integer = 512
-    Public Const OS_TYPE_WINDOWS_8 As Integer = 1024
-    Public Const OS_TYPE_WINDOWS_SERVER_2012 As Integer = 2048
+Partial Module mFunctions
+    ' <summary>
+    ' Codes returned by GetOSType. Each is a single bit, and GetOSType also returns the unnamed
+    ' codes 4, 8, 16 and 256, so any new code must avoid all ten values.
+    ' </summary>
 
     ''' <summary>
     ''' Bit values of a server type field such as SERVER_INFO_101.sv101_type; a machine usually has
@@ -526,4 +519,3 @@ ErrorHandler:
     End Function
 
 End Module
-End Namespace

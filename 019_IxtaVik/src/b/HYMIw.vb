@@ -7,11 +7,10 @@ Imports System.Diagnostics.CodeAnalysis
 Imports System.IO
 Imports System.Net.Sockets
 Imports System.Reflection
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon.mGlob
 Imports Microsoft.VisualBasic.ErrObject
 
-Namespace Global.b
-    Partial Module HYMIw
+    Partial Module mFunctions
 
         Public Function GetProcessorsInComputer(ByVal strTargetHostName As String,
             ByVal strUserName As String,
@@ -508,4 +507,3 @@ ErrorHandler:
 
 
     End Module
-End Namespace

@@ -1,5 +1,4 @@
 Imports IxtaVik
-Namespace Global.b
     Module mDeclarations
         ''' <summary>
         ''' These are major.minor strings, the same pairs GetOSType switches on; "6.0" is major 6,
@@ -146,6 +145,19 @@ Namespace Global.b
         Public Enum BackEndDatabaseType
             MDB = 0
             SQL = 1
+            ' The same two values under the names the collectors use.
+            Access = 0
+            MSAccess = 0
+            AccessDB = 0
+            DBAccess = 0
+            OLEDB = 0
+            Database = 0
+            DataTable = 0
+            ConnDatabaseAccess = 0
+            TSQL = 0
+            APACHE_CASSANDRA = 0
+            SQLServer = 1
+            SQL_SERVER = 1
+            SQLServerDatabase = 1
         End Enum
     End Module
-End Namespace

@@ -3,13 +3,12 @@ Imports System.DirectoryServices.AccountManagement
 Imports System.Management
 Imports System.Runtime.InteropServices
 Imports System.Security.Principal
-Imports SELLETOCommon
-Imports SELLETOCommon.modPublic
-Imports SELLETOCommon.modCommon
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon
+Imports ARKWECommon.modPublic
+Imports ARKWECommon.modCommon
+Imports ARKWECommon.mGlob
 Imports System.DirectoryServices
 
-Namespace Global.b
 Partial Module mFunctions
 
     ''' <summary>
@@ -380,4 +379,3 @@ PROC_ERR:
         Resume PROC_EXIT
     End Function
 End Module
-End Namespace

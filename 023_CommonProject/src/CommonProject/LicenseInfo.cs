@@ -135,7 +135,7 @@ namespace CommonProject
                     {
                         // Same expType value that ShowAboutDialog passes.
                         short expType = 1;
-                        Valuestore.gVssEvalType = objVssEval.CheckLicenseValidity("ARKWE", "9.0", expType);
+                        Valuestore.gVssEvalType = (Valuestore.VSSEvalType)objVssEval.CheckLicenseValidity("ARKWE", "9.0", expType);
                     }
                     #region get records display name and records limit
                     try

@@ -229,6 +229,21 @@ namespace CommonProject
         /// </summary>
         public static FENNODEXEvalType gFennodexEvalType;
 
+        /// <summary>
+        /// Licence state of the last CheckEval, in the licence engine's numbering (0 to 5, the same
+        /// numbers as VssLic.VSSEvalClass.VSSEvalType). Starts at zero, the expired member.
+        /// </summary>
+        public enum VSSEvalType
+        {
+            VSSEvalTypeExpired = 0,
+            VssEvalTypeEval = 1,
+            VssEvalTypeFull = 2,
+            VssEvalTypeFullFeature = 3,
+            VssEvalTypeCorporate = 4,
+            VssEvalTypeConsulting = 5
+        }
+        public static VSSEvalType gVssEvalType;
+
 
         public static bool GB_FullVersion;
 

@@ -2,7 +2,6 @@ Imports IxtaVik
 Imports System.Management
 
 
-Namespace Global.SELLETO.DataCom
 
 Partial Friend Module mFunctions
 
@@ -586,4 +585,3 @@ OpenObjectError:
 
 End Module
 
-End Namespace

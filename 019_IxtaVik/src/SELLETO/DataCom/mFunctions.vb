@@ -3,11 +3,10 @@ Imports Microsoft.Win32
 Imports System.ComponentModel
 Imports System.Runtime.InteropServices
 Imports System.Security.Principal
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Imports System.Management
 
-Namespace Global.SELLETO.DataCom
 Partial Module mFunctions
 
     ''' <summary>
@@ -542,4 +541,3 @@ ERROR_TRAP:
 
 
 End Module
-End Namespace
