@@ -81,10 +81,10 @@ Partial Public Class BuiltinReports
 
                 If strPrincipalType = "Alias" Or strPrincipalType = "Group" Then
                     strPrincipalName = "Group"
-                    ObjType = mGlob.ObjectType.PrincipalType_Group
+                    ObjType = mGlob.ObjectType.Group
                 ElseIf strPrincipalType = "User" Then
                     strPrincipalName = "User"
-                    ObjType = mGlob.ObjectType.PrincipalType_User
+                    ObjType = mGlob.ObjectType.User
                 ElseIf strPrincipalType = "Well Known Sid" Then
                     strPrincipalName = "Well Known Sid"
                 End If
@@ -177,7 +177,7 @@ Partial Public Class BuiltinReports
             ' groups when the account is local to the machine, and otherwise to the domain
             ' controller. Groups always go to the domain controller, and any other type returns an
             ' empty list.
-            If objType = mGlob.ObjectType.PrincipalType_User Then
+            If objType = mGlob.ObjectType.User Then
                 If AssignedDomainController = "" Then
                     lst_MemberShip = GetLocalUserDir(strServerName, strObjectName)
                 Else
@@ -188,7 +188,7 @@ Partial Public Class BuiltinReports
                         lst_MemberShip = GetMembershipForUserFromDC(strObjectName)
                     End If
                 End If
-            ElseIf objType = mGlob.ObjectType.PrincipalType_Group Then
+            ElseIf objType = mGlob.ObjectType.Group Then
                 lst_MemberShip = GetMembershipForGroupFromDC(strObjectName)
             End If
 

@@ -48,10 +48,10 @@ Partial Public Class BuiltinReports
             ' must both pass before cJmiQ is called again.
             If RetVal = 5 Then
                 ' When the session check fails, an empty list is returned without a retry.
-                If b.HYMIw.CheckSessionStatus(ServerName, IsInteractive) = False Then
+                If mFunctions.CheckSessionStatus(ServerName, IsInteractive) = False Then
                     Return localgroup_members
                 End If
-                If b.HYMIw.IsRegistryAccessAllowed(ServerName, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", 0) = True Then
+                If mFunctions.IsRegistryAccessAllowed(ServerName, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", 0) = True Then
                     Dim PmemSzOffset As Integer = 0
 
                     RetVal = cJmiQ(ServerName, GroupName, 0, pmem, -1, er, tr, resumeHandle)

@@ -139,7 +139,7 @@ Partial Public Class BuiltinReports
                     Dim strUpdateID As String = ""
                     ' A server named "SERVER1" is passed as "\\SERVER1".
                     Dim strServerName As String = "\\" & mstrCurrentServerName
-                    Helpers.RemoteComputer.SetReportCollectionStatus(strUpdateID, strServerName, mstrInternalServerName, mstrTabName, mstrAssignedDomainName, strCompletionStatus, IIf(IsResourceReport, "Resources", ""), SQLResName, strActualCompletionDate)
+                    mFunctions.SetReportCollectionStatus(strUpdateID, strServerName, mstrInternalServerName, mstrTabName, mstrAssignedDomainName, strCompletionStatus, IIf(IsResourceReport, "Resources", ""), SQLResName, strActualCompletionDate)
 
                 End If
 
@@ -243,10 +243,10 @@ Partial Public Class BuiltinReports
                 ' "Alias" and "Group" entries are both reported as groups.
                 If strEntryType = "Alias" Or strEntryType = "Group" Then
                     strObjectType = "Group"
-                    objObjectType = SELLETOCommon.mGlob.ObjectType.GroupObject
+                    objObjectType = SELLETOCommon.mGlob.ObjectType.Group
                 ElseIf strEntryType = "User" Then
                     strObjectType = "User"
-                    objObjectType = SELLETOCommon.mGlob.ObjectType.UserObject
+                    objObjectType = SELLETOCommon.mGlob.ObjectType.User
                 ElseIf strEntryType = "Well Known Sid" Then
                     strObjectType = "Well Known Sid"
                     objObjectType = SELLETOCommon.mGlob.ObjectType.WellKnownSid
@@ -262,7 +262,7 @@ Partial Public Class BuiltinReports
                 End If
                 ' An unresolved group (UNKNOWN_ACCOUNT) is not expanded. It falls through to the
                 ' direct inserts below like any other account.
-                If (objObjectType = SELLETOCommon.mGlob.ObjectType.GroupObject) And (strAccountName <> UNKNOWN_ACCOUNT) Then
+                If (objObjectType = SELLETOCommon.mGlob.ObjectType.Group) And (strAccountName <> UNKNOWN_ACCOUNT) Then
                     mcolMemberShipInfo.Clear()
                     m_SessionSb.Length = 0
                     AddtoSuperBoundFolderCollection(mstrCurrentFolderPath, objObjectType, String.Empty, True)
@@ -332,7 +332,7 @@ Partial Public Class BuiltinReports
         Dim blnIsConnection As Boolean
         Dim blnIsConnectionNeeded As Boolean
         Dim blnSameDomaininThread As Boolean
-        Dim objConnectionStatus As Helpers.ConnectionEnums.ConnectionStatus
+        Dim objConnectionStatus As mDeclarations.ConMGRConnectionStatus
         Dim ConMngrAsInfoInstance As Object
         Dim objConnectedUser As Object
         Dim obJcollectionOfFoldersNames As New List(Of String)
@@ -376,7 +376,7 @@ Partial Public Class BuiltinReports
                     SELLETOCommon.mGlob.WriteToLog(0, "Unable to find domain controller.The reported information may be incorrect", "Built-in Reports", "FindSubFolderPermissions")
                 End If
             End If
-            objConnectionStatus = Helpers.ConnectionEnums.ConnectionStatus.ConMGRConnectionStatusNotConnected
+            objConnectionStatus = mDeclarations.ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
             blnIsConnection = True
             ' In interactive mode, stored credentials for the domain are looked up first. A
             ' connection is attempted only when the current user lacks rights and no stored user
@@ -389,20 +389,20 @@ Partial Public Class BuiltinReports
                     objReturn = mobjConnectionManager.GetConnectionStatus(AssignedDomainName)
                     mcolUserProperty = Nothing
                     If mobjConnectionManager.GetConnectionObject(AssignedDomainName, mcolUserProperty) Then
-                        mstrCurrentUserName = CStr(mcolUserProperty.GetInfo(Helpers.ConnectionEnums.ConnectionProperty.ConMGRPropertyUserName))
-                        mstrCurrentUsersPassword = CStr(mcolUserProperty.GetInfo(Helpers.ConnectionEnums.ConnectionProperty.ConMGRPropertyPassword))
+                        mstrCurrentUserName = CStr(mcolUserProperty.GetInfo(mDeclarations.ConMGRProperty.ConMGRPropertyUserName))
+                        mstrCurrentUsersPassword = CStr(mcolUserProperty.GetInfo(mDeclarations.ConMGRProperty.ConMGRPropertyPassword))
                         mcolUserProperty = Nothing
                     End If
                     ' When the login was cancelled, no connection is attempted.
-                    If Not (objReturn = Helpers.ConnectionEnums.ConnectionProperty.ConMGRPropertyLoginCanceled) Then
-                        mblnIsConnected = Helpers.RemoteComputer.ConnectToComputer(mobjConnectionManager, AssignedDomainName, AssignedDomainController, "root\cimv2", mstrCurrentUserName, mstrCurrentUsersPassword, objConnectedUser, blnIsConnection, MainWindowHandle, objConnectionStatus, blnIsConnectionNeeded, objConnectionResult)
+                    If Not (objReturn = mDeclarations.ConMGRProperty.ConMGRPropertyLoginCanceled) Then
+                        mblnIsConnected = mFunctions.ConnectToComputer(mobjConnectionManager, AssignedDomainName, AssignedDomainController, "root\cimv2", mstrCurrentUserName, mstrCurrentUsersPassword, objConnectedUser, blnIsConnection, MainWindowHandle, objConnectionStatus, blnIsConnectionNeeded, objConnectionResult)
 
                         ' Credentials are re-read from the domain's connection object so that
                         ' later steps use the same ones as the connection.
                         If blnIsConnectionNeeded Then
                             If mobjConnectionManager.GetConnectionObject(AssignedDomainName, ConMngrAsInfoInstance) Then
-                                mstrCurrentUserName = ConMngrAsInfoInstance.GetInfo(Helpers.ConnectionEnums.ConnectionProperty.ConMGRPropertyUserName)
-                                mstrCurrentUsersPassword = ConMngrAsInfoInstance.GetInfo(Helpers.ConnectionEnums.ConnectionProperty.ConMGRPropertyPassword)
+                                mstrCurrentUserName = ConMngrAsInfoInstance.GetInfo(mDeclarations.ConMGRProperty.ConMGRPropertyUserName)
+                                mstrCurrentUsersPassword = ConMngrAsInfoInstance.GetInfo(mDeclarations.ConMGRProperty.ConMGRPropertyPassword)
                                 ConMngrAsInfoInstance = Nothing
                             End If
                         End If
@@ -551,7 +551,7 @@ ByVal ShareFolderName As String, ByVal ShareFolderPath As String, ByVal Permissi
         Dim mstrParentObject As String = String.Empty
         mcolMemberCollection = New List(Of String)
         Try
-            If objType = SELLETOCommon.mGlob.ObjectType.GroupObject Then
+            If objType = SELLETOCommon.mGlob.ObjectType.Group Then
                 mstrParentObject = strObjectName
                 If IsLocalGroupForMembership(strObjectName) = False Then
 
@@ -601,13 +601,13 @@ ByVal ShareFolderName As String, ByVal ShareFolderPath As String, ByVal Permissi
             If returnValue = 5 Then 'If it is access denied Then
                 ' When the session check fails, the empty list is returned and no further calls
                 ' are made.
-                If Not Helpers.RemoteComputer.CheckSessionStatus(strServername, IsInteractive) Then
+                If Not mFunctions.CheckSessionStatus(strServername, IsInteractive) Then
                     Return lstStoreLocalUsers
                 End If
                 curr_read = 0
                 ' The registry read on the Uninstall key tests remote access before the retry.
                 ' curr_read is reset because the earlier call also used it.
-                If Helpers.RemoteComputer.IsRegistryAccessAllowed(strServername, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", curr_read) Then
+                If mFunctions.IsRegistryAccessAllowed(strServername, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", curr_read) Then
                     returnValue = NetUserGetLocalGroups(strServername, strLocalGroupName, 0, 1, bufptr, 1024, num_entries, total_entries)
                     If returnValue = 0 Then 'If return value is equal to 0, then data is available to read
                         For i = 0 To num_entries - 1

@@ -370,10 +370,10 @@ Partial Public Class BuiltinReports
 
                         'Here we check if a member is user or group.
                         'If the member is group then we need to get the members of that group.
-                        If struct.SidUsage <> SidNameUse.SidTypeGroup And struct.SidUsage <> SidNameUse.SidTypeWellKnownGroup Then
+                        If struct.SidUsage <> SID_NAME_USE.SidTypeGroup And struct.SidUsage <> SID_NAME_USE.SidTypeWellKnownGroup Then
                             StoreBasicFolderSecurityForNestedGroups(MtFKiZ, ServerName, ShareName, ShareFolderName, ShareFolderPath, GroupHolder, Permissions, Inherited, ApplyTo, "", "", "", TraversalOrder)
 
-                        ElseIf struct.SidUsage = SidNameUse.SidTypeGroup And struct.SidUsage <> SidNameUse.SidTypeWellKnownGroup Then
+                        ElseIf struct.SidUsage = SID_NAME_USE.SidTypeGroup And struct.SidUsage <> SID_NAME_USE.SidTypeWellKnownGroup Then
                             If Not String.IsNullOrEmpty(TraversalOrder) Then
                                 TraversalOrder &= " |" & GroupHolder
                             Else
@@ -398,8 +398,8 @@ Partial Public Class BuiltinReports
                 ' The retry after access denied happens only when both the session check and the
                 ' registry read on the target server succeed. Otherwise the group contributes no
                 ' rows.
-                If b.HYMIw.CheckSessionStatus(ServerName, Me.IsInteractive) = True Then
-                    If b.HYMIw.IsRegistryAccessAllowed(ServerName, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", 0) Then
+                If mFunctions.CheckSessionStatus(ServerName, Me.IsInteractive) = True Then
+                    If mFunctions.IsRegistryAccessAllowed(ServerName, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", 0) Then
                         Dim iPtr_loc As Integer = 0
                         ' The retry passes GroupName as received, not the stripped LocalGroupName.
                         Status = Utilities.NetLocalGroupGetMembers(ServerName, GroupName, 2, GroupPtr, -1, entriesread, totalentries, 0)
@@ -413,10 +413,10 @@ Partial Public Class BuiltinReports
 
                                 'Here we check if a member is user or group.
                                 'If the member is group then we need to get the members of that group.
-                                If struct.SidUsage <> SidNameUse.SidTypeGroup And struct.SidUsage <> SidNameUse.SidTypeWellKnownGroup Then
+                                If struct.SidUsage <> SID_NAME_USE.SidTypeGroup And struct.SidUsage <> SID_NAME_USE.SidTypeWellKnownGroup Then
                                     StoreBasicFolderSecurityForNestedGroups(MtFKiZ, ServerName, ShareName, ShareFolderName, ShareFolderPath, GroupHolder, Permissions, Inherited, ApplyTo, "", "", "", TraversalOrder)
 
-                                ElseIf struct.SidUsage = SidNameUse.SidTypeGroup And struct.SidUsage <> SidNameUse.SidTypeWellKnownGroup Then
+                                ElseIf struct.SidUsage = SID_NAME_USE.SidTypeGroup And struct.SidUsage <> SID_NAME_USE.SidTypeWellKnownGroup Then
                                     If Not String.IsNullOrEmpty(TraversalOrder) Then
                                         TraversalOrder &= " |" & GroupHolder
                                     Else
@@ -520,7 +520,7 @@ Partial Public Class BuiltinReports
             go(ShareFolderPath, FolderName)
             FolderTable = "SELECT * FROM [" & SELLETOCommon.ADConnectionManager.GetSQLDBName() & "].dbo." & tableName & " Where 1=2"
 
-            If b.HYMIw.OpenSQLConnection(Cn, SELLETOCommon.ADConnectionManager.GetSQLDBName()) Then
+            If mFunctions.OpenSQLConnection(Cn, SELLETOCommon.ADConnectionManager.GetSQLDBName()) Then
 
                 Sql = "Insert into [" & SELLETOCommon.ADConnectionManager.GetSQLDBName() & "].dbo." & tableName & "([Host Name],[SecShareName],[SecFolderName],[SecFolderPath],[User Name],[Security] ,[Inherited],[Apply To],[Type(Inherited & Explicit)]) values (@HostName,@ShareName,@ShareFolderName,@FolderPath,@UserName,@Security,@Inherited,@ApplyTo,@Type )"
 
@@ -548,7 +548,7 @@ Partial Public Class BuiltinReports
 
             End If
 
-            b.HYMIw.CloseSQLConnection(Cn, True)
+            mFunctions.CloseSQLConnection(Cn, True)
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFolderSecuritySQLForNestedGroups")

@@ -284,7 +284,7 @@ Partial Public Class BuiltinReports
                 ' status through SetReportCollectionStatus.
                 Dim strFSSerName As String = String.Empty
                 Dim strPath As String = "\\" & fg
-                b.HYMIw.SetReportCollectionStatus(strFSSerName, strPath, SwISa, mstrTabName, dy, strReportStatus, IIf(IsResourceReport, "Resources", ""), SQLResName, strReportFinishedDate)
+                mFunctions.SetReportCollectionStatus(strFSSerName, strPath, SwISa, mstrTabName, dy, strReportStatus, IIf(IsResourceReport, "Resources", ""), SQLResName, strReportFinishedDate)
             End If
 
         End If

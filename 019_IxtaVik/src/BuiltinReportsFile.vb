@@ -20,7 +20,7 @@ Partial Public Class BuiltinReports
         Dim strPDCname As String = String.Empty
         Dim Cconnect As Object = Nothing
         Dim Ccounts1 As Object = Nothing
-        Dim am As SELLETOCommon.mGlob.ConMGRConnectionStatus
+        Dim am As mDeclarations.ConMGRConnectionStatus
         Dim SubFilePath As String
         Dim lret As Object
         Dim bytdomaincon As Object
@@ -65,7 +65,7 @@ Partial Public Class BuiltinReports
                 If Not String.IsNullOrEmpty(AssignedDomainName) Then
                     SELLETOCommon.ADConnectionManager.GetUserNamePasswordForDomain(AssignedDomainName, OnDZoZ, LfNrPZ)
                 End If
-                am = SELLETOCommon.mGlob.ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
+                am = mDeclarations.ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
                 cconnectedToCOM = True
 
                 If IsInteractive = "Y" Then
@@ -77,21 +77,21 @@ Partial Public Class BuiltinReports
                         Cconnect = Nothing
 
                         If xW9ZbZ.GetConnectionObject(AssignedDomainName, Ccounts1) Then
-                            OnDZoZ = Ccounts1.GetInfo(SELLETOCommon.mGlob.ZFuRS.ConMGRPropertyUserName)
-                            LfNrPZ = Ccounts1.GetInfo(SELLETOCommon.mGlob.ZFuRS.ConMGRPropertyPassword)
+                            OnDZoZ = Ccounts1.GetInfo(SELLETOCommon.ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyUserName)
+                            LfNrPZ = Ccounts1.GetInfo(SELLETOCommon.ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyPassword)
                             Ccounts1 = Nothing
                         End If
 
                         ' When the login was canceled, no connection is attempted, and the walk
                         ' still goes on with the values read so far.
-                        If Not lret = SELLETOCommon.mGlob.ZFuRS.ConMGRPropertyLoginCanceled Then
+                        If Not lret = SELLETOCommon.ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyLoginCanceled Then
                             bStHM = ConniQMGR.ConnectToComputer(xW9ZbZ, AssignedDomainName, AssignedDomainController, "root\cimv2", OnDZoZ, LfNrPZ, cconnectedToCOM, cdisconnected, MainWindowHandle, am, bytdomaincon, Cconnect)
                             ' After a domain connection, the values held by the connection manager
                             ' replace the ones read earlier.
                             If bytdomaincon Then
                                 If xW9ZbZ.GetConnectionObject(AssignedDomainName, Ccounts) Then
-                                    OnDZoZ = Ccounts.GetInfo(SELLETOCommon.mGlob.ZFuRS.ConMGRPropertyUserName)
-                                    LfNrPZ = Ccounts.GetInfo(SELLETOCommon.mGlob.ZFuRS.ConMGRPropertyPassword)
+                                    OnDZoZ = Ccounts.GetInfo(SELLETOCommon.ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyUserName)
+                                    LfNrPZ = Ccounts.GetInfo(SELLETOCommon.ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyPassword)
                                     Ccounts = Nothing
                                 End If
                             End If

@@ -1792,7 +1792,7 @@ L1:
 
                         Next
 
-                        If (Not (IntPtr.Zero = ptr)) Then NetApiBufferFree(ptr)
+                        If (Not (IntPtr.Zero = ptr)) Then Utilities.NetApiBufferFree(ptr)
 
                     Catch ex As Exception
                         status = Err.Number
@@ -1809,7 +1809,7 @@ L1:
                 status = Err.Number
             Finally
                 If (Not (IntPtr.Zero = bufPtr)) Then
-                    NetApiBufferFree(bufPtr)
+                    Utilities.NetApiBufferFree(bufPtr)
                 End If
             End Try
         Catch ex As Exception

@@ -90,7 +90,7 @@ ErrHandler:
         objProgressDlg = New frmProgressDialog1()
         ' Both the flag and the control's visibility are cleared so the bar stays hidden.
         objProgressDlg.IncludeProgressBar = False
-        objProgressDlg.ProgressBar1.Visible = False
+        objProgressDlg.pbrProgress.Visible = False
         objProcessingDlg1.ProgressDialog = objProgressDlg
         objProcessingDlg1.DataCollectorObject = Me
         objProcessingDlg1.ShowCancelButton(False)

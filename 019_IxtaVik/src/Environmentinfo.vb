@@ -266,8 +266,8 @@ GetenvironMentInfoErrHandler:
         Dim lngRecordCounter As Integer
         Dim bIsSchedule As Boolean
         Dim vntConnectionObject As Object = Nothing
-        Dim enWMIConnectionStatus As modGlobals.ConMGRConnectionStatusValues
-        enWMIConnectionStatus = modGlobals.ConMGRConnectionStatusValues.ConMGRConnectionStatusNotConnected
+        Dim enWMIConnectionStatus As mDeclarations.ConMGRConnectionStatus
+        enWMIConnectionStatus = mDeclarations.ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
         ' The same filter text is used for the WHERE clause and for GetRecordCount, so the
         ' progress total matches the rows the loop visits.
         strConnString = "DomainName = " & Quotes(mstrDomainName)
@@ -338,7 +338,7 @@ GetenvironMentInfoErrHandler:
             If (bIsConnectionOK = True) Then
 
                 If ADConnectionManager.BackEndDatabase = DatabaseType.SQLServer Then
-                    bIsRecordSetOpen = OpenRecordSet(vntRecordSet, strSQLString, vntConnection, SELLETOCommon.mGlob.CursorTypeEnum.clngOpenStatic, SELLETOCommon.mGlob.LockTypeEnum.clngLockReadOnly, SELLETOCommon.mGlob.CursorLocationEnum.clngUseClient)
+                    bIsRecordSetOpen = OpenRecordSet(vntRecordSet, strSQLString, vntConnection, SELLETOCommon.mGlob.CursorTypeEnum.adOpenStatic, SELLETOCommon.mGlob.LockTypeEnum.adLockReadOnly, SELLETOCommon.mGlob.CursorLocationEnum.adUseClient)
                 Else
                     bIsRecordSetOpen = OpenRecordsetEx(vntConnection, vntRecordSet, strSQLString)
                 End If
@@ -377,7 +377,7 @@ GetenvironMentInfoErrHandler:
                                 ' password are non-empty. Otherwise the registry is reached with
                                 ' the caller's own credentials.
                                 If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) Then
-                                    EstablishSession(strHostName, mstrUserName, mstrPassword, lngErrNumber, 0)
+                                    Utilities.EstablishSession(strHostName, mstrUserName, mstrPassword, lngErrNumber, 0)
                                 End If
                                 ' Storing starts only if the Session Manager environment key can
                                 ' be read. A refused key is logged with code -1.
@@ -404,7 +404,7 @@ GetenvironMentInfoErrHandler:
 
                         ' RemoveSession runs for every host, including those where no session was
                         ' opened because the user or password was empty.
-                        RemoveSession(strHostName, lngErrNumber)
+                        Utilities.RemoveSession(strHostName, lngErrNumber)
                     End While
 
                     ' Finally closes any reference still set, so these closes run again unless the
@@ -501,7 +501,7 @@ GetenvironMentInfoErrHandler:
                     ' WHERE 1=2 returns no rows but carries the table's columns, so the recordset
                     ' serves only as a target for AddNew. It needs an updatable lock, unlike the
                     ' read-only host list. Only the non-SQL Server path prefixes the table name.
-                    bIsRecordSetOpen = OpenRecordSet(rsEnviron, "SELECT * From tblEnvironmentInfo WHERE 1=2", vntConnection, CursorTypeEnum.clngOpenStatic, LockTypeEnum.clngLockOptimistic, CursorLocationEnum.clngUseClient)
+                    bIsRecordSetOpen = OpenRecordSet(rsEnviron, "SELECT * From tblEnvironmentInfo WHERE 1=2", vntConnection, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 Else
                     bIsRecordSetOpen = OpenRecordsetEx(vntConnection, rsEnviron, "SELECT * From " & GetSQLTablesPrefixName("EnvironmentInfos", TimeStamp) & "tblEnvironmentInfo WHERE 1=2")
                 End If
@@ -822,7 +822,7 @@ GetenvironMentInfoErrHandler:
         Dim lngRecordCounter As Integer
         Dim bIsSchedule As Boolean
         Dim vntConnectionObject As Object = Nothing
-        Dim enWMIConnectionStatus As modGlobals.ConMGRConnectionStatusValues
+        Dim enWMIConnectionStatus As mDeclarations.ConMGRConnectionStatus
         Dim strTableName As String = String.Empty
         Dim strDomainTable As String = ""
         Dim strHostNameTable As String
@@ -830,7 +830,7 @@ GetenvironMentInfoErrHandler:
         vntConnection = Nothing
         vntRecordSet = Nothing
         Try
-            enWMIConnectionStatus = modGlobals.ConMGRConnectionStatusValues.ConMGRConnectionStatusNotConnected
+            enWMIConnectionStatus = mDeclarations.ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
             strConnString = "DomainName = " & Quotes(mstrDomainName)
 
             If iMode = 0 Then
@@ -859,7 +859,7 @@ GetenvironMentInfoErrHandler:
             objProcessingDlg.EnableCancelButton(False)
 
             If OpenConnection(vntConnection, strTimeStamp) = True Then
-                If OpenRecordSet(vntRecordSet, strSQLString, vntConnection, mGlob.CursorTypeEnum.clngOpenStatic, mGlob.LockTypeEnum.clngLockReadOnly, mGlob.CursorLocationEnum.clngUseClient) = True Then
+                If OpenRecordSet(vntRecordSet, strSQLString, vntConnection, mGlob.CursorTypeEnum.adOpenStatic, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient) = True Then
                     While mblnReportCollectionCanceled = False And Not vntRecordSet.EOF
                         If GetInputState() <> 0 Then
                             System.Windows.Forms.Application.DoEvents()
@@ -873,8 +873,8 @@ GetenvironMentInfoErrHandler:
 
                         If bIsHostAlive Then
                             If mConnectionMGRObject.GetConnectionObject(strDomainName, vntConnectionObject) Then
-                                mstrUserName = vntConnectionObject.GetInfo(modGlobals.ConMGRPropertyValues.ConMGRPropertyUserName)
-                                mstrPassword = vntConnectionObject.GetInfo(modGlobals.ConMGRPropertyValues.ConMGRPropertyPassword)
+                                mstrUserName = vntConnectionObject.GetInfo(mDeclarations.ConMGRProperty.ConMGRPropertyUserName)
+                                mstrPassword = vntConnectionObject.GetInfo(mDeclarations.ConMGRProperty.ConMGRPropertyPassword)
                                 vntConnectionObject = Nothing
                             End If
                         End If

@@ -227,12 +227,12 @@ CollectData_Error:
         Dim strRecordSet As String
         Dim lngRecordCount As Integer
         Dim lngCount As Integer
-        Dim enuConnType As ConnMgrGlobals.ConnectionStatus_Enum
+        Dim enuConnType As mDeclarations.ConMGRConnectionStatus
         Dim lngErrNumber As Long
         Dim blnIsClosed As Boolean
         Dim lngErrCode As Integer
 
-        enuConnType = ConnMgrGlobals.ConnectionStatus_Enum.ConMGRConnectionStatusNotConnected
+        enuConnType = mDeclarations.ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
         strQuery = "DomainName = " & Quotes(mstrDomainName)
 
         ' These flags are set on this class's own mBackGroundWorker field. The worker started in
@@ -441,7 +441,7 @@ CollectData_Error:
         Dim strVersion As String
         Dim objConnection As Object = Nothing
         Dim objRecordSet As Object = Nothing
-        Dim enuConnType As ConnMgrGlobals.ConnectionStatus_Enum
+        Dim enuConnType As mDeclarations.ConMGRConnectionStatus
         Dim blnIsClosed As Boolean
         Dim blnConnected As Boolean
         Dim objConnInfo As Object = Nothing
@@ -682,7 +682,7 @@ CollectData_Error:
         Dim blnConnect As Boolean
         Dim blnConnectionOpen As Boolean
         Dim blnConnectionExOpen As Boolean
-        Dim enuConnType As ConnMgrGlobals.ConnectionStatus_Enum
+        Dim enuConnType As mDeclarations.ConMGRConnectionStatus
         Dim intCipherStrength As Integer
         Dim lngCount As Integer
         Dim lngRecordCount As Integer
@@ -712,7 +712,7 @@ CollectData_Error:
         Dim strVersion As String
         Dim objConnInfo As Object = Nothing
 
-        enuConnType = ConnMgrGlobals.ConnectionStatus_Enum.ConMGRConnectionStatusNotConnected
+        enuConnType = mDeclarations.ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
         strQuery = "DomainName = " & Quotes(mstrDomainName)
 
         If iReportMode = 0 Then
@@ -801,8 +801,8 @@ CollectData_Error:
                             ' to every later host in the loop.
                             If blnConnMgrObjectCreated Then
                                 If objConnMgrObject.GetConnectionObject(strDomainName, objConnectionObject) Then
-                                    mstrUserName = objConnectionObject.GetInfo(ConnMgrGlobals.ConnectionMgrProperty_Enum.ConMGRPropertyUserName)
-                                    mstrPassword = objConnectionObject.GetInfo(ConnMgrGlobals.ConnectionMgrProperty_Enum.ConMGRPropertyPassword)
+                                    mstrUserName = objConnectionObject.GetInfo(mDeclarations.ConMGRProperty.ConMGRPropertyUserName)
+                                    mstrPassword = objConnectionObject.GetInfo(mDeclarations.ConMGRProperty.ConMGRPropertyPassword)
                                     objConnectionObject = Nothing
                                 End If
                             End If

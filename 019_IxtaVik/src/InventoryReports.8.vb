@@ -88,7 +88,7 @@ Partial Public Class InventoryReports
 
         objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbCrLf, strHostName))
 
-        blnConnected = ConnectToComputer(xW9ZbZ, strDomainName, strHostName, , mstrUserName, mstrPassword, rsThisCollection, blnAccessible, mClientWndHandle, objConnectTo, blnExecuted, rsHostInfo)
+        blnConnected = ConnectToComputer(xW9ZbZ, strDomainName, strHostName, "root\cimv2", mstrUserName, mstrPassword, rsThisCollection, blnAccessible, mClientWndHandle, objConnectTo, blnExecuted, rsHostInfo)
 
         If blnConnected Then
 

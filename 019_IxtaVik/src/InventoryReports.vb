@@ -133,7 +133,7 @@ ErrHandler:
                 Case "System software info"
                     Call CollectSystemSoftwareInfo(miScanOption, mstrReportDBName)
                 Case "System hardware info"
-                    Call CollectSystemHardwareInfo(miScanOption, mstrReportDBName)
+                    Call GetHardwareSummary(miScanOption, mstrReportDBName)
             End Select
             objProcessingDlg.CloseDialog()
             ' Status "D" is recorded only when the run was not cancelled; otherwise "C" is
@@ -296,7 +296,7 @@ ErrHandler:
                     End If
                     ' Host and domain come from the current row, so hosts from several domains can
                     ' be processed in one run.
-                    CollectSystemSoftwareInfo(strObjectHostName, strObjectDomainName, mstrUserName, mstrPassword, strDBName)
+                    GetSystemSoftwareSummaryInfoParallel(strObjectHostName, strObjectDomainName, mstrUserName, mstrPassword, strDBName)
 
                     ' Increment the progress bar value by 1
                     iProgressValue = iProgressValue + 1
@@ -463,7 +463,7 @@ ErrHandler:
                     ' passed is the selected mstrDomainName, not the Domain Name column of each
                     ' row.
                     Dim result As ParallelLoopResult = Parallel.ForEach(lstHostName, options, Sub(hostName)
-                                                                                                  CollectSystemSoftwareInfo(hostName, mstrDomainName, mstrUserName, mstrPassword, strDBName)
+                                                                                                  GetSystemSoftwareSummaryInfoParallel(hostName, mstrDomainName, mstrUserName, mstrPassword, strDBName)
                                                                                               End Sub)
                     If BackEndDatabase = 0 Then
                         RetStatus = True

@@ -243,7 +243,7 @@ LocalError:
         Dim strIPSubnetSupressed() As String
         Dim IsMachinePinging As Boolean
         Dim bTmp As Boolean
-        Dim lConnectionState As modDeclarations.EnumConnectionMgrStatusStates
+        Dim lConnectionState As mDeclarations.ConMGRConnectionStatus
         Dim dtDHCPLeaseExpires As Date, dtDHCPLeaseObtained As Date
         Dim iCtr As Short
         Dim iAdapters As Short
@@ -280,7 +280,7 @@ LocalError:
         Dim blnRecordSetOpened As Boolean = False
         Dim blnServerConnectionOpened As Boolean = False
         Dim blnServerRecordSetOpened As Boolean = False
-        lConnectionState = modDeclarations.EnumConnectionMgrStatusStates.ConMGRConnectionStatusNotConnected
+        lConnectionState = mDeclarations.ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
 
         ' The host query and the record count are both limited to rows of the selected domain.
         AClass = "DomainName = " & Quotes(mstrDomainName)
@@ -849,7 +849,7 @@ LocalError:
         On Error Resume Next
         Dim IsMachinePinging As Boolean
         Dim bTmp As Boolean
-        Dim lConnectionState As modDeclarations.EnumConnectionMgrStatusStates
+        Dim lConnectionState As mDeclarations.ConMGRConnectionStatus
         Dim strLastLogon As Date
         Dim iRetint As Integer
         Dim lngLong As Long
@@ -874,7 +874,7 @@ LocalError:
         Dim blnRecordSetOpened As Boolean = False
         Dim blnServerConnectionOpened As Boolean = False
         Dim blnServerRecordSetOpened As Boolean = False
-        lConnectionState = modDeclarations.EnumConnectionMgrStatusStates.ConMGRConnectionStatusNotConnected
+        lConnectionState = mDeclarations.ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
         AClass = "DomainName= " & Quotes(mstrDomainName)
         If Not objProcessingDlg.IsScheduleMode Then
             mBackGroundWorker.WorkerReportsProgress = True
@@ -1135,7 +1135,7 @@ LocalError:
         On Error Resume Next
         Dim IsMachinePinging As Boolean
         Dim bTmp As Boolean
-        Dim lConnectionState As modDeclarations.EnumConnectionMgrStatusStates
+        Dim lConnectionState As mDeclarations.ConMGRConnectionStatus
         Dim iRetint As Integer
         Dim lngLong As Long
         Dim lngCosto As Integer
@@ -1161,7 +1161,7 @@ LocalError:
         Dim blnRecordSetOpened As Boolean = False
         Dim blnServerConnectionOpened As Boolean = False
         Dim blnServerRecordSetOpened As Boolean = False
-        lConnectionState = modDeclarations.EnumConnectionMgrStatusStates.ConMGRConnectionStatusNotConnected
+        lConnectionState = mDeclarations.ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
         AClass = "DomainName = " & Quotes(mstrDomainName)
         If Not objProcessingDlg.IsScheduleMode Then
             mBackGroundWorker.WorkerReportsProgress = True
@@ -1444,7 +1444,7 @@ LocalError:
         On Error Resume Next
         Dim IsMachinePinging As Boolean
         Dim bTmp As Boolean
-        Dim lConnectionState As modDeclarations.EnumConnectionMgrStatusStates
+        Dim lConnectionState As mDeclarations.ConMGRConnectionStatus
         Dim strinstalldate As String
         Dim iRetint As Integer
         Dim lngLong As Long
@@ -1471,7 +1471,7 @@ LocalError:
         Dim blnServerConnectionOpened As Boolean = False
         Dim blnServerRecordSetOpened As Boolean = False
 
-        lConnectionState = modDeclarations.EnumConnectionMgrStatusStates.ConMGRConnectionStatusNotConnected
+        lConnectionState = mDeclarations.ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
         AClass = "DomainName = " & Quotes(mstrDomainName)
         If Not objProcessingDlg.IsScheduleMode Then
             mBackGroundWorker.WorkerReportsProgress = True

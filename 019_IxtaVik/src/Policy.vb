@@ -10,6 +10,7 @@ Imports System.Windows.Forms
 Imports Microsoft.Win32
 Imports System.Globalization
 Imports ARKWECommon
+Imports ARKWECommon.Utilities
 
 ''' <summary>
 ''' Reads one policy area from the host named in mstrHostName and writes each setting as a row in
@@ -367,7 +368,7 @@ ErrHandler:
             Else
                 ' The Win32Exception is built only to turn the error code into its system message
                 ' text.
-                Dim stError As New ComponentModel.Win32Exception(lngErrNo)
+                Dim stError As New Win32Exception(lngErrNo)
 
 
                 mDataCom.SetErrorInfo(mstrReportDBName,
@@ -569,7 +570,7 @@ ErrHandler:
                     SELLETOCommon.mGlob.CloseDBConnectionEx(objCN)
                 End If
             Else
-                Dim stError As New ComponentModel.Win32Exception(lngErrNo)
+                Dim stError As New Win32Exception(lngErrNo)
 
 
                 mDataCom.SetErrorInfo(mstrReportDBName,
@@ -759,7 +760,7 @@ ErrHandler:
             Else
                 ' LSA returns NT status codes. They are converted to a Win32 code only to get the
                 ' message text; the raw status is what gets recorded.
-                Dim stError As New ComponentModel.Win32Exception(LsaNtStatusToWinError(intStatus))
+                Dim stError As New Win32Exception(LsaNtStatusToWinError(intStatus))
 
 
                 mDataCom.SetErrorInfo(mstrReportDBName,
@@ -912,7 +913,7 @@ ErrHandler:
 
                                 ' The conversion is done only to obtain a readable system message
                                 ' for the status.
-                                Dim stError = New ComponentModel.Win32Exception(LsaNtStatusToWinError(intStatus))
+                                Dim stError = New Win32Exception(LsaNtStatusToWinError(intStatus))
 
 
                                 'CHG20050512
@@ -961,7 +962,7 @@ ErrHandler:
 
 
             Else
-                Dim stError = New ComponentModel.Win32Exception(LsaNtStatusToWinError(ulngStatus))
+                Dim stError = New Win32Exception(LsaNtStatusToWinError(ulngStatus))
 
 
                 mDataCom.SetErrorInfo(mstrReportDBName,
@@ -1192,7 +1193,7 @@ ErrHandler:
                 ' A session failure takes precedence. The registry status is reported only when
                 ' the session step returned 0.
                 If intErrNum = 0 Then intErrNum = intStatus
-                Dim stError = New ComponentModel.Win32Exception(intErrNum)
+                Dim stError = New Win32Exception(intErrNum)
 
 
                 mDataCom.SetErrorInfo(mstrReportDBName,
@@ -1504,7 +1505,7 @@ ErrHandler:
             Else  'If mDataCom.IsRegistryAccessAllowed(mstrHostName, strBase, lngStatus) Then
                 ' The session error wins over the registry status when both are set.
                 If lngErrNumber = 0 Then lngErrNumber = lngStatus
-                Dim stError = New ComponentModel.Win32Exception(lngErrNumber)
+                Dim stError = New Win32Exception(lngErrNumber)
 
                 mDataCom.SetErrorInfo(mstrReportDBName,
                                mstrHostName,

@@ -406,7 +406,7 @@ CallingConvention:=CallingConvention.StdCall)>
 
         Catch ex As Exception
             ' Handle the error.
-            HandleError(Err.Number, Err.Description,
+            WriteToLog(Err.Number, Err.Description,
                     MODULE_NAME, "TranslateAccountSid")
             ' On failure, username stays as set at the start unless it was already filled. Type
             ' keeps the caller's value if the failure came before GetSidUsage.
@@ -459,7 +459,7 @@ CallingConvention:=CallingConvention.StdCall)>
             End Select
 
         Catch ex As Exception
-            HandleError(Err.Number, Err.Description,
+            WriteToLog(Err.Number, Err.Description,
                     MODULE_NAME, "GetSidUsage")
         End Try
 

@@ -42,12 +42,12 @@ Partial Module mFunctions
 
             objAsInfo = New SELLETOCommon.ConnectAsInfo
 
-            objAsInfo.SetInfo(ConnectAsInfo.ConMgrPropertyConnectionID, strConnID)
-            objAsInfo.SetInfo(ConnectAsInfo.ConMGRPropertyDomainName, strDomainName)
-            objAsInfo.SetInfo(ConnectAsInfo.ConMGRPropertyHostName, strHostName)
-            objAsInfo.SetInfo(ConnectAsInfo.ConMGRPropertyUserName, strUserAccount)
-            objAsInfo.SetInfo(ConnectAsInfo.ConMGRPropertyPassword, strAuthInfo)
-            objAsInfo.SetInfo(ConnectAsInfo.ConMGRPropertyConnectionStatus, ConnectionStatusValue)
+            objAsInfo.SetInfo(ConnectionManager.ConMGRPropertyEnum.ConMgrPropertyConnectionID, strConnID)
+            objAsInfo.SetInfo(ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyDomainName, strDomainName)
+            objAsInfo.SetInfo(ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyHostName, strHostName)
+            objAsInfo.SetInfo(ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyUserName, strUserAccount)
+            objAsInfo.SetInfo(ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyPassword, strAuthInfo)
+            objAsInfo.SetInfo(ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyConnectionStatus, ConnectionStatusValue)
 
             ' Returns Nothing both when the manager is Nothing and when AddConnection refuses the
             ' entry, so callers cannot tell those two cases apart.
@@ -197,14 +197,14 @@ Partial Module mFunctions
 
             ' If the auth mode is neither of these, the connection string stays empty, Open
             ' throws, and the failure is logged and returns False.
-            If (ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthenticationMode.DBAuthentication) Then
+            If (ADConnectionManager.CurrentAuthMode = mGlob.AuthenticationMode.SQLAuthentication) Then
                 'DB Authentication
                 strConnString = "Data Source=" & ADConnectionManager.SQLServerName & _
                                 ";Initial Catalog=" & strDatabaseName & _
                                 ";User ID=" & ADConnectionManager.SQLServerUserName & _
                                 ";Password=" & ADConnectionManager.SQLServerUserPassword
 
-            ElseIf (ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthenticationMode.WindowsAuthentication) Then
+            ElseIf (ADConnectionManager.CurrentAuthMode = mGlob.AuthenticationMode.WindowsAuthentication) Then
                 'Windows Authentication
                 strConnString = "Data Source=" & ADConnectionManager.SQLServerName & _
                                 ";Initial Catalog=" & strDatabaseName & _

@@ -210,7 +210,7 @@ ErrHandler:
         ' Print adds no line break, so the date, the time and the PrintLine below form one entry:
         ' "MM-DD-YYYY HH:MM:SS", three spaces, then module-function, host, error number, message
         ' and item, separated by tabs.
-        Print(intFileNo, Format(Month(Now), "0#") & "-" & Format(Day(Now), "0#") & "-" & Format(Year(Now), "####"))
+        Print(intFileNo, Format(Month(Now), "0#") & "-" & Format(DateAndTime.Day(Now), "0#") & "-" & Format(Year(Now), "####"))
         Print(intFileNo, " " & Format(Hour(Now), "0#") & ":" & Format(Minute(Now), "0#") & ":" & Format(Second(Now), "0#"))
         PrintLine(intFileNo, Space(3) & strModuleName & "-" & strFunctionName & vbTab & strHostName & vbTab & lngErrorNumber & vbTab & strErrorMessage & vbTab & strErrorItemDesc)
         FileClose(intFileNo)

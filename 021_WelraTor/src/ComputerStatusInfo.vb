@@ -1,4 +1,4 @@
-Imports SELLETOCommon, SELLETOCommon.mGlob, IxtaVik, Utilities
+Imports ARKWECommon, ARKWECommon.mGlob, IxtaVik, Utilities
 ''' <summary>
 ''' Builds the Summary report queries for one domain and runs the status collection that fills the
 ''' tblCurrentStatus table.

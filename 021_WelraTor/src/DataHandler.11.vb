@@ -1,4 +1,4 @@
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Partial Public Class DataHandler
     ''' <summary>

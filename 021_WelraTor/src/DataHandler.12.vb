@@ -1,6 +1,6 @@
 Imports System.IO
 Imports System.Data.Odbc
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports System.Data.SqlClient
 Imports Helpers.DatabaseHelpers
 Partial Public Class DataHandler

@@ -1,9 +1,9 @@
 Option Strict Off
 Option Explicit On
 
-Imports SELLETOCommon
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon
+Imports ARKWECommon.mGlob
+Imports ARKWECommon.ADConnectionManager
 
 Partial Public Class DataHandler
 #Region "WorkFile - NET Mangement"

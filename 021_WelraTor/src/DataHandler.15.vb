@@ -1,4 +1,4 @@
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports Utilities.DatabaseHelpers
 
 Partial Public Class DataHandler

@@ -1,5 +1,5 @@
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon.mGlob
+Imports ARKWECommon.ADConnectionManager
 Imports Utilities
 Partial Public Class DataHandler
 

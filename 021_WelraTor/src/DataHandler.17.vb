@@ -4,10 +4,9 @@ Imports System
 Imports VB = Microsoft.VisualBasic
 Imports Microsoft.Win32
 
-Imports SELLETOCommon.mGlob
 
-Imports SELLETOCommon
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon
+Imports ARKWECommon.ADConnectionManager
 Imports System.Data.SqlClient
 Imports IxtaVik.DataTran
 Imports Utilities.DatabaseHelpers

@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports System.Data.SqlClient
 Imports System.IO
 

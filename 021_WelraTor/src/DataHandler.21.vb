@@ -1,8 +1,9 @@
 Option Strict Off
 Option Explicit On
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports IxtaVik
 Imports Utilities
+Imports Utilities.DatabaseHelpers
 
 Partial Public Class DataHandler
 

@@ -1,4 +1,4 @@
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports Utilities
 Partial Public Class DataHandler
     ''' <summary>

@@ -3,7 +3,7 @@ Imports VB = Microsoft.VisualBasic
 
 Imports Microsoft.Win32
 Imports IxtaVik.ARKWEDB
-Imports SELLETOCommon
+Imports ARKWECommon
 
 
 Partial Public Class DataHandler

@@ -2,7 +2,7 @@ Option Strict Off
 Option Explicit On
 
 Imports VB = Microsoft.VisualBasic
-Imports SELLETOCommon
+Imports ARKWECommon
 Partial Public Class DataHandler
 
     ''' <summary>

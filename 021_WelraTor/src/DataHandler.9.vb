@@ -3,7 +3,7 @@ Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports System.DateTime
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports IxtaVik.clsExcel
 Partial Public Class DataHandler
 #Region " Declaration "

@@ -2,7 +2,7 @@ Option Strict Off
 Option Explicit On
 
 Imports Microsoft.VisualBasic.Compatibility
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports Utilities
 
 <System.Runtime.InteropServices.ProgId("DataHandler_NET.DataHandler")>

@@ -1,6 +1,7 @@
 Imports IxtaVik
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports Utilities
+Imports Utilities.DatabaseHelpers
 
 ''' <summary>
 ''' Builds the report queries for the display tabs and runs a scan that stores monitor and video

@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
-Imports SELLETOCommon
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon
+Imports ARKWECommon.ADConnectionManager
 Imports Utilities
 ''' <summary>
 ''' Builds the queries for the domain report tabs and refreshes their data on an Access or SQL

@@ -1,8 +1,8 @@
 Option Explicit On
 
 
-Imports SELLETOCommon.ADConnectionManager
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon.ADConnectionManager
+Imports ARKWECommon
 Imports Utilities.DatabaseHelpers
 ''' <summary>
 ''' COM clients create this class by the ProgId below. Set GObj_DataHandler before calling any

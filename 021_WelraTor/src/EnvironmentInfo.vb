@@ -1,5 +1,5 @@
 Imports System.Windows.Forms
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports Utilities.DatabaseHelpers
 
 ''' <summary>

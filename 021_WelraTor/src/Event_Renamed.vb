@@ -1,6 +1,6 @@
 Imports System.Windows.Forms
-Imports SELLETOCommon
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon
+Imports ARKWECommon.ADConnectionManager
 Imports Utilities.DatabaseHelpers
 ''' <summary>
 ''' The ProgId is the name under which COM clients create this class.

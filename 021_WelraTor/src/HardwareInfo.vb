@@ -1,6 +1,6 @@
 Imports IxtaVik
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon
+Imports ARKWECommon.ADConnectionManager
 Imports Utilities.DatabaseHelpers
 ''' <summary>
 ''' The ProgId is the name COM clients use to create this class.
@@ -345,7 +345,7 @@ Cleanup:
         End Get
     End Property
 
-    Public Function Collect(ByRef strStatus As String, ByVal blnRefreshData As Boolean, ByRef lngWndHandle As Integer, Optional ByRef iScanOption As Short = ScanOption.smART, Optional ByVal strScanProfileName As String = "", Optional ByRef GeneratedDate As String = "") As Boolean
+    Public Function Collect(ByRef strStatus As String, ByVal blnRefreshData As Boolean, ByRef lngWndHandle As Integer, Optional ByRef iScanOption As Short = 0, Optional ByVal strScanProfileName As String = "", Optional ByRef GeneratedDate As String = "") As Boolean
         '
         On Error GoTo ErrorHandler
         '

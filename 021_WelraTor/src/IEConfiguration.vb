@@ -1,6 +1,5 @@
-Imports SELLETOCommon
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.ADConnectionManager
+Imports ARKWECommon
+Imports ARKWECommon.ADConnectionManager
 Imports Utilities.DatabaseHelpers
 Imports System.Data.OleDb
 ''' <summary>

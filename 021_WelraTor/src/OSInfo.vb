@@ -1,5 +1,5 @@
 Imports System.Windows.Forms
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports Utilities
 
 <System.Runtime.InteropServices.ProgId("OSInfo_NET.OSInfo")> _

@@ -3,10 +3,9 @@ Imports System.Security.Principal
 Imports System.Runtime.InteropServices
 Imports System.ComponentModel
 Imports System.Linq
-Imports SELLETOCommon
-Imports SELLETOCommon.ADConnectionManager
-Imports SELLETOCommon.DataCollectionBase
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon
+Imports ARKWECommon.ADConnectionManager
+Imports ARKWECommon.DataCollectionBase
 Imports Utilities.DatabaseHelpers
 
 ''' <summary>

@@ -1,7 +1,8 @@
 Option Explicit On
 Imports IxtaVik
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports Utilities
+Imports Utilities.DatabaseHelpers
 Imports System.Windows.Forms
 <System.Runtime.InteropServices.ProgId("PrinterInfo_NET.PrinterInfo")> Public Class PrinterInfo
     Const gsCit = "PrinterInfo"

@@ -1,8 +1,8 @@
 Option Strict Off
 Option Explicit On
 
-Imports SELLETOCommon.ADConnectionManager
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon.ADConnectionManager
+Imports ARKWECommon
 Imports IxtaVik.DBCommon
 Imports Utilities.DatabaseHelpers
 

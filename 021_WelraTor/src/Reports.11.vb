@@ -1,6 +1,6 @@
 Imports System.IO
-Imports SELLETOCommon.ADConnectionManager
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon.ADConnectionManager
+Imports ARKWECommon
 Imports IxtaVik
 Imports Utilities.DatabaseHelpers
 

@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports Utilities
 
 Partial Public Class Reports

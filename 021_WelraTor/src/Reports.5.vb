@@ -1,5 +1,5 @@
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon
+Imports ARKWECommon.mGlob
+Imports ARKWECommon
 Imports Utilities
 
 Partial Public Class Reports

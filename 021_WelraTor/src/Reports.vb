@@ -1,4 +1,4 @@
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon
 Imports Utilities.DatabaseHelpers
 Imports System.IO
 Imports System.Runtime.InteropServices.Marshal

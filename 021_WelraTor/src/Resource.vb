@@ -1,6 +1,6 @@
 Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports IxtaVik
 Imports Utilities
 

@@ -1,8 +1,9 @@
 Option Strict Off
 Option Explicit On
 
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports Utilities
+Imports Utilities.DatabaseHelpers
 
 ''' <summary>
 ''' COM-visible report class for services. GObj_DataHandler must be set before any other member

@@ -1,6 +1,7 @@
 Imports System.Collections.Generic
 Imports ARKWECommon
 Imports Utilities
+Imports Utilities.DatabaseHelpers
 
 <System.Runtime.InteropServices.ProgId("User_NET.User")> _
 Public Class User

@@ -5,7 +5,7 @@ using System.Linq;
 using System.Management;
 using System.Xml;
 using HyperV.Networking;
-using Hyper_V_Suite_Common;
+using ARKWECommon;
 using HyperV.Storage;
 using HyperV.Replica;
 
@@ -717,7 +717,7 @@ namespace HyperVCommonUtilities
                     // The GUID lookup runs once per enumerated instance, so its cost grows with
                     // the number of machines in the scope. Its value does not depend on the loop
                     // variable.
-                    string strGUID = Hyper_V_Suite_Common.mGlob.VirtualMachineGUID(vmName, scope);
+                    string strGUID = (string)WmiUtilities.GetVirtualMachine(vmName, scope)["Name"];
                     // Matching is by SystemName against the machine GUID, not by display name, so
                     // renamed machines still match.
                     if ((string)virtualMachine["SystemName"] == strGUID)

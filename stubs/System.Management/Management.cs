@@ -9,14 +9,11 @@ namespace System.Management
 {
     public enum ManagementStatus
     {
-        NoError = 0,
         Failed = unchecked((int)0x80041001),
         NotFound = unchecked((int)0x80041002),
-        InvalidParameter = unchecked((int)0x80041008),
         InvalidNamespace = unchecked((int)0x8004100E),
         InvalidClass = unchecked((int)0x80041010),
         InvalidQuery = unchecked((int)0x80041017),
-        InvalidMethod = unchecked((int)0x8004102E),
         LocalCredentials = unchecked((int)0x80041064)
     }
 
@@ -24,9 +21,7 @@ namespace System.Management
     {
         readonly ManagementStatus errorCode = ManagementStatus.Failed;
 
-        public ManagementException() { }
         public ManagementException(string message) : base(message) { }
-        public ManagementException(string message, Exception innerException) : base(message, innerException) { }
 
         internal ManagementException(ManagementStatus status, string message) : base(message)
         {
@@ -56,7 +51,6 @@ namespace System.Management
 
     public class ManagementPath
     {
-        public ManagementPath() { }
         public ManagementPath(string path) { Path = path; }
         public string Path { get; set; }
         public override string ToString() { return Path ?? ""; }
@@ -107,16 +101,13 @@ namespace System.Management
 
     public class ObjectQuery
     {
-        public ObjectQuery() { }
         public ObjectQuery(string query) { QueryString = query; }
         public virtual string QueryString { get; set; }
     }
 
     public class SelectQuery : ObjectQuery
     {
-        // Takes a whole query or, as the framework's does, just a class name.
-        public SelectQuery(string queryOrClassName)
-            : base(queryOrClassName.TrimStart().StartsWith("select", StringComparison.OrdinalIgnoreCase) ? queryOrClassName : "select * from " + queryOrClassName) { }
+        public SelectQuery(string query) : base(query) { }
     }
 
     public class ManagementObjectSearcher : IDisposable
@@ -140,7 +131,7 @@ namespace System.Management
         public void Dispose() { }
     }
 
-    public class ManagementObjectCollection : ICollection, IEnumerable, IDisposable
+    public class ManagementObjectCollection : IEnumerable, IDisposable
     {
         readonly List<ManagementBaseObject> items;
 
@@ -150,9 +141,6 @@ namespace System.Management
         }
 
         public int Count { get { return items.Count; } }
-        public bool IsSynchronized { get { return false; } }
-        public object SyncRoot { get { return this; } }
-        public void CopyTo(Array array, int index) { ((ICollection)items).CopyTo(array, index); }
         public ManagementObjectEnumerator GetEnumerator() { return new ManagementObjectEnumerator(items); }
         IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
         public void Dispose() { }
@@ -204,7 +192,6 @@ namespace System.Management
             }
         }
 
-        public int Count { get { return props.Count; } }
         public IEnumerator GetEnumerator() { return props.GetEnumerator(); }
     }
 
@@ -259,7 +246,7 @@ namespace System.Management
         WmiInstance instance;
         ManagementPath path;
 
-        public ManagementObject() { }
+        internal ManagementObject() { }
 
         // Bound to the object the path names when first read.
         public ManagementObject(string path)

@@ -289,6 +289,8 @@ namespace System.Management
                 path = end < 0 ? "" : path.Substring(end + 1);
             }
             int colon = path.IndexOf(':');
+            // A colon inside key values ("Class.InstanceID=\"Microsoft:...\"") does not end a namespace.
+            if (colon >= 0 && path.Substring(0, colon).IndexOfAny(new[] { '.', '=', '"', '\'' }) >= 0) colon = -1;
             nsPath = (colon < 0 ? path : path.Substring(0, colon)).Trim('\\');
             objectPart = colon < 0 ? null : path.Substring(colon + 1);
         }

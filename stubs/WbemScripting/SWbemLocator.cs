@@ -63,8 +63,7 @@ namespace WbemScripting
                 ManagementObject o = strObjectPath.IndexOfAny(new[] { '.', '=' }) < 0
                     ? new ManagementClass(scope, new ManagementPath(strObjectPath), null)
                     : new ManagementObject(strObjectPath) { Scope = scope };
-                o.GetPropertyValue("__CLASS");
-                if (!(o is ManagementClass)) o.GetPropertyValue("__PATH");
+                if (!(o is ManagementClass)) o.GetPropertyValue("__PATH");    // an instance that is not there fails here
                 return new SWbemObject(o);
             });
         }
@@ -89,11 +88,9 @@ namespace WbemScripting
         internal SWbemObjectPath(ManagementObject o)
         {
             Class = (string)o.GetPropertyValue("__CLASS");
-            Path = o is ManagementClass ? null : (string)o.GetPropertyValue("__PATH");
         }
 
         public string Class { get; }
-        public string Path { get; }
     }
 
     // One WMI object: its properties and methods are read and called by name.

@@ -63,8 +63,8 @@ Friend Class frmConnectAs
 
             ' Both the canceled flag and the Cancelled status are set before closing, so the
             ' caller sees both.
-            m_objConnectAsObj.SetInfo(ConnectionManager.ConMGRProperties.ConMGRPropertyLoginCanceled, True)
-            m_objConnectAsObj.SetInfo(ConnectionManager.ConMGRProperties.ConMGRPropertyConnectionStatus, ConnectionManager.ConMGRStatus.ConMGRConnectionStatusCancelled)
+            m_objConnectAsObj.SetInfo(ConMGRProperty.ConMGRPropertyLoginCanceled, True)
+            m_objConnectAsObj.SetInfo(ConMGRProperty.ConMGRPropertyConnectionStatus, ConMGRConnectionStatus.ConMGRConnectionStatusCancelled)
 
         End If
         Me.Close()
@@ -91,14 +91,14 @@ Friend Class frmConnectAs
         'Try to open a connection
         'Buuttttt, open to a name.
         '
-        strDomainName = m_objConnectAsObj.GetInfo(ConnectionManager.ConMGRProperties.ConMGRPropertyDomainName)
+        strDomainName = m_objConnectAsObj.GetInfo(ConMGRProperty.ConMGRPropertyDomainName)
 
         'Will return User Name Blankie
         strUserName = Trim(txtUserName.Text)
         ' The password is trimmed too, so leading and trailing spaces are never passed on.
         strPassword = Trim(txtPassword.Text)
 
-        strHostName = m_objConnectAsObj.GetInfo(ConnectionManager.ConMGRProperties.ConMGRPropertyHostName)
+        strHostName = m_objConnectAsObj.GetInfo(ConMGRProperty.ConMGRPropertyHostName)
         ' An empty host name keeps the dialog open and sets no status.
         If Not (ISEmpty(strHostName)) Then
 
@@ -110,8 +110,8 @@ Friend Class frmConnectAs
 
             ' The user name and password are stored only when the connection opens.
             If OpenLDAPConnectionEx(strHostName, strUserName, strPassword) Then
-                m_objConnectAsObj.SetInfo(ConnectionManager.ConMGRProperties.ConMGRPropertyUserName, strUserName)
-                m_objConnectAsObj.SetInfo(ConnectionManager.ConMGRProperties.ConMGRPropertyPassword, strPassword)
+                m_objConnectAsObj.SetInfo(ConMGRProperty.ConMGRPropertyUserName, strUserName)
+                m_objConnectAsObj.SetInfo(ConMGRProperty.ConMGRPropertyPassword, strPassword)
             End If
         Else
             MsgBox("Host name cannot be empty.", MsgBoxStyle.Exclamation, "SELLETO")
@@ -126,7 +126,7 @@ Friend Class frmConnectAs
         objDomain = Nothing
         If Not IsNothing(objDomainInfo) Then objDomainInfo = Nothing
 
-        m_objConnectAsObj.SetInfo(ConnectionManager.ConMGRProperties.ConMGRPropertyConnectionStatus, ConnectionManager.ConMGRStatus.ConMGRConnectionStatusConnected)
+        m_objConnectAsObj.SetInfo(ConMGRProperty.ConMGRPropertyConnectionStatus, ConMGRConnectionStatus.ConMGRConnectionStatusConnected)
         Me.Close()
 
     End Sub
@@ -143,7 +143,7 @@ Friend Class frmConnectAs
         Me.Refresh()
 
         If Not (m_objConnectAsObj Is Nothing) Then
-            lblDomainName.Text = m_objConnectAsObj.GetInfo(ConnectionManager.ConMGRProperties.ConMGRPropertyDomainName)
+            lblDomainName.Text = m_objConnectAsObj.GetInfo(ConMGRProperty.ConMGRPropertyDomainName)
             If txtUserName.Enabled Then txtUserName.Focus()
         Else
             MsgBox("Invalid input.", MsgBoxStyle.Exclamation, "SELLETO")
@@ -163,7 +163,7 @@ Friend Class frmConnectAs
 
         If Not (m_objConnectAsObj Is Nothing) Then
             Dim strDomain As String
-            strDomain = m_objConnectAsObj.GetInfo(ConnectionManager.ConMGRProperties.ConMGRPropertyDomainName)
+            strDomain = m_objConnectAsObj.GetInfo(ConMGRProperty.ConMGRPropertyDomainName)
             Me.Text = "Connect to " & Quotes(strDomain)
         End If
 
@@ -184,7 +184,7 @@ Friend Class frmConnectAs
             ' The canceled flag is set only for CloseReason.None. Other close reasons leave it
             ' unchanged.
             If UnloadMode = System.Windows.Forms.CloseReason.None Then
-                If Not (m_objConnectAsObj Is Nothing) Then m_objConnectAsObj.SetInfo(ConnectionManager.ConMGRProperties.ConMGRPropertyLoginCanceled, True)
+                If Not (m_objConnectAsObj Is Nothing) Then m_objConnectAsObj.SetInfo(ConMGRProperty.ConMGRPropertyLoginCanceled, True)
             End If
         End If
 

@@ -81,9 +81,9 @@ Partial Module mFunctions
                                     ' caller passed in. Without one, the caller's
                                     ' ConnectionStatusValue alone decides whether the dialog is
                                     ' shown.
-                                    connectionStatusValueTemp = objConnectionInfo.GetInfo(ConMGRPropertyConnectionStatus)
-                                    userName = objConnectionInfo.GetInfo(ConMGRPropertyUserName)
-                                    password = objConnectionInfo.GetInfo(ConMGRPropertyPassword)
+                                    connectionStatusValueTemp = objConnectionInfo.GetInfo(ConMGRProperty.ConMGRPropertyConnectionStatus)
+                                    userName = objConnectionInfo.GetInfo(ConMGRProperty.ConMGRPropertyUserName)
+                                    password = objConnectionInfo.GetInfo(ConMGRProperty.ConMGRPropertyPassword)
                                     'add the info to the connect dlg and run it
                                     objConnectionInfo = Nothing
                                 End If
@@ -94,16 +94,16 @@ Partial Module mFunctions
                                     ' dialog, which writes back the user name, password, cancel
                                     ' flag and last error.
                                     objConnectionInfo = New ConnectAsInfo
-                                    objConnectionInfo.SetInfo(ConMGRPropertyDomainName, strDomainName)
-                                    objConnectionInfo.SetInfo(ConMGRPropertyHostName, strHostName)
+                                    objConnectionInfo.SetInfo(ConMGRProperty.ConMGRPropertyDomainName, strDomainName)
+                                    objConnectionInfo.SetInfo(ConMGRProperty.ConMGRPropertyHostName, strHostName)
                                     Dim f1 As New ConnectTo
                                     f1.ConnectAsInfoObject = objConnectionInfo
                                     ' Modal; execution waits here until the user closes the
                                     ' dialog.
                                     f1.ShowDialog()
-                                    If objConnectionInfo.GetInfo(ConMGRPropertyLoginCanceled) = False Then
-                                        userName = objConnectionInfo.GetInfo(ConMGRPropertyUserName)
-                                        password = objConnectionInfo.GetInfo(ConMGRPropertyPassword)
+                                    If objConnectionInfo.GetInfo(ConMGRProperty.ConMGRPropertyLoginCanceled) = False Then
+                                        userName = objConnectionInfo.GetInfo(ConMGRProperty.ConMGRPropertyUserName)
+                                        password = objConnectionInfo.GetInfo(ConMGRProperty.ConMGRPropertyPassword)
                                         'add the info to the connect dlg and run it
                                         errorMessage = AddUserContextInfoOfDomainToConnMGR(objConnMGR, strDomainName, strHostName, userName, password, ConnectionStatus.ConMGRConnectionStatusConnected)
                                         ' No second bind follows, so objBindedObjectReference
@@ -120,13 +120,13 @@ Partial Module mFunctions
                                         ' dialog's code and description; zero or any other code is
                                         ' reported as a user cancel, with code 1223 and Cancelled
                                         ' status.
-                                        lngStatus = objConnectionInfo.GetInfo(ConMgrPropertyLastConnectionError)
+                                        lngStatus = objConnectionInfo.GetInfo(ConMGRProperty.ConMgrPropertyLastConnectionError)
                                         If (lngStatus <> 0) Then
                                             If (lngStatus = -2147221164) Then
                                                 ConnectionStatusValue = ConnectionStatus.ConMGRConnectionStatusNotConnected
                                                 ReDim varErrorInfo(1)
                                                 varErrorInfo(0) = lngStatus
-                                                varErrorInfo(1) = objConnectionInfo.GetInfo(ConMgrPropertyLastConnectionErrorDesc)
+                                                varErrorInfo(1) = objConnectionInfo.GetInfo(ConMGRProperty.ConMgrPropertyLastConnectionErrorDesc)
                                             Else
                                                 ConnectionStatusValue = ConnectionStatus.ConMGRConnectionStatusCancelled
                                                 ReDim varErrorInfo(1)
@@ -295,9 +295,9 @@ PROC_ERR:
                         If (varErrorInfo(0) = -2147024896) Or (varErrorInfo(0) = -2147217405) Or -2147024896 Then
                             If objConnMGR IsNot Nothing Then
                                 If objConnMGR.GetConnectionObject(strDomainName, objConnectionInfo) Then
-                                    connectionStatusValueTemp = objConnectionInfo.GetInfo(ConMGRPropertyConnectionStatus)
-                                    userName = objConnectionInfo.GetInfo(ConMGRPropertyUserName)
-                                    password = objConnectionInfo.GetInfo(ConMGRPropertyPassword)
+                                    connectionStatusValueTemp = objConnectionInfo.GetInfo(ConMGRProperty.ConMGRPropertyConnectionStatus)
+                                    userName = objConnectionInfo.GetInfo(ConMGRProperty.ConMGRPropertyUserName)
+                                    password = objConnectionInfo.GetInfo(ConMGRProperty.ConMGRPropertyPassword)
                                     'add the info to the connectg dlg and run it
                                     objConnectionInfo = Nothing
                                 End If
@@ -305,17 +305,17 @@ PROC_ERR:
                                 ' and any other status returns the bind error unchanged.
                                 If connectionStatusValueTemp = ConnectionStatus.ConMGRConnectionStatusNotConnected Then
                                     objConnectionInfo = New ConnectAsInfo
-                                    objConnectionInfo.SetInfo(ConMGRPropertyDomainName, strDomainName)
-                                    objConnectionInfo.SetInfo(ConMGRPropertyHostName, strHostName)
+                                    objConnectionInfo.SetInfo(ConMGRProperty.ConMGRPropertyDomainName, strDomainName)
+                                    objConnectionInfo.SetInfo(ConMGRProperty.ConMGRPropertyHostName, strHostName)
                                     Dim f1 As New ConnectTo
                                     f1.ConnectAsInfoObject = objConnectionInfo
                                     ' currentowner is optional; the caller chooses which form owns
                                     ' the modal dialog.
                                     f1.ShowDialog(currentowner)
 
-                                    If objConnectionInfo.GetInfo(ConMGRPropertyLoginCanceled) = False Then
-                                        userName = objConnectionInfo.GetInfo(ConMGRPropertyUserName)
-                                        password = objConnectionInfo.GetInfo(ConMGRPropertyPassword)
+                                    If objConnectionInfo.GetInfo(ConMGRProperty.ConMGRPropertyLoginCanceled) = False Then
+                                        userName = objConnectionInfo.GetInfo(ConMGRProperty.ConMGRPropertyUserName)
+                                        password = objConnectionInfo.GetInfo(ConMGRProperty.ConMGRPropertyPassword)
                                         'add the info to the connect dlg and run it
                                         errorMessage = AddUserContextInfoOfDomainToConnMGR(objConnMGR, strDomainName, strHostName, userName, password, ConnectionStatus.ConMGRConnectionStatusConnected)
                                         If Not (ISEmpty(errorMessage)) Then
@@ -328,13 +328,13 @@ PROC_ERR:
                                         ' ConnectToComputer_TEmp: -2147221164 is passed through,
                                         ' and everything else becomes code 1223 with Cancelled
                                         ' status.
-                                        lngStatus = objConnectionInfo.GetInfo(ConMgrPropertyLastConnectionError)
+                                        lngStatus = objConnectionInfo.GetInfo(ConMGRProperty.ConMgrPropertyLastConnectionError)
                                         If (lngStatus <> 0) Then
                                             If (lngStatus = -2147221164) Then
                                                 ConnectionStatusValue = ConnectionStatus.ConMGRConnectionStatusNotConnected
                                                 ReDim varErrorInfo(1)
                                                 varErrorInfo(0) = lngStatus
-                                                varErrorInfo(1) = objConnectionInfo.GetInfo(ConMgrPropertyLastConnectionErrorDesc)
+                                                varErrorInfo(1) = objConnectionInfo.GetInfo(ConMGRProperty.ConMgrPropertyLastConnectionErrorDesc)
                                             Else
                                                 ConnectionStatusValue = ConnectionStatus.ConMGRConnectionStatusCancelled
                                                 ReDim varErrorInfo(1)

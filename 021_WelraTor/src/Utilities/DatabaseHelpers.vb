@@ -1,5 +1,5 @@
 Imports WelraTor
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Namespace Global.Utilities
 Module DatabaseHelpers
