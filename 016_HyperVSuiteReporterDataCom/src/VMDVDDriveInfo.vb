@@ -12,7 +12,7 @@ Imports Hyper_V_Suite_Common
 ''' methods read those fields instead of taking parameters.
 ''' </summary>
 <System.Runtime.InteropServices.ProgId("ComputerStatusInfo_NET.VMDVDDriveInfo")> Public Class VMDVDDriveInfo
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
     Private Const mstrModuleName As String = "DataCollection-VMDVDDriveInfo"
 
     Private WithEvents objProcessingDlg As clsProgressDlg

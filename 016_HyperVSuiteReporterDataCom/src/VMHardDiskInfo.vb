@@ -10,7 +10,7 @@ Imports Utilities = Hyper_V_Suite_Common.Utilities
 ''' VM. Both table names get the prefix from GetSQLTablesPrefixName("HardDisk", TimeStamp).
 ''' </summary>
 <ProgId("ComputerStatusInfo_NET.VMHardDiskInfo")>
-Public Class VMHardDiskInfo : Inherits Hyper_V_Suite_Common.DataCollectionBase
+Public Class VMHardDiskInfo : Inherits DataCollectionBase
 
     Private Const mstrModuleName As String = "DataCollection-VMHardDiskInfo"
     ''' <summary>

@@ -11,7 +11,7 @@ Imports Hyper_V_Suite_Common
 ''' or a single VM, and writes one row per VM to the IntegrationServices tables.
 ''' </summary>
 <System.Runtime.InteropServices.ProgId("ComputerStatusInfo_NET.VMIntegerationServicesInfo")> Public Class VMIntegerationServicesInfo
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
         ''' <summary>
         ''' Written as the module name in every log and error record from this class.
         ''' </summary>
@@ -269,7 +269,7 @@ ErrorHandler:
 
             Dim objPath As ManagementPath
             Dim objScope As ManagementScope = Nothing
-            Dim dicCollectionOS As Generic.Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails)
+            Dim dicCollectionOS As Generic.Dictionary(Of String, LoggedOnUsersDetails)
             Dim enConnectionStatus As ConMGRConnectionStatus
             Try
                 enConnectionStatus = ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected

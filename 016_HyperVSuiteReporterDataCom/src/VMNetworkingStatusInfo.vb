@@ -8,7 +8,7 @@ Imports HyperVCommonUtilities
 ''' </summary>
 <System.Runtime.InteropServices.ProgId("ComputerStatusInfo_NET.ComputerStatusInfo")> Public Class VMNetworkingStatusInfo
 
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
     ''' <summary>
     ''' Source name passed to every log entry and error record written by this class.
     ''' </summary>

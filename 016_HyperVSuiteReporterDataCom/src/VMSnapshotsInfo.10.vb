@@ -66,7 +66,7 @@ Partial Public Class VMSnapshotsInfo
         Dim strSnapshotInfo As String = String.Empty
         Dim strProcessorInfo As String = String.Empty
         Dim strProcessorArchitecture As String = String.Empty
-        Dim objLoggedOnUsers As Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails)
+        Dim objLoggedOnUsers As Dictionary(Of String, LoggedOnUsersDetails)
 
         Dim dtSnapshotsTable As DataTable = New DataTable
 

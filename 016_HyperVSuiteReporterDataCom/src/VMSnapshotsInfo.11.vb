@@ -7,7 +7,7 @@ Imports CommonUtilities
 
 
 Partial Public Class VMSnapshotsInfo
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 
     ''' <summary>
     ''' Writes one row per checkpoint of each virtual machine on the host, or a single row with

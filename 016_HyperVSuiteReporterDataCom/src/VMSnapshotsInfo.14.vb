@@ -10,7 +10,7 @@ Imports Hyper_V_Suite_Common
 Imports Hyper_V_Suite_Common.mGlob
 
 Partial Public Class VMSnapshotsInfo
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 
 #Region "Network"
     ''' <summary>
@@ -45,7 +45,7 @@ Partial Public Class VMSnapshotsInfo
         Dim strRouterGuard As String = ""
         Dim strConnectionType As String = ""
         Dim strNICTeaming As String = ""
-        Dim hshLoggedOnUsers As Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails)
+        Dim hshLoggedOnUsers As Dictionary(Of String, LoggedOnUsersDetails)
         Dim hshVMDetails As New Dictionary(Of String, String)
         Dim pHost As ManagementPath = Nothing
         Dim nRes As Long = 0

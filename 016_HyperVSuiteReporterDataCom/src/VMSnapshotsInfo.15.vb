@@ -12,7 +12,7 @@ Imports HyperVCommonUtilities
 Imports System.Text.RegularExpressions.Regex
 
 Partial Public Class VMSnapshotsInfo
-  Inherits Hyper_V_Suite_Common.DataCollectionBase
+  Inherits DataCollectionBase
 
   ''' <summary>
   ''' Writes one row per snapshot of every virtual machine on the host into

@@ -2,7 +2,7 @@ Imports Hyper_V_Suite_Common
 Imports Hyper_V_Suite_Common.mGlob
 
 Partial Public Class VMSnapshotsInfo
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 #Region "Variables Declaration"
 #End Region 'Variables Declaration
 

@@ -5,7 +5,7 @@ Imports System.Management
 
 
 Partial Public Class VMSnapshotsInfo
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 
 #Region "Private methods"
     ''' <summary>
@@ -32,7 +32,7 @@ Partial Public Class VMSnapshotsInfo
         Dim strSnapshotPath As String = String.Empty
         Dim strHostName As String = String.Empty
         Dim lngResponseTime As Long
-        Dim objClusteredVM As Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails)
+        Dim objClusteredVM As Dictionary(Of String, LoggedOnUsersDetails)
 
         Dim objScope As ManagementScope = Nothing
         Dim objManagementPath As ManagementPath = Nothing

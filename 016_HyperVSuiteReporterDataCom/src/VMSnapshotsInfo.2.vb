@@ -2,7 +2,7 @@ Imports Hyper_V_Suite_Common
 Imports System.Management
 
 Partial Public Class VMSnapshotsInfo
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
     ''' <summary>
     ''' Holds the profile name that filters the host list when the profile set is chosen.
     ''' </summary>

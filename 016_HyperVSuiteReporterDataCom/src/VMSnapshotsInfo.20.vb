@@ -3,7 +3,7 @@ Imports Hyper_V_Suite_Common.mGlob
 Imports System.Management
 Imports System.Windows.Forms
 Partial Public Class VMSnapshotsInfo
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 
 #Region "Objects Declaration"
 #End Region

@@ -31,7 +31,7 @@ Partial Public Class VMSnapshotsInfo
 
         Dim blnIsV2 As Boolean
 
-        Dim objAllLoggedOnUsers As Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails)
+        Dim objAllLoggedOnUsers As Dictionary(Of String, LoggedOnUsersDetails)
 
         Dim strVMName As String = String.Empty
         Dim strWinVerForVM As String = String.Empty

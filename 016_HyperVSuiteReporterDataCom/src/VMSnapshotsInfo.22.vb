@@ -2,7 +2,7 @@ Imports Hyper_V_Suite_Common
 Imports HyperVCommonUtilities.VMSummaryInformation
 
 Partial Public Class VMSnapshotsInfo
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 
 #Region "Get Snapshots Processor Info for a VM"
     ''' <summary>

@@ -4,7 +4,7 @@ Imports Hyper_V_Suite_Common
 Imports Hyper_V_Suite_Common.mGlob
 Imports HyperVCommonUtilities
 
-Partial Public Class VMSnapshotsInfo : Inherits Hyper_V_Suite_Common.DataCollectionBase
+Partial Public Class VMSnapshotsInfo : Inherits DataCollectionBase
 
 
 #Region " Data Collection Routines "

@@ -5,7 +5,7 @@ Imports Hyper_V_Suite_Common.mGlob
 Imports HyperVCommonUtilities
 
 Partial Public Class VMSnapshotsInfo
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 
     ''' <summary>
     ''' Reads the host list chosen by iprocessing (0 domain, 1 host list, 2 profile) and writes one

@@ -18,7 +18,7 @@ Imports Hyper_V_Suite_Common
 Imports HyperVCommonUtilities
 
 Partial Public Class VMSnapshotsInfo
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 
     ''' <summary>
     ''' Reads the host list for the current domain and writes one row per snapshot, or one row for a
@@ -50,7 +50,7 @@ Partial Public Class VMSnapshotsInfo
         Dim errorValue As String
         Dim strWin8Plus As String = String.Empty
         Dim strQuery As String
-        Dim advancedSettingList As Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails)
+        Dim advancedSettingList As Dictionary(Of String, LoggedOnUsersDetails)
         Dim advancescope As ManagementPath
         Dim intRecordCount As Integer
         Dim entrycount As Long

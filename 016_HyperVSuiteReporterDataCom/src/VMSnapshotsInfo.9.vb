@@ -7,7 +7,7 @@ Imports HyperVCommonUtilities
 Imports Hyper_V_Suite_Common
 
 Partial Public Class VMSnapshotsInfo
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 
 #Region " Class Level Variable Declarations "
 #End Region

@@ -2179,7 +2179,7 @@ L1:
             Dim DirInfoOld As New IO.DirectoryInfo(OldAppData)
             Dim IsCommonUserDataPathSubFolder As Boolean = DirInfoNew.FullName.StartsWith(DirInfoOld.FullName & "\")
             'if the old directory is same as the new directory, skip
-            If String.Compare(DirInfoOld.FullName, DirInfoNew.FullName, StringComparison.InvariantCultureIgnoreCase) <> 0 AndAlso OldAppData.EndsWith("\" & APPDATA_FOLDER, StringComparison.InvariantCultureIgnoreCase) Then
+            If String.Compare(DirInfoOld.FullName, DirInfoNew.FullName, StringComparison.InvariantCultureIgnoreCase) <> 0 AndAlso OldAppData.EndsWith(IO.Path.DirectorySeparatorChar & APPDATA_FOLDER, StringComparison.InvariantCultureIgnoreCase) Then
                 'Ask whether the settings are to be moved or copied.
                 Dim ConfirmationDlg As New SettingsCopierConfirmationDialog()
                 Dim ConfirmationDialogResult As DialogResult = DialogResult.None

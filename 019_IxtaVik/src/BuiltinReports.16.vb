@@ -13,7 +13,7 @@ Partial Public Class BuiltinReports
     ' </summary>
 
     'Purpose - Seperate Principals From AceList Using Dictionary
-    Private Sub SeperatePrincipalsFromAceListUsingDictionary__DUP(ByRef strServerName As String, ByRef strShareName As String, ByRef strFolderPath As String, ByRef strServerNameFromPath As String, ByRef strFolderNameFromPath As String)
+    Private Sub SeperatePrincipalsFromAceListUsingDictionaryForShare(ByRef strServerName As String, ByRef strShareName As String, ByRef strFolderPath As String, ByRef strServerNameFromPath As String, ByRef strFolderNameFromPath As String)
         Dim objDirSecFolder As Security.AccessControl.DirectorySecurity = Nothing
         Dim objACLs As Security.AccessControl.AuthorizationRuleCollection = Nothing
         Dim strSid As String = String.Empty

@@ -31,7 +31,7 @@ Partial Public Class BuiltinReports
     ''' that builds the report rows. Nothing is returned, and a failure is only logged. The ByRef
     ''' arguments are not reassigned here; they are passed on unchanged to the sorter.
     ''' </summary>
-    Private Sub SeperateBasicandSpecialPermFromAceListForFolder__DUP(ByRef AccountType As String, ByRef SubAccountType As String, ByRef FolderPath As String, ByRef SubFilename As String, ByRef SubfolderName As String)
+    Private Sub SeperateAuditEntriesFromAceListForFolder(ByRef AccountType As String, ByRef SubAccountType As String, ByRef FolderPath As String, ByRef SubFilename As String, ByRef SubfolderName As String)
         Dim dacl As DirectorySecurity = Nothing
         Dim rulesauditbk As AuthorizationRuleCollection = Nothing
 

@@ -32,7 +32,7 @@ Partial Public Class BuiltinReports
     ''' chain, including inside the report calls, is logged and swallowed. Such a path therefore
     ''' yields no report output, and no error reaches the caller.
     ''' </summary>
-    Private Sub SeperateBasicandSpecialPermFromAceFileListForFile__DUP(ByRef strServerName As String, ByRef strServerGroup As String, ByRef rowList As String, ByRef strServerType As String, ByRef strServerOS As String)
+    Private Sub SeperateBasicandSpecialPermFromAceFileListForConfiguration(ByRef strServerName As String, ByRef strServerGroup As String, ByRef rowList As String, ByRef strServerType As String, ByRef strServerOS As String)
         Dim objFileDirectorySecurity As FileSecurity = Nothing
         Dim objAuditRules As AuthorizationRuleCollection = Nothing
         Dim memberType As String = String.Empty

@@ -532,7 +532,7 @@ Partial Public Class BuiltinReports
                 End If
                 CloseConnection(gADOConnectionString)
             Else
-                bCheck = StoreBasicFileSecuirtySQL(strTablename, strServer, strfileGroup, strObjectName, strObjectPath, strUser, strSecurity, strInherited, strApplyTo, strAccountType, strAccessType, strSID, strMemberOf)
+                bCheck = StoreFileSecuritySQL(strTablename, strServer, strfileGroup, strObjectName, strObjectPath, strUser, strSecurity, strInherited, strApplyTo, strAccountType, strAccessType, strSID, strMemberOf)
             End If
 
         Catch ex As Exception
@@ -552,7 +552,7 @@ Partial Public Class BuiltinReports
     '--------------------------
     ' Function   StoreBasicFileSecuirtySQL
     '--------------------------------
-    Private Function StoreBasicFileSecuirtySQL__DUP(ByVal strTablename As String, ByVal strServer As String, ByVal strfileGroup As String, ByVal strObjectName As String, ByVal strObjectPath As String, ByVal strUser As String, ByVal strSecurity As String, ByVal strInherited As String, ByVal strApplyTo As String, ByVal strAccountType As String, ByVal strAccessType As String, ByVal strSID As String, ByVal strMemberOf As String) As Boolean
+    Private Function StoreFileSecuritySQL(ByVal strTablename As String, ByVal strServer As String, ByVal strfileGroup As String, ByVal strObjectName As String, ByVal strObjectPath As String, ByVal strUser As String, ByVal strSecurity As String, ByVal strInherited As String, ByVal strApplyTo As String, ByVal strAccountType As String, ByVal strAccessType As String, ByVal strSID As String, ByVal strMemberOf As String) As Boolean
         ' SQL Server counterpart of StoreFileSecurity. The twelve columns and their values must
         ' stay in matching order.
         Dim bCheck As Boolean

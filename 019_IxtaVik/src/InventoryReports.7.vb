@@ -1,5 +1,5 @@
 Imports System.IO
-Imports ARKWECommon
+Imports SELLETOCommon
 
 Partial Public Class InventoryReports
     Inherits SELLETOCommon.DataCollectionBase
@@ -24,7 +24,7 @@ Partial Public Class InventoryReports
     '
     'Ouptput Values         : NONE
     '****************************************************************************************************
-    Private Sub GetHardwareSummary__DUP7(ByVal nReportLevel As Short, ByVal strServerName As String)
+    Private Sub GetHardwareSummary(ByVal nReportLevel As Short, ByVal strServerName As String)
 
         ' With this in force, a failing statement is skipped and execution goes on. That is why
         ' Err.Clear is called before each step: the Err.Number check after Update then reflects

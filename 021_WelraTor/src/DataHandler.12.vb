@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Data.Odbc
 Imports ARKWECommon
 Imports System.Data.SqlClient
-Imports Helpers.DatabaseHelpers
+Imports Utilities.DatabaseHelpers
 Partial Public Class DataHandler
 
     ''' <summary>

@@ -33,11 +33,11 @@ Partial Public Class DataHandler
         OpenRecordsetExWithLocation(tmpConn, tmpRs,
                         "Select [TaskName]," & " " &
                         "DomainName" & ", " &
-                        "[Option Number]" & " from " & pScanTable & " " & "Where" & " " & "[TaskName] = " & Quotes("summary") & " And " & "[Option Number] = " & ctr, CursorLocationEnum.adUseClientBatch)
+                        "[Option Number]" & " from " & pScanTable & " " & "Where" & " " & "[TaskName] = " & Quotes("summary") & " And " & "[Option Number] = " & ctr, CursorLocationEnum.adUseClient)
         Do While tmpRs.EOF() = False
             strSQL = strFields & _
                 ") Values(" & _
-                Quotes(tmpRs("Domain Name").Value) & ", " & _
+                Quotes(tmpRs("DomainName").Value) & ", " & _
                 ctr & ", " & _
                 Quotes("Domains-Summary") & _
                 ")"
@@ -60,13 +60,13 @@ Partial Public Class DataHandler
             ' A domain that already has summary hosts keeps its task link only when a Standard
             ' "summary" schedule exists; without that schedule the row is skipped.
             boolValue = HasData("Select [TaskName] from [" & ADConnectionManager.GetSQLTablesName() & pTenantID & "tblDomSummaryHostsList] " & _
-                    " where [TaskName] = " & Quotes("summary") & " and DomainName = " & Quotes(tmpRs("Domain Name").Value), pConn)
+                    " where [TaskName] = " & Quotes("summary") & " and DomainName = " & Quotes(tmpRs("DomainName").Value), pConn)
             strSQL = Nothing
             If boolValue Then
                 If boolGotDefault Then
                     strSQL = strFields & ", " & _
                         "[TaskName]" & ") Values(" & _
-                        Quotes(tmpRs("Domain Name").Value) & ", " & _
+                        Quotes(tmpRs("DomainName").Value) & ", " & _
                         ctr & ", " & _
                         Quotes("Domains-Summary") & ", " & _
                         Quotes(tmpRs("TaskName").Value) & _
@@ -74,7 +74,7 @@ Partial Public Class DataHandler
                 End If
             Else
                 strSQL = strFields & ") Values(" & _
-                    Quotes(tmpRs("Domain Name").Value) & ", " & _
+                    Quotes(tmpRs("DomainName").Value) & ", " & _
                     ctr & ", " & _
                     Quotes("Domains-Summary") & _
                     ")"
@@ -94,7 +94,7 @@ Partial Public Class DataHandler
             If HasData("Select [TaskName] from [" & ADConnectionManager.GetSQLTablesName() & pTenantID & "tblScheduleMain] where [TaskName] = " & Quotes(tmpRs("TaskName").Value), pConn) Then
                 strSQL = strFields & ", " & _
                     "[TaskName]" & ") Values(" & _
-                    Quotes(tmpRs("Domain Name").Value) & ", " & _
+                    Quotes(tmpRs("DomainName").Value) & ", " & _
                     Quotes(tmpRs("Option Number").Value) & ", " & _
                     Quotes("Domains-Summary") & ", " & _
                     Quotes(tmpRs("TaskName").Value) & _
@@ -134,7 +134,7 @@ errHandler:
                 Do While tmpRs.EOF() = False
                     strSQL = strFields & _
                         ") Values(" & _
-                        Quotes(tmpRs("Domain Name").Value) & ", " & _
+                        Quotes(tmpRs("DomainName").Value) & ", " & _
                         Quotes(tmpRs("Host Name").Value) & ", " & _
                         Quotes("Domains-Summary") & _
                         ")"
@@ -155,7 +155,7 @@ errHandler:
                     If HasData(strSQL, pConn) Then
                         strSQL = strFields & _
                             ") Values(" & _
-                            Quotes(tmpRs("Domain Name").Value) & ", " & _
+                            Quotes(tmpRs("DomainName").Value) & ", " & _
                             Quotes(tmpRs("Host Name").Value) & ", " & _
                             Quotes("Domains-Summary") & ", " & _
                             Quotes(tmpRs("TaskName").Value) & _

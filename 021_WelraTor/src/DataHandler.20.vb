@@ -13,7 +13,7 @@ Partial Public Class DataHandler
     '# --------		---------------------------------                                                 #
     '# 17-Jun-03       Add table declaration- ApplicationSummary, Trust, ADServers		            #
     '####################################################################################################
-    Public Function CheckSQLDBTables(ByVal AStr_Resource As String) As Boolean
+    Public Function CheckSQLDBTables(Optional ByVal AStr_Resource As String = ".") As Boolean
         ' Creates the resource database when it is missing, then the table set for the resource
         ' when its check table is absent. For the settings resources it also updates existing
         ' tables and their default rows. Returns True only when a settings resource is found with

@@ -134,7 +134,7 @@ Partial Public Class DataHandler
         ADORs = Nothing
     End Sub
 
-    Public Function SingleSQLDbName(ByVal AStr_Resource As String) As String
+    Public Function SingleSQLDbName(Optional ByVal AStr_Resource As String = ".") As String
 
         SingleSQLDbName = String.Empty
 
@@ -160,7 +160,7 @@ Partial Public Class DataHandler
         ' Unknown resources return an empty name and get no suffix. With SQLDatabaseCreation = 1
         ' the computer name is appended, e.g. "SELLETO" on machine PC01 becomes "SELLETO-PC01".
         If Not String.IsNullOrEmpty(SingleSQLDbName) AndAlso ADConnectionManager.SQLDatabaseCreation = 1 Then
-            SingleSQLDbName = SingleSQLDbName + "-" + AppShell.SystemInfo.Computer.Name
+            SingleSQLDbName = SingleSQLDbName + "-" + My.Computer.Name
         End If
 
     End Function

@@ -20,7 +20,7 @@ Partial Public Class DataHandler
     ''' Maps a resource category to the full path of its data file. "." means the current resource.
     ''' Unknown categories and "EvalSettings" both give "", so callers cannot tell them apart.
     ''' </summary>
-    Public Function DbName(ByVal AStr_Resource As String) As String
+    Public Function DbName(Optional ByVal AStr_Resource As String = ".") As String
         Try
             ' associated resource quand on veut utiliser une méthode à la place d'une variable
             If AStr_Resource = "." Then AStr_Resource = GStr_Resource

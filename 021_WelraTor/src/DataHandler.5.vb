@@ -1,7 +1,7 @@
 Partial Public Class DataHandler
 
     ''You want to check everything about your resource
-    Public Function CheckDb(ByVal AStr_Resource As String) As Boolean
+    Public Function CheckDb(Optional ByVal AStr_Resource As String = ".") As Boolean
 
         ' All errors go to ErrHandler, which skips the failing statement and carries on. AcnDB is
         ' a late-bound Object, so a misspelled ADO member or a wrong argument also shows up only

@@ -13,7 +13,7 @@ Partial Public Class DataHandler
 
         Dim rs As Object = Nothing
 
-        If ADConnectionManager.BackEndDatabase = dbtype.SQLServer Then
+        If ADConnectionManager.BackEndDatabase = Utilities.DatabaseType.MDB Then
             rs = CreateObject("ADODB.Recordset")
 
             rs.Open("Select * from [tblTipSetting]", cn, Utilities.DatabaseHelpers.RecordsetCursorType.adOpenForwardOnly, Utilities.DatabaseHelpers.RecordsetLockType.adLockOptimistic)
@@ -29,7 +29,7 @@ Partial Public Class DataHandler
         rs.close()
 
 
-        If ADConnectionManager.BackEndDatabase = dbtype.SQLServer Then
+        If ADConnectionManager.BackEndDatabase = Utilities.DatabaseType.MDB Then
             rs.Open("Select * from [tblCustomPropertySettings]", cn, Utilities.DatabaseHelpers.RecordsetCursorType.adOpenForwardOnly, Utilities.DatabaseHelpers.RecordsetLockType.adLockOptimistic)
         Else
             mGlob.OpenRecordsetEx(cn, rs, "Select * from tblCustomPropertySettings")

@@ -62,7 +62,7 @@ Partial Public Class DataHandler
             End If
         End If
         str_SQL = "Select * from [tbl" + MeWhat + "]"
-        rs1.Open(str_SQL, cn, Helpers.DatabaseHelpers.RecordsetCursorType.adOpenForwardOnly, Helpers.DatabaseHelpers.RecordsetLockType.adLockOptimistic)
+        rs1.Open(str_SQL, cn, Utilities.DatabaseHelpers.RecordsetCursorType.adOpenForwardOnly, Utilities.DatabaseHelpers.RecordsetLockType.adLockOptimistic)
         If Err.Number <> 0 Then
             MsgBox(Err.Description)
             Exit Function

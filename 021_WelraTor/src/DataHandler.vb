@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports Microsoft.VisualBasic.Compatibility
 Imports ARKWECommon
 Imports Utilities
 

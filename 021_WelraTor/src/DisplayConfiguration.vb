@@ -112,7 +112,7 @@ Public Class DisplayConfiguration
                 Case "Monitor Info"
                     ' Access uses the bare table name. SQL Server needs the database-qualified
                     ' name with the timestamped prefix.
-                    If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseTypes.AccessDB) Then
+                    If (ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB) Then
                         ' The WHERE on DomainName is always present, which is why Query joins a
                         ' filter with " And ".
                         [From] = " From [tblMonitorInfo]" & " Where DomainName=" & Quotes(mDataHandler.GStr_Domain)
@@ -120,7 +120,7 @@ Public Class DisplayConfiguration
                         [From] = " From [" & ADConnectionManager.GetSQLDBName & "]" & ".dbo." & "[" & mGlob.GetSQLTablesPrefixName("DisplayConfigurations", mDataHandler.Gstr_TableTimeStamp) & "tblMonitorInfo]" & " Where DomainName=" & Quotes(mDataHandler.GStr_Domain)
                     End If
                 Case "Video Adapter Info"
-                    If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseTypes.AccessDB) Then
+                    If (ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB) Then
                         [From] = " From [tblVideoAdapterInfo]" & " Where DomainName=" & Quotes(mDataHandler.GStr_Domain)
                     Else
                         [From] = " From [" & ADConnectionManager.GetSQLDBName & "]" & ".dbo." & "[" & mGlob.GetSQLTablesPrefixName("DisplayConfigurations", mDataHandler.Gstr_TableTimeStamp) & "tblVideoAdapterInfo]" & " Where DomainName=" & Quotes(mDataHandler.GStr_Domain)
@@ -266,7 +266,7 @@ ErrorHandler:
             sCollectKey = mDataHandler.CollectionKey
             ' IIf evaluates both arguments, so DbName and SingleSQLDbName are both called
             ' whichever store is used.
-            sTmpFileName = IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseTypes.AccessDB, mDataHandler.DbName(sResource), mDataHandler.SingleSQLDbName(sResource))
+            sTmpFileName = IIf(ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB, mDataHandler.DbName(sResource), mDataHandler.SingleSQLDbName(sResource))
             Collect = True
             ' A refresh skips the status check and deletes this domain's earlier results before
             ' scanning.
@@ -306,7 +306,7 @@ ErrorHandler:
 ReCollect:
             ' Only rows for the current domain are deleted, so other domains' results remain.
             For iTable = 0 To UBound(Me.Tables)
-                If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseTypes.AccessDB) Then
+                If (ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB) Then
                     Zap(Tables(iTable), .DbName("."), "DomainName=" & Quotes(.GStr_Domain))
                 Else
                     ZapSQLTable(Tables(iTable), .SingleSQLDbName("."), "DomainName=" & Quotes(.GStr_Domain))
@@ -314,7 +314,7 @@ ReCollect:
             Next iTable
             ' The status row is removed too; otherwise GetReportStatus could still report the old
             ' scan as done.
-            If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseTypes.AccessDB) Then
+            If (ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB) Then
                 Zap("tblStatus", .DbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey))
             Else
                 ZapSQLTable(mGlob.GetSQLTablesPrefixName("DisplayConfigurations", mDataHandler.Gstr_TableTimeStamp) & "tblStatus", .SingleSQLDbName("."), "Src=" & Quotes(.GStr_Domain) & " And ReportName=" & Quotes(.CollectionKey))

@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 
 Imports IxtaVik
-Imports Microsoft.VisualBasic.Compatibility
 Imports Utilities
 
 <System.Runtime.InteropServices.ProgId("RegistryEnum_NET.RegistryEnum")> Public Class RegistryEnum
@@ -43,7 +42,7 @@ Imports Utilities
             Dim AVar_Values As String()
             Dim AVar_CopiedArray As Object
             AVar_Values = New String() {"HKEY_LOCAL_MACHINE", "HKEY_USERS", "HKEY_CURRENT_CONFIG", "HKEY_CLASSES_ROOT", "HKEY_CURRENT_USER"}
-            AVar_CopiedArray = VB6.CopyArray(AVar_Values)
+            AVar_CopiedArray = AVar_Values.Clone()
             Categories = AVar_CopiedArray
         End Get
     End Property
@@ -66,7 +65,7 @@ Imports Utilities
             Dim AVar_Values As String()
             Dim AVar_CopiedArray As Object
             AVar_Values = New String() {"tblRegistryEnum"}
-            AVar_CopiedArray = VB6.CopyArray(AVar_Values)
+            AVar_CopiedArray = AVar_Values.Clone()
             CollectionTable = AVar_CopiedArray
         End Get
     End Property

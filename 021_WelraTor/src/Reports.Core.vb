@@ -187,7 +187,7 @@ Partial Public Class Reports
                     End If
                 Next i
             End If
-            If EnumMode = enumMODE.Mode_Standard Then
+            If EnumMode = ServerEnumeration.BrowserService Then
                 If strReportID = "Report2" Or strReportID = "Report3" Or strReportID = "Report5" Or strReportID = "Report6" Or strReportID = "Report7" Then
                     Dim DispName As String, Prefixstr As String, HstName As String, Snptstr As String
                     Dim k As Long
@@ -276,7 +276,7 @@ Partial Public Class Reports
                         objReport.ProductCopyright = "Copyright © 1999-2019 Pelvera Software Systems Private Limited. All Rights Reserved."
                         objReport.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
                         objReport.DBFileName = objHandler.DbName(".")
-                        If EnumMode = enumMODE.Mode_Standard Then
+                        If EnumMode = ServerEnumeration.BrowserService Then
                             If Not IsNothing(varServers) And IsArray(varServers) Then
                                 ' Outside standard mode these reports collect for domains only.
                                 ' Pending servers still get status rows in the non-standard branch
@@ -299,7 +299,7 @@ Partial Public Class Reports
                         objReport.ProductCopyright = "Copyright © 1999-2019 Pelvera Software Systems Private Limited. All Rights Reserved."
                         objReport.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
                         objReport.DBFileName = objHandler.DbName(".")
-                        If EnumMode = enumMODE.Mode_Standard Then
+                        If EnumMode = ServerEnumeration.BrowserService Then
                             If Not IsNothing(varServers) And IsArray(varServers) Then
                                 objReport.GetADOSType(lupline, rupline, False)
                             End If
@@ -334,7 +334,7 @@ Partial Public Class Reports
                         objReport.ProductCopyright = "Copyright © 1999-2019 Pelvera Software Systems Private Limited. All Rights Reserved."
                         objReport.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
                         objReport.DBFileName = objHandler.DbName(".")
-                        If EnumMode = enumMODE.Mode_Standard Then
+                        If EnumMode = ServerEnumeration.BrowserService Then
                             If Not IsNothing(varServers) And IsArray(varServers) Then
                                 objReport.GetADApplicationServers(lupline, rupline, False)
                             End If
@@ -354,7 +354,7 @@ Partial Public Class Reports
                         objReport.ProductCopyright = "Copyright © 1999-2019 Pelvera Software Systems Private Limited. All Rights Reserved."
                         objReport.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
                         objReport.DBFileName = objHandler.DbName(".")
-                        If EnumMode = enumMODE.Mode_Standard Then
+                        If EnumMode = ServerEnumeration.BrowserService Then
                             If Not IsNothing(varServers) And IsArray(varServers) Then
                                 objReport.GetADServiceInfo(lupline, rupline, False)
                             End If
@@ -374,7 +374,7 @@ Partial Public Class Reports
                         objReport.ProductCopyright = "Copyright © 1999-2019 Pelvera Software Systems Private Limited. All Rights Reserved."
                         objReport.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
                         objReport.DBFileName = objHandler.DbName(".")
-                        If EnumMode = enumMODE.Mode_Standard Then
+                        If EnumMode = ServerEnumeration.BrowserService Then
                             If Not IsNothing(varServers) And IsArray(varServers) Then
                                 objReport.GetADAuditStatus(lupline, rupline, False)
                             End If
@@ -605,7 +605,7 @@ Partial Public Class Reports
             End Select
             ' Outside standard mode, every pending server and domain gets a status row once its
             ' case has run.
-            If EnumMode <> enumMODE.Mode_Standard Then
+            If EnumMode <> ServerEnumeration.BrowserService Then
                 If serverCount > 0 And strReportID <> "Report114" Then
                     ' The loop stops at count - 1 to skip the empty slot left by ReDim Preserve.
                     For i = 0 To (serverCount - 1)

@@ -559,9 +559,9 @@ Err_GetUNCFolderPathNameSQLCondition:
             Dim intReportIDNumeric As Short = CShort(Replace(strReportID, "Report", ""))
 
             If intReportIDNumeric > 200 And intReportIDNumeric < 300 Then
-                str = ReportCategory.Permissions
+                str = ReportCategory.ReportCategory_PERMISSIONS_REPORTS
             Else
-                str = ReportCategory.General
+                str = ReportCategory.ReportCategory_DOMAIN_USER_RESOURCE_REPORTS
             End If
 
             Return str
@@ -578,10 +578,10 @@ Err_GetUNCFolderPathNameSQLCondition:
             Dim result As String() = Nothing
 
             Select Case iCategoryID
-                Case ReportCategory.General
+                Case ReportCategory.ReportCategory_DOMAIN_USER_RESOURCE_REPORTS
                     result = New String(2) {"Domains", "Users and Groups", "Shares and Resources"}
 
-                Case ReportCategory.Permissions
+                Case ReportCategory.ReportCategory_PERMISSIONS_REPORTS
                     result = New String(0) {"Permissions"}
             End Select
             Return result.Clone

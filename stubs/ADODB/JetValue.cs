@@ -77,8 +77,7 @@ namespace ADODB
         /// </summary>
         internal static object Assign(object v, Kind k)
         {
-            var f = v as Field;
-            if (f != null) v = f.Value;
+            if (v is Field f) v = f.Value;
             if (v == null || v is DBNull) return DBNull.Value;
             var c = CultureInfo.CurrentCulture;
             try
@@ -120,8 +119,7 @@ namespace ADODB
         /// <summary>The value as SQLite stores it.</summary>
         internal static object ToStorage(object v)
         {
-            var f = v as Field;
-            if (f != null) v = f.Value;
+            if (v is Field f) v = f.Value;
             if (v == null) return DBNull.Value;
             if (v is DateTime) return DateText((DateTime)v);
             if (v is bool) return (bool)v ? -1 : 0;

@@ -34,9 +34,29 @@ namespace Microsoft.Azure.Management.Compute.Models
         public string StorageAccountType { get; set; }
     }
 
+    public class KeyVaultSecretReference
+    {
+        public string SecretUrl { get; set; }
+        public SubResource SourceVault { get; set; }
+    }
+
+    public class KeyVaultKeyReference
+    {
+        public string KeyUrl { get; set; }
+        public SubResource SourceVault { get; set; }
+    }
+
+    public class DiskEncryptionSettings
+    {
+        public KeyVaultSecretReference DiskEncryptionKey { get; set; }
+        public KeyVaultKeyReference KeyEncryptionKey { get; set; }
+        public bool? Enabled { get; set; }
+    }
+
     public class OSDisk
     {
         public string OsType { get; set; }
+        public DiskEncryptionSettings EncryptionSettings { get; set; }
         public string Name { get; set; }
         public VirtualHardDisk Vhd { get; set; }
         public VirtualHardDisk Image { get; set; }
@@ -127,8 +147,22 @@ namespace Microsoft.Azure.Management.Compute.Models
     }
 
     [JsonTransformation]
+    public class VirtualMachineExtension
+    {
+        public string Id { get; set; }
+        public string Name { get; set; }
+        public string Type { get; set; }
+        public string Location { get; set; }
+        [JsonProperty("properties.publisher")] public string Publisher { get; set; }
+        [JsonProperty("properties.type")] public string VirtualMachineExtensionType { get; set; }
+        [JsonProperty("properties.typeHandlerVersion")] public string TypeHandlerVersion { get; set; }
+        [JsonProperty("properties.provisioningState")] public string ProvisioningState { get; set; }
+    }
+
+    [JsonTransformation]
     public class VirtualMachine
     {
+        public IList<VirtualMachineExtension> Resources { get; set; }
         public string Id { get; set; }
         public string Name { get; set; }
         public string Type { get; set; }
@@ -182,8 +216,13 @@ namespace Microsoft.Azure.Management.Compute.Models
         [JsonProperty("properties.osType")] public string OsType { get; set; }
         [JsonProperty("properties.creationData")] public CreationData CreationData { get; set; }
         [JsonProperty("properties.diskSizeGB")] public int? DiskSizeGB { get; set; }
+        [JsonProperty("properties.diskIOPSReadWrite")] public long? DiskIOPSReadWrite { get; set; }
+        [JsonProperty("properties.diskIOPSReadOnly")] public long? DiskIOPSReadOnly { get; set; }
+        [JsonProperty("properties.encryptionSettings")] public EncryptionSettings EncryptionSettings { get; set; }
         [JsonProperty("properties.provisioningState")] public string ProvisioningState { get; set; }
     }
+
+    public class EncryptionSettings { public bool? Enabled { get; set; } }
 
     public class OperationStatusResponse
     {

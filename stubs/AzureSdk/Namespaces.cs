@@ -2,7 +2,6 @@
 namespace Microsoft.Azure.Common { internal static class NamespaceMarker { } }
 namespace Microsoft.Azure.Common.Authentication { internal static class NamespaceMarker { } }
 namespace Microsoft.Azure.Common.Authentication.Models { internal static class NamespaceMarker { } }
-namespace Microsoft.Azure.Common.OData { internal static class NamespaceMarker { } }
 namespace Microsoft.Azure.Management.Insights { internal static class NamespaceMarker { } }
 namespace Microsoft.Azure.Management.Insights.Models { internal static class NamespaceMarker { } }
 namespace Microsoft.Azure.ActiveDirectory.GraphClient.Extensions { internal static class NamespaceMarker { } }

@@ -65,16 +65,20 @@ namespace Microsoft.Azure.Management.Resources.Models
         public GenericResourceExtended Resource { get; set; }
     }
 
-    public class DeploymentPropertiesExtended
+    public class DeploymentProperties
+    {
+        public string Mode { get; set; }
+        [JsonConverter(typeof(RawJsonStringConverter))] public string Parameters { get; set; }
+        [JsonConverter(typeof(RawJsonStringConverter))] public string Template { get; set; }
+    }
+
+    public class DeploymentPropertiesExtended : DeploymentProperties
     {
         public string ProvisioningState { get; set; }
         public string CorrelationId { get; set; }
         public DateTime Timestamp { get; set; }
         [JsonConverter(typeof(Iso8601TimeSpanConverter))] public TimeSpan Duration { get; set; }
-        public string Mode { get; set; }
         [JsonConverter(typeof(RawJsonStringConverter))] public string Outputs { get; set; }
-        [JsonConverter(typeof(RawJsonStringConverter))] public string Parameters { get; set; }
-        [JsonConverter(typeof(RawJsonStringConverter))] public string Template { get; set; }
     }
 
     public class DeploymentExtended

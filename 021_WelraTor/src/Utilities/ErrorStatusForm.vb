@@ -3,7 +3,6 @@ Option Explicit On
 
 Imports WelraTor
 Imports Microsoft.VisualBasic.ApplicationServices
-Imports Microsoft.VisualBasic.Compatibility
 Imports System.Windows.Forms
 Imports System.Drawing
 Namespace Global.Utilities
@@ -35,7 +34,7 @@ Friend Class ErrorStatusForm
 
         ' The file name is the current day_month_year_hour_minute_second in the application path.
         ' Two saves in the same second share a name.
-        sFileName = DatabaseHelpers.GStr_AppPath & VB6.Format(Now, "DD_MM_YY_HH_MM_SS") & ".csv"
+        sFileName = DatabaseHelpers.GStr_AppPath & Format(Now, "dd_MM_yy_HH_mm_ss") & ".csv"
 
         fhFile = FreeFile()
 

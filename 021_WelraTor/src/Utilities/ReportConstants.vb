@@ -66,6 +66,21 @@ Module ReportConstants
     Public Enum DatabaseType As Integer
         MDB = 0
         SQL = 1
+        ' The same two values under the names the report code gives them.
+        Access = 0
+        AccessDB = 0
+        Access_MDB = 0
+        adoAccess = 0
+        ADDBAccessKit = 0
+        Database = 0
+        Dbase3 = 0
+        Jet = 0
+        MSAccess = 0
+        SQLServer = 1
+        SQL_Server = 1
+        SqlDB = 1
+        ADSQLDatabase = 1
+        CONNECTION_SQLDATABASE = 1
     End Enum
 
 End Module

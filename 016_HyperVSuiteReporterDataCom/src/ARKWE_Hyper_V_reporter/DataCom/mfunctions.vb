@@ -1138,9 +1138,9 @@ ErrHandler1:
         ''' <param name="mstrPassword">Password as String</param>
         ''' <returns>Returns a Dictionary of Users object</returns>
         ''' <remarks></remarks>
-        Public Function GetCurrentUsers(strVmName As String, mstrUserName As String, mstrPassword As String) As Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails)
-            Dim usersData As New Dictionary(Of String, Hyper_V_Suite_Common.LoggedOnUsersDetails)
-            Dim SessionDetails As Hyper_V_Suite_Common.LoggedOnUsersDetails = Nothing
+        Public Function GetCurrentUsers(strVmName As String, mstrUserName As String, mstrPassword As String) As Dictionary(Of String, LoggedOnUsersDetails)
+            Dim usersData As New Dictionary(Of String, LoggedOnUsersDetails)
+            Dim SessionDetails As LoggedOnUsersDetails = Nothing
             Dim SysScope As Management.ManagementScope = Nothing
             Dim objQuery As Management.ObjectQuery = Nothing
             Dim objSearch As Management.ManagementObjectSearcher = Nothing
@@ -1186,7 +1186,7 @@ ErrHandler1:
                                                Select processName = oProcess.Properties("Name").Value, userNameObj = oProcess.InvokeMethod("GetOwner", Nothing, Nothing) _
                                                Where processName = "explorer.exe"
                                 For Each user As Object In processQuery
-                                    SessionDetails = New Hyper_V_Suite_Common.LoggedOnUsersDetails
+                                    SessionDetails = New LoggedOnUsersDetails
                                     SessionDetails.sessionStartTime = dtSessionStartDate
                                     userObj = user.userNameObj
                                     SessionDetails.userName = userObj.GetPropertyValue("Domain") & "\" & userObj.GetPropertyValue("User")
