@@ -515,7 +515,7 @@ Public Class frmAddDomainsFromForest
             ' GetADComputersInDomain must run first, because AddNodesForAD reads the hosts back
             ' from the database, not from the directory. Each host node takes the domain node's
             ' Checked state.
-            Call ADConnectionManager.GetADComputersInDomain(UserName, Pwd, ConnectusingKnown, trvDomains, mCurrentNode, False, False, currDomain, True)
+            Call ADConnectionManager.GetADComputersInDomain1(UserName, Pwd, ConnectusingKnown, trvDomains, mCurrentNode, False, False, currDomain, True)
             Call AddNodesForAD(mCurrentNode, currDomain, HostExits, mCurrentNode.Checked)
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "CollectHostFromDomain")

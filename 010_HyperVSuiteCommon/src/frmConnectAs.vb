@@ -174,7 +174,7 @@ Public Class frmConnectAs
 
             Updater.OnProcessStatusUpdate("Connecting domain:" & Space(1) & strDomainName)
 
-            If MakeDomainBinding(strDomainName, strUserName, strPassword, False, Updater.UpdaterUI, strDomainController, isForest) = True Then
+            If MakeBinding(strDomainName, strUserName, strPassword, False, Updater.UpdaterUI, strDomainController, isForest) = True Then
                 strOU = "Connected"
 
                 ' isSQL2005Connected stays False on this path, so a profile is updated only when

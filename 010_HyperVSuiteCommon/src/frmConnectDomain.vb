@@ -228,7 +228,7 @@ Public Class frmConnectDomain
                 passWord = Me.txtPassword.Text.Trim
             End If
             Updater.OnProcessStatusUpdate("Contacting domain:" + Space(1) + lastUserName)
-            If ADConnectionManager.MakeDomainBinding(lastUserName, ConnectAsUserName, passWord, useCurrentCredentials, Updater.UpdaterUI, lastPath, enableUAC) Then
+            If ADConnectionManager.MakeBinding(lastUserName, ConnectAsUserName, passWord, useCurrentCredentials, Updater.UpdaterUI, lastPath, enableUAC) Then
                 ConnectionStatus = "Connected"
                 ' Profiles are written only after a successful binding and only with a non-empty
                 ' password.

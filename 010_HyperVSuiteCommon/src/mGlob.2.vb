@@ -111,7 +111,7 @@ Partial Public Module mGlob
         ' *******************************************************************
 
 
-        ToAscii = Conversion(strIn, ConversionEnum.FromUniCode)
+        ToAscii = ARKWECommon.mGlob.ToAscii(strIn)
     End Function
     Public Function ToUnicode(ByRef strIn As String) As String
         '++Inc:0006
@@ -131,7 +131,7 @@ Partial Public Module mGlob
         ' *******************************************************************
 
 
-        ToUnicode = Conversion(strIn, ConversionEnum.ToUnicode)
+        ToUnicode = ARKWECommon.mGlob.ToUnicode(strIn)
     End Function
 
     Public Function ActivateDlg(ByRef hWindow As Integer) As Object
@@ -295,7 +295,7 @@ L1:     WriteToLog(Err.Number, Err.Description, "mGlob", "HasData")
         CloseConnection(objCn)
         Zap = True
         Exit Function
-L0:     WriteToLog("mGlob", 8)
+L0:     WriteToLog(Err.Number, Err.Description, "mGlob", "Zap")
     End Function
 
     Public Function Pad(ByVal aInfo As Object, ByVal aiResultWidth As Short, Optional ByVal astrAddCharacter As String = " ") As String

@@ -48,7 +48,7 @@ Partial Public Module mGlob
                                                 "Initial Catalog=" + strDatabaseName + ";" + _
                                                 "User ID=" + ADConnectionManager.SQLServerUserName + ";" + _
                                                 "Password=" + ADConnectionManager.SQLServerUserPassword
-                ElseIf ADConnectionManager.CurrentAuthMode = ServerAuthMode.NTAuth Then
+                ElseIf ADConnectionManager.CurrentAuthMode = ServerAuthMode.WindowsAuth Then
 
                     'Set a Windows NT Integrated Security login
                     strConnectionString = "Data Source=" + ADConnectionManager.SQLServerName + ";" + _
@@ -173,7 +173,7 @@ Partial Public Module mGlob
                                                 "Initial Catalog=" + strDestDBId + ";" + _
                                                 "User ID=" + ADConnectionManager.SQLServerUserName + ";" + _
                                                 "Password=" + ADConnectionManager.SQLServerUserPassword
-                ElseIf ADConnectionManager.CurrentAuthMode = ServerAuthMode.NTAuth Then
+                ElseIf ADConnectionManager.CurrentAuthMode = ServerAuthMode.WindowsAuth Then
 
                     'Set a Windows NT Integrated Security login in the connection string
                     objCnSrc.ConnectionString = "Provider=sqloledb;" + _

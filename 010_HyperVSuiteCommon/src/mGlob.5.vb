@@ -20,7 +20,7 @@ Partial Public Module mGlob
         intCount = CShort(90 - Len(aObjectName & "-" & aFunctionName))
         ' Each entry starts with the month-day-year and hour:minute:second, padded to two digits,
         ' followed by the object and function names, number and message separated by tabs.
-        Print(intFreeFile, Format(Month(Now), "0#") & "-" & Format(Day(Now), "0#") & "-" & Format(Year(Now), "####"))
+        Print(intFreeFile, Format(Month(Now), "0#") & "-" & Format(DateAndTime.Day(Now), "0#") & "-" & Format(Year(Now), "####"))
         Print(intFreeFile, " " & Format(Hour(Now), "0#") & ":" & Format(Minute(Now), "0#") & ":" & Format(Second(Now), "0#"))
         PrintLine(intFreeFile, Space(3) & aObjectName & "-" & aFunctionName & vbTab & aErrorNumber & vbTab & aErrorMessage)
 
@@ -75,7 +75,7 @@ EH:
 
         FileOpen(intFreeFile, strLogFilePathName, OpenMode.Append)
         intCount = CShort(90 - Len(strModuleName & "-" & strFunctionName))
-        Print(intFreeFile, Format(Month(Now), "0#") & "-" & Format(Day(Now), "0#") & "-" & Format(Year(Now), "####"))
+        Print(intFreeFile, Format(Month(Now), "0#") & "-" & Format(DateAndTime.Day(Now), "0#") & "-" & Format(Year(Now), "####"))
         Print(intFreeFile, " " & Format(Hour(Now), "0#") & ":" & Format(Minute(Now), "0#") & ":" & Format(Second(Now), "0#"))
         PrintLine(intFreeFile, Space(3) & strModuleName & "-" & strFunctionName & vbTab & strHostName & vbTab & lngErrorNumber & vbTab & strErrorMessage)
 
@@ -217,7 +217,7 @@ EH:
                 Dim Sb As New StringBuilder(300)
                 Dim Nr As Integer = 46
 
-                li(IntPtr.Zero, Nr, IntPtr.Zero, 0, Sb)
+                SHGetFolderPath(IntPtr.Zero, Nr, IntPtr.Zero, 0, Sb)
 
                 ' The path is the text placed in Sb, then oIc8t, then the Hyper-V folder.
                 strCommonApplicationPath = IO.Path.Combine(Sb.ToString, oIc8t, APPDATA_FOLDER)

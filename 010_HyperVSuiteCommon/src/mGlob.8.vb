@@ -226,7 +226,7 @@ Partial Public Module mGlob
         SpaceCount = 90 - Len(aObjectName & "-" & aFunctionName)
         ' Print adds no line break, so date, time and entry end up on one line, e.g. "MM-DD-YYYY
         ' HH:MM:SS   Object-Function<tab>number<tab>message".
-        Print(FileNum, Format(Month(Now), "0#") & "-" & Format(Day(Now), "0#") & "-" & Format(Year(Now), "####"))
+        Print(FileNum, Format(Month(Now), "0#") & "-" & Format(DateAndTime.Day(Now), "0#") & "-" & Format(Year(Now), "####"))
         Print(FileNum, " " & Format(Hour(Now), "0#") & ":" & Format(Minute(Now), "0#") & ":" & Format(Second(Now), "0#"))
         PrintLine(FileNum, Space(3) & aObjectName & "-" & aFunctionName & vbTab & CStr(aErrorNumber) & vbTab & aErrorMessage)
 CleanUp:

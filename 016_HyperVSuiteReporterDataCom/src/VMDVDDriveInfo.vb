@@ -262,7 +262,7 @@ PrepareReport_Error:
 
         Try
 
-            Dim iRDMConnStatus As ModuleGeneral.enumConMGRConnectionStatus = ModuleGeneral.enumConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
+            Dim iRDMConnStatus As enumConMGRConnectionStatus = enumConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
             Dim strQuery As String = "DomainName = " & Quotes(mstrDomainName)
 
             ' Chooses the host list table. For enumAll, the domain's computers are written to
@@ -505,7 +505,7 @@ SKIP_VM:
 
         Try
 
-            Dim iRDMConnStatus As ModuleGeneral.enumConMGRConnectionStatus = ModuleGeneral.enumConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
+            Dim iRDMConnStatus As enumConMGRConnectionStatus = enumConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
             myconnection = Nothing
             myObjectPath = Nothing
 
@@ -672,7 +672,7 @@ SKIP_VM:
 
         Try
 
-            Dim iRDMConnStatus As ModuleGeneral.enumConMGRConnectionStatus = ModuleGeneral.enumConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
+            Dim iRDMConnStatus As enumConMGRConnectionStatus = enumConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
             myconnection = Nothing
             myObjectPath = Nothing
 

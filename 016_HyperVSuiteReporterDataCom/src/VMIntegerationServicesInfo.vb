@@ -131,7 +131,7 @@ Imports Hyper_V_Suite_Common
             mstrTabName = strTabName
             m_ScanProfileName = strScanProfileName
             objProcessingDlg = New ProcessCntrlDlg
-            Dim objDataCollector As New ProgressDlg
+            Dim objDataCollector As New ProgressDialog
             'Load progress dialog and start processing
             objProcessingDlg.ProgressDialog = objDataCollector
             'Provide reference of this dialog to Data collection class

@@ -20,7 +20,7 @@ Public Class VMSettingsInfo
     Public Const adExecuteNoRecords As Short = &H80
 
     Private Const CLASS_NAME As String = "DataCollection-VMSettingsInfo"
-    Private WithEvents objProcessingDlg As b.MS9skZ
+    Private WithEvents objProcessingDlg As ProcessingDialog
     Private mstrScanProfileName As String
     Private mobjConnectionMgr As Object
     Private _S_No As Int32
@@ -116,7 +116,7 @@ Public Class VMSettingsInfo
         End Get
         Set(ByVal Value As String)
             mstrAppPath = Value
-            b.oBU8f.gstrAppPath = Value
+            oBU8f.gstrAppPath = Value
         End Set
     End Property
 
@@ -194,8 +194,8 @@ Public Class VMSettingsInfo
         mstrResourceName = strResourceName
         mstrTabName = strTabName
         mstrScanProfileName = strScanProfileName
-        objProcessingDlg = New b.MS9skZ
-        Dim objFrmShowInfo As New b.h
+        objProcessingDlg = New ProcessingDialog
+        Dim objFrmShowInfo As New frmProgressDialog
         objProcessingDlg.ProgressDialog = objFrmShowInfo
         ' Hands this instance to the dialog.
         objProcessingDlg.DataCollectorObject = Me
@@ -234,15 +234,15 @@ L0:
                 If mVariables.IS_RESOURCE_HOST Then
                     Dim strCurrentOSVersion As String
 
-                    strCurrentOSVersion = b.HYMIw.GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
-                    mDicVMState = b.HYMIw.GetVMState(mstrHostName, mstrUserName, mstrPassword, strCurrentOSVersion, "", mstrVMList)
+                    strCurrentOSVersion = HYMIw.GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
+                    mDicVMState = HYMIw.GetVMState(mstrHostName, mstrUserName, mstrPassword, strCurrentOSVersion, "", mstrVMList)
 
 
                 ElseIf mVariables.IS_RESOURCE_VM Then
                     Dim stroperatingsystemversion As String
 
-                    stroperatingsystemversion = b.HYMIw.GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
-                    mDicVMState = b.HYMIw.GetVMState(mstrHostName, mstrUserName, mstrPassword, stroperatingsystemversion, mstrVMName, Nothing)
+                    stroperatingsystemversion = HYMIw.GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
+                    mDicVMState = HYMIw.GetVMState(mstrHostName, mstrUserName, mstrPassword, stroperatingsystemversion, mstrVMName, Nothing)
 
 
                 End If
@@ -253,15 +253,15 @@ L0:
                 If mVariables.IS_RESOURCE_HOST Then
                     Dim strCurrentOSVersion As String
 
-                    strCurrentOSVersion = b.HYMIw.GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
-                    mDicVMState = b.HYMIw.GetVMState(mstrHostName, mstrUserName, mstrPassword, strCurrentOSVersion, "", mstrVMList)
+                    strCurrentOSVersion = HYMIw.GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
+                    mDicVMState = HYMIw.GetVMState(mstrHostName, mstrUserName, mstrPassword, strCurrentOSVersion, "", mstrVMList)
 
 
                 ElseIf mVariables.IS_RESOURCE_VM Then
                     Dim stroperatingsystemversion As String
 
-                    stroperatingsystemversion = b.HYMIw.GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
-                    mDicVMState = b.HYMIw.GetVMState(mstrHostName, mstrUserName, mstrPassword, stroperatingsystemversion, mstrVMName, Nothing)
+                    stroperatingsystemversion = HYMIw.GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
+                    mDicVMState = HYMIw.GetVMState(mstrHostName, mstrUserName, mstrPassword, stroperatingsystemversion, mstrVMName, Nothing)
 
 
                 End If
@@ -281,12 +281,12 @@ L0:
         strCollectionEndTime = Format(DateTime.Now(), "dd MMM, yyyy, hh:mm:ss tt")
         ' The status is keyed by domain, host or VM name, depending on which resource flag is set.
         If mVariables.IS_RESOURCE_DOMAIN Then
-            b.HYMIw.SetReportCollectionStatus(mstrDomainName, mstrReportID, mstrTabName, mstrReportDBName, strCurrentStatus, "VMSettings", TimeStamp, strCollectionEndTime)
+            HYMIw.SetReportCollectionStatus(mstrDomainName, mstrReportID, mstrTabName, mstrReportDBName, strCurrentStatus, "VMSettings", TimeStamp, strCollectionEndTime)
         ElseIf mVariables.IS_RESOURCE_HOST Then
-            b.HYMIw.SetReportCollectionStatus(mstrHostName, mstrReportID, mstrTabName, mstrReportDBName, strCurrentStatus, "VMSettings", TimeStamp, strCollectionEndTime)
+            HYMIw.SetReportCollectionStatus(mstrHostName, mstrReportID, mstrTabName, mstrReportDBName, strCurrentStatus, "VMSettings", TimeStamp, strCollectionEndTime)
         ElseIf mVariables.IS_RESOURCE_VM Then
 
-            b.HYMIw.SetReportCollectionStatus(mstrVMName, mstrReportID, mstrTabName, mstrReportDBName, strCurrentStatus, "VMSettings", TimeStamp, strCollectionEndTime)
+            HYMIw.SetReportCollectionStatus(mstrVMName, mstrReportID, mstrTabName, mstrReportDBName, strCurrentStatus, "VMSettings", TimeStamp, strCollectionEndTime)
         End If
 L0:
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
@@ -324,8 +324,8 @@ L1:
             strHostName = mstrHostName
             strDomainName = mstrDomainName
 
-            If b.HYMIw.IsHostPinging(strHostName, lLngNetStatus) AndAlso b.HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) = True Then
-                strWindowsVersion = b.HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+            If HYMIw.IsHostPinging(strHostName, lLngNetStatus) AndAlso HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) = True Then
+                strWindowsVersion = HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                 ' Version prefixes 6.0 and 6.1 (Windows Server 2008 and 2008 R2) use the original
                 ' root\virtualization namespace. Every other version uses root\virtualization\v2.
                 ' Each section repeats this choice and opens its own scope.
@@ -598,7 +598,7 @@ L1:
 
                 ' Processes queued window messages so the dialog and its cancel button stay
                 ' responsive between sections.
-                If b.oBU8f.GetInputState() <> 0 Then
+                If oBU8f.GetInputState() <> 0 Then
                     System.Windows.Forms.Application.DoEvents()
                 End If
                 Dim objConnectionScope As ManagementScope = Nothing
@@ -608,9 +608,9 @@ L1:
                 objProcessingDlg.SetReportDescription("Collecting Memory Information for " & Quotes(strHostName) & Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
 
                 Dim lLngNetStatus As Long = 0
-                If b.HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
-                    If b.HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                        strWindowsVersion = b.HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                If HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
+                    If HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                        strWindowsVersion = HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                         If strWindowsVersion.StartsWith("6.0") Or strWindowsVersion.StartsWith("6.1") Then
                             objConnectionScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
                         Else
@@ -677,7 +677,7 @@ L1:
                                         strcharackers = ""
                                         strVMMemoryStatus = ""
                                         ullMemBuffer = 0
-                                        b.HYMIw.GetVMMemoryStatus(strHostName, strComputer, mstrUserName, mstrPassword, strVMMemoryStatus)
+                                        HYMIw.GetVMMemoryStatus(strHostName, strComputer, mstrUserName, mstrPassword, strVMMemoryStatus)
 
                                         VMSummaryInformation.GetMemoryInformation(strList, objConnectionScope, ullMaxSize, ullMinSize, uintStartupMemory, blnMemoryEnabled, uinmemoryBuffer, size7, strDynamicMemory)
 
@@ -785,10 +785,10 @@ L1:
                 Else
                     ' An unreachable host is recorded with the network status code instead of an
                     ' exception number.
-                    b.HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetCurrentStatusReport", "Memory", TimeStamp)
+                    HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetCurrentStatusReport", "Memory", TimeStamp)
                 End If
             Catch ex As Exception
-                b.HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetCurrentStatusReport", "Memory", TimeStamp)
+                HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetCurrentStatusReport", "Memory", TimeStamp)
             End Try
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "GetMemorySettingsReport")
@@ -831,7 +831,7 @@ L1:
             End If
             Try
 
-                If b.oBU8f.GetInputState() <> 0 Then
+                If oBU8f.GetInputState() <> 0 Then
                     System.Windows.Forms.Application.DoEvents()
                 End If
                 Dim objConnectionScope As ManagementScope = Nothing
@@ -841,9 +841,9 @@ L1:
                 objProcessingDlg.SetReportDescription("Collecting Processor Information for " & Quotes(strHostName) & Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
 
                 Dim lLngNetStatus As Long = 0
-                If b.HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
-                    If b.HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                        strWindowsVersion = b.HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                If HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
+                    If HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                        strWindowsVersion = HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                         If strWindowsVersion.StartsWith("6.0") Or strWindowsVersion.StartsWith("6.1") Then
                             objConnectionScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
                         Else
@@ -905,7 +905,7 @@ L1:
                                         strState = ""
 
 
-                                        b.HYMIw.GetVMProcessorStatus(strHostName, strComputer, mstrUserName, mstrPassword, strState)
+                                        HYMIw.GetVMProcessorStatus(strHostName, strComputer, mstrUserName, mstrPassword, strState)
                                         ' Processor count, limit and reserve come only from
                                         ' running VMs, so stopped VMs show 0. Role,
                                         ' characteristics and clock speeds are read for every VM.
@@ -915,8 +915,8 @@ L1:
                                         End If
 
 
-                                        intnumberofnumanodes = b.HYMIw.GetNumberofNUMAnodes(strHostName, strComputer, mstrUserName, mstrPassword)
-                                        b.HYMIw.GetVMProcessorInfo(strHostName, strComputer, mstrUserName, mstrPassword, strComputerRole, strNumberofProcessor, strCharacture, strCurrentClockSpeed, strExternalclockSpeed)
+                                        intnumberofnumanodes = HYMIw.GetNumberofNUMAnodes(strHostName, strComputer, mstrUserName, mstrPassword)
+                                        HYMIw.GetVMProcessorInfo(strHostName, strComputer, mstrUserName, mstrPassword, strComputerRole, strNumberofProcessor, strCharacture, strCurrentClockSpeed, strExternalclockSpeed)
 
                                         If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Processor" Then
                                             mDTReportData.Rows(intcurrentrow1)(strComputer) = ""
@@ -984,10 +984,10 @@ L1:
 
                     End If
                 Else
-                    b.HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetProcessorSettingsReport", "VMSettings", TimeStamp)
+                    HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetProcessorSettingsReport", "VMSettings", TimeStamp)
                 End If
             Catch ex As Exception
-                b.HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetProcessorSettingsReport", "VMSettings", TimeStamp)
+                HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetProcessorSettingsReport", "VMSettings", TimeStamp)
             End Try
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "GetProcessorSettingsReport")
@@ -1014,7 +1014,7 @@ L1:
             End If
             Try
 
-                If b.oBU8f.GetInputState() <> 0 Then
+                If oBU8f.GetInputState() <> 0 Then
                     System.Windows.Forms.Application.DoEvents()
                 End If
                 Dim objConnectionScope As ManagementScope = Nothing
@@ -1023,9 +1023,9 @@ L1:
                 objProcessingDlg.SetReportDescription("Collecting Networking Information for " & Quotes(strHostName) & Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
 
                 Dim lLngNetStatus As Long = 0
-                If b.HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
-                    If b.HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                        strWindowsVersion = b.HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                If HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
+                    If HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                        strWindowsVersion = HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                         If strWindowsVersion.StartsWith("6.0") Or strWindowsVersion.StartsWith("6.1") Then
                             objConnectionScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
 
@@ -1083,15 +1083,15 @@ L1:
                                                 If (ullNetworkFlag = True) Then
                                                     VMSummaryInformation.GetAdapterInformation(strComputer, objConnectionScope, strNetAdapterName)
                                                     VMSummaryInformation.GetVirtualSwitch(strComputer, objConnectionScope, strConnectionInfo, strAdapterType, strConnectionType)
-                                                    strIP4Address = b.HYMIw.GetVMIPAddress(strComputer, strHostName, mstrUserName, mstrPassword)
+                                                    strIP4Address = HYMIw.GetVMIPAddress(strComputer, strHostName, mstrUserName, mstrPassword)
                                                 Else
                                                     VMSummaryInformation.GetAdapterInformation(strComputer, objConnectionScope, strNetAdapterName)
                                                     VMSummaryInformation.GetVirtualSwitchForV(strComputer, objConnectionScope, strConnectionInfo, strConnectionType)
-                                                    strIP4Address = b.HYMIw.GetVMIPAddress(strComputer, strHostName, mstrUserName, mstrPassword)
-                                                    strAdapterType = b.HYMIw.GetVirtualSwitchType(strComputer, strHostName, mstrUserName, mstrPassword, strConnectionInfo)
+                                                    strIP4Address = HYMIw.GetVMIPAddress(strComputer, strHostName, mstrUserName, mstrPassword)
+                                                    strAdapterType = HYMIw.GetVirtualSwitchType(strComputer, strHostName, mstrUserName, mstrPassword, strConnectionInfo)
                                                 End If
                                             Catch ex As Exception
-                                                b.HYMIw.SetErrorInfo(strBookSQL, strComputer, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetNetworkingStatusReport", "Networking", TimeStamp)
+                                                HYMIw.SetErrorInfo(strBookSQL, strComputer, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetNetworkingStatusReport", "Networking", TimeStamp)
 
                                             End Try
 
@@ -1146,11 +1146,11 @@ L1:
 
                     End If
                 Else
-                    b.HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetNetworkingSettingsReport", "VMSettings", TimeStamp)
+                    HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetNetworkingSettingsReport", "VMSettings", TimeStamp)
                 End If
 
             Catch ex As Exception
-                b.HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetNetworkingSettingsReport", "VMSettings", TimeStamp)
+                HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetNetworkingSettingsReport", "VMSettings", TimeStamp)
             End Try
 
         Catch ex As Exception
@@ -1178,7 +1178,7 @@ L1:
             End If
             Try
 
-                If b.oBU8f.GetInputState() <> 0 Then
+                If oBU8f.GetInputState() <> 0 Then
                     System.Windows.Forms.Application.DoEvents()
                 End If
                 Dim objConnectionScope As ManagementScope = Nothing
@@ -1187,8 +1187,8 @@ L1:
                 objProcessingDlg.SetReportDescription("Collecting Replication Information for " & Quotes(strHostName) & Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
 
                 Dim lLngNetStatus As Long = 0
-                If b.HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
-                    If b.HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                If HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
+                    If HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                         ' Replication is always read from the v2 namespace, whatever the Windows
                         ' version. On hosts where that namespace cannot be reached, no replication
                         ' rows reach the database.
@@ -1254,8 +1254,8 @@ L1:
                                         ' state. A failure is logged with the VM name and leaves
                                         ' its cells empty.
                                         Try
-                                            b.HYMIw.GetReplicationInfo(strHostName, strComputer, mstrUserName, mstrPassword, strstatus, strreplicationHealth, strreplicationType, strreplicationKey)
-                                            b.HYMIw.GetReplicationSettings(strHostName, strComputer, mstrUserName, mstrPassword, strPrimaryServer, strReplicaServer)
+                                            HYMIw.GetReplicationInfo(strHostName, strComputer, mstrUserName, mstrPassword, strstatus, strreplicationHealth, strreplicationType, strreplicationKey)
+                                            HYMIw.GetReplicationSettings(strHostName, strComputer, mstrUserName, mstrPassword, strPrimaryServer, strReplicaServer)
 
                                         Catch ex As Exception
                                             WriteToLog(Err.Number, ex.Message & " Collecting data for " & strComputer, CLASS_NAME, "GetReplicationStatusReport")
@@ -1332,11 +1332,11 @@ L1:
 
                     End If
                 Else
-                    b.HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetReplicationSettingsReport", "VMSettings", TimeStamp)
+                    HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetReplicationSettingsReport", "VMSettings", TimeStamp)
                 End If
 
             Catch ex As Exception
-                b.HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetReplicationSettingsReport", "VMSettings", TimeStamp)
+                HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetReplicationSettingsReport", "VMSettings", TimeStamp)
             End Try
 
         Catch ex As Exception
@@ -1368,7 +1368,7 @@ L1:
                 mDTReportData.Rows.Add("Hard Disk")
             End If
             Try
-                If b.oBU8f.GetInputState() <> 0 Then
+                If oBU8f.GetInputState() <> 0 Then
                     System.Windows.Forms.Application.DoEvents()
                 End If
                 Dim objConnectionScope As ManagementScope = Nothing
@@ -1377,9 +1377,9 @@ L1:
                 objProcessingDlg.SetReportDescription("Collecting HardDisk Information for " & Quotes(strHostName) & Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
 
                 Dim lLngNetStatus As Long = 0
-                If b.HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
-                    If b.HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                        strWindowsVersion = b.HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                If HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
+                    If HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                        strWindowsVersion = HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                         If strWindowsVersion.StartsWith("6.0") Or strWindowsVersion.StartsWith("6.1") Then
                             objConnectionScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
                             blnVhdxVersion = False
@@ -1615,10 +1615,10 @@ L1:
 
                     End If
                 Else
-                    b.HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetHardDiskSettingsReport", "VMSettings", TimeStamp)
+                    HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetHardDiskSettingsReport", "VMSettings", TimeStamp)
                 End If
             Catch ex As Exception
-                b.HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetHardDiskSettingsReport", "VMSettings", TimeStamp)
+                HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetHardDiskSettingsReport", "VMSettings", TimeStamp)
             End Try
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "GetHardDiskSettingsReport")
@@ -1644,7 +1644,7 @@ L1:
             End If
             Try
 
-                If b.oBU8f.GetInputState() <> 0 Then
+                If oBU8f.GetInputState() <> 0 Then
                     System.Windows.Forms.Application.DoEvents()
                 End If
                 Dim objConnectionScope As ManagementScope = Nothing
@@ -1654,9 +1654,9 @@ L1:
                 objProcessingDlg.SetReportDescription("Collecting Integration Services Information for " & Quotes(strHostName) & Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
 
                 Dim lLngNetStatus As Long = 0
-                If b.HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
-                    If b.HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                        strWindowsVersion = b.HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                If HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
+                    If HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                        strWindowsVersion = HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                         If strWindowsVersion.StartsWith("6.0") Or strWindowsVersion.StartsWith("6.1") Then
                             objConnectionScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
                         Else
@@ -1705,7 +1705,7 @@ L1:
                                         ' VMs. Stopped VMs get "" in all five rows.
                                         If objDictionaryEntry.Value = "Running" Then
 
-                                            b.HYMIw.GetVMIntegerationServices(strHostName, strComputer, mstrUserName, mstrPassword, strOperatingSystemsDown, strtimesynchronization, strDataexchange, strHeartBeat, strVolume)
+                                            HYMIw.GetVMIntegerationServices(strHostName, strComputer, mstrUserName, mstrPassword, strOperatingSystemsDown, strtimesynchronization, strDataexchange, strHeartBeat, strVolume)
 
                                         End If
 
@@ -1762,10 +1762,10 @@ L1:
 
                     End If
                 Else
-                    b.HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetIntegrationServicesReport", "VMSettings", TimeStamp)
+                    HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetIntegrationServicesReport", "VMSettings", TimeStamp)
                 End If
             Catch ex As Exception
-                b.HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetIntegrationServicesReport", "VMSettings", TimeStamp)
+                HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetIntegrationServicesReport", "VMSettings", TimeStamp)
             End Try
             ' Final progress update. It runs even when the section above failed.
             objProcessingDlg.SetProgress(intCounter, intVMCount)
@@ -1793,7 +1793,7 @@ L1:
             End If
             Try
 
-                If b.oBU8f.GetInputState() <> 0 Then
+                If oBU8f.GetInputState() <> 0 Then
                     System.Windows.Forms.Application.DoEvents()
                 End If
                 Dim objConnectionScope As ManagementScope = Nothing
@@ -1802,9 +1802,9 @@ L1:
                 objProcessingDlg.SetReportDescription("Collecting DVD Drive Information for " & Quotes(strHostName) & Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
 
                 Dim lLngNetStatus As Long = 0
-                If b.HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
-                    If b.HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                        strWindowsVersion = b.HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                If HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
+                    If HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                        strWindowsVersion = HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                         If strWindowsVersion.StartsWith("6.0") Or strWindowsVersion.StartsWith("6.1") Then
                             objConnectionScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
 
@@ -1862,7 +1862,7 @@ L1:
                                             End If
 
                                         Catch ex As Exception
-                                            b.HYMIw.SetErrorInfo(strBookSQL, strComputer, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetDVDDriveReport", "DVDDrive", TimeStamp)
+                                            HYMIw.SetErrorInfo(strBookSQL, strComputer, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetDVDDriveReport", "DVDDrive", TimeStamp)
                                         End Try
 
 
@@ -1913,10 +1913,10 @@ L1:
 
                     End If
                 Else
-                    b.HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetDVDDriveReport", "VMSettings", TimeStamp)
+                    HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetDVDDriveReport", "VMSettings", TimeStamp)
                 End If
             Catch ex As Exception
-                b.HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetDVDDriveReport", "VMSettings", TimeStamp)
+                HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetDVDDriveReport", "VMSettings", TimeStamp)
             End Try
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "GetDVDDriveReport")
@@ -1937,7 +1937,7 @@ L1:
             End If
             Try
 
-                If b.oBU8f.GetInputState() <> 0 Then
+                If oBU8f.GetInputState() <> 0 Then
                     System.Windows.Forms.Application.DoEvents()
                 End If
                 Dim objConnectionScope As ManagementScope = Nothing
@@ -1947,9 +1947,9 @@ L1:
                 objProcessingDlg.SetReportDescription("Collecting Snapshots Information for " & Quotes(strHostName) & Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
 
                 Dim lLngNetStatus As Long = 0
-                If b.HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
-                    If b.HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                        strWindowsVersion = b.HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                If HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
+                    If HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                        strWindowsVersion = HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                         If strWindowsVersion.StartsWith("6.0") Or strWindowsVersion.StartsWith("6.1") Then
                             objConnectionScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
                         Else
@@ -2069,10 +2069,10 @@ L1:
 
                     End If
                 Else
-                    b.HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetSnapshotsReport", "VMSettings", TimeStamp)
+                    HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetSnapshotsReport", "VMSettings", TimeStamp)
                 End If
             Catch ex As Exception
-                b.HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetSnapshotsReport", "VMSettings", TimeStamp)
+                HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetSnapshotsReport", "VMSettings", TimeStamp)
             End Try
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "GetSnapshotsReport")

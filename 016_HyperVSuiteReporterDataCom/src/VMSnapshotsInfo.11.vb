@@ -31,7 +31,7 @@ Partial Public Class VMSnapshotsInfo
         Dim CompObj As ManagementBaseObject
         Dim SnapshotDic As Dictionary(Of String, LoggedOnUsersDetails)
         Dim VMConfigPath As String = ""
-        Dim ConnectionState As NativeMethods.ConnectionStatus = NativeMethods.ConnectionStatus.ConMGRConnectionStatusNotConnected
+        Dim ConnectionState As ConnectionStatus = ConnectionStatus.ConMGRConnectionStatusNotConnected
         Dim Ping As Long = 0
         Dim WithinClusterOrDomain As Boolean = False
         Dim WMINameSpace As String = ""

@@ -14,7 +14,7 @@ Partial Public Class VMSnapshotsInfo
     ''' <param name="Path">Path of the report store</param>
     Private Sub GetSnapshotsReportForVM(ByVal Path As String)
         Dim blnOpenFailed As Boolean
-        Dim objCurrConnectStatus As ConnectionManager.ConMGRConnectionStatus
+        Dim objCurrConnectStatus As ConMGRConnectionStatus
         Dim blnIsWindows2008 As Boolean
         Dim cnRepColl As Object = Nothing
         Dim rsRepColl As Object = Nothing
@@ -38,7 +38,7 @@ Partial Public Class VMSnapshotsInfo
         Dim objManagementPath As ManagementPath = Nothing
 
         Try
-            objCurrConnectStatus = ConnectionManager.ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
+            objCurrConnectStatus = ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
             objScope = Nothing
             objManagementPath = Nothing
             strHostName = mstrHostName
@@ -114,7 +114,7 @@ Partial Public Class VMSnapshotsInfo
                     Try
                         ' Messages are pumped only when input is pending, which keeps the progress
                         ' dialog responsive without yielding on every pass.
-                        If ConnectionManager.GetInputState() <> 0 Then
+                        If GetInputState() <> 0 Then
                             System.Windows.Forms.Application.DoEvents()
                         End If
                         objClusteredVM = Nothing

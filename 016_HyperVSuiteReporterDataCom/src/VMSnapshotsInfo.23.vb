@@ -92,7 +92,7 @@ Partial Public Class VMSnapshotsInfo
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & mGlob.Quotes(mstrVMName) & "...")
             objProcessingDlg.SetProgress(lngCount, lngMaxCount)
 
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = HyperVCommonUtilities.ConnectionManager.ConnectionBackEndDatatbase.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
                 '---- Open ADO Connection Object.
                 blnADOFlag = mGlob.OpenConnection(LocalAdoCon, strDatabaseName)
                 ' The "where 1=2" filter returns no rows, so this opens an empty updatable
@@ -203,13 +203,13 @@ Partial Public Class VMSnapshotsInfo
                     End Try
                     ' The recordset and connection are closed here on the normal path and closed
                     ' again in Finally.
-                    If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = HyperVCommonUtilities.ConnectionManager.ConnectionBackEndDatatbase.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
                         mGlob.CloseRecordset(rsData, True)
                     Else
                         mGlob.CloseRecordsetEx(rsData)
                     End If
                 End If
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = HyperVCommonUtilities.ConnectionManager.ConnectionBackEndDatatbase.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
                     mGlob.CloseConnection(LocalAdoCon)
                 Else
                     mGlob.CloseDBConnectionEx(LocalAdoCon)
@@ -220,12 +220,12 @@ Partial Public Class VMSnapshotsInfo
         Finally
             ' Finally also runs after the early Exit Sub calls, when rsData and LocalAdoCon are
             ' still Nothing.
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = HyperVCommonUtilities.ConnectionManager.ConnectionBackEndDatatbase.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
                 mGlob.CloseRecordset(rsData, True)
             Else
                 mGlob.CloseRecordsetEx(rsData)
             End If
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = HyperVCommonUtilities.ConnectionManager.ConnectionBackEndDatatbase.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
                 mGlob.CloseConnection(LocalAdoCon)
             Else
                 mGlob.CloseDBConnectionEx(LocalAdoCon)

@@ -56,7 +56,7 @@ Partial Public Class VMSnapshotsInfo
         Dim snapshots As ManagementBaseObject() = Nothing
         Dim snapshot As ManagementBaseObject
         Try
-            Dim ConMGR As NativeMethods.enumConMGRConnectionStatus = NativeMethods.enumConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
+            Dim ConMGR As enumConMGRConnectionStatus = enumConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
             mstrSummaryCriteria = "DomainName = " & mGlob.Quotes(mstrDomainName)
             ' isource 0 reads tblServers, which GetComputersInDomain fills first when EnumMode
             ' is 0, or tblADServers otherwise. isource 1 reads the domain summary host list,

@@ -25,7 +25,7 @@ Partial Public Class VMSnapshotsInfo
     ''' profile computer list. A failure on one host is recorded against that host and the loop
     ''' continues. Failures outside the host loop are only logged.
     ''' </summary>
-    Private Sub GetSnapshotsReport(ByVal Mode As Short, ByVal strAlias As String)
+    Private Sub GetSnapshotsManagementReport(ByVal Mode As Short, ByVal strAlias As String)
         Dim lngRecordCounter As Integer
         Dim lngTotalRecordCount As Integer
         Dim strStatusMessage As String

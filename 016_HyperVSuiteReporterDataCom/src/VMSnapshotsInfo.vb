@@ -165,7 +165,7 @@ FatalError:
                 ' Domain is checked before host, and host before VM. If more than one flag is set,
                 ' only the first match runs.
                 If mVariables.IS_RESOURCE_DOMAIN = True Then
-                    ShowAllModeCache_Domain(miScanOption, mstrReportDBName)
+                    GetSnapshotsReport(miScanOption, mstrReportDBName)
                 ElseIf mVariables.IS_RESOURCE_HOST = True Then
 
                     ' A Nothing or empty scheduled list falls back to collecting every machine on
@@ -176,136 +176,136 @@ FatalError:
                             ' with the field set to that entry, and the field keeps the last entry
                             ' after the loop.
                             For Each Me.mstrVMName In HyperV_ClusterScheduledVMCollection
-                                ShowAllModeCache(mstrReportDBName)
+                                GetSnapshotsReportForVM(mstrReportDBName)
                             Next
                         Else
-                            ShowAllModeCache_Host(mstrReportDBName)
+                            GetSnapshotsReportForHost(mstrReportDBName)
                         End If
                     Else
-                        ShowAllModeCache_Host(mstrReportDBName)
+                        GetSnapshotsReportForHost(mstrReportDBName)
                     End If
 
                 ElseIf mVariables.IS_RESOURCE_VM = True Then
-                    ShowAllModeCache(mstrReportDBName)
+                    GetSnapshotsReportForVM(mstrReportDBName)
                 End If
             Case "Memory"
                 If mVariables.IS_RESOURCE_DOMAIN = True Then
-                    ShowMemoryMode_Domain(miScanOption, mstrReportDBName)
+                    GetSnapshotsMemoryReport(miScanOption, mstrReportDBName)
                 ElseIf mVariables.IS_RESOURCE_HOST = True Then
                     If Not IsNothing(HyperV_ClusterScheduledVMCollection) Then
                         If HyperV_ClusterScheduledVMCollection.Count >= 1 Then
                             For Each Me.mstrVMName In HyperV_ClusterScheduledVMCollection
-                                ShowMemoryMode(mstrReportDBName)
+                                GetSnapshotsMemoryReportForVM(mstrReportDBName)
                             Next
                         Else
-                            ShowMemoryMode_Host(mstrReportDBName)
+                            GetSnapshotsMemoryReportForHost(mstrReportDBName)
                         End If
                     Else
-                        ShowMemoryMode_Host(mstrReportDBName)
+                        GetSnapshotsMemoryReportForHost(mstrReportDBName)
                     End If
                 ElseIf mVariables.IS_RESOURCE_VM = True Then
-                    ShowMemoryMode(mstrReportDBName)
+                    GetSnapshotsMemoryReportForVM(mstrReportDBName)
                 End If
             Case "Network"
                 If mVariables.IS_RESOURCE_DOMAIN = True Then
-                    ShowNetworkMode_Domain(miScanOption, mstrReportDBName)
+                    GetSnapshotsNetworkReport(miScanOption, mstrReportDBName)
                 ElseIf mVariables.IS_RESOURCE_HOST = True Then
                     If Not IsNothing(HyperV_ClusterScheduledVMCollection) Then
                         If HyperV_ClusterScheduledVMCollection.Count >= 1 Then
                             For Each Me.mstrVMName In HyperV_ClusterScheduledVMCollection
-                                ShowNetworkMode(mstrReportDBName)
+                                GetSnapshotsNetworkReportForVM(mstrReportDBName)
                             Next
                         Else
-                            ShowNetworkMode_Host(mstrReportDBName)
+                            GetSnapshotsNetworkReportForHost(mstrReportDBName)
                         End If
                     Else
-                        ShowNetworkMode_Host(mstrReportDBName)
+                        GetSnapshotsNetworkReportForHost(mstrReportDBName)
                     End If
                 ElseIf mVariables.IS_RESOURCE_VM = True Then
-                    ShowNetworkMode(mstrReportDBName)
+                    GetSnapshotsNetworkReportForVM(mstrReportDBName)
                 End If
             Case "Processor"
                 If mVariables.IS_RESOURCE_DOMAIN = True Then
-                    ShowProcessorMode_Domain(miScanOption, mstrReportDBName)
+                    GetSnapshotsProcessorReport(miScanOption, mstrReportDBName)
                 ElseIf mVariables.IS_RESOURCE_HOST = True Then
                     If Not IsNothing(HyperV_ClusterScheduledVMCollection) Then
                         If HyperV_ClusterScheduledVMCollection.Count >= 1 Then
                             For Each Me.mstrVMName In HyperV_ClusterScheduledVMCollection
-                                ShowProcessorMode(mstrReportDBName)
+                                GetSnapshotsProcessorReportForVM(mstrReportDBName)
                             Next
                         Else
-                            ShowProcessorMode_Host(mstrReportDBName)
+                            GetSnapshotsProcessorReportForHost(mstrReportDBName)
                         End If
                     Else
-                        ShowProcessorMode_Host(mstrReportDBName)
+                        GetSnapshotsProcessorReportForHost(mstrReportDBName)
                     End If
                 ElseIf mVariables.IS_RESOURCE_VM = True Then
-                    ShowProcessorMode(mstrReportDBName)
+                    GetSnapshotsProcessorReportForVM(mstrReportDBName)
                 End If
             Case "Replication"
                 If mVariables.IS_RESOURCE_DOMAIN = True Then
-                    ShowReplicationMode_Domain(miScanOption, mstrReportDBName)
+                    GetSnapshotsReplicationReport(miScanOption, mstrReportDBName)
                 ElseIf mVariables.IS_RESOURCE_HOST = True Then
                     If Not IsNothing(HyperV_ClusterScheduledVMCollection) Then
                         If HyperV_ClusterScheduledVMCollection.Count >= 1 Then
                             For Each Me.mstrVMName In HyperV_ClusterScheduledVMCollection
-                                ShowReplicationMode(mstrReportDBName)
+                                GetSnapshotsReplicationReportForVM(mstrReportDBName)
                             Next
                         Else
-                            ShowReplicationMode_Host(mstrReportDBName)
+                            GetSnapshotsReplicationReportForHost(mstrReportDBName)
                         End If
                     Else
-                        ShowReplicationMode_Host(mstrReportDBName)
+                        GetSnapshotsReplicationReportForHost(mstrReportDBName)
                     End If
                 ElseIf mVariables.IS_RESOURCE_VM = True Then
-                    ShowReplicationMode(mstrReportDBName)
+                    GetSnapshotsReplicationReportForVM(mstrReportDBName)
                 End If
             Case "Integration Services"
                 If mVariables.IS_RESOURCE_DOMAIN = True Then
-                    ShowIntegrationServicesMode_Domain(miScanOption, mstrReportDBName)
+                    GetSnapshotsIntegrationReport(miScanOption, mstrReportDBName)
                 ElseIf mVariables.IS_RESOURCE_HOST = True Then
                     If Not IsNothing(HyperV_ClusterScheduledVMCollection) Then
                         If HyperV_ClusterScheduledVMCollection.Count >= 1 Then
                             For Each Me.mstrVMName In HyperV_ClusterScheduledVMCollection
-                                ShowIntegrationServicesMode(mstrReportDBName)
+                                GetSnapshotsIntegrationReportForVM(mstrReportDBName)
                             Next
                         Else
-                            ShowIntegrationServicesMode_Host(mstrReportDBName)
+                            GetSnapshotsIntegrationReportForHost(mstrReportDBName)
                         End If
                     Else
-                        ShowIntegrationServicesMode_Host(mstrReportDBName)
+                        GetSnapshotsIntegrationReportForHost(mstrReportDBName)
                     End If
                 ElseIf mVariables.IS_RESOURCE_VM = True Then
-                    ShowIntegrationServicesMode(mstrReportDBName)
+                    GetSnapshotsIntegrationReportForVM(mstrReportDBName)
                 End If
             Case "Management Actions"
 
                 If mVariables.IS_RESOURCE_DOMAIN = True Then
-                    ShowManagementActionsMode_Domain(miScanOption, mstrReportDBName)
+                    GetSnapshotsManagementReport(miScanOption, mstrReportDBName)
                 ElseIf mVariables.IS_RESOURCE_HOST = True Then
                     If Not IsNothing(HyperV_ClusterScheduledVMCollection) Then
                         If HyperV_ClusterScheduledVMCollection.Count >= 1 Then
                             For Each Me.mstrVMName In HyperV_ClusterScheduledVMCollection
-                                ShowManagementActionsMode(mstrReportDBName)
+                                GetSnapshotsManagementReportForVM(mstrReportDBName)
                             Next
                         Else
-                            ShowManagementActionsMode_Host(mstrReportDBName)
+                            GetSnapshotsManagementReportForHost(mstrReportDBName)
                         End If
                     Else
-                        ShowManagementActionsMode_Host(mstrReportDBName)
+                        GetSnapshotsManagementReportForHost(mstrReportDBName)
                     End If
                 ElseIf mVariables.IS_RESOURCE_VM = True Then
-                    ShowManagementActionsMode(mstrReportDBName)
+                    GetSnapshotsManagementReportForVM(mstrReportDBName)
                 End If
 
             Case "Show All"
                 If mVariables.IS_RESOURCE_DOMAIN = True Then
-                    ShowAllMode_Domain(miScanOption, mstrReportDBName)
+                    GetSnapshotsAllInfo(miScanOption, mstrReportDBName)
                 ElseIf mVariables.IS_RESOURCE_HOST = True Then
                     If Not IsNothing(HyperV_ClusterScheduledVMCollection) Then
                         If HyperV_ClusterScheduledVMCollection.Count >= 1 Then
                             For Each Me.mstrVMName In HyperV_ClusterScheduledVMCollection
-                                ShowAllMode(mstrReportDBName)
+                                GetSnapshotsAllInfoForVM(mstrReportDBName)
                             Next
                         Else
                             ShowAllMode_Host(mstrReportDBName)
@@ -314,26 +314,26 @@ FatalError:
                         ShowAllMode_Host(mstrReportDBName)
                     End If
                 ElseIf mVariables.IS_RESOURCE_VM = True Then
-                    ShowAllMode(mstrReportDBName)
+                    GetSnapshotsAllInfoForVM(mstrReportDBName)
                 End If
 
             Case "Permissions"
                 If mVariables.IS_RESOURCE_DOMAIN = True Then
-                    ShowPermissionsMode_Domain(miScanOption, mstrReportDBName)
+                    GetVMSnapshotInformation(miScanOption, mstrReportDBName)
                 ElseIf mVariables.IS_RESOURCE_HOST = True Then
                     If Not IsNothing(HyperV_ClusterScheduledVMCollection) Then
                         If HyperV_ClusterScheduledVMCollection.Count >= 1 Then
                             For Each Me.mstrVMName In HyperV_ClusterScheduledVMCollection
-                                ShowPermissionsMode(mstrReportDBName)
+                                GetSnapshotsACLReportForVM(mstrReportDBName)
                             Next
                         Else
-                            ShowPermissionsMode_Host(mstrReportDBName)
+                            GetSnapshotsACLReportForHost(mstrReportDBName)
                         End If
                     Else
-                        ShowPermissionsMode_Host(mstrReportDBName)
+                        GetSnapshotsACLReportForHost(mstrReportDBName)
                     End If
                 ElseIf mVariables.IS_RESOURCE_VM = True Then
-                    ShowPermissionsMode(mstrReportDBName)
+                    GetSnapshotsACLReportForVM(mstrReportDBName)
                 End If
         End Select
 

@@ -26,7 +26,8 @@ Partial Public Class ADConnectionManager
     Private Shared mPassword As String = String.Empty
     Private Shared mLocalBinding As Boolean = False
     Private Shared mATree As TreeView
-    Private Shared mAWPFTree As System.Windows.Controls.TreeView
+    ' Kept as Object (AWPFTree keeps the WPF type) so that the class loads where WPF is absent.
+    Private Shared mAWPFTree As Object
     Private Shared mANodeDomain As TreeNode
     Private Shared mAWPFNodeDomain As String
     Private Shared mReferenceCombo As ComboBox

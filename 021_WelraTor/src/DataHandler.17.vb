@@ -71,7 +71,7 @@ Partial Public Class DataHandler
 
                         If rst.State Then
                             Do While Not rst.EOF
-                                objConn.execute("Insert into [" & GetSQLTablesname() & strAppID & "tblSchedules] " & "([TaskName],[Src Name],[RLevel],[Option]) Values (" & Quotes(strTaskName) & "," & Quotes(strFileName) & "," & Quotes(rst("Domain Name").Value) & "," & Quotes("Selected") & ")")
+                                objConn.execute("Insert into [" & GetSQLTablesname() & strAppID & "tblSchedules] " & "([TaskName],[Src Name],[RLevel],[Option]) Values (" & Quotes(strTaskName) & "," & Quotes(strFileName) & "," & Quotes(rst("DomainName").Value) & "," & Quotes("Selected") & ")")
                                 rst.MoveNext()
                             Loop
                             rst.Close()
@@ -138,7 +138,7 @@ Partial Public Class DataHandler
                                     If rstServ.State Then
                                         Do While Not rstServ.EOF
                                             objConn.execute("Insert into [" & GetSQLTablesname() & strAppID & "tblSchedules] " & "([TaskName],[Src Name],[RLevel],[STab],[Option]) Values (" _
-                                            & Quotes(strTaskName) & "," & Quotes("D" & rstServ("Domain Name").Value & "\" & rstServ("Host Name").Value) _
+                                            & Quotes(strTaskName) & "," & Quotes("D" & rstServ("DomainName").Value & "\" & rstServ("Host Name").Value) _
                                             & "," & Quotes("Reports") & "," & Quotes(strFileName) & "," & Quotes("Selected") & ")")
                                             rstServ.MoveNext()
                                         Loop

@@ -54,7 +54,7 @@ Partial Public Class DataHandler
 
                             ' For example, an "All" row for task T becomes one row per domain,
                             ' such as RLevel "CORP" with Option "Selected".
-                            eDBConnectn.execute("Insert into tblSchedules ([TaskName],[Src Name],[RLevel],[Option]) Values (" & DatabaseHelpers.Quotes(taskname) & "," & DatabaseHelpers.Quotes(SrcServerName) & "," & DatabaseHelpers.Quotes(wDBRecordset("Domain Name").Value) & "," & DatabaseHelpers.Quotes("Selected") & ")")
+                            eDBConnectn.execute("Insert into tblSchedules ([TaskName],[Src Name],[RLevel],[Option]) Values (" & DatabaseHelpers.Quotes(taskname) & "," & DatabaseHelpers.Quotes(SrcServerName) & "," & DatabaseHelpers.Quotes(wDBRecordset("DomainName").Value) & "," & DatabaseHelpers.Quotes("Selected") & ")")
                             wDBRecordset.MoveNext()
                         End While
                         wDBRecordset.Close()
@@ -111,7 +111,7 @@ Partial Public Class DataHandler
                                     While (Not wDBRecordset1.EOF)
                                         ' For example, domain "CORP" with host "FS1" gives Src
                                         ' Name "DCORP\FS1". The original Src Name moves into STab.
-                                        eDBConnectn.execute("Insert into tblSchedules ([TaskName],[Src Name],[RLevel],[STab],[Option]) Values (" & DatabaseHelpers.Quotes(taskname1) & "," & DatabaseHelpers.Quotes("D" & wDBRecordset1("Domain Name").Value & "\" & wDBRecordset1("Host Name").Value) & "," & DatabaseHelpers.Quotes("Reports") & "," & DatabaseHelpers.Quotes(SrcServerName1) & "," & DatabaseHelpers.Quotes("Selected") & ")")
+                                        eDBConnectn.execute("Insert into tblSchedules ([TaskName],[Src Name],[RLevel],[STab],[Option]) Values (" & DatabaseHelpers.Quotes(taskname1) & "," & DatabaseHelpers.Quotes("D" & wDBRecordset1("DomainName").Value & "\" & wDBRecordset1("Host Name").Value) & "," & DatabaseHelpers.Quotes("Reports") & "," & DatabaseHelpers.Quotes(SrcServerName1) & "," & DatabaseHelpers.Quotes("Selected") & ")")
                                         wDBRecordset1.MoveNext()
                                     End While
                                     wDBRecordset1.Close()

@@ -200,7 +200,7 @@ ErrHandler:
             ' Parameters 0 and 1 open a forward-only, read-only recordset.
             objRs.Open("Select [TaskName], DomainName, [Option Number] from " & strOldTable & " Where [TaskName] = " & DatabaseHelpers.Quotes("summary") & " And [Option Number] = " & intOption, objConn, 0, 1)
             While Not objRs.EOF
-                strSql = strInsert & ") Values(" & DatabaseHelpers.Quotes(objRs("Domain Name").Value) & ", " & intOption & ", " & DatabaseHelpers.Quotes("Domains-Summary") & ")"
+                strSql = strInsert & ") Values(" & DatabaseHelpers.Quotes(objRs("DomainName").Value) & ", " & intOption & ", " & DatabaseHelpers.Quotes("Domains-Summary") & ")"
                 ' 128 is adExecuteNoRecords, so the insert returns no recordset.
                 objConn.execute(strSql, , 128S)
                 objRs.MoveNext()
@@ -214,7 +214,7 @@ ErrHandler:
             ' and whether a standard "summary" task is scheduled.
             objRs.Open("Select [TaskName], DomainName, [Option Number] from " & strOldTable & " Where [TaskName] = " & DatabaseHelpers.Quotes("summary") & " And [Option Number] = " & intOption, objConn, 0, 1)
             While Not objRs.EOF
-                strCheck = "Select [TaskName] from tblDomSummaryHostsList  where [TaskName] = " & DatabaseHelpers.Quotes("summary") & " and DomainName = " & DatabaseHelpers.Quotes(objRs("Domain Name").Value)
+                strCheck = "Select [TaskName] from tblDomSummaryHostsList  where [TaskName] = " & DatabaseHelpers.Quotes("summary") & " and DomainName = " & DatabaseHelpers.Quotes(objRs("DomainName").Value)
                 blnHostsListed = DatabaseHelpers.HasData(strCheck, strDbPath)
                 ' Reset on every row so a skipped row leaves strSql empty and cannot re-run the
                 ' previous row's insert.
@@ -224,10 +224,10 @@ ErrHandler:
                 ' with no task name.
                 If blnHostsListed Then
                     If blnSummaryTaskExists Then
-                        strSql = strInsert & ", [TaskName]) Values(" & DatabaseHelpers.Quotes(objRs("Domain Name").Value) & ", " & intOption & ", " & DatabaseHelpers.Quotes("Domains-Summary") & ", " & DatabaseHelpers.Quotes(objRs("TaskName").Value) & ")"
+                        strSql = strInsert & ", [TaskName]) Values(" & DatabaseHelpers.Quotes(objRs("DomainName").Value) & ", " & intOption & ", " & DatabaseHelpers.Quotes("Domains-Summary") & ", " & DatabaseHelpers.Quotes(objRs("TaskName").Value) & ")"
                     End If
                 Else
-                    strSql = strInsert & ") Values(" & DatabaseHelpers.Quotes(objRs("Domain Name").Value) & ", " & intOption & ", " & DatabaseHelpers.Quotes("Domains-Summary") & ")"
+                    strSql = strInsert & ") Values(" & DatabaseHelpers.Quotes(objRs("DomainName").Value) & ", " & intOption & ", " & DatabaseHelpers.Quotes("Domains-Summary") & ")"
                 End If
                 If Len(strSql) > 0 Then
                     objConn.execute(strSql, , 128S)
@@ -242,7 +242,7 @@ ErrHandler:
             While Not objRs.EOF
                 strCheck = "Select [TaskName] from tblScheduleMain where [TaskName] = " & DatabaseHelpers.Quotes(objRs("TaskName").Value)
                 If DatabaseHelpers.HasData(strCheck, strDbPath) Then
-                    strSql = strInsert & ", [TaskName]) Values(" & DatabaseHelpers.Quotes(objRs("Domain Name").Value) & ", " & DatabaseHelpers.Quotes(objRs("Option Number").Value) & ", " & DatabaseHelpers.Quotes("Domains-Summary") & ", " & DatabaseHelpers.Quotes(objRs("TaskName").Value) & ")"
+                    strSql = strInsert & ", [TaskName]) Values(" & DatabaseHelpers.Quotes(objRs("DomainName").Value) & ", " & DatabaseHelpers.Quotes(objRs("Option Number").Value) & ", " & DatabaseHelpers.Quotes("Domains-Summary") & ", " & DatabaseHelpers.Quotes(objRs("TaskName").Value) & ")"
                     objConn.execute(strSql, , 128S)
                 End If
                 objRs.MoveNext()
@@ -274,7 +274,7 @@ ErrHandler:
             objRs.Open("Select [TaskName], DomainName, [Host Name] from " & strOldTable & " where [TaskName] is null", objConn, 0, 1)
             If objRs.State Then
                 While Not objRs.EOF
-                    strSql = strInsert & ") Values(" & DatabaseHelpers.Quotes(objRs("Domain Name").Value) & ", " & DatabaseHelpers.Quotes(objRs("Host Name").Value) & ", " & DatabaseHelpers.Quotes("Domains-Summary") & ")"
+                    strSql = strInsert & ") Values(" & DatabaseHelpers.Quotes(objRs("DomainName").Value) & ", " & DatabaseHelpers.Quotes(objRs("Host Name").Value) & ", " & DatabaseHelpers.Quotes("Domains-Summary") & ")"
                     objConn.execute(strSql, , 128S)
                     objRs.MoveNext()
                 End While
@@ -290,7 +290,7 @@ ErrHandler:
                     Dim strCheck As String = "Select [TaskName] from tblScheduleMain where [TaskName] = " & DatabaseHelpers.Quotes(objRs("TaskName").Value)
                     ' Only tasks still in tblScheduleMain are carried over.
                     If DatabaseHelpers.HasData(strCheck, strDbPath) Then
-                        strSql = strInsert & ") Values(" & DatabaseHelpers.Quotes(objRs("Domain Name").Value) & ", " & DatabaseHelpers.Quotes(objRs("Host Name").Value) & ", " & DatabaseHelpers.Quotes("Domains-Summary") & ", " & DatabaseHelpers.Quotes(objRs("TaskName").Value) & ")"
+                        strSql = strInsert & ") Values(" & DatabaseHelpers.Quotes(objRs("DomainName").Value) & ", " & DatabaseHelpers.Quotes(objRs("Host Name").Value) & ", " & DatabaseHelpers.Quotes("Domains-Summary") & ", " & DatabaseHelpers.Quotes(objRs("TaskName").Value) & ")"
                         objConn.execute(strSql, , 128S)
                     End If
                     objRs.MoveNext()

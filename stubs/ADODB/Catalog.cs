@@ -1,7 +1,6 @@
 // Stand-in replacing COM ADODB/ADOX and the Jet engine for running under Mono (see Connection.cs).
 // ADOX.Catalog creates a database file (an empty SQLite database) and lists its tables; a
 // Table's Type is "TABLE" for the suite's tables, as ADOX reports a Jet user table.
-using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.IO;
@@ -85,21 +84,6 @@ namespace ADOX
     {
         private readonly List<Table> list = new List<Table>();
         internal void Add(Table t) { list.Add(t); }
-        public int Count { get { return list.Count; } }
-        public Table this[object Index]
-        {
-            get
-            {
-                if (Index is string)
-                {
-                    Table t = list.Find(x => string.Equals(x.Name, (string)Index, StringComparison.OrdinalIgnoreCase));
-                    if (t != null) return t;
-                }
-                else if (Index is IConvertible && Convert.ToInt32(Index) >= 0 && Convert.ToInt32(Index) < list.Count)
-                    return list[Convert.ToInt32(Index)];
-                throw ADODB.AdoErrors.NotFound();
-            }
-        }
         public IEnumerator GetEnumerator() { return list.GetEnumerator(); }
     }
 }

@@ -17,7 +17,7 @@ namespace ADODB
 
         public Parameter CreateParameter(string Name = "", int Type = 0, int Direction = 1, int Size = 0, object Value = null)
         {
-            return new Parameter { Name = Name, Type = Type, Direction = Direction, Size = Size, Value = Value };
+            return new Parameter { Name = Name, Value = Value };
         }
 
         public Recordset Execute([Optional] ref object RecordsAffected, [Optional] object Parameters, int Options = -1)
@@ -38,9 +38,6 @@ namespace ADODB
     public class Parameter
     {
         public string Name { get; set; }
-        public int Type { get; set; }
-        public int Direction { get; set; }
-        public int Size { get; set; }
         public object Value { get; set; }
     }
 }

@@ -31,9 +31,6 @@ namespace ADODB
 
         public string ConnectionString { get; set; } = "";
         public string Provider { get; set; } = "MSDASQL";
-        public int CommandTimeout { get; set; } = 30;
-        public int ConnectionTimeout { get; set; } = 15;
-        public int CursorLocation { get; set; } = (int)CursorLocationEnum.adUseServer;
         public int State { get { return Db == null ? 0 : 1; } }
 
         internal static bool Given(object arg) { return arg != null && !(arg is Missing) && !(arg is DBNull); }

@@ -60,7 +60,7 @@ namespace ADODB
             }
             if (conn == null) throw AdoErrors.Unusable();
             string sql = this.Source.ToString().Trim();
-            if (sql.IndexOf(' ') < 0 && !sql.StartsWith("select", StringComparison.OrdinalIgnoreCase))
+            if ((sql.IndexOf(' ') < 0 && !sql.StartsWith("select", StringComparison.OrdinalIgnoreCase)) || (sql.StartsWith("[") && sql.IndexOf(']') == sql.Length - 1))
                 sql = "SELECT * FROM [" + JetSql.Bare(sql) + "]";   // a table name
             try
             {
@@ -94,7 +94,7 @@ namespace ADODB
                 var row = new object[Cols.Count];
                 for (int j = 0; j < row.Length; j++) row[j] = JetValue.Read(r, ordinals[j], Cols[j].Kind);
                 rows.Add(row);
-                rowids.Add(rowidAt < 0 ? 0 : r.GetInt64(rowidAt));
+                rowids.Add(rowidAt < 0 || r.IsDBNull(rowidAt) ? 0 : r.GetInt64(rowidAt));
             }
             pos = 0;
             edit = 0;
@@ -156,7 +156,7 @@ namespace ADODB
             pos++;
         }
 
-        public void AddNew(object FieldList = null, object Values = null)
+        public void AddNew()
         {
             CheckOpen();
             if (table == null || LockType == (int)LockTypeEnum.adLockReadOnly) throw AdoErrors.ReadOnly();
@@ -170,7 +170,7 @@ namespace ADODB
         }
 
         /// <summary>Writes the pending new or changed row to the table.</summary>
-        public void Update(object Fields = null, object Values = null)
+        public void Update()
         {
             CheckOpen();
             if (edit == 0) return;
@@ -311,6 +311,8 @@ namespace ADODB
         public static object operator !=(Field a, object b) { return VbOps.CompareObjectNotEqual(a.Value, b, false); }
         public static object operator ==(object a, Field b) { return VbOps.CompareObjectEqual(a, b.Value, false); }
         public static object operator !=(object a, Field b) { return VbOps.CompareObjectNotEqual(a, b.Value, false); }
+        public static object operator ==(Field a, Field b) { return VbOps.CompareObjectEqual(a.Value, b.Value, false); }
+        public static object operator !=(Field a, Field b) { return VbOps.CompareObjectNotEqual(a.Value, b.Value, false); }
         public static object operator <(Field a, object b) { return VbOps.CompareObjectLess(a.Value, b, false); }
         public static object operator >(Field a, object b) { return VbOps.CompareObjectGreater(a.Value, b, false); }
         public static object operator <=(Field a, object b) { return VbOps.CompareObjectLessEqual(a.Value, b, false); }

@@ -15,13 +15,13 @@ namespace AzureSdkStandIn
 {
     /// <summary>
     /// Where Azure is: the environment variable ARKWE_AZURE_BASEURL (for example
-    /// https://127.0.0.1:44321/), else the Azure stand-in on loopback. Resource Manager, the
+    /// https://localhost:44321/), else the Azure stand-in on loopback. Resource Manager, the
     /// classic Service Management API, Graph and the sign-in authority all live under it.
     /// </summary>
     public static class Endpoints
     {
         public const string Setting = "ARKWE_AZURE_BASEURL";
-        public const string DefaultBaseUrl = "https://127.0.0.1:44321/";
+        public const string DefaultBaseUrl = "https://localhost:44321/";
 
         public static Uri BaseUri
         {
@@ -34,7 +34,7 @@ namespace AzureSdkStandIn
             }
         }
 
-        /// <summary>The ADAL authority of a tenant, e.g. https://127.0.0.1:44321/contoso.onmicrosoft.com</summary>
+        /// <summary>The ADAL authority of a tenant, e.g. https://localhost:44321/contoso.onmicrosoft.com</summary>
         public static string Authority(string tenant) { return new Uri(BaseUri, tenant).ToString(); }
 
         /// <summary>

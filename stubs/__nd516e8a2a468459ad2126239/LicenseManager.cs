@@ -16,6 +16,9 @@ namespace __nd516e8a2a468459ad2126239
     {
         static void Refuse() { throw new LicenseRefusedException(); }
 
+        // The licence type handed to an activation callback (010 mGlob.5 OnLicenseActivated).
+        public enum __n1c46d5f1dd713e11838ae543 { }
+
         public void __nedae0eed7dcbe41a548ef461(string value) { Refuse(); }
         public void __n0286482454c0813bfd5263ee(string value) { Refuse(); }
         public void __nd14631f94615b613f290892d(string value) { Refuse(); }

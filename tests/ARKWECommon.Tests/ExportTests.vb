@@ -19,12 +19,13 @@ Public Class ExportTests
     ''' </summary>
     Private Shared Function Export(ByVal data As DataFolder, ByVal format As String, ByVal fileName As String) As String
         mGlob.CheckEval(False)
-        Dim export As New InteractiveExportProcess With {
+        Dim process As New InteractiveExportProcess With {
             .objExportSettingsInfo = New ExportSettingsInfo With {
                 .ReportName = "Users", .ApplicationDirectoryPath = data.Root, .ExportFormat = format,
                 .IsEval = Not mGlob.GB_FullVersion, .Grd = Grid(15), .ReportGenerateDate = "12-14-2025",
                 .DomainName = "ARKWE", .XLSVersion = "Excel 2007 and above"}}
-        export.ExportFromGridView()
+        process.ExportFromGridView()
+        If format = "SQL" Then Return Nothing
         Dim file As String = Path.Combine(data.Root, fileName)
         If format <> "XLS" Then Return IO.File.ReadAllText(file)
         Using doc As SpreadsheetDocument = SpreadsheetDocument.Open(file, False)
@@ -95,7 +96,7 @@ Public Class ExportTests
                 Assert.Equal("Source Name", table.Columns(0).ColumnName)
                 Assert.Equal("Account Name", table.Columns(2).ColumnName)
 
-                Export(data, "SQL", "ARKWEErrorLog.Log")
+                Export(data, "SQL", Nothing)
                 Assert.Contains("SQLExportInfo-InitializeSQlConnection", data.Log)
             Finally
                 ADConnectionManager.BackEndDatabase = 0

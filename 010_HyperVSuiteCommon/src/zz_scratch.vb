@@ -1,7 +1,0 @@
-Namespace Global.__nd516e8a2a468459ad2126239
-Public Class __n7f6da546940e236f99d92d95
-Public Enum __n1c46d5f1dd713e11838ae543
-A
-End Enum
-End Class
-End Namespace

@@ -1,0 +1,38 @@
+''' <summary>
+''' A fresh data folder for one test (DataHandler.GStr_Path points at it), and a way to read back
+''' what the engine wrote into its Access files through the ADODB stand-in.
+''' </summary>
+Public Class TestFolder
+    Implements IDisposable
+
+    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "WelraTorTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+
+    Public Sub New()
+        Directory.CreateDirectory(Root)
+    End Sub
+
+    Public Shared Function Scalar(ByVal database As String, ByVal sql As String) As Object
+        Dim cn As Object = CreateObject("ADODB.Connection")
+        cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & database)
+        Try
+            Dim rs As Object = cn.Execute(sql)
+            Scalar = If(rs.EOF, Nothing, rs.Fields(0).Value)
+            rs.Close()
+        Finally
+            cn.Close()
+        End Try
+    End Function
+
+    Public Shared Sub Execute(ByVal database As String, ByVal ParamArray statements() As String)
+        Dim cn As Object = CreateObject("ADODB.Connection")
+        cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & database)
+        For Each sql As String In statements
+            cn.Execute(sql)
+        Next
+        cn.Close()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(Root, True)
+    End Sub
+End Class
