@@ -1,7 +1,7 @@
 Imports Hyper_V_Suite_Common
 
 Partial Public Class PerformanceReport
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 #Region "Variables, constants and Properties"
 
 #End Region

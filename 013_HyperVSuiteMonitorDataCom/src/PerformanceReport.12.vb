@@ -2,7 +2,7 @@ Imports Hyper_V_Suite_Common.ADConnectionManager
 Imports Hyper_V_Suite_Common.mGlob
 Imports System.Management
 Partial Public Class PerformanceReport
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 
     ''' <summary>
     ''' Builds one table holding every selected host or VM and writes it to PerformanceDB under

@@ -1,6 +1,6 @@
 Imports Hyper_V_Suite_Common
 Partial Public Class PerformanceReport
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 #Region "Variable Declaration"
 #End Region
 #Region "Collect Report based on Hour of Day "

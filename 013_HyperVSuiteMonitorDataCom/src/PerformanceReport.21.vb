@@ -13,7 +13,7 @@ Imports Hyper_V_Suite_Common.CommonReportValue
 Imports Pelvera.Win32.VMWare
 
 Partial Public Class PerformanceReport
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 
 #Region "Constants"
 

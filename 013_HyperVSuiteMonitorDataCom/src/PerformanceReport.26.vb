@@ -2,7 +2,7 @@ Imports System.Data.OleDb
 Imports System.Data.SqlClient
 Imports Hyper_V_Suite_Common
 Partial Public Class PerformanceReport
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 
     ''' <summary>
     ''' For each host or VM in Dhostlist and each of the twelve months, averages every counter in

@@ -5,7 +5,7 @@ Imports Microsoft.Win32
 Imports Hyper_V_Suite_Common
 
 Partial Public Class PerformanceReport
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 
 #Region "Performance and Resource Optimization"
 

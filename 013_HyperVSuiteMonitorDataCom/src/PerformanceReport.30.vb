@@ -8,7 +8,7 @@ Imports Hyper_V_Suite_Common
 Imports Hyper_V_Suite_Common.Collector_Constants
 
 Partial Public Class PerformanceReport
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 
     ''' <summary>
     ''' Adds each distinct "Hard Disk Name" value from strQuery to lstInstance, which the caller

@@ -12,7 +12,7 @@ Imports System.Management.Automation.Runspaces
 Imports Hyper_V_Suite_Common
 
 Partial Public Class PerformanceReport
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 
     ''' <summary>
     ''' Wraps a name in square brackets and doubles any closing bracket so the name stays one

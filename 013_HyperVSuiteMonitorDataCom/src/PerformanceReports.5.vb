@@ -5,7 +5,7 @@ Imports Hyper_V_Suite_Common
 Imports Hyper_V_Suite_Common.Performance
 
 Partial Public Class PerformanceReport
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 
 #Region "Variable Declaration"
 

@@ -7,7 +7,7 @@ Imports System.Data.SqlClient
 Imports Hyper_V_Suite_Common
 
 Partial Public Class VMMonitor
-    Inherits Hyper_V_Suite_Common.DataCollectionBase
+    Inherits DataCollectionBase
 
     ''' <summary>
     ''' Store the VM Memory performance Data to table tblVMMonitorMemory

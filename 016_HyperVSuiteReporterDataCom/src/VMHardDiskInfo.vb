@@ -1,7 +1,7 @@
 Imports System.Management
 Imports System.Runtime.InteropServices
 Imports Hyper_V_Suite_Common
-Imports Utilities = Hyper_V_Suite_Common.Utilities
+Imports Utilities = ARKWECommon.Utilities
 
 ''' <summary>
 ''' COM registration name; clients that create this collector by ProgId depend on it. The class

@@ -375,7 +375,7 @@ PrepareReport_Error:
 
             ' The count uses the same table and filter as strSelectQuery, so the progress
             ' maximum matches the rows the loop will read.
-            iFlag = GetRecordCount(sComputerListTableName, sDatabase, "Memory", sQuery)
+            iFlag = mfunctions.GetRecordCount(sComputerListTableName, sDatabase, "Memory", sQuery)
             objProcessingDlg.SetMaxProgressBarValue(iFlag)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(iProcessedCount, iFlag)

@@ -425,7 +425,7 @@ PROC_ERR:
             ' The count below uses the same table and filter as this SELECT, so the progress
             ' maximum equals the number of host rows the loop will visit.
             strSQLStmt = "SELECT * from " & TableName & " WHERE " & strFilter
-            iEndCount = GetRecordCount(TableName, strDatabaseName, "Processor", strFilter)
+            iEndCount = mfunctions.GetRecordCount(TableName, strDatabaseName, "Processor", strFilter)
             'Set progress bar properties
             objProcessingDlg.SetMaxProgressBarValue(iEndCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
@@ -1155,7 +1155,7 @@ PROC_NEXT:
                     strFilter = strFilter & " AND [Profile Name] = " & Quotes(mScheduleName)
             End Select
             strSQLStmt = "SELECT * from " & strTableName & " WHERE " & strFilter
-            iEndCount = GetRecordCount(strTableName, strDatabaseName, "Processor", strFilter)
+            iEndCount = mfunctions.GetRecordCount(strTableName, strDatabaseName, "Processor", strFilter)
             'Set progress bar properties
             objProcessingDlg.SetMaxProgressBarValue(iEndCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
@@ -1734,7 +1734,7 @@ PROC_NEXT:
             End Select
 
             strSQLStmt = "SELECT * from " & TableName & " WHERE " & strFilter
-            iEndCount = GetRecordCount(TableName, strDatabaseName, "Processor", strFilter)
+            iEndCount = mfunctions.GetRecordCount(TableName, strDatabaseName, "Processor", strFilter)
             'Set progress bar properties
             objProcessingDlg.SetMaxProgressBarValue(iEndCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")

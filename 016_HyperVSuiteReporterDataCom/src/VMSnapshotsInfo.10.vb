@@ -112,7 +112,7 @@ Partial Public Class VMSnapshotsInfo
                 strTargetComputerName = prmTarget
                 strTabName = mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
                 ' The profile list table is filtered by profile name as well as by domain.
-                strCriteria = strCriteria & " AND [Profile Name] = " & mGlob.Quotes(mstrProfileName)
+                strCriteria = strCriteria & " AND [Profile Name] = " & mGlob.Quotes(el)
             End If
             strSnapshotsTableName = "SELECT * from " & strTabName & " WHERE " & strCriteria
 

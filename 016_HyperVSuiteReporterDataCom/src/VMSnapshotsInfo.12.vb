@@ -106,7 +106,7 @@ Partial Public Class VMSnapshotsInfo
             objProcessingDlg.SetMaxProgressBarValue(intCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrHostName) & "...")
             objProcessingDlg.SetProgress(intLoop, intCount)
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBName.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DBName.MSAccess Then
                 blnRetValue = OpenConnection(objProgress, strFileName)
                 ' The 1=2 filter opens an empty recordset. It is used only to append rows, so
                 ' no existing rows are read.
@@ -233,13 +233,13 @@ Partial Public Class VMSnapshotsInfo
                     Catch exp_all As Exception
                         mGlob.WriteToLog(Err.Number, exp_all.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsACLReportForHost")
                     End Try
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBName.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = DBName.MSAccess Then
                         Call CloseRecordset(objValue, True)
                     Else
                         Call CloseRecordsetEx(objValue)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBName.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DBName.MSAccess Then
                     CloseConnection(objProgress)
                 Else
                     CloseDBConnectionEx(objProgress)
@@ -250,12 +250,12 @@ Partial Public Class VMSnapshotsInfo
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsACLReportForHost")
         Finally
             ' Finally also runs after the early Exit Sub paths, before anything was opened.
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBName.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DBName.MSAccess Then
                 Call CloseRecordset(objValue, True)
             Else
                 Call CloseRecordsetEx(objValue)
             End If
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBName.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DBName.MSAccess Then
                 CloseConnection(objProgress)
             Else
                 CloseDBConnectionEx(objProgress)

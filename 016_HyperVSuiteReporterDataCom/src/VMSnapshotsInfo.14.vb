@@ -111,7 +111,7 @@ Partial Public Class VMSnapshotsInfo
             objProcessingDlg.SetProgress(lngCurrentRecord, lngHostsCount)
 
             'opens connection to database
-            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.Constants.DATABASEKIND.VAL_ACCESS_BE Then
+            If ADConnectionManager.BackEndDatabase = DATABASEKIND.VAL_ACCESS_BE Then
                 blnOutputSuccess = OpenConnection(oConnection, pstrDBFilePath)
                 ' The "where 1=2" filter returns no rows, giving an empty recordset with the
                 ' table's columns that is used only for AddNew.
@@ -313,7 +313,7 @@ Partial Public Class VMSnapshotsInfo
                         WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReportForHost")
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.Constants.DATABASEKIND.VAL_ACCESS_BE Then
+                    If ADConnectionManager.BackEndDatabase = DATABASEKIND.VAL_ACCESS_BE Then
                         CloseRecordset(oRecordSet, True)
                     Else
                         CloseRecordsetEx(oRecordSet)
@@ -322,7 +322,7 @@ Partial Public Class VMSnapshotsInfo
                 End If
 
                 'close connection
-                If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.Constants.DATABASEKIND.VAL_ACCESS_BE Then
+                If ADConnectionManager.BackEndDatabase = DATABASEKIND.VAL_ACCESS_BE Then
                     CloseConnection(oConnection)
                 Else
                     CloseDBConnectionEx(oConnection)
@@ -333,13 +333,13 @@ Partial Public Class VMSnapshotsInfo
             WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReportForHost")
         Finally
             'close recordset
-            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.Constants.DATABASEKIND.VAL_ACCESS_BE Then
+            If ADConnectionManager.BackEndDatabase = DATABASEKIND.VAL_ACCESS_BE Then
                 CloseRecordset(oRecordSet, True)
             Else
                 CloseRecordsetEx(oRecordSet)
             End If
 
-            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.Constants.DATABASEKIND.VAL_ACCESS_BE Then
+            If ADConnectionManager.BackEndDatabase = DATABASEKIND.VAL_ACCESS_BE Then
                 CloseConnection(oConnection)
             Else
                 CloseDBConnectionEx(oConnection)

@@ -46,9 +46,9 @@ Partial Public Class VMSnapshotsInfo
             Dim bln2008OR2012 As Boolean
             '***
 
-            If HyperVCommonUtilities.HyperVInformation.IsHostPinging(strNewHostName, ulngRetCode) Then
-                If HyperVCommonUtilities.HyperVInformation.IsHostingComputerSystem(strNewHostName, mstrUserName, mstrPassword, strDomainName) Then
-                    strOSVersion = HyperVCommonUtilities.HyperVInformation.GetWindowsVersion(strNewHostName, mstrUserName, mstrPassword)
+            If HyperVInformation.IsHostPinging(strNewHostName, ulngRetCode) Then
+                If HyperVInformation.IsHostingComputerSystem(strNewHostName, mstrUserName, mstrPassword, strDomainName) Then
+                    strOSVersion = HyperVInformation.GetWindowsVersion(strNewHostName, mstrUserName, mstrPassword)
                     ' Hosts reporting version 6.0 or 6.1 use the original root\virtualization
                     ' namespace. All later versions use root\virtualization\v2. The same scope is
                     ' used for every snapshot query below.
@@ -71,7 +71,7 @@ Partial Public Class VMSnapshotsInfo
                     objScope.Connect()
                     If objScope.IsConnected Then
 
-                        objVMInfoDict = HyperVCommonUtilities.HyperVInformation.GetVMState(strNewHostName, mstrUserName, mstrPassword, strOSVersion, "", Nothing)
+                        objVMInfoDict = HyperVInformation.GetVMState(strNewHostName, mstrUserName, mstrPassword, strOSVersion, "", Nothing)
                         If objVMInfoDict IsNot Nothing AndAlso objVMInfoDict.Count > 0 Then
                             lngRowCntr = objVMInfoDict.Count
                         Else

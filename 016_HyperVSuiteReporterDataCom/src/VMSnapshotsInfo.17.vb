@@ -115,7 +115,7 @@ Partial Public Class VMSnapshotsInfo
             Dim blnConnStatus As Boolean = False
             Dim blnRecordSetStatus As Boolean = False
 
-            If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
                 blnConnStatus = mGlob.OpenConnection(objConnection, pTimeStamp)
                 ' The condition 1=2 returns no rows, so this opens an empty recordset that carries
                 ' the table schema for AddNew.
@@ -238,14 +238,14 @@ Partial Public Class VMSnapshotsInfo
                         mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", sProcName)
                     End Try
 
-                    If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabase.Access Then
+                    If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
                         mGlob.CloseRecordset(objRecordSet, True)
                     Else
                         mGlob.CloseRecordsetEx(objRecordSet)
                     End If
                 End If
 
-                If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
                     mGlob.CloseConnection(objConnection)
                 Else
                     mGlob.CloseDBConnectionEx(objConnection)
@@ -255,13 +255,13 @@ Partial Public Class VMSnapshotsInfo
         Catch ex As System.Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", sProcName)
         Finally
-            If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
                 mGlob.CloseRecordset(objRecordSet, True)
             Else
                 mGlob.CloseRecordsetEx(objRecordSet)
             End If
 
-            If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
                 mGlob.CloseConnection(objConnection)
             Else
                 mGlob.CloseDBConnectionEx(objConnection)

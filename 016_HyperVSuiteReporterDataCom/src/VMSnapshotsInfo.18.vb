@@ -46,10 +46,10 @@ Partial Public Class VMSnapshotsInfo
             Dim strVMNm As String = mstrVMName
             lngResponseTime = 0
             ' An unreachable host is logged and skipped before any WMI connection is attempted.
-            If WMIUtilities.IsHostPinging(strHostName, lngResponseTime) Then
-                If HyperVCommonUtilities.WMIUtilities.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomain) Then
+            If WMIHelper.IsHostPinging(strHostName, lngResponseTime) Then
+                If WMIHelper.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomain) Then
                     'get the windows version
-                    strWindowsVersion = HyperVCommonUtilities.WMIUtilities.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                    strWindowsVersion = WMIHelper.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                     ' Hosts reporting version 6.0 or 6.1 use the root\virtualization namespace;
                     ' every other version string, including newer ones, uses
                     ' root\virtualization\v2.
@@ -72,7 +72,7 @@ Partial Public Class VMSnapshotsInfo
                     If objScope.IsConnected Then
                         ' An empty or missing state dictionary ends the collection through Exit
                         ' Try. Only the Finally block runs, so no rows are written.
-                        objDictionaryVMReports = HyperVCommonUtilities.WMIUtilities.GetVMState(strHostName, mstrUserName, mstrPassword, strWindowsVersion, "", Nothing)
+                        objDictionaryVMReports = WMIHelper.GetVMState(strHostName, mstrUserName, mstrPassword, strWindowsVersion, "", Nothing)
                         If Not objDictionaryVMReports Is Nothing AndAlso objDictionaryVMReports.Count > 0 Then
                             ' One VM per run, so the progress bar has a single step.
                             dblProgressMaxCount = 1
@@ -95,7 +95,7 @@ Partial Public Class VMSnapshotsInfo
             objProcessingDlg.SetProgress(dblProgressStep, dblProgressMaxCount)
 
             'if backend is only DB then this condition will be satisfied 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.eDBAccess Then
+            If ADConnectionManager.BackEndDatabase = DatabaseType.eDBAccess Then
                 ' The return value goes into blnOpenFailed, and the rows are written only when it
                 ' is True.
                 blnOpenFailed = OpenConnection(cnRepColl, Path)
@@ -150,10 +150,10 @@ Partial Public Class VMSnapshotsInfo
                                         ' (the Windows file-time epoch, which stands for an unset
                                         ' time), is stored as an empty string rather than as a
                                         ' date.
-                                        If String.IsNullOrWhiteSpace(CStr(objManagementBase("CreationTime"))) Or HyperVCommonUtilities.WMIUtilities.WMIDateToString(objManagementBase("CreationTime")) = CDate("#1/1/1601#") Then
+                                        If String.IsNullOrWhiteSpace(CStr(objManagementBase("CreationTime"))) Or WMIHelper.WMIDateToString(objManagementBase("CreationTime")) = CDate("#1/1/1601#") Then
                                             rsRepColl("Creation Time") = ""
                                         Else
-                                            rsRepColl("Creation Time") = HyperVCommonUtilities.WMIUtilities.WMIDateToString(objManagementBase("CreationTime"))
+                                            rsRepColl("Creation Time") = WMIHelper.WMIDateToString(objManagementBase("CreationTime"))
                                         End If
                                         'get the snapshotpath
                                         If blnIsWindows2008 Then
@@ -193,14 +193,14 @@ Partial Public Class VMSnapshotsInfo
                     dblProgressStep = dblProgressStep + 1
                     objProcessingDlg.SetProgress(dblProgressStep, dblProgressMaxCount)
                     'close the recordset
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.eDBAccess Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseType.eDBAccess Then
                         CloseRecordset(rsRepColl, True)
                     Else
                         CloseRecordsetEx(rsRepColl)
                     End If
                 End If
                 'close the connection
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.eDBAccess Then
+                If ADConnectionManager.BackEndDatabase = DatabaseType.eDBAccess Then
                     CloseConnection(cnRepColl)
                 Else
                     CloseDBConnectionEx(cnRepColl)
@@ -211,13 +211,13 @@ Partial Public Class VMSnapshotsInfo
             WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReportForVM")
         Finally
             'close the recordset
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.eDBAccess Then
+            If ADConnectionManager.BackEndDatabase = DatabaseType.eDBAccess Then
                 CloseRecordset(rsRepColl, True)
             Else
                 CloseRecordsetEx(rsRepColl)
             End If
             'close the connection
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.eDBAccess Then
+            If ADConnectionManager.BackEndDatabase = DatabaseType.eDBAccess Then
                 CloseConnection(cnRepColl)
             Else
                 CloseDBConnectionEx(cnRepColl)

@@ -76,7 +76,7 @@ Partial Public Class VMSnapshotsInfo
             strWQLQuery = "SELECT * from " & strHostTableName & " WHERE " & mstrWhereClause
 
             'Get Max Rows count as Progressbar Maximum value 
-            intMaxProgressbar = GetRecordCount(strHostTableName, strADDomainName, "Snapshots", mstrWhereClause)
+            intMaxProgressbar = mfunctions.GetRecordCount(strHostTableName, strADDomainName, "Snapshots", mstrWhereClause)
 
             'Setting Progressbar Minimum & Maximum Values
             objProcessingDlg.SetMaxProgressBarValue(intMaxProgressbar)

@@ -125,7 +125,7 @@ Partial Public Class VMSnapshotsInfo
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & mGlob.Quotes(mstrHostName) & "...")
 
             objProcessingDlg.SetProgress(intSelCount, intTotalCount)
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
                 blnConnectionOpen = mGlob.OpenConnection(objSelConn, objConnection)
                 ' The "where 1=2" filter returns no rows. The recordset is opened only to get the
                 ' table's columns for AddNew. The table name carries the "Snapshots" prefix for
@@ -311,7 +311,7 @@ Partial Public Class VMSnapshotsInfo
 
                     ' The Finally block repeats these closes, so they also happen when an
                     ' exception skips this point.
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
                         Dim forceClose As Boolean = True
                         mGlob.CloseRecordset(objSelRecordSet, forceClose)
                     Else
@@ -319,7 +319,7 @@ Partial Public Class VMSnapshotsInfo
                     End If
                 End If
 
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
                     mGlob.CloseConnection(objSelConn)
                 Else
                     mGlob.CloseDBConnectionEx(objSelConn)
@@ -331,14 +331,14 @@ Partial Public Class VMSnapshotsInfo
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReportForVM")
         Finally
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
                 Dim forceClose As Boolean = True
                 mGlob.CloseRecordset(objSelRecordSet, forceClose)
             Else
                 mGlob.CloseRecordsetEx(objSelRecordSet)
             End If
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
                 mGlob.CloseConnection(objSelConn)
             Else
                 mGlob.CloseDBConnectionEx(objSelConn)

@@ -97,7 +97,7 @@ Partial Public Class VMSnapshotsInfo
                 blnADOFlag = mGlob.OpenConnection(LocalAdoCon, strDatabaseName)
                 ' The "where 1=2" filter returns no rows, so this opens an empty updatable
                 ' recordset that serves only to append rows through AddNew.
-                blnADOFlagOnHost = mGlob.OpenRecordSet(rsData, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotReplicationInfo where 1=2", LocalAdoCon, mGlob.CursorTypeEnum.clngOpenForwardOnly, mGlob.LockTypeEnum.clngLockOptimistic, mGlob.CursorLocationEnum.clngUseClient)
+                blnADOFlagOnHost = mGlob.OpenRecordSet(rsData, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotReplicationInfo where 1=2", LocalAdoCon, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
                 blnADOFlag = mGlob.OpenDBConnectionEx(LocalAdoCon, strDatabaseName)
                 blnADOFlagOnHost = mGlob.OpenRecordsetEx(LocalAdoCon, rsData, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotReplicationInfo where 1=2")

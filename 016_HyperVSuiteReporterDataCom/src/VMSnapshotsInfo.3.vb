@@ -82,7 +82,7 @@ Partial Public Class VMSnapshotsInfo
             strSQL = "SELECT * from " & strUpdateSQL & " WHERE " & strDomainName
 
             'Write the status message and set the initial msg in the Progress bar..
-            recsToUpdate = GetRecordCount(strUpdateSQL, strSQLiteDatabaseName, "Snapshots", strDomainName)
+            recsToUpdate = mfunctions.GetRecordCount(strUpdateSQL, strSQLiteDatabaseName, "Snapshots", strDomainName)
             objProcessingDlg.SetMaxProgressBarValue(recsToUpdate)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(lProgressbarValue, recsToUpdate)

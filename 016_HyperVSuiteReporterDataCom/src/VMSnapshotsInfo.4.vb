@@ -71,7 +71,7 @@ Partial Public Class VMSnapshotsInfo
             strSelectQuery = "SELECT * from " + strTableName + " WHERE " + strWhereClause
             ' The count uses the same table and where clause as the query, so the progress bar
             ' maximum matches the rows the loop will visit.
-            intRecordCount = GetRecordCount(strTableName, strDatabaseName, "Snapshots", strWhereClause)
+            intRecordCount = mfunctions.GetRecordCount(strTableName, strDatabaseName, "Snapshots", strWhereClause)
 
             objProcessingDlg.SetMaxProgressBarValue(intRecordCount)
             objProcessingDlg.SetReportDescription("Collecting " + mstrTabName + " Information for " + Hyper_V_Suite_Common.mGlob.Quotes(mstrDomainName) + "...")

@@ -85,22 +85,22 @@ Partial Public Class VMSnapshotsInfo
 
             ' The count uses the same table and filter as strSQL, so the progress maximum
             ' matches the number of host rows read. intCounter starts at 0.
-            intNumber = GetRecordCount(mstrTableName, strConnectionString, "Snapshots", strWhereClause) 'Return # of AD Servers
+            intNumber = mfunctions.GetRecordCount(mstrTableName, strConnectionString, "Snapshots", strWhereClause) 'Return # of AD Servers
             objProcessingDlg.SetMaxProgressBarValue(intNumber)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(intCounter, intNumber)
 
-            If ADConnectionManager.BackEndDatabase = mdlConstants.BackEndServerEnum.eSQLServer Then
+            If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
                 blnOpenDBConnection = OpenConnection(objActiveConnection, strConnectionString)
                 ' The "where 1=2" filter opens the snapshot network table with no rows, so
                 ' this recordset only appends new rows through AddNew and never reads existing
                 ' ones.
-                blnOpenRecordSet = OpenRecordSet(objRecordSet, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2", objActiveConnection, CursorTypeEnum.OpenForwardOnly, LockTypeEnum.LockOptimistic, CursorLocationEnum.UseClient)
+                blnOpenRecordSet = OpenRecordSet(objRecordSet, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2", objActiveConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 ' A second connection carries the read-only, forward-only host list, so
                 ' updates on the writer recordset run on a different connection from the host
                 ' list being walked.
                 blnOpenDBConnection_1 = OpenConnection(objActiveConnection_1, strConnectionString)
-                blnOpenRecordSet_2 = OpenRecordSet(objRecordSet_3, strSQL, objActiveConnection_1, CursorTypeEnum.OpenForwardOnly, LockTypeEnum.LockReadOnly, CursorLocationEnum.UseClient)
+                blnOpenRecordSet_2 = OpenRecordSet(objRecordSet_3, strSQL, objActiveConnection_1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
                 blnOpenDBConnection = OpenDBConnectionEx(objActiveConnection, strConnectionString)
                 blnOpenRecordSet = OpenRecordsetEx(objActiveConnection, objRecordSet, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2")
@@ -344,26 +344,26 @@ Partial Public Class VMSnapshotsInfo
                             ' Resources close from the inside out: host list, its connection,
                             ' writer recordset, writer connection. Each one is closed only
                             ' when it and everything it depends on opened successfully.
-                            If ADConnectionManager.BackEndDatabase = mdlConstants.BackEndServerEnum.eSQLServer Then
+                            If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
                                 CloseRecordset(objRecordSet_3, True)
                             Else
                                 CloseRecordsetEx(objRecordSet_3)
                             End If
                         End If
-                        If ADConnectionManager.BackEndDatabase = mdlConstants.BackEndServerEnum.eSQLServer Then
+                        If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
                             CloseConnection(objActiveConnection_1)
                         Else
                             CloseDBConnectionEx(objActiveConnection_1)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = mdlConstants.BackEndServerEnum.eSQLServer Then
+                    If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
                         CloseRecordset(objRecordSet, True)
                     Else
                         CloseRecordsetEx(objRecordSet)
                     End If
 
                 End If
-                If ADConnectionManager.BackEndDatabase = mdlConstants.BackEndServerEnum.eSQLServer Then
+                If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
                     CloseConnection(objActiveConnection)
                 Else
                     CloseDBConnectionEx(objActiveConnection)

@@ -99,7 +99,7 @@ Partial Public Class VMSnapshotsInfo
 
             ' The count uses the same table and filter as strSelect, so the progress bar maximum
             ' matches the number of hosts the loop visits.
-            lRecordCount = GetRecordCount(strSnapShotInfoTableName, strADODBConstring, "Snapshots", strDomainName)
+            lRecordCount = mfunctions.GetRecordCount(strSnapShotInfoTableName, strADODBConstring, "Snapshots", strDomainName)
             objProcessingDlg.SetMaxProgressBarValue(lRecordCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & mGlob.Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(lCounter, lRecordCount)

@@ -89,7 +89,7 @@ Partial Public Class VMSnapshotsInfo
             ' For Access, the host list is forward-only and read-only, and the insert recordset
             ' uses a client cursor with optimistic locking. Other backends go through the Ex
             ' helpers.
-            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DatabaseType.ACCESS Then
+            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.ACCESS Then
                 blnADOConnection = mGlob.OpenConnection(TargetDatabaseADOConn, BackendDB)
                 ' The "where 1=2" filter opens an empty recordset. It is used only to append rows
                 ' to tblSnapshotIntegrationInfo, so no existing rows are loaded.
@@ -258,17 +258,17 @@ Partial Public Class VMSnapshotsInfo
                             ' Each close runs only if its open succeeded. The read recordset and
                             ' its connection are closed before the insert recordset and its
                             ' connection.
-                            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DatabaseType.ACCESS Then mGlob.CloseRecordset(TargetDB_RS1, True) Else mGlob.CloseRecordsetEx(TargetDB_RS1)
+                            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.ACCESS Then mGlob.CloseRecordset(TargetDB_RS1, True) Else mGlob.CloseRecordsetEx(TargetDB_RS1)
                         End If
-                        If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DatabaseType.ACCESS Then
+                        If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.ACCESS Then
                             mGlob.CloseConnection(TargetDatabaseADOConn1)
                         Else
                             mGlob.CloseDBConnectionEx(TargetDatabaseADOConn1)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DatabaseType.ACCESS Then mGlob.CloseRecordset(TargetDB_RS, True) Else mGlob.CloseRecordsetEx(TargetDB_RS)
+                    If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.ACCESS Then mGlob.CloseRecordset(TargetDB_RS, True) Else mGlob.CloseRecordsetEx(TargetDB_RS)
                 End If
-                If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DatabaseType.ACCESS Then
+                If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.ACCESS Then
                     mGlob.CloseConnection(TargetDatabaseADOConn)
                 Else
                     mGlob.CloseDBConnectionEx(TargetDatabaseADOConn)

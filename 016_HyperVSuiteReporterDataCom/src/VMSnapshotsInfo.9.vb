@@ -162,12 +162,6 @@ Partial Public Class VMSnapshotsInfo
                 'Set the sql to fetch the host names from the hyperv summary table
             ElseIf Mode = 1 Then
 
-                'Set the Properties for the selected list view on the screen.
-                Call GetSelectedComputersList(strAlias, _
-                                              mstrDomainName, _
-                                              "tblSnapshotManagementInfo", _
-                                              TimeStamp)
-
                 strOldHost = strAlias
 
                 strSummaryDBTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblDomainSummaryHostsList"
@@ -175,12 +169,6 @@ Partial Public Class VMSnapshotsInfo
 
                 'Set the sql to fetch the host names from the hyperv summary table
             ElseIf Mode = 2 Then
-
-                'Set the Properties for the selected profile list view on the screen.
-                Call GetSelectedComputersList(strAlias, _
-                                              mstrDomainName, _
-                                              "tblSnapshotManagementInfo", _
-                                              TimeStamp)
 
                 strOldHost = strAlias
 

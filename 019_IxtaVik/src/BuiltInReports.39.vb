@@ -23,7 +23,6 @@ Partial Public Class BuiltinReports
 #Region "Variables declaration"
 
     Dim kIOwh As String
-    Dim dy As String
 
     'Global variables
 
@@ -39,7 +38,7 @@ Partial Public Class BuiltinReports
 #Region "Collect groups and getting there members"
 
     ''' <summary>
-    ''' Binds to the group with OnDZoZ and LfNrPZ and reads its token. Every exception is logged
+    ''' Binds to the group with mstrCurrentUserName and mstrCurrentUsersPassword and reads its token. Every exception is logged
     ''' here and none is rethrown to the caller.
     ''' </summary>
     Public Function GetGroupMembers(ByVal FormattedServerName As String, ByVal strGrouppath As String, ByVal GroupName As String, ByVal GroupDescription As String) As Boolean
@@ -47,7 +46,7 @@ Partial Public Class BuiltinReports
         Dim lngGroupToken As Integer
 
         Try
-            ldapEntryGroup = New DirectoryEntry(strGrouppath, OnDZoZ, LfNrPZ)
+            ldapEntryGroup = New DirectoryEntry(strGrouppath, mstrCurrentUserName, mstrCurrentUsersPassword)
 
             If Not ldapEntryGroup Is Nothing Then
 
@@ -148,10 +147,10 @@ Partial Public Class BuiltinReports
             strProperties = {"name", "displayname"}
 
             ldapPath = "LDAP://" & AssignedDomainController
-            ' When HasRights is false, the bind uses OnDZoZ and LfNrPZ as credentials. Otherwise
+            ' When HasRights is false, the bind uses mstrCurrentUserName and mstrCurrentUsersPassword as credentials. Otherwise
             ' it uses the identity of the running process.
             If Not HasRights() Then
-                dseObj = New DirectoryEntry(ldapPath, OnDZoZ, LfNrPZ)
+                dseObj = New DirectoryEntry(ldapPath, mstrCurrentUserName, mstrCurrentUsersPassword)
             Else
                 dseObj = New DirectoryEntry(ldapPath)
             End If
@@ -159,7 +158,7 @@ Partial Public Class BuiltinReports
             If Not dseObj Is Nothing Then
 
                 'Add a FOLDER_RESULT node
-                AddReportResultToDatabase(ed, MainGroupName, String.Empty, True)
+                ShowStatus(mstrCurrentFolderPath, MainGroupName, String.Empty, True)
 
                 'Initialize DirectorySearcher for finding users
                 srch = New DirectorySearcher(dseObj, strFilter, strProperties)
@@ -177,13 +176,13 @@ Partial Public Class BuiltinReports
 
                 For Each resultObj In srch.FindAll
                     'Add the users data to database
-                    AddSecurityDetailsToDatabase(MtFKiZ, strServerName, ShareName, ShareFolderName, _
+                    AddSecurityDetailsToDatabase(g_strFolderSecurityTable, strServerName, ShareName, ShareFolderName, _
                                            ShareFolderPath, resultObj.Properties("name")(0), Permissions, Inherited, _
                                            ApplyTo, String.Empty, String.Empty, String.Empty, TraversalOrder)
 
                     ' Cancellation is checked only after a row is written, so one more row can
                     ' follow a cancel.
-                    If fsTfN = True Then
+                    If g_blnCancel = True Then
                         Exit For
                     End If
                 Next
@@ -255,9 +254,9 @@ Partial Public Class BuiltinReports
                 ' Progress reporting and cancellation are enabled only outside schedule mode.
                 If Not objProcessingDlg.IsScheduleMode Then
                     'Report will reflect on progressbar
-                    ReportWorker.WorkerReportsProgress = True
+                    ProcessingDialog.mBackGroundWorker.WorkerReportsProgress = True
                     'User can cancel running report
-                    ReportWorker.WorkerSupportsCancellation = True
+                    ProcessingDialog.mBackGroundWorker.WorkerSupportsCancellation = True
 
                 End If
 
@@ -269,11 +268,11 @@ Partial Public Class BuiltinReports
 
                     ' The inner loops test the same field. It is refreshed from the dialog here
                     ' once per input computer.
-                    fsTfN = objProcessingDlg.mblnCollectionCanceled
+                    g_blnCancel = objProcessingDlg.mblnCollectionCanceled
 
 
                     'Added line to exit the loop is user presses cancel
-                    If fsTfN = True Then
+                    If g_blnCancel = True Then
                         Exit For
                     End If
 
@@ -309,7 +308,7 @@ Partial Public Class BuiltinReports
 
                                     For i = 0 To lngReadEntries - 1
 
-                                        If fsTfN = True Then
+                                        If g_blnCancel = True Then
                                             Exit For
                                         End If
 
@@ -342,7 +341,7 @@ Partial Public Class BuiltinReports
                                 If mydictionary.Count > 0 Then
                                     For Each KeyValue As String In mydictionary.Keys
 
-                                        If fsTfN = True Then
+                                        If g_blnCancel = True Then
                                             Exit For
                                         End If
 
@@ -436,7 +435,7 @@ Partial Public Class BuiltinReports
                 If lngResult = 0 AndAlso returnEntries > 0 Then
 
                     ' A cancel noticed here skips the computer before any row is written.
-                    If fsTfN = True Then
+                    If g_blnCancel = True Then
                         Exit Sub
                     End If
 
@@ -449,9 +448,9 @@ Partial Public Class BuiltinReports
 
                     ' Rows are written only when the insert connection opens. If it does not, this
                     ' computer's shares are skipped without a log entry.
-                    If mGlob.OpenDatabaseConnectionForInsert(dy, Me.ShareDiskquery, objRecordSet, DBCon) Then
+                    If mGlob.OpenDatabaseConnectionForInsert(mstrDBServer, Me.ShareDiskquery, objRecordSet, DBCon) Then
 
-                        While iCount < returnEntries And fsTfN = False
+                        While iCount < returnEntries And g_blnCancel = False
 
                             Dim netResourcePointer As New IntPtr(lngItems)
                             netResource = CType(Marshal.PtrToStructure(netResourcePointer, GetType(Utilities.SHARE_INFO_502)), _
@@ -588,7 +587,7 @@ Partial Public Class BuiltinReports
 
         Try
 
-            If mGlob.OpenDatabaseConnectionForInsert(dy, Me.ShareSecurityQuery, rsObject, DBCon) Then
+            If mGlob.OpenDatabaseConnectionForInsert(mstrDBServer, Me.ShareSecurityQuery, rsObject, DBCon) Then
 
                 ' With no security descriptor, no DACL is read. Only a share of type &H80000000
                 ' then gets a row; other shares get none.
@@ -663,7 +662,7 @@ Partial Public Class BuiltinReports
                                     SidInBinary = String.Empty
                                     sid = New SecurityIdentifier(sidPtr)
                                     DomainName1 = String.Empty
-                                    GetAccountsfromSID(sid, ServerName, account, DomainName1)
+                                    TranslateAccountSid(sid, ServerName, account, DomainName1)
 
                                 End If
 

@@ -126,7 +126,7 @@ Partial Public Class BuiltinReports
 
                     IsLocal = IsLocalGroup(ourGroupMemberOf)
                     If IsLocal Then
-                        If IsMemberOfSubGroup(ourGroupMemberOf, strMember, strMemberOfPath) = True Then
+                        If UserIsMemberOfGroup(ourGroupMemberOf, strMember, strMemberOfPath) = True Then
                             blnIsMember = True
                             Exit For
                         Else

@@ -88,32 +88,32 @@ Partial Public Class BuiltinReports
             strTotalMemberPermission = String.Empty
             ' Only SIDs listed in dicUserSpecific are reported. Any other SID writes nothing.
             If dicUserSpecific.ContainsKey(SID) = False Then Exit Try
-            ' A missing key sets the variable to Nothing, not String.Empty, so RemoveDuplication
-            ' and TotalPermissionRemoveDenyPermission must accept Nothing.
+            ' A missing key sets the variable to Nothing, not String.Empty, so RemoveRepeatedPermissionsFromString
+            ' and InterSectGrouprights must accept Nothing.
             dicAllowPermission.TryGetValue(SID + ALLOW, Allowpermission)
             dicAllowPermission.TryGetValue(SID + DENY, DenyPermission)
             dicAllowPermission.TryGetValue(SID + "$AllowNI", AllowNI)
             dicAllowPermission.TryGetValue(SID + "$DenyNI", DenyNI)
-            Allowpermission = RemoveDuplication(Allowpermission)
-            DenyPermission = RemoveDuplication(DenyPermission)
-            AllowNI = RemoveDuplication(AllowNI)
-            DenyNI = RemoveDuplication(DenyNI)
-            TotalPermissionRemoveDenyPermission(Allowpermission, DenyPermission, strTotalMemberPermission)
+            Allowpermission = RemoveRepeatedPermissionsFromString(Allowpermission)
+            DenyPermission = RemoveRepeatedPermissionsFromString(DenyPermission)
+            AllowNI = RemoveRepeatedPermissionsFromString(AllowNI)
+            DenyNI = RemoveRepeatedPermissionsFromString(DenyNI)
+            InterSectGrouprights(Allowpermission, DenyPermission, strTotalMemberPermission)
             AllowNI = AllowNI & strTotalMemberPermission
             ' DENY is only taken away from ALLOW, before the merge. DenyNI is taken away from the
             ' merged set, so it also removes rights that came from ALLOW. An explicit DENY never
             ' removes a right listed only in AllowNI.
-            TotalPermissionRemoveDenyPermission(AllowNI, DenyNI, NIPermission)
-            NIPermission = RemoveDuplication(NIPermission)
+            InterSectGrouprights(AllowNI, DenyNI, NIPermission)
+            NIPermission = RemoveRepeatedPermissionsFromString(NIPermission)
             strTotalMemberPermission = ""
             strTotalMemberPermission = strTotalMemberPermission & NIPermission
-            strTotalMemberPermission = RemoveDuplication(strTotalMemberPermission)
+            strTotalMemberPermission = RemoveRepeatedPermissionsFromString(strTotalMemberPermission)
             ' SecurityIdentifier throws ArgumentException for a string that isn't a valid SID. The
             ' Catch then logs it and writes no rows for this account.
             sidString = New SecurityIdentifier(SID)
             objGroupAccount = String.Empty
             GrantedGroup = String.Empty
-            GetUserAndGroupName(sidString, AssignedServerName, objGroupAccount, GrantedGroup)
+            TranslateAccountSid(sidString, AssignedServerName, objGroupAccount, GrantedGroup)
             ' An account resolved as "User" that IsMemberOfAdminstrator reports also gets Read
             ' Permissions and Change Permissions. Both names end in "#" so the string keeps its
             ' "#"-terminated format. The RemoveDuplication that follows drops them again if they
@@ -121,14 +121,14 @@ Partial Public Class BuiltinReports
             If GrantedGroup = "User" AndAlso IsMemberOfAdminstrator(objGroupAccount) = True Then
                 strTotalMemberPermission = strTotalMemberPermission & "Read Permissions#Change Permissions#"
             End If
-            strTotalMemberPermission = RemoveDuplication(strTotalMemberPermission)
+            strTotalMemberPermission = RemoveRepeatedPermissionsFromString(strTotalMemberPermission)
             ' The string ends with "#", so Split always yields a trailing empty element. For
             ' example, "Read#Write#" gives {"Read", "Write", ""}, which is why empty entries are
             ' skipped below.
             AllowDeny = Split(strTotalMemberPermission, "#")
             ArrangePermissions(AllowDeny)
             ' Full control is written as a single row, and the individual rights are then skipped.
-            If CheckIsFullcontrol(AllowDeny) Then
+            If IsFullControl(AllowDeny) Then
                 WritePermissionDetailForBuiltinReport(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, "Full control", "Account", "Effective permission", AppliesTo)
                 Exit Try
             End If
@@ -169,28 +169,28 @@ Partial Public Class BuiltinReports
                     ' group's values never carry into the next.
                     dicAllowPermission.TryGetValue(strGroupSID + "$AllowNI", AllowNI)
                     dicAllowPermission.TryGetValue(strGroupSID + "$DenyNI", DenyNI)
-                    Allowpermission = RemoveDuplication(Allowpermission)
-                    DenyPermission = RemoveDuplication(DenyPermission)
-                    AllowNI = RemoveDuplication(AllowNI)
-                    DenyNI = RemoveDuplication(DenyNI)
-                    TotalPermissionRemoveDenyPermission(Allowpermission, DenyPermission, strTotalGroupPermission)
+                    Allowpermission = RemoveRepeatedPermissionsFromString(Allowpermission)
+                    DenyPermission = RemoveRepeatedPermissionsFromString(DenyPermission)
+                    AllowNI = RemoveRepeatedPermissionsFromString(AllowNI)
+                    DenyNI = RemoveRepeatedPermissionsFromString(DenyNI)
+                    InterSectGrouprights(Allowpermission, DenyPermission, strTotalGroupPermission)
                     AllowNI = AllowNI & strTotalGroupPermission
-                    TotalPermissionRemoveDenyPermission(AllowNI, DenyNI, NIPermission)
-                    NIPermission = RemoveDuplication(NIPermission)
+                    InterSectGrouprights(AllowNI, DenyNI, NIPermission)
+                    NIPermission = RemoveRepeatedPermissionsFromString(NIPermission)
                     strTotalGroupPermission = ""
                     strTotalGroupPermission = strTotalGroupPermission & NIPermission
-                    strTotalGroupPermission = RemoveDuplication(strTotalGroupPermission)
+                    strTotalGroupPermission = RemoveRepeatedPermissionsFromString(strTotalGroupPermission)
                     sidString = New SecurityIdentifier(strGroupSID)
                     objGroupAccount = String.Empty
                     GrantedGroup = String.Empty
-                    GetUserAndGroupName(sidString, AssignedServerName, objGroupAccount, GrantedGroup)
+                    TranslateAccountSid(sidString, AssignedServerName, objGroupAccount, GrantedGroup)
                     If GrantedGroup = "User" AndAlso IsMemberOfAdminstrator(objGroupAccount) = True Then
                         strTotalGroupPermission = strTotalGroupPermission & "Read Permissions#Change Permissions#"
                     End If
-                    strTotalGroupPermission = RemoveDuplication(strTotalGroupPermission)
+                    strTotalGroupPermission = RemoveRepeatedPermissionsFromString(strTotalGroupPermission)
                     AllowDeny = Split(strTotalGroupPermission, "#")
                     ArrangePermissions(AllowDeny)
-                    If CheckIsFullcontrol(AllowDeny) Then
+                    If IsFullControl(AllowDeny) Then
                         WritePermissionDetailForBuiltinReport(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, "Full control", "Account", "Effective permission", "Explicitly assigned group")
                         ' A full-control group writes one row and moves on to the next group
                         ' without stopping the loop.
@@ -313,27 +313,27 @@ Partial Public Class BuiltinReports
             dicAllowPermission.TryGetValue(SID + DENY, DenyPermission)
             dicAllowPermission.TryGetValue(SID + "$AllowNI", AllowNI)
             dicAllowPermission.TryGetValue(SID + "$DenyNI", DenyNI)
-            Allowpermission = RemoveDuplication(Allowpermission)
-            DenyPermission = RemoveDuplication(DenyPermission)
-            AllowNI = RemoveDuplication(AllowNI)
-            DenyNI = RemoveDuplication(DenyNI)
-            TotalPermissionRemoveDenyPermission(Allowpermission, DenyPermission, strTotalMemberPermission)
+            Allowpermission = RemoveRepeatedPermissionsFromString(Allowpermission)
+            DenyPermission = RemoveRepeatedPermissionsFromString(DenyPermission)
+            AllowNI = RemoveRepeatedPermissionsFromString(AllowNI)
+            DenyNI = RemoveRepeatedPermissionsFromString(DenyNI)
+            InterSectGrouprights(Allowpermission, DenyPermission, strTotalMemberPermission)
             AllowNI = AllowNI & strTotalMemberPermission
-            TotalPermissionRemoveDenyPermission(AllowNI, DenyNI, NIPermission)
-            NIPermission = RemoveDuplication(NIPermission)
+            InterSectGrouprights(AllowNI, DenyNI, NIPermission)
+            NIPermission = RemoveRepeatedPermissionsFromString(NIPermission)
             strTotalMemberPermission = ""
             strTotalMemberPermission = strTotalMemberPermission & NIPermission
-            strTotalMemberPermission = RemoveDuplication(strTotalMemberPermission)
+            strTotalMemberPermission = RemoveRepeatedPermissionsFromString(strTotalMemberPermission)
             sidString = New SecurityIdentifier(SID)
             objGroupAccount = String.Empty
             GrantedGroup = String.Empty
-            GetUserAndGroupName(sidString, AssignedServerName, objGroupAccount, GrantedGroup)
+            TranslateAccountSid(sidString, AssignedServerName, objGroupAccount, GrantedGroup)
             If GrantedGroup = "User" AndAlso IsMemberOfAdminstrator(objGroupAccount) = True Then
                 strTotalMemberPermission = strTotalMemberPermission & "Read Permissions#Change Permissions#"
             End If
             AllowDeny = Split(strTotalMemberPermission, "#")
             ArrangePermissions(AllowDeny)
-            If CheckIsFullcontrol(AllowDeny) Then
+            If IsFullControl(AllowDeny) Then
                 WritePermissionDetailForBuiltinReport_File(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, "Full control", "Account", "Effective permission", AppliesTo)
                 Exit Try
             End If
@@ -373,25 +373,25 @@ Partial Public Class BuiltinReports
                 dicAllowPermission.TryGetValue(strGroupSID + DENY, DenyPermission)
                 dicAllowPermission.TryGetValue(strGroupSID + "$AllowNI", AllowNI)
                 dicAllowPermission.TryGetValue(strGroupSID + "$DenyNI", DenyNI)
-                Allowpermission = RemoveDuplication(Allowpermission)
-                DenyPermission = RemoveDuplication(DenyPermission)
-                AllowNI = RemoveDuplication(AllowNI)
-                DenyNI = RemoveDuplication(DenyNI)
-                TotalPermissionRemoveDenyPermission(Allowpermission, DenyPermission, strTotalGroupPermission)
+                Allowpermission = RemoveRepeatedPermissionsFromString(Allowpermission)
+                DenyPermission = RemoveRepeatedPermissionsFromString(DenyPermission)
+                AllowNI = RemoveRepeatedPermissionsFromString(AllowNI)
+                DenyNI = RemoveRepeatedPermissionsFromString(DenyNI)
+                InterSectGrouprights(Allowpermission, DenyPermission, strTotalGroupPermission)
                 AllowNI = AllowNI & strTotalGroupPermission
-                TotalPermissionRemoveDenyPermission(AllowNI, DenyNI, NIPermission)
-                NIPermission = RemoveDuplication(NIPermission)
+                InterSectGrouprights(AllowNI, DenyNI, NIPermission)
+                NIPermission = RemoveRepeatedPermissionsFromString(NIPermission)
                 strTotalGroupPermission = ""
                 strTotalGroupPermission = strTotalGroupPermission & NIPermission
-                strTotalGroupPermission = RemoveDuplication(strTotalGroupPermission)
+                strTotalGroupPermission = RemoveRepeatedPermissionsFromString(strTotalGroupPermission)
 
                 sidString = New SecurityIdentifier(strGroupSID)
                 objGroupAccount = String.Empty
-                GetAccountNameFromSid(sidString.Value, AssignedServerName, objGroupAccount)
+                TranslateAccountSidWithoutType(sidString.Value, AssignedServerName, objGroupAccount)
 
                 AllowDeny = Split(strTotalGroupPermission, "#")
                 ArrangePermissions(AllowDeny)
-                If CheckIsFullcontrol(AllowDeny) Then
+                If IsFullControl(AllowDeny) Then
                     WritePermissionDetailForBuiltinReport_File(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, "Full control", "Account", "Effective permission", "Explicitly assigned group")
                     Continue For
                 End If

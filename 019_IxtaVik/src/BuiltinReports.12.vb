@@ -316,7 +316,7 @@ Partial Public Class BuiltinReports
         Dim SqlComref As SqlCommand
         Dim ReceivedOwner As String = String.Empty
         Try
-            getOwnerofthedirectory(Path, ReceivedOwner)
+            GetSharePathFromUNCPathForStoring(Path, ReceivedOwner)
             sSQLQuery = "SELECT * FROM [" + SELLETOCommon.ADConnectionManager.GetSQLDBName() + "].dbo." + tablename + " Where 1=2"
             If OpenSQLConnection(connectionstring, "Master") Then
                 sQuery = "Insert into [" + SELLETOCommon.ADConnectionManager.GetSQLDBName() + "].dbo." + tablename + " values (" + Quotes(hostname) + "," + _
@@ -375,7 +375,7 @@ Partial Public Class BuiltinReports
         Dim ReceivedOwner As String = String.Empty
         Try
             'Get the owner name of the given server path
-            Call getOwnerofthedirectory(Folderpath, ReceivedOwner)
+            Call GetSharePathFromUNCPathForStoring(Folderpath, ReceivedOwner)
             sSQLQuery = "SELECT * FROM [" + SELLETOCommon.ADConnectionManager.GetSQLDBName() + "].dbo." + tablename + " Where 1=2"
             'check sql connection is open or not , if open return true else false 
             If OpenSQLConnection(connectionstring, SELLETOCommon.ADConnectionManager.GetSQLDBName()) Then
@@ -434,7 +434,7 @@ Partial Public Class BuiltinReports
         Dim ReceivedOwner As String = String.Empty
         Try
             ''Getting Folder/File owner name from the given path.
-            Call getOwnerofthedirectory(Path, ReceivedOwner)
+            Call GetSharePathFromUNCPathForStoring(Path, ReceivedOwner)
             sSQLQuery = "SELECT * FROM [" + SELLETOCommon.ADConnectionManager.GetSQLDBName() + "].dbo." + tablename + " Where 1=2"
             ''If sql connection is open, insert data into relavent sql table.
             If OpenSQLConnection(connectionstring, SELLETOCommon.ADConnectionManager.GetSQLDBName()) = True Then
@@ -497,7 +497,7 @@ Partial Public Class BuiltinReports
         Dim receivedowner As String = String.Empty
         Try
             'Get the owner name of the given server path
-            Call getOwnerofthedirectory(Folderpath, receivedowner)
+            Call GetSharePathFromUNCPathForStoring(Folderpath, receivedowner)
             sSQLQuery = "SELECT * FROM [" + SELLETOCommon.ADConnectionManager.GetSQLDBName() + "].dbo." + tablename + " Where 1=2"
 
             'check sql connection is open or not , if open return true else false
@@ -561,7 +561,7 @@ Partial Public Class BuiltinReports
         Dim receivedowner As String = String.Empty
         Try
             'Get the owner name of the given server path
-            Call getOwnerofthedirectory(Folderpath, receivedowner)
+            Call GetSharePathFromUNCPathForStoring(Folderpath, receivedowner)
             sSQLQuery = "SELECT * FROM [" + SELLETOCommon.ADConnectionManager.GetSQLDBName() + "].dbo." + tablename + " Where 1=2"
             sQuery = "Insert into [" + SELLETOCommon.ADConnectionManager.GetSQLDBName() + "].dbo." + tablename + "([Host Name],[SecShareName],[SecFolderName],[SecFolderPath],[User/Group Name],[Effective Permissions] ,[Type (Inherited & Explicit)]) values (" + _
                                         Quotes(hostname) + "," + _
@@ -651,7 +651,7 @@ Partial Public Class BuiltinReports
         Dim receivedowner As String = String.Empty
         Try
             'Get the owner name of the given server path
-            Call getOwnerofthedirectory(Folderpath, receivedowner)
+            Call GetSharePathFromUNCPathForStoring(Folderpath, receivedowner)
             sSQLQuery = "SELECT * FROM [" + SELLETOCommon.ADConnectionManager.GetSQLDBName() + "].dbo." + tablename + " Where 1=2"
             sQuery = "Insert into [" + SELLETOCommon.ADConnectionManager.GetSQLDBName() + "].dbo." + tablename + "([Host Name],[SecShareName],[SecFolder/FileName],[SecFolder/FilePath],[User/Group Name],[Effective Permissions] ,[Type (Inherited & Explicit)]) values (" + _
                                         Quotes(hostname) + "," + _

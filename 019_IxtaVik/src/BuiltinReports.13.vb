@@ -16,7 +16,6 @@ Partial Public Class BuiltinReports
     ''' There is one value per instance. Each call to SearchSubFolderPermissions overwrites it, so
     ''' overlapping searches on the same instance share it.
     ''' </summary>
-    Private srcfoldername As String
 
     ' <summary>
     ' These are the key suffixes for inherited ACEs. Explicit ACEs use the same text with "NI"
@@ -84,7 +83,7 @@ Partial Public Class BuiltinReports
 
     ''' <summary>
     ''' Processes the root folder and its share-level data first. With level 0 the rest of the tree
-    ''' goes to ProcessDirectory. Otherwise it walks the subfolders that GetSubFolders collects down
+    ''' goes to ProcessDirectory. Otherwise it walks the subfolders that FindSubFolderPermissions collects down
     ''' to the given depth.
     ''' </summary>
     Public Sub SearchSubFolderPermissions(ByVal strServerName As String, ByVal strFolderPath As String, ByVal bEnumSubFolder As Boolean, ByVal lSubFolderLevel As Long, ByVal bhidesameperm As Boolean, DomainName As String)
@@ -99,28 +98,28 @@ Partial Public Class BuiltinReports
         Try
             ' Stored before any call because the root path is passed on as the source folder name
             ' for every subfolder row.
-            srcfoldername = strFolderPath
+            mstrCurrentFolderPath = strFolderPath
 
-            GetFolderListedPermissions(srcfoldername, srcfoldername, "", False)
-            ProcessShareLevelPermissions(strServerName, srcfoldername, bhidesameperm)
+            ShowStatus(mstrCurrentFolderPath, mstrCurrentFolderPath, "", False)
+            ProcessShareLevelPermissions(strServerName, mstrCurrentFolderPath, bhidesameperm)
 
             ' Level 0 ends the method here, and FolderCollection is never filled.
             If lSubFolderLevel = 0 Then
-                ProcessDirectory(bEnumSubFolder, srcfoldername, strServerName, bhidesameperm)
+                ProcessDirectory(bEnumSubFolder, mstrCurrentFolderPath, strServerName, bhidesameperm)
                 Exit Sub
             End If
 
-            GetSubFolders(strFolderPath, lSubFolderLevel, FolderCollection)
+            FindSubFolderPermissions(strFolderPath, lSubFolderLevel, FolderCollection)
 
             ' One Try covers the whole loop. An exception on one subfolder stops all the remaining
             ' subfolders and is only logged.
             For Each subfolderpath As String In FolderCollection
                 ' Only the last path segment is passed. For a path ending in a separator,
                 ' Path.GetFileName returns an empty name.
-                GetFolderListedPermissions(srcfoldername, Path.GetFileName(subfolderpath), "", False)
+                ShowStatus(mstrCurrentFolderPath, Path.GetFileName(subfolderpath), "", False)
                 ' The root was already processed before the loop. This case-insensitive check
-                ' keeps it from being written twice if GetSubFolders returns it.
-                If Not String.Equals(subfolderpath, srcfoldername, StringComparison.InvariantCultureIgnoreCase) Then
+                ' keeps it from being written twice if FindSubFolderPermissions returns it.
+                If Not String.Equals(subfolderpath, mstrCurrentFolderPath, StringComparison.InvariantCultureIgnoreCase) Then
                     ProcessShareLevelPermissions(strServerName, subfolderpath, bhidesameperm)
                 End If
             Next
@@ -162,14 +161,14 @@ Partial Public Class BuiltinReports
 
             'check for share level 
             GetPermissions(FolderSecurity, pSrcFolderName, strShareFolder)
-            strfoldername = GetShareFolderNameFromUNCPath(sourceparentfolder)
+            strfoldername = GetShareFolderNameFromUNCPath(mstrCurrentFolderPath)
             strfoldername = Path.GetFileName(strfoldername)
 
             ' This comparison is ordinal and case-sensitive, unlike the root check in
             ' SearchSubFolderPermissions. Paths that differ only in case take the Else branch.
             ' Both branches produce the same strParentFolderName.
-            If String.Equals(sourceparentfolder, strFolderPath) Then
-                strsharedpath = sourceparentfolder
+            If String.Equals(mstrCurrentFolderPath, strFolderPath) Then
+                strsharedpath = mstrCurrentFolderPath
                 strParentFolderName = GetShareFolderNameFromUNCPath(strFolderPath)
                 strParentFolderName = Path.GetFileName(strParentFolderName)
             Else
@@ -190,7 +189,7 @@ Partial Public Class BuiltinReports
 
             ' bhidesameperm is read only for root directories. Non-root folders are always written
             ' regardless of it.
-            If Not (IsRootDirectory(strFolderPath)) Then
+            If Not (IsEqualACE(strFolderPath)) Then
                 ' The principal breakdown runs only when the MainTable insert returns True. A
                 ' failed insert skips it for this folder.
                 If InsertFolderSecurity(MainTable, pSrcFolderName, strfoldername, strParentFolderName, strFolderPath, strShareFolder, "", "") Then
@@ -279,7 +278,7 @@ Partial Public Class BuiltinReports
                 ' strPrincipalType is not cleared between ACEs, so it keeps the last value that
                 ' was set. An ACE whose type is none of Alias, Group, User or Well Known Sid falls
                 ' through every branch and leaves no entry.
-                GetPrincipalDN(DirectCast(ace.IdentityReference, System.Security.Principal.SecurityIdentifier), strServerName, strPrincipal, strPrincipalType)
+                TranslateAccountSid(DirectCast(ace.IdentityReference, System.Security.Principal.SecurityIdentifier), strServerName, strPrincipal, strPrincipalType)
                 CheckAppllicableFor = String.Empty
                 Dim PropSubfolders As Boolean = False
                 ' PropSubfolders and CheckAppllicableFor are reset before this call so nothing

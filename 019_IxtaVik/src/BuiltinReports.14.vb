@@ -76,7 +76,7 @@ Partial Public Class BuiltinReports
                 ' The branch below is chosen only by the account type this call leaves in
                 ' strAccountType. Only "Alias", "Group", "User" and "Well Known Sid" are handled.
                 ' A rule of any other type is skipped, and its account is not counted.
-                GetAccountType(CurrentAccessControlEntry.IdentityReference, strServerName, strDomainName, strAccountType)
+                TranslateAccountSid(CurrentAccessControlEntry.IdentityReference, strServerName, strDomainName, strAccountType)
 
                 'for app view folder
                 FSAceToCommaSeperated = String.Empty

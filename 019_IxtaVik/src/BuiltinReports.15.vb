@@ -106,7 +106,7 @@ Partial Public Class BuiltinReports
                 'Eg:Group,DOMAIN\Developers
                 'BEGIN---
                 'IDENTITYTYPE, NTACCOUNT VALUE
-                GetIdentityAndNTAccountValue(mFileSystemAccessRule.IdentityReference, mServerNameFromServerNode, mSourceSid, mFormattedIdentity)
+                TranslateAccountSid(mFileSystemAccessRule.IdentityReference, mServerNameFromServerNode, mSourceSid, mFormattedIdentity)
                 'END---
 
                 mSpecialPermission = String.Empty

@@ -2,7 +2,6 @@ Imports ARKWECommon
 
 Partial Public Class BuiltinReports
 
-    Private YLHfmZ As String
     ' <summary>
     ' Key suffixes that mark inherited allow and deny entries in the permission dictionaries.
     ' Non-inherited entries use "$AllowNI" and "$DenyNI" instead.
@@ -57,10 +56,10 @@ Partial Public Class BuiltinReports
             objACLs = objDirSecFolder.GetAccessRules(True, True, GetType(Security.Principal.SecurityIdentifier))
             Dim blnFlagGroup As Boolean
             For Each objACL In objACLs
-                GetDomainNameAndSID(CType(objACL.IdentityReference, Security.Principal.SecurityIdentifier), strServer, strSid, strUserDomain)
+                TranslateAccountSid(CType(objACL.IdentityReference, Security.Principal.SecurityIdentifier), strServer, strSid, strUserDomain)
                 strPermission_Special = String.Empty
                 blnFlagGroup = False
-                strMainPermission = GetDtlRights(objACL.FileSystemRights)
+                strMainPermission = InterpretAccesMaskEffectiveRights(objACL.FileSystemRights)
                 strPermission = CStr(strMainPermission)
                 strPermission_Special = CStr(strMainPermission)
                 If objACL.AccessControlType = Security.AccessControl.AccessControlType.Allow Then
@@ -317,7 +316,7 @@ Partial Public Class BuiltinReports
         Try
             strMainPermission = String.Empty
             If String.IsNullOrEmpty(strMainPermission) Then
-                strMainPermission = GetDtlRights(objRights)
+                strMainPermission = InterpretAccesMaskEffectiveRights(objRights)
                 strMainPermission = GetBasicCategory(strMainPermission, blnIsSpecial, strSpecialPermissions) 'This IsSpecial Flag is only for ACE List Reports
             End If
         Catch ex As Exception
@@ -335,7 +334,7 @@ Partial Public Class BuiltinReports
         Try
             strMainPermission = String.Empty
             If String.IsNullOrEmpty(strMainPermission) Then
-                strMainPermission = GetDtlRights(objRights)
+                strMainPermission = InterpretAccesMaskEffectiveRights(objRights)
                 strMainPermission = GetBasicCategorySpecial(strMainPermission, blnIsSpecial, strSpecialPermissions) 'This IsSpecial Flag is only for ACE List Reports
                 If blnIsSpecial = True Then
                     strMainPermission = String.Empty
@@ -356,7 +355,7 @@ Partial Public Class BuiltinReports
         Try
             strMainPermission = String.Empty
             If String.IsNullOrEmpty(strMainPermission) Then
-                strMainPermission = GetDtlRights(objRights)
+                strMainPermission = InterpretAccesMaskEffectiveRights(objRights)
                 strMainPermission = GetBasicCategory(strMainPermission, blnIsSpecial, strSpecialPermissions) 'This IsSpecial Flag is only for ACE List Reports
                 If blnIsSpecial = True Then
                     strMainPermission = String.Empty
@@ -489,15 +488,15 @@ Partial Public Class BuiltinReports
         Dim strServerName As String = String.Empty
         Try
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Arrow
-            ' Stores the two result table names for the scan. MtFKiZ is later passed to
+            ' Stores the two result table names for the scan. g_strFolderSecurityTable is later passed to
             ' FillFileRecords as the table for file rows.
-            YLHfmZ = strTableName1
-            MtFKiZ = strTableName2
+            g_strMainTable = strTableName1
+            g_strFolderSecurityTable = strTableName2
             Dim intCount As Integer
             For intCount = 0 To varShareFoldersList.GetUpperBound(0) - 1
                 ' The stop flag is checked only between shares, so a share already being scanned
                 ' finishes before the loop ends.
-                If fsTfN = True Then
+                If g_blnCancel = True Then
                     Exit For
                 End If
                 strServerName = GetServerNameFromUNCPath(CStr(varShareFoldersList(intCount)))
@@ -508,8 +507,8 @@ Partial Public Class BuiltinReports
                     Me.AssignedDomainController = String.Empty
                     Me.AssignedServerName = String.Empty
                     Me.AssignedDomainName = String.Empty
-                    OnDZoZ = String.Empty
-                    LfNrPZ = String.Empty
+                    mstrCurrentUserName = String.Empty
+                    mstrCurrentUsersPassword = String.Empty
                 End If
                 ' The report selection is worked out again for every share.
                 ' SeperatePrincipalsFromAceListUsingDictionary reads en to choose its report
@@ -551,7 +550,7 @@ Partial Public Class BuiltinReports
             objFileSecurityFolder = IO.File.GetAccessControl(strFolderPath)
             objACLs = objFileSecurityFolder.GetAccessRules(True, True, GetType(Security.Principal.SecurityIdentifier))
             GetDomainNamefromIdentityReference(objFileSecurityFolder, strServerName, strServer)
-            GetObjectType(strFolderPath, strObjectType)
+            CheckResourceType(strFolderPath, strObjectType)
             strShareName = GetShareFolderNameFromUNCPath(strShareFolderPath)
             strShareName = System.IO.Path.GetFileName(strShareName)
             ' The object name shown in the report is the last path segment. For a folder that is
@@ -582,7 +581,7 @@ Partial Public Class BuiltinReports
             End If
 
             'TO CHK WHETHER OBJECT IS LOCAL TO SHARE
-            If Not CheckIsObjectLocalToShareFolder(strFolderPath) Then
+            If Not IsEqualACE_File(strFolderPath) Then
                 'REPORT - OBJECTS WHOSE INHERITANCE IS ENABLED AND ARE NON - LOCAL
                 If SearchInheritedFileObjects(MainTable, strServerName, strShareName, strObjectPath, strObjectType, strFolderPath, strServer) Then
                     ' Pages are written only when SearchInheritedFileObjects returns True. Files
@@ -606,7 +605,7 @@ Partial Public Class BuiltinReports
                     SearchInheritedFileObjects(MainTable, strServerName, strShareName, strObjectPath, strObjectType, strFolderPath, strServer)
 
                     'Call FOr Files
-                    FillFileRecords(MtFKiZ, strServerName, strShareName, strObjectPath, strFolderPath, strInheritedFrom, strPermAndInheritMsg, strIsInherited, strIsSuppressed, strObjectType)
+                    FillFileRecords(g_strFolderSecurityTable, strServerName, strShareName, strObjectPath, strFolderPath, strInheritedFrom, strPermAndInheritMsg, strIsInherited, strIsSuppressed, strObjectType)
                 End If
             End If
 

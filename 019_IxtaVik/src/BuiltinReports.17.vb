@@ -46,7 +46,7 @@ Partial Public Class BuiltinReports
             End If
 
             'Convert the long path to UNC path if the path if long
-            Call ConvertLongPathToUNCPath(FolderSecurityPath, strFolderPathValue)
+            Call GetSharePathFromUNCPathForStoring(FolderSecurityPath, strFolderPathValue)
             If blnOpenSearchConnection = True Then
 
                 'Open the recordset
@@ -77,7 +77,7 @@ Partial Public Class BuiltinReports
                     searchrst("Host Name") = strServerName
                     searchrst("SecShareName") = FolderSecurityShareName
                     searchrst("SecFolder/FileName") = FolderSecurityFolderName
-                    ' The stored path is the form produced by ConvertLongPathToUNCPath, not
+                    ' The stored path is the form produced by GetSharePathFromUNCPathForStoring, not
                     ' FolderSecurityPath as passed in.
                     searchrst("SecFolder/FilePath") = strFolderPathValue
                     searchrst("User/Group Name") = PrincipalAccount
@@ -190,7 +190,7 @@ Partial Public Class BuiltinReports
                     Identity = New SecurityIdentifier(FinalSIDPrincipal)
                     ' The name and type are only ever set by this call. When no SID was found they
                     ' stay empty, and the account reaches none of the type branches below.
-                    Call ConvertSidToAccountname(Identity, strServerName, PrincipalobjectName, PrincipalobjectType)
+                    Call TranslateAccountSid(Identity, strServerName, PrincipalobjectName, PrincipalobjectType)
                     If String.Equals(PrincipalobjectName, UNKNOWN_ACCOUNT, StringComparison.InvariantCultureIgnoreCase) Then
                         Call WriteToLog(Err.Number, "Unable to translate the account" & Space(1) & strAccount & Space(1) & "on" & Space(1) & strServerName, "Built-in Reports", "SearchForSpecificUsersPermissionFromDictionary")
                     End If
@@ -200,11 +200,11 @@ Partial Public Class BuiltinReports
 
                 ' Only an account whose key equals the name returned for its own SID, ignoring
                 ' case, is searched. A key written in a different form from the one
-                ' ConvertSidToAccountname returns is skipped with no further log entry. So is a
+                ' TranslateAccountSid returns is skipped with no further log entry. So is a
                 ' key whose SID came back as Unknown Account.
                 If String.Equals(strAccount, PrincipalobjectName, StringComparison.InvariantCultureIgnoreCase) Then
                     Dim objectTypeClass As String = PrincipalobjectType
-                    ' The type strings compared here are those ConvertSidToAccountname writes. Any
+                    ' The type strings compared here are those TranslateAccountSid writes. Any
                     ' other type reaches none of the branches and is skipped.
                     If objectTypeClass = "User" Then
                         ' Presence is checked in the basic dictionary, keyed by the bare SID, but
@@ -309,7 +309,7 @@ Partial Public Class BuiltinReports
 
                 If Not String.IsNullOrEmpty(FinalSIDPrincipal) Then
                     Identity = New SecurityIdentifier(FinalSIDPrincipal)
-                    Call ConvertSidToAccountname(Identity, strServerName, PrincipalobjectName, PrincipalobjectType)
+                    Call TranslateAccountSid(Identity, strServerName, PrincipalobjectName, PrincipalobjectType)
                     If String.Equals(PrincipalobjectName, UNKNOWN_ACCOUNT, StringComparison.InvariantCultureIgnoreCase) Then
                         Call WriteToLog(Err.Number, "Unable to translate the account" & Space(1) & strAccount & Space(1) & "on" & Space(1) & strServerName, "Built-in Reports", "SearchForSpecificUsersPermissionFromDictionary")
                     End If

@@ -244,7 +244,7 @@ Partial Public Class BuiltinReports
 
                                         '----------------------------Search for direct Permissions----------------------------------
 
-                                        StorePermissionSearchResult(Username, strShareName, strShareFolderName, strFolderPath, strServerName, NewInheritedAdvPerms, NewNotInheritdAdvPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                        StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, NewInheritedAdvPerms, NewNotInheritdAdvPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
 
                                         AdvancedPermissionsInheritedsPresent = True
                                     End If
@@ -260,7 +260,7 @@ Partial Public Class BuiltinReports
                         ' were filled with base matches present, the store above already ran and
                         ' set the flag.
                         If PresentBaseInheritedPermissions.Count > 0 AndAlso AdvancedPermissionsInheritedsPresent = False Then
-                            StorePermissionSearchResult(Username, strShareName, strShareFolderName, strFolderPath, strServerName, NewInheritedAdvPerms, NewNotInheritdAdvPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, NewInheritedAdvPerms, NewNotInheritdAdvPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                         End If
                     End If
                     ' Clear these so that matches found for the inherited key do not carry into
@@ -288,7 +288,7 @@ Partial Public Class BuiltinReports
                                         ' where YES with "I" marks an inherited row. Both base
                                         ' lists and both extra lists are always passed, whichever
                                         ' kind of row is stored.
-                                        StorePermissionSearchResult(Username, strShareName, strShareFolderName, strFolderPath, strServerName, NewInheritedAdvPerms, NewNotInheritdAdvPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                        StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, NewInheritedAdvPerms, NewNotInheritdAdvPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                         AdvancedPermissionsNIsPresent = True
                                     End If
                                 End If
@@ -298,7 +298,7 @@ Partial Public Class BuiltinReports
 
                     If AppendToInherited = True Or AppendToNotInherited = True Then
                         If PresentBaseNotInheritedPermissions.Count > 0 AndAlso AdvancedPermissionsNIsPresent = False Then
-                            StorePermissionSearchResult(Username, strShareName, strShareFolderName, strFolderPath, strServerName, NewInheritedAdvPerms, NewNotInheritdAdvPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, NewInheritedAdvPerms, NewNotInheritdAdvPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                         End If
                     End If
 
@@ -319,7 +319,7 @@ Partial Public Class BuiltinReports
                                     If (PresentBaseInheritedPermissions.Count > 0 OrElse NewInheritedAdvPerms.Count > 0) Then
 
 
-                                        StorePermissionSearchResult(Username, strShareName, strShareFolderName, strFolderPath, strServerName, NewInheritedAdvPerms, NewNotInheritdAdvPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                        StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, NewInheritedAdvPerms, NewNotInheritdAdvPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                         AdvancedPermissionsInheritedsPresent = True
                                     End If
                                 End If
@@ -329,7 +329,7 @@ Partial Public Class BuiltinReports
 
                     If AppendToInherited = True Or AppendToNI = True Then
                         If PresentBaseInheritedPermissions.Count > 0 AndAlso AdvancedPermissionsInheritedsPresent = False Then
-                            StorePermissionSearchResult(Username, strShareName, strShareFolderName, strFolderPath, strServerName, NewInheritedAdvPerms, NewNotInheritdAdvPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, NewInheritedAdvPerms, NewNotInheritdAdvPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                         End If
                     End If
                     ' Clear these for the same reason as on the allow side: inherited deny matches
@@ -351,7 +351,7 @@ Partial Public Class BuiltinReports
                                     If (PresentBaseNotInheritedPermissions.Count > 0 OrElse NewInheritedAdvPerms.Count > 0) Then
 
 
-                                        StorePermissionSearchResult(Username, strShareName, strShareFolderName, strFolderPath, strServerName, NewInheritedAdvPerms, NewNotInheritdAdvPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                        StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, NewInheritedAdvPerms, NewNotInheritdAdvPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                         AdvancedPermissionsNIsPresent = True
                                     End If
                                 End If
@@ -361,7 +361,7 @@ Partial Public Class BuiltinReports
 
                     If AppendToInherited = True Or AppendToNotInherited = True Then
                         If PresentBaseNotInheritedPermissions.Count > 0 AndAlso AdvancedPermissionsNIsPresent = False Then
-                            StorePermissionSearchResult(Username, strShareName, strShareFolderName, strFolderPath, strServerName, NewInheritedAdvPerms, NewNotInheritdAdvPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, NewInheritedAdvPerms, NewNotInheritdAdvPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                         End If
                     End If
             End Select
@@ -442,9 +442,9 @@ Partial Public Class BuiltinReports
             ' value sends the same data to SQL Server.
             If ADConnectionManager.BackEndDatabase = 0 Then
 
-                ' The stored path is FullFilePath as produced by FolderSorting, not FolderPath as
+                ' The stored path is FullFilePath as produced by GetSharePathFromUNCPathForStoring, not FolderPath as
                 ' passed in.
-                FolderSorting(FolderPath, FullFilePath)
+                GetSharePathFromUNCPathForStoring(FolderPath, FullFilePath)
                 If OpenConnection(AccessCon, CurrentPath("PowerSearch.dat")) Then
                     ' "Where 1=2" returns no rows. It opens the table's column layout so AddNew
                     ' can build a record without reading any existing data.
@@ -496,7 +496,7 @@ Partial Public Class BuiltinReports
         Dim FullFilePath As String = String.Empty
 
         Try
-            FolderSorting(FolderPath, FullFilePath)
+            GetSharePathFromUNCPathForStoring(FolderPath, FullFilePath)
             strQuery = "SELECT * FROM [" & ADConnectionManager.GetSQLDBName() & "].dbo." & TableName & " Where 1=2"
             ' The connection opens against "Master", which is why the table name is fully
             ' qualified with the report database name.

@@ -166,7 +166,7 @@ Partial Public Class BuiltinReports
                     'If access connection available, proceed to store the data in access db
                     blnRecordSetOpenSecurity = OpenConnection(cn, CurrentPath("PowerSearch.dat"))
 
-                    Call ValidateSamAccountName(strFilePath, StrSecFolderPath)
+                    Call GetSharePathFromUNCPathForStoring(strFilePath, StrSecFolderPath)
 
 
                     If blnRecordSetOpenSecurity Then
@@ -216,7 +216,7 @@ Partial Public Class BuiltinReports
                     If lstUserGroupList.Count > 0 Then
 
                         strUserGroupList = String.Join(";", lstUserGroupList.ToArray())
-                        InsertSearchBulkFolderSecuritySQL(MtFKiZ, strUserGroupList)
+                        InsertSearchBulkFolderSecuritySQL(g_strFolderSecurityTable, strUserGroupList)
                     End If
                 End If
             End If
@@ -234,7 +234,7 @@ Partial Public Class BuiltinReports
 
         Try
 
-            Call ValidateSamAccountName(strSecurityPath, StrSecFolderPath)
+            Call GetSharePathFromUNCPathForStoring(strSecurityPath, StrSecFolderPath)
 
             strSelectQuery = "SELECT * FROM [" & ADConnectionManager.GetSQLDBName() & "].dbo." & strTableName & " Where 1=2"
 
@@ -321,9 +321,9 @@ Partial Public Class BuiltinReports
         Dim strPreviousShareServer As String = String.Empty
         Try
             'Get Parent table name
-            YLHfmZ = strTableName1
+            g_strMainTable = strTableName1
             'Get child table name
-            MtFKiZ = strTableName2
+            g_strFolderSecurityTable = strTableName2
             Dim i As Integer = 0
             For i = 0 To varShareFoldersList.GetUpperBound(0) - 1
                 'Server Name from share path
@@ -334,8 +334,8 @@ Partial Public Class BuiltinReports
                     AssignedServerName = String.Empty
                     AssignedDomainName = String.Empty
                     'Intialize previous selected server details
-                    OnDZoZ = String.Empty
-                    LfNrPZ = String.Empty
+                    mstrCurrentUserName = String.Empty
+                    mstrCurrentUsersPassword = String.Empty
                 End If
                 'Set User searched account list
                 en = GetAccountsToSearch(ReportName)
@@ -359,20 +359,20 @@ Partial Public Class BuiltinReports
         Try
 
             'Get Parent folder path
-            ed = strFolderPath
-            StoreSearchFolderPath(ed, ed, "", False)
+            mstrCurrentFolderPath = strFolderPath
+            ShowStatus(mstrCurrentFolderPath, mstrCurrentFolderPath, "", False)
             'Search permissions of the parent folder
-            SearchSubFilePermissions(strSearchServer, ed, blnHideIdenticalPermissons)
+            SearchSubFilePermissions(strSearchServer, mstrCurrentFolderPath, blnHideIdenticalPermissons)
 
             If lngSubFolderLevel = 0 Then
                 'Get file list with permission
-                ProcessDirectoryWithFile(ed, strSearchServer, blnHideIdenticalPermissons, bolEnumSubFoldersPer)
+                ProcessDirectoryWithFile(mstrCurrentFolderPath, strSearchServer, blnHideIdenticalPermissons, bolEnumSubFoldersPer)
             Else
                 'Get sub folder list
-                GetSubFolderList(strFolderPath, lngSubFolderLevel, rsFileNameList)
+                FindSubFileLevelsPermissions(strFolderPath, lngSubFolderLevel, rsFileNameList)
                 For Each strSubFolderName As String In rsFileNameList
-                    StoreSearchFolderPath(ed, System.IO.Path.GetFileName(strSubFolderName), "", False)
-                    If Not String.Equals(ed, strSubFolderName) Then
+                    ShowStatus(mstrCurrentFolderPath, System.IO.Path.GetFileName(strSubFolderName), "", False)
+                    If Not String.Equals(mstrCurrentFolderPath, strSubFolderName) Then
                         SearchSubFilePermissions(strSearchServer, strSubFolderName, blnHideIdenticalPermissons)
                     End If
                 Next
@@ -420,7 +420,7 @@ Partial Public Class BuiltinReports
             'Get Special Permissions for each account
             GetFileListedPermission(FileSecurity, strSearchServer, strPermissions)
             'Get file type
-            GetObjectType(strFilePath, strType)
+            CheckResourceType(strFilePath, strType)
             'To get shareName from parent folder path
             strShareName = GetShareFolderNameFromUNCPath(strParentFolderPath)
             'store last part of the share path as share name
@@ -455,7 +455,7 @@ Partial Public Class BuiltinReports
                 WriteToStatusFile(ValidatorInfo, strFilePath)
             End If
 
-            If Not CheckBreakInheritance(strFilePath) Then
+            If Not IsEqualACE_File(strFilePath) Then
                 'Store Advance File Permission to table
                 If StoreSharePermissions(MainTable, strSearchServer, strShareName, strFileName, strFilePath, strPermissions, strType, "") Then
                     'Find each account permissions to store permission in report result table

@@ -12,30 +12,22 @@ Imports ARKWECommon.gdatService
 
 Partial Public Class BuiltinReports
     ''' <summary>
-    ''' OnDZoZ and LfNrPZ hold the user name and password read from the connection manager for
+    ''' mstrCurrentUserName and mstrCurrentUsersPassword hold the user name and password read from the connection manager for
     ''' AssignedDomainName.
     ''' </summary>
-    Private OnDZoZ As String
-    Private LfNrPZ As String
     ''' <summary>
-    ''' fsTfN is set when Tboj4Z has text or the processing dialog reports a cancel.
+    ''' g_blnCancel is set when g_txtCancel has text or the processing dialog reports a cancel.
     ''' </summary>
-    Private fsTfN As Boolean
-    Private ed As String
-    Dim xW9ZbZ As ConnectionManager          'Connection object
-    Private Tboj4Z As System.Windows.Forms.TextBox
-    Private yASZeZ As Boolean
-    Private bStHM As Boolean
 
     Public Sub ProcessDirectoryWithFileForAudit(ByVal targetDirectory As String, ByVal StrServerName As String, ByVal lbhidesamperm As Boolean, ByVal blnEnumSubfolders As Boolean)
         ' Under On Error Resume Next a failing GetFiles or GetDirectories leaves its array as
         ' Nothing, and the IsNot Nothing checks below skip it. An unreadable folder is therefore
         ' passed over rather than ending the walk.
         On Error Resume Next
-        ' A non-empty Tboj4Z text is the stop signal. It sets fsTfN, and every later loop in this
-        ' walk still runs through its list but does no work while fsTfN is True.
-        If String.IsNullOrEmpty(Tboj4Z.Text.Trim) = False Then
-            fsTfN = True
+        ' A non-empty g_txtCancel text is the stop signal. It sets g_blnCancel, and every later loop in this
+        ' walk still runs through its list but does no work while g_blnCancel is True.
+        If String.IsNullOrEmpty(g_txtCancel.Text.Trim) = False Then
+            g_blnCancel = True
             Exit Sub
         End If
 
@@ -43,13 +35,13 @@ Partial Public Class BuiltinReports
         If Arrofdata IsNot Nothing Then
             Dim StrArrofdata As String
             For Each StrArrofdata In Arrofdata
-                If String.IsNullOrEmpty(Tboj4Z.Text.Trim) = False Then
-                    fsTfN = True
+                If String.IsNullOrEmpty(g_txtCancel.Text.Trim) = False Then
+                    g_blnCancel = True
                 End If
                 If String.IsNullOrEmpty(StrArrofdata) = False Then
-                    If fsTfN = False Then
-                        fo(ed, System.IO.Path.GetFileName(StrArrofdata), "", False)
-                        iq(StrServerName, StrArrofdata, lbhidesamperm)
+                    If g_blnCancel = False Then
+                        ShowStatus(mstrCurrentFolderPath, System.IO.Path.GetFileName(StrArrofdata), "", False)
+                        CurrentPermission(StrServerName, StrArrofdata, lbhidesamperm)
                     End If
                 End If
             Next
@@ -64,17 +56,17 @@ Partial Public Class BuiltinReports
         If SubDirectoryEntries IsNot Nothing Then
             Dim Drectoryname As String
             For Each Drectoryname In SubDirectoryEntries
-                If Not Tboj4Z Is Nothing Then
-                    If Tboj4Z.Text = "" Then
+                If Not g_txtCancel Is Nothing Then
+                    If g_txtCancel.Text = "" Then
 
                     Else
-                        fsTfN = True
+                        g_blnCancel = True
                     End If
                 End If
                 If Drectoryname <> "" Then
-                    If fsTfN = False Then
-                        fo(ed, System.IO.Path.GetFileName(Drectoryname), "", False)
-                        iq(StrServerName, Drectoryname, lbhidesamperm)
+                    If g_blnCancel = False Then
+                        ShowStatus(mstrCurrentFolderPath, System.IO.Path.GetFileName(Drectoryname), "", False)
+                        CurrentPermission(StrServerName, Drectoryname, lbhidesamperm)
 
                         ' With blnEnumSubfolders set, the whole tree is walked recursively.
                         ' Without it, only the files directly inside each subfolder are listed,
@@ -82,8 +74,8 @@ Partial Public Class BuiltinReports
                         If blnEnumSubfolders Then
                             Call ProcessDirectoryWithFileForAudit(Drectoryname, StrServerName, lbhidesamperm, blnEnumSubfolders)
                         Else
-                            If String.IsNullOrEmpty(Tboj4Z.Text.Trim) = False Then
-                                fsTfN = True
+                            If String.IsNullOrEmpty(g_txtCancel.Text.Trim) = False Then
+                                g_blnCancel = True
                                 Exit Sub
                             End If
 
@@ -91,13 +83,13 @@ Partial Public Class BuiltinReports
                             Dim strddr As String
                             If fides IsNot Nothing Then
                                 For Each strddr In fides
-                                    If String.IsNullOrEmpty(Tboj4Z.Text.Trim) = False Then
-                                        fsTfN = True
+                                    If String.IsNullOrEmpty(g_txtCancel.Text.Trim) = False Then
+                                        g_blnCancel = True
                                     End If
                                     If String.IsNullOrEmpty(strddr) = False Then
-                                        If fsTfN = False Then
-                                            fo(ed, System.IO.Path.GetFileName(strddr), "", False)
-                                            iq(StrServerName, strddr, lbhidesamperm)
+                                        If g_blnCancel = False Then
+                                            ShowStatus(mstrCurrentFolderPath, System.IO.Path.GetFileName(strddr), "", False)
+                                            CurrentPermission(StrServerName, strddr, lbhidesamperm)
                                         End If
                                     End If
                                 Next
@@ -125,7 +117,7 @@ Partial Public Class BuiltinReports
             For A = 0 To lngLevels - 1
                 newDir = New List(Of String)
                 For Each sDir As String In NextDirs
-                    Call fj(sDir, newDir)
+                    Call CollectLevelFolderPath(sDir, newDir)
                 Next
 
                 Call CopyItems(newDir, CurrentDirs)
@@ -150,18 +142,18 @@ Partial Public Class BuiltinReports
             For A = 0 To lngLevels - 1
                 ' The cancel flag is read from the processing dialog only at the start of each
                 ' level.
-                fsTfN = objProcessingDlg.mblnCollectionCanceled
-                If fsTfN = True Then
+                g_blnCancel = objProcessingDlg.mblnCollectionCanceled
+                If g_blnCancel = True Then
                     Exit For
                 End If
 
                 newDir = New List(Of String)
                 For Each sDir As String In NextDirs
-                    If fsTfN = True Then
+                    If g_blnCancel = True Then
                         Exit For
                     End If
 
-                    Call fj(sDir, newDir)
+                    Call CollectLevelFolderPath(sDir, newDir)
                 Next
 
                 Call CopyItems(newDir, CurrentDirs)
@@ -257,8 +249,8 @@ ErrorHandler:
         Try
             ' ed holds the root path for the whole audit. The loops below compare entries against
             ' it to skip the root.
-            ed = strpath
-            fo("", "", "Finding domain Controller.Please wait", False)
+            mstrCurrentFolderPath = strpath
+            ShowStatus("", "", "Finding domain Controller.Please wait", False)
             If Not String.IsNullOrEmpty(StrServerName) Then
 
 
@@ -273,8 +265,8 @@ ErrorHandler:
 
                 ' The credentials are reset before each lookup so values from an earlier audit are
                 ' not carried over.
-                Me.OnDZoZ = String.Empty
-                Me.LfNrPZ = String.Empty
+                Me.mstrCurrentUserName = String.Empty
+                Me.mstrCurrentUsersPassword = String.Empty
                 objADConnObj.GetDCName(StrServerName, strComputerDomain, AssignedDomainController)
                 objADConnObj = Nothing
                 ' Removes every "\\" pair and surrounding spaces from the returned controller
@@ -289,66 +281,66 @@ ErrorHandler:
             psailnfomrcm = ConnectionStatus.ConMGRConnectionStatusNotConnected
             bContinueLoop = True
             ' Only interactive runs look up or prompt for credentials. Otherwise only the
-            ' HasRights result is kept, in yASZeZ.
+            ' HasRights result is kept, in mblnHasAccessRights.
             If IsInteractive = "Y" Then
                 If Not String.IsNullOrEmpty(AssignedDomainName) Then
-                    ADConnectionManager.GetUserNamePasswordForDomain(AssignedDomainName, Me.OnDZoZ, Me.LfNrPZ)
+                    ADConnectionManager.GetUserNamePasswordForDomain(AssignedDomainName, Me.mstrCurrentUserName, Me.mstrCurrentUsersPassword)
                 End If
                 ' The connection manager is consulted only when the account lacks rights and no
                 ' stored user name and password were found. And evaluates every operand, so
                 ' HasRights() runs even when credentials exist.
-                If Not HasRights() And String.IsNullOrEmpty(OnDZoZ) And String.IsNullOrEmpty(LfNrPZ) Then
-                    objConnStatus = xW9ZbZ.GetConnectionStatus(AssignedDomainName)
+                If Not HasRights() And String.IsNullOrEmpty(mstrCurrentUserName) And String.IsNullOrEmpty(mstrCurrentUsersPassword) Then
+                    objConnStatus = g_ConnectionManager.GetConnectionStatus(AssignedDomainName)
 
                     conObj = Nothing
 
-                    If xW9ZbZ.GetConnectionObject(AssignedDomainName, conObj) = True Then
-                        Me.OnDZoZ = conObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyUserName)
-                        Me.LfNrPZ = conObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyPassword)
+                    If g_ConnectionManager.GetConnectionObject(AssignedDomainName, conObj) = True Then
+                        Me.mstrCurrentUserName = conObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyUserName)
+                        Me.mstrCurrentUsersPassword = conObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyPassword)
 
 
                         conObj = Nothing
                     End If
 
-                    ' A cancelled login skips the connection, and bStHM keeps its earlier value.
+                    ' A cancelled login skips the connection, and mblnIsConnected keeps its earlier value.
                     If Not (objConnStatus = ConnectionManagerPropertyIDs.ConMGRPropertyLoginCanceled) Then
-                        bStHM = ConnectToComputer(xW9ZbZ, AssignedDomainName, AssignedDomainController, "root\cimv2", OnDZoZ, LfNrPZ, oSdProp, bContinueLoop, MainWindowHandle, psailnfomrcm, bServerConnectionSuccess, strErrDesc)
+                        mblnIsConnected = ConnectToComputer(g_ConnectionManager, AssignedDomainName, AssignedDomainController, "root\cimv2", mstrCurrentUserName, mstrCurrentUsersPassword, oSdProp, bContinueLoop, MainWindowHandle, psailnfomrcm, bServerConnectionSuccess, strErrDesc)
                         If bServerConnectionSuccess Then
-                            If xW9ZbZ.GetConnectionObject(AssignedDomainName, adWMIObj) Then
+                            If g_ConnectionManager.GetConnectionObject(AssignedDomainName, adWMIObj) Then
                                 ' After a successful connection, the fields are re-read so they
                                 ' hold what the connection manager stored for AssignedDomainName.
-                                OnDZoZ = adWMIObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyUserName)
-                                LfNrPZ = adWMIObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyPassword)
+                                mstrCurrentUserName = adWMIObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyUserName)
+                                mstrCurrentUsersPassword = adWMIObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyPassword)
                                 adWMIObj = Nothing
                             End If
 
                         End If
                     End If
                 Else
-                    bStHM = True
+                    mblnIsConnected = True
                 End If
 
             Else
 
-                yASZeZ = HasRights()
+                mblnHasAccessRights = HasRights()
             End If
 
 
-            fo(ed, ed, "", False)
-            gi(strComputerDomain, ed, lbhidesamperm)
+            ShowStatus(mstrCurrentFolderPath, mstrCurrentFolderPath, "", False)
+            GetFileObjectEffectivePermission(strComputerDomain, mstrCurrentFolderPath, lbhidesamperm)
 
             ' A level of 0 hands the root to ProcessDirectoryWithFile. Any other value first lists
             ' folders and files down to that many levels.
             If lngLevels = 0 Then
-                ProcessDirectoryWithFile(ed, strComputerDomain, lbhidesamperm, blnEnumSubfolders)
+                ProcessDirectoryWithFile(mstrCurrentFolderPath, strComputerDomain, lbhidesamperm, blnEnumSubfolders)
             Else
                 Call FindSubFileLevelsPermissions(strpath, lngLevels, adCollArr)
                 For Each SelectedpathItem In adCollArr
-                    fo(ed, System.IO.Path.GetFileName(SelectedpathItem), "", False)
+                    ShowStatus(mstrCurrentFolderPath, System.IO.Path.GetFileName(SelectedpathItem), "", False)
                     ' The root is the first entry of adCollArr and was already passed to gi before
                     ' this branch, so it is skipped here.
-                    If Not String.Equals(ed, SelectedpathItem) Then
-                        gi(strComputerDomain, SelectedpathItem, lbhidesamperm)
+                    If Not String.Equals(mstrCurrentFolderPath, SelectedpathItem) Then
+                        GetFileObjectEffectivePermission(strComputerDomain, SelectedpathItem, lbhidesamperm)
                     End If
                 Next SelectedpathItem
             End If
@@ -425,8 +417,8 @@ ErrorHandler:
 
         Try
 
-            ed = strpath
-            fo("", "", "Finding domain controller.Please wait", False)
+            mstrCurrentFolderPath = strpath
+            ShowStatus("", "", "Finding domain controller.Please wait", False)
 
             If Not String.IsNullOrEmpty(StrServerName) Then
 
@@ -449,8 +441,8 @@ ErrorHandler:
 
                 End If
                 AssignedDomainName = StrServerName
-                Me.OnDZoZ = String.Empty
-                Me.LfNrPZ = String.Empty
+                Me.mstrCurrentUserName = String.Empty
+                Me.mstrCurrentUsersPassword = String.Empty
                 objADConnObj.GetDCName(StrServerName, strComputerDomain, AssignedDomainController)
                 objADConnObj = Nothing
                 AssignedDomainController = AssignedDomainController.Replace("\\", "").Trim
@@ -465,51 +457,51 @@ ErrorHandler:
             bContinueLoop = True
             If IsInteractive = "Y" Then
                 If Not String.IsNullOrEmpty(AssignedDomainName) Then
-                    ADConnectionManager.GetUserNamePasswordForDomain(AssignedDomainName, Me.OnDZoZ, Me.LfNrPZ)
+                    ADConnectionManager.GetUserNamePasswordForDomain(AssignedDomainName, Me.mstrCurrentUserName, Me.mstrCurrentUsersPassword)
                 End If
-                If Not HasRights() And String.IsNullOrEmpty(OnDZoZ) And String.IsNullOrEmpty(LfNrPZ) Then
-                    objConnStatus = xW9ZbZ.GetConnectionStatus(AssignedDomainName)
+                If Not HasRights() And String.IsNullOrEmpty(mstrCurrentUserName) And String.IsNullOrEmpty(mstrCurrentUsersPassword) Then
+                    objConnStatus = g_ConnectionManager.GetConnectionStatus(AssignedDomainName)
 
                     conObj = Nothing
 
-                    If xW9ZbZ.GetConnectionObject(AssignedDomainName, conObj) = True Then
-                        Me.OnDZoZ = conObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyUserName)
-                        Me.LfNrPZ = conObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyPassword)
+                    If g_ConnectionManager.GetConnectionObject(AssignedDomainName, conObj) = True Then
+                        Me.mstrCurrentUserName = conObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyUserName)
+                        Me.mstrCurrentUsersPassword = conObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyPassword)
 
 
                         conObj = Nothing
                     End If
 
                     If Not (objConnStatus = ConnectionManagerPropertyIDs.ConMGRPropertyLoginCanceled) Then
-                        bStHM = ConnectToComputer(xW9ZbZ, AssignedDomainName, AssignedDomainController, "root\cimv2", OnDZoZ, LfNrPZ, oSdProp, bContinueLoop, MainWindowHandle, psailnfomrcm, bServerConnectionSuccess, strErrDesc)
+                        mblnIsConnected = ConnectToComputer(g_ConnectionManager, AssignedDomainName, AssignedDomainController, "root\cimv2", mstrCurrentUserName, mstrCurrentUsersPassword, oSdProp, bContinueLoop, MainWindowHandle, psailnfomrcm, bServerConnectionSuccess, strErrDesc)
                         If bServerConnectionSuccess Then
-                            If xW9ZbZ.GetConnectionObject(AssignedDomainName, adWMIObj) Then
-                                OnDZoZ = adWMIObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyUserName)
-                                LfNrPZ = adWMIObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyPassword)
+                            If g_ConnectionManager.GetConnectionObject(AssignedDomainName, adWMIObj) Then
+                                mstrCurrentUserName = adWMIObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyUserName)
+                                mstrCurrentUsersPassword = adWMIObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyPassword)
                                 adWMIObj = Nothing
                             End If
                         End If
                     End If
                 Else
-                    bStHM = True
+                    mblnIsConnected = True
                 End If
 
             Else
 
-                yASZeZ = HasRights()
+                mblnHasAccessRights = HasRights()
             End If
-            fp(ed, ed)
-            gh(strComputerDomain, ed, lbhidesamperm)
+            UpdateLabels(mstrCurrentFolderPath, mstrCurrentFolderPath)
+            GetFolderObjectEffectivePermission(strComputerDomain, mstrCurrentFolderPath, lbhidesamperm)
             If lngLevels = 0 Then
-                ProcessDirectory(blnEnumSubfolders, ed, strComputerDomain, lbhidesamperm)
+                ProcessDirectory(blnEnumSubfolders, mstrCurrentFolderPath, strComputerDomain, lbhidesamperm)
             Else
                 Call FindSubFolderPermissions(strpath, lngLevels, alCollArrtmp)
                 For Each strCollArr In alCollArrtmp
-                    fp(ed, System.IO.Path.GetFileName(strCollArr))
+                    UpdateLabels(mstrCurrentFolderPath, System.IO.Path.GetFileName(strCollArr))
                     ' The root is the first entry of alCollArrtmp and was already passed to gh
                     ' above, so it is skipped here.
-                    If Not String.Equals(strCollArr, ed) Then
-                        gh(strComputerDomain, strCollArr, lbhidesamperm)
+                    If Not String.Equals(strCollArr, mstrCurrentFolderPath) Then
+                        GetFolderObjectEffectivePermission(strComputerDomain, strCollArr, lbhidesamperm)
                     End If
                 Next strCollArr
             End If

@@ -15,7 +15,7 @@ Partial Public Class BuiltinReports
     ' text never contains "$", so a key can't collide with another principal's key.
     ' </summary>
     ' <summary>
-    ' Passed to WriteAllFilesWithPermissions as the inherited flag. YES goes with the inherited
+    ' Passed to StoreSearchBasicPermission as the inherited flag. YES goes with the inherited
     ' keys ($Allow, $Deny) and NO with the non-inherited ones ($AllowNI, $DenyNI).
     ' </summary>
     ' <summary>
@@ -70,7 +70,7 @@ Partial Public Class BuiltinReports
             For Each perm As FileSystemAccessRule In authorizationRuleCollection
 
                 ''Get the current SID      
-                PopulateUserGroupNameFromSid(perm.IdentityReference, strServerName, result_userGroupSid, objectType)
+                TranslateAccountSid(perm.IdentityReference, strServerName, result_userGroupSid, objectType)
 
                 ''Get permissions
                 Dim extractAllowPermissionAdvanced As String = String.Empty
@@ -712,7 +712,7 @@ Partial Public Class BuiltinReports
                                     ' The first listed permission that is in CommonPermissions is
                                     ' the one reported. Because newer ACEs were placed first, that
                                     ' comes from the ACE enumerated last.
-                                    WriteAllFilesWithPermissions(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Permission, strCurrentSID, ALLOW_ONLY, YES, ObjectType)
+                                    StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Permission, strCurrentSID, ALLOW_ONLY, YES, ObjectType)
                                     ' At most one row per key per dictionary. Without this, a
                                     ' listing holding several watched permissions would write
                                     ' several rows for the same file and SID.
@@ -737,7 +737,7 @@ Partial Public Class BuiltinReports
                                 ' When the mode excludes inherited keys, the loop still runs
                                 ' through every entry but writes nothing.
                                 If SearchForContainerInheritance = True Or SearchForBoth = True Then
-                                    WriteAllFilesWithPermissions(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Permission, strCurrentSID, ALLOW_ONLY, YES, ObjectType)
+                                    StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Permission, strCurrentSID, ALLOW_ONLY, YES, ObjectType)
                                     Exit For
                                 End If
                             End If
@@ -758,7 +758,7 @@ Partial Public Class BuiltinReports
 
                             If CommonPermissions.Contains(Permission) Then
                                 If SearchForObjectInheritance = True Or SearchForBoth = True Then
-                                    WriteAllFilesWithPermissions(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Permission, strCurrentSID, ALLOW_ONLY, NO, ObjectType)
+                                    StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Permission, strCurrentSID, ALLOW_ONLY, NO, ObjectType)
                                     Exit For
                                 End If
                             End If
@@ -776,7 +776,7 @@ Partial Public Class BuiltinReports
 
                             If CommonPermissions.Contains(Permission) Then
                                 If SearchForObjectInheritance = True Or SearchForBoth = True Then
-                                    WriteAllFilesWithPermissions(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Permission, strCurrentSID, ALLOW_ONLY, NO, ObjectType)
+                                    StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Permission, strCurrentSID, ALLOW_ONLY, NO, ObjectType)
                                     Exit For
                                 End If
                             End If
@@ -795,7 +795,7 @@ Partial Public Class BuiltinReports
 
                             If CommonPermissions.Contains(Permission) Then
                                 If SearchForContainerInheritance = True Or SearchForBoth = True Then
-                                    WriteAllFilesWithPermissions(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Permission, strCurrentSID, DENY_ONLY, YES, ObjectType)
+                                    StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Permission, strCurrentSID, DENY_ONLY, YES, ObjectType)
                                     Exit For
                                 End If
                             End If
@@ -813,7 +813,7 @@ Partial Public Class BuiltinReports
 
                             If CommonPermissions.Contains(Permission) Then
                                 If SearchForContainerInheritance = True Or SearchForBoth = True Then
-                                    WriteAllFilesWithPermissions(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Permission, strCurrentSID, DENY_ONLY, YES, ObjectType)
+                                    StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Permission, strCurrentSID, DENY_ONLY, YES, ObjectType)
                                     Exit For
                                 End If
                             End If
@@ -832,7 +832,7 @@ Partial Public Class BuiltinReports
 
                             If CommonPermissions.Contains(Permission) Then
                                 If SearchForObjectInheritance = True Or SearchForBoth = True Then
-                                    WriteAllFilesWithPermissions(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Permission, strCurrentSID, DENY_ONLY, NO, ObjectType)
+                                    StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Permission, strCurrentSID, DENY_ONLY, NO, ObjectType)
                                     Exit For
                                 End If
                             End If
@@ -850,7 +850,7 @@ Partial Public Class BuiltinReports
 
                             If CommonPermissions.Contains(Permission) Then
                                 If SearchForObjectInheritance = True Or SearchForBoth = True Then
-                                    WriteAllFilesWithPermissions(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Permission, strCurrentSID, DENY_ONLY, NO, ObjectType)
+                                    StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Permission, strCurrentSID, DENY_ONLY, NO, ObjectType)
                                     Exit For
                                 End If
                             End If
@@ -862,7 +862,7 @@ Partial Public Class BuiltinReports
 
         Catch ex As Exception
             ' Any exception stops the remaining lookups for this SID. Rows already written by
-            ' WriteAllFilesWithPermissions stay written.
+            ' StoreSearchBasicPermission stay written.
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "SearchAllItemsForFullControlPermissions")
 
         End Try

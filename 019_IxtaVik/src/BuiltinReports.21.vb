@@ -17,173 +17,6 @@ Partial Public Class BuiltinReports
 #End Region
 
 #Region "Search all permissions for FullControl"
-    Public Function SearchAllItemsForAllFullControlPermissions1(ByRef HoldingBasicPermssions As Dictionary(Of String, String), ByRef HoldingAdvancedPermissions As Dictionary(Of String, String), Username As String, strFolderPath As String, strCurrentSID As String, InheritanceType As String, strShareName As String, strShareFolderName As String, strServerName As String, ObjectType As String, IsBasic As Boolean) As Boolean
-        Dim ListAllAdvanced As New List(Of String)
-        Dim ListAllBasic As New List(Of String)
-        Dim ADvancedPermissionValue As String = String.Empty
-        Dim BasicPermissionValue As String = String.Empty
-        Dim FullControlArray As String()
-        Dim PermissionArray As String()
-        Dim AllowFullControl As Boolean = False
-        Dim MatchNotInherited As Boolean = False
-        Dim MatchInherited As Boolean = False
-
-        Dim AdvancedPermissionArray As String()
-
-        ' Stored permission values are '#'-separated lists, and RemoveEmptyEntries drops blank
-        ' segments, so "Read#FullControl#" splits to {"Read", "FullControl"}.
-        FullControlArray = {"#"}
-
-        Try
-            ' InheritanceMode 0 reports both inherited and explicit entries, 1 reports only
-            ' inherited ones and 2 only explicit ones. Any other value leaves all three flags
-            ' False, so nothing is stored.
-            If InheritanceMode = 0 Then
-                AllowFullControl = True
-            ElseIf InheritanceMode = 1 Then
-                MatchInherited = True
-            ElseIf InheritanceMode = 2 Then
-                MatchNotInherited = True
-            End If
-
-            ' Keys are the SID plus a suffix. "$Allow" and "$Deny" hold inherited entries, which
-            ' are stored with Inherited "Yes". "$AllowNI" and "$DenyNI" hold explicit entries,
-            ' which are stored with Inherited "No".
-            Select Case InheritanceType
-                Case BuiltinReports.ALLOW_ONLY
-                    If HoldingBasicPermssions.ContainsKey(strCurrentSID & BuiltinReports.ALLOW) Then
-                        HoldingBasicPermssions.TryGetValue(strCurrentSID & BuiltinReports.ALLOW, BasicPermissionValue)
-                        PermissionArray = BasicPermissionValue.Split(FullControlArray, StringSplitOptions.RemoveEmptyEntries)
-                        For Each actualPerm As String In PermissionArray
-                            If actualPerm = "FullControl" Then
-                                If (AllowFullControl Or MatchInherited) Then
-                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, actualPerm, strCurrentSID, BuiltinReports.ALLOW_ONLY, BuiltinReports.YES, ObjectType)
-                                    ' Stop at the first match so one list yields at most one
-                                    ' record, even if "FullControl" appears in it more than once.
-                                    Exit For
-                                End If
-                            End If
-                        Next
-                    End If
-
-                    ' Cleared between lookups. Each block reads the value only after its own
-                    ' ContainsKey check succeeds.
-                    BasicPermissionValue = String.Empty
-                    If HoldingAdvancedPermissions.ContainsKey(strCurrentSID & BuiltinReports.ALLOW) Then
-                        HoldingAdvancedPermissions.TryGetValue(strCurrentSID & BuiltinReports.ALLOW, BasicPermissionValue)
-                        AdvancedPermissionArray = BasicPermissionValue.Split(FullControlArray, StringSplitOptions.RemoveEmptyEntries)
-                        For Each actualProm As String In AdvancedPermissionArray
-                            If actualProm = "FullControl" Then
-                                If (AllowFullControl Or MatchInherited) Then
-
-                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, actualProm, strCurrentSID, BuiltinReports.ALLOW_ONLY, BuiltinReports.YES, ObjectType)
-                                    Exit For
-                                End If
-                            End If
-                        Next
-                    End If
-
-                    PermissionArray = Nothing
-                    AdvancedPermissionArray = Nothing
-
-                    ' Explicit (not inherited) allow entries are only reported when the mode
-                    ' includes explicit entries.
-                    If HoldingBasicPermssions.ContainsKey(strCurrentSID & "$AllowNI") Then
-                        HoldingBasicPermssions.TryGetValue(strCurrentSID & "$AllowNI", BasicPermissionValue)
-                        PermissionArray = BasicPermissionValue.Split(FullControlArray, StringSplitOptions.RemoveEmptyEntries)
-                        For Each actualPerm As String In PermissionArray
-                            If actualPerm = "FullControl" Then
-                                If (AllowFullControl Or MatchNotInherited) Then
-                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, actualPerm, strCurrentSID, BuiltinReports.ALLOW_ONLY, BuiltinReports.NO, ObjectType)
-                                    Exit For
-                                End If
-                            End If
-                        Next
-                    End If
-
-                    BasicPermissionValue = String.Empty
-                    If HoldingAdvancedPermissions.ContainsKey(strCurrentSID & "$AllowNI") Then
-                        HoldingAdvancedPermissions.TryGetValue(strCurrentSID & "$AllowNI", BasicPermissionValue)
-                        AdvancedPermissionArray = BasicPermissionValue.Split(FullControlArray, StringSplitOptions.RemoveEmptyEntries)
-                        For Each actualProm As String In AdvancedPermissionArray
-                            If actualProm = "FullControl" Then
-                                If (AllowFullControl Or MatchNotInherited) Then
-                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, actualProm, strCurrentSID, BuiltinReports.ALLOW_ONLY, BuiltinReports.NO, ObjectType)
-                                    Exit For
-                                End If
-                            End If
-                        Next
-                    End If
-
-                ' The deny branch mirrors the allow branch, with DENY_ONLY as the access control
-                ' type.
-                Case BuiltinReports.DENY_ONLY
-                    If HoldingBasicPermssions.ContainsKey(strCurrentSID & BuiltinReports.DENY) Then
-                        HoldingBasicPermssions.TryGetValue(strCurrentSID & BuiltinReports.DENY, BasicPermissionValue)
-                        PermissionArray = BasicPermissionValue.Split(FullControlArray, StringSplitOptions.RemoveEmptyEntries)
-                        For Each actualPerm As String In PermissionArray
-                            If actualPerm = "FullControl" Then
-                                If (AllowFullControl Or MatchInherited) Then
-                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, actualPerm, strCurrentSID, BuiltinReports.DENY_ONLY, BuiltinReports.YES, ObjectType)
-                                    Exit For
-                                End If
-                            End If
-                        Next
-                    End If
-
-                    BasicPermissionValue = String.Empty
-                    If HoldingAdvancedPermissions.ContainsKey(strCurrentSID & BuiltinReports.DENY) Then
-                        HoldingAdvancedPermissions.TryGetValue(strCurrentSID & BuiltinReports.DENY, BasicPermissionValue)
-                        AdvancedPermissionArray = BasicPermissionValue.Split(FullControlArray, StringSplitOptions.RemoveEmptyEntries)
-                        For Each actualProm As String In AdvancedPermissionArray
-                            If actualProm = "FullControl" Then
-                                If (AllowFullControl Or MatchInherited) Then
-                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, actualProm, strCurrentSID, BuiltinReports.DENY_ONLY, BuiltinReports.YES, ObjectType)
-                                    Exit For
-                                End If
-                            End If
-                        Next
-                    End If
-                    PermissionArray = Nothing
-                    AdvancedPermissionArray = Nothing
-
-                    If HoldingBasicPermssions.ContainsKey(strCurrentSID & "$DenyNI") Then
-                        HoldingBasicPermssions.TryGetValue(strCurrentSID & "$DenyNI", BasicPermissionValue)
-                        PermissionArray = BasicPermissionValue.Split(FullControlArray, StringSplitOptions.RemoveEmptyEntries)
-                        For Each actualPerm As String In PermissionArray
-                            If actualPerm = "FullControl" Then
-                                If (AllowFullControl Or MatchNotInherited) Then
-                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, actualPerm, strCurrentSID, BuiltinReports.DENY_ONLY, BuiltinReports.NO, ObjectType)
-                                    Exit For
-                                End If
-                            End If
-                        Next
-                    End If
-
-                    BasicPermissionValue = String.Empty
-                    If HoldingAdvancedPermissions.ContainsKey(strCurrentSID & "$DenyNI") Then
-                        HoldingAdvancedPermissions.TryGetValue(strCurrentSID & "$DenyNI", BasicPermissionValue)
-                        AdvancedPermissionArray = BasicPermissionValue.Split(FullControlArray, StringSplitOptions.RemoveEmptyEntries)
-                        For Each actualProm As String In AdvancedPermissionArray
-                            If actualProm = "FullControl" Then
-                                If (AllowFullControl Or MatchNotInherited) Then
-                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, actualProm, strCurrentSID, BuiltinReports.DENY_ONLY, BuiltinReports.NO, ObjectType)
-                                    Exit For
-                                End If
-                            End If
-                        Next
-                    End If
-
-            End Select
-
-        Catch ex As Exception
-
-
-            ' The error is logged and not rethrown. Records stored before the failure stay stored.
-            mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "SearchAllItemsForAllFullControlPermissions")
-        End Try
-    End Function
-
     ''' <summary>
     ''' Writes one finding row when at least one of the six lists has entries. The backend decides
     ''' whether it goes to the local data file or to SQL Server.
@@ -270,13 +103,13 @@ Partial Public Class BuiltinReports
                 If (ADConnectionManager.BackEndDatabase = BackEndDatabases.DataTable) Then
                     ' The connection is opened and closed once for each record written.
                     IsConnected = mGlob.OpenConnection(objConnection, Me.CurrentPath("PowerSearch.dat"))
-                    ' The data file receives strCurrentPath from ResolveFolderPath, while the SQL
+                    ' The data file receives strCurrentPath from GetSharePathFromUNCPathForStoring, while the SQL
                     ' branch is passed strFolderPath unchanged.
-                    ResolveFolderPath(strFolderPath, strCurrentPath)
+                    GetSharePathFromUNCPathForStoring(strFolderPath, strCurrentPath)
                     If IsConnected Then
                         ' "Where 1=2" matches no rows. The recordset is opened only for its column
                         ' layout, so AddNew can append a row.
-                        strQuery = ("SELECT * FROM  " & MtFKiZ & " Where 1=2")
+                        strQuery = ("SELECT * FROM  " & g_strFolderSecurityTable & " Where 1=2")
                         IsValid = mGlob.OpenRecordSet(objRecordset, strQuery, objConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                         If IsValid Then
                             objRecordset.AddNew()
@@ -341,7 +174,7 @@ Partial Public Class BuiltinReports
                     Dim perms As String = String.Empty
                     Dim addtionperms As String = String.Empty
                     ' The SQL branch picks perms by inheritance type alone and passes IsBasic on
-                    ' to StoreSearchPermissionsToDatabase.
+                    ' to CreateFolderSearchBulkInsertQuery.
                     If String.Equals(strInheritanceType, BuiltinReports.NOTINHERITED, StringComparison.InvariantCultureIgnoreCase) Then
                         perms = sbAdditionsN.ToString
                         addtionperms = sbExtrasN.ToString
@@ -349,14 +182,14 @@ Partial Public Class BuiltinReports
                         perms = sbAdditionsIN.ToString
                         addtionperms = sbExtrasIN.ToString
                     End If
-                    StoreSearchPermissionsToDatabase(MtFKiZ, strServerName, strShareName, strShareFolderName, strFolderPath, Username, sbAdditionsIE.ToString, sbAdditionsE.ToString, DirCurrentSID, strAccessControlType, strInherited, strObjectType, AccessList, perms, strInheritanceType, addtionperms, IsBasic)
+                    CreateFolderSearchBulkInsertQuery(g_strFolderSecurityTable, strServerName, strShareName, strShareFolderName, strFolderPath, Username, sbAdditionsIE.ToString, sbAdditionsE.ToString, DirCurrentSID, strAccessControlType, strInherited, strObjectType, AccessList, perms, strInheritanceType, addtionperms, IsBasic)
                     Dim Access As String = String.Empty
                     ' Entries in AccessList are joined with ";" before the sequence update, so
                     ' {"a", "b"} becomes "a;b". If the list is empty, UpdateSearchSequence is not
                     ' called.
                     If AccessList.Count > 0 Then
                         Access = String.Join(";", AccessList.ToArray())
-                        UpdateSearchSequence(MtFKiZ, Access)
+                        InsertSearchBulkFolderSecuritySQL(g_strFolderSecurityTable, Access)
                     End If
                 End If
             End If
@@ -366,107 +199,6 @@ Partial Public Class BuiltinReports
             mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreSearchCompactedPermissions")
         End Try
     End Sub
-
-    ''' <summary>
-    ''' Matches the SID's advanced permission list against Me.AdvancedPermissions through
-    ''' SearchForEqualityPermissions. Each entry that comes back is stored as its own record.
-    ''' </summary>
-    Public Function SearchForAdvancedPermissions_BACK(ByRef HoldingAdvancePerms As Dictionary(Of String, String), Username As String, strFolderPath As String, strCurrentSID As String, InheritanceType As String, strShareName As String, strShareFolderName As String, strServerName As String, ItemObejectType As String) As Boolean
-        Dim AdvancedPermissionsValueHold As New List(Of String)
-        Dim equal_ints As New List(Of String)
-        Dim AdvancedPermissionsValue As String = String.Empty
-        Try
-            Select Case InheritanceType
-                Case BuiltinReports.ALLOW_ONLY
-                    If HoldingAdvancePerms.ContainsKey(strCurrentSID & BuiltinReports.ALLOW) Then
-                        HoldingAdvancePerms.TryGetValue(strCurrentSID & BuiltinReports.ALLOW, AdvancedPermissionsValue)
-                        ' An empty stored value skips the search, so no records are written for
-                        ' it.
-                        If String.IsNullOrEmpty(AdvancedPermissionsValue) = False Then
-                            SearchForEqualityPermissions(Me.AdvancedPermissions, strCurrentSID, AdvancedPermissionsValue, AdvancedPermissionsValueHold, equal_ints)
-                            If AdvancedPermissionsValueHold.Count > 0 Then
-                                For Each lim As String In AdvancedPermissionsValueHold
-                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lim, strCurrentSID, BuiltinReports.ALLOW_ONLY, BuiltinReports.YES, ItemObejectType)
-                                Next
-                            End If
-                            ' Entries in equal_ints are stored only when ExactPermissions is
-                            ' False.
-                            If (equal_ints.Count > 0) And (ExactPermissions = False) Then
-                                For Each liol As String In equal_ints
-                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, liol, strCurrentSID, BuiltinReports.ALLOW_ONLY, BuiltinReports.YES, ItemObejectType)
-                                Next
-
-                            End If
-                        End If
-                    End If
-
-
-                Case BuiltinReports.DENY_ONLY
-                    If HoldingAdvancePerms.ContainsKey(strCurrentSID & BuiltinReports.DENY) Then
-                        HoldingAdvancePerms.TryGetValue(strCurrentSID & BuiltinReports.DENY, AdvancedPermissionsValue)
-                        If String.IsNullOrEmpty(AdvancedPermissionsValue) = False Then
-                            SearchForEqualityPermissions(Me.AdvancedPermissions, strCurrentSID, AdvancedPermissionsValue, AdvancedPermissionsValueHold, equal_ints)
-                            If AdvancedPermissionsValueHold.Count > 0 Then
-                                For Each lim As String In AdvancedPermissionsValueHold
-                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lim, strCurrentSID, BuiltinReports.DENY_ONLY, BuiltinReports.YES, ItemObejectType)
-                                Next
-                            End If
-                            If (equal_ints.Count > 0) And (ExactPermissions = False) Then
-                                For Each liol As String In equal_ints
-                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, liol, strCurrentSID, BuiltinReports.DENY_ONLY, BuiltinReports.YES, ItemObejectType)
-                                Next
-
-                            End If
-                        End If
-                    End If
-
-                Case BuiltinReports.ALLOW_ONLY
-                    If HoldingAdvancePerms.ContainsKey(strCurrentSID & "$AllowNI") Then
-                        HoldingAdvancePerms.TryGetValue(strCurrentSID & "$AllowNI", AdvancedPermissionsValue)
-                        If String.IsNullOrEmpty(AdvancedPermissionsValue) = False Then
-                            SearchForEqualityPermissions(Me.AdvancedPermissions, strCurrentSID, AdvancedPermissionsValue, AdvancedPermissionsValueHold, equal_ints)
-                            If AdvancedPermissionsValueHold.Count > 0 Then
-                                For Each lim As String In AdvancedPermissionsValueHold
-                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lim, strCurrentSID, BuiltinReports.ALLOW_ONLY, BuiltinReports.NO, ItemObejectType)
-                                Next
-                            End If
-                            If (equal_ints.Count > 0) And (ExactPermissions = False) Then
-                                For Each liol As String In equal_ints
-                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, liol, strCurrentSID, BuiltinReports.ALLOW_ONLY, BuiltinReports.NO, ItemObejectType)
-                                Next
-
-                            End If
-                        End If
-                    End If
-
-                Case BuiltinReports.DENY_ONLY
-                    If HoldingAdvancePerms.ContainsKey(strCurrentSID & "$DenyNI") Then
-                        HoldingAdvancePerms.TryGetValue(strCurrentSID & "$DenyNI", AdvancedPermissionsValue)
-                        If String.IsNullOrEmpty(AdvancedPermissionsValue) = False Then
-                            SearchForEqualityPermissions(Me.AdvancedPermissions, strCurrentSID, AdvancedPermissionsValue, AdvancedPermissionsValueHold, equal_ints)
-                            If AdvancedPermissionsValueHold.Count > 0 Then
-                                For Each lim As String In AdvancedPermissionsValueHold
-                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lim, strCurrentSID, BuiltinReports.DENY_ONLY, BuiltinReports.NO, ItemObejectType)
-                                Next
-                            End If
-                            If (equal_ints.Count > 0) And (ExactPermissions = False) Then
-                                For Each liol As String In equal_ints
-                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, liol, strCurrentSID, BuiltinReports.DENY_ONLY, BuiltinReports.NO, ItemObejectType)
-                                Next
-
-                            End If
-                        End If
-                    End If
-
-
-            End Select
-        Catch ex As Exception
-
-
-            mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "SearchForAdvancedPermissions")
-        End Try
-
-    End Function
 
 
 #End Region

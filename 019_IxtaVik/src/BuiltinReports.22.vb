@@ -56,7 +56,7 @@ Partial Public Class BuiltinReports
                             If lstextandnotinherit.Count > 0 Then
                                 For Each AProp As String In lstextandnotinherit
 
-                                    FillResultsArray(Username, strShareName, strShareFolderName, strFolderPath, strServerName, AProp, _
+                                    StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, AProp, _
                                                                    strCurrentSID, ALLOW_ONLY, YES, ItemObejectType)
 
                                 Next
@@ -66,7 +66,7 @@ Partial Public Class BuiltinReports
                             If lstextandinherit.Count > 0 And ExactPermissions = False Then
                                 For Each AProp As String In lstextandinherit
 
-                                    FillResultsArray(Username, strShareName, strShareFolderName, strFolderPath, strServerName, AProp, _
+                                    StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, AProp, _
                                                                    strCurrentSID, ALLOW_ONLY, YES, ItemObejectType)
 
                                 Next
@@ -96,7 +96,7 @@ Partial Public Class BuiltinReports
                             If lstextandnotinherit.Count > 0 Then
                                 For Each AProp As String In lstextandnotinherit
 
-                                    FillResultsArray(Username, strShareName, strShareFolderName, strFolderPath, strServerName, AProp, _
+                                    StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, AProp, _
                                                                    strCurrentSID, ALLOW_ONLY, NO, ItemObejectType)
 
                                 Next
@@ -105,7 +105,7 @@ Partial Public Class BuiltinReports
                             If lstextandinherit.Count > 0 And ExactPermissions = False Then
                                 For Each AProp As String In lstextandinherit
 
-                                    FillResultsArray(Username, strShareName, strShareFolderName, strFolderPath, strServerName, AProp, _
+                                    StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, AProp, _
                                                                    strCurrentSID, ALLOW_ONLY, NO, ItemObejectType)
 
                                 Next
@@ -130,7 +130,7 @@ Partial Public Class BuiltinReports
                             If lstextandnotinherit.Count > 0 Then
                                 For Each AProp As String In lstextandnotinherit
 
-                                    FillResultsArray(Username, strShareName, strShareFolderName, strFolderPath, strServerName, AProp, _
+                                    StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, AProp, _
                                                                strCurrentSID, DENY_ONLY, YES, ItemObejectType)
 
                                 Next
@@ -139,7 +139,7 @@ Partial Public Class BuiltinReports
                             If lstextandinherit.Count > 0 And ExactPermissions = False Then
                                 For Each AProp As String In lstextandinherit
 
-                                    FillResultsArray(Username, strShareName, strShareFolderName, strFolderPath, strServerName, AProp, _
+                                    StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, AProp, _
                                                                   strCurrentSID, DENY_ONLY, YES, ItemObejectType)
 
                                 Next
@@ -165,7 +165,7 @@ Partial Public Class BuiltinReports
                             If lstextandnotinherit.Count > 0 Then
                                 For Each AProp As String In lstextandnotinherit
 
-                                    FillResultsArray(Username, strShareName, strShareFolderName, strFolderPath, strServerName, AProp, _
+                                    StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, AProp, _
                                                                    strCurrentSID, DENY_ONLY, NO, ItemObejectType)
 
                                 Next
@@ -174,7 +174,7 @@ Partial Public Class BuiltinReports
                             If lstextandinherit.Count > 0 And ExactPermissions = False Then
                                 For Each AProp As String In lstextandinherit
 
-                                    FillResultsArray(Username, strShareName, strShareFolderName, strFolderPath, strServerName, AProp, _
+                                    StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, AProp, _
                                                                    strCurrentSID, DENY_ONLY, NO, ItemObejectType)
 
                                 Next
@@ -268,7 +268,7 @@ Partial Public Class BuiltinReports
 
                             ' Both lists go to FillResultsArray in one call, so no
                             ' ExactPermissions check is made here.
-                            FillResultsArray(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstextandnotinherit, _
+                            StoreSearchAdvancedPermissions(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstextandnotinherit, _
                                             lstextandinherit, strCurrentSID, DENY_ONLY, NO, ObjectType)
                         End If
                     End If
@@ -401,7 +401,7 @@ Partial Public Class BuiltinReports
         blnSameDomain = False
 
         Try
-            ed = strPath
+            mstrCurrentFolderPath = strPath
 
             ' blnSameDomain is True only when the previous share used the same domain. The domain
             ' controller lookup below is then skipped, and the controller found for the earlier
@@ -411,19 +411,19 @@ Partial Public Class BuiltinReports
             End If
 
             AssignedDomainName = strDomainName
-            OnDZoZ = String.Empty
-            LfNrPZ = String.Empty
+            mstrCurrentUserName = String.Empty
+            mstrCurrentUsersPassword = String.Empty
 
             If IncludeMembership AndAlso Not String.IsNullOrEmpty(strDomainName) AndAlso Not blnSameDomain Then
                 AssignedDomainName = strDomainName
-                OnDZoZ = String.Empty
-                LfNrPZ = String.Empty
-                GetUserNamePasswordForDomain(strDomainName, OnDZoZ, LfNrPZ)
-                AssignedDomainController = GetPDCName(strDomainName, OnDZoZ, LfNrPZ, Nothing)
+                mstrCurrentUserName = String.Empty
+                mstrCurrentUsersPassword = String.Empty
+                GetUserNamePasswordForDomain(strDomainName, mstrCurrentUserName, mstrCurrentUsersPassword)
+                AssignedDomainController = GetPDCName(strDomainName, mstrCurrentUserName, mstrCurrentUsersPassword, Nothing)
                 ' Credentials are cleared after the controller lookup and fetched again below only
                 ' when IncludeMembership needs them.
-                OnDZoZ = String.Empty
-                LfNrPZ = String.Empty
+                mstrCurrentUserName = String.Empty
+                mstrCurrentUsersPassword = String.Empty
 
                 If AssignedDomainController = "" Then
                     WriteToLog(0, "Unable to find domain controller.The reported information may be incorrect", "Built-in Reports", "FindSubFolderPermissions")
@@ -436,69 +436,69 @@ Partial Public Class BuiltinReports
 
                 If IsInteractive = "Y" Then
                     If Not String.IsNullOrEmpty(AssignedDomainName) Then
-                        GetUserNamePasswordForDomain(AssignedDomainName, OnDZoZ, LfNrPZ)
+                        GetUserNamePasswordForDomain(AssignedDomainName, mstrCurrentUserName, mstrCurrentUsersPassword)
                     End If
 
                     ' A connection is attempted only when the caller lacks rights and no stored
-                    ' credentials exist for the domain. Otherwise bStHM is simply set to True.
-                    If Not HasRights() And String.IsNullOrEmpty(OnDZoZ) And String.IsNullOrEmpty(LfNrPZ) Then
-                        varConnectionStatus = xW9ZbZ.GetConnectionStatus(AssignedDomainName)
+                    ' credentials exist for the domain. Otherwise mblnIsConnected is simply set to True.
+                    If Not HasRights() And String.IsNullOrEmpty(mstrCurrentUserName) And String.IsNullOrEmpty(mstrCurrentUsersPassword) Then
+                        varConnectionStatus = g_ConnectionManager.GetConnectionStatus(AssignedDomainName)
                         objConnectAsInfo = Nothing
 
-                        If xW9ZbZ.GetConnectionObject(AssignedDomainName, objConnectAsInfo) Then
-                            OnDZoZ = CStr(objConnectAsInfo.GetInfo(ConMGRProperty.ConMGRPropertyUserName))
-                            LfNrPZ = CStr(objConnectAsInfo.GetInfo(ConMGRProperty.ConMGRPropertyPassword))
+                        If g_ConnectionManager.GetConnectionObject(AssignedDomainName, objConnectAsInfo) Then
+                            mstrCurrentUserName = CStr(objConnectAsInfo.GetInfo(ConMGRProperty.ConMGRPropertyUserName))
+                            mstrCurrentUsersPassword = CStr(objConnectAsInfo.GetInfo(ConMGRProperty.ConMGRPropertyPassword))
                             objConnectAsInfo = Nothing
                         End If
 
                         ' When the stored status equals ConMGRPropertyLoginCanceled, no connection
-                        ' is tried and bStHM keeps the value it had before this call.
+                        ' is tried and mblnIsConnected keeps the value it had before this call.
                         If Not varConnectionStatus = ConMGRProperty.ConMGRPropertyLoginCanceled Then
-                            bStHM = ConnectToComputer(xW9ZbZ, AssignedDomainName, AssignedDomainController, "root\cimv2", OnDZoZ, LfNrPZ, _
+                            mblnIsConnected = ConnectToComputer(g_ConnectionManager, AssignedDomainName, AssignedDomainController, "root\cimv2", mstrCurrentUserName, mstrCurrentUsersPassword, _
                                                       objService, blnShowLoginDialog, MainWindowHandle, lConnectionStatus, blnNewCredentials, objError)
 
                             ' When the login dialog gave new credentials, they are read back so
                             ' that later connections to this domain use them.
                             If blnNewCredentials Then
-                                If xW9ZbZ.GetConnectionObject(AssignedDomainName, objNewConnectAsInfo) Then
-                                    OnDZoZ = CStr(objNewConnectAsInfo.GetInfo(ConMGRProperty.ConMGRPropertyUserName))
-                                    LfNrPZ = CStr(objNewConnectAsInfo.GetInfo(ConMGRProperty.ConMGRPropertyPassword))
+                                If g_ConnectionManager.GetConnectionObject(AssignedDomainName, objNewConnectAsInfo) Then
+                                    mstrCurrentUserName = CStr(objNewConnectAsInfo.GetInfo(ConMGRProperty.ConMGRPropertyUserName))
+                                    mstrCurrentUsersPassword = CStr(objNewConnectAsInfo.GetInfo(ConMGRProperty.ConMGRPropertyPassword))
                                     objNewConnectAsInfo = Nothing
                                 End If
                             End If
                         End If
                     Else
-                        bStHM = True
+                        mblnIsConnected = True
                     End If
                 Else
-                    yASZeZ = HasRights()
+                    mblnHasAccessRights = HasRights()
                 End If
             End If
 
             ' The share root is always reported first, whatever the folder level.
-            SetCurrentFolder(ed, ed)
-            GetFolderObjectPermissions(strComputerName, ed, lbhidesamperm, strDomainName)
+            UpdateLabels(mstrCurrentFolderPath, mstrCurrentFolderPath)
+            GetFolderObjectPermissions(strComputerName, mstrCurrentFolderPath, lbhidesamperm, strDomainName)
 
             ' A level of 0 means the whole tree is walked, going deeper only when blnSubfolder is
-            ' True. Any other level reports only the folders that ListSubFolders returns.
+            ' True. Any other level reports only the folders that FindSubFolderPermissions returns.
             If lFolderLevel = 0 Then
-                TraverseDirectory(blnSubfolder, ed, strComputerName, lbhidesamperm)
+                TraverseDirectory(blnSubfolder, mstrCurrentFolderPath, strComputerName, lbhidesamperm)
                 Exit Sub
             End If
 
-            ListSubFolders(strPath, lFolderLevel, lstCompletedSubfolders)
+            FindSubFolderPermissions(strPath, lFolderLevel, lstCompletedSubfolders)
 
             For Each strDirectory In lstCompletedSubfolders
                 'Check whether the user wants to cancel the process
-                fsTfN = objProcessingDlg.mblnCollectionCanceled
-                If fsTfN Then
+                g_blnCancel = objProcessingDlg.mblnCollectionCanceled
+                If g_blnCancel Then
                     Exit For
                 End If
 
-                SetCurrentFolder(ed, Path.GetFileName(strDirectory))
+                UpdateLabels(mstrCurrentFolderPath, Path.GetFileName(strDirectory))
                 ' The share root was already reported above, so it is skipped here by an exact,
                 ' case-sensitive match on the path.
-                If Not String.Equals(strDirectory, ed) Then
+                If Not String.Equals(strDirectory, mstrCurrentFolderPath) Then
                     GetFolderObjectPermissions(strComputerName, strDirectory, lbhidesamperm, strDomainName)
                 End If
             Next
@@ -543,9 +543,9 @@ Partial Public Class BuiltinReports
             Cursor.Current = Cursors.Arrow
 
             ' Table names are kept in fields so that the per-folder methods can write to them.
-            ' MtFKiZ is the one used for compare rows.
-            YLHfmZ = strTableName1
-            MtFKiZ = strTableName2
+            ' g_strFolderSecurityTable is the one used for compare rows.
+            g_strMainTable = strTableName1
+            g_strFolderSecurityTable = strTableName2
 
             ' Progress reports and cancellation on the background worker are turned on only
             ' outside schedule mode.
@@ -554,7 +554,7 @@ Partial Public Class BuiltinReports
                 ProcessingDialog.mBackGroundWorker.WorkerSupportsCancellation = True
             End If
 
-            dy = CurrentPath("ARKBR.ark")
+            mstrDBServer = CurrentPath("ARKBR.ark")
 
             globalConnectionList = New List(Of String)
 
@@ -567,8 +567,8 @@ Partial Public Class BuiltinReports
             For lngCount = 0 To (varShareFoldersList.GetUpperBound(0) - 1) Step 1
 
                 'Check whether the user wants to cancel the process
-                fsTfN = objProcessingDlg.mblnCollectionCanceled
-                If fsTfN Then
+                g_blnCancel = objProcessingDlg.mblnCollectionCanceled
+                If g_blnCancel Then
                     Exit For
                 End If
 
@@ -649,7 +649,7 @@ Partial Public Class BuiltinReports
             ' than account names.
             varAuthCol = varFrdInfo.GetAccessRules(True, True, GetType(Security.Principal.SecurityIdentifier))
 
-            GetInheritance(varFrdInfo, StrServerName, strInhertitedFrom)
+            GetOwnerName(varFrdInfo, StrServerName, strInhertitedFrom)
             strShareFolderName = GetShareFolderNameFromUNCPath(strShareFolderPath)
             strShareFolderName = Path.GetFileName(strShareFolderName)
 
@@ -679,7 +679,7 @@ Partial Public Class BuiltinReports
             ' A path not yet in the main table gets a full row, and duplicates are removed
             ' afterwards. A path already there gets only a "Same as parent" row, and only when
             ' lbhidesamperm is False. With lbhidesamperm set, such folders produce no rows at all.
-            If Not MainTableHasValues(strFolderPath) Then
+            If Not IsEqualACE(strFolderPath) Then
                 If FillResultsArray(MainTable, StrServerName, strShareFolderName, strResourceName, strFolderPath, strInhertitedFrom, "", "") Then
                     SearchAndRemoveDuplicateInMainTable(strShareFolderName, strResourceName, strFolderPath, StrServerName, strInhertitedFrom)
                 End If
@@ -695,11 +695,11 @@ Partial Public Class BuiltinReports
                     FillResultsArray(MainTable, StrServerName, strShareFolderName, strResourceName, strFolderPath, strInhertitedFrom, "", strApplyTo)
 
                     ' IsResourceReport decides which compare table writer gets the row. Both write
-                    ' to the table name kept in MtFKiZ.
+                    ' to the table name kept in g_strFolderSecurityTable.
                     If Not IsResourceReport Then ' if false is passed then it is shareFolderSubFolderFilePermission
-                        FillResultsArrayForCompareReport(MtFKiZ, StrServerName, strShareFolderName, strResourceName, strFolderPath, strApplyTo, strInheritedStatus, strType, strFullPath, strFullComPath, "", "", "")
+                        FillResultsArrayForCompareReport(g_strFolderSecurityTable, StrServerName, strShareFolderName, strResourceName, strFolderPath, strApplyTo, strInheritedStatus, strType, strFullPath, strFullComPath, "", "", "")
                     Else
-                        FillResultArrayForResourceFolderSubFolderFilePermission(MtFKiZ, StrServerName, strShareFolderName, strResourceName, strFolderPath, strApplyTo, strInheritedStatus, strType, strFullPath, strFullComPath, "", "", "")
+                        FillResultArrayForResourceFolderSubFolderFilePermission(g_strFolderSecurityTable, StrServerName, strShareFolderName, strResourceName, strFolderPath, strApplyTo, strInheritedStatus, strType, strFullPath, strFullComPath, "", "", "")
                     End If
 
                 End If
@@ -744,9 +744,9 @@ Partial Public Class BuiltinReports
 
                 If Not String.IsNullOrEmpty(theDirectory) Then
                     'Check whether the user wants to cancel the process
-                    fsTfN = objProcessingDlg.mblnCollectionCanceled
-                    If Not fsTfN Then
-                        SetCurrentFolder(ed, Path.GetFileName(theDirectory))
+                    g_blnCancel = objProcessingDlg.mblnCollectionCanceled
+                    If Not g_blnCancel Then
+                        UpdateLabels(mstrCurrentFolderPath, Path.GetFileName(theDirectory))
                         ' The domain comes from AssignedDomainName, which FindSubFolderPermissions
                         ' sets before it calls this method.
                         GetFolderObjectPermissions(StrServerName, theDirectory, lbhidesamperm, AssignedDomainName)

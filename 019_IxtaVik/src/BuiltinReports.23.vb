@@ -111,9 +111,9 @@ Partial Public Class BuiltinReports
             'Set all the access rules
             objAuthorizationRule = objDirectorySecurity.GetAccessRules(True, True, GetType(Security.Principal.SecurityIdentifier))
 
-            ' The share name comes from mstrCurrentSharePath rather than strFolderPath, so every
+            ' The share name comes from mstrCurrentFolderPath rather than strFolderPath, so every
             ' subfolder row of one share carries the same share name.
-            strShareFolderName = GetShareFolderNameFromUNCPath(mstrCurrentSharePath)
+            strShareFolderName = GetShareFolderNameFromUNCPath(mstrCurrentFolderPath)
             ' Path.GetFileName keeps only the text after the last separator. For example,
             ' "\\srv\Data" becomes "Data".
             strShareFolderName = Path.GetFileName(strShareFolderName)
@@ -123,11 +123,11 @@ Partial Public Class BuiltinReports
 
                 ' Cancellation is checked once per rule before any lookup, so a rule that has
                 ' already started still writes its rows unless the split loop below sees the flag.
-                fsTfN = objProcessingDlg.mblnCollectionCanceled
-                If fsTfN Then : Exit For : End If
+                g_blnCancel = objProcessingDlg.mblnCollectionCanceled
+                If g_blnCancel Then : Exit For : End If
 
                 'Get the account name and the account type
-                TranslateSIDToName(CType(objAuthorizationRuleCol.IdentityReference, Security.Principal.SecurityIdentifier), strServerName, strAccountName, strAccountType)
+                TranslateAccountSid(CType(objAuthorizationRuleCol.IdentityReference, Security.Principal.SecurityIdentifier), strServerName, strAccountName, strAccountType)
 
                 'Reset the variable
                 blnIsIdentityNameExists = False
@@ -187,7 +187,7 @@ Partial Public Class BuiltinReports
                     ' CRLF with a trailing line break, and an empty list gives "".
                     For Each strGroupMember As String In lstUsers
 
-                        If fsTfN Then : Exit For : End If
+                        If g_blnCancel Then : Exit For : End If
 
                         If Not String.IsNullOrEmpty(sbMemberName.ToString()) Then
                             sbMemberName.Append(strGroupMember).Append(vbCrLf)
@@ -217,12 +217,12 @@ Partial Public Class BuiltinReports
                     'Report Type
                     If Not IsResourceReport Then
                         'Store permissions in the existing table
-                        StoreFolderSecurityProperties(MtFKiZ, AssignedServerName, strShareFolderName,
+                        StoreFolderSecurityProperties(g_strFolderSecurityTable, AssignedServerName, strShareFolderName,
                                strSubFolderName, strFolderPath, strAccountName, strPermissionType, strReputationScore, strInheritedFrom, strSubAccountType, strType,
                                objAuthorizationRuleCol.IdentityReference.ToString, sbMemberName.ToString())
                     Else
                         'Store permissions in the existing table
-                        TransposeStoreFolderSecurityProperties(MtFKiZ, AssignedServerName, strShareFolderName,
+                        TransposeStoreFolderSecurityProperties(g_strFolderSecurityTable, AssignedServerName, strShareFolderName,
                                strSubFolderName, strFolderPath, strAccountName, strPermissionType, strReputationScore, strInheritedFrom, strSubAccountType, strType,
                                objAuthorizationRuleCol.IdentityReference.ToString, sbMemberName.ToString())
                     End If
@@ -237,8 +237,8 @@ Partial Public Class BuiltinReports
 
                         ' Cancellation is checked for each piece, so a cancelled run can leave one
                         ' rule with only some of its pieces stored.
-                        fsTfN = objProcessingDlg.mblnCollectionCanceled
-                        If fsTfN Then : Exit For : End If
+                        g_blnCancel = objProcessingDlg.mblnCollectionCanceled
+                        If g_blnCancel Then : Exit For : End If
 
                         ' Empty pieces come from leading, trailing or doubled separators and
                         ' produce no row.
@@ -247,14 +247,14 @@ Partial Public Class BuiltinReports
                             'write the output here.
                             If Not IsResourceReport Then
                                 'Store permissions in the existing table
-                                StoreFolderSecurityProperties(MtFKiZ, AssignedServerName, strShareFolderName,
+                                StoreFolderSecurityProperties(g_strFolderSecurityTable, AssignedServerName, strShareFolderName,
                         strSubFolderName, strFolderPath, strAccountName, temporaryString,
                         strReputationScore, strInheritedFrom, strSubAccountType, strType,
                                objAuthorizationRuleCol.IdentityReference.ToString, sbMemberName.ToString())
                             Else
 
                                 'Store permissions in the existing table
-                                TransposeStoreFolderSecurityProperties(MtFKiZ, AssignedServerName, strShareFolderName,
+                                TransposeStoreFolderSecurityProperties(g_strFolderSecurityTable, AssignedServerName, strShareFolderName,
                         strSubFolderName, strFolderPath, strAccountName, temporaryString,
                         strReputationScore, strInheritedFrom, strSubAccountType, strType,
                                objAuthorizationRuleCol.IdentityReference.ToString, sbMemberName.ToString())
@@ -334,15 +334,15 @@ Partial Public Class BuiltinReports
             If ADConnectionManager.BackEndDatabase = DBType.MSACCESS Then
 
                 ' The Folder Path column receives strTempPath, not strFolderPath, so the report
-                ' shows whatever GetDBPath leaves in it.
-                GetDBPath(strFolderPath, strTempPath)
+                ' shows whatever GetSharePathFromUNCPathForStoring leaves in it.
+                GetSharePathFromUNCPathForStoring(strFolderPath, strTempPath)
 
-                If Not IsValidFileSize(dy) Then
+                If Not IsValidFileSize(mstrDBServer) Then
                     DatabaseName = SwapDatabase(DatabaseName)
                 End If
 
                 'Open the connection
-                If OpenConnection(objConnection, dy) Then
+                If OpenConnection(objConnection, mstrDBServer) Then
 
                     'Intialize the database insert query 
                     strSQLTemp = "SELECT * FROM " & strTable & " Where 1=2"
@@ -432,7 +432,7 @@ Partial Public Class BuiltinReports
 
         Try
             Err.Number = 0
-            GetDBPath(strFolderPath, strTempPath)
+            GetSharePathFromUNCPathForStoring(strFolderPath, strTempPath)
 
             'Intialize the database insert query 
             strSQLTemp = "SELECT * FROM [" & ADConnectionManager.GetSQLDBName() & "].dbo." & strTable & " Where 1=2"
@@ -522,10 +522,10 @@ Partial Public Class BuiltinReports
         Try
 
             If ADConnectionManager.BackEndDatabase = DBType.MSACCESS Then
-                GetDBPath(strFolderPath, strTempPath)
+                GetSharePathFromUNCPathForStoring(strFolderPath, strTempPath)
 
                 'Open the connection
-                If OpenConnection(objConnection, dy) Then
+                If OpenConnection(objConnection, mstrDBServer) Then
 
                     'Intialize the database insert query 
                     strSQLTemp = "SELECT * FROM " & strTable & " Where 1=2"
@@ -625,7 +625,7 @@ Partial Public Class BuiltinReports
         Dim strSQLInsert As String = String.Empty
 
         Try
-            GetDBPath(strFolderPath, strTempPath)
+            GetSharePathFromUNCPathForStoring(strFolderPath, strTempPath)
 
             'Intialize the database insert query 
             strSQLTemp = "SELECT * FROM [" & ADConnectionManager.GetSQLDBName() & "].dbo." & strTable & " Where 1=2"
@@ -742,13 +742,13 @@ Partial Public Class BuiltinReports
         Try
 
             'Reset the value of constants to the passed table names
-            YLHfmZ = strTableName1
+            g_strMainTable = strTableName1
             ' The table names are kept in fields because the per-rule storage calls read them from
             ' there rather than from parameters.
-            MtFKiZ = strTableName2
+            g_strFolderSecurityTable = strTableName2
 
             'Get the path of the report database
-            dy = CurrentPath("ARKBR.ark")
+            mstrDBServer = CurrentPath("ARKBR.ark")
             'initialize the list object
             lstProcessedServers = New List(Of String)
 
@@ -757,10 +757,10 @@ Partial Public Class BuiltinReports
             ' are.
             If Not objProcessingDlg.IsScheduleMode Then
                 'Allow reporting the progress of the collection
-                wrkReports.WorkerReportsProgress = True
+                ProcessingDialog.mBackGroundWorker.WorkerReportsProgress = True
 
                 'Allow cancellation of the background collection of information
-                wrkReports.WorkerSupportsCancellation = True
+                ProcessingDialog.mBackGroundWorker.WorkerSupportsCancellation = True
             End If
 
 
@@ -771,8 +771,8 @@ Partial Public Class BuiltinReports
 
                 ' Cancellation is checked before each share; a share already in progress stops at
                 ' its own per-rule checks.
-                fsTfN = objProcessingDlg.mblnCollectionCanceled
-                If fsTfN Then : Exit For : End If
+                g_blnCancel = objProcessingDlg.mblnCollectionCanceled
+                If g_blnCancel Then : Exit For : End If
 
                 ' This is the one-based numerator for progress. For example, the third share
                 ' reports SetProgress(3, intTotalItems).

@@ -61,7 +61,7 @@ Partial Public Class BuiltinReports
                     Exit For
                 End If
 
-                Call GetAceList(DirectCast(AuthorizationRule.IdentityReference, System.Security.Principal.SecurityIdentifier), strCollectionServerName, strResourceOwner, strPrincipalType)
+                Call TranslateAccountSid(DirectCast(AuthorizationRule.IdentityReference, System.Security.Principal.SecurityIdentifier), strCollectionServerName, strResourceOwner, strPrincipalType)
                 strPermissionByAdvanced = GetFolderPermissionNames(AuthorizationRule.FileSystemRights, AllPermsFlag, strAdvancedPermName)
 
                 strAppliesTo = GetApplyTo(AuthorizationRule.InheritanceFlags, AuthorizationRule.PropagationFlags, strActualPath)
@@ -139,9 +139,9 @@ Partial Public Class BuiltinReports
 
                 If AllPermsFlag = False Then
                     If IsResourceReport = False Then
-                        WriteData_FileList(MtFKiZ, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strPermissionByAdvanced, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
+                        WriteData_FileList(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strPermissionByAdvanced, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
                     Else
-                        WriteDataToResourceTable(MtFKiZ, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strPermissionByAdvanced, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
+                        WriteDataToResourceTable(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strPermissionByAdvanced, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
                     End If
                 ElseIf AllPermsFlag = True Then
                     ' When AllPermsFlag is True, the rights come back as a "#"-separated list and
@@ -151,9 +151,9 @@ Partial Public Class BuiltinReports
                     For Each strListName As String In strArrayListNames
                         If Not String.IsNullOrEmpty(strListName) Then
                             If IsResourceReport = False Then
-                                WriteData_FileList(MtFKiZ, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strListName, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
+                                WriteData_FileList(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strListName, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
                             Else
-                                WriteDataToResourceTable(MtFKiZ, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strListName, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
+                                WriteDataToResourceTable(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strListName, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
                             End If
                         End If
                     Next
@@ -215,10 +215,10 @@ Partial Public Class BuiltinReports
 
             strSEarchfilter = strUserName
 
-            ' Credentials are passed only when both OnDZoZ and LfNrPZ are non-empty; otherwise the
+            ' Credentials are passed only when both mstrCurrentUserName and mstrCurrentUsersPassword are non-empty; otherwise the
             ' bind uses the current process identity.
-            If Not String.IsNullOrEmpty(OnDZoZ) AndAlso Not String.IsNullOrEmpty(LfNrPZ) Then
-                objLocalMachinePath = New DirectoryEntry("WinNT://" & strServerName, OnDZoZ, LfNrPZ)
+            If Not String.IsNullOrEmpty(mstrCurrentUserName) AndAlso Not String.IsNullOrEmpty(mstrCurrentUsersPassword) Then
+                objLocalMachinePath = New DirectoryEntry("WinNT://" & strServerName, mstrCurrentUserName, mstrCurrentUsersPassword)
             Else
                 objLocalMachinePath = New DirectoryEntry("WinNT://" & strServerName)
             End If
@@ -234,11 +234,11 @@ Partial Public Class BuiltinReports
             objUserGrpPath = objUserCN.Invoke("Groups", Nothing)
 
             For Each objUserGroup In objUserGrpPath
-                ' The cancel state is kept in fsTfN, which the domain controller lookups read on
+                ' The cancel state is kept in g_blnCancel, which the domain controller lookups read on
                 ' entry. Once a cancel is seen, later lookups return an empty list without
                 ' searching.
-                fsTfN = objProcessingDlg.mblnCollectionCanceled
-                If fsTfN Then
+                g_blnCancel = objProcessingDlg.mblnCollectionCanceled
+                If g_blnCancel Then
                     Exit For
                 End If
                 objChildGroupPath = New DirectoryEntry(objUserGroup)
@@ -287,8 +287,8 @@ Partial Public Class BuiltinReports
                 return_value = fi(strServername, strUserName, 0, 1, ptrInfo, 1024, enteries_read, enteries_to_read)
                 If return_value = 0 Then
                     For iterator = 0 To enteries_read - 1
-                        fsTfN = objProcessingDlg.mblnCollectionCanceled
-                        If fsTfN Then
+                        g_blnCancel = objProcessingDlg.mblnCollectionCanceled
+                        If g_blnCancel Then
                             Exit For
                         End If
                         ' Entry i of the LOCALGROUP_USERS_INFO_0 array starts at ptrInfo plus i
@@ -311,8 +311,8 @@ Partial Public Class BuiltinReports
                 return_value = fi(strServername, strUserName, 0, 1, ptrInfo, 1024, enteries_read, enteries_to_read)
                 If return_value = 0 Then
                     For iterator = 0 To enteries_read - 1
-                        fsTfN = objProcessingDlg.mblnCollectionCanceled
-                        If fsTfN Then
+                        g_blnCancel = objProcessingDlg.mblnCollectionCanceled
+                        If g_blnCancel Then
                             Exit For
                         End If
                         ptrTemp = New System.IntPtr(ptrInfo.ToInt64() + Byte_Increment)
@@ -350,12 +350,12 @@ Partial Public Class BuiltinReports
         Try
             ' The lookup runs only with a connection manager, an IsInteractive value other than
             ' "N", or yASZeZ set. Otherwise it is logged and an empty list is returned.
-            If xW9ZbZ IsNot Nothing OrElse IsInteractive <> "N" OrElse yASZeZ Then
-                If fsTfN Then
+            If g_ConnectionManager IsNot Nothing OrElse IsInteractive <> "N" OrElse mblnHasAccessRights Then
+                If g_blnCancel Then
                     Exit Try
                 End If
 
-                GetUserDomainPath(userpath, strUserPath)
+                GetUserPathInDomainController(userpath, strUserPath)
 
 
                 If Not String.IsNullOrEmpty(strUserPath) Then
@@ -366,12 +366,12 @@ Partial Public Class BuiltinReports
 
                     End If
 
-                    ' With yASZeZ set, the entry binds as the current process; otherwise OnDZoZ
-                    ' and LfNrPZ are passed as credentials.
-                    If yASZeZ Then
+                    ' With mblnHasAccessRights set, the entry binds as the current process; otherwise mstrCurrentUserName
+                    ' and mstrCurrentUsersPassword are passed as credentials.
+                    If mblnHasAccessRights Then
                         objParentDirEntry = New DirectoryEntry(strUserPath)
                     Else
-                        objParentDirEntry = New DirectoryEntry(strUserPath, OnDZoZ, LfNrPZ)
+                        objParentDirEntry = New DirectoryEntry(strUserPath, mstrCurrentUserName, mstrCurrentUsersPassword)
                     End If
 
 
@@ -382,23 +382,23 @@ Partial Public Class BuiltinReports
 
                     For Each objSearchResult In objDirSearch.FindAll
 
-                        fsTfN = objProcessingDlg.mblnCollectionCanceled
-                        If fsTfN Then
+                        g_blnCancel = objProcessingDlg.mblnCollectionCanceled
+                        If g_blnCancel Then
                             Exit For
                         End If
                         ' Each memberof value is a distinguished name, which is bound again at
                         ' AssignedDomainController to get its short name.
                         For Each strGroupDnobject In objSearchResult.Properties("memberof")
 
-                            fsTfN = objProcessingDlg.mblnCollectionCanceled
-                            If fsTfN Then
+                            g_blnCancel = objProcessingDlg.mblnCollectionCanceled
+                            If g_blnCancel Then
                                 Exit For
                             End If
                             objDirEntrygrp = New DirectoryEntry
-                            If yASZeZ Then
+                            If mblnHasAccessRights Then
                                 objDirEntrygrp = New DirectoryEntry("LDAP://" & AssignedDomainController & "/" & strGroupDnobject)
                             Else
-                                objDirEntrygrp = New DirectoryEntry("LDAP://" & AssignedDomainController & "/" & strGroupDnobject, OnDZoZ, LfNrPZ)
+                                objDirEntrygrp = New DirectoryEntry("LDAP://" & AssignedDomainController & "/" & strGroupDnobject, mstrCurrentUserName, mstrCurrentUsersPassword)
                             End If
                             ' The bound name (for example "CN=Sales") is listed when the bind
                             ' succeeds; otherwise the full distinguished name is kept so the group
@@ -456,11 +456,11 @@ Partial Public Class BuiltinReports
         Try
             Dim objDirEntrygrp As DirectoryEntry = Nothing
             Dim strGroupDnobject As String = String.Empty
-            If xW9ZbZ IsNot Nothing OrElse IsInteractive <> "N" OrElse yASZeZ Then
-                If fsTfN Then
+            If g_ConnectionManager IsNot Nothing OrElse IsInteractive <> "N" OrElse mblnHasAccessRights Then
+                If g_blnCancel Then
                     Exit Try
                 End If
-                GetGroupDomainPath(strGrouppath, grpPath)
+                GetGroupPathInDomainController(strGrouppath, grpPath)
 
 
                 If Not String.IsNullOrEmpty(grpPath) Then
@@ -468,10 +468,10 @@ Partial Public Class BuiltinReports
                     If isAdministratorGroup = 2 Then
                         Exit Try
                     End If
-                    If yASZeZ Then
+                    If mblnHasAccessRights Then
                         objParentDirEntry = New DirectoryEntry(grpPath)
                     Else
-                        objParentDirEntry = New DirectoryEntry(grpPath, OnDZoZ, LfNrPZ)
+                        objParentDirEntry = New DirectoryEntry(grpPath, mstrCurrentUserName, mstrCurrentUsersPassword)
                     End If
 
                     PropertyNames = {"samaccountname", "memberof"}
@@ -480,23 +480,23 @@ Partial Public Class BuiltinReports
 
 
                     For Each objSearchResult In objDirSearch.FindAll
-                        fsTfN = objProcessingDlg.mblnCollectionCanceled
-                        If fsTfN Then
+                        g_blnCancel = objProcessingDlg.mblnCollectionCanceled
+                        If g_blnCancel Then
                             Exit For
                         End If
                         ' This reads the memberof values of the group itself, so the list holds
                         ' the groups it belongs to. There is no CheckBinding here, so a failed
                         ' bind ends the lookup with the names found so far.
                         For Each strGroupDnobject In objSearchResult.Properties("memberof")
-                            fsTfN = objProcessingDlg.mblnCollectionCanceled
-                            If fsTfN Then
+                            g_blnCancel = objProcessingDlg.mblnCollectionCanceled
+                            If g_blnCancel Then
                                 Exit For
                             End If
                             objDirEntrygrp = New DirectoryEntry
-                            If yASZeZ Then
+                            If mblnHasAccessRights Then
                                 objParentDirEntry = New DirectoryEntry("LDAP://" & AssignedDomainController & "/" & strGroupDnobject)
                             Else
-                                objParentDirEntry = New DirectoryEntry("LDAP://" & AssignedDomainController & "/" & strGroupDnobject, OnDZoZ, LfNrPZ)
+                                objParentDirEntry = New DirectoryEntry("LDAP://" & AssignedDomainController & "/" & strGroupDnobject, mstrCurrentUserName, mstrCurrentUsersPassword)
                             End If
                             If Not lst_Users.Contains(objParentDirEntry.Name) Then
                                 lst_Users.Add(objParentDirEntry.Name)

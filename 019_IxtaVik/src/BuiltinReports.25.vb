@@ -409,12 +409,12 @@ Partial Public Class BuiltinReports
 
             'Get the sharefolders and their names from the main table
             Cursor.Current = Cursors.Arrow
-            YLHfmZ = strTableName1
-            MtFKiZ = strTableName2
+            g_strMainTable = strTableName1
+            g_strFolderSecurityTable = strTableName2
             IsAuditReport = True
             For i = CInt(0) To varShareFoldersList.GetUpperBound(0) - 1
-                ' A set fsTfN stops the loop before the next share is started.
-                If fsTfN = True Then
+                ' A set g_blnCancel stops the loop before the next share is started.
+                If g_blnCancel = True Then
                     Exit For
                 End If
                 strServerName = GetServerNameFromUNCPath(CStr(varShareFoldersList(i)))
@@ -426,8 +426,8 @@ Partial Public Class BuiltinReports
                     AssignedDomainController = String.Empty
                     AssignedServerName = String.Empty
                     AssignedDomainName = String.Empty
-                    OnDZoZ = String.Empty
-                    LfNrPZ = String.Empty
+                    mstrCurrentUserName = String.Empty
+                    mstrCurrentUsersPassword = String.Empty
 
                 End If
                 ' en is rebuilt from ReportName for every share before its folders are read.
@@ -445,7 +445,7 @@ Partial Public Class BuiltinReports
 
     ''' <summary>
     ''' Reads the audit settings of the starting folder first. At level 0 it then hands the folder
-    ''' to ProcessDirectoryForAudit; otherwise it walks the subfolders that GetAllSubFolders returns
+    ''' to ProcessDirectoryForAudit; otherwise it walks the subfolders that FindSubFolderPermissions returns
     ''' for lSubFolderLevel.
     ''' </summary>
     Public Sub SearchSubFolderAuditPermissions(ByVal strServerName As String, ByVal strFolderPath As String, ByVal bEnumSubFolder As Boolean, ByVal lSubFolderLevel As Long, ByVal bhidesameperm As Boolean, ByVal DomainName As String)
@@ -465,19 +465,19 @@ Partial Public Class BuiltinReports
         IteratorObject = Nothing
 
         Try
-            ed = strFolderPath
-            GetServerAndDomainName(ed, ed, "", False)
+            mstrCurrentFolderPath = strFolderPath
+            ShowStatus(mstrCurrentFolderPath, mstrCurrentFolderPath, "", False)
             ' The starting folder is always read here, whatever the level.
-            GetAccesscontrol(strServerName, ed, bhidesameperm)
+            GetAccesscontrol(strServerName, mstrCurrentFolderPath, bhidesameperm)
             If lSubFolderLevel = 0 Then
-                ProcessDirectoryForAudit(bEnumSubFolder, ed, strServerName, bhidesameperm)
+                ProcessDirectoryForAudit(bEnumSubFolder, mstrCurrentFolderPath, strServerName, bhidesameperm)
             Else
-                GetAllSubFolders(strFolderPath, lSubFolderLevel, ListOfSubFolders)
+                FindSubFolderPermissions(strFolderPath, lSubFolderLevel, ListOfSubFolders)
                 For Each SubFolder As String In ListOfSubFolders
-                    GetServerAndDomainName(ed, IO.Path.GetFileName(SubFolder), "", False)
+                    ShowStatus(mstrCurrentFolderPath, IO.Path.GetFileName(SubFolder), "", False)
                     ' The entry equal to ed, ignoring case, is skipped because GetAccesscontrol
                     ' already ran for ed before the loop.
-                    If String.Equals(SubFolder, ed, StringComparison.InvariantCultureIgnoreCase) Then
+                    If String.Equals(SubFolder, mstrCurrentFolderPath, StringComparison.InvariantCultureIgnoreCase) Then
 
                     Else
                         GetAccesscontrol(strServerName, SubFolder, bhidesameperm)
@@ -497,7 +497,7 @@ Partial Public Class BuiltinReports
     End Sub
 
     ''' <summary>
-    ''' Writes one folder's owner and audit rows. A path that fails CheckSharepath gets a row only
+    ''' Writes one folder's owner and audit rows. A path that fails IsEqualACEForAudit gets a row only
     ''' when CheckExistingFolderListAuditpermission returns True. A shared path gets a "Same as
     ''' parent" row unless bhidesameperm is set.
     ''' </summary>
@@ -524,17 +524,17 @@ Partial Public Class BuiltinReports
             ' Both explicit and inherited audit rules are returned, with identities kept as SIDs
             ' so no name lookup is needed at this step.
             AceCollection = FolderDirectorySecurityObject.GetAuditRules(True, True, GetType(SecurityIdentifier))
-            GetFolderOwnerName(FolderDirectorySecurityObject, strServerName, objectOwner)
+            GetOwnerName(FolderDirectorySecurityObject, strServerName, objectOwner)
 
             'Object name and Object type
-            ShareFolderName = GetShareFolderNameFromUNCPath(xn)
+            ShareFolderName = GetShareFolderNameFromUNCPath(mstrCurrentFolderPath)
             ShareFolderName = IO.Path.GetFileName(ShareFolderName)
 
             ' When strFolderpath is xn itself, the share name is xn; otherwise it is rebuilt from
             ' the path. If GetShareFolderNameFromUNCPath returns "srv\share\sub", GetDirectoryName
             ' gives "srv\share" and the prefix makes "\\srv\share".
-            If String.Equals(xn, strFolderpath) Then
-                ShareName = xn
+            If String.Equals(mstrCurrentFolderPath, strFolderpath) Then
+                ShareName = mstrCurrentFolderPath
                 FolderName = GetShareFolderNameFromUNCPath(strFolderpath)
                 FolderName = IO.Path.GetFileName(FolderName)
             Else
@@ -544,9 +544,9 @@ Partial Public Class BuiltinReports
                 FolderName = GetShareFolderNameFromUNCPath(strFolderpath)
                 FolderName = IO.Path.GetFileName(FolderName)
             End If
-            ' Both branches leave the method here, so a path that fails CheckSharepath never
+            ' Both branches leave the method here, so a path that fails IsEqualACEForAudit never
             ' reaches the "Same as parent" row below.
-            If CheckSharepath(strFolderpath) = False Then
+            If IsEqualACEForAudit(strFolderpath) = False Then
                 If CheckExistingFolderListAuditpermission(MainTable, strServerName, ShareFolderName, FolderName, strFolderpath, objectOwner, "", "") = True Then
                     InsertInfolderAuditpermission(ShareFolderName, FolderName, strFolderpath, strServerName, objectOwner)
                     Exit Sub

@@ -54,7 +54,7 @@ Partial Public Class BuiltinReports
         Dim dictAllowPermission As New Dictionary(Of String, String)
         Dim dictAllowPermissionSysName As New Dictionary(Of String, String)
         Try
-            ' The server name is taken from the UNC path and passed to GetsrcName. Each SID is
+            ' The server name is taken from the UNC path and passed to TranslateAccountSid. Each SID is
             ' therefore resolved against the server that holds the share.
             FolderServerName = GetServerNameFromUNCPath(FolderPath)
             ' AssignedServerName is class-level state and is set before the SACL is read. It keeps
@@ -71,10 +71,10 @@ Partial Public Class BuiltinReports
             rulesauditbk = dacl.GetAuditRules(True, True, GetType(System.Security.Principal.SecurityIdentifier))
 
             For Each ar As FileSystemAuditRule In rulesauditbk
-                ' GetsrcName fills strIdentity and strIdentityType through ByRef. Only the type
+                ' TranslateAccountSid fills strIdentity and strIdentityType through ByRef. Only the type
                 ' strings "Alias", "Group", "User" and "Well Known Sid" are matched below. A rule
                 ' whose account resolves to any other type is skipped for every dictionary.
-                GetsrcName(CType(ar.IdentityReference, SecurityIdentifier), FolderServerName, strIdentity, strIdentityType)
+                TranslateAccountSid(CType(ar.IdentityReference, SecurityIdentifier), FolderServerName, strIdentity, strIdentityType)
 
                 Dim FolderACE As String = String.Empty
                 ' Both values are reset for every rule, so flags or text from one rule cannot

@@ -84,7 +84,7 @@ Partial Public Class BuiltinReports
                     ' remaining accounts are not searched.
                     Dim sidAccount As New SecurityIdentifier(strSid)
                     'Getting the Account translated
-                    GetSchemaEntryAccountFromSID(sidAccount, strServerName, strAccountName, strAccountType)
+                    TranslateAccountSid(sidAccount, strServerName, strAccountName, strAccountType)
                     ' An unknown account is only logged here. Its name is then "Unknown Account",
                     ' which fails the key comparison below unless the key is that same text, so
                     ' the account gets no rows.
@@ -476,7 +476,7 @@ Partial Public Class BuiltinReports
     '                                       Retrived From Base Audit Collection's Not Inheritance Entries
     '                                       HoldingAdvancePerms - Accepts The Eexisting Advanced Permission 
     '                                       Dictionary (GLB_AdvPermissionsDict)
-    '     Functions/Sub Called By This  :   SearchForEqualityPermissions(), InsertSchemaEntryAccesEntriesForAudit().
+    '     Functions/Sub Called By This  :   SearchForEqualityPermissions(), StoreSearchPermissionsCompacted1().
     '     (Inner Calls)
     '     Date Created/Modified         :   11-May-2006.
 
@@ -561,7 +561,7 @@ Partial Public Class BuiltinReports
 
 
                                     ' Insert the acces entries into the useracessinfo and groupaccesinfo table for the inheritance access entries
-                                    InsertSchemaEntryAccesEntriesForAudit(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
 
                                     ' If the matching entry has all the permissions that
                                     ' are selected by the user, ie. list box selection values,
@@ -584,7 +584,7 @@ Partial Public Class BuiltinReports
                         ' still empty. Each half therefore writes at most one row.
                         If Not SuccessInheritedEntryFound Then
                             ' Insert the acces entries into the useracessinfo and groupaccesinfo table for the inheritance access entries
-                            InsertSchemaEntryAccesEntriesForAudit(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
 
                         End If
                     End If
@@ -638,7 +638,7 @@ Partial Public Class BuiltinReports
                                 ' if either the Reported ExplicitAllow or ExplicitDeny list has some permission entry  
                                 If (PresentBaseNotInheritedPermissions.Count > 0 OrElse ExplicitAllowList.Count > 0) Then
                                     ' Insert the acces entries into the useracessinfo and groupaccesinfo table for the NotInheritance access entries
-                                    InsertSchemaEntryAccesEntriesForAudit(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
 
                                     ' Setting this flag stops the fallback below from writing a
                                     ' second explicit row for the same entry.
@@ -654,7 +654,7 @@ Partial Public Class BuiltinReports
                     If (FailureInheritedEntryFound Or Empteylist) AndAlso PresentBaseNotInheritedPermissions.Count > 0 Then
                         If Not SuccessNotInheritedEntryFound Then
                             ' Insert the acces entries into the useracessinfo and groupaccesinfo table for the NOTINHERITED access entries
-                            InsertSchemaEntryAccesEntriesForAudit(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
 
                         End If
                     End If
@@ -682,7 +682,7 @@ Partial Public Class BuiltinReports
 
 
                                     ' Insert the acces entries into the useracessinfo and groupaccesinfo table for the inheritance access entries
-                                    InsertSchemaEntryAccesEntriesForAudit(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
 
                                     ' If the matching entry has all the permissions that
                                     ' are selected by the user, ie. list box selection values,
@@ -701,7 +701,7 @@ Partial Public Class BuiltinReports
                         ' path wrote none for this half.
                         If Not SuccessInheritedEntryFound Then
                             ' Insert the acces entries into the useracessinfo and groupaccesinfo table for the inheritance access entries
-                            InsertSchemaEntryAccesEntriesForAudit(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
 
                         End If
                     End If
@@ -752,7 +752,7 @@ Partial Public Class BuiltinReports
                                 ' if either the Reported ExplicitAllow or ExplicitDeny list has some permission entry  
                                 If (PresentBaseNotInheritedPermissions.Count > 0 OrElse ExplicitAllowList.Count > 0) Then
                                     ' Insert the acces entries into the useracessinfo and groupaccesinfo table for the NotInheritance access entries
-                                    InsertSchemaEntryAccesEntriesForAudit(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
 
                                     ' This flag prevents the fallback below from writing a second
                                     ' explicit failure row.
@@ -767,7 +767,7 @@ Partial Public Class BuiltinReports
                     If (FailureInheritedEntryFound Or Empteylist) AndAlso PresentBaseNotInheritedPermissions.Count > 0 Then
                         If Not SuccessNotInheritedEntryFound Then
                             ' Insert the acces entries into the useracessinfo and groupaccesinfo table for the NOTINHERITED access entries
-                            InsertSchemaEntryAccesEntriesForAudit(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
 
                         End If
                     End If
@@ -791,7 +791,7 @@ Partial Public Class BuiltinReports
 
 
                                     ' Insert the acces entries into the useracessinfo and groupaccesinfo table for the inheritance access entries
-                                    InsertSchemaEntryAccesEntriesForAudit(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
 
                                     ' If the matching entry has all the permissions that
                                     ' are selected by the user, ie. list box selection values,
@@ -810,7 +810,7 @@ Partial Public Class BuiltinReports
                         ' advanced path wrote none.
                         If Not SuccessInheritedEntryFound Then
                             ' Insert the acces entries into the useracessinfo and groupaccesinfo table for the inheritance access entries
-                            InsertSchemaEntryAccesEntriesForAudit(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
 
                         End If
                     End If
@@ -863,7 +863,7 @@ Partial Public Class BuiltinReports
                                 If (PresentBaseNotInheritedPermissions.Count > 0 OrElse ExplicitAllowList.Count > 0) Then
                                     ' Insert the acces entries into the useracessinfo and groupaccesinfo table for inheritnot NI 
                                     ' For the objects which are non inheritance permissions 
-                                    InsertSchemaEntryAccesEntriesForAudit(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
 
                                     ' This flag prevents the fallback below from writing a second
                                     ' explicit All row.
@@ -884,7 +884,7 @@ Partial Public Class BuiltinReports
                         If Not SuccessNotInheritedEntryFound Then
                             ' Insert the acces entries into the useracessinfo and groupaccesinfo table for inheritnot NI 
                             ' For the objects which are non inheritance permissions
-                            InsertSchemaEntryAccesEntriesForAudit(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExplicitAllowList, ExplixitDenyList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
 
                         End If
                     End If

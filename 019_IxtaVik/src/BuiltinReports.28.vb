@@ -29,7 +29,7 @@ Partial Public Class BuiltinReports
     ' </summary>
     ' <summary>
     ' YES goes with the inherited rows and NO with the not-inherited rows in every call to
-    ' SearchForAuditAllFilesFolderPermission.
+    ' StoreSearchPermissionsCompacted1.
     ' </summary>
     ' <summary>
     ' Passed as an outcome label in place of FAILURE_ONLY by one call in the failure branch.
@@ -78,7 +78,7 @@ Partial Public Class BuiltinReports
                     Dim Username1 As String = String.Empty
                     ' When the SID yields no name, the key is skipped and no rows are written for
                     ' that account.
-                    SearchForSid(Key, MachineName, Username1)
+                    TranslateAccountSidWithoutType(Key, MachineName, Username1)
                     If Not String.IsNullOrEmpty(Username1) Then
                         'search based on permission entries holds in dictionary for each object 
                         If AdvancedPermissions.Count > 0 Then
@@ -99,7 +99,7 @@ Partial Public Class BuiltinReports
                 Dim Username1 As String = String.Empty
 
                 If Not String.IsNullOrEmpty(Key) Then
-                    SearchForSid(Key, MachineName, Username1)
+                    TranslateAccountSidWithoutType(Key, MachineName, Username1)
                     If Not String.IsNullOrEmpty(Username1) Then
 
                         If AdvancedPermissions.Count > 0 Then
@@ -115,7 +115,7 @@ Partial Public Class BuiltinReports
             For Each Key As String In ExistingAllKeyDict.Keys
                 Dim Username1 As String = String.Empty
                 If Not String.IsNullOrEmpty(Key) Then
-                    SearchForSid(Key, MachineName, Username1)
+                    TranslateAccountSidWithoutType(Key, MachineName, Username1)
                     If Not String.IsNullOrEmpty(Username1) Then
 
                         If AdvancedPermissions.Count > 0 Then
@@ -435,7 +435,7 @@ Partial Public Class BuiltinReports
                                     ' rights with an empty basic list.
                                     If PresentBaseInheritedPermissions.Count > 0 Or newadvancepresent.Count > 0 Then
 
-                                        SearchForAuditAllFilesFolderPermission(Username,
+                                        StoreSearchPermissionsCompacted1(Username,
                                                                                 strShareName,
                                                                                 strShareFolderName,
                                                                                 strFolderPath,
@@ -467,7 +467,7 @@ Partial Public Class BuiltinReports
                         If PresentBaseInheritedPermissions.Count > 0 Then
                             If Not SuccessInheritance Then
                                 If Not SuccessInheritance Then
-                                    SearchForAuditAllFilesFolderPermission(Username,
+                                    StoreSearchPermissionsCompacted1(Username,
                                                                           strShareName,
                                                                           strShareFolderName,
                                                                           strFolderPath,
@@ -507,7 +507,7 @@ Partial Public Class BuiltinReports
                                 If AllInheritance Or DenyInheritance Then
 
                                     If PresentBaseNotInheritedPermissions.Count > 0 Or newadvancepresent.Count > 0 Then
-                                        SearchForAuditAllFilesFolderPermission(Username,
+                                        StoreSearchPermissionsCompacted1(Username,
                                                                                strShareName,
                                                                                strShareFolderName,
                                                                                strFolderPath,
@@ -537,7 +537,7 @@ Partial Public Class BuiltinReports
                     If (AllInheritance Or DenyInheritance) Then
                         If PresentBaseNotInheritedPermissions.Count > 0 Then
                             If Not SuccessNotInheritance Then
-                                SearchForAuditAllFilesFolderPermission(Username,
+                                StoreSearchPermissionsCompacted1(Username,
                                                                        strShareName,
                                                                        strShareFolderName,
                                                                        strFolderPath,
@@ -572,7 +572,7 @@ Partial Public Class BuiltinReports
 
                                     If PresentBaseInheritedPermissions.Count > 0 Or newadvancepresent.Count > 0 Then
 
-                                        SearchForAuditAllFilesFolderPermission(Username,
+                                        StoreSearchPermissionsCompacted1(Username,
                                                                                 strShareName,
                                                                                 strShareFolderName,
                                                                                 strFolderPath,
@@ -601,7 +601,7 @@ Partial Public Class BuiltinReports
                     If (AllInheritance Or AllowInheritance) Then
                         If PresentBaseInheritedPermissions.Count > 0 Then
                             If Not SuccessInheritance Then
-                                SearchForAuditAllFilesFolderPermission(Username,
+                                StoreSearchPermissionsCompacted1(Username,
                                                                        strShareName,
                                                                        strShareFolderName,
                                                                        strFolderPath,
@@ -638,7 +638,7 @@ Partial Public Class BuiltinReports
                                 If AllInheritance Or DenyInheritance Then
 
                                     If PresentBaseNotInheritedPermissions.Count > 0 Or newadvancepresent.Count > 0 Then
-                                        SearchForAuditAllFilesFolderPermission(Username,
+                                        StoreSearchPermissionsCompacted1(Username,
                                                                                strShareName,
                                                                                strShareFolderName,
                                                                                strFolderPath,
@@ -665,7 +665,7 @@ Partial Public Class BuiltinReports
                         If PresentBaseNotInheritedPermissions.Count > 0 Then
 
                             If Not SuccessNotInheritance Then
-                                SearchForAuditAllFilesFolderPermission(Username,
+                                StoreSearchPermissionsCompacted1(Username,
                                                                        strShareName,
                                                                        strShareFolderName,
                                                                        strFolderPath,
@@ -701,7 +701,7 @@ Partial Public Class BuiltinReports
 
                                     If PresentBaseInheritedPermissions.Count > 0 Or newadvancepresent.Count > 0 Then
 
-                                        SearchForAuditAllFilesFolderPermission(Username,
+                                        StoreSearchPermissionsCompacted1(Username,
                                                                                 strShareName,
                                                                                 strShareFolderName,
                                                                                 strFolderPath,
@@ -727,7 +727,7 @@ Partial Public Class BuiltinReports
                     If (AllInheritance Or AllowInheritance) Then
                         If PresentBaseInheritedPermissions.Count > 0 Then
                             If Not SuccessInheritance Then
-                                SearchForAuditAllFilesFolderPermission(Username,
+                                StoreSearchPermissionsCompacted1(Username,
                                                                       strShareName,
                                                                       strShareFolderName,
                                                                       strFolderPath,
@@ -763,7 +763,7 @@ Partial Public Class BuiltinReports
                                 If AllInheritance Or DenyInheritance Then
 
                                     If PresentBaseNotInheritedPermissions.Count > 0 Or newadvancepresent.Count > 0 Then
-                                        SearchForAuditAllFilesFolderPermission(Username,
+                                        StoreSearchPermissionsCompacted1(Username,
                                                                                strShareName,
                                                                                strShareFolderName,
                                                                                strFolderPath,
@@ -789,7 +789,7 @@ Partial Public Class BuiltinReports
                     If (AllInheritance Or DenyInheritance) Then
                         If PresentBaseNotInheritedPermissions.Count > 0 Then
                             If Not SuccessNotInheritance Then
-                                SearchForAuditAllFilesFolderPermission(Username,
+                                StoreSearchPermissionsCompacted1(Username,
                                                                        strShareName,
                                                                        strShareFolderName,
                                                                        strFolderPath,

@@ -79,7 +79,7 @@ Partial Public Class BuiltinReports
                                     ' SUCCESS_ONLY is the audit label, YES fills the inherited
                                     ' column and "I" tags the row as inherited. The
                                     ' not-inherited calls pass NO and NOTINHERITED instead.
-                                    PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                                     PrintBaseInheritedSuccess = True
                                 End If
                             End If
@@ -94,7 +94,7 @@ Partial Public Class BuiltinReports
                         ' row would be duplicated whenever the block above had already printed
                         ' it.
                         If PresentBaseInheritedPermissions.Count > 0 AndAlso PrintBaseInheritedSuccess = False Then
-                            PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                         End If
                     End If
 
@@ -114,7 +114,7 @@ Partial Public Class BuiltinReports
                             ' mode skips them.
                             If IsAllInheritance = True Or IsNotInherited = True Then
                                 If PresentBaseNotInheritedPermissions.Count > 0 OrElse EqualityBaseInheritedSuccessAdvancedPermissions.Count > 0 Then
-                                    PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                                     PrintBaseNotInheritedSuccess = True
                                 End If
                             End If
@@ -126,7 +126,7 @@ Partial Public Class BuiltinReports
                         ' inherited fallback. It prints the base not-inherited set only if the
                         ' block above did not already print it.
                         If PresentBaseNotInheritedPermissions.Count > 0 AndAlso PrintBaseNotInheritedSuccess = False Then
-                            PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                         End If
                     End If
 
@@ -138,7 +138,7 @@ Partial Public Class BuiltinReports
                             Me.SearchForAllEqualityPermissions(Me.AdvancedPermissions, strCurrentSID, HoldingPerm, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions)
                             If IsInherited = True Or IsAllInheritance = True Then
                                 If PresentBaseInheritedPermissions.Count > 0 OrElse EqualityBaseInheritedSuccessAdvancedPermissions.Count > 0 Then
-                                    PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                                     ' This success-named flag also serves the failure rows.
                                     ' Its only job is to stop this case from printing its
                                     ' inherited row twice.
@@ -150,7 +150,7 @@ Partial Public Class BuiltinReports
 
                     If IsInherited = True Or IsAllInheritance = True Then
                         If PresentBaseInheritedPermissions.Count > 0 AndAlso PrintBaseInheritedSuccess = False Then
-                            PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                         End If
                     End If
 
@@ -164,7 +164,7 @@ Partial Public Class BuiltinReports
                             Me.SearchForAllEqualityPermissions(Me.AdvancedPermissions, strCurrentSID, HoldingPerm, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions)
                             If IsAllInheritance = True Or IsNotInherited = True Then
                                 If PresentBaseNotInheritedPermissions.Count > 0 OrElse EqualityBaseInheritedSuccessAdvancedPermissions.Count > 0 Then
-                                    PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                                     PrintBaseNotInheritedSuccess = True
                                 End If
                             End If
@@ -173,7 +173,7 @@ Partial Public Class BuiltinReports
 
                     If IsAllInheritance = True Or IsNotInherited = True Then
                         If PresentBaseNotInheritedPermissions.Count > 0 AndAlso PrintBaseNotInheritedSuccess = False Then
-                            PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                         End If
                     End If
 
@@ -392,7 +392,7 @@ Partial Public Class BuiltinReports
                                 ' advanced matches are non-empty. If both are empty, nothing
                                 ' prints in either block.
                                 If PresentBaseInheritedPermissions.Count > 0 OrElse EqualityBaseInheritedSuccessAdvancedPermissions.Count > 0 Then
-                                    PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                                     PrintBaseInheritedFailure = True
                                 End If
                             End If
@@ -401,7 +401,7 @@ Partial Public Class BuiltinReports
 
                     If IsInherited = True Or IsAllInheritance = True Then
                         If PresentBaseInheritedPermissions.Count > 0 AndAlso PrintBaseInheritedFailure = False AndAlso PrintBaseInheritedFailure = False Then
-                            PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                         End If
                     End If
 
@@ -418,7 +418,7 @@ Partial Public Class BuiltinReports
                             ' Not-inherited rows print only in All or NotInherit mode.
                             If IsAllInheritance = True Or IsNotInherited = True Then
                                 If PresentBaseNotInheritedPermissions.Count > 0 OrElse EqualityBaseInheritedSuccessAdvancedPermissions.Count > 0 Then
-                                    PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                                     PrintBaseNotInheritedFailure = True
                                 End If
                             End If
@@ -429,7 +429,7 @@ Partial Public Class BuiltinReports
                     ' advanced entry produced a row, and the flag prevents a second copy.
                     If IsAllInheritance = True Or IsNotInherited = True Then
                         If PresentBaseNotInheritedPermissions.Count > 0 AndAlso PrintBaseNotInheritedFailure = False Then
-                            PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                         End If
                     End If
 
@@ -442,7 +442,7 @@ Partial Public Class BuiltinReports
                             Me.SearchForAllEqualityPermissions(Me.AdvancedPermissions, strCurrentSID, HoldingPerm, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions)
                             If IsInherited = True Or IsAllInheritance = True Then
                                 If PresentBaseInheritedPermissions.Count > 0 OrElse EqualityBaseInheritedSuccessAdvancedPermissions.Count > 0 Then
-                                    PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                                     PrintBaseInheritedFailure = True
                                 End If
                             End If
@@ -453,7 +453,7 @@ Partial Public Class BuiltinReports
                     ' the block above printed nothing.
                     If IsInherited = True Or IsAllInheritance = True Then
                         If PresentBaseInheritedPermissions.Count > 0 AndAlso PrintBaseInheritedFailure = False Then
-                            PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                         End If
                     End If
 
@@ -469,7 +469,7 @@ Partial Public Class BuiltinReports
                             Me.SearchForAllEqualityPermissions(Me.AdvancedPermissions, strCurrentSID, HoldingPerm, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions)
                             If IsAllInheritance = True Or IsNotInherited = True Then
                                 If PresentBaseNotInheritedPermissions.Count > 0 OrElse EqualityBaseInheritedSuccessAdvancedPermissions.Count > 0 Then
-                                    PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                                     PrintBaseNotInheritedFailure = True
                                 End If
                             End If
@@ -480,7 +480,7 @@ Partial Public Class BuiltinReports
                     ' repeating the row printed above.
                     If IsAllInheritance = True Or IsNotInherited = True Then
                         If PresentBaseNotInheritedPermissions.Count > 0 AndAlso PrintBaseNotInheritedFailure = False Then
-                            PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                         End If
                     End If
 
@@ -494,7 +494,7 @@ Partial Public Class BuiltinReports
                             Me.SearchForAllEqualityPermissions(Me.AdvancedPermissions, strCurrentSID, HoldingPerm, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions)
                             If IsInherited = True Or IsAllInheritance = True Then
                                 If PresentBaseInheritedPermissions.Count > 0 OrElse EqualityBaseInheritedSuccessAdvancedPermissions.Count > 0 Then
-                                    PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                                     ' Despite its name, this flag marks the inherited row for
                                     ' whichever kind is running.
                                     PrintBaseInheritedFailure = True
@@ -508,7 +508,7 @@ Partial Public Class BuiltinReports
                     ' no row was printed above.
                     If IsInherited = True Or IsAllInheritance = True Then
                         If PresentBaseInheritedPermissions.Count > 0 AndAlso PrintBaseInheritedFailure = False Then
-                            PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                         End If
                     End If
 
@@ -524,7 +524,7 @@ Partial Public Class BuiltinReports
                             Me.SearchForAllEqualityPermissions(Me.AdvancedPermissions, strCurrentSID, HoldingPerm, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions)
                             If IsAllInheritance = True Or IsNotInherited = True Then
                                 If PresentBaseNotInheritedPermissions.Count > 0 OrElse EqualityBaseInheritedSuccessAdvancedPermissions.Count > 0 Then
-                                    PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                                     PrintBaseNotInheritedFailure = True
                                 End If
                             End If
@@ -536,7 +536,7 @@ Partial Public Class BuiltinReports
                     ' other fallbacks.
                     If IsAllInheritance = True Or IsNotInherited = True Then
                         If PresentBaseNotInheritedPermissions.Count > 0 AndAlso PrintBaseNotInheritedFailure = False Then
-                            PrintBaseAdvancedPermissionsData(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                         End If
                     End If
 

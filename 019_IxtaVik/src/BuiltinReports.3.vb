@@ -16,14 +16,9 @@ Partial Public Class BuiltinReports
 
     ''' <summary>
     ''' Scan support for the built-in reports: status display, ACL inheritance checks, owner and DC
-    ''' lookup, and storage of report rows. Paths equal to DefaultComputer are never read by the ACE
+    ''' lookup, and storage of report rows. Paths equal to mstrCurrentFolderPath are never read by the ACE
     ''' checks.
     ''' </summary>
-    Private DefaultComputer As String
-    Private _stat_lbl As RichTextBox
-    Private _stat_lbl1 As RichTextBox
-    Private _stat_lbl_Second As TextBox
-    Private _stat_lbl1_Second As TextBox
 
     ' <summary>
     ' Stored as the owner when the owner SID resolves to no name.
@@ -32,7 +27,6 @@ Partial Public Class BuiltinReports
     ''' <summary>
     ''' "N" selects the second text box pair in ShowStatus.
     ''' </summary>
-    Private _ErrorDisplayType As String
 
 
     '=======================================================================================================
@@ -45,90 +39,90 @@ Partial Public Class BuiltinReports
 
         ' "N" routes status to the second pair of text boxes; every other value uses the rich text
         ' boxes. Nothing is shown unless both boxes of the chosen pair exist.
-        If _ErrorDisplayType <> "N" Then
-            If _stat_lbl IsNot Nothing Then
-                If _stat_lbl1 IsNot Nothing Then
+        If g_blnIsInteractive <> "N" Then
+            If g_rtbFolderTextbox IsNot Nothing Then
+                If g_rtbFolderProcessingTextbox IsNot Nothing Then
                     ' Non-empty status text replaces only the first box and leaves the account
                     ' line as it was. Empty text rewrites both boxes with the folder and the
                     ' account.
                     If cStatusText <> "" Then
                         ' Controls may only be touched on their UI thread, so calls from the scan
                         ' thread go through Invoke, which waits until the update is done.
-                        If _stat_lbl.InvokeRequired Then
-                            _stat_lbl.Invoke(New MethodInvoker(Sub() _stat_lbl.Text = cStatusText))
+                        If g_rtbFolderTextbox.InvokeRequired Then
+                            g_rtbFolderTextbox.Invoke(New MethodInvoker(Sub() g_rtbFolderTextbox.Text = cStatusText))
                         Else
-                            Me._stat_lbl.Text = cStatusText    ' To display the status label
+                            Me.g_rtbFolderTextbox.Text = cStatusText    ' To display the status label
                         End If
                     Else
-                        If _stat_lbl.InvokeRequired Then
-                            _stat_lbl.Invoke(New MethodInvoker(Sub() _stat_lbl.Text = ""))
+                        If g_rtbFolderTextbox.InvokeRequired Then
+                            g_rtbFolderTextbox.Invoke(New MethodInvoker(Sub() g_rtbFolderTextbox.Text = ""))
                         Else
-                            Me._stat_lbl.Text = ""
+                            Me.g_rtbFolderTextbox.Text = ""
                         End If
-                        If _stat_lbl.InvokeRequired Then
-                            _stat_lbl.Invoke(New MethodInvoker(Sub() _stat_lbl.Text = "Current Folder: " + cFolderName))
+                        If g_rtbFolderTextbox.InvokeRequired Then
+                            g_rtbFolderTextbox.Invoke(New MethodInvoker(Sub() g_rtbFolderTextbox.Text = "Current Folder: " + cFolderName))
                         Else
-                            Me._stat_lbl.Text = "Current Folder: " + cFolderName    ' To display the status label
+                            Me.g_rtbFolderTextbox.Text = "Current Folder: " + cFolderName    ' To display the status label
                         End If
-                        If _stat_lbl1.InvokeRequired Then
-                            _stat_lbl1.Invoke(New MethodInvoker(Sub() _stat_lbl1.Text = ""))
+                        If g_rtbFolderProcessingTextbox.InvokeRequired Then
+                            g_rtbFolderProcessingTextbox.Invoke(New MethodInvoker(Sub() g_rtbFolderProcessingTextbox.Text = ""))
                         Else
-                            Me._stat_lbl1.Text = ""
+                            Me.g_rtbFolderProcessingTextbox.Text = ""
                         End If
                         ' getParentMembers only changes the wording of the second line, to show
                         ' that a group is being expanded rather than an account processed.
                         If getParentMembers Then
-                            If _stat_lbl1.InvokeRequired Then
-                                _stat_lbl1.Invoke(New MethodInvoker(Sub() _stat_lbl1.Text = "Expanding Group " + cAccountName))
+                            If g_rtbFolderProcessingTextbox.InvokeRequired Then
+                                g_rtbFolderProcessingTextbox.Invoke(New MethodInvoker(Sub() g_rtbFolderProcessingTextbox.Text = "Expanding Group " + cAccountName))
                             Else
-                                Me._stat_lbl1.Text = "Expanding Group " + cAccountName
+                                Me.g_rtbFolderProcessingTextbox.Text = "Expanding Group " + cAccountName
                             End If
                         Else
-                            If _stat_lbl1.InvokeRequired Then
-                                _stat_lbl1.Invoke(New MethodInvoker(Sub() _stat_lbl1.Text = "Currently processing: " + cAccountName))
+                            If g_rtbFolderProcessingTextbox.InvokeRequired Then
+                                g_rtbFolderProcessingTextbox.Invoke(New MethodInvoker(Sub() g_rtbFolderProcessingTextbox.Text = "Currently processing: " + cAccountName))
                             Else
-                                Me._stat_lbl1.Text = "Currently processing: " + cAccountName
+                                Me.g_rtbFolderProcessingTextbox.Text = "Currently processing: " + cAccountName
                             End If
                         End If     ' To display the label
                     End If
                 End If
             End If
         Else
-            If _stat_lbl_Second IsNot Nothing Then
-                If _stat_lbl1_Second IsNot Nothing Then
+            If g_txtFolderPowerExport IsNot Nothing Then
+                If g_txtFolderProcessingPowerExport IsNot Nothing Then
                     If cStatusText <> "" Then
-                        If _stat_lbl_Second.InvokeRequired Then
-                            _stat_lbl_Second.Invoke(New MethodInvoker(Sub() _stat_lbl_Second.Text = cStatusText))
+                        If g_txtFolderPowerExport.InvokeRequired Then
+                            g_txtFolderPowerExport.Invoke(New MethodInvoker(Sub() g_txtFolderPowerExport.Text = cStatusText))
                         Else
-                            Me._stat_lbl_Second.Text = cStatusText    ' To display the status label
+                            Me.g_txtFolderPowerExport.Text = cStatusText    ' To display the status label
                         End If
                     Else
-                        If _stat_lbl_Second.InvokeRequired Then
-                            _stat_lbl_Second.Invoke(New MethodInvoker(Sub() _stat_lbl_Second.Text = ""))
+                        If g_txtFolderPowerExport.InvokeRequired Then
+                            g_txtFolderPowerExport.Invoke(New MethodInvoker(Sub() g_txtFolderPowerExport.Text = ""))
                         Else
-                            Me._stat_lbl_Second.Text = ""
+                            Me.g_txtFolderPowerExport.Text = ""
                         End If
-                        If _stat_lbl_Second.InvokeRequired Then
-                            _stat_lbl_Second.Invoke(New MethodInvoker(Sub() _stat_lbl_Second.Text = "Current folder: " + cFolderName))
+                        If g_txtFolderPowerExport.InvokeRequired Then
+                            g_txtFolderPowerExport.Invoke(New MethodInvoker(Sub() g_txtFolderPowerExport.Text = "Current folder: " + cFolderName))
                         Else
-                            Me._stat_lbl_Second.Text = "Current folder: " + cFolderName    ' To display the status label
+                            Me.g_txtFolderPowerExport.Text = "Current folder: " + cFolderName    ' To display the status label
                         End If
-                        If _stat_lbl1_Second.InvokeRequired Then
-                            _stat_lbl1_Second.Invoke(New MethodInvoker(Sub() _stat_lbl1_Second.Text = ""))
+                        If g_txtFolderProcessingPowerExport.InvokeRequired Then
+                            g_txtFolderProcessingPowerExport.Invoke(New MethodInvoker(Sub() g_txtFolderProcessingPowerExport.Text = ""))
                         Else
-                            Me._stat_lbl1_Second.Text = ""
+                            Me.g_txtFolderProcessingPowerExport.Text = ""
                         End If
                         If getParentMembers Then
-                            If _stat_lbl1_Second.InvokeRequired Then
-                                _stat_lbl1_Second.Invoke(New MethodInvoker(Sub() _stat_lbl1_Second.Text = "Expanding group " + cAccountName))
+                            If g_txtFolderProcessingPowerExport.InvokeRequired Then
+                                g_txtFolderProcessingPowerExport.Invoke(New MethodInvoker(Sub() g_txtFolderProcessingPowerExport.Text = "Expanding group " + cAccountName))
                             Else
-                                Me._stat_lbl1_Second.Text = "Expanding group " + cAccountName
+                                Me.g_txtFolderProcessingPowerExport.Text = "Expanding group " + cAccountName
                             End If
                         Else
-                            If _stat_lbl1_Second.InvokeRequired Then
-                                _stat_lbl1_Second.Invoke(New MethodInvoker(Sub() _stat_lbl1_Second.Text = "Currently processing: " + cAccountName))
+                            If g_txtFolderProcessingPowerExport.InvokeRequired Then
+                                g_txtFolderProcessingPowerExport.Invoke(New MethodInvoker(Sub() g_txtFolderProcessingPowerExport.Text = "Currently processing: " + cAccountName))
                             Else
-                                Me._stat_lbl1_Second.Text = "Currently processing: " + cAccountName
+                                Me.g_txtFolderProcessingPowerExport.Text = "Currently processing: " + cAccountName
                             End If
                         End If     ' To display the label
                     End If
@@ -206,9 +200,9 @@ Partial Public Class BuiltinReports
         Dim authorizationrulecollection As AuthorizationRuleCollection = Nothing
 
         Try
-            ' A path equal to DefaultComputer is not read and returns False, as does any error.
+            ' A path equal to mstrCurrentFolderPath is not read and returns False, as does any error.
             ' False therefore means either explicit entries were found or no check was made.
-            If String.Equals(strChildpath, DefaultComputer, StringComparison.InvariantCultureIgnoreCase) = False Then
+            If String.Equals(strChildpath, mstrCurrentFolderPath, StringComparison.InvariantCultureIgnoreCase) = False Then
                 ' Gets the access control information for a specific file or directory
                 securityinfo = Directory.GetAccessControl(strChildpath)
 
@@ -247,7 +241,7 @@ Partial Public Class BuiltinReports
         Dim authorizationrulecollection As AuthorizationRuleCollection = Nothing
 
         Try
-            If String.Equals(strChildpath, DefaultComputer, StringComparison.InvariantCultureIgnoreCase) = False Then
+            If String.Equals(strChildpath, mstrCurrentFolderPath, StringComparison.InvariantCultureIgnoreCase) = False Then
                 ' Gets the access control information for a specific file or directory
                 securityinfo = System.IO.File.GetAccessControl(strChildpath)
 
@@ -286,7 +280,7 @@ Partial Public Class BuiltinReports
         Dim authorizationrulecollection As AuthorizationRuleCollection = Nothing
 
         Try
-            If String.Equals(strChildpath, DefaultComputer, StringComparison.InvariantCultureIgnoreCase) = False Then
+            If String.Equals(strChildpath, mstrCurrentFolderPath, StringComparison.InvariantCultureIgnoreCase) = False Then
                 ' Gets the access control information for a specific file or directory
                 securityinfo = System.IO.File.GetAccessControl(strChildpath,
                                                 AccessControlSections.Audit Or
@@ -324,7 +318,7 @@ Partial Public Class BuiltinReports
         Dim authorizationrulecollection As AuthorizationRuleCollection = Nothing
 
         Try
-            If String.Equals(strChildpath, DefaultComputer, StringComparison.InvariantCultureIgnoreCase) = False Then
+            If String.Equals(strChildpath, mstrCurrentFolderPath, StringComparison.InvariantCultureIgnoreCase) = False Then
                 ' Gets the access control information for a specific file or directory
                 securityinfo = Directory.GetAccessControl(strChildpath,
                                                     AccessControlSections.Audit)
@@ -407,7 +401,7 @@ Partial Public Class BuiltinReports
             ' empty name becomes UNKNOWN_ACCOUNT, but after an exception OwnerUserGroupName keeps
             ' whatever the caller passed in.
             OwnerSID = objDirectorySecurity.GetOwner(GetType(System.Security.Principal.SecurityIdentifier))
-            GetAccountNameAndDomainName(OwnerSID, ADSIObject, OwnerUserGroupName, OwnerDomainName)
+            TranslateAccountSid(OwnerSID, ADSIObject, OwnerUserGroupName, OwnerDomainName)
             If String.IsNullOrEmpty(OwnerUserGroupName) Then
                 OwnerUserGroupName = UNKNOWN_ACCOUNT
             End If
@@ -435,7 +429,7 @@ Partial Public Class BuiltinReports
             ' Same rule as for folders: an empty result becomes UNKNOWN_ACCOUNT, while an
             ' exception leaves the caller's value untouched.
             OwnerSID = securityinfo.GetOwner(GetType(System.Security.Principal.SecurityIdentifier))
-            GetAccountNameAndDomainName(OwnerSID, ADSIObject, OwnerUserGroupName, OwnerDomainName)
+            TranslateAccountSid(OwnerSID, ADSIObject, OwnerUserGroupName, OwnerDomainName)
             If String.IsNullOrEmpty(OwnerUserGroupName) Then
                 OwnerUserGroupName = UNKNOWN_ACCOUNT
             End If
@@ -572,7 +566,7 @@ Partial Public Class BuiltinReports
             ' Any non-zero BackEndDatabase sends the row to the server store instead. Only that
             ' path receives AccountDomain and AccountSID; the local table row never stores them.
             If BackEndDatabase = 0 Then
-                GetFormattedFolderPath(FolderPath, strFolderPath)
+                GetSharePathFromUNCPathForStoring(FolderPath, strFolderPath)
                 If OpenConnection(cn, CurrentPath(DatabaseName)) Then
                     ' The condition 1=2 matches no row, so the recordset opens empty but with the
                     ' table's columns, and serves only to append one new record.
@@ -599,7 +593,7 @@ Partial Public Class BuiltinReports
                 End If
                 CloseConnection(cn)
             Else
-                bSuccess = StoreFolderSecurityInServer(TableName, HostName, ShareName, FolderName, FolderPath, _
+                bSuccess = StoreFolderSecuritySQL(TableName, HostName, ShareName, FolderName, FolderPath, _
                                                        UserGroupName, EffectivePermissions, AccountDomain, AccountSID, PermissionType)
             End If
         Catch ex As Exception
@@ -632,7 +626,7 @@ Partial Public Class BuiltinReports
             ' FolderAttributes and LastModified reach only the server store. The local row carries
             ' host, share, sub-folders, formatted path and owner.
             If BackEndDatabase = 0 Then
-                GetFormattedFolderPath(FolderPath, strFolderPath)
+                GetSharePathFromUNCPathForStoring(FolderPath, strFolderPath)
                 ' When the size check fails, DatabaseName is replaced before the connection opens.
                 ' The new name stays in effect for every later write that reads it.
                 If Not IsValidFileSize(CurrentPath(DatabaseName)) Then
@@ -660,7 +654,7 @@ Partial Public Class BuiltinReports
                 End If
                 CloseConnection(cn)
             Else
-                bSuccess = StoreFolderPropertiesInServer(TableName, HostName, ShareName, SubFolders, FolderPath, _
+                bSuccess = StoreFolderPropertiesInSQL(TableName, HostName, ShareName, SubFolders, FolderPath, _
                                                          Owner, FolderAttributes, LastModified)
             End If
         Catch ex As Exception

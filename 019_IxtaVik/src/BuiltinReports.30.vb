@@ -183,7 +183,7 @@ Partial Public Class BuiltinReports
                                     If PresentBaseInheritedPermissions.Count > 0 OrElse lstAdanvancedFSPermissions.Count > 0 Then
                                         ' Both base lists are always passed. YES with "I" tells
                                         ' the writer that this is the inherited row.
-                                        WriteToExcelAdvanceInheritedPermission(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                        StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                         AllowedInheritedFlag = True
                                     End If
                                 End If
@@ -197,7 +197,7 @@ Partial Public Class BuiltinReports
                     If blnInheritedFlag Or blnMorePresentPerms Then
                         If PresentBaseInheritedPermissions.Count > 0 Then
                             If Not AllowedInheritedFlag Then
-                                WriteToExcelAdvanceInheritedPermission(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                             End If
                         End If
                     End If
@@ -216,7 +216,7 @@ Partial Public Class BuiltinReports
                                     ' PresentBaseNotInheritedPermissions is empty, as long as the
                                     ' advanced search matched something.
                                     If PresentBaseNotInheritedPermissions.Count > 0 OrElse lstAdanvancedFSPermissions.Count > 0 Then
-                                        WriteToExcelAdvanceInheritedPermission(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                        StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                         AllowedNonInheritedFlag = True
                                     End If
                                 End If
@@ -226,7 +226,7 @@ Partial Public Class BuiltinReports
                     If blnNotInheritedFlag Or blnMorePresentPerms Then
                         If PresentBaseNotInheritedPermissions.Count > 0 Then
                             If Not AllowedNonInheritedFlag Then
-                                WriteToExcelAdvanceInheritedPermission(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                             End If
                         End If
                     End If
@@ -238,7 +238,7 @@ Partial Public Class BuiltinReports
                                 SearchForAllEqualityPermissions(AdvancedPermissions, strCurrentSID, strvalue, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions)
                                 If blnInheritedFlag Or blnMorePresentPerms Then
                                     If PresentBaseInheritedPermissions.Count > 0 OrElse lstAdanvancedFSPermissions.Count > 0 Then
-                                        WriteToExcelAdvanceInheritedPermission(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                        StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                         AllowedInheritedFlag = True
                                     End If
                                 End If
@@ -255,7 +255,7 @@ Partial Public Class BuiltinReports
                                 ' Both writes that set a flag require IsBasic False, so inside
                                 ' this block the flag is always False and never blocks a write.
                                 If Not AllowedInheritedFlag Then
-                                    WriteToExcelAdvanceInheritedPermission(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                    StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                 End If
                             End If
                         End If
@@ -271,7 +271,7 @@ Partial Public Class BuiltinReports
                                 SearchForAllEqualityPermissions(AdvancedPermissions, strCurrentSID, strvalue, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions)
                                 If blnNotInheritedFlag Or blnMorePresentPerms Then
                                     If PresentBaseNotInheritedPermissions.Count > 0 OrElse lstAdanvancedFSPermissions.Count > 0 Then
-                                        WriteToExcelAdvanceInheritedPermission(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                        StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                         AllowedNonInheritedFlag = True
                                     End If
                                 End If
@@ -284,7 +284,7 @@ Partial Public Class BuiltinReports
                                 ' This guard reads AllowedInheritedFlag, which, as above, is
                                 ' always False inside an IsBasic block.
                                 If Not AllowedInheritedFlag Then
-                                    WriteToExcelAdvanceInheritedPermission(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                    StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                 End If
                             End If
                         End If
@@ -434,7 +434,7 @@ Partial Public Class BuiltinReports
                                 SearchForAllEqualityPermissions(AdvancedPermissions, strCurrentSID, strvalue, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions)
                                 If blnInheritedFlag Or blnMorePresentPerms Then
                                     If PresentBaseInheritedPermissions.Count > 0 OrElse lstAdanvancedFSPermissions.Count > 0 Then
-                                        WriteToExcelAdvanceInheritedPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                        StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                         ' Marks the inherited allow row as written, so the
                                         ' fallback below does not repeat it.
                                         AllowedNonInheritedFlag = True
@@ -449,7 +449,7 @@ Partial Public Class BuiltinReports
                         If PresentBaseInheritedPermissions.Count > 0 Then
                             If Not AllowedNonInheritedFlag Then
                                 If Not AllowedNonInheritedFlag Then
-                                    WriteToExcelAdvanceInheritedPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                 End If
                             End If
                         End If
@@ -469,7 +469,7 @@ Partial Public Class BuiltinReports
                                 SearchForEqualityPermissions(AdvancedPermissions, strCurrentSID, strvalue, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions)
                                 If blnNotInheritedFlag Or blnMorePresentPerms Then
                                     If PresentBaseNotInheritedPermissions.Count > 0 OrElse lstAdanvancedFSPermissions.Count > 0 Then
-                                        WriteToExcelAdvanceInheritedPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                        StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                         ' Marks the explicit allow row as written; this is the
                                         ' flag checked by the fallback below.
                                         AllowedInheritedFlag = True
@@ -481,7 +481,7 @@ Partial Public Class BuiltinReports
                     If blnNotInheritedFlag Or blnMorePresentPerms Then
                         If PresentBaseNotInheritedPermissions.Count > 0 Then
                             If Not AllowedInheritedFlag Then
-                                WriteToExcelAdvanceInheritedPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                             End If
                         End If
                     End If
@@ -493,7 +493,7 @@ Partial Public Class BuiltinReports
                                 SearchForEqualityPermissions(AdvancedPermissions, strCurrentSID, strvalue, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions)
                                 If blnInheritedFlag Or blnMorePresentPerms Then
                                     If PresentBaseInheritedPermissions.Count > 0 OrElse lstAdanvancedFSPermissions.Count > 0 Then
-                                        WriteToExcelAdvanceInheritedPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                        StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                         ' Marks the inherited deny row as written, using the same
                                         ' crossed flag as the allow branch.
                                         AllowedNonInheritedFlag = True
@@ -508,7 +508,7 @@ Partial Public Class BuiltinReports
                     If blnInheritedFlag Or blnMorePresentPerms Then
                         If PresentBaseInheritedPermissions.Count > 0 Then
                             If Not AllowedNonInheritedFlag Then
-                                WriteToExcelAdvanceInheritedPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                             End If
                         End If
                     End If
@@ -523,7 +523,7 @@ Partial Public Class BuiltinReports
                                 SearchForEqualityPermissions(AdvancedPermissions, strCurrentSID, strvalue, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions)
                                 If blnNotInheritedFlag Or blnMorePresentPerms Then
                                     If PresentBaseNotInheritedPermissions.Count > 0 OrElse lstAdanvancedFSPermissions.Count > 0 Then
-                                        WriteToExcelAdvanceInheritedPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                        StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                         AllowedInheritedFlag = True
                                     End If
                                 End If
@@ -535,7 +535,7 @@ Partial Public Class BuiltinReports
                     If blnNotInheritedFlag Or blnMorePresentPerms Then
                         If PresentBaseNotInheritedPermissions.Count > 0 Then
                             If Not AllowedInheritedFlag Then
-                                WriteToExcelAdvanceInheritedPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ObjectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                             End If
                         End If
                     End If

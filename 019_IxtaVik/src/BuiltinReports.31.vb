@@ -14,7 +14,6 @@ Partial Public Class BuiltinReports
     'Holds the last processed permission
     Private strLastPermission As String
     'Holds the path of the share folder currently processed
-    Private m_strCurrentFolderOwner As String
     'Holds the name of the main table in which the data is to be written
     Private strMainTableName As String
     'Holds the name of the file access table
@@ -124,34 +123,34 @@ Partial Public Class BuiltinReports
 
         Try
             'Insert the folder entry
-            m_strCurrentFolderOwner = strFolderName
+            mstrCurrentFolderPath = strFolderName
 
             ' The share's own entry is written before any of its permissions are read. If reading
             ' fails, the entry is still present.
-            InsertOwnerAndPermissionNotAvailable(m_strCurrentFolderOwner, m_strCurrentFolderOwner, "", False)
+            ShowStatus(mstrCurrentFolderPath, mstrCurrentFolderPath, "", False)
 
             'Identify the audit permissions of the share folder
-            CurrentPermission(strCurrentServer, m_strCurrentFolderOwner, blnHideIdenticalPermissions)
+            CurrentPermission(strCurrentServer, mstrCurrentFolderPath, blnHideIdenticalPermissions)
 
             'If no sublevels are requested then process the directory with its files
             If lngSublevels = 0 Then
 
                 ' With no sublevels, the share is handled together with its files. With one or
                 ' more sublevels, only the folders found down to that depth are handled.
-                ProcessDirectoryWithFileForAudit(m_strCurrentFolderOwner, strCurrentServer, blnHideIdenticalPermissions, isEnumShareFolderLevel)
+                ProcessDirectoryWithFileForAudit(mstrCurrentFolderPath, strCurrentServer, blnHideIdenticalPermissions, isEnumShareFolderLevel)
             Else
                 ' Fills arlPathsList with the folders under the share, down to lngSublevels
                 ' levels.
-                GetListOfDirectoriesUnderThisPath(strFolderName, lngSublevels, arlPathsList)
+                FindSubFileLevelsPermissions(strFolderName, lngSublevels, arlPathsList)
 
                 For Each strCurrentFileDirectoryName In arlPathsList
                     ' Only the last segment of each subfolder path is passed. For example,
                     ' "\\srv\share\a\b" gives "b".
-                    InsertOwnerAndPermissionNotAvailable(m_strCurrentFolderOwner, Path.GetFileName(strCurrentFileDirectoryName), "", False)
+                    ShowStatus(mstrCurrentFolderPath, Path.GetFileName(strCurrentFileDirectoryName), "", False)
 
                     ' The share root was already processed before the loop. If the list holds it,
                     ' it is skipped so it does not get a second set of rows.
-                    If Not String.Equals(m_strCurrentFolderOwner, strCurrentFileDirectoryName) Then
+                    If Not String.Equals(mstrCurrentFolderPath, strCurrentFileDirectoryName) Then
                         CurrentPermission(strCurrentServer, strCurrentFileDirectoryName, blnHideIdenticalPermissions)
                     End If
                 Next
@@ -223,17 +222,17 @@ Partial Public Class BuiltinReports
             ' no account name lookup is done here.
             arlACLList = aclFullACL.GetAuditRules(True, True, GetType(System.Security.Principal.SecurityIdentifier))
 
-            GetOwnerNameOfFolder(aclFullACL, strCurrentServer, strPermissionOwner)
+            GetFileOwnerName(aclFullACL, strCurrentServer, strPermissionOwner)
 
             'Added code to get if its a folder or a file
-            GetPathStatus(strFileAuditDirectoryParentName, strAuditType)
+            CheckResourceType(strFileAuditDirectoryParentName, strAuditType)
 
             ' Shifted here shareFolder name extraction
-            strShareFolderName = GetShareFolderNameFromUNCPath(CurrentFolderOwner)
+            strShareFolderName = GetShareFolderNameFromUNCPath(mstrCurrentFolderPath)
             ' Only the last segment of the share path is kept as the share name.
             strShareFolderName = Path.GetFileName(strShareFolderName)
 
-            ' If GetPathStatus sets neither type, both names stay empty but the row is still
+            ' If CheckResourceType sets neither type, both names stay empty but the row is still
             ' written with them.
             If strAuditType = TYPE_FILE Then
                 GetShareFolderNameFromUNCPathForFile(strFileAuditDirectoryParentName, strParentDirectoryName)
@@ -241,10 +240,10 @@ Partial Public Class BuiltinReports
             ElseIf strAuditType = TYPE_FOLDER Then
 
                 ' Added the code to deal with user properties of folder not having parents
-                If String.Equals(CurrentFolderOwner, strFileAuditDirectoryParentName) Then
+                If String.Equals(mstrCurrentFolderPath, strFileAuditDirectoryParentName) Then
                     ' The share root has no parent inside the share, so it is recorded as its own
                     ' parent.
-                    strParentDirectoryName = CurrentFolderOwner
+                    strParentDirectoryName = mstrCurrentFolderPath
                     strAuditDirectoryName = GetShareFolderNameFromUNCPath(strFileAuditDirectoryParentName)
                     strAuditDirectoryName = Path.GetFileName(strAuditDirectoryName)
                 Else
@@ -261,7 +260,7 @@ Partial Public Class BuiltinReports
             'now Insert On the basis of filder Type
 
             'If a folder or file does not exist under it then perform the entries
-            If Not ISexistparentfoldder(strFileAuditDirectoryParentName) Then
+            If Not IsEqualACEForFileAudit(strFileAuditDirectoryParentName) Then
                 ' Audit properties are written only when the main row insert reports success, so a
                 ' failed insert leaves no orphan property rows.
                 If InsertFileFolderAuditData(MainTable, strCurrentServer, strShareFolderName, strAuditDirectoryName, _

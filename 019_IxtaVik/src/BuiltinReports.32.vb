@@ -76,7 +76,7 @@ Partial Public Class BuiltinReports
                 ' SecurityIdentifier identities. Asking for NTAccount instead would make every
                 ' cast in this loop throw. memberType and DomainName are declared outside the loop
                 ' and are reused for each rule.
-                GetMemberTypeAndAccountName(CType(objAuditRule.IdentityReference, SecurityIdentifier), strComputerName, DomainName, memberType)
+                TranslateAccountSid(CType(objAuditRule.IdentityReference, SecurityIdentifier), strComputerName, DomainName, memberType)
                 Dim MBuilder As System.Text.StringBuilder
                 Dim PermissionBasic As String = String.Empty
                 Dim IsSimplePerm As Boolean = False

@@ -10,10 +10,8 @@ Imports Microsoft.Win32
 
 Partial Public Class BuiltinReports
     Private blnReportCancelled As Boolean
-    Private m_CurrentFolder As String
     Private m_TableName1 As String
     Private m_TableName2 As String
-    Private txtCancelReport As TextBox
 #Region "Public Members"
     ' <summary>
     ' Suffixes appended to a SID to form the keys of the permission dictionaries. Adding
@@ -238,7 +236,7 @@ Partial Public Class BuiltinReports
                                 ' or at least one matched advanced permission. An advanced
                                 ' match alone is enough.
                                 If PresentBaseInheritedPermissions.Count > 0 OrElse lstEqualPermissions.Count > 0 Then
-                                    AddAuditPermissionEntry(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                                     ' Records that the inherited row exists, so the fallback
                                     ' below does not write it a second time.
                                     blnInheritedAdded = True
@@ -250,7 +248,7 @@ Partial Public Class BuiltinReports
                     ' still written when basic inherited permissions exist, and the advanced
                     ' lists are then empty.
                     If (blnBothModes Or blnInheritedMode) AndAlso PresentBaseInheritedPermissions.Count > 0 AndAlso Not blnInheritedAdded Then
-                        AddAuditPermissionEntry(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                        StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                     End If
                     ' Cleared so that advanced matches from the inherited entry do not appear
                     ' in the not-inherited row.
@@ -267,7 +265,7 @@ Partial Public Class BuiltinReports
                                     ' inherited rows carry YES and "I". Both base lists and
                                     ' both Extra lists are passed to every row regardless of
                                     ' its kind.
-                                    AddAuditPermissionEntry(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                                     blnNotInheritedAdded = True
                                 End If
                             End If
@@ -275,7 +273,7 @@ Partial Public Class BuiltinReports
                     End If
                     ' Same fallback as for the inherited row, guarded by its own flag.
                     If (blnBothModes Or blnNotInheritedMode) AndAlso PresentBaseNotInheritedPermissions.Count > 0 AndAlso Not blnNotInheritedAdded Then
-                        AddAuditPermissionEntry(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                        StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, SUCCESS_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                     End If
                 ' The failure and combined branches repeat the success logic and differ only
                 ' in the key suffix and the audit label written.
@@ -286,14 +284,14 @@ Partial Public Class BuiltinReports
                             SearchForAllEqualityPermissions(AdvancedPermissions, strCurrentSID, strAdvancedPermissions, lstEqualPermissions, lstOtherPermissions)
                             If blnBothModes Or blnInheritedMode Then
                                 If PresentBaseInheritedPermissions.Count > 0 OrElse lstEqualPermissions.Count > 0 Then
-                                    AddAuditPermissionEntry(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                                     blnInheritedAdded = True
                                 End If
                             End If
                         End If
                     End If
                     If (blnBothModes Or blnInheritedMode) AndAlso PresentBaseInheritedPermissions.Count > 0 AndAlso Not blnInheritedAdded Then
-                        AddAuditPermissionEntry(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                        StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                     End If
                     lstEqualPermissions.Clear()
                     lstOtherPermissions.Clear()
@@ -304,14 +302,14 @@ Partial Public Class BuiltinReports
                             SearchForAllEqualityPermissions(AdvancedPermissions, strCurrentSID, strAdvancedPermissions, lstEqualPermissions, lstOtherPermissions)
                             If blnBothModes Or blnNotInheritedMode Then
                                 If PresentBaseNotInheritedPermissions.Count > 0 OrElse lstEqualPermissions.Count > 0 Then
-                                    AddAuditPermissionEntry(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                                     blnNotInheritedAdded = True
                                 End If
                             End If
                         End If
                     End If
                     If (blnBothModes Or blnNotInheritedMode) AndAlso PresentBaseNotInheritedPermissions.Count > 0 AndAlso Not blnNotInheritedAdded Then
-                        AddAuditPermissionEntry(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                        StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                     End If
                 Case ALL
                     If HoldingAdvancePerms.ContainsKey(strCurrentSID & ALL) Then
@@ -320,14 +318,14 @@ Partial Public Class BuiltinReports
                             SearchForAllEqualityPermissions(AdvancedPermissions, strCurrentSID, strAdvancedPermissions, lstEqualPermissions, lstOtherPermissions)
                             If blnBothModes Or blnInheritedMode Then
                                 If PresentBaseInheritedPermissions.Count > 0 OrElse lstEqualPermissions.Count > 0 Then
-                                    AddAuditPermissionEntry(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                                     blnInheritedAdded = True
                                 End If
                             End If
                         End If
                     End If
                     If (blnBothModes Or blnInheritedMode) AndAlso PresentBaseInheritedPermissions.Count > 0 AndAlso Not blnInheritedAdded Then
-                        AddAuditPermissionEntry(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                        StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                     End If
                     lstEqualPermissions.Clear()
                     lstOtherPermissions.Clear()
@@ -338,14 +336,14 @@ Partial Public Class BuiltinReports
                             SearchForAllEqualityPermissions(AdvancedPermissions, strCurrentSID, strAdvancedPermissions, lstEqualPermissions, lstOtherPermissions)
                             If blnBothModes Or blnNotInheritedMode Then
                                 If PresentBaseNotInheritedPermissions.Count > 0 OrElse lstEqualPermissions.Count > 0 Then
-                                    AddAuditPermissionEntry(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                                     blnNotInheritedAdded = True
                                 End If
                             End If
                         End If
                     End If
                     If (blnBothModes Or blnNotInheritedMode) AndAlso PresentBaseNotInheritedPermissions.Count > 0 AndAlso Not blnNotInheritedAdded Then
-                        AddAuditPermissionEntry(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                        StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstEqualPermissions, lstOtherPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALL_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                     End If
             End Select
         Catch ex As Exception
@@ -401,10 +399,10 @@ Partial Public Class BuiltinReports
             ' this share.
             GetSubFoldersToLevel(strFolderPath, lSubFolderLevel, lstSubFolders, ValidationStatus)
             For Each strSubFolder In lstSubFolders
-                ShowProgressStatus(m_CurrentFolder, Path.GetFileName(strSubFolder), "", False)
-                ' The list starts with the root folder, so any entry equal to m_CurrentFolder
+                ShowStatus(mstrCurrentFolderPath, Path.GetFileName(strSubFolder), "", False)
+                ' The list starts with the root folder, so any entry equal to mstrCurrentFolderPath
                 ' is skipped here.
-                If Not String.Equals(strSubFolder, m_CurrentFolder) Then
+                If Not String.Equals(strSubFolder, mstrCurrentFolderPath) Then
                     ValidateFolderPathPermissions(strSubFolder, ValidationStatus, True)
                 End If
             Next
@@ -426,7 +424,7 @@ Partial Public Class BuiltinReports
             arrDirectories = Directory.GetDirectories(targetDirectory)
             ' Any non-blank text in the cancel box cancels the run. Setting the flag also
             ' stops the share loop and the sibling loops further up the recursion.
-            If txtCancelReport IsNot Nothing AndAlso Not String.IsNullOrEmpty(txtCancelReport.Text.Trim()) Then
+            If g_txtCancel IsNot Nothing AndAlso Not String.IsNullOrEmpty(g_txtCancel.Text.Trim()) Then
                 blnReportCancelled = True
                 Return
             End If
@@ -436,7 +434,7 @@ Partial Public Class BuiltinReports
                         If blnReportCancelled Then
                             Exit For
                         End If
-                        ShowProgressStatus(m_CurrentFolder, Path.GetFileName(strDirectory), String.Empty, False)
+                        ShowStatus(mstrCurrentFolderPath, Path.GetFileName(strDirectory), String.Empty, False)
                         ' A folder whose ACL cannot be read is logged but still descended into
                         ' below. Its children may still be listed and checked.
                         ValidateFolderPathPermissions(strDirectory, ValidationStatus, True)
@@ -509,7 +507,7 @@ Partial Public Class BuiltinReports
                     ' listed adds no children and the rest of the level continues.
                     AddSubDirectories(strFolder, lstNextLevel, blnValidationStatus)
                 Next
-                AppendFolderList(lstNextLevel, lstFolders)
+                CopyItems(lstNextLevel, lstFolders)
                 ' Only folders found in this pass are expanded next, so no folder is listed
                 ' twice.
                 lstCurrentLevel = lstNextLevel
@@ -552,7 +550,7 @@ Partial Public Class BuiltinReports
                 strServerName = GetServerNameFromUNCPath(CStr(varShareFoldersList(intIndex)))
                 ' A conversion failure on any array entry ends the loop, and the remaining
                 ' shares are not validated.
-                ValidateSubFolderFiles(strServerName, CStr(varShareFoldersList(intIndex)), CBool(varEnumShareFolderslevel(intIndex)), CLng(varSubFolderlevelList(intIndex)), blnHideIdenticalPermissons, CStr(varShareDomainList(intIndex)), ValidiationStatus)
+                ValidateSubFilePermissions(strServerName, CStr(varShareFoldersList(intIndex)), CBool(varEnumShareFolderslevel(intIndex)), CLng(varSubFolderlevelList(intIndex)), blnHideIdenticalPermissons, CStr(varShareDomainList(intIndex)), ValidiationStatus)
             Next
         Catch ex As Exception
             SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "ValidateShareFilePermissions")

@@ -3,7 +3,6 @@ Imports ARKWECommon
 
 Partial Public Class BuiltinReports
     Private mblnReportIsTerminated As Boolean
-    Private UpdateFunc As String
     ' <summary>
     ' "$Allow" and "$Deny" are appended to a SID to build keys of the holding dictionaries.
     ' "$AllowNI" and "$DenyNI" are the not inherited forms, used as literals below.
@@ -103,12 +102,12 @@ Partial Public Class BuiltinReports
             'Based on the user request level the folder and file paths are collected and validated
             CollectLevelFolderPath(strTargetDirectory, levels, filePathColl, ErrorFound)
             For Each SubFilePath In filePathColl
-                ' Progress is reported before the UpdateFunc check, so an entry that is skipped
+                ' Progress is reported before the mstrCurrentFolderPath check, so an entry that is skipped
                 ' still shows in progress.
-                UpDateReportProgress(UpdateFunc, System.IO.Path.GetFileName(SubFilePath), "", False)
-                ' An entry equal to UpdateFunc under an ordinal, case-sensitive compare is not
+                ShowStatus(mstrCurrentFolderPath, System.IO.Path.GetFileName(SubFilePath), "", False)
+                ' An entry equal to mstrCurrentFolderPath under an ordinal, case-sensitive compare is not
                 ' validated.
-                If Not String.Equals(UpdateFunc, SubFilePath) Then
+                If Not String.Equals(mstrCurrentFolderPath, SubFilePath) Then
                     blnIsDirNode = False
                     ' Any path that is not an existing file is validated as a directory, including
                     ' one removed since it was collected.
@@ -149,7 +148,7 @@ Partial Public Class BuiltinReports
                         ' Once mblnReportIsTerminated is set, the loops still run to the end but
                         ' skip every item.
                         If Not mblnReportIsTerminated Then
-                            UpDateReportProgress(UpdateFunc, System.IO.Path.GetFileName(fileName), "", False)
+                            ShowStatus(mstrCurrentFolderPath, System.IO.Path.GetFileName(fileName), "", False)
                             ValidateFolderPathPermissions(fileName, ValidationStatus, False)
                         End If
                     End If
@@ -163,7 +162,7 @@ Partial Public Class BuiltinReports
                 For Each subFolderName As String In subDirectories
                     If Not subFolderName = "" Then        'check for empty folder
                         If Not mblnReportIsTerminated Then
-                            UpDateReportProgress(UpdateFunc, System.IO.Path.GetFileName(subFolderName), "", False)
+                            ShowStatus(mstrCurrentFolderPath, System.IO.Path.GetFileName(subFolderName), "", False)
                             ' Validate information about this subdirectory.
                             ValidateFolderPathPermissions(subFolderName, ValidationStatus, True)
                             ' If required recurse into the next level. 
@@ -184,7 +183,7 @@ Partial Public Class BuiltinReports
                                     For Each SubfilePath As String In subfiles1
                                         If Not String.IsNullOrEmpty(SubfilePath) Then
                                             If Not mblnReportIsTerminated Then
-                                                UpDateReportProgress(UpdateFunc, System.IO.Path.GetFileName(SubfilePath), "", False)
+                                                ShowStatus(mstrCurrentFolderPath, System.IO.Path.GetFileName(SubfilePath), "", False)
 
                                                 ValidateFolderPathPermissions(SubfilePath, ValidationStatus, False)
                                             End If
@@ -512,7 +511,7 @@ Partial Public Class BuiltinReports
                                 Case "Full Control"
 
                                     If (IsAllInheritance Or IsInheritedOnly) Then
-                                        AddToValidatorStream(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Value, strCurrentSID, ALLOW_ONLY, YES, ObjectType)
+                                        StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Value, strCurrentSID, ALLOW_ONLY, YES, ObjectType)
                                         Exit For
                                     End If
 
@@ -534,7 +533,7 @@ Partial Public Class BuiltinReports
                                 Case "Full Control"
 
                                     If (IsAllInheritance Or IsInheritedOnly) Then
-                                        AddToValidatorStream(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Value, strCurrentSID, ALLOW_ONLY, YES, ObjectType)
+                                        StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Value, strCurrentSID, ALLOW_ONLY, YES, ObjectType)
                                         Exit For
                                     End If
 
@@ -557,7 +556,7 @@ Partial Public Class BuiltinReports
                                 Case "Full Control"
 
                                     If (IsAllInheritance Or IsNoInheritOnly) Then
-                                        AddToValidatorStream(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Value, strCurrentSID, ALLOW_ONLY, NO, ObjectType)
+                                        StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Value, strCurrentSID, ALLOW_ONLY, NO, ObjectType)
                                         Exit For
                                     End If
 
@@ -579,7 +578,7 @@ Partial Public Class BuiltinReports
                                 Case "Full Control"
 
                                     If (IsAllInheritance Or IsNoInheritOnly) Then
-                                        AddToValidatorStream(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Value, strCurrentSID, ALLOW_ONLY, NO, ObjectType)
+                                        StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Value, strCurrentSID, ALLOW_ONLY, NO, ObjectType)
                                         Exit For
                                     End If
 
@@ -601,7 +600,7 @@ Partial Public Class BuiltinReports
                                 Case "Full Control"
 
                                     If (IsAllInheritance Or IsInheritedOnly) Then
-                                        AddToValidatorStream(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Value, strCurrentSID, DENY_ONLY, YES, ObjectType)
+                                        StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Value, strCurrentSID, DENY_ONLY, YES, ObjectType)
                                         Exit For
                                     End If
 
@@ -623,7 +622,7 @@ Partial Public Class BuiltinReports
                                 Case "Full Control"
 
                                     If (IsAllInheritance Or IsInheritedOnly) Then
-                                        AddToValidatorStream(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Value, strCurrentSID, DENY_ONLY, YES, ObjectType)
+                                        StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Value, strCurrentSID, DENY_ONLY, YES, ObjectType)
                                         Exit For
                                     End If
 
@@ -646,7 +645,7 @@ Partial Public Class BuiltinReports
                                 Case "Full Control"
 
                                     If (IsAllInheritance Or IsNoInheritOnly) Then
-                                        AddToValidatorStream(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Value, strCurrentSID, DENY_ONLY, NO, ObjectType)
+                                        StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Value, strCurrentSID, DENY_ONLY, NO, ObjectType)
                                         Exit For
                                     End If
 
@@ -668,7 +667,7 @@ Partial Public Class BuiltinReports
                                 Case "Full Control"
 
                                     If (IsAllInheritance Or IsNoInheritOnly) Then
-                                        AddToValidatorStream(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Value, strCurrentSID, DENY_ONLY, NO, ObjectType)
+                                        StoreSearchBasicPermission(Username, strShareName, strShareFolderName, strFolderPath, strServerName, Value, strCurrentSID, DENY_ONLY, NO, ObjectType)
                                         Exit For
                                     End If
 

@@ -197,7 +197,7 @@ Partial Public Class BuiltinReports
                                     ' exist or the advanced split left extra entries, so an SID
                                     ' with only advanced rights still gets a row.
                                     If PresentBaseInheritedPermissions.Count > 0 Or PresentExtraAdvancedPerms.Count > 0 Then
-                                        ReportStatusInformation(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, PresentExtraAdvancedPerms, PresentAdvancedPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                        StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, PresentExtraAdvancedPerms, PresentAdvancedPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                         blnCurrentSIDsubFolderPermisionWrote = True
                                     End If
 
@@ -212,7 +212,7 @@ Partial Public Class BuiltinReports
                                 ' keeps a second inherited row from being written for the same
                                 ' SID.
                                 If Not blnCurrentSIDsubFolderPermisionWrote Then
-                                    ReportStatusInformation(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, PresentExtraAdvancedPerms, PresentAdvancedPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                    StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, PresentExtraAdvancedPerms, PresentAdvancedPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                 End If
                             End If
                         End If
@@ -229,7 +229,7 @@ Partial Public Class BuiltinReports
                                 SearchForAllEqualityPermissions(AdvancedPermissions, strCurrentSID, strAdvancePerms, PresentExtraAdvancedPerms, PresentAdvancedPerms)
                                 If blnCurrentFolderPermisionWrote = True Or blnCurrentSubFolderPermisionWrote = True Then
                                     If PresentBaseNotInheritedPermissions.Count > 0 Or PresentExtraAdvancedPerms.Count > 0 Then
-                                        ReportStatusInformation(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, PresentExtraAdvancedPerms, PresentAdvancedPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                        StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, PresentExtraAdvancedPerms, PresentAdvancedPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                         blnCurrentSIDsubFolderNIPermisionWrote = True
                                     End If
                                 End If
@@ -240,7 +240,7 @@ Partial Public Class BuiltinReports
                         If blnCurrentFolderPermisionWrote = True Or blnCurrentSubFolderPermisionWrote = True Then
                             If PresentBaseNotInheritedPermissions.Count > 0 Then
                                 If Not blnCurrentSIDsubFolderNIPermisionWrote Then
-                                    ReportStatusInformation(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, PresentExtraAdvancedPerms, PresentAdvancedPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                    StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, PresentExtraAdvancedPerms, PresentAdvancedPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, ALLOW_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                 End If
                             End If
                         End If
@@ -255,7 +255,7 @@ Partial Public Class BuiltinReports
 
                                 If blnCurrentFolderPermisionWrote = True Or blnCurrentFilePermisionWrote = True Then
                                     If PresentBaseInheritedPermissions.Count > 0 Or PresentExtraAdvancedPerms.Count > 0 Then
-                                        ReportStatusInformation(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, PresentExtraAdvancedPerms, PresentAdvancedPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                        StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, PresentExtraAdvancedPerms, PresentAdvancedPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                         blnCurrentSIDsubFolderPermisionWrote = True
                                     End If
 
@@ -267,7 +267,7 @@ Partial Public Class BuiltinReports
                         If blnCurrentFolderPermisionWrote = True Or blnCurrentFilePermisionWrote = True Then
                             If PresentBaseInheritedPermissions.Count > 0 Then
                                 If Not blnCurrentSIDsubFolderPermisionWrote Then
-                                    ReportStatusInformation(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, PresentExtraAdvancedPerms, PresentAdvancedPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                    StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, PresentExtraAdvancedPerms, PresentAdvancedPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                 End If
                             End If
                         End If
@@ -284,7 +284,7 @@ Partial Public Class BuiltinReports
 
                                 If blnCurrentFolderPermisionWrote = True Or blnCurrentSubFolderPermisionWrote = True Then
                                     If PresentBaseNotInheritedPermissions.Count > 0 Or PresentExtraAdvancedPerms.Count > 0 Then
-                                        ReportStatusInformation(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, PresentExtraAdvancedPerms, PresentAdvancedPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                        StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, PresentExtraAdvancedPerms, PresentAdvancedPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                         blnCurrentSIDsubFolderNIPermisionWrote = True
                                     End If
 
@@ -296,7 +296,7 @@ Partial Public Class BuiltinReports
                         If blnCurrentFolderPermisionWrote = True Or blnCurrentSubFolderPermisionWrote = True Then
                             If PresentBaseNotInheritedPermissions.Count > 0 Then
                                 If Not blnCurrentSIDsubFolderPermisionWrote Then
-                                    ReportStatusInformation(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, PresentExtraAdvancedPerms, PresentAdvancedPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                    StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, PresentExtraAdvancedPerms, PresentAdvancedPerms, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                                 End If
                             End If
                         End If
@@ -452,18 +452,18 @@ Partial Public Class BuiltinReports
 
                     DictPermforOnlyAllow.TryGetValue(key & "$AllowNI", strNICurrentFolderAllowPerms) ' NI
                     DictPermforOnlyAllow.TryGetValue(key & "$DenyNI", strNICurrentFolderDenyPerm) ' NI
-                    strBasicAllowPerms = ExtractBasicPermissions(strBasicAllowPerms)
-                    strBasicDenyPerm = ExtractBasicPermissions(strBasicDenyPerm)
-                    strNICurrentFolderAllowPerms = ExtractBasicPermissions(strNICurrentFolderAllowPerms)
-                    strNICurrentFolderDenyPerm = ExtractBasicPermissions(strNICurrentFolderDenyPerm)
+                    strBasicAllowPerms = RemoveRepeatedPermissionsFromString(strBasicAllowPerms)
+                    strBasicDenyPerm = RemoveRepeatedPermissionsFromString(strBasicDenyPerm)
+                    strNICurrentFolderAllowPerms = RemoveRepeatedPermissionsFromString(strNICurrentFolderAllowPerms)
+                    strNICurrentFolderDenyPerm = RemoveRepeatedPermissionsFromString(strNICurrentFolderDenyPerm)
                     'Create seperate string of current SID Allow permisison and Deny Permission
-                    CreateCurrentSIDBasicnNIAllowDenyPermissionString(strBasicAllowPerms, strBasicDenyPerm, strCurrentSIDPermcombined)
+                    InterSectGrouprights(strBasicAllowPerms, strBasicDenyPerm, strCurrentSIDPermcombined)
                     strNICurrentFolderAllowPerms = strNICurrentFolderAllowPerms & strCurrentSIDPermcombined
-                    CreateCurrentSIDBasicnNIAllowDenyPermissionString(strNICurrentFolderAllowPerms, strNICurrentFolderDenyPerm, CurrentSIDAllAdvPerms)
-                    CurrentSIDAllAdvPerms = ExtractBasicPermissions(CurrentSIDAllAdvPerms)
+                    InterSectGrouprights(strNICurrentFolderAllowPerms, strNICurrentFolderDenyPerm, CurrentSIDAllAdvPerms)
+                    CurrentSIDAllAdvPerms = RemoveRepeatedPermissionsFromString(CurrentSIDAllAdvPerms)
                     strCurrentSIDPermcombined = String.Empty
                     strCurrentSIDPermcombined = strCurrentSIDPermcombined & CurrentSIDAllAdvPerms
-                    strCurrentSIDPermcombined = ExtractBasicPermissions(strCurrentSIDPermcombined)
+                    strCurrentSIDPermcombined = RemoveRepeatedPermissionsFromString(strCurrentSIDPermcombined)
 
                     ' The key must be a SID in string form, or the constructor throws. The Catch
                     ' below then ends the whole loop, so later SIDs get no rows and the SQL batch
@@ -471,7 +471,7 @@ Partial Public Class BuiltinReports
                     Dim sidNT As New SecurityIdentifier(key)
 
                     UserSIDPairname = String.Empty
-                    GetSidnameAsStringWithoutGroupCheck(sidNT.Value, AssignedServerName, UserSIDPairname)
+                    TranslateAccountSidWithoutType(sidNT.Value, AssignedServerName, UserSIDPairname)
 
                     ' Split on "#" can return empty items, for example from a leading or trailing
                     ' separator. The loops below skip those.
@@ -484,31 +484,31 @@ Partial Public Class BuiltinReports
                         ' Adds a row with blank permission columns. This runs before, and apart
                         ' from, the permission rows below.
                         If isuserincluded_listgroup(Splitstring) = True Then
-                            AddToDatabaseTable_Assignedgroup(ShareStatusPermTable, AssignedServerName, Ar, Af, desc, UserSIDPairname, "", "", "", "Explicitly assigned group")
+                            StoreFileSecuirty(ShareStatusPermTable, AssignedServerName, Ar, Af, desc, UserSIDPairname, "", "", "", "Explicitly assigned group")
                         End If
 
                         ' When trytoreplacebycap returns True, one "Full control" row replaces the
                         ' individual permission rows for this SID.
                         If trytoreplacebycap(Splitstring) = True Then
-                            AddToDatabaseTable_Assignedgroup(ShareStatusPermTable, AssignedServerName, Ar, Af, desc, UserSIDPairname, "Full control", "", "", "Explicitly assigned group")
+                            StoreFileSecuirty(ShareStatusPermTable, AssignedServerName, Ar, Af, desc, UserSIDPairname, "Full control", "", "", "Explicitly assigned group")
                         Else
                             For k As Integer = 0 To Splitstring.Length - 1
                                 If Not Splitstring(k) = "" Then
-                                    AddToDatabaseTable_Assignedgroup(ShareStatusPermTable, AssignedServerName, Ar, Af, desc, UserSIDPairname, Splitstring(k), "", "", "Explicitly assigned group")
+                                    StoreFileSecuirty(ShareStatusPermTable, AssignedServerName, Ar, Af, desc, UserSIDPairname, Splitstring(k), "", "", "Explicitly assigned group")
                                 End If
                             Next
                         End If
                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                         If isuserincluded_listgroup(Splitstring) = True Then
-                            AddToDatabaseTable_Assignedgroup_SQL(ShareStatusPermTable, AssignedServerName, Ar, Af, desc, UserSIDPairname, "", "", "", "Explicitly assigned group", strDaclStringBuilder)
+                            CreateFileSecBulkInsertQuery(ShareStatusPermTable, AssignedServerName, Ar, Af, desc, UserSIDPairname, "", "", "", "Explicitly assigned group", strDaclStringBuilder)
                         End If
 
                         If trytoreplacebycap(Splitstring) = True Then
-                            AddToDatabaseTable_Assignedgroup_SQL(ShareStatusPermTable, AssignedServerName, Ar, Af, desc, UserSIDPairname, "Full control", "", "", "Explicitly assigned group", strDaclStringBuilder)
+                            CreateFileSecBulkInsertQuery(ShareStatusPermTable, AssignedServerName, Ar, Af, desc, UserSIDPairname, "Full control", "", "", "Explicitly assigned group", strDaclStringBuilder)
                         Else
                             For k As Integer = 0 To Splitstring.Length - 1
                                 If Not Splitstring(k) = "" Then
-                                    AddToDatabaseTable_Assignedgroup_SQL(ShareStatusPermTable, AssignedServerName, Ar, Af, desc, UserSIDPairname, Splitstring(k), "", "", "Explicitly assigned group", strDaclStringBuilder)
+                                    CreateFileSecBulkInsertQuery(ShareStatusPermTable, AssignedServerName, Ar, Af, desc, UserSIDPairname, Splitstring(k), "", "", "Explicitly assigned group", strDaclStringBuilder)
                                 End If
                             Next
                         End If
@@ -521,7 +521,7 @@ Partial Public Class BuiltinReports
                 Dim strDaclString As String = String.Empty
                 If strDaclStringBuilder.Count > 0 Then
                     strDaclString = String.Join(";", strDaclStringBuilder.ToArray())
-                    InsertDaclPermissionsonPaths_SQL(ShareStatusPermTable, strDaclString)
+                    InsertBulkFileSecurity(ShareStatusPermTable, strDaclString)
                 End If
             End If
         Catch ex As Exception
@@ -558,8 +558,8 @@ Partial Public Class BuiltinReports
             If Not String.IsNullOrEmpty(strSessionUser) And Not String.IsNullOrEmpty(strSessionPassword) Then Utilities.EstablishSession(StrServerName, strSessionUser, strSessionPassword, RecCnt, 0)
             ' Progress reporting and cancellation are turned on only outside schedule mode.
             If objProcessingDlg.IsScheduleMode = False Then
-                ReportBackgroundWorker.WorkerReportsProgress = True
-                ReportBackgroundWorker.WorkerSupportsCancellation = True
+                ProcessingDialog.mBackGroundWorker.WorkerReportsProgress = True
+                ProcessingDialog.mBackGroundWorker.WorkerSupportsCancellation = True
             End If
             For i = 0 To ResultString.Length - 1 Step 2
                 If i <= ResultString.Length Then
@@ -569,7 +569,7 @@ Partial Public Class BuiltinReports
                     objProcessingDlg.mblnCollectionCanceled = blnCancelled
                     If blnCancelled Then Exit For
                     ' The server name gets a "\\" prefix to form a UNC root.
-                    GetListOfFolders("\\" & StrServerName, ResultString(i + 1), EnumerateSubFolders, varEnumShareFolderslevel, blnHideIdenticalPermissons, String.Empty)
+                    FindSubFolderDetails("\\" & StrServerName, ResultString(i + 1), EnumerateSubFolders, varEnumShareFolderslevel, blnHideIdenticalPermissons, String.Empty)
                 End If
             Next
         Catch ex As Exception

@@ -13,9 +13,7 @@ Partial Public Class BuiltinReports
     Private mstrDBPassword As String
     Private mstrDBUserName As String
     Private mblnIsDomain As Boolean
-    Private mstrStartFolder As String
-    Private mstrTableName1 As String
-    Private mstrTableName2 As String
+    Private mstrCurrentFolderPath As String
     Private mblnCollectionCanceled As Boolean
     Private mlngEnumFolderDepth As Long
     Private mvarServerNames() As Object
@@ -86,8 +84,8 @@ ErrorHandler:
         mlngEnumFolderDepth = varEnumShareFolderslevel
         HideIdenticalPermissions = PassedHideIdenticalPermissons
         mstrTabName = CollectionKey
-        mstrTableName1 = strTableName1
-        mstrTableName2 = strTableName2
+        g_strMainTable = strTableName1
+        g_strFolderSecurityTable = strTableName2
 
         objProcessingDlg = New ProcessingDialog
 
@@ -132,8 +130,8 @@ ErrorHandler:
             objProcessingDlg.SetTitle("Collecting data...")
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Arrow
 
-            mstrTableName1 = strTableName1
-            mstrTableName2 = strTableName2
+            g_strMainTable = strTableName1
+            g_strFolderSecurityTable = strTableName2
 
             PermissionReportFolderTexboxORG = objProcessingDlg.GetReportNameIndicatorTextControl()
             PermissionReportFolderProcessingTexboxORG = objProcessingDlg.GetReportItemIndicatorTextControl()
@@ -150,8 +148,8 @@ ErrorHandler:
             ' Progress reporting and cancellation on the worker are enabled only when not in
             ' schedule mode.
             If objProcessingDlg.IsScheduleMode = False Then
-                bgwCollector.WorkerReportsProgress = True
-                bgwCollector.WorkerSupportsCancellation = True
+                ProcessingDialog.mBackGroundWorker.WorkerReportsProgress = True
+                ProcessingDialog.mBackGroundWorker.WorkerSupportsCancellation = True
             End If
 
             ' Only the second item of each pair (indices 1, 3, 5...) is walked. With an odd item
@@ -188,28 +186,28 @@ ErrorHandler:
 
             ' This is a shared field, overwritten for every share. CollectFolderPermissions
             ' receives it as the root for every directory in this walk.
-            mstrStartFolder = varDirectory
+            mstrCurrentFolderPath = varDirectory
 
-            CollectFolderPermissions(mstrStartFolder, mstrStartFolder, "", False)
-            SetAuditAccessFileWatchAH(ServerName, mstrStartFolder, blnHideIdenticalPermissons, StartPath)
+            ShowStatus(mstrCurrentFolderPath, mstrCurrentFolderPath, "", False)
+            SetAuditAccessFileWatchAH(ServerName, mstrCurrentFolderPath, blnHideIdenticalPermissons, StartPath)
 
             ' Level 0 hands the whole walk to TraverseDirectory. Any other level first fills
             ' varDirectories and then handles each entry here.
             If varEnumShareFolderslevel = 0 Then
 
-                TraverseDirectory(blnEnumerateSubFolders, mstrStartFolder, ServerName, blnHideIdenticalPermissons)
+                TraverseDirectory(blnEnumerateSubFolders, mstrCurrentFolderPath, ServerName, blnHideIdenticalPermissons)
 
             Else
-                ExecuteFolderEnumerationBasedOnLevel(varDirectory, varEnumShareFolderslevel, varDirectories)
+                FindSubFolderPermissions(varDirectory, varEnumShareFolderslevel, varDirectories)
 
                 For Each strDirectory As String In varDirectories
                     mblnCollectionCanceled = objProcessingDlg.mblnCollectionCanceled
                     If mblnCollectionCanceled Then Exit For
-                    CollectFolderPermissions(mstrStartFolder, System.IO.Path.GetFileName(strDirectory), "", False)
+                    ShowStatus(mstrCurrentFolderPath, System.IO.Path.GetFileName(strDirectory), "", False)
                     ' The start folder already got its audit record before this loop, so it is
                     ' skipped here. The comparison is exact and case-sensitive, so a differently
                     ' cased path would be recorded twice.
-                    If Not String.Equals(strDirectory, mstrStartFolder) Then
+                    If Not String.Equals(strDirectory, mstrCurrentFolderPath) Then
 
                         SetAuditAccessFileWatchAH(ServerName, strDirectory, blnHideIdenticalPermissons, StartPath)
 
@@ -258,7 +256,7 @@ ErrorHandler:
 
             If ADConnectionManager.BackEndDatabase = BackEndDBTypeEnum.AccessDB Then
 
-                GetFolderPath(FolderPath, strValues)
+                GetSharePathFromUNCPathForStoring(FolderPath, strValues)
 
                 Dim strCurrentPath As String = String.Empty
 
@@ -360,7 +358,7 @@ ErrorHandler:
 
         Try
 
-            GetFolderPath(FolderPath, strValues)
+            GetSharePathFromUNCPathForStoring(FolderPath, strValues)
             strSQL = "SELECT * FROM [" & ADConnectionManager.GetSQLDBName & "].dbo." & strTableName & " Where 1=2"
 
             If OpenSQLConnection(DBConnection, ADConnectionManager.GetSQLDBName) Then
@@ -420,26 +418,26 @@ ErrorHandler:
         Dim varCompanyOwned As Boolean = False
         Try
 
-            mstrStartFolder = varDirectory
+            mstrCurrentFolderPath = varDirectory
 
-            CollectFolderPermissions(mstrStartFolder, mstrStartFolder, "", False)
-            SetAuditAccessFileWatchFAA(ServerName, mstrStartFolder, blnHideIdenticalPermissons)
+            ShowStatus(mstrCurrentFolderPath, mstrCurrentFolderPath, "", False)
+            SetAuditAccessFileWatchFAA(ServerName, mstrCurrentFolderPath, blnHideIdenticalPermissons)
 
 
             If varEnumShareFolderslevel = 0 Then
 
-                TraverseDirectoryWithFile(mstrStartFolder, ServerName, blnHideIdenticalPermissons)
+                TraverseDirectoryWithFile(mstrCurrentFolderPath, ServerName, blnHideIdenticalPermissons)
 
             Else
-                ExceuteFileEnumerationBasedOnEStrShareListFileslevel(varDirectory, varEnumShareFolderslevel, varDirectories)
+                FindSubFileLevelsPermissions(varDirectory, varEnumShareFolderslevel, varDirectories)
 
                 For Each strDirectory As String In varDirectories
 
-                    CollectFolderPermissions(mstrStartFolder, System.IO.Path.GetFileName(strDirectory), "", False)
+                    ShowStatus(mstrCurrentFolderPath, System.IO.Path.GetFileName(strDirectory), "", False)
 
                     ' The start folder was handled above, so it is skipped when it appears in the
                     ' list. The comparison is exact.
-                    If Not String.Equals(mstrStartFolder, strDirectory) Then
+                    If Not String.Equals(mstrCurrentFolderPath, strDirectory) Then
 
                         SetAuditAccessFileWatchFAA(ServerName, strDirectory, blnHideIdenticalPermissons)
 
@@ -488,7 +486,7 @@ ErrorHandler:
 
             If ADConnectionManager.BackEndDatabase = BackEndDBTypeEnum.AccessDB Then
 
-                GetFolderPath(FolderPath, strValues)
+                GetSharePathFromUNCPathForStoring(FolderPath, strValues)
 
                 Dim strCurrentPath As String = String.Empty
 
@@ -584,7 +582,7 @@ ErrorHandler:
 
         Try
 
-            GetFolderPath(FolderPath, strValues)
+            GetSharePathFromUNCPathForStoring(FolderPath, strValues)
             strSQL = "SELECT * FROM [" & ADConnectionManager.GetSQLDBName & "].dbo." & strTableName & " Where 1=2"
 
             If OpenSQLConnection(DBConnection, ADConnectionManager.GetSQLDBName) Then

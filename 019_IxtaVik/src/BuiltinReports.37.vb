@@ -9,33 +9,13 @@ Partial Public Class BuiltinReports
     Private mstrCurrentUserName As String
     Private mstrCurrentUsersPassword As String
     Private mstrInternalServerName As String
-    Private mstrAssignedDomainName As String
-    Private mblnCancelReport As Boolean
     Private mblnReportCompleted As Boolean
-    Private mstrCurrentFolderPath As String
-    Private mobjConnectionManager As SELLETOCommon.ConnectionManager
-    Private mstrSQLTableForMain As String
-    Private mstrSQLTableForFolderSecurity As String
     ''' <summary>
     ''' Any non-blank text in this box is read as a request to cancel.
     ''' </summary>
-    Private mtxtCancelSignal As TextBox
 
     Private mblnHasAccessRights As Boolean
-    Private marrShareFolders() As Object
-    Private marrIsEnumerateFolder() As Object
-    Private marrSubFolderLevels() As Object
-    Private mblnHideIdenticalPermissions As Boolean
     Private mblnIsConnected As Boolean
-    Private marrDomainList() As Object
-    Private mlngSubFolderLevel As Long
-    Private marrShareNames() As Object
-    Private marrEnumerateShareFolder() As Object
-    Private mstrShareFoldersArray() As Object
-    Private mcolUpdatedShareFoldersArray() As Object
-    Private mcolUpdatedEnumerateFolder() As Object
-    Private mcolUpdatedSubfolderlevel() As Object
-    Private mstrCurrentServerName As String
 
     ''' <summary>
     ''' Runs the report chosen by mstrTabName, in the background when interactive or inline when
@@ -84,37 +64,37 @@ Partial Public Class BuiltinReports
                 Select Case mstrTabName
 
                     Case "Folders"
-                        GetFolderDetails(mstrCurrentServerName, mstrTabName, ShareFolderPath, EnumerateSubFolder, mlngSubFolderLevel, HideIdenticalPermissions, mstrAssignedDomainName, MainTable, FolderSecurityTable)
+                        GetFolderDetails(mstrServerName, mstrTabName, ShareFolderPath, EnumerateSubFolder, mlngEnumFolderDepth, HideIdenticalPermissions, mstrDBServer, MainTable, FolderSecurityTable)
                     Case "Files"
-                        GetFileDetails(mstrCurrentServerName, mstrTabName, ShareFolderPath, EnumerateSubFolder, mlngSubFolderLevel, HideIdenticalPermissions, mstrAssignedDomainName, MainTable, FolderSecurityTable)
+                        GetFileDetails(mstrServerName, mstrTabName, ShareFolderPath, EnumerateSubFolder, mlngEnumFolderDepth, HideIdenticalPermissions, mstrDBServer, MainTable, FolderSecurityTable)
                     Case "Report16"
                         ' The original share list is processed first, then the updated list. The
                         ' second pass is skipped if the first pass set the cancel flag. The fifth
                         ' argument marks the updated-list pass.
-                        If Not IsNothing(marrShareNames) Then
-                            ProcessShareInfoInputs(marrShareNames, marrEnumerateShareFolder, mstrShareFoldersArray, False, False, mstrAssignedDomainName, mstrTabName)
+                        If Not IsNothing(mvarServerNames) Then
+                            ProcessShareInfoInputs(mvarServerNames, mvarUserNames, mvarPasswords, False, False, mstrDBServer, mstrTabName)
                         End If
-                        If Not IsNothing(mcolUpdatedShareFoldersArray) And (mblnCancelReport = False) Then
-                            ProcessShareInfoInputs(mcolUpdatedShareFoldersArray, mcolUpdatedEnumerateFolder, mcolUpdatedSubfolderlevel, False, True, mstrAssignedDomainName, mstrTabName)
+                        If Not IsNothing(mvarDomainNames) And (g_blnCancel = False) Then
+                            ProcessShareInfoInputs(mvarDomainNames, mvarDomUserNames, mvarDomPasswords, False, True, mstrDBServer, mstrTabName)
                         End If
                     Case "Report17"
-                        If Not IsNothing(marrShareNames) Then
+                        If Not IsNothing(mvarServerNames) Then
                             ' Report17 differs from Report16 only by passing True as the fourth
                             ' argument.
-                            ProcessShareInfoInputs(marrShareNames, marrEnumerateShareFolder, mstrShareFoldersArray, True, False, mstrAssignedDomainName, mstrTabName)
+                            ProcessShareInfoInputs(mvarServerNames, mvarUserNames, mvarPasswords, True, False, mstrDBServer, mstrTabName)
                         End If
-                        If Not IsNothing(mcolUpdatedShareFoldersArray) And (mblnCancelReport = False) Then
-                            ProcessShareInfoInputs(mcolUpdatedShareFoldersArray, mcolUpdatedEnumerateFolder, mcolUpdatedSubfolderlevel, True, True, mstrAssignedDomainName, mstrTabName)
+                        If Not IsNothing(mvarDomainNames) And (g_blnCancel = False) Then
+                            ProcessShareInfoInputs(mvarDomainNames, mvarDomUserNames, mvarDomPasswords, True, True, mstrDBServer, mstrTabName)
                         End If
 
                     Case "Report211", "Report222"
-                        GetSharesPermissionsForFolders(marrShareFolders, marrIsEnumerateFolder, marrSubFolderLevels, mstrSQLTableForMain, mstrSQLTableForFolderSecurity, mblnHideIdenticalPermissions, marrDomainList)
+                        GetSharesPermissionsForFolders(g_varShareFoldersList, g_varEnumShareFoldersLevel, g_varSubFolderLevelList, g_strMainTable, g_strFolderSecurityTable, g_blnHideIdenticalPermissions, g_varDomainList)
                     Case "Report212", "Report223"
-                        GetSharePermisisonsForFiles(marrShareFolders, marrIsEnumerateFolder, marrSubFolderLevels, mstrSQLTableForMain, mstrSQLTableForFolderSecurity, mblnHideIdenticalPermissions, marrDomainList)
+                        GetSharePermisisonsForFiles(g_varShareFoldersList, g_varEnumShareFoldersLevel, g_varSubFolderLevelList, g_strMainTable, g_strFolderSecurityTable, g_blnHideIdenticalPermissions, g_varDomainList)
                     Case "Report301"
                 End Select
                 objProcessingDlg.CloseDialog()
-                If Not mblnCancelReport Then
+                If Not g_blnCancel Then
                     mblnReportCompleted = True
                 End If
                 ' "D" is recorded unless mblnReportCompleted is False, in which case "C" is
@@ -131,15 +111,15 @@ Partial Public Class BuiltinReports
                 ' Every other tab goes through SetReportCollectionStatus with a UNC-style server
                 ' name.
                 If mstrTabName = "Report16" Or mstrTabName = "Report17" Then
-                    UpdateShareFolderCompletionstatus(marrShareNames, mcolUpdatedShareFoldersArray, mstrAssignedDomainName, strCompletionStatus, strActualCompletionDate)
+                    UpdateSharesReportStatus(mvarServerNames, mvarDomainNames, mstrDBServer, strCompletionStatus, strActualCompletionDate)
 
                 ElseIf mstrTabName = "Report211" Or mstrTabName = "Report222" Or mstrTabName = "Report212" Or mstrTabName = "Report223" Then
                     ReportStatus = strCompletionStatus
                 Else
                     Dim strUpdateID As String = ""
                     ' A server named "SERVER1" is passed as "\\SERVER1".
-                    Dim strServerName As String = "\\" & mstrCurrentServerName
-                    mFunctions.SetReportCollectionStatus(strUpdateID, strServerName, mstrInternalServerName, mstrTabName, mstrAssignedDomainName, strCompletionStatus, IIf(IsResourceReport, "Resources", ""), SQLResName, strActualCompletionDate)
+                    Dim strServerName As String = "\\" & mstrServerName
+                    mFunctions.SetReportCollectionStatus(strUpdateID, strServerName, mstrInternalServerName, mstrTabName, mstrDBServer, strCompletionStatus, IIf(IsResourceReport, "Resources", ""), SQLResName, strActualCompletionDate)
 
                 End If
 
@@ -206,13 +186,13 @@ Partial Public Class BuiltinReports
             ' Both explicit and inherited rules are read, with identities kept as SIDs. Names are
             ' then resolved against the folder's server, not translated on this machine.
             objAuthRules = objAcl.GetAccessRules(True, True, GetType(SecurityIdentifier))
-            AddtoSuperBoundFolderCollection(mstrCurrentFolderPath, System.IO.Path.GetFileName(strFolderPath), String.Empty, False)
+            ShowStatus(mstrCurrentFolderPath, System.IO.Path.GetFileName(strFolderPath), String.Empty, False)
             ''Lookup corresponding sharename for folder 
-            strPassedinShareNamefromArray = GetShareFolderNameFromUNCPath(mstrShareNameToLookAt)
+            strPassedinShareNamefromArray = GetShareFolderNameFromUNCPath(mstrCurrentFolderPath)
             strPassedinShareNamefromArray = Path.GetFileName(strPassedinShareNamefromArray)
 
             For Each oShare In objAuthRules
-                GetAccountNameForSIdFromDirectory(CType(oShare.IdentityReference, SecurityIdentifier), strServerName, strAccountName, strEntryType)
+                TranslateAccountSid(CType(oShare.IdentityReference, SecurityIdentifier), strServerName, strAccountName, strEntryType)
                 ' Reset for each rule so that a multi-permission result from the previous rule
                 ' does not carry over.
                 blnIsMultiPermissions = False
@@ -254,9 +234,9 @@ Partial Public Class BuiltinReports
                 ' Any non-blank text in the cancel box stops the report. The check runs once per
                 ' rule, before that rule is written. Rows already inserted for earlier rules are
                 ' kept, and the remaining rules are not processed.
-                If Not mtxtCancelSignal Is Nothing Then
-                    If Not String.IsNullOrEmpty(mtxtCancelSignal.Text.Trim()) Then
-                        mblnCancelReport = True
+                If Not g_txtCancel Is Nothing Then
+                    If Not String.IsNullOrEmpty(g_txtCancel.Text.Trim()) Then
+                        g_blnCancel = True
                         Return
                     End If
                 End If
@@ -265,11 +245,11 @@ Partial Public Class BuiltinReports
                 If (objObjectType = SELLETOCommon.mGlob.ObjectType.Group) And (strAccountName <> UNKNOWN_ACCOUNT) Then
                     mcolMemberShipInfo.Clear()
                     m_SessionSb.Length = 0
-                    AddtoSuperBoundFolderCollection(mstrCurrentFolderPath, objObjectType, String.Empty, True)
+                    ShowStatus(mstrCurrentFolderPath, objObjectType, String.Empty, True)
 
                     mcolMemberShipInfo = GetMemberShipInformationForNestedGroups(objObjectType, strAccountName, AssignedServerName, strShareName, strFolderName, strFolderPath, strUserPermissions, strInherited, strApplyTo)
                 ElseIf Not blnIsMultiPermissions Then
-                    InsertIntoMainTable(mstrSQLTableForFolderSecurity, AssignedServerName, strPassedinShareNamefromArray, strFolderName, strFolderPath, strAccountName, strStatus, strInherited, strApplyTo, "", "", "", "Explicitly assigned")
+                    InsertIntoMainTable(g_strFolderSecurityTable, AssignedServerName, strPassedinShareNamefromArray, strFolderName, strFolderPath, strAccountName, strStatus, strInherited, strApplyTo, "", "", "", "Explicitly assigned")
                 ElseIf blnIsMultiPermissions Then
                     Dim arrPermissions() As String = Split(strPermissionList, "#")
                     For Each strInheritingObjectName As String In arrPermissions
@@ -277,7 +257,7 @@ Partial Public Class BuiltinReports
                         ' example, "Read#Write#" gives "Read", "Write" and "", and the empty one
                         ' is skipped.
                         If Not String.IsNullOrEmpty(strInheritingObjectName) Then
-                            InsertIntoMainTable(mstrSQLTableForFolderSecurity, AssignedServerName, strPassedinShareNamefromArray, strFolderName, strFolderPath, strAccountName, strInheritingObjectName, strInherited, strApplyTo, "", "", "", "Explicitly assigned")
+                            InsertIntoMainTable(g_strFolderSecurityTable, AssignedServerName, strPassedinShareNamefromArray, strFolderName, strFolderPath, strAccountName, strInheritingObjectName, strInherited, strApplyTo, "", "", "", "Explicitly assigned")
                         End If
                     Next
 
@@ -306,12 +286,12 @@ Partial Public Class BuiltinReports
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Arrow
 
             ' These tables are the targets for every insert made later in this run.
-            mstrSQLTableForMain = strTableName1
-            mstrSQLTableForFolderSecurity = strTableName2
+            g_strMainTable = strTableName1
+            g_strFolderSecurityTable = strTableName2
             ' All list arrays are indexed by the same row, so each one must have at least as many
             ' entries as varShareFoldersList. Cancellation is checked before each share starts.
             For lngrows = 0 To varShareFoldersList.GetUpperBound(0) - 1
-                If mblnCancelReport = True Then
+                If g_blnCancel = True Then
                     Exit For
                 End If
                 ' The server is taken from each share's path, so one list can cover several
@@ -386,21 +366,21 @@ Partial Public Class BuiltinReports
                     SELLETOCommon.ADConnectionManager.GetUserNamePasswordForDomain(AssignedDomainName, Me.mstrCurrentUserName, Me.mstrCurrentUsersPassword)
                 End If
                 If Not HasRights() And String.IsNullOrEmpty(mstrCurrentUserName) And String.IsNullOrEmpty(mstrCurrentUsersPassword) Then
-                    objReturn = mobjConnectionManager.GetConnectionStatus(AssignedDomainName)
+                    objReturn = g_ConnectionManager.GetConnectionStatus(AssignedDomainName)
                     mcolUserProperty = Nothing
-                    If mobjConnectionManager.GetConnectionObject(AssignedDomainName, mcolUserProperty) Then
+                    If g_ConnectionManager.GetConnectionObject(AssignedDomainName, mcolUserProperty) Then
                         mstrCurrentUserName = CStr(mcolUserProperty.GetInfo(mDeclarations.ConMGRProperty.ConMGRPropertyUserName))
                         mstrCurrentUsersPassword = CStr(mcolUserProperty.GetInfo(mDeclarations.ConMGRProperty.ConMGRPropertyPassword))
                         mcolUserProperty = Nothing
                     End If
                     ' When the login was cancelled, no connection is attempted.
                     If Not (objReturn = mDeclarations.ConMGRProperty.ConMGRPropertyLoginCanceled) Then
-                        mblnIsConnected = mFunctions.ConnectToComputer(mobjConnectionManager, AssignedDomainName, AssignedDomainController, "root\cimv2", mstrCurrentUserName, mstrCurrentUsersPassword, objConnectedUser, blnIsConnection, MainWindowHandle, objConnectionStatus, blnIsConnectionNeeded, objConnectionResult)
+                        mblnIsConnected = mFunctions.ConnectToComputer(g_ConnectionManager, AssignedDomainName, AssignedDomainController, "root\cimv2", mstrCurrentUserName, mstrCurrentUsersPassword, objConnectedUser, blnIsConnection, MainWindowHandle, objConnectionStatus, blnIsConnectionNeeded, objConnectionResult)
 
                         ' Credentials are re-read from the domain's connection object so that
                         ' later steps use the same ones as the connection.
                         If blnIsConnectionNeeded Then
-                            If mobjConnectionManager.GetConnectionObject(AssignedDomainName, ConMngrAsInfoInstance) Then
+                            If g_ConnectionManager.GetConnectionObject(AssignedDomainName, ConMngrAsInfoInstance) Then
                                 mstrCurrentUserName = ConMngrAsInfoInstance.GetInfo(mDeclarations.ConMGRProperty.ConMGRPropertyUserName)
                                 mstrCurrentUsersPassword = ConMngrAsInfoInstance.GetInfo(mDeclarations.ConMGRProperty.ConMGRPropertyPassword)
                                 ConMngrAsInfoInstance = Nothing
@@ -416,7 +396,7 @@ Partial Public Class BuiltinReports
                 mblnHasAccessRights = HasRights()
             End If
 
-            AddtoSuperBoundFolderCollection(mstrCurrentFolderPath, mstrCurrentFolderPath, "", False)
+            ShowStatus(mstrCurrentFolderPath, mstrCurrentFolderPath, "", False)
             FindSubFolderPermissionsForNestedGroups(strCurrentServerName, mstrCurrentFolderPath, blnHidePermissions, strDomainName)
             ' Level 0 hands the whole walk to TraverseDirectoryForNestedGroups, using the
             ' enumerate flag. Any other level lists subfolders up to that depth instead.
@@ -424,9 +404,9 @@ Partial Public Class BuiltinReports
                 TraverseDirectoryForNestedGroups(blnEnumeratesubfolderlevel, mstrCurrentFolderPath, strCurrentServerName, blnHidePermissions)
                 Return
             End If
-            GetSubFolderListUptoLevel(strShareFolderPath, lngSubFolderLevel, obJcollectionOfFoldersNames)
+            FindSubFolderPermissions(strShareFolderPath, lngSubFolderLevel, obJcollectionOfFoldersNames)
             For Each strSubFolder In obJcollectionOfFoldersNames
-                AddtoSuperBoundFolderCollection(mstrCurrentFolderPath, Path.GetFileName(strSubFolder), "", False)
+                ShowStatus(mstrCurrentFolderPath, Path.GetFileName(strSubFolder), "", False)
                 ' The root was already written above. An exact string match keeps it from being
                 ' written twice.
                 If Not String.Equals(strSubFolder, mstrCurrentFolderPath) Then
@@ -472,14 +452,14 @@ Partial Public Class BuiltinReports
         Try
             objAcl = Directory.GetAccessControl(strShareFolderPath)
             objAuthRules = objAcl.GetAccessRules(True, True, GetType(SecurityIdentifier))
-            GetFolderOwnerName(objAcl, strCurrentServerName, strFolderOwner)
+            GetOwnerName(objAcl, strCurrentServerName, strFolderOwner)
 
-            strShareFolderName = GetShareFolderNameFromUNCPath(mstrShareNameToLookAt)
+            strShareFolderName = GetShareFolderNameFromUNCPath(mstrCurrentFolderPath)
             strShareFolderName = Path.GetFileName(strShareFolderName)
             ' The share root itself and a subfolder under it are named differently. Only the root
             ' keeps the share path as its share value.
-            If String.Equals(mstrShareNameToLookAt, strShareFolderPath) Then
-                strShare = mstrShareNameToLookAt
+            If String.Equals(mstrCurrentFolderPath, strShareFolderPath) Then
+                strShare = mstrCurrentFolderPath
                 strFolderName = GetShareFolderNameFromUNCPath(strShareFolderPath)
                 strFolderName = System.IO.Path.GetFileName(strFolderName)
             Else
@@ -496,7 +476,7 @@ Partial Public Class BuiltinReports
             ' CheckDataExistsInMainTable returns True; otherwise nothing is written for it. A
             ' folder that matches its parent gets a single "Same as parent" row, unless identical
             ' permissions are hidden.
-            If Not IsPermissionSameAsParent(strShareFolderPath) Then
+            If Not IsEqualACE(strShareFolderPath) Then
                 If CheckDataExistsInMainTable(MainTable, strCurrentServerName, strShareFolderName, strFolderName, strShareFolderPath, strFolderOwner, "", "") Then
                     ProcessUserAndGroupsFromAceListWithNestedGroupMembers(strShareFolderName, strFolderName, strShareFolderPath, strCurrentServerName, strFolderOwner)
                     Return
@@ -513,10 +493,10 @@ Partial Public Class BuiltinReports
                 CheckDataExistsInMainTable(MainTable, strCurrentServerName, strShareFolderName, strFolderName, strShareFolderPath, strFolderOwner, "", strFolderPermissions)
                 ' Resource reports write the same values through a separate insert routine.
                 If Not IsResourceReport Then
-                    InsertSharePermissionsIntoFolderTable(mstrSQLTableForFolderSecurity, strCurrentServerName, strShareFolderName, strFolderName, strShareFolderPath, strFolderPermissions, strOwnerName, strInherited, strAccountName, strApplyTo, "", "", "")
+                    InsertSharePermissionsIntoFolderTable(g_strFolderSecurityTable, strCurrentServerName, strShareFolderName, strFolderName, strShareFolderPath, strFolderPermissions, strOwnerName, strInherited, strAccountName, strApplyTo, "", "", "")
 
                 Else
-                    InsertresourceFolderPermisionIntoFolderTable(mstrSQLTableForFolderSecurity, strCurrentServerName, strShareFolderName, strFolderName, strShareFolderPath, strFolderPermissions, strOwnerName, strInherited, strAccountName, strApplyTo, "", "", "")
+                    InsertresourceFolderPermisionIntoFolderTable(g_strFolderSecurityTable, strCurrentServerName, strShareFolderName, strFolderName, strShareFolderPath, strFolderPermissions, strOwnerName, strInherited, strAccountName, strApplyTo, "", "", "")
 
                 End If
             End If

@@ -31,24 +31,24 @@ Partial Public Class BuiltinReports
         Try
             ' With no connection manager in non-interactive mode, only binding with the current
             ' process credentials is possible. Without that option nothing is returned.
-            If xW9ZbZ Is Nothing AndAlso Me.IsInteractive = "N" Then
-                If yASZeZ = False Then
+            If g_ConnectionManager Is Nothing AndAlso Me.IsInteractive = "N" Then
+                If mblnHasAccessRights = False Then
                     mGlob.WriteToLog(5, "Unable to access domain controller with current credentials", "Built-in Reports", "GetUserMembershipForUserFromDC")
                     Return lstMemberOf
                 End If
             End If
-            If fsTfN Then
+            If g_blnCancel Then
                 Return lstMemberOf
             End If
 
-            gg(userpath, strPath)
+            GetUserPathInDomainController(userpath, strPath)
             If Not String.IsNullOrEmpty(strPath) Then
                 GetUserTokenFormPath(strPath, intUserToken)
                 If ObjectType <> 2 Then
-                    If yASZeZ Then
+                    If mblnHasAccessRights Then
                         objUserEntry = New DirectoryEntry(strPath)
                     Else
-                        objUserEntry = New DirectoryEntry(strPath, OnDZoZ, LfNrPZ)
+                        objUserEntry = New DirectoryEntry(strPath, mstrCurrentUserName, mstrCurrentUsersPassword)
                     End If
 
                     ' New String(1) creates a two-element array, so exactly these two properties
@@ -60,10 +60,10 @@ Partial Public Class BuiltinReports
                         For Each strObjectEntries In objResult.Properties("memberof")
                             strObject = CStr(strObjectEntries)
                             objDirectoryEntry = New DirectoryEntry
-                            If yASZeZ Then
+                            If mblnHasAccessRights Then
                                 objDirectoryEntry = New DirectoryEntry("LDAP://" & AssignedDomainController & "/" & strObject)
                             Else
-                                objDirectoryEntry = New DirectoryEntry("LDAP://" & AssignedDomainController & "/" & strObject, OnDZoZ, LfNrPZ)
+                                objDirectoryEntry = New DirectoryEntry("LDAP://" & AssignedDomainController & "/" & strObject, mstrCurrentUserName, mstrCurrentUsersPassword)
                             End If
                             ' A bound entry is recorded by its Name. An entry that fails to bind
                             ' is recorded by its raw distinguished name, so the list can mix both
@@ -106,23 +106,23 @@ Partial Public Class BuiltinReports
 
         Dim strGroups As String = String.Empty
         Try
-            If Not Tboj4Z Is Nothing AndAlso Not String.IsNullOrEmpty(Tboj4Z.Text.Trim()) Then
-                ' Once the text box holds non-blank text, fsTfN stays True and every traversal
+            If Not g_txtCancel Is Nothing AndAlso Not String.IsNullOrEmpty(g_txtCancel.Text.Trim()) Then
+                ' Once the text box holds non-blank text, g_blnCancel stays True and every traversal
                 ' method here returns at entry for the rest of the run.
-                fsTfN = True
+                g_blnCancel = True
                 Exit Sub
             End If
-            If xW9ZbZ Is Nothing AndAlso Me.IsInteractive = "N" Then
-                If yASZeZ = False Then
+            If g_ConnectionManager Is Nothing AndAlso Me.IsInteractive = "N" Then
+                If mblnHasAccessRights = False Then
                     mGlob.WriteToLog(5, "Unable to access domain controller with current credentials", "Built-in Reports", "GetUsersMemberShipFromDcgroups")
                     Exit Sub
                 End If
             End If
-            If fsTfN Then
+            If g_blnCancel Then
                 Exit Sub
             End If
 
-            gf(strGrouppath, strPath)
+            GetGroupPathInDomainController(strGrouppath, strPath)
             If Not String.IsNullOrEmpty(strPath) Then
                 ' TraversedGroupList is shared by reference through the whole recursion, so a
                 ' group reached a second time by any route is logged as looping and not expanded
@@ -137,11 +137,11 @@ Partial Public Class BuiltinReports
                 ' ObjectType 2 and the listed values skip the member search. The listed values are
                 ' handled instead by EnumerateEntireDirectory further down.
                 If ObjectType <> 2 And Not (ObjectType = &H205 Or ObjectType = &H203 Or ObjectType = &H204 Or ObjectType = &H202 Or ObjectType = &H201 Or ObjectType = &H206) Then
-                    fo(ed, strPath, String.Empty, True)
-                    If yASZeZ Then
+                    ShowStatus(mstrCurrentFolderPath, strPath, String.Empty, True)
+                    If mblnHasAccessRights Then
                         Grouppath = New DirectoryEntry(strPath)
                     Else
-                        Grouppath = New DirectoryEntry(strPath, OnDZoZ, LfNrPZ)
+                        Grouppath = New DirectoryEntry(strPath, mstrCurrentUserName, mstrCurrentUsersPassword)
                     End If
 
                     strProperties = New String(1) {"samaccountname", "member"}
@@ -152,12 +152,12 @@ Partial Public Class BuiltinReports
                         For Each strObjectEntries In objResult.Properties("member")
                             strObject = CStr(strObjectEntries)
                             objDirectoryEntry = New DirectoryEntry
-                            If yASZeZ Then
+                            If mblnHasAccessRights Then
                                 ' Grouppath is reused for every member entry, so after the loop it
                                 ' refers to the last member bound, not to the group at strPath.
                                 Grouppath = New DirectoryEntry("LDAP://" & AssignedDomainController & "/" & strObject)
                             Else
-                                Grouppath = New DirectoryEntry("LDAP://" & AssignedDomainController & "/" & strObject, OnDZoZ, LfNrPZ)
+                                Grouppath = New DirectoryEntry("LDAP://" & AssignedDomainController & "/" & strObject, mstrCurrentUserName, mstrCurrentUsersPassword)
                             End If
                             ' Reading SchemaClassName binds the entry. If that throws, the outer
                             ' Catch ends processing of this group's remaining members. Any class
@@ -165,7 +165,7 @@ Partial Public Class BuiltinReports
                             ' report row.
                             If Grouppath.SchemaClassName <> "group" Then
 
-                                StoreBasicFolderSecurityForNestedGroups(MtFKiZ, strServerName, ShareName, ShareFolderName, ShareFolderPath, Grouppath.Name, Permissions, Inherited, ApplyTo, "", "", "", TraversalOrder)
+                                StoreBasicFolderSecurityForNestedGroups(g_strFolderSecurityTable, strServerName, ShareName, ShareFolderName, ShareFolderPath, Grouppath.Name, Permissions, Inherited, ApplyTo, "", "", "", TraversalOrder)
 
                             ElseIf Grouppath.SchemaClassName = "group" Then
                                 ' The appended name stays in TraversalOrder for the rest of this
@@ -218,11 +218,11 @@ Partial Public Class BuiltinReports
                 Return blnstatus
             End If
 
-            If fsTfN = False Then
-                If yASZeZ Then
+            If g_blnCancel = False Then
+                If mblnHasAccessRights Then
                     objGroupdir = New DirectoryEntry(strGroup)
                 Else
-                    objGroupdir = New DirectoryEntry(strGroup, OnDZoZ, LfNrPZ)
+                    objGroupdir = New DirectoryEntry(strGroup, mstrCurrentUserName, mstrCurrentUsersPassword)
                 End If
 
                 objGrouplist = New DirectorySearcher(objGroupdir, "(&(objectClass=group))")
@@ -250,13 +250,13 @@ Partial Public Class BuiltinReports
                         End If
                         If blnstatus = True Then
 
-                            ' The search stops at the first member group for which N6Ncu or Tbp7lZ
+                            ' The search stops at the first member group for which N6Ncu or GetMemberofGroupsForNestedGroups
                             ' reports True.
                             Exit For
 
                         Else
 
-                            blnstatus = Tbp7lZ(objGroupresult.Path, strOldGroupName, CurrentTraversalOrder, TraversedGroupList)
+                            blnstatus = GetMemberofGroupsForNestedGroups(objGroupresult.Path, strOldGroupName, CurrentTraversalOrder, TraversedGroupList)
 
                             If blnstatus = True Then
                                 Exit For
@@ -332,8 +332,8 @@ Partial Public Class BuiltinReports
         Dim GroupHolder As String
         Dim mgroupName As String()
         Try
-            If Not Tboj4Z Is Nothing AndAlso Not String.IsNullOrEmpty(Tboj4Z.Text.Trim()) Then
-                fsTfN = True
+            If Not g_txtCancel Is Nothing AndAlso Not String.IsNullOrEmpty(g_txtCancel.Text.Trim()) Then
+                g_blnCancel = True
                 Exit Sub
             End If
             LocalGroupName = GroupName
@@ -350,7 +350,7 @@ Partial Public Class BuiltinReports
                 End If
             End If
 
-            fo(ed, LocalGroupName, String.Empty, True)
+            ShowStatus(mstrCurrentFolderPath, LocalGroupName, String.Empty, True)
             ' Level 2 returns LOCALGROUP_MEMBERS_INFO_2 records. A preferred length of -1 asks for
             ' every entry in one buffer, so the resume handle stays 0 and no paging is done.
             Status = Utilities.NetLocalGroupGetMembers(ServerName, LocalGroupName, 2, GroupPtr, -1, entriesread, totalentries, 0)
@@ -371,7 +371,7 @@ Partial Public Class BuiltinReports
                         'Here we check if a member is user or group.
                         'If the member is group then we need to get the members of that group.
                         If struct.SidUsage <> SID_NAME_USE.SidTypeGroup And struct.SidUsage <> SID_NAME_USE.SidTypeWellKnownGroup Then
-                            StoreBasicFolderSecurityForNestedGroups(MtFKiZ, ServerName, ShareName, ShareFolderName, ShareFolderPath, GroupHolder, Permissions, Inherited, ApplyTo, "", "", "", TraversalOrder)
+                            StoreBasicFolderSecurityForNestedGroups(g_strFolderSecurityTable, ServerName, ShareName, ShareFolderName, ShareFolderPath, GroupHolder, Permissions, Inherited, ApplyTo, "", "", "", TraversalOrder)
 
                         ElseIf struct.SidUsage = SID_NAME_USE.SidTypeGroup And struct.SidUsage <> SID_NAME_USE.SidTypeWellKnownGroup Then
                             If Not String.IsNullOrEmpty(TraversalOrder) Then
@@ -414,7 +414,7 @@ Partial Public Class BuiltinReports
                                 'Here we check if a member is user or group.
                                 'If the member is group then we need to get the members of that group.
                                 If struct.SidUsage <> SID_NAME_USE.SidTypeGroup And struct.SidUsage <> SID_NAME_USE.SidTypeWellKnownGroup Then
-                                    StoreBasicFolderSecurityForNestedGroups(MtFKiZ, ServerName, ShareName, ShareFolderName, ShareFolderPath, GroupHolder, Permissions, Inherited, ApplyTo, "", "", "", TraversalOrder)
+                                    StoreBasicFolderSecurityForNestedGroups(g_strFolderSecurityTable, ServerName, ShareName, ShareFolderName, ShareFolderPath, GroupHolder, Permissions, Inherited, ApplyTo, "", "", "", TraversalOrder)
 
                                 ElseIf struct.SidUsage = SID_NAME_USE.SidTypeGroup And struct.SidUsage <> SID_NAME_USE.SidTypeWellKnownGroup Then
                                     If Not String.IsNullOrEmpty(TraversalOrder) Then
@@ -459,7 +459,7 @@ Partial Public Class BuiltinReports
             ' value inserts into SQL Server.
             If SELLETOCommon.ADConnectionManager.BackEndDatabase = 0 Then
                 ' SecFolderPath stores the value derived by go, not ShareFolderPath itself.
-                go(ShareFolderPath, FolderName)
+                GetSharePathFromUNCPathForStoring(ShareFolderPath, FolderName)
                 Dim DBPath As String = String.Empty
                 DBPath = CurrentPath("ARKBR.ark")
                 If mGlob.OpenConnection(Cn, DBPath) Then
@@ -517,7 +517,7 @@ Partial Public Class BuiltinReports
         Dim Path As String = String.Empty
 
         Try
-            go(ShareFolderPath, FolderName)
+            GetSharePathFromUNCPathForStoring(ShareFolderPath, FolderName)
             FolderTable = "SELECT * FROM [" & SELLETOCommon.ADConnectionManager.GetSQLDBName() & "].dbo." & tableName & " Where 1=2"
 
             If mFunctions.OpenSQLConnection(Cn, SELLETOCommon.ADConnectionManager.GetSQLDBName()) Then

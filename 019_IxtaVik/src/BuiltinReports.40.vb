@@ -14,25 +14,10 @@ Partial Public Class BuiltinReports
 
 #Region "Variable definition"
 
-    Private SwISa As String
-    Private k7rznZ As Boolean
     Private ef As RichTextBox
     Private eg As RichTextBox
     Private dca1s As TextBox
     Private eh As TextBox
-    Private ek As Object()
-    Private F6HXX As Object()
-    Private el As Object()
-    Private em As Boolean
-    Private eo As Object()
-    Private TqAM5 As Long
-    Private ez As Object()
-    Private Xoe89Z As Object()
-    Private fa As Object()
-    Private fb As Object()
-    Private vtjTZ As Object()
-    Private fc As Object()
-    Private fg As String
 
 #End Region
 
@@ -49,12 +34,12 @@ Partial Public Class BuiltinReports
 
         lstDirs = Directory.GetDirectories(targetDirectory)
 
-        ' Any non-blank text in Tboj4Z sets fsTfN and returns before this folder is handled. Every
-        ' caller up the recursion then leaves its loop too, because each one checks fsTfN before
+        ' Any non-blank text in g_txtCancel sets g_blnCancel and returns before this folder is handled. Every
+        ' caller up the recursion then leaves its loop too, because each one checks g_blnCancel before
         ' the next sibling.
-        If Not Tboj4Z Is Nothing Then
-            If Not String.IsNullOrEmpty(Tboj4Z.Text.Trim()) Then
-                fsTfN = True
+        If Not g_txtCancel Is Nothing Then
+            If Not String.IsNullOrEmpty(g_txtCancel.Text.Trim()) Then
+                g_blnCancel = True
                 Exit Sub
             End If
         End If
@@ -62,12 +47,12 @@ Partial Public Class BuiltinReports
         If Not lstDirs Is Nothing Then
             For Each objDirInfo In lstDirs
                 If Not String.IsNullOrEmpty(objDirInfo) Then
-                    ' Once fsTfN is set, the remaining siblings at this level are skipped.
-                    If Not fsTfN Then
+                    ' Once g_blnCancel is set, the remaining siblings at this level are skipped.
+                    If Not g_blnCancel Then
                         ' fo runs before ja, and both run before the folder's children are
                         ' visited, so a parent is always handled before its subfolders.
-                        fo(ed, Path.GetFileName(objDirInfo), String.Empty, False)
-                        ja(StrServerName, objDirInfo, lbhidesamperm, AssignedDomainName)
+                        ShowStatus(mstrCurrentFolderPath, Path.GetFileName(objDirInfo), String.Empty, False)
+                        FindSubFolderPermissionsForNestedGroups(StrServerName, objDirInfo, lbhidesamperm, AssignedDomainName)
 
                         ' With blnEnumSubFolder set, recursion goes as deep as the folder nesting.
                         ' Without it, only the immediate children of targetDirectory are handled.
@@ -103,7 +88,7 @@ Partial Public Class BuiltinReports
         Try
 
             If BackEndDatabase = dBase.Access Then
-                blnCreateConn = OpenConnection(objCreateConn, dy)
+                blnCreateConn = OpenConnection(objCreateConn, mstrDBServer)
                 If blnCreateConn = True Then
                     ' "where 1=2" matches no rows. It opens an empty recordset that carries the
                     ' table's columns and is used only for AddNew.
@@ -124,7 +109,7 @@ Partial Public Class BuiltinReports
                         objRS.AddNew()
                         ' Every row gets the same server value, "\\" followed by fg, e.g. fg "SRV"
                         ' gives "\\SRV".
-                        objRS("Server Name") = "\\" & fg
+                        objRS("Server Name") = "\\" & mstrServerName
                         objRS("Share Name") = objNewDFSNamespace.Path
                         objRS("Share Path") = objNewDFSNamespace.Name
                         objRS.Update()
@@ -259,15 +244,15 @@ Partial Public Class BuiltinReports
         Else
             Me.objProcessingDlg.CloseDialog()
 
-            ' A run that did not set fsTfN always records "D". A run that did set it records "C",
+            ' A run that did not set g_blnCancel always records "D". A run that did set it records "C",
             ' unless k7rznZ was already True.
-            If fsTfN = False Then
-                k7rznZ = True
+            If g_blnCancel = False Then
+                mblnReportCompleted = True
             End If
 
             strReportStatus = "D"
 
-            If k7rznZ = False Then
+            If mblnReportCompleted = False Then
                 strReportStatus = "C"
             End If
 
@@ -275,7 +260,7 @@ Partial Public Class BuiltinReports
             ' what tells morning from afternoon.
             strReportFinishedDate = Format(Date.Now, "dd MMM, yyyy, hh:mm:ss tt")
             If mstrTabName = "Report16" Or mstrTabName = "Report17" Then
-                UpdateSharesReportStatus(ez, fb, dy, strReportStatus, strReportFinishedDate)
+                UpdateSharesReportStatus(mvarServerNames, mvarDomainNames, mstrDBServer, strReportStatus, strReportFinishedDate)
             ElseIf mstrTabName = "Report211" Or mstrTabName = "Report222" Or mstrTabName = "Report212" Or mstrTabName = "Report223" Then
                 ' These four reports only set ReportStatus; no status row is written here.
                 ReportStatus = strReportStatus
@@ -283,8 +268,8 @@ Partial Public Class BuiltinReports
                 ' Every other tab, including Report301, which does no work in DoWork, records its
                 ' status through SetReportCollectionStatus.
                 Dim strFSSerName As String = String.Empty
-                Dim strPath As String = "\\" & fg
-                mFunctions.SetReportCollectionStatus(strFSSerName, strPath, SwISa, mstrTabName, dy, strReportStatus, IIf(IsResourceReport, "Resources", ""), SQLResName, strReportFinishedDate)
+                Dim strPath As String = "\\" & mstrServerName
+                mFunctions.SetReportCollectionStatus(strFSSerName, strPath, mstrInternalServerName, mstrTabName, mstrDBServer, strReportStatus, IIf(IsResourceReport, "Resources", ""), SQLResName, strReportFinishedDate)
             End If
 
         End If
@@ -303,27 +288,27 @@ Partial Public Class BuiltinReports
         ' Cancellation is checked only once, before the work starts. A cancel requested later is
         ' not seen here.
         If ProcessingDialog.mBackGroundWorker.CancellationPending = True Then
-            fsTfN = True
+            g_blnCancel = True
         Else
             Select Case mstrTabName
                 Case "Folders"
-                    ' CShort throws OverflowException if TqAM5 is outside -32768 to 32767.
-                    GetFolderDetails(fg, mstrTabName, ShareFolderPath, EnumerateSubFolder, CShort(TqAM5), HideIdenticalPermissions, dy, MainTable, FolderSecurityTable)
+                    ' CShort throws OverflowException if mlngEnumFolderDepth is outside -32768 to 32767.
+                    GetFolderDetails(mstrServerName, mstrTabName, ShareFolderPath, EnumerateSubFolder, CShort(mlngEnumFolderDepth), HideIdenticalPermissions, mstrDBServer, MainTable, FolderSecurityTable)
                 Case "Files"
-                    GetFileDetails(fg, mstrTabName, ShareFolderPath, EnumerateSubFolder, CShort(TqAM5), HideIdenticalPermissions, dy, MainTable, FolderSecurityTable)
+                    GetFileDetails(mstrServerName, mstrTabName, ShareFolderPath, EnumerateSubFolder, CShort(mlngEnumFolderDepth), HideIdenticalPermissions, mstrDBServer, MainTable, FolderSecurityTable)
                 ' Report16 and Report17 differ only in the fourth argument, False or True.
                 Case "Report16"
-                    If Not IsNothing(ez) Then ProcessShareInfoInputs(ez, Xoe89Z, fa, False, , dy, mstrTabName)
-                    ' The files part runs only if the folders part did not set fsTfN. And
+                    If Not IsNothing(mvarServerNames) Then ProcessShareInfoInputs(mvarServerNames, mvarUserNames, mvarPasswords, False, , mstrDBServer, mstrTabName)
+                    ' The files part runs only if the folders part did not set g_blnCancel. And
                     ' evaluates both sides, which is harmless here.
-                    If Not IsNothing(fb) And fsTfN = False Then ProcessShareInfoInputs(fb, vtjTZ, fc, False, True, dy, mstrTabName)
+                    If Not IsNothing(mvarDomainNames) And g_blnCancel = False Then ProcessShareInfoInputs(mvarDomainNames, mvarDomUserNames, mvarDomPasswords, False, True, mstrDBServer, mstrTabName)
                 Case "Report17"
-                    If Not IsNothing(ez) Then ProcessShareInfoInputs(ez, Xoe89Z, fa, True, , dy, mstrTabName)
-                    If Not IsNothing(fb) And fsTfN = False Then ProcessShareInfoInputs(fb, vtjTZ, fc, True, True, dy, mstrTabName)
+                    If Not IsNothing(mvarServerNames) Then ProcessShareInfoInputs(mvarServerNames, mvarUserNames, mvarPasswords, True, , mstrDBServer, mstrTabName)
+                    If Not IsNothing(mvarDomainNames) And g_blnCancel = False Then ProcessShareInfoInputs(mvarDomainNames, mvarDomUserNames, mvarDomPasswords, True, True, mstrDBServer, mstrTabName)
                 Case "Report211", "Report222"
-                    GetSharesPermissionsForFolders(ek, F6HXX, el, YLHfmZ, MtFKiZ, em, eo)
+                    GetSharesPermissionsForFolders(g_varShareFoldersList, g_varEnumShareFoldersLevel, g_varSubFolderLevelList, g_strMainTable, g_strFolderSecurityTable, g_blnHideIdenticalPermissions, g_varDomainList)
                 Case "Report212", "Report223"
-                    GetSharePermisisonsForFiles(ek, F6HXX, el, YLHfmZ, MtFKiZ, em, eo)
+                    GetSharePermisisonsForFiles(g_varShareFoldersList, g_varEnumShareFoldersLevel, g_varSubFolderLevelList, g_strMainTable, g_strFolderSecurityTable, g_blnHideIdenticalPermissions, g_varDomainList)
                 Case "Report301"
             End Select
         End If

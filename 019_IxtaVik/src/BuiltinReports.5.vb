@@ -54,8 +54,8 @@ Partial Public Class BuiltinReports
             ' The user account is appended to the traversal path before any lookup, so the path
             ' records it even when membership is not found.
             strtraversed = strtraversed + struseraccount
-            ' When fsTfN is set, no lookup is done and False is returned.
-            If Not fsTfN Then
+            ' When g_blnCancel is set, no lookup is done and False is returned.
+            If Not g_blnCancel Then
 
                 'checking the local guest account membership
                 If Not IsGuestAccount(strgroup) Then ' IsGuestAccount function checks for a guest account and returns true if it's a guest account
@@ -214,10 +214,10 @@ Partial Public Class BuiltinReports
                         ' Groups whose grouptype reads 2 are not bound for ismember.
                         If lngGroupType <> 2 Then
 
-                            If yASZeZ = True Then
+                            If mblnHasAccessRights = True Then
                                 objDirectory = New DirectoryEntry(strAdminGroup)
                             Else
-                                objDirectory = New DirectoryEntry(strAdminGroup, OnDZoZ, LfNrPZ)
+                                objDirectory = New DirectoryEntry(strAdminGroup, mstrCurrentUserName, mstrCurrentUsersPassword)
                             End If
 
                             objUser = objDirectory.Invoke("ismember", New Object() {strUserAccount})
@@ -271,7 +271,7 @@ Partial Public Class BuiltinReports
 
                     Return isMember
 
-                ElseIf CheckNestedGroupMembershipFor_LocalGroups(GroupPath, userpath, strtraversedpath) Then
+                ElseIf GetMembershipForLocalGroups(GroupPath, userpath, strtraversedpath) Then
                     isMember = True
                     Exit Try
                 End If
@@ -292,7 +292,7 @@ Partial Public Class BuiltinReports
         Dim strUserAccount As String
         Try
             Dim strBuiltInGroupVal As String = String.Empty
-            If Not fsTfN Then
+            If Not g_blnCancel Then
                 strBuiltInGroupVal = GroupPath
                 ' GroupPath is ByRef, so the caller's variable loses its "BUILTIN/" prefix as
                 ' well.
@@ -327,7 +327,7 @@ Partial Public Class BuiltinReports
 
                         Return isMember
 
-                    ElseIf CheckNestedGroupMembershipFor_LocalGroups(strgrouppathwithmachinename, userpath, strtraversedpath) Then
+                    ElseIf GetMembershipForLocalGroups(strgrouppathwithmachinename, userpath, strtraversedpath) Then
                         isMember = True
                         Exit Try
                     End If
@@ -355,11 +355,11 @@ Partial Public Class BuiltinReports
 
         Try
             'condition to test DC authentication
-            If xW9ZbZ IsNot Nothing OrElse IsInteractive <> "N" OrElse yASZeZ Then
+            If g_ConnectionManager IsNot Nothing OrElse IsInteractive <> "N" OrElse mblnHasAccessRights Then
 
                 FormatGroupForNestedMembership(GroupPath1, strGroupAccount)
 
-                If Not fsTfN Then
+                If Not g_blnCancel Then
 
                     If Not String.IsNullOrEmpty(strGroupAccount) Then
 
@@ -386,10 +386,10 @@ Partial Public Class BuiltinReports
                             If lngGroupType <> 2 Then
                                 Dim objUser As Object
                                 Dim objDirectory As DirectoryEntry
-                                If yASZeZ = True Then
+                                If mblnHasAccessRights = True Then
                                     objDirectory = New DirectoryEntry(strGroupAccount)
                                 Else
-                                    objDirectory = New DirectoryEntry(strGroupAccount, OnDZoZ, LfNrPZ)
+                                    objDirectory = New DirectoryEntry(strGroupAccount, mstrCurrentUserName, mstrCurrentUsersPassword)
                                 End If
 
                                 objUser = objDirectory.Invoke("ismember", New Object() {strUserAccount})
@@ -430,12 +430,12 @@ Partial Public Class BuiltinReports
             objDirectory = New DirectoryEntry("LDAP://" & AssignedDomainController)
             parentName = objDirectory.Guid.ToString()
             blnHasRights = True
-            ' Later binds use the current process credentials while yASZeZ is True. Otherwise they
-            ' pass OnDZoZ and LfNrPZ as the bind user and password.
-            yASZeZ = True
+            ' Later binds use the current process credentials while mblnHasAccessRights is True. Otherwise they
+            ' pass mstrCurrentUserName and mstrCurrentUsersPassword as the bind user and password.
+            mblnHasAccessRights = True
         Catch ex As Exception
             blnHasRights = False
-            yASZeZ = False
+            mblnHasAccessRights = False
         Finally
             objDirectory = Nothing
         End Try
@@ -448,10 +448,10 @@ Partial Public Class BuiltinReports
         Try
             Dim myGroup As DirectoryEntry
 
-            If yASZeZ = True Then
+            If mblnHasAccessRights = True Then
                 myGroup = New DirectoryEntry(path)
             Else
-                myGroup = New DirectoryEntry(path, OnDZoZ, LfNrPZ)
+                myGroup = New DirectoryEntry(path, mstrCurrentUserName, mstrCurrentUsersPassword)
             End If
 
             lngGroupToken = 0
@@ -484,10 +484,10 @@ Partial Public Class BuiltinReports
             ' An empty userpath leaves the token at 0 without binding.
             If userpath <> "" Then
 
-                If yASZeZ = True Then
+                If mblnHasAccessRights = True Then
                     myGroup = New DirectoryEntry(userpath)
                 Else
-                    myGroup = New DirectoryEntry(userpath, OnDZoZ, LfNrPZ)
+                    myGroup = New DirectoryEntry(userpath, mstrCurrentUserName, mstrCurrentUsersPassword)
                 End If
 
                 If (Not myGroup Is Nothing) Then
@@ -536,11 +536,11 @@ Partial Public Class BuiltinReports
                 ' without an ismember call.
                 If lngGroupToken = lngUserToken Then
                     Isfound = True
-                    If yASZeZ = True Then
+                    If mblnHasAccessRights = True Then
                         objGroup = New DirectoryEntry(strGroupAccount)
                     Else
 
-                        objGroup = New DirectoryEntry(strGroupAccount, OnDZoZ, LfNrPZ)
+                        objGroup = New DirectoryEntry(strGroupAccount, mstrCurrentUserName, mstrCurrentUsersPassword)
                     End If
 
                     parentname = objGroup.Name
@@ -550,28 +550,28 @@ Partial Public Class BuiltinReports
                 End If
             End If
 
-            If FormatDomainGroupHolder(strGroupAccount, AssignedDomainController) = False Then
+            If FormatGroupHolder(strGroupAccount, AssignedDomainController) = False Then
                 strGroupAccount = AssignedDomainController & "/" & strGroupAccount
 
             End If
-            If FormatLdapPath(strGroupAccount, "LDAP://") = False Then
+            If IsFormattedPathForLDAP(strGroupAccount, "LDAP://") = False Then
                 strGroupAccount = "LDAP://" & strGroupAccount
             End If
 
-            If yASZeZ = True Then
+            If mblnHasAccessRights = True Then
                 objGroup = New DirectoryEntry(strGroupAccount)
             Else
-                objGroup = New DirectoryEntry(strGroupAccount, OnDZoZ, LfNrPZ)
+                objGroup = New DirectoryEntry(strGroupAccount, mstrCurrentUserName, mstrCurrentUsersPassword)
             End If
 
             ' parentname is set whether or not the user turns out to be a member.
             parentname = objGroup.Name
 
-            If yASZeZ = True Then
+            If mblnHasAccessRights = True Then
                 objGroup = New DirectoryEntry(strGroupAccount)
             Else
 
-                objGroup = New DirectoryEntry(strGroupAccount, OnDZoZ, LfNrPZ)
+                objGroup = New DirectoryEntry(strGroupAccount, mstrCurrentUserName, mstrCurrentUsersPassword)
             End If
             objUser = objGroup.Invoke("ismember", New Object() {struseraccount})
 
@@ -626,11 +626,11 @@ Partial Public Class BuiltinReports
         Try
             Dim myGroup As DirectoryEntry
 
-            If yASZeZ = True Then
+            If mblnHasAccessRights = True Then
                 myGroup = New DirectoryEntry(path)
             Else
 
-                myGroup = New DirectoryEntry(path, OnDZoZ, LfNrPZ)
+                myGroup = New DirectoryEntry(path, mstrCurrentUserName, mstrCurrentUsersPassword)
             End If
 
             ' Despite its name, lngGroupToken receives the grouptype value here, and 0 when the
@@ -709,7 +709,7 @@ Partial Public Class BuiltinReports
 
 
                             If IsLocalGroup(strchldgrppath) Then
-                                If CheckNestedGroupMembershipFor_LocalGroups(strchldgrppath, struseraccount, strtravspath) = True Then
+                                If GetMembershipForLocalGroups(strchldgrppath, struseraccount, strtravspath) = True Then
                                     IsMember = True
                                     Exit For
                                 Else

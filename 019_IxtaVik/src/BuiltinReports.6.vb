@@ -722,13 +722,13 @@ Partial Public Class BuiltinReports
             ' names.
             objAccessRules = objDirSecurity.GetAccessRules(True, True, GetType(SecurityIdentifier))
 
-            GetFolderOwner(objDirSecurity, strUserName, strFolderOwner)
-            strSplitShareName = GetShareFolderNameFromUNCPath(RootSharePath)
+            GetOwnerName(objDirSecurity, strUserName, strFolderOwner)
+            strSplitShareName = GetShareFolderNameFromUNCPath(mstrCurrentFolderPath)
             strSplitShareName = System.IO.Path.GetFileName(strSplitShareName)
             ' For the share root the parent is the root itself. Otherwise it is the containing
             ' directory of the share-relative path, prefixed with "\\".
-            If String.Equals(RootSharePath, strFolder) = True Then
-                strParentFilePath = RootSharePath
+            If String.Equals(mstrCurrentFolderPath, strFolder) = True Then
+                strParentFilePath = mstrCurrentFolderPath
                 strCurFolder = GetShareFolderNameFromUNCPath(strFolder)
                 strCurFolder = System.IO.Path.GetFileName(strCurFolder)
             Else
@@ -748,7 +748,7 @@ Partial Public Class BuiltinReports
                 WriteToStatusFile(ValidatorInfo, strFolder)
 
             End If
-            If Not (IsFile(strFolder)) Then
+            If Not (IsEqualACE(strFolder)) Then
                 If GetFolderOwnerPermissions(MainTable, strUserName, strSplitShareName, strCurFolder, strFolder, strFolderOwner, "", "") Then
                     WriteFoldercommonfiles(strSplitShareName, strCurFolder, strFolder, strUserName, strFolderOwner)
                 End If

@@ -35,12 +35,12 @@ Partial Public Class BuiltinReports
             ' SecurityIdentifier gives raw SIDs, which are later resolved against the file's
             ' server instead of the local machine.
             Fsitemsicl1 = Fsitemsicl.GetAccessRules(True, True, GetType(System.Security.Principal.SecurityIdentifier))
-            GetFileOwner(Fsitemsicl, pRootLevel, folderOrFileOwner)
+            GetFileOwnerName(Fsitemsicl, pRootLevel, folderOrFileOwner)
 
-            GetFileOrFolder(pfilepath, fileOrFolder)
-            ' The share name comes from rootpath, not from pfilepath, so every item in one scan is
+            CheckResourceType(pfilepath, fileOrFolder)
+            ' The share name comes from mstrCurrentFolderPath, not from pfilepath, so every item in one scan is
             ' stored under the same share name.
-            SharedFolderName = GetShareFolderNameFromUNCPath(rootpath)
+            SharedFolderName = GetShareFolderNameFromUNCPath(mstrCurrentFolderPath)
             SharedFolderName = System.IO.Path.GetFileName(SharedFolderName)
 
 
@@ -52,8 +52,8 @@ Partial Public Class BuiltinReports
             ElseIf fileOrFolder = TYPE_FOLDER Then
 
                 ' At the share root, folderName is the root's own last segment.
-                If (String.Equals(rootpath, pfilepath)) Then
-                    SharedFolderNameForFile = rootpath
+                If (String.Equals(mstrCurrentFolderPath, pfilepath)) Then
+                    SharedFolderNameForFile = mstrCurrentFolderPath
                     folderName = GetShareFolderNameFromUNCPath(pfilepath)
                     folderName = System.IO.Path.GetFileName(folderName)
                 Else
@@ -79,7 +79,7 @@ Partial Public Class BuiltinReports
 
             ' The rules are split only when the attribute record was written. The file or folder
             ' variant is picked by the type found earlier.
-            If Not PathIsUNCServerShare(pfilepath) Then
+            If Not IsEqualACE_File(pfilepath) Then
                 If ReadRecordSetForFileFolderAttributes(MainTable, pRootLevel, SharedFolderName, folderName, fileOrFolder, pfilepath, folderOrFileOwner) Then
                     If fileOrFolder = "File" Then
                         SeperateUserAndGroupsFromAceListUsingDictionaryFile(SharedFolderName, folderName, pfilepath, pRootLevel)
@@ -155,7 +155,7 @@ Partial Public Class BuiltinReports
             Fsitemsicl = IO.File.GetAccessControl(pfilepath)
             Fsitemsicl1 = Fsitemsicl.GetAccessRules(True, True, GetType(System.Security.Principal.SecurityIdentifier))
             For Each su In Fsitemsicl1
-                ResolveAccountSID(su.IdentityReference, srvName, Useraccountname, fname)
+                TranslateAccountSid(su.IdentityReference, srvName, Useraccountname, fname)
                 UserPermissions = GetPermission(su.FileSystemRights)
                 fileOwner = UserPermissions
                 If su.AccessControlType = System.Security.AccessControl.AccessControlType.Allow Then
@@ -396,7 +396,7 @@ Partial Public Class BuiltinReports
                         ' then ends the loop, so no later account in uniqueSortedUsers is added
                         ' for this file.
                         Dim oSid As New System.Security.Principal.SecurityIdentifier(userSid)
-                        ResolveAccountSID(oSid, pRootLevel, expandedNameName, objectClass)
+                        TranslateAccountSid(oSid, pRootLevel, expandedNameName, objectClass)
                         ' This text matches UNKNOWN_ACCOUNT. An account that resolves to it is
                         ' logged but still goes on to the name comparison below.
                         If String.Equals(expandedNameName, "Unknown Account", StringComparison.InvariantCultureIgnoreCase) Then
@@ -554,8 +554,8 @@ Partial Public Class BuiltinReports
     End Sub
     ''' <summary>
     ''' Writes one report row. With BackEndDatabase 0, the row goes through an ADO recordset.
-    ''' Otherwise StoreData takes every argument. pRootLevel, AclOwner and FsType are used only on
-    ''' the StoreData path.
+    ''' Otherwise StoreFileSecuirtySQl takes every argument. pRootLevel, AclOwner and FsType are used only on
+    ''' the StoreFileSecuirtySQl path.
     ''' </summary>
     Private Function StoreFileSecuirty(ByVal tbname As String, ByVal pRootLevel As String, ByVal lvhitem0 As String, ByVal lvhitem1 As String, ByVal pfilepath As String, ByVal AclOwner As String, ByVal Aclname As String, _
                                        ByVal AccessContProp As String, ByVal AclType As String, ByVal FsType As String) As Boolean
@@ -568,7 +568,7 @@ Partial Public Class BuiltinReports
         StoreFileSecuirty = False
         Try
             If ADConnectionManager.BackEndDatabase = 0 Then
-                FormatFolderPath(pfilepath, strFolderPath)
+                GetSharePathFromUNCPathForStoring(pfilepath, strFolderPath)
                 DatabaseName = CurrentPath(DatabaseName)
                 If OpenConnection(FsConnObj, DatabaseName) Then
                     ' "Where 1=2" returns no rows. The recordset only supplies the table's
@@ -599,7 +599,7 @@ Partial Public Class BuiltinReports
                     CloseConnection(FsConnObj)
                 End If
             Else
-                StoreFileSecuirty = StoreData(tbname, lvhitem0, lvhitem1, pRootLevel, pfilepath, AclOwner, Aclname, AccessContProp, AclType, FsType)
+                StoreFileSecuirty = StoreFileSecuirtySQl(tbname, lvhitem0, lvhitem1, pRootLevel, pfilepath, AclOwner, Aclname, AccessContProp, AclType, FsType)
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFileSecuirty")

@@ -1,6 +1,5 @@
 Partial Public Class BuiltinReports
 
-    Private MtFKiZ As String
 
     Private Function StoreFileProperties(ByVal tableName As String, ByVal hostName As String, ByVal shareName As String, ByVal resourceName As String, ByVal resourceType As String, ByVal uncPath As String, ByVal owner As String) As Boolean
         Dim connection As Object = Nothing
@@ -42,7 +41,7 @@ Partial Public Class BuiltinReports
                 End If
                 SELLETOCommon.mGlob.CloseConnection(connection)
             Else
-                StoreFileProperties = hd(tableName, hostName, shareName, resourceName, resourceType, uncPath, owner)
+                StoreFileProperties = StoreFilePropertiesSQL(tableName, hostName, shareName, resourceName, resourceType, uncPath, owner)
             End If
         Catch ex As Exception
             ' Any exception returns False. A failed connection or recordset open also returns
@@ -89,30 +88,30 @@ Partial Public Class BuiltinReports
             permissions.TryGetValue(sid & "$AllowNI", allowNonInherited)
             permissions.TryGetValue(sid & "$DenyNI", denyNonInherited)
 
-            allowRights = MkTdbZ(allowRights)
-            denyRights = MkTdbZ(denyRights)
-            allowNonInherited = MkTdbZ(allowNonInherited)
-            denyNonInherited = MkTdbZ(denyNonInherited)
+            allowRights = RemoveRepeatedPermissionsFromString(allowRights)
+            denyRights = RemoveRepeatedPermissionsFromString(denyRights)
+            allowNonInherited = RemoveRepeatedPermissionsFromString(allowNonInherited)
+            denyNonInherited = RemoveRepeatedPermissionsFromString(denyNonInherited)
 
             ' The inherited allow and deny lists are combined into the third argument first. That
             ' result is then appended to the non-inherited allow list, and the non-inherited deny
             ' list is applied last.
-            AZUR7(allowRights, denyRights, combinedRights)
+            InterSectGrouprights(allowRights, denyRights, combinedRights)
 
             allowNonInherited = allowNonInherited + combinedRights
 
-            AZUR7(allowNonInherited, denyNonInherited, effectiveRights)
-            effectiveRights = MkTdbZ(effectiveRights)
+            InterSectGrouprights(allowNonInherited, denyNonInherited, effectiveRights)
+            effectiveRights = RemoveRepeatedPermissionsFromString(effectiveRights)
 
             combinedRights = ""
             combinedRights = combinedRights + effectiveRights
-            combinedRights = MkTdbZ(combinedRights)
+            combinedRights = RemoveRepeatedPermissionsFromString(combinedRights)
             ' An invalid SID string makes the constructor throw. The Catch then logs it and no
             ' rows are written for this account.
             identifier = New System.Security.Principal.SecurityIdentifier(sid)
             userName = String.Empty
             accountType = String.Empty
-            fw(identifier, AssignedServerName, userName, accountType)
+            TranslateAccountSid(identifier, AssignedServerName, userName, accountType)
             If accountType = "User" Then
                 ' Only accounts reported as "User" are checked. Administrator members get Read
                 ' Permissions and Change Permissions added to their rights.
@@ -126,30 +125,30 @@ Partial Public Class BuiltinReports
             If SELLETOCommon.ADConnectionManager.BackEndDatabase = 0 Then
                 ' When gc returns True, a row with an empty right is written in addition to the
                 ' rows below.
-                If gc(rights) Then
-                    gl(MtFKiZ, AssignedServerName, shareName, resourceName, resourceType, userName, "", "", "", accessSource)
+                If IsEmptyList(rights) Then
+                    StoreFileSecuirty(g_strFolderSecurityTable, AssignedServerName, shareName, resourceName, resourceType, userName, "", "", "", accessSource)
                 End If
-                ' When uqT7lZ returns True, a single "Full control" row replaces the individual
+                ' When IsFullControl returns True, a single "Full control" row replaces the individual
                 ' rights.
-                If uqT7lZ(rights) Then
-                    gl(MtFKiZ, AssignedServerName, shareName, resourceName, resourceType, userName, "Full control", "", "", accessSource)
+                If IsFullControl(rights) Then
+                    StoreFileSecuirty(g_strFolderSecurityTable, AssignedServerName, shareName, resourceName, resourceType, userName, "Full control", "", "", accessSource)
                 Else
                     For i As Integer = 0 To rights.Length - 1
                         If Not rights(i) = "" Then
-                            gl(MtFKiZ, AssignedServerName, shareName, resourceName, resourceType, userName, rights(i), "", "", accessSource)
+                            StoreFileSecuirty(g_strFolderSecurityTable, AssignedServerName, shareName, resourceName, resourceType, userName, rights(i), "", "", accessSource)
                         End If
                     Next
                 End If
             ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = 1 Then
-                If gc(rights) Then
-                    hh(MtFKiZ, AssignedServerName, shareName, resourceName, resourceType, userName, "", "", "", accessSource, grants)
+                If IsEmptyList(rights) Then
+                    CreateFileSecBulkInsertQuery(g_strFolderSecurityTable, AssignedServerName, shareName, resourceName, resourceType, userName, "", "", "", accessSource, grants)
                 End If
-                If uqT7lZ(rights) Then
-                    hh(MtFKiZ, AssignedServerName, shareName, resourceName, resourceType, userName, "Full control", "", "", accessSource, grants)
+                If IsFullControl(rights) Then
+                    CreateFileSecBulkInsertQuery(g_strFolderSecurityTable, AssignedServerName, shareName, resourceName, resourceType, userName, "Full control", "", "", accessSource, grants)
                 Else
                     For i As Integer = 0 To rights.Length - 1
                         If Not rights(i) = "" Then
-                            hh(MtFKiZ, AssignedServerName, shareName, resourceName, resourceType, userName, rights(i), "", "", accessSource, grants)
+                            CreateFileSecBulkInsertQuery(g_strFolderSecurityTable, AssignedServerName, shareName, resourceName, resourceType, userName, rights(i), "", "", accessSource, grants)
                         End If
                     Next
                 End If
@@ -163,7 +162,7 @@ Partial Public Class BuiltinReports
                 If grants.Count > 0 Then
                     grantList = String.Join(";", grants.ToArray)
                 End If
-                hj(MtFKiZ, grantList)
+                InsertBulkFileSecurity(g_strFolderSecurityTable, grantList)
             End If
 
         Catch ex As Exception
@@ -208,51 +207,51 @@ Partial Public Class BuiltinReports
                 permissions.TryGetValue(entry & "$AllowNI", allowNonInherited)
                 permissions.TryGetValue(entry & "$DenyNI", denyNonInherited)
 
-                allowRights = MkTdbZ(allowRights)
-                denyRights = MkTdbZ(denyRights)
-                allowNonInherited = MkTdbZ(allowNonInherited)
-                denyNonInherited = MkTdbZ(denyNonInherited)
+                allowRights = RemoveRepeatedPermissionsFromString(allowRights)
+                denyRights = RemoveRepeatedPermissionsFromString(denyRights)
+                allowNonInherited = RemoveRepeatedPermissionsFromString(allowNonInherited)
+                denyNonInherited = RemoveRepeatedPermissionsFromString(denyNonInherited)
 
-                AZUR7(allowRights, denyRights, combinedRights)
+                InterSectGrouprights(allowRights, denyRights, combinedRights)
 
                 allowNonInherited = allowNonInherited + combinedRights
 
-                AZUR7(allowNonInherited, denyNonInherited, effectiveRights)
-                effectiveRights = MkTdbZ(effectiveRights)
+                InterSectGrouprights(allowNonInherited, denyNonInherited, effectiveRights)
+                effectiveRights = RemoveRepeatedPermissionsFromString(effectiveRights)
 
                 combinedRights = ""
                 combinedRights = combinedRights + effectiveRights
-                combinedRights = MkTdbZ(combinedRights)
+                combinedRights = RemoveRepeatedPermissionsFromString(combinedRights)
                 identifier = New System.Security.Principal.SecurityIdentifier(entry)
                 userName = String.Empty
                 ' Only a name is resolved here, with no account type. The administrator rights
                 ' added for users never apply to groups.
-                ViKQ2(identifier.Value, AssignedServerName, userName)
+                TranslateAccountSidWithoutType(identifier.Value, AssignedServerName, userName)
                 rights = Split(combinedRights, "#")
                 If SELLETOCommon.ADConnectionManager.BackEndDatabase = 0 Then
-                    If gc(rights) Then
-                        gl(MtFKiZ, AssignedServerName, shareName, resourceName, resourceType, userName, "", "", "", "Explicitly assigned group")
+                    If IsEmptyList(rights) Then
+                        StoreFileSecuirty(g_strFolderSecurityTable, AssignedServerName, shareName, resourceName, resourceType, userName, "", "", "", "Explicitly assigned group")
                     End If
-                    If uqT7lZ(rights) Then
-                        gl(MtFKiZ, AssignedServerName, shareName, resourceName, resourceType, userName, "Full control", "", "", "Explicitly assigned group")
+                    If IsFullControl(rights) Then
+                        StoreFileSecuirty(g_strFolderSecurityTable, AssignedServerName, shareName, resourceName, resourceType, userName, "Full control", "", "", "Explicitly assigned group")
 
                     Else
                         For i As Integer = 0 To rights.Length - 1
                             If Not rights(i) = "" Then
-                                gl(MtFKiZ, AssignedServerName, shareName, resourceName, resourceType, userName, rights(i), "", "", "Explicitly assigned group")
+                                StoreFileSecuirty(g_strFolderSecurityTable, AssignedServerName, shareName, resourceName, resourceType, userName, rights(i), "", "", "Explicitly assigned group")
                             End If
                         Next
                     End If
                 ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = 1 Then
-                    If gc(rights) Then
-                        hh(MtFKiZ, AssignedServerName, shareName, resourceName, resourceType, userName, "", "", "", "Explicitly assigned group", grants)
+                    If IsEmptyList(rights) Then
+                        CreateFileSecBulkInsertQuery(g_strFolderSecurityTable, AssignedServerName, shareName, resourceName, resourceType, userName, "", "", "", "Explicitly assigned group", grants)
                     End If
-                    If uqT7lZ(rights) Then
-                        hh(MtFKiZ, AssignedServerName, shareName, resourceName, resourceType, userName, "Full control", "", "", "Explicitly assigned group", grants)
+                    If IsFullControl(rights) Then
+                        CreateFileSecBulkInsertQuery(g_strFolderSecurityTable, AssignedServerName, shareName, resourceName, resourceType, userName, "Full control", "", "", "Explicitly assigned group", grants)
                     Else
                         For i As Integer = 0 To rights.Length - 1
                             If Not rights(i) = "" Then
-                                hh(MtFKiZ, AssignedServerName, shareName, resourceName, resourceType, userName, rights(i), "", "", "Explicitly assigned group", grants)
+                                CreateFileSecBulkInsertQuery(g_strFolderSecurityTable, AssignedServerName, shareName, resourceName, resourceType, userName, rights(i), "", "", "Explicitly assigned group", grants)
                             End If
                         Next
                     End If
@@ -263,7 +262,7 @@ Partial Public Class BuiltinReports
                 grantList = String.Empty
                 If grants.Count > 0 Then
                     grantList = String.Join(";", grants.ToArray)
-                    hj(MtFKiZ, grantList)
+                    InsertBulkFileSecurity(g_strFolderSecurityTable, grantList)
                 End If
             End If
 
@@ -305,7 +304,7 @@ Partial Public Class BuiltinReports
             ' When uncPath equals ed it is stored unchanged. Otherwise its parent directory is
             ' stored. For example, if GetShareFolderNameFromUNCPath gives "srv\share\a.txt", the
             ' result is "\\srv\share".
-            If Not String.Equals(ed, uncPath) Then
+            If Not String.Equals(mstrCurrentFolderPath, uncPath) Then
                 path = GetShareFolderNameFromUNCPath(uncPath)
                 path = System.IO.Path.GetDirectoryName(path)
                 path = "\\" + path

@@ -70,7 +70,7 @@ Partial Public Class BuiltinReports
             accessList = dirInfo.GetAccessRules(True, True, TryCast(GetType(SecurityIdentifier), Type))
             For Each accessRule As FileSystemAccessRule In accessList
                 'To get the username & domain corresponding to the usersid
-                FindAccountFromSid(accessRule.IdentityReference, hostName, IdentityName, IdentityType)
+                TranslateAccountSid(accessRule.IdentityReference, hostName, IdentityName, IdentityType)
 
                 FinalRights = TranslateFileRights(accessRule.FileSystemRights)
                 rights = FinalRights
@@ -327,7 +327,7 @@ Partial Public Class BuiltinReports
                     If Not String.IsNullOrEmpty(accountSid) Then
                         'To get the username & domain corresponding to the usersid
                         Dim sid = New SecurityIdentifier(accountSid)
-                        FindAccountFromSid(sid, serverName, strIdentityName, strIdentityType)
+                        TranslateAccountSid(sid, serverName, strIdentityName, strIdentityType)
 
                         ' The account is still processed after this log line. It is added only if
                         ' its name also matches in the check below.

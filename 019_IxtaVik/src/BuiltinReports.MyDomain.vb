@@ -82,7 +82,7 @@ Partial Public Class BuiltinReports
             mAuthorizationRuleCollection = mDirectorySecurity.GetAccessRules(True, True, GetType(System.Security.Principal.SecurityIdentifier))
 
             For Each mDirAccessRule In mAuthorizationRuleCollection
-                GetAccountNameAndTypeFromSid(CType(mDirAccessRule.IdentityReference, SecurityIdentifier), mServerName, mTrusteeName, mTrusteeType)
+                TranslateAccountSid(CType(mDirAccessRule.IdentityReference, SecurityIdentifier), mServerName, mTrusteeName, mTrusteeType)
 
                 mAccessMask = GetFolderRightsByNumber(mDirAccessRule.FileSystemRights)
 
@@ -423,7 +423,7 @@ Partial Public Class BuiltinReports
                     End If
 
                     If String.IsNullOrEmpty(mgroupSid) = False Then
-                        GetAccountNameAndTypeFromSid(New SecurityIdentifier(mgroupSid), pAccountDomainName, mAccountName, mAccountType)
+                        TranslateAccountSid(New SecurityIdentifier(mgroupSid), pAccountDomainName, mAccountName, mAccountType)
                         ' A SID that still comes back as UNKNOWN_ACCOUNT is only logged. That name
                         ' cannot equal the original key, so the check below leaves the account
                         ' out.
@@ -649,23 +649,23 @@ Partial Public Class BuiltinReports
             mEffectivePermission = String.Empty
 
             ' TryGetValue sets the out value to Nothing when a key is missing, so absent buckets
-            ' reach RemoveZero as Nothing.
+            ' reach RemoveRepeatedPermissionsFromString as Nothing.
             pDicPermissionList.TryGetValue(pUserName + ALLOW, mTempAllowUserPermission)
             pDicPermissionList.TryGetValue(pUserName + DENY, mTempDeniedUserPermission)
             pDicPermissionList.TryGetValue(pUserName + "$AllowNI", mTempAllowNIPermissionForUser)
             pDicPermissionList.TryGetValue(pUserName + "$DenyNI", mTempDeniedNIPermissionForUser)
 
-            mTempAllowUserPermission = RemoveZero(mTempAllowUserPermission)
-            mTempDeniedUserPermission = RemoveZero(mTempDeniedUserPermission)
-            mTempAllowNIPermissionForUser = RemoveZero(mTempAllowNIPermissionForUser)
-            mTempDeniedNIPermissionForUser = RemoveZero(mTempDeniedNIPermissionForUser)
+            mTempAllowUserPermission = RemoveRepeatedPermissionsFromString(mTempAllowUserPermission)
+            mTempDeniedUserPermission = RemoveRepeatedPermissionsFromString(mTempDeniedUserPermission)
+            mTempAllowNIPermissionForUser = RemoveRepeatedPermissionsFromString(mTempAllowNIPermissionForUser)
+            mTempDeniedNIPermissionForUser = RemoveRepeatedPermissionsFromString(mTempDeniedNIPermissionForUser)
 
 
             ' Inherited allow and deny are combined first, and only that result is added to the
             ' explicit allow before the explicit deny is applied. So an explicit deny is checked
             ' against both explicit and inherited allows, while an inherited deny never sees the
             ' explicit allow.
-            CalculateEffectivePermission(mTempAllowUserPermission, mTempDeniedUserPermission, mEffectivePermission)
+            InterSectGrouprights(mTempAllowUserPermission, mTempDeniedUserPermission, mEffectivePermission)
 
 
             ' The inherited result is appended straight after the explicit allow text with nothing
@@ -674,17 +674,17 @@ Partial Public Class BuiltinReports
             mTempAllowNIPermissionForUser = mTempAllowNIPermissionForUser + mEffectivePermission
 
 
-            CalculateEffectivePermission(mTempAllowNIPermissionForUser, mTempDeniedNIPermissionForUser, mCalculatedEffectivePermission)
+            InterSectGrouprights(mTempAllowNIPermissionForUser, mTempDeniedNIPermissionForUser, mCalculatedEffectivePermission)
 
 
-            mCalculatedEffectivePermission = RemoveZero(mCalculatedEffectivePermission)
+            mCalculatedEffectivePermission = RemoveRepeatedPermissionsFromString(mCalculatedEffectivePermission)
 
             mEffectivePermission = ""
 
             mEffectivePermission = mEffectivePermission + mCalculatedEffectivePermission
 
             'Remove all zero from strings
-            mEffectivePermission = RemoveZero(mEffectivePermission)
+            mEffectivePermission = RemoveRepeatedPermissionsFromString(mEffectivePermission)
 
             ' pUserName must be a SID string; anything else throws, and the Catch logs it and
             ' writes nothing for this account.
@@ -693,7 +693,7 @@ Partial Public Class BuiltinReports
             Dim mAccountType As String = String.Empty
 
             ' The row carries the resolved name, not the SID key.
-            GetAccountNameAndTypeFromSid(mSid, AssignedServerName, mUserAccount, mAccountType)
+            TranslateAccountSid(mSid, AssignedServerName, mUserAccount, mAccountType)
             If mAccountType = "User" Then
                 If IsMemberOfAdminstrator(mUserAccount) = True Then
                     ' Accounts of type "User" for which IsMemberOfAdminstrator returns True get
@@ -704,7 +704,7 @@ Partial Public Class BuiltinReports
                 End If
             End If
 
-            mEffectivePermission = RemoveZero(mEffectivePermission)
+            mEffectivePermission = RemoveRepeatedPermissionsFromString(mEffectivePermission)
 
             ' A trailing "#" leaves an empty last element, and an empty input gives only an empty
             ' element. The loops below skip empty elements, so neither produces a row.
@@ -715,19 +715,19 @@ Partial Public Class BuiltinReports
             If ADConnectionManager.BackEndDatabase = DatabaseType.APACHE_CASSANDRA Then
                 ' This row with an empty permission is written in addition to the rows below, not
                 ' instead of them.
-                If ProcessFolderPermissionDT(mResultStringArray) = True Then
-                    SaveEffectivePermissionToCassandra(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mUserAccount, "", "", "", pInheritance)
+                If IsEmptyList(mResultStringArray) = True Then
+                    StoreFileSecuirty(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mUserAccount, "", "", "", pInheritance)
 
                 End If
 
                 ' Full control collapses to one row rather than one row per right.
-                If IsFullControlPermission(mResultStringArray) Then
-                    SaveEffectivePermissionToCassandra(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mUserAccount, "Full control", "", "", pInheritance)
+                If IsFullControl(mResultStringArray) Then
+                    StoreFileSecuirty(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mUserAccount, "Full control", "", "", pInheritance)
                 Else
                     Dim mNewLoop As Integer
                     For mNewLoop = 0 To mResultStringArray.Length - 1
                         If mResultStringArray(mNewLoop) <> String.Empty Then
-                            SaveEffectivePermissionToCassandra(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mUserAccount, mResultStringArray(mNewLoop), "", "", pInheritance)
+                            StoreFileSecuirty(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mUserAccount, mResultStringArray(mNewLoop), "", "", pInheritance)
                         End If
                     Next mNewLoop
 
@@ -735,20 +735,20 @@ Partial Public Class BuiltinReports
 
             ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SQL_SERVER Then
 
-                If ProcessFolderPermissionDT(mResultStringArray) = True Then
-                    ' Only SaveEffectivePermissionToSql adds to mIgnoreUser; the Cassandra branch
+                If IsEmptyList(mResultStringArray) = True Then
+                    ' Only CreateFileSecBulkInsertQuery adds to mIgnoreUser; the Cassandra branch
                     ' never collects ignored users.
-                    SaveEffectivePermissionToSql(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mUserAccount, "", "", "", pInheritance, mIgnoreUser)
+                    CreateFileSecBulkInsertQuery(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mUserAccount, "", "", "", pInheritance, mIgnoreUser)
 
                 End If
 
-                If IsFullControlPermission(mResultStringArray) Then
-                    SaveEffectivePermissionToSql(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mUserAccount, "Full control", "", "", pInheritance, mIgnoreUser)
+                If IsFullControl(mResultStringArray) Then
+                    CreateFileSecBulkInsertQuery(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mUserAccount, "Full control", "", "", pInheritance, mIgnoreUser)
                 Else
                     Dim mNewLoop As Integer
                     For mNewLoop = 0 To mResultStringArray.Length - 1
                         If String.IsNullOrEmpty(mResultStringArray(mNewLoop)) = False Then
-                            SaveEffectivePermissionToSql(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mUserAccount, mResultStringArray(mNewLoop), "", "", pInheritance, mIgnoreUser)
+                            CreateFileSecBulkInsertQuery(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mUserAccount, mResultStringArray(mNewLoop), "", "", pInheritance, mIgnoreUser)
                         End If
                     Next mNewLoop
 
@@ -762,9 +762,9 @@ Partial Public Class BuiltinReports
 
                 End If
                 ' On SQL Server this is called once per user, with an empty string when nothing
-                ' was ignored. StoreEffectivePermission calls SaveIgnoredUsers only when its list
+                ' was ignored. StoreEffectivePermission calls InsertBulkFileSecurity only when its list
                 ' is non-empty.
-                SaveIgnoredUsers(mReportTableName, mIgnoreUserinString)
+                InsertBulkFileSecurity(mReportTableName, mIgnoreUserinString)
 
             End If
         Catch ex As Exception
@@ -804,29 +804,29 @@ Partial Public Class BuiltinReports
                 pDicPermissionList.TryGetValue(mSid + "$AllowNI", mTempAllowNIPermissionForGroup)
                 pDicPermissionList.TryGetValue(mSid + "$DenyNI", mTempDeniedNIPermissionForGroup)
 
-                mTempAllowGroupPermission = RemoveZero(mTempAllowGroupPermission)
-                mTempDeniedGroupPermission = RemoveZero(mTempDeniedGroupPermission)
-                mTempAllowNIPermissionForGroup = RemoveZero(mTempAllowNIPermissionForGroup)
-                mTempDeniedNIPermissionForGroup = RemoveZero(mTempDeniedNIPermissionForGroup)
+                mTempAllowGroupPermission = RemoveRepeatedPermissionsFromString(mTempAllowGroupPermission)
+                mTempDeniedGroupPermission = RemoveRepeatedPermissionsFromString(mTempDeniedGroupPermission)
+                mTempAllowNIPermissionForGroup = RemoveRepeatedPermissionsFromString(mTempAllowNIPermissionForGroup)
+                mTempDeniedNIPermissionForGroup = RemoveRepeatedPermissionsFromString(mTempDeniedNIPermissionForGroup)
 
 
                 ' As in StoreEffectivePermissionForUser, an inherited deny only removes inherited
                 ' allows, while the explicit deny below also removes them.
-                CalculateEffectivePermission(mTempAllowGroupPermission, mTempDeniedGroupPermission, mEffectivePermission)
+                InterSectGrouprights(mTempAllowGroupPermission, mTempDeniedGroupPermission, mEffectivePermission)
 
                 mTempAllowNIPermissionForGroup = mTempAllowNIPermissionForGroup + mEffectivePermission
 
-                CalculateEffectivePermission(mTempAllowNIPermissionForGroup, mTempDeniedNIPermissionForGroup, mCalculatedEffectivePermission)
+                InterSectGrouprights(mTempAllowNIPermissionForGroup, mTempDeniedNIPermissionForGroup, mCalculatedEffectivePermission)
 
 
-                mCalculatedEffectivePermission = RemoveZero(mCalculatedEffectivePermission)
+                mCalculatedEffectivePermission = RemoveRepeatedPermissionsFromString(mCalculatedEffectivePermission)
 
                 mEffectivePermission = ""
 
                 mEffectivePermission = mEffectivePermission + mCalculatedEffectivePermission
 
                 'Remove all zero from strings
-                mEffectivePermission = RemoveZero(mEffectivePermission)
+                mEffectivePermission = RemoveRepeatedPermissionsFromString(mEffectivePermission)
 
                 ' The key must be a SID string; the name written to the report is the one resolved
                 ' on AssignedServerName.
@@ -835,7 +835,7 @@ Partial Public Class BuiltinReports
                 Dim mAccountType As String = String.Empty
 
 
-                GetAccountNameAndTypeFromSid(mGroupSid, AssignedServerName, mAccountName, mAccountType)
+                TranslateAccountSid(mGroupSid, AssignedServerName, mAccountName, mAccountType)
                 ' The administrator rights are added only to accounts that resolve as "User".
                 If mAccountType = "User" Then
                     If IsMemberOfAdminstrator(mAccountName) = True Then
@@ -843,38 +843,38 @@ Partial Public Class BuiltinReports
                     End If
                 End If
 
-                mEffectivePermission = RemoveZero(mEffectivePermission)
+                mEffectivePermission = RemoveRepeatedPermissionsFromString(mEffectivePermission)
 
                 mResultStringArray = Split(mEffectivePermission, "#")
 
 
                 If ADConnectionManager.BackEndDatabase = DatabaseType.APACHE_CASSANDRA Then
-                    If ProcessFolderPermissionDT(mResultStringArray) = True Then
-                        SaveEffectivePermissionToCassandra(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mAccountName, "", "", "", "Explicitly assigned group")
+                    If IsEmptyList(mResultStringArray) = True Then
+                        StoreFileSecuirty(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mAccountName, "", "", "", "Explicitly assigned group")
                     End If
 
-                    If IsFullControlPermission(mResultStringArray) Then
-                        SaveEffectivePermissionToCassandra(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mAccountName, "Full control", "", "", "Explicitly assigned group")
+                    If IsFullControl(mResultStringArray) Then
+                        StoreFileSecuirty(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mAccountName, "Full control", "", "", "Explicitly assigned group")
                     Else
                         Dim mNewLoop As Integer
                         For mNewLoop = 0 To mResultStringArray.Length - 1
                             If String.IsNullOrEmpty(mResultStringArray(mNewLoop)) = False Then
-                                SaveEffectivePermissionToCassandra(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mAccountName, mResultStringArray(mNewLoop), "", "", "Explicitly assigned group")
+                                StoreFileSecuirty(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mAccountName, mResultStringArray(mNewLoop), "", "", "Explicitly assigned group")
                             End If
                         Next mNewLoop
                     End If
                 ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SQL_SERVER Then
-                    If ProcessFolderPermissionDT(mResultStringArray) = True Then
-                        SaveEffectivePermissionToSql(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mAccountName, "", "", "", "Explicitly assigned group", mIgnoreUserForSql)
+                    If IsEmptyList(mResultStringArray) = True Then
+                        CreateFileSecBulkInsertQuery(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mAccountName, "", "", "", "Explicitly assigned group", mIgnoreUserForSql)
                     End If
 
-                    If IsFullControlPermission(mResultStringArray) Then
-                        SaveEffectivePermissionToSql(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mAccountName, "Full control", "", "", "Explicitly assigned group", mIgnoreUserForSql)
+                    If IsFullControl(mResultStringArray) Then
+                        CreateFileSecBulkInsertQuery(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mAccountName, "Full control", "", "", "Explicitly assigned group", mIgnoreUserForSql)
                     Else
                         Dim mNewLoop As Integer
                         For mNewLoop = 0 To mResultStringArray.Length - 1
                             If String.IsNullOrEmpty(mResultStringArray(mNewLoop)) = False Then
-                                SaveEffectivePermissionToSql(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mAccountName, mResultStringArray(mNewLoop), "", "", "Explicitly assigned group", mIgnoreUserForSql)
+                                CreateFileSecBulkInsertQuery(mReportTableName, AssignedServerName, pDomain, pServer, pFolder, mAccountName, mResultStringArray(mNewLoop), "", "", "Explicitly assigned group", mIgnoreUserForSql)
                             End If
                         Next mNewLoop
                     End If
@@ -887,7 +887,7 @@ Partial Public Class BuiltinReports
                 Dim mIgnoreUserList As String = String.Empty
                 If mIgnoreUserForSql.Count > 0 Then
                     mIgnoreUserList = String.Join(";", mIgnoreUserForSql.ToArray)
-                    SaveIgnoredUsers(mReportTableName, mIgnoreUserList)
+                    InsertBulkFileSecurity(mReportTableName, mIgnoreUserList)
                 End If
 
             End If

@@ -578,7 +578,7 @@ ErrorHandler:
                 ' The four arrays are indexed in parallel and must hold at least as many entries
                 ' as the share list. A short array, or an element that CBool or CLng cannot
                 ' convert, throws here. The Catch then logs once and skips every remaining share.
-                ProcessShareFolder(strServerName, CStr(varShareFoldersList(intIndex)), CBool(varEnumShareFolderslevel(intIndex)), CLng(varSubFolderlevelList(intIndex)), blnHideIdenticalPermissons, CStr(varShareDomainList(intIndex)))
+                FindSubFolderPermissionsForAudit(strServerName, CStr(varShareFoldersList(intIndex)), CBool(varEnumShareFolderslevel(intIndex)), CLng(varSubFolderlevelList(intIndex)), blnHideIdenticalPermissons, CStr(varShareDomainList(intIndex)))
             Next
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, ModuleName, "GetShareFoldersPermissions")
@@ -602,7 +602,7 @@ ErrorHandler:
                     m_strConnectAsPassword = String.Empty
                 End If
                 g_dicSharesPower = GetSharesPower()
-                ProcessShareFile(strServerName, CStr(varShareFoldersList(intIndex)), CBool(varEnumShareFolderslevel(intIndex)), CLng(varSubFolderlevelList(intIndex)), blnHideIdenticalPermissons, CStr(varShareDomainList(intIndex)))
+                FindSubFilePermissionsForAudit(strServerName, CStr(varShareFoldersList(intIndex)), CBool(varEnumShareFolderslevel(intIndex)), CLng(varSubFolderlevelList(intIndex)), blnHideIdenticalPermissons, CStr(varShareDomainList(intIndex)))
             Next
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, ModuleName, "GetShareFilePermissions")
@@ -646,9 +646,9 @@ ErrorHandler:
             For Each subdirectory In subdirectoryEntries
                 If Not String.IsNullOrEmpty(subdirectory) Then
                     If Not g_blnCancel Then
-                        ShowProcessingStatus(g_strDomainName, Path.GetFileName(subdirectory), String.Empty, False)
+                        ShowStatus(g_strDomainName, Path.GetFileName(subdirectory), String.Empty, False)
                         If Not IsSearchReport Then
-                            CollectFolderPermissions(StrServerName, subdirectory, lbhidesamperm)
+                            GetFolderObjectEffectivePermission(StrServerName, subdirectory, lbhidesamperm)
                         Else
                             SearchFolderPermissions(StrServerName, subdirectory, lbhidesamperm)
                         End If
@@ -682,7 +682,7 @@ ErrorHandler:
             For Each subdirectory In subdirectoryEntries
                 If Not String.IsNullOrEmpty(subdirectory) Then
                     If Not g_blnCancel Then
-                        ShowProcessingStatus(g_strDomainName, Path.GetFileName(subdirectory), String.Empty, False)
+                        ShowStatus(g_strDomainName, Path.GetFileName(subdirectory), String.Empty, False)
                         CollectFolderAuditing(StrServerName, subdirectory, lbhidesamperm)
                         If blnEnumSubFolder Then
                             ProcessDirectoryForAudit(blnEnumSubFolder, subdirectory, StrServerName, lbhidesamperm)
@@ -718,9 +718,9 @@ ErrorHandler:
                 End If
                 If Not String.IsNullOrEmpty(fileName) Then
                     If Not g_blnCancel Then
-                        ShowProcessingStatus(g_strDomainName, Path.GetFileName(fileName), "", False)
+                        ShowStatus(g_strDomainName, Path.GetFileName(fileName), "", False)
                         If Not IsSearchReport Then
-                            CollectFilePermissions(StrServerName, fileName, lbhidesamperm)
+                            GetFileObjectEffectivePermission(StrServerName, fileName, lbhidesamperm)
                         Else
                             SearchFilePermissions(StrServerName, fileName, lbhidesamperm)
                         End If
@@ -738,11 +738,11 @@ ErrorHandler:
                 End If
                 If subdirectory <> "" Then
                     If Not g_blnCancel Then
-                        ShowProcessingStatus(g_strDomainName, Path.GetFileName(subdirectory), "", False)
+                        ShowStatus(g_strDomainName, Path.GetFileName(subdirectory), "", False)
                         If Not IsSearchReport Then
                             ' Subfolders are passed to the same file routine as files, so each
                             ' folder gets its own entry next to its files.
-                            CollectFilePermissions(StrServerName, subdirectory, lbhidesamperm)
+                            GetFileObjectEffectivePermission(StrServerName, subdirectory, lbhidesamperm)
                         Else
                             SearchFilePermissions(StrServerName, subdirectory, lbhidesamperm)
                         End If
@@ -763,9 +763,9 @@ ErrorHandler:
                                     End If
                                     If Not String.IsNullOrEmpty(subFileName) Then
                                         If Not g_blnCancel Then
-                                            ShowProcessingStatus(g_strDomainName, Path.GetFileName(subFileName), "", False)
+                                            ShowStatus(g_strDomainName, Path.GetFileName(subFileName), "", False)
                                             If Not IsSearchReport Then
-                                                CollectFilePermissions(StrServerName, subFileName, lbhidesamperm)
+                                                GetFileObjectEffectivePermission(StrServerName, subFileName, lbhidesamperm)
                                             Else
                                                 SearchFilePermissions(StrServerName, subFileName, lbhidesamperm)
                                             End If

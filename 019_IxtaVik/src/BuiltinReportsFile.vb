@@ -26,7 +26,7 @@ Partial Public Class BuiltinReports
         Dim bytdomaincon As Object
         Dim mBlnSameDomain As Boolean
         Try
-            ed = Targetdirectory
+            mstrCurrentFolderPath = Targetdirectory
 
             ' mBlnSameDomain is True only when a domain is already assigned and it matches
             ' strDomainName, ignoring case. A repeat call for the same domain therefore skips the
@@ -43,16 +43,16 @@ Partial Public Class BuiltinReports
             If chkboxBuiltinreports = True And Not String.IsNullOrEmpty(strDomainName) And Not mBlnSameDomain Then
 
                 AssignedDomainName = strDomainName
-                OnDZoZ = String.Empty
-                LfNrPZ = String.Empty
-                SELLETOCommon.ADConnectionManager.GetUserNamePasswordForDomain(strDomainName, OnDZoZ, LfNrPZ)
+                mstrCurrentUserName = String.Empty
+                mstrCurrentUsersPassword = String.Empty
+                SELLETOCommon.ADConnectionManager.GetUserNamePasswordForDomain(strDomainName, mstrCurrentUserName, mstrCurrentUsersPassword)
 
-                AssignedDomainController = SELLETOCommon.Utilities.GetPDCName(strDomainName, OnDZoZ, LfNrPZ, Nothing)
+                AssignedDomainController = SELLETOCommon.Utilities.GetPDCName(strDomainName, mstrCurrentUserName, mstrCurrentUsersPassword, Nothing)
 
                 ' The values read for the domain controller lookup are cleared straight after it,
                 ' so the query type 6 branch below must read them again before connecting.
-                OnDZoZ = String.Empty
-                LfNrPZ = String.Empty
+                mstrCurrentUserName = String.Empty
+                mstrCurrentUsersPassword = String.Empty
 
                 ' An empty controller name is logged but does not stop the walk.
                 If AssignedDomainController = "" Then
@@ -63,75 +63,75 @@ Partial Public Class BuiltinReports
             If bytquerytype = 6 Then
 
                 If Not String.IsNullOrEmpty(AssignedDomainName) Then
-                    SELLETOCommon.ADConnectionManager.GetUserNamePasswordForDomain(AssignedDomainName, OnDZoZ, LfNrPZ)
+                    SELLETOCommon.ADConnectionManager.GetUserNamePasswordForDomain(AssignedDomainName, mstrCurrentUserName, mstrCurrentUsersPassword)
                 End If
                 am = mDeclarations.ConMGRConnectionStatus.ConMGRConnectionStatusNotConnected
                 cconnectedToCOM = True
 
                 If IsInteractive = "Y" Then
                     ' Prompting and connecting happen only when the current user lacks rights and
-                    ' no user name or password is stored for the domain. Otherwise bStHM is set
+                    ' no user name or password is stored for the domain. Otherwise mblnIsConnected is set
                     ' True without connecting.
-                    If HasRights() = False And String.IsNullOrEmpty(OnDZoZ) And String.IsNullOrEmpty(LfNrPZ) Then
-                        lret = xW9ZbZ.GetConnectionStatus(AssignedDomainName)
+                    If HasRights() = False And String.IsNullOrEmpty(mstrCurrentUserName) And String.IsNullOrEmpty(mstrCurrentUsersPassword) Then
+                        lret = g_ConnectionManager.GetConnectionStatus(AssignedDomainName)
                         Cconnect = Nothing
 
-                        If xW9ZbZ.GetConnectionObject(AssignedDomainName, Ccounts1) Then
-                            OnDZoZ = Ccounts1.GetInfo(SELLETOCommon.ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyUserName)
-                            LfNrPZ = Ccounts1.GetInfo(SELLETOCommon.ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyPassword)
+                        If g_ConnectionManager.GetConnectionObject(AssignedDomainName, Ccounts1) Then
+                            mstrCurrentUserName = Ccounts1.GetInfo(SELLETOCommon.ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyUserName)
+                            mstrCurrentUsersPassword = Ccounts1.GetInfo(SELLETOCommon.ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyPassword)
                             Ccounts1 = Nothing
                         End If
 
                         ' When the login was canceled, no connection is attempted, and the walk
                         ' still goes on with the values read so far.
                         If Not lret = SELLETOCommon.ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyLoginCanceled Then
-                            bStHM = ConniQMGR.ConnectToComputer(xW9ZbZ, AssignedDomainName, AssignedDomainController, "root\cimv2", OnDZoZ, LfNrPZ, cconnectedToCOM, cdisconnected, MainWindowHandle, am, bytdomaincon, Cconnect)
+                            mblnIsConnected = ConniQMGR.ConnectToComputer(g_ConnectionManager, AssignedDomainName, AssignedDomainController, "root\cimv2", mstrCurrentUserName, mstrCurrentUsersPassword, cconnectedToCOM, cdisconnected, MainWindowHandle, am, bytdomaincon, Cconnect)
                             ' After a domain connection, the values held by the connection manager
                             ' replace the ones read earlier.
                             If bytdomaincon Then
-                                If xW9ZbZ.GetConnectionObject(AssignedDomainName, Ccounts) Then
-                                    OnDZoZ = Ccounts.GetInfo(SELLETOCommon.ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyUserName)
-                                    LfNrPZ = Ccounts.GetInfo(SELLETOCommon.ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyPassword)
+                                If g_ConnectionManager.GetConnectionObject(AssignedDomainName, Ccounts) Then
+                                    mstrCurrentUserName = Ccounts.GetInfo(SELLETOCommon.ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyUserName)
+                                    mstrCurrentUsersPassword = Ccounts.GetInfo(SELLETOCommon.ConnectionManager.ConMGRPropertyEnum.ConMGRPropertyPassword)
                                     Ccounts = Nothing
                                 End If
                             End If
                         End If
                     Else
-                        bStHM = True
+                        mblnIsConnected = True
                     End If
                 Else
                     ' Non-interactive runs never prompt; they only record the result of HasRights
-                    ' in yASZeZ.
-                    yASZeZ = HasRights()
+                    ' in mblnHasAccessRights.
+                    mblnHasAccessRights = HasRights()
                 End If
             End If
 
             ' The walk starts at the passed directory when same-permission rows are kept, and at
             ' xn when they are hidden.
             If lbhidesamperm = False Then
-                Targetdirectory = ed
+                Targetdirectory = mstrCurrentFolderPath
             Else
-                Targetdirectory = xn
+                Targetdirectory = mstrCurrentFolderPath
             End If
 
             GetShareFolderNameFromUNCPathForFile(Targetdirectory, SubFilePath)
-            SetTargetdirectory(ed, SubFilePath)
+            UpdateLabels(mstrCurrentFolderPath, SubFilePath)
 
             ' The starting object is stored before any child, so its row comes first.
             StoreFileobjectPermission(strComputerName, Targetdirectory, lbhidesamperm)
 
 
             ' Query type 0 walks every file and folder recursively. Any other type stores only the
-            ' entries getlistedDirectory returns for that type.
+            ' entries FindSubFileLevelsPermissions returns for that type.
             If bytquerytype = 0 Then
                 TraverseDirectoryWithFile(Targetdirectory, strComputerName, lbhidesamperm)
             Else
-                getlistedDirectory(Targetdirectory, bytquerytype, mSubfoldeNames)
+                FindSubFileLevelsPermissions(Targetdirectory, bytquerytype, mSubfoldeNames)
                 For Each subfolder As String In mSubfoldeNames
-                    SetTargetdirectory(ed, System.IO.Path.GetFileName(subfolder))
+                    UpdateLabels(mstrCurrentFolderPath, System.IO.Path.GetFileName(subfolder))
                     ' The comparison is case-sensitive against ed as it stands after
-                    ' SetTargetdirectory; an entry equal to ed gets no row here.
-                    If Not String.Equals(ed, subfolder) Then
+                    ' UpdateLabels; an entry equal to ed gets no row here.
+                    If Not String.Equals(mstrCurrentFolderPath, subfolder) Then
                         StoreFileobjectPermission(strComputerName, subfolder, lbhidesamperm)
                     End If
                 Next
@@ -194,12 +194,12 @@ Partial Public Class BuiltinReports
             ' ReadFileDAcl fills StrfileGroup, and that value is later written to the Owner
             ' column.
             ReadFileDAcl(objFiledacl, StrServerName, StrfileGroup)
-            GetObjectName(Targetdirectory, objectType)
+            CheckResourceType(Targetdirectory, objectType)
 
 
             ' The share name comes from xn, not from the object path, so every row in one walk
             ' carries the same share.
-            StrshareGroup = GetShareFolderNameFromUNCPath(xn)
+            StrshareGroup = GetShareFolderNameFromUNCPath(mstrCurrentFolderPath)
             StrshareGroup = System.IO.Path.GetFileName(StrshareGroup)
 
             '' Are we listing the folder itself?
@@ -215,8 +215,8 @@ Partial Public Class BuiltinReports
                 ' The share root keeps xn as its path. Any other folder uses its parent instead:
                 ' for example, "srv\share\a\b" becomes "\\srv\share\a" once the leading
                 ' backslashes are added back.
-                If String.Equals(xn, Targetdirectory) Then
-                    StrPath = xn
+                If String.Equals(mstrCurrentFolderPath, Targetdirectory) Then
+                    StrPath = mstrCurrentFolderPath
                     StrObjectName = GetShareFolderNameFromUNCPath(Targetdirectory)
                     'gets the folder paths without files
                     StrObjectName = System.IO.Path.GetFileName(StrObjectName)
@@ -241,7 +241,7 @@ Partial Public Class BuiltinReports
             ' Ordinary objects get a basic row, and SFolderIfNullval runs only when that row was
             ' saved. Special folders get a fixed "Same as parent" row when lbhidesamperm is False,
             ' and no row at all when it is True.
-            If Not IsSpecialFolder(Targetdirectory) Then
+            If Not IsEqualACE_File(Targetdirectory) Then
                 If StoreBasicFileProperties(MainTable, StrServerName, StrshareGroup, StrObjectName, objectType, Targetdirectory, StrfileGroup) Then
                     SFolderIfNullval(lbIsFolder, StrshareGroup, StrObjectName, Targetdirectory, StrServerName)
                 End If
@@ -254,9 +254,9 @@ Partial Public Class BuiltinReports
                 If Not IsResourceReport Then
                     ' Access type, SID and member-of are left empty, and objectType is passed in
                     ' the account type position.
-                    StoreFileSecurity(MtFKiZ, StrServerName, StrshareGroup, StrObjectName, Targetdirectory, strmemberName, strAccType, strInherited, sitefile, objectType, "", "", "")
+                    StoreFileSecurity(g_strFolderSecurityTable, StrServerName, StrshareGroup, StrObjectName, Targetdirectory, strmemberName, strAccType, strInherited, sitefile, objectType, "", "", "")
                 Else
-                    StoreResourceFileSecurity(MtFKiZ, StrServerName, StrshareGroup, StrObjectName, Targetdirectory, strmemberName, strAccType, strInherited, sitefile, objectType, "", "", "")
+                    StoreResourceFileSecurity(g_strFolderSecurityTable, StrServerName, StrshareGroup, StrObjectName, Targetdirectory, strmemberName, strAccType, strInherited, sitefile, objectType, "", "", "")
                 End If
 
             End If
@@ -290,8 +290,8 @@ Partial Public Class BuiltinReports
         ' on an unreadable folder, the array stays Nothing, which is why both loops test for
         ' Nothing before walking.
         On Error Resume Next
-        ' When fsTfN is set, the walk is not entered at all.
-        If fsTfN Then
+        ' When g_blnCancel is set, the walk is not entered at all.
+        If g_blnCancel Then
             Exit Sub
         End If
 
@@ -315,7 +315,7 @@ Partial Public Class BuiltinReports
                     ' whole recursion unwinds.
                     If Not objProcessingDlg.mblnCollectionCanceled Then
 
-                        SetTargetdirectory(ed, System.IO.Path.GetFileName(mFilePath))
+                        UpdateLabels(mstrCurrentFolderPath, System.IO.Path.GetFileName(mFilePath))
                         StoreFileobjectPermission(StrServerName, mFilePath, lbhidesamperm)
 
                     Else
@@ -337,7 +337,7 @@ Partial Public Class BuiltinReports
                 If Not String.IsNullOrEmpty(subdir) Then
 
                     If Not objProcessingDlg.mblnCollectionCanceled Then
-                        SetTargetdirectory(ed, System.IO.Path.GetFileName(subdir))
+                        UpdateLabels(mstrCurrentFolderPath, System.IO.Path.GetFileName(subdir))
                         ' Recursion depth follows folder depth.
                         StoreFileobjectPermission(StrServerName, subdir, lbhidesamperm)
                         'Recurse
@@ -370,9 +370,9 @@ Partial Public Class BuiltinReports
             bCheck = False
 
             If SELLETOCommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSAccess Then
-                ' The stored path is what GetSubFolderNameFromUNCPathForFile derives from strPath,
+                ' The stored path is what GetSharePathFromUNCPathForStoring derives from strPath,
                 ' not the UNC path itself.
-                GetSubFolderNameFromUNCPathForFile(strPath, strFilePath)
+                GetSharePathFromUNCPathForStoring(strPath, strFilePath)
                 ' When the Access file fails the size check, DatabaseName is replaced by the
                 ' result of SwapDatabase, so this row and every later one go to that file.
                 If Not IsValidFileSize(DatabaseName) Then
@@ -441,7 +441,7 @@ Partial Public Class BuiltinReports
 
         prmSQLQuery = String.Empty
         Try
-            GetSubFolderNameFromUNCPathForFile(strPath, strFilePath)
+            GetSharePathFromUNCPathForStoring(strPath, strFilePath)
 
             strSQLDBaseQuery = "SELECT * FROM [" & SELLETOCommon.ADConnectionManager.GetSQLDBName() & "]." & "dbo." & strTablename & " Where 1=2"
 
@@ -492,7 +492,7 @@ Partial Public Class BuiltinReports
             gSQL = String.Empty
 
             If SELLETOCommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSAccess Then
-                GetSubFolderNameFromUNCPathForFile(strObjectPath, strFilePath)
+                GetSharePathFromUNCPathForStoring(strObjectPath, strFilePath)
                 If Not IsValidFileSize(DatabaseName) Then
                     DatabaseName = SwapDatabase(DatabaseName)
                 End If
@@ -566,7 +566,7 @@ Partial Public Class BuiltinReports
 
         prmSQLQuery = String.Empty
         Try
-            GetSubFolderNameFromUNCPathForFile(strObjectPath, strFilePath)
+            GetSharePathFromUNCPathForStoring(strObjectPath, strFilePath)
 
             strSQLDBaseQuery = "SELECT * FROM [" & SELLETOCommon.ADConnectionManager.GetSQLDBName() & "]." & "dbo." & strTablename & " Where 1=2"
 

@@ -293,7 +293,7 @@ Partial Public Class BuiltinReports
                                 If (PresentBaseInheritedPermissions.Count > 0 OrElse ExistingAdvPermList.Count > 0) Then
 
                                     'Write Search Files and Folders Report for Permissions
-                                    FillDetailsForFilesAndFolders(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExistingAdvPermList, ExistingExtrapermList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, Me.ALLOW_ONLY, BuiltinReports.YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExistingAdvPermList, ExistingExtrapermList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, Me.ALLOW_ONLY, BuiltinReports.YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
 
                                     ' Set so the basic-only write below does not add a second
                                     ' inherited row for the same SID.
@@ -316,7 +316,7 @@ Partial Public Class BuiltinReports
                         If (inheritanceFlag = False) Then
 
                             'Write Search Files and Folders Report for Permissions
-                            FillDetailsForFilesAndFolders(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExistingAdvPermList, ExistingExtrapermList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, Me.ALLOW_ONLY, BuiltinReports.YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExistingAdvPermList, ExistingExtrapermList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, Me.ALLOW_ONLY, BuiltinReports.YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
 
 
                         End If
@@ -349,7 +349,7 @@ Partial Public Class BuiltinReports
                                 If (PresentBaseNotInheritedPermissions.Count > 0 OrElse ExistingAdvPermList.Count > 0) Then
 
                                     'Write Search Files and Folders Report for Permissions
-                                    FillDetailsForFilesAndFolders(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExistingAdvPermList, ExistingExtrapermList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, Me.ALLOW_ONLY, BuiltinReports.NO, ObjectType, BuiltinReports.NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExistingAdvPermList, ExistingExtrapermList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, Me.ALLOW_ONLY, BuiltinReports.NO, ObjectType, BuiltinReports.NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
 
                                     noinheritanceFlag = True
 
@@ -367,7 +367,7 @@ Partial Public Class BuiltinReports
                         If (noinheritanceFlag = False) Then
 
                             'Write Search Files and Folders Report for Permissions
-                            FillDetailsForFilesAndFolders(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExistingAdvPermList, ExistingExtrapermList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, Me.ALLOW_ONLY, BuiltinReports.NO, ObjectType, BuiltinReports.NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExistingAdvPermList, ExistingExtrapermList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, Me.ALLOW_ONLY, BuiltinReports.NO, ObjectType, BuiltinReports.NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
 
 
                         End If
@@ -395,7 +395,7 @@ Partial Public Class BuiltinReports
                                 If (PresentBaseInheritedPermissions.Count > 0 OrElse ExistingAdvPermList.Count > 0) Then
 
                                     'Write Search Files and Folders Report for Permissions
-                                    FillDetailsForFilesAndFolders(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExistingAdvPermList, ExistingExtrapermList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, Me.DENY_ONLY, BuiltinReports.YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExistingAdvPermList, ExistingExtrapermList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, Me.DENY_ONLY, BuiltinReports.YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
 
                                     inheritanceFlag = True
 
@@ -413,7 +413,7 @@ Partial Public Class BuiltinReports
 
                         If (inheritanceFlag = False) Then
 
-                            FillDetailsForFilesAndFolders(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExistingAdvPermList, ExistingExtrapermList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, Me.DENY_ONLY, BuiltinReports.YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExistingAdvPermList, ExistingExtrapermList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, Me.DENY_ONLY, BuiltinReports.YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
 
 
                         End If
@@ -444,7 +444,7 @@ Partial Public Class BuiltinReports
                                 If (PresentBaseNotInheritedPermissions.Count > 0 OrElse ExistingAdvPermList.Count > 0) Then
 
                                     'Write Search Files and Folders Report for Permissions
-                                    FillDetailsForFilesAndFolders(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExistingAdvPermList, ExistingExtrapermList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, Me.DENY_ONLY, BuiltinReports.NO, ObjectType, BuiltinReports.NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                                    StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExistingAdvPermList, ExistingExtrapermList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, Me.DENY_ONLY, BuiltinReports.NO, ObjectType, BuiltinReports.NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
 
                                     noinheritanceFlag = True
 
@@ -463,7 +463,7 @@ Partial Public Class BuiltinReports
                         If (noinheritanceFlag = False) Then
 
                             'Write Search Files and Folders Report for Permissions
-                            FillDetailsForFilesAndFolders(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExistingAdvPermList, ExistingExtrapermList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, Me.DENY_ONLY, BuiltinReports.NO, ObjectType, BuiltinReports.NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, ExistingAdvPermList, ExistingExtrapermList, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, Me.DENY_ONLY, BuiltinReports.NO, ObjectType, BuiltinReports.NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
 
 
                         End If

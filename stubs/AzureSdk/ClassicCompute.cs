@@ -157,6 +157,8 @@ namespace Microsoft.WindowsAzure.Management.Compute.Models
         public string ReservedIPName { get; set; }
     }
 
+    [Newtonsoft.Json.JsonObject]
+
     public class HostedServiceListResponse : IEnumerable<HostedServiceListResponse.HostedService>
     {
         public IList<HostedService> HostedServices { get; set; } = new List<HostedService>();
@@ -215,6 +217,8 @@ namespace Microsoft.WindowsAzure.Management.Compute.Models
         }
     }
 
+    [Newtonsoft.Json.JsonObject]
+
     public class ServiceCertificateListResponse : IEnumerable<ServiceCertificateListResponse.Certificate>
     {
         public IList<Certificate> Certificates { get; set; } = new List<Certificate>();
@@ -240,6 +244,8 @@ namespace Microsoft.WindowsAzure.Management.Compute.Models
         public int LogicalDiskSizeInGB { get; set; }
     }
 
+    [Newtonsoft.Json.JsonObject]
+
     public class VirtualMachineVMImageListResponse : IEnumerable<VirtualMachineVMImageListResponse.VirtualMachineVMImage>
     {
         public IList<VirtualMachineVMImage> Images { get; set; } = new List<VirtualMachineVMImage>();
@@ -258,6 +264,8 @@ namespace Microsoft.WindowsAzure.Management.Compute.Models
             public OSDiskConfiguration OSDiskConfiguration { get; set; }
         }
     }
+
+    [Newtonsoft.Json.JsonObject]
 
     public class VirtualMachineOSImageListResponse : IEnumerable<VirtualMachineOSImageListResponse.VirtualMachineOSImage>
     {

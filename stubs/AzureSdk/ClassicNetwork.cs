@@ -9,6 +9,7 @@ using AzureSdkStandIn;
 
 namespace Microsoft.WindowsAzure.Management.Network.Models
 {
+    [Newtonsoft.Json.JsonObject]
     public class NetworkListResponse : IEnumerable<NetworkListResponse.VirtualNetworkSite>
     {
         public IList<VirtualNetworkSite> VirtualNetworkSites { get; set; } = new List<VirtualNetworkSite>();
@@ -50,6 +51,8 @@ namespace Microsoft.WindowsAzure.Management.Network.Models
         public string Label { get; set; }
         public string Location { get; set; }
     }
+
+    [Newtonsoft.Json.JsonObject]
 
     public class NetworkSecurityGroupListResponse : IEnumerable<NetworkSecurityGroup>
     {

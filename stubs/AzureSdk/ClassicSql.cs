@@ -61,12 +61,16 @@ namespace Microsoft.WindowsAzure.Management.Sql.Models
         public DateTime RecoveryPeriodStartDate { get; set; }
     }
 
+    [Newtonsoft.Json.JsonObject]
+
     public class ServerListResponse : IEnumerable<Server>
     {
         public IList<Server> Servers { get; set; } = new List<Server>();
         public IEnumerator<Server> GetEnumerator() { return Servers.GetEnumerator(); }
         IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
     }
+
+    [Newtonsoft.Json.JsonObject]
 
     public class DatabaseListResponse : IEnumerable<Database>
     {
@@ -75,6 +79,8 @@ namespace Microsoft.WindowsAzure.Management.Sql.Models
         IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
     }
 
+    [Newtonsoft.Json.JsonObject]
+
     public class FirewallRuleListResponse : IEnumerable<FirewallRule>
     {
         public IList<FirewallRule> FirewallRules { get; set; } = new List<FirewallRule>();
@@ -82,12 +88,16 @@ namespace Microsoft.WindowsAzure.Management.Sql.Models
         IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
     }
 
+    [Newtonsoft.Json.JsonObject]
+
     public class QuotaListResponse : IEnumerable<Quota>
     {
         public IList<Quota> Quotas { get; set; } = new List<Quota>();
         public IEnumerator<Quota> GetEnumerator() { return Quotas.GetEnumerator(); }
         IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
     }
+
+    [Newtonsoft.Json.JsonObject]
 
     public class RestorableDroppedDatabaseListResponse : IEnumerable<RestorableDroppedDatabase>
     {

@@ -57,6 +57,7 @@ namespace AzureSdkStandIn
         {
             NullValueHandling = NullValueHandling.Ignore,
             DateTimeZoneHandling = DateTimeZoneHandling.Utc,
+            ContractResolver = new Newtonsoft.Json.Serialization.DefaultContractResolver { NamingStrategy = new Newtonsoft.Json.Serialization.CamelCaseNamingStrategy() },
             Converters = { new TransformationJsonConverter() }
         };
         internal static readonly JsonSerializer Serializer = JsonSerializer.Create(settings);

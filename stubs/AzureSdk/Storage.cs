@@ -61,6 +61,7 @@ namespace Microsoft.Azure.Management.Storage.Models
     }
 
     /// <summary>A list of storage accounts; enumerable as the accounts themselves.</summary>
+    [Newtonsoft.Json.JsonObject]
     public class StorageAccountListResponse : IEnumerable<StorageAccount>
     {
         [JsonProperty("value")] public IList<StorageAccount> StorageAccounts { get; set; } = new List<StorageAccount>();
@@ -212,6 +213,7 @@ namespace Microsoft.WindowsAzure.Management.Storage.Models
     }
 
     /// <summary>The classic storage services of a subscription; enumerable as the accounts.</summary>
+    [Newtonsoft.Json.JsonObject]
     public class StorageAccountListResponse : IEnumerable<StorageAccount>
     {
         public IList<StorageAccount> StorageAccounts { get; set; } = new List<StorageAccount>();

@@ -65,6 +65,7 @@ namespace Microsoft.WindowsAzure.Subscriptions.Models
     public enum SubscriptionStatus { Active, Disabled, Deleted, Warned }
 
     /// <summary>The classic subscription list (Service Management API "List Subscriptions").</summary>
+    [Newtonsoft.Json.JsonObject]
     public class SubscriptionListOperationResponse : IEnumerable<SubscriptionListOperationResponse.Subscription>
     {
         public string RequestId { get; set; }

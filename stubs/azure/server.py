@@ -207,7 +207,7 @@ def odata_filter(text):
     for part in re.split(r"\s+and\s+", text, flags=re.I):
         m = ODATA_CLAUSE.match(part)
         if m:
-            clauses.append((m.group(1), m.group(2).lower(), m.group(3)))
+            clauses.append((m.group(1), m.group(2).lower(), urllib.parse.unquote(m.group(3))))
         elif part.strip().lower() == "atscope()":
             clauses.append(("atScope", "eq", ""))
         else:
@@ -328,6 +328,8 @@ class Handler(BaseHTTPRequestHandler):
         if len(low) >= 2 and low[1] == "services":
             self.authorize()
             return self.classic(method, seg, low, q)
+        if low[0] in ("v1.0", "beta") and len(seg) >= 3 and self.tenant.is_tenant(seg[1]):
+            seg, low = seg[1:], low[1:]  # Microsoft Graph form: /v1.0/{tenant}/...
         if self.tenant.is_tenant(seg[0]) and len(seg) >= 2:
             self.graph_request = True
             self.authorize()
@@ -520,7 +522,8 @@ class Handler(BaseHTTPRequestHandler):
         if not rest:
             raise HttpError(404, "NotFound", "No provider named")
         tail = rest[1:]
-        if len(tail) % 2 == 1 and method == "GET":
+        actions = {"instanceview", "start", "poweroff", "deallocate", "restart", "listkeys"}
+        if len(tail) % 2 == 1 and method == "GET" and tail[-1].lower() not in actions:
             # a collection: every resource right under the parent, of that type
             prefix = (base + rest[0] + "/" + "/".join(tail[:-1])).rstrip("/").lower()
             typ = tail[-1].lower()
@@ -535,7 +538,7 @@ class Handler(BaseHTTPRequestHandler):
                     raise HttpError(404, "ResourceNotFound", "The Resource '%s' was not found." % prefix)
             return self.send_json(200, self.page(items, q))
         # an item, or an item's sub path (instanceView, start, listKeys, ...)
-        for cut in range(len(tail), 1, -2):
+        for cut in range(len(tail) - len(tail) % 2, 1, -2):
             rid = base + rest[0] + "/" + "/".join(tail[:cut])
             r = self.find(s, rid)
             if r is not None:
@@ -839,8 +842,8 @@ class Handler(BaseHTTPRequestHandler):
             claims = self.authorize()
             kind, o = by_id(claims.get("oid", ""), "users")
             return self.send_json(200, typed(kind, o))
-        if low[0] == "tenantdetails":
-            return self.send_json(200, {"value": [{"objectId": self.tenant.tenant_id, "displayName": d["tenant"].get("displayName", ""),
+        if low[0] in ("tenantdetails", "organization"):
+            return self.send_json(200, {"value": [{"objectId": self.tenant.tenant_id, "id": self.tenant.tenant_id, "displayName": d["tenant"].get("displayName", ""),
                                                    "verifiedDomains": [{"name": x, "default": i == 0} for i, x in enumerate(self.tenant.domains)]}]})
         raise HttpError(404, "Request_ResourceNotFound", "Unknown Graph path")
 

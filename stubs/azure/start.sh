@@ -2,7 +2,8 @@
 # Azure stand-in: starts server.py (HTTPS on 127.0.0.1, answering from data/tenant.json) in the
 # background, once; makes Mono trust its self-signed certificate; waits until it answers.
 # Port: AZURE_STANDIN_PORT (default 44321); the programs find it through ARKWE_AZURE_BASEURL
-# (default https://localhost:44321/; Mono checks the name, and "localhost" is what the certificate names). Certificate, key, log and pid live in AZURE_STANDIN_STATE.
+# (default https://localhost:44321/: Mono checks the host name, which the certificate names).
+# Certificate, key, signing secret, log and pid live in AZURE_STANDIN_STATE.
 set -euo pipefail
 here="$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)"
 port="${AZURE_STANDIN_PORT:-44321}"
@@ -38,7 +39,7 @@ if command -v certmgr >/dev/null; then
 fi
 
 if answers; then
-  echo "Azure stand-in already answers on https://127.0.0.1:$port/"
+  echo "Azure stand-in already answers on https://localhost:$port/"
   exit 0
 fi
 
@@ -46,7 +47,7 @@ nohup python3 "$here/server.py" --port "$port" --data "$here/data" --state "$sta
 echo $! > "$state/server.pid"
 for _ in $(seq 1 50); do
   if answers; then
-    echo "Azure stand-in answers on https://127.0.0.1:$port/ (pid $(cat "$state/server.pid"))"
+    echo "Azure stand-in answers on https://localhost:$port/ (pid $(cat "$state/server.pid"))"
     exit 0
   fi
   sleep 0.2

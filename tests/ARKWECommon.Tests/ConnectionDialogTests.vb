@@ -1,5 +1,61 @@
+Imports Pelvera.Windows.Management
+
 <Collection("ARKWECommon")>
 Public Class ConnectionDialogTests
+
+    ''' <summary>
+    ''' A connection stored as adding one leaves it (after its directory bind, which needs the
+    ''' Windows directory classes Mono lacks): listed in the connection manager, opened for editing
+    ''' with its stored credentials, then deleted.
+    ''' </summary>
+    <Fact>
+    Public Sub ConnectionManager_ListsEditsAndDeletesAStoredConnection()
+        Using data As New DataFolder()
+            Dim store As String = StoredCredential.StoreFolder
+            StoredCredential.StoreFolder = data.Root
+            Try
+                ADConnectionManager.ConnectionTable = New DataTable()
+                Assert.True(ProfileManagment.AddProfile("ARKWE\Administrator", "Arkwe.Admin1"))
+                Assert.True(ADConnectionManager.SaveInConnectionTable(Nothing, "arkwe.test", "arkwe.test", 0, False, "ARKWE\Administrator", True, "Not Connected", "Arkwe.Admin1"))
+                Dim listed As String = Nothing, edited As String = Nothing, remaining As Integer = -1
+                Using manager As New frmConnectionManager()
+                    Ui.WhenShown("frmConnectionManager",
+                        Sub(f)
+                            Dim grid As DataGridView = Ui.Find(Of DataGridView)(f, "dgConnectEntries")
+                            Dim strip As ToolStrip = Ui.Find(Of ToolStrip)(f, "OptionsStrip")
+                            grid.Rows(0).Selected = True
+                            listed = grid.Rows(0).Cells("DomainName").Value & "|" & grid.Rows(0).Cells("UserName").Value & "|" & grid.Rows(0).Cells("ConnectionStatus").Value
+                            Ui.WhenShown("frmEnumeration", Sub(g)
+                                                               edited = g.Text & "|" & Ui.Find(Of TextBox)(g, "txtDomainName").Text & "|" & Ui.Find(Of ComboBox)(g, "cboUserName").Text & "|" & Ui.Find(Of TextBox)(g, "txtPassword").Text
+                                                               g.Close()
+                                                           End Sub)
+                            ClickItem(strip, "editconnection")
+                            Ui.WhenShown("MessageBoxForm", Sub(m) Ui.Click(m, "Yes"))
+                            ClickItem(strip, "deleteconnection")
+                            remaining = grid.Rows.Count
+                            f.Close()
+                        End Sub)
+                    manager.ShowDialog()
+                End Using
+                Assert.Equal("arkwe.test|ARKWE\Administrator|Not Connected", listed)
+                Assert.Equal("Edit domain|arkwe.test|ARKWE\Administrator|Arkwe.Admin1", edited)
+                Assert.Equal(0, remaining)
+                Assert.Equal(0, ADConnectionManager.ConnectionTable.Rows.Count)
+            Finally
+                StoredCredential.StoreFolder = store
+            End Try
+        End Using
+    End Sub
+
+
+    ''' <summary>
+    ''' A click on a tool strip item as Windows reports it (ItemClicked); Mono's PerformClick
+    ''' raises only the item's own Click.
+    ''' </summary>
+    Private Shared Sub ClickItem(ByVal strip As ToolStrip, ByVal tag As String)
+        Dim item As ToolStripItem = strip.Items.Cast(Of ToolStripItem)().First(Function(i) tag.Equals(i.Tag))
+        GetType(ToolStrip).GetMethod("OnItemClicked", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(strip, {New ToolStripItemClickedEventArgs(item)})
+    End Sub
 
     <Theory>
     <InlineData(GetType(frmConnectionManager))>

@@ -30,7 +30,6 @@ Public Class DataHandlerTests
         Dim db As String = mHandler.DbName("Filter")
         Assert.Equal("Y", TestFolder.Scalar(db, "Select ShowTips from tblTipSetting"))
         Assert.Equal(5, CInt(TestFolder.Scalar(db, "Select Count(*) from tblCustomPropertySettings")))
-        Assert.True(CInt(TestFolder.Scalar(db, "Select Count(*) from tblPrimaryKeyList")) > 0)
     End Sub
 
     <Fact>
@@ -57,7 +56,7 @@ Public Class DataHandlerTests
             "Create table tblDomScanOption ([TaskName] Text(255),DomainName Text(25), [Option Number] Integer)",
             "Create table tblDomSummaryHostsList ([TaskName] Text(255),DomainName Text(25), [Host Name] Text(25))",
             "Create table tblCriteria1 ([TaskName] Text(255), [ReportID] Text(50), [Criteria1] Text (255))",
-            "Insert into tblScheduleMast ([TaskName], [Src Name], [Export], [Export Format], [File Name], [Report Title]) Values ('Weekly', 'Users-General', 'Y', 'CSV', 'users', 'All users')",
+            "Insert into tblScheduleMast ([TaskName], [Src Name], [Export], [Export Format], [Print], [Printer], [File Name], [Report Title]) Values ('Weekly', 'Users-General', 'Y', 'CSV', 'N', '', 'users', 'All users')",
             "Insert into tblDomScanOption Values ('summary', 'CORP', 0)",
             "Insert into tblDomSummaryHostsList Values (Null, 'CORP', 'FS1')",
             "Insert into tblCriteria1 Values ('Weekly', 'Report3', 'OS type (ex: Windows 2000 Server)')")

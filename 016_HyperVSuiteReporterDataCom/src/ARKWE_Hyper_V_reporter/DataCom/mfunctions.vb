@@ -116,7 +116,7 @@ ErrHandler1:
             ' domain, so the lookup runs once per domain for a given table. Single quotes in the
             ' domain are doubled for the SQL literal.
             If Hyper_V_Suite_Common.mGlob.HasData(strQuery & " where DomainName='" & Replace(strDomainName, "'", "''") & "'", IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0, strDatabaseName, Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName)) = False Then
-                Hyper_V_Suite_Common.Utilities.GetComputersInDomain(strDomainName, strDatabaseName, strQuery)
+                Utilities.GetComputersInDomain(strDomainName, strDatabaseName, strQuery)
             End If
 
 ErrHandler:

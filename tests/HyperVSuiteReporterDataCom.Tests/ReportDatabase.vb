@@ -1,0 +1,54 @@
+''' <summary>
+''' A report database as 015's DataHandler lays it out for one category (an Access file, here the
+''' ADODB stand-in's SQLite file) in a fresh folder, with the tables the collectors write.
+''' </summary>
+Public Class ReportDatabase
+    Implements IDisposable
+
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "HyperVDataComTests-" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly File As String = Path.Combine(Folder, "Report.mdb")
+
+    Public Sub New(ByVal ParamArray createTables() As String)
+        Directory.CreateDirectory(Folder)
+        CreateObject("ADOX.Catalog").Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & File)
+        Dim cn As Object = Open()
+        cn.Execute("Create Table [tblError]  (Src Text(255), ReportName Text(255), ErrorNumber Long, ErrorItemName Text(255), ErrorMessage Memo)", , 128)
+        cn.Execute("Create Table [tblStatus] (Src Text(255), ReportName Text(255), ReportStatus Text(2),[ReportDate] Text(100))", , 128)
+        For Each sql As String In createTables
+            cn.Execute(sql, , 128)
+        Next
+        cn.Close()
+    End Sub
+
+    Private Function Open() As Object
+        Dim cn As Object = CreateObject("ADODB.Connection")
+        cn.Provider = "Microsoft.Jet.OLEDB.4.0"
+        cn.Open(File)
+        Return cn
+    End Function
+
+    ''' <summary>The rows of a query, one dictionary (column name to text) a row.</summary>
+    Public Function Rows(ByVal sql As String) As List(Of Dictionary(Of String, String))
+        Dim result As New List(Of Dictionary(Of String, String))
+        Dim cn As Object = Open()
+        Dim rs As Object = cn.Execute(sql)
+        Do While Not rs.EOF
+            Dim row As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            For i As Integer = 0 To rs.Fields.Count - 1
+                row(rs.Fields(i).Name) = If(IsDBNull(rs.Fields(i).Value) OrElse rs.Fields(i).Value Is Nothing, "", CStr(rs.Fields(i).Value))
+            Next
+            result.Add(row)
+            rs.MoveNext()
+        Loop
+        rs.Close()
+        cn.Close()
+        Return result
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Directory.Delete(Folder, True)
+        Catch ex As IOException
+        End Try
+    End Sub
+End Class
