@@ -397,7 +397,7 @@ namespace Azure_Management_Suite_Collection
                 {
                     Common.OpenSQLiteConnection(DatabaseName, "GetResourceACL", out cn_SQLite);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.Sql_Server)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     Common.OpenSQLConnection(DatabaseName, out cn_SQLExpress, "GetResourceACL");
                 }
@@ -479,7 +479,7 @@ namespace Azure_Management_Suite_Collection
                 {
                     Common.OpenSQLiteConnection(DatabaseName, "GetResourceACL", out cn_SQLite);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.Sql_Server)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     Common.OpenSQLConnection(DatabaseName, out cn_SQLExpress, "GetResourceACL");
                 }
@@ -1112,7 +1112,7 @@ namespace Azure_Management_Suite_Collection
                         cmd.ExecuteNonQuery();
                     }
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.Sql_Server)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     using (SqlCommand cmd = new SqlCommand(query, cn_SQLExpress))
                     {
@@ -1138,7 +1138,7 @@ namespace Azure_Management_Suite_Collection
             {
                 // The call sends a GET with a bearer token and expects a JSON body, which is
                 // parsed into a JObject. Any failure is logged and null is returned to the caller.
-                Uri requestUri = new Uri(string.Format(strURI));
+                Uri requestUri = AzureSdkStandIn.Endpoints.Resolve(string.Format(strURI));
                 HttpWebRequest request = (HttpWebRequest)WebRequest.Create(requestUri);
                 request.Headers.Add(HttpRequestHeader.Authorization, "Bearer " + accessToken);
                 // The x-ms-version and ContentType headers are sent as they stand. The version

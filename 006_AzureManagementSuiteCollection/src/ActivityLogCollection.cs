@@ -90,10 +90,10 @@ namespace Azure_Management_Suite_Collection
                 iSessionID++;
                 SessionIndex = iSessionID;
                 //This function opens SQL Database Connection
-                if (Common.BackEndDatabase == Common.DatabaseOption.SQLServerDatabase)
-                    bRes = Common.OpenSQLiteConnection(DatabaseName, "GetActivityLogsDetails", ref sqliteConnection);
-                else if (Common.BackEndDatabase == Common.DatabaseOption.MSSqlDatabase)
-                    bRes = Common.OpenSQLConnection(DatabaseName, ref sqlConnection, "GetActivityLogsDetails");
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
+                    bRes = Common.OpenSQLiteConnection(DatabaseName, "GetActivityLogsDetails", out sqliteConnection);
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
+                    bRes = Common.OpenSQLConnection(DatabaseName, out sqlConnection, "GetActivityLogsDetails");
 
                 if (!bRes)
                     return;
@@ -130,9 +130,9 @@ namespace Azure_Management_Suite_Collection
                     }
                     strAllValues = strAllValues.TrimEnd(',');
                     bldrInSert.Append(strAllValues + strValue + ")");
-                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLServerDatabase)
+                    if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                         Common.ExecuteSQLiteQuery(bldrInSert.ToString(), sqliteConnection, "GetActivityLogsDetails");
-                    else if (Common.BackEndDatabase == Common.DatabaseOption.MSSqlDatabase)
+                    else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                         Common.ExecuteSQLQuery(bldrInSert.ToString(), sqlConnection, "GetActivityLogsDetails");
                 }
             }
@@ -144,9 +144,9 @@ namespace Azure_Management_Suite_Collection
             finally
             {
                 //This function closes sql connection
-                if (Common.BackEndDatabase == Common.DatabaseOption.SQLServerDatabase)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                     Common.CloseSQLiteConnection(sqliteConnection);
-                else if (Common.BackEndDatabase == Common.DatabaseOption.MSSqlDatabase)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                     Common.CloseSQLConnection(sqlConnection);
                    
             }
@@ -398,7 +398,7 @@ namespace Azure_Management_Suite_Collection
             JObject jsonResponse = null;
             try
             {
-                var httpRequest = new Uri(string.Format(strURI, new object[0]));
+                var httpRequest = AzureSdkStandIn.Endpoints.Resolve(string.Format(strURI, new object[0]));
                 var webRequest = (HttpWebRequest)WebRequest.Create(httpRequest);
                 webRequest.Headers.Add(HttpRequestHeader.Authorization, "Bearer " + accessToken);
                 webRequest.Headers.Add("x-ms-version", "2015-04-01");

@@ -6,7 +6,6 @@ using Microsoft.Azure.Management.Insights;
 using Microsoft.Azure.Management.Insights.Models;
 using ActivityModels = Microsoft.Azure.Management.Insights.Models;
 using System.Diagnostics;
-using Entities;
 
 
 /// <summary>

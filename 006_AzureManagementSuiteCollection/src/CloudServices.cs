@@ -197,13 +197,13 @@ namespace Azure_Management_Suite_Collection
             try
             {
                 await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
-                if (Common.BackEndDatabase == Common.DatabaseOption.SQLITE)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
-                    blnFound = Common.OpenSQLiteConnection(DatabaseName, "GetClassicVMDetails", ref objConnection1);
+                    blnFound = Common.OpenSQLiteConnection(DatabaseName, "GetClassicVMDetails", out objConnection1);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.SQLSERVER)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
-                    blnFound = Common.OpenSQLConnection(DatabaseName, ref objConnection, "GetClassicVMDetails");
+                    blnFound = Common.OpenSQLConnection(DatabaseName, out objConnection, "GetClassicVMDetails");
                 }
                 if (blnFound)
                 {
@@ -251,11 +251,11 @@ namespace Azure_Management_Suite_Collection
                                     objBuilder.Append(jz(Subscription.Key) + "," + jz(ResourceGroupName) + ",");
                                     objBuilder.Append(strVirtualMachine);
                                     objBuilder.Append(strGeneratedon + ")");
-                                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLITE)
+                                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                                     {
                                         Common.ExecuteSQLiteQuery(objBuilder.ToString(), objConnection1, "GetClassicVMDetails");
                                     }
-                                    else if (Common.BackEndDatabase == Common.DatabaseOption.SQLSERVER)
+                                    else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                                     {
                                         Common.ExecuteSQLQuery(objBuilder.ToString(), objConnection, "GetClassicVMDetails");
                                     }
@@ -277,11 +277,11 @@ namespace Azure_Management_Suite_Collection
             {
                 // Closes whichever connection matches the chosen back end, including when opening
                 // failed or an error was caught.
-                if (Common.BackEndDatabase == Common.DatabaseOption.SQLITE)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
                     Common.CloseSQLiteConnection(objConnection1);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.SQLSERVER)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     Common.CloseSQLConnection(objConnection);
                 }
@@ -349,13 +349,13 @@ namespace Azure_Management_Suite_Collection
             try
             {
                 await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
-                if (Common.BackEndDatabase == Common.DatabaseOption.SQLITE)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
-                    blnFound = Common.OpenSQLiteConnection(DatabaseName, "GetClassicVMHardWareDetails", ref objConnection1);
+                    blnFound = Common.OpenSQLiteConnection(DatabaseName, "GetClassicVMHardWareDetails", out objConnection1);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.SQLSERVER)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
-                    blnFound = Common.OpenSQLConnection(DatabaseName, ref objConnection, "GetClassicVMHardWareDetails");
+                    blnFound = Common.OpenSQLConnection(DatabaseName, out objConnection, "GetClassicVMHardWareDetails");
                 }
                 if (blnFound)
                 {
@@ -393,11 +393,11 @@ namespace Azure_Management_Suite_Collection
                                     objBuilder.Append(jz(Subscription.Key) + "," + jz(ResourceGroupName) + ",");
                                     objBuilder.Append(strVirtualMachine);
                                     objBuilder.Append(strGeneratedon + ")");
-                                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLITE)
+                                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                                     {
                                         Common.ExecuteSQLiteQuery(objBuilder.ToString(), objConnection1, "GetClassicVMHardWareDetails");
                                     }
-                                    else if (Common.BackEndDatabase == Common.DatabaseOption.SQLSERVER)
+                                    else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                                     {
                                         Common.ExecuteSQLQuery(objBuilder.ToString(), objConnection, "GetClassicVMHardWareDetails");
                                     }
@@ -419,11 +419,11 @@ namespace Azure_Management_Suite_Collection
             }
             finally
             {
-                if (Common.BackEndDatabase == Common.DatabaseOption.SQLITE)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
                     Common.CloseSQLiteConnection(objConnection1);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.SQLSERVER)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     Common.CloseSQLConnection(objConnection);
                 }
@@ -510,13 +510,13 @@ namespace Azure_Management_Suite_Collection
             try
             {
                 await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
-                if (Common.BackEndDatabase == Common.DatabaseOption.SQLITE)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
-                    blnFound = Common.OpenSQLiteConnection(DatabaseName, "GetClassicVMStorageDetails", ref objConnection1);
+                    blnFound = Common.OpenSQLiteConnection(DatabaseName, "GetClassicVMStorageDetails", out objConnection1);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.SQLSERVER)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
-                    blnFound = Common.OpenSQLConnection(DatabaseName, ref objConnection, "GetClassicVMStorageDetails");
+                    blnFound = Common.OpenSQLConnection(DatabaseName, out objConnection, "GetClassicVMStorageDetails");
                 }
                 if (blnFound)
                 {
@@ -577,11 +577,11 @@ namespace Azure_Management_Suite_Collection
                                     // aligned.
                                     strRow = strRow.TrimEnd(',');
                                     objBuilder.Append(strRow + strGeneratedon + ")");
-                                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLITE)
+                                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                                     {
                                         Common.ExecuteSQLiteQuery(objBuilder.ToString(), objConnection1, "GetClassicVMStorageDetails");
                                     }
-                                    else if (Common.BackEndDatabase == Common.DatabaseOption.SQLSERVER)
+                                    else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                                     {
                                         Common.ExecuteSQLQuery(objBuilder.ToString(), objConnection, "GetClassicVMStorageDetails");
                                     }
@@ -603,11 +603,11 @@ namespace Azure_Management_Suite_Collection
             }
             finally
             {
-                if (Common.BackEndDatabase == Common.DatabaseOption.SQLITE)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
                     Common.CloseSQLiteConnection(objConnection1);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.SQLSERVER)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     Common.CloseSQLConnection(objConnection);
                 }
@@ -745,13 +745,13 @@ namespace Azure_Management_Suite_Collection
             try
             {
                await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
-                if (Common.BackEndDatabase == Common.DatabaseOption.SQLITE)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
-                    blnFound = Common.OpenSQLiteConnection(DatabaseName, "GetClassicVMNetworkDetails", ref objConnection1);
+                    blnFound = Common.OpenSQLiteConnection(DatabaseName, "GetClassicVMNetworkDetails", out objConnection1);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.SQLSERVER)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
-                    blnFound = Common.OpenSQLConnection(DatabaseName, ref objConnection, "GetClassicVMNetworkDetails");
+                    blnFound = Common.OpenSQLConnection(DatabaseName, out objConnection, "GetClassicVMNetworkDetails");
                 }
                 if (blnFound)
                 {
@@ -804,11 +804,11 @@ namespace Azure_Management_Suite_Collection
                                     }
                                     strRow = strRow.TrimEnd(',');
                                     objBuilder.Append(strRow + strGeneratedon + ")");
-                                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLITE)
+                                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                                     {
                                         Common.ExecuteSQLiteQuery(objBuilder.ToString(), objConnection1, "GetClassicVMNetworkDetails");
                                     }
-                                    else if (Common.BackEndDatabase == Common.DatabaseOption.SQLSERVER)
+                                    else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                                     {
                                         Common.ExecuteSQLQuery(objBuilder.ToString(), objConnection, "GetClassicVMNetworkDetails");
                                     }
@@ -832,11 +832,11 @@ namespace Azure_Management_Suite_Collection
             }
             finally
             {
-                if (Common.BackEndDatabase == Common.DatabaseOption.SQLITE)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
                     Common.CloseSQLiteConnection(objConnection1);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.SQLSERVER)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     Common.CloseSQLConnection(objConnection);
                 }

@@ -18,7 +18,6 @@ using System.Windows;
 using System.Data.SQLite;
 using System.Data.SqlClient;
 using System.Data.OleDb;
-using Azure_Management_Suite_Common.Azure_Common;
 
 using System.Security.Cryptography.X509Certificates;
 namespace Azure_Management_Suite_Collection
@@ -156,11 +155,11 @@ namespace Azure_Management_Suite_Collection
             SessionIndex = intSessioNumber;
             await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
 
-            if (Common.BackEndDatabase == Common.DatabaseOption.ms_Lite)
+            if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
             {
                 bolconn = Common.OpenSQLiteConnection(DatabaseName, "GetCloudServicesDetails", out cnn);
             }
-            else if (Common.BackEndDatabase == Common.DatabaseOption.Azure)
+            else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
             {
                 bolconn = Common.OpenSQLConnection(DatabaseName, out scnn, "GetCloudServicesDetails");
             }
@@ -224,11 +223,11 @@ namespace Azure_Management_Suite_Collection
                             // whole snapshot.
                             rowValues.Add(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
 
-                            if (Common.BackEndDatabase == Common.DatabaseOption.ms_Lite)
+                            if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                             {
                                 InsertRowValues(cnn, Fields + ",[Session Index],[Status Recorded as on]", rowValues, "GetCloudServicesDetails");
                             }
-                            else if (Common.BackEndDatabase == Common.DatabaseOption.Azure)
+                            else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                             {
                                 InsertRowValues(scnn, Fields + ",[Session Index],[Status Recorded as on]", rowValues, "GetCloudServicesDetails");
                             }
@@ -243,11 +242,11 @@ namespace Azure_Management_Suite_Collection
 
             // The connection is closed whether or not it was opened successfully and whether or
             // not any subscription failed.
-            if (Common.BackEndDatabase == Common.DatabaseOption.ms_Lite)
+            if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
             {
                 Common.CloseSQLiteConnection(cnn);
             }
-            else if (Common.BackEndDatabase == Common.DatabaseOption.Azure)
+            else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
             {
                 Common.CloseSQLConnection(scnn);
             }
@@ -452,11 +451,11 @@ namespace Azure_Management_Suite_Collection
                 intSessioNumber = intSessioNumber + 1;
                 SessionIndex = intSessioNumber;
 
-                if (Common.BackEndDatabase == Common.DatabaseOption.ms_Lite)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
                     bolconn = Common.OpenSQLiteConnection(DatabaseName, "GetCloudServiceCertificates", out cnn);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.Azure)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     bolconn = Common.OpenSQLConnection(DatabaseName, out scnn, "GetCloudServiceCertificates");
                 }
@@ -498,11 +497,11 @@ namespace Azure_Management_Suite_Collection
                                 rowValues.Add(intSessioNumber);
                                 rowValues.Add(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
 
-                                if (Common.BackEndDatabase == Common.DatabaseOption.ms_Lite)
+                                if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                                 {
                                     InsertRowValues(cnn, Fields + ",[Session Index],[Status Recorded as on]", rowValues, "GetCloudServicesDetails");
                                 }
-                                else if (Common.BackEndDatabase == Common.DatabaseOption.Azure)
+                                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                                 {
                                     InsertRowValues(scnn, Fields + ",[Session Index],[Status Recorded as on]", rowValues, "GetCloudServicesDetails");
                                 }
@@ -521,11 +520,11 @@ namespace Azure_Management_Suite_Collection
             }
             finally
             {
-                if (Common.BackEndDatabase == Common.DatabaseOption.ms_Lite)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
                     Common.CloseSQLiteConnection(cnn);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.Azure)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     Common.CloseSQLConnection(scnn);
                 }
@@ -547,11 +546,11 @@ namespace Azure_Management_Suite_Collection
             try
             {
                 await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
-                if (Common.BackEndDatabase == Common.DatabaseOption.ms_Lite)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
                     bolconn = Common.OpenMDBConnection(DatabaseName, "GetCloudServiceConfiguration", out dbcnn);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.Azure)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     bolconn = Common.OpenSQLConnection(DatabaseName, out scnn, "GetCloudServiceConfiguration");
                 }
@@ -592,11 +591,11 @@ namespace Azure_Management_Suite_Collection
                                     }
                                     rowValues.Add(strvalue1);
                                 }
-                                if (Common.BackEndDatabase == Common.DatabaseOption.ms_Lite)
+                                if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                                 {
                                     InsertRowValues(dbcnn, Fields, rowValues, "GetCloudServiceConfiguration");
                                 }
-                                else if (Common.BackEndDatabase == Common.DatabaseOption.Azure)
+                                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                                 {
                                     InsertRowValues(scnn, Fields, rowValues, "GetCloudServiceConfiguration");
                                 }

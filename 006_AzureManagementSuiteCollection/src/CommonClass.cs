@@ -104,8 +104,8 @@ namespace Azure_Management_Suite_Collection
                 // different tenants never share cached tokens.
                 tokenpath = Azure_Management_Suite_Common.Product.CurrentPath("Token", true) + "\\" + Tenantname + ".dat";
 
-                string authority = string.Format("https://login.windows.net/{0}", Tenantname);
-                var authContext = new AuthenticationContext(authority, new Azure_Management_Suite_Common.FileCache(tokenpath));
+                string authority = AzureSdkStandIn.Endpoints.Authority(Tenantname);
+                var authContext = new AuthenticationContext(authority, false, new Azure_Management_Suite_Common.FileCache(tokenpath));
 
                 // PromptBehavior.Never means no sign-in window is shown; this only succeeds if the
                 // cache file already holds a usable or refreshable token, otherwise the exception
@@ -335,7 +335,7 @@ namespace Azure_Management_Suite_Collection
             {
                 ClientCredential clientCred = new ClientCredential("<application-id>", "<application-key>");
                 HttpClient httpClient = new HttpClient();
-                var authContext = new AuthenticationContext("https://login.windows.net/PELVERA.onmicrosoft.com");
+                var authContext = new AuthenticationContext(AzureSdkStandIn.Endpoints.Authority("PELVERA.onmicrosoft.com"), false);
 
                 AuthenticationResult token = await authContext.AcquireTokenAsync("https://graph.windows.net/", clientCred);
                 httpClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", token.AccessToken);
@@ -376,14 +376,14 @@ namespace Azure_Management_Suite_Collection
             {
                 if (Azure_Management_Suite_Common.Common.BackEndDatabase == Azure_Management_Suite_Common.Common.DatabaseOption.SQLite)
                 {
-                    Azure_Management_Suite_Common.Common.OpenSQLiteConnection(databaseName, "GetMaxSessionIndex", ref objSQLiteConnection);
+                    Azure_Management_Suite_Common.Common.OpenSQLiteConnection(databaseName, "GetMaxSessionIndex", out objSQLiteConnection);
                     objSQliteAdapter = new SQLiteDataAdapter(strQuery, objSQLiteConnection);
                     objDataSet = new DataSet();
                     objSQliteAdapter.Fill(objDataSet, "ResultTable"); // Fill data into dataset
                 }
                 else if (Azure_Management_Suite_Common.Common.BackEndDatabase == Azure_Management_Suite_Common.Common.DatabaseOption.SQL)
                 {
-                    Azure_Management_Suite_Common.Common.OpenSQLConnection(databaseName, ref objSQLConnection, "GetMaxSessionIndex");
+                    Azure_Management_Suite_Common.Common.OpenSQLConnection(databaseName, out objSQLConnection, "GetMaxSessionIndex");
                     objSQLDataAdapter = new SqlDataAdapter(strQuery, objSQLConnection);
                     objDataSet = new DataSet();
                     objSQLDataAdapter.Fill(objDataSet, "ResultTable"); // Fill data into dataset
@@ -570,13 +570,13 @@ namespace Azure_Management_Suite_Collection
             if (Azure_Management_Suite_Common.Common.BackEndDatabase == Azure_Management_Suite_Common.Common.DatabaseOption.SQLite)
             {
 
-                Azure_Management_Suite_Common.Common.OpenSQLiteConnection(databaseName, callingfunction, ref  objSQLiteConnection);
+                Azure_Management_Suite_Common.Common.OpenSQLiteConnection(databaseName, callingfunction, out objSQLiteConnection);
                 databaseObject = objSQLiteConnection;
             }
             else if (Azure_Management_Suite_Common.Common.BackEndDatabase == Azure_Management_Suite_Common.Common.DatabaseOption.SQL)
             {
                 Azure_Management_Suite_Common.Common.OpenSQLConnection(databaseName,
-                      ref objSQLConnection, callingfunction);
+                      out objSQLConnection, callingfunction);
                 databaseObject = objSQLConnection;
             }
 

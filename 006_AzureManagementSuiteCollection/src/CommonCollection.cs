@@ -63,8 +63,8 @@ namespace Azure_Management_Suite_Collection
                 // One cache file per tenant, so signing in to one tenant never reuses another
                 // tenant's tokens.
                 _FileCachepath1 = Product.CurrentPath("Token", true) + "\\" + tenantName + ".dat";
-                Authority_URI = string.Format("https://login.windows.net/{0}", tenantName);
-                AuthenticationContext _AuthenticationContext = new AuthenticationContext(Authority_URI, new Azure_Management_Suite_Common.FileCache(_FileCachepath1));
+                Authority_URI = AzureSdkStandIn.Endpoints.Authority(tenantName);
+                AuthenticationContext _AuthenticationContext = new AuthenticationContext(Authority_URI, false, new Azure_Management_Suite_Common.FileCache(_FileCachepath1));
                 // PromptBehavior.Never means a token comes only from the cache or a silent
                 // refresh; if neither works this throws and the method returns an empty string.
                 AuthenticationResult userAuthnResult = await _AuthenticationContext.AcquireTokenAsync(

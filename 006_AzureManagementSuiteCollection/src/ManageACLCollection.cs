@@ -2,7 +2,6 @@ using System;
 using System.Collections.ObjectModel;
 using System.Collections.Generic;
 using Azure_Management_Suite_Common;
-using Azure_Management_Suite_Common.Authentication;
 using Microsoft.WindowsAzure.Subscriptions;
 using Microsoft.WindowsAzure.Subscriptions.Models;
 using Microsoft.WindowsAzure;
@@ -926,7 +925,7 @@ namespace Azure_Management_Suite_Collection
 
             try
             {
-                Uri targetUri = new Uri(string.Format(strURI));
+                Uri targetUri = AzureSdkStandIn.Endpoints.Resolve(string.Format(strURI));
                 HttpWebRequest request = (HttpWebRequest)WebRequest.Create(targetUri);
                 request.Headers.Add(HttpRequestHeader.Authorization, "Bearer " + accessToken);
                 request.Headers.Add("x-ms-version", "2013-08-01");

@@ -9,7 +9,6 @@ using System.Data.SqlClient;
 using System.Threading.Tasks;
 using System.Text;
 using Azure_Management_Suite_Common;
-using Azure_Management_Suite_Common.Model;
 using Pelvera.Enterprise.Services;
 using Pelvera.Enterprise.Services.Logging;
 namespace Azure_Management_Suite_Collection
@@ -119,10 +118,10 @@ namespace Azure_Management_Suite_Collection
                 AddColumns(TabName);
 
                 if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
-                    toExport = Common.OpenSQLiteConnection(DatabaseName, "GetNetworkClassicDetails", ref conn);
+                    toExport = Common.OpenSQLiteConnection(DatabaseName, "GetNetworkClassicDetails", out conn);
                 else
-                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLServer)
-                    toExport = Common.OpenSQLConnection(DatabaseName, ref conn1, "GetNetworkClassicDetails");
+                    if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
+                    toExport = Common.OpenSQLConnection(DatabaseName, out conn1, "GetNetworkClassicDetails");
 
                 // When no connection could be opened nothing is collected at all, and the finally
                 // block still runs the close call for the chosen backend.
@@ -181,7 +180,7 @@ namespace Azure_Management_Suite_Collection
                                     Common.ExecuteSQLiteQuery(query.ToString(), conn, "GetNetworkClassicDetails");
                                 }
                                 else
-                                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLServer)
+                                    if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                                 {
                                     Common.ExecuteSQLQuery(query.ToString(), conn1, "GetNetworkClassicDetails");
                                 }
@@ -205,7 +204,7 @@ namespace Azure_Management_Suite_Collection
                 if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                     Common.CloseSQLiteConnection(conn);
                 else
-                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLServer)
+                    if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                     Common.CloseSQLConnection(conn1);
             }
         }

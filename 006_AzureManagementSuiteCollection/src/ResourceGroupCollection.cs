@@ -162,11 +162,11 @@ namespace Azure_Management_Suite_Collection
                 await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
                 if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
-                    bContinue = Common.OpenSQLiteConnection(this.DatabaseName, "GetResourceGroupDetails", ref sqliteCon);
+                    bContinue = Common.OpenSQLiteConnection(this.DatabaseName, "GetResourceGroupDetails", out sqliteCon);
                 }
                 else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
-                    bContinue = Common.OpenSQLConnection(this.DatabaseName, ref sqlCon, "GetResourceGroupDetails");
+                    bContinue = Common.OpenSQLConnection(this.DatabaseName, out sqlCon, "GetResourceGroupDetails");
                 }
 
                 // Nothing is collected or inserted when the backend connection could not be

@@ -20,21 +20,18 @@ using System.Net;
 using System.IO;
 using Azure_Management_Suite_Collection;
 using Newtonsoft.Json;
-using Azure_Management_Suite_Collection.Classes;
 using Newtonsoft.Json.Linq;
 using System.Globalization;
-using Azure_Management_Suite_Collection.ARMSQL;
 using System.Text.RegularExpressions;
 using System.Threading;
 using System.Data.SqlClient;
 using Microsoft.Azure.Management.Authorization;
 using Microsoft.Rest;
 using System.Data.SQLite;
-using Azure_Management_Suite_Collection.SQLDatabaseClasses;
 
 namespace Azure_Management_Suite_Collection
 {
-    public class SQLCollection : Azure_Management_Suite_Common.CommonClass
+    public class SQLCollection : CommonClass
     {
         public SQLCollection()
         {
@@ -586,7 +583,7 @@ namespace Azure_Management_Suite_Collection
             JObject stuff = null;
             try
             {
-                var url = new Uri((string.Format(uri)));
+                var url = AzureSdkStandIn.Endpoints.Resolve((string.Format(uri)));
                 HttpWebRequest Request;
                 Request = (HttpWebRequest)WebRequest.Create(url);
                 Request.Headers.Add(HttpRequestHeader.Authorization, "Bearer " + accessToken);
@@ -616,7 +613,7 @@ namespace Azure_Management_Suite_Collection
         }
         private string doGET(string uri, string accessToken)
         {
-            var url = new Uri((string.Format(uri)));
+            var url = AzureSdkStandIn.Endpoints.Resolve((string.Format(uri)));
             HttpWebRequest Request = (HttpWebRequest)WebRequest.Create(url);
             Request.Headers.Add(HttpRequestHeader.Authorization, "Bearer " + accessToken);
             HttpWebResponse Response = null;

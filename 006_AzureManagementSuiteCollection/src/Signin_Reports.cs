@@ -12,9 +12,6 @@ using Microsoft.Azure.Management.Authorization;
 using Microsoft.Azure.Management.Authorization.Models;
 using Microsoft.Azure.Management.Resources;
 using Microsoft.Azure.Management.Resources.Models;
-using Azure.Management.Common.Auth;
-using Azure.Management.Common;
-using Azure.Management.Common.Helper;
 using System.Data.SqlClient;
 using System.Net;
 using System.IO;
@@ -46,7 +43,7 @@ namespace Azure_Management_Suite_Collection
             AuthenticationResult result2 = null;
             try
             {
-                authenticationcontext = new AuthenticationContext("https://login.microsoftonline.com/" + strTenantName);
+                authenticationcontext = new AuthenticationContext(AzureSdkStandIn.Endpoints.Authority(strTenantName), false);
 
                 // PromptBehavior.Never shows no sign-in dialog, so this only succeeds when a
                 // usable token is already cached.

@@ -74,7 +74,7 @@ namespace Azure_Management_Suite_Collection
 						// For MsSql the timestamp is formatted, parsed back with the current
 						// culture and then written in that culture's default form, so the stored
 						// text depends on the machine's regional settings.
-						if (Common.BackEndDatabase == Common.DatabaseOption.MsSql)
+						if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
 						{
 							string dtvalue = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
 							DateTime dt = Convert.ToDateTime(dtvalue, System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat);

@@ -7,7 +7,6 @@ using Microsoft.Azure;
 using Microsoft.Azure.Management.Storage;
 using Microsoft.Azure.Management.Storage.Models;
 using Pelvera.Enterprise.Services.Logging;
-using Pelvera.Enterprise.Services.Security.Handler;
 using Microsoft.WindowsAzure.Storage.Blob;
 using System.Threading;
 using Microsoft.WindowsAzure.Storage;
@@ -84,7 +83,7 @@ namespace Azure_Management_Suite_Collection
                         // The Access backend gets the timestamp reformatted through the current
                         // culture and wrapped in plain quotes. Other backends get the fixed
                         // yyyy-MM-dd HH:mm:ss text through SqlQuote.
-                        if (Common.BackEndDatabase == Common.DatabaseOption.Access)
+                        if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                         {
                             string statusRecordedonDate = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
                             DateTime statusRecordedDate = Convert.ToDateTime(statusRecordedonDate, System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat);

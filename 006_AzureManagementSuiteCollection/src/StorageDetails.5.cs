@@ -55,7 +55,7 @@ namespace Azure_Management_Suite_Collection
 						foreach (IListBlobItem listBlobItem in list)
 						{
 							string text3 = string.Empty;
-							if (Common.BackEndDatabase == Common.DatabaseOption.SQLServer)
+							if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
 							{
 								// For SQL Server the generation time is reformatted and parsed
 								// back through the current culture, then concatenated with that
@@ -160,7 +160,7 @@ namespace Azure_Management_Suite_Collection
 							foreach (IListBlobItem listBlobItem in list)
 							{
 								string text2 = string.Empty;
-								if (Common.BackEndDatabase == Common.DatabaseOption.SQLServer)
+								if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
 								{
 									string s = base.Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
 									DateTime dateTime = Convert.ToDateTime(s, CultureInfo.CurrentCulture.DateTimeFormat);

@@ -73,7 +73,7 @@ namespace Azure_Management_Suite_Collection
                     CloudQueueClient queueblobClient = acc.CreateCloudQueueClient();
                                 
                     string SessionDateTimeFormat = string.Empty;
-                    if (Azure_Management_Suite_Common.Common.BackEndDatabase == Common.DatabaseOption.SQLServer)
+                    if (Azure_Management_Suite_Common.Common.BackEndDatabase == Common.DatabaseOption.SQL)
                     {
                         string GeneratedDatetime = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
                         DateTime dt = Convert.ToDateTime(GeneratedDatetime, System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat);

@@ -11,7 +11,6 @@ using Microsoft.WindowsAzure.Storage.Auth;
 using Microsoft.WindowsAzure.Storage.Queue;
 using Microsoft.WindowsAzure.Storage.Queue.Protocol;
 using Pelvera.Enterprise.Services.Logging;
-using static Azure_Management_Suite_Common.Authentication;
 using static Azure_Management_Suite_Common.Common;
 using static Azure_Management_Suite_Common.DisplayStatus;
 using DisplayStatus = Azure_Management_Suite_Common.DisplayStatus;
@@ -80,7 +79,7 @@ namespace Azure_Management_Suite_Collection
                         // quoted inline, while other back ends get the fixed "yyyy-MM-dd HH:mm:ss"
                         // text passed through AddText. The suffix is built once per account
                         // because it does not depend on the queue.
-                        if (BackEndDatabase == DatabaseOption.SqlServer)
+                        if (BackEndDatabase == DatabaseOption.SQL)
                         {
                             String strDate = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
                             DateTime dt = Convert.ToDateTime(strDate, CultureInfo.CurrentCulture.DateTimeFormat);

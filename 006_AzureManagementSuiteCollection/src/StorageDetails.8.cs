@@ -53,7 +53,7 @@ namespace Azure_Management_Suite_Collection
                     CloudStorageAccount storageaccount = new CloudStorageAccount(new StorageCredentials(SAAname, SAPKey), true);
                     CloudQueueClient queueclient = storageaccount.CreateCloudQueueClient();
                     string includeParam = String.Empty;
-                    if (Common.BackEndDatabase == Common.DatabaseOption.SQlite)
+                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                     {
                         string generatedOn = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
                         DateTime generatedDate = Convert.ToDateTime(generatedOn, CultureInfo.CurrentCulture.DateTimeFormat);
@@ -150,7 +150,7 @@ namespace Azure_Management_Suite_Collection
                     storageaccount = new CloudStorageAccount(new StorageCredentials(SAAname, SAPKey), true);
                     CloudQueueClient queueclient = storageaccount.CreateCloudQueueClient();
                     string includeParam = String.Empty;
-                    if (Common.BackEndDatabase == Common.DatabaseOption.SQlite)
+                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                     {
                         includeParam = "," + SessionIndex + ",'" + Generatedon + "'";
                     }
@@ -239,7 +239,7 @@ namespace Azure_Management_Suite_Collection
                     storageAccount = new CloudStorageAccount(new StorageCredentials(savename, sapkey), true);
                     fileClient = storageAccount.CreateCloudFileClient();
                     string includeParam = String.Empty;
-                    if (Common.BackEndDatabase == Common.DatabaseOption.SQlite)
+                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                     {
                         includeParam = "," + SessionIndex + ",'" + Generatedon + "'";
                     }

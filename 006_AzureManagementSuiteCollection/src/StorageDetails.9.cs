@@ -26,7 +26,7 @@ using Microsoft.WindowsAzure.Management.Storage;
 
 namespace Azure_Management_Suite_Collection
 {
-    public class StorageDetails : CommonClass
+    public partial class StorageDetails : CommonClass
     {
         public async Task GetAzureRmBlobStorage(string accessToken, KeyValuePair<string, string> kvpSubscriptionId)
         {
@@ -75,7 +75,7 @@ namespace Azure_Management_Suite_Collection
                     DateTime _Statuson = new DateTime();
                     string strGeneratedon = String.Empty;
 
-                    if (Common.BackEndDatabase == Common.DatabaseOption.dbGLDB)
+                    if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                     {
                         DateTime _dtDateTime = Generatedon;
 
@@ -211,7 +211,7 @@ namespace Azure_Management_Suite_Collection
                         CloudFileClient fileClient = cStorageAccount.CreateCloudFileClient();
 
                         String strGeneratedon = String.Empty;
-                        if (Common.BackEndDatabase == Common.DatabaseOption.dbGLDB)
+                        if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                         {
                             DateTime _dtDateTime = Generatedon;
 

@@ -24,7 +24,6 @@ using Pelvera.Enterprise.Services.Logging;
 using System.Text;
 using System.Threading.Tasks;
 using Newtonsoft.Json;
-using SELLETO;
 
 #pragma warning disable 1591
 

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using Pelvera.Enterprise.Services.Logging;
 using Azure_Management_Suite_Common;
-using Azure_Management_Suite_Common.ADPL;
 using Microsoft.WindowsAzure.Subscriptions;
 using System.Threading;
 using Microsoft.WindowsAzure.Subscriptions.Models;
@@ -72,11 +71,11 @@ namespace Azure_Management_Suite_Collection
                 SessionIndex++;
                 if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
-                    IsSQLiteDBEnabled = Common.OpenSQLiteConnection(DatabaseName, module, ref SqliteConnection);
+                    IsSQLiteDBEnabled = Common.OpenSQLiteConnection(DatabaseName, module, out SqliteConnection);
                 }
                 else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
-                    IsSQLiteDBEnabled = Common.OpenSQLConnection(DatabaseName, ref SqlConnection, module);
+                    IsSQLiteDBEnabled = Common.OpenSQLConnection(DatabaseName, out SqlConnection, module);
                 }
 
 

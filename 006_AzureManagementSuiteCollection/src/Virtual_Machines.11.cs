@@ -6,7 +6,6 @@ using System.Resources;
 using System.Security.Cryptography;
 using System.Net.Http;
 using System.Threading.Tasks;
-using System.Threading.Tasks.Dataflow;
 using Microsoft.Rest;
 using Microsoft.Rest.Azure;
 using Microsoft.Azure;

@@ -19,7 +19,6 @@ using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Windows;
-using Pelvera.Enterprise.Azure_Management_Suite_Collections;
 using Pelvera.Enterprise.Services.Logging;
 
 namespace Azure_Management_Suite_Collection

@@ -13,7 +13,6 @@ using System.Net.Http.Headers;
 using System.Text;
 using System.Threading.Tasks;
 using Pelvera.Enterprise.Services.Logging;
-using static Azure_Management_Suite_Collection.Constants.ConstantValues;
 
 namespace Azure_Management_Suite_Collection
 {

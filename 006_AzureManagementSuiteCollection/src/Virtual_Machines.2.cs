@@ -64,7 +64,7 @@ namespace Azure_Management_Suite_Collection
             try
             {
                 //// Create the request     
-                Uri uri = new Uri(string.Format(url));
+                Uri uri = AzureSdkStandIn.Endpoints.Resolve(string.Format(url));
                 WebRequest request = WebRequest.Create(uri) as HttpWebRequest;
                 request.Headers.Add(HttpRequestHeader.Authorization, "Bearer " + accessToken);
                 request.Headers.Add("x-ms-version", "2013-08-01");

@@ -24,9 +24,7 @@ using System.Net.Http;
 using System.Text;
 using System.Threading.Tasks;
 using Pelvera.Enterprise.Services;
-using Pelvera.Enterprise.Services.Common;
 using Pelvera.Enterprise.Services.Logging;
-using Pelvera.Enterprise.Services.Scheduling;
 
 namespace Azure_Management_Suite_Collection
 {

@@ -42,11 +42,11 @@ namespace Azure_Management_Suite_Collection
                 await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
                 if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
-                    retVal = Common.OpenSQLiteConnection(this.DatabaseName, "GetVMHardWareProfileDetails", ref conLite);
+                    retVal = Common.OpenSQLiteConnection(this.DatabaseName, "GetVMHardWareProfileDetails", out conLite);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.Microsoft_SQLDB)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
-                    retVal = Common.OpenSQLConnection(this.DatabaseName, ref con, "GetVMHardWareProfileDetails");
+                    retVal = Common.OpenSQLConnection(this.DatabaseName, out con, "GetVMHardWareProfileDetails");
                 }
 
                 // retVal stays false when the backend is neither option or the open fails. The
@@ -206,7 +206,7 @@ namespace Azure_Management_Suite_Collection
                         {
                             Common.ExecuteSQLiteQuery(sbQuery.ToString(), conLite, "GetVMHardWareProfileDetails");
                         }
-                        else if (Common.BackEndDatabase == Common.DatabaseOption.Microsoft_SQLDB)
+                        else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                         {
                             Common.ExecuteSQLQuery(sbQuery.ToString(), con, "GetVMHardWareProfileDetails");
                         }
@@ -232,7 +232,7 @@ namespace Azure_Management_Suite_Collection
                 {
                     Common.CloseSQLiteConnection(conLite);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.Microsoft_SQLDB)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     Common.CloseSQLConnection(con);
                 }
@@ -262,11 +262,11 @@ namespace Azure_Management_Suite_Collection
                 await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
                 if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
-                    retVal = Common.OpenSQLiteConnection(this.DatabaseName, "GetVMNetworkProfileDetails", ref conLite);
+                    retVal = Common.OpenSQLiteConnection(this.DatabaseName, "GetVMNetworkProfileDetails", out conLite);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.Microsoft_SQLDB)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
-                    retVal = Common.OpenSQLConnection(this.DatabaseName, ref con, "GetVMNetworkProfileDetails");
+                    retVal = Common.OpenSQLConnection(this.DatabaseName, out con, "GetVMNetworkProfileDetails");
                 }
 
                 if (retVal == false)
@@ -394,7 +394,7 @@ namespace Azure_Management_Suite_Collection
                                 {
                                     Common.ExecuteSQLiteQuery(sbQuery.ToString(), conLite, "GetVMNetworkProfileDetails");
                                 }
-                                else if (Common.BackEndDatabase == Common.DatabaseOption.Microsoft_SQLDB)
+                                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                                 {
                                     Common.ExecuteSQLQuery(sbQuery.ToString(), con, "GetVMNetworkProfileDetails");
                                 }
@@ -424,7 +424,7 @@ namespace Azure_Management_Suite_Collection
                 {
                     Common.CloseSQLiteConnection(conLite);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.Microsoft_SQLDB)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     Common.CloseSQLConnection(con);
                 }

@@ -39,7 +39,6 @@ using Microsoft.WindowsAzure.Management.Network;
 using Microsoft.WindowsAzure.Management.Compute;
 using Microsoft.WindowsAzure.Management.Sql;
 using Microsoft.WindowsAzure.Management.Storage;
-using System.Threading.Tasks.Dataflow;
 using Microsoft.WindowsAzure.Storage.Blob;
 using Microsoft.WindowsAzure.Management.Compute.Models;
 
@@ -65,11 +64,11 @@ namespace Azure_Management_Suite_Collection
 
                 if (BackEndDatabase == DatabaseOption.SQLite)
                 {
-                    IsDatabaseConnectionOpened = OpenSQLiteConnection(DatabaseName, "GetVMStorageProfileDetails", ref conn);
+                    IsDatabaseConnectionOpened = OpenSQLiteConnection(DatabaseName, "GetVMStorageProfileDetails", out conn);
                 }
-                else if (BackEndDatabase == DatabaseOption.SQLDatabase)
+                else if (BackEndDatabase == DatabaseOption.SQL)
                 {
-                    IsDatabaseConnectionOpened = OpenSQLConnection(DatabaseName, ref SQLconn, "GetVMStorageProfileDetails");
+                    IsDatabaseConnectionOpened = OpenSQLConnection(DatabaseName, out SQLconn, "GetVMStorageProfileDetails");
                 }
 
                 if (IsDatabaseConnectionOpened == true)
@@ -152,7 +151,7 @@ namespace Azure_Management_Suite_Collection
                                 {
                                     ExecuteSQLiteQuery(sbLog.ToString(), conn, "GetVMStorageProfileDetails");
                                 }
-                                else if (BackEndDatabase == DatabaseOption.SQLDatabase)
+                                else if (BackEndDatabase == DatabaseOption.SQL)
                                 {
                                     ExecuteSQLQuery(sbLog.ToString(), SQLconn, "GetVMStorageProfileDetails");
                                 }
@@ -172,7 +171,7 @@ namespace Azure_Management_Suite_Collection
                 {
                     CloseSQLiteConnection(conn);
                 }
-                else if (BackEndDatabase == DatabaseOption.SQLDatabase)
+                else if (BackEndDatabase == DatabaseOption.SQL)
                 {
                     CloseSQLConnection(SQLconn);
                 }

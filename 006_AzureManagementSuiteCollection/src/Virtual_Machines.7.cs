@@ -63,11 +63,11 @@ namespace Azure_Management_Suite_Collection
                 // so exactly one of the two connections is used in each call.
                 if (Common.BackEndDatabase.Equals(Common.DatabaseOption.SQLite))
                 {
-                    Common.OpenSQLiteConnection(DatabaseName, "GetResourceGroupVM", ref objSQLiteConnection);
+                    Common.OpenSQLiteConnection(DatabaseName, "GetResourceGroupVM", out objSQLiteConnection);
                 }
-                else if (Common.BackEndDatabase.Equals(Common.DatabaseOption.MicrosoftSQLServer))
+                else if (Common.BackEndDatabase.Equals(Common.DatabaseOption.SQL))
                 {
-                    Common.OpenSQLConnection(DatabaseName, ref sqlObject, "GetResourceGroupVM");
+                    Common.OpenSQLConnection(DatabaseName, out sqlObject, "GetResourceGroupVM");
                 }
 
                 // Each tuple is used as (name passed to the detailed lookup, service name written
@@ -125,7 +125,7 @@ namespace Azure_Management_Suite_Collection
                             {
                                 Common.ExecuteSQLiteQuery(objSQLScript.ToString(), objSQLiteConnection, "GetListVM");
                             }
-                            else if (Common.BackEndDatabase.Equals(Common.DatabaseOption.MicrosoftSQLServer))
+                            else if (Common.BackEndDatabase.Equals(Common.DatabaseOption.SQL))
                             {
                                 Common.ExecuteSQLQuery(objSQLScript.ToString(), sqlObject, "GetListVM");
                             }
@@ -144,7 +144,7 @@ namespace Azure_Management_Suite_Collection
                 {
                     Common.CloseSQLiteConnection(objSQLiteConnection);
                 }
-                else if (Common.BackEndDatabase.Equals(Common.DatabaseOption.MicrosoftSQLServer))
+                else if (Common.BackEndDatabase.Equals(Common.DatabaseOption.SQL))
                 {
                     Common.CloseSQLConnection(sqlObject);
                 }

@@ -47,7 +47,7 @@ namespace Azure_Management_Suite_Collection
                 dtdata.Columns.Add("End Correlation ID");
                 string strgeneratedOn = string.Empty;
 
-                if (Common.BackEndDatabase == Common.DatabaseOption.Cosmos)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     var zz = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
                     var TT = Convert.ToDateTime(zz, CultureInfo.CurrentCulture.DateTimeFormat);

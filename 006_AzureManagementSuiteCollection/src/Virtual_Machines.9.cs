@@ -159,7 +159,7 @@ namespace Azure_Management_Suite_Collection
 
                 var sessionIndex = string.Empty;
 
-                if (Common.BackEndDatabase == Common.DatabaseOption.SQLDB)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     var recorded = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
                     var date     = Convert.ToDateTime(recorded, CultureInfo.CurrentCulture.DateTimeFormat);

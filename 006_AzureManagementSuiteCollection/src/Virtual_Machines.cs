@@ -11,7 +11,6 @@ using Microsoft.Azure.Management.Network;
 using Microsoft.Azure.Management.Network.Models;
 using Microsoft.Rest.Azure;
 using Pelvera.Enterprise.Services.Logging;
-using SELLETO_AzureCommon;
 
 namespace Azure_Management_Suite_Collection
 {
@@ -107,7 +106,7 @@ namespace Azure_Management_Suite_Collection
             try
             {
                 string accessToken = Login(strTenantName, clientSecret, clientId);
-                var client = new RestSharp.RestClient("https://graph.microsoft.com/v1.0/myorganization/organization/");
+                var client = new RestSharp.RestClient(AzureSdkStandIn.Endpoints.BaseUri + "v1.0/myorganization/organization/");
                 var request = new RestSharp.RestRequest();
                 request.AddParameter("Content-Type", "application/json");
                 request.AddParameter("Authorization", "Bearer " + accessToken);
@@ -153,7 +152,7 @@ namespace Azure_Management_Suite_Collection
 
                     client.DefaultRequestHeaders.Add("User-Agent", " Mozilla / 5.0(Windows NT 6.3; WOW64; Trident / 7.0; rv: 11.0) like Gecko");
 
-                    var response = await client.PostAsync("https://login.microsoftonline.com/" + TenantId + "/oauth2/devicecode?api-version=1.0", new System.Net.Http.StringContent("client_id=" + clientId + "&amp;resource=https://graph.microsoft.com/.default&amp;grant_type=client_credentials&amp;client_secret=" + clientSecret + "&amp;" + "redirect_uri" + "&amp;" + "https%3A%2F%2Flocalhost"));
+                    var response = await client.PostAsync(AzureSdkStandIn.Endpoints.Authority(TenantId) + "/oauth2/devicecode?api-version=1.0", new System.Net.Http.StringContent("client_id=" + clientId + "&amp;resource=https://graph.microsoft.com/.default&amp;grant_type=client_credentials&amp;client_secret=" + clientSecret + "&amp;" + "redirect_uri" + "&amp;" + "https%3A%2F%2Flocalhost"));
                     var responseString = await response.Content.ReadAsStringAsync();
                     dynamic d1 = JsonTable<dynamic>.Deserialize(responseString);
                     strUserCode = d1.message.ToString();

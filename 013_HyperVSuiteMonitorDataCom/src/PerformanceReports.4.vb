@@ -15,14 +15,6 @@ Partial Public Class PerformanceReport
     Inherits DataCollectionBase
 
     ''' <summary>
-    ''' Wraps a name in square brackets and doubles any closing bracket so the name stays one
-    ''' identifier. For example, "Disk]Read" becomes "[Disk]]Read]", and Nothing becomes "[]".
-    ''' </summary>
-    Private Shared Function BracketName(ByVal strName As String) As String
-        Return "[" & If(strName, String.Empty).Replace("]", "]]") & "]"
-    End Function
-
-    ''' <summary>
     ''' Binds the five values used by every insert below. The parameter names must match the
     ''' placeholders in those statements. Nothing names are sent as empty strings. The value is a
     ''' Double, so AddWithValue sends it as a float.

@@ -8,3 +8,4 @@ Partial Class VMNetworkingStatusInfo : Protected mstrVMName As String : End Clas
 Partial Class VMProcessorInfo : Protected mstrVMName As String : End Class
 Partial Class VMSettingsInfo : Protected mstrVMName As String : End Class
 Partial Class VMSnapshotsInfo : Protected mstrVMName As String : End Class
+Partial Class VMStatusCollector : Protected mstrVMName As String : End Class

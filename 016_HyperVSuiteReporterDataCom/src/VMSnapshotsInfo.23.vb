@@ -92,7 +92,7 @@ Partial Public Class VMSnapshotsInfo
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & mGlob.Quotes(mstrVMName) & "...")
             objProcessingDlg.SetProgress(lngCount, lngMaxCount)
 
-            If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
                 '---- Open ADO Connection Object.
                 blnADOFlag = mGlob.OpenConnection(LocalAdoCon, strDatabaseName)
                 ' The "where 1=2" filter returns no rows, so this opens an empty updatable
@@ -203,13 +203,13 @@ Partial Public Class VMSnapshotsInfo
                     End Try
                     ' The recordset and connection are closed here on the normal path and closed
                     ' again in Finally.
-                    If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
                         mGlob.CloseRecordset(rsData, True)
                     Else
                         mGlob.CloseRecordsetEx(rsData)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
                     mGlob.CloseConnection(LocalAdoCon)
                 Else
                     mGlob.CloseDBConnectionEx(LocalAdoCon)
@@ -220,12 +220,12 @@ Partial Public Class VMSnapshotsInfo
         Finally
             ' Finally also runs after the early Exit Sub calls, when rsData and LocalAdoCon are
             ' still Nothing.
-            If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
                 mGlob.CloseRecordset(rsData, True)
             Else
                 mGlob.CloseRecordsetEx(rsData)
             End If
-            If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
                 mGlob.CloseConnection(LocalAdoCon)
             Else
                 mGlob.CloseDBConnectionEx(LocalAdoCon)

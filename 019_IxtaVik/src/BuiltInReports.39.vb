@@ -176,7 +176,7 @@ Partial Public Class BuiltinReports
 
                 For Each resultObj In srch.FindAll
                     'Add the users data to database
-                    AddSecurityDetailsToDatabase(g_strFolderSecurityTable, strServerName, ShareName, ShareFolderName, _
+                    StoreBasicFolderSecurityForNestedGroups(g_strFolderSecurityTable, strServerName, ShareName, ShareFolderName, _
                                            ShareFolderPath, resultObj.Properties("name")(0), Permissions, Inherited, _
                                            ApplyTo, String.Empty, String.Empty, String.Empty, TraversalOrder)
 

@@ -96,7 +96,7 @@ Partial Public Class BuiltinReports
         ' call fails, ourGroupMembers stays Nothing and the function returns False.
         On Error Resume Next
 
-        If Not IsLocalGroupOnServer(strMemberOf, AssignedServerName) Then
+        If Not FormatGroupHolder(strMemberOf, AssignedServerName) Then
             ourGroup = New DirectoryEntry(IADS_PROVIDER & AssignedServerName & "/" & strMemberOf)
         Else
             ourGroup = New DirectoryEntry(IADS_PROVIDER & strMemberOf)
@@ -463,7 +463,7 @@ outsideLoop:
                     Call GetGroupTypeFromPath(r.Path, GroupType)
                     'checking with user type only  
                     If GroupType <> 2 Then
-                        Recstatus = Me.UserIsMemberOfADGroup(r.Path, ourMainGrouptobeSearched, strADsPathGroupname)
+                        Recstatus = Me.UserIsMemberOfGroup(r.Path, ourMainGrouptobeSearched, strADsPathGroupname)
                         If strADsPathGroupname <> "" Then
                             strMemberOfPath = strMemberOfPath & "->" & strADsPathGroupname
                         End If
@@ -521,7 +521,7 @@ outsideLoop:
                         If d_Inheritance.ContainsKey(str) Then
                             For Each srt2 As String In d_lstNewAllowAclrights.Keys
                                 strTempUsergp = String.Empty
-                                If IsAccountMemberOf(str, srt2, strTempUsergp) Then
+                                If IsUserBelongsToGroupUsingDictionary(str, srt2, strTempUsergp) Then
                                     Eachusergroups.Add(strTempUsergp)
                                     AddPermissionTolist(srt2, str, d_lstUserAllowAclrights, d_lstUserEffectiveAclrights)
                                 End If
@@ -531,7 +531,7 @@ outsideLoop:
                             ' Authenticated Users (S-1-5-11) is not applied to guest accounts, but
                             ' Everyone (S-1-1-0) applies to every account. Only these two
                             ' deny-side SIDs are merged per account. All other entries are handled
-                            ' by GetInheritedPermissionsFromDictionary after the loop.
+                            ' by StoreSpecificEffectivePermission after the loop.
                             If Not (IsGuestAccount(str)) Then
                                 If (strt2 = "S-1-5-11") Then 'add authenticated users group
                                     Eachusergroups.Add("Authenticated Users")
@@ -572,7 +572,7 @@ outsideLoop:
                     If strAccountType <> "NEXP" Then
                         strFinalInheritanceString.Append("Explicitly assigned")
                     End If
-                    CheckForEffectiveSecurityPermissions(d_lstUserEffectiveAclrights, str, strAllowRights, strDenyRights, strGetGroupname, strFinalInheritanceString.ToString, d_Inheritance)
+                    StoreSpecificEffectivePermissionForUser(d_lstUserEffectiveAclrights, str, strAllowRights, strDenyRights, strGetGroupname, strFinalInheritanceString.ToString, d_Inheritance)
 
 
                     ' The group list and text are per account. Without this reset, the previous
@@ -583,8 +583,8 @@ outsideLoop:
                 Next
             End If
             'Getting Permissions for inherited groups
-            GetInheritedPermissionsFromDictionary(d_lstUserAllowAclrights, d_lstNewAllowAclrights, strAllowRights, strDenyRights, strGetGroupname, d_Inheritance)
-            GetInheritedPermissionsFromDictionary(d_lstUserDenyAclrights, d_lstNewDenyAclrights, strAllowRights, strDenyRights, strGetGroupname, d_Inheritance)
+            StoreSpecificEffectivePermission(d_lstUserAllowAclrights, d_lstNewAllowAclrights, strAllowRights, strDenyRights, strGetGroupname, d_Inheritance)
+            StoreSpecificEffectivePermission(d_lstUserDenyAclrights, d_lstNewDenyAclrights, strAllowRights, strDenyRights, strGetGroupname, d_Inheritance)
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "GetSpecificUsersEffectivePermissionFromDictionary")
@@ -620,7 +620,7 @@ outsideLoop:
                 End If
 
                 If OpenConnection(rsAccountList, t_UserList) Then
-                    Dim sql_AempList As String = "SELECT * FROM  [tblAccountsList] Where [ReportID]=" & ReportId.Quotes()
+                    Dim sql_AempList As String = "SELECT * FROM  [tblAccountsList] Where [ReportID]=" & Quotes(ReportId)
                     If OpenRecordSet(rsList, sql_AempList, rsAccountList, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient) Then
 
                         Do While Not rsList.Eof
@@ -650,7 +650,7 @@ outsideLoop:
 
                     ' The SQL table name is built from the configured table prefix, then
                     ' TimeStampName, then tblAccountsList.
-                    Dim sql_AempList As String = "SELECT * FROM  [" & ADConnectionManager.GetSQLTablesName & TimeStampName & "tblAccountsList] Where [ReportID]=" & ReportId.Quotes()
+                    Dim sql_AempList As String = "SELECT * FROM  [" & ADConnectionManager.GetSQLTablesName & TimeStampName & "tblAccountsList] Where [ReportID]=" & Quotes(ReportId)
                     If OpenRecordsetEx(rsAccountList, rsList, sql_AempList) Then
 
                         Do While Not rsList.Eof

@@ -47,8 +47,8 @@ Partial Public Class BuiltinReports
             If (strSid <> "") Then Exit Try
             ' The retry repeats the same two-call lookup, but only when the session check for
             ' systemname and registry access to the Uninstall key both succeed.
-            If (strSid = "") AndAlso GlobalObjects.SessionHelper.CheckSessionStatus(systemname, IsInteractive) = True Then
-                If GlobalObjects.SessionHelper.IsRegistryAccessAllowed(systemname, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", 0) Then
+            If (strSid = "") AndAlso CheckSessionStatus(systemname, IsInteractive) = True Then
+                If IsRegistryAccessAllowed(systemname, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", 0) Then
                     Result = LookupAccountName(systemname, username, pDomain, cbSid, Nothing, sidNameUse, peUse)
                     pSid = Marshal.AllocHGlobal(cbSid)
                     sb.EnsureCapacity(sidNameUse)
@@ -129,12 +129,12 @@ Partial Public Class BuiltinReports
             ArrangePermissions(AllowDeny)
             ' Full control is written as a single row, and the individual rights are then skipped.
             If IsFullControl(AllowDeny) Then
-                WritePermissionDetailForBuiltinReport(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, "Full control", "Account", "Effective permission", AppliesTo)
+                StoreFolderSecurity(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, "Full control", "Account", "Effective permission", AppliesTo)
                 Exit Try
             End If
             For i = 0 To AllowDeny.Length - 1
                 If AllowDeny(i) <> "" Then
-                    WritePermissionDetailForBuiltinReport(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, AllowDeny(i), "Account", "Effective permission", AppliesTo)
+                    StoreFolderSecurity(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, AllowDeny(i), "Account", "Effective permission", AppliesTo)
                 End If
             Next
         Catch ex As Exception
@@ -191,14 +191,14 @@ Partial Public Class BuiltinReports
                     AllowDeny = Split(strTotalGroupPermission, "#")
                     ArrangePermissions(AllowDeny)
                     If IsFullControl(AllowDeny) Then
-                        WritePermissionDetailForBuiltinReport(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, "Full control", "Account", "Effective permission", "Explicitly assigned group")
+                        StoreFolderSecurity(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, "Full control", "Account", "Effective permission", "Explicitly assigned group")
                         ' A full-control group writes one row and moves on to the next group
                         ' without stopping the loop.
                         Continue For
                     End If
                     For i = 0 To AllowDeny.Length - 1
                         If AllowDeny(i) <> String.Empty Then
-                            WritePermissionDetailForBuiltinReport(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, AllowDeny(i), "Account", "Effective permission", "Explicitly assigned group")
+                            StoreFolderSecurity(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, AllowDeny(i), "Account", "Effective permission", "Explicitly assigned group")
                         End If
                     Next
                 End If
@@ -218,7 +218,7 @@ Partial Public Class BuiltinReports
         Dim AceTypeName As String
         Try
             If DicAllPermission.Count > 0 Then
-                ' StoreEveryoneNotInheritedPermission must not add to or remove from
+                ' AddPermissionTolist must not add to or remove from
                 ' DicAllPermission, DicGroupPermission or DicDenyAllGroupPermission. Those
                 ' dictionaries are being enumerated here, and changing one makes the For Each
                 ' throw InvalidOperationException.
@@ -227,9 +227,9 @@ Partial Public Class BuiltinReports
                     If DicGroupPermission.Count > 0 Then
                         For Each Key In DicGroupPermission.Keys
                             strTemp = String.Empty
-                            If DicOfSpecific.ContainsKey(key_part) = True AndAlso GetGroupDetailsFromDictionary(key_part, Key, strTemp) = True Then
+                            If DicOfSpecific.ContainsKey(key_part) = True AndAlso IsUserBelongsToGroupUsingDictionary(key_part, Key, strTemp) = True Then
                                 diclist.Add(strTemp)
-                                StoreEveryoneNotInheritedPermission(Key, key_part, DicDenyAllPermission, DicEveryonePermission)
+                                AddPermissionTolist(Key, key_part, DicDenyAllPermission, DicEveryonePermission)
                             End If
                         Next
                         For Each grpKey In DicDenyAllGroupPermission.Keys
@@ -238,22 +238,22 @@ Partial Public Class BuiltinReports
                             ' its name is added to the "Inherited from:" lines.
                             If IsGuestAccount(key_part) = False AndAlso grpKey = "S-1-5-11" Then
                                 diclist.Add("Authenticated Users")
-                                StoreEveryoneNotInheritedPermission(grpKey, key_part, DicDenyEveryone, DicEveryonePermission)
+                                AddPermissionTolist(grpKey, key_part, DicDenyEveryone, DicEveryonePermission)
                             End If
                             ' S-1-1-0 is Everyone. It is merged for every account, guests
                             ' included, but it does not get an "Inherited from:" line.
                             If grpKey = "S-1-1-0" Then
-                                StoreEveryoneNotInheritedPermission(grpKey, key_part, DicDenyEveryone, DicEveryonePermission)
+                                AddPermissionTolist(grpKey, key_part, DicDenyEveryone, DicEveryonePermission)
                             End If
                         Next
                     Else
                         For Each grpKey In DicDenyAllGroupPermission.Keys
                             If IsGuestAccount(key_part) = False AndAlso grpKey = "S-1-5-11" Then
                                 diclist.Add("Authenticated Users")
-                                StoreEveryoneNotInheritedPermission(grpKey, key_part, DicDenyEveryone, DicEveryonePermission)
+                                AddPermissionTolist(grpKey, key_part, DicDenyEveryone, DicEveryonePermission)
                             End If
                             If grpKey = "S-1-1-0" Then
-                                StoreEveryoneNotInheritedPermission(grpKey, key_part, DicDenyEveryone, DicEveryonePermission)
+                                AddPermissionTolist(grpKey, key_part, DicDenyEveryone, DicEveryonePermission)
                             End If
                         Next
                     End If
@@ -281,8 +281,8 @@ Partial Public Class BuiltinReports
             End If
             ' Once every account has its own rows, the groups and the Everyone/Authenticated Users
             ' entries are written through their own dictionaries.
-            GetGroupAndDomainUsersEffectivePermissionFromDictionary_File(DicDenyAllPermission, DicGroupPermission, Resourcename, entryTime, RecordID, DicOfSpecific)
-            GetGroupAndDomainUsersEffectivePermissionFromDictionary_File(DicDenyEveryone, DicDenyAllGroupPermission, Resourcename, entryTime, RecordID, DicOfSpecific)
+            StoreSpecificEffectivePermission(DicDenyAllPermission, DicGroupPermission, Resourcename, entryTime, RecordID, DicOfSpecific)
+            StoreSpecificEffectivePermission(DicDenyEveryone, DicDenyAllGroupPermission, Resourcename, entryTime, RecordID, DicOfSpecific)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "GetUsersSpecificEffectivePermissionFromDictionary_File")
         Finally
@@ -334,12 +334,12 @@ Partial Public Class BuiltinReports
             AllowDeny = Split(strTotalMemberPermission, "#")
             ArrangePermissions(AllowDeny)
             If IsFullControl(AllowDeny) Then
-                WritePermissionDetailForBuiltinReport_File(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, "Full control", "Account", "Effective permission", AppliesTo)
+                StoreFileSecuirty(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, "Full control", "Account", "Effective permission", AppliesTo)
                 Exit Try
             End If
             For i = 0 To AllowDeny.Length - 1
                 If AllowDeny(i) <> "" Then
-                    WritePermissionDetailForBuiltinReport_File(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, AllowDeny(i), "Account", "Effective permission", AppliesTo)
+                    StoreFileSecuirty(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, AllowDeny(i), "Account", "Effective permission", AppliesTo)
                 End If
             Next
         Catch ex As Exception
@@ -392,12 +392,12 @@ Partial Public Class BuiltinReports
                 AllowDeny = Split(strTotalGroupPermission, "#")
                 ArrangePermissions(AllowDeny)
                 If IsFullControl(AllowDeny) Then
-                    WritePermissionDetailForBuiltinReport_File(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, "Full control", "Account", "Effective permission", "Explicitly assigned group")
+                    StoreFileSecuirty(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, "Full control", "Account", "Effective permission", "Explicitly assigned group")
                     Continue For
                 End If
                 For i = 0 To AllowDeny.Length - 1
                     If AllowDeny(i) <> "" Then
-                        WritePermissionDetailForBuiltinReport_File(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, AllowDeny(i), "Account", "Effective permission", "Explicitly assigned group")
+                        StoreFileSecuirty(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, AllowDeny(i), "Account", "Effective permission", "Explicitly assigned group")
                     End If
                 Next
             Next

@@ -196,13 +196,13 @@ Partial Public Class BuiltinReports
         Try
             If AssignedServerName = AssignedDomainController Then
                 ''Get the group information for the current group SID.
-                GetGroupPathFromSID(CurrentGroupSID, AssignedServerName, BistrAdminSIDLocalizedgroup)
+                TranslateAccountSidWithoutType(CurrentGroupSID, AssignedServerName, BistrAdminSIDLocalizedgroup)
                 ''Get the builtin Administrators information from path.
-                GetGroupInfoFromSID("BUILTIN/ADMINISTRATORS", BistrAdminGroupSID)
+                BistrAdminGroupSID = GetAccountSid("BUILTIN/ADMINISTRATORS", AssignedServerName)
 
                 ''If the SID information for the builtin admin path is available.
                 If Not BistrAdminGroupSID = "" Then
-                    GetGroupInfoFromSID(BistrAdminSIDLocalizedgroup, temgroupto)
+                    temgroupto = GetAccountSid(BistrAdminSIDLocalizedgroup, AssignedServerName)
                     If Not temgroupto = "" Then
                         ''Get GroupToken value for the admin group SID.
                         GetGroupTokenFrompath(BistrAdminGroupSID, admintoken)

@@ -160,7 +160,7 @@ Partial Public Class BuiltinReports
             FolderAcl = FolderSecurity.GetAccessRules(True, True, GetType(SecurityIdentifier))
 
             'check for share level 
-            GetPermissions(FolderSecurity, pSrcFolderName, strShareFolder)
+            GetOwnerName(FolderSecurity, pSrcFolderName, strShareFolder)
             strfoldername = GetShareFolderNameFromUNCPath(mstrCurrentFolderPath)
             strfoldername = Path.GetFileName(strfoldername)
 
@@ -192,8 +192,8 @@ Partial Public Class BuiltinReports
             If Not (IsEqualACE(strFolderPath)) Then
                 ' The principal breakdown runs only when the MainTable insert returns True. A
                 ' failed insert skips it for this folder.
-                If InsertFolderSecurity(MainTable, pSrcFolderName, strfoldername, strParentFolderName, strFolderPath, strShareFolder, "", "") Then
-                    SeperatePrincipalsFromAceList(strfoldername, strParentFolderName, strFolderPath, pSrcFolderName, strShareFolder)
+                If StoreSearchProperties(MainTable, pSrcFolderName, strfoldername, strParentFolderName, strFolderPath, strShareFolder, "", "") Then
+                    SeperatePrincipalsFromAceListUsingDictionary(strfoldername, strParentFolderName, strFolderPath, pSrcFolderName, strShareFolder)
                     ' Leaving from inside the Try still runs the Finally block.
                     Exit Sub
                 End If
@@ -203,8 +203,8 @@ Partial Public Class BuiltinReports
                 CheckInherit = SAME_AS_PARENT
                 CheckAppllicableFor = SAME_AS_PARENT
                 sDomainName = YES
-                InsertFolderSecurity(MainTable, pSrcFolderName, strfoldername, strParentFolderName, strFolderPath, strShareFolder, "", CheckAppllicableFor)
-                InsertintoDepartmentTable(CheckAppllicableFor, strfoldername, strParentFolderName, strFolderPath, pSrcFolderName, CheckInherit, "", "", sDomainName, TYPE_FOLDER)
+                StoreSearchProperties(MainTable, pSrcFolderName, strfoldername, strParentFolderName, strFolderPath, strShareFolder, "", CheckAppllicableFor)
+                StoreSearchBasicPermission(CheckAppllicableFor, strfoldername, strParentFolderName, strFolderPath, pSrcFolderName, CheckInherit, "", "", sDomainName, TYPE_FOLDER)
             End If
         Catch ex As Exception
             ' Error number 5 gets a fixed access-denied message instead of Err.Description.
@@ -285,7 +285,7 @@ Partial Public Class BuiltinReports
                 ' from the previous ACE carries over. When PropSubfolders stays False, the stored
                 ' text is the return value (CheckInherit). When it is True, the stored text is
                 ' CheckAppllicableFor.
-                CheckInherit = GetPermType(ace.FileSystemRights, PropSubfolders, CheckAppllicableFor)
+                CheckInherit = InterpretAccessMaskBasicRights(ace.FileSystemRights, PropSubfolders, CheckAppllicableFor)
                 CheckAppllicablePFor = CheckInherit
                 If ace.AccessControlType = System.Security.AccessControl.AccessControlType.Allow Then
                     If (strPrincipalType = "Alias") Or (strPrincipalType = "Group") Then
@@ -717,9 +717,9 @@ Partial Public Class BuiltinReports
             ' mDeletedReplacements selects the row-by-row insert; otherwise all dictionaries go in
             ' one bulk call.
             If mDeletedReplacements.Count > 0 Then
-                InsertintoDepartmentTable(users, Allowpermissions, Denypermissions, aliases, Localaphpermissions, Localadllpermissions, wellknown, Allowpermissionsni, DenypermissionsNI, strParentServerName, strParentFolderPath, strFolderPath, pSrcFolderName, pSubfolderAppliedOnly, TYPE_FOLDER)
+                SearchForSpecificUsersPermissionFromDictionary(users, Allowpermissions, Denypermissions, aliases, Localaphpermissions, Localadllpermissions, wellknown, Allowpermissionsni, DenypermissionsNI, strParentServerName, strParentFolderPath, strFolderPath, pSrcFolderName, pSubfolderAppliedOnly, TYPE_FOLDER)
             Else
-                BulkInsertintoDepartmentTable(users, Allowpermissions, Denypermissions, aliases, Localaphpermissions, Localadllpermissions, wellknown, Allowpermissionsni, DenypermissionsNI, strParentServerName, strParentFolderPath, strFolderPath, pSrcFolderName, pSubfolderAppliedOnly, TYPE_FOLDER)
+                SearchForSpecificUsersPermissionFromDictionaryForNiAcecontrolType(users, Allowpermissions, Denypermissions, aliases, Localaphpermissions, Localadllpermissions, wellknown, Allowpermissionsni, DenypermissionsNI, strParentServerName, strParentFolderPath, strFolderPath, pSrcFolderName, pSubfolderAppliedOnly, TYPE_FOLDER)
             End If
 
         Catch ex As Exception

@@ -86,9 +86,9 @@ Partial Public Class BuiltinReports
 
                 ' strPermission, the result of this three-argument call, is the text the
                 ' *_LongDate dictionaries store.
-                strPermission = GetPermissionForFileSystem(CurrentAccessControlEntry.FileSystemRights, WellKnownOrRemoteMachine, FSAceToCommaSeperated)
+                strPermission = InterpretAccessMaskBasicRights(CurrentAccessControlEntry.FileSystemRights, WellKnownOrRemoteMachine, FSAceToCommaSeperated)
                 ' The one-argument call gives the text stored in the *_SplPerm dictionaries.
-                LongFSPerm = GetPermissionForFileSystem(CurrentAccessControlEntry.FileSystemRights)
+                LongFSPerm = InterpretAccesMaskEffectiveRights(CurrentAccessControlEntry.FileSystemRights)
                 StrFSperm = strPermission
 
                 ' This overwrites whatever the three-argument call left in FSAceToCommaSeperated.
@@ -505,7 +505,7 @@ Partial Public Class BuiltinReports
             ' Both handlers receive the same nine dictionaries, the two tables, the folder details
             ' and TYPE_FOLDER. Only the choice of handler depends on en.
             If en.Count > 0 Then
-                HandleBuiltinReportPermTables_Folder(AllUsers, _
+                SearchForSpecificUsersPermissionFromDictionary(AllUsers, _
                                                      DominUsers_LongDate, _
                                                      DominUsers_SplPerm, _
                                                      AllGroups, _
@@ -517,7 +517,7 @@ Partial Public Class BuiltinReports
                                                      UserTable, GroupTable, _
                                                      vFolderPath, vReportType, vReportTitle, TYPE_FOLDER)
             Else
-                HandleBuiltinReportPermTablesDefault_Folder(AllUsers, _
+                SearchAllItemsPermissionFromDictionary(AllUsers, _
                                                             DominUsers_LongDate, _
                                                             DominUsers_SplPerm, _
                                                             AllGroups, _

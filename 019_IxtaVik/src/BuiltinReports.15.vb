@@ -111,12 +111,12 @@ Partial Public Class BuiltinReports
 
                 mSpecialPermission = String.Empty
                 'Get the basic permission string and the special permission
-                mPermission = GetBasicPermissionStringAndGetSpecialPermission(mFileSystemAccessRule.FileSystemRights, False, mSpecialPermission)
+                mPermission = InterpretAccessMaskBasicRights(mFileSystemAccessRule.FileSystemRights, False, mSpecialPermission)
 
                 'Get the special permission column name
-                mColumnName = strSpecialPermissionCommaSeperatedInMultiple(mFileSystemAccessRule.FileSystemRights)
+                mColumnName = InterpretAccesMaskEffectiveRights(mFileSystemAccessRule.FileSystemRights)
                 mPermissionLookupValue = mPermission
-                ' The value GetBasicPermissionStringAndGetSpecialPermission wrote back through
+                ' The value InterpretAccessMaskBasicRights wrote back through
                 ' mSpecialPermission is replaced here. The special maps therefore hold the column
                 ' list built from the raw FileSystemRights, not that call's output.
                 mSpecialPermission = mColumnName
@@ -711,14 +711,14 @@ Partial Public Class BuiltinReports
             ' mArkACEList has to be assigned before this method runs. If it is Nothing, Count
             ' throws, the Catch logs it and nothing is stored for this file. Only its count
             ' matters here: a non-empty list goes to
-            ' GenerifyToInsertUserGroupWellKnownInLocalTableForFile, an empty one to
-            ' InsertHereinToLocalTable. Both receive the same nine maps and TYPE_FILE.
+            ' SearchForSpecificUsersPermissionFromDictionary, an empty one to
+            ' SearchAllItemsPermissionFromDictionary. Both receive the same nine maps and TYPE_FILE.
             If mArkACEList.Count > 0 Then
 
-                GenerifyToInsertUserGroupWellKnownInLocalTableForFile(mSSIDbyUser, mPermissionbyUser, mSpecialPermissionbyUser, mSSIDbyAliasGroup, mPermissionbyAliasGroup, mSpecialPermissionbyAliasGroup, mSSIDbyWellKnown, mPermissionbyWellKnown, mSpecialPermissionbyWellKnown, pSID, pNTAccount, pPath, pTargetTID, pQueuedWhen, TYPE_FILE)
+                SearchForSpecificUsersPermissionFromDictionary(mSSIDbyUser, mPermissionbyUser, mSpecialPermissionbyUser, mSSIDbyAliasGroup, mPermissionbyAliasGroup, mSpecialPermissionbyAliasGroup, mSSIDbyWellKnown, mPermissionbyWellKnown, mSpecialPermissionbyWellKnown, pSID, pNTAccount, pPath, pTargetTID, pQueuedWhen, TYPE_FILE)
 
             Else
-                InsertHereinToLocalTable(mSSIDbyUser, mPermissionbyUser, mSpecialPermissionbyUser, mSSIDbyAliasGroup, mPermissionbyAliasGroup, mSpecialPermissionbyAliasGroup, mSSIDbyWellKnown, mPermissionbyWellKnown, mSpecialPermissionbyWellKnown, pSID, pNTAccount, pPath, pTargetTID, pQueuedWhen, TYPE_FILE)
+                SearchAllItemsPermissionFromDictionary(mSSIDbyUser, mPermissionbyUser, mSpecialPermissionbyUser, mSSIDbyAliasGroup, mPermissionbyAliasGroup, mSpecialPermissionbyAliasGroup, mSSIDbyWellKnown, mPermissionbyWellKnown, mSpecialPermissionbyWellKnown, pSID, pNTAccount, pPath, pTargetTID, pQueuedWhen, TYPE_FILE)
 
             End If
 

@@ -283,10 +283,10 @@ Partial Public Class BuiltinReports
             ' non-empty selection sends the same dictionaries to the default share permissions
             ' report; otherwise they go to the built-in report builder.
             If en.Count > 0 Then
-                PrepareDictionaryForDefaultSharePermissionssReport(dctUsers, dctUser_MemberOf_MemberOfType, dctPrincipalsWithYesInheritance, dctGroups, dctPrincipalsWith_NO_Inheritance, dctPermissions_GroupsAndUsers, dctWellKnownSid, dctGroups_Users_WKS, dctPermissions_WellKnownSid, strServerName, strShareName, strFolderPath, strServerNameFromPath, strFolderNameFromPath, TYPE_FOLDER)
+                SearchForSpecificUsersPermissionFromDictionary(dctUsers, dctUser_MemberOf_MemberOfType, dctPrincipalsWithYesInheritance, dctGroups, dctPrincipalsWith_NO_Inheritance, dctPermissions_GroupsAndUsers, dctWellKnownSid, dctGroups_Users_WKS, dctPermissions_WellKnownSid, strServerName, strShareName, strFolderPath, strServerNameFromPath, strFolderNameFromPath, TYPE_FOLDER)
             Else
-                PrepareDictionaryForBuiltinReports(dctUsers, dctUser_MemberOf_MemberOfType, dctPrincipalsWithYesInheritance, dctGroups, dctPrincipalsWith_NO_Inheritance, dctPermissions_GroupsAndUsers, dctWellKnownSid, dctGroups_Users_WKS, dctPermissions_WellKnownSid, strServerName, strShareName, strFolderPath, strServerNameFromPath, strFolderNameFromPath, TYPE_FOLDER)
-            End If 'End If for CheckIfDefaultReportIsSelected
+                SearchAllItemsPermissionFromDictionary(dctUsers, dctUser_MemberOf_MemberOfType, dctPrincipalsWithYesInheritance, dctGroups, dctPrincipalsWith_NO_Inheritance, dctPermissions_GroupsAndUsers, dctWellKnownSid, dctGroups_Users_WKS, dctPermissions_WellKnownSid, strServerName, strShareName, strFolderPath, strServerNameFromPath, strFolderNameFromPath, TYPE_FOLDER)
+            End If 'End If for GetAccountsToSearch
         Catch ex As Exception
             ' Any failure ends processing of this folder. Only the error is logged, and the
             ' dictionaries built so far are not passed on.
@@ -489,7 +489,7 @@ Partial Public Class BuiltinReports
         Try
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Arrow
             ' Stores the two result table names for the scan. g_strFolderSecurityTable is later passed to
-            ' FillFileRecords as the table for file rows.
+            ' StoreFileSecuirty as the table for file rows.
             g_strMainTable = strTableName1
             g_strFolderSecurityTable = strTableName2
             Dim intCount As Integer
@@ -513,7 +513,7 @@ Partial Public Class BuiltinReports
                 ' The report selection is worked out again for every share.
                 ' SeperatePrincipalsFromAceListUsingDictionary reads en to choose its report
                 ' routine.
-                en = CheckIfDefaultReportIsSelected(ReportName)
+                en = GetAccountsToSearch(ReportName)
 
                 ' The level value is converted with CLng, so each entry in varSubFolderlevelList
                 ' must be numeric.
@@ -549,9 +549,9 @@ Partial Public Class BuiltinReports
 
             objFileSecurityFolder = IO.File.GetAccessControl(strFolderPath)
             objACLs = objFileSecurityFolder.GetAccessRules(True, True, GetType(Security.Principal.SecurityIdentifier))
-            GetDomainNamefromIdentityReference(objFileSecurityFolder, strServerName, strServer)
+            GetFileOwnerName(objFileSecurityFolder, strServerName, strServer)
             CheckResourceType(strFolderPath, strObjectType)
-            strShareName = GetShareFolderNameFromUNCPath(strShareFolderPath)
+            strShareName = GetShareFolderNameFromUNCPath(mstrCurrentFolderPath)
             strShareName = System.IO.Path.GetFileName(strShareName)
             ' The object name shown in the report is the last path segment. For a folder that is
             ' not the share root, tempObjectPath becomes its parent with a leading "\\".
@@ -561,8 +561,8 @@ Partial Public Class BuiltinReports
             ElseIf strObjectType = TYPE_FOLDER Then
                 ' The share root compares equal to its own path, so its object path is the share
                 ' path itself rather than a parent folder.
-                If String.Equals(strShareFolderPath, strFolderPath) Then
-                    tempObjectPath = strShareFolderPath
+                If String.Equals(mstrCurrentFolderPath, strFolderPath) Then
+                    tempObjectPath = mstrCurrentFolderPath
                     strObjectPath = GetShareFolderNameFromUNCPath(strFolderPath)
                     strObjectPath = System.IO.Path.GetFileName(strObjectPath)
                 Else
@@ -583,13 +583,13 @@ Partial Public Class BuiltinReports
             'TO CHK WHETHER OBJECT IS LOCAL TO SHARE
             If Not IsEqualACE_File(strFolderPath) Then
                 'REPORT - OBJECTS WHOSE INHERITANCE IS ENABLED AND ARE NON - LOCAL
-                If SearchInheritedFileObjects(MainTable, strServerName, strShareName, strObjectPath, strObjectType, strFolderPath, strServer) Then
-                    ' Pages are written only when SearchInheritedFileObjects returns True. Files
+                If StoreFileProperties(MainTable, strServerName, strShareName, strObjectPath, strObjectType, strFolderPath, strServer) Then
+                    ' Pages are written only when StoreFileProperties returns True. Files
                     ' and folders go to different page writers.
                     If strObjectType = TYPE_FILE Then
-                        writeOutputInInheritedObjFileObjages(strShareName, strObjectPath, strFolderPath, strServerName)
+                        SeperateUserAndGroupsFromAceListUsingDictionaryFile(strShareName, strObjectPath, strFolderPath, strServerName)
                     Else
-                        writeOutputInInheritedObjFolderPages(strShareName, strObjectPath, strFolderPath, strServerName)
+                        SeperateUserAndGroupsFromAceListUsingDictionaryFolderFile(strShareName, strObjectPath, strFolderPath, strServerName)
                     End If
                 End If
             Else
@@ -602,10 +602,10 @@ Partial Public Class BuiltinReports
                     strIsInherited = YES
                     ' The result of this call is not tested, so the file records below are filled
                     ' whether or not it finds anything.
-                    SearchInheritedFileObjects(MainTable, strServerName, strShareName, strObjectPath, strObjectType, strFolderPath, strServer)
+                    StoreFileProperties(MainTable, strServerName, strShareName, strObjectPath, strObjectType, strFolderPath, strServer)
 
                     'Call FOr Files
-                    FillFileRecords(g_strFolderSecurityTable, strServerName, strShareName, strObjectPath, strFolderPath, strInheritedFrom, strPermAndInheritMsg, strIsInherited, strIsSuppressed, strObjectType)
+                    StoreFileSecuirty(g_strFolderSecurityTable, strServerName, strShareName, strObjectPath, strFolderPath, strInheritedFrom, strPermAndInheritMsg, strIsInherited, strIsSuppressed, strObjectType)
                 End If
             End If
 

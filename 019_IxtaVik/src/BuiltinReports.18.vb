@@ -373,7 +373,7 @@ Partial Public Class BuiltinReports
     End Function
 
     ''' <summary>
-    ''' Rewrites every value in place with the result of GetPermissionsName. The keys stay the same.
+    ''' Rewrites every value in place with the result of RemoveRepeatedPermissionsFromString. The keys stay the same.
     ''' </summary>
     Public Function FilterExactPermissions(ByRef HoldingPermissions As Dictionary(Of String, String)) As Boolean
         Dim strPermissions As String
@@ -387,7 +387,7 @@ Partial Public Class BuiltinReports
             For Each PermissionKey In New List(Of String)(PermissionKeys)
                 strPermissions = String.Empty
                 HoldingPermissions.TryGetValue(PermissionKey, strPermissions)
-                HoldingPermissions(PermissionKey) = GetPermissionsName(strPermissions)
+                HoldingPermissions(PermissionKey) = RemoveRepeatedPermissionsFromString(strPermissions)
 
             Next
         Catch ex As Exception

@@ -418,11 +418,11 @@ Partial Public Class BuiltinReports
             'Get list of accessrules
             AccessRules = FileSecurity.GetAccessRules(True, True, GetType(System.Security.Principal.SecurityIdentifier))
             'Get Special Permissions for each account
-            GetFileListedPermission(FileSecurity, strSearchServer, strPermissions)
+            GetFileOwnerName(FileSecurity, strSearchServer, strPermissions)
             'Get file type
             CheckResourceType(strFilePath, strType)
             'To get shareName from parent folder path
-            strShareName = GetShareFolderNameFromUNCPath(strParentFolderPath)
+            strShareName = GetShareFolderNameFromUNCPath(mstrCurrentFolderPath)
             'store last part of the share path as share name
             strShareName = Path.GetFileName(strShareName)
 
@@ -432,9 +432,9 @@ Partial Public Class BuiltinReports
                 strFileName = Path.GetFileName(strName)
             ElseIf strType = TYPE_FOLDER Then ' Folder Type
                 'Same folder string name for parent and child
-                If String.Equals(strParentFolderPath, strFilePath) Then
+                If String.Equals(mstrCurrentFolderPath, strFilePath) Then
                     'Get parent folder
-                    strName = strParentFolderPath
+                    strName = mstrCurrentFolderPath
                     'Get shared folder name
                     strFileName = GetShareFolderNameFromUNCPath(strFilePath)
                     strFileName = Path.GetFileName(strFileName)
@@ -457,14 +457,14 @@ Partial Public Class BuiltinReports
 
             If Not IsEqualACE_File(strFilePath) Then
                 'Store Advance File Permission to table
-                If StoreSharePermissions(MainTable, strSearchServer, strShareName, strFileName, strFilePath, strPermissions, strType, "") Then
+                If StoreSearchProperties(MainTable, strSearchServer, strShareName, strFileName, strFilePath, strPermissions, strType, "") Then
                     'Find each account permissions to store permission in report result table
                     If strType = TYPE_FILE Then
                         'Get account list for objects [folder/file]
-                        GetAdvancedFolderPermissions(strShareName, strFileName, strFilePath, strSearchServer, strPermissions)
+                        SeperatePrincipalsFromAceListUsingDictionary_FILE(strShareName, strFileName, strFilePath, strSearchServer, strPermissions)
                     Else
                         'Get account list for objects [folder/file]
-                        GetChildFolderPermissions(strShareName, strFileName, strFilePath, strSearchServer, strPermissions)
+                        SeperatePrincipalsFromAceListUsingDictionaryForShare(strShareName, strFileName, strFilePath, strSearchServer, strPermissions)
                     End If
                 End If
             Else
@@ -475,10 +475,10 @@ Partial Public Class BuiltinReports
                     strAppliedStatus = SAME_AS_PARENT
                     strInherited = YES
                     'Insert Advanced NTFS permission same as parent values for each object [Parent/Child] 
-                    StoreSharePermissions(MainTable, strSearchServer, strShareName, strFileName, strFilePath, strPermissions, strType, "")
+                    StoreSearchProperties(MainTable, strSearchServer, strShareName, strFileName, strFilePath, strPermissions, strType, "")
 
                     ' Store special permission for each user account in result table
-                    StoreSearchAdvancedPermissions(strAppliedStatus, strShareName, strFileName, strFilePath, strSearchServer, strACEType, "", "", strInherited, strType)
+                    StoreSearchBasicPermission(strAppliedStatus, strShareName, strFileName, strFilePath, strSearchServer, strACEType, "", "", strInherited, strType)
                 End If
             End If
         Catch ex As Exception

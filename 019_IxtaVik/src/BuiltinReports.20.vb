@@ -82,7 +82,7 @@ Partial Public Class BuiltinReports
                 ' The returned text is the basic listing, and extractAllowPermissionAdvanced
                 ' carries the advanced one. Only one of the two is stored per ACE, depending on
                 ' AllowPermission.
-                extractAllowPermission = FileSystemRightsToList(perm.FileSystemRights, AllowPermission, extractAllowPermissionAdvanced)
+                extractAllowPermission = InterpretAccessMaskBasicRights(perm.FileSystemRights, AllowPermission, extractAllowPermissionAdvanced)
 
                 ' strListingAllow is the value stored in the "Allow" dictionaries. It is
                 ' overwritten for every ACE.
@@ -624,9 +624,9 @@ Partial Public Class BuiltinReports
             ' two ByRef inherited listings and the TYPE_FILE tag. If en has never been assigned,
             ' this line throws, and the Catch logs it instead of merging.
             If en.Count > 0 Then
-                MergePermissionLists(UserPrincipalsWithACE, UserAllowPrincipalsWithACE, UserDenyPrincipalsWithACE, GroupPrincipalsWithACE, GroupAllowPrincipalsWithACE, GroupDenyPrincipalsWithACE, WellknownPrincipalsWithACE, WellknownAllowPrincipalsWithACE, WellknownDenyPrincipalsWithACE, InheritedBasicPermssions, InheritedAdvancedPermissions, strFolderPath, strShareName, strShareFolderName, TYPE_FILE)
+                SearchForSpecificUsersPermissionFromDictionary(UserPrincipalsWithACE, UserAllowPrincipalsWithACE, UserDenyPrincipalsWithACE, GroupPrincipalsWithACE, GroupAllowPrincipalsWithACE, GroupDenyPrincipalsWithACE, WellknownPrincipalsWithACE, WellknownAllowPrincipalsWithACE, WellknownDenyPrincipalsWithACE, InheritedBasicPermssions, InheritedAdvancedPermissions, strFolderPath, strShareName, strShareFolderName, TYPE_FILE)
             Else
-                MergePermissionListsWithoutInheritedType(UserPrincipalsWithACE, UserAllowPrincipalsWithACE, UserDenyPrincipalsWithACE, GroupPrincipalsWithACE, GroupAllowPrincipalsWithACE, GroupDenyPrincipalsWithACE, WellknownPrincipalsWithACE, WellknownAllowPrincipalsWithACE, WellknownDenyPrincipalsWithACE, InheritedBasicPermssions, InheritedAdvancedPermissions, strFolderPath, strShareName, strShareFolderName, TYPE_FILE)
+                SearchAllItemsPermissionFromDictionary(UserPrincipalsWithACE, UserAllowPrincipalsWithACE, UserDenyPrincipalsWithACE, GroupPrincipalsWithACE, GroupAllowPrincipalsWithACE, GroupDenyPrincipalsWithACE, WellknownPrincipalsWithACE, WellknownAllowPrincipalsWithACE, WellknownDenyPrincipalsWithACE, InheritedBasicPermssions, InheritedAdvancedPermissions, strFolderPath, strShareName, strShareFolderName, TYPE_FILE)
 
             End If
 

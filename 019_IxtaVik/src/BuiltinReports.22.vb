@@ -419,7 +419,7 @@ Partial Public Class BuiltinReports
                 mstrCurrentUserName = String.Empty
                 mstrCurrentUsersPassword = String.Empty
                 GetUserNamePasswordForDomain(strDomainName, mstrCurrentUserName, mstrCurrentUsersPassword)
-                AssignedDomainController = GetPDCName(strDomainName, mstrCurrentUserName, mstrCurrentUsersPassword, Nothing)
+                AssignedDomainController = mGlob.GetPDCName(strDomainName, mstrCurrentUserName, mstrCurrentUsersPassword, Nothing)
                 ' Credentials are cleared after the controller lookup and fetched again below only
                 ' when IncludeMembership needs them.
                 mstrCurrentUserName = String.Empty
@@ -650,13 +650,13 @@ Partial Public Class BuiltinReports
             varAuthCol = varFrdInfo.GetAccessRules(True, True, GetType(Security.Principal.SecurityIdentifier))
 
             GetOwnerName(varFrdInfo, StrServerName, strInhertitedFrom)
-            strShareFolderName = GetShareFolderNameFromUNCPath(strShareFolderPath)
+            strShareFolderName = GetShareFolderNameFromUNCPath(mstrCurrentFolderPath)
             strShareFolderName = Path.GetFileName(strShareFolderName)
 
             ' Only the share root itself takes the share folder path as its share name. Deeper
             ' folders take the parent part of their own path with a leading "\\".
-            If String.Equals(strShareFolderPath, strFolderPath) Then
-                strShareName = strShareFolderPath
+            If String.Equals(mstrCurrentFolderPath, strFolderPath) Then
+                strShareName = mstrCurrentFolderPath
                 strResourceName = GetShareFolderNameFromUNCPath(strFolderPath)
                 strResourceName = Path.GetFileName(strResourceName)
             Else
@@ -680,8 +680,8 @@ Partial Public Class BuiltinReports
             ' afterwards. A path already there gets only a "Same as parent" row, and only when
             ' lbhidesamperm is False. With lbhidesamperm set, such folders produce no rows at all.
             If Not IsEqualACE(strFolderPath) Then
-                If FillResultsArray(MainTable, StrServerName, strShareFolderName, strResourceName, strFolderPath, strInhertitedFrom, "", "") Then
-                    SearchAndRemoveDuplicateInMainTable(strShareFolderName, strResourceName, strFolderPath, StrServerName, strInhertitedFrom)
+                If StoreBasicFolderProperties(MainTable, StrServerName, strShareFolderName, strResourceName, strFolderPath, strInhertitedFrom, "", "") Then
+                    ProcessUserAndGroupsFromAceList(strShareFolderName, strResourceName, strFolderPath, StrServerName, strInhertitedFrom)
                 End If
 
             Else
@@ -692,14 +692,14 @@ Partial Public Class BuiltinReports
                     strApplyTo = SAME_AS_PARENT
                     strType = YES
 
-                    FillResultsArray(MainTable, StrServerName, strShareFolderName, strResourceName, strFolderPath, strInhertitedFrom, "", strApplyTo)
+                    StoreBasicFolderProperties(MainTable, StrServerName, strShareFolderName, strResourceName, strFolderPath, strInhertitedFrom, "", strApplyTo)
 
                     ' IsResourceReport decides which compare table writer gets the row. Both write
                     ' to the table name kept in g_strFolderSecurityTable.
                     If Not IsResourceReport Then ' if false is passed then it is shareFolderSubFolderFilePermission
-                        FillResultsArrayForCompareReport(g_strFolderSecurityTable, StrServerName, strShareFolderName, strResourceName, strFolderPath, strApplyTo, strInheritedStatus, strType, strFullPath, strFullComPath, "", "", "")
+                        StoreFolderSecurityProperties(g_strFolderSecurityTable, StrServerName, strShareFolderName, strResourceName, strFolderPath, strApplyTo, strInheritedStatus, strType, strFullPath, strFullComPath, "", "", "")
                     Else
-                        FillResultArrayForResourceFolderSubFolderFilePermission(g_strFolderSecurityTable, StrServerName, strShareFolderName, strResourceName, strFolderPath, strApplyTo, strInheritedStatus, strType, strFullPath, strFullComPath, "", "", "")
+                        StoreBasicFolderSecurity(g_strFolderSecurityTable, StrServerName, strShareFolderName, strResourceName, strFolderPath, strApplyTo, strInheritedStatus, strType, strFullPath, strFullComPath, "", "", "")
                     End If
 
                 End If

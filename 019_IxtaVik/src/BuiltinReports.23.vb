@@ -72,7 +72,7 @@ Partial Public Class BuiltinReports
         Dim strAccessMask As String = String.Empty
         Dim strPermissionType As String = String.Empty
         Dim strTempName As String = String.Empty
-        ' This is reset before each MapAccountRights call so that a split flag from one rule does
+        ' This is reset before each InterpretAccessMaskBasicRights call so that a split flag from one rule does
         ' not carry into the next.
         Dim blnIsIdentityNameExists As Boolean = False
         ' Despite its name, this holds the GetApplyTo text and is stored in the Apply To column,
@@ -133,7 +133,7 @@ Partial Public Class BuiltinReports
                 blnIsIdentityNameExists = False
 
                 'Get the orginal permission type
-                strPermissionType = MapAccountRights(objAuthorizationRuleCol.FileSystemRights, blnIsIdentityNameExists, strAccessMask)
+                strPermissionType = InterpretAccessMaskBasicRights(objAuthorizationRuleCol.FileSystemRights, blnIsIdentityNameExists, strAccessMask)
 
                 'Get the string representing where the permission applies to
                 strInheritedFrom = GetApplyTo(objAuthorizationRuleCol.InheritanceFlags, objAuthorizationRuleCol.PropagationFlags, strFolderPath)
@@ -157,14 +157,14 @@ Partial Public Class BuiltinReports
                 'Group
                 If (strAccountType = "Alias" Or strAccountType = "Group") Then
                     ' "Alias" and "Group" are both reported as "Group" and looked up with
-                    ' ObjectType.G.
+                    ' ObjectType.Group.
                     strSubAccountType = "Group"
-                    enmObjectType = ObjectType.G
+                    enmObjectType = ObjectType.Group
 
                     'User
                 ElseIf strAccountType = "User" Then
                     strSubAccountType = "User"
-                    enmObjectType = ObjectType.U
+                    enmObjectType = ObjectType.User
 
                     'Wellknown user
                 ElseIf strAccountType = "Well Known Sid" Then
@@ -222,12 +222,12 @@ Partial Public Class BuiltinReports
                                objAuthorizationRuleCol.IdentityReference.ToString, sbMemberName.ToString())
                     Else
                         'Store permissions in the existing table
-                        TransposeStoreFolderSecurityProperties(g_strFolderSecurityTable, AssignedServerName, strShareFolderName,
+                        StoreFolderSecurityProperties(g_strFolderSecurityTable, AssignedServerName, strShareFolderName,
                                strSubFolderName, strFolderPath, strAccountName, strPermissionType, strReputationScore, strInheritedFrom, strSubAccountType, strType,
                                objAuthorizationRuleCol.IdentityReference.ToString, sbMemberName.ToString())
                     End If
                 Else
-                    ' MapAccountRights returned a "#"-separated list, and each non-empty piece
+                    ' InterpretAccessMaskBasicRights returned a "#"-separated list, and each non-empty piece
                     ' becomes its own row with the same account, inheritance, access type, SID and
                     ' member text. For example, "A#B#" splits into "A", "B" and "", which writes
                     ' two rows.
@@ -254,7 +254,7 @@ Partial Public Class BuiltinReports
                             Else
 
                                 'Store permissions in the existing table
-                                TransposeStoreFolderSecurityProperties(g_strFolderSecurityTable, AssignedServerName, strShareFolderName,
+                                StoreFolderSecurityProperties(g_strFolderSecurityTable, AssignedServerName, strShareFolderName,
                         strSubFolderName, strFolderPath, strAccountName, temporaryString,
                         strReputationScore, strInheritedFrom, strSubAccountType, strType,
                                objAuthorizationRuleCol.IdentityReference.ToString, sbMemberName.ToString())
@@ -705,7 +705,7 @@ Partial Public Class BuiltinReports
     '''   1.b. Check if the server has already been processed to avoid repetition of the 
     '''        same session for different shares of a single server.
     '''   1.c. The collection if security information for the specified folders is done 
-    '''        through the Private Method GetSecurityInformationForFolders.
+    '''        through the Private Method ProcessUserAndGroupsFromAceList.
     '''</remarks>
     Public Sub GetSharePermisisonsForFiles(ByVal varShareFoldersList As Object(),
                                                  ByVal varEnumShareFolderslevel As Object(),
@@ -800,7 +800,7 @@ Partial Public Class BuiltinReports
 
                 ' The four arrays are parallel and are indexed by the same position. A value that
                 ' CBool, CLng or CStr cannot convert throws, and that ends the whole run.
-                GetSecurityInformationForFolders(strTempServerName,
+                GetListedSubFilePermissions(strTempServerName,
                                                  CStr(varShareFoldersList(intLoopVar)),
                                                  CBool(varEnumShareFolderslevel(intLoopVar)),
                                                  CLng(varSubFolderlevelList(intLoopVar)),

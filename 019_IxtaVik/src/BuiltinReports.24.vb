@@ -62,7 +62,7 @@ Partial Public Class BuiltinReports
                 End If
 
                 Call TranslateAccountSid(DirectCast(AuthorizationRule.IdentityReference, System.Security.Principal.SecurityIdentifier), strCollectionServerName, strResourceOwner, strPrincipalType)
-                strPermissionByAdvanced = GetFolderPermissionNames(AuthorizationRule.FileSystemRights, AllPermsFlag, strAdvancedPermName)
+                strPermissionByAdvanced = InterpretAccessMaskBasicRights(AuthorizationRule.FileSystemRights, AllPermsFlag, strAdvancedPermName)
 
                 strAppliesTo = GetApplyTo(AuthorizationRule.InheritanceFlags, AuthorizationRule.PropagationFlags, strActualPath)
 
@@ -139,9 +139,9 @@ Partial Public Class BuiltinReports
 
                 If AllPermsFlag = False Then
                     If IsResourceReport = False Then
-                        WriteData_FileList(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strPermissionByAdvanced, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
+                        StoreFileSecurity(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strPermissionByAdvanced, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
                     Else
-                        WriteDataToResourceTable(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strPermissionByAdvanced, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
+                        StoreBasicFileSecuirty(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strPermissionByAdvanced, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
                     End If
                 ElseIf AllPermsFlag = True Then
                     ' When AllPermsFlag is True, the rights come back as a "#"-separated list and
@@ -151,9 +151,9 @@ Partial Public Class BuiltinReports
                     For Each strListName As String In strArrayListNames
                         If Not String.IsNullOrEmpty(strListName) Then
                             If IsResourceReport = False Then
-                                WriteData_FileList(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strListName, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
+                                StoreFileSecurity(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strListName, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
                             Else
-                                WriteDataToResourceTable(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strListName, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
+                                StoreBasicFileSecuirty(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strListName, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
                             End If
                         End If
                     Next
@@ -272,19 +272,19 @@ Partial Public Class BuiltinReports
         Dim lst_Bultin_MemberShip As New List(Of String)
         Try
 
-            return_value = fi(strServername, strUserName, 0, 1, ptrInfo, 1024, enteries_read, enteries_to_read)
+            return_value = NetUserGetLocalGroups(strServername, strUserName, 0, 1, ptrInfo, 1024, enteries_read, enteries_to_read)
 
             ' On a return of 5, the session and registry checks run before a second, identical
             ' call. If either check fails, Exit Try returns an empty list.
             If return_value = 5 Then
-                If mDataComGlobals.objRemoteAccessCheck.CheckSessionStatus(strServername, IsInteractive) = False Then
+                If CheckSessionStatus(strServername, IsInteractive) = False Then
                     Exit Try
                 End If
-                If mDataComGlobals.objRemoteAccessCheck.IsRegistryAccessAllowed(strServername, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", 0) = False Then
+                If IsRegistryAccessAllowed(strServername, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", 0) = False Then
                     Exit Try
                 End If
 
-                return_value = fi(strServername, strUserName, 0, 1, ptrInfo, 1024, enteries_read, enteries_to_read)
+                return_value = NetUserGetLocalGroups(strServername, strUserName, 0, 1, ptrInfo, 1024, enteries_read, enteries_to_read)
                 If return_value = 0 Then
                     For iterator = 0 To enteries_read - 1
                         g_blnCancel = objProcessingDlg.mblnCollectionCanceled
@@ -308,7 +308,7 @@ Partial Public Class BuiltinReports
                     NetApiBufferFree(ptrInfo)
                 End If
             Else
-                return_value = fi(strServername, strUserName, 0, 1, ptrInfo, 1024, enteries_read, enteries_to_read)
+                return_value = NetUserGetLocalGroups(strServername, strUserName, 0, 1, ptrInfo, 1024, enteries_read, enteries_to_read)
                 If return_value = 0 Then
                     For iterator = 0 To enteries_read - 1
                         g_blnCancel = objProcessingDlg.mblnCollectionCanceled

@@ -43,9 +43,9 @@ Partial Public Class BuiltinReports
                 End If
             End If
 
-            RetVal = cJmiQ(ServerName, LocalGroupName, 0, pmem, -1, er, tr, resumeHandle)
+            RetVal = UserInfo.NetLocalGroupGetMembers(ServerName, LocalGroupName, 0, pmem, -1, er, tr, resumeHandle)
             ' A return of 5 takes a second path: the session check and the registry check below
-            ' must both pass before cJmiQ is called again.
+            ' must both pass before UserInfo.NetLocalGroupGetMembers is called again.
             If RetVal = 5 Then
                 ' When the session check fails, an empty list is returned without a retry.
                 If mFunctions.CheckSessionStatus(ServerName, IsInteractive) = False Then
@@ -54,7 +54,7 @@ Partial Public Class BuiltinReports
                 If mFunctions.IsRegistryAccessAllowed(ServerName, "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", 0) = True Then
                     Dim PmemSzOffset As Integer = 0
 
-                    RetVal = cJmiQ(ServerName, GroupName, 0, pmem, -1, er, tr, resumeHandle)
+                    RetVal = UserInfo.NetLocalGroupGetMembers(ServerName, GroupName, 0, pmem, -1, er, tr, resumeHandle)
                     If RetVal = 0 Then ' Success 
                         For i As Integer = 0 To er - 1
                             ' Entries lie back to back in the buffer, so entry i starts i
@@ -71,7 +71,7 @@ Partial Public Class BuiltinReports
                             End If
                         Next
                     End If
-                    ' The buffer from cJmiQ is released after every entry has been read, whether
+                    ' The buffer from UserInfo.NetLocalGroupGetMembers is released after every entry has been read, whether
                     ' or not the retry returned 0.
                     NetApiBufferFree(pmem)
                 End If
@@ -80,7 +80,7 @@ Partial Public Class BuiltinReports
                 Dim fqp As Localgroup_Members_Info_3
                 Dim ncopies_measure As Integer = 0
 
-                RetVal = cJmiQ(ServerName, LocalGroupName, 0, pmem, -1, er, tr, resumeHandle)
+                RetVal = UserInfo.NetLocalGroupGetMembers(ServerName, LocalGroupName, 0, pmem, -1, er, tr, resumeHandle)
                 If RetVal = 0 Then
 
                     For i As Integer = 0 To er - 1
@@ -431,7 +431,7 @@ Partial Public Class BuiltinReports
 
                 End If
                 ' en is rebuilt from ReportName for every share before its folders are read.
-                en = GetBasicPermissionsList(ReportName)
+                en = GetAccountsToSearch(ReportName)
                 SearchSubFolderAuditPermissions(strServerName, CStr(varShareFoldersList(i)), CBool(varEnumShareFolderslevel(i)), CLng(varSubFolderlevelList(i)), blnHideIdenticalPermissons, CStr(varShareDomainList(i)))
 
             Next
@@ -498,7 +498,7 @@ Partial Public Class BuiltinReports
 
     ''' <summary>
     ''' Writes one folder's owner and audit rows. A path that fails IsEqualACEForAudit gets a row only
-    ''' when CheckExistingFolderListAuditpermission returns True. A shared path gets a "Same as
+    ''' when StoreSearchProperties returns True. A shared path gets a "Same as
     ''' parent" row unless bhidesameperm is set.
     ''' </summary>
     Private Sub GetAccesscontrol(ByVal strServerName As String, ByVal strFolderpath As String, ByVal bhidesameperm As Boolean)
@@ -547,8 +547,8 @@ Partial Public Class BuiltinReports
             ' Both branches leave the method here, so a path that fails IsEqualACEForAudit never
             ' reaches the "Same as parent" row below.
             If IsEqualACEForAudit(strFolderpath) = False Then
-                If CheckExistingFolderListAuditpermission(MainTable, strServerName, ShareFolderName, FolderName, strFolderpath, objectOwner, "", "") = True Then
-                    InsertInfolderAuditpermission(ShareFolderName, FolderName, strFolderpath, strServerName, objectOwner)
+                If StoreSearchProperties(MainTable, strServerName, ShareFolderName, FolderName, strFolderpath, objectOwner, "", "") = True Then
+                    SeperateAuditEntriesFromAceListForFolder(ShareFolderName, FolderName, strFolderpath, strServerName, objectOwner)
                     Exit Sub
                 Else
                     Exit Sub
@@ -561,9 +561,9 @@ Partial Public Class BuiltinReports
                     strDefaultADObjectType = SAME_AS_PARENT
                     AclRights_Deny = YES
                     ' The row below is written whatever value this check returns.
-                    CheckExistingFolderListAuditpermission(MainTable, strServerName, ShareFolderName, FolderName, strFolderpath, objectOwner, "", strDefaultADObjectType)
+                    StoreSearchProperties(MainTable, strServerName, ShareFolderName, FolderName, strFolderpath, objectOwner, "", strDefaultADObjectType)
 
-                    SearchForAllPermissionsInsertItem(strDefaultADObjectType, ShareFolderName, FolderName, strFolderpath, strServerName, strADObjectDomain, "", "", AclRights_Deny, TYPE_FOLDER)
+                    StoreSearchBasicPermission(strDefaultADObjectType, ShareFolderName, FolderName, strFolderpath, strServerName, strADObjectDomain, "", "", AclRights_Deny, TYPE_FOLDER)
                 End If
             End If
 

@@ -81,11 +81,11 @@ Partial Public Class BuiltinReports
                 ' carry over to the next.
                 Dim FoundSysFiles As Boolean = False
 
-                AllowSysRights = getActrightsfromFSRights(ar.FileSystemRights, FoundSysFiles, FolderACE)
+                AllowSysRights = InterpretAccessMaskBasicRights(ar.FileSystemRights, FoundSysFiles, FolderACE)
 
                 ' The same FileSystemRights value is rendered two ways. Each rendering goes into
                 ' the matching dictionary of each pair.
-                AllowSpecialSysPermission = getBasicPermissions(ar.FileSystemRights)
+                AllowSpecialSysPermission = InterpretAccesMaskEffectiveRights(ar.FileSystemRights)
                 DenySysRights = AllowSysRights
                 FolderACE = AllowSpecialSysPermission
 
@@ -130,8 +130,8 @@ Partial Public Class BuiltinReports
                             End If
 
                             ' Each group key is written to two dictionaries. dictAllowGroup holds
-                            ' the getActrightsfromFSRights form and dictAllowPermission holds the
-                            ' getBasicPermissions form of the same rule, under the same key.
+                            ' the InterpretAccessMaskBasicRights form and dictAllowPermission holds the
+                            ' InterpretAccesMaskEffectiveRights form of the same rule, under the same key.
                             If Not dictAllowPermission.ContainsKey(ar.IdentityReference.Value + BuiltinReports.SUCCESS) Then
                                 dictAllowPermission.Add(ar.IdentityReference.Value + BuiltinReports.SUCCESS, AllowSpecialSysPermission)
                             Else
@@ -192,8 +192,8 @@ Partial Public Class BuiltinReports
                             End If
 
                             ' The user pair follows the same pattern as the group pair:
-                            ' dictAllowUserNI holds the getActrightsfromFSRights form and
-                            ' dictAllowNonPrincipals the getBasicPermissions form.
+                            ' dictAllowUserNI holds the InterpretAccessMaskBasicRights form and
+                            ' dictAllowNonPrincipals the InterpretAccesMaskEffectiveRights form.
                             If Not dictAllowNonPrincipals.ContainsKey(ar.IdentityReference.Value + BuiltinReports.SUCCESS) Then
                                 dictAllowNonPrincipals.Add(ar.IdentityReference.Value + BuiltinReports.SUCCESS, AllowSpecialSysPermission)
                             Else
@@ -648,15 +648,15 @@ Partial Public Class BuiltinReports
                 End If
             Next
             ' en must be assigned before this method runs; only its Count is read. A non-empty en
-            ' routes the results to GetSortedValueFromDictionarynew, and an empty one to
-            ' GetSortedValueFromDictionary. Both take the same arguments in the same order.
+            ' routes the results to SearchForSpecificUsersAuditFromDictionary, and an empty one to
+            ' GetAllItemsPermissionFromDictionary. Both take the same arguments in the same order.
             If en.Count > 0 Then
                 ' The nine dictionaries are passed as three groups of names plus two rights forms:
                 ' users, then groups, then well-known accounts. The sorter's parameter order must
                 ' stay in step with this call.
-                GetSortedValueFromDictionarynew(dictAllowUser, dictAllowUserNI, dictAllowNonPrincipals, dictAllowGroupName, dictAllowGroup, dictAllowPermission, dictAllowGroupPrincipal, dictAllowDistinctName, dictAllowPermissionSysName, AccountType, SubAccountType, FolderPath, SubFilename, SubfolderName, TYPE_FOLDER)
+                SearchForSpecificUsersAuditFromDictionary(dictAllowUser, dictAllowUserNI, dictAllowNonPrincipals, dictAllowGroupName, dictAllowGroup, dictAllowPermission, dictAllowGroupPrincipal, dictAllowDistinctName, dictAllowPermissionSysName, AccountType, SubAccountType, FolderPath, SubFilename, SubfolderName, TYPE_FOLDER)
             Else
-                GetSortedValueFromDictionary(dictAllowUser, dictAllowUserNI, dictAllowNonPrincipals, dictAllowGroupName, dictAllowGroup, dictAllowPermission, dictAllowGroupPrincipal, dictAllowDistinctName, dictAllowPermissionSysName, AccountType, SubAccountType, FolderPath, SubFilename, SubfolderName, TYPE_FOLDER)
+                GetAllItemsPermissionFromDictionary(dictAllowUser, dictAllowUserNI, dictAllowNonPrincipals, dictAllowGroupName, dictAllowGroup, dictAllowPermission, dictAllowGroupPrincipal, dictAllowDistinctName, dictAllowPermissionSysName, AccountType, SubAccountType, FolderPath, SubFilename, SubfolderName, TYPE_FOLDER)
             End If
 
         Catch ex As Exception

@@ -75,7 +75,7 @@ Partial Public Class BuiltinReports
                 End If
 
                 'Get the dictionary object of all the permission for the folder
-                m_allAccountsDictionary = GetStatusDictionary(ReportName)
+                m_allAccountsDictionary = GetAccountsToSearch(ReportName)
 
                 ' The level, sublevel and domain arrays are read at the same index as the share
                 ' list, so all four must stay in the same order. A value that CBool or CLng cannot
@@ -263,14 +263,14 @@ Partial Public Class BuiltinReports
             If Not IsEqualACEForFileAudit(strFileAuditDirectoryParentName) Then
                 ' Audit properties are written only when the main row insert reports success, so a
                 ' failed insert leaves no orphan property rows.
-                If InsertFileFolderAuditData(MainTable, strCurrentServer, strShareFolderName, strAuditDirectoryName, _
+                If StoreSearchProperties(MainTable, strCurrentServer, strShareFolderName, strAuditDirectoryName, _
                                            strFileAuditDirectoryParentName, strPermissionOwner, strAuditType, String.Empty) Then
 
                     If strAuditType = TYPE_FILE Then
-                        AuditFileProperties(strShareFolderName, strAuditDirectoryName, strFileAuditDirectoryParentName, _
+                        SeperateBasicandSpecialPermFromAceFileListForConfiguration(strShareFolderName, strAuditDirectoryName, strFileAuditDirectoryParentName, _
                                             strCurrentServer, strPermissionOwner)
                     Else
-                        AuditFolderProperties(strShareFolderName, strAuditDirectoryName, strFileAuditDirectoryParentName, _
+                        SeperateAuditEntriesFromAceListForFolder(strShareFolderName, strAuditDirectoryName, strFileAuditDirectoryParentName, _
                                           strCurrentServer, strPermissionOwner)
                     End If
                 End If
@@ -284,11 +284,11 @@ Partial Public Class BuiltinReports
                 ' column, with empty account fields.
                 strAction = YES
                 'Insert the folder details 
-                InsertFileFolderAuditData(MainTable, strCurrentServer, strShareFolderName, strAuditDirectoryName, _
+                StoreSearchProperties(MainTable, strCurrentServer, strShareFolderName, strAuditDirectoryName, _
                                           strFileAuditDirectoryParentName, strPermissionOwner, strAuditType, String.Empty)
 
                 'Insert the Permission of the folder when the user checks out the permission checkbox
-                InsertAuditFolderPermissionData(strIsExplicit, strShareFolderName, strAuditDirectoryName, _
+                StoreSearchBasicPermission(strIsExplicit, strShareFolderName, strAuditDirectoryName, _
                                                 strFileAuditDirectoryParentName, strCurrentServer, strAccessMask, _
                                                 String.Empty, String.Empty, strAction, strAuditType)
             End If

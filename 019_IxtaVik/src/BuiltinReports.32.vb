@@ -82,11 +82,11 @@ Partial Public Class BuiltinReports
                 Dim IsSimplePerm As Boolean = False
                 ' The Boolean and the ByRef string filled by this call are not read after the next
                 ' lines.
-                mlistString = GetBasicPermissionFileFolder(objAuditRule.FileSystemRights, IsSimplePerm, PermissionBasic)
-                mPermissionSpecial = GetSpecialPermissionFileFolder(objAuditRule.FileSystemRights)
+                mlistString = InterpretAccessMaskBasicRights(objAuditRule.FileSystemRights, IsSimplePerm, PermissionBasic)
+                mPermissionSpecial = InterpretAccesMaskEffectiveRights(objAuditRule.FileSystemRights)
                 mPermissionBasic = mlistString
                 ' From here on PermissionBasic holds the special-permission text, and that is what
-                ' goes into the SID* dictionaries. Whatever GetBasicPermissionFileFolder wrote
+                ' goes into the SID* dictionaries. Whatever InterpretAccessMaskBasicRights wrote
                 ' into it through ByRef is replaced. The mKeyValueDictionary* maps receive
                 ' mlistString instead.
                 PermissionBasic = mPermissionSpecial
@@ -640,11 +640,11 @@ Partial Public Class BuiltinReports
                 ' Both report calls take the same nine dictionaries in the same order, so the two
                 ' argument lists must be changed together. TYPE_FILE tells the receiver that the
                 ' entries come from a file or folder.
-                Me.CheckNoncomformityAppGrpandUsers(mKeyValueDictionaryFailOrUser, mKeyValueDictionaryAppUserAll, SIDKeyValueDictionarySuccess, mKeyValueDictionaryFailOrGrp, mKeyValueDictionaryAppGrpAll, SIDKeyValueDictionaryAll,
+                Me.SearchForSpecificUsersAuditFromDictionary(mKeyValueDictionaryFailOrUser, mKeyValueDictionaryAppUserAll, SIDKeyValueDictionarySuccess, mKeyValueDictionaryFailOrGrp, mKeyValueDictionaryAppGrpAll, SIDKeyValueDictionaryAll,
                                 mKeyValueDictionaryNotFound, mKeyValueDictionaryWellKnownSidSuccessAll, SIDKeyValueDictionaryFailureOrUser, strServerName, strServerGroup, rowList,
                                 strServerType, strServerOS, TYPE_FILE)
             Else
-                Me.CallNonConfigurationReport(mKeyValueDictionaryFailOrUser, mKeyValueDictionaryAppUserAll, SIDKeyValueDictionarySuccess, mKeyValueDictionaryFailOrGrp, mKeyValueDictionaryAppGrpAll, SIDKeyValueDictionaryAll,
+                Me.GetAllItemsPermissionFromDictionary(mKeyValueDictionaryFailOrUser, mKeyValueDictionaryAppUserAll, SIDKeyValueDictionarySuccess, mKeyValueDictionaryFailOrGrp, mKeyValueDictionaryAppGrpAll, SIDKeyValueDictionaryAll,
                                                mKeyValueDictionaryNotFound, mKeyValueDictionaryWellKnownSidSuccessAll, SIDKeyValueDictionaryFailureOrUser, strServerName, strServerGroup, rowList,
                                                strServerType, strServerOS, TYPE_FILE)
             End If

@@ -25,7 +25,7 @@ Partial Public Class BuiltinReports
             holdingFolderPath.Add(targetDirectory)
             ' The first pass reads from holdingFolderPath itself. This works only because the loop
             ' over currentNode ends before holdingFolderPath is handed to
-            ' FillNodeCollectionFromLowerLevel; changing a list while For Each walks it throws.
+            ' CopyItems; changing a list while For Each walks it throws.
             currentNode = holdingFolderPath
             'storing the folder path in list upcoming folder path to collect the  folder  values in the next level
             For level As Integer = 0 To CInt(levels - 1)
@@ -45,7 +45,7 @@ Partial Public Class BuiltinReports
 
                 Next
 
-                FillNodeCollectionFromLowerLevel(upcomingPaths, holdingFolderPath)
+                CopyItems(upcomingPaths, holdingFolderPath)
 
                 'Assume the current node of collection list to traverse down the hierarchy
                 currentNode = upcomingPaths

@@ -483,13 +483,13 @@ Partial Public Class BuiltinReports
                     If ADConnectionManager.BackEndDatabase = 0 Then
                         ' Adds a row with blank permission columns. This runs before, and apart
                         ' from, the permission rows below.
-                        If isuserincluded_listgroup(Splitstring) = True Then
+                        If IsEmptyList(Splitstring) = True Then
                             StoreFileSecuirty(ShareStatusPermTable, AssignedServerName, Ar, Af, desc, UserSIDPairname, "", "", "", "Explicitly assigned group")
                         End If
 
-                        ' When trytoreplacebycap returns True, one "Full control" row replaces the
+                        ' When IsFullControl returns True, one "Full control" row replaces the
                         ' individual permission rows for this SID.
-                        If trytoreplacebycap(Splitstring) = True Then
+                        If IsFullControl(Splitstring) = True Then
                             StoreFileSecuirty(ShareStatusPermTable, AssignedServerName, Ar, Af, desc, UserSIDPairname, "Full control", "", "", "Explicitly assigned group")
                         Else
                             For k As Integer = 0 To Splitstring.Length - 1
@@ -499,11 +499,11 @@ Partial Public Class BuiltinReports
                             Next
                         End If
                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                        If isuserincluded_listgroup(Splitstring) = True Then
+                        If IsEmptyList(Splitstring) = True Then
                             CreateFileSecBulkInsertQuery(ShareStatusPermTable, AssignedServerName, Ar, Af, desc, UserSIDPairname, "", "", "", "Explicitly assigned group", strDaclStringBuilder)
                         End If
 
-                        If trytoreplacebycap(Splitstring) = True Then
+                        If IsFullControl(Splitstring) = True Then
                             CreateFileSecBulkInsertQuery(ShareStatusPermTable, AssignedServerName, Ar, Af, desc, UserSIDPairname, "Full control", "", "", "Explicitly assigned group", strDaclStringBuilder)
                         Else
                             For k As Integer = 0 To Splitstring.Length - 1

@@ -189,7 +189,7 @@ ErrorHandler:
             mstrCurrentFolderPath = varDirectory
 
             ShowStatus(mstrCurrentFolderPath, mstrCurrentFolderPath, "", False)
-            SetAuditAccessFileWatchAH(ServerName, mstrCurrentFolderPath, blnHideIdenticalPermissons, StartPath)
+            GetFolderObjectPermissions(ServerName, mstrCurrentFolderPath, blnHideIdenticalPermissons, StartPath)
 
             ' Level 0 hands the whole walk to TraverseDirectory. Any other level first fills
             ' varDirectories and then handles each entry here.
@@ -209,7 +209,7 @@ ErrorHandler:
                     ' cased path would be recorded twice.
                     If Not String.Equals(strDirectory, mstrCurrentFolderPath) Then
 
-                        SetAuditAccessFileWatchAH(ServerName, strDirectory, blnHideIdenticalPermissons, StartPath)
+                        GetFolderObjectPermissions(ServerName, strDirectory, blnHideIdenticalPermissons, StartPath)
 
                     End If
                 Next
@@ -421,7 +421,7 @@ ErrorHandler:
             mstrCurrentFolderPath = varDirectory
 
             ShowStatus(mstrCurrentFolderPath, mstrCurrentFolderPath, "", False)
-            SetAuditAccessFileWatchFAA(ServerName, mstrCurrentFolderPath, blnHideIdenticalPermissons)
+            StoreFileobjectPermission(ServerName, mstrCurrentFolderPath, blnHideIdenticalPermissons)
 
 
             If varEnumShareFolderslevel = 0 Then
@@ -439,7 +439,7 @@ ErrorHandler:
                     ' list. The comparison is exact.
                     If Not String.Equals(mstrCurrentFolderPath, strDirectory) Then
 
-                        SetAuditAccessFileWatchFAA(ServerName, strDirectory, blnHideIdenticalPermissons)
+                        StoreFileobjectPermission(ServerName, strDirectory, blnHideIdenticalPermissons)
 
                     End If
 

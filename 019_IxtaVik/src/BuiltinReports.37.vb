@@ -196,7 +196,7 @@ Partial Public Class BuiltinReports
                 ' Reset for each rule so that a multi-permission result from the previous rule
                 ' does not carry over.
                 blnIsMultiPermissions = False
-                strStatus = GetPermissionStringFromRights(oShare.FileSystemRights, blnIsMultiPermissions, strPermissionList)
+                strStatus = InterpretAccessMaskBasicRights(oShare.FileSystemRights, blnIsMultiPermissions, strPermissionList)
                 If blnIsMultiPermissions = False Then
                     strUserPermissions = strStatus
                 Else
@@ -249,7 +249,7 @@ Partial Public Class BuiltinReports
 
                     mcolMemberShipInfo = GetMemberShipInformationForNestedGroups(objObjectType, strAccountName, AssignedServerName, strShareName, strFolderName, strFolderPath, strUserPermissions, strInherited, strApplyTo)
                 ElseIf Not blnIsMultiPermissions Then
-                    InsertIntoMainTable(g_strFolderSecurityTable, AssignedServerName, strPassedinShareNamefromArray, strFolderName, strFolderPath, strAccountName, strStatus, strInherited, strApplyTo, "", "", "", "Explicitly assigned")
+                    StoreBasicFolderSecurityForNestedGroups(g_strFolderSecurityTable, AssignedServerName, strPassedinShareNamefromArray, strFolderName, strFolderPath, strAccountName, strStatus, strInherited, strApplyTo, "", "", "", "Explicitly assigned")
                 ElseIf blnIsMultiPermissions Then
                     Dim arrPermissions() As String = Split(strPermissionList, "#")
                     For Each strInheritingObjectName As String In arrPermissions
@@ -257,7 +257,7 @@ Partial Public Class BuiltinReports
                         ' example, "Read#Write#" gives "Read", "Write" and "", and the empty one
                         ' is skipped.
                         If Not String.IsNullOrEmpty(strInheritingObjectName) Then
-                            InsertIntoMainTable(g_strFolderSecurityTable, AssignedServerName, strPassedinShareNamefromArray, strFolderName, strFolderPath, strAccountName, strInheritingObjectName, strInherited, strApplyTo, "", "", "", "Explicitly assigned")
+                            StoreBasicFolderSecurityForNestedGroups(g_strFolderSecurityTable, AssignedServerName, strPassedinShareNamefromArray, strFolderName, strFolderPath, strAccountName, strInheritingObjectName, strInherited, strApplyTo, "", "", "", "Explicitly assigned")
                         End If
                     Next
 
@@ -473,11 +473,11 @@ Partial Public Class BuiltinReports
             End If
 
             ' A folder with its own permissions gets one row per rule, but only when
-            ' CheckDataExistsInMainTable returns True; otherwise nothing is written for it. A
+            ' StoreBasicFolderProperties returns True; otherwise nothing is written for it. A
             ' folder that matches its parent gets a single "Same as parent" row, unless identical
             ' permissions are hidden.
             If Not IsEqualACE(strShareFolderPath) Then
-                If CheckDataExistsInMainTable(MainTable, strCurrentServerName, strShareFolderName, strFolderName, strShareFolderPath, strFolderOwner, "", "") Then
+                If StoreBasicFolderProperties(MainTable, strCurrentServerName, strShareFolderName, strFolderName, strShareFolderPath, strFolderOwner, "", "") Then
                     ProcessUserAndGroupsFromAceListWithNestedGroupMembers(strShareFolderName, strFolderName, strShareFolderPath, strCurrentServerName, strFolderOwner)
                     Return
                 End If
@@ -490,13 +490,13 @@ Partial Public Class BuiltinReports
                 ' is always "Yes".
                 strFolderPermissions = SAME_AS_PARENT
                 strInherited = YES
-                CheckDataExistsInMainTable(MainTable, strCurrentServerName, strShareFolderName, strFolderName, strShareFolderPath, strFolderOwner, "", strFolderPermissions)
+                StoreBasicFolderProperties(MainTable, strCurrentServerName, strShareFolderName, strFolderName, strShareFolderPath, strFolderOwner, "", strFolderPermissions)
                 ' Resource reports write the same values through a separate insert routine.
                 If Not IsResourceReport Then
-                    InsertSharePermissionsIntoFolderTable(g_strFolderSecurityTable, strCurrentServerName, strShareFolderName, strFolderName, strShareFolderPath, strFolderPermissions, strOwnerName, strInherited, strAccountName, strApplyTo, "", "", "")
+                    StoreBasicFolderSecurityForNestedGroups(g_strFolderSecurityTable, strCurrentServerName, strShareFolderName, strFolderName, strShareFolderPath, strFolderPermissions, strOwnerName, strInherited, strAccountName, strApplyTo, "", "", "")
 
                 Else
-                    InsertresourceFolderPermisionIntoFolderTable(g_strFolderSecurityTable, strCurrentServerName, strShareFolderName, strFolderName, strShareFolderPath, strFolderPermissions, strOwnerName, strInherited, strAccountName, strApplyTo, "", "", "")
+                    StoreBasicFolderSecurity(g_strFolderSecurityTable, strCurrentServerName, strShareFolderName, strFolderName, strShareFolderPath, strFolderPermissions, strOwnerName, strInherited, strAccountName, strApplyTo, "", "", "")
 
                 End If
             End If

@@ -241,7 +241,7 @@ Partial Public Class BuiltinReports
                     GetGroupTypeFromPath(objGroupresult.Path, intGroupType)
                     If intGroupType <> 2 Then
 
-                        blnstatus = N6Ncu(objGroupresult.Path, strOldGroupName, strGroupMemberOf)
+                        blnstatus = UserIsMemberOfGroup(objGroupresult.Path, strOldGroupName, strGroupMemberOf)
                         If strGroupMemberOf <> "" Then
                             ' The path is extended before the recursive check and trimmed again
                             ' below if that branch finds nothing. Because of ByRef, the caller
@@ -250,7 +250,7 @@ Partial Public Class BuiltinReports
                         End If
                         If blnstatus = True Then
 
-                            ' The search stops at the first member group for which N6Ncu or GetMemberofGroupsForNestedGroups
+                            ' The search stops at the first member group for which UserIsMemberOfGroup or GetMemberofGroupsForNestedGroups
                             ' reports True.
                             Exit For
 

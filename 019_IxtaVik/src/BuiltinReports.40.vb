@@ -298,12 +298,12 @@ Partial Public Class BuiltinReports
                     GetFileDetails(mstrServerName, mstrTabName, ShareFolderPath, EnumerateSubFolder, CShort(mlngEnumFolderDepth), HideIdenticalPermissions, mstrDBServer, MainTable, FolderSecurityTable)
                 ' Report16 and Report17 differ only in the fourth argument, False or True.
                 Case "Report16"
-                    If Not IsNothing(mvarServerNames) Then ProcessShareInfoInputs(mvarServerNames, mvarUserNames, mvarPasswords, False, , mstrDBServer, mstrTabName)
+                    If Not IsNothing(mvarServerNames) Then ProcessShareInfoInputs(mvarServerNames, mvarUserNames, mvarPasswords, False, False, mstrDBServer, mstrTabName)
                     ' The files part runs only if the folders part did not set g_blnCancel. And
                     ' evaluates both sides, which is harmless here.
                     If Not IsNothing(mvarDomainNames) And g_blnCancel = False Then ProcessShareInfoInputs(mvarDomainNames, mvarDomUserNames, mvarDomPasswords, False, True, mstrDBServer, mstrTabName)
                 Case "Report17"
-                    If Not IsNothing(mvarServerNames) Then ProcessShareInfoInputs(mvarServerNames, mvarUserNames, mvarPasswords, True, , mstrDBServer, mstrTabName)
+                    If Not IsNothing(mvarServerNames) Then ProcessShareInfoInputs(mvarServerNames, mvarUserNames, mvarPasswords, True, False, mstrDBServer, mstrTabName)
                     If Not IsNothing(mvarDomainNames) And g_blnCancel = False Then ProcessShareInfoInputs(mvarDomainNames, mvarDomUserNames, mvarDomPasswords, True, True, mstrDBServer, mstrTabName)
                 Case "Report211", "Report222"
                     GetSharesPermissionsForFolders(g_varShareFoldersList, g_varEnumShareFoldersLevel, g_varSubFolderLevelList, g_strMainTable, g_strFolderSecurityTable, g_blnHideIdenticalPermissions, g_varDomainList)

@@ -188,10 +188,10 @@ Partial Public Class BuiltinReports
             ' The check runs only on the domain controller. On any other server the result is
             ' always False.
             If AssignedServerName = AssignedDomainController Then
-                FormatGroupForNestedMembership("BUILTIN/ADMINISTRATORS", strAdminGroup)
+                GetGroupPathInDomainController("BUILTIN/ADMINISTRATORS", strAdminGroup)
                 If strAdminGroup <> "" Then
                     'added validation as userpath is null return null user account
-                    FormatUserForNestedMembership(userpath, strUserAccount)
+                    GetUserPathInDomainController(userpath, strUserAccount)
                     If strUserAccount <> "" Then
                         GetGroupTokenFrompath(strAdminGroup, lngAdminGroupToken)
                         GetUserTokenFormPath(strUserAccount, lngUserToken)
@@ -357,13 +357,13 @@ Partial Public Class BuiltinReports
             'condition to test DC authentication
             If g_ConnectionManager IsNot Nothing OrElse IsInteractive <> "N" OrElse mblnHasAccessRights Then
 
-                FormatGroupForNestedMembership(GroupPath1, strGroupAccount)
+                GetGroupPathInDomainController(GroupPath1, strGroupAccount)
 
                 If Not g_blnCancel Then
 
                     If Not String.IsNullOrEmpty(strGroupAccount) Then
 
-                        FormatUserForNestedMembership(userpath, strUserAccount)
+                        GetUserPathInDomainController(userpath, strUserAccount)
 
                         If Not String.IsNullOrEmpty(strUserAccount) Then
 
@@ -397,7 +397,7 @@ Partial Public Class BuiltinReports
                                     IsMember = True
                                     Exit Try
                                 Else
-                                    IsMember = CheckNestedGroupMembershipWithPath(strGroupAccount, strUserAccount, dctraversedpath, LSTgrptraversed)
+                                    IsMember = FilterOnlyGroupsFromGivenGroup(strGroupAccount, strUserAccount, dctraversedpath, LSTgrptraversed)
                                     If IsMember Then
                                         Exit Try
                                     End If

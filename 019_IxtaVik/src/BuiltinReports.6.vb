@@ -46,7 +46,7 @@ Partial Public Class BuiltinReports
             Dim strLocGroup As String
             Dim strSubGroup As String
 
-            If Not IslocalMachineuser(strGroup, AssignedServerName) Then
+            If Not FormatGroupHolder(strGroup, AssignedServerName) Then
                 de = New System.DirectoryServices.DirectoryEntry(strWinNTPrefix & AssignedServerName & "/" & strGroup)
             Else
                 de = New System.DirectoryServices.DirectoryEntry(strWinNTPrefix & strGroup)
@@ -481,13 +481,13 @@ Partial Public Class BuiltinReports
             ' strip.
             If strServerName = "" Then
                 strServerName = AssignedDomainName
-                If IslocalMachineuser(strFinalGroupName, strServerName) Then
+                If FormatGroupHolder(strFinalGroupName, strServerName) Then
                     strFinalGroupName = RemoveFirstOccurence(strFinalGroupName, strServerName, "")
 
 
                 End If
             Else
-                If IslocalMachineUserinanotherDomain(strFinalGroupName, strServerName) Then
+                If FormatGroupHolder(strFinalGroupName, strServerName) Then
                     strFinalGroupName = RemoveFirstOccurence(strFinalGroupName, strServerName, "")
                 End If
             End If
@@ -534,13 +534,13 @@ Partial Public Class BuiltinReports
             Next
             If strServerName = "" Then
                 strServerName = AssignedDomainName
-                If IslocalMachineuser(strFinalUserName, strServerName) Then
+                If FormatGroupHolder(strFinalUserName, strServerName) Then
                     strFinalUserName = RemoveFirstOccurence(strFinalUserName, strServerName, "")
                 End If
                 strFinalUserName = Trim(strFinalUserName.Replace("\", ""))
                 strFinalUserName = Trim(strFinalUserName.Replace("/", ""))
             Else
-                If IslocalMachineUserinanotherDomain(strFinalUserName, strServerName) Then
+                If FormatGroupHolder(strFinalUserName, strServerName) Then
                     strFinalUserName = RemoveFirstOccurence(strFinalUserName, strServerName, "")
                 End If
             End If
@@ -749,8 +749,8 @@ Partial Public Class BuiltinReports
 
             End If
             If Not (IsEqualACE(strFolder)) Then
-                If GetFolderOwnerPermissions(MainTable, strUserName, strSplitShareName, strCurFolder, strFolder, strFolderOwner, "", "") Then
-                    WriteFoldercommonfiles(strSplitShareName, strCurFolder, strFolder, strUserName, strFolderOwner)
+                If StoreFolderProperties(MainTable, strUserName, strSplitShareName, strCurFolder, strFolder, strFolderOwner, "", "") Then
+                    SeperateUserAndGroupsFromAceListUsingDictionary(strSplitShareName, strCurFolder, strFolder, strUserName, strFolderOwner)
                 End If
 
             Else
@@ -759,9 +759,9 @@ Partial Public Class BuiltinReports
                     strTranslatedname = SAME_AS_PARENT
                     strInheritedFrom = SAME_AS_PARENT
                     strInheritance = YES
-                    GetFolderOwnerPermissions(MainTable, strUserName, strSplitShareName, strCurFolder, strFolder, strFolderOwner, "", strInheritedFrom)
+                    StoreFolderProperties(MainTable, strUserName, strSplitShareName, strCurFolder, strFolder, strFolderOwner, "", strInheritedFrom)
 
-                    insertfileinreporttable(ReportTable, strUserName, strSplitShareName, strCurFolder, strFolder, strInheritedFrom, strTranslatedname, strInheritance, strShareFilePermission, strOwner)
+                    StoreFolderSecurity(ReportTable, strUserName, strSplitShareName, strCurFolder, strFolder, strInheritedFrom, strTranslatedname, strInheritance, strShareFilePermission, strOwner)
 
                 End If
             End If

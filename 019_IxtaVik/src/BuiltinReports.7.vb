@@ -80,11 +80,11 @@ Partial Public Class BuiltinReports
             ' The rules are split only when the attribute record was written. The file or folder
             ' variant is picked by the type found earlier.
             If Not IsEqualACE_File(pfilepath) Then
-                If ReadRecordSetForFileFolderAttributes(MainTable, pRootLevel, SharedFolderName, folderName, fileOrFolder, pfilepath, folderOrFileOwner) Then
+                If StoreFileProperties(MainTable, pRootLevel, SharedFolderName, folderName, fileOrFolder, pfilepath, folderOrFileOwner) Then
                     If fileOrFolder = "File" Then
                         SeperateUserAndGroupsFromAceListUsingDictionaryFile(SharedFolderName, folderName, pfilepath, pRootLevel)
                     Else
-                        SeperateUserAndGroupsFromAceListUsingDictionary(SharedFolderName, folderName, pfilepath, pRootLevel)
+                        SeperateUserAndGroupsFromAceListUsingDictionaryFolderFile(SharedFolderName, folderName, pfilepath, pRootLevel)
 
                     End If
                     ' Leaving here still runs the Finally block.
@@ -99,7 +99,7 @@ Partial Public Class BuiltinReports
                     fileOwner = "Same as parent"
                     folderOwner = "Same as parent"
                     FsecAcl = "Yes"
-                    ReadRecordSetForFileFolderAttributes(MainTable, pRootLevel, SharedFolderName, folderName, fileOrFolder, pfilepath, folderOrFileOwner)
+                    StoreFileProperties(MainTable, pRootLevel, SharedFolderName, folderName, fileOrFolder, pfilepath, folderOrFileOwner)
                     StoreFileSecuirty(reportTableName, pRootLevel, SharedFolderName, folderName, pfilepath, folderOwner, fileOwner, FsecAcl, srvname, fileOrFolder)
                 End If
             End If
@@ -156,7 +156,7 @@ Partial Public Class BuiltinReports
             Fsitemsicl1 = Fsitemsicl.GetAccessRules(True, True, GetType(System.Security.Principal.SecurityIdentifier))
             For Each su In Fsitemsicl1
                 TranslateAccountSid(su.IdentityReference, srvName, Useraccountname, fname)
-                UserPermissions = GetPermission(su.FileSystemRights)
+                UserPermissions = InterpretAccesMaskEffectiveRights(su.FileSystemRights)
                 fileOwner = UserPermissions
                 If su.AccessControlType = System.Security.AccessControl.AccessControlType.Allow Then
 
@@ -442,7 +442,7 @@ Partial Public Class BuiltinReports
                         End Select
                     End If
                 Next
-                GetUsersEffectivePermissionFromDictionary_File(dicUsErNoInfo, dicUser, dicGroupNoInfo, dicGroup, dicBuiltinNoInfo, dicBuiltIn, pSharedFolderName, pFolderName, pfilepath, dicusersidAsKey)
+                GetUsersEffectivePermissionFromDictionary_File(dicUsErNoInfo, dicUser, dicGroupNoInfo, dicGroup, dicBuiltinNoInfo, dicBuiltIn, pSharedFolderName, pFolderName, pfilepath)
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "SeperateUserAndGroupsFromAceListUsingDictionary_FILE")
@@ -451,7 +451,7 @@ Partial Public Class BuiltinReports
 
     ''' <summary>
     ''' Builds one row per user and notes where that user's permissions come from. Each group the
-    ''' user belongs to is named by GetEffectiveAclFromDictionary_File. Authenticated Users
+    ''' user belongs to is named by IsUserBelongsToGroupUsingDictionary. Authenticated Users
     ''' (S-1-5-11) counts only for non-guest users. Everyone (S-1-1-0) counts for all users but is
     ''' not named in the source text. Group and built-in rows are stored afterwards.
     ''' </summary>
@@ -477,10 +477,10 @@ Partial Public Class BuiltinReports
                     If dicGroupNoInfo.Count > 0 Then
                         For Each ur As String In dicGroupNoInfo.Keys
                             permissionType = String.Empty
-                            If GetEffectiveAclFromDictionary_File(user, ur, permissionType) Then
+                            If IsUserBelongsToGroupUsingDictionary(user, ur, permissionType) Then
 
                                 lstUsers.Add(permissionType)
-                                StoreEffectivePermissionFromDictionary_File(ur, user, dicGroup, dicUser)
+                                AddPermissionTolist(ur, user, dicGroup, dicUser)
                             End If
                         Next
                         For Each ur As String In dicBuiltinNoInfo.Keys
@@ -488,14 +488,14 @@ Partial Public Class BuiltinReports
                             If Not IsGuestAccount(user) Then
                                 If ur = "S-1-5-11" Then
                                     lstUsers.Add("Authenticated Users")
-                                    StoreEffectivePermissionFromDictionary_File(ur, user, dicBuiltIn, dicUser)
+                                    AddPermissionTolist(ur, user, dicBuiltIn, dicUser)
                                 End If
                             End If
 
                             ' Everyone applies to guest accounts too, so this check sits outside
                             ' the guest test.
                             If ur = "S-1-1-0" Then
-                                StoreEffectivePermissionFromDictionary_File(ur, user, dicBuiltIn, dicUser)
+                                AddPermissionTolist(ur, user, dicBuiltIn, dicUser)
 
                             End If
 
@@ -507,13 +507,13 @@ Partial Public Class BuiltinReports
                             If Not IsGuestAccount(user) Then
                                 If ur = "S-1-5-11" Then
                                     lstUsers.Add("Authenticated Users")
-                                    StoreEffectivePermissionFromDictionary_File(ur, user, dicBuiltIn, dicUser)
+                                    AddPermissionTolist(ur, user, dicBuiltIn, dicUser)
                                 End If
                             End If
 
 
                             If ur = "S-1-1-0" Then
-                                StoreEffectivePermissionFromDictionary_File(ur, user, dicBuiltIn, dicUser)
+                                AddPermissionTolist(ur, user, dicBuiltIn, dicUser)
 
                             End If
                         Next
@@ -530,7 +530,7 @@ Partial Public Class BuiltinReports
                         End If
                     Next
                     strType.Append("Explicitly assigned")
-                    StoreEffectivePermissionFromDictionary_File(dicUser, user, pSharedFolderName, pFolderName, pFilePath, strType.ToString)
+                    StoreEffectivePermissionForUser_File(dicUser, user, pSharedFolderName, pFolderName, pFilePath, strType.ToString)
                     ' lstUsers and strType are shared across users. Without this reset, sources
                     ' found for one user would be written into the next user's row.
                     lstUsers.Clear()
@@ -540,8 +540,8 @@ Partial Public Class BuiltinReports
             End If
             ' Runs even when no users were found, so group and built-in accounts are always stored
             ' as rows of their own.
-            StoreUserEffectivePermissionFromDictionary_File(dicGroup, dicGroupNoInfo, pSharedFolderName, pFolderName, pFilePath)
-            StoreUserEffectivePermissionFromDictionary_File(dicBuiltIn, dicBuiltinNoInfo, pSharedFolderName, pFolderName, pFilePath)
+            StoreEffectivePermission_File(dicGroup, dicGroupNoInfo, pSharedFolderName, pFolderName, pFilePath)
+            StoreEffectivePermission_File(dicBuiltIn, dicBuiltinNoInfo, pSharedFolderName, pFolderName, pFilePath)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "GetUsersEffectivePermissionFromDictionary_File")
         Finally

@@ -72,7 +72,7 @@ Partial Public Class BuiltinReports
                 'To get the username & domain corresponding to the usersid
                 TranslateAccountSid(accessRule.IdentityReference, hostName, IdentityName, IdentityType)
 
-                FinalRights = TranslateFileRights(accessRule.FileSystemRights)
+                FinalRights = InterpretAccesMaskEffectiveRights(accessRule.FileSystemRights)
                 rights = FinalRights
 
                 ' IdentityType picks the dictionary. A type other than User, Group, Alias or Well
@@ -386,9 +386,9 @@ Partial Public Class BuiltinReports
 
                 ' infDict is passed only for Report225, so the export can tell which configured
                 ' accounts were found.
-                ExportFileAndFolderSecurityACEtoExcel(infUsrDict, an_explicitE, Denydir, an_explicitD, infETCDict, RegExDict, reportFile, reportSheet, fspath, infDict)
+                GetUsersEffectivePermissionFromDictionary_File(infUsrDict, an_explicitE, Denydir, an_explicitD, infETCDict, RegExDict, reportFile, reportSheet, fspath)
             Else
-                ExportFileAndFolderSecurityACEtoExcel(infUsrDict, an_explicitE, Denydir, an_explicitD, infETCDict, RegExDict, reportFile, reportSheet, fspath)
+                GetUsersEffectivePermissionFromDictionary_File(infUsrDict, an_explicitE, Denydir, an_explicitD, infETCDict, RegExDict, reportFile, reportSheet, fspath)
             End If
         Catch ex As Exception
             ' Any failure ends here and the method exits without exporting. That includes an

@@ -84,7 +84,7 @@ Partial Public Class BuiltinReports
             For Each mDirAccessRule In mAuthorizationRuleCollection
                 TranslateAccountSid(CType(mDirAccessRule.IdentityReference, SecurityIdentifier), mServerName, mTrusteeName, mTrusteeType)
 
-                mAccessMask = GetFolderRightsByNumber(mDirAccessRule.FileSystemRights)
+                mAccessMask = InterpretAccesMaskEffectiveRights(mDirAccessRule.FileSystemRights)
 
                 mPermission = mAccessMask
                 ''ALLOW LOGIC
@@ -479,11 +479,9 @@ Partial Public Class BuiltinReports
 
                 Next
 
-                ' This call passes mResolvedUsers as a twelfth argument, so it binds to an
-                ' overload that also takes it, not to the eleven-parameter method below.
                 GetUsersEffectivePermissionFromDictionary(mUserDicList, mDicUserPermission, mGroupDicList,
                                                mDicGroupPermission, mWellKnownSidDicList, mDicWellKnownSidPermission,
-                                               pDomainName, pServerName, pFolderPath, pAccountDomainName, pAdditionalInfo, mResolvedUsers)
+                                               pDomainName, pServerName, pFolderPath, pAccountDomainName, pAdditionalInfo)
 
             End If
 
@@ -553,7 +551,7 @@ Partial Public Class BuiltinReports
                                 mInheritedList.Add(mInheritedFrom)
                                 ' This runs before StoreEffectivePermissionForUser, so whatever it
                                 ' writes into pDicUserPermission counts toward that user's rights.
-                                SeperateUserPermissionFomString(mGroup, mUser, pDicGroupPermission, pDicUserPermission)
+                                AddPermissionTolist(mGroup, mUser, pDicGroupPermission, pDicUserPermission)
                             End If
                         Next
                         For Each mEntry As String In pWellKnownSidDicList.Keys
@@ -562,14 +560,14 @@ Partial Public Class BuiltinReports
                             If IsGuestAccount(mUser) = False Then
                                 If mEntry = "S-1-5-11" Then
                                     mInheritedList.Add("Authenticated Users")
-                                    SeperateUserPermissionFomString(mEntry, mUser, pDicWellKnownSidPermission, pDicUserPermission)
+                                    AddPermissionTolist(mEntry, mUser, pDicWellKnownSidPermission, pDicUserPermission)
                                 End If
                             End If
                             ' S-1-1-0 is Everyone and applies to every user, guests included. It
                             ' adds no "Inherited from" line. No other well-known SID feeds user
                             ' rights.
                             If mEntry = "S-1-1-0" Then
-                                SeperateUserPermissionFomString(mEntry, mUser, pDicWellKnownSidPermission, pDicUserPermission)
+                                AddPermissionTolist(mEntry, mUser, pDicWellKnownSidPermission, pDicUserPermission)
                             End If
                         Next
                     Else
@@ -577,11 +575,11 @@ Partial Public Class BuiltinReports
                             If IsGuestAccount(mUser) = False Then
                                 If mEntry = "S-1-5-11" Then
                                     mInheritedList.Add("Authenticated Users")
-                                    SeperateUserPermissionFomString(mEntry, mUser, pDicWellKnownSidPermission, pDicUserPermission)
+                                    AddPermissionTolist(mEntry, mUser, pDicWellKnownSidPermission, pDicUserPermission)
                                 End If
                             End If
                             If mEntry = "S-1-1-0" Then
-                                SeperateUserPermissionFomString(mEntry, mUser, pDicWellKnownSidPermission, pDicUserPermission)
+                                AddPermissionTolist(mEntry, mUser, pDicWellKnownSidPermission, pDicUserPermission)
                             End If
                         Next
                     End If

@@ -386,7 +386,7 @@ Partial Public Class BuiltinReports
             m_strAppPath = Value
             ' Also writes the shared module-level value, so the instance that sets AppPath last
             ' decides what gstrAppPath holds for all code reading it.
-            Internal.mdlGlobal.gstrAppPath = Value
+            GlobalVariables.gstrAppPath = Value
         End Set
     End Property
 
@@ -574,7 +574,7 @@ ErrorHandler:
                 End If
                 ' The dictionary is rebuilt for every entry after the reset above, replacing the
                 ' previous one.
-                g_dicSharesPower = GetSharesPower()
+                g_dicSharesPower = GetSelectedAccounts()
                 ' The four arrays are indexed in parallel and must hold at least as many entries
                 ' as the share list. A short array, or an element that CBool or CLng cannot
                 ' convert, throws here. The Catch then logs once and skips every remaining share.
@@ -601,7 +601,7 @@ ErrorHandler:
                     m_strConnectAsUserName = String.Empty
                     m_strConnectAsPassword = String.Empty
                 End If
-                g_dicSharesPower = GetSharesPower()
+                g_dicSharesPower = GetSelectedAccounts()
                 FindSubFilePermissionsForAudit(strServerName, CStr(varShareFoldersList(intIndex)), CBool(varEnumShareFolderslevel(intIndex)), CLng(varSubFolderlevelList(intIndex)), blnHideIdenticalPermissons, CStr(varShareDomainList(intIndex)))
             Next
         Catch ex As Exception
@@ -650,7 +650,7 @@ ErrorHandler:
                         If Not IsSearchReport Then
                             GetFolderObjectEffectivePermission(StrServerName, subdirectory, lbhidesamperm)
                         Else
-                            SearchFolderPermissions(StrServerName, subdirectory, lbhidesamperm)
+                            ProcessShareLevelPermissions(StrServerName, subdirectory, lbhidesamperm)
                         End If
                         If blnEnumSubFolder Then
                             ProcessDirectory(blnEnumSubFolder, subdirectory, StrServerName, lbhidesamperm)
@@ -683,7 +683,7 @@ ErrorHandler:
                 If Not String.IsNullOrEmpty(subdirectory) Then
                     If Not g_blnCancel Then
                         ShowStatus(g_strDomainName, Path.GetFileName(subdirectory), String.Empty, False)
-                        CollectFolderAuditing(StrServerName, subdirectory, lbhidesamperm)
+                        GetAccesscontrol(StrServerName, subdirectory, lbhidesamperm)
                         If blnEnumSubFolder Then
                             ProcessDirectoryForAudit(blnEnumSubFolder, subdirectory, StrServerName, lbhidesamperm)
                         End If
@@ -722,7 +722,7 @@ ErrorHandler:
                         If Not IsSearchReport Then
                             GetFileObjectEffectivePermission(StrServerName, fileName, lbhidesamperm)
                         Else
-                            SearchFilePermissions(StrServerName, fileName, lbhidesamperm)
+                            SearchSubFilePermissions(StrServerName, fileName, lbhidesamperm)
                         End If
                     End If
                 End If
@@ -744,7 +744,7 @@ ErrorHandler:
                             ' folder gets its own entry next to its files.
                             GetFileObjectEffectivePermission(StrServerName, subdirectory, lbhidesamperm)
                         Else
-                            SearchFilePermissions(StrServerName, subdirectory, lbhidesamperm)
+                            SearchSubFilePermissions(StrServerName, subdirectory, lbhidesamperm)
                         End If
                         If blnEnumSubFolders Then
                             ProcessDirectoryWithFile(subdirectory, StrServerName, lbhidesamperm, blnEnumSubFolders)
@@ -767,7 +767,7 @@ ErrorHandler:
                                             If Not IsSearchReport Then
                                                 GetFileObjectEffectivePermission(StrServerName, subFileName, lbhidesamperm)
                                             Else
-                                                SearchFilePermissions(StrServerName, subFileName, lbhidesamperm)
+                                                SearchSubFilePermissions(StrServerName, subFileName, lbhidesamperm)
                                             End If
                                         End If
                                     End If

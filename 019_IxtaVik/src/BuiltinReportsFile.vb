@@ -191,9 +191,9 @@ Partial Public Class BuiltinReports
             objFiledacl = IO.File.GetAccessControl(Targetdirectory)
             objOdacl = objFiledacl.GetAccessRules(True, True, GetType(System.Security.Principal.SecurityIdentifier))
 
-            ' ReadFileDAcl fills StrfileGroup, and that value is later written to the Owner
+            ' GetFileOwnerName fills StrfileGroup, and that value is later written to the Owner
             ' column.
-            ReadFileDAcl(objFiledacl, StrServerName, StrfileGroup)
+            GetFileOwnerName(objFiledacl, StrServerName, StrfileGroup)
             CheckResourceType(Targetdirectory, objectType)
 
 
@@ -238,12 +238,12 @@ Partial Public Class BuiltinReports
                 WriteToStatusFile(ValidatorInfo, Targetdirectory)
             End If
 
-            ' Ordinary objects get a basic row, and SFolderIfNullval runs only when that row was
+            ' Ordinary objects get a basic row, and ProcessFileAceList runs only when that row was
             ' saved. Special folders get a fixed "Same as parent" row when lbhidesamperm is False,
             ' and no row at all when it is True.
             If Not IsEqualACE_File(Targetdirectory) Then
                 If StoreBasicFileProperties(MainTable, StrServerName, StrshareGroup, StrObjectName, objectType, Targetdirectory, StrfileGroup) Then
-                    SFolderIfNullval(lbIsFolder, StrshareGroup, StrObjectName, Targetdirectory, StrServerName)
+                    ProcessFileAceList(lbIsFolder, StrshareGroup, StrObjectName, Targetdirectory, StrServerName)
                 End If
             ElseIf lbhidesamperm = False Then
                 strAccType = SAME_AS_PARENT
@@ -256,7 +256,7 @@ Partial Public Class BuiltinReports
                     ' the account type position.
                     StoreFileSecurity(g_strFolderSecurityTable, StrServerName, StrshareGroup, StrObjectName, Targetdirectory, strmemberName, strAccType, strInherited, sitefile, objectType, "", "", "")
                 Else
-                    StoreResourceFileSecurity(g_strFolderSecurityTable, StrServerName, StrshareGroup, StrObjectName, Targetdirectory, strmemberName, strAccType, strInherited, sitefile, objectType, "", "", "")
+                    StoreBasicFileSecuirty(g_strFolderSecurityTable, StrServerName, StrshareGroup, StrObjectName, Targetdirectory, strmemberName, strAccType, strInherited, sitefile, objectType, "", "", "")
                 End If
 
             End If

@@ -500,7 +500,7 @@ Partial Public Class BuiltinReports
             ' Write}.
             arrStoredpermissions = StoredPermissions.Split(arrsplitOccurences, StringSplitOptions.RemoveEmptyEntries)
 
-            If (Nullarray(arrStoredpermissions) = False) Then
+            If (IsEmptyList(arrStoredpermissions) = False) Then
 
                 For Each strPermission As String In arrStoredpermissions
                     If (String.IsNullOrEmpty(strPermission) = False) Then
@@ -576,7 +576,7 @@ Partial Public Class BuiltinReports
         Try
             arrStoredpermissions = StoredPermissions.Split(arrsplitOccurences, StringSplitOptions.RemoveEmptyEntries)
 
-            If (Nullarray(arrStoredpermissions) = False) Then
+            If (IsEmptyList(arrStoredpermissions) = False) Then
 
                 For Each strPermission As String In arrStoredpermissions
                     If (String.IsNullOrEmpty(strPermission) = False) Then

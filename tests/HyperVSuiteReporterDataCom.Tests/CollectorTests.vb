@@ -18,6 +18,7 @@ Public Class CollectorTests
             c.DomainName = "WORKGROUP"
             c.CollectData("Memory", "Memory", "Summary", db.File, 0, True, 1)
             Dim rows = db.Rows("select * from tblMemoryStatus order by [VM Name]")
+            Console.WriteLine(db.Log)
             Assert.Equal({"SQL01", "WEB01"}, rows.Select(Function(r) r("VM Name")).ToArray())
             Assert.Equal("D", db.Rows("select * from tblStatus")(0)("ReportStatus"))
         End Using

@@ -9,7 +9,11 @@ Public Class ReportDatabase
     Public ReadOnly File As String = Path.Combine(Folder, "Report.mdb")
 
     Public Sub New(ByVal ParamArray createTables() As String)
-        Directory.CreateDirectory(Folder)
+        Directory.CreateDirectory(Path.Combine(Folder, "Hyper-V"))
+        ' The product's data folder (logs) is this folder too.
+        Hyper_V_Suite_Common.mGlob.CommonAppDataPath = Folder
+        ARKWECommon.mGlob.CommonAppDataPath = Folder
+        IO.File.WriteAllText(Path.Combine(Folder, "ARKWEConfiguration.xml"), "<?xml version=""1.0""?><Configuration><CommonAppDataPath>" & Folder & "</CommonAppDataPath></Configuration>")
         CreateObject("ADOX.Catalog").Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & File)
         Dim cn As Object = Open()
         cn.Execute("Create Table [tblError]  (Src Text(255), ReportName Text(255), ErrorNumber Long, ErrorItemName Text(255), ErrorMessage Memo)", , 128)
@@ -44,6 +48,13 @@ Public Class ReportDatabase
         cn.Close()
         Return result
     End Function
+
+    Public ReadOnly Property Log As String
+        Get
+            Dim logFile As String = Path.Combine(Folder, "Hyper-V", "ARKWEHyperVErrorLog.Log")
+            Return If(IO.File.Exists(logFile), IO.File.ReadAllText(logFile), String.Empty)
+        End Get
+    End Property
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try

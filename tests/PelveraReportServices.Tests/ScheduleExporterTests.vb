@@ -3,7 +3,7 @@ Imports System.IO
 Imports Pelvera.ReportServices
 Imports Xunit
 
-' mGlob holds process-wide export state, so every test stays in this one class (run in sequence).
+' mGlob holds process-wide export state: the tests run one at a time (xunit.runner.json).
 Public Class ScheduleExporterTests
     Implements IDisposable
     Private ReadOnly strFolder As String = Path.Combine(Path.GetTempPath(), "prs" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar

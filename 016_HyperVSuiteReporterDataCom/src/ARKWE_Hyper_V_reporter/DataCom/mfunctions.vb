@@ -677,7 +677,7 @@ ErrHandler1:
                 cScope.Username = strUser
                 cScope.Password = strPwd
                 If (HostName = Environment.MachineName) Then
-                    msc = New Management.ManagementScope("\\root\virtualization")
+                    msc = New Management.ManagementScope("\\.\root\virtualization")
                 Else
                     mpvT = New Management.ManagementPath("\\" & HostName & "\root\virtualization")
                     msc = New Management.ManagementScope(mpvT, cScope)
@@ -716,7 +716,7 @@ ErrHandler1:
                 ' Same local/remote split as EstablishVirtualConnection, but on the v2 namespace
                 ' that callers choose for any version other than 6.0 or 6.1.
                 If (HostName = Environment.MachineName) Then
-                    msc = New Management.ManagementScope("\\root\virtualization\v2")
+                    msc = New Management.ManagementScope("\\.\root\virtualization\v2")
                 Else
                     mpvT = New Management.ManagementPath("\\" & HostName & "\root\virtualization\v2")
                     msc = New Management.ManagementScope(mpvT, cScope)
