@@ -124,7 +124,7 @@ namespace Azure_Management_Suite_Collection
             subscriptionCollection = new ObservableCollection<SubscriptionsCollection>();
             try
             {
-                azureAccessToken = await AccessTokenCollection(clientId, redirectClientUri, strTenantName, false);
+                azureAccessToken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
                 var credential = new Microsoft.Azure.TokenCloudCredentials(azureAccessToken);
                 client = new SubscriptionClient(credential);
                 subListResponse = await client.Subscriptions.ListAsync(new CancellationToken());
@@ -403,9 +403,9 @@ namespace Azure_Management_Suite_Collection
                 }
                 // The target table is emptied first, so after the run it holds only the rows of
                 // this collection.
-                DeleteData(TableName, DatabaseName, "GetResourceACL");
+                ZapQuery(TableName, DatabaseName, "GetResourceACL");
 
-                string azureAccessToken = await AccessTokenCollection(clientId, redirectClientUri, strTenantName, false);
+                string azureAccessToken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
                 SubscriptionsCollection objSubCollection = objTreeViewItemCollection;
                 KeyValuePair<string, List<string>> c = objSubCollection.ContentCategory;
                 string resourceGroupID = c.Key;
@@ -437,7 +437,7 @@ namespace Azure_Management_Suite_Collection
         private async Task GetRoleDefinitions(string subscriptionId, string accessToken, string resourceId = "")
         {
             AuthorizationManagementClient authorizationClient = null;
-            CustomLoginCredentials credentials = null;
+            Microsoft.Rest.TokenCredentials credentials = null;
             Microsoft.Rest.Azure.AzureOperationResponse<Microsoft.Rest.Azure.IPage<Microsoft.Azure.Management.Authorization.Models.RoleDefinition>> response = null;
             try
             {
@@ -445,7 +445,7 @@ namespace Azure_Management_Suite_Collection
                 // of the given subscription. Definitions are always listed at subscription scope,
                 // whatever resourceId is passed.
                 roleDefinitions = new List<Microsoft.Azure.Management.Authorization.Models.RoleDefinition>();
-                credentials = new CustomLoginCredentials(accessToken);
+                credentials = new Microsoft.Rest.TokenCredentials(accessToken);
                 authorizationClient = new AuthorizationManagementClient(credentials, new DelegatingHandler[0]);
                 authorizationClient.SubscriptionId = subscriptionId;
                 response = await authorizationClient.RoleDefinitions.ListWithHttpMessagesAsync("/subscriptions/" + subscriptionId, (ODataQuery<Microsoft.Azure.Management.Authorization.Models.RoleDefinitionFilter>)null, null, default(CancellationToken));
@@ -485,9 +485,9 @@ namespace Azure_Management_Suite_Collection
                 }
                 // Existing rows are deleted before any data is fetched. If token retrieval or
                 // every fetch fails, the table is left empty for this run.
-                DeleteData(TableName, DatabaseName, "GetResourceACL");
+                ZapQuery(TableName, DatabaseName, "GetResourceACL");
 
-                string azureAccessToken = await AccessTokenCollection(clientId, redirectClientUri, strTenantName, false);
+                string azureAccessToken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
 
                 AccessControlListProperties[] objStrACL = TaskSettingsCollection.ACLDetails;
                 // Role definitions are reloaded for each entry, because entries may belong to
@@ -596,7 +596,7 @@ namespace Azure_Management_Suite_Collection
                     drRoleAssignment[1] = strResourceID;
                     // When the principal cannot be resolved to a display name, the raw principalId
                     // is stored as the account name and the account type is left empty.
-                    var accountDetails = await AzureAccountName(clientId, redirectClientUri, strTenantName, objProperties["principalId"].ToString());
+                    var accountDetails = await GetobjectNameFromId(clientId, redirectClientUri, strTenantName, objProperties["principalId"].ToString());
                     if (accountDetails == null)
                     {
                         drRoleAssignment[2] = objProperties["principalId"].ToString();
@@ -607,7 +607,7 @@ namespace Azure_Management_Suite_Collection
                         drRoleAssignment[2] = accountDetails.Item1;
                         drRoleAssignment[3] = accountDetails.Item2;
                     }
-                    Role = GetResourceNameFromId("roleDefinitions", objProperties["roleDefinitionId"].ToString());
+                    Role = GetDetailsFromID("roleDefinitions", objProperties["roleDefinitionId"].ToString());
                     // The value taken from roleDefinitionId is matched against the Name of the
                     // definitions loaded for the current subscription. If there is no match, the
                     // role name and actions columns stay DBNull, and InsertAclRow later writes
@@ -632,7 +632,7 @@ namespace Azure_Management_Suite_Collection
                             }
                         }
                     }
-                    var accountDisplayName = await AzureAccountName(clientId, redirectClientUri, strTenantName, objProperties["createdBy"].ToString());
+                    var accountDisplayName = await GetobjectNameFromId(clientId, redirectClientUri, strTenantName, objProperties["createdBy"].ToString());
                     if (accountDisplayName == null)
                     {
                         drRoleAssignment[6] = objProperties["createdBy"].ToString();
@@ -791,7 +791,7 @@ namespace Azure_Management_Suite_Collection
                     rowscount++;
                     var objPrincipalid = objRoleAssignment["properties"];
 
-                    var roleAssignment = await AzureAccountName(clientId, redirectClientUri, strTenantName, objPrincipalid["principalId"].ToString());
+                    var roleAssignment = await GetobjectNameFromId(clientId, redirectClientUri, strTenantName, objPrincipalid["principalId"].ToString());
 
                     if (roleAssignment == null)
                     {
@@ -803,7 +803,7 @@ namespace Azure_Management_Suite_Collection
                         dtTable.Rows[rows]["Account Name"] = roleAssignment.Item1;
                         dtTable.Rows[rows]["Account Type"] = roleAssignment.Item2;
                     }
-                    Role = GetResourceNameFromId("roleDefinitions", objPrincipalid["roleDefinitionId"].ToString());
+                    Role = GetDetailsFromID("roleDefinitions", objPrincipalid["roleDefinitionId"].ToString());
                     var roleDef = roleDefinitions.FirstOrDefault(x => x.Name == Role);
                     if (roleDef != null)
                     {
@@ -835,7 +835,7 @@ namespace Azure_Management_Suite_Collection
                         }
                     }
 
-                    var roleAssignmentName = await AzureAccountName(clientId, redirectClientUri, strTenantName, objPrincipalid["createdBy"].ToString());
+                    var roleAssignmentName = await GetobjectNameFromId(clientId, redirectClientUri, strTenantName, objPrincipalid["createdBy"].ToString());
                     if (roleAssignmentName == null)
                     {
                         dtTable.Rows[rows]["Created by"] = objPrincipalid["createdBy"].ToString();
@@ -911,7 +911,7 @@ namespace Azure_Management_Suite_Collection
                     isDTAcount = 0;
                     isDTACount = 0;
                     intDtRACount = 0;
-                    Role = GetResourceNameFromId("roleDefinitions", objProperties["roleDefinitionId"].ToString());
+                    Role = GetDetailsFromID("roleDefinitions", objProperties["roleDefinitionId"].ToString());
                     var roleDef = roleDefinitions.FirstOrDefault(x => x.Name == Role);
                     if (roleDef != null)
                     {
@@ -927,7 +927,7 @@ namespace Azure_Management_Suite_Collection
                             break;
                         }
                     }
-                    var roleAssignment = await AzureAccountName(clientId, redirectClientUri, strTenantName, objProperties["principalId"].ToString());
+                    var roleAssignment = await GetobjectNameFromId(clientId, redirectClientUri, strTenantName, objProperties["principalId"].ToString());
                     // If the role has no actions, the table is still empty here, so each following
                     // field appends its own row instead of filling row 0.
                     if (dtTable.Rows.Count == 0)
@@ -991,7 +991,7 @@ namespace Azure_Management_Suite_Collection
                         }
                     }
 
-                    var roleAssignmentName = await AzureAccountName(clientId, redirectClientUri, strTenantName, objProperties["createdBy"].ToString());
+                    var roleAssignmentName = await GetobjectNameFromId(clientId, redirectClientUri, strTenantName, objProperties["createdBy"].ToString());
 
                     if (dtTable.Rows.Count == 0)
                     {

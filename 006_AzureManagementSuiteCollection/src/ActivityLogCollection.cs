@@ -7,6 +7,7 @@ using System.Threading.Tasks;
 using Microsoft.Azure.Insights.Models;
 using Microsoft.Azure.Insights;
 using Microsoft.Azure.Common.OData;
+using Microsoft.Rest;
 using Microsoft.Rest.Azure;
 using System.Linq.Expressions;
 using System.Linq;
@@ -86,11 +87,11 @@ namespace Azure_Management_Suite_Collection
             try
             {
                 Generatedon = DateTime.Now;
-                iSessionID = GetDbValue(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
+                iSessionID = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
                 iSessionID++;
                 SessionIndex = iSessionID;
                 //This function opens SQL Database Connection
-                if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                     bRes = Common.OpenSQLiteConnection(DatabaseName, "GetActivityLogsDetails", out sqliteConnection);
                 else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                     bRes = Common.OpenSQLConnection(DatabaseName, out sqlConnection, "GetActivityLogsDetails");
@@ -102,7 +103,7 @@ namespace Azure_Management_Suite_Collection
                 bldrInSert = new StringBuilder();
 
                 //Gets the Azure access token using Azure AD Authentication
-                accessTokens = await GetAzureAccessToken(clientId, redirectClientUri, strTenantName, false);
+                accessTokens = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
                 //Creates specific token credential
                 TokenCredentials tokenCredential = new TokenCredentials(accessTokens);
                 InsightsClient inshtsClient = new InsightsClient(tokenCredential, new DelegatingHandler[0]);
@@ -114,7 +115,7 @@ namespace Azure_Management_Suite_Collection
                 {
                     bldrInSert.Clear();
                     bldrInSert.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
-                    string strValue = "," + iSessionID + "," + GetFormattedDate(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                    string strValue = "," + iSessionID + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
                     string strAllValues = "";
                     foreach (object val in row.ItemArray)
                     {
@@ -126,11 +127,11 @@ namespace Azure_Management_Suite_Collection
                         else
                             strColumnValue = val.ToString();
 
-                        strAllValues = strAllValues + GetFormattedDate(strColumnValue) + ",";
+                        strAllValues = strAllValues + ReplaceQuoteSqlite(strColumnValue) + ",";
                     }
                     strAllValues = strAllValues.TrimEnd(',');
                     bldrInSert.Append(strAllValues + strValue + ")");
-                    if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
+                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                         Common.ExecuteSQLiteQuery(bldrInSert.ToString(), sqliteConnection, "GetActivityLogsDetails");
                     else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                         Common.ExecuteSQLQuery(bldrInSert.ToString(), sqlConnection, "GetActivityLogsDetails");
@@ -144,7 +145,7 @@ namespace Azure_Management_Suite_Collection
             finally
             {
                 //This function closes sql connection
-                if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                     Common.CloseSQLiteConnection(sqliteConnection);
                 else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                     Common.CloseSQLConnection(sqlConnection);

@@ -14,6 +14,19 @@ namespace Azure_Management_Suite_Collection
         public string type { get; set; }
         public Properties properties { get; set; }
     }
+    public class Properties
+    {
+        public string subscriptionId { get; set; }
+        public string usageStartTime { get; set; }
+        public string usageEndTime { get; set; }
+        public string meterName { get; set; }
+        public string meterCategory { get; set; }
+        public string unit { get; set; }
+        public string instanceData { get; set; }
+        public string meterId { get; set; }
+        public InfoFields infoFields { get; set; }
+        public double quantity { get; set; }
+    }
     public class InstanceDataType
     {
         [Newtonsoft.Json.JsonProperty("Microsoft.Resources")]

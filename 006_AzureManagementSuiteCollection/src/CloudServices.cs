@@ -192,7 +192,7 @@ namespace Azure_Management_Suite_Collection
             // The next session index is one more than the largest stored. For example, a maximum
             // of 4 gives 5. All rows written by this run share the index and one Generatedon
             // timestamp, which lets a run be selected as a group.
-            SessionIndex = Convert.ToInt32(GetSingleDetailsfromTable(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
+            SessionIndex = Convert.ToInt32(GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
             SessionIndex = SessionIndex + 1;
             try
             {
@@ -215,7 +215,7 @@ namespace Azure_Management_Suite_Collection
 
                     Dictionary<string, string> lstsub = new Dictionary<string, string>();
                     string strAccessToken = await taskGetAccessToken;
-                    lstsub = await GetSubscriptionDetails(strAccessToken);
+                    lstsub = await GetSubscriptions(strAccessToken);
 
                     foreach (var Subscription in lstsub)
                     {
@@ -241,14 +241,14 @@ namespace Azure_Management_Suite_Collection
                                     string ResourceGroupName = objServiceName.Item2;
                                     // The timestamp is formatted in invariant 24-hour form so that
                                     // both SQLite and SQL Server sort the text correctly.
-                                    strGeneratedon = "," + SessionIndex + "," + jz(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                                    strGeneratedon = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
                                     objBuilder.Clear();
                                     // Value order: subscription name, subscription id, resource
                                     // group, then the role's own values, then session index and
                                     // timestamp. Fields must name the table columns in that same
                                     // order.
-                                    objBuilder.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (" + jz(Subscription.Value) + ",");
-                                    objBuilder.Append(jz(Subscription.Key) + "," + jz(ResourceGroupName) + ",");
+                                    objBuilder.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (" + ReplaceQuoteSqlite(Subscription.Value) + ",");
+                                    objBuilder.Append(ReplaceQuoteSqlite(Subscription.Key) + "," + ReplaceQuoteSqlite(ResourceGroupName) + ",");
                                     objBuilder.Append(strVirtualMachine);
                                     objBuilder.Append(strGeneratedon + ")");
                                     if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
@@ -319,7 +319,7 @@ namespace Azure_Management_Suite_Collection
                             strRoleName = objRole.RoleName;
                             strRoleType = objRole.RoleType;
                             strRoleStatus = GetRoleInstanceStatus(ObjDeployment.RoleInstances, objRole.RoleName);
-                            lstVirtualMachines.Add(jz(strRoleName) + "," + jz(strRoleType) + "," + jz(strRoleStatus) + "," + jz(strHostName) + "," + jz(objDetailedResponse.Properties.Location));
+                            lstVirtualMachines.Add(ReplaceQuoteSqlite(strRoleName) + "," + ReplaceQuoteSqlite(strRoleType) + "," + ReplaceQuoteSqlite(strRoleStatus) + "," + ReplaceQuoteSqlite(strHostName) + "," + ReplaceQuoteSqlite(objDetailedResponse.Properties.Location));
                         }
                     }
                 }
@@ -344,7 +344,7 @@ namespace Azure_Management_Suite_Collection
             SQLiteConnection objConnection1 = null;
             Generatedon = DateTime.Now;
             string strGeneratedon = "";
-            SessionIndex = Convert.ToInt32(GetSingleDetailsfromTable(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
+            SessionIndex = Convert.ToInt32(GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
             SessionIndex = SessionIndex + 1;
             try
             {
@@ -365,7 +365,7 @@ namespace Azure_Management_Suite_Collection
 
                     Dictionary<string, string> lstsub = new Dictionary<string, string>();
                     string strAccessToken = await taskGetAccessToken;
-                    lstsub = await GetSubscriptionDetails(strAccessToken);                    
+                    lstsub = await GetSubscriptions(strAccessToken);                    
 
                     foreach (var Subscription in lstsub)
                     {
@@ -387,10 +387,10 @@ namespace Azure_Management_Suite_Collection
                                 foreach (string strVirtualMachine in lstVmHardWareInfo)
                                 {
                                     string ResourceGroupName = objServiceName.Item2;                                    
-                                    strGeneratedon = "," + SessionIndex + "," + jz(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                                    strGeneratedon = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
                                     objBuilder.Clear();
-                                    objBuilder.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (" + jz(Subscription.Value) + ",");
-                                    objBuilder.Append(jz(Subscription.Key) + "," + jz(ResourceGroupName) + ",");
+                                    objBuilder.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (" + ReplaceQuoteSqlite(Subscription.Value) + ",");
+                                    objBuilder.Append(ReplaceQuoteSqlite(Subscription.Key) + "," + ReplaceQuoteSqlite(ResourceGroupName) + ",");
                                     objBuilder.Append(strVirtualMachine);
                                     objBuilder.Append(strGeneratedon + ")");
                                     if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
@@ -478,8 +478,8 @@ namespace Azure_Management_Suite_Collection
                                 maxDataDiskCount = objVMRoleSize.MaxDataDiskCount;
                             }
 
-                            lstVirtualMachines.Add(jz(strRoleName) + "," + jz(strRoleStatus) + "," + jz(objRole.RoleSize) + "," + jz(memoryInMB.ToString()) + "," + jz(numberOfCores.ToString())
-                                + "," + jz(osDiskSizeInMB.ToString()) + "," + jz(resourceSizeInMB.ToString()) + "," + jz(maxDataDiskCount.ToString()));
+                            lstVirtualMachines.Add(ReplaceQuoteSqlite(strRoleName) + "," + ReplaceQuoteSqlite(strRoleStatus) + "," + ReplaceQuoteSqlite(objRole.RoleSize) + "," + ReplaceQuoteSqlite(memoryInMB.ToString()) + "," + ReplaceQuoteSqlite(numberOfCores.ToString())
+                                + "," + ReplaceQuoteSqlite(osDiskSizeInMB.ToString()) + "," + ReplaceQuoteSqlite(resourceSizeInMB.ToString()) + "," + ReplaceQuoteSqlite(maxDataDiskCount.ToString()));
                         }
 
                     }
@@ -505,7 +505,7 @@ namespace Azure_Management_Suite_Collection
             SQLiteConnection objConnection1 = null;
             string strGeneratedon = "";
             Generatedon = DateTime.Now;
-            SessionIndex = Convert.ToInt32(GetSingleDetailsfromTable(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
+            SessionIndex = Convert.ToInt32(GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
             SessionIndex = SessionIndex + 1;
             try
             {
@@ -527,7 +527,7 @@ namespace Azure_Management_Suite_Collection
 
                     Dictionary<string, string> lstsub = new Dictionary<string, string>();
                     string strAccessToken = await taskGetAccessToken;
-                    lstsub = await GetSubscriptionDetails(strAccessToken);                    
+                    lstsub = await GetSubscriptions(strAccessToken);                    
 
                     foreach (var Subscription in lstsub)
                     {
@@ -553,7 +553,7 @@ namespace Azure_Management_Suite_Collection
                                 foreach (DataRow objDataRow in objDataSource.Rows)
                                 {
                                     objBuilder.Clear();                                    
-                                    strGeneratedon = ","  + SessionIndex + "," + jz(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                                    strGeneratedon = ","  + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
                                     objBuilder.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
                                     string strRow = "";
                                     // DBNull cells, meaning columns that no disk filled, are
@@ -570,7 +570,7 @@ namespace Azure_Management_Suite_Collection
                                         {
                                             strColumnValue = strRowValue.ToString();
                                         }
-                                        strRow = strRow + jz(strColumnValue) + ",";
+                                        strRow = strRow + ReplaceQuoteSqlite(strColumnValue) + ",";
                                     }
                                     // This removes only the final separator. Empty values inside
                                     // the row keep their places, so the column positions stay
@@ -740,7 +740,7 @@ namespace Azure_Management_Suite_Collection
             string strGeneratedon = "";
             Generatedon = DateTime.Now;
  
-            SessionIndex = Convert.ToInt32(GetSingleDetailsfromTable(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
+            SessionIndex = Convert.ToInt32(GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
             SessionIndex = SessionIndex + 1; 
             try
             {
@@ -762,7 +762,7 @@ namespace Azure_Management_Suite_Collection
 
                     Dictionary<string, string> lstsub = new Dictionary<string, string>();
                     string strAccessToken = await taskGetAccessToken;
-                    lstsub = await GetSubscriptionDetails(strAccessToken);                    
+                    lstsub = await GetSubscriptions(strAccessToken);                    
 
                     foreach (var Subscription in lstsub)
                     {
@@ -786,7 +786,7 @@ namespace Azure_Management_Suite_Collection
                                 foreach (DataRow objDataRow in objDataSource.Rows)
                                 {
                                     objBuilder.Clear();
-                                    strGeneratedon = ","  + SessionIndex + "," + jz(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                                    strGeneratedon = ","  + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
                                     objBuilder.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
                                     string strRow = "";
                                     foreach (object strRowValue in objDataRow.ItemArray)
@@ -800,7 +800,7 @@ namespace Azure_Management_Suite_Collection
                                         {
                                             strColumnValue = strRowValue.ToString();
                                         }
-                                        strRow = strRow + jz(strColumnValue) + ",";
+                                        strRow = strRow + ReplaceQuoteSqlite(strColumnValue) + ",";
                                     }
                                     strRow = strRow.TrimEnd(',');
                                     objBuilder.Append(strRow + strGeneratedon + ")");
@@ -1187,9 +1187,7 @@ namespace Azure_Management_Suite_Collection
                     {
                         strLogicalUnit = objData.LogicalUnitNumber.Value.ToString();
                     }
-                    // Reading .Value on a missing size throws, and that stops the remaining disks
-                    // of this role, which are logged and skipped.
-                    strDiskSizeInGB = objData.LogicalDiskSizeInGB.Value.ToString();
+                    strDiskSizeInGB = objData.LogicalDiskSizeInGB.ToString();
                     // AbsolutePath keeps only the path part of the media link, meaning the
                     // container and blob path. The storage host name is dropped.
                     strStorageAccName = objData.MediaLink.AbsolutePath;
@@ -1585,7 +1583,7 @@ namespace Azure_Management_Suite_Collection
 
                 Dictionary<string, string> lstsub = new Dictionary<string, string>();
                 string strAccessToken = await taskGetAccessToken;
-                lstsub = await GetSubscriptionDetails(strAccessToken);
+                lstsub = await GetSubscriptions(strAccessToken);
 
                     foreach (var Subscription in lstsub)
                     {
@@ -1608,7 +1606,7 @@ namespace Azure_Management_Suite_Collection
                                 foreach (string strVMUptimeInfo in objVmDetailinfo)
                                 {
                                     string strResourceGroup = objHostedService.Item2;
-                                    string strGeneratedon = jz(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                                    string strGeneratedon = ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
                                     objBuilder.Clear();
                                     // Fields must list subscription id, subscription name,
                                     // resource group, machine name, status, location, start time,
@@ -1618,7 +1616,7 @@ namespace Azure_Management_Suite_Collection
                                     // This path writes the subscription id before the name, while
                                     // the tab reports write the name first. Each order must match
                                     // that report's own Fields list.
-                                    objBuilder.Append(jz(Subscription.Key) + "," + jz(Subscription.Value) + "," + jz(strResourceGroup) + ",");
+                                    objBuilder.Append(ReplaceQuoteSqlite(Subscription.Key) + "," + ReplaceQuoteSqlite(Subscription.Value) + "," + ReplaceQuoteSqlite(strResourceGroup) + ",");
                                     objBuilder.Append(strVMUptimeInfo);
                                     objBuilder.Append("," + strGeneratedon + ")");
                                     ExecuteQuery(objBuilder.ToString(), objQueryHandle);
@@ -1688,7 +1686,7 @@ namespace Azure_Management_Suite_Collection
                             objDataSource.Rows.Clear();                            
                             strRoleName = objRole.RoleName;
 
-                            AccessTokenCredentials objCredentials = new AccessTokenCredentials(accessToken);
+                            Microsoft.Rest.TokenCredentials objCredentials = new Microsoft.Rest.TokenCredentials(accessToken);
                             InsightsClient insightsClient = new InsightsClient(objCredentials);
 
                             // The classic machine's resource id is built from the subscription,
@@ -1705,7 +1703,7 @@ namespace Azure_Management_Suite_Collection
                                 // Rows are matched on subscription, machine name and both
                                 // correlation ids. Columns 3 and 4 of the row are the start and
                                 // end correlation ids.
-                                string strQuerycondition = " Where [Subscription Id]=" + jz(subscriptionId) + " And [VM Name]=" + jz(strRoleName) + " And [Start Correlation ID]=" + jz(objDataRow[3].ToString()) + " And [End Correlation ID]=" + jz(objDataRow[4].ToString());
+                                string strQuerycondition = " Where [Subscription Id]=" + ReplaceQuoteSqlite(subscriptionId) + " And [VM Name]=" + ReplaceQuoteSqlite(strRoleName) + " And [Start Correlation ID]=" + ReplaceQuoteSqlite(objDataRow[3].ToString()) + " And [End Correlation ID]=" + ReplaceQuoteSqlite(objDataRow[4].ToString());
 
                                 // A start and stop pair that is already stored is skipped. Running
                                 // the report again therefore adds only new uptime periods rather
@@ -1726,10 +1724,10 @@ namespace Azure_Management_Suite_Collection
                                             strColumnValue = strValue.ToString();
                                         }
 
-                                        strRowValue = strRowValue + jz(strColumnValue) + ",";
+                                        strRowValue = strRowValue + ReplaceQuoteSqlite(strColumnValue) + ",";
                                     }
                                     strRowValue = strRowValue.TrimEnd(',');
-                                    lstNetworkinfo.Add(jz(strRoleName) + "," + jz(strRoleStatus) + "," + jz(objDetailedResponse.Properties.Location) + "," + strRowValue);
+                                    lstNetworkinfo.Add(ReplaceQuoteSqlite(strRoleName) + "," + ReplaceQuoteSqlite(strRoleStatus) + "," + ReplaceQuoteSqlite(objDetailedResponse.Properties.Location) + "," + strRowValue);
                                 }
                             }
 

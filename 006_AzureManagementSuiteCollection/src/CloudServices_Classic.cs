@@ -150,7 +150,7 @@ namespace Azure_Management_Suite_Collection
             // The new session number is one more than the highest stored so far, so each run of
             // this tab gets its own snapshot number in the history table. For example, a table
             // whose highest Session Index is 7 gets session 8 for every row written by this run.
-            intSessioNumber = GetSessionvalues(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
+            intSessioNumber = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
             intSessioNumber = intSessioNumber + 1;
             SessionIndex = intSessioNumber;
             await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
@@ -168,9 +168,9 @@ namespace Azure_Management_Suite_Collection
             {
                 await DisplayStatus.AppendProgressStatus("", "Enumerating Subscription Details...");
                 AddColumns(TabName);
-                string accesstoken = await GetToken(clientId, redirectClientUri, strTenantName, false); //To get access token for the respective tenant account
+                string accesstoken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false); //To get access token for the respective tenant account
                 accessToken = accesstoken;
-                dctKeyvalue = await Get_SubscriptionId_Name(accessToken); //To get active subscriptions under the respective tenant accounts
+                dctKeyvalue = await GetSubscriptions(accessToken); //To get active subscriptions under the respective tenant accounts
                 foreach (var subscriptionId in dctKeyvalue)
                 {
                     // The table is emptied for each subscription because its rows are written out
@@ -447,7 +447,7 @@ namespace Azure_Management_Suite_Collection
                 Generatedon = DateTime.Now;
                 // Same numbering as the summary path: the highest stored Session Index plus one,
                 // shared by every row written in this run.
-                intSessioNumber = GetSessionvalues(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
+                intSessioNumber = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
                 intSessioNumber = intSessioNumber + 1;
                 SessionIndex = intSessioNumber;
 
@@ -463,9 +463,9 @@ namespace Azure_Management_Suite_Collection
                 if (bolconn)
                 {
                     AddColumns(TabName);
-                    string accesstoken = await GetToken(clientId, redirectClientUri, strTenantName, false); //To get access token for the respective tenant account
+                    string accesstoken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false); //To get access token for the respective tenant account
                     accessToken = accesstoken;
-                    dctKeyvalue = await Get_SubscriptionId_Name(accessToken); //To get active subscriptions under the respective tenant accounts
+                    dctKeyvalue = await GetSubscriptions(accessToken); //To get active subscriptions under the respective tenant accounts
                     foreach (var subscriptionId in dctKeyvalue)
                     {
                         // Emptied per subscription for the same reason: each subscription's rows
@@ -559,9 +559,9 @@ namespace Azure_Management_Suite_Collection
                 {
                     await DisplayStatus.AppendProgressStatus("", "Enumerating Subscription Details...");
                     AddColumns(TabName);
-                    string accesstoken = await GetToken(clientId, redirectClientUri, strTenantName, false); //To get access token for the respective tenant account
+                    string accesstoken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false); //To get access token for the respective tenant account
                     accessToken = accesstoken;
-                    dctKeyvalue = await Get_SubscriptionId_Name(accessToken); //To get active subscriptions under the respective tenant accounts
+                    dctKeyvalue = await GetSubscriptions(accessToken); //To get active subscriptions under the respective tenant accounts
                     foreach (var subscriptionId in dctKeyvalue)
                     {
                         // Emptied per subscription so that each subscription's certificate rows

@@ -31,7 +31,7 @@ namespace Azure_Management_Suite_Collection
                 location = location.Replace(" ", "");
                 location = location.ToLower();
                 string accessToken = await GetAccessToken(clientId, redirecURI, tenantName);
-                var crednew = new Credential(accessToken);
+                var crednew = new Microsoft.Rest.TokenCredentials(accessToken);
 
                 var _computecloudNew = new ComputeManagementClient(crednew);
                 _computecloudNew.SubscriptionId = SubscriptionId;

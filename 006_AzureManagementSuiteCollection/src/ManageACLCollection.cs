@@ -160,7 +160,7 @@ namespace Azure_Management_Suite_Collection
             {
                 // The returned value is the access token, even though it is stored in a variable
                 // named for a subscription ID.
-                subscriptionID = await RenewAccessToken(clientId, redirectClientUri, strTenantName, false);
+                subscriptionID = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
 
                 accessToken = new StringBuilder(subscriptionID);
 
@@ -439,7 +439,7 @@ namespace Azure_Management_Suite_Collection
 
                         // When the principal's display name cannot be resolved, the raw principal
                         // ID is shown and the account type is left blank.
-                        var objTupleForPrinID = await RetrieveDisplayName(clientId, redirectClientUri, strTenantName, ((jsonProps)["principalId"]).ToString());
+                        var objTupleForPrinID = await GetobjectNameFromId(clientId, redirectClientUri, strTenantName, ((jsonProps)["principalId"]).ToString());
                         if (objTupleForPrinID == null)
                         {
                             drNew[0] = ((jsonProps)["principalId"]).ToString();
@@ -451,7 +451,7 @@ namespace Azure_Management_Suite_Collection
                             drNew[1] = objTupleForPrinID.Item2;
                         }
 
-                        var roleDefinition = GetObjects("roleDefinitions", ((jsonProps)["roleDefinitionId"]).ToString());
+                        var roleDefinition = GetDetailsFromID("roleDefinitions", ((jsonProps)["roleDefinitionId"]).ToString());
                         // If the definitions failed to load or the role is unknown, column 2 stays
                         // DBNull and prints as an empty string.
                         RoleDefinition objRoleDefinition = lstRoleDefinition.FirstOrDefault(p => p.Name == roleDefinition);
@@ -460,7 +460,7 @@ namespace Azure_Management_Suite_Collection
                             drNew[2] = objRoleDefinition.Properties.RoleName;
                         }
 
-                        var objTuple = await RetrieveDisplayName(clientId, redirectClientUri, strTenantName, ((jsonProps)["createdBy"]).ToString());
+                        var objTuple = await GetobjectNameFromId(clientId, redirectClientUri, strTenantName, ((jsonProps)["createdBy"]).ToString());
                         if (objTuple == null)
                         {
                             drNew[3] = ((jsonProps)["createdBy"]).ToString();
@@ -603,11 +603,11 @@ namespace Azure_Management_Suite_Collection
             try
             {
 
-                var objUsers = await RetrieveUsers(clientId, redirectClientUri, strTenantName);
+                var objUsers = await GetUsers(clientId, redirectClientUri, strTenantName);
 
-                var objGroups = await RetrieveGroups(clientId, redirectClientUri, strTenantName);
+                var objGroups = await GetGroups(clientId, redirectClientUri, strTenantName);
 
-                var objApps = await RetrieveApps(clientId, redirectClientUri, strTenantName);
+                var objApps = await GetServicePrincipals(clientId, redirectClientUri, strTenantName);
 
                 foreach (KeyValuePair<string, string> objUser in objUsers)
                 {
@@ -674,7 +674,7 @@ namespace Azure_Management_Suite_Collection
                 // This reset empties the cached definitions, so a later ACL view must reload them.
                 lstRoleDefinition = new List<RoleDefinition>();
 
-                var creds = new AdalAuthenticationHelper.TokenCloudCredentials(accessToken);
+                var creds = new Microsoft.Rest.TokenCredentials(accessToken);
 
                 var _authorizationManagementClient = new AuthorizationManagementClient(creds, new System.Net.Http.DelegatingHandler[0]);
 
@@ -742,7 +742,7 @@ namespace Azure_Management_Suite_Collection
         {
             try
             {
-                var creds = new AdalAuthenticationHelper.TokenCloudCredentials(accessToken);
+                var creds = new Microsoft.Rest.TokenCredentials(accessToken);
 
                 var _authorizationManagementClient = new AuthorizationManagementClient(creds, new System.Net.Http.DelegatingHandler[0]);
 
@@ -793,7 +793,7 @@ namespace Azure_Management_Suite_Collection
             {
                 lstRoleDefinition = new List<RoleDefinition>();
 
-                var creds = new AdalAuthenticationHelper.TokenCloudCredentials(accessToken);
+                var creds = new Microsoft.Rest.TokenCredentials(accessToken);
 
                 var _authorizationManagementClient = new AuthorizationManagementClient(creds, new System.Net.Http.DelegatingHandler[0]);
 
@@ -854,7 +854,7 @@ namespace Azure_Management_Suite_Collection
         {
             try
             {
-                var creds = new AdalAuthenticationHelper.TokenCloudCredentials(accessToken);
+                var creds = new Microsoft.Rest.TokenCredentials(accessToken);
 
                 var _authorizationManagementClient = new AuthorizationManagementClient(creds, new System.Net.Http.DelegatingHandler[0]);
 
@@ -882,7 +882,7 @@ namespace Azure_Management_Suite_Collection
 
             try
             {
-                var creds = new AdalAuthenticationHelper.TokenCloudCredentials(accessToken);
+                var creds = new Microsoft.Rest.TokenCredentials(accessToken);
 
                 var _authorizationManagementClient = new AuthorizationManagementClient(creds, new System.Net.Http.DelegatingHandler[0]);
 

@@ -43,12 +43,12 @@ namespace Azure_Management_Suite_Collection
         {
             try
             {
-                accessToken = await AzureContext(clientId, redirectClientUri, strTenantName, false);
+                accessToken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
 
                 // A new collection replaces the old one on every refresh, so anything bound to the
                 // previous instance must read observableVMProperties again.
                 lstVMProperties = new ObservableCollection<VMProperties>();
-                Dictionary<string, string> kvpSubscription = await SubscriptionDetails(accessToken);
+                Dictionary<string, string> kvpSubscription = await GetSubscriptions(accessToken);
 
                 foreach (KeyValuePair<string, string> objSubscriptionh in kvpSubscription)
                 {
@@ -78,7 +78,7 @@ namespace Azure_Management_Suite_Collection
         {
             try
             {
-                accessToken = await AzureContext(clientId, redirectClientUri, strTenantName, false);
+                accessToken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
 
                 lstVMProperties = new ObservableCollection<VMProperties>();
 
@@ -99,12 +99,12 @@ namespace Azure_Management_Suite_Collection
             try
             {
                 objVirtualMachines = new Virtual_Machines();
-                IPage<VirtualMachine> lstLoginMetricsResourceGroup = await objVirtualMachines.VList(accessToken, kvpSubscription.Key);
+                IPage<VirtualMachine> lstLoginMetricsResourceGroup = await objVirtualMachines.GetVMs(accessToken, kvpSubscription.Key);
                 foreach (VirtualMachine objRGroup in lstLoginMetricsResourceGroup)
                 {
                     // The resource group is taken from the segment of the resource Id labelled
                     // "resourceGroups".
-                    rg = ResourceGroupName("resourceGroups", objRGroup.Id);
+                    rg = GetDetailsFromID("resourceGroups", objRGroup.Id);
                     //Tag
                     strTag = "";
                     // Tags may be null for untagged machines. Only tag values are kept, joined by
@@ -118,7 +118,7 @@ namespace Azure_Management_Suite_Collection
 
                     // The status is fetched one machine at a time, synchronously, so listing time
                     // grows with the number of machines.
-                    returnStatus = objVirtualMachines.VMstatus(kvpSubscription.Key, rg, objRGroup.Name, accessToken);
+                    returnStatus = objVirtualMachines.GetVMstatus(kvpSubscription.Key, rg, objRGroup.Name, accessToken);
                     observableVMProperties.Add(new VMProperties
                     {
                         VMName = objRGroup.Name,
@@ -221,7 +221,7 @@ namespace Azure_Management_Suite_Collection
             string accesstoken;
             try
             {
-                accesstoken = await AzureContext(clientId, redirectClientUri, strTenantName, false);
+                accesstoken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
                 accessToken = accesstoken;
                 var tokenCredentials = new TokenCredentials(accessToken);
                 var compute = new Microsoft.Azure.Management.Compute.ComputeManagementClient(tokenCredentials) { SubscriptionId = objVMProperties.SubscriptionID };
@@ -320,7 +320,7 @@ namespace Azure_Management_Suite_Collection
                             // CommandClassicActions overwrite with a fresh token; while it is
                             // still empty the resource-group poll is skipped for that pass.
                             if (!string.IsNullOrEmpty(accessToken))
-                                objVMPropertiesFromCommand.Remarks = objVirtualMachines.VMstatus(objVMPropertiesFromCommand.SubscriptionID, objVMPropertiesFromCommand.ResourceGroup, objVMPropertiesFromCommand.VMName, accessToken);
+                                objVMPropertiesFromCommand.Remarks = objVirtualMachines.GetVMstatus(objVMPropertiesFromCommand.SubscriptionID, objVMPropertiesFromCommand.ResourceGroup, objVMPropertiesFromCommand.VMName, accessToken);
                             objVirtualMachines = null;
                         }
                         else
@@ -345,7 +345,7 @@ namespace Azure_Management_Suite_Collection
         {
             try
             {
-                accessToken = await AzureContext(clientId, redirectClientUri, strTenantName, false);
+                accessToken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
 
                 Microsoft.Azure.TokenCloudCredentials tokenCloudCredentials = new Microsoft.Azure.TokenCloudCredentials(objVMProperties.SubscriptionID, accessToken);
                 var compute = new Microsoft.WindowsAzure.Management.Compute.ComputeManagementClient(tokenCloudCredentials);

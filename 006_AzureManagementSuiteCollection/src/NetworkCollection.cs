@@ -13,6 +13,7 @@ using Microsoft.Azure.Management.Resources.Models;
 using Pelvera.Enterprise.Services.Logging;
 using Microsoft.Azure.Management.Network;
 using Microsoft.Azure.Management.Network.Models;
+using Microsoft.Rest;
 using Microsoft.Rest.Azure;
 
 namespace Azure_Management_Suite_Collection
@@ -166,7 +167,7 @@ namespace Azure_Management_Suite_Collection
                 Generatedon = DateTime.Now;
                 // The new session number is one higher than the largest one already stored. For
                 // example, if the stored maximum is 7, this run writes 8.
-                int maxSessionIndex = Convert.ToInt32(ExecuteScalar(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
+                int maxSessionIndex = Convert.ToInt32(GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
                 maxSessionIndex++;
                 SessionIndex = maxSessionIndex;
 
@@ -177,8 +178,8 @@ namespace Azure_Management_Suite_Collection
 
                 // The columns must exist before any list method adds rows to the table.
                 AddColumns(TabName);
-                authResult = await GetAuthorizationHeader(clientId, redirectClientUri, strTenantName, false);
-                Dictionary<string, string> SubscriptionDetails = await GetSubscriptionDetails(authResult);
+                authResult = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
+                Dictionary<string, string> SubscriptionDetails = await GetSubscriptions(authResult);
                 foreach (KeyValuePair<string, string> subdetails in SubscriptionDetails)
                 {
                     // The resource group listing uses the older TokenCloudCredentials type, while
@@ -223,7 +224,7 @@ namespace Azure_Management_Suite_Collection
                     foreach (DataRow myField in collectedData.Rows)
                     {
                         sbQuery.Clear();
-                        string sessionIndex = ("," + maxSessionIndex + "," + Quote(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")));
+                        string sessionIndex = ("," + maxSessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")));
                         sbQuery.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
 
                         string valuesQuery = "";
@@ -240,13 +241,13 @@ namespace Azure_Management_Suite_Collection
                             {
                                 fieldValue = field.ToString();
                             }
-                            valuesQuery += Quote(fieldValue) + ",";
+                            valuesQuery += ReplaceQuoteSqlite(fieldValue) + ",";
                         }
                         // Removes the trailing comma left by the loop, so that sessionIndex can
                         // supply the separator before the last two values.
                         valuesQuery = valuesQuery.TrimEnd(new char[] { ',' });
                         sbQuery.Append(valuesQuery + sessionIndex+")");
-                        ExecuteQuery(DatabaseName, sbQuery.ToString(), _objProgress, "GetVirtualNetworkDetails");
+                        ExecuteQuery(sbQuery.ToString(), _objProgress, "GetVirtualNetworkDetails");
                     }
                 }
             }
@@ -259,7 +260,7 @@ namespace Azure_Management_Suite_Collection
             }
             finally
             {
-                Close(_objProgress);                
+                ExecuteDisposeQuery(_objProgress);                
             }
         }
 
@@ -623,11 +624,11 @@ namespace Azure_Management_Suite_Collection
                             }
                             if (item.PublicIPAddress.Id != null)
                             {
-                                networkInterfacePublicIPId = GetSubscriptionValueFromResource("publicIPAddresses", item.PublicIPAddress.Id);
+                                networkInterfacePublicIPId = GetDetailsFromID("publicIPAddresses", item.PublicIPAddress.Id);
                             }
                             if (item.Subnet.Id != null)
                             {
-                                networkInterfaceSubnetId = GetSubscriptionValueFromResource("subnets", item.Subnet.Id);
+                                networkInterfaceSubnetId = GetDetailsFromID("subnets", item.Subnet.Id);
                             }
 
                             table.Rows[i]["IP Configuration name"] = ipConfigName;
@@ -703,7 +704,7 @@ namespace Azure_Management_Suite_Collection
                 {
                     if (nwDetails.VIName == NInter.Name && NInter.NetworkSecurityGroup != null && NInter.NetworkSecurityGroup.Id != null)
                     {
-                        resourceSecurityGroup = GetSubscriptionValueFromResource("networkSecurityGroups", NInter.NetworkSecurityGroup.Id.ToString());
+                        resourceSecurityGroup = GetDetailsFromID("networkSecurityGroups", NInter.NetworkSecurityGroup.Id.ToString());
 
                         if (j == i)
                         {
@@ -747,7 +748,7 @@ namespace Azure_Management_Suite_Collection
                 {
                     if (nwDetails.VIName == NInter.Name && NInter.NetworkSecurityGroup != null && NInter.NetworkSecurityGroup.Id != null)
                     {
-                        securityGroupName = GetSubscriptionValueFromResource("networkSecurityGroups", NInter.NetworkSecurityGroup.Id.ToString());
+                        securityGroupName = GetDetailsFromID("networkSecurityGroups", NInter.NetworkSecurityGroup.Id.ToString());
 
                         if (j != i)
                         {
@@ -1011,7 +1012,7 @@ namespace Azure_Management_Suite_Collection
                         foreach (var item in nSecGroup.NetworkInterfaces)
                         {
 
-                            resourceNetworkId = GetSubscriptionValueFromResource("networkInterfaces", item.Id.ToString());
+                            resourceNetworkId = GetDetailsFromID("networkInterfaces", item.Id.ToString());
                             if (j == i)
                             {
                                 table.Rows.Add(new[] { nwDetails.subscriptionName,

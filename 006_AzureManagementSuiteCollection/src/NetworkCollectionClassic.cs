@@ -111,7 +111,7 @@ namespace Azure_Management_Suite_Collection
                 // Every row written in this run shares one session number, one greater than the
                 // highest already stored, so a run can be told apart from earlier runs in the same
                 // table.
-                Index = kd(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
+                Index = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
                 Index += 1;
                 SessionIndex = Index;
 
@@ -129,8 +129,8 @@ namespace Azure_Management_Suite_Collection
                 {
 
 
-                    strAccessToken = await ka(clientId, redirectClientUri, strTenantName, false);
-                    xsub = await kb(strAccessToken);
+                    strAccessToken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
+                    xsub = await GetSubscriptions(strAccessToken);
 
                     // Each subscription is handled inside its own try, so a failure in one is
                     // logged and the loop moves on to the next subscription.
@@ -156,7 +156,7 @@ namespace Azure_Management_Suite_Collection
                                 // The session number and the shared timestamp are appended after
                                 // the row's own values, matching the two extra column names added
                                 // to the insert below.
-                                string endvalue = "," + Index + "," + jz(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                                string endvalue = "," + Index + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
                                 query.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
                                 string value = "";
                                 // Values follow the DataTable's column order; cells never set by a
@@ -169,7 +169,7 @@ namespace Azure_Management_Suite_Collection
                                     else
                                         col1 = item.ToString();
 
-                                    value = value + jz(col1) + ",";
+                                    value = value + ReplaceQuoteSqlite(col1) + ",";
                                 }
                                 // Removes only the separator left after the last value, so the
                                 // appended session number and timestamp follow directly.

@@ -180,7 +180,7 @@ namespace Azure_Management_Suite_Collection
                     // built from it.
                     string strAccessToken = await GetAccessToken(this.clientId, this.redirectClientUri, this.strTenantName, false);
                     string accessToken = strAccessToken;
-                    Dictionary<string, string> dicSubscriptions = await GetSubscriptionsInfo(accessToken);
+                    Dictionary<string, string> dicSubscriptions = await GetSubscriptions(accessToken);
 
                     foreach (var subscription in dicSubscriptions)
                     {
@@ -361,12 +361,12 @@ namespace Azure_Management_Suite_Collection
 
                        foreach (var objRA in lstRoleAssignment)
                        {
-                           Tuple<string, string> UserOrGroup = await GetUserOrGroupDetails(this.clientId, this.redirectClientUri, this.strTenantName, objRA.Properties.PrincipalId);
+                           Tuple<string, string> UserOrGroup = await GetobjectNameFromId(this.clientId, this.redirectClientUri, this.strTenantName, objRA.Properties.PrincipalId);
                            // Only principals reported as "User" produce rows. Other principal
                            // types are skipped.
                            if (UserOrGroup.Item2 == "User")
                            {
-                               string strRoleDefinition = await GetRoleDefinition(this.clientId, this.redirectClientUri, this.strTenantName, objRA.Properties.PrincipalId);
+                               string strRoleDefinition = await GetDirectoryRolesName(this.clientId, this.redirectClientUri, this.strTenantName, objRA.Properties.PrincipalId);
 
                                if (!string.IsNullOrEmpty(strRoleDefinition))
                                {
@@ -408,7 +408,7 @@ namespace Azure_Management_Suite_Collection
                                        string strResProperty = "";
                                        // The resource group is taken from the resource id of the
                                        // first resource found for this account.
-                                       strResProperty = this.GetItemInfo("resourceGroups", objResources.Id);
+                                       strResProperty = this.GetDetailsFromID("resourceGroups", objResources.Id);
                                        objDR["Resource Group Name"] = strResProperty;
                                        objDR["Subscription Name"] = subscription.Value;
                                        objDR["Subscription Id"] = subscription.Key;

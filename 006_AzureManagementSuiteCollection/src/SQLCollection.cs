@@ -28,6 +28,7 @@ using System.Data.SqlClient;
 using Microsoft.Azure.Management.Authorization;
 using Microsoft.Rest;
 using System.Data.SQLite;
+using Azure_Management_Suite_Collection.SQLDatabaseClasses;
 
 namespace Azure_Management_Suite_Collection
 {
@@ -134,7 +135,7 @@ namespace Azure_Management_Suite_Collection
         private void GetSessionIndex()
         {
             int index = 0;
-            index = Convert.ToInt32(GetData(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
+            index = Convert.ToInt32(GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
             index++;
             SessionIndex = index;
         }
@@ -156,11 +157,11 @@ namespace Azure_Management_Suite_Collection
                 AddColumns(ReportName);
                 Generatedon = DateTime.Now;
                 GetSessionIndex();
-                Values = "," + SessionIndex + "," + Decode(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
-                string accessToken = await GetADToken(clientId, redirectClientUri, strTenantName, false);
+                Values = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                string accessToken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
                 AccessToken = accessToken;
                 await DisplayStatus.AppendProgressStatus("", "Enumerating Subscription Details...");
-                var subscriptionIds = await GetSubscriptionId(AccessToken);
+                var subscriptionIds = await GetSubscriptions(AccessToken);
                 foreach (var eachSubscription in subscriptionIds)
                 {
                     var cloudCredential = new TokenCloudCredentials(eachSubscription.Key, AccessToken);
@@ -183,7 +184,7 @@ namespace Azure_Management_Suite_Collection
                                       where r.Name == server.Name
                                       select r.Id;
                             string resourceid = res.FirstOrDefault();
-                            string resourceGroupName = GetResourceGroup("resourceGroups", resourceid);
+                            string resourceGroupName = GetDetailsFromID("resourceGroups", resourceid);
                             objSQLDetails.subscriptionId = eachSubscription.Key;
                             objSQLDetails.subscriptionName = eachSubscription.Value;
                             objSQLDetails.ResourceId = resourceid;
@@ -250,7 +251,7 @@ namespace Azure_Management_Suite_Collection
                             {
                                 FieldValue = item.ToString();
                             }
-                            strValues = strValues + Decode(FieldValue) + ",";
+                            strValues = strValues + ReplaceQuoteSqlite(FieldValue) + ",";
                         };
                         strValues = strValues.TrimEnd(',');
                         InsertQuery.Append(strValues + Values + ")");
@@ -482,7 +483,7 @@ namespace Azure_Management_Suite_Collection
             try
             {
                 lstroleDefinitions = new List<Microsoft.Azure.Management.Authorization.Models.RoleDefinition>();
-                CustomLoginCredentials objaccessToken = new CustomLoginCredentials(accessToken);
+                Microsoft.Rest.TokenCredentials objaccessToken = new Microsoft.Rest.TokenCredentials(accessToken);
                 AuthorizationManagementClient objAuthorization = new AuthorizationManagementClient(objaccessToken);
                 objAuthorization.SubscriptionId = subscriptionId;
                 var roleDefinitionResultList = await objAuthorization.RoleDefinitions.ListWithHttpMessagesAsync("/subscriptions/" + subscriptionId);
@@ -512,7 +513,7 @@ namespace Azure_Management_Suite_Collection
                 {
                     var subToken = token["properties"];
                     DataRow newDataRow = dtTemp.NewRow();
-                    Tuple<string, string> strADName = await GetActiveDirectoryName(clientId, redirectClientUri, strTenantName, ((string)subToken["principalId"]));
+                    Tuple<string, string> strADName = await GetobjectNameFromId(clientId, redirectClientUri, strTenantName, ((string)subToken["principalId"]));
                     newDataRow[0] = serverName;
                     if (strADName == null)
                     {
@@ -525,13 +526,13 @@ namespace Azure_Management_Suite_Collection
                         newDataRow[2] = strADName.Item2;
                     }
 
-                    var roleDefinition = GetResourceGroup("roleDefinitions", ((string)subToken["roleDefinitionId"]));
+                    var roleDefinition = GetDetailsFromID("roleDefinitions", ((string)subToken["roleDefinitionId"]));
                     var strData = lstroleDefinitions.FirstOrDefault(p => p.Name == roleDefinition);
                     if (strData != null)
                     {
                         newDataRow[3] = strData.Properties.RoleName;
                     }
-                    Tuple<string, string> strCreatedbyName = await GetActiveDirectoryName(clientId, redirectClientUri, strTenantName, ((string)subToken["createdBy"]));
+                    Tuple<string, string> strCreatedbyName = await GetobjectNameFromId(clientId, redirectClientUri, strTenantName, ((string)subToken["createdBy"]));
                     if (strCreatedbyName == null)
                     {
                         newDataRow[4] = ((string)subToken["createdBy"]);

@@ -62,7 +62,7 @@ namespace Azure_Management_Suite_Collection
                     {
                         // The account Id carries the resource group, and the key listing below
                         // needs it together with the account name.
-                        strResourceGroupName = GetValueFromId("resourceGroups", account.Id);
+                        strResourceGroupName = GetDetailsFromID("resourceGroups", account.Id);
                         strStorageAccountName = account.Name;
 						var keys = await storageManagementClient.StorageAccounts.ListKeysAsync(strResourceGroupName, strStorageAccountName, cancellationToken);
             			var key1 = keys.StorageAccountKeys.Key1;
@@ -104,14 +104,14 @@ namespace Azure_Management_Suite_Collection
 									// The value order below has to match the column order in
 									// Fields, followed by the session index and the recorded time.
 									sbInsert.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
-									sbInsert.Append(FormatSqlString(share.Name) + ",");
-									sbInsert.Append(FormatSqlString(fileshareDirectory.strDirectoryName) + ",");
-									sbInsert.Append(FormatSqlString(fileshareDirectory.strDirectoryURL) + ",");
-									sbInsert.Append(FormatSqlString(fileshareDirectory.LastModifiedDate.ToString("yyyy-MM-dd HH:mm:ss")) + ",");
-									sbInsert.Append(FormatSqlString(strStorageAccountName) + ",");
-									sbInsert.Append(FormatSqlString(strResourceGroupName) + ",");
-									sbInsert.Append(FormatSqlString(kvpSubscriptionId.Value) + ",");
-									sbInsert.Append(FormatSqlString(kvpSubscriptionId.Key));
+									sbInsert.Append(ReplaceQuoteSqlite(share.Name) + ",");
+									sbInsert.Append(ReplaceQuoteSqlite(fileshareDirectory.strDirectoryName) + ",");
+									sbInsert.Append(ReplaceQuoteSqlite(fileshareDirectory.strDirectoryURL) + ",");
+									sbInsert.Append(ReplaceQuoteSqlite(fileshareDirectory.LastModifiedDate.ToString("yyyy-MM-dd HH:mm:ss")) + ",");
+									sbInsert.Append(ReplaceQuoteSqlite(strStorageAccountName) + ",");
+									sbInsert.Append(ReplaceQuoteSqlite(strResourceGroupName) + ",");
+									sbInsert.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
+									sbInsert.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Key));
 
 									string sqlstmt = sbInsert.ToString();
 									// The subscription id is the last value, so this removes the
@@ -133,17 +133,17 @@ namespace Azure_Management_Suite_Collection
 								{
 									sbInsert.Clear();
 									sbInsert.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
-									sbInsert.Append(FormatSqlString(share.Name) + ",");									
-									sbInsert.Append(FormatSqlString(fileDetails.strFileName) + ",");
-									sbInsert.Append(FormatSqlString(fileDetails.strFileURL) + ",");
+									sbInsert.Append(ReplaceQuoteSqlite(share.Name) + ",");									
+									sbInsert.Append(ReplaceQuoteSqlite(fileDetails.strFileName) + ",");
+									sbInsert.Append(ReplaceQuoteSqlite(fileDetails.strFileURL) + ",");
 									// The size is written as a bare number without quoting.
 									sbInsert.Append(fileDetails.iSize + ",");
-									sbInsert.Append(FormatSqlString(fileDetails.strContentType) + ",");
-									sbInsert.Append(FormatSqlString(fileDetails.LastModifiedDate.ToString("yyyy-MM-dd HH:mm:ss")) + ",");
-									sbInsert.Append(FormatSqlString(strStorageAccountName) + ",");
-									sbInsert.Append(FormatSqlString(strResourceGroupName) + ",");
-									sbInsert.Append(FormatSqlString(kvpSubscriptionId.Value) + ",");
-									sbInsert.Append(FormatSqlString(kvpSubscriptionId.Key));
+									sbInsert.Append(ReplaceQuoteSqlite(fileDetails.strContentType) + ",");
+									sbInsert.Append(ReplaceQuoteSqlite(fileDetails.LastModifiedDate.ToString("yyyy-MM-dd HH:mm:ss")) + ",");
+									sbInsert.Append(ReplaceQuoteSqlite(strStorageAccountName) + ",");
+									sbInsert.Append(ReplaceQuoteSqlite(strResourceGroupName) + ",");
+									sbInsert.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
+									sbInsert.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Key));
 									
 									string sqlstmt = sbInsert.ToString();
 									sqlstmt = sqlstmt.TrimEnd(')');

@@ -104,14 +104,14 @@ namespace Azure_Management_Suite_Collection
                                       // Values are appended in the order of Fields, so any change
                                       // to Fields must be matched here.
                                       sb.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
-                                      sb.Append(jz(fileShare.Name) + ",");
-                                      sb.Append(jz(fs.strDirectoryName) + ",");
-                                      sb.Append(jz(fs.strDirectoryURL) + ",");
-                                      sb.Append(jz(fs.LastModifiedDate.ToString("yyyy-MM-dd HH:mm:ss")) + ",");
-                                      sb.Append(jz(StorageName) + ",");
-                                      sb.Append(jz(primaryKey) + ",");
-                                      sb.Append(jz(kvpSubscriptionId.Value) + ",");
-                                      sb.Append(jz(kvpSubscriptionId.Key));
+                                      sb.Append(ReplaceQuoteSqlite(fileShare.Name) + ",");
+                                      sb.Append(ReplaceQuoteSqlite(fs.strDirectoryName) + ",");
+                                      sb.Append(ReplaceQuoteSqlite(fs.strDirectoryURL) + ",");
+                                      sb.Append(ReplaceQuoteSqlite(fs.LastModifiedDate.ToString("yyyy-MM-dd HH:mm:ss")) + ",");
+                                      sb.Append(ReplaceQuoteSqlite(StorageName) + ",");
+                                      sb.Append(ReplaceQuoteSqlite(primaryKey) + ",");
+                                      sb.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
+                                      sb.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Key));
                                       string strSQL = sb.ToString();
                                       // Trailing ')' characters are stripped before the session
                                       // and timestamp values and the closing parenthesis are
@@ -135,17 +135,17 @@ namespace Azure_Management_Suite_Collection
                                       // Same column layout as the directory report, plus size and
                                       // content type.
                                       sb.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
-                                      sb.Append(jz(fileShare.Name) + ",");
-                                      sb.Append(jz(fs.strFileName) + ",");
-                                      sb.Append(jz(fs.strFileURL) + ",");
+                                      sb.Append(ReplaceQuoteSqlite(fileShare.Name) + ",");
+                                      sb.Append(ReplaceQuoteSqlite(fs.strFileName) + ",");
+                                      sb.Append(ReplaceQuoteSqlite(fs.strFileURL) + ",");
                                       // Size is written unquoted because it is numeric.
                                       sb.Append(fs.iSize + ",");
-                                      sb.Append(jz(fs.strContentType) + ",");
-                                      sb.Append(jz(fs.LastModifiedDate.ToString("yyyy-MM-dd HH:mm:ss")) + ",");
-                                      sb.Append(jz(StorageName) + ",");
-                                      sb.Append(jz(primaryKey) + ",");
-                                      sb.Append(jz(kvpSubscriptionId.Value) + ",");
-                                      sb.Append(jz(kvpSubscriptionId.Key));
+                                      sb.Append(ReplaceQuoteSqlite(fs.strContentType) + ",");
+                                      sb.Append(ReplaceQuoteSqlite(fs.LastModifiedDate.ToString("yyyy-MM-dd HH:mm:ss")) + ",");
+                                      sb.Append(ReplaceQuoteSqlite(StorageName) + ",");
+                                      sb.Append(ReplaceQuoteSqlite(primaryKey) + ",");
+                                      sb.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
+                                      sb.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Key));
                                       string strSQL = sb.ToString();
                                       strSQL = strSQL.TrimEnd(')');
                                       strSQL = strSQL + strAppend + ")";

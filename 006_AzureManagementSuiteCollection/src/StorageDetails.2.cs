@@ -41,7 +41,7 @@ namespace Azure_Management_Suite_Collection
                 // so a long run depends on it staying valid.
                 accessToken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
                 await DisplayStatus.AppendProgressStatus("", "Enumerating subscription details...");
-                Dictionary<string, string> selectedSubscription = await GetSelectedSubscriptionDic(accessToken);
+                Dictionary<string, string> selectedSubscription = await GetSubscriptions(accessToken);
                 foreach (KeyValuePair<string, string> strSubscriptionId in selectedSubscription)
                 {
                     await DisplayStatus.AppendProgressStatus("", "Collecting storage details for the '" + strSubscriptionId.Value + "' subscription");

@@ -63,7 +63,7 @@ namespace Azure_Management_Suite_Collection
                     }
                     // The resource group name comes from the account's resource Id, and
                     // ListKeysAsync needs it alongside the account name.
-                    rgName = GetTokenLastValue("resourceGroups", resultStorage.Id);
+                    rgName = GetDetailsFromID("resourceGroups", resultStorage.Id);
                     storageAccountName = resultStorage.Name;
                     storageAccountListKeys = await storClient.StorageAccounts.ListKeysAsync(rgName, storageAccountName, cancellationToken);
                     key1 = storageAccountListKeys.StorageAccountKeys.Key1;
@@ -91,7 +91,7 @@ namespace Azure_Management_Suite_Collection
                         }
                         else
                         {
-                            additionalFields = "," + SessionIndex + "," + SqlQuote(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")) + "";
+                            additionalFields = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")) + "";
                         }
 
                         SharedAccessBlobPolicies sharedAccessPolicyList = containerPerm.SharedAccessPolicies;
@@ -123,8 +123,8 @@ namespace Azure_Management_Suite_Collection
                                 }
                                 // Start and expiry are converted to local time before formatting,
                                 // so stored values depend on the collecting machine's time zone.
-                                query = string.Format("{0},{1},{2},{3},{4},{5},{6},{7},{8},{9}", SqlQuote(storageAccountName), SqlQuote(container.Name), SqlQuote(containerPublicAccess), SqlQuote(policyKey), SqlQuote(containerPermissions), SqlQuote(shareStarTime.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss")),
-                                     SqlQuote(shareEndtime.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss")), SqlQuote(rgName), SqlQuote(kvpSubscription.Key), SqlQuote(kvpSubscription.Value));
+                                query = string.Format("{0},{1},{2},{3},{4},{5},{6},{7},{8},{9}", ReplaceQuoteSqlite(storageAccountName), ReplaceQuoteSqlite(container.Name), ReplaceQuoteSqlite(containerPublicAccess), ReplaceQuoteSqlite(policyKey), ReplaceQuoteSqlite(containerPermissions), ReplaceQuoteSqlite(shareStarTime.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss")),
+                                     ReplaceQuoteSqlite(shareEndtime.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss")), ReplaceQuoteSqlite(rgName), ReplaceQuoteSqlite(kvpSubscription.Key), ReplaceQuoteSqlite(kvpSubscription.Value));
                                 sbQuery.Append(query + additionalFields + ")");
                                 ExecuteQuery(sbQuery.ToString(), cmd, "GetAzureRmBlobStorageSAS");
                             }
@@ -136,8 +136,8 @@ namespace Azure_Management_Suite_Collection
                             // With no policies, the policy name and permissions are empty strings
                             // and both time columns receive SqlDateTime.Null instead of quoted
                             // dates.
-                            query = string.Format("{0},{1},{2},{3},{4},{5},{6},{7},{8},{9}", SqlQuote(storageAccountName), SqlQuote(container.Name), SqlQuote(containerPublicAccess), SqlQuote(policyKey), SqlQuote(containerPermissions),
-                                          SqlDateTime.Null, SqlDateTime.Null, SqlQuote(rgName), SqlQuote(kvpSubscription.Key), SqlQuote(kvpSubscription.Value));
+                            query = string.Format("{0},{1},{2},{3},{4},{5},{6},{7},{8},{9}", ReplaceQuoteSqlite(storageAccountName), ReplaceQuoteSqlite(container.Name), ReplaceQuoteSqlite(containerPublicAccess), ReplaceQuoteSqlite(policyKey), ReplaceQuoteSqlite(containerPermissions),
+                                          SqlDateTime.Null, SqlDateTime.Null, ReplaceQuoteSqlite(rgName), ReplaceQuoteSqlite(kvpSubscription.Key), ReplaceQuoteSqlite(kvpSubscription.Value));
                             sbQuery.Append(query + additionalFields + ")");
                             ExecuteQuery(sbQuery.ToString(), cmd, "GetAzureRmBlobStorageSAS");
                         }

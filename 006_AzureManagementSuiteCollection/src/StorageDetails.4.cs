@@ -79,7 +79,7 @@ namespace Azure_Management_Suite_Collection
                                 }
                                 else
                                 {
-                                    sessionDetails = "," + SessionIndex + "," + jz(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                                    sessionDetails = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
                                 }
 
                                 SharedAccessBlobPolicies containerSaAs = blobPermission.SharedAccessPolicies;
@@ -113,7 +113,7 @@ namespace Azure_Management_Suite_Collection
                                         // local start, local expiry, an empty eighth column,
                                         // subscription id and subscription name. SessionIndex and
                                         // the recorded time follow after them.
-                                        remarks = string.Format("{0},{1},{2},{3},{4},{5},{6},{7},{8},{9}", jz(accountName), jz(containerName), jz(publicAccess), jz(policyName), jz(accessPermission), jz(startTime.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss")), jz(expiryTime.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss")), jz(string.Empty), jz(subId), jz(subName));
+                                        remarks = string.Format("{0},{1},{2},{3},{4},{5},{6},{7},{8},{9}", ReplaceQuoteSqlite(accountName), ReplaceQuoteSqlite(containerName), ReplaceQuoteSqlite(publicAccess), ReplaceQuoteSqlite(policyName), ReplaceQuoteSqlite(accessPermission), ReplaceQuoteSqlite(startTime.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss")), ReplaceQuoteSqlite(expiryTime.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss")), ReplaceQuoteSqlite(string.Empty), ReplaceQuoteSqlite(subId), ReplaceQuoteSqlite(subName));
                                         sqlQuery.Append(remarks + sessionDetails + ")");
                                         ExecuteQuery(sqlQuery.ToString(), saveBlobStorageConnection, "GetClassicBlobStorageSAS");
                                     }
@@ -129,7 +129,7 @@ namespace Azure_Management_Suite_Collection
                                 // Here policyName and accessPermission are still empty because no
                                 // policy was read. SqlDateTime.Null goes into the SQL text
                                 // directly, with no jz quoting.
-                                remarks = string.Format("{0},{1},{2},{3},{4},{5},{6},{7},{8},{9}", jz(accountName), jz(containerName), jz(publicAccess), jz(policyName), jz(accessPermission), SqlDateTime.Null, SqlDateTime.Null, jz(string.Empty), jz(subId), jz(subName));
+                                remarks = string.Format("{0},{1},{2},{3},{4},{5},{6},{7},{8},{9}", ReplaceQuoteSqlite(accountName), ReplaceQuoteSqlite(containerName), ReplaceQuoteSqlite(publicAccess), ReplaceQuoteSqlite(policyName), ReplaceQuoteSqlite(accessPermission), SqlDateTime.Null, SqlDateTime.Null, ReplaceQuoteSqlite(string.Empty), ReplaceQuoteSqlite(subId), ReplaceQuoteSqlite(subName));
                                 sqlQuery.Append(remarks + sessionDetails + ")");
                                 ExecuteQuery(sqlQuery.ToString(), saveBlobStorageConnection, "GetClassicBlobStorageSAS");
                             }

@@ -43,7 +43,7 @@ namespace Azure_Management_Suite_Collection
 					}
 					// The resource group is read from the account's resource id, and is written as
 					// the third column of each row.
-					text = base.GetValueFromResourceId("resourceGroups", storageAccount.Id);
+					text = base.GetDetailsFromID("resourceGroups", storageAccount.Id);
 					text2 = storageAccount.Name;
 					// Only Key1 is used to open the account; the key list is fetched per account,
 					// once per iteration.
@@ -75,7 +75,7 @@ namespace Azure_Management_Suite_Collection
 								text3 = string.Concat(new object[]
 								{
 									",", base.SessionIndex, ",",
-									base.CleanString(base.Generatedon.ToString("yyyy-MM-dd HH:mm:ss"))
+									base.ReplaceQuoteSqlite(base.Generatedon.ToString("yyyy-MM-dd HH:mm:ss"))
 								});
 							}
 							// The builder is shared across all blobs, so it is cleared before each
@@ -89,13 +89,13 @@ namespace Azure_Management_Suite_Collection
 								// columns, so the values appended below must match Fields in count
 								// and order, with session and timestamp last.
 								stringBuilder.Append("Insert Into " + base.TableName + "(" + base.Fields + ",[Session Index],[Status Recorded as on]) Values (");
-								stringBuilder.Append(base.CleanString(kvpSubscriptionId.Value) + ",");
-								stringBuilder.Append(base.CleanString(kvpSubscriptionId.Key) + ",");
-								stringBuilder.Append(base.CleanString(text) + ",");
-								stringBuilder.Append(base.CleanString(text2) + ",");
-								stringBuilder.Append(base.CleanString(storageAccount.Location) + ",");
-								stringBuilder.Append(base.CleanString(cloudBlobContainer.Name) + ",");
-								stringBuilder.Append(base.CleanString(cloudBlobContainer.Uri.AbsolutePath) + ",");
+								stringBuilder.Append(base.ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
+								stringBuilder.Append(base.ReplaceQuoteSqlite(kvpSubscriptionId.Key) + ",");
+								stringBuilder.Append(base.ReplaceQuoteSqlite(text) + ",");
+								stringBuilder.Append(base.ReplaceQuoteSqlite(text2) + ",");
+								stringBuilder.Append(base.ReplaceQuoteSqlite(storageAccount.Location) + ",");
+								stringBuilder.Append(base.ReplaceQuoteSqlite(cloudBlobContainer.Name) + ",");
+								stringBuilder.Append(base.ReplaceQuoteSqlite(cloudBlobContainer.Uri.AbsolutePath) + ",");
 								base.FetchBlobProperties(listBlobItem, ref stringBuilder);
 								string text4 = stringBuilder.ToString();
 								// FetchBlobProperties leaves the statement ending in ')'; the
@@ -185,15 +185,15 @@ namespace Azure_Management_Suite_Collection
 								{
 									stringBuilder.Clear();
 									stringBuilder.Append("Insert Into " + base.TableName + "(" + base.Fields + ",[Session Index],[Status Recorded as on]) Values (");
-									stringBuilder.Append(base.CleanString(kvpSubscriptionId.Value) + ",");
-									stringBuilder.Append(base.CleanString(kvpSubscriptionId.Key) + ",");
+									stringBuilder.Append(base.ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
+									stringBuilder.Append(base.ReplaceQuoteSqlite(kvpSubscriptionId.Key) + ",");
 									// Classic accounts have no resource group, so a single space
 									// fills that column to keep the column order.
-									stringBuilder.Append(base.CleanString(" ") + ",");
-									stringBuilder.Append(base.CleanString(text) + ",");
-									stringBuilder.Append(base.CleanString(storageAccount.Properties.Location) + ",");
-									stringBuilder.Append(base.CleanString(cloudBlobContainer.Name) + ",");
-									stringBuilder.Append(base.CleanString(cloudBlobContainer.Uri.AbsolutePath) + ",");
+									stringBuilder.Append(base.ReplaceQuoteSqlite(" ") + ",");
+									stringBuilder.Append(base.ReplaceQuoteSqlite(text) + ",");
+									stringBuilder.Append(base.ReplaceQuoteSqlite(storageAccount.Properties.Location) + ",");
+									stringBuilder.Append(base.ReplaceQuoteSqlite(cloudBlobContainer.Name) + ",");
+									stringBuilder.Append(base.ReplaceQuoteSqlite(cloudBlobContainer.Uri.AbsolutePath) + ",");
 									base.FetchBlobProperties(listBlobItem, ref stringBuilder);
 									string text3 = stringBuilder.ToString();
 									// Same trimming as the Resource Manager path: the closing

@@ -64,7 +64,7 @@ namespace Azure_Management_Suite_Collection
                 {
                     if (DisplayStatus.IsCanceled == true)
                         return;
-                    resourcegroup = ReturnResourceGroupName("resourceGroups", storageaccount.Id);
+                    resourcegroup = GetDetailsFromID("resourceGroups", storageaccount.Id);
                     storageaccountname = storageaccount.Name;
                     accountkeys = await storgaeclient.StorageAccounts.ListKeysAsync(resourcegroup, storageaccountname, cancellationToken);
                     accountkey = accountkeys.StorageAccountKeys.Key1;
@@ -80,7 +80,7 @@ namespace Azure_Management_Suite_Collection
                         SessionDateTimeFormat = "," + SessionIndex + ",'" + dt + "'";
                     }
                     else
-                        SessionDateTimeFormat = "," + SessionIndex + "," + ToJson(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                        SessionDateTimeFormat = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
 
                     foreach (CloudQueue queue in queueblobClient.ListQueues())
                     {
@@ -89,13 +89,13 @@ namespace Azure_Management_Suite_Collection
                         ApproximateMessageCount = queue.ApproximateMessageCount.Value;
                         sbinsertQuery.Clear();
                         sbinsertQuery.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
-                        sbinsertQuery.Append(ToJson(queue.Name) + ",");
-                        sbinsertQuery.Append(ToJson(queue.Uri.AbsoluteUri) + ",");
+                        sbinsertQuery.Append(ReplaceQuoteSqlite(queue.Name) + ",");
+                        sbinsertQuery.Append(ReplaceQuoteSqlite(queue.Uri.AbsoluteUri) + ",");
                         sbinsertQuery.Append(ApproximateMessageCount + ",");
-                        sbinsertQuery.Append(ToJson(storageaccountname) + ",");
-                        sbinsertQuery.Append(ToJson(resourcegroup) + ",");
-                        sbinsertQuery.Append(ToJson(kvpSubscriptionId.Value) + ",");
-                        sbinsertQuery.Append(ToJson(kvpSubscriptionId.Key));
+                        sbinsertQuery.Append(ReplaceQuoteSqlite(storageaccountname) + ",");
+                        sbinsertQuery.Append(ReplaceQuoteSqlite(resourcegroup) + ",");
+                        sbinsertQuery.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
+                        sbinsertQuery.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Key));
                         string insertQuery = sbinsertQuery.ToString();
                         insertQuery = insertQuery.TrimEnd(')');
                         insertQuery = insertQuery + SessionDateTimeFormat + ")";
@@ -114,18 +114,6 @@ namespace Azure_Management_Suite_Collection
             }
         }
 
-        public async Task GetQueues(string accessToken, KeyValuePair<string, string> kvpSubscriptionId)
-        {
-            try
-            {
-                await GetAzureRmQueues(accessToken, kvpSubscriptionId);
-                await GetResourceGroupQueues(accessToken, kvpSubscriptionId);
-            }
-            catch (Exception ex)
-            {
-                Pelvera.Enterprise.Services.Logging.LogService.WriteToLog(MODULE_NAME, "GetQueues", new string[] { ex.Message });
-            }
-        }
 
 
 

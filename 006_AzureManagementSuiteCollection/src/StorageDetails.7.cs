@@ -86,7 +86,7 @@ namespace Azure_Management_Suite_Collection
                             strDtblData1 = "," + SessionIndex.ToString() + @",'" + dt + @"'";
                         }
                         else
-                            strDtblData1 = "," + SessionIndex.ToString() + "," + AddText(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                            strDtblData1 = "," + SessionIndex.ToString() + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
 
                         foreach (CloudQueue queue in queueClient.ListQueues())
                         {
@@ -104,15 +104,15 @@ namespace Azure_Management_Suite_Collection
                             // address, count, account, resource group, subscription name,
                             // subscription id, then session index and date.
                             sb.Append($"Insert Into {TableName}({Fields},[Session Index],[Status Recorded as on])" + @" Values (");
-                            sb.Append(AddText(queue.Name) + ",");
-                            sb.Append(AddText(queue.Uri.AbsoluteUri) + ",");
+                            sb.Append(ReplaceQuoteSqlite(queue.Name) + ",");
+                            sb.Append(ReplaceQuoteSqlite(queue.Uri.AbsoluteUri) + ",");
                             sb.Append(intApproximateMessageCount + ",");
-                            sb.Append(AddText(strstorageAccountName) + ",");
+                            sb.Append(ReplaceQuoteSqlite(strstorageAccountName) + ",");
                             // Classic accounts have no resource group, so this column is always
                             // written as the empty string.
-                            sb.Append(AddText(strResourceGroup) + ",");
-                            sb.Append(AddText(kvpSubscriptionId.Value) + ",");
-                            sb.Append(AddText(kvpSubscriptionId.Key));
+                            sb.Append(ReplaceQuoteSqlite(strResourceGroup) + ",");
+                            sb.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
+                            sb.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Key));
 
                             string strDtblData = sb.ToString();
                             // The built text has no closing parenthesis yet, so this trim normally

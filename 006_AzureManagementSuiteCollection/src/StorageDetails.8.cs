@@ -53,7 +53,7 @@ namespace Azure_Management_Suite_Collection
                     CloudStorageAccount storageaccount = new CloudStorageAccount(new StorageCredentials(SAAname, SAPKey), true);
                     CloudQueueClient queueclient = storageaccount.CreateCloudQueueClient();
                     string includeParam = String.Empty;
-                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
+                    if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                     {
                         string generatedOn = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
                         DateTime generatedDate = Convert.ToDateTime(generatedOn, CultureInfo.CurrentCulture.DateTimeFormat);
@@ -61,7 +61,7 @@ namespace Azure_Management_Suite_Collection
                     }
                     else
                     {
-                        includeParam = "," + SessionIndex + "," + jz(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")) + "";
+                        includeParam = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")) + "";
                     }
                     foreach (CloudQueue queue in queueclient.ListQueues())
                     {
@@ -80,18 +80,18 @@ namespace Azure_Management_Suite_Collection
                             DateTime expiretime = getexpiretime.ToLocalTime().DateTime;
                             sbInsert.Clear();
                             sbInsert.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
-                            sbInsert.Append(jz(queue.Name) + ",");
-                            sbInsert.Append(jz(queuemsg.AsString) + ",");
-                            sbInsert.Append(jz(queuemsg.Id) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(queue.Name) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(queuemsg.AsString) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(queuemsg.Id) + ",");
                             sbInsert.Append(0 + ",");
                             sbInsert.Append(queuemsg.DequeueCount + ",");
-                            sbInsert.Append(jz(insertedtime.ToString()) + ",");
-                            sbInsert.Append(jz(expiretime.ToString()) + ",");
-                            sbInsert.Append(jz("") + ",");
-                            sbInsert.Append(jz(SAAname) + ",");
-                            sbInsert.Append(jz(sbName) + ",");
-                            sbInsert.Append(jz(kvpSubscriptionId.Value) + ",");
-                            sbInsert.Append(jz(kvpSubscriptionId.Key));
+                            sbInsert.Append(ReplaceQuoteSqlite(insertedtime.ToString()) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(expiretime.ToString()) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite("") + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(SAAname) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(sbName) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Key));
                             string query = sbInsert.ToString();
                             query = query.TrimEnd(')');
                             query = query + includeParam + ")";
@@ -150,13 +150,13 @@ namespace Azure_Management_Suite_Collection
                     storageaccount = new CloudStorageAccount(new StorageCredentials(SAAname, SAPKey), true);
                     CloudQueueClient queueclient = storageaccount.CreateCloudQueueClient();
                     string includeParam = String.Empty;
-                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
+                    if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                     {
                         includeParam = "," + SessionIndex + ",'" + Generatedon + "'";
                     }
                     else
                     {
-                        includeParam = "," + SessionIndex + "," + jz(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")) + "";
+                        includeParam = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")) + "";
                     }
                     foreach (CloudQueue queue in queueclient.ListQueues())
                     {
@@ -175,18 +175,18 @@ namespace Azure_Management_Suite_Collection
                             DateTime expiretime = getexpiretime.ToLocalTime().DateTime;
                             sbInsert.Clear();
                             sbInsert.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
-                            sbInsert.Append(jz(queue.Name) + ",");
-                            sbInsert.Append(jz(queuemsg.AsString) + ",");
-                            sbInsert.Append(jz(queuemsg.Id) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(queue.Name) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(queuemsg.AsString) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(queuemsg.Id) + ",");
                             sbInsert.Append(0 + ",");
                             sbInsert.Append(queuemsg.DequeueCount + ",");
-                            sbInsert.Append(jz(insertedtime.ToString()) + ",");
-                            sbInsert.Append(jz(expiretime.ToString()) + ",");
-                            sbInsert.Append(jz("") + ",");
-                            sbInsert.Append(jz(SAAname) + ",");
-                            sbInsert.Append(jz(storageAccountName) + ",");
-                            sbInsert.Append(jz(kvpSubscriptionId.Value) + ",");
-                            sbInsert.Append(jz(kvpSubscriptionId.Key));
+                            sbInsert.Append(ReplaceQuoteSqlite(insertedtime.ToString()) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(expiretime.ToString()) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite("") + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(SAAname) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(storageAccountName) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Key));
                             string query = sbInsert.ToString();
                             query = query.TrimEnd(')');
                             query = query + includeParam + ")";
@@ -239,13 +239,13 @@ namespace Azure_Management_Suite_Collection
                     storageAccount = new CloudStorageAccount(new StorageCredentials(savename, sapkey), true);
                     fileClient = storageAccount.CreateCloudFileClient();
                     string includeParam = String.Empty;
-                    if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
+                    if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                     {
                         includeParam = "," + SessionIndex + ",'" + Generatedon + "'";
                     }
                     else
                     {
-                        includeParam = "," + SessionIndex + "," + jz(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")) + "";
+                        includeParam = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")) + "";
                     }
                     foreach (var fileService in fileClient.ListShares())
                     {
@@ -254,22 +254,22 @@ namespace Azure_Management_Suite_Collection
                             createdDate = Convert.ToDateTime(fileService.Properties.LastModified.Value.DateTime.ToLocalTime());
                             sbInsert.Clear();
                             sbInsert.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
-                            sbInsert.Append(jz(fileService.Name) + ",");
-                            sbInsert.Append(jz("") + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(fileService.Name) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite("") + ",");
                             if (fileService.Properties.ShareQuota == null)
                                 pershare = "0";
                             else
                                 pershare = fileService.Properties.ShareQuota.ToString();
-                            sbInsert.Append(jz(pershare) + ",");
-                            sbInsert.Append(jz("") + ",");
-                            sbInsert.Append(jz(createdDate.ToString()) + ",");
-                            sbInsert.Append(jz("") + ",");
-                            sbInsert.Append(jz("") + ",");
-                            sbInsert.Append(jz("") + ",");
-                            sbInsert.Append(jz(savename) + ",");
-                            sbInsert.Append(jz(storageAccountName) + ",");
-                            sbInsert.Append(jz(kvpSubscriptionId.Value) + ",");
-                            sbInsert.Append(jz(kvpSubscriptionId.Key));
+                            sbInsert.Append(ReplaceQuoteSqlite(pershare) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite("") + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(createdDate.ToString()) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite("") + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite("") + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite("") + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(savename) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(storageAccountName) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Key));
                             string query = sbInsert.ToString();
                             query = query.TrimEnd(')');
                             query = query + includeParam + ")";

@@ -74,7 +74,7 @@ namespace Azure_Management_Suite_Collection
             int iIndex = 0;
             // The next session number is one above the highest stored in TableName, so every row
             // written in this run shares it. For example, a stored maximum of 7 gives 8.
-            iIndex = GetScalarValue(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
+            iIndex = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
             iIndex += 1;
             SessionIndex = iIndex;
         }
@@ -503,14 +503,14 @@ namespace Azure_Management_Suite_Collection
                 bool serverEncriptationStatus = _properties.IsServerEncrypted;
                 string contentMD5 = _properties.ContentMD5;
 
-                sbBlob.Append(JRF(blobPage.Name) + ",");
-                sbBlob.Append(JRF(BlobType) + ",");
+                sbBlob.Append(ReplaceQuoteSqlite(blobPage.Name) + ",");
+                sbBlob.Append(ReplaceQuoteSqlite(BlobType) + ",");
                 // The size is written in bytes with a unit suffix. For example, a length of 1024
                 // is written as "1024(Bytes)".
-                sbBlob.Append(JRF(Size.ToString() + "(Bytes)") + ",");
+                sbBlob.Append(ReplaceQuoteSqlite(Size.ToString() + "(Bytes)") + ",");
                 // Fields end with ',' and each record ends with ')'. Any change to this record
                 // layout must match what GenerateDataTableFromCSV splits on.
-                sbBlob.Append(JRF(date) + ")");
+                sbBlob.Append(ReplaceQuoteSqlite(date) + ")");
             }
             catch (Exception ex)
             {
@@ -538,12 +538,12 @@ namespace Azure_Management_Suite_Collection
                 bool serverEncriptationStatus = _properties.IsServerEncrypted;
                 string contentMD5 = _properties.ContentMD5;
 
-                sbBlob.Append(JRF(blockBlob.Name) + ",");
-                sbBlob.Append(JRF(BlobType) + ",");
+                sbBlob.Append(ReplaceQuoteSqlite(blockBlob.Name) + ",");
+                sbBlob.Append(ReplaceQuoteSqlite(BlobType) + ",");
                 // Size in bytes with the "(Bytes)" suffix, the same format as page blobs.
-                sbBlob.Append(JRF(Size.ToString() + "(Bytes)") + ",");
+                sbBlob.Append(ReplaceQuoteSqlite(Size.ToString() + "(Bytes)") + ",");
                 // Record terminator ')', the same as the other blob writers.
-                sbBlob.Append(JRF(date) + ")");
+                sbBlob.Append(ReplaceQuoteSqlite(date) + ")");
             }
             catch (Exception ex)
             {
@@ -570,12 +570,12 @@ namespace Azure_Management_Suite_Collection
                 bool serverEncriptationStatus = _properties.IsServerEncrypted;
                 string contentMD5 = _properties.ContentMD5;
 
-                sbBlob.Append(JRF(appendBlob.Name) + ",");
-                sbBlob.Append(JRF(BlobType) + ",");
+                sbBlob.Append(ReplaceQuoteSqlite(appendBlob.Name) + ",");
+                sbBlob.Append(ReplaceQuoteSqlite(BlobType) + ",");
                 // Size in bytes with the "(Bytes)" suffix, the same format as page blobs.
-                sbBlob.Append(JRF(Size.ToString() + "(Bytes)") + ",");
+                sbBlob.Append(ReplaceQuoteSqlite(Size.ToString() + "(Bytes)") + ",");
                 // Record terminator ')', the same as the other blob writers.
-                sbBlob.Append(JRF(date) + ")");
+                sbBlob.Append(ReplaceQuoteSqlite(date) + ")");
             }
             catch (Exception ex)
             {
@@ -600,10 +600,10 @@ namespace Azure_Management_Suite_Collection
                 bool serverEncriptationStatus = _properties.IsServerEncrypted;
                 string contentMD5 = _properties.ContentMD5;
 
-                sbBlob.Append(JRF(blobPage.Container.Name) + ",");
-                sbBlob.Append(JRF(BlobType) + ",");
-                sbBlob.Append(JRF(Size.ToString() + "(Bytes)") + ",");
-                sbBlob.Append(JRF(date) + ")");
+                sbBlob.Append(ReplaceQuoteSqlite(blobPage.Container.Name) + ",");
+                sbBlob.Append(ReplaceQuoteSqlite(BlobType) + ",");
+                sbBlob.Append(ReplaceQuoteSqlite(Size.ToString() + "(Bytes)") + ",");
+                sbBlob.Append(ReplaceQuoteSqlite(date) + ")");
             }
             catch (Exception ex)
             {
@@ -687,8 +687,8 @@ namespace Azure_Management_Suite_Collection
 
                                 // Each queue record has the same layout as the blob writers:
                                 // fields end with ',' and the record ends with ')'.
-                                sbCloudQueues.Append(JRF(queueName) + ",");
-                                sbCloudQueues.Append(JRF(MessageCount.ToString()) + ",");
+                                sbCloudQueues.Append(ReplaceQuoteSqlite(queueName) + ",");
+                                sbCloudQueues.Append(ReplaceQuoteSqlite(MessageCount.ToString()) + ",");
 
                                 // The date is rebuilt in UTC as "MM-dd-yyyy" followed by the long
                                 // time string. The day goes through ToLongDateString and back
@@ -700,7 +700,7 @@ namespace Azure_Management_Suite_Collection
                                 var createdQueueDate = metadataCreateDay.ToString("MM-dd-yyyy") + " " + metadataCreatedTime;
                                 string strServerCreatedDate = createdQueueDate.ToString();
 
-                                sbCloudQueues.Append(JRF(strServerCreatedDate.ToString()) + ")");
+                                sbCloudQueues.Append(ReplaceQuoteSqlite(strServerCreatedDate.ToString()) + ")");
                             }
                         }
                     } while (queueContinuationToken != null);
@@ -798,11 +798,11 @@ namespace Azure_Management_Suite_Collection
                                 var createdTableDate = metadataCreateDay.ToString("MM-dd-yyyy") + " " + metadataCreatedTime;
                                 strServerCreatedDate = createdTableDate.ToString();
 
-                                returnStringBuilder.Append(JRF(cTableName) + ",");
-                                returnStringBuilder.Append(JRF(strServerCreatedDate) + ",");
+                                returnStringBuilder.Append(ReplaceQuoteSqlite(cTableName) + ",");
+                                returnStringBuilder.Append(ReplaceQuoteSqlite(strServerCreatedDate) + ",");
                                 // The modified-date field is always written as an empty string, so
                                 // the record has three fields and ends with ')'.
-                                returnStringBuilder.Append(JRF(strServerModifiedDate) + ")");
+                                returnStringBuilder.Append(ReplaceQuoteSqlite(strServerModifiedDate) + ")");
                             }
                         }
                     } while (cloudTableContinuationToken != null);

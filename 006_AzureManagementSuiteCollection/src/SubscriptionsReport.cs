@@ -67,7 +67,7 @@ namespace Azure_Management_Suite_Collection
             {                
                 var List = new List<string>();
                 Generatedon = DateTime.Now;
-                SessionIndex = kd(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
+                SessionIndex = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
                 SessionIndex++;
                 if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
@@ -81,7 +81,7 @@ namespace Azure_Management_Suite_Collection
 
                 if (IsSQLiteDBEnabled)
                 {
-                    GetAuthToken = await ka(clientId, redirectClientUri, strTenantName, false);
+                    GetAuthToken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
                     if (!string.IsNullOrEmpty(GetAuthToken))
                     {
                         List = await GetSubscriptionReportDetails(GetAuthToken);
@@ -89,7 +89,7 @@ namespace Azure_Management_Suite_Collection
                         string strSQL;
                         foreach (var item in List)
                         {                           
-                            strColumns = "," + SessionIndex + "," + jz(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                            strColumns = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
                             strSQL = "Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values ({0})";
                             strSQL = string.Format(strSQL, item + strColumns);
                             if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
@@ -145,22 +145,22 @@ namespace Azure_Management_Suite_Collection
                     }
                     strBuild = new StringBuilder();
 
-                    strBuild.Append(jz(subscriptionObj.SubscriptionId) + ",");
-                    strBuild.Append(jz(subscriptionObj.SubscriptionName) + ",");
-                    strBuild.Append(jz(subscriptionObj.SubscriptionStatus.ToString()) + ",");
-                    strBuild.Append(jz(subscriptionObj.ActiveDirectoryTenantId) + ",");
-                    strBuild.Append(jz(subscriptionObj.Created.ToShortDateString()) + ",");
-                    strBuild.Append(jz(subscriptionObj.AccountAdminLiveEmailId) + ",");
-                    strBuild.Append(jz(subscriptionObj.ServiceAdminLiveEmailId) + ",");
+                    strBuild.Append(ReplaceQuoteSqlite(subscriptionObj.SubscriptionId) + ",");
+                    strBuild.Append(ReplaceQuoteSqlite(subscriptionObj.SubscriptionName) + ",");
+                    strBuild.Append(ReplaceQuoteSqlite(subscriptionObj.SubscriptionStatus.ToString()) + ",");
+                    strBuild.Append(ReplaceQuoteSqlite(subscriptionObj.ActiveDirectoryTenantId) + ",");
+                    strBuild.Append(ReplaceQuoteSqlite(subscriptionObj.Created.ToShortDateString()) + ",");
+                    strBuild.Append(ReplaceQuoteSqlite(subscriptionObj.AccountAdminLiveEmailId) + ",");
+                    strBuild.Append(ReplaceQuoteSqlite(subscriptionObj.ServiceAdminLiveEmailId) + ",");
 
                     shortwaySimply = String.Format("{0}/{1}", subscriptionObj.CurrentCoreCount.ToString(), subscriptionObj.MaximumCoreCount.ToString());
-                    strBuild.Append(jz(shortwaySimply) + ",");
+                    strBuild.Append(ReplaceQuoteSqlite(shortwaySimply) + ",");
 
                     shortwaySimply = String.Format("{0}/{1}", subscriptionObj.CurrentStorageAccounts.ToString(), subscriptionObj.MaximumStorageAccounts.ToString());
-                    strBuild.Append(jz(shortwaySimply) + ",");
+                    strBuild.Append(ReplaceQuoteSqlite(shortwaySimply) + ",");
 
                     shortwaySimply = String.Format("{0}/{1}", subscriptionObj.CurrentHostedServices.ToString(), subscriptionObj.MaximumHostedServices.ToString());
-                    strBuild.Append(jz(shortwaySimply));
+                    strBuild.Append(ReplaceQuoteSqlite(shortwaySimply));
 
                     newList.Add(strBuild.ToString());
                     strBuild.Clear();

@@ -44,7 +44,7 @@ namespace Azure_Management_Suite_Collection
                 }
                 else
                 {
-                    strStatusDate = "," + SessionIndex + "," + QuoteValue(this.Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                    strStatusDate = "," + SessionIndex + "," + ReplaceQuoteSqlite(this.Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
                 }
 
                 oTxns = GetObjectofDatabase(DatabaseName, "GetClassicVMAcl");
@@ -93,14 +93,14 @@ namespace Azure_Management_Suite_Collection
                                         // DBNull cells become an empty quoted string, so every
                                         // column of the assignment row is written and the value
                                         // count stays aligned with Fields.
-                                        strValue += QuoteValue(strItem) + ",";
+                                        strValue += ReplaceQuoteSqlite(strItem) + ",";
                                     }
                                     strValue = strValue.TrimEnd(',');
                                     // Column order must match Fields: role name, power state,
                                     // location, a fixed model label, the five assignment cells,
                                     // service name, subscription name, then subscription id.
                                     // Session index and status date are appended after these.
-                                    string strAclVal = $"{QuoteValue(role.RoleName)},{QuoteValue(strCurrentStatus)},{QuoteValue(hostedService.Properties.Location)},{QuoteValue("Classic Model")},{strValue},{QuoteValue(service.Item2)},{QuoteValue(strSubscriptionId.Value)},{QuoteValue(strSubscriptionId.Key)}";
+                                    string strAclVal = $"{ReplaceQuoteSqlite(role.RoleName)},{ReplaceQuoteSqlite(strCurrentStatus)},{ReplaceQuoteSqlite(hostedService.Properties.Location)},{ReplaceQuoteSqlite("Classic Model")},{strValue},{ReplaceQuoteSqlite(service.Item2)},{ReplaceQuoteSqlite(strSubscriptionId.Value)},{ReplaceQuoteSqlite(strSubscriptionId.Key)}";
                                     strExecuteQueryAcl.Append(strAclVal + strStatusDate + ")");
 
                                     ExecuteQuery(strExecuteQueryAcl.ToString(), oTxns, "GetClassicVMAcl");
@@ -131,7 +131,7 @@ namespace Azure_Management_Suite_Collection
             try
             {
                 RoleDefinitionList = new List<Microsoft.Azure.Management.Authorization.Models.RoleDefinition>();
-                AccessTokenCredentials objNew = new AccessTokenCredentials(accessToken);
+                Microsoft.Rest.TokenCredentials objNew = new Microsoft.Rest.TokenCredentials(accessToken);
                 Microsoft.Azure.Management.Authorization.AuthorizationManagementClient objRole = new Microsoft.Azure.Management.Authorization.AuthorizationManagementClient(objNew);
                 objRole.SubscriptionId = subscriptionId;
                 var objRoleDef = await objRole.RoleDefinitions.ListWithHttpMessagesAsync("/subscriptions/" + subscriptionId + "");
@@ -184,7 +184,7 @@ namespace Azure_Management_Suite_Collection
                         roleassingment[1] = lstdirectoryObjectPrincipleName.Item2;
                     }
 
-                    string strRoleDefinition = GetNameAfterSegment("roleDefinitions", objProperty["roleDefinitionId"].ToString());
+                    string strRoleDefinition = GetDetailsFromID("roleDefinitions", objProperty["roleDefinitionId"].ToString());
 
 
                     // Matches on the last segment of roleDefinitionId; if the definitions were not

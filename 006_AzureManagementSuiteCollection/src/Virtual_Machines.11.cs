@@ -43,7 +43,7 @@ namespace Azure_Management_Suite_Collection
 
             try
             {
-                var tokenCredentials = new RESTSharp_Request.TokenCredentials(accessToken);
+                var tokenCredentials = new Microsoft.Rest.TokenCredentials(accessToken);
                 computeManagementClient = new ComputeManagementClient(tokenCredentials);
                 computeManagementClient.SubscriptionId = subscriptionId;
 
@@ -176,21 +176,6 @@ namespace Azure_Management_Suite_Collection
 			}
 
 			return null;
-		}
-		/// <summary>
-		/// Reports progress, then stores the machines before their blob logs; a failure in either
-		/// step is logged and stops the rest of this subscription only.
-		/// </summary>
-		public async Task GetAccountGroupVMLogon(string accessToken, KeyValuePair<string, string> kvpSubscriptionId)
-		{
-			try
-			{
-				await Azure_Management_Suite_Common.DisplayStatus.AppendProgressStatus("", "Collecting Virtual Machines for the " + kvpSubscriptionId.Value  + " Subscription");
-
-				await StorageVirtualMachines(accessToken, kvpSubscriptionId);
-				await StorageVirtualStorageBlobLog(accessToken, kvpSubscriptionId);
-			}
-			catch (Exception ex) { LogService.WriteToLog(MODULE_NAME, "GetAccountGroupVMLogon", ex.Message); }
 		}
 	}
 }

@@ -59,7 +59,7 @@ namespace Azure_Management_Suite_Collection
                     {
                         sbInsertQuery.Clear();
                         sbInsertQuery.Append("Insert Into " + base.TableName + "(" + strColumntoInsert + ") Values (");
-                        sbInsertQuery.Append(sqlformat(oVirtualMachine.Name) + "," + sqlformat(DisplayStatus) + "," + sqlformat(oVirtualMachine.Location) + ",");
+                        sbInsertQuery.Append(ReplaceQuoteSqlite(oVirtualMachine.Name) + "," + ReplaceQuoteSqlite(DisplayStatus) + "," + ReplaceQuoteSqlite(oVirtualMachine.Location) + ",");
                         string str = "";
                         foreach (object item in dr.ItemArray)
                         {
@@ -68,10 +68,10 @@ namespace Azure_Management_Suite_Collection
                                 value = "";
                             else
                                 value = Convert.ToString(item);
-                            str += sqlformat(value) + ",";
+                            str += ReplaceQuoteSqlite(value) + ",";
                         }
                         sbInsertQuery.Append(str);
-                        sbInsertQuery.Append(sqlformat(Resourcegroup) + "," + sqlformat(strSubscriptionId.Value) + "," + sqlformat(strSubscriptionId.Key) + ")");
+                        sbInsertQuery.Append(ReplaceQuoteSqlite(Resourcegroup) + "," + ReplaceQuoteSqlite(strSubscriptionId.Value) + "," + ReplaceQuoteSqlite(strSubscriptionId.Key) + ")");
                         ExecuteQuery(sbInsertQuery.ToString(), tableConnection, "GetResourceVMLogon");
                     }
                 }

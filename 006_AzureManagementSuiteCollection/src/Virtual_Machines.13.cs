@@ -79,7 +79,7 @@ namespace Azure_Management_Suite_Collection
                                 {
                                     sbCommand.Clear();
                                     sbCommand.Append("Insert Into " + TableName + "(" + rowString + ") Values (");
-                                    sbCommand.Append(jz(objRole.RoleName) + "," + jz(Convert.ToString(roleInstance.PowerState)) + "," + jz(objDetailedHostedService.Properties.Location) + ",");
+                                    sbCommand.Append(ReplaceQuoteSqlite(objRole.RoleName) + "," + ReplaceQuoteSqlite(Convert.ToString(roleInstance.PowerState)) + "," + ReplaceQuoteSqlite(objDetailedHostedService.Properties.Location) + ",");
                                     #endregion
 
                                     #region Data Values
@@ -101,13 +101,13 @@ namespace Azure_Management_Suite_Collection
                                         else
                                             strValues = item.ToString();
 
-                                        strData += jz(strValues) + ",";
+                                        strData += ReplaceQuoteSqlite(strValues) + ",";
 
                                     }
                                     sbCommand.Append(strData);
                                     #endregion
 
-                                    sbCommand.Append(jz(objHostedService.Item2) + "," + jz(strSubscriptionId.Value) + "," + jz(strSubscriptionId.Key) + ")");
+                                    sbCommand.Append(ReplaceQuoteSqlite(objHostedService.Item2) + "," + ReplaceQuoteSqlite(strSubscriptionId.Value) + "," + ReplaceQuoteSqlite(strSubscriptionId.Key) + ")");
                                     this.ExecuteQuery(sbCommand.ToString(), objService, "GetClassicVMLogon");
                                 }
 

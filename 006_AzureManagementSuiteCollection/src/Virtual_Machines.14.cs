@@ -121,7 +121,7 @@ namespace Azure_Management_Suite_Collection
                 // This is built once so every row in this pass shares the same session index and
                 // timestamp. It starts with a comma because it is appended straight after the
                 // value list.
-                string strGeneratedon = ",'" + SessionIndex + "'," + jz(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")) + "";
+                string strGeneratedon = ",'" + SessionIndex + "'," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")) + "";
                 sender = GetObjectofDatabase(DatabaseName, "GetResourceGroupCategories");
                 objVMs = await sw(accessToken, strSubscriptionId.Key);
                 foreach (var item in objVMs)
@@ -137,7 +137,7 @@ namespace Azure_Management_Suite_Collection
                     // concatenating two INSERT statements.
                     sbInsertQueryBuilder.Clear();
                     string strResourceID = "";
-                    string strResourceGroup = kc("resourceGroups", item.Id);
+                    string strResourceGroup = GetDetailsFromID("resourceGroups", item.Id);
                     
                        strResourceID = sv(strSubscriptionId.Key, strResourceGroup, item.Name, accessToken);
                     
@@ -160,7 +160,7 @@ namespace Azure_Management_Suite_Collection
 
 
 
-                        String strQueryValues = string.Format("{0},{1},{2},{3},{4},{5},{6},{7},{8}", jz(item.Name), jz(strResourceID), jz(item.Location), jz(Publisher), jz(Offer), jz(Sku), jz(strResourceGroup), jz(strSubscriptionId.Value), jz(strSubscriptionId.Key));
+                        String strQueryValues = string.Format("{0},{1},{2},{3},{4},{5},{6},{7},{8}", ReplaceQuoteSqlite(item.Name), ReplaceQuoteSqlite(strResourceID), ReplaceQuoteSqlite(item.Location), ReplaceQuoteSqlite(Publisher), ReplaceQuoteSqlite(Offer), ReplaceQuoteSqlite(Sku), ReplaceQuoteSqlite(strResourceGroup), ReplaceQuoteSqlite(strSubscriptionId.Value), ReplaceQuoteSqlite(strSubscriptionId.Key));
 
 
                         sbInsertQueryBuilder.Append(strQueryValues + strGeneratedon + ")");
@@ -201,7 +201,7 @@ namespace Azure_Management_Suite_Collection
 
                 // Same as above. All classic rows from this call share one session index and
                 // timestamp.
-                string strGeneratedon = ",'" + SessionIndex + "'," + jz(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")) + "";
+                string strGeneratedon = ",'" + SessionIndex + "'," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")) + "";
                 sender = GetObjectofDatabase(DatabaseName, "GetclassicResourceGroupCategories");
                 foreach (Tuple<String, string> serviceName in hostedServiceNames)
                 {
@@ -254,9 +254,9 @@ namespace Azure_Management_Suite_Collection
 
                                                 Publisher = virtualMachineVMImage.PublisherName ?? "";
                                                 Offer = virtualMachineVMImage.OSDiskConfiguration.OperatingSystem ?? "";
-                                                strVMCollectionResult = strVMCollectionResult + jz(Offer) + ",";
-                                                strVMCollectionResult = strVMCollectionResult + jz(Publisher) + ",";
-                                                strVMCollectionResult = strVMCollectionResult + jz(Offer) + ",";
+                                                strVMCollectionResult = strVMCollectionResult + ReplaceQuoteSqlite(Offer) + ",";
+                                                strVMCollectionResult = strVMCollectionResult + ReplaceQuoteSqlite(Publisher) + ",";
+                                                strVMCollectionResult = strVMCollectionResult + ReplaceQuoteSqlite(Offer) + ",";
 
 
                                                 if (string.IsNullOrEmpty(imageName) == false)
@@ -265,7 +265,7 @@ namespace Azure_Management_Suite_Collection
                                                     List<VirtualMachineOSImageListResponse.VirtualMachineOSImage> xx1 = objResult.Images.ToList();
                                                     VirtualMachineOSImageListResponse.VirtualMachineOSImage objVMImage = objResult.Images.Single(P => P.Name == objRole.OSVirtualHardDisk.SourceImageName);
 
-                                                    strVMCollectionResult = strVMCollectionResult + jz(Offer) + ",";
+                                                    strVMCollectionResult = strVMCollectionResult + ReplaceQuoteSqlite(Offer) + ",";
 
                                                 }
 
@@ -294,7 +294,7 @@ namespace Azure_Management_Suite_Collection
                                     String[] strArrCollectedValues = strVMCollectionResult.Split(',');
                                     // The columns follow the order of Fields. This list has eight
                                     // values, while the current-model insert has nine.
-                                    String strCatVMValues = string.Format("{0},{1},{2},{3},{4},{5},{6},{7}", jz(strArrCollectedValues[0] ?? ""), jz((strArrCollectedValues[2] + '-' + strArrCollectedValues[3]) ?? ""), jz(strArrCollectedValues[1] ?? ""), jz(serviceName.Item2), jz(strSubscriptionId.Key), jz(strSubscriptionId.Value), jz(deployment.Name ?? ""), jz(deployment.Type ?? ""));
+                                    String strCatVMValues = string.Format("{0},{1},{2},{3},{4},{5},{6},{7}", ReplaceQuoteSqlite(strArrCollectedValues[0] ?? ""), ReplaceQuoteSqlite((strArrCollectedValues[2] + '-' + strArrCollectedValues[3]) ?? ""), ReplaceQuoteSqlite(strArrCollectedValues[1] ?? ""), ReplaceQuoteSqlite(serviceName.Item2), ReplaceQuoteSqlite(strSubscriptionId.Key), ReplaceQuoteSqlite(strSubscriptionId.Value), ReplaceQuoteSqlite(deployment.Name ?? ""), ReplaceQuoteSqlite(deployment.Type ?? ""));
                                     sbQueryBuilder.Append(strCatVMValues + strGeneratedon + ")");
                                     ExecuteQuery(sender, sbQueryBuilder.ToString(), "GetclassicResourceGroupCategories");
 

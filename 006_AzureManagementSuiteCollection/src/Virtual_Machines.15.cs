@@ -48,7 +48,7 @@ namespace Azure_Management_Suite_Collection
             string strResourceGroup = "";
             // Formatted once with a leading comma so every row of this run carries the same
             // recorded-on value.
-            string ExecuteTime = "," + PrepSQLField(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+            string ExecuteTime = "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
             try
             {
                 Context = GetObjectofDatabase(DatabaseName, "GetResourceGroupVMPassowrd");
@@ -60,7 +60,7 @@ namespace Azure_Management_Suite_Collection
                     string extensionURL = string.Format("{0}{1}/Extensions?api-version=2016-03-30", "https://management.azure.com", vmobj.Id);
                     // The resource group is read from the resource id segment after
                     // "resourceGroups".
-                    strResourceGroup = getParts("resourceGroups", vmobj.Id);
+                    strResourceGroup = GetDetailsFromID("resourceGroups", vmobj.Id);
                     string managedBy = getManagedByValue(kvpSubscription.Key, strResourceGroup, vmobj.Name, accessToken);
 
 
@@ -116,17 +116,17 @@ namespace Azure_Management_Suite_Collection
                             Microsoft.Azure.Insights.Models.EventData dt = lstActivityLogs[0];
 
                             string whereClause1 = string.Format(SQLMapping,
-                             PrepSQLField(vmobj.Name),
-                             PrepSQLField(managedBy),
-                             PrepSQLField("Resource Model"),
-                             PrepSQLField(userName),
-                             PrepSQLField(deploy.Properties.ProvisioningState),
-                             PrepSQLField(dt.Caller),
-                             PrepSQLField(deploy.Properties.Timestamp.ToString("yyyy-MM-dd HH:mm:ss")),
-                             PrepSQLField(strResourceGroup),
-                             PrepSQLField(kvpSubscription.Value),
-                             PrepSQLField(kvpSubscription.Key),
-                             PrepSQLField(deploy.Name)
+                             ReplaceQuoteSqlite(vmobj.Name),
+                             ReplaceQuoteSqlite(managedBy),
+                             ReplaceQuoteSqlite("Resource Model"),
+                             ReplaceQuoteSqlite(userName),
+                             ReplaceQuoteSqlite(deploy.Properties.ProvisioningState),
+                             ReplaceQuoteSqlite(dt.Caller),
+                             ReplaceQuoteSqlite(deploy.Properties.Timestamp.ToString("yyyy-MM-dd HH:mm:ss")),
+                             ReplaceQuoteSqlite(strResourceGroup),
+                             ReplaceQuoteSqlite(kvpSubscription.Value),
+                             ReplaceQuoteSqlite(kvpSubscription.Key),
+                             ReplaceQuoteSqlite(deploy.Name)
                              );
                             sb.Append(whereClause1 + ExecuteTime + ")");
                             ExecuteQuery(sb.ToString(), Context, "GetResourceGroupVMPassowrd");

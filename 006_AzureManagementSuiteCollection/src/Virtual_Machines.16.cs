@@ -25,7 +25,7 @@ namespace Azure_Management_Suite_Collection
             CloudServices ObjCloudServices = new CloudServices();
             StringBuilder strQuery = new StringBuilder();
             string strACaption = ",";
-            strACaption += Fun_S(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+            strACaption += ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
             dynamic objConnection = null;
             string strpwd = "";
             try
@@ -75,10 +75,10 @@ namespace Azure_Management_Suite_Collection
                                             var evnt = Azureevents[0];
                                             strQuery.Append("Insert Into " + TableName + "(" + Fields + ",[Deployment Name],[Status Recorded as on])"
                                             + " Values (");
-                                            var strAppend = Fun_S(objRole.RoleName) + "," + Fun_S(objRoleInstance.PowerState.ToString()) + "," + Fun_S("Classic Model") + "," + Fun_S(strpwd) +
-                                            "," + Fun_S(objDeploymentExtended.Properties.ProvisioningState.ToString()) +
-                                            "," + Fun_S(evnt.Caller) + "," + Fun_S(objDeploymentExtended.Properties.Timestamp.ToString("yyyy-MM-dd HH:mm:ss")) + "," + Fun_S(service.Item2) + "," + Fun_S(kvpSubscription.Value)
-                                            + "," + Fun_S(kvpSubscription.Key) + "," + Fun_S(objDeploymentExtended.Name);
+                                            var strAppend = ReplaceQuoteSqlite(objRole.RoleName) + "," + ReplaceQuoteSqlite(objRoleInstance.PowerState.ToString()) + "," + ReplaceQuoteSqlite("Classic Model") + "," + ReplaceQuoteSqlite(strpwd) +
+                                            "," + ReplaceQuoteSqlite(objDeploymentExtended.Properties.ProvisioningState.ToString()) +
+                                            "," + ReplaceQuoteSqlite(evnt.Caller) + "," + ReplaceQuoteSqlite(objDeploymentExtended.Properties.Timestamp.ToString("yyyy-MM-dd HH:mm:ss")) + "," + ReplaceQuoteSqlite(service.Item2) + "," + ReplaceQuoteSqlite(kvpSubscription.Value)
+                                            + "," + ReplaceQuoteSqlite(kvpSubscription.Key) + "," + ReplaceQuoteSqlite(objDeploymentExtended.Name);
 
                                             strQuery.Append(strAppend + strACaption + ")");
 
@@ -120,7 +120,7 @@ namespace Azure_Management_Suite_Collection
             List<Microsoft.Azure.Insights.Models.EventData> resultList = new List<Microsoft.Azure.Insights.Models.EventData>();
             try
             {
-                BearerToken token = new BearerToken(accessToken);
+                Microsoft.Rest.TokenCredentials token = new Microsoft.Rest.TokenCredentials(accessToken);
                 var client = new Microsoft.Azure.Insights.InsightsClient(token);
                 client.SubscriptionId = subscriptionID;
                 odataQuery.Filter = filter;

@@ -134,8 +134,8 @@ namespace Azure_Management_Suite_Collection
 
         private void GetStartAndEndLogonEvents(List<DynamicTableEntity> strGEN_EVENTID_TableList, string clientId)
         {
-            List<MachineSummary> lstLogonEvents = new List<MachineSummary>();
-            List<MachineSummary> lstLogoffEvents = new List<MachineSummary>();
+            List<ResultInfo> lstLogonEvents = new List<ResultInfo>();
+            List<ResultInfo> lstLogoffEvents = new List<ResultInfo>();
             string strAccountName;
             KeyValuePair<string, EntityProperty> eventTimeStamp;
             try
@@ -172,7 +172,7 @@ namespace Azure_Management_Suite_Collection
                                     // local-time conversion happens on this path.
                                     string strdt = eventTimeStamp.Value.DateTime.Value.ToString("yyyy-MM-dd HH:mm:ss");
                                     DateTime tmpTimeStamp = DateTime.Parse(strdt, CultureInfo.CurrentCulture);
-                                    lstLogonEvents.Add(new MachineSummary
+                                    lstLogonEvents.Add(new ResultInfo
                                     {
                                         PartitionKey = entity.PartitionKey,
                                         RowKey = entity.RowKey,
@@ -183,7 +183,7 @@ namespace Azure_Management_Suite_Collection
                                 }
                                 else
                                 {
-                                    lstLogonEvents.Add(new MachineSummary
+                                    lstLogonEvents.Add(new ResultInfo
                                     {
                                         PartitionKey = entity.PartitionKey,
                                         RowKey = entity.RowKey,
@@ -207,7 +207,7 @@ namespace Azure_Management_Suite_Collection
                         {
                             string strdt = eventTimeStamp.Value.DateTime.Value.ToString("yyyy-MM-dd HH:mm:ss");
                             DateTime tmpTimeStamp = DateTime.Parse(strdt, CultureInfo.CurrentCulture);
-                            lstLogoffEvents.Add(new MachineSummary
+                            lstLogoffEvents.Add(new ResultInfo
                             {
                                 PartitionKey = entity.PartitionKey,
                                 RowKey = entity.RowKey,
@@ -218,7 +218,7 @@ namespace Azure_Management_Suite_Collection
                         }
                         else
                         {
-                            lstLogoffEvents.Add(new MachineSummary
+                            lstLogoffEvents.Add(new ResultInfo
                             {
                                 PartitionKey = entity.PartitionKey,
                                 RowKey = entity.RowKey,
@@ -231,7 +231,7 @@ namespace Azure_Management_Suite_Collection
                 }
                 // Matching runs only once, after every entity has been split into logons and
                 // logoffs. An exception part-way through skips matching entirely.
-                MatchLogonAndLogoffEvents(lstLogonEvents, lstLogoffEvents);
+                GetLatestStartEndTime(lstLogonEvents, lstLogoffEvents);
             }
             catch (Exception ex)
             {
@@ -241,8 +241,8 @@ namespace Azure_Management_Suite_Collection
 
         private void GetStartAndEndLogonForEvents(List<DynamicTableEntity> strGEN_EVENTID_TableList, string clientId)
         {
-            List<MachineSummary> lstLogonEvents = new List<MachineSummary>();
-            List<MachineSummary> lstLogoffEvents = new List<MachineSummary>();
+            List<ResultInfo> lstLogonEvents = new List<ResultInfo>();
+            List<ResultInfo> lstLogoffEvents = new List<ResultInfo>();
             string strAccountName;
             KeyValuePair<string, EntityProperty> eventTimeStamp;
             try
@@ -265,7 +265,7 @@ namespace Azure_Management_Suite_Collection
                             bool blnExists = lstLogonEvents.Exists(s => s.Accountname == strAccountName && DateTime.Parse(s.dtTime) == DateTime.Parse(eventTimeStamp.Value.DateTime.Value.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss")));
                             if (!blnExists)
                             {
-                                lstLogonEvents.Add(new MachineSummary
+                                lstLogonEvents.Add(new ResultInfo
                                 {
                                     PartitionKey = entity.PartitionKey,
                                     RowKey = entity.RowKey,
@@ -282,7 +282,7 @@ namespace Azure_Management_Suite_Collection
                         string strRawEvent = pair.Value.StringValue;
                         IsUserLogoff(strRawEvent, clientId, out strAccountName);
                         eventTimeStamp = properties.FirstOrDefault<KeyValuePair<string, EntityProperty>>(s => s.Key == "TIMESTAMP");
-                        lstLogoffEvents.Add(new MachineSummary
+                        lstLogoffEvents.Add(new ResultInfo
                         {
                             PartitionKey = entity.PartitionKey,
                             RowKey = entity.RowKey,
@@ -292,7 +292,7 @@ namespace Azure_Management_Suite_Collection
                         });
                     }
                 }
-                MatchLogonAndLogoffEvents(lstLogonEvents, lstLogoffEvents);
+                GetLatestStartEndTime(lstLogonEvents, lstLogoffEvents);
             }
             catch (Exception ex)
             {

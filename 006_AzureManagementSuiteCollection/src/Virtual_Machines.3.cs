@@ -169,7 +169,7 @@ namespace Azure_Management_Suite_Collection
             StringBuilder strQuery = new StringBuilder();
             // Built once per call, so every row inserted here shares the same session number and
             // the same recorded time.
-            string spParameter = ("," + SessionIndex) + "," + Q(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+            string spParameter = ("," + SessionIndex) + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
 
             try
             {
@@ -211,7 +211,7 @@ namespace Azure_Management_Suite_Collection
                         // Fields, followed by the session index and the timestamp added by
                         // spParameter.
                         strQuery.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
-                        String strValues = String.Format("{0},{1},{2},{3}", Q(strVMName), Q(""), Q(subscriptionId.Value), Q(subscriptionId.Key));
+                        String strValues = String.Format("{0},{1},{2},{3}", ReplaceQuoteSqlite(strVMName), ReplaceQuoteSqlite(""), ReplaceQuoteSqlite(subscriptionId.Value), ReplaceQuoteSqlite(subscriptionId.Key));
                         strQuery.Append(strValues + spParameter + ")");
 
                         ExecuteQuery(strQuery.ToString(), objConnection, "GetResourceGrRemovedVMs");                      
@@ -236,7 +236,7 @@ namespace Azure_Management_Suite_Collection
 
             // The next session is one more than the largest stored index, so runs of this method
             // number their rows in sequence.
-            Idx = ExecuteScalar(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
+            Idx = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
 
             Idx++;
             SessionIndex = Idx;

@@ -89,7 +89,7 @@ namespace Azure_Management_Suite_Collection
                 Generatedon = DateTime.Now;
                 // The next session is one above the highest index already stored. This is read
                 // before the database object is obtained.
-                int index = ExecuteScalarQuery(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName + "");
+                int index = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName + "");
                 index++;
                 SessionIndex = index;
                 await Azure_Management_Suite_Common.DisplayStatus.AppendProgressStatus("", "Checking the database connection");
@@ -109,7 +109,7 @@ namespace Azure_Management_Suite_Collection
                         // Built once per subscription and appended last to every insert. Its order
                         // must match the trailing [Session Index] and [Status Recorded as on]
                         // columns in the insert text.
-                        string value = $",{index},{QuoteValue(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"))}";
+                        string value = $",{index},{ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"))}";
                         foreach (var vm in vms)
                         {
                             // Cancelling only leaves the machine loop for the current
@@ -126,8 +126,8 @@ namespace Azure_Management_Suite_Collection
                             // These values follow the order of Fields: subscription name,
                             // subscription key, resource group, machine name, status, location,
                             // then license type.
-                            StringBuilder1.Append(QuoteValue(subscription.Value) + ",");
-                            StringBuilder1.Append(QuoteValue(subscription.Key) + ",");
+                            StringBuilder1.Append(ReplaceQuoteSqlite(subscription.Value) + ",");
+                            StringBuilder1.Append(ReplaceQuoteSqlite(subscription.Key) + ",");
                             // Collect common properties
                             _Data = vm.Id;
                             var _Data5 = vm.LicenseType;
@@ -136,14 +136,14 @@ namespace Azure_Management_Suite_Collection
                             string resourceGroupName = "";
                             // The resource group is taken from the machine Id before _Data is
                             // overwritten with the status on the next line.
-                            resourceGroupName = GetResourceSegment("resourceGroups", _Data);
+                            resourceGroupName = GetDetailsFromID("resourceGroups", _Data);
                             _Data = GetVMStatus(subscription.Key, resourceGroupName, _Data2, AzureToken);
 
-                            StringBuilder1.Append(QuoteValue(resourceGroupName) + ",");
-                            StringBuilder1.Append(QuoteValue(_Data2) + ",");
-                            StringBuilder1.Append(QuoteValue(_Data) + ",");
-                            StringBuilder1.Append(QuoteValue(_Data1) + ",");
-                            StringBuilder1.Append(QuoteValue(_Data5));
+                            StringBuilder1.Append(ReplaceQuoteSqlite(resourceGroupName) + ",");
+                            StringBuilder1.Append(ReplaceQuoteSqlite(_Data2) + ",");
+                            StringBuilder1.Append(ReplaceQuoteSqlite(_Data) + ",");
+                            StringBuilder1.Append(ReplaceQuoteSqlite(_Data1) + ",");
+                            StringBuilder1.Append(ReplaceQuoteSqlite(_Data5));
                             StringBuilder1.Append(value);
                             StringBuilder1.Append(")");
 

@@ -35,7 +35,7 @@ namespace Azure_Management_Suite_Collection
                 this.Generatedon = DateTime.Now;
 
                 //Get the maximum session index and use 'current index +1' as the session index for the current session.
-                SessionIndex = Convert.ToInt32(kd(DatabaseName, "SELECT MAX([Session Index]) FROM " + this.TableName)) + 1;
+                SessionIndex = Convert.ToInt32(GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + this.TableName)) + 1;
                 // The session index from the line above is the table's current maximum plus one.
                 // For example, a MAX of 4 gives session 5. If the query yields null,
                 // Convert.ToInt32 returns 0, so the first session is 1.
@@ -58,7 +58,7 @@ namespace Azure_Management_Suite_Collection
 
                 await DisplayStatus.AppendProgressStatus("", "Enumerating Subscription Details...");
 
-                jsonResponse = await (this.ka(this.clientId, this.redirectClientUri, this.strTenantName, false));
+                jsonResponse = await (this.GetAccessToken(this.clientId, this.redirectClientUri, this.strTenantName, false));
 
                 // The access token string itself becomes the bearer credential. The same string is
                 // passed to sx later for the raw REST call.
@@ -67,7 +67,7 @@ namespace Azure_Management_Suite_Collection
                 var providerCredentials = token2;
                 ServiceClientCredentials providerUcp = providerCredentials as ServiceClientCredentials;
 
-                var ProviderSubscriptions = await (this.kb(jsonResponse));
+                var ProviderSubscriptions = await (this.GetSubscriptions(jsonResponse));
 
                 foreach (var Subscription in ProviderSubscriptions)
                 {
@@ -98,7 +98,7 @@ namespace Azure_Management_Suite_Collection
 
                     // Built once per subscription. It starts with a comma because the value list
                     // before it never ends with one.
-                    finalResult = "," + SessionIndex + "," + jz(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                    finalResult = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
                     foreach (VirtualMachine m in vms)
                     {
                         // Returning here leaves the rows already inserted in place. The finally
@@ -116,8 +116,8 @@ namespace Azure_Management_Suite_Collection
                         // machine.
                         sbQuery.Clear();
                         sbQuery.Append("Insert Into " + this.TableName + "(" + this.Fields + ",[Session Index],[Status Recorded as on]) Values (");
-                        sbQuery.Append(jz(Subscription.Value) + ",");
-                        sbQuery.Append(jz(Subscription.Key) + ",");
+                        sbQuery.Append(ReplaceQuoteSqlite(Subscription.Value) + ",");
+                        sbQuery.Append(ReplaceQuoteSqlite(Subscription.Key) + ",");
 
                         
                         Id = m.Id;
@@ -135,7 +135,7 @@ namespace Azure_Management_Suite_Collection
                             Id1 = vme.Name;
                             asID1 = vme.Id;
                             
-                            Id1 = kc("resourceGroups", asID1);
+                            Id1 = GetDetailsFromID("resourceGroups", asID1);
                             
                             output1 = Id1 + ",";
 
@@ -154,10 +154,10 @@ namespace Azure_Management_Suite_Collection
                         jsonObj = sx(url1, jsonResponse);
                         resourceGroup = wobeRZ(jsonObj, "statuses");
 
-                        sbQuery.Append(jz(output1.ToLower()) + ",");
-                        sbQuery.Append(jz(name) + ",");
-                        sbQuery.Append(jz(resourceGroup) + ",");
-                        sbQuery.Append(jz(vmSize) + ",");
+                        sbQuery.Append(ReplaceQuoteSqlite(output1.ToLower()) + ",");
+                        sbQuery.Append(ReplaceQuoteSqlite(name) + ",");
+                        sbQuery.Append(ReplaceQuoteSqlite(resourceGroup) + ",");
+                        sbQuery.Append(ReplaceQuoteSqlite(vmSize) + ",");
 
                         // A failed size lookup is only logged. The row is still inserted, without
                         // the five sizing values.
@@ -171,21 +171,21 @@ namespace Azure_Management_Suite_Collection
                                 if (size.Name == vmSize)
                                 {
                                     MemoryInMB = size.MemoryInMB;
-                                    sbQuery.Append(jz(MemoryInMB.ToString()) + ",");
+                                    sbQuery.Append(ReplaceQuoteSqlite(MemoryInMB.ToString()) + ",");
 
                                     NumberOfCores = size.NumberOfCores;
-                                    sbQuery.Append(jz(NumberOfCores.ToString()) + ",");
+                                    sbQuery.Append(ReplaceQuoteSqlite(NumberOfCores.ToString()) + ",");
 
                                     OsDiskSizeInMB = size.OsDiskSizeInMB;
-                                    sbQuery.Append(jz(OsDiskSizeInMB.ToString()) + ",");
+                                    sbQuery.Append(ReplaceQuoteSqlite(OsDiskSizeInMB.ToString()) + ",");
 
                                     ResourceDiskSizeInMB = size.ResourceDiskSizeInMB;
-                                    sbQuery.Append(jz(ResourceDiskSizeInMB.ToString()) + ",");
+                                    sbQuery.Append(ReplaceQuoteSqlite(ResourceDiskSizeInMB.ToString()) + ",");
 
                                     MaxDataDiskCount = size.MaxDataDiskCount;
                                     // No trailing comma here, because finalResult supplies the
                                     // leading comma for the session columns.
-                                    sbQuery.Append(jz(MaxDataDiskCount.ToString()));
+                                    sbQuery.Append(ReplaceQuoteSqlite(MaxDataDiskCount.ToString()));
 
                                     break;
                                 }
@@ -256,7 +256,7 @@ namespace Azure_Management_Suite_Collection
                 this.Generatedon = DateTime.Now;
             
                 //Get the maximum session index and use 'current index +1' as the session index for the current session.
-                SessionIndex = Convert.ToInt32(kd(DatabaseName, "SELECT MAX([Session Index]) FROM " + this.TableName)) + 1;
+                SessionIndex = Convert.ToInt32(GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + this.TableName)) + 1;
                 // The session index from the line above is the current maximum plus one, or 1 when
                 // the query yields null.
                 await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
@@ -280,14 +280,14 @@ namespace Azure_Management_Suite_Collection
                 // is filled below.
                 this.sc();
 
-                jsonResponse = await (this.ka(this.clientId, this.redirectClientUri, this.strTenantName, false));
+                jsonResponse = await (this.GetAccessToken(this.clientId, this.redirectClientUri, this.strTenantName, false));
 
                 var token2 = new TokenCredentials(jsonResponse);
 
                 var providerCredentials = token2;
                 ServiceClientCredentials providerUcp = providerCredentials as ServiceClientCredentials;
 
-                var ProviderSubscriptions = await (this.kb(jsonResponse));
+                var ProviderSubscriptions = await (this.GetSubscriptions(jsonResponse));
                 foreach (var Subscription in ProviderSubscriptions)
                 {
                     await (DisplayStatus.AppendProgressStatus("", "Collecting Virtual Machines for the " + Subscription.Value + " Subscription"));
@@ -315,7 +315,7 @@ namespace Azure_Management_Suite_Collection
                         Id = m.Id;
                         // In this report the resource group is taken from the VM's own Id, not
                         // from its extensions.
-                        resourceGroup = kc("resourceGroups", Id);
+                        resourceGroup = GetDetailsFromID("resourceGroups", Id);
                         location = m.Location;
                         name = m.Name;
                        
@@ -347,7 +347,7 @@ namespace Azure_Management_Suite_Collection
                             id2 = nir.Id;
                             // Only the part of the interface Id tied to "networkInterfaces" is
                             // passed on.
-                            output2 = kc("networkInterfaces", id2);
+                            output2 = GetDetailsFromID("networkInterfaces", id2);
                             
                             // The rows inserted below are whatever qz holds after this call.
                             sf(jsonResponse, output2, Subscription, resourceGroup, name, output5);
@@ -355,7 +355,7 @@ namespace Azure_Management_Suite_Collection
 
                             // Rebuilt per interface, but the values are the same for the whole
                             // session.
-                            finalResult = "," + SessionIndex + "," + jz(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                            finalResult = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
 
 
                             foreach (DataRow rw in qz.Rows)
@@ -380,7 +380,7 @@ namespace Azure_Management_Suite_Collection
                                         k1 = item.ToString();
                                     }
 
-                                    vls = vls + jz(k1) + ",";
+                                    vls = vls + ReplaceQuoteSqlite(k1) + ",";
 
                                 }
 

@@ -56,7 +56,7 @@ namespace Azure_Management_Suite_Collection
                 LogService.WriteToLog(MODULE_NAME, "GetVMStorageProfileDetails", new string[] { "Selected Report: " + ReportName });
                 Generatedon = DateTime.Now;
 
-                int maxSessionID = GetMaxIDOfDatabase(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
+                int maxSessionID = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
                 maxSessionID = maxSessionID + 1;
                 SessionIndex = maxSessionID;
 
@@ -77,14 +77,14 @@ namespace Azure_Management_Suite_Collection
 
                     GetSubscriptionIdName();
 
-                    string sAccessToken = await GetToken(clientId, redirectClientUri, strTenantName, false);
+                    string sAccessToken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
                     string accessToken = sAccessToken;
 
-                    AccessTokenCredentials tokenCredentials = new AccessTokenCredentials(accessToken);
+                    Microsoft.Rest.TokenCredentials tokenCredentials = new Microsoft.Rest.TokenCredentials(accessToken);
 
-                    Dictionary<string, string> DictSubscription = await GetallSubscriptions(accessToken);
+                    Dictionary<string, string> DictSubscription = await GetSubscriptions(accessToken);
 
-                    string CommonValues = "," + maxSessionID + "," + QuoteValue(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")) + "";
+                    string CommonValues = "," + maxSessionID + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")) + "";
                     foreach (var SubscriptionDetail in DictSubscription)
                     {
                         await DisplayStatus.AppendProgressStatus("", "Collecting Virtual Machines for the " + SubscriptionDetail.Value + " Subscription");
@@ -104,7 +104,7 @@ namespace Azure_Management_Suite_Collection
 
                             // Resource Group collection
                             string VMId = VM.Id;
-                            string ResourceGroupName = GetResourceGroupName("resourceGroups", VMId);
+                            string ResourceGroupName = GetDetailsFromID("resourceGroups", VMId);
                             string Location = VM.Location;
                             string VMName = VM.Name;
                             StorageProfile storageProfile = VM.StorageProfile;
@@ -141,7 +141,7 @@ namespace Azure_Management_Suite_Collection
                                     else
                                         sItem = item.ToString();
 
-                                    iField = iField + QuoteValue(sItem) + ",";
+                                    iField = iField + ReplaceQuoteSqlite(sItem) + ",";
                                 }
 
                                 iField = iField.TrimEnd(',');
@@ -205,7 +205,7 @@ namespace Azure_Management_Suite_Collection
             string Adminuser = "";
             try
             {
-                string SubscriptionInfo = "," + SessionIndex + "," + QuoteValue(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                string SubscriptionInfo = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
 
                 DatabaseObject = GetObjectofDatabase(DatabaseName, "GetResourceGroupVM");
 
@@ -215,7 +215,7 @@ namespace Azure_Management_Suite_Collection
                     if (DisplayStatus.IsCanceled) break;
 
                     InsertQuery.Clear();
-                    ResourceGroupName = GetResourceGroupName("resourceGroups", VM.Id);
+                    ResourceGroupName = GetDetailsFromID("resourceGroups", VM.Id);
 
                     OSType = GetOSForVM(strSubscriptionId.Key, ResourceGroupName, VM.Name, accessToken);
 
@@ -231,15 +231,15 @@ namespace Azure_Management_Suite_Collection
 
                     InsertQuery.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on])" + " Values (");
                     string vlTier = String.Format("{0},{1},{2},{3},{4},{5},{6},{7},{8}",
-                        QuoteValue(VM.Name),
-                        QuoteValue(OSType),
-                        QuoteValue(VM.Location),
-                        QuoteValue(""),
-                        QuoteValue("Resource Model"),
-                        QuoteValue(Adminuser),
-                        QuoteValue(ResourceGroupName),
-                        QuoteValue(strSubscriptionId.Value),
-                        QuoteValue(strSubscriptionId.Key));
+                        ReplaceQuoteSqlite(VM.Name),
+                        ReplaceQuoteSqlite(OSType),
+                        ReplaceQuoteSqlite(VM.Location),
+                        ReplaceQuoteSqlite(""),
+                        ReplaceQuoteSqlite("Resource Model"),
+                        ReplaceQuoteSqlite(Adminuser),
+                        ReplaceQuoteSqlite(ResourceGroupName),
+                        ReplaceQuoteSqlite(strSubscriptionId.Value),
+                        ReplaceQuoteSqlite(strSubscriptionId.Key));
                     InsertQuery.Append(vlTier + SubscriptionInfo + ")");
                     ExecuteQuery(InsertQuery.ToString(), DatabaseObject, "GetResourceGroupVM");
                 }

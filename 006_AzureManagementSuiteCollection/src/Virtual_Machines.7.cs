@@ -57,7 +57,7 @@ namespace Azure_Management_Suite_Collection
             {
                 // Session index and timestamp are the same for every row of this call, so they are
                 // built once and appended after the nine VM values.
-                string strParams = "," + this.SessionIndex + "," + this.QuoteSqlValue(this.Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                string strParams = "," + this.SessionIndex + "," + this.ReplaceQuoteSqlite(this.Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
 
                 // The backend choice is checked the same way when opening, executing and closing,
                 // so exactly one of the two connections is used in each call.
@@ -110,15 +110,15 @@ namespace Azure_Management_Suite_Collection
 
                             string str = string.Format(
                                 strValues,
-                                this.QuoteSqlValue(objRole.RoleName),
-                                this.QuoteSqlValue(strPowerState),
-                                this.QuoteSqlValue(objHostedServiceGetDetailedResponse.Properties.Location),
-                                this.QuoteSqlValue(objHostedServiceGetDetailedResponse.Properties.DateCreated.ToLocalTime().ToString()),
-                                this.QuoteSqlValue("Classic Model"),
-                                this.QuoteSqlValue(strProvisioningStatus),
-                                this.QuoteSqlValue(tplHostedService.Item2),
-                                this.QuoteSqlValue(strSubscriptionId.Value),
-                                this.QuoteSqlValue(strSubscriptionId.Key));
+                                this.ReplaceQuoteSqlite(objRole.RoleName),
+                                this.ReplaceQuoteSqlite(strPowerState),
+                                this.ReplaceQuoteSqlite(objHostedServiceGetDetailedResponse.Properties.Location),
+                                this.ReplaceQuoteSqlite(objHostedServiceGetDetailedResponse.Properties.DateCreated.ToLocalTime().ToString()),
+                                this.ReplaceQuoteSqlite("Classic Model"),
+                                this.ReplaceQuoteSqlite(strProvisioningStatus),
+                                this.ReplaceQuoteSqlite(tplHostedService.Item2),
+                                this.ReplaceQuoteSqlite(strSubscriptionId.Value),
+                                this.ReplaceQuoteSqlite(strSubscriptionId.Key));
 
                             objSQLScript.Append(str + strParams + ")");
                             if (Common.BackEndDatabase.Equals(Common.DatabaseOption.SQLite))

@@ -54,14 +54,14 @@ namespace Azure_Management_Suite_Collection
                     strgeneratedOn = ",'" + TT + "'";
                 }
                 else
-                    strgeneratedOn = "," + FormatSqlValue(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
-                var credentials = new ServiceTokenCredentials(accessToken);
+                    strgeneratedOn = "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                var credentials = new Microsoft.Rest.TokenCredentials(accessToken);
                 var computedata = await GetVMS(accessToken, strsubscriptionID.Key);
                 foreach (var re in computedata)
                 {
                     if (DisplayStatus.IsCanceled)
                         return;
-                    string strresourceGroup = GetvmdetailsfromResourceId("resourceGroups", re.Id);
+                    string strresourceGroup = GetDetailsFromID("resourceGroups", re.Id);
                     dtdata.Rows.Clear();
                     var client = new InsightsClient(credentials);
                     GetActivityLogs(client, strsubscriptionID.Key, re.Id);
@@ -72,15 +72,15 @@ namespace Azure_Management_Suite_Collection
 
                     foreach (DataRow dr in dtdata.Rows)
                     {
-                        string strsqldup = string.Format("Where [Subscription Id]={0} And [VM Name]={1} And [Start Correlation ID]={2} And [End Correlation ID]={3}", FormatSqlValue(strsubscriptionID.Key), FormatSqlValue(re.Name), FormatSqlValue(dr[3].ToString()), FormatSqlValue(dr[4].ToString()));
+                        string strsqldup = string.Format("Where [Subscription Id]={0} And [VM Name]={1} And [Start Correlation ID]={2} And [End Correlation ID]={3}", ReplaceQuoteSqlite(strsubscriptionID.Key), ReplaceQuoteSqlite(re.Name), ReplaceQuoteSqlite(dr[3].ToString()), ReplaceQuoteSqlite(dr[4].ToString()));
                         if (!IsExist(@"SELECT [Start Correlation ID],[End Correlation ID] FROM " + TableName + strsqldup, objConnection))
                         {
                             strquery.Clear();
                             strquery.Append(@"Insert Into " + TableName + "(" + Fields + ",[Start Correlation ID],[End Correlation ID],[Status Recorded as on]) Values (");
-                            strquery.Append(FormatSqlValue(strsubscriptionID.Key) + "," + FormatSqlValue(strsubscriptionID.Value) + ",");
-                            strquery.Append(FormatSqlValue(strresourceGroup) + ",");
-                            strquery.Append(FormatSqlValue(re.Name) + "," + FormatSqlValue(endTimeString) + ",");
-                            strquery.Append(FormatSqlValue(re.Location) + ",");
+                            strquery.Append(ReplaceQuoteSqlite(strsubscriptionID.Key) + "," + ReplaceQuoteSqlite(strsubscriptionID.Value) + ",");
+                            strquery.Append(ReplaceQuoteSqlite(strresourceGroup) + ",");
+                            strquery.Append(ReplaceQuoteSqlite(re.Name) + "," + ReplaceQuoteSqlite(endTimeString) + ",");
+                            strquery.Append(ReplaceQuoteSqlite(re.Location) + ",");
 
                             string strdata = "";
                             foreach (var s in dr.ItemArray)
@@ -90,7 +90,7 @@ namespace Azure_Management_Suite_Collection
                                     ss = "";
                                 else
                                     ss = s.ToString();
-                                strdata += FormatSqlValue(ss) + ",";
+                                strdata += ReplaceQuoteSqlite(ss) + ",";
                             }
                             strdata = strdata.TrimEnd(',');
                             strquery.Append(strdata + strgeneratedOn + ")");
@@ -138,13 +138,13 @@ namespace Azure_Management_Suite_Collection
                         {
 
                             String strResourceGroup = aid.Item2;
-                            String strStatusRecordedon = FormatSqlValue(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                            String strStatusRecordedon = ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
 
 
 
                             strQuery.Clear();
-                            strQuery.Append(@"Insert Into " + TableName + "(" + Fields + ",[Start Correlation ID],[End Correlation ID],[Status Recorded as on]) Values (" + FormatSqlValue(strSubscriptionId.Key) + ",");
-                            strQuery.Append(FormatSqlValue(strSubscriptionId.Value) + "," + FormatSqlValue(strResourceGroup) + ",");
+                            strQuery.Append(@"Insert Into " + TableName + "(" + Fields + ",[Start Correlation ID],[End Correlation ID],[Status Recorded as on]) Values (" + ReplaceQuoteSqlite(strSubscriptionId.Key) + ",");
+                            strQuery.Append(ReplaceQuoteSqlite(strSubscriptionId.Value) + "," + ReplaceQuoteSqlite(strResourceGroup) + ",");
 
                             strQuery.Append(rv);
 

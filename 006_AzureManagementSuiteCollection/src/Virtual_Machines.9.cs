@@ -168,7 +168,7 @@ namespace Azure_Management_Suite_Collection
                 }
                 else
                 {
-                    sessionIndex = "," + SessionIndex + "," + jz(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
+                    sessionIndex = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
                 }
 
                 new a.d(accessToken);
@@ -178,7 +178,7 @@ namespace Azure_Management_Suite_Collection
                 foreach (var objvm in objIpagevms)
                 {
                     {
-                        strResourceGroup = kc("resourceGroups", objvm.Id);
+                        strResourceGroup = GetDetailsFromID("resourceGroups", objvm.Id);
                         strVmName        = sv(strSubscriptionId.Key, strResourceGroup, objvm.Name, accessToken);
 
                         qz.Rows.Clear();
@@ -209,11 +209,11 @@ namespace Azure_Management_Suite_Collection
                                     dataFeild = findField.ToString();
                                 }
 
-                                strField = strField + jz(dataFeild) + ",";
+                                strField = strField + ReplaceQuoteSqlite(dataFeild) + ",";
                             }
 
                             strField  = strField.TrimEnd(',');
-                            strReqData = string.Format("{0},{1},{2},{3},{4},{5},{6},{7}", jz(objvm.Name), jz(strVmName), jz(objvm.Location), jz("Resource Model"), strField, jz(strResourceGroup), jz(strSubscriptionId.Value), jz(strSubscriptionId.Key));
+                            strReqData = string.Format("{0},{1},{2},{3},{4},{5},{6},{7}", ReplaceQuoteSqlite(objvm.Name), ReplaceQuoteSqlite(strVmName), ReplaceQuoteSqlite(objvm.Location), ReplaceQuoteSqlite("Resource Model"), strField, ReplaceQuoteSqlite(strResourceGroup), ReplaceQuoteSqlite(strSubscriptionId.Value), ReplaceQuoteSqlite(strSubscriptionId.Key));
 
                             sbQuery.Append(strReqData + sessionIndex + ")");
                             ExecuteQuery(sbQuery.ToString(), getResource, "GetResourceGroupVM");

@@ -267,55 +267,10 @@ namespace Azure_Management_Suite_Collection
             }
         }
 
-        public async Task GetVMDetails()
-        {
-            // A new token is requested for every subscription, so a long run does not carry one
-            // token across all of them.
-            foreach (KeyValuePair<string, string> kvpSubscriptionId in lstSubscriptionId)
-            {
-                string accessToken = Login(TenantId, clientSecret, clientId);
-                await GetResouceGroupsDetails(kvpSubscriptionId, accessToken);
-                await GetPowerShellVMDetails(kvpSubscriptionId, accessToken);
-                await GetVMInformation(accessToken, kvpSubscriptionId);
-                await GetRoleDefinition(accessToken, kvpSubscriptionId);
-                await GetARMRoleDefinition(accessToken, kvpSubscriptionId);
-                await GetRoleAssignment(accessToken, kvpSubscriptionId);
-                await GetARMRoleAssignment(accessToken, kvpSubscriptionId);
-            }
-            // All subscriptions are gathered first and then inserted in a single call. The rows
-            // are cleared afterwards so the table can be reused without carrying them over.
-            await InsertDT(dtVMDetails);
-            dtVMDetails.Rows.Clear();
-        }
-
-        public async Task GetVMHardWareProfileDetails()
-        {
-            foreach (KeyValuePair<string, string> kvpSubscriptionId in lstSubscriptionId)
-            {
-                string accessToken = Login(TenantId, clientSecret, clientId);
-                await GetResouceGroupsDetails(kvpSubscriptionId, accessToken);
-                await GetPowerShellVMDetails(kvpSubscriptionId, accessToken);
-                await GetHardwareProfileInformation(accessToken, kvpSubscriptionId);
-            }
-            await InsertDT(dtVMDetails);
-            dtVMDetails.Rows.Clear();
-        }
 
 
 
-        public async Task GetVMNetworkProfileDetails()
-        {
 
-            foreach (KeyValuePair<string, string> kvpSubscriptionId in lstSubscriptionId)
-            {
-                string accessToken = Login(TenantId, clientSecret, clientId);
-                await GetResouceGroupsDetails(kvpSubscriptionId, accessToken);
-                await GetPowerShellVMDetails(kvpSubscriptionId, accessToken);
-                await GetNetworkProfileInformation(accessToken, kvpSubscriptionId);
-            }
-            await InsertDT(dtVMDetails);
-            dtVMDetails.Rows.Clear();
-        }
 
 
         /// <summary>
@@ -340,14 +295,14 @@ namespace Azure_Management_Suite_Collection
                 isAcceleratedNetworkingEnabled = networkInterface.EnableAcceleratedNetworking;
                 // The security group name is taken from its resource id, so an interface with no
                 // security group ends in the catch and produces no rows.
-                nsgNetworkSecurityGroupName = ResourceIDToName("networkSecurityGroups", networkInterface.NetworkSecurityGroup.Id);
+                nsgNetworkSecurityGroupName = GetDetailsFromID("networkSecurityGroups", networkInterface.NetworkSecurityGroup.Id);
                 foreach (NetworkInterfaceIPConfiguration ip in networkInterface.IpConfigurations.ToList())
                 {
                     string privateIPAddress = ip.PrivateIPAddress;
                     var privateIPAddressVersion = ip.PrivateIPAddressVersion;
                     var publicIPAddress = ip.PublicIPAddress;
                     string pipResName = "";
-                    pipResName = ResourceIDToName("publicIPAddresses", publicIPAddress.Id);
+                    pipResName = GetDetailsFromID("publicIPAddresses", publicIPAddress.Id);
                     // The public address is looked up by name in the VM's resource group. This
                     // assumes the address lives in that same group.
                     publicIPAddress = networkClient.PublicIPAddresses.Get(resourceGroupName, pipResName);
@@ -356,7 +311,7 @@ namespace Azure_Management_Suite_Collection
 
                     var subnet = ip.Subnet;
                     var privateIPAllocationMethod = subnet.AddressPrefix;
-                    string subnetName = ResourceIDToName("subnets", subnet.Id);
+                    string subnetName = GetDetailsFromID("subnets", subnet.Id);
                     myDT.Rows.Add(kvpSubscriptionId.Value, kvpSubscriptionId.Key, resourceGroupName, resourcename, VMStatus, networkInterfaceName);
                     myDT.Rows[count]["Private IP Address"] = privateIPAddress;
                     // A deallocated VM shows a placeholder instead of its public IP, and the MAC
@@ -393,19 +348,6 @@ namespace Azure_Management_Suite_Collection
             }
         }
 
-        public async Task GetVMStorageProfileDetails()
-        {
-
-            foreach (KeyValuePair<string, string> kvpSubscriptionId in lstSubscriptionId)
-            {
-                string accessToken = Login(TenantId, clientSecret, clientId);
-                await GetResouceGroupsDetails(kvpSubscriptionId, accessToken);
-                await GetPowerShellVMDetails(kvpSubscriptionId, accessToken);
-                await GetStorageProfileInformation(accessToken, kvpSubscriptionId);
-            }
-            await InsertDT(dtVMDetails);
-            dtVMDetails.Rows.Clear();
-        }
 
         /// <summary>
         /// This always appends one row for the VM's image, and count is advanced so that later

@@ -126,7 +126,7 @@ EH:
         oConnection = Nothing
         oRecordset = Nothing
 
-        If ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+        If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
 
 
             oConnection = CreateObject("ADODB.Connection")
@@ -172,14 +172,14 @@ EH:
 CleanUp:
         GetRecordCount = intTemp
         If Not oConnection Is Nothing Then
-            If ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+            If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
                 CloseConnection(oConnection)
             Else
                 CloseDBConnectionEx(oConnection)
             End If
         End If
         If Not oConnection Is Nothing Then
-            If ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+            If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
                 blnRetVal = True
                 CloseRecordset(oRecordset, blnRetVal)
             Else

@@ -515,7 +515,7 @@ L_ErrorHandler:
             lStr_ResName = GetTableResName(strResource)
             ' A resource without a table prefix has nothing to upgrade.
             If String.IsNullOrEmpty(lStr_ResName) Then Exit Sub
-            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseType.MSSQL Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 If Not mGlob.OpenDBConnectionEx(LObj_Cn, strDBName) Then Exit Sub
                 If strResource = "DomainList" Then
                     If Me.TableExistsSQL(strDBName, "tblADDomains") Then
@@ -558,7 +558,7 @@ L_ErrorHandler:
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CheckNewTablesSQL")
         Finally
-            If ADConnectionManager.BackEndDatabase = mGlob.DatabaseType.MSSQL Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 CloseDBConnectionEx(LObj_Cn)
                 LObj_Cn = Nothing
             End If
@@ -891,7 +891,7 @@ L_Exit:
         ' In per-computer mode each computer gets its own database. For a computer named WS01 the
         ' name becomes VIRTUALIZATIONSQLDBNAME & "-WS01". Resources not listed return an empty
         ' name and never get the suffix.
-        If Not String.IsNullOrEmpty(Lstr_SQLDbName) AndAlso ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.CompDBName Then
+        If Not String.IsNullOrEmpty(Lstr_SQLDbName) AndAlso ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.MultipleDB Then
             Lstr_SQLDbName = Lstr_SQLDbName & "-" & My.Computer.Name
         End If
         Return Lstr_SQLDbName

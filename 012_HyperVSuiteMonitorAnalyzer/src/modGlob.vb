@@ -91,7 +91,7 @@ ErrorHandler:
         Dim lobj_Conn As Object = Nothing
 
         Try
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.ACCESS_DATABASE Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 lobj_Conn = CreateObject("ADODB.Connection")
                 lobj_RS = CreateObject("ADODB.Recordset")
 
@@ -118,7 +118,7 @@ ErrorHandler:
                 Exit Try
             End If
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQL_DATABASE_EXPRESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 If OpenDBConnectionEx(lobj_Conn, AStr_DbFullName) Then
 
                     If OpenRecordsetEx(lobj_Conn, lobj_RS, AStr_Query) Then
@@ -135,11 +135,11 @@ ErrorHandler:
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "HasData")
         Finally
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.ACCESS_DATABASE Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 lobj_Conn = Nothing
                 lobj_RS = Nothing
             End If
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQL_DATABASE_EXPRESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 CloseRecordsetEx(lobj_RS)
                 CloseDBConnectionEx(lobj_Conn)
             End If
@@ -377,7 +377,7 @@ ErrorHandler:
         Try
 
             ' For the Access back end nothing is checked and the result is False.
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQL_DATABASE_EXPRESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
 
                 lstr_Query = "Select count(*) from sys.databases where name= @name"
 
@@ -418,7 +418,7 @@ ErrorHandler:
         Try
 
             ' Only the SQL Server back end creates a database here. Otherwise the result is False.
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQL_DATABASE_EXPRESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
 
                 If OpenDBConnectionEx(lobj_SQLConnection, "Master") Then
 
@@ -524,7 +524,7 @@ ErrorHandler:
 
             lstr_FilterCondition = ""
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.ACCESS_DATABASE Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
                 lobj_Conn = CreateObject("ADODB.Connection")
                 lobj_RS = CreateObject("ADODB.Recordset")
@@ -543,7 +543,7 @@ ErrorHandler:
                 ' Get filter based on specified domain.
                 lstr_SQLQuery = lstr_SQLQuery & IIf(Len(.GStr_Domain) = 0, "", " And [Domain Name]=" & Quotes(.GStr_Domain))
 
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.ACCESS_DATABASE Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     lobj_RS.Open(lstr_SQLQuery, lobj_Conn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly)
                 Else
                     OpenRecordsetEx(lobj_Conn, lobj_RS, lstr_SQLQuery)
@@ -580,7 +580,7 @@ Cleanup:
         End If
         GetFilter = lstr_FilterCondition
 
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.ACCESS_DATABASE Then
+        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
             CloseRecordset(lobj_RS)
             CloseConnection(lobj_Conn)
         Else
@@ -612,7 +612,7 @@ ErrorHandler:
 
             lstr_FilterCondition = ""
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.ACCESS_DATABASE Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
                 lobj_Conn = CreateObject("ADODB.Connection")
                 lobj_RS = CreateObject("ADODB.Recordset")
@@ -631,7 +631,7 @@ ErrorHandler:
                 '  Get custom fields based on specified domain.
                 lstr_SQLQuery = lstr_SQLQuery & IIf(Len(.GStr_Domain) = 0, "", " And [Domain Name]=" & Quotes(.GStr_Domain))
 
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.ACCESS_DATABASE Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     lobj_RS.Open(lstr_SQLQuery, lobj_Conn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly)
                 Else
                     OpenRecordsetEx(lobj_Conn, lobj_RS, lstr_SQLQuery)
@@ -658,7 +658,7 @@ ErrorHandler:
 Cleanup:
         GetCustom = lstr_FilterCondition
 
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.ACCESS_DATABASE Then
+        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
             CloseRecordset(lobj_RS)
             CloseConnection(lobj_Conn)
         Else

@@ -71,32 +71,32 @@ Partial Public Class PerformanceReport
 
 
                 strQuery = ""
-                If ADConnectionManager.BackEndDatabase = Constants.DBTypes.Access Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strTableName = Me.DbTableName(strReport)
                     Me.CollectDB = Me.GetDBName(strTaskName, "DataCollector", Hyper_V_Suite_Common.mGlob.CurrentPath("", True))
-                ElseIf ADConnectionManager.BackEndDatabase = Constants.DBTypes.SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     strTableName = Me.SQLTableName(strReport, strTaskName)    ' Attach proper table name to collect data from database
 
                 End If
 
                 lstInstance = New List(Of String)()
                 If blnFromVM Then
-                    If ADConnectionManager.BackEndDatabase = Constants.DBTypes.Access Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         strQuery = "Select Distinct [Instance Name] " & " From " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " &
                                 Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
                                 " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = Constants.DBTypes.SQL Then
+                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         strQuery = "Select Distinct [Instance Name] " & " From " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " &
                                    Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
                                    " AND [Time Stamped Recorded] >=" & Hyper_V_Suite_Common.mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Hyper_V_Suite_Common.mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
 
                 Else
-                    If ADConnectionManager.BackEndDatabase = Constants.DBTypes.Access Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         strQuery = "Select Distinct [Instance Name] " & " From " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [Counter Category]= " &
                                 Hyper_V_Suite_Common.mGlob.Quotes(SelectedCounterCategory) &
                                 " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = Constants.DBTypes.SQL Then
+                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         strQuery = "Select Distinct [Instance Name] " & " From " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [Counter Category]= " &
                                    Hyper_V_Suite_Common.mGlob.Quotes(SelectedCounterCategory) &
                                    " AND [Time Stamped Recorded] >=" & Hyper_V_Suite_Common.mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Hyper_V_Suite_Common.mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
@@ -145,23 +145,23 @@ Partial Public Class PerformanceReport
 
                                 If IsFromVM Then
 
-                                    If ADConnectionManager.BackEndDatabase = Constants.DBTypes.Access Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
                                         strQuery = "Select AVG([" & crt & "]) AS TEST From  " & strTableName & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
                                                        " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInstanceName) & " AND [Time Stamped Recorded] >= #" &
                                                         dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = Constants.DBTypes.SQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
 
                                         strQuery = "Select AVG([" & crt & "]) AS TEST From  " & strTableName & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
                                                         " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInstanceName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
-                                    If ADConnectionManager.BackEndDatabase = Constants.DBTypes.Access Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
                                         strQuery = "Select AVG([" & crt & "]) AS TEST From  " & strTableName & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInstanceName) & " AND [Time Stamped Recorded] >= #" &
                                                         dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
 
-                                    ElseIf ADConnectionManager.BackEndDatabase = Constants.DBTypes.SQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
 
                                         strQuery = "Select AVG([" & crt & "]) AS TEST From " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) &
                                                    " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInstanceName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss")) &
@@ -214,21 +214,21 @@ Partial Public Class PerformanceReport
                             End If
                             dtRes = New DataTable
                             If IsFromVM Then
-                                If ADConnectionManager.BackEndDatabase = Constants.DBTypes.Access Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
                                     strQuery = "Select AVG([" & crt & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
                                                    " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" &
                                                     dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = Constants.DBTypes.SQL Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strQuery = "Select AVG([" & crt & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
                                                    " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss")) &
                                                      " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
-                                If ADConnectionManager.BackEndDatabase = Constants.DBTypes.Access Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strQuery = "Select AVG([" & crt & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) &
                                                " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = Constants.DBTypes.SQL Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strQuery = "Select AVG([" & crt & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) &
                                                " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss")) &
                                                " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""

@@ -92,24 +92,24 @@ Partial Public Class PerformanceReport
                     objProcessingDlg.SetReportDescription("Collecting Every Half hour of the day summarize report for Host " & Quotes(strHostName) & Space(1) & "...")
                 End If
 
-                If ADConnectionManager.BackEndDatabase = BackendType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strTableName = DbTableName(strReport)
-                    CollectDB = Me.GetDBName(strTaskName, "DataCollector", mGlob.CurrentPath())
-                ElseIf ADConnectionManager.BackEndDatabase = BackendType.MSSQL Then
+                    CollectDB = Me.GetDBName(strTaskName, "DataCollector", mGlob.CurrentPath("", True))
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     strTableName = SQLTableName(strReport, strTaskName)
                 End If
 
                 lstInstance = New List(Of String)
 
                 If blnFromVM = True Then
-                    If ADConnectionManager.BackEndDatabase = BackendType.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         SQLCounterInstance = "Select Distinct [Instance Name] " & _
                                                    " From " & strTableName & _
                                                    " Where [Host Name] =" & Quotes(strHostName) & _
                                                    " AND [VM Name]= " & Quotes(strVMName) & _
                                                    " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# " & _
                                                    "AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = BackendType.MSSQL Then
+                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         SQLCounterInstance = "Select Distinct [Instance Name] " & _
                                                    " From " & strTableName & _
                                                    " Where [Host Name] =" & Quotes(strHostName) & _
@@ -118,14 +118,14 @@ Partial Public Class PerformanceReport
                                                    "AND [Time Stamped Recorded] <=" & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
-                    If ADConnectionManager.BackEndDatabase = BackendType.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         SQLCounterInstance = "Select Distinct [Instance Name] " & _
                                                    " From " & strTableName & _
                                                    " Where [Host Name] =" & Quotes(strHostName) & _
                                                    " AND [Counter Category]= " & Quotes(SelectedCounterCategory) & _
                                                    " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# " & _
                                                    "AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = BackendType.MSSQL Then
+                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         SQLCounterInstance = "Select Distinct [Instance Name] " & _
                                                      " From " & strTableName & _
                                                      " Where [Host Name] =" & Quotes(strHostName) & _
@@ -177,7 +177,7 @@ Partial Public Class PerformanceReport
 
                                 dtReportCounter = New DataTable
                                 If IsFromVM Then
-                                    If ADConnectionManager.BackEndDatabase = BackendType.MSAccess Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strAGCounterValue = "Select AVG([" & items & "]) AS TEST " & _
                                             "From  " & strTableName & _
                                             " Where [Host Name] =" & Quotes(strHostName) & _
@@ -185,7 +185,7 @@ Partial Public Class PerformanceReport
                                              " AND [Instance Name] = " & Quotes(itemI) & _
                                             " AND [Time Stamped Recorded] >= #" & dtinner.ToString("yyyy-MM-dd HH:mm:ss") & "# " & _
                                             "AND [Time Stamped Recorded] <= #" & dtestimestamp.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackendType.MSSQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strAGCounterValue = "Select AVG([" & items & "]) AS TEST " & _
                                             "From  " & strTableName & _
                                             " Where [Host Name] =" & Quotes(strHostName) & _
@@ -196,14 +196,14 @@ Partial Public Class PerformanceReport
 
                                     End If
                                 Else
-                                    If ADConnectionManager.BackEndDatabase = BackendType.MSAccess Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strAGCounterValue = "Select AVG([" & items & "]) AS TEST " & _
                                             "From  " & strTableName & _
                                             " Where [Host Name] =" & Quotes(strHostName) & _
                                              " AND [Instance Name] = " & Quotes(itemI) & _
                                             " AND [Time Stamped Recorded] >= #" & dtinner.ToString("yyyy-MM-dd HH:mm:ss") & "# " & _
                                             "AND [Time Stamped Recorded] <= #" & dtestimestamp.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackendType.MSSQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strAGCounterValue = "Select AVG([" & items & "]) AS TEST " & _
                                             "From  " & strTableName & _
                                             " Where [Host Name] =" & Quotes(strHostName) & _
@@ -266,7 +266,7 @@ Partial Public Class PerformanceReport
                             dtReportCounter = New DataTable
 
                             If IsFromVM Then
-                                If ADConnectionManager.BackEndDatabase = BackendType.MSAccess Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strAGCounterValue = "Select AVG([" & itemI & "]) AS TEST " & _
                                         "From  " & strTableName & _
                                         " Where [Host Name] =" & Quotes(strHostName) & _
@@ -274,7 +274,7 @@ Partial Public Class PerformanceReport
                                          " AND [Instance Name] = " & Quotes(String.Empty) & _
                                         " AND [Time Stamped Recorded] >= #" & dtinner.ToString("yyyy-MM-dd HH:mm:ss") & "# " & _
                                         "AND [Time Stamped Recorded] <= #" & dtestimestamp.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = BackendType.MSSQL Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strAGCounterValue = "Select AVG([" & itemI & "]) AS TEST " & _
                                         "From  " & strTableName & _
                                         " Where [Host Name] =" & Quotes(strHostName) & _
@@ -285,14 +285,14 @@ Partial Public Class PerformanceReport
 
                                 End If
                             Else
-                                If ADConnectionManager.BackEndDatabase = BackendType.MSAccess Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strAGCounterValue = "Select AVG([" & itemI & "]) AS TEST " & _
                                         "From  " & strTableName & _
                                         " Where [Host Name] =" & Quotes(strHostName) & _
                                          " AND [Instance Name] = " & Quotes(String.Empty) & _
                                         " AND [Time Stamped Recorded] >= #" & dtinner.ToString("yyyy-MM-dd HH:mm:ss") & "# " & _
                                         "AND [Time Stamped Recorded] <= #" & dtestimestamp.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = BackendType.MSSQL Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strAGCounterValue = "Select AVG([" & itemI & "]) AS TEST " & _
                                         "From  " & strTableName & _
                                         " Where [Host Name] =" & Quotes(strHostName) & _

@@ -69,10 +69,10 @@ Partial Public Class PerformanceReport
                 End If
                 ' Only the Access path resolves CollectDB per task. With SQL Server, CollectDB
                 ' keeps whatever value it already had.
-                If BackEndDatabase = Database.ACCESS Then
+                If BackEndDatabase = BackEndDatabaseType.Access Then
                     sKEY = DbTableName(strReport)
                     CollectDB = GetDBName(TaskName, "DataCollector", CurrentPath("", True))
-                ElseIf BackEndDatabase = Database.SQLSERVER Then
+                ElseIf BackEndDatabase = BackEndDatabaseType.SQLServer Then
                     sKEY = SQLTableName(strReport, TaskName)
                 End If
 
@@ -81,17 +81,17 @@ Partial Public Class PerformanceReport
                 ' the IsFromVM parameter. The host query also filters on SelectedCounterCategory,
                 ' and the VM query does not.
                 If blnFromVM Then
-                    If BackEndDatabase = Database.ACCESS Then
+                    If BackEndDatabase = BackEndDatabaseType.Access Then
                         ' Access needs date literals wrapped in #. SQL Server gets a quoted
                         ' yyyy-MM-dd HH:mm:ss string. Both bounds are inclusive.
                         sQuery = "Select Distinct [Instance Name]  From " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf BackEndDatabase = Database.SQLSERVER Then
+                    ElseIf BackEndDatabase = BackEndDatabaseType.SQLServer Then
                         sQuery = "Select Distinct [Instance Name]  From " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
-                    If BackEndDatabase = Database.ACCESS Then
+                    If BackEndDatabase = BackEndDatabaseType.Access Then
                         sQuery = "Select Distinct [Instance Name]  From " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [Counter Category]= " & Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf BackEndDatabase = Database.SQLSERVER Then
+                    ElseIf BackEndDatabase = BackEndDatabaseType.SQLServer Then
                         sQuery = "Select Distinct [Instance Name]  From " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [Counter Category]= " & Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 End If
@@ -136,15 +136,15 @@ Partial Public Class PerformanceReport
 
                             datG = New DataTable
                             If IsFromVM Then
-                                If BackEndDatabase = Database.ACCESS Then
+                                If BackEndDatabase = BackEndDatabaseType.Access Then
                                     sQRY = "Select Distinct [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Instance Name] =" & Quotes(sIntance) & " AND [Time Stamped Recorded] >= #" & curdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & enddate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf BackEndDatabase = Database.SQLSERVER Then
+                                ElseIf BackEndDatabase = BackEndDatabaseType.SQLServer Then
                                     sQRY = "Select Distinct [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Instance Name] =" & Quotes(sIntance) & " AND [Time Stamped Recorded] >= " & Quotes(curdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(enddate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
-                                If BackEndDatabase = Database.ACCESS Then
+                                If BackEndDatabase = BackEndDatabaseType.Access Then
                                     sQRY = "Select Distinct [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [Instance Name] =" & Quotes(sIntance) & " AND [Time Stamped Recorded] >= #" & curdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & enddate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf BackEndDatabase = Database.SQLSERVER Then
+                                ElseIf BackEndDatabase = BackEndDatabaseType.SQLServer Then
                                     sQRY = "Select Distinct [" & vObject & "],[Time Stamped Recorded] From  " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [Instance Name] =" & Quotes(sIntance) & " AND [Time Stamped Recorded] >=" & Quotes(curdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(enddate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             End If
@@ -205,17 +205,17 @@ Partial Public Class PerformanceReport
 
                         datG = New DataTable
                         If IsFromVM Then
-                            If BackEndDatabase = Database.ACCESS Then
+                            If BackEndDatabase = BackEndDatabaseType.Access Then
                                 ' This query has no Distinct, unlike the per-instance query, so
                                 ' duplicate time stamps each produce their own row.
                                 sQRY = "Select [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & curdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & enddate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                            ElseIf BackEndDatabase = Database.SQLSERVER Then
+                            ElseIf BackEndDatabase = BackEndDatabaseType.SQLServer Then
                                 sQRY = "Select [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & Quotes(curdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(enddate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                         Else
-                            If BackEndDatabase = Database.ACCESS Then
+                            If BackEndDatabase = BackEndDatabaseType.Access Then
                                 sQRY = "Select [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & curdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & enddate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                            ElseIf BackEndDatabase = Database.SQLSERVER Then
+                            ElseIf BackEndDatabase = BackEndDatabaseType.SQLServer Then
                                 sQRY = "Select [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >=" & Quotes(curdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(enddate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                         End If

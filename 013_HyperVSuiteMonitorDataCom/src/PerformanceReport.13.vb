@@ -122,13 +122,13 @@ Partial Public Class PerformanceReport
                                     Else
                                         Q = "Select AVG([" & strCounter & "]) AS TEST From  [" & MonthTable & "]  Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND [Month] = @Month"
                                     End If
-                                    If ADConnectionManager.BackEndDatabase = BackEndType.Access Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         Dim cnstring As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
                                         Dim daOrginal As New OleDbDataAdapter(Q, cnstring)
                                         AddMonthParameters(daOrginal.SelectCommand, IsFromVM, CurrentHostName, CurrentVMName, InstanceItem.InstanceName, strMonth)
                                         Dim cbOriginal As New OleDbCommandBuilder(daOrginal)
                                         daOrginal.Fill(InfoTable)
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackEndType.SQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         mGlob.OpenSQLConnection(conPerfomance, ADConnectionManager.GetSQLDBName)
                                         Dim cmdSQL As SqlClient.SqlCommand = New SqlClient.SqlCommand(Q, conPerfomance)
                                         AddMonthParameters(cmdSQL, IsFromVM, CurrentHostName, CurrentVMName, InstanceItem.InstanceName, strMonth)
@@ -219,13 +219,13 @@ Partial Public Class PerformanceReport
                                 Q = "Select AVG([" & strCounter & "]) AS TEST From  [" & MonthTable & "]  Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND [Month] = @Month"
                             End If
 
-                            If ADConnectionManager.BackEndDatabase = BackEndType.Access Then
+                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 Dim cnstring As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
                                 Dim daOrginal As New OleDbDataAdapter(Q, cnstring)
                                 AddMonthParameters(daOrginal.SelectCommand, IsFromVM, CurrentHostName, CurrentVMName, "", strMonth)
                                 Dim cbOriginal As New OleDbCommandBuilder(daOrginal)
                                 daOrginal.Fill(InfoTable)
-                            ElseIf ADConnectionManager.BackEndDatabase = BackEndType.SQL Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 mGlob.OpenSQLConnection(conPerfomance, ADConnectionManager.GetSQLDBName)
                                 Dim cmdSQL As SqlClient.SqlCommand = New SqlClient.SqlCommand(Q, conPerfomance)
                                 AddMonthParameters(cmdSQL, IsFromVM, CurrentHostName, CurrentVMName, "", strMonth)

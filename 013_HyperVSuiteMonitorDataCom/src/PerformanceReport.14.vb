@@ -127,13 +127,13 @@ Partial Public Class PerformanceReport
 
                                     ' The Jet OLE DB adapter opens and closes its own connection
                                     ' during Fill.
-                                    If ADConnectionManager.BackEndDatabase = DBType.Access Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         Dim DBDTargetString As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
                                         Dim objDAPerformance As New OleDb.OleDbDataAdapter(Query, DBDTargetString)
                                         AddWeekQueryParameters(objDAPerformance.SelectCommand, IsFromVM, HostName, VMName, objCounter.InstanceName, wkno)
                                         Dim DBCBDTarget As New OleDb.OleDbCommandBuilder(objDAPerformance)
                                         objDAPerformance.Fill(DTValues)
-                                    ElseIf ADConnectionManager.BackEndDatabase = DBType.SQLServer Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         ' The SQL Server connection is opened and closed once per
                                         ' counter per week.
                                         OpenSQLConnection(cnstring, ADConnectionManager.GetSQLDBName)
@@ -228,7 +228,7 @@ Partial Public Class PerformanceReport
                                         "Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND [Week] = @Week"
                             End If
 
-                            If ADConnectionManager.BackEndDatabase = DBType.Access Then
+                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 Dim DBDTargetString As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
                                 Dim objDAPerformance As New OleDb.OleDbDataAdapter(Query, DBDTargetString)
                                 ' With no instances listed, the query matches an Instance Name of
@@ -237,7 +237,7 @@ Partial Public Class PerformanceReport
                                 AddWeekQueryParameters(objDAPerformance.SelectCommand, IsFromVM, HostName, VMName, " ", wkno)
                                 Dim DBCBDTarget As New OleDb.OleDbCommandBuilder(objDAPerformance)
                                 objDAPerformance.Fill(DTValues)
-                            ElseIf ADConnectionManager.BackEndDatabase = DBType.SQLServer Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 OpenSQLConnection(cnstring, ADConnectionManager.GetSQLDBName)
                                 Dim cmd As New SqlCommand(Query, cnstring)
                                 AddWeekQueryParameters(cmd, IsFromVM, HostName, VMName, " ", wkno)

@@ -64,19 +64,19 @@ Partial Public Class PerformanceReport
                     key = key.Replace("/", " ")
                 End If
 
-                If ADConnectionManager.BackEndDatabase = BackEndDBType.MSJET Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strQueryCounter += "[" & key & "] Double,"
-                ElseIf ADConnectionManager.BackEndDatabase = BackEndDBType.MSSQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     strQueryCounter += "[" & key & "] Float,"
                 End If
 
             Next
 
-            If ADConnectionManager.BackEndDatabase = BackEndDBType.MSJET Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 strPerfTable = "tblPerformanceHalfanHour"
                 strQueryCounter += "[Host Name] Text(255),[VM Name] Text(255),[Hard Disk Name] Text(255),[HalfanHour] Text(255)"
                 CreateTableForMDB(PerformanceDB, strPerfTable, strQueryCounter)
-            ElseIf ADConnectionManager.BackEndDatabase = BackEndDBType.MSSQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 strPerfTable = ADConnectionManager.GetSQLTablesName() & "tblPerformanceHalfanHour"
                 strQueryCounter += "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Hard Disk Name] nvarchar(255),[HalfanHour] nvarchar(255)"
                 CreateTableForSQL(PerformanceDB, strPerfTable, strQueryCounter)
@@ -98,18 +98,18 @@ Partial Public Class PerformanceReport
                 objProcessingDlg.SetMaxProgressBarValue(icntValue)
 
                 strCounterQuery = ""
-                If ADConnectionManager.BackEndDatabase = BackEndDBType.MSJET Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     sPerfTable = DbTableName(strReport)
                     CollectDB = GetDBName(strTaskName, "DataCollector", mGlob.CurrentPath("", True))
-                ElseIf ADConnectionManager.BackEndDatabase = BackEndDBType.MSSQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     sPerfTable = SQLTableName(strReport, strTaskName)
                 End If
 
                 strHardDisks = New List(Of String)
 
-                If ADConnectionManager.BackEndDatabase = BackEndDBType.MSJET Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strCounterQuery = "Select Distinct [Hard Disk Name]  From " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) + " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                ElseIf ADConnectionManager.BackEndDatabase = BackEndDBType.MSSQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     strCounterQuery = "Select Distinct [Hard Disk Name]  From " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) + " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
 
@@ -150,9 +150,9 @@ Partial Public Class PerformanceReport
 
                                 DataTempcol = New DataTable()
 
-                                If ADConnectionManager.BackEndDatabase = BackEndDBType.MSJET Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) & " AND [Hard Disk Name] =" & mGlob.Quotes(strHardDiskNames) & " AND [Time Stamped Recorded] >= #" & tmpStartDate & "# AND [Time Stamped Recorded] <= #" & tmpEndDate & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = BackEndDBType.MSSQL Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) & " AND [Hard Disk Name] =" & mGlob.Quotes(strHardDiskNames) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
 
@@ -189,9 +189,9 @@ Partial Public Class PerformanceReport
 
                             DataTempcol = New DataTable()
 
-                            If ADConnectionManager.BackEndDatabase = BackEndDBType.MSJET Then
+                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) & " AND [Time Stamped Recorded] >= #" & tmpStartDate & "# AND [Time Stamped Recorded] <= #" & tmpEndDate & "#"
-                            ElseIf ADConnectionManager.BackEndDatabase = BackEndDBType.MSSQL Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
 

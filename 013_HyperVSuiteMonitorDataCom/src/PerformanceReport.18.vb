@@ -48,9 +48,9 @@ Partial Public Class PerformanceReport
                     key = key.Replace(".", " ")
                     key = key.Replace("/", " ")
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MSACCESS Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     columnquery &= "[" & key & "]" & " Double,"
-                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MSSQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     columnquery &= "[" & key & "]" & " Float,"
                 End If
             Next
@@ -117,9 +117,9 @@ Partial Public Class PerformanceReport
                                     VCounter2 = VCounter2.Replace("/", " ")
                                 End If
                                 dtt = New System.Data.DataTable
-                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MSACCESS Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strQuery = "Select AVG([" & VCounter & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Hard Disk Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= #" & dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & strEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MSSQL Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strQuery = "Select AVG([" & VCounter & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Hard Disk Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(strEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                                 stime = strEndDate.ToShortTimeString
@@ -150,9 +150,9 @@ Partial Public Class PerformanceReport
                                 VCounter2 = VCounter2.Replace("/", " ")
                             End If
                             dtt = New System.Data.DataTable
-                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MSACCESS Then
+                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 strQuery = "Select AVG([" & VCounter & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & strEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MSSQL Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 strQuery = "Select AVG([" & VCounter & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(strEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                             stime = strEndDate.ToShortTimeString

@@ -57,9 +57,9 @@ Partial Public Class PerformanceReport
                     hName = hName.Replace(".", " ")
                     hName = hName.Replace("/", " ")
                 End If
-                If ADConnectionManager.BackEndDatabase = BackEndDatabases.ACCESS Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     Bodycounter = Bodycounter & "[" & hName & "] Double,"
-                ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabases.SQLServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     Bodycounter = Bodycounter & "[" & hName & "] Float,"
                 End If
             Next
@@ -69,12 +69,12 @@ Partial Public Class PerformanceReport
 
             Dim ProcessValue As Integer = INtDate
 
-            If ADConnectionManager.BackEndDatabase = BackEndDatabases.ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 StripCounterPath = "tblPerformanceMontly"
 
                 Bodycounter = Bodycounter & "[Host Name] Text(255),[VM Name] Text(255),[Hard Disk Name] Text(255),[Month] Text(255)"
                 CreateTableForMDB(PerformanceDB, StripCounterPath, Bodycounter)
-            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabases.SQLServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 StripCounterPath = ADConnectionManager.GetSQLTablesName & "tblPerformanceMontly"
 
                 Bodycounter = Bodycounter & "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Hard Disk Name] nvarchar(255),[Month] nvarchar(255)"
@@ -100,17 +100,17 @@ Partial Public Class PerformanceReport
 
                 End If
                 Dim ConStr As String = ""
-                If ADConnectionManager.BackEndDatabase = BackEndDatabases.ACCESS Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     SelectTablename = DbTableName(strReport)
                     CollectDB = GetDBName(tmpTaskname, "DataCollector", mGlob.CurrentPath("", True))
-                ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabases.SQLServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     SelectTablename = SQLTableName(strReport, tmpTaskname)
                 End If
                 tempHardDiskName = New List(Of String)
                 '-----------------Get Hard Disk Name---------------------
-                If ADConnectionManager.BackEndDatabase = BackEndDatabases.ACCESS Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     ConStr = "Select Distinct [Hard Disk Name]  From " & SelectTablename & " Where [Host Name] =" & mGlob.Quotes(tmpHostname) & " AND [VM Name]= " & mGlob.Quotes(tmpVMName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabases.SQLServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     ConStr = "Select Distinct [Hard Disk Name]  From " & SelectTablename & " Where [Host Name] =" & mGlob.Quotes(tmpHostname) & " AND [VM Name]= " & mGlob.Quotes(tmpVMName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
                 GetHardDiskNameFromDB(CollectDB, ConStr, tempHardDiskName)
@@ -151,9 +151,9 @@ Partial Public Class PerformanceReport
                                     tempHn = tempHn.Replace("/", " ")
                                 End If
                                 dtTable = New DataTable
-                                If ADConnectionManager.BackEndDatabase = BackEndDatabases.ACCESS Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strSql = "Select AVG([" & hName & "]) AS TEST From  " & SelectTablename & " Where [Host Name] =" & mGlob.Quotes(tmpHostname) & " AND [VM Name]= " & mGlob.Quotes(tmpVMName) & " AND [Hard Disk Name] =" & mGlob.Quotes(hdNa) & " AND [Time Stamped Recorded] >= #" & sDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & eDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabases.SQLServer Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strSql = "Select AVG([" & hName & "]) AS TEST From  " & SelectTablename & " Where [Host Name] =" & mGlob.Quotes(tmpHostname) & " AND [VM Name]= " & mGlob.Quotes(tmpVMName) & " AND [Hard Disk Name] =" & mGlob.Quotes(hdNa) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(sDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(eDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                                 FillChartDataFromDB(dtTable, strSql, HostName)
@@ -184,9 +184,9 @@ Partial Public Class PerformanceReport
                             tempHn = tempHn.Replace("/", " ")
                         End If
                         dtTable = New DataTable
-                        If ADConnectionManager.BackEndDatabase = BackEndDatabases.ACCESS Then
+                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                             strSql = "Select AVG([" & hName & "]) AS TEST From  " & SelectTablename & " Where [Host Name] =" & mGlob.Quotes(tmpHostname) & " AND [VM Name]= " & mGlob.Quotes(tmpVMName) & " AND [Time Stamped Recorded] >= #" & sDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & eDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                        ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabases.SQLServer Then
+                        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                             strSql = "Select AVG([" & hName & "]) AS TEST From  " & SelectTablename & " Where [Host Name] =" & mGlob.Quotes(tmpHostname) & " AND [VM Name]= " & mGlob.Quotes(tmpVMName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(sDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(eDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                         End If
                         FillChartDataFromDB(dtTable, strSql, HostName)

@@ -55,14 +55,14 @@ Partial Public Class PerformanceReport
                     varCounter = varCounter.Replace("/", " ")
                 End If
 
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     TblCols = TblCols & "[" & varCounter & "] Double" & ","
-                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     TblCols = TblCols & "[" & varCounter & "] Float" & ","
                 End If
             Next
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 TblName = "tblPerformanceFifteenMinutesofDay"
                 If IsFromVM Then
                     TblCols = TblCols & "[Host Name] Text(255),[VM Name] Text(255),[Instance Name] Text(255),[FifteenMinutesofDay] Text(255)"
@@ -70,7 +70,7 @@ Partial Public Class PerformanceReport
                     TblCols = TblCols & "[Host Name] Text(255),[Instance Name] Text(255),[FifteenMinutesofDay] Text(255)"
                 End If
                 CreateTableForMDB(PerformanceDB, TblName, TblCols)
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 TblName = ADConnectionManager.GetSQLTablesName & "tblPerformanceFifteenMinutesofDay"
                 If IsFromVM Then
                     TblCols = TblCols & "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Instance Name] nvarchar(255),[FifteenMinutesofDay] nvarchar(255)"
@@ -107,23 +107,23 @@ Partial Public Class PerformanceReport
                 objProcessingDlg.SetMaxProgressBarValue(ProgCount)
 
                 Dim FilterCondition As String = ""
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     TableName = DbTableName(strReport)
                     CollectDB = GetDBName(TaskNameCollection, "DataCollector", mGlob.CurrentPath("", True))
-                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     TableName = SQLTableName(strReport, TaskNameCollection)
                 End If
 
                 lstInstances = New List(Of String)
 
                 If blnFromVM Then
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         FilterCondition = "Select Distinct [Instance Name]  From " & TableName & " Where [Host Name] =" & _
                                       mGlob.Quotes(HostNameCollection) & " AND [VM Name]= " & _
                                       mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & _
                                       dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _
                                       dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQL Then
+                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         FilterCondition = "Select Distinct [Instance Name]  From " & TableName & " Where [Host Name] =" & _
                                       mGlob.Quotes(HostNameCollection) & " AND [VM Name]= " & _
                                       mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= " & _
@@ -131,13 +131,13 @@ Partial Public Class PerformanceReport
                                       mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         FilterCondition = "Select Distinct [Instance Name]  From " & TableName & " Where [Host Name] =" & _
                                       mGlob.Quotes(HostNameCollection) & " AND [Counter Category]= " & _
                                       mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & _
                                       dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _
                                       dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQL Then
+                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         FilterCondition = "Select Distinct [Instance Name]  From " & TableName & " Where [Host Name] =" & _
                                       mGlob.Quotes(HostNameCollection) & " AND [Counter Category]= " & _
                                       mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & _
@@ -182,14 +182,14 @@ Partial Public Class PerformanceReport
                                 PerformanceDt = New DataTable
 
                                 If IsFromVM Then
-                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
                                         "  Where [Host Name] =" & Quotes(HostNameCollection) & " AND [VM Name]= " & _
                                         mGlob.Quotes(VMName) & " AND [Instance Name] =" & _
                                         Quotes(iInstancekey) & " AND [Time Stamped Recorded] >= #" & _
                                         tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _
                                         TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From  " & TableName & _
                                         "  Where [Host Name] =" & Quotes(HostNameCollection) & " AND [VM Name]= " & _
                                         mGlob.Quotes(VMName) & " AND [Instance Name] =" & _
@@ -199,13 +199,13 @@ Partial Public Class PerformanceReport
                                     End If
 
                                 Else
-                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
                                     "  Where [Host Name] =" & Quotes(HostNameCollection) & " AND [Instance Name] =" & _
                                     Quotes(iInstancekey) & " AND [Time Stamped Recorded] >= #" & _
                                     tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _
                                     TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
                                     "  Where [Host Name] =" & Quotes(HostNameCollection) & " AND [Instance Name] =" & _
                                     Quotes(iInstancekey) & " AND [Time Stamped Recorded] >= " & _
@@ -253,14 +253,14 @@ Partial Public Class PerformanceReport
                         PerformanceDt = New DataTable
 
                         If IsFromVM Then
-                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
                                " Where [Host Name] =" & Quotes(HostNameCollection) & " AND [VM Name]= " & _
                                mGlob.Quotes(VMName) & " AND [Instance Name] =" & _
                                Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & _
                                tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _
                                TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQL Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
                                " Where [Host Name] =" & Quotes(HostNameCollection) & " AND [VM Name]= " & _
                                mGlob.Quotes(VMName) & " AND [Instance Name] =" & _
@@ -269,13 +269,13 @@ Partial Public Class PerformanceReport
                                Quotes(TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                         Else
-                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
                                       " Where [Host Name] =" & Quotes(HostNameCollection) & " AND [Instance Name] =" & _
                                       Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & _
                                       tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _
                                       TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQL Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
                                       " Where [Host Name] =" & Quotes(HostNameCollection) & " AND [Instance Name] =" & _
                                       Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & _

@@ -56,18 +56,18 @@ Partial Public Class PerformanceReport
                     strCountername = strCountername.Replace(".", " ")
                     strCountername = strCountername.Replace("/", " ")
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.Database.Access Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strInsertCreate = strInsertCreate + "[" + strCountername + "] Double,"
-                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.Database.SqlServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     strInsertCreate = strInsertCreate + "[" + strCountername + "] Float,"
                 End If
             Next
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.Database.Access Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 strTable = "tblPerformanceDayofWeek"
                 strInsertCreate = strInsertCreate + "[Host Name] Text(255),[VM Name] Text(255),[Hard Disk Name] Text(255),[WeekDay] Text(255)"
                 CreateTableForMDB(PerformanceDB, strTable, strInsertCreate)
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.Database.SqlServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 strTable = (ADConnectionManager.GetSQLTablesName() & "tblPerformanceDayofWeek")
                 strInsertCreate = strInsertCreate + "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Hard Disk Name] nvarchar(255),[WeekDay] nvarchar(255)"
                 CreateTableForSQL(PerformanceDB, strTable, strInsertCreate)
@@ -87,18 +87,18 @@ Partial Public Class PerformanceReport
                 objProcessingDlg.SetReportDescription("Collecting Day of week summarize report for VM " + Quotes(strVMName) + Space(1) + _
                                                       "in" + Space(1) + Quotes(strHostName) + "...")
                 Dim strExistCheckCommand As String = ""
-                If (ADConnectionManager.BackEndDatabase = ADConnectionManager.Database.Access) Then
+                If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                     TableName = DbTableName(strReport)
                     CollectDB = GetDBName(TaskName, "DataCollector", CurrentPath("", True))
-                ElseIf (ADConnectionManager.BackEndDatabase = ADConnectionManager.Database.SqlServer) Then
+                ElseIf (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer) Then
                     TableName = SQLTableName(strReport, TaskName)
                 End If
                 DayOfWeekList = New List(Of String)
 
-                If (ADConnectionManager.BackEndDatabase = ADConnectionManager.Database.Access) Then
+                If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                     strExistCheckCommand = "Select Distinct [Hard Disk Name]  From " + TableName + " Where [Host Name] =" + Quotes(strHostName) + _
                                 " AND [VM Name]= " + Quotes(strVMName) + " AND [Time Stamped Recorded] >= #" + dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] <= #" + dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") + "#"
-                ElseIf (ADConnectionManager.BackEndDatabase = ADConnectionManager.Database.SqlServer) Then
+                ElseIf (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer) Then
                     strExistCheckCommand = "Select Distinct [Hard Disk Name]  From " + TableName + " Where [Host Name] =" + Quotes(strHostName) + _
                                 " AND [VM Name]= " + Quotes(strVMName) + " AND [Time Stamped Recorded] >= " + Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) + "AND [Time Stamped Recorded] <= " + Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) + ""
                 End If
@@ -147,9 +147,9 @@ Partial Public Class PerformanceReport
                                 End If
                                 dtTable = New DataTable
 
-                                If (ADConnectionManager.BackEndDatabase = ADConnectionManager.Database.Access) Then
+                                If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                                     strWhereClause = "Select AVG([" + basecounter + "]) AS TEST From  " + TableName + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Hard Disk Name] =" + Quotes(strHardDiskName) + " AND [Time Stamped Recorded] >= #" + dtStartTime.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] <= #" + dtEndTime.ToString("yyyy-MM-dd HH:mm:ss") + "#"
-                                ElseIf (ADConnectionManager.BackEndDatabase = ADConnectionManager.Database.SqlServer) Then
+                                ElseIf (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer) Then
                                     strWhereClause = "Select AVG([" + basecounter + "]) AS TEST From  " + TableName + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Hard Disk Name] =" + Quotes(strHardDiskName) + " AND [Time Stamped Recorded] >= " + Quotes(dtStartTime.ToString("yyyy-MM-dd HH:mm:ss")) + " AND [Time Stamped Recorded] <= " + Quotes(dtEndTime.ToString("yyyy-MM-dd HH:mm:ss")) + ""
                                 End If
                                 FillChartDataFromDB(dtTable, strWhereClause, strHostName)
@@ -179,9 +179,9 @@ Partial Public Class PerformanceReport
                             End If
 
                             dtTable = New DataTable
-                            If (ADConnectionManager.BackEndDatabase = ADConnectionManager.Database.Access) Then
+                            If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                                 strWhereClause = "Select AVG([" + strCounter + "]) AS TEST From  " + TableName + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Time Stamped Recorded] >= #" + dtStartTime.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] <= #" + dtEndTime.ToString("yyyy-MM-dd HH:mm:ss") + "#"
-                            ElseIf (ADConnectionManager.BackEndDatabase = ADConnectionManager.Database.SqlServer) Then
+                            ElseIf (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer) Then
                                 strWhereClause = "Select AVG([" + strCounter + "]) AS TEST From  " + TableName + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Time Stamped Recorded] >= " + Quotes(dtStartTime.ToString("yyyy-MM-dd HH:mm:ss")) + " AND [Time Stamped Recorded] <= " + Quotes(dtEndTime.ToString("yyyy-MM-dd HH:mm:ss")) + ""
                             End If
                             FillChartDataFromDB(dtTable, strWhereClause, strHostName)

@@ -92,7 +92,7 @@ Partial Public Class PerformanceReport
                                     End If
                                     objRS = New DataTable
                                     strSQL = "Select AVG([" & BracketCounter & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = " & mGlob.Quotes(HostName) & " AND [VM Name] = " & mGlob.Quotes(VMName) & " AND [Hard Disk Name] = " & mGlob.Quotes(Instance.InstanceName) & " AND  [FifteenMinutesofDay] =" & mGlob.Quotes(FifeteenMinutes) & ""
-                                    If ADConnectionManager.BackEndDatabase = BackEndDB.MSAccess Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         Dim strConn As String
                                         strConn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
 
@@ -102,7 +102,7 @@ Partial Public Class PerformanceReport
                                         objds = New OleDbDataAdapter(strSQL, strConn)
                                         cmdmore = New OleDbCommandBuilder(objds)
                                         objds.Fill(objRS)
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackEndDB.MSSQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         mGlob.OpenSQLConnection(dbConn, ADConnectionManager.GetSQLDBName)
 
                                         Dim objmore As New SqlCommand(strSQL, dbConn)
@@ -153,7 +153,7 @@ Partial Public Class PerformanceReport
                             End If
                             objRS = New DataTable
                             strSQL = "Select AVG([" & BracketCounter & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = " & mGlob.Quotes(HostName) & " AND [VM Name] = " & mGlob.Quotes(VMName) & " AND  [FifteenMinutesofDay] =" & mGlob.Quotes(FifeteenMinutes) & ""
-                            If ADConnectionManager.BackEndDatabase = BackEndDB.MSAccess Then
+                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 Dim strConn As String
                                 strConn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
 
@@ -163,7 +163,7 @@ Partial Public Class PerformanceReport
                                 objds = New OleDbDataAdapter(strSQL, strConn)
                                 cmdmore = New OleDbCommandBuilder(objds)
                                 objds.Fill(objRS)
-                            ElseIf ADConnectionManager.BackEndDatabase = BackEndDB.MSSQL Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 mGlob.OpenSQLConnection(dbConn, ADConnectionManager.GetSQLDBName)
 
                                 Dim objmore As New SqlCommand(strSQL, dbConn)
@@ -275,7 +275,7 @@ Partial Public Class PerformanceReport
                                     End If
                                     objRS = New DataTable
                                     strSQL = "Select AVG([" & BracketCounter & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = " & mGlob.Quotes(HostName) & " AND [VM Name] = " & mGlob.Quotes(VMName) & " AND [Hard Disk Name] = " & mGlob.Quotes(Instance.InstanceName) & " AND  [HalfanHour] =" & mGlob.Quotes(halfhour) & ""
-                                    If ADConnectionManager.BackEndDatabase = BackEndDB.MSAccess Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         Dim strConn As String
                                         strConn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
 
@@ -285,7 +285,7 @@ Partial Public Class PerformanceReport
                                         objds = New OleDbDataAdapter(strSQL, strConn)
                                         cmdmore = New OleDbCommandBuilder(objds)
                                         objds.Fill(objRS)
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackEndDB.MSSQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         mGlob.OpenSQLConnection(dbConn, ADConnectionManager.GetSQLDBName)
 
                                         Dim objmore As New SqlCommand(strSQL, dbConn)
@@ -338,7 +338,7 @@ Partial Public Class PerformanceReport
 
                             strSQL = "Select AVG([" & BracketCounter & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = " & mGlob.Quotes(HostName) & " AND [VM Name] = " & mGlob.Quotes(VMName) & " AND [Hard Disk Name] = " & mGlob.Quotes(String.Empty) & " AND  [HalfanHour] =" & mGlob.Quotes(halfhour) & ""
 
-                            If ADConnectionManager.BackEndDatabase = BackEndDB.MSAccess Then
+                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 Dim strConn As String
                                 strConn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
 
@@ -348,7 +348,7 @@ Partial Public Class PerformanceReport
                                 objds = New OleDbDataAdapter(strSQL, strConn)
                                 cmdmore = New OleDbCommandBuilder(objds)
                                 objds.Fill(objRS)
-                            ElseIf ADConnectionManager.BackEndDatabase = BackEndDB.MSSQL Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 mGlob.OpenSQLConnection(dbConn, ADConnectionManager.GetSQLDBName)
 
                                 Dim objmore As New SqlCommand(strSQL, dbConn)

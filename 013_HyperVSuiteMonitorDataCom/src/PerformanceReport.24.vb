@@ -72,25 +72,25 @@ Partial Public Class PerformanceReport
 
 
                 strText = ""
-                If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DatabaseType.sqlCE Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strNewTableName = DbTableName(strReport)
                     CollectDB = GetDBName(TaskFromstring, "DataCollector", CurrentPath("", True))
 
-                ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DatabaseType.Sql2005 Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     strNewTableName = SQLTableName(strReport, TaskFromstring)
                 End If
 
                 arrHDName = New List(Of String)
                 If blnFromVM = True Then
-                    If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DatabaseType.sqlCE Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         strText = "Select Distinct [Hard Disk Name]  From " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(GuestName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DatabaseType.Sql2005 Then
+                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         strText = "Select Distinct [Hard Disk Name]  From " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(GuestName) & " AND [Time Stamped Recorded] >=" & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
-                    If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DatabaseType.sqlCE Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         strText = "Select Distinct [Hard Disk Name]  From " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DatabaseType.Sql2005 Then
+                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         strText = "Select Distinct [Hard Disk Name]  From " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [Time Stamped Recorded] >=" & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 End If
@@ -145,17 +145,17 @@ Partial Public Class PerformanceReport
                                 DtHDName = New DataTable
                                 If IsFromVM Then
 
-                                    If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DatabaseType.sqlCE Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(GuestName) & " AND [Hard Disk Name] =" & Quotes(HardDiskname) & " AND [Time Stamped Recorded] >= #" & strStarttime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & strEndtime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DatabaseType.Sql2005 Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(GuestName) & " AND [Hard Disk Name] =" & Quotes(HardDiskname) & " AND [Time Stamped Recorded] >= " & Quotes(strStarttime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(strEndtime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
-                                    If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DatabaseType.sqlCE Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
                                         strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [Hard Disk Name] =" & Quotes(HardDiskname) & " AND [Time Stamped Recorded] >= #" & strStarttime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & strEndtime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
 
-                                    ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DatabaseType.Sql2005 Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
 
                                         strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [Hard Disk Name] =" & Quotes(HardDiskname) & " AND [Time Stamped Recorded] >= " & Quotes(strStarttime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(strEndtime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
@@ -217,9 +217,9 @@ Partial Public Class PerformanceReport
                                 tbHVsum.Columns.Add(Remvdots, GetType(Double))
                             End If
                             DtHDName = New DataTable
-                            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DatabaseType.sqlCE Then
+                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(GuestName) & " AND [Time Stamped Recorded] >= #" & strStarttime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & strEndtime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                            ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DatabaseType.Sql2005 Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(GuestName) & " AND [Time Stamped Recorded] >= " & Quotes(strStarttime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(strEndtime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
 

@@ -95,18 +95,18 @@ Partial Public Class PerformanceReport
                 End If
 
                 'Define Database name
-                If ADConnectionManager.BackEndDatabase = DatabaseType.SQLExpress Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strTableName = DbTableName(strReport)
                     CollectDB = GetDBName(strTaskName, "DataCollector", mGlob.CurrentPath("", True))
-                ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     strTableName = SQLTableName(strReport, strTaskName)
                 End If
                 ' A new list for each host stops disks of the previous host from being queried
                 ' again.
                 lsInstanceList = New List(Of String)
-                If ADConnectionManager.BackEndDatabase = DatabaseType.SQLExpress Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strQueryHostInstanceCount = "Select Distinct [Hard Disk Name]  From " & strTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     strQueryHostInstanceCount = "Select Distinct [Hard Disk Name]  From " & strTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
                 GetHardDiskNameFromDB(CollectDB, strQueryHostInstanceCount, lsInstanceList)
@@ -157,13 +157,13 @@ Partial Public Class PerformanceReport
                                     dtTargetTable.Columns.Add(strTargetcolumn, GetType(Double))
                                 End If
                                 dtchartdata = New DataTable
-                                If ADConnectionManager.BackEndDatabase = DatabaseType.SQLExpress Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     ' Both ends of the window are inclusive, so a sample
                                     ' stamped exactly on a half-hour boundary is averaged into
                                     ' both adjacent slots. The SQLExpress branch delimits
                                     ' dates with # and the SQL branch quotes them.
                                     strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name] =" & mGlob.Quotes(strVMName) & " AND [Hard Disk Name] = " & mGlob.Quotes(strInstance) & " AND [Time Stamped Recorded] >= #" & strstartdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & NextDay.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name] =" & mGlob.Quotes(strVMName) & " AND [Hard Disk Name] = " & mGlob.Quotes(strInstance) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(strstartdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(NextDay.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                                 strQueryEndtimeshortdate = NextDay.ToShortTimeString
@@ -240,9 +240,9 @@ Partial Public Class PerformanceReport
                                 dtTargetTable.Columns.Add(strTargetcolumn, GetType(Double))
                             End If
                             dtchartdata = New DataTable
-                            If ADConnectionManager.BackEndDatabase = DatabaseType.SQLExpress Then
+                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name] =" & mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >= #" & strstartdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & NextDay.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                            ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SQL Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name] =" & mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(strstartdate.ToString("yyyy-MM-dd HH:mm:ss")) & "AND [Time Stamped Recorded] <= " & mGlob.Quotes(NextDay.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                             strQueryEndtimeshortdate = NextDay.ToShortTimeString

@@ -33,7 +33,7 @@ Partial Public Class PerformanceReport
             If Not valuetable.Columns.Contains("VM Name") Then valuetable.Columns.Add("VM Name", GetType(String))
             If Not valuetable.Columns.Contains("Hard Disk Name") Then valuetable.Columns.Add("Hard Disk Name", GetType(String))
             If Not valuetable.Columns.Contains("Summarize(By Month)") Then valuetable.Columns.Add("Summarize(By Month)", GetType(String))
-            For Each data In Dhostlist
+            For Each data As PerformanceCollection In Dhostlist
                 If IsFromVM Then
                     vmn = data.VMName
                     hostn = data.HostName
@@ -85,7 +85,7 @@ Partial Public Class PerformanceReport
                                     ' concatenated inside brackets. Only the values are
                                     ' parameterized.
                                     cmdstr = "Select AVG([" & NewKvp & "]) AS TEST From  [" & MonthTable & "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Hard Disk Name] = @HardDiskName AND [Month] = @Month"
-                                    If ADConnectionManager.BackEndDatabase = DatabaseType.MS_ACCESS Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         ' Each Access query uses its own connection string to
                                         ' PerformanceDB.
                                         Dim strCon As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
@@ -98,7 +98,7 @@ Partial Public Class PerformanceReport
                                         da.SelectCommand.Parameters.AddWithValue("@Month", If(curmonth, String.Empty))
                                         Dim dsb As New OleDbCommandBuilder(da)
                                         da.Fill(data_table)
-                                    ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.MS_SQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         ' The SQL Server path opens and closes the shared
                                         ' connection around each single query.
                                         OpenSQLConnection(HyperVhostConnection, ADConnectionManager.GetSQLDBName())
@@ -176,7 +176,7 @@ Partial Public Class PerformanceReport
                             ' Same query as the per-instance branch but without the [Hard Disk
                             ' Name] condition.
                             cmdstr = "Select AVG([" & NewKvp & "]) AS TEST From  [" & MonthTable & "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Month] = @Month"
-                            If ADConnectionManager.BackEndDatabase = DatabaseType.MS_ACCESS Then
+                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 Dim strCon As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
                                 Dim da As New OleDbDataAdapter(cmdstr, strCon)
                                 da.SelectCommand.Parameters.AddWithValue("@HostName", If(hostn, String.Empty))
@@ -184,7 +184,7 @@ Partial Public Class PerformanceReport
                                 da.SelectCommand.Parameters.AddWithValue("@Month", If(curmonth, String.Empty))
                                 Dim dsb As New OleDbCommandBuilder(da)
                                 da.Fill(data_table)
-                            ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.MS_SQL Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 OpenSQLConnection(HyperVhostConnection, ADConnectionManager.GetSQLDBName())
                                 Dim SqlCmd As SqlCommand = New SqlCommand(cmdstr, HyperVhostConnection)
                                 SqlCmd.Parameters.AddWithValue("@HostName", If(hostn, String.Empty))

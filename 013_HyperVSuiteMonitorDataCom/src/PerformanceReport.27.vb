@@ -108,7 +108,7 @@ Partial Public Class PerformanceReport
                                     query &= "@P1" + " AND [Hard Disk Name]" + "=" + "@P2" + " AND [Week]" & " =" & "@P3"
                                     ' Only LocalDB and SqlServer are queried. With any other back
                                     ' end dt stays empty and no rows are added.
-                                    If ADConnectionManager.BackEndDatabase = LocalDB Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         Dim ResultsDB As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
                                         ' OLE DB binds parameters by position, not by name. The
                                         ' values must be added in the same order as the
@@ -117,7 +117,7 @@ Partial Public Class PerformanceReport
                                         AddQueryParameters(adp.SelectCommand, HostName, VMName, Cinstance.InstanceName, Week)
                                         Dim builder As OleDbCommandBuilder = New OleDbCommandBuilder(adp)
                                         adp.Fill(dt)
-                                    ElseIf ADConnectionManager.BackEndDatabase = SqlServer Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         ' The SQL connection is opened and closed once per
                                         ' counter, week and instance.
                                         mGlob.OpenSQLConnection(con, ADConnectionManager.GetSQLDBName)
@@ -201,13 +201,13 @@ Partial Public Class PerformanceReport
                             ' column with the replaced name.
                             query = "Select AVG(" & "[" & CounterName1 & "]" & ") AS TEST From  " & "[" & weekTable & "]" & " " & " Where [Host Name]" & " = @P0" & " AND [VM Name]" & " = "
                             query &= "@P1" & " AND [Week]" & " =" & "@P2"
-                            If ADConnectionManager.BackEndDatabase = LocalDB Then
+                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 Dim ResultsDB As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
                                 Dim adp As New OleDb.OleDbDataAdapter(query, ResultsDB)
                                 AddQueryParameters(adp.SelectCommand, HostName, VMName, Week)
                                 Dim builder As OleDbCommandBuilder = New OleDbCommandBuilder(adp)
                                 adp.Fill(dt)
-                            ElseIf ADConnectionManager.BackEndDatabase = SqlServer Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 mGlob.OpenSQLConnection(con, ADConnectionManager.GetSQLDBName)
                                 Dim sqlc As SqlCommand = New SqlCommand(query, con)
                                 AddQueryParameters(sqlc, HostName, VMName, Week)

@@ -162,7 +162,7 @@ Partial Public Class PerformanceReport
                                     ' brackets. Only the filter values are bound.
                                     strSQL = selectStatement
 
-                                    If (ADConnectionManager.BackEndDatabase = QueryDatabaseType.MicrosoftJet) Then ' Microsoft JET
+                                    If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then ' Microsoft JET
 
                                         Dim strConnectionString As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
 
@@ -181,7 +181,7 @@ Partial Public Class PerformanceReport
                                         'Getting Datatable to ds1 dataset
                                         oDataAdapter.Fill(VMPerformanceDataTable)
 
-                                    ElseIf ADConnectionManager.BackEndDatabase = QueryDatabaseType.MicrosoftSQLServer Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
 
                                         ' Open the connection
                                         mGlob.OpenSQLConnection(ObjDBConnection, ADConnectionManager.GetSQLDBName())
@@ -313,7 +313,7 @@ Partial Public Class PerformanceReport
 
                             strSQL = selectStatement
 
-                            If (ADConnectionManager.BackEndDatabase = QueryDatabaseType.MicrosoftJet) Then ' Microsoft JET
+                            If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then ' Microsoft JET
 
                                 Dim strConnectionString As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
 
@@ -328,7 +328,7 @@ Partial Public Class PerformanceReport
                                 'Getting Datatable to ds1 dataset
                                 oDataAdapter.Fill(VMPerformanceDataTable)
 
-                            ElseIf ADConnectionManager.BackEndDatabase = QueryDatabaseType.MicrosoftSQLServer Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
 
                                 ' Open the connection
                                 mGlob.OpenSQLConnection(ObjDBConnection, ADConnectionManager.GetSQLDBName())
@@ -461,7 +461,7 @@ Partial Public Class PerformanceReport
 
         Try
 
-            If ADConnectionManager.BackEndDatabase = QueryDatabaseType.MicrosoftJet Then ' Microsoft JET
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then ' Microsoft JET
                 ' Open DB connection
                 If mGlob.OpenConnection(objAdoConn, strDatabaseName) Then
 
@@ -548,7 +548,7 @@ Partial Public Class PerformanceReport
 
         Try
 
-            If ADConnectionManager.BackEndDatabase = QueryDatabaseType.MicrosoftJet Then ' Microsoft JET
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then ' Microsoft JET
 
                 ' Open DB connection
                 If mGlob.OpenConnection(objAdoConn, strDatabaseName) Then
@@ -627,7 +627,7 @@ Partial Public Class PerformanceReport
 
         Try
 
-            If ADConnectionManager.BackEndDatabase = QueryDatabaseType.MicrosoftJet Then ' Microsoft JET
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then ' Microsoft JET
 
                 ' Open DB connection
                 If mGlob.OpenConnection(objAdoConn, strDatabaseName) Then

@@ -25,7 +25,7 @@ Partial Public Class PerformanceReport
             ' Access needs an ADODB connection object created here; the other back end opens
             ' into the empty reference through OpenDBConnectionEx. Each later open and close
             ' must use the helper that matches the same back end.
-            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.Connection.GlobalVariables.Access) Then
+            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                 conTmp = CreateObject("ADODB.Connection")
                 blnReturn = mGlob.OpenConnection(conTmp, strDatabaseName)
             Else
@@ -33,7 +33,7 @@ Partial Public Class PerformanceReport
             End If
 
             If blnReturn Then
-                If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.Connection.GlobalVariables.Access) Then
+                If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                     rs = CreateObject("ADODB.Recordset")
                     rtn = mGlob.OpenRecordSet(rs, strQuery, conTmp, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
                 Else
@@ -49,14 +49,14 @@ Partial Public Class PerformanceReport
                         rs.MoveNext()
                     Loop
 
-                    If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.Connection.GlobalVariables.Access) Then
+                    If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                         mGlob.CloseRecordset(rs, True)
                     Else
                         mGlob.CloseRecordsetEx(rs)
                     End If
                 End If
 
-                If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.Connection.GlobalVariables.Access) Then
+                If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                     mGlob.CloseConnection(conTmp)
                 Else
                     mGlob.CloseDBConnectionEx(conTmp)
@@ -91,7 +91,7 @@ Partial Public Class PerformanceReport
         Dim ColumnValue As String
 
         Try
-            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.Connection.GlobalVariables.Access) Then
+            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                 If mGlob.OpenConnection(conTmp, strDatabaseName) Then
                     ' "Where 1=2" returns no rows, giving an empty recordset with the table's
                     ' columns that AddNew rows can be appended to.

@@ -63,13 +63,13 @@ Partial Public Class PerformanceReport
 
                 End If
 
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     cntDayHour = cntDayHour + "[" + counterName + "] Double,"
-                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQLServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     cntDayHour = cntDayHour + "[" + counterName + "] Float,"
                 End If
             Next
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 DayHourTableName = "tblPerformanceDayofHour"
                 If IsFromVM Then
                     cntDayHour = cntDayHour + "[Host Name] Text(255),[VM Name] Text(255),[Instance Name] Text(255),[HourDay] Text(255)"
@@ -79,7 +79,7 @@ Partial Public Class PerformanceReport
 
                 CreateTableForMDB(PerformanceDB, DayHourTableName, cntDayHour)
 
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQLServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 DayHourTableName = ADConnectionManager.GetSQLTablesName() + "tblPerformanceDayofHour"
                 If IsFromVM Then
                     cntDayHour = cntDayHour + "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Instance Name] nvarchar(255),[HourDay] nvarchar(255)"
@@ -118,12 +118,12 @@ Partial Public Class PerformanceReport
 
                 Dim collectstrDefault As String = ""
 
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     reportTable = DbTableName(strReport)
 
                     CollectDB = CStr(GetDBName(fileCollectionName, "DataCollector", CurrentPath("", True)))
 
-                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQLServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     reportTable = SQLTableName(strReport, fileCollectionName)
                 End If
 
@@ -131,16 +131,16 @@ Partial Public Class PerformanceReport
 
 
                 If blnFromVM Then
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
                         collectstrDefault = "Select Distinct [Instance Name]  From " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQLServer Then
+                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         collectstrDefault = "Select Distinct [Instance Name]  From " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         collectstrDefault = "Select Distinct [Instance Name]  From " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [Counter Category]= " + Quotes(SelectedCounterCategory) + " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQLServer Then
+                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         collectstrDefault = "Select Distinct [Instance Name]  From " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [Counter Category]= " + Quotes(SelectedCounterCategory) + " AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 End If
@@ -191,15 +191,15 @@ Partial Public Class PerformanceReport
                                 datTable = New DataTable
 
                                 If IsFromVM Then
-                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Instance Name] =" + Quotes(instance) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQLServer Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Instance Name] =" + Quotes(instance) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
-                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [Instance Name] =" + Quotes(instance) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQLServer Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [Instance Name] =" + Quotes(instance) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
@@ -250,15 +250,15 @@ Partial Public Class PerformanceReport
                             datTable = New DataTable
 
                             If IsFromVM Then
-                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strCommand = "Select AVG([" + item + "]) AS TEST From " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQLServer Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
-                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQLServer Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss"))
                                 End If
                             End If

@@ -62,9 +62,9 @@ Partial Public Class PerformanceReport
                     strcollection = strcollection.Replace(".", " ")
                     strcollection = strcollection.Replace("/", " ")
                 End If
-                If ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_Access Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strTableColumnMonth &= "[" & strcollection & "] Double,"
-                ElseIf ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_SQL_Server Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     strTableColumnMonth &= "[" & strcollection & "] Float,"
                 End If
             Next
@@ -72,7 +72,7 @@ Partial Public Class PerformanceReport
             diffMonth = CInt(DateDiff(DateInterval.Month, dtStartDate, dtEndDate))
             intIterator = diffMonth
 
-            If ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_Access Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 strQueryMonth = "tblPerformanceMontly"
                 If IsFromVM Then
                     strTableColumnMonth &= "[Host Name] Text(255),[VM Name] Text(255),[Instance Name] Text(255),[Month] Text(255)"
@@ -80,7 +80,7 @@ Partial Public Class PerformanceReport
                     strTableColumnMonth &= "[Host Name] Text(255),[Instance Name] Text(255),[Month] Text(255)"
                 End If
                 CreateTableForMDB(PerformanceDB, strQueryMonth, strTableColumnMonth)
-            ElseIf ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_SQL_Server Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 strQueryMonth = ADConnectionManager.GetSQLTablesName() & "tblPerformanceMontly"
                 If IsFromVM Then
                     strTableColumnMonth &= "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Instance Name] nvarchar(255),[Month] nvarchar(255)"
@@ -111,34 +111,34 @@ Partial Public Class PerformanceReport
 
                 strquery1 = ""
                 ' Get the right DB table to collect data from
-                If ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_Access Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strDBName = DbTableName(strReport)
                     CollectDB = CStr(GetDBName(TaskNameMontly, "DataCollector", mGlob.CurrentPath("", True)))
-                ElseIf ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_SQL_Server Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     strDBName = SQLTableName(strReport, TaskNameMontly)
                 End If
 
                 ' Get Unique Instance Names
                 instancelst = New List(Of String)
                 If blnFromVM Then
-                    If ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_Access Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         strquery1 = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =" & Quotes(HostNameMontly) &
                        " AND [VM Name]= " & Quotes(VMNameMontly) & " AND [Time Stamped Recorded] >= #" & _
                        dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" &
                        dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_SQL_Server Then
+                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         strquery1 = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =" & Quotes(HostNameMontly) &
                        " AND [VM Name]= " & Quotes(VMNameMontly) & " AND [Time Stamped Recorded] >= " &
                        Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" &
                         Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
-                    If ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_Access Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         strquery1 = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =" & Quotes(HostNameMontly) &
                        " AND [Counter Category]= " & Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & _
                        dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" &
                        dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_SQL_Server Then
+                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         strquery1 = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =" & Quotes(HostNameMontly) &
                        " AND [Counter Category]= " & Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " &
                        Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" &
@@ -188,14 +188,14 @@ Partial Public Class PerformanceReport
                                 End If
                                 dtData = New DataTable()
                                 If IsFromVM Then
-                                    If ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_Access Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strQuery = "Select AVG([" & strcounter & "]) AS TEST From  " & strDBName &
                                                                                              " Where [Host Name] =" & Quotes(HostNameMontly) &
                                                                                              " AND [VM Name]= " & Quotes(VMNameMontly) &
                                                                                              " AND [Instance Name] =" & Quotes(strInst) &
                                                                                              " AND [Time Stamped Recorded] >= #" & fromMonth.ToString("yyyy-MM-dd HH:mm:ss") &
                                           "# AND [Time Stamped Recorded] <= #" & dtto.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_SQL_Server Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strQuery = "Select AVG([" & strcounter & "]) AS TEST From  " & strDBName &
                                                                                            " Where [Host Name] =" & Quotes(HostNameMontly) &
                                                                                            " AND [VM Name]= " & Quotes(VMNameMontly) &
@@ -205,13 +205,13 @@ Partial Public Class PerformanceReport
                                     End If
 
                                 Else ' collecting for HOST
-                                    If ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_Access Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strQuery = "Select AVG([" & strcounter & "]) AS TEST From  " & strDBName &
                                                                                             " Where [Host Name] =" & Quotes(HostNameMontly) &
                                                                                             " AND [Instance Name] =" & Quotes(strInst) &
                                                                                             " AND [Time Stamped Recorded] >= #" & fromMonth.ToString("yyyy-MM-dd HH:mm:ss") &
                                          "# AND [Time Stamped Recorded] <= #" & dtto.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_SQL_Server Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strQuery = "Select AVG([" & strcounter & "]) AS TEST From  " & strDBName &
                                                                                             " Where [Host Name] =" & Quotes(HostNameMontly) &
                                                                                             " AND [Instance Name] =" & Quotes(strInst) &
@@ -250,14 +250,14 @@ Partial Public Class PerformanceReport
                             End If
                             dtData = New DataTable()
                             If IsFromVM Then
-                                If ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_Access Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strQuery = "Select AVG([" & strcollectioncount & "]) AS TEST From  " & strDBName &
                                                                                      " Where [Host Name] =" & Quotes(HostNameMontly) &
                                                                                      " AND [VM Name]= " & Quotes(VMNameMontly) &
                                                                                      " AND [Instance Name] =" & Quotes(String.Empty) &
                                                                                      " AND [Time Stamped Recorded] >= #" & fromMonth.ToString("yyyy-MM-dd HH:mm:ss") &
                                   "# AND [Time Stamped Recorded] <= #" & dtto.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_SQL_Server Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strQuery = "Select AVG([" & strcollectioncount & "]) AS TEST From  " & strDBName &
                                                                                    " Where [Host Name] =" & Quotes(HostNameMontly) &
                                                                                    " AND [VM Name]= " & Quotes(VMNameMontly) &
@@ -266,13 +266,13 @@ Partial Public Class PerformanceReport
                                   " AND [Time Stamped Recorded] <= " & Quotes(dtto.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else ' collecting for HOST
-                                If ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_Access Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strQuery = "Select AVG([" & strcollectioncount & "]) AS TEST From  " & strDBName &
                                                                                     " Where [Host Name] =" & Quotes(HostNameMontly) &
                                                                                     " AND [Instance Name] =" & Quotes(String.Empty) &
                                                                                     " AND [Time Stamped Recorded] >= #" & fromMonth.ToString("yyyy-MM-dd HH:mm:ss") &
                                     "# AND [Time Stamped Recorded] <= #" & dtto.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = BackendDatabase.Microsoft_SQL_Server Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strQuery = "Select AVG([" & strcollectioncount & "]) AS TEST From  " & strDBName &
                                                                                     " Where [Host Name] =" & Quotes(HostNameMontly) &
                                                                                     " AND [Instance Name] =" & Quotes(String.Empty) &

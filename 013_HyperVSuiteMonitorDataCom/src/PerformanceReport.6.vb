@@ -29,14 +29,14 @@ Partial Public Class PerformanceReport
                     DOWCtrName = DOWCtrName.Replace("/", " ")
                 End If
 
-                If ADConnectionManager.BackEndDatabase = mGlob.DBMS.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strCreateTableDOW &= "[" & DOWCtrName & "] " & "Double,"
-                ElseIf ADConnectionManager.BackEndDatabase = mGlob.DBMS.SQLServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     strCreateTableDOW &= "[" & DOWCtrName & "] " & "Float,"
                 End If
             Next
             Dim TableName As String = ""
-            If (ADConnectionManager.BackEndDatabase = mGlob.DBMS.MSAccess) Then
+            If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                 TableName = "tblPerformanceDayofWeek"
                 If (IsFromVM = True) Then
                     strCreateTableDOW &= "[Host Name] Text(255),[VM Name] Text(255),[Instance Name] Text(255),[WeekDay] Text(255)"
@@ -44,7 +44,7 @@ Partial Public Class PerformanceReport
                     strCreateTableDOW &= "[Host Name] Text(255),[Instance Name] Text(255),[WeekDay] Text(255)"
                 End If
                 CreateTableForMDB(PerformanceDB, TableName, strCreateTableDOW)
-            ElseIf (ADConnectionManager.BackEndDatabase = mGlob.DBMS.SQLServer) Then
+            ElseIf (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer) Then
                 TableName = ADConnectionManager.GetSQLTablesName & "tblPerformanceDayofWeek"
                 If (IsFromVM = True) Then
                     strCreateTableDOW &= "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Instance Name] nvarchar(255),[WeekDay] nvarchar(255)"
@@ -81,23 +81,23 @@ Partial Public Class PerformanceReport
                 End If
                 Dim SelectQueryString As String = ""
 
-                If ADConnectionManager.BackEndDatabase = mGlob.DBMS.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     DbTName = DbTableName(strReport)
                     CollectDB = GetDBName(strTask, "DataCollector", mGlob.CurrentPath("", True))
-                ElseIf ADConnectionManager.BackEndDatabase = mGlob.DBMS.SQLServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     DbTName = SQLTableName(strReport, strTask)
                 End If
                 Dim CounterInstances As New List(Of String)
                 If blnFromVM Then
-                    If ADConnectionManager.BackEndDatabase = mGlob.DBMS.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         SelectQueryString = "Select Distinct [Instance Name]  From " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [VM Name]= " & mGlob.Quotes(strVMname) & " AND [Time Stamped Recorded] >= #" & (dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = mGlob.DBMS.SQLServer Then
+                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         SelectQueryString = "Select Distinct [Instance Name]  From " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [VM Name]= " & mGlob.Quotes(strVMname) & " AND [Time Stamped Recorded] >= " & (mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss"))) & "AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
-                    If ADConnectionManager.BackEndDatabase = mGlob.DBMS.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         SelectQueryString = "Select Distinct [Instance Name]  From " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & (dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = mGlob.DBMS.SQLServer Then
+                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         SelectQueryString = "Select Distinct [Instance Name]  From " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 End If
@@ -143,15 +143,15 @@ Partial Public Class PerformanceReport
                                 End If
                                 dtChartData = New DataTable()
                                 If IsFromVM = True Then
-                                    If ADConnectionManager.BackEndDatabase = mGlob.DBMS.MSAccess Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strSQLString = "Select AVG([" & ObjCtr & "]) AS TEST From  " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [VM Name]= " & mGlob.Quotes(strVMname) & " AND [Instance Name] =" & mGlob.Quotes(strInst) & " AND [Time Stamped Recorded] >= #" & (dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = mGlob.DBMS.SQLServer Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strSQLString = "Select AVG([" & ObjCtr & "]) AS TEST From  " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [VM Name]= " & mGlob.Quotes(strVMname) & " AND [Instance Name] =" & mGlob.Quotes(strInst) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
-                                    If ADConnectionManager.BackEndDatabase = mGlob.DBMS.MSAccess Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strSQLString = "Select AVG([" & ObjCtr & "]) AS TEST From  " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [Instance Name] = " & mGlob.Quotes(strInst) & " AND [Time Stamped Recorded] >= #" & (dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = mGlob.DBMS.SQLServer Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strSQLString = "Select AVG([" & ObjCtr & "]) AS TEST From  " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [Instance Name] = " & mGlob.Quotes(strInst) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
@@ -181,15 +181,15 @@ Partial Public Class PerformanceReport
                             End If
                             dtChartData = New DataTable()
                             If (IsFromVM = True) Then
-                                If ADConnectionManager.BackEndDatabase = mGlob.DBMS.MSAccess Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strSQLString = "Select AVG([" & ObjInst & "]) AS TEST From  " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [VM Name]= " & mGlob.Quotes(strVMname) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & (dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = mGlob.DBMS.SQLServer Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strSQLString = "Select AVG([" & ObjInst & "]) AS TEST From  " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [VM Name]= " & mGlob.Quotes(strVMname) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
-                                If ADConnectionManager.BackEndDatabase = mGlob.DBMS.MSAccess Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strSQLString = "Select AVG([" & ObjInst & "]) AS TEST From  " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [Instance Name] = " & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & (dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = mGlob.DBMS.SQLServer Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strSQLString = "Select AVG([" & ObjInst & "]) AS TEST From  " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [Instance Name] = " & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             End If

@@ -103,7 +103,7 @@ Partial Public Class PerformanceReport
 
                                     ' With any other back end, ds stays empty and no row is added
                                     ' for this counter.
-                                    If ADConnectionManager.BackEndDatabase = BackEndDatabaseName.AccessDB Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         Dim adap As OleDb.OleDbDataAdapter
                                         Dim Con As String
                                         Dim objcmdbl As OleDb.OleDbCommandBuilder
@@ -116,7 +116,7 @@ Partial Public Class PerformanceReport
                                         objcmdbl = New OleDb.OleDbCommandBuilder(adap)
                                         adap.Fill(ds)
 
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseName.SQLServer Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         Dim Sqlcom As SqlClient.SqlCommand
                                         Dim Sqladpt As SqlClient.SqlDataAdapter
                                         OpenSQLConnection(sqlcon, ADConnectionManager.GetSQLDBName())
@@ -182,7 +182,7 @@ Partial Public Class PerformanceReport
                                 strSQL = "Select AVG([" & strColumnname & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND  [FifteenMinutesofDay] = @FifteenMinutes"
                             End If
 
-                            If ADConnectionManager.BackEndDatabase = BackEndDatabaseName.AccessDB Then
+                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 Dim adap As OleDb.OleDbDataAdapter
                                 Dim Con As String
                                 Dim objcmdbl As OleDb.OleDbCommandBuilder
@@ -191,7 +191,7 @@ Partial Public Class PerformanceReport
                                 AddFifteenMinutesQueryParameters(adap.SelectCommand, IsFromVM, strHOST, strVM, String.Empty, strfifteenMinutes)
                                 objcmdbl = New OleDb.OleDbCommandBuilder(adap)
                                 adap.Fill(ds)
-                            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseName.SQLServer Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 Dim Sqlcom As SqlClient.SqlCommand
                                 Dim Sqladpt As SqlClient.SqlDataAdapter
                                 OpenSQLConnection(sqlcon, ADConnectionManager.GetSQLDBName())

@@ -102,7 +102,7 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
                                                       & " AND [Instance Name] = @InstanceName" _
                                                       & " AND  [HalfanHour] = @HalfanHour"
                                     End If
-                                    If ADConnectionManager.BackEndDatabase = BackEndDatabase.MSAccess Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         ' Jet OLE DB binds parameters by position, not by name.
                                         ' The AddWithValue calls below must follow the placeholder
                                         ' order in strSQLQuery, with @VMName only when IsFromVM.
@@ -115,7 +115,7 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
                                         oleDAPerf.SelectCommand.Parameters.AddWithValue("@InstanceName", If(objInstance.InstanceName, String.Empty))
                                         oleDAPerf.SelectCommand.Parameters.AddWithValue("@HalfanHour", If(halhourVal, String.Empty))
                                         oleDAPerf.Fill(dtVMHore)
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabase.MSSQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         ' A connection is opened and closed for every single
                                         ' counter query.
                                         OpenSQLConnection(con, ADConnectionManager.GetSQLDBName())
@@ -195,7 +195,7 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
                                               & " AND  [HalfanHour] = @HalfanHour"
                             End If
 
-                            If ADConnectionManager.BackEndDatabase = BackEndDatabase.MSAccess Then
+                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 strperfConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
                                 oleDAPerf = New OleDbDataAdapter(strSQLQuery, strperfConnectionString)
                                 oleDBCmdPerf = New OleDbCommandBuilder(oleDAPerf)
@@ -204,7 +204,7 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
                                 oleDAPerf.SelectCommand.Parameters.AddWithValue("@InstanceName", String.Empty)
                                 oleDAPerf.SelectCommand.Parameters.AddWithValue("@HalfanHour", If(halhourVal, String.Empty))
                                 oleDAPerf.Fill(dtVMHore)
-                            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabase.MSSQL Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 OpenSQLConnection(con, ADConnectionManager.GetSQLDBName())
                                 cmdTemp = New SqlCommand(strSQLQuery, con)
                                 cmdTemp.Parameters.AddWithValue("@HostName", If(strHostName, String.Empty))

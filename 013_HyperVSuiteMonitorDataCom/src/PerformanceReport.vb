@@ -385,7 +385,7 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
         Dim counter As Object
         Dim strCounter As String
         Try
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MS_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 ' VM tables add a VM Name column. VM Summary stores hard disk names where the
                 ' other reports store instance names, so its collectors must fill Hard Disk
                 ' Name.
@@ -402,7 +402,7 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
                     ' one.
                     strQuery = "[Host Name] Text(255), [" & ReportTypeFeild & "] Text(255),[Instance Name] memo,"
                 End If
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MS_SQL_SERVER Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 If ISFromVM Then
                     If (String.Equals(strReportName, "VM Summary", StringComparison.InvariantCultureIgnoreCase)) Then
                         strQuery = "[Host Name] nvarchar(255),[VM Name] nvarchar(255), [" & ReportTypeFeild & "] nvarchar(255) , [Hard Disk Name] nvarchar(max),"
@@ -424,22 +424,22 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
                     strCounter = strCounter.Replace(".", " ")
                     strCounter = strCounter.Replace("/", " ")
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MS_ACCESS Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strQuery = strQuery & "[" & strCounter & "] " & "Double" & ","
-                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MS_SQL_SERVER Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     strQuery = strQuery & "[" & strCounter & "] " & "Float" & ","
                 End If
             Next
             ' Drops the trailing comma. With no counters, this removes the comma after the
             ' last fixed column.
             strQuery = strQuery.TrimEnd(","c)
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MS_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 ' Table name is report prefix plus type suffix, e.g. "VM Memory" with "Week"
                 ' gives "tblVMMemoryWeekly". Changing either mapping changes which table is
                 ' created and written.
                 strTableName = GetTableNameForSelectedReport(strReportName) & GetTableNameForReportType(strReportType)
                 CreateTableForMDB(strDatabaseName, strTableName, strQuery)
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.MS_SQL_SERVER Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 ' On SQL Server the prefix from GetSQLTablesName comes first, ahead of the
                 ' same report and type parts used for Access.
                 strTableName = ADConnectionManager.GetSQLTablesName() & GetTableNameForSelectedReport(strReportName) & GetTableNameForReportType(strReportType)

@@ -32,17 +32,17 @@ Partial Public Class PerformanceReport
                     CounterName = CounterName.Replace(".", " ")
                     CounterName = CounterName.Replace("/", " ")
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.MDBType.MDB Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     TableFields = TableFields & ("[" & CounterName & "] Double,")
-                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.MDBType.SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     TableFields = TableFields & ("[" & CounterName & "] Float,")
                 End If
             Next
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.MDBType.MDB Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 tblPerformance = "tblPerformanceWeekly"
                 TableFields &= "[Host Name] Text(255),[VM Name] Text(255),[Hard Disk Name] Text(255),[Week] Text(255)"
                 CreateTableForMDB(PerformanceDB, tblPerformance, TableFields)
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.MDBType.SQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 tblPerformance = ADConnectionManager.GetSQLTablesName() & "tblPerformanceWeekly"
                 TableFields &= "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Hard Disk Name] nvarchar(255),[Week] nvarchar(255)"
                 CreateTableForSQL(PerformanceDB, tblPerformance, TableFields)
@@ -87,21 +87,21 @@ Partial Public Class PerformanceReport
 
                 strQueryChk = ""
 
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.MDBType.MDB Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strDBTableName = DbTableName(strReport)
                     CollectDB = CStr(GetDBName(TaskName, "DataCollector", CurrentPath("", True)))
-                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.MDBType.SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     strDBTableName = SQLTableName(strReport, TaskName)
                 End If
 
                 Itemlst = New List(Of String)
 
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.MDBType.MDB Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strQueryChk = "Select Distinct [Hard Disk Name]  From " & strDBTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & _
                                     Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & _
                             dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _
                                     dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.MDBType.SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     strQueryChk = "Select Distinct [Hard Disk Name]  From " & strDBTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & _
                                     Quotes(VMName) & " AND [Time Stamped Recorded] >=" & _
                            Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & _
@@ -156,11 +156,11 @@ Partial Public Class PerformanceReport
                                 End If
                                 dtblWeekData = New DataTable
 
-                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.MDBType.MDB Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     prevQuery = "Select AVG([" & CounterName & "]) AS TEST From  " & strDBTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & _
                                   Quotes(VMName) & " AND [Hard Disk Name] =" & Quotes(itm) & " AND [Time Stamped Recorded] >= #" & _
                                 PrevStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & PrevEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.MDBType.SQL Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     prevQuery = "Select AVG([" & CounterName & "]) AS TEST From  " & strDBTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & _
                                  Quotes(VMName) & " AND [Hard Disk Name] =" & Quotes(itm) & " AND [Time Stamped Recorded] >= " & _
                                 Quotes(PrevStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(PrevEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
@@ -198,11 +198,11 @@ Partial Public Class PerformanceReport
                                 strFieldName = strFieldName.Replace("/", " ")
                             End If
                             dtblWeekData = New DataTable
-                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.MDBType.MDB Then
+                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 prevQuery = "Select AVG([" & CounterName & "]) AS TEST From  " & strDBTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & _
                                         Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & _
                                         PrevStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & PrevEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.MDBType.SQL Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 prevQuery = "Select AVG([" & CounterName & "]) AS TEST From  " & strDBTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & _
                                         Quotes(VMName) & " AND [Time Stamped Recorded] >= " & _
                                         Quotes(PrevStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(PrevEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""

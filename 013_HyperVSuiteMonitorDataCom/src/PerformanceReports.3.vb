@@ -84,21 +84,21 @@ Partial Public Class PerformanceReport
                 ' With the desktop database, each task has its own collection file, so
                 ' CollectDB is chosen per task. With SQL Server, the task is folded into the
                 ' table name instead.
-                If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     tblVMSummary = DbTableName(strReport)
                     CollectDB = GetDBName(sourceTask, "DataCollector", mGlob.CurrentPath("", True))
-                ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     tblVMSummary = SQLTableName(strReport, sourceTask)
                 End If
 
                 Dim alHardDisk As New List(Of String)
 
-                If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     ' The desktop database needs #...# date literals, while SQL Server takes
                     ' quoted strings. The fixed 24-hour pattern keeps the text the same
                     ' whatever the machine's culture.
                     recI = "Select Distinct [Hard Disk Name]  From " & tblVMSummary & " Where [Host Name] =" & mGlob.Quotes(sourceHost) & " AND [VM Name]= " & mGlob.Quotes(sourceVM) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     recI = "Select Distinct [Hard Disk Name]  From " & tblVMSummary & " Where [Host Name] =" & mGlob.Quotes(sourceHost) & " AND [VM Name]= " & mGlob.Quotes(sourceVM) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
 
@@ -146,11 +146,11 @@ Partial Public Class PerformanceReport
                             ' being read again.
                             dtCounterData = New DataTable
 
-                            If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 ' Distinct folds repeated value and timestamp pairs for the
                                 ' same disk into one.
                                 sqlstr = "Select Distinct [" & sCounter & "],[Time Stamped Recorded]  From  " & tblVMSummary & " Where [Host Name] =" & mGlob.Quotes(sourceHost) & " AND [VM Name]= " & mGlob.Quotes(sourceVM) & " AND [Hard Disk Name] =" & mGlob.Quotes(strHardDiskName) & " AND [Time Stamped Recorded] >= #" & valtstampNewFrom.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & valtstampNewEnd.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                            ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+                            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 sqlstr = "Select Distinct [" & sCounter & "],[Time Stamped Recorded]  From  " & tblVMSummary & " Where [Host Name] =" & mGlob.Quotes(sourceHost) & " AND [VM Name]= " & mGlob.Quotes(sourceVM) & " AND [Hard Disk Name] =" & mGlob.Quotes(strHardDiskName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(valtstampNewFrom.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(valtstampNewEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
 
@@ -209,9 +209,9 @@ Partial Public Class PerformanceReport
                             perfDt.Columns.Add(sCounterformatted, GetType(Double))
                         End If
                         dtCounterData = New DataTable
-                        If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                             sqlstr = "Select [" & sCounter & "],[Time Stamped Recorded]  From  " & tblVMSummary & " Where [Host Name] =" & mGlob.Quotes(sourceHost) & " AND [VM Name]= " & mGlob.Quotes(sourceVM) & " AND [Time Stamped Recorded] >= #" & valtstampNewFrom.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & valtstampNewEnd.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                        ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.MSSQL Then
+                        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                             sqlstr = "Select [" & sCounter & "],[Time Stamped Recorded]  From  " & tblVMSummary & " Where [Host Name] =" & mGlob.Quotes(sourceHost) & " AND [VM Name]= " & mGlob.Quotes(sourceVM) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(valtstampNewFrom.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(valtstampNewEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                         End If
 

@@ -43,7 +43,7 @@ Partial Public Class PerformanceReport
         Try
             ' The back end is read on every call. Any value other than MSAccess takes the
             ' server-database path.
-            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.enuBackEndDatabase.MSAccess) Then
+            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                 'open connection to report database
                 If mGlob.OpenConnection(objCnDB, strDatabaseName) Then
 
@@ -122,7 +122,7 @@ Partial Public Class PerformanceReport
         Dim strSQL As String = "" 'SQL Query
 
         Try
-            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.enuBackEndDatabase.MSAccess) Then
+            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
 
                 'open connection to report database
                 If mGlob.OpenConnection(objCnDB, strDatabaseName) Then
@@ -189,7 +189,7 @@ Partial Public Class PerformanceReport
         Dim strSQL As String = "" 'SQL Query
 
         Try
-            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.enuBackEndDatabase.MSAccess) Then
+            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                 'open connection to report database
                 If mGlob.OpenConnection(objCnDB, strDatabaseName) Then
 

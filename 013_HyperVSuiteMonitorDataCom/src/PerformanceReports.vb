@@ -36,13 +36,13 @@ Partial Public Class PerformanceReport
                     strcoupon = strcoupon.Replace("."c, " "c)
                     strcoupon = strcoupon.Replace("/"c, " "c)
                 End If
-                If ADConnectionManager.BackEndDatabase = BackendDbType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strColumns = strColumns & "[" & strcoupon & "] Double,"
-                ElseIf ADConnectionManager.BackEndDatabase = BackendDbType.MSSQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     strColumns = strColumns & "[" & strcoupon & "] Float,"
                 End If
             Next
-            If ADConnectionManager.BackEndDatabase = BackendDbType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 strTableName = "tblPerformanceWeekly"
                 If IsFromVM = True Then
                     strColumns += "[Host Name] Text(255),[VM Name] Text(255),[Instance Name] Text(255),[Week] Text(255)"
@@ -51,7 +51,7 @@ Partial Public Class PerformanceReport
                 End If
 
                 CreateTableForMDB(PerformanceDB, strTableName, strColumns)
-            ElseIf ADConnectionManager.BackEndDatabase = BackendDbType.MSSQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 strTableName = ADConnectionManager.GetSQLTablesName() & "tblPerformanceWeekly"
                 If IsFromVM = True Then
                     strColumns += "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Instance Name] nvarchar(255),[Week] nvarchar(255)"
@@ -92,23 +92,23 @@ Partial Public Class PerformanceReport
                 End If
 
                 Dim strInstanceQuery As String = ""
-                If ADConnectionManager.BackEndDatabase = BackendDbType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strTable = DbTableName(strReport)
                     CollectDB = GetDBName(strReportName, "DataCollector", mGlob.CurrentPath("", True))
-                ElseIf ADConnectionManager.BackEndDatabase = BackendDbType.MSSQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     strTable = SQLTableName(strReport, strReportName)
                 End If
                 strInstanceList = New List(Of String)
                 If blnFromVM = True Then
-                    If ADConnectionManager.BackEndDatabase = BackendDbType.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         strInstanceQuery = "Select Distinct [Instance Name]  From " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = BackendDbType.MSSQL Then
+                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         strInstanceQuery = "Select Distinct [Instance Name]  From " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >=" & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
-                    If ADConnectionManager.BackEndDatabase = BackendDbType.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         strInstanceQuery = "Select Distinct [Instance Name]  From " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                    ElseIf ADConnectionManager.BackEndDatabase = BackendDbType.MSSQL Then
+                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         strInstanceQuery = "Select Distinct [Instance Name]  From " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 End If
@@ -127,7 +127,7 @@ Partial Public Class PerformanceReport
                     If mblnReportCollectionCanceled Then
                         Exit For
                     End If
-                    intWeekCount = defaultCal.GetWeekOfYear(StartDate, objDTFI.CalendarWeekRule, DayOfWeek.Sunday)
+                    intWeekCount = defaultCal.GetWeekOfYear(StartDate, objDTFI.CalendarWeekRule, System.DayOfWeek.Sunday)
                     objProcessingDlg.SetProgress(i, WeekCounters)
                     strStartDate = StartDate.ToShortDateString & " " & "00:00:00"
                     strEndDate = StartDate.ToShortDateString & " " & "23:59:59"
@@ -148,15 +148,15 @@ Partial Public Class PerformanceReport
                                 End If
                                 dttableTemp = New DataTable()
                                 If IsFromVM Then
-                                    If ADConnectionManager.BackEndDatabase = BackendDbType.MSAccess Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strSql = "Select AVG([" & coupon & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes((strInstance)) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackendDbType.MSSQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strSql = "Select AVG([" & coupon & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes((strInstance)) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
-                                    If ADConnectionManager.BackEndDatabase = BackendDbType.MSAccess Then
+                                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strSql = "Select AVG([" & coupon & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes((strInstance)) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                    ElseIf ADConnectionManager.BackEndDatabase = BackendDbType.MSSQL Then
+                                    ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strSql = "Select AVG([" & coupon & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes((strInstance)) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
@@ -186,15 +186,15 @@ Partial Public Class PerformanceReport
                             End If
                             dttableTemp = New DataTable()
                             If IsFromVM Then
-                                If ADConnectionManager.BackEndDatabase = BackendDbType.MSAccess Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strSql = "Select AVG([" & coupon & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = BackendDbType.MSSQL Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strSql = "Select AVG([" & coupon & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
-                                If ADConnectionManager.BackEndDatabase = BackendDbType.MSAccess Then
+                                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strSql = "Select AVG([" & coupon & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-                                ElseIf ADConnectionManager.BackEndDatabase = BackendDbType.MSSQL Then
+                                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strSql = "Select AVG([" & coupon & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             End If

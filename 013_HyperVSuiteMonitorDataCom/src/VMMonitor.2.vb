@@ -39,7 +39,7 @@ Partial Public Class VMMonitor
 
                 Const dataCom As String = "DataCollector"
 
-                If ADConnectionManager.BackEndDatabase = Database.SQLSERVER Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
                     ' For SQL Server the passed database name is ignored, and the name is looked
                     ' up for this host instead.
@@ -135,7 +135,7 @@ Partial Public Class VMMonitor
                         'If it is sql than close the table of one instance
                         'In case of SQLLITE we have created a seprate table for a vm 
                         'thats why we have written else part of it
-                        If ADConnectionManager.BackEndDatabase = Database.SQLSERVER Then
+                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                             ' The recordset is closed before its connection below.
                             mGlob.CloseRecordset(objLoggerInfo, True)
                         Else
@@ -143,7 +143,7 @@ Partial Public Class VMMonitor
                         End If
 
                     End If
-                    If ADConnectionManager.BackEndDatabase = Database.SQLSERVER Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         mGlob.CloseConnection(objMonDataColl)
                     Else
                         mGlob.CloseDBConnectionEx(objMonDataColl)
@@ -194,7 +194,7 @@ Partial Public Class VMMonitor
 
                 Const dataCom As String = "DataCollector"
 
-                If ADConnectionManager.BackEndDatabase = Database.SQLSERVER Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
                     strDatabaseName = ""
                     'Here we will get the actual DB Name
@@ -293,7 +293,7 @@ Partial Public Class VMMonitor
                         Next
 
                         ' The recordset is closed before its connection below.
-                        If ADConnectionManager.BackEndDatabase = Database.SQLSERVER Then
+                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                             mGlob.CloseRecordset(objMonDataCollVM, True)
                         Else
                             mGlob.CloseRecordsetEx(objMonDataCollVM)
@@ -301,7 +301,7 @@ Partial Public Class VMMonitor
                     End If
 
 
-                    If ADConnectionManager.BackEndDatabase = Database.SQLSERVER Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         mGlob.CloseConnection(objMonDataColl)
                     Else
                         mGlob.CloseDBConnectionEx(objMonDataColl)
@@ -340,7 +340,7 @@ Partial Public Class VMMonitor
 
                 Const dataCom As String = "DataCollector"
 
-                If ADConnectionManager.BackEndDatabase = Database.SQLSERVER Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
                     strDatabaseName = ""
                     'Here we will get the actual DB Name
@@ -432,13 +432,13 @@ Partial Public Class VMMonitor
 
                         End If
                         ' The recordset is closed before its connection below.
-                        If ADConnectionManager.BackEndDatabase = Database.SQLSERVER Then
+                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                             mGlob.CloseRecordset(objMonDataCollVM, True)
                         Else
                             mGlob.CloseRecordsetEx(objMonDataCollVM)
                         End If
                     End If
-                    If ADConnectionManager.BackEndDatabase = Database.SQLSERVER Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         mGlob.CloseConnection(objMonDataColl)
                     Else
                         mGlob.CloseDBConnectionEx(objMonDataColl)
@@ -480,7 +480,7 @@ Partial Public Class VMMonitor
 
             Const dataCom As String = "DataCollector"
 
-            If ADConnectionManager.BackEndDatabase = Database.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
                 ' For SQL Server the passed database name is ignored, and the name is looked up
                 ' for this host instead.
@@ -570,14 +570,14 @@ Partial Public Class VMMonitor
                     'If it is sql than close the table of one instance
                     'In case of SQLLITE we have created a seprate table for a vm 
                     'thats why we have written else part of it
-                    If ADConnectionManager.BackEndDatabase = Database.SQLSERVER Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         ' The recordset is closed before its connection below.
                         mGlob.CloseRecordset(objMonDataCollVM, True)
                     Else
                         mGlob.CloseRecordsetEx(objMonDataCollVM)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = Database.SQLSERVER Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     mGlob.CloseConnection(objMonDataColl)
                 Else
                     mGlob.CloseDBConnectionEx(objMonDataColl)

@@ -54,7 +54,7 @@ Partial Public Class VMMonitor
                 WriteToLogFile(ErrorLogFilePath, Err.Number, replyStatus & "unable to ping the host", MODULE_NAME, "MonitorVMStorage", "")
                 Exit Sub
             End If
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEnd.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 ' On SQL Server the passed database name is replaced by the .lst path built from
                 ' the current path and TaskName.
                 strDatabaseName = ""
@@ -151,13 +151,13 @@ Partial Public Class VMMonitor
                     Next
                     ' The recordset is closed only when it opened. The connection below is closed
                     ' whenever it opened.
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEnd.SQLServer Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         CloseRecordset(objDB_RecordSet, True)
                     Else
                         CloseRecordsetEx(objDB_RecordSet)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEnd.SQLServer Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     CloseConnection(objDB_Connection)
                 Else
                     CloseDBConnectionEx(objDB_Connection)
@@ -298,7 +298,7 @@ Partial Public Class VMMonitor
             End Select
             ' The "CollectorInfo" prefix is added only for the MS Access back end. Any ReportName
             ' other than "DataCollector" adds nothing.
-            strSQLPrefix = ADConnectionManager.GetSQLTablesName() & IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEnd.MsAccess, strPrefix, "")
+            strSQLPrefix = ADConnectionManager.GetSQLTablesName() & IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer, strPrefix, "")
         Catch ex As Exception
         End Try
         ' Errors are swallowed, so a failure returns an empty prefix.

@@ -16,7 +16,7 @@ Partial Public Class VMMonitor
             Dim lstHostMemoryInstanceValue As KeyValuePair(Of String, String)
             ' On the server path the strDatabaseName argument is discarded and replaced by the
             ' collector database for HostName. Only the local task path uses the value passed in.
-            If ADConnectionManager.BackEndDatabase = lstSQL Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 strDatabaseName = ""
                 strDatabaseName = GetDBName(HostName, "DataCollector", mGlob.CurrentPath("", True))
                 bl = mGlob.OpenConnection(objConn, strDatabaseName)
@@ -87,7 +87,7 @@ Partial Public Class VMMonitor
 
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = lstSQL Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         mGlob.CloseRecordset(objRs, True)
                     Else
                         mGlob.CloseRecordsetEx(objRs)
@@ -96,7 +96,7 @@ Partial Public Class VMMonitor
 
                 End If
 
-                If ADConnectionManager.BackEndDatabase = lstSQL Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     mGlob.CloseConnection(objConn)
                 Else
                     CloseDBConnectionEx(objConn)
@@ -112,13 +112,13 @@ Partial Public Class VMMonitor
         Finally
             ' Finally runs on every exit, including after the closes above and after a failed open
             ' or an exception.
-            If ADConnectionManager.BackEndDatabase = lstSQL Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 mGlob.CloseRecordset(objRs, True)
             Else
                 mGlob.CloseRecordsetEx(objRs)
             End If
 
-            If ADConnectionManager.BackEndDatabase = lstSQL Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 mGlob.CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)
@@ -133,7 +133,7 @@ Partial Public Class VMMonitor
         Try
             Dim bl As Boolean = False
             Dim bRecsetOpen As Boolean = False
-            If ADConnectionManager.BackEndDatabase = lstSQL Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 strDatabaseName = ""
                 strDatabaseName = GetDBName(HostName, "DataCollector", mGlob.CurrentPath("", True))
                 bl = mGlob.OpenConnection(objConn, strDatabaseName)
@@ -172,7 +172,7 @@ Partial Public Class VMMonitor
 
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = lstSQL Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         mGlob.CloseRecordset(objRs, True)
                     Else
                         mGlob.CloseRecordsetEx(objRs)
@@ -181,7 +181,7 @@ Partial Public Class VMMonitor
                 End If
 
 
-                If ADConnectionManager.BackEndDatabase = lstSQL Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     mGlob.CloseConnection(objConn)
                 Else
                     CloseDBConnectionEx(objConn)
@@ -193,13 +193,13 @@ Partial Public Class VMMonitor
             Call mGlob.WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message(), MODULE_NAME, "StoreProcessorPerformanceCounterForHost", "")
 
         Finally
-            If ADConnectionManager.BackEndDatabase = lstSQL Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 mGlob.CloseRecordset(objRs, True)
             Else
                 mGlob.CloseRecordsetEx(objRs)
 
             End If
-            If ADConnectionManager.BackEndDatabase = lstSQL Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 mGlob.CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)
@@ -217,7 +217,7 @@ Partial Public Class VMMonitor
             Dim bl As Boolean = False
             Dim bRecsetOpen As Boolean = False
             Dim lstHostNetworkInstanceValue As KeyValuePair(Of String, String)
-            If ADConnectionManager.BackEndDatabase = lstSQL Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 strDatabaseName = ""
                 strDatabaseName = GetDBName(HostName, "DataCollector", mGlob.CurrentPath("", True))
                 bl = mGlob.OpenConnection(objConn, strDatabaseName)
@@ -253,7 +253,7 @@ Partial Public Class VMMonitor
                     End If
 
 
-                    If ADConnectionManager.BackEndDatabase = lstSQL Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         mGlob.CloseRecordset(objRs, True)
                     Else
                         mGlob.CloseRecordsetEx(objRs)
@@ -263,7 +263,7 @@ Partial Public Class VMMonitor
                 End If
 
 
-                If ADConnectionManager.BackEndDatabase = lstSQL Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     mGlob.CloseConnection(objConn)
                 Else
                     CloseDBConnectionEx(objConn)
@@ -275,13 +275,13 @@ Partial Public Class VMMonitor
             Call mGlob.WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message(), MODULE_NAME, "StoreNetworkPerformanceCounterForHost", "")
 
         Finally
-            If ADConnectionManager.BackEndDatabase = lstSQL Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 mGlob.CloseRecordset(objRs, True)
             Else
                 mGlob.CloseRecordsetEx(objRs)
 
             End If
-            If ADConnectionManager.BackEndDatabase = lstSQL Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 mGlob.CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)
@@ -297,7 +297,7 @@ Partial Public Class VMMonitor
             Dim bl As Boolean = False
             Dim bRecsetOpen As Boolean = False
             Dim lstHostStorageInstanceValue As KeyValuePair(Of String, String)
-            If ADConnectionManager.BackEndDatabase = lstSQL Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 strDatabaseName = ""
                 strDatabaseName = GetDBName(HostName, "DataCollector", mGlob.CurrentPath("", True))
                 bl = mGlob.OpenConnection(objConn, strDatabaseName)
@@ -331,7 +331,7 @@ Partial Public Class VMMonitor
                         Next
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = lstSQL Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         mGlob.CloseRecordset(objRs, True)
                     Else
                         mGlob.CloseRecordsetEx(objRs)
@@ -340,7 +340,7 @@ Partial Public Class VMMonitor
 
                 End If
 
-                If ADConnectionManager.BackEndDatabase = lstSQL Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     mGlob.CloseConnection(objConn)
                 Else
                     CloseDBConnectionEx(objConn)
@@ -354,13 +354,13 @@ Partial Public Class VMMonitor
             Call mGlob.WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message(), MODULE_NAME, "StoreStoragePerformanceCounterForHost", "")
 
         Finally
-            If ADConnectionManager.BackEndDatabase = lstSQL Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 mGlob.CloseRecordset(objRs, True)
             Else
                 mGlob.CloseRecordsetEx(objRs)
 
             End If
-            If ADConnectionManager.BackEndDatabase = lstSQL Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 mGlob.CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)

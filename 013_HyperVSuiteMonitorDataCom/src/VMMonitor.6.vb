@@ -32,7 +32,7 @@ Partial Public Class VMMonitor
 
             ' For Access the passed strDatabaseName is discarded, and the file name is built
             ' from HostName and the current path.
-            If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 strDatabaseName = ""
                 strDatabaseName = GetDBName(HostName, "DataCollector", CurrentPath("", True))
                 bConnection = OpenConnection(cnHyperV, strDatabaseName)
@@ -96,7 +96,7 @@ Partial Public Class VMMonitor
 
                 ' The recordset is closed only when the connection opened. The connection
                 ' itself is closed below either way.
-                If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     CloseRecordset(rsHyperV, True)
                 Else
                     CloseRecordsetEx(rsHyperV)
@@ -106,7 +106,7 @@ Partial Public Class VMMonitor
 
 
 
-            If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseConnection(cnHyperV)
             Else
                 CloseDBConnectionEx(cnHyperV)
@@ -120,13 +120,13 @@ Partial Public Class VMMonitor
             ' Finally runs on success too, so after a normal run the recordset and connection
             ' are closed a second time. The close helpers must accept an object that is
             ' already closed or was never opened.
-            If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseRecordset(rsHyperV, True)
             Else
                 CloseRecordsetEx(rsHyperV)
             End If
 
-            If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseConnection(cnHyperV)
             Else
                 CloseDBConnectionEx(cnHyperV)
@@ -152,7 +152,7 @@ Partial Public Class VMMonitor
         Try
 
 
-            If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 strDatabaseName = ""
                 strDatabaseName = GetDBName(HostName, "DataCollector", CurrentPath("", True))
                 bConnection = OpenConnection(cnHyperV, strDatabaseName)
@@ -205,7 +205,7 @@ Partial Public Class VMMonitor
                 End If
 
 
-                If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     CloseRecordset(rsHyperV, True)
                 Else
                     CloseRecordsetEx(rsHyperV)
@@ -215,7 +215,7 @@ Partial Public Class VMMonitor
 
 
 
-            If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseConnection(cnHyperV)
             Else
                 CloseDBConnectionEx(cnHyperV)
@@ -226,13 +226,13 @@ Partial Public Class VMMonitor
             ' Failures are only logged, and the caller continues unaware.
             WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, MODULE_NAME, "StoreVMProcessorPerformanceCounter", "")
         Finally
-            If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseRecordset(rsHyperV, True)
             Else
                 CloseRecordsetEx(rsHyperV)
             End If
 
-            If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseConnection(cnHyperV)
             Else
                 CloseDBConnectionEx(cnHyperV)
@@ -255,7 +255,7 @@ Partial Public Class VMMonitor
         Try
 
 
-            If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 strDatabaseName = ""
                 strDatabaseName = GetDBName(HostName, "DataCollector", CurrentPath("", True))
                 bConnection = OpenConnection(cnHyperV, strDatabaseName)
@@ -309,7 +309,7 @@ Partial Public Class VMMonitor
                 End If
 
 
-                If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     CloseRecordset(rsHyperV, True)
                 Else
                     CloseRecordsetEx(rsHyperV)
@@ -319,7 +319,7 @@ Partial Public Class VMMonitor
             End If
 
 
-            If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseConnection(cnHyperV)
             Else
                 CloseDBConnectionEx(cnHyperV)
@@ -329,13 +329,13 @@ Partial Public Class VMMonitor
         Catch ex As Exception
             WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, MODULE_NAME, "StoreVMNetworkPerformanceCounter", "")
         Finally
-            If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseRecordset(rsHyperV, True)
             Else
                 CloseRecordsetEx(rsHyperV)
             End If
 
-            If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseConnection(cnHyperV)
             Else
                 CloseDBConnectionEx(cnHyperV)
@@ -359,7 +359,7 @@ Partial Public Class VMMonitor
         Try
 
 
-            If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 strDatabaseName = ""
                 ' The file name comes from HostName and the current path, not from the
                 ' parameter.
@@ -412,7 +412,7 @@ Partial Public Class VMMonitor
                 End If
 
 
-                If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     CloseRecordset(rsHyperV, True)
                 Else
                     CloseRecordsetEx(rsHyperV)
@@ -422,7 +422,7 @@ Partial Public Class VMMonitor
             End If
 
 
-            If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseConnection(cnHyperV)
             Else
                 CloseDBConnectionEx(cnHyperV)
@@ -434,13 +434,13 @@ Partial Public Class VMMonitor
         Finally
             ' This repeats the close of the main path, so the helpers must tolerate closing
             ' twice.
-            If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseRecordset(rsHyperV, True)
             Else
                 CloseRecordsetEx(rsHyperV)
             End If
 
-            If ADConnectionManager.BackEndDatabase = SQL_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseConnection(cnHyperV)
             Else
                 CloseDBConnectionEx(cnHyperV)

@@ -46,7 +46,7 @@ Partial Public Class VMMonitor
 
         Try
 
-            If (ADConnectionManager.BackEndDatabase = BackEndType.MSSQL) Then
+            If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                 strDatabaseName = ""
                 ' For the SQL Server back end, the passed database name is discarded and looked up
                 ' again.
@@ -88,7 +88,7 @@ Partial Public Class VMMonitor
 
                     If scope.IsConnected = True Then
 
-                        For Each VMName In lstVM
+                        For Each VMName As String In lstVM
 
                             ReDim GuestDetails(0)
                             GuestDetails(0) = VMName
@@ -245,12 +245,12 @@ Partial Public Class VMMonitor
         Finally
             ' Cleanup runs even when opening failed and uses the helpers that match the back end
             ' that opened the objects.
-            If (ADConnectionManager.BackEndDatabase = BackEndType.MSSQL) Then
+            If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                 CloseRecordset(rsObject, True)
             Else
                 CloseRecordsetEx(rsObject)
             End If
-            If (ADConnectionManager.BackEndDatabase = BackEndType.MSSQL) Then
+            If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                 CloseConnection(oCmd)
             Else
                 CloseDBConnectionEx(oCmd)

@@ -73,6 +73,7 @@ Partial Public Class VMMonitor
         End Set
     End Property
     Private _HostName As String
+    Private mstrVMName As String
     Public WriteOnly Property VMName() As String
         Set(ByVal value As String)
             mstrVMName = value

@@ -23,11 +23,11 @@ Module mFunctions
         Dim strWhere As String = ""
         Try
             'Create database connection object
-            If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 objDBConnection = CreateObject("ADODB.Connection")
                 'Open the connection
                 blnRetValue = OpenConnection(objDBConnection, strDataBaseName)
-            ElseIf ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.POSTGRESQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 blnRetValue = OpenDBConnectionEx(objDBConnection, strDataBaseName)
                 ' PostgreSQL table names carry an extra "MonitorInfo" between the prefix and the
                 ' base name. With a prefix P, SQL Server reads [PtblSelectedCounters] and
@@ -49,13 +49,13 @@ Module mFunctions
                 If Not ISEmpty(strDomainName) Then strWhere = strWhere & " AND [Task Name] = " & Quotes(strTaskName) & " AND [Host Name] = " & Quotes(strHostName) & " AND [Counters] = " & Quotes(CounterName)
 
                 'Create database recordset object
-                If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     objDBRecordset = CreateObject("ADODB.Recordset")
 
                     'Open the recordset
                     blnRecordset = OpenRecordSet(objDBRecordset, "SELECT [Counter Name],[Counter Variable] FROM " & strTableName & strWhere, objDBConnection, _
                                                  CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.POSTGRESQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     blnRecordset = OpenRecordsetEx(objDBConnection, objDBRecordset, "SELECT [Counter Name],[Counter Variable] FROM " & strTableName & strWhere)
                 End If
 
@@ -70,7 +70,7 @@ Module mFunctions
                     Loop
                     ' The recordset must be closed with the helper of the back end that opened it.
                     ' It is only closed here when it was opened.
-                    If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         CloseRecordset(objDBRecordset, True)
                     Else
                         CloseRecordsetEx(objDBRecordset)
@@ -78,7 +78,7 @@ Module mFunctions
                 End If
                 ' The connection is closed even when the recordset failed to open, so a failed
                 ' query does not leave it open.
-                If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     CloseConnection(objDBConnection)
                 Else
                     CloseDBConnectionEx(objDBConnection)
@@ -90,12 +90,12 @@ Module mFunctions
             ' after either was opened. Either object may still be Nothing if the failure came
             ' before it was created.
             WriteToLog(Err.Number, objException.Message, MODULE_NAME, "GetCountersVariablesFromDB")
-            If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseRecordset(objDBRecordset, True)
             Else
                 CloseRecordsetEx(objDBRecordset)
             End If
-            If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseConnection(objDBConnection)
             Else
                 CloseDBConnectionEx(objDBConnection)
@@ -123,11 +123,11 @@ Module mFunctions
         Dim strWhere As String = ""
         Try
             'Create database connection object
-            If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 objDBConnection = CreateObject("ADODB.Connection")
                 'Open the connection
                 blnRetValue = OpenConnection(objDBConnection, strDataBaseName)
-            ElseIf ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.POSTGRESQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 blnRetValue = OpenDBConnectionEx(objDBConnection, strDataBaseName)
                 strExStr = "MonitorInfo"
             End If
@@ -140,13 +140,13 @@ Module mFunctions
                 If Not ISEmpty(strDomainName) Then strWhere = strWhere & " AND [Task Name] = " & Quotes(strTaskName) & " AND [Host Name] = " & Quotes(strHostName) & " AND [Counters] = " & Quotes(CounterName)
 
                 'Create database recordset object
-                If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     objDBRecordset = CreateObject("ADODB.Recordset")
 
                     'Open the recordset
                     blnRecordset = OpenRecordSet(objDBRecordset, "SELECT [Counter Name],[Counter Variable] FROM " & strTableName & strWhere, objDBConnection,
                                                  CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.POSTGRESQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     blnRecordset = OpenRecordsetEx(objDBConnection, objDBRecordset, "SELECT [Counter Name],[Counter Variable] FROM " & strTableName & strWhere)
                 End If
 
@@ -159,13 +159,13 @@ Module mFunctions
                         End If
                         objDBRecordset.MoveNext()
                     Loop
-                    If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         CloseRecordset(objDBRecordset, True)
                     Else
                         CloseRecordsetEx(objDBRecordset)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     CloseConnection(objDBConnection)
                 Else
                     CloseDBConnectionEx(objDBConnection)
@@ -174,12 +174,12 @@ Module mFunctions
 
         Catch objException As Exception
             WriteToLog(Err.Number, objException.Message, MODULE_NAME, "GetCountersVariablesFromDB")
-            If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseRecordset(objDBRecordset, True)
             Else
                 CloseRecordsetEx(objDBRecordset)
             End If
-            If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseConnection(objDBConnection)
             Else
                 CloseDBConnectionEx(objDBConnection)
@@ -202,11 +202,11 @@ Module mFunctions
         Dim strWhere As String = ""
         Try
             'Create database connection object
-            If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 objDBConnection = CreateObject("ADODB.Connection")
                 'Open the connection
                 blnRetValue = OpenConnection(objDBConnection, strDatabaseName)
-            ElseIf ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.POSTGRESQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 blnRetValue = OpenDBConnectionEx(objDBConnection, strDatabaseName)
                 strExStr = "MonitorInfo"
             End If
@@ -219,13 +219,13 @@ Module mFunctions
                 If Not ISEmpty(strDomainName) Then strWhere = strWhere & " AND [Task Name] = " & Quotes(strTaskName) & " AND [Host Name] = " & Quotes(strHostName) & " AND [Counters] = " & Quotes(Counter)
 
                 'Create database recordset object
-                If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     objDBRecordset = CreateObject("ADODB.Recordset")
 
                     'Open the recordset
                     blnRecordset = OpenRecordSet(objDBRecordset, "SELECT [Counter Name],[Counter Variable] FROM " & strTableName & strWhere, objDBConnection,
                                                  CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.POSTGRESQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     blnRecordset = OpenRecordsetEx(objDBConnection, objDBRecordset, "SELECT [Counter Name],[Counter Variable] FROM " & strTableName & strWhere)
                 End If
 
@@ -238,13 +238,13 @@ Module mFunctions
                         End If
                         objDBRecordset.MoveNext()
                     Loop
-                    If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         CloseRecordset(objDBRecordset, True)
                     Else
                         CloseRecordsetEx(objDBRecordset)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     CloseConnection(objDBConnection)
                 Else
                     CloseDBConnectionEx(objDBConnection)
@@ -252,12 +252,12 @@ Module mFunctions
             End If
         Catch objException As Exception
             WriteToLog(Err.Number, objException.Message, MODULE_NAME, "GetCountersCategoryFromDB")
-            If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseRecordset(objDBRecordset, True)
             Else
                 CloseRecordsetEx(objDBRecordset)
             End If
-            If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseConnection(objDBConnection)
             Else
                 CloseDBConnectionEx(objDBConnection)
@@ -281,11 +281,11 @@ Module mFunctions
         Dim strWhere As String = ""
         Try
             'Create database connection object
-            If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 objDBConnection = CreateObject("ADODB.Connection")
                 'Open the connection
                 blnRetValue = OpenConnection(objDBConnection, strDataBaseName)
-            ElseIf ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.POSTGRESQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 blnRetValue = OpenDBConnectionEx(objDBConnection, strDataBaseName)
                 strExStr = "MonitorInfo"
             End If
@@ -298,13 +298,13 @@ Module mFunctions
                 If Not ISEmpty(strDomainName) Then strWhere = strWhere & "AND [Task Name] = " & Quotes(strTaskName) & " AND [Host Name] = " & Quotes(strHostName) & "AND [VM Name] = " & Quotes(strVMName) & " AND [Counters] = " & Quotes(CounterName)
 
                 'Create database recordset object
-                If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     objDBRecordset = CreateObject("ADODB.Recordset")
 
                     'Open the recordset
                     blnRecordset = OpenRecordSet(objDBRecordset, "SELECT [Counter Name],[Counter Variable] FROM " & strTableName & strWhere, objDBConnection,
                                                  CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.POSTGRESQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                     blnRecordset = OpenRecordsetEx(objDBConnection, objDBRecordset, "SELECT [Counter Name],[Counter Variable] FROM " & strTableName & strWhere)
                 End If
 
@@ -315,13 +315,13 @@ Module mFunctions
                         End If
                         objDBRecordset.MoveNext()
                     Loop
-                    If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         CloseRecordset(objDBRecordset, True)
                     Else
                         CloseRecordsetEx(objDBRecordset)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     CloseConnection(objDBConnection)
                 Else
                     CloseDBConnectionEx(objDBConnection)
@@ -329,12 +329,12 @@ Module mFunctions
             End If
 
         Catch objException As Exception
-            If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseRecordset(objDBRecordset, True)
             Else
                 CloseRecordsetEx(objDBRecordset)
             End If
-            If ADConnectionManager.BackEndDatabase = EnumBackEndDatabase.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 CloseConnection(objDBConnection)
             Else
                 CloseDBConnectionEx(objDBConnection)

@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 
 Imports Hyper_V_Suite_Common
-Imports Microsoft.VisualBasic.Compatibility
 Imports System.Data.OleDb
 
 Partial Public Class DataHandler
@@ -76,7 +75,7 @@ Partial Public Class DataHandler
     ''' Seeds default rows into tblTipSetting and tblCustomPropertySettings, but only when those
     ''' tables hold no rows at all.
     ''' </summary>
-    Private Sub CheckTipDB(ByRef AObj_RS As Object)
+    Private Sub DetachRecords(ByRef AObj_RS As Object)
 
         Dim i_Confirm As Object = Nothing
 
@@ -191,7 +190,7 @@ Partial Public Class DataHandler
     ''' Upgrades older SQL Server schemas for one resource. It exits quietly when the resource has
     ''' no table prefix, the back end is not SQL Server, or the connection fails.
     ''' </summary>
-    Private Sub CheckNewTablesSQL(ByRef AStr_DBName As String, ByRef ATableName As String)
+    Private Sub CheckResourceTables(ByRef AStr_DBName As String, ByRef ATableName As String)
 
         Dim cn As Object = Nothing
         Dim tblResName As String = String.Empty

@@ -1,7 +1,7 @@
 Imports Hyper_V_Suite_Common.mGlob
 Partial Public Class DataHandler
 #Region "DB Functions"
-    Private Function CheckColumn(ByVal DBFile As String, ByRef TabName As String) As Boolean
+    Private Function IsTableExistSQL(ByVal DBFile As String, ByRef TabName As String) As Boolean
         Dim cat, Tbl As Object
         Dim objConn As Object = Nothing
         Dim FieldFound As Boolean = False
@@ -28,7 +28,7 @@ Partial Public Class DataHandler
         Return FieldFound
     End Function
 
-    Private Function CheckTable(ByVal DBFile As String, ByRef TabName As String, _
+    Private Function IsColumnExistSQL(ByVal DBFile As String, ByRef TabName As String, _
   ByRef Field_Name As String) As Boolean
         On Error GoTo Found_Error
         Dim objConn As Object = Nothing

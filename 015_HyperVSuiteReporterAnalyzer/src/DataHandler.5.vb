@@ -96,7 +96,7 @@ Partial Public Class DataHandler
         End Select
         ' In server-wise mode each machine gets its own database. For example, "SELLETOHyperV" on
         ' a machine named HOST1 becomes "SELLETOHyperV-HOST1". An empty name gets no suffix.
-        If Not String.IsNullOrEmpty(stDB) AndAlso ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.ServerWise Then
+        If Not String.IsNullOrEmpty(stDB) AndAlso ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.MultipleDB Then
             stDB = stDB & "-" & My.Computer.Name
         End If
         Return stDB
@@ -104,7 +104,7 @@ Partial Public Class DataHandler
 
 #End Region
 
-    Private Function ResourceTableExistsSQL(ByVal rs As Object, ByRef stResourceName As String) As Boolean
+    Private Function TblExists(ByVal rs As Object, ByRef stResourceName As String) As Boolean
         Dim objRs As Object = Nothing
         Dim boolReturn As Boolean = False
         Dim stQuery As String
@@ -131,9 +131,9 @@ Partial Public Class DataHandler
         Return boolReturn
     End Function
 
-    Private Sub InsertSettingsDetailsSQL(ByRef rs As Object, ByVal stResourceName As String)
+    Private Sub KillTableRes(ByRef rs As Object, ByVal stResourceName As String)
         Dim objrs As Object = Nothing
-        If ADConnectionManager.BackEndDatabase = mGlob.GeneralRef.DatabaseType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
             objrs = CreateObject("ADODB.Recordset")
             With objrs
                 .Open("Select * from [" & stResourceName & "tblTipSetting]", rs, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic)
@@ -147,7 +147,7 @@ Partial Public Class DataHandler
             rs.execute("insert into [" & ADConnectionManager.GetSQLTablesName() & stResourceName & "tblTipSetting] values ('Y')", , 128S)
         End If
         objrs.Close()
-        If ADConnectionManager.BackEndDatabase = mGlob.GeneralRef.DatabaseType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
             With objrs
                 .Open("Select * from [" & ADConnectionManager.GetSQLTablesName() & stResourceName & "tblCustomPropertySettings]", rs, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic)
             End With
@@ -175,7 +175,7 @@ Partial Public Class DataHandler
         objrs = Nothing
     End Sub
 
-    Private Function ProcedureExists(ByVal rs As Object, ByRef stProcName As String) As Boolean
+    Private Function SQLTableExists(ByVal rs As Object, ByRef stProcName As String) As Boolean
         Dim objRs As Object = Nothing
         Dim boolReturn As Boolean = False
         Dim stQuery As String

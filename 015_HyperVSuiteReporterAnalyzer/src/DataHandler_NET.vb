@@ -1,7 +1,6 @@
 Imports System.Runtime.InteropServices
 
 Imports Hyper_V_Suite_Common
-Imports ReporterCommon.DataControl
 
 <ProgId("DataHandler_NET.DataHandler")> Partial Public Class DataHandler
 
@@ -94,10 +93,10 @@ Imports ReporterCommon.DataControl
     ''' repeated calls change nothing once the columns and tblHosts exist. Other back ends are left
     ''' untouched.
     ''' </summary>
-    Private Sub CheckNewTables(ByRef sDBPath As String, ByRef sTable As String)
+    Private Sub ChangeTable(ByRef sDBPath As String, ByRef sTable As String)
         Dim cat As Object = Nothing
         Try
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADBACKEND.ACCESS Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADBACKEND.ACCESS Then
                 cat = CreateObject("ADODB.Connection")
                 cat.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sDBPath)
                 ' Both list types need the same IsHost columns and hosts table. Each check opens
@@ -192,7 +191,7 @@ Imports ReporterCommon.DataControl
         ' Starts True, so an empty path under Access returns True without probing and no column
         ' gets added.
         DoesColumnExist = True
-        If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase) = Hyper_V_Suite_Common.ADBACKEND.ACCESS Then
+        If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase) = ADBACKEND.ACCESS Then
             If Len(strDBName) = 0 Then
                 Exit Function
             End If

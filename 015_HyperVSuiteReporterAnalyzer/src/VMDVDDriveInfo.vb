@@ -1,6 +1,5 @@
 Imports Hyper_V_Suite_Common
 Imports System.Data.SqlClient
-Imports Hyper_V_Suite_Reporter_DataCom.SharedClass
 
 <System.Runtime.InteropServices.ProgId("VmCurrentStatusInfo_NET.VMDVDDriveInfo")> _
 Public Class VMDVDDriveInfo
@@ -318,7 +317,7 @@ gErr:
             Exit Function
         End If
 
-        If strStatus = "Cancelled" Then
+        If strStatus = "Canceled" Then
             ' A non-interactive run never prompts. It keeps the cancelled data and returns True.
             If blnFlag = False Then
                 Exit Function

@@ -136,10 +136,10 @@ Err_Fields:
 			Select Case objstr.Trim
 				Case "Summary"
 					ReDim Preserve Tables(0)
-					Tables(0) = "[" & mGlob.GetSQLTablesPrefixName("HardDisk", GObj_Handler.Gstr_TableTimeStamp) & "tblHardDiskInfo]"
+					Tables = New String() {"[" & mGlob.GetSQLTablesPrefixName("HardDisk", GObj_Handler.Gstr_TableTimeStamp) & "tblHardDiskInfo]"}
 				Case "Permissions"
 					ReDim Preserve Tables(0)
-					Tables(0) = "[" & mGlob.GetSQLTablesPrefixName("HardDisk", GObj_Handler.Gstr_TableTimeStamp) & "tblHardDiskACL]"
+					Tables = New String() {"[" & mGlob.GetSQLTablesPrefixName("HardDisk", GObj_Handler.Gstr_TableTimeStamp) & "tblHardDiskACL]"}
 			End Select
 			Return Tables.Clone
 Exit_Tables:
@@ -289,7 +289,7 @@ Err_Tables:
 			Exit Function
 		End If
 
-		If strStatus = "Cancelled" Then
+		If strStatus = "Canceled" Then
 			' Without a window the cancelled run is left as is and nothing is collected.
 			If Not objWith Then
 				Exit Function

@@ -345,7 +345,7 @@ errHandler:
             ' cleared or collected.
             If strStatus = "Done" Then Exit Function
 
-            If strStatus = "Cancelled" Then
+            If strStatus = "Canceled" Then
                 ' A run without a window handle never prompts and leaves the cancelled data as it
                 ' is.
                 If Not IsModal Then Exit Function

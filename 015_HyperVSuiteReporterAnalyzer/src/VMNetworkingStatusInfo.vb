@@ -322,10 +322,10 @@ Err_Handler:
                 strStatus = GetReportStatus(objDataHandler.Gstr_VM, ReportKey, localDBName, blnSchRunNow, objDataHandler.GetTableResName(strResourceName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
             End If
             ' "Done" returns True and keeps the existing data. Any status other than "Done" or
-            ' "Cancelled" skips the clearing and collects straight away.
+            ' "Canceled" skips the clearing and collects straight away.
             If strStatus = "Done" Then
                 Exit Function
-            ElseIf strStatus = "Cancelled" Then
+            ElseIf strStatus = "Canceled" Then
                 ' When not run from the scheduler, a cancelled collection returns True without
                 ' collecting.
                 If Not blnSchRunNow Then

@@ -308,7 +308,7 @@ ErrLabel:
                 End If
                 If strStatus = "Done" Then
                     Return blnCancel
-                ElseIf strStatus = "Cancelled" Then
+                ElseIf strStatus = "Canceled" Then
                     ' An unscheduled run reuses data from a cancelled collection without asking.
                     ' The prompt appears only when lngWndHandle is above zero.
                     If Not blnIsScheduled Then

@@ -105,12 +105,12 @@ Public Class VMReplicationStatusInfo
                     ' timestamp, so each timestamp reads its own table set; the Access table name
                     ' has no prefix.
                     If BackEndDatabase = BackEndTypes.Type_MSAccess Then
-                        pStrFromNtVrt = "From tblReplicationInfo Where DomainName=" + Hyper_V_Suite_Common.j.Quotes(mDataHandler.GStr_Domain)
+                        pStrFromNtVrt = "From tblReplicationInfo Where DomainName=" + Quotes(mDataHandler.GStr_Domain)
                     Else
                         pStrFromNtVrt = " From [" + Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName + "]" + "." + "dbo." +
                                         "[" + Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Replication", mDataHandler.Gstr_TableTimeStamp) +
                                         "tblReplicationInfo]" + _
-                                        " Where DomainName=" + Hyper_V_Suite_Common.j.Quotes(mDataHandler.GStr_Domain)
+                                        " Where DomainName=" + Quotes(mDataHandler.GStr_Domain)
                     End If
 
             End Select
@@ -183,12 +183,12 @@ errHandler:
 
     Private ReadOnly Property pStrCustom() As String
         Get
-            pStrCustom = Hyper_V_Suite_Common.j.GetCustom(mDataHandler)
+            pStrCustom = GetCustom(mDataHandler)
         End Get
     End Property
     Private ReadOnly Property pStrFilter() As String
         Get
-            pStrFilter = Hyper_V_Suite_Common.j.GetFilter(mDataHandler)
+            pStrFilter = GetFilter(mDataHandler)
         End Get
     End Property
 
@@ -236,11 +236,11 @@ errHandler:
             ElseIf Hyper_V_Suite_Common.mVariables.IS_RESOURCE_HOST Then
                 strReturn = "Select " + " " + _
                             strFields + pStrFromNtVrt + _
-                            strFilter + "And [Host Name]=" + Hyper_V_Suite_Common.j.Quotes(mDataHandler.GStrHost)
+                            strFilter + "And [Host Name]=" + Quotes(mDataHandler.GStrHost)
             ElseIf Hyper_V_Suite_Common.mVariables.IS_RESOURCE_VM Then
                 strReturn = "Select " + " " + _
                             strFields + pStrFromNtVrt + _
-                            strFilter + "And [VM Name]=" + Hyper_V_Suite_Common.j.Quotes(mDataHandler.GstrVM)
+                            strFilter + "And [VM Name]=" + Quotes(mDataHandler.GstrVM)
             Else
                 strReturn = "Select " + " " + _
                             strFields + pStrFromNtVrt + _
@@ -273,11 +273,11 @@ errHandler:
             ElseIf Hyper_V_Suite_Common.mVariables.IS_RESOURCE_HOST Then
                 strReturn = "Select " + " " + _
                             strFields + pStrFromNtVrt + _
-                            strFilter + "And [Host Name]=" + Hyper_V_Suite_Common.j.Quotes(mDataHandler.GStrHost)
+                            strFilter + "And [Host Name]=" + Quotes(mDataHandler.GStrHost)
             ElseIf Hyper_V_Suite_Common.mVariables.IS_RESOURCE_VM Then
                 strReturn = "Select " + " " + _
                             strFields + pStrFromNtVrt + _
-                            strFilter + "And [VM Name]=" + Hyper_V_Suite_Common.j.Quotes(mDataHandler.GstrVM)
+                            strFilter + "And [VM Name]=" + Quotes(mDataHandler.GstrVM)
             Else
                 strReturn = "Select " + " " + _
                             strFields + pStrFromNtVrt + _
@@ -295,7 +295,7 @@ errHandler:
     Public ReadOnly Property IsFiltered() As Boolean
         Get
             Dim strReturn As String
-            strReturn = Hyper_V_Suite_Common.j.GetFilter(mDataHandler)
+            strReturn = GetFilter(mDataHandler)
             If Len(Trim(strReturn)) <> 0 Then
                 IsFiltered = True
             Else
@@ -307,7 +307,7 @@ errHandler:
     Public ReadOnly Property IsCustomized() As Boolean
         Get
             Dim strReturn As String
-            strReturn = Hyper_V_Suite_Common.j.GetCustom(mDataHandler)
+            strReturn = GetCustom(mDataHandler)
             If Len(Trim(strReturn)) <> 0 Then
                 IsCustomized = True
             Else
@@ -351,23 +351,23 @@ errHandler:
             strReportShortName = .CollectionKey
             ' IIf evaluates both arguments, so DbName and SingleSQLDbName are both called whatever
             ' the back end is.
-            strReportLongName = IIf(BackEndDatabase = mGlob.BackEndTypes.Type_MSAccess, .DbName(strResName), _
+            strReportLongName = IIf(BackEndDatabase = BackEndTypes.Type_MSAccess, .DbName(strResName), _
                                     .SingleSQLDbName(strResName))
             rValue = True
             ' Only host and VM resources read the stored status here; for a domain, the strStatus
             ' value passed in decides the branch.
             If Not blnRefreshData Then
                 If IS_RESOURCE_HOST Then
-                    strStatus = Hyper_V_Suite_Common.j.GetReportStatus(.GStr_Host, strReportShortName, strReportLongName, res, mDataHandler.GetTableResName(strResName), _
+                    strStatus = GetReportStatus(.GStr_Host, strReportShortName, strReportLongName, res, mDataHandler.GetTableResName(strResName), _
                                                 GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
                 ElseIf IS_RESOURCE_VM Then
-                    strStatus = Hyper_V_Suite_Common.j.GetReportStatus(.Gstr_VM, strReportShortName, strReportLongName, res, mDataHandler.GetTableResName(strResName), _
+                    strStatus = GetReportStatus(.Gstr_VM, strReportShortName, strReportLongName, res, mDataHandler.GetTableResName(strResName), _
                                                 GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
                 End If
                 ' Finished data is reused as it is: nothing is deleted and nothing is collected.
                 If strStatus = "Done" Then
                     Return rValue
-                ElseIf strStatus = "Cancelled" Then
+                ElseIf strStatus = "Canceled" Then
                     ' Without a window the cancelled data is kept and no prompt is shown.
                     If Not res Then
                         Return rValue
@@ -394,19 +394,19 @@ errHandler:
             For i = 0 To UBound(Tables)
                 If BackEndDatabase = 0 Then
                     If IS_RESOURCE_DOMAIN = True Then
-                        Hyper_V_Suite_Common.j.Zap(Tables(i), .DbName("."), "DomainName=" + Hyper_V_Suite_Common.j.Quotes(.GStr_Domain))
+                        Zap(Tables(i), .DbName("."), "DomainName=" + Quotes(.GStr_Domain))
                     ElseIf IS_RESOURCE_HOST = True Then
-                        Hyper_V_Suite_Common.j.Zap(Tables(i), .DbName("."), "[Host Name]=" + Hyper_V_Suite_Common.j.Quotes(.GStr_Host))
+                        Zap(Tables(i), .DbName("."), "[Host Name]=" + Quotes(.GStr_Host))
                     ElseIf IS_RESOURCE_VM = True Then
-                        Hyper_V_Suite_Common.j.Zap(Tables(i), .DbName("."), "[VM Name]=" + Hyper_V_Suite_Common.j.Quotes(.Gstr_VM))
+                        Zap(Tables(i), .DbName("."), "[VM Name]=" + Quotes(.Gstr_VM))
                     End If
                 Else
                     If IS_RESOURCE_DOMAIN = True Then
-                        Hyper_V_Suite_Common.j.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "DomainName=" + Hyper_V_Suite_Common.j.Quotes(.GStr_Domain))
+                        ZapSQLTable(Tables(i), .SingleSQLDbName("."), "DomainName=" + Quotes(.GStr_Domain))
                     ElseIf IS_RESOURCE_HOST = True Then
-                        Hyper_V_Suite_Common.j.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[Host Name]=" + Hyper_V_Suite_Common.j.Quotes(.GStr_Host))
+                        ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[Host Name]=" + Quotes(.GStr_Host))
                     ElseIf IS_RESOURCE_VM = True Then
-                        Hyper_V_Suite_Common.j.ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[VM Name]=" + Hyper_V_Suite_Common.j.Quotes(.Gstr_VM))
+                        ZapSQLTable(Tables(i), .SingleSQLDbName("."), "[VM Name]=" + Quotes(.Gstr_VM))
                     End If
                 End If
             Next
@@ -414,18 +414,18 @@ errHandler:
             ' branch its table takes the same timestamp prefix as the data tables.
             If BackEndDatabase = 0 Then
                 If IS_RESOURCE_DOMAIN = True Then
-                    Hyper_V_Suite_Common.j.Zap("tblStatus", .DbName("."), "Src=" + Hyper_V_Suite_Common.j.Quotes(.GStr_Domain) + " And ReportName=" + Hyper_V_Suite_Common.j.Quotes(.CollectionKey))
+                    Zap("tblStatus", .DbName("."), "Src=" + Quotes(.GStr_Domain) + " And ReportName=" + Quotes(.CollectionKey))
                 ElseIf IS_RESOURCE_HOST = True Then
-                    Hyper_V_Suite_Common.j.Zap("tblStatus", .DbName("."), "Src=" + Hyper_V_Suite_Common.j.Quotes(.GStr_Host) + " And ReportName=" + Hyper_V_Suite_Common.j.Quotes(.CollectionKey))
+                    Zap("tblStatus", .DbName("."), "Src=" + Quotes(.GStr_Host) + " And ReportName=" + Quotes(.CollectionKey))
                 ElseIf IS_RESOURCE_VM = True Then
-                    Hyper_V_Suite_Common.j.Zap("tblStatus", .DbName("."), "Src=" + Hyper_V_Suite_Common.j.Quotes(.Gstr_VM) + " And ReportName=" + Hyper_V_Suite_Common.j.Quotes(.CollectionKey))
+                    Zap("tblStatus", .DbName("."), "Src=" + Quotes(.Gstr_VM) + " And ReportName=" + Quotes(.CollectionKey))
                 End If
             ElseIf IS_RESOURCE_DOMAIN = True Then
-                Hyper_V_Suite_Common.j.ZapSQLTable(Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Replication", mDataHandler.Gstr_TableTimeStamp) + "tblStatus", .SingleSQLDbName("."), "Src=" + Hyper_V_Suite_Common.j.Quotes(.GStr_Domain) + " And ReportName=" + Hyper_V_Suite_Common.j.Quotes(.CollectionKey))
+                ZapSQLTable(Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Replication", mDataHandler.Gstr_TableTimeStamp) + "tblStatus", .SingleSQLDbName("."), "Src=" + Quotes(.GStr_Domain) + " And ReportName=" + Quotes(.CollectionKey))
             ElseIf IS_RESOURCE_HOST = True Then
-                Hyper_V_Suite_Common.j.ZapSQLTable(Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Replication", mDataHandler.Gstr_TableTimeStamp) + "tblStatus", .SingleSQLDbName("."), "Src=" + Hyper_V_Suite_Common.j.Quotes(.GStr_Host) + " And ReportName=" + Hyper_V_Suite_Common.j.Quotes(.CollectionKey))
+                ZapSQLTable(Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Replication", mDataHandler.Gstr_TableTimeStamp) + "tblStatus", .SingleSQLDbName("."), "Src=" + Quotes(.GStr_Host) + " And ReportName=" + Quotes(.CollectionKey))
             ElseIf IS_RESOURCE_VM = True Then
-                Hyper_V_Suite_Common.j.ZapSQLTable(Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Replication", mDataHandler.Gstr_TableTimeStamp) + "tblStatus", .SingleSQLDbName("."), "Src=" + Hyper_V_Suite_Common.j.Quotes(.Gstr_VM) + " And ReportName=" + Hyper_V_Suite_Common.j.Quotes(.CollectionKey))
+                ZapSQLTable(Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Replication", mDataHandler.Gstr_TableTimeStamp) + "tblStatus", .SingleSQLDbName("."), "Src=" + Quotes(.Gstr_VM) + " And ReportName=" + Quotes(.CollectionKey))
             End If
         End With
 
@@ -459,13 +459,13 @@ StartCollect:
 CleanUp:
         objRepDataCom = Nothing
         If IS_RESOURCE_DOMAIN = True Then
-            strStatus = Hyper_V_Suite_Common.j.GetReportStatus(mDataHandler.GStr_Domain, strReportShortName, strReportLongName, res, mDataHandler.GetTableResName(strResName), _
+            strStatus = GetReportStatus(mDataHandler.GStr_Domain, strReportShortName, strReportLongName, res, mDataHandler.GetTableResName(strResName), _
                         GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST = True Then
-            strStatus = Hyper_V_Suite_Common.j.GetReportStatus(mDataHandler.GStr_Host, strReportShortName, strReportLongName, res, mDataHandler.GetTableResName(strResName), _
+            strStatus = GetReportStatus(mDataHandler.GStr_Host, strReportShortName, strReportLongName, res, mDataHandler.GetTableResName(strResName), _
                         GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_VM = True Then
-            strStatus = Hyper_V_Suite_Common.j.GetReportStatus(mDataHandler.Gstr_VM, strReportShortName, strReportLongName, res, mDataHandler.GetTableResName(strResName), _
+            strStatus = GetReportStatus(mDataHandler.Gstr_VM, strReportShortName, strReportLongName, res, mDataHandler.GetTableResName(strResName), _
                         GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
         End If
         Return rValue

@@ -299,7 +299,7 @@ ErrorHandler:
                 If strStatus = "Done" Then
                     Return gvar
 
-                ElseIf strStatus = "Cancelled" Then
+                ElseIf strStatus = "Canceled" Then
                     ' A cancelled collection is only offered for refresh when the source is SQL.
                     If blnSourceisSQLDb = False Then
                         Return gvar

@@ -388,7 +388,7 @@ Err_Handler:
         If strStatus = "Done" Then
             Collect = True
             Exit Function
-        ElseIf strStatus = "Cancelled" Then
+        ElseIf strStatus = "Canceled" Then
             ' On a first run a cancelled collection is kept as is, without asking.
             If blnSecond = False Then
                 Collect = True
@@ -412,7 +412,7 @@ Err_Handler:
                     GoTo Start
             End Select
         Else
-            ' Any status other than "Done" or "Cancelled" collects without deleting earlier rows
+            ' Any status other than "Done" or "Canceled" collects without deleting earlier rows
             ' first.
             GoTo Start
         End If

@@ -289,7 +289,7 @@ ErrHandler:
                 End If
                 If strStatus = "Done" Then
                     Exit Function
-                ElseIf strStatus = "Cancelled" Then
+                ElseIf strStatus = "Canceled" Then
                     ' Without a window there is no prompt, and the cancelled data is kept.
                     If lblnThreadRunning = False Then Exit Function
                     ' OKCancel (1) Or YesNoCancel (3) = 3, so the box shows Yes, No and Cancel.

@@ -260,7 +260,7 @@ ErrorHandler:
                 End If
                 If strStatus = "Done" Then
                     Return Ret
-                ElseIf strStatus = "Cancelled" Then
+                ElseIf strStatus = "Canceled" Then
                     ' Cancel stops with False and No keeps the old data. Yes falls through to
                     ' clear the old rows before collecting. Any other answer collects without
                     ' clearing.

@@ -2,10 +2,8 @@ Imports Hyper_V_Suite_Common
 Imports Hyper_V_Suite_Common.ADConnectionManager
 Imports Hyper_V_Suite_Common.mVariables
 Imports Hyper_V_Suite_Common.mGlob
-Imports Hyper_V_Suite_Common.ADConnectionManager.Impersonator
 
 Imports Hyper_V_Suite_Reporter_DataCom
-Imports Microsoft.VisualBasic.Compatibility.VB6
 
 
 ''' <summary>
@@ -296,7 +294,7 @@ Err_Renamed:
                 ' "Done" reuses the stored data without collecting.
                 If strStatus = "Done" Then
                     Exit Function
-                ElseIf strStatus = "Cancelled" Then
+                ElseIf strStatus = "Canceled" Then
                     ' Without a window handle a cancelled run is left as it is.
                     If blnLinkRef = False Then
                         Exit Function

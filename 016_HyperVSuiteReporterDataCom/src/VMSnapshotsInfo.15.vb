@@ -205,7 +205,7 @@ Partial Public Class VMSnapshotsInfo
                       objRs("Relative weight") = intWeight.ToString
                     End If
                     objRs("Status Recorded as on") = DateTime.Now
-
+                    objRs.Update()
                   Next
                 Else
                   objRs.AddNew()

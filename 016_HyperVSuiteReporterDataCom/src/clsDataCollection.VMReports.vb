@@ -101,7 +101,7 @@ Partial Public Class VMSnapshotsInfo
            objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & mGlob.Quotes(mstrHostName) & "...")
            objProcessingDlg.SetProgress(ProgressCount, MaxProgressCount)
 
-           If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
+           If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                DataRetrieved = OpenConnection(dbConnection, InstanceName)
                ' The condition 1=2 returns no rows. It opens an empty recordset that has the
                ' table's columns, used only to append new rows.
@@ -222,14 +222,14 @@ Partial Public Class VMSnapshotsInfo
                    Catch ex As Exception
                        WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReportForHost")
                    End Try
-                   If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
+                   If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                        Call CloseRecordset(rsSnapshotInfo, True)
                    Else
                        Call CloseRecordsetEx(rsSnapshotInfo)
                    End If
                End If
 
-               If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
+               If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                    Call CloseConnection(dbConnection)
                Else
                    Call CloseDBConnectionEx(dbConnection)
@@ -242,12 +242,12 @@ Partial Public Class VMSnapshotsInfo
 
            ' Finally runs on every exit, including the early exits above. These calls can
            ' therefore receive Nothing, or objects that were already closed in the Try block.
-           If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
+           If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                Call CloseRecordset(rsSnapshotInfo, True)
            Else
                Call CloseRecordsetEx(rsSnapshotInfo)
            End If
-           If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
+           If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                Call CloseConnection(dbConnection)
            Else
                Call CloseDBConnectionEx(dbConnection)

@@ -490,14 +490,14 @@ ErrorHandler:
 
                 mblnHasAccessRights = HasRights()
             End If
-            UpdateLabels(mstrCurrentFolderPath, mstrCurrentFolderPath)
+            ShowStatus(mstrCurrentFolderPath, mstrCurrentFolderPath, "", False)
             GetFolderObjectEffectivePermission(strComputerDomain, mstrCurrentFolderPath, lbhidesamperm)
             If lngLevels = 0 Then
                 ProcessDirectory(blnEnumSubfolders, mstrCurrentFolderPath, strComputerDomain, lbhidesamperm)
             Else
                 Call FindSubFolderPermissions(strpath, lngLevels, alCollArrtmp)
                 For Each strCollArr In alCollArrtmp
-                    UpdateLabels(mstrCurrentFolderPath, System.IO.Path.GetFileName(strCollArr))
+                    ShowStatus(mstrCurrentFolderPath, System.IO.Path.GetFileName(strCollArr), "", False)
                     ' The root is the first entry of alCollArrtmp and was already passed to gh
                     ' above, so it is skipped here.
                     If Not String.Equals(strCollArr, mstrCurrentFolderPath) Then

@@ -328,7 +328,7 @@ Partial Public Class BuiltinReports
                 If String.IsNullOrEmpty(userSID) = False Then
                     Dim basicValues As String = String.Empty
 
-                    GetBasicAndAdvancedPermission(userSID, strFolderPath, basicValues)
+                    TranslateAccountSidWithoutType(userSID, GetServerNameFromUNCPath(strFolderPath), basicValues)
 
                     'if the user contains permission at current level then proceed with validation  
                     If String.IsNullOrEmpty(basicValues) = False Then
@@ -352,7 +352,7 @@ Partial Public Class BuiltinReports
                 Dim folderbasicValues As String = String.Empty
                 If String.IsNullOrEmpty(folderuserSID) = False Then
 
-                    GetBasicAndAdvancedPermission(folderuserSID, strFolderPath, folderbasicValues)
+                    TranslateAccountSidWithoutType(folderuserSID, GetServerNameFromUNCPath(strFolderPath), folderbasicValues)
 
                     'if the user contains permission at current level then proceed with validation  
                     If String.IsNullOrEmpty(folderbasicValues) = False Then
@@ -373,7 +373,7 @@ Partial Public Class BuiltinReports
                 Dim sharefilebasicValues As String = String.Empty
                 If String.IsNullOrEmpty(sharefileuserSID) = False Then
 
-                    GetBasicAndAdvancedPermission(sharefileuserSID, strFolderPath, sharefilebasicValues)
+                    TranslateAccountSidWithoutType(sharefileuserSID, GetServerNameFromUNCPath(strFolderPath), sharefilebasicValues)
 
                     'if the user contains permission at current level then proceed with validation  
                     If String.IsNullOrEmpty(sharefilebasicValues) = False Then

@@ -384,8 +384,6 @@ Partial Public Class BuiltinReports
                     End If
                 Next
 
-                ' infDict is passed only for Report225, so the export can tell which configured
-                ' accounts were found.
                 GetUsersEffectivePermissionFromDictionary_File(infUsrDict, an_explicitE, Denydir, an_explicitD, infETCDict, RegExDict, reportFile, reportSheet, fspath)
             Else
                 GetUsersEffectivePermissionFromDictionary_File(infUsrDict, an_explicitE, Denydir, an_explicitD, infETCDict, RegExDict, reportFile, reportSheet, fspath)

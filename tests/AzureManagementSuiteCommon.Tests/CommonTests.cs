@@ -22,8 +22,8 @@ namespace AzureManagementSuiteCommon.Tests
             azure = Path.Combine(root, "Azure");
             Directory.CreateDirectory(Path.Combine(azure, "Settings"));
             Product.CommonApplicationDataFolder = root;
-            ProductConfiguration.ConfigurationManager.ProductConfig = new Configuration { CommonAppDataPath = root };
-            ProductConfiguration.ConfigurationManager.Serialize();
+            Azure_Management_Suite_Common.ProductConfiguration.ConfigurationManager.ProductConfig = new Configuration { CommonAppDataPath = root };
+            Azure_Management_Suite_Common.ProductConfiguration.ConfigurationManager.Serialize();
             Common.BackEndDatabase = Common.DatabaseOption.SQLite;
         }
 
@@ -111,13 +111,44 @@ namespace AzureManagementSuiteCommon.Tests
         }
 
         [Fact]
-        public void ProfilePasswordCannotBeStoredWithoutWindowsCredentialStore()
+        public void ProfileKeepsThePasswordOfATenantAccount()
         {
-            // The Windows credential store (advapi32) is not here: AddProfile logs and answers
-            // false; IsProfileExist asks the store outside its try, so the failure reaches the caller.
-            Assert.False(ProfileManagement.AddProfile("tenant-admin", "secret"));
-            Assert.Throws<DllNotFoundException>(() => ProfileManagement.IsProfileExist("tenant-admin"));
-            Assert.Contains("AddProfile", File.ReadAllText(Path.Combine(azure, "ARKWEAzureErrorLog.Log")));
+            string user = "tenant-admin-" + Guid.NewGuid().ToString("N");
+            Assert.True(ProfileManagement.AddProfile(user, "secret"));
+            Assert.True(ProfileManagement.IsProfileExist(user));
+            Assert.Equal("secret", ProfileManagement.GetPasswordForProfile(user));
+        }
+
+        [Fact]
+        public void ScheduledDeliveryMailsTheReport()
+        {
+            // The SMTP sink of stubs/smtp (started by .ci/run) keeps each message in its mail folder.
+            string mail = Environment.GetEnvironmentVariable("SMTP_SINK_DIR");
+            for (string dir = AppDomain.CurrentDomain.BaseDirectory; mail == null && dir != null; dir = Path.GetDirectoryName(dir))
+                if (Directory.Exists(Path.Combine(dir, "stubs", "smtp"))) mail = Path.Combine(dir, "stubs", "smtp", "mail");
+            string subject = "Virtual Machines " + Guid.NewGuid().ToString("N");
+            // The suite's export folder, which the installer creates.
+            Directory.CreateDirectory(CommonProject.Product.CurrentPath("Export", true).Replace('\\', Path.DirectorySeparatorChar));
+            CommonProject.Valuestore.AzureEvalLimit = "10";
+            ExportSettingsInfo settings = new ExportSettingsInfo { ReportName = "Virtual Machines", ReportGenerateDate = "today", SQLQueryListExpEmail = new List<string> { "SELECT Name, State FROM VMs" } };
+            new Deliveryoptions().EmailReportScheduleViewerDataExport(settings, Database(3), "admin@example.test", subject, "Scheduled report", "127.0.0.1:" + (Environment.GetEnvironmentVariable("SMTP_SINK_PORT") ?? "2525"), "reports@example.test", "CSV", false);
+            string message = Directory.GetFiles(mail, "*.eml").Select(File.ReadAllText).Single(m => m.Contains(subject));
+            Assert.Contains("admin@example.test", message);
+            Assert.Contains("Virtual Machines", message);
+        }
+
+        [Fact]
+        public async System.Threading.Tasks.Task TenantIsAddedOnlyWithItsClientSecret()
+        {
+            // The Azure stand-in (stubs/azure, started by .ci/run) is the tenant's sign-in authority.
+            AzureConnectionManager.strTenantName = "contoso.onmicrosoft.com";
+            AzureConnectionManager.clientId = "d4000000-0000-4000-8000-000000000001";
+            // A wrong secret first: once a token is issued, ADAL answers from its shared cache.
+            AzureConnectionManager.clientsecret = "wrong";
+            Assert.False(await AzureConnectionManager.ConnectToClientAzureTenant());
+            Assert.Contains("ConnectToClientAzureTenant", File.ReadAllText(Path.Combine(azure, "ARKWEAzureErrorLog.Log")));
+            AzureConnectionManager.clientsecret = "stand-in-secret";
+            Assert.True(await AzureConnectionManager.ConnectToClientAzureTenant());
         }
     }
 }

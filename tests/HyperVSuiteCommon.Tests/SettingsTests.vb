@@ -9,7 +9,7 @@ Public Class SettingsTests
     <Fact>
     Public Sub DataFolderAndSettingsFiles()
         Using data As New DataFolder()
-            Assert.Equal(Path.Combine(data.UserData, "Settings"), mGlob.CurrentPath("Settings", True))
+            Assert.Equal(data.UserData & "\Settings", mGlob.CurrentPath("Settings", True))
             data.Write(data.UserData)
             Assert.Equal(data.UserData & "\x.lst", mGlob.CurrentPath("x.lst", True))
 

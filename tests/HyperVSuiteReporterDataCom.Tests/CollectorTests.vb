@@ -1,26 +1,161 @@
 Imports Hyper_V_Suite_Common
 
+''' <summary>
+''' Each job collects from the stand-in Hyper-V host (this machine: VMs WEB01 and SQL01) into a
+''' report database, as 015 calls the collectors: properties, then CollectData, which returns
+''' when the progress dialog has run PrepareReport.
+''' </summary>
 Public Class CollectorTests
 
     Private Shared ReadOnly ThisHost As String = Environment.MachineName
 
-    Private Shared Sub ForHost()
-        mVariables.IS_RESOURCE_DOMAIN = False : mVariables.IS_RESOURCE_HOST = True : mVariables.IS_RESOURCE_VM = False
+    Private Shared Sub Collect(ByVal collector As Object, ByVal db As ReportDatabase, ByVal tab As String, Optional ByVal vm As String = Nothing, Optional ByVal host As String = Nothing, Optional ByVal scanOption As Short = 0)
+        mVariables.IS_RESOURCE_DOMAIN = (vm Is Nothing AndAlso host Is Nothing AndAlso scanOption > 0)
+        mVariables.IS_RESOURCE_VM = vm IsNot Nothing
+        mVariables.IS_RESOURCE_HOST = Not mVariables.IS_RESOURCE_DOMAIN AndAlso Not mVariables.IS_RESOURCE_VM
+        collector.AppPath = db.Folder & "\"
+        collector.DomainName = "WORKGROUP"
+        collector.HostName = If(host, ThisHost)
+        If vm IsNot Nothing Then collector.VMName = vm
+        collector.CollectData("Report", "Report", tab, db.File, scanOption, True, 1)
+    End Sub
+
+    Private Shared Function VMs(ByVal db As ReportDatabase, ByVal table As String) As String()
+        Return db.Rows("select [VM Name] from " & table & " order by [VM Name]").Select(Function(r) r("VM Name")).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub SummaryOfAHostHasARowForEachVMAndItsStatus()
+        Using db As New ReportDatabase(Schema.SummaryInfo)
+            Collect(New VMSummaryInfo(), db, "Summary")
+            Dim rows = db.Rows("select * from tblSummaryInfo order by [VM Name]")
+            Assert.Equal({"SQL01", "WEB01"}, rows.Select(Function(r) r("VM Name")).ToArray())
+            Assert.Equal("Running", rows(1)("State"))
+            Assert.Equal("OK", rows(1)("Heartbeat"))
+            Assert.Equal("No", rows(1)("Clustered"))
+            Assert.Equal("D", db.Rows("select ReportStatus from tblStatus")(0)("ReportStatus"))
+        End Using
     End Sub
 
     <Fact>
-    Public Sub MemoryOfAHostIsWrittenForEachVM()
-        Using db As New ReportDatabase("Create table [tblMemoryStatus] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(255), [Startup Memory (MB)] Text(255), [Dynamic Memory Enabled] Text(255), [Minimum Memory (MB)] Text(255), [Maximum Memory (MB)] Text(255), [Assigned Memory (MB)] Text(255), [Memory Buffer (%)] Text(255), [Memory Weight] Text(255), [Memory Demand (MB)] Text(255), [Status] Text(255), [Status Recorded as on] Date)")
-            ForHost()
-            Dim c As New VMMemoryStatusInfo()
-            c.AppPath = db.Folder & "\"
-            c.HostName = ThisHost
-            c.DomainName = "WORKGROUP"
-            c.CollectData("Memory", "Memory", "Summary", db.File, 0, True, 1)
-            Dim rows = db.Rows("select * from tblMemoryStatus order by [VM Name]")
-            Console.WriteLine(db.Log)
-            Assert.Equal({"SQL01", "WEB01"}, rows.Select(Function(r) r("VM Name")).ToArray())
-            Assert.Equal("D", db.Rows("select * from tblStatus")(0)("ReportStatus"))
+    Public Sub ManagementActionsOfOneVM()
+        Using db As New ReportDatabase(Schema.ManagementInfo)
+            Collect(New VMSummaryInfo(), db, "Management", vm:="WEB01")
+            Dim rows = db.Rows("select * from tblManagementInfo")
+            Assert.Single(rows)
+            Assert.NotEqual("", rows(0)("Automatic Start Action"))
+            Assert.Equal("WEB01", db.Rows("select Src from tblStatus")(0)("Src"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CurrentStatusOfAHost()
+        Using db As New ReportDatabase(Schema.CurrentStatus)
+            Collect(New VMCurrentStatusInfo(), db, "Summary")
+            Dim rows = db.Rows("select * from tblCurrentStatus where [VM Name] = 'WEB01'")
+            Assert.NotEqual("", rows.Single()("Up Time"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReplicationOfAHost()
+        Using db As New ReportDatabase(Schema.ReplicationInfo)
+            Collect(New VMReplicationStatusInfo(), db, "Summary")
+            Assert.Equal({"SQL01", "WEB01"}, VMs(db, "tblReplicationInfo"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MemoryOfAHost()
+        Using db As New ReportDatabase(Schema.MemoryStatus)
+            Collect(New VMMemoryStatusInfo(), db, "Summary")
+            Assert.Equal({"SQL01", "WEB01"}, VMs(db, "tblMemoryStatus"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NetworkingOfAHost()
+        Using db As New ReportDatabase(Schema.NetworkingStatus)
+            Collect(New VMNetworkingStatusInfo(), db, "Summary")
+            Assert.Contains("WEB01", VMs(db, "tblVMNetworkingStatus"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ProcessorOfAHost()
+        Using db As New ReportDatabase(Schema.ProcessorInfo)
+            Collect(New VMProcessorInfo(), db, "Summary")
+            Assert.Contains("WEB01", VMs(db, "tblProcessorInfo"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HardDisksOfAHost()
+        Using db As New ReportDatabase(Schema.HardDiskInfo)
+            Collect(New VMHardDiskInfo(), db, "Summary")
+            Assert.Contains("WEB01", VMs(db, "tblHardDiskInfo"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IntegrationServicesOfAHost()
+        Using db As New ReportDatabase(Schema.IntegrationServices)
+            Collect(New VMIntegerationServicesInfo(), db, "Summary")
+            Assert.Contains("WEB01", VMs(db, "tblIntegerationServices"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DVDDrivesOfAHost()
+        Using db As New ReportDatabase(Schema.DVDDriveInfo)
+            Collect(New VMDVDDriveInfo(), db, "Summary")
+            Assert.Contains("WEB01", VMs(db, "tblVMDVDDriveInfo"))
+        End Using
+    End Sub
+
+    ''' <summary>Every tab of the snapshots report, for a whole host.</summary>
+    <Theory>
+    <InlineData("Summary", "tblSnapshotsInfo", Schema.SnapshotsInfo)>
+    <InlineData("Memory", "tblSnapshotMemoryInfo", Schema.SnapshotMemoryInfo)>
+    <InlineData("Network", "tblSnapshotNetworkInfo", Schema.SnapshotNetworkInfo)>
+    <InlineData("Processor", "tblSnapshotProcessorInfo", Schema.SnapshotProcessorInfo)>
+    <InlineData("Replication", "tblSnapshotReplicationInfo", Schema.SnapshotReplicationInfo)>
+    <InlineData("Integration Services", "tblSnapshotIntegrationInfo", Schema.SnapshotIntegrationInfo)>
+    <InlineData("Management Actions", "tblSnapshotManagementInfo", Schema.SnapshotManagementInfo)>
+    <InlineData("Show All", "tblSnapshotAllInfo", Schema.SnapshotAllInfo)>
+    Public Sub SnapshotsOfAHost(ByVal tab As String, ByVal table As String, ByVal createTable As String)
+        Using db As New ReportDatabase(createTable)
+            Collect(New VMSnapshotsInfo(), db, tab)
+            Assert.Contains("WEB01", VMs(db, table))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub VMSettingsOfAHostMakeAColumnForEachVM()
+        Using db As New ReportDatabase()
+            Collect(New VMSettingsInfo(), db, "VMSettings")
+            Dim rows = db.Rows("select * from [" & ThisHost & "-tblAllSettingInfo]")
+            Assert.True(rows.Count > 0)
+            Assert.True(rows(0).ContainsKey("WEB01"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnUnknownHostIsRecordedAsAnError()
+        Using db As New ReportDatabase(Schema.SummaryInfo)
+            Collect(New VMSummaryInfo(), db, "Summary", host:="NOSUCHHOST")
+            Assert.Empty(db.Rows("select * from tblSummaryInfo"))
+            Assert.Equal("NOSUCHHOST", db.Rows("select Src from tblError")(0)("Src"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADomainSummaryCollectsItsChosenHosts()
+        Using db As New ReportDatabase(Schema.CurrentStatus, Schema.DomainSummaryHostsList)
+            db.Execute("insert into tblDomainSummaryHostsList (DomainName, [Host Name]) values ('WORKGROUP', '" & ThisHost & "')")
+            Collect(New VMCurrentStatusInfo(), db, "Summary", scanOption:=1)
+            Assert.Equal({"SQL01", "WEB01"}, VMs(db, "tblCurrentStatus"))
+            Assert.Equal("WORKGROUP", db.Rows("select Src from tblStatus")(0)("Src"))
         End Using
     End Sub
 End Class

@@ -49,6 +49,12 @@ Public Class ReportDatabase
         Return result
     End Function
 
+    Public Sub Execute(ByVal sql As String)
+        Dim cn As Object = Open()
+        cn.Execute(sql, , 128)
+        cn.Close()
+    End Sub
+
     Public ReadOnly Property Log As String
         Get
             Dim logFile As String = Path.Combine(Folder, "Hyper-V", "ARKWEHyperVErrorLog.Log")
