@@ -14,10 +14,10 @@ namespace Azure_Management_Suite_Analyzer
     {
 
         /// <summary>
-        /// This is the base name of the shared SQL Server database. In Single mode, a dash and the
+        /// This is the base name of the shared SQL Server database. In MultipleDB (per-machine) mode, a dash and the
         /// machine name are appended.
         /// </summary>
-        public const string AZURE_SQLDBNAME = "SELLETOAzure";
+        public const string AZURE_SQLDBNAME = "ARKWEAzure";
         /// <summary>
         /// This module name is attached to every log entry written by this class.
         /// </summary>
@@ -69,7 +69,7 @@ namespace Azure_Management_Suite_Analyzer
                 }
                 if (IsSuccess)
                 {
-                    if (Common.OpenMDBConnection(MDBName, "CheckDB", ref objOleDBconn))
+                    if (Common.OpenMDBConnection(MDBName, "CheckDB", out objOleDBconn))
                     {
                         // The table list is read once before the switch, so tables created within
                         // this call are not seen by later checks in the same call.
@@ -408,7 +408,7 @@ namespace Azure_Management_Suite_Analyzer
                 }
                 if (IsSuccess)
                 {
-                    if (Common.OpenSQLiteConnection(DBName, "CheckSQLiteDB", ref sqliteconnection))
+                    if (Common.OpenSQLiteConnection(DBName, "CheckSQLiteDB", out sqliteconnection))
                     {
                         mylist = Common.GetTableNamesinSQLite(sqliteconnection);
                         switch (ResourceName)
@@ -1200,7 +1200,7 @@ namespace Azure_Management_Suite_Analyzer
             try
             {
                 // On any other back end the method returns false without touching a server.
-                if (Common.BackEndDatabase == Common.DatabaseOption.MicrosoftSQL)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     strQuery = "Select count(*) from sys.databases where name= @DBName";
                     if (Common.OpenSQLConnection("Master", out objSQLConnection, "CheckSQLExistense"))
@@ -1256,7 +1256,7 @@ namespace Azure_Management_Suite_Analyzer
             {
                 // Only the SQL Server back end gets a prefix. Every other back end gets an empty
                 // string.
-                if (Common.BackEndDatabase == Common.DatabaseOption.MicrosoftSQL)
+                if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     strTbleName = Common.TenantName;
                     // The tenant domain suffix and all dots are stripped before the user name is
@@ -1322,10 +1322,10 @@ namespace Azure_Management_Suite_Analyzer
             {
                 SQLDBName = AZURE_SQLDBNAME;
 
-                // In Single mode the machine name is appended to the base database name. For
+                // In MultipleDB (per-machine) mode the machine name is appended to the base database name. For
                 // example, on machine PC01 the name is the base name followed by -PC01. In any
                 // other mode every machine shares the base name.
-                if (Common.SQLDatabaseCreated == Common.SQLDatabaseCreation.Single)
+                if (Common.SQLDatabaseCreated == Common.SQLDatabaseCreation.MultipleDB)
                 {
                     SQLDBName = SQLDBName + "-" + System.Environment.MachineName;
                 }
@@ -1350,7 +1350,7 @@ namespace Azure_Management_Suite_Analyzer
             {
                 SQLDBName = AZURE_SQLDBNAME;
 
-                if (Common.SQLDatabaseCreated == Common.SQLDatabaseCreation.Single)
+                if (Common.SQLDatabaseCreated == Common.SQLDatabaseCreation.MultipleDB)
                 {
                     SQLDBName = SQLDBName + "-" + System.Environment.MachineName;
                 }

@@ -2,7 +2,7 @@ using Azure_Management_Suite_Collection;
 using System;
 using System.Data;
 using System.Threading.Tasks;
-using SELLETO_AzureCommon;
+using Azure_Management_Suite_Common;
 
 namespace Azure_Management_Suite_Analyzer
 {

@@ -190,9 +190,10 @@ namespace Azure_Management_Suite_Analyzer
             get
             {
                 string strsqlQuery = "";
-                // These three reports get no session filter, so their query reads rows from every
-                // collection session in the table, not only the latest one.
-                if (ReportName != "Usage Timeline History" && ReportName != "User Log on/off History" && ReportName != "Password Change Report")
+                // These history reports get no session filter, so their query reads rows from every
+                // collection session in the table, not only the latest one. The up-time tables have
+                // no [Session Index] column.
+                if (ReportName != "Usage Timeline History" && ReportName != "User Log on/off History" && ReportName != "Password Change Report" && ReportName != "UP Time History" && ReportName != "UP Time History (Classic)")
                 {
                     // The value is sessionIndex as it stands when Query is read. It stays 0 until
                     // CollectReport has finished, so read Query after the collection. For session

@@ -1653,7 +1653,7 @@ namespace Azure_Management_Suite_Collection
         /// location and then the five uptime columns. The caller prefixes it with subscription id,
         /// subscription name and resource group.
         /// </summary>
-        private List<string> GetVMRoleUptimeDetails(HostedServiceGetDetailedResponse objDetailedResponse, string strResourceGroup, string subscriptionId, string accessToken, dynamic objQueryHandle)
+        internal List<string> GetVMRoleUptimeDetails(HostedServiceGetDetailedResponse objDetailedResponse, string strResourceGroup, string subscriptionId, string accessToken, dynamic objQueryHandle)
         {
             IList<Role> lstRole;
             string strRoleName = "";

@@ -96,7 +96,7 @@ namespace Azure_Management_Suite_Collection
 							if (ReportName == "File Shares and Directories")
 							{
 								List<FileShareDirectory> lstFileShareDirectory = new List<FileShareDirectory>(); 
-								GetDirsRecusivly(rootDirectory, ref lstFileShareDirectory);
+								ProcessDirectoryDetails(rootDirectory, ref lstFileShareDirectory);
 								
 								foreach (FileShareDirectory fileshareDirectory in lstFileShareDirectory)
 								{
@@ -127,7 +127,7 @@ namespace Azure_Management_Suite_Collection
 							else if (ReportName == "File Shares and Files")
 							{
 								List<FileDetails> lstFileDetails = new List<FileDetails>(); 
-								GetFiles(rootDirectory, ref lstFileDetails);
+								ProcessFileDetails(rootDirectory, ref lstFileDetails);
 								
 								foreach (FileDetails fileDetails in lstFileDetails)
 								{

@@ -97,7 +97,7 @@ namespace Azure_Management_Suite_Collection
                               if (ReportName == "File Shares and Directories")
                               {
                                   List<FileShareDirectory> fileShareDirectories = new List<FileShareDirectory>();
-                                  qw(rootDir, ref fileShareDirectories);
+                                  ProcessDirectoryDetails(rootDir, ref fileShareDirectories);
                                   foreach (FileShareDirectory fs in fileShareDirectories)
                                   {
                                       sb.Clear();
@@ -128,7 +128,7 @@ namespace Azure_Management_Suite_Collection
                               else if (ReportName == "File Shares and Files")
                               {
                                   List<FileDetails> fileDetails = new List<FileDetails>();
-                                  qx(rootDir, ref fileDetails);
+                                  ProcessFileDetails(rootDir, ref fileDetails);
                                   foreach (FileDetails fs in fileDetails)
                                   {
                                       sb.Clear();

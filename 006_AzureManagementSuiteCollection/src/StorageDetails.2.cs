@@ -36,7 +36,7 @@ namespace Azure_Management_Suite_Collection
                 string accessToken = "";
                 LogService.WriteToLog(MODULE_NAME, "GetStorageDetails", new string[] { "Selected Report: " + ReportName });
                 Generatedon = DateTime.Now;
-                StorageDiagnostics();
+                GetSessionIndex();
                 // One token is fetched up front and reused for every subscription and report step,
                 // so a long run depends on it staying valid.
                 accessToken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
@@ -52,7 +52,7 @@ namespace Azure_Management_Suite_Collection
                         // Account and SAS details are collected before blob details for each
                         // subscription.
                         await GetSASlistForStorageAccounts(accessToken, strSubscriptionId);
-                        await GetBlobDetailsForStorageAccounts(accessToken, strSubscriptionId);
+                        await GetStorageAccounts(accessToken, strSubscriptionId);
 
                     }
                     else if (ReportName == "Blobs SAS")
@@ -61,7 +61,7 @@ namespace Azure_Management_Suite_Collection
                     }
                     else if (ReportName == "Queues")
                     {
-                        await GetQueueDetails(accessToken, strSubscriptionId);
+                        await GetQueues(accessToken, strSubscriptionId);
                     }
 
                     else if (ReportName == "Queues Storage Summary")
@@ -74,7 +74,7 @@ namespace Azure_Management_Suite_Collection
                     }
                     else if (ReportName == "File Shares and Directories" || ReportName == "File Shares and Files")
                     {
-                        await GetFileShareDetails(accessToken, strSubscriptionId);
+                        await GetStorageFileShares(accessToken, strSubscriptionId);
                     }
                 }
             }
@@ -94,8 +94,8 @@ namespace Azure_Management_Suite_Collection
             try
             {
                 await DisplayStatus.AppendProgressStatus("", "Collecting storage details for the " + strSubscriptionId.Value + " Subscription");
-                await GetAccountDetailsForStorageAccounts(accessToken, strSubscriptionId);
-                await GetSasDetailsForStorageAccounts(accessToken, strSubscriptionId);
+                await GetAzureRmBlobStorage(accessToken, strSubscriptionId);
+                await GetClassicBlobStorage(accessToken, strSubscriptionId);
 
             }
             catch (Exception exp)

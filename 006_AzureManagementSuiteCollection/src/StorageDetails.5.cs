@@ -28,7 +28,7 @@ namespace Azure_Management_Suite_Collection
 			try
 			{
 				await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
-				obj = base.GetObjectofDatabase(base.DatabaseName, "GetAzureRmBlobStorage");
+				obj = base.GetObjectofDatabase(DatabaseName, "GetAzureRmBlobStorage");
 				await DisplayStatus.AppendProgressStatus("", "Collecting Storage Accounts for the " + kvpSubscriptionId.Value + " Subscription");
 				TokenCloudCredentials tokenCloudCredentials = new TokenCloudCredentials(kvpSubscriptionId.Key, accessToken);
 				StorageManagementClient storageManagementClient = new StorageManagementClient(tokenCloudCredentials);
@@ -51,7 +51,7 @@ namespace Azure_Management_Suite_Collection
 					foreach (CloudBlobContainer cloudBlobContainer in new Microsoft.WindowsAzure.Storage.CloudStorageAccount(new Microsoft.WindowsAzure.Storage.Auth.StorageCredentials(text2, key), true).CreateCloudBlobClient().ListContainers(null, ContainerListingDetails.None))
 					{
 						List<IListBlobItem> list = new List<IListBlobItem>();
-						base.ListBlob(cloudBlobContainer, ref list);
+						ProcessDirectoryBlobs(cloudBlobContainer, ref list);
 						foreach (IListBlobItem listBlobItem in list)
 						{
 							string text3 = string.Empty;
@@ -60,11 +60,11 @@ namespace Azure_Management_Suite_Collection
 								// For SQL Server the generation time is reformatted and parsed
 								// back through the current culture, then concatenated with that
 								// culture's default DateTime text inside quotes.
-								string s = base.Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
+								string s = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
 								DateTime dateTime = Convert.ToDateTime(s, CultureInfo.CurrentCulture.DateTimeFormat);
 								text3 = string.Concat(new object[]
 								{
-									",", base.SessionIndex, ",'",
+									",", SessionIndex, ",'",
 									dateTime, "'"
 								});
 							}
@@ -74,8 +74,8 @@ namespace Azure_Management_Suite_Collection
 								// rather than wrapping it in quotes here.
 								text3 = string.Concat(new object[]
 								{
-									",", base.SessionIndex, ",",
-									base.ReplaceQuoteSqlite(base.Generatedon.ToString("yyyy-MM-dd HH:mm:ss"))
+									",", SessionIndex, ",",
+									base.ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"))
 								});
 							}
 							// The builder is shared across all blobs, so it is cleared before each
@@ -88,7 +88,7 @@ namespace Azure_Management_Suite_Collection
 								// Every row lists the caller's Fields followed by two fixed
 								// columns, so the values appended below must match Fields in count
 								// and order, with session and timestamp last.
-								stringBuilder.Append("Insert Into " + base.TableName + "(" + base.Fields + ",[Session Index],[Status Recorded as on]) Values (");
+								stringBuilder.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
 								stringBuilder.Append(base.ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
 								stringBuilder.Append(base.ReplaceQuoteSqlite(kvpSubscriptionId.Key) + ",");
 								stringBuilder.Append(base.ReplaceQuoteSqlite(text) + ",");
@@ -96,7 +96,7 @@ namespace Azure_Management_Suite_Collection
 								stringBuilder.Append(base.ReplaceQuoteSqlite(storageAccount.Location) + ",");
 								stringBuilder.Append(base.ReplaceQuoteSqlite(cloudBlobContainer.Name) + ",");
 								stringBuilder.Append(base.ReplaceQuoteSqlite(cloudBlobContainer.Uri.AbsolutePath) + ",");
-								base.FetchBlobProperties(listBlobItem, ref stringBuilder);
+								GetBlobDetails(listBlobItem, ref stringBuilder);
 								string text4 = stringBuilder.ToString();
 								// FetchBlobProperties leaves the statement ending in ')'; the
 								// trailing parentheses are stripped so the session index and
@@ -136,7 +136,7 @@ namespace Azure_Management_Suite_Collection
 			try
 			{
 				await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
-				obj = base.GetObjectofDatabase(base.DatabaseName, "GetClassicBlobStorage");
+				obj = base.GetObjectofDatabase(DatabaseName, "GetClassicBlobStorage");
 				await DisplayStatus.AppendProgressStatus("", "Collecting Storage Accounts for the " + kvpSubscriptionId.Value + " Subscription");
 				try
 				{
@@ -156,17 +156,17 @@ namespace Azure_Management_Suite_Collection
 						foreach (CloudBlobContainer cloudBlobContainer in cloudBlobClient.ListContainers(null, ContainerListingDetails.None))
 						{
 							List<IListBlobItem> list = new List<IListBlobItem>();
-							base.ListBlob(cloudBlobContainer, ref list);
+							ProcessDirectoryBlobs(cloudBlobContainer, ref list);
 							foreach (IListBlobItem listBlobItem in list)
 							{
 								string text2 = string.Empty;
 								if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
 								{
-									string s = base.Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
+									string s = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
 									DateTime dateTime = Convert.ToDateTime(s, CultureInfo.CurrentCulture.DateTimeFormat);
 									text2 = string.Concat(new object[]
 									{
-										",", base.SessionIndex, ",'",
+										",", SessionIndex, ",'",
 										dateTime, "'"
 									});
 								}
@@ -177,14 +177,14 @@ namespace Azure_Management_Suite_Collection
 									// CleanString.
 									text2 = string.Concat(new object[]
 									{
-										",", base.SessionIndex, ",'",
-										base.Generatedon.ToString("yyyy-MM-dd HH:mm:ss"), "'"
+										",", SessionIndex, ",'",
+										Generatedon.ToString("yyyy-MM-dd HH:mm:ss"), "'"
 									});
 								}
 								if (listBlobItem.GetType() != typeof(CloudBlobDirectory))
 								{
 									stringBuilder.Clear();
-									stringBuilder.Append("Insert Into " + base.TableName + "(" + base.Fields + ",[Session Index],[Status Recorded as on]) Values (");
+									stringBuilder.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
 									stringBuilder.Append(base.ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
 									stringBuilder.Append(base.ReplaceQuoteSqlite(kvpSubscriptionId.Key) + ",");
 									// Classic accounts have no resource group, so a single space
@@ -194,7 +194,7 @@ namespace Azure_Management_Suite_Collection
 									stringBuilder.Append(base.ReplaceQuoteSqlite(storageAccount.Properties.Location) + ",");
 									stringBuilder.Append(base.ReplaceQuoteSqlite(cloudBlobContainer.Name) + ",");
 									stringBuilder.Append(base.ReplaceQuoteSqlite(cloudBlobContainer.Uri.AbsolutePath) + ",");
-									base.FetchBlobProperties(listBlobItem, ref stringBuilder);
+									GetBlobDetails(listBlobItem, ref stringBuilder);
 									string text3 = stringBuilder.ToString();
 									// Same trimming as the Resource Manager path: the closing
 									// parentheses from FetchBlobProperties are removed before the

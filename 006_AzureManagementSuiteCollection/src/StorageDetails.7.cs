@@ -31,7 +31,7 @@ namespace Azure_Management_Suite_Collection
                 await GetClassicQueues(accessToken, kvpSubscriptionId);
 
                 // Get all queues under managed storage accounts in the subscription
-                await GetmanagedQueues(accessToken, kvpSubscriptionId);
+                await GetAzureRmQueues(accessToken, kvpSubscriptionId);
             }
             catch (Exception ex)
             {

@@ -256,10 +256,10 @@ namespace Azure_Management_Suite_Collection
                             sbInsert.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
                             sbInsert.Append(ReplaceQuoteSqlite(fileService.Name) + ",");
                             sbInsert.Append(ReplaceQuoteSqlite("") + ",");
-                            if (fileService.Properties.ShareQuota == null)
+                            if (fileService.Properties.Quota == null)
                                 pershare = "0";
                             else
-                                pershare = fileService.Properties.ShareQuota.ToString();
+                                pershare = fileService.Properties.Quota.ToString();
                             sbInsert.Append(ReplaceQuoteSqlite(pershare) + ",");
                             sbInsert.Append(ReplaceQuoteSqlite("") + ",");
                             sbInsert.Append(ReplaceQuoteSqlite(createdDate.ToString()) + ",");

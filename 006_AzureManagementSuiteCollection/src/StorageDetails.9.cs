@@ -28,7 +28,7 @@ namespace Azure_Management_Suite_Collection
 {
     public partial class StorageDetails : CommonClass
     {
-        public async Task GetAzureRmBlobStorage(string accessToken, KeyValuePair<string, string> kvpSubscriptionId)
+        public async Task GetAzureRmFileSharesSummary(string accessToken, KeyValuePair<string, string> kvpSubscriptionId)
         {
 
             dynamic databaseObject = null;
@@ -58,7 +58,7 @@ namespace Azure_Management_Suite_Collection
 
                     // The resource group is taken from the account's resource Id, as the keys call
                     // needs group and account name.
-                    resourceGroupName = kc("resourceGroups", account.Id);
+                    resourceGroupName = GetDetailsFromID("resourceGroups", account.Id);
                     resourceName = account.Name;
                     var prop = await storageClient.StorageAccounts.ListKeysAsync(resourceGroupName, resourceName, cancellationToken: System.Threading.CancellationToken.None);
 
@@ -107,8 +107,8 @@ namespace Azure_Management_Suite_Collection
                         objSBsql.Clear();
 
                         objSBsql.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
-                        objSBsql.Append(jz(cloudshare.Name) + ",");
-                        objSBsql.Append(jz(cloudshare.Uri.AbsoluteUri) + ",");
+                        objSBsql.Append(ReplaceQuoteSqlite(cloudshare.Name) + ",");
+                        objSBsql.Append(ReplaceQuoteSqlite(cloudshare.Uri.AbsoluteUri) + ",");
 
                         // A share with no reported quota is stored as 0 rather than NULL.
                         if (cloudshare.Properties.Quota.HasValue)
@@ -123,16 +123,16 @@ namespace Azure_Management_Suite_Collection
                         CloudFileDirectory rootDir = cloudshare.GetRootDirectoryReference();
                         // Walks the share from its root and adds into both counters by reference;
                         // they start at zero per share so totals never carry over between shares.
-                        qt(rootDir, ref iShareFilesCount, ref iShareFilesSize);
+                        ProcessDirectory(rootDir, ref iShareFilesCount, ref iShareFilesSize);
 
                         objSBsql.Append(iShareFilesCount + ",");
                         objSBsql.Append(iShareFilesSize + ",");
 
-                        objSBsql.Append(jz(resourceName) + ",");
-                        objSBsql.Append(jz(resourceGroupName) + ",");
+                        objSBsql.Append(ReplaceQuoteSqlite(resourceName) + ",");
+                        objSBsql.Append(ReplaceQuoteSqlite(resourceGroupName) + ",");
 
-                        objSBsql.Append(jz(kvpSubscriptionId.Value) + ",");
-                        objSBsql.Append(jz(kvpSubscriptionId.Key));
+                        objSBsql.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
+                        objSBsql.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Key));
                         string strSql = objSBsql.ToString();
                         // The row text is built with no closing parenthesis, so this TrimEnd
                         // removes nothing unless the last appended value itself ends in ')'; in
@@ -169,7 +169,7 @@ namespace Azure_Management_Suite_Collection
         /// Classic (service management) counterpart: same row layout, but the group column holds
         /// _locationname, which stays empty for every row.
         /// </summary>
-        public async Task GetClassicFileShares(string accessToken, KeyValuePair<string, string> kvpSubscriptionId)
+        public async Task GetClassicFileSharesSummary(string accessToken, KeyValuePair<string, string> kvpSubscriptionId)
         {
             dynamic databaseObject = null;
             StringBuilder objSBsql = new StringBuilder();
@@ -233,8 +233,8 @@ namespace Azure_Management_Suite_Collection
 
                             objSBsql.Clear();
                             objSBsql.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
-                            objSBsql.Append(jz(cloudshare.Name) + ",");
-                            objSBsql.Append(jz(cloudshare.Uri.AbsoluteUri) + ",");
+                            objSBsql.Append(ReplaceQuoteSqlite(cloudshare.Name) + ",");
+                            objSBsql.Append(ReplaceQuoteSqlite(cloudshare.Uri.AbsoluteUri) + ",");
                             if (cloudshare.Properties.Quota.HasValue)
                             {
                                 objSBsql.Append(cloudshare.Properties.Quota.Value + ",");
@@ -245,14 +245,14 @@ namespace Azure_Management_Suite_Collection
                             }
 
                             CloudFileDirectory rootDir = cloudshare.GetRootDirectoryReference();
-                            qt(rootDir, ref iShareFilesCount, ref iShareFilesSize);
+                            ProcessDirectory(rootDir, ref iShareFilesCount, ref iShareFilesSize);
 
                             objSBsql.Append(iShareFilesCount + ",");
                             objSBsql.Append(iShareFilesSize + ",");
-                            objSBsql.Append(jz(_azurestoragename) + ",");
-                            objSBsql.Append(jz(_locationname) + ",");
-                            objSBsql.Append(jz(kvpSubscriptionId.Value) + ",");
-                            objSBsql.Append(jz(kvpSubscriptionId.Key));
+                            objSBsql.Append(ReplaceQuoteSqlite(_azurestoragename) + ",");
+                            objSBsql.Append(ReplaceQuoteSqlite(_locationname) + ",");
+                            objSBsql.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
+                            objSBsql.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Key));
                             string strSql = objSBsql.ToString();
                             strSql = strSql.TrimEnd(')');
                             strSql = strSql + strGeneratedon + ")";

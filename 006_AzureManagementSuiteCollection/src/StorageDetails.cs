@@ -225,7 +225,7 @@ namespace Azure_Management_Suite_Collection
                     do
                     {
                         // Each pass asks for the full container list of the account.
-                        IEnumerable<CloudBlobContainer> blobResponse = await blobClient.ListContainersAsync();
+                        IEnumerable<CloudBlobContainer> blobResponse = (await blobClient.ListContainersSegmentedAsync(null)).Results;
                         if (blobResponse.Count<CloudBlobContainer>() > 0)
                         {
                             List<CloudStorageBlobItem> listStorageBlobItems = new List<CloudStorageBlobItem>();
@@ -318,7 +318,7 @@ namespace Azure_Management_Suite_Collection
 
                     do
                     {
-                        IEnumerable<CloudBlobContainer> blobResponse = await blobClient.ListContainersAsync();
+                        IEnumerable<CloudBlobContainer> blobResponse = (await blobClient.ListContainersSegmentedAsync(null)).Results;
                         if (blobResponse.Count<CloudBlobContainer>() > 0)
                         {
                             List<CloudStorageBlobItem> listStorageBlobItems = new List<CloudStorageBlobItem>();
@@ -396,7 +396,7 @@ namespace Azure_Management_Suite_Collection
 
                     do
                     {
-                        IEnumerable<CloudBlobContainer> blobResponse = await blobClient.ListContainersAsync();
+                        IEnumerable<CloudBlobContainer> blobResponse = (await blobClient.ListContainersSegmentedAsync(null)).Results;
                         if (blobResponse.Count<CloudBlobContainer>() > 0)
                         {
                             List<CloudStorageBlobItem> listStorageBlobItems = new List<CloudStorageBlobItem>();
@@ -659,7 +659,7 @@ namespace Azure_Management_Suite_Collection
 
                     do
                     {
-                        IEnumerable<CloudQueue> queueResponse = await queueClient.ListQueuesAsync();
+                        IEnumerable<CloudQueue> queueResponse = (await queueClient.ListQueuesSegmentedAsync(null)).Results;
                         if (queueResponse.Count<CloudQueue>() > 0)
                         {
                             List<CloudStorageQueueItem> listStorageQueueItems = new List<CloudStorageQueueItem>();
@@ -757,7 +757,7 @@ namespace Azure_Management_Suite_Collection
 
                     do
                     {
-                        IEnumerable<Microsoft.WindowsAzure.Storage.Table.CloudTable> tableData = await tableClient.ListTablesAsync();
+                        IEnumerable<Microsoft.WindowsAzure.Storage.Table.CloudTable> tableData = (await tableClient.ListTablesSegmentedAsync(null)).Results;
 
                         foreach (Microsoft.WindowsAzure.Storage.Table.CloudTable item in tableData)
                         {
@@ -901,8 +901,8 @@ namespace Azure_Management_Suite_Collection
                         subobjWCON.DiskIops = itemColl.DiskIOPSReadWrite.ToString();
                         subobjWCON.DiskReadIops = itemColl.DiskIOPSReadOnly.ToString();
 
-                        subobjWCON.VMStorageType = itemColl.Properties.AccountType.ToString();
-                        encryptedFlag = itemColl.IsEncrypted.ToString();
+                        subobjWCON.VMStorageType = itemColl.Sku.Name.ToString();
+                        encryptedFlag = (itemColl.EncryptionSettings != null && itemColl.EncryptionSettings.Enabled == true).ToString();
 
                         if (encryptedFlag == "false")
                         {
@@ -918,8 +918,8 @@ namespace Azure_Management_Suite_Collection
                         subobjWCON.Location = itemColl.Location;
                         // Convert.ToString gives the .NET text of the flag, which is what the
                         // Encrypted column stores.
-                        subobjWCON.IsEncrypted = Convert.ToString(itemColl.IsEncrypted);
-                        subobjWCON.DiskState = itemColl.Properties.DiskState;
+                        subobjWCON.IsEncrypted = Convert.ToString(itemColl.EncryptionSettings != null && itemColl.EncryptionSettings.Enabled == true);
+                        subobjWCON.DiskState = itemColl.ProvisioningState;
                         // The same disk object is added to both lists, so a change through one
                         // list is seen through the other.
                         objWCON.listProductionWCON.Add(subobjWCON);
@@ -946,11 +946,11 @@ namespace Azure_Management_Suite_Collection
                             myCommand.Parameters.Add(new SQLiteParameter("DiskIOps", subobjWCON.DiskIops));
                             myCommand.Parameters.Add(new SQLiteParameter("DiskReadIOps", subobjWCON.DiskReadIops));
                             myCommand.Parameters.Add(new SQLiteParameter("Encrypted", subobjWCON.IsEncrypted));
-                            // All rows of this run share SessionIndex and the static
-                            // CommonClass.GeneratedOn, so a report can select one collection by
+                            // All rows of this run share SessionIndex and
+                            // Generatedon, so a report can select one collection by
                             // either value.
                             myCommand.Parameters.Add(new SQLiteParameter("SessionIndex", SessionIndex));
-                            myCommand.Parameters.Add(new SQLiteParameter("GeneratedOn", CommonClass.GeneratedOn));
+                            myCommand.Parameters.Add(new SQLiteParameter("GeneratedOn", Generatedon));
 
                             // The connection is opened only when it is not open already.
                             if (myConnection.State != System.Data.ConnectionState.Open)
@@ -1039,7 +1039,7 @@ namespace Azure_Management_Suite_Collection
                     string checkTag = "";
 
                     // The tag decides which branch and which list the account goes to.
-                    checkTag = item.ProductionEnvironmentTag();
+                    checkTag = item.Tags != null && item.Tags.ContainsKey("Environment") ? item.Tags["Environment"] : "";
                     subobjWCON = new StorageDetailsProductionServers();
                     subobjNonProductionServer = new StorageDetailsNonProductionServers();
                     subobjWCON.Location = item.Location;
@@ -1067,10 +1067,9 @@ namespace Azure_Management_Suite_Collection
                     // is written from the property's default.
                     if (string.Compare(checkTag, "Non-Prod", true) == 0)
                     {
-                        // In this branch only the boot diagnostics flag is checked; the production
-                        // branch also requires a diagnostics profile. A null flag counts as
-                        // disabled.
-                        if ((getDetails.Properties.BootDiagnosticsEnabled == (bool?)true))
+                        // Diagnostics count as enabled when the account has a table endpoint, where
+                        // diagnostics logs are written.
+                        if ((getDetails.Properties.PrimaryEndpoints?.Table != null))
                         {
                             DiagnosticsStatusFlag = "Enabled";
                             objWCON.diagnosticStatusCount += 1;
@@ -1115,9 +1114,9 @@ namespace Azure_Management_Suite_Collection
                     }
                     else
                     {
-                        // Production accounts count as diagnostics-enabled only with a diagnostics
-                        // profile and a boot diagnostics flag of true.
-                        if ((getDetails.Properties.DiagnosticsProfile != null && getDetails.Properties.BootDiagnosticsEnabled == (bool?)true))
+                        // Production accounts count as diagnostics-enabled only with endpoints and
+                        // a table endpoint among them.
+                        if ((getDetails.Properties.PrimaryEndpoints != null && getDetails.Properties.PrimaryEndpoints.Table != null))
                         {
                             DiagnosticsStatusFlag = "Enabled";
                             objWCON.diagnosticStatusCount += 1;
@@ -1192,7 +1191,7 @@ namespace Azure_Management_Suite_Collection
                         // The same SessionIndex and GeneratedOn as the disk rows, so one run's
                         // rows can be joined across tables.
                         myCommand.Parameters.Add(new SQLiteParameter("SessionIndex", SessionIndex));
-                        myCommand.Parameters.Add(new SQLiteParameter("GeneratedOn", CommonClass.GeneratedOn));
+                        myCommand.Parameters.Add(new SQLiteParameter("GeneratedOn", Generatedon));
 
                         if (myConnection.State != System.Data.ConnectionState.Open)
                             await myConnection.OpenAsync();

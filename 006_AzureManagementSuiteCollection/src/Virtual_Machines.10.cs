@@ -64,7 +64,7 @@ namespace Azure_Management_Suite_Collection
                             // virtual machine are not inserted again when this one has no
                             // assignments.
                             strExecuteQueryAcl.Clear();
-                            RoleAssignmentTable.Rows.Clear();
+                            myDT.Rows.Clear();
                             // First throws if no instance carries this role name, which ends the
                             // whole subscription through the outer catch.
                             RoleInstance instance = deployment.RoleInstances.First(objIntance => objIntance.RoleName == role.RoleName);
@@ -75,9 +75,9 @@ namespace Azure_Management_Suite_Collection
 
                             await GetRoleAssignment(strRoleAssignmentURI, accessToken);
 
-                            if (RoleAssignmentTable.Rows.Count > 0)
+                            if (myDT.Rows.Count > 0)
                             {
-                                foreach (DataRow drDetails in RoleAssignmentTable.Rows)
+                                foreach (DataRow drDetails in myDT.Rows)
                                 {
                                     strExecuteQueryAcl.Clear();
                                     strExecuteQueryAcl.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
@@ -151,7 +151,7 @@ namespace Azure_Management_Suite_Collection
         }
 
         /// <summary>
-        /// Appends one row to RoleAssignmentTable per assignment in the response. Cells: 0
+        /// Appends one row to myDT per assignment in the response. Cells: 0
         /// principal name or raw id, 1 second name value or empty, 2 role name, 3 creator, 4
         /// creation time. An error stops the loop, leaving only rows added before it. The returned
         /// string is always empty.
@@ -163,14 +163,14 @@ namespace Azure_Management_Suite_Collection
             string strCreatedOn = string.Empty;
             try
             {
-                jsonRoleAssignment = GetJsonResponse(strRoleAssignmentURI, accessToken);
+                jsonRoleAssignment = AzureRestApiCall(strRoleAssignmentURI, accessToken);
                 JArray jArroleAssignment = (JArray)jsonRoleAssignment["value"];
                 foreach (var item in jArroleAssignment)
                 {
                     JToken objProperty = item["properties"];
-                    DataRow roleassingment = RoleAssignmentTable.NewRow();
+                    DataRow roleassingment = myDT.NewRow();
 
-                    Tuple<string, string> lstdirectoryObjectPrincipleName = await GetDirectoryObjectName(clientId, redirectClientUri, strTenantName, objProperty["principalId"].ToString());
+                    Tuple<string, string> lstdirectoryObjectPrincipleName = await GetobjectNameFromId(clientId, redirectClientUri, strTenantName, objProperty["principalId"].ToString());
                     if (lstdirectoryObjectPrincipleName == null)
                     {
                         // When the directory lookup gives nothing, the raw principal id is kept so
@@ -193,7 +193,7 @@ namespace Azure_Management_Suite_Collection
                     if (objDefition != null)
                         roleassingment[2] = objDefition.Properties.RoleName;
 
-                    Tuple<string, string> lstdirectoryObjectCretedBy = await GetDirectoryObjectName(clientId, redirectClientUri, strTenantName, objProperty["createdBy"].ToString());
+                    Tuple<string, string> lstdirectoryObjectCretedBy = await GetobjectNameFromId(clientId, redirectClientUri, strTenantName, objProperty["createdBy"].ToString());
                     if (lstdirectoryObjectCretedBy == null)
                     {
                         roleassingment[3] = objProperty["createdBy"].ToString();
@@ -209,7 +209,7 @@ namespace Azure_Management_Suite_Collection
                     strCreatedOn = dcreatedOn.ToString("yyyy-MM-dd HH:mm:ss");
                     roleassingment[4] = strCreatedOn;
 
-                    RoleAssignmentTable.Rows.Add(roleassingment);
+                    myDT.Rows.Add(roleassingment);
                 }
             }
             catch (Exception ex)

@@ -29,36 +29,36 @@ namespace Azure_Management_Suite_Collection
             IPage<Microsoft.Azure.Management.Compute.Models.VirtualMachine> _VirtualMachine = null;
             dynamic tableConnection = null;
             CancellationToken cancellationToken = new CancellationToken();
-            dt = new DataTable();
+            ra = new DataTable();
             StringBuilder sbInsertQuery = new StringBuilder();
             String strColumntoInsert = "[VM Name],[Status],[Location],[Account Name],[Account Type],[Log on Time],[Log off Time],[Duration],[Partition Key],[Row Key],[Time Stamp],[Resource Group Name],[Subscription Name],[Subscription Id]";
             try
             {
-                CreateDataTablecolumns(dt);
-                tableConnection = GetObjectofDatabase(base.DatabaseName, "GetResourceVMLogon");
-                CreateMetaDataOfTable(base.TableName, base.DatabaseName, "GetResourceVMLogon");
-                _VirtualMachine = await GetResourceVM(accessToken, strSubscriptionId.Key);
+                AddMachineAccountColumns(ra);
+                tableConnection = GetObjectofDatabase(DatabaseName, "GetResourceVMLogon");
+                ZapQuery(TableName, DatabaseName, "GetResourceVMLogon");
+                _VirtualMachine = await GetVMs(accessToken, strSubscriptionId.Key);
                 foreach (var oVirtualMachine in _VirtualMachine)
                 {
                     if (Azure_Management_Suite_Common.DisplayStatus.IsCanceled)
                         break;
-                    dt.Rows.Clear();
-                    string Resourcegroup = GetRegexMatch("resourceGroups", oVirtualMachine.Id);
-                    string DisplayStatus = GetVirtualmachinePowerStatus(strSubscriptionId.Key, Resourcegroup, oVirtualMachine.Name, accessToken);
-                    string strorageName = AccountName(oVirtualMachine);
+                    ra.Rows.Clear();
+                    string Resourcegroup = GetDetailsFromID("resourceGroups", oVirtualMachine.Id);
+                    string DisplayStatus = GetVMstatus(strSubscriptionId.Key, Resourcegroup, oVirtualMachine.Name, accessToken);
+                    string strorageName = GetStorageName(oVirtualMachine);
                     var credentials = new TokenCloudCredentials(strSubscriptionId.Key, accessToken);
                     var storageClient = new Microsoft.Azure.Management.Storage.StorageManagementClient(credentials);
                     var storageAccount = await storageClient.StorageAccounts.ListByResourceGroupAsync(Resourcegroup, cancellationToken);
                     var ObjStorage = storageAccount.First(p => strorageName.Contains(p.Name));
                     var keyResponse = await storageClient.StorageAccounts.ListKeysAsync(Resourcegroup, ObjStorage.Name, cancellationToken);
                     var key = keyResponse.StorageAccountKeys.Key1;
-                    List<DynamicTableEntity> rows = await EventLogReader.Instance.GetEventsReport(ObjStorage.Name, key, oVirtualMachine.Name);
-                    CreateResult(rows, oVirtualMachine.Name);
+                    List<DynamicTableEntity> rows = await EventsReports.GetEventsReport(ObjStorage.Name, key, oVirtualMachine.Name);
+                    GetStartAndEndLogonEvents(rows, oVirtualMachine.Name);
 
-                    foreach (DataRow dr in dt.Rows)
+                    foreach (DataRow dr in ra.Rows)
                     {
                         sbInsertQuery.Clear();
-                        sbInsertQuery.Append("Insert Into " + base.TableName + "(" + strColumntoInsert + ") Values (");
+                        sbInsertQuery.Append("Insert Into " + TableName + "(" + strColumntoInsert + ") Values (");
                         sbInsertQuery.Append(ReplaceQuoteSqlite(oVirtualMachine.Name) + "," + ReplaceQuoteSqlite(DisplayStatus) + "," + ReplaceQuoteSqlite(oVirtualMachine.Location) + ",");
                         string str = "";
                         foreach (object item in dr.ItemArray)

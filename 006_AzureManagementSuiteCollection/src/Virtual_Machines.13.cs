@@ -33,12 +33,12 @@ namespace Azure_Management_Suite_Collection
             var sbCommand = new StringBuilder();
             dynamic objService = null;
 
-            rtUI = new DataTable();
+            ra = new DataTable();
             String rowString = @"[VM Name],[Status],[Location],[Account Name],[Account Type],[Log on Time],[Log off Time],[Duration],[Partition Key],[Row Key],[Time Stamp],[Resource Group Name],[Subscription Name],[Subscription Id]";
 
             try
             {
-                CreateUIDataTable(rtUI);
+                AddMachineAccountColumns(ra);
                 objService = GetObjectofDatabase(DatabaseName, "GetClassicVMLogon");
                 var listHostedServices = await listcloudService.GetHostedServices(strSubscriptionId.Key, accessToken);
 
@@ -55,7 +55,7 @@ namespace Azure_Management_Suite_Collection
                         {
                             if (Azure_Management_Suite_Common.DisplayStatus.IsCanceled)
                                 return;
-                            rtUI.Rows.Clear();
+                            ra.Rows.Clear();
                             var roleInstance = objDeployment.RoleInstances.First(i => i.RoleName == objRole.RoleName);
 
                             if (objRole.OSVirtualHardDisk != null)//virtual machine 
@@ -71,11 +71,11 @@ namespace Azure_Management_Suite_Collection
 
                                 var objStorageKey = await storageMgmtClient.StorageAccounts.GetKeysAsync(storageAccount.Name, new CancellationToken());
 
-                                var objReportdetails = await GetEventsReport(storageAccount.Name, objStorageKey.PrimaryKey, "");
+                                var objReportdetails = await EventsReports.GetEventsReport(storageAccount.Name, objStorageKey.PrimaryKey, "");
 
-                                FilterVMEventData(objReportdetails, objRole.RoleName);
+                                GetStartAndEndLogonForEvents(objReportdetails, objRole.RoleName);
 
-                                foreach (DataRow dataRow in rtUI.Rows)
+                                foreach (DataRow dataRow in ra.Rows)
                                 {
                                     sbCommand.Clear();
                                     sbCommand.Append("Insert Into " + TableName + "(" + rowString + ") Values (");
@@ -146,13 +146,13 @@ namespace Azure_Management_Suite_Collection
                 foreach (var resourceGroup in listResult.ResourceGroups)
                 {
 
-                    lstDeployments = await GetDeploymentDetails(accessToken, kvpSubscriptionId.Key, resourceGroup.Name, "virtualMachineName");
+                    lstDeployments = await GetSubscriptionDeployments(accessToken, kvpSubscriptionId.Key, resourceGroup.Name, "virtualMachineName");
                     deployments.AddRange(lstDeployments);
                 }
                 var lstVmDetails = await CreateVMListResponse(accessToken, kvpSubscriptionId.Key);
                 var lstRoles = await GetCloudService(kvpSubscriptionId, accessToken);
 
-                GetVMLogonResult(kvpSubscriptionId, accessToken, deployments, lstVmDetails, lstRoles);
+                GetListofRemovedVM(kvpSubscriptionId, accessToken, deployments, lstVmDetails, lstRoles);
 
             }
             catch (Exception ex)

@@ -123,7 +123,7 @@ namespace Azure_Management_Suite_Collection
                 // value list.
                 string strGeneratedon = ",'" + SessionIndex + "'," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss")) + "";
                 sender = GetObjectofDatabase(DatabaseName, "GetResourceGroupCategories");
-                objVMs = await sw(accessToken, strSubscriptionId.Key);
+                objVMs = await GetVMs(accessToken, strSubscriptionId.Key);
                 foreach (var item in objVMs)
                 {
 
@@ -139,7 +139,7 @@ namespace Azure_Management_Suite_Collection
                     string strResourceID = "";
                     string strResourceGroup = GetDetailsFromID("resourceGroups", item.Id);
                     
-                       strResourceID = sv(strSubscriptionId.Key, strResourceGroup, item.Name, accessToken);
+                       strResourceID = GetVMstatus(strSubscriptionId.Key, strResourceGroup, item.Name, accessToken);
                     
 
                     string Publisher = "", Offer = "", Sku = "";
@@ -166,7 +166,7 @@ namespace Azure_Management_Suite_Collection
                         sbInsertQueryBuilder.Append(strQueryValues + strGeneratedon + ")");
 
 
-                        ExecuteQuery(sender, sbInsertQueryBuilder.ToString(), "GetResourceGroupCategories");
+                        ExecuteQuery(sbInsertQueryBuilder.ToString(), sender, "GetResourceGroupCategories");
                     }
                 }
             }
@@ -294,9 +294,9 @@ namespace Azure_Management_Suite_Collection
                                     String[] strArrCollectedValues = strVMCollectionResult.Split(',');
                                     // The columns follow the order of Fields. This list has eight
                                     // values, while the current-model insert has nine.
-                                    String strCatVMValues = string.Format("{0},{1},{2},{3},{4},{5},{6},{7}", ReplaceQuoteSqlite(strArrCollectedValues[0] ?? ""), ReplaceQuoteSqlite((strArrCollectedValues[2] + '-' + strArrCollectedValues[3]) ?? ""), ReplaceQuoteSqlite(strArrCollectedValues[1] ?? ""), ReplaceQuoteSqlite(serviceName.Item2), ReplaceQuoteSqlite(strSubscriptionId.Key), ReplaceQuoteSqlite(strSubscriptionId.Value), ReplaceQuoteSqlite(deployment.Name ?? ""), ReplaceQuoteSqlite(deployment.Type ?? ""));
+                                    String strCatVMValues = string.Format("{0},{1},{2},{3},{4},{5},{6},{7}", ReplaceQuoteSqlite(strArrCollectedValues[0] ?? ""), ReplaceQuoteSqlite((strArrCollectedValues[2] + '-' + strArrCollectedValues[3]) ?? ""), ReplaceQuoteSqlite(strArrCollectedValues[1] ?? ""), ReplaceQuoteSqlite(serviceName.Item2), ReplaceQuoteSqlite(strSubscriptionId.Key), ReplaceQuoteSqlite(strSubscriptionId.Value), ReplaceQuoteSqlite(deployment.Name ?? ""), ReplaceQuoteSqlite(deployment.DeploymentSlot.ToString() ?? ""));
                                     sbQueryBuilder.Append(strCatVMValues + strGeneratedon + ")");
-                                    ExecuteQuery(sender, sbQueryBuilder.ToString(), "GetclassicResourceGroupCategories");
+                                    ExecuteQuery(sbQueryBuilder.ToString(), sender, "GetclassicResourceGroupCategories");
 
                                 }
                             }

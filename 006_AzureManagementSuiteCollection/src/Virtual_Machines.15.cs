@@ -52,7 +52,7 @@ namespace Azure_Management_Suite_Collection
             try
             {
                 Context = GetObjectofDatabase(DatabaseName, "GetResourceGroupVMPassowrd");
-                VMs = await GetAllVMDetails(accessToken, kvpSubscription.Key);
+                VMs = await GetVMs(accessToken, kvpSubscription.Key);
                 foreach (Microsoft.Azure.Management.Compute.Models.VirtualMachine vmobj in VMs)
                 {
                     // The extension list is requested per machine by appending its full resource
@@ -61,10 +61,10 @@ namespace Azure_Management_Suite_Collection
                     // The resource group is read from the resource id segment after
                     // "resourceGroups".
                     strResourceGroup = GetDetailsFromID("resourceGroups", vmobj.Id);
-                    string managedBy = getManagedByValue(kvpSubscription.Key, strResourceGroup, vmobj.Name, accessToken);
+                    string managedBy = GetVMstatus(kvpSubscription.Key, strResourceGroup, vmobj.Name, accessToken);
 
 
-                    responseString = await RequestRESTAPIForARM(extensionURL, accessToken);
+                    responseString = await Get(extensionURL, accessToken);
                     VMExtension vMExtension = JsonConvert.DeserializeObject<VMExtension>(responseString);
 
                     List<ExtensionValue> lstextensionValues;
@@ -74,7 +74,7 @@ namespace Azure_Management_Suite_Collection
                     foreach (ExtensionValue ser in lstextensionValues)
                     {
 
-                        List<Microsoft.Azure.Management.Resources.Models.DeploymentExtended> lstDepExtendedVM = await GetDeploymentsForARMResource(accessToken, kvpSubscription.Key, strResourceGroup, ser.name);
+                        List<Microsoft.Azure.Management.Resources.Models.DeploymentExtended> lstDepExtendedVM = await GetSubscriptionDeployments(accessToken, kvpSubscription.Key, strResourceGroup, ser.name);
                         foreach (Microsoft.Azure.Management.Resources.Models.DeploymentExtended deploy in lstDepExtendedVM)
                         {
                             // The builder is reused across rows, so it is cleared before each
@@ -85,7 +85,7 @@ namespace Azure_Management_Suite_Collection
                             // execution time is appended after them, so the column list must hold
                             // Fields plus the two extra columns in this same order.
                             string SQLMapping = "{0},{1},{2},{3},{4},{5},{6},{7},{8},{9},{10}";
-                            DeploymentOperationsListResult deploymentOperationsList = await GetDeploymentOperations(accessToken, kvpSubscription.Key, strResourceGroup, deploy);
+                            DeploymentOperationsListResult deploymentOperationsList = await GetSubscriptionDeploymentsOperation(accessToken, kvpSubscription.Key, strResourceGroup, deploy);
                             // Picks the operation that targeted this extension; the result may be
                             // null when no operation matches.
                             Microsoft.Azure.Management.Resources.Models.DeploymentOperation objDeploymentOperation = deploymentOperationsList.Operations.FirstOrDefault(p => p.Properties.TargetResource.Id == ser.id);
@@ -108,7 +108,7 @@ namespace Azure_Management_Suite_Collection
 
                             // following code Filter the Logs with ResourceID, so that the Logs Query gets limted
                             // Hereafter, we get Logs:
-                            List<Microsoft.Azure.Insights.Models.EventData> lstActivityLogs = await LoadActivityLogs(strFilterString, kvpSubscription.Key, accessToken);
+                            List<Microsoft.Azure.Insights.Models.EventData> lstActivityLogs = await GetEventsForResourceProvider(strFilterString, kvpSubscription.Key, accessToken);
                             // The log query is limited to this extension's resource id and the
                             // hour ending at the deployment timestamp; an empty result throws
                             // here, which the outer catch logs and which stops every remaining

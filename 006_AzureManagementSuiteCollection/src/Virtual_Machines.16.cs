@@ -20,7 +20,7 @@ namespace Azure_Management_Suite_Collection
     {
         //ASM -----------------------------------------------------------------------
 
-        public async Task GetClassicVMPassowrd(string accessToken)
+        public async Task GetClassicVMPassowrd(string accessToken, KeyValuePair<string, string> kvpSubscription)
         {
             CloudServices ObjCloudServices = new CloudServices();
             StringBuilder strQuery = new StringBuilder();
@@ -48,7 +48,7 @@ namespace Azure_Management_Suite_Collection
                                 string URI = string.Format("/subscriptions/{0}/resourceGroups/{1}/providers/Microsoft.ClassicCompute/virtualMachines/{2}?api-version=2016-04-01",
                                 kvpSubscription.Key, service.Item2, objRole.RoleName);
 
-                                var dclsrc = GetJson("https://management.azure.com" + URI, accessToken);
+                                var dclsrc = AzureRestApiCall("https://management.azure.com" + URI, accessToken);
                                 string strproperty = dclsrc["properties"].ToString();
                                 dclsrc = JObject.Parse(strproperty);
                                 string strextensions = dclsrc["extensions"].ToString();
@@ -58,7 +58,7 @@ namespace Azure_Management_Suite_Collection
                                 {
                                     foreach (var e in vmexpends)
                                     {
-                                        Dictionary<Microsoft.Azure.Management.Resources.Models.DeploymentExtended, Microsoft.Azure.Management.Resources.Models.DeploymentOperation> dd1 = await GetAllDeploymentOpeationsDetails(accessToken, kvpSubscription.Key, service.Item2, e.extension);
+                                        Dictionary<Microsoft.Azure.Management.Resources.Models.DeploymentExtended, Microsoft.Azure.Management.Resources.Models.DeploymentOperation> dd1 = await GetSubscriptionClassicDeployments(accessToken, kvpSubscription.Key, service.Item2, e.extension);
                                         e.parameters.Public.TryGetValue("UserName", out strpwd);
                                         foreach (var r in dd1)
                                         {
@@ -157,7 +157,7 @@ namespace Azure_Management_Suite_Collection
                     new AuthenticationHeaderValue("Bearer", accessToken);
 
                 string url = URI;
-                using (var stream = await client.GetStreamAsync(url))
+                using (var stream = await client.GetStreamAsync(AzureSdkStandIn.Endpoints.Resolve(url)))
                 using (var reader = new StreamReader(stream))
                     return await reader.ReadToEndAsync();
             }

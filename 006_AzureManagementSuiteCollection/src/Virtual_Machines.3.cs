@@ -139,7 +139,7 @@ namespace Azure_Management_Suite_Collection
 
             try
             {
-                lstRole = await GetCloudServicesVMList(subscriptionId, accessToken);
+                lstRole = await GetClassicVMlist(subscriptionId, accessToken);
                 // ra is replaced before the removed-machine check and disposed in the finally
                 // block. If GetCloudServicesVMList throws before this line, the finally block
                 // works on whatever ra held before.
@@ -266,7 +266,7 @@ namespace Azure_Management_Suite_Collection
             {
                 // The DataTable created in Collect is replaced here without being disposed.
                 // Collect then clears and disposes the returned table.
-                ra = await GetVMDetails1();
+                ra = DTFetch(DatabaseName, TableName);
             }
             catch (Exception ex)
             {

@@ -33,7 +33,7 @@ namespace Azure_Management_Suite_Collection
                 // name initializes it before any subscription is read.
                 if (ReportName != "User Log on/off History" && ReportName != "Usage Timeline History" && ReportName != "Password Change Report")
                 {
-                    InitializeReportCollection();
+                    GetSessionIdx();
                 }
                 var accessToken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);//for connecting to Azure RM
                 string AzureToken = accessToken;
@@ -46,25 +46,25 @@ namespace Azure_Management_Suite_Collection
                     switch (ReportName)
                     {
                         case "List of VMs":
-                            await CollectVMList(subscription, AzureToken);
+                            await GetListVM(AzureToken, subscription);
                             break;
                         case "List Categories of VM":
-                            await CollectVMCategories(subscription, AzureToken);
+                            await GetCategoriesVM(AzureToken, subscription);
                             break;
                         case "User Log on/off History":
-                            await CollectUserLogonHistory(subscription, AzureToken);
+                            await GetResourceVMLogon(AzureToken, subscription);
                             break;
                         case "Usage Timeline History":
-                            await CollectUsageTimeline(subscription, AzureToken);
+                            await GetUPTimeReports(AzureToken, subscription);
                             break;
                         case "Access Control Lists":
-                            await CollectAccessControlLists(subscription, AzureToken);
+                            await GetVMAcl(AzureToken, subscription);
                             break;
                         case "Password Change Report":
-                            await CollectPasswordChanges(subscription, AzureToken);
+                            await GetResourceGroupVMPassowrd(AzureToken, subscription);
                             break;
                         case "Removed VMs":
-                            await CollectRemovedVMs(subscription, AzureToken);
+                            await CollectVM(subscription, AzureToken);
                             break;
                     }
                 }
@@ -105,7 +105,7 @@ namespace Azure_Management_Suite_Collection
                     {
                         string _Data = null, _Data1 = null, _Data2 = null;
                         await Azure_Management_Suite_Common.DisplayStatus.AppendProgressStatus("", "Collecting Virtual Machines for the " + subscription.Value + " Subscription");
-                        var vms = await ListVirtualMachines(AzureToken, subscription.Key);
+                        var vms = await GetVMs(AzureToken, subscription.Key);
                         // Built once per subscription and appended last to every insert. Its order
                         // must match the trailing [Session Index] and [Status Recorded as on]
                         // columns in the insert text.
@@ -137,7 +137,7 @@ namespace Azure_Management_Suite_Collection
                             // The resource group is taken from the machine Id before _Data is
                             // overwritten with the status on the next line.
                             resourceGroupName = GetDetailsFromID("resourceGroups", _Data);
-                            _Data = GetVMStatus(subscription.Key, resourceGroupName, _Data2, AzureToken);
+                            _Data = GetVMstatus(subscription.Key, resourceGroupName, _Data2, AzureToken);
 
                             StringBuilder1.Append(ReplaceQuoteSqlite(resourceGroupName) + ",");
                             StringBuilder1.Append(ReplaceQuoteSqlite(_Data2) + ",");

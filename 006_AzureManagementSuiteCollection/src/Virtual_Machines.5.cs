@@ -151,8 +151,8 @@ namespace Azure_Management_Suite_Collection
                         // InstanceView URL. For example, "sub1", "rg1" and "vm1" give
                         // ".../subscriptions/sub1/resourceGroups/rg1/.../virtualMachines/vm1/InstanceView?...".
                         url1 = string.Format(url1, Subscription.Key, output1.ToLower(), name);
-                        jsonObj = sx(url1, jsonResponse);
-                        resourceGroup = wobeRZ(jsonObj, "statuses");
+                        jsonObj = AzureRestApiCall(url1, jsonResponse);
+                        resourceGroup = ConvertJsonToString(jsonObj, "statuses");
 
                         sbQuery.Append(ReplaceQuoteSqlite(output1.ToLower()) + ",");
                         sbQuery.Append(ReplaceQuoteSqlite(name) + ",");
@@ -276,9 +276,9 @@ namespace Azure_Management_Suite_Collection
 
                 await DisplayStatus.AppendProgressStatus("", "Enumerating Subscription Details...");
 
-                // Called before the token is requested, so any state it sets is in place before qz
+                // Called before the token is requested, so any state it sets is in place before myDT
                 // is filled below.
-                this.sc();
+                this.AddColumns();
 
                 jsonResponse = await (this.GetAccessToken(this.clientId, this.redirectClientUri, this.strTenantName, false));
 
@@ -334,23 +334,23 @@ namespace Azure_Management_Suite_Collection
                         // network interfaces.
                         url2 = "https://management.azure.com//subscriptions/{0}/resourceGroups/{1}/providers/Microsoft.Compute/virtualMachines/{2}/InstanceView?api-version=2016-03-30";
                         url2 = string.Format(url2, Subscription.Key, resourceGroup.ToLower(), name);
-                        jsonObj = sx(url2, jsonResponse);
-                        output5 = wobeRZ(jsonObj, "statuses");
+                        jsonObj = AzureRestApiCall(url2, jsonResponse);
+                        output5 = ConvertJsonToString(jsonObj, "statuses");
 
 
                         foreach (NetworkInterfaceReference nir in networkprofile.NetworkInterfaces)
                         {
                             // Cleared for each interface, so rows from the previous interface are
                             // not inserted again.
-                            qz.Rows.Clear();
+                            myDT.Rows.Clear();
 
                             id2 = nir.Id;
                             // Only the part of the interface Id tied to "networkInterfaces" is
                             // passed on.
                             output2 = GetDetailsFromID("networkInterfaces", id2);
                             
-                            // The rows inserted below are whatever qz holds after this call.
-                            sf(jsonResponse, output2, Subscription, resourceGroup, name, output5);
+                            // The rows inserted below are whatever myDT holds after this call.
+                            GetVMNetworkInterfaceDetails(jsonResponse, output2, Subscription, resourceGroup, name, output5);
 
 
                             // Rebuilt per interface, but the values are the same for the whole
@@ -358,14 +358,14 @@ namespace Azure_Management_Suite_Collection
                             finalResult = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
 
 
-                            foreach (DataRow rw in qz.Rows)
+                            foreach (DataRow rw in myDT.Rows)
                             {
                                 sbQuery.Clear();
                                 sbQuery.Append("Insert Into " + this.TableName + "(" + this.Fields + ",[Session Index],[Status Recorded as on]) Values (");
 
                                 //For each field execute the insert query. The fields are taken from the columns
                                 string vls = "";
-                                // Values are written in the column order of qz. That order has to
+                                // Values are written in the column order of myDT. That order has to
                                 // match this.Fields for the insert to line up.
                                 foreach (var item in rw.ItemArray)
                                 {

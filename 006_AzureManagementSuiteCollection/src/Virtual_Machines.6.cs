@@ -75,7 +75,7 @@ namespace Azure_Management_Suite_Collection
                 {
                     await DisplayStatus.AppendProgressStatus("", "Enumerating Subscription Details...");
 
-                    GetSubscriptionIdName();
+                    AddColumns();
 
                     string sAccessToken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
                     string accessToken = sAccessToken;
@@ -89,7 +89,7 @@ namespace Azure_Management_Suite_Collection
                     {
                         await DisplayStatus.AppendProgressStatus("", "Collecting Virtual Machines for the " + SubscriptionDetail.Value + " Subscription");
 
-                        var client = new ComputeManagementClient(tokenCredentials);
+                        var client = new Microsoft.Azure.Management.Compute.ComputeManagementClient(tokenCredentials);
                         client.SubscriptionId = SubscriptionDetail.Key;
 
                         IPage<Microsoft.Azure.Management.Compute.Models.VirtualMachine> virtualMachines = client.VirtualMachines.ListAll();
@@ -99,7 +99,7 @@ namespace Azure_Management_Suite_Collection
                         {
                             if (DisplayStatus.IsCanceled) return;
 
-                            QueryDataTable.Rows.Clear();
+                            myDT.Rows.Clear();
                             int returnValue = 0;
 
                             // Resource Group collection
@@ -114,8 +114,8 @@ namespace Azure_Management_Suite_Collection
                             string VMStatus = "";
 
                             RequestURI = string.Format("https://management.azure.com//subscriptions/{0}/resourceGroups/{1}/providers/Microsoft.Compute/virtualMachines/{2}/InstanceView?api-version=2016-03-30", SubscriptionDetail.Key, ResourceGroupName.ToLower(), VMName);
-                            getVM = GetApiData(RequestURI, sAccessToken);
-                            VMStatus = ReadJson(getVM, "statuses");
+                            getVM = AzureRestApiCall(RequestURI, sAccessToken);
+                            VMStatus = ConvertJsonToString(getVM, "statuses");
 
                             VMClassicDetails lstvm = new VMClassicDetails();
                             lstvm.subscriptionName = SubscriptionDetail.Value;
@@ -124,11 +124,11 @@ namespace Azure_Management_Suite_Collection
                             lstvm.VMName = VMName;
                             lstvm.VMStatus = VMStatus;
 
-                            GetGenaralDetails(ref returnValue, lstvm, storageProfile);
-                            GetOperatingSystemDisk(ref returnValue, lstvm, storageProfile);
-                            GetDataDisks(ref returnValue, lstvm, storageProfile);
+                            GetImageReferenceInformation(ref returnValue, lstvm, storageProfile);
+                            GetOSDiskInformation(ref returnValue, lstvm, storageProfile);
+                            GetDataDiskInformation(ref returnValue, lstvm, storageProfile);
 
-                            foreach (DataRow dr in QueryDataTable.Rows)
+                            foreach (DataRow dr in myDT.Rows)
                             {
                                 sbLog.Clear();
                                 sbLog.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
@@ -185,7 +185,7 @@ namespace Azure_Management_Suite_Collection
             {
                 await DisplayStatus.AppendProgressStatus("", "Collecting Virtual Machines for the " + kvpSubscriptionId.Value + " Subscription");
                 await GetResourceGroupVM(accessToken, kvpSubscriptionId);
-                await GetALLVM(accessToken, kvpSubscriptionId);
+                await GetClassicGroupVM(accessToken, kvpSubscriptionId);
             }
             catch (Exception ex)
             {
@@ -209,7 +209,7 @@ namespace Azure_Management_Suite_Collection
 
                 DatabaseObject = GetObjectofDatabase(DatabaseName, "GetResourceGroupVM");
 
-                IPage<Microsoft.Azure.Management.Compute.Models.VirtualMachine> virtualMachines = await GetVirtualMachineList(accessToken, strSubscriptionId.Key);
+                IPage<Microsoft.Azure.Management.Compute.Models.VirtualMachine> virtualMachines = await GetVMs(accessToken, strSubscriptionId.Key);
                 foreach (var VM in virtualMachines)
                 {
                     if (DisplayStatus.IsCanceled) break;
@@ -217,7 +217,7 @@ namespace Azure_Management_Suite_Collection
                     InsertQuery.Clear();
                     ResourceGroupName = GetDetailsFromID("resourceGroups", VM.Id);
 
-                    OSType = GetOSForVM(strSubscriptionId.Key, ResourceGroupName, VM.Name, accessToken);
+                    OSType = GetVMstatus(strSubscriptionId.Key, ResourceGroupName, VM.Name, accessToken);
 
                     OSProfile objOSProfile = VM.OsProfile;
                     if (objOSProfile != null)

@@ -233,7 +233,7 @@ namespace Azure_Management_Suite_Collection
                 // Classic VMs are collected before ARM VMs; each method catches its own errors, so
                 // a classic failure does not skip the ARM collection.
                 await this.GetClassicGroupVM(accessToken, kvpSubscriptionId);
-                await this.GetARMVirtualMachines(accessToken, kvpSubscriptionId);
+                await this.GetResourceGroupVM(accessToken, kvpSubscriptionId);
 
               }
               catch (Exception ex)

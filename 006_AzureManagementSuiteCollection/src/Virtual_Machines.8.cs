@@ -56,7 +56,7 @@ namespace Azure_Management_Suite_Collection
                 else
                     strgeneratedOn = "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
                 var credentials = new Microsoft.Rest.TokenCredentials(accessToken);
-                var computedata = await GetVMS(accessToken, strsubscriptionID.Key);
+                var computedata = await GetVMs(accessToken, strsubscriptionID.Key);
                 foreach (var re in computedata)
                 {
                     if (DisplayStatus.IsCanceled)
@@ -67,7 +67,7 @@ namespace Azure_Management_Suite_Collection
                     GetActivityLogs(client, strsubscriptionID.Key, re.Id);
 
                     string endTimeString = "";
-                    endTimeString = GetvmStatusRecordedTime(strsubscriptionID.Key, strresourceGroup, re.Name, accessToken);
+                    endTimeString = GetVMstatus(strsubscriptionID.Key, strresourceGroup, re.Name, accessToken);
 
 
                     foreach (DataRow dr in dtdata.Rows)
@@ -133,7 +133,7 @@ namespace Azure_Management_Suite_Collection
                             return;
                         var ObjDetailedHostedService = csHS.GetDetailedHostedServices(strSubscriptionId, accessToken, aid.Item1);
                         List<string> strdisplaydata = new List<string>();
-                        strdisplaydata = GetVMRoleUptimeDetails(ObjDetailedHostedService, aid.Item2, strSubscriptionId.Key, accessToken, objConnection);
+                        strdisplaydata = csHS.GetVMRoleUptimeDetails(ObjDetailedHostedService, aid.Item2, strSubscriptionId.Key, accessToken, objConnection);
                         foreach (var rv in strdisplaydata)
                         {
 

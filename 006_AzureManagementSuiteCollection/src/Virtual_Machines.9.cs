@@ -92,19 +92,19 @@ namespace Azure_Management_Suite_Collection
         {
             try
             {
-                qz.Columns.Clear();
+                myDT.Columns.Clear();
 
-                qz.Columns.Add("Account Name", typeof(string));
-                qz.Columns.Add("Account Type", typeof(string));
-                qz.Columns.Add("Role Assignment Name", typeof(string));
-                qz.Columns.Add("Created by", typeof(string));
-                qz.Columns.Add("Created on", typeof(string));
+                myDT.Columns.Add("Account Name", typeof(string));
+                myDT.Columns.Add("Account Type", typeof(string));
+                myDT.Columns.Add("Role Assignment Name", typeof(string));
+                myDT.Columns.Add("Created by", typeof(string));
+                myDT.Columns.Add("Created on", typeof(string));
 
                 await DisplayStatus.AppendProgressStatus("", "Collecting Virtual Machines for the " + kvpSubscription.Value + " Subscription");
 
                 await GetResourceVMAcl(accessToken, kvpSubscription);
 
-                await csv8j(accessToken, kvpSubscription);
+                await GetClassicGroupVM(kvpSubscription, accessToken);
             }
             catch (Exception ex)
             {
@@ -122,7 +122,7 @@ namespace Azure_Management_Suite_Collection
         {
             try
             {
-                var cloudCredentials                 = new a.d(accessToken);
+                var cloudCredentials                 = new Microsoft.Rest.TokenCredentials(accessToken);
                 var objAuthorizationManagementClient = new AuthorizationManagementClient(cloudCredentials);
 
                 objAuthorizationManagementClient.SubscriptionId = subscriptionID;
@@ -155,7 +155,7 @@ namespace Azure_Management_Suite_Collection
             {
                 getResource = GetObjectofDatabase(DatabaseName, "GetResourceVMACL");
 
-                await su(strSubscriptionId.Key, accessToken);
+                await GetRoleDefinitions(accessToken, strSubscriptionId.Key);
 
                 var sessionIndex = string.Empty;
 
@@ -171,25 +171,25 @@ namespace Azure_Management_Suite_Collection
                     sessionIndex = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
                 }
 
-                new a.d(accessToken);
+                new Microsoft.Rest.TokenCredentials(accessToken);
 
-                var objIpagevms = await sw(accessToken, strSubscriptionId.Key);
+                var objIpagevms = await GetVMs(accessToken, strSubscriptionId.Key);
 
                 foreach (var objvm in objIpagevms)
                 {
                     {
                         strResourceGroup = GetDetailsFromID("resourceGroups", objvm.Id);
-                        strVmName        = sv(strSubscriptionId.Key, strResourceGroup, objvm.Name, accessToken);
+                        strVmName        = GetVMstatus(strSubscriptionId.Key, strResourceGroup, objvm.Name, accessToken);
 
-                        qz.Rows.Clear();
+                        myDT.Rows.Clear();
 
                         string url = string.Format("https://management.azure.com//subscriptions/{0}/resourceGroups/{1}/providers/Microsoft.Compute/virtualMachines/{2}/providers/Microsoft.Authorization/roleassignments?api-version=2015-07-01", strSubscriptionId.Key, strResourceGroup.ToLower(), objvm.Name);
 
                         var strReqData = string.Empty;
 
-                        await SRT7r(url, accessToken);
+                        await GetRoleAssignment(url, accessToken);
 
-                        foreach (DataRow dr in qz.Rows)
+                        foreach (DataRow dr in myDT.Rows)
                         {
                             sbQuery.Clear();
                             sbQuery.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");

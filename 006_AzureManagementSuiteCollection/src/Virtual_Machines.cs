@@ -39,7 +39,7 @@ namespace Azure_Management_Suite_Collection
         public DateTime Generatedon = DateTime.UtcNow;
         public int SessionIndex = 0;
         private DataTable dtVMDetails = new DataTable();
-        private List<RoleDefinition> results = null;
+        private List<RoleDefinition> RoleDefinitionList = null;
         /// <summary>
         /// The first five columns are shared by every tab. Rows.Add calls elsewhere pass exactly
         /// these five values by position, so their order must not change. Only "Network" and
@@ -148,7 +148,7 @@ namespace Azure_Management_Suite_Collection
             {
                 using (var client = new System.Net.Http.HttpClient())
                 {
-                    client.DefaultRequestHeaders.Add("Authorization", "Bearer " + GetToken(TenantId, "YOUR_RESOURCE_APP_ID"));
+                    client.DefaultRequestHeaders.Add("Authorization", "Bearer " + Login(TenantId, clientSecret, clientId));
 
                     client.DefaultRequestHeaders.Add("User-Agent", " Mozilla / 5.0(Windows NT 6.3; WOW64; Trident / 7.0; rv: 11.0) like Gecko");
 
@@ -179,7 +179,7 @@ namespace Azure_Management_Suite_Collection
                     // The token is taken with TenantId, so TenantId must already be set before
                     // this refresh runs.
                     string accessToken = Login(TenantId, clientSecret, clientId);
-                    await GetSubscriptionDetails(accessToken);
+                    await GetSubscriptions(accessToken);
                     // The timestamp is reset only after the subscription details are gathered, so
                     // a slow collection does not shorten the next reuse window.
                     Generatedon = DateTime.UtcNow;
@@ -195,7 +195,7 @@ namespace Azure_Management_Suite_Collection
                 }
                 switch (TabName)
                 {
-                    case "Basic":
+                    case "Summary":
                         // Each tab is collected only while its own stored table is empty. Once a
                         // tab has rows, later calls just report progress, even after the base
                         // table has been refreshed above.
@@ -257,6 +257,8 @@ namespace Azure_Management_Suite_Collection
                         }
                         break;
                     default:
+                        // Reports without tabs (List of VMs, Removed VMs, ...) are collected by name.
+                        await GetVMReports();
                         break;
                 }
 

@@ -7,7 +7,7 @@ Imports Pelvera.Windows.Application
 
 Imports System.Data.SqlClient
 Imports System.Windows.Forms
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Management.Automation.Runspaces
 Imports Hyper_V_Suite_Common
 

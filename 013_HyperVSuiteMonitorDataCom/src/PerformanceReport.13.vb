@@ -1,4 +1,4 @@
-Imports System.Data.OleDb
+Imports OleDb
 Imports Microsoft.Win32
 Imports System.Runtime.InteropServices
 Imports System.Management

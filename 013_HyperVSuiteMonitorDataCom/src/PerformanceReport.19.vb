@@ -1,7 +1,7 @@
 Imports System.Management.Automation
 Imports Hyper_V_Suite_Common
 Imports Pelvera.Windows.Application
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Deployment.Application
 Imports Microsoft.Win32
 

@@ -3,7 +3,7 @@ Option Explicit On
 
 Imports System
 Imports System.Data
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Data.SqlClient
 Imports System.Management
 Imports System.Management.Automation

@@ -1,5 +1,5 @@
 Imports Microsoft.VisualBasic.ApplicationServices
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Data.SqlClient
 Imports System.Collections.Generic
 Imports System.Management.ManagementObject

@@ -1,4 +1,4 @@
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Data.SqlClient
 Imports Hyper_V_Suite_Common
 Partial Public Class PerformanceReport

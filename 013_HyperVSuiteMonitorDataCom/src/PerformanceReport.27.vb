@@ -1,6 +1,6 @@
 #Region " Imports "
 
-Imports System.Data.OleDb
+Imports OleDb
 Imports Hyper_V_Suite_Common
 Imports System.Management
 Imports System.Management.Automation

@@ -1,4 +1,4 @@
-Imports System.Data.OleDb
+Imports OleDb
 Imports Microsoft.VisualBasic.MsgBoxResult
 Imports Hyper_V_Suite_Common
 

@@ -1,6 +1,6 @@
 Imports Hyper_V_Suite_Common.mGlob
 Imports Hyper_V_Suite_Common
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Data.SqlClient
 Imports System.Management
 Imports System.Management.Automation

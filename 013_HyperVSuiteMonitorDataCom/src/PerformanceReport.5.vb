@@ -4,7 +4,7 @@ Imports System.Management.Automation.Runspaces
 Imports System.Management.Automation
 Imports System.Math
 Imports System.ComponentModel
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports System.Security.Cryptography

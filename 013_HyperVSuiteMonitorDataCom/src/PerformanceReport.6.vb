@@ -2,7 +2,7 @@ Imports Microsoft.VisualBasic
 Imports System
 Imports System.Data
 Imports System.Management
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Collections.Generic
 Imports System.Windows.Forms
 Imports Pelvera.Win.UI

@@ -8,7 +8,7 @@ Imports System.Runtime.InteropServices
 Imports System.Management
 Imports Microsoft.Win32
 Imports Microsoft.VisualBasic.Collection
-Imports System.Data.OleDb
+Imports OleDb
 Imports Hyper_V_Suite_Common
 
 Partial Public Class PerformanceReport

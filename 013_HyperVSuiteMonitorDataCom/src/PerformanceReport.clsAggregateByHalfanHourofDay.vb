@@ -1,5 +1,5 @@
 Imports Hyper_V_Suite_Common
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Data.SqlClient
 Imports System.Management.Automation
 Imports Pelvera.Windows.Application

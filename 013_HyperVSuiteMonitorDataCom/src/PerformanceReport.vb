@@ -1,7 +1,7 @@
 Imports Hyper_V_Suite_Common
 Imports System.Management
 Imports System.Data.SqlClient
-Imports System.Data.OleDb
+Imports OleDb
 
 Partial Public Class PerformanceReport : Inherits DataCollectionBase
 

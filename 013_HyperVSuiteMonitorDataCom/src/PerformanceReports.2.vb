@@ -1,4 +1,4 @@
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Globalization
 Imports Hyper_V_Suite_Common
 Imports Hyper_V_Suite_Common.mGlob

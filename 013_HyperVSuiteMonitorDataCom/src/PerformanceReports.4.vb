@@ -2,7 +2,7 @@ Option Strict Off
 Option Explicit On
 
 Imports System.Management
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Data.SqlClient
 Imports Microsoft.Win32
 

@@ -1,6 +1,6 @@
 Imports System.Security.AccessControl
 Imports System.Data.SqlClient
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Math
 Imports Hyper_V_Suite_Common
 Partial Public Class PerformanceReport

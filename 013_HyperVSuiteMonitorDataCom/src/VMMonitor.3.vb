@@ -458,6 +458,7 @@ Partial Public Class VMMonitor
             lstSelectedVM = lstVM
             HostName = strHostName
             DomainName = strDomainName
+            CreateCollectorTables(strDatabaseName, lstCounterInstance, lstVMSummaryCounter)
             ' With both lists non-empty, host counters and VM summaries are collected in parallel.
             ' WaitAll waits for both and rethrows a task failure as an AggregateException, which
             ' is logged below.
@@ -473,6 +474,135 @@ Partial Public Class VMMonitor
         Catch ex As Exception
             WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, MODULE_NAME, "CollectPerformanceCounterforHost", "")
         Finally
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Creates the task's collector tables that do not exist yet, in the shape the Store methods
+    ''' write and PerformanceReport reads: one table per counter group of lstCounterInstance
+    ''' (tblHostMonitorMemory ... tblVMMonitorStorage) with the key columns and one number column
+    ''' per counter, named as SaveCounterValueToChartCollection names it (last part of the counter
+    ''' path without dots), and tblVMSummaryMonitor when VM summary counters are selected. Access
+    ''' keeps them in the task's collector file (created here when missing), SQL Server as prefix +
+    ''' TaskName + "_" + table name.
+    ''' </summary>
+    Friend Sub CreateCollectorTables(ByVal strDatabaseName As String, ByVal lstCounterInstance As List(Of CounterInstance), ByVal lstVMSummaryCounter As List(Of String))
+        Dim objConn As Object = Nothing
+        Dim blnAccess As Boolean = (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access)
+        Dim strText As String = IIf(blnAccess, "Text(255)", "nvarchar(255)")
+        Dim strNumber As String = IIf(blnAccess, "Double", "float")
+        Dim strColumns As String
+        Dim dictColumns As New Dictionary(Of String, List(Of String))
+        Try
+            For Each objCounter As CounterInstance In lstCounterInstance
+                Dim strTable As String = ""
+                Select Case objCounter.CounterCategory
+                    Case "Host Memory" : strTable = "tblHostMonitorMemory"
+                    Case "Host Processor" : strTable = "tblHostMonitorProcessor"
+                    Case "Host Network" : strTable = "tblHostMonitorNetwork"
+                    Case "Host Storage" : strTable = "tblHostMonitorStorage"
+                    Case "VM Memory" : strTable = "tblVMMonitorMemory"
+                    Case "VM Processor" : strTable = "tblVMMonitorProcessor"
+                    Case "VM Network" : strTable = "tblVMMonitorNetwork"
+                    Case "VM Storage" : strTable = "tblVMMonitorStorage"
+                End Select
+                If strTable <> "" Then
+                    Dim strColumn As String = objCounter.CounterPath.Substring(objCounter.CounterPath.LastIndexOf("\") + 1).Replace(".", "")
+                    If Not dictColumns.ContainsKey(strTable) Then dictColumns.Add(strTable, New List(Of String))
+                    If Not dictColumns(strTable).Contains(strColumn) Then dictColumns(strTable).Add(strColumn)
+                End If
+            Next
+            If dictColumns.Count = 0 And lstVMSummaryCounter.Count = 0 Then Exit Sub
+
+            If blnAccess Then
+                strDatabaseName = GetDBName(HostName, "DataCollector", CurrentPath("", True))
+                Try
+                    CreateObject("ADOX.Catalog").Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & strDatabaseName)
+                Catch ex As Exception
+                    ' The task's file exists already (the create fails then) and is kept.
+                End Try
+                If Not OpenConnection(objConn, strDatabaseName) Then Exit Sub
+            ElseIf Not OpenDBConnectionEx(objConn, strDatabaseName) Then
+                Exit Sub
+            End If
+
+            For Each strTable As String In dictColumns.Keys
+                strColumns = "[Domain Name] " & strText & ",[Host Name] " & strText & IIf(strTable.StartsWith("tblVM"), ",[VM Name] " & strText, "") &
+                             ",[Instance Name] " & strText & ",[Counter Category] " & strText & ",[Time Stamped Recorded] DateTime"
+                For Each strColumn As String In dictColumns(strTable)
+                    strColumns &= ",[" & strColumn & "] " & strNumber
+                Next
+                CreateCollectorTable(objConn, strTable, strColumns)
+            Next
+            If lstVMSummaryCounter.Count > 0 Then
+                CreateCollectorTable(objConn, "tblVMSummaryMonitor", "[Domain Name] " & strText & ",[Host Name] " & strText & ",[VM Name] " & strText & ",[Hard Disk Name] " & strText &
+                                     ",[CPU Usage %] " & strNumber & ",[Start Up Memory (MB)] " & strNumber & ",[Minimum Memory (MB)] " & strNumber & ",[Maximum Memory (MB)] " & strNumber &
+                                     ",[Assigned Memory (MB)] " & strNumber & ",[Memory Demand (MB)] " & strNumber & ",[Current Disk Size (GB)] " & strNumber & ",[Maximum Disk Size (GB)] " & strNumber &
+                                     ",[Time Stamped Recorded] DateTime")
+            End If
+        Catch ex As Exception
+            WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, MODULE_NAME, "CreateCollectorTables", "")
+        Finally
+            If blnAccess Then
+                CloseConnection(objConn)
+            Else
+                CloseDBConnectionEx(objConn)
+            End If
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Reads the counters selected for the task (TaskName) and host from the monitor schedule
+    ''' (tblSelectedCounters): the counters with their object names and groups, the VMs and the
+    ''' domain. VM summary values are left out.
+    ''' </summary>
+    Friend Sub GetSelectedCounters(ByVal strScheduleDBName As String, ByVal strHostName As String, ByVal lstCounterInstance As List(Of CounterInstance), ByVal lstVM As List(Of String), ByRef strDomainName As String)
+        Dim objConn As Object = Nothing
+        Dim objRs As Object = Nothing
+        Dim blnAccess As Boolean = (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access)
+        Dim blnOpen As Boolean
+        Dim strQuery As String
+        Try
+            strQuery = "SELECT [Domain Name],[VM Name],[Counter Name],[Counter Path],[Counters] FROM [" & ADConnectionManager.GetSQLTablesName() & IIf(blnAccess, "", "MonitorInfo") &
+                       "tblSelectedCounters] WHERE [Task Name] = " & Quotes(TaskName) & " AND [Host Name] = " & Quotes(strHostName)
+            If blnAccess Then
+                blnOpen = OpenConnection(objConn, strScheduleDBName) AndAlso
+                          OpenRecordSet(objRs, strQuery, objConn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+            Else
+                blnOpen = OpenDBConnectionEx(objConn, strScheduleDBName) AndAlso OpenRecordsetEx(objConn, objRs, strQuery)
+            End If
+            If blnOpen Then
+                Do While Not objRs.EOF
+                    strDomainName = objRs("Domain Name").Value & ""
+                    ' VM summary values are read from WMI, not counters.
+                    If Not String.Equals(Trim(objRs("Counters").Value & ""), "VM Summary", StringComparison.InvariantCultureIgnoreCase) Then
+                        lstCounterInstance.Add(New CounterInstance With {.CounterName = objRs("Counter Name").Value, .CounterPath = objRs("Counter Path").Value, .CounterCategory = objRs("Counters").Value})
+                        If Not ISEmpty(objRs("VM Name").Value & "") AndAlso Not lstVM.Contains(objRs("VM Name").Value) Then lstVM.Add(objRs("VM Name").Value)
+                    End If
+                    objRs.MoveNext()
+                Loop
+            End If
+        Catch ex As Exception
+            WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, MODULE_NAME, "GetSelectedCounters", "")
+        Finally
+            If blnAccess Then
+                CloseRecordset(objRs, True)
+                CloseConnection(objConn)
+            Else
+                CloseRecordsetEx(objRs)
+                CloseDBConnectionEx(objConn)
+            End If
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A table that already exists is kept as it is: its create fails and is passed over.
+    ''' </summary>
+    Private Sub CreateCollectorTable(ByVal objConn As Object, ByVal strTable As String, ByVal strColumns As String)
+        If ADConnectionManager.BackEndDatabase <> ADConnectionManager.BackEndDatabaseType.Access Then strTable = GetSQLTablePrefixNameForMonitor("DataCollector") & TaskName & "_" & strTable
+        Try
+            objConn.Execute("Create Table [" & strTable & "] (" & strColumns & ")", , adExecuteNoRecords)
+        Catch ex As Exception
         End Try
     End Sub
 

@@ -217,7 +217,7 @@ Partial Public Class VMMonitor
     ''' "\\host\logicaldisk(c:)\avg. disk sec/read" becomes "avg disk sec/read". strCounterClass
     ''' must equal one of the case labels exactly, or the sample is dropped without a log entry.
     ''' </summary>
-    Private Sub SaveCounterValueToChartCollection(strCounterPath As String, strInstance As String, dCounterValue As Double, strCounterClass As String, strCounterName As String, timeStamp As DateTime)
+    Friend Sub SaveCounterValueToChartCollection(strCounterPath As String, strInstance As String, dCounterValue As Double, strCounterClass As String, strCounterName As String, timeStamp As DateTime)
         Dim strCounter As String
         Dim nPos As Integer
         Dim bExisted As Boolean = False
@@ -416,7 +416,7 @@ Partial Public Class VMMonitor
     ''' least one VM is selected. If one store throws, the stores after it are skipped and their
     ''' samples are still cleared below.
     ''' </summary>
-    Private Sub StoreAllPerformanceCounterIntoDatabase(strDatabaseName As String)
+    Friend Sub StoreAllPerformanceCounterIntoDatabase(strDatabaseName As String)
         Try
             If lstHostMemory.Count > 0 Then
                 StoreMemoryPerformanceCounterForHost(strDatabaseName)
@@ -475,7 +475,7 @@ Partial Public Class VMMonitor
             lstVMNetworkInstance.Clear()
 
             lstVMStorage.Clear()
-            lstVMStorageInstance = Nothing
+            lstVMStorageInstance.Clear()
 
         End Try
     End Sub

@@ -1,6 +1,6 @@
 Imports Microsoft.Win32
 Imports System.Runtime.InteropServices
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Management
 Imports System.Math
 Imports System.Data.SqlClient

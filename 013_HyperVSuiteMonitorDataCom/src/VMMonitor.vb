@@ -104,10 +104,10 @@ Partial Public Class VMMonitor
         End Set
     End Property
     Private _strErrorLogFilePath As String
-    Dim TaskName As String
+    Friend TaskName As String
 #End Region
 
-    Dim lstSelectedVM As List(Of String)
+    Friend lstSelectedVM As List(Of String)
     ''' <summary>
     ''' Method to start collection of performance counters
     ''' </summary>
@@ -118,6 +118,10 @@ Partial Public Class VMMonitor
         ' TaskName has to be set before the call below. Every Monitor method reads it to build the
         ' server table name and to look up the scheduled counters.
         TaskName = strTaskName
+        ' The task's collector tables are made from the counters selected for it.
+        Dim lstCounterInstance As New List(Of CounterInstance)
+        GetSelectedCounters(strScheduleDBName, strHostName, lstCounterInstance, New List(Of String), "")
+        CreateCollectorTables(strDatabaseName, lstCounterInstance, New List(Of String))
         GetPerformanceCounters(strDatabaseName, strHostName, strDomainName, strReportName, blnFormClosed, strUserName, strPassword, strScheduleDBName, blnHostResource, lstVms)
 
 ErrorHandler:

@@ -41,7 +41,7 @@ Module mFunctions
             If blnRetValue Then
                 strTableName = "[" & ADConnectionManager.GetSQLTablesName() & strExStr & "tblSelectedCounters]"
 
-                strWhere = "WHERE DomainName=" & Quotes(strDomainName) & ""
+                strWhere = " WHERE [Domain Name]=" & Quotes(strDomainName) & ""
 
                 ' The task, host and counter filters are only added when ISEmpty reports a domain
                 ' name. Otherwise the WHERE clause keeps just the DomainName condition, and rows
@@ -135,7 +135,7 @@ Module mFunctions
             If blnRetValue Then
                 strTableName = "[" & ADConnectionManager.GetSQLTablesName() & strExStr & "tblSelectedCounters]"
 
-                strWhere = "WHERE DomainName=" & Quotes(strDomainName) & ""
+                strWhere = " WHERE [Domain Name]=" & Quotes(strDomainName) & ""
 
                 If Not ISEmpty(strDomainName) Then strWhere = strWhere & " AND [Task Name] = " & Quotes(strTaskName) & " AND [Host Name] = " & Quotes(strHostName) & " AND [Counters] = " & Quotes(CounterName)
 
@@ -214,7 +214,7 @@ Module mFunctions
             If blnRetValue Then
                 strTableName = "[" & ADConnectionManager.GetSQLTablesName() & strExStr & "tblSelectedCounters]"
 
-                strWhere = "WHERE DomainName=" & Quotes(strDomainName) & ""
+                strWhere = " WHERE [Domain Name]=" & Quotes(strDomainName) & ""
 
                 If Not ISEmpty(strDomainName) Then strWhere = strWhere & " AND [Task Name] = " & Quotes(strTaskName) & " AND [Host Name] = " & Quotes(strHostName) & " AND [Counters] = " & Quotes(Counter)
 
@@ -293,7 +293,7 @@ Module mFunctions
             If blnRetValue Then
                 strTableName = "[" & ADConnectionManager.GetSQLTablesName() & strExStr & "tblSelectedCounters]"
 
-                strWhere = "WHERE DomainName=" & Quotes(strDomainName) & ""
+                strWhere = " WHERE [Domain Name]=" & Quotes(strDomainName) & ""
 
                 If Not ISEmpty(strDomainName) Then strWhere = strWhere & "AND [Task Name] = " & Quotes(strTaskName) & " AND [Host Name] = " & Quotes(strHostName) & "AND [VM Name] = " & Quotes(strVMName) & " AND [Counters] = " & Quotes(CounterName)
 

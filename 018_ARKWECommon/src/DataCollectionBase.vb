@@ -12,6 +12,7 @@ Public Class DataCollectionBase
     Public Property mstrResourceName As String
     Public Property mstrTabName As String
     Public Property mstrHostName As String
+    Public mstrVMName As String
     Public Property mstrErrorLogFile As String
     Public Property mstrReportID As String
     Public Property mstrReportDBName As String

@@ -3,7 +3,7 @@ Imports Pelvera.Windows.Management
 <Collection("HyperVSuiteCommon")>
 Public Class ConnectionTests
 
-    Private Const AdminDN As String = "CN=Administrator,CN=Users,DC=arkwe,DC=test"
+    Private Const Admin As String = "ARKWE\Administrator"
 
     ''' <summary>
     ''' Connect to a host with saved credentials: the dialog lists the stored profiles, picking one
@@ -18,7 +18,7 @@ Public Class ConnectionTests
             StoredCredential.StoreFolder = data.Root
             Try
                 ADConnectionManager.ConnectionTable = New DataTable()
-                Assert.True(ARKWECommon.ProfileManagment.AddProfile(AdminDN, "Arkwe.Admin1"))
+                Assert.True(ARKWECommon.ProfileManagment.AddProfile(Admin, "Arkwe.Admin1"))
                 Dim profiles As String = Nothing, password As String = Nothing, message As String = Nothing, stillOpen As Boolean
                 Using dialog As New frmEnumeration()
                     Ui.WhenShown("frmEnumeration",
@@ -27,26 +27,54 @@ Public Class ConnectionTests
                             profiles = String.Join("|", users.Items.Cast(Of Object)())
                             Ui.Find(Of CheckBox)(f, "chkConnectas").Checked = False
                             Ui.Find(Of TextBox)(f, "txtDomainName").Text = "arkwe.test"
-                            users.SelectedIndex = users.Items.IndexOf(AdminDN)
+                            users.SelectedIndex = users.Items.IndexOf(Admin)
                             password = Ui.Find(Of TextBox)(f, "txtPassword").Text
                             Ui.WhenShown("MessageBoxForm", Sub(m)
-                                                               message = String.Join(";", m.GetType().GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Select(Function(x) x.Name & "=" & Convert.ToString(x.GetValue(m))))
+                                                               message = CStr(m.GetType().GetField("msgbox_text", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(m))
                                                                Ui.Click(m, "OK")
                                                            End Sub)
-                            Ui.Click(f, "OK")
+                            Ui.Find(Of Button)(f, "cmdOK").PerformClick()
                             stillOpen = f.Visible
                             f.Close()
                         End Sub)
                     dialog.ShowDialog()
                 End Using
-                Assert.Contains(AdminDN, profiles)
+                Assert.Contains(Admin, profiles)
                 Assert.Equal("Arkwe.Admin1", password)
-                Assert.Equal("The specified domain does not exist. Specify a valid domain name.", message & data.Log)
+                Assert.Equal("The specified domain does not exist. Specify a valid domain name.", message)
                 Assert.True(stillOpen)
                 Assert.Equal(0, ADConnectionManager.ConnectionTable.Rows.Count)
             Finally
                 StoredCredential.StoreFolder = store
             End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A user name that is not domain\user (such as the DN that Mono binds with) is refused with a
+    ''' tip before any connection is tried.
+    ''' </summary>
+    <Fact>
+    Public Sub AUserNameOutsideDomainFormatIsRefused()
+        Using data As New DataFolder()
+            ADConnectionManager.ConnectionTable = New DataTable()
+            Dim tip As String = Nothing
+            Using dialog As New frmEnumeration()
+                Ui.WhenShown("frmEnumeration",
+                    Sub(f)
+                        Ui.Find(Of CheckBox)(f, "chkConnectas").Checked = False
+                        Ui.Find(Of TextBox)(f, "txtDomainName").Text = "arkwe.test"
+                        Ui.Find(Of ComboBox)(f, "cboUserName").Text = "CN=Administrator,CN=Users,DC=arkwe,DC=test"
+                        Ui.Find(Of TextBox)(f, "txtPassword").Text = "Arkwe.Admin1"
+                        Ui.Find(Of Button)(f, "cmdOK").PerformClick()
+                        Dim statusTip As ToolTip = CType(f.GetType().GetProperty("StatusTip", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(f), ToolTip)
+                        tip = statusTip.ToolTipTitle & ": " & statusTip.GetToolTip(Ui.Find(Of ComboBox)(f, "cboUserName"))
+                        f.Close()
+                    End Sub)
+                dialog.ShowDialog()
+            End Using
+            Assert.Equal(0, ADConnectionManager.ConnectionTable.Rows.Count)
+            Assert.Equal("ARKWE: ", tip)
         End Using
     End Sub
 

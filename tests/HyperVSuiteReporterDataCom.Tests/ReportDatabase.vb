@@ -55,13 +55,6 @@ Public Class ReportDatabase
         cn.Close()
     End Sub
 
-    Public ReadOnly Property Log As String
-        Get
-            Dim logFile As String = Path.Combine(Folder, "Hyper-V", "ARKWEHyperVErrorLog.Log")
-            Return If(IO.File.Exists(logFile), IO.File.ReadAllText(logFile), String.Empty)
-        End Get
-    End Property
-
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
             Directory.Delete(Folder, True)

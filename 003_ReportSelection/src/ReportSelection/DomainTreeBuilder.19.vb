@@ -6,13 +6,8 @@ Namespace ReportSelection
 Partial Module DomainTreeBuilder
 #Region "Win32Api"
     ''' <summary>
-    ''' TV_FIRST (0x1100) + 25. It asks a tree view for the handle of its tooltip window.
-    ''' </summary>
-    Public Const TVM_GETTOOLTIPS = 4377
-    ''' <summary>
     ''' 0x08000000, the window style bit that marks a window as disabled.
     ''' </summary>
-    Public Const WS_DISABLED = 134217728
 #End Region
 #Region "Functions"
     ''*************************************************************************************************************

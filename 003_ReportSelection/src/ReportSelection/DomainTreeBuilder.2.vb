@@ -3,10 +3,6 @@ Imports ARKWECommon
 Namespace ReportSelection
 Partial Module DomainTreeBuilder
     ''' <summary>
-    ''' DC_KEY is both the group node's key and the "Server Type" value compared below.
-    ''' </summary>
-    Public Const DC_KEY = "DC", WK_KEY = "WKC", DC_TEXT = "Domain Controllers", WK_TEXT = "Workstations"
-    ''' <summary>
     ''' Fills the tree with the domain's computers from tblADServers. With ABWithRoot and a domain
     ''' node, hosts go under that node in group nodes. Otherwise the whole tree is cleared first. If
     ''' no domain node is given, hosts are then added flat at the tree root.

@@ -5,11 +5,6 @@ Imports ARKWECommon
 Namespace ReportSelection
 Partial Module DomainTreeBuilder
 
-    ''' <summary>
-    ''' DC_KEY must match the Server Type column value, and it is also the Tag of the Domain
-    ''' Controllers group item. WK_KEY is only used as a Tag.
-    ''' </summary>
-    Public Const DC_KEY As String = "DC"
 
 
     ''' <summary>

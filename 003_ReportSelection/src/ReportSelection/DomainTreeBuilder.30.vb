@@ -5,11 +5,6 @@ Partial Module DomainTreeBuilder
 
 
 #Region " Constants "
-    ''' <summary>
-    ''' These keys are compared with the "Server Type" column and also serve as tree node keys for
-    ''' the folders.
-    ''' </summary>
-    Public Const DC_KEY As String = "DC"
 #End Region
 
     ''' <summary>

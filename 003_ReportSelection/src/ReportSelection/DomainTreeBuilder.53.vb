@@ -8,7 +8,6 @@ Imports System.Runtime.InteropServices
 
 Namespace ReportSelection
 Partial Module DomainTreeBuilder
-	Public Const DC_KEY As String = "DC"
 
     Public Sub SetConfigOptions(ByVal strdatabase As String)
         ' Errors are logged and not raised, so the caller cannot tell whether the settings were

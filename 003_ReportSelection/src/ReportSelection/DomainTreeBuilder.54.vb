@@ -4,7 +4,6 @@ Option Explicit On
 Namespace ReportSelection
 Partial Module DomainTreeBuilder
 
-    Public Const DC_KEY As String = "DC"
 
     Private Function PopulateComputerNodes(ByRef tree As TreeView, ByRef parentNode As TreeNode, ByRef highlightSelection As Boolean, ByRef stateKey As String, Optional ByRef domainName As String = "", Optional ByRef useNodeText As Boolean = True) As Boolean
         On Error GoTo L1

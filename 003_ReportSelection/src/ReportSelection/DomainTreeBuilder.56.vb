@@ -7,15 +7,6 @@ Namespace ReportSelection
     Partial Module DomainTreeBuilder
 
 
-        ''' <summary>
-        ''' Used both as the key and as the Tag of the placeholder user node, so that node can be
-        ''' found by key or recognised by its Tag.
-        ''' </summary>
-        Public Const USER_TAG As String = "#USER_NAME#"
-        ''' <summary>
-        ''' True while a fill is running; set back to False only when the fill reaches its end.
-        ''' </summary>
-        Public Processing As Boolean
 
 
         ''' <summary>

@@ -8,11 +8,6 @@ Imports ARKWECommon.mGlob
 
 Namespace ReportSelection
 Partial Module DomainTreeBuilder
-    ''' <summary>
-    ''' DC_KEY is compared with the "Server Type" column and also serves as the group node's key and
-    ''' tag.
-    ''' </summary>
-    Public Const DC_KEY As String = "DC"
 
     ''' <summary>
     ''' Fills the domain node with its domain controllers and workstations, using the mode set in

@@ -4,7 +4,6 @@ Namespace ReportSelection
     Partial Module DomainTreeBuilder
 
 #Region "Global Constants"
-        Public Const DC_KEY As String = "DC"
 
 #End Region
 

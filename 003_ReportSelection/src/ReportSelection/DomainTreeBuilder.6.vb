@@ -6,7 +6,6 @@ Imports ARKWECommon
 Namespace ReportSelection
 Partial Module DomainTreeBuilder
 
-    Public Const DC_KEY As String = "DC"
 
 #Region "Populate Computers / Domain Controller"
 

@@ -9,7 +9,6 @@ Partial Module DomainTreeBuilder
     ' /// Constant value contains DC key
     ' /// </summary>
     ' /// <remarks></remarks>
-    Public Const DC_KEY As String = "DC"
 
     Function GetComputersInDomainForEnterPrise(ByRef ATree As TreeView, ByRef ANodeDomain As TreeNode, ByRef ABWithSelectedPicture As Boolean, ByRef AStr_SelPict As String, Optional ByRef AStr_DomainName As String = "", Optional ByRef ABWithRoot As Boolean = True) As Boolean
 

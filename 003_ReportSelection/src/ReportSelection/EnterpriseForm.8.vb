@@ -14,7 +14,7 @@ Partial Friend Class EnterpriseForm
             DomainTreeBuilder.FillTreeWithDomainsEX(tvwEnterprise, gobjReportInfo.LoadOnlyDomain, False, "computers", False)
         End If
     End Sub
-    Private Sub LoadBindingAndEnterpriseTree(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdRefresh.Click
+    Private Sub LoadBindingAndEnterpriseTree(ByVal sender As Object, ByVal e As System.EventArgs) Handles AddDomainsButton.Click
         Dim blnUseRandomCreds As String = ""
         Dim blnBindingOption As Boolean = False
         ADConnectionManager.GetBindingOptions(blnUseRandomCreds, blnBindingOption, Nothing)
@@ -342,7 +342,7 @@ ErrorHandler:
             mGlob.WriteToLog(Err.Number, Err.Description, "ARKWE-Main-frmEnterprise", "SearchSubNodesForComputers")
         End Try
     End Sub
-    Private Sub ShowScanProfileTip(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdScanProfileTip.Click
+    Private Sub ShowScanProfileTip(ByVal sender As Object, ByVal e As System.EventArgs) Handles InfoButton.Click
         DomainTreeBuilder.ShowTipForComputerProfile(InfoToolTip, cboScanProfiles, cboScanProfiles)
     End Sub
 End Class

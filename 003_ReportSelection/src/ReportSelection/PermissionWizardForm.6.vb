@@ -7,8 +7,6 @@ Partial Friend Class PermissionWizardForm
     'Changes For - Manual Loading
     'Changes For - Manual Loading
     'Changes For Status updater
-    Public Property SelectedDC As Generic.Dictionary(Of String, String)
-    Public Property SelectedWk As Generic.Dictionary(Of String, String)
 
     Private Sub AddTypedAccount(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles PrintButton.Click
 

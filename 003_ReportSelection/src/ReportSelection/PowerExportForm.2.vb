@@ -20,15 +20,10 @@ Partial Friend Class PowerExportForm
     Private _reportNameMap As New Dictionary(Of String, String)
     Private _serverNameMap As New Dictionary(Of String, String)
     Private _statusByCode As Dictionary(Of Integer, String) = New Dictionary(Of Integer, String)
-    Private Property objStatusUpdater As ProcessStatusUpdater = New ProcessStatusUpdater(True)
+    Private WithEvents objStatusUpdater As ProcessStatusUpdater = New ProcessStatusUpdater(True)
     Private _attemptCount As Int32 = 0
     Private _hasCustomSettings As Boolean = False
 
-    Public Property ValidationMailSubject As String
-    Public Property ValidationFromAddress As String
-    Public Property ValidationToAddress As String
-    Public Property ValidationMailBody As String
-    Public Property ValidationMailServer As String
 
     Sub New()
         ' Set before InitializeComponent, so code run during it, or any caller reading before

@@ -27,7 +27,6 @@ Partial Friend Class PowerExportForm
     Friend WithEvents ChkReportOption As System.Windows.Forms.CheckBox
     Public WithEvents Label24 As System.Windows.Forms.Label
     Friend WithEvents HelpToolTip2 As System.Windows.Forms.ToolTip
-    Private WithEvents objStatusUpdater As Pelvera.Windows.Application.UI.ProcessStatusUpdater
     Public Property ValidationMailSubject() As String
         Get
             Return _ValidationMailSubject

@@ -19,7 +19,6 @@ Namespace ReportSelection
     Friend WithEvents PictureBox1 As System.Windows.Forms.PictureBox
     Friend WithEvents ToolTip1 As System.Windows.Forms.ToolTip
     Friend WithEvents newprofile As System.Windows.Forms.Button
-    Friend WithEvents editprofile As System.Windows.Forms.Button
     Friend WithEvents cmdInfo As System.Windows.Forms.Button
     Friend WithEvents tsAdDomain As System.Windows.Forms.Button
     Friend WithEvents cboProfilelist As System.Windows.Forms.ComboBox
