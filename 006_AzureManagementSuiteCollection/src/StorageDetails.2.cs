@@ -52,7 +52,7 @@ namespace Azure_Management_Suite_Collection
                         // Account and SAS details are collected before blob details for each
                         // subscription.
                         await GetSASlistForStorageAccounts(accessToken, strSubscriptionId);
-                        await GetStorageAccounts(accessToken, strSubscriptionId);
+                        await GetBlobDetailsForStorageAccounts(accessToken, strSubscriptionId);
 
                     }
                     else if (ReportName == "Blobs SAS")
@@ -94,8 +94,8 @@ namespace Azure_Management_Suite_Collection
             try
             {
                 await DisplayStatus.AppendProgressStatus("", "Collecting storage details for the " + strSubscriptionId.Value + " Subscription");
-                await GetAzureRmBlobStorage(accessToken, strSubscriptionId);
-                await GetClassicBlobStorage(accessToken, strSubscriptionId);
+                await GetAzureRmBlobStorageSAS(accessToken, strSubscriptionId);
+                await GetClassicBlobStorageSAS(accessToken, strSubscriptionId);
 
             }
             catch (Exception exp)

@@ -6,6 +6,13 @@ namespace Azure_Management_Suite_Collection
 {
     public partial class StorageDetails : CommonClass
     {
+        /// <summary>Blobs of the containers of resource manager and classic accounts.</summary>
+        private async Task GetBlobDetailsForStorageAccounts(string accessToken, KeyValuePair<string, string> kvpSubscriptionId)
+        {
+            await GetAzureRmBlobStorage(accessToken, kvpSubscriptionId);
+            await GetClassicBlobStorage(accessToken, kvpSubscriptionId);
+        }
+
         /// <summary>Shared access policies of the blob containers of resource manager and classic accounts.</summary>
         private async Task GetBlobsSASdetails(string accessToken, KeyValuePair<string, string> kvpSubscriptionId)
         {

@@ -56,7 +56,7 @@ namespace Azure_Management_Suite_Collection
         {
             try
             {
-                await ProcessSubscriptions();
+                await GetStorageDetails();
             }
             catch (Exception ex)
             {
@@ -785,7 +785,7 @@ namespace Azure_Management_Suite_Collection
 
                                 // The segment after the host is what GetDateFromString reads the
                                 // creation date from.
-                                createddate = this.GetDateFromString(strRowKey);
+                                createddate = new RecentLog().GetDate(strRowKey);
 
                                 cTableName = item.Name;
 

@@ -430,69 +430,6 @@ Partial Public Class Reportswindow
         End Try
     End Sub
 
-    Private Sub btnAddHostConfig_Click(sender As Object, e As RoutedEventArgs)
-        Dim objAddHost As New AddHost()
-        Try
-            objAddHost.lstConfiguredHost = lstHostConfig
-            objAddHost.Owner = Application.Current.MainWindow
-            objAddHost.ShowDialog()
-            ' DialogResult is nullable. A dialog closed without a result gives Nothing, which
-            ' AndAlso treats as False, so the table is refilled only on OK with a non-null list.
-            If objAddHost.DialogResult = True AndAlso IsNothing(objAddHost.lstConfiguredHost) = False Then
-                FillTable(objAddHost.lstConfiguredHost)
-            End If
-        Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Reportswindow", "btnAddHostConfig_Click")
-        End Try
-    End Sub
 
-    ''' <summary>
-    ''' Declared WithEvents so Handles clauses, such as the one on CheckBox1_Checked, can attach to
-    ''' these controls.
-    ''' </summary>
-    Friend WithEvents btnHome As System.Windows.Controls.Button
-    Friend WithEvents lblTitle As System.Windows.Controls.TextBlock
-    Friend WithEvents lblSubTitle As System.Windows.Controls.TextBlock
-    Friend WithEvents lblMessage As System.Windows.Controls.TextBlock
-    Friend WithEvents SuccessMessageBox As System.Windows.Controls.Grid
-    Friend WithEvents AddDomAdd As System.Windows.Controls.TabControl
-    Friend WithEvents tabDomain As System.Windows.Controls.TabItem
-    Friend WithEvents grdDomain As System.Windows.Controls.Grid
-    Friend WithEvents ChkDomLoginUser As System.Windows.Controls.CheckBox
-    Friend WithEvents lblDomainUser As System.Windows.Controls.Label
-    Friend WithEvents cboDomainUser As System.Windows.Controls.ComboBox
-    Friend WithEvents lblDomainPassword As System.Windows.Controls.Label
-    Friend WithEvents txtDomainPwd As System.Windows.Controls.PasswordBox
-    Friend WithEvents ChkSaveDomainCredentials As System.Windows.Controls.CheckBox
-    Friend WithEvents btnDomainConnect As System.Windows.Controls.Button
-    Friend WithEvents btnDomainCancelTab As System.Windows.Controls.Button
-    Friend WithEvents tabHost As System.Windows.Controls.TabItem
-    Friend WithEvents grdHost As System.Windows.Controls.Grid
-    Friend WithEvents rdoAddHost As System.Windows.Controls.RadioButton
-    Friend WithEvents tglAddHost As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents ADDHost As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents lblAddHost As System.Windows.Controls.Label
-    Friend WithEvents rdoAddDomain As System.Windows.Controls.RadioButton
-    Friend WithEvents tglAddDomain As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents ADDDomainInfo As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents lblAddDomain As System.Windows.Controls.Label
-    Friend WithEvents ValidateDomainPopup As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents grdValidateDomain As System.Windows.Controls.Grid
-    Friend WithEvents lblEnterDomain As System.Windows.Controls.Label
-    Friend WithEvents GetDomTxt As System.Windows.Controls.TextBox
-    Friend WithEvents ChkCurrentUser As System.Windows.Controls.CheckBox
-    Friend WithEvents lblPassword As System.Windows.Controls.Label
-    Friend WithEvents txtDomPassword As System.Windows.Controls.PasswordBox
-    Friend WithEvents ChkSaveCredentials As System.Windows.Controls.CheckBox
-    Friend WithEvents GrdAutoValidEnter As System.Windows.Controls.Label
-    Friend WithEvents Validatedomalert As System.Windows.Controls.StackPanel
-    Friend WithEvents ValidatedomalertText As System.Windows.Controls.TextBlock
-    Friend WithEvents ValidateProgress As System.Windows.Controls.ProgressBar
-    Friend WithEvents Previousbutton As System.Windows.Controls.Button
-    Friend WithEvents btnValidateHost As System.Windows.Controls.Button
-    Friend WithEvents DomainPanel As System.Windows.Controls.StackPanel
-    Friend WithEvents DomainTree As System.Windows.Controls.TreeView
-    Friend WithEvents DomainRootItem As System.Windows.Controls.TreeViewItem
-    Friend WithEvents btnRefreshDomain As System.Windows.Controls.Button
 
 End Class

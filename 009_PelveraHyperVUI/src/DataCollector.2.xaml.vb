@@ -62,9 +62,6 @@ Partial Public Class DataCollector
 #End Region
 
 #Region "User Validation"
-    <DllImport("Advapi32.dll", EntryPoint:="CredWriteW", CharSet:=CharSet.Unicode, SetLastError:=True)> _
-    Public Shared Function CredWrite(<[In]> ByRef userCredential As CREDENTIALS, <[In]()> ByVal flags As UInteger) As Boolean
-    End Function
     Private Sub AddCredentialsIntoWindowsCredentials(ByVal TargetName As String, ByVal UserName As String, ByVal Password As String)
         Try
             Dim bPassword As [Byte]()

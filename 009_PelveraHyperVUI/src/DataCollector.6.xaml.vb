@@ -30,14 +30,11 @@ Imports Pelvera.Risk
 ''' </summary>
 Partial Public Class DataCollector
     Inherits System.Windows.Window
-    Implements System.Windows.Markup.IComponentConnector
 
     #Region "Variables"
     Dim Astr_HostTableName As String
 
-    Private _contentLoaded As Boolean
 
-    Public Property lstReport As List(Of String)
 
 #End Region
 
@@ -488,20 +485,6 @@ L0:
             End If
         Catch ex As Exception
         End Try
-    End Sub
-
-    '''<summary>
-    '''InitializeComponent
-    '''</summary>
-    <System.Diagnostics.DebuggerNonUserCodeAttribute(), _
-     System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0")> _
-    Public Sub InitializeComponent() Implements System.Windows.Markup.IComponentConnector.InitializeComponent
-        If _contentLoaded Then
-            Return
-        End If
-        _contentLoaded = True
-        Dim resourceLocater As System.Uri = New System.Uri("/SELLETO Hyper-V;component/hyper-v%20monitor/datacollector.xaml", System.UriKind.Relative)
-        System.Windows.Application.LoadComponent(Me, resourceLocater)
     End Sub
 
 End Class

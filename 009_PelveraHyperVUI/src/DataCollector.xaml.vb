@@ -109,12 +109,6 @@ Partial Public Class DataCollector
     Dim dicVMCol As New Dictionary(Of String, String)
     Dim dicHostCred As New Dictionary(Of String, String)
 
-    Friend WithEvents lblHeader As System.Windows.Controls.Label
-    Friend WithEvents lblheaderdescription As System.Windows.Controls.AccessText
-    Friend WithEvents Frame1 As System.Windows.Controls.Frame
-    Friend WithEvents btnBack As System.Windows.Controls.Button
-    Friend WithEvents btnNext As System.Windows.Controls.Button
-    Friend WithEvents btnCancel As System.Windows.Controls.Button
 
     ''' <summary>
     ''' SetLastError keeps the Win32 error code so that Marshal.GetLastWin32Error can read it after

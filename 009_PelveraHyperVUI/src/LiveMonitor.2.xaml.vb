@@ -21,10 +21,8 @@ Imports System.ComponentModel.BackgroundWorker
 
 Partial Public Class LiveWindow
     Inherits System.Windows.Window
-    Implements System.Windows.Markup.IComponentConnector
 #Region "Variables"
 
-    Public Property CounterTable As DataTable
 
 #End Region
 

@@ -17,8 +17,6 @@ Partial Public Class LiveWindow
     Private objDomainTreeViewItem As TreeViewItem
     Private IsDomainExist As Boolean
 
-    Public Property CounterTable As DataTable
-    Private Property objStatusUpdater As Global.Pelvera.Windows.Application.UI.ProcessStatusUpdater
 
     Public Sub LoadServersInAD(objNode As TreeViewItem, strDomainName As String, strUserName As String, strPassword As String, IsLocal As Boolean)
         Try

@@ -11,7 +11,6 @@ Imports Pelvera.Windows.Application.UI
 Imports Pelvera.Hyper_V.Moniter_Analyzer
 Imports Pelvera.Hyper_V.UI.UserControls
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class LiveWindow
     Inherits System.Windows.Window
     '************************************************************************************
@@ -93,93 +92,6 @@ Partial Public Class LiveWindow
     Dim blnIsConnecting As Boolean = False
     Dim dicAddedHosts As New Dictionary(Of String, String)
 
-    Friend WithEvents grdHost As System.Windows.Controls.Grid
-    Friend WithEvents cboConfiguredHost As System.Windows.Controls.ComboBox
-    Friend WithEvents popConfiguredHost As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents grdConfigureHost As System.Windows.Controls.Grid
-    Friend WithEvents TabConfiguredHost As System.Windows.Controls.TabControl
-    Friend WithEvents tabAddHost As System.Windows.Controls.TabItem
-    Friend WithEvents grdAddHost As System.Windows.Controls.Grid
-    Friend WithEvents lblHost As System.Windows.Controls.Label
-    Friend WithEvents txtHostName As System.Windows.Controls.TextBox
-    Friend WithEvents chkConnectas As System.Windows.Controls.CheckBox
-    Friend WithEvents lblUserName As System.Windows.Controls.Label
-    Friend WithEvents cboUserName As System.Windows.Controls.ComboBox
-    Friend WithEvents lblPwd As System.Windows.Controls.Label
-    Friend WithEvents txtPassword As System.Windows.Controls.PasswordBox
-    Friend WithEvents chkStoreApplet As System.Windows.Controls.CheckBox
-    Friend WithEvents lblAddHostError As System.Windows.Controls.Label
-    Friend WithEvents lblAddHostText As System.Windows.Controls.AccessText
-    Friend WithEvents btnSav As System.Windows.Controls.Button
-    Friend WithEvents btnClose As System.Windows.Controls.Button
-    Friend WithEvents panelLoading As System.Windows.Controls.StackPanel
-    Friend WithEvents ProgressHostText As System.Windows.Controls.TextBlock
-    Friend WithEvents ProgressHost As System.Windows.Controls.ProgressBar
-    Friend WithEvents tabSelectHosts As System.Windows.Controls.TabItem
-    Friend WithEvents grdSelectHost As System.Windows.Controls.Grid
-    Friend WithEvents optNetBrowser As System.Windows.Controls.RadioButton
-    Friend WithEvents ComputerBrowser As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents backPopUp As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents lblNetBrowserDesc As System.Windows.Controls.Label
-    Friend WithEvents optAD As System.Windows.Controls.RadioButton
-    Friend WithEvents ADButton As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents ADPopUp As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents lblADDesc As System.Windows.Controls.Label
-    Friend WithEvents btnAddDoamin As System.Windows.Controls.Button
-    Friend WithEvents PopUpAddDomain As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents grdAddDomain As System.Windows.Controls.Grid
-    Friend WithEvents lblDomainName As System.Windows.Controls.Label
-    Friend WithEvents txtAddDomainName As System.Windows.Controls.TextBox
-    Friend WithEvents chkDomainConnectas As System.Windows.Controls.CheckBox
-    Friend WithEvents lbldomainUserName As System.Windows.Controls.Label
-    Friend WithEvents cbodomainUserName As System.Windows.Controls.ComboBox
-    Friend WithEvents lbldomainPwd As System.Windows.Controls.Label
-    Friend WithEvents txtdomainPassword As System.Windows.Controls.PasswordBox
-    Friend WithEvents chkdomainStoreApplet As System.Windows.Controls.CheckBox
-    Friend WithEvents lblDomainError As System.Windows.Controls.Label
-    Friend WithEvents panelLoadin As System.Windows.Controls.StackPanel
-    Friend WithEvents progresstext As System.Windows.Controls.TextBlock
-    Friend WithEvents progress As System.Windows.Controls.ProgressBar
-    Friend WithEvents btnDomainOk As System.Windows.Controls.Button
-    Friend WithEvents btnAddDomainC As System.Windows.Controls.Button
-    Friend WithEvents LoadingPanel As System.Windows.Controls.StackPanel
-    Friend WithEvents tvwEnterprise As System.Windows.Controls.TreeView
-    Friend WithEvents ParentHost As System.Windows.Controls.TreeViewItem
-    Friend WithEvents btnDomainRefresh As System.Windows.Controls.Button
-    Friend WithEvents Image1 As System.Windows.Controls.Image
-    Friend WithEvents ConnectPopup As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents lblHostName As System.Windows.Controls.Label
-    Friend WithEvents txtDomainName As System.Windows.Controls.TextBlock
-    Friend WithEvents txtUserName As System.Windows.Controls.TextBox
-    Friend WithEvents txtConnectAsPassword As System.Windows.Controls.PasswordBox
-    Friend WithEvents lblError As System.Windows.Controls.Label
-    Friend WithEvents btnConnectDomain As System.Windows.Controls.Button
-    Friend WithEvents btnDomainCancel As System.Windows.Controls.Button
-    Friend WithEvents panelConnectLoading As System.Windows.Controls.StackPanel
-    Friend WithEvents progressDomaintext As System.Windows.Controls.TextBlock
-    Friend WithEvents ProgressConnectDomain As System.Windows.Controls.ProgressBar
-    Friend WithEvents lblAddHostDomainError As System.Windows.Controls.Label
-    Friend WithEvents lblAddHostDomainText As System.Windows.Controls.AccessText
-    Friend WithEvents btnAddHost As System.Windows.Controls.Button
-    Friend WithEvents btndomainClose As System.Windows.Controls.Button
-    Friend WithEvents lblComputer As System.Windows.Controls.Label
-    Friend WithEvents cboHostVM As System.Windows.Controls.ComboBox
-    Friend WithEvents btnBrowse As System.Windows.Controls.Button
-    Friend WithEvents grpAvailable As System.Windows.Controls.GroupBox
-    Friend WithEvents tvwPerformanceCounters As System.Windows.Controls.TreeView
-    Friend WithEvents pnlAddRemove As System.Windows.Controls.StackPanel
-    Friend WithEvents btnAdd As System.Windows.Controls.Button
-    Friend WithEvents btnRemove As System.Windows.Controls.Button
-    Friend WithEvents grdAddedCounters As System.Windows.Controls.Grid
-    Friend WithEvents lblInterval As System.Windows.Controls.Label
-    Friend WithEvents WFHNumeric As System.Windows.Forms.Integration.WindowsFormsHost
-    Friend WithEvents dtpNumericValue As System.Windows.Forms.NumericUpDown
-    Friend WithEvents cboInterval As System.Windows.Controls.ComboBox
-    Friend WithEvents lstPerformanceCounters As System.Windows.Controls.ListView
-    Friend WithEvents grdCounter As System.Windows.Controls.GridView
-    Friend WithEvents PnlOkClose As System.Windows.Controls.StackPanel
-    Friend WithEvents btnOk As System.Windows.Controls.Button
-    Friend WithEvents btnCancel As System.Windows.Controls.Button
 
     Public Sub New()
         InitializeComponent()

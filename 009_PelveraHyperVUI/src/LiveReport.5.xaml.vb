@@ -17,17 +17,8 @@ Partial Public Class LiveReport
     Private recTimeUnit As String
 
     Public Property TempReportItem() As List(Of GenReport)
-    Public Property HMemoryStats() As ChartCollection(Of CollectorSample)
-    Public Property HProcessorStats() As ChartCollection(Of CollectorSample)
-    Public Property HNetworkStats() As ChartCollection(Of CollectorSample)
-    Public Property HStorageStats() As ChartCollection(Of CollectorSample)
 
-    Public Property VMMemoryStats() As ChartCollection(Of CollectorSample)
-    Public Property VMProcessorStats() As ChartCollection(Of CollectorSample)
-    Public Property VMNetworkStats() As ChartCollection(Of CollectorSample)
-    Public Property VMStorageStats() As ChartCollection(Of CollectorSample)
 
-    Public Property TaskName() As String
 
     ''' <summary>
     ''' Reads the VM Summary rows of one virtual machine recorded within the last recTimeInterval

@@ -21,7 +21,6 @@ Partial Public Class LiveReport
     Inherits System.Windows.Controls.UserControl
     Dim intTimerInerval As Double
 
-    Private Property tmrUpdater As System.Windows.Forms.Timer
 
     Private Sub objBackGroundWorker_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles objtmrBackGroundWorker.DoWork
         ' DHost and DVM must be assigned before the worker runs; Count on Nothing throws.
@@ -95,7 +94,6 @@ Partial Public Class LiveReport
 
 
     Public Property TempItem As List(Of GenReport)
-    Public Property TempReportItem As List(Of GenReport)
 
 
     Private Sub GetVMStatus(ByVal strHost As String, ByVal strUser As String, ByVal VMName As String)
@@ -214,10 +212,7 @@ Partial Public Class LiveReport
         Return dicVMState
 
     End Function
-    Public Property TaskName As String
 
-    Public Property SelectedHost As String
-    Public Property SelectedVM As String
     Private Sub Expander_Loaded(ByVal sender As System.Object, ByVal e As RoutedEventArgs)
         Dim mdlyExpander As Expander = DirectCast(e.OriginalSource, Expander)
         ' Tag must be set on every expander; machine groups sit flush, category groups are

@@ -29,8 +29,6 @@ Partial Public Class LiveReport
     ''' Not read anywhere in this file.
     ''' </summary>
     Private intSeconds As Integer = 5
-    Public Property TempItem As New List(Of GenReport)
-    Public Property TempReportItem As New List(Of GenReport)
     Public Property lstVm As List(Of String)
     Dim objTimer As System.Windows.Threading.DispatcherTimer
     Dim WithEvents tmrUpdater As System.Windows.Forms.Timer
@@ -66,21 +64,6 @@ Partial Public Class LiveReport
     Public DVM As Dictionary(Of String, String)
     Dim iMonitorTime As Integer = 0
 
-    Friend WithEvents tvwEnterprise As System.Windows.Controls.TreeView
-    Friend WithEvents ParentNode As System.Windows.Controls.TreeViewItem
-    Friend WithEvents GridSplitter1 As System.Windows.Controls.GridSplitter
-    Friend WithEvents lblInterval As System.Windows.Controls.Label
-    Friend WithEvents lblTaskStatus As System.Windows.Controls.Label
-    Friend WithEvents tabLiveReport As System.Windows.Controls.TabControl
-    Friend WithEvents tabhost As System.Windows.Controls.TabItem
-    Friend WithEvents lstDisplay As System.Windows.Controls.ListView
-    Friend WithEvents ObjGrd As System.Windows.Controls.GridView
-    Friend WithEvents HostBackpnl As System.Windows.Controls.Grid
-    Friend WithEvents tabVM As System.Windows.Controls.TabItem
-    Friend WithEvents lstReportView As System.Windows.Controls.ListView
-    Friend WithEvents ObjGrdView As System.Windows.Controls.GridView
-    Friend WithEvents VMBackpnl As System.Windows.Controls.Grid
-    Friend WithEvents LoadingPanel As System.Windows.Controls.StackPanel
 
     Public Sub New()
         InitializeComponent()

@@ -20,64 +20,6 @@ Imports Pelvera.Common.PageSwitcherControl
 Partial Public Class LiveWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents sal4kZ As System.Windows.Controls.Grid
-    Friend WithEvents Oxf8a As System.Windows.Controls.ComboBox
-    Friend WithEvents dZSfEZ As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents i8y2U As System.Windows.Controls.Grid
-    Friend WithEvents eck As System.Windows.Controls.TabControl
-    Friend WithEvents ecl As System.Windows.Controls.TabItem
-    Friend WithEvents ecm As System.Windows.Controls.Grid
-    Friend WithEvents ecn As System.Windows.Controls.Label
-    Friend WithEvents eco As System.Windows.Controls.TextBox
-    Friend WithEvents ecp As System.Windows.Controls.CheckBox
-    Friend WithEvents ecq As System.Windows.Controls.Label
-    Friend WithEvents ecr As System.Windows.Controls.ComboBox
-    Friend WithEvents b8CEZZ As System.Windows.Controls.Label
-    Friend WithEvents ecs As System.Windows.Controls.PasswordBox
-    Friend WithEvents UI2uB As System.Windows.Controls.CheckBox
-    Friend WithEvents ect As System.Windows.Controls.Label
-    Friend WithEvents ecu As System.Windows.Controls.AccessText
-    Friend WithEvents ecv As System.Windows.Controls.Button
-    Friend WithEvents ecw As System.Windows.Controls.Button
-    Friend WithEvents ecx As System.Windows.Controls.StackPanel
-    Friend WithEvents Y8HiVZ As System.Windows.Controls.TextBlock
-    Friend WithEvents ecy As System.Windows.Controls.ProgressBar
-    Friend WithEvents N5zvKZ As System.Windows.Controls.TabItem
-    Friend WithEvents ecz As System.Windows.Controls.Grid
-    Friend WithEvents eda As System.Windows.Controls.RadioButton
-    Friend WithEvents vB4RmZ As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents edb As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents hCpc3 As System.Windows.Controls.Label
-    Friend WithEvents edc As System.Windows.Controls.RadioButton
-    Friend WithEvents edd As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents ede As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents edf As System.Windows.Controls.Label
-    Friend WithEvents edg As System.Windows.Controls.Button
-    Friend WithEvents edh As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents edi As System.Windows.Controls.Grid
-    Friend WithEvents qUoYK As System.Windows.Controls.Label
-    Friend WithEvents LECeE As System.Windows.Controls.TextBox
-    Friend WithEvents edj As System.Windows.Controls.CheckBox
-    Friend WithEvents edk As System.Windows.Controls.Label
-    Friend WithEvents wd031Z As System.Windows.Controls.ComboBox
-    Friend WithEvents edl As System.Windows.Controls.Label
-    Friend WithEvents AJgGN As System.Windows.Controls.PasswordBox
-    Friend WithEvents edm As System.Windows.Controls.CheckBox
-    Friend WithEvents edn As System.Windows.Controls.Label
-    Friend WithEvents edo As System.Windows.Controls.StackPanel
-    Friend WithEvents edp As System.Windows.Controls.TextBlock
-    Friend WithEvents edq As System.Windows.Controls.ProgressBar
-    Friend WithEvents si8aU As System.Windows.Controls.Button
-    Friend WithEvents edr As System.Windows.Controls.Button
-    Friend WithEvents eds As System.Windows.Controls.StackPanel
-    Friend WithEvents edt As System.Windows.Controls.TreeView
-    Friend WithEvents edu As System.Windows.Controls.TreeViewItem
-    Friend WithEvents edv As System.Windows.Controls.Button
-    Friend WithEvents WJ79B As System.Windows.Controls.Image
-    Friend WithEvents edw As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents pJw9i As System.Windows.Controls.Label
-
-
 #Region "AD Browse tree node"
 
 #Region "AD Browse"
@@ -131,7 +73,6 @@ Partial Public Class LiveWindow
                         sp = New System.Windows.Controls.StackPanel
                         sp.Orientation = System.Windows.Controls.Orientation.Horizontal
                         Dim lblText As New System.Windows.Controls.TextBlock
-
 
                         sp = New System.Windows.Controls.StackPanel
                         sp.Orientation = System.Windows.Controls.Orientation.Horizontal
@@ -238,19 +179,19 @@ Partial Public Class LiveWindow
     ''' local-credential fields. IsChecked is nullable: when it is Nothing, neither branch sets
     ''' blnEnable, so it stays False and the fields are disabled.
     ''' </summary>
-    Private Sub chkDomainConnectas_Checked(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles edj.Unchecked, edj.Checked
+    Private Sub chkDomainConnectas_Checked(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles chkDomainConnectas.Unchecked, chkDomainConnectas.Checked
         Dim blnEnable As Boolean
         Try
-            If edj.IsChecked Then
+            If chkDomainConnectas.IsChecked Then
                 blnEnable = False
             Else
-                If edj.IsChecked = False Then
+                If chkDomainConnectas.IsChecked = False Then
                     blnEnable = True
                 End If
             End If
-            wd031Z.IsEnabled = blnEnable
-            AJgGN.IsEnabled = blnEnable
-            edm.IsEnabled = blnEnable
+            cbodomainUserName.IsEnabled = blnEnable
+            txtdomainPassword.IsEnabled = blnEnable
+            chkdomainStoreApplet.IsEnabled = blnEnable
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "chkDomainConnectas_Checked")
         End Try
@@ -261,8 +202,8 @@ Partial Public Class LiveWindow
     ''' click.
     ''' </summary>
     Private Sub CloseMenu(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        dZSfEZ.IsOpen = False
-        dZSfEZ.StaysOpen = False
+        popConfiguredHost.IsOpen = False
+        popConfiguredHost.StaysOpen = False
     End Sub
 
     ''' <summary>
@@ -270,27 +211,26 @@ Partial Public Class LiveWindow
     ''' and routed events.
     ''' </summary>
     Private Sub OpenHostToolTip(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseEventArgs)
-        ede.IsOpen = True
+        ADPopUp.IsOpen = True
     End Sub
     Private Sub closeHostToolTip(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseEventArgs)
-        ede.IsOpen = False
+        ADPopUp.IsOpen = False
     End Sub
     Private Sub OpenADServerToolTip(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseEventArgs)
-        edb.IsOpen = True
+        backPopUp.IsOpen = True
     End Sub
 
     Private Sub closeADToolTip(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseEventArgs)
-        edb.IsOpen = False
+        backPopUp.IsOpen = False
     End Sub
 
     Private Sub OpenADServerToolTip(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        edb.IsOpen = True
+        backPopUp.IsOpen = True
     End Sub
 
     Private Sub OpenHostToolTip(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        ede.IsOpen = True
+        ADPopUp.IsOpen = True
     End Sub
-
 
     ''' <summary>
     ''' Assumes sender is a StackPanel whose second child is a Button. Any other layout throws a
@@ -346,13 +286,13 @@ Partial Public Class LiveWindow
     ''' After Up or Down changes the combo selection, the displayed text is set back to
     ''' SelectedHost. If no host is selected, the space-padded prompt is shown instead.
     ''' </summary>
-    Private Sub cboConfiguredHost_keyUp(ByVal sender As System.Object, ByVal e As System.Windows.Input.KeyEventArgs) Handles Oxf8a.KeyUp
+    Private Sub cboConfiguredHost_keyUp(ByVal sender As System.Object, ByVal e As System.Windows.Input.KeyEventArgs) Handles cboConfiguredHost.KeyUp
         Try
             If e.Key = Key.Up Or e.Key = Key.Down Then
                 If (Not IsNothing(Me.SelectedHost)) And (Not String.IsNullOrEmpty(Me.SelectedHost)) Then
-                    Oxf8a.Text = Me.SelectedHost
+                    cboConfiguredHost.Text = Me.SelectedHost
                 Else
-                    Oxf8a.Text = "                   Select a Host"
+                    cboConfiguredHost.Text = "                   Select a Host"
                 End If
             End If
         Catch ex As Exception

@@ -19,11 +19,6 @@ Partial Public Class LiveWindow
     Inherits Window
 
     Public SelectedHost As String
-    ''' <summary>
-    ''' Each row is one chosen counter. An empty VMName marks a host counter; otherwise the row
-    ''' belongs to that virtual machine.
-    ''' </summary>
-    Public Property CounterTable As DataTable
 
     Private Sub AddVMSummaryNode(ByVal HostName As String)
         Dim vmNode, dummyNode As TreeViewItem

@@ -58,15 +58,6 @@ Partial Public Class MointorReport
     Dim VMMemory As Integer
     Dim VMProcessor As Integer
 
-    Friend WithEvents MointorGrid As Grid
-    Friend WithEvents btnAddCounter As Button
-    Friend WithEvents pnlChartView As StackPanel
-    Friend WithEvents cboChartStyle As ComboBox
-    Friend WithEvents tabLivePerformance As TabControl
-    Friend WithEvents PnlInstance As StackPanel
-    Friend WithEvents CboInstance As ComboBox
-    Friend WithEvents btnRefreshInstance As Button
-    Friend WithEvents LoadingPanel As StackPanel
 #End Region
 
 #Region "Colunm Creation"

@@ -25,14 +25,9 @@ Imports Pelvera.Hyper_V_Suite_Common.UI
 Partial Public Class PgHostSelection
     Inherits Page
 
-    Private Property objStatusUpdater As ProcessStatusUpdater
 
 
     Public Property CounterTable As DataTable
-    Public Property Password As String
-    Public Property IsLocalCredential As Boolean
-    Public Property SelectedHost As String
-    Public Property Username As String
 
     ''' <summary>
     ''' When "connect as" is checked, the local credential is used and the domain, user and

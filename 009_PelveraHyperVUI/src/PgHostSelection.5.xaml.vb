@@ -28,16 +28,6 @@ Imports System.Windows.Data.EnumerableDataSource
 Partial Public Class PgHostSelection
     Inherits Page
 
-    ''' <summary>
-    ''' Columns by position: 0 HostName, 1 VMName, 2 CounterName (holds the category), 3
-    ''' CounterVariable, 4 Attributes. Created on first use and kept across calls.
-    ''' </summary>
-    Public Property CounterTable As System.Data.DataTable
-    ''' <summary>
-    ''' Host whose rows are replaced in CounterTable and whose counters are loaded when nodes
-    ''' expand; Nothing is treated as empty in the filter.
-    ''' </summary>
-    Public Property SelectedHost As String
 
     ''' <summary>
     ''' Adding VM -----CounterName ---   and VariableName to the listview 

@@ -46,11 +46,6 @@ Partial Public Class PgHostSelection
     Public DomainLst As New Dictionary(Of String, String)
     Dim mScanProfileName As String
     Dim SelectedTreeItem As TreeViewItem
-    ''' <summary>
-    ''' Stays Nothing until saved counters are loaded. After that it holds HostName, VMName,
-    ''' CounterName, CounterVariable and Attributes as strings.
-    ''' </summary>
-    Public Property CounterTable As DataTable
     Public Property PerfCounterTable As DataTable
 
     Public Property IS_HOST As Boolean
@@ -310,84 +305,5 @@ Partial Public Class PgHostSelection
         End Try
     End Sub
 
-    Friend WithEvents cboConfiguredHost As System.Windows.Controls.ComboBox
-    Friend WithEvents popConfiguredHost As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents grdConfigureHost As System.Windows.Controls.Grid
-    Friend WithEvents TabConfiguredHost As System.Windows.Controls.TabControl
-    Friend WithEvents tabAddHost As System.Windows.Controls.TabItem
-    Friend WithEvents grdAddHost As System.Windows.Controls.Grid
-    Friend WithEvents lblHost As System.Windows.Controls.Label
-    Friend WithEvents txtHostName As System.Windows.Controls.TextBox
-    Friend WithEvents chkConnectas As System.Windows.Controls.CheckBox
-    Friend WithEvents lblUserName As System.Windows.Controls.Label
-    Friend WithEvents cboUserName As System.Windows.Controls.ComboBox
-    Friend WithEvents lblPwd As System.Windows.Controls.Label
-    Friend WithEvents txtPassword As System.Windows.Controls.PasswordBox
-    Friend WithEvents chkStoreApplet As System.Windows.Controls.CheckBox
-    Friend WithEvents lblAddHostError As System.Windows.Controls.Label
-    Friend WithEvents lblAddHostText As System.Windows.Controls.AccessText
-    Friend WithEvents btnSav As System.Windows.Controls.Button
-    Friend WithEvents btnClose As System.Windows.Controls.Button
-    Friend WithEvents panelLoading As System.Windows.Controls.StackPanel
-    Friend WithEvents ProgressHostText As System.Windows.Controls.TextBlock
-    Friend WithEvents ProgressHost As System.Windows.Controls.ProgressBar
-    Friend WithEvents tabSelectHosts As System.Windows.Controls.TabItem
-    Friend WithEvents grdSelectHost As System.Windows.Controls.Grid
-    Friend WithEvents optNetBrowser As System.Windows.Controls.RadioButton
-    Friend WithEvents ComputerBrowser As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents backPopUp As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents lblNetBrowserDesc As System.Windows.Controls.Label
-    Friend WithEvents optAD As System.Windows.Controls.RadioButton
-    Friend WithEvents ADButton As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents ADPopUp As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents lblADDesc As System.Windows.Controls.Label
-    Friend WithEvents btnAddDoamin As System.Windows.Controls.Button
-    Friend WithEvents PopUpAddDomain As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents grdAddDomain As System.Windows.Controls.Grid
-    Friend WithEvents lblDomainName As System.Windows.Controls.Label
-    Friend WithEvents txtAddDomainName As System.Windows.Controls.TextBox
-    Friend WithEvents chkDomainConnectas As System.Windows.Controls.CheckBox
-    Friend WithEvents lbldomainUserName As System.Windows.Controls.Label
-    Friend WithEvents cbodomainUserName As System.Windows.Controls.ComboBox
-    Friend WithEvents lbldomainPwd As System.Windows.Controls.Label
-    Friend WithEvents txtdomainPassword As System.Windows.Controls.PasswordBox
-    Friend WithEvents chkdomainStoreApplet As System.Windows.Controls.CheckBox
-    Friend WithEvents lblDomainError As System.Windows.Controls.Label
-    Friend WithEvents panelLoadin As System.Windows.Controls.StackPanel
-    Friend WithEvents progresstext As System.Windows.Controls.TextBlock
-    Friend WithEvents progress As System.Windows.Controls.ProgressBar
-    Friend WithEvents btnDomainOk As System.Windows.Controls.Button
-    Friend WithEvents btnAddDomainC As System.Windows.Controls.Button
-    Friend WithEvents LoadingPanel As System.Windows.Controls.StackPanel
-    Friend WithEvents tvwEnterprise As System.Windows.Controls.TreeView
-    Friend WithEvents ParentHost As System.Windows.Controls.TreeViewItem
-    Friend WithEvents btnDomainRefresh As System.Windows.Controls.Button
-    Friend WithEvents Image1 As System.Windows.Controls.Image
-    Friend WithEvents ConnectPopup As System.Windows.Controls.Primitives.Popup
-    Friend WithEvents lblHostName As System.Windows.Controls.Label
-    Friend WithEvents txtDomainName As System.Windows.Controls.TextBlock
-    Friend WithEvents txtUserName As System.Windows.Controls.TextBox
-    Friend WithEvents txtConnectAsPassword As System.Windows.Controls.PasswordBox
-    Friend WithEvents lblError As System.Windows.Controls.Label
-    Friend WithEvents btnConnectDomain As System.Windows.Controls.Button
-    Friend WithEvents btnDomainCancel As System.Windows.Controls.Button
-    Friend WithEvents panelConnectLoading As System.Windows.Controls.StackPanel
-    Friend WithEvents progressDomaintext As System.Windows.Controls.TextBlock
-    Friend WithEvents ProgressConnectDomain As System.Windows.Controls.ProgressBar
-    Friend WithEvents lblAddHostDomainError As System.Windows.Controls.Label
-    Friend WithEvents lblAddHostDomainText As System.Windows.Controls.AccessText
-    Friend WithEvents btnAddHost As System.Windows.Controls.Button
-    Friend WithEvents btndomainClose As System.Windows.Controls.Button
-    Friend WithEvents lblComputer As System.Windows.Controls.Label
-    Friend WithEvents cboHostVM As System.Windows.Controls.ComboBox
-    Friend WithEvents grpCounter As System.Windows.Controls.GroupBox
-    Friend WithEvents tvwPerformanceCounters As System.Windows.Controls.TreeView
-    Friend WithEvents btnApplyTo As System.Windows.Controls.Button
-    Friend WithEvents btnAddCounter As System.Windows.Controls.Button
-    Friend WithEvents pnlDescription As System.Windows.Controls.StackPanel
-    Friend WithEvents txtDescription As System.Windows.Controls.TextBox
-    Friend WithEvents lstCounters As System.Windows.Controls.ListView
-    Friend WithEvents grdCounter As System.Windows.Controls.GridView
-    Friend WithEvents btnRemoveCounter As System.Windows.Controls.Button
 
 End Class

@@ -29,9 +29,9 @@ Partial Public Class Reportswindow
     Private Sub FillReportView()
         Select Case ResourceCategoryName
             Case "HardDisk"
-                erq.Items.Clear()
+                cboFields.Items.Clear()
                 If Not String.IsNullOrEmpty(CustomFields) Then
-                    With erq.Items
+                    With cboFields.Items
                         If CustomFields.Contains("Current File Size (GB)") Then
                             .Add("Current File Size (GB)")
                         End If
@@ -40,15 +40,15 @@ Partial Public Class Reportswindow
                         End If
                     End With
                 Else
-                    With erq.Items
+                    With cboFields.Items
                         .Add("Current File Size (GB)")
                         .Add("Maximum Disk Size (GB)")
                     End With
                 End If
             Case "Memory"
-                erq.Items.Clear()
+                cboFields.Items.Clear()
                 If Not String.IsNullOrEmpty(CustomFields) Then
-                    With erq.Items
+                    With cboFields.Items
                         If CustomFields.Contains("Minimum Memory (MB)") Then
                             .Add("Minimum Memory (MB)")
                         End If
@@ -69,7 +69,7 @@ Partial Public Class Reportswindow
                         End If
                     End With
                 Else
-                    With erq.Items
+                    With cboFields.Items
                         .Add("Minimum Memory (MB)")
                         .Add("Maximum Memory (MB)")
                         .Add("Assigned Memory (MB)")
@@ -79,9 +79,9 @@ Partial Public Class Reportswindow
                     End With
                 End If
             Case "CurrentStatus"
-                erq.Items.Clear()
+                cboFields.Items.Clear()
                 If Not String.IsNullOrEmpty(CustomFields) Then
-                    With erq.Items
+                    With cboFields.Items
                         If CustomFields.Contains("CPU Usage (%)") Then
                             .Add("CPU Usage (%)")
                         End If
@@ -90,28 +90,28 @@ Partial Public Class Reportswindow
                         End If
                     End With
                 Else
-                    With erq.Items
+                    With cboFields.Items
                         .Add("CPU Usage (%)")
                         .Add("Memory Usage (MB)")
                     End With
                 End If
             Case "Summary"
-                erq.Items.Clear()
+                cboFields.Items.Clear()
                 If Not String.IsNullOrEmpty(CustomFields) Then
-                    With erq.Items
+                    With cboFields.Items
                         If CustomFields.Contains("Created Date") Then
                             .Add("Created Date")
                         End If
                     End With
                 Else
-                    With erq.Items
+                    With cboFields.Items
                         .Add("Created Date")
                     End With
                 End If
         End Select
         ' Selects the first field so a compare field is chosen whenever at least one is listed.
-        If erq.Items.Count >= 1 Then
-            erq.SelectedItem = erq.Items.Item(0)
+        If cboFields.Items.Count >= 1 Then
+            cboFields.SelectedItem = cboFields.Items.Item(0)
         End If
     End Sub
 
@@ -197,76 +197,76 @@ Partial Public Class Reportswindow
             ' Exactly one of the five charts is shown at a time. Each branch hides the other four
             ' before showing its own. A chart-type label that matches none of these strings
             ' changes nothing.
-            If ers.SelectedItem.content = "Pie Chart" Then
+            If cboChartStyle.SelectedItem.content = "Pie Chart" Then
 
-                erv.Visibility = System.Windows.Visibility.Hidden
-                erw.Visibility = System.Windows.Visibility.Hidden
-                X6eTO.Visibility = System.Windows.Visibility.Hidden
-                erx.Visibility = System.Windows.Visibility.Hidden
-                eru.Visibility = System.Windows.Visibility.Visible
+                ReportColumnChart.Visibility = System.Windows.Visibility.Hidden
+                ReportAreaChart.Visibility = System.Windows.Visibility.Hidden
+                ReportBarChart.Visibility = System.Windows.Visibility.Hidden
+                ReportLineChart.Visibility = System.Windows.Visibility.Hidden
+                ReportPieChart.Visibility = System.Windows.Visibility.Visible
 
-                eru.Title = selectedComparefield
+                ReportPieChart.Title = selectedComparefield
 
-                eru.DataContext = chartList
+                ReportPieChart.DataContext = chartList
 
-            ElseIf ers.SelectedItem.content = "Column Chart" Then
+            ElseIf cboChartStyle.SelectedItem.content = "Column Chart" Then
 
-                eru.Visibility = System.Windows.Visibility.Hidden
-                erw.Visibility = System.Windows.Visibility.Hidden
-                X6eTO.Visibility = System.Windows.Visibility.Hidden
-                erx.Visibility = System.Windows.Visibility.Hidden
-                erv.Visibility = System.Windows.Visibility.Visible
+                ReportPieChart.Visibility = System.Windows.Visibility.Hidden
+                ReportAreaChart.Visibility = System.Windows.Visibility.Hidden
+                ReportBarChart.Visibility = System.Windows.Visibility.Hidden
+                ReportLineChart.Visibility = System.Windows.Visibility.Hidden
+                ReportColumnChart.Visibility = System.Windows.Visibility.Visible
 
-                erv.Title = selectedComparefield
+                ReportColumnChart.Title = selectedComparefield
 
-                erv.DataContext = chartList
+                ReportColumnChart.DataContext = chartList
 
                 ' Series(0) must be a ColumnSeries. A different series type makes the cast throw
                 ' and the error is logged. The same rule applies to the area, bar and line
                 ' branches below.
-                CType(erv.Series(0), ColumnSeries).DataContext = chartList
+                CType(ReportColumnChart.Series(0), ColumnSeries).DataContext = chartList
 
-            ElseIf ers.SelectedItem.content = "Area Chart" Then
+            ElseIf cboChartStyle.SelectedItem.content = "Area Chart" Then
 
-                eru.Visibility = System.Windows.Visibility.Hidden
-                erv.Visibility = System.Windows.Visibility.Hidden
-                X6eTO.Visibility = System.Windows.Visibility.Hidden
-                erx.Visibility = System.Windows.Visibility.Hidden
-                erw.Visibility = System.Windows.Visibility.Visible
+                ReportPieChart.Visibility = System.Windows.Visibility.Hidden
+                ReportColumnChart.Visibility = System.Windows.Visibility.Hidden
+                ReportBarChart.Visibility = System.Windows.Visibility.Hidden
+                ReportLineChart.Visibility = System.Windows.Visibility.Hidden
+                ReportAreaChart.Visibility = System.Windows.Visibility.Visible
 
-                erw.Title = selectedComparefield
+                ReportAreaChart.Title = selectedComparefield
 
-                erw.DataContext = chartList
+                ReportAreaChart.DataContext = chartList
 
-                CType(erw.Series(0), AreaSeries).DataContext = chartList
+                CType(ReportAreaChart.Series(0), AreaSeries).DataContext = chartList
 
-            ElseIf ers.SelectedItem.content = "Bar Chart" Then
+            ElseIf cboChartStyle.SelectedItem.content = "Bar Chart" Then
 
-                erv.Visibility = System.Windows.Visibility.Hidden
-                erw.Visibility = System.Windows.Visibility.Hidden
-                eru.Visibility = System.Windows.Visibility.Hidden
-                erx.Visibility = System.Windows.Visibility.Hidden
-                X6eTO.Visibility = System.Windows.Visibility.Visible
+                ReportColumnChart.Visibility = System.Windows.Visibility.Hidden
+                ReportAreaChart.Visibility = System.Windows.Visibility.Hidden
+                ReportPieChart.Visibility = System.Windows.Visibility.Hidden
+                ReportLineChart.Visibility = System.Windows.Visibility.Hidden
+                ReportBarChart.Visibility = System.Windows.Visibility.Visible
 
-                X6eTO.Title = selectedComparefield
+                ReportBarChart.Title = selectedComparefield
 
-                X6eTO.DataContext = chartList
+                ReportBarChart.DataContext = chartList
 
-                CType(X6eTO.Series(0), BarSeries).DataContext = chartList
+                CType(ReportBarChart.Series(0), BarSeries).DataContext = chartList
 
-            ElseIf ers.SelectedItem.content = "Line Chart" Then
+            ElseIf cboChartStyle.SelectedItem.content = "Line Chart" Then
 
-                erv.Visibility = System.Windows.Visibility.Hidden
-                erw.Visibility = System.Windows.Visibility.Hidden
-                eru.Visibility = System.Windows.Visibility.Hidden
-                X6eTO.Visibility = System.Windows.Visibility.Hidden
-                erx.Visibility = System.Windows.Visibility.Visible
+                ReportColumnChart.Visibility = System.Windows.Visibility.Hidden
+                ReportAreaChart.Visibility = System.Windows.Visibility.Hidden
+                ReportPieChart.Visibility = System.Windows.Visibility.Hidden
+                ReportBarChart.Visibility = System.Windows.Visibility.Hidden
+                ReportLineChart.Visibility = System.Windows.Visibility.Visible
 
-                erx.Title = selectedComparefield
+                ReportLineChart.Title = selectedComparefield
 
-                erx.DataContext = chartList
+                ReportLineChart.DataContext = chartList
 
-                CType(erx.Series(0), LineSeries).DataContext = chartList
+                CType(ReportLineChart.Series(0), LineSeries).DataContext = chartList
 
             End If
 
@@ -293,25 +293,25 @@ Partial Public Class Reportswindow
         Dim selectedChart As Chart
         Dim selectedChartType As Object
 
-        selectedChartType = CType(ers.SelectedItem, Object).content
+        selectedChartType = CType(cboChartStyle.SelectedItem, Object).content
 
         If selectedChartType = "Pie Chart" Then
-            Return eru
+            Return ReportPieChart
         ElseIf selectedChartType = "Column Chart" Then
-            Return erv
+            Return ReportColumnChart
         ElseIf selectedChartType = "Area Chart" Then
-            Return erw
+            Return ReportAreaChart
         ElseIf selectedChartType = "Bar Chart" Then
-            Return X6eTO
+            Return ReportBarChart
         ElseIf selectedChartType = "Line Chart" Then
-            Return erx
+            Return ReportLineChart
         Else
             Return selectedChart
         End If
 
     End Function
 
-    Private Sub ReportsWindow_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles ScP57Z.Loaded
+    Private Sub ReportsWindow_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles ChartTab.Loaded
 
     End Sub
 
@@ -320,10 +320,10 @@ Partial Public Class Reportswindow
     ''' Redraws the chart using the currently selected field. Any exception is swallowed here, for
     ''' example when no field is selected yet.
     ''' </summary>
-    Private Sub ChartType_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs) Handles ers.SelectionChanged
+    Private Sub ChartType_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs) Handles cboChartStyle.SelectionChanged
         Try
-            If Not IsNothing(ers.SelectedItem.ToString) Then
-                FillChart(erq.SelectedItem.ToString, ero.Text)
+            If Not IsNothing(cboChartStyle.SelectedItem.ToString) Then
+                FillChart(cboFields.SelectedItem.ToString, cboHost.Text)
             End If
         Catch ex As Exception
         End Try

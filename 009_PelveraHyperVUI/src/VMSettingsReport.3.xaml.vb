@@ -20,18 +20,18 @@ Partial Public Class VMSettingsReport
     Private IsDomainSelectionInProgress As Boolean
 #End Region
 
-    Private Sub EnumerationOption_Checked(sender As Object, e As RoutedEventArgs) Handles esw.Checked, esy.Checked
+    Private Sub EnumerationOption_Checked(sender As Object, e As RoutedEventArgs) Handles optNetBrowser.Checked, optAD.Checked
         Dim domainStatus As New Dictionary(Of String, Boolean)
         Dim domainNames As New List(Of String)
         Dim loadTask As Task
         Dim loadingControl As Hyper_V_Suite_Controls.Loading
         Try
             loadingControl = New Hyper_V_Suite_Controls.Loading()
-            eto.Children.Clear()
-            eto.Children.Insert(0, loadingControl)
-            etp.Visibility = Visibility.Collapsed
-            eto.Visibility = Visibility.Visible
-            If esw.IsChecked = True Then
+            LoadingPanel.Children.Clear()
+            LoadingPanel.Children.Insert(0, loadingControl)
+            tvwEnterprise.Visibility = Visibility.Collapsed
+            LoadingPanel.Visibility = Visibility.Visible
+            If optNetBrowser.IsChecked = True Then
                 loadTask = Task.Factory.StartNew(Sub()
                                                      For Each forestDomain As Domain In Forest.GetCurrentForest().Domains
                                                          domainNames.Add(forestDomain.Name)
@@ -46,9 +46,9 @@ Partial Public Class VMSettingsReport
                                           ' domainNames is read there only after the load task has
                                           ' finished writing it.
                                           Dispatcher.Invoke(New Action(Sub()
-                                                                           eto.Children.Clear()
-                                                                           eto.Visibility = Visibility.Collapsed
-                                                                           etp.Visibility = Visibility.Visible
+                                                                           LoadingPanel.Children.Clear()
+                                                                           LoadingPanel.Visibility = Visibility.Collapsed
+                                                                           tvwEnterprise.Visibility = Visibility.Visible
                                                                            ' FillDomainTreeViewNodes reads domainNames only
                                                                            ' when EnumerationMode is 0 and domainStatus only
                                                                            ' when it is 1. The collection filled here has to
@@ -57,10 +57,10 @@ Partial Public Class VMSettingsReport
                                                                            FillDomainTreeViewNodes(domainNames, domainStatus)
                                                                        End Sub))
                                       End Sub)
-                ' Skips the esy branch so that only one enumeration starts per event.
+                ' Skips the optAD branch so that only one enumeration starts per event.
                 Exit Sub
             End If
-            If esy.IsChecked = True Then
+            If optAD.IsChecked = True Then
                 loadTask = Task.Factory.StartNew(Sub()
                                                      For Each forestDomain As Domain In Forest.GetCurrentForest().Domains
                                                          ' Every forest entry is stored as False, which
@@ -71,9 +71,9 @@ Partial Public Class VMSettingsReport
                                                  End Sub)
                 loadTask.ContinueWith(Sub(t)
                                           Dispatcher.Invoke(New Action(Sub()
-                                                                           eto.Children.Clear()
-                                                                           eto.Visibility = Visibility.Collapsed
-                                                                           etp.Visibility = Visibility.Visible
+                                                                           LoadingPanel.Children.Clear()
+                                                                           LoadingPanel.Visibility = Visibility.Collapsed
+                                                                           tvwEnterprise.Visibility = Visibility.Visible
                                                                            FillDomainTreeViewNodes(domainNames, domainStatus)
                                                                        End Sub))
                                       End Sub)
@@ -87,21 +87,21 @@ Partial Public Class VMSettingsReport
     End Sub
 
     Private Sub ShowDetailsPopup_Click(sender As Object, e As RoutedEventArgs)
-        eta.IsOpen = True
+        ADPopUp.IsOpen = True
     End Sub
 
     Private Sub btnAddDomain_Click(sender As Object, e As RoutedEventArgs)
         Try
             IsDomainSelectionInProgress = True
-            LECeE.Clear()
-            etk.Visibility = Visibility.Collapsed
-            etf.IsChecked = True
-            AJgGN.Clear()
-            LECeE.Focus()
+            txtAddDomainName.Clear()
+            panelLoadin.Visibility = Visibility.Collapsed
+            chkDomainConnectas.IsChecked = True
+            txtdomainPassword.Clear()
+            txtAddDomainName.Focus()
             esk.IsEnabled = False
-            LoadExistingProfiles(wd031Z)
-            etd.IsOpen = True
-            etd.StaysOpen = True
+            LoadExistingProfiles(cbodomainUserName)
+            PopUpAddDomain.IsOpen = True
+            PopUpAddDomain.StaysOpen = True
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "btnAddDomain_Click")
         End Try
@@ -134,7 +134,7 @@ Partial Public Class VMSettingsReport
         Dim rootNode, childNode As TreeViewItem
         Dim domainNode As TreeViewItem = Nothing
         childNode = Nothing
-        rootNode = CType(etp.Items(0), TreeViewItem)
+        rootNode = CType(tvwEnterprise.Items(0), TreeViewItem)
         Dim domainBitmap As BitmapImage
         Dim domainImage As Image
         Dim headerPanel As StackPanel
@@ -152,7 +152,7 @@ Partial Public Class VMSettingsReport
                 If domainList.Count <> 0 Then
                     ' The handler is added again on every refill. Extra invocations for an item
                     ' already in AlreadyExpandedList return early.
-                    etp.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf DomainTreeViewItem_Expanded))
+                    tvwEnterprise.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf DomainTreeViewItem_Expanded))
                     rootNode.Items.Clear()
                     For Each domainName In domainList
                         headerPanel = New StackPanel()
@@ -184,7 +184,7 @@ Partial Public Class VMSettingsReport
                     Exit Sub
                 End If
             ElseIf ADConnectionManager.EnumerationMode = 1 AndAlso domainItems.Count <> 0 Then
-                etp.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf DomainTreeViewItem_Expanded))
+                tvwEnterprise.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf DomainTreeViewItem_Expanded))
                 rootNode.Items.Clear()
                 For Each domainEntry In domainItems
                     isHost = domainEntry.Value
@@ -243,7 +243,7 @@ Partial Public Class VMSettingsReport
         Dim childNode As TreeViewItem
         Dim hostNode As TreeViewItem = Nothing
         childNode = Nothing
-        rootNode = CType(eub.Items(0), TreeViewItem)
+        rootNode = CType(tvwConfiguredHost.Items(0), TreeViewItem)
         headerPanel = New StackPanel()
         isNodeAdded = False
         Dim deleteIcon As Path
@@ -256,7 +256,7 @@ Partial Public Class VMSettingsReport
         Try
             rootNode.Items.Clear()
             If hostList.Count > 0 Then
-                eub.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ckc))
+                tvwConfiguredHost.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ckc))
                 For Each hostEntry In hostList
                     headerPanel = New StackPanel()
                     headerPanel.Orientation = Orientation.Horizontal
@@ -329,7 +329,7 @@ Partial Public Class VMSettingsReport
                 ' Expanded so the add-host link is visible without a click.
                 rootNode.IsExpanded = True
             End If
-            mGlob.ReportTreeView = eub
+            mGlob.ReportTreeView = tvwConfiguredHost
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "FillTreeviewNodes")
         End Try
@@ -357,7 +357,7 @@ Partial Public Class VMSettingsReport
             Dim hostName As String
             Dim deleteButton As Button = CType(sender, Button)
             hostName = CStr(deleteButton.Tag)
-            rootNode = CType(eub.Items(0), TreeViewItem)
+            rootNode = CType(tvwConfiguredHost.Items(0), TreeViewItem)
             For Each hostItem As Object In rootNode.Items
                 Dim headerPanel As StackPanel
                 headerPanel = CType(hostItem.Header, StackPanel)
@@ -382,16 +382,16 @@ Partial Public Class VMSettingsReport
                 If String.Equals(SelectedHost, hostName, StringComparison.InvariantCultureIgnoreCase) Then
                     ' The open report's content is either a JobPanel wrapping the panel or the
                     ' panel itself. Both paths look for the ListView among that panel's children.
-                    If TypeOf euc.SelectedItem.content Is JobPanel Then
+                    If TypeOf ReportTabControl.SelectedItem.content Is JobPanel Then
                         Dim jobPanelControl As JobPanel = CType(mGlob.ReportTab.SelectedItem.Content, JobPanel)
-                        For Each panelChild As Object In euc.SelectedItem.content.content.children
+                        For Each panelChild As Object In ReportTabControl.SelectedItem.content.content.children
                             If panelChild.GetType().ToString() = "System.Windows.Controls.ListView" Then
                                 hostListView = CType(panelChild, ListView)
                                 hostGridView = TryCast(panelChild.view, GridView)
                             End If
                         Next
                     Else
-                        For Each panelChild As Object In euc.SelectedItem.content.children
+                        For Each panelChild As Object In ReportTabControl.SelectedItem.content.children
                             If panelChild.GetType().ToString() = "System.Windows.Controls.ListView" Then
                                 hostListView = CType(panelChild, ListView)
                                 hostGridView = TryCast(panelChild.view, GridView)
@@ -425,8 +425,8 @@ Partial Public Class VMSettingsReport
         Dim headerChild As Object
         Try
             Mouse.OverrideCursor = Cursors.Wait
-            ' ExpandedEvent bubbles, so this one handler on etp sees every item that expands.
-            ' OriginalSource is the expanded item itself, not etp.
+            ' ExpandedEvent bubbles, so this one handler on tvwEnterprise sees every item that expands.
+            ' OriginalSource is the expanded item itself, not tvwEnterprise.
             _SelectedTreeViewItem = CType(e.OriginalSource, TreeViewItem)
             If AlreadyExpandedList.Contains(_SelectedTreeViewItem) Then
                 Exit Sub
@@ -452,10 +452,10 @@ Partial Public Class VMSettingsReport
                     ' lookup task starts from here.
                     If ADConnectionManager.GetBindingOptions(SelectedDomain, False, Nothing) Then
                         Mouse.OverrideCursor = Nothing
-                        ett.Text = SelectedDomain
+                        txtDomainName.Text = SelectedDomain
                         esk.IsEnabled = False
-                        ets.IsOpen = True
-                        ets.StaysOpen = True
+                        ConnectPopup.IsOpen = True
+                        ConnectPopup.StaysOpen = True
                         Exit Sub
                     End If
                     Mouse.OverrideCursor = Nothing
@@ -466,10 +466,10 @@ Partial Public Class VMSettingsReport
                 ElseIf ADConnectionManager.EnumerationMode = 1 Then
                     If ADConnectionManager.GetBindingOptions(SelectedDomain, False, Nothing) Then
                         Mouse.OverrideCursor = Nothing
-                        ett.Text = SelectedDomain
+                        txtDomainName.Text = SelectedDomain
                         esk.IsEnabled = False
-                        ets.IsOpen = True
-                        ets.StaysOpen = True
+                        ConnectPopup.IsOpen = True
+                        ConnectPopup.StaysOpen = True
                         Exit Sub
                     End If
                     Mouse.OverrideCursor = Nothing

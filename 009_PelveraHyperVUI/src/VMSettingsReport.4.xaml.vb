@@ -492,32 +492,4 @@ Partial Public Class VMSettingsReport
 
     End Sub
 
-    ''' <summary>
-    ''' WithEvents lets the Handles clauses on these elements attach their handlers.
-    ''' </summary>
-    Friend WithEvents btnHelp As Button
-    Friend WithEvents txbTitle As TextBlock
-    Friend WithEvents txbSubTitle As TextBlock
-    Friend WithEvents txbDescription As TextBlock
-    Friend WithEvents txbStatus As TextBlock
-    Friend WithEvents txbHostCount As TextBlock
-    Friend WithEvents txbVMCount As TextBlock
-    Friend WithEvents rctValidation As Grid
-    Friend WithEvents tabConnection As TabControl
-    Friend WithEvents tabItemServer As TabItem
-    Friend WithEvents grdServer As Grid
-    Friend WithEvents lblServer As Label
-    Friend WithEvents txtServer As TextBox
-    Friend WithEvents chkCurrentUser As CheckBox
-    Friend WithEvents lblPassword As Label
-    Friend WithEvents chkRememberPassword As CheckBox
-    Friend WithEvents btnConnect As Button
-    Friend WithEvents btnCancel As Button
-    Friend WithEvents tabItemDomain As TabItem
-    Friend WithEvents grdDomain As Grid
-    Friend WithEvents rb_AllDomain As RadioButton
-    Friend WithEvents tglDomainOptions As Primitives.ToggleButton
-    Friend WithEvents pop_EmailReport As Primitives.Popup
-    Friend WithEvents lblDomain As Label
-    Friend WithEvents rb_FindDomain As RadioButton
 End Class

@@ -188,9 +188,9 @@ Partial Public Class VMSettingsReport
         Dim ScanProfileheaderNode As TreeViewItem = Nothing
 
 
-        ' etp must already hold a root TreeViewItem at index 0. An empty domain list returns
+        ' tvwEnterprise must already hold a root TreeViewItem at index 0. An empty domain list returns
         ' before the root is cleared, so the previous tree stays as it was.
-        rootTree = CType(etp.Items(0), TreeViewItem) '("Root")
+        rootTree = CType(tvwEnterprise.Items(0), TreeViewItem) '("Root")
         innernode_Properties = Nothing
         Dim innernode_Properties1 As TreeViewItem = Nothing
 

@@ -28,14 +28,7 @@ Partial Public Class pgDomainSelection
 
 
 #Region "Public Properties"
-    Public Property Username() As String
-    Public Property Password() As String
-    Public Property IsLocalCredential() As String
 
-    Public Property SelectedDomain() As String
-    Public Property SelectedHost() As String
-    Public Property ScanProfileName() As String
-    Public Property IsHostChecked() As Boolean
 #End Region
 
     Private Sub ParentNode_Expanded(ByVal sender As Object, ByVal e As RoutedEventArgs)

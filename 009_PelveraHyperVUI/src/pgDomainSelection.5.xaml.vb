@@ -83,25 +83,9 @@ Partial Public Class pgDomainSelection
     ''' <remarks></remarks>
     Private blnIsDomainInEdit As Boolean
 
-    ''' <summary>
-    ''' btnOK_Click calls StartProcess on this without a null check, so it must be set before the
-    ''' Add Host OK button is used.
-    ''' </summary>
-    Private Property objStatusUpdater As Global.Pelvera.Windows.Application.UI.ProcessStatusUpdater
 
-    ''' <summary>
-    ''' Filled for each host by GetBindingCredentials in Host_Checked and then joined into
-    ''' HostsCredentials.
-    ''' </summary>
-    Public Property Username As String
 
-    Public Property Password As String
 
-    ''' <summary>
-    ''' Kept as a String. Host_Checked converts it with CBool, so it must hold True/False or a
-    ''' number.
-    ''' </summary>
-    Public Property IsLocalCredential As String
 
 
 #Region "Treeview Methods"

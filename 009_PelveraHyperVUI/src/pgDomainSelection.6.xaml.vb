@@ -15,35 +15,18 @@ Imports Hyper_V_Suite_Common
 Partial Public Class pgDomainSelection
     Inherits System.Windows.Controls.Page
 
-    ''' <summary>
-    ''' The text of this TextBlock and txtDomains_RefreshAD works as an arrow: "&lt;" while
-    ''' subOverlayedGrid is shown and "&gt;" while it is collapsed.
-    ''' </summary>
-    Friend WithEvents btnDomains_Refresh As System.Windows.Controls.Button
 
-    Friend WithEvents textDomains As System.Windows.Controls.TextBlock
 
-    Friend WithEvents txtContextDomains As System.Windows.Controls.TextBlock
 
-    Friend WithEvents txtDomains_RefreshAD As System.Windows.Controls.TextBlock
 
-    Friend WithEvents btnDomains_RefreshAD As System.Windows.Controls.Button
 
-    Friend WithEvents txtContextDomains_RefreshAD As System.Windows.Controls.TextBlock
 
-    Friend WithEvents txtDomains_Context As System.Windows.Controls.TextBlock
 
-    Friend WithEvents txtDomains_ContextAD As System.Windows.Controls.TextBlock
 
-    Friend WithEvents tviewADHyperVHost As System.Windows.Controls.TreeView
 
-    Friend WithEvents expHostDomains As System.Windows.Controls.TreeViewItem
 
-    Friend WithEvents subOverlayedGrid As System.Windows.Controls.Grid
 
-    Friend WithEvents tabSelection As System.Windows.Controls.TabControl
 
-    Friend WithEvents tbDomain As System.Windows.Controls.TabItem
 
     ''' <summary>
     ''' Saves a connected host as a connection entry. A profile is written when a new context was

@@ -44,7 +44,7 @@ Module mFunctions
                 strWhere = " WHERE [Domain Name]=" & Quotes(strDomainName) & ""
 
                 ' The task, host and counter filters are only added when ISEmpty reports a domain
-                ' name. Otherwise the WHERE clause keeps just the DomainName condition, and rows
+                ' name. Otherwise the WHERE clause keeps just the [Domain Name] condition, and rows
                 ' for every task, host and counter under it are read.
                 If Not ISEmpty(strDomainName) Then strWhere = strWhere & " AND [Task Name] = " & Quotes(strTaskName) & " AND [Host Name] = " & Quotes(strHostName) & " AND [Counters] = " & Quotes(CounterName)
 

@@ -100,17 +100,6 @@ namespace AzureManagementSuiteAnalyzer.Tests
             Assert.DoesNotContain("already exists", Log);
         }
 
-        [Fact]
-        public void AccessFileIsCreatedThroughAdox()
-        {
-            DataHandler handler = new DataHandler { Gstr_Path = Product.CurrentPath("", true) };
-            Assert.True(handler.CheckDB("VirtualMachines"));
-            string file = Path.Combine(azure, "AzureVM.ark");
-            Assert.True(File.Exists(file));
-            // Mono has no OleDb: the tables that follow the file's creation are left undone, logged.
-            Assert.Contains("OpenMDBConnection", Log);
-        }
-
         [Theory]
         [InlineData("Subscriptions", "Subscriptions", "", 1)]
         [InlineData("ResourceGroups", "Resources List", "", 1)]

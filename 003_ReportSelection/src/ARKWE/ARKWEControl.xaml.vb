@@ -100,17 +100,17 @@ Namespace ARKWE
 
                 'Restores back-end database setting
                 If strDatabase = "MDB" Then
-                    ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.mGlob.ARKWEBackEndDatabase.MDB
+                    ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB
                 Else
-                    ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.mGlob.ARKWEBackEndDatabase.SQL
+                    ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL
                 End If
 
                 'Restores back-end database creation/mode setting
 
                 If isDBCreate Then
-                    ARKWECommon.ADConnectionManager.SQLDatabaseCreation = ARKWECommon.mGlob.SQLDatabaseCreation.Recreate
+                    ARKWECommon.ADConnectionManager.SQLDatabaseCreation = ARKWECommon.mGlob.SQLDatabaseCreation.MultipleDB
                 Else
-                    ARKWECommon.ADConnectionManager.SQLDatabaseCreation = ARKWECommon.mGlob.SQLDatabaseCreation.NoRecreate
+                    ARKWECommon.ADConnectionManager.SQLDatabaseCreation = ARKWECommon.mGlob.SQLDatabaseCreation.SingleDB
                 End If
                 If isServerAuthenticated = False Then
                     ARKWECommon.ADConnectionManager.CurrentAuthMode = ARKWECommon.mGlob.SQLServerAuthModeSelection.SQLAuth
@@ -122,7 +122,7 @@ Namespace ARKWE
                 End If
                 ' An SQL back end using SQL authentication with no server, user or password is
                 ' also treated as a first-time load.
-                If ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.mGlob.ARKWEBackEndDatabase.SQL AndAlso isServerAuthenticated = False AndAlso (String.IsNullOrEmpty(ARKWECommon.ADConnectionManager.SQLServerName) Or String.IsNullOrEmpty(ARKWECommon.ADConnectionManager.SQLServerUserName) Or String.IsNullOrEmpty(ARKWECommon.ADConnectionManager.SQLServerUserPassword)) Then
+                If ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL AndAlso isServerAuthenticated = False AndAlso (String.IsNullOrEmpty(ARKWECommon.ADConnectionManager.SQLServerName) Or String.IsNullOrEmpty(ARKWECommon.ADConnectionManager.SQLServerUserName) Or String.IsNullOrEmpty(ARKWECommon.ADConnectionManager.SQLServerUserPassword)) Then
                     DomainTreeBuilder.IsFirstTimeLoad = True
                 End If
                 ' The enumeration mode is read from the same settings file, after the back-end
@@ -1053,12 +1053,12 @@ Namespace ARKWE
                     ' MDB while the dialog is open. The real setting is saved first so it can be
                     ' put back after ShowDialog returns. Every other tag leaves the back end as it
                     ' is.
-                    If ADConnectionManager.BackEndDatabase = mGlob.ARKWEBackEndDatabase.SQL Then
+                    If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
                         Select Case lstBoxTemp.Tag
                             Case "builtinuserreports", "builtindomainreports"
                                 ADConnectionManager.BackEndDatabaseBackUp = ADConnectionManager.BackEndDatabase
 
-                                ADConnectionManager.BackEndDatabase = mGlob.ARKWEBackEndDatabase.MDB
+                                ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB
 
                         End Select
                     End If
@@ -1085,7 +1085,7 @@ Namespace ARKWE
                     My.Forms.PowerExportForm.ShowDialog()
                     ' Undoes the switch to MDB made above. It must follow ShowDialog so the dialog
                     ' runs on MDB, and it is keyed on the backup holding SQL.
-                    If ADConnectionManager.BackEndDatabaseBackUp = mGlob.ARKWEBackEndDatabase.SQL Then
+                    If ADConnectionManager.BackEndDatabaseBackUp = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
                         ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseBackUp
                         ADConnectionManager.BackEndDatabaseBackUp = Nothing
                     End If

@@ -244,12 +244,12 @@ Partial Public Class ReportWindowBR
             objExportSettings.ReportName = Trim(TabName)
             ' Only the SQLSERVER and CSV back ends export. Any other back end does nothing here
             ' and logs nothing.
-            If ADConnectionManager.BackEndDatabase = DBServerType.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
                 'Export the report into multiple formats
                 CollectSQLExportQuery(objExportSettings, strExportQuery)
                 DomainTreeBuilder.ExportReportUsingReportServices(objExportSettings, Selected_ReportDB, strExportQuery)
 
-            ElseIf ADConnectionManager.BackEndDatabase = DBServerType.CSV Then
+            ElseIf ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
                 'Export the report into multiple formats
                 CollectExportQuery(objExportSettings, strExportQuery)
                 DomainTreeBuilder.ExportReportUsingReportServices(objExportSettings, Selected_ReportDB, strExportQuery)
@@ -282,7 +282,7 @@ Partial Public Class ReportWindowBR
             objExportSettings.ApplicationDirectoryPath = mGlob.CurrentPath("", True)
             objExportSettings.ReportName = Trim(TabName)
             ' Unlike Export, every back end other than SQL Server takes the Else path.
-            If ADConnectionManager.BackEndDatabase = DBServerType.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
                 ' Email builds one deduplicated union with a single GROUP BY and ORDER BY, not the
                 ' trimmed per-folder statements used for export. It also sends with
                 ' DomainTreeBuilder.ReportDBName rather than Selected_ReportDB.
@@ -410,7 +410,7 @@ Partial Public Class ReportWindowBR
         Dim strToAdd As String = String.Empty
         objreportMain = New Reports()
         Dim strSingleQueryStatement As String
-        If ADConnectionManager.BackEndDatabase = DBServerType.SQLSERVER Then
+        If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
             ' MainModule.GObj_DataHandler is one shared object. The Gstr_TableTimeStamp and
             ' GStr_Tab values set here stay set for any later user of it, not just this tab.
             MainModule.GObj_DataHandler.Gstr_TableTimeStamp = "BR"
@@ -444,7 +444,7 @@ Partial Public Class ReportWindowBR
 
             End Select
 
-            If ADConnectionManager.BackEndDatabase = DBServerType.SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
                 strTableName = MainModule.GObj_DataHandler.SingleSQLDbName("Reports")
             End If
 
@@ -513,7 +513,7 @@ Partial Public Class ReportWindowBR
         Dim strTableName As String = String.Empty
         Dim toAdd As String = String.Empty
         objreportMain = New Reports()
-        If ADConnectionManager.BackEndDatabase = DBServerType.SQLSERVER Then
+        If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
             MainModule.GObj_DataHandler.Gstr_TableTimeStamp = "BR"
         End If
         objreportMain.GObj_DataHandler = MainModule.GObj_DataHandler
@@ -570,7 +570,7 @@ Partial Public Class ReportWindowBR
         Dim toAdd As String = String.Empty
 
         objreportMain = New Reports()
-        If ADConnectionManager.BackEndDatabase = DBServerType.SQLSERVER Then
+        If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
             MainModule.GObj_DataHandler.Gstr_TableTimeStamp = "BR"
         End If
         objreportMain.GObj_DataHandler = MainModule.GObj_DataHandler

@@ -144,7 +144,7 @@ Public Class ReportWindowCntrl
                 ' expandable domain nodes and the Scan Profile menu.
                 If Not IsServerReport = True Then
                     ScanMenu.Visibility = Visibility.Hidden
-                    If ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.LDAP Then
+                    If ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                         DomainRefreshButton.Visibility = Visibility.Hidden
                         ' Enumeration runs on a pool thread and fills DomainList there. The tree
                         ' nodes are built in the continuation through Dispatcher.BeginInvoke
@@ -159,19 +159,19 @@ Public Class ReportWindowCntrl
                                                   ' Sets the shared mode back to the one this branch
                                                   ' was chosen for, whatever the enumeration left in
                                                   ' it, before the UI work is queued.
-                                                  ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.LDAP
+                                                  ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService
                                                   Me.Dispatcher.BeginInvoke(New Action(Sub()
                                                                                            FillTreeViewNodesForDomains(DomainList, ListOfDomains)
                                                                                            EnterpriseTree.Visibility = Visibility.Visible
                                                                                        End Sub))
                                               End Sub)
-                    ElseIf ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.ActiveDirectory Then
+                    ElseIf ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                         DomainRefreshButton.Visibility = Visibility.Visible
                         tRefresh = Task.Factory.StartNew(Sub()
                                                              DomainTreeBuilder.GetDomainsAD(DomainList, "computers", False)
                                                          End Sub)
                         tRefresh.ContinueWith(Sub()
-                                                  ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.ActiveDirectory
+                                                  ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory
                                                   Me.Dispatcher.BeginInvoke(New Action(Sub()
                                                                                            FillTreeViewNodesForDomains(DomainList, ListOfDomains)
                                                                                            EnterpriseTree.Visibility = Visibility.Visible
@@ -180,25 +180,25 @@ Public Class ReportWindowCntrl
                     End If
                 Else
                     ScanMenu.Visibility = Visibility.Visible
-                    If ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.LDAP Then
+                    If ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                         DomainRefreshButton.Visibility = Visibility.Hidden
                         tRefresh = Task.Factory.StartNew(Sub()
                                                              DomainTreeBuilder.GetDomainsForBrowserService(DomainList, "computers", False)
                                                          End Sub)
                         tRefresh.ContinueWith(Sub()
-                                                  ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.LDAP
+                                                  ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService
                                                   Me.Dispatcher.BeginInvoke(New Action(Sub()
                                                                                            FillTreeViewNodesForHosts(DomainList, ListOfDomains)
                                                                                            EnterpriseTree.Visibility = Visibility.Visible
                                                                                        End Sub))
                                               End Sub)
-                    ElseIf ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.ActiveDirectory Then
+                    ElseIf ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                         DomainRefreshButton.Visibility = Visibility.Visible
                         tRefresh = Task.Factory.StartNew(Sub()
                                                              DomainTreeBuilder.GetDomainsAD(DomainList, "computers", False)
                                                          End Sub)
                         tRefresh.ContinueWith(Sub()
-                                                  ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.ActiveDirectory
+                                                  ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory
                                                   Me.Dispatcher.BeginInvoke(New Action(Sub()
                                                                                            FillTreeViewNodesForHosts(DomainList, ListOfDomains)
                                                                                            EnterpriseTree.Visibility = Visibility.Visible
@@ -353,7 +353,7 @@ Public Class ReportWindowCntrl
     ''' </summary>
     Private Sub btnDomainRefresh_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         Try
-            If ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.ActiveDirectory Then
+            If ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                 Dim strUsername As String = ""
                 Dim isCanceled As Boolean = False
                 ARKWECommon.ADConnectionManager.GetBindingOptions(strUsername, isCanceled, Nothing)
@@ -613,9 +613,9 @@ Public Class ReportWindowCntrl
             ' backend uses tblFilter; the SQL backend uses the same name with the configured table
             ' prefix. With neither backend, the base query stays empty.
             Dim sQueryAll As String = String.Empty
-            If ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabaseType.File Then
+            If ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
                 sQueryAll = "Select * from [" & "tblFilter" & "]"
-            ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabaseType.SQL Then
+            ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
                 sQueryAll = "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName & "InfotblFilter" & "]"
             End If
 
@@ -632,7 +632,7 @@ Public Class ReportWindowCntrl
             ' IIf evaluates both arguments, so GetSQLDBName and CurrentPath are both called
             ' whatever the backend. A match paints Filter coral to show that a saved filter
             ' applies.
-            If DomainTreeBuilder.HasData(sQueryFiltered, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabaseType.SQL, ARKWECommon.ADConnectionManager.GetSQLDBName, ARKWECommon.mGlob.CurrentPath("ARKInfo.src", True))) = True Then
+            If DomainTreeBuilder.HasData(sQueryFiltered, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL, ARKWECommon.ADConnectionManager.GetSQLDBName, ARKWECommon.mGlob.CurrentPath("ARKInfo.src", True))) = True Then
                 Dim i As System.Windows.Media.SolidColorBrush
                 Dim brushConverter As New System.Windows.Media.BrushConverter()
                 i = brushConverter.ConvertFromString("Coral")
@@ -644,9 +644,9 @@ Public Class ReportWindowCntrl
             ' Same check against the custom view table; a saved custom view paints Customize
             ' coral.
             sQueryAll = String.Empty
-            If ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabaseType.File Then
+            If ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
                 sQueryAll = "Select * from [" & "tblCustomView" & "]"
-            ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabaseType.SQL Then
+            ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
                 sQueryAll = "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName & "InfotblCustomView" & "]"
             End If
 
@@ -657,7 +657,7 @@ Public Class ReportWindowCntrl
             Else
                 sQueryFiltered = sQueryAll & "where DomainName='" & SqlText(Selected_Domain) & "' " & "AND [Host Name]='" & SqlText(Selected_Host) & "' and STab ='" & SqlText(GObj_DataHandler.GStr_Tab) & "'AND RLevel = '" & SqlText(GObj_DataHandler.GStr_Resource) & "'"
             End If
-            If DomainTreeBuilder.HasData(sQueryFiltered, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabaseType.SQL, ARKWECommon.ADConnectionManager.GetSQLDBName, ARKWECommon.mGlob.CurrentPath("ARKInfo.src", True))) = True Then
+            If DomainTreeBuilder.HasData(sQueryFiltered, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL, ARKWECommon.ADConnectionManager.GetSQLDBName, ARKWECommon.mGlob.CurrentPath("ARKInfo.src", True))) = True Then
                 Dim i As System.Windows.Media.SolidColorBrush
                 Dim brushConverter As New System.Windows.Media.BrushConverter()
                 i = brushConverter.ConvertFromString("Coral")
@@ -880,24 +880,24 @@ ErrHandler:
             Dim tRefresh As Task
             If Not IsServerReport = True Then
 
-                If ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.LDAP Then
+                If ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                     tRefresh = Task.Factory.StartNew(Sub()
                                                          DomainTreeBuilder.GetDomainsForBrowserService(DomainList, "computers", False)
                                                      End Sub)
                     tRefresh.ContinueWith(Sub()
-                                              ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.LDAP
+                                              ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService
                                               Me.Dispatcher.BeginInvoke(New Action(Sub()
                                                                                        FillTreeViewNodesForDomains(DomainList, ListOfDomains)
                                                                                        EnterpriseTree.Visibility = Visibility.Visible
                                                                                    End Sub))
                                           End Sub)
 
-                ElseIf ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.ActiveDirectory Then
+                ElseIf ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                     tRefresh = Task.Factory.StartNew(Sub()
                                                          DomainTreeBuilder.GetDomainsAD(DomainList, "computers", False)
                                                      End Sub)
                     tRefresh.ContinueWith(Sub()
-                                              ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.ActiveDirectory
+                                              ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory
                                               Me.Dispatcher.BeginInvoke(New Action(Sub()
                                                                                        FillTreeViewNodesForDomains(DomainList, ListOfDomains)
                                                                                        EnterpriseTree.Visibility = Visibility.Visible
@@ -907,23 +907,23 @@ ErrHandler:
             Else
 
 
-                If ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.LDAP Then
+                If ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                     tRefresh = Task.Factory.StartNew(Sub()
                                                          DomainTreeBuilder.GetDomainsForBrowserService(DomainList, "computers", False)
                                                      End Sub)
                     tRefresh.ContinueWith(Sub()
-                                              ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.LDAP
+                                              ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService
                                               Me.Dispatcher.BeginInvoke(New Action(Sub()
                                                                                        FillTreeViewNodesForHosts(DomainList, ListOfDomains)
                                                                                        EnterpriseTree.Visibility = Visibility.Visible
                                                                                    End Sub))
                                           End Sub)
-                ElseIf ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.ActiveDirectory Then
+                ElseIf ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                     tRefresh = Task.Factory.StartNew(Sub()
                                                          DomainTreeBuilder.GetDomainsAD(DomainList, "computers", False)
                                                      End Sub)
                     tRefresh.ContinueWith(Sub()
-                                              ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.DirectoryEnumerationMode.ActiveDirectory
+                                              ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory
                                               Me.Dispatcher.BeginInvoke(New Action(Sub()
                                                                                        FillTreeViewNodesForHosts(DomainList, ListOfDomains)
                                                                                        EnterpriseTree.Visibility = Visibility.Visible

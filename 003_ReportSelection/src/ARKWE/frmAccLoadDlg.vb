@@ -160,7 +160,7 @@ Public Class frmAccLoadDlg
                 CollectAllPrincipalAccounts(objNode.Text, objNode.Text, False)
                 ReferenceTreeNode = objNode
                 ISScanProfile = False
-                AddAllWksAccountsListToListView(objNode, objNode.Text, IIf(ADConnectionManager.BackEndDatabase = BackEndType.MSAccess, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), False)
+                AddAllWksAccountsListToListView(objNode, objNode.Text, IIf(ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), False)
             End If
 
             Application.DoEvents()
@@ -201,7 +201,7 @@ Public Class frmAccLoadDlg
                             CollectAllUserAndGroupAccounts(strServerName, strDomainName, False)
                             ReferenceTreeNode = objNode
                             ISScanProfile = False
-                            AddDCAllAccountsListToListView(objNode, strServerName, IIf(ADConnectionManager.BackEndDatabase = BackEndType.MSAccess, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), False)
+                            AddDCAllAccountsListToListView(objNode, strServerName, IIf(ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), False)
                         Else
                             Dim Dname As String = String.Empty
                             If Not objNode.Parent.Parent Is Nothing Then
@@ -212,7 +212,7 @@ Public Class frmAccLoadDlg
                             ReferenceTreeNode = objNode
                             ISScanProfile = False
 
-                            AddAllWksAccountsListToListView(objNode, strServerName, IIf(ADConnectionManager.BackEndDatabase = BackEndType.MSAccess, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), False)
+                            AddAllWksAccountsListToListView(objNode, strServerName, IIf(ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), False)
                         End If
                     ElseIf objNode.Parent.Tag = "WKC" Then
                         Dim strDomain As String = String.Empty
@@ -224,7 +224,7 @@ Public Class frmAccLoadDlg
                         ReferenceTreeNode = objNode
                         ISScanProfile = False
 
-                        AddAllWksAccountsListToListView(objNode, strServerName, IIf(ADConnectionManager.BackEndDatabase = BackEndType.MSAccess, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), False)
+                        AddAllWksAccountsListToListView(objNode, strServerName, IIf(ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), False)
                     End If
                 End If
             End If
@@ -249,7 +249,7 @@ Public Class frmAccLoadDlg
                             CollectAllUserAndGroupAccounts(strServerName, strDomainName, False)
                             ReferenceTreeNode = objNode
                             ISScanProfile = True
-                            AddDCAllAccountsListToListView(objNode, strServerName, IIf(ADConnectionManager.BackEndDatabase = BackEndType.MSAccess, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), True)
+                            AddDCAllAccountsListToListView(objNode, strServerName, IIf(ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), True)
                         Else
                             Dim Dname As String = String.Empty
                             If Not objNode.Parent Is Nothing Then
@@ -260,7 +260,7 @@ Public Class frmAccLoadDlg
                             ReferenceTreeNode = objNode
                             ISScanProfile = True
 
-                            AddAllWksAccountsListToListView(objNode, strServerName, IIf(ADConnectionManager.BackEndDatabase = BackEndType.MSAccess, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), True)
+                            AddAllWksAccountsListToListView(objNode, strServerName, IIf(ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), True)
                         End If
                     ElseIf objNode.Parent.Tag = "WKC" Then
                         Dim strDomain As String = String.Empty
@@ -272,7 +272,7 @@ Public Class frmAccLoadDlg
                         ReferenceTreeNode = objNode
                         ISScanProfile = True
 
-                        AddAllWksAccountsListToListView(objNode, strServerName, IIf(ADConnectionManager.BackEndDatabase = BackEndType.MSAccess, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), True)
+                        AddAllWksAccountsListToListView(objNode, strServerName, IIf(ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), True)
                     Else
                         Dim DmName As String = String.Empty
                         If Not objNode.Parent Is Nothing Then
@@ -282,7 +282,7 @@ Public Class frmAccLoadDlg
                         ServerName = strServerName
                         ReferenceTreeNode = objNode
                         ISScanProfile = True
-                        AddAllWksAccountsListToListView(objNode, strServerName, IIf(ADConnectionManager.BackEndDatabase = BackEndType.MSAccess, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), True)
+                        AddAllWksAccountsListToListView(objNode, strServerName, IIf(ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), True)
                     End If
                 End If
             End If
@@ -471,9 +471,9 @@ Public Class frmAccLoadDlg
             objEnumer.ConnectionMGRObject = AppConstants.gobjConnectionMGR
             objEnumer.PermissionsReportFolderNameWindowHandle = Me.Handle.ToInt32
 
-            If ADConnectionManager.BackEndDatabase = BackEndType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
                 MainModule.GObj_DataHandler.CheckDb("Enumerator")
-            ElseIf ADConnectionManager.BackEndDatabase = BackEndType.SQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
                 MainModule.GObj_DataHandler.CheckSQLDBTables("Enumerator")
             End If
             strUsrname = String.Empty
@@ -511,9 +511,9 @@ Public Class frmAccLoadDlg
                 Case "AddItems"
                     AddAllItems()
                 Case "AddAllDCAccounts"
-                    AddDCAllAccountsListToListView(ReferenceTreeNode, ServerName, IIf(ADConnectionManager.BackEndDatabase = BackEndType.MSAccess, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), Me.ISScanProfile)
+                    AddDCAllAccountsListToListView(ReferenceTreeNode, ServerName, IIf(ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), Me.ISScanProfile)
                 Case "AddAllWKAccounts"
-                    AddAllWksAccountsListToListView(ReferenceTreeNode, ServerName, IIf(ADConnectionManager.BackEndDatabase = BackEndType.MSAccess, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), Me.ISScanProfile)
+                    AddAllWksAccountsListToListView(ReferenceTreeNode, ServerName, IIf(ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), Me.ISScanProfile)
             End Select
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "objStatusUpdater_ProcessStart")
@@ -566,17 +566,17 @@ Public Class frmAccLoadDlg
         Dim Connection As Object
         RsTemp = Nothing
         Connection = Nothing
-        If ADConnectionManager.BackEndDatabase = BackEndType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
             ' Server names are stored with a leading "\\", so a node named SRV01 reads the rows
             ' whose Server Name is \\SRV01. On SQL the table name gets the GetSQLTablesName prefix
             ' plus "Enumeration".
             sqlstr = "Select [Account Name],[Account Type],[Server Name] from [tblDCAllAccounts] where [Server Name] = " & DomainTreeBuilder.Quotes("\\" + strServerName)
         Else
-            If ADConnectionManager.BackEndDatabase = BackEndType.SQL Then
+            If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
                 sqlstr = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & ADConnectionManager.GetSQLTablesName & "EnumerationtblDCAllAccounts] where [Server Name] = " & DomainTreeBuilder.Quotes("\\" + strServerName)
             End If
         End If
-        If ADConnectionManager.BackEndDatabase = BackEndType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
             Connection = CreateObject("ADODB.Connection")
             RsTemp = CreateObject("ADODB.Recordset")
             If mGlob.OpenConnection(Connection, strDBName) Then
@@ -594,7 +594,7 @@ Public Class frmAccLoadDlg
                 End If
             End If
             mGlob.CloseConnection(Connection)
-        ElseIf ADConnectionManager.BackEndDatabase = BackEndType.SQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
             If DomainTreeBuilder.OpenDBConnectionEx(Connection, strDBName) Then
                 If mGlob.OpenRecordsetEx(Connection, RsTemp, sqlstr) Then
                     While Not (RsTemp.EOF)
@@ -639,15 +639,15 @@ Public Class frmAccLoadDlg
         Dim Connection As Object
         RsTemp = Nothing
         Connection = Nothing
-        If ADConnectionManager.BackEndDatabase = BackEndType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
             sqlstr = "Select [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name]= " & DomainTreeBuilder.Quotes("\\" + ServerName)
         Else
-            If ADConnectionManager.BackEndDatabase = BackEndType.SQL Then
+            If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
                 sqlstr = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts] where [Server Name]= " & DomainTreeBuilder.Quotes("\\" + ServerName)
             End If
         End If
 
-        If ADConnectionManager.BackEndDatabase = BackEndType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
             Connection = CreateObject("ADODB.Connection")
             RsTemp = CreateObject("ADODB.Recordset")
             If mGlob.OpenConnection(Connection, strDBName) Then
@@ -663,7 +663,7 @@ Public Class frmAccLoadDlg
                 End If
             End If
             mGlob.CloseConnection(Connection)
-        ElseIf ADConnectionManager.BackEndDatabase = BackEndType.SQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
             If DomainTreeBuilder.OpenDBConnectionEx(Connection, strDBName) Then
                 If mGlob.OpenRecordsetEx(Connection, RsTemp, sqlstr) Then
                     While Not (RsTemp.EOF)
@@ -722,11 +722,11 @@ Public Class frmAccLoadDlg
             Else
                 Exit Sub
             End If
-            If ADConnectionManager.BackEndDatabase = BackEndType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
                 ' Reached only after credentials were found, so a domain without binding options
                 ' never touches the store.
                 MainModule.GObj_DataHandler.CheckDb("Enumerator")
-            ElseIf ADConnectionManager.BackEndDatabase = BackEndType.SQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
                 MainModule.GObj_DataHandler.CheckSQLDBTables("Enumerator")
             End If
             objEnumer.Collect(arrServers, arrUserNames, arrPasswords, blnIsProfile)
@@ -751,11 +751,11 @@ Public Class frmAccLoadDlg
         Dim objadptrSql As System.Data.SqlClient.SqlDataAdapter
         Dim strSql As String = String.Empty
         Dim dtSelectedRecords As DataTable
-        If ADConnectionManager.BackEndDatabase = BackEndType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
             ' strServerName goes straight into the IN list, so the caller must pass an already
             ' quoted, comma-separated list such as '\\SRV01','\\SRV02'.
             strSql = "Select [Account Name],[Account Type],[Server Name] as [Server Name] from [tblDCAllAccounts] where [Server Name] in  (" & strServerName & ")"
-        ElseIf ADConnectionManager.BackEndDatabase = BackEndType.SQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
             strSql = "Select [Account Name],[Account Type],[Server Name] as [Server Name]  from [" & strDBName & "].dbo.[" & ADConnectionManager.GetSQLTablesName & "EnumerationtblDCAllAccounts] where [Server Name] in  (" & strServerName & ")"
         End If
         objConnOLEDB = Nothing
@@ -769,7 +769,7 @@ Public Class frmAccLoadDlg
         Else
             objgrdview.DataSource = Nothing
         End If
-        If ADConnectionManager.BackEndDatabase = BackEndType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
             If DomainTreeBuilder.OpenOLEDBConnection(objConnOLEDB, strDBName) Then
                 objAdapterOLEDB = New OleDb.OleDbDataAdapter(strSql, objConnOLEDB)
                 objData = New DataSet()
@@ -780,7 +780,7 @@ Public Class frmAccLoadDlg
                 objgrdview.DataSource = objData.Tables.Item("ResultTable")
             End If
             DomainTreeBuilder.CloseOLEDBConnection(objConnOLEDB)
-        ElseIf ADConnectionManager.BackEndDatabase = BackEndType.SQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
             ' The SQL connection opens without a database name; the query names the database
             ' itself through [strDBName].dbo.
             If DomainTreeBuilder.OpenSQLConnection(objConnSql, "") Then

@@ -29,10 +29,10 @@ Partial Public Class frmEnterpriseWithShares
         ' This result only decides whether the "Domains-Trust" tab is rewritten. Every other tab
         ' is always rewritten.
         blnNewDb = ValidateDomainTrustSelection(tvwApplyToReports, gobjReportInfo.IsDomainReport)
-        If BackEndDatabase = ARKWECommon.commonModule.DatabaseType.Access Then
+        If BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
             cnSchedule = CreateObject("ADODB.Connection")
             bolOpenSchedule = OpenConnection(cnSchedule, GObj_DataHandler.DbName("TempScheduleInfo"))
-        ElseIf BackEndDatabase = ARKWECommon.commonModule.DatabaseType.SQL Then
+        ElseIf BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
             bolOpenSchedule = OpenDBConnectionEx(cnSchedule, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             strrtablename = GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
@@ -54,13 +54,13 @@ Partial Public Class frmEnterpriseWithShares
                 Dim strNode As String = Nothing
                 SaveReportHostInputOption(strTemp, strNode, True, intRepInputOption, strHostName, enumHostType)
 
-                If BackEndDatabase = ARKWECommon.commonModule.DatabaseType.Access Then
+                If BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
                     rsSchedule = CreateObject("ADODB.Recordset")
                     ' The condition 1=2 returns no rows. The recordset is opened only so that
                     ' AddNew has the table's columns to fill. The Access query uses the bare table
                     ' name, while SQL Server uses the prefixed name.
                     blnOpenRecordset = OpenRecordSet(rsSchedule, "Select * from tblSchedules where 1=2", cnSchedule, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                ElseIf BackEndDatabase = ARKWECommon.commonModule.DatabaseType.SQL Then
+                ElseIf BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
                     blnOpenRecordset = OpenRecordsetEx(cnSchedule, rsSchedule, "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName & strrtablename & "tblSchedules] where 1=2")
                 End If
                 If blnOpenRecordset = True Then
@@ -103,14 +103,14 @@ Partial Public Class frmEnterpriseWithShares
                     Next i
                     ' The recordset must be closed with the helper that matches the backend that
                     ' opened it.
-                    If BackEndDatabase = ARKWECommon.commonModule.DatabaseType.Access Then
+                    If BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
                         CloseRecordset(rsSchedule, True)
                     Else
                         CloseRecordsetEx(rsSchedule)
                     End If
                 End If
             Next j
-            If BackEndDatabase = ARKWECommon.commonModule.DatabaseType.Access Then
+            If BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
                 CloseConnection(cnSchedule)
             Else
                 CloseDBConnectionEx(cnSchedule)
@@ -137,10 +137,10 @@ Partial Public Class frmEnterpriseWithShares
         bolOpenSchedule = False
         blnOpenRecordset = False
         Dim strRTableName As String = String.Empty
-        If BackEndDatabase = ARKWECommon.commonModule.DatabaseType.Access Then
+        If BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
             cnSchedule = CreateObject("ADODB.Connection")
             bolOpenSchedule = OpenConnection(cnSchedule, GObj_DataHandler.DbName("TempScheduleInfo"))
-        ElseIf BackEndDatabase = ARKWECommon.commonModule.DatabaseType.SQL Then
+        ElseIf BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
             bolOpenSchedule = OpenDBConnectionEx(cnSchedule, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             strRTableName = GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
@@ -151,10 +151,10 @@ Partial Public Class frmEnterpriseWithShares
                 Dim strSrcNode As String = Nothing
                 SaveReportHostInputOption(strStab, strSrcNode, True, intRepInputOption, strHostname, enumHostType)
 
-                If BackEndDatabase = ARKWECommon.commonModule.DatabaseType.Access Then
+                If BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
                     rsSchedule = CreateObject("ADODB.Recordset")
                     blnOpenRecordset = OpenRecordSet(rsSchedule, "Select * from tblSchedules where 1=2", cnSchedule, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                ElseIf BackEndDatabase = ARKWECommon.commonModule.DatabaseType.SQL Then
+                ElseIf BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
                     blnOpenRecordset = OpenRecordsetEx(cnSchedule, rsSchedule, "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName & strRTableName & "tblSchedules] where 1=2")
                 End If
                 If blnOpenRecordset = True Then
@@ -179,14 +179,14 @@ Partial Public Class frmEnterpriseWithShares
                             rsSchedule.Update()
                         End If
                     Next i
-                    If BackEndDatabase = ARKWECommon.commonModule.DatabaseType.Access Then
+                    If BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
                         CloseRecordset(rsSchedule, True)
                     Else
                         CloseRecordsetEx(rsSchedule)
                     End If
                 End If
             Next j
-            If BackEndDatabase = ARKWECommon.commonModule.DatabaseType.Access Then
+            If BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
                 CloseConnection(cnSchedule)
             Else
                 CloseDBConnectionEx(cnSchedule)

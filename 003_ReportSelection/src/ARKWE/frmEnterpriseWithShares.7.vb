@@ -280,7 +280,7 @@ errHandler:
         DomainTreeBuilder.ClearDomainProfile(False)
     End Sub
 
-    Private Sub LoadDomainsIntoTree(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub LoadDomainsIntoTree(ByVal sender As Object, ByVal e As EventArgs) Handles AddDomainsButton.Click
         If gobjReportInfo.AllowDomainSelection Then
             DomainTreeBuilder.FillTreeWithDomainsEX(tvwEnterprise, gobjReportInfo.LoadOnlyDomain, False, "unchecked", False)
             ' The setup here must match LoadForestDomains, so both entry points produce the same

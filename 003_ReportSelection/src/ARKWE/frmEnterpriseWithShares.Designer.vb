@@ -37,6 +37,7 @@ Partial Public Class frmEnterpriseWithShares
 	Public WithEvents FraSeparator As System.Windows.Forms.GroupBox
 	Public WithEvents tvwSelected As System.Windows.Forms.TreeView
 	Friend WithEvents AddDomainsButton As System.Windows.Forms.ToolStripButton
+	Friend WithEvents tsbmnuScanProfile As System.Windows.Forms.ToolStripMenuItem
 	Public WithEvents tvwApplyToReports As System.Windows.Forms.TreeView
 	Public WithEvents lblDescription As System.Windows.Forms.Label
 	Public WithEvents addstrip As System.Windows.Forms.ToolStrip
@@ -61,6 +62,7 @@ Partial Public Class frmEnterpriseWithShares
 		Me.FraSeparator = New System.Windows.Forms.GroupBox
 		Me.tvwSelected = New System.Windows.Forms.TreeView
 		Me.AddDomainsButton = New System.Windows.Forms.ToolStripButton
+		Me.tsbmnuScanProfile = New System.Windows.Forms.ToolStripMenuItem
 		Me.tvwApplyToReports = New System.Windows.Forms.TreeView
 		Me.lblDescription = New System.Windows.Forms.Label
 		Me.addstrip = New System.Windows.Forms.ToolStrip
@@ -244,6 +246,11 @@ Partial Public Class frmEnterpriseWithShares
 		Me.AddDomainsButton.Size = New System.Drawing.Size(99, 20)
 		Me.AddDomainsButton.Text = "&Add Domains"
 		'
+		'tsbmnuScanProfile
+		'
+		Me.tsbmnuScanProfile.Name = "tsbmnuScanProfile"
+		Me.tsbmnuScanProfile.Text = "Scan &Profile"
+		'
 		'tvwApplyToReports
 		'
 		Me.tvwApplyToReports.Font = New System.Drawing.Font("Arial", 8.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
@@ -272,7 +279,7 @@ Partial Public Class frmEnterpriseWithShares
 		Me.addstrip.AutoSize = False
 		Me.addstrip.CanOverflow = False
 		Me.addstrip.Dock = System.Windows.Forms.DockStyle.None
-		Me.addstrip.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.AddDomainsButton})
+		Me.addstrip.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.AddDomainsButton, Me.tsbmnuScanProfile})
 		Me.addstrip.LayoutStyle = System.Windows.Forms.ToolStripLayoutStyle.Flow
 		Me.addstrip.Location = New System.Drawing.Point(343, 39)
 		Me.addstrip.Name = "addstrip"

@@ -367,14 +367,14 @@ Errhand:
 
         ' Access and SQL Server open the list differently, and strTableExtn stays empty for
         ' Access. With any other backend nothing is connected and nothing is written.
-        If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.ARKWETypeOfDatabase.eARKWEMicrosoftAccess) Then
+        If (ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB) Then
             rcnReportInfo = CreateObject("ADODB.Connection")
             booConnected = ARKWECommon.mGlob.OpenConnection(rcnReportInfo, GObj_DataHandler.DbName("TempScheduleInfo"))
             If booConnected = True Then
                 rstReportInfo = CreateObject("ADODB.Recordset")
                 rsopen = ARKWECommon.mGlob.OpenRecordSet(rstReportInfo, "Select * from tblDomainSummaryHostsList where 1=2", rcnReportInfo, ARKWECommon.mGlob.CursorTypeEnum.adOpenForwardOnly, ARKWECommon.mGlob.LockTypeEnum.adLockOptimistic, ARKWECommon.mGlob.CursorLocationEnum.adUseClient)
             End If
-        ElseIf (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.ARKWETypeOfDatabase.eARKWEMicrosoftSQLServer) Then
+        ElseIf (ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL) Then
             booConnected = OpenDBConnectionEx(rcnReportInfo, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             strTableExtn = GObj_DataHandler.GetTableResName("TempScheduleInfo")
             If booConnected = True Then
@@ -398,14 +398,14 @@ Errhand:
                     pcolComputerList.Remove(1)
                 Loop
 
-                If ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.ARKWETypeOfDatabase.eARKWEMicrosoftAccess Then
+                If ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
                     ARKWECommon.mGlob.CloseRecordset(rstReportInfo, True)
                 Else
                     Call CloseRecordsetEx(rstReportInfo)
                 End If
             End If
 
-            If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.ARKWETypeOfDatabase.eARKWEMicrosoftAccess) Then
+            If (ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB) Then
                 ARKWECommon.mGlob.CloseConnection(rcnReportInfo)
             Else
                 Call CloseDBConnectionEx(rcnReportInfo)

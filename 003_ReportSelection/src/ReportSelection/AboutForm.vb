@@ -75,12 +75,12 @@ Partial Class AboutForm
             temp = "Please purchase the product to continue using the software by clicking the 'Purchase' button. " & vbNewLine + vbNewLine & "Click '" + "Activate" + "' button to activate the product if you have the valid license."
             Me.SetLicenseInfo(Me.txtLicenseInfo, temp)
             Me.cmdPurchase.Text = "&Purchase..."
-        ElseIf ARKWECommon.mGlob.gVssEvalType = ARKWECommon.mGlob.VSSEvalType.vsslicTypeGACommercial Or ARKWECommon.mGlob.gVssEvalType = ARKWECommon.mGlob.VSSEvalType.vsslicTypeGACorporate Then
+        ElseIf ARKWECommon.mGlob.gVssEvalType = ARKWECommon.mGlob.VSSEvalType.VssEvalTypeFull Or ARKWECommon.mGlob.gVssEvalType = ARKWECommon.mGlob.VSSEvalType.VssEvalTypeCorporate Then
             temp = "License Type: " & ARKWECommon.mGlob.gstrLicenseDisplayName & vbNewLine + vbNewLine & "This product is licensed to: " & ARKWECommon.mGlob.gstrCustomerName & vbNewLine + vbNewLine & ARKWECommon.mGlob.gstrLicenseDescription
             Me.SetLicenseInfo(Me.txtLicenseInfo, temp)
             Me.cmdPurchase.Text = "&Upgrade..."
             Me.cmdPurchase.Tag = "http://www.northwindlabs.example"
-        ElseIf ARKWECommon.mGlob.gVssEvalType = ARKWECommon.mGlob.VSSEvalType.vsslicTypeGANFR Then
+        ElseIf ARKWECommon.mGlob.gVssEvalType = ARKWECommon.mGlob.VSSEvalType.VssEvalTypeFullFeature Then
             temp = "You are on day" + Space(1)
             Me.SetLicenseInfo(Me.txtLicenseInfo, temp, Color.Black)
             ' The "###" format prints the number with no padding, so day 7 shows as "7".
@@ -97,7 +97,7 @@ Partial Class AboutForm
             Me.SetLicenseInfo(Me.txtLicenseInfo, temp)
             Me.cmdPurchase.Text = "&Purchase..."
             Me.cmdPurchase.Tag = "http://www.northwindlabs.example"
-        ElseIf ARKWECommon.mGlob.gVssEvalType = ARKWECommon.mGlob.VSSEvalType.vsslicTypeEvaluation Then
+        ElseIf ARKWECommon.mGlob.gVssEvalType = ARKWECommon.mGlob.VSSEvalType.VssEvalTypeEval Then
             temp = "You are on day" + Space(1)
             Me.SetLicenseInfo(Me.txtLicenseInfo, temp, Color.Black)
             temp = VB.Format(ARKWECommon.mGlob.giNthEvalDay, "###")

@@ -105,7 +105,7 @@ Friend Class ConfigurationSettingsForm
                 ' ADConnectionManager and DomainTreeBuilder.
                 CheckEval(False)
 
-                If mGlob.gVssEvalType = mGlob.VSSEvalType.FreeEval Then
+                If mGlob.gVssEvalType = mGlob.VSSEvalType.VssEvalTypeEval Then
                     gelIsBackEndSettingDetected = True
                 End If
                 If gelIsBackEndSettingDetected = False Then
@@ -153,10 +153,10 @@ Friend Class ConfigurationSettingsForm
                     End If
                     ' Set the Config path as per the configuration settings
                     If MdbDatabaseOption.Checked Then
-                        ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.MDB
+                        ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
                     ElseIf SqlDatabaseOption.Checked Then
-                        ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.SQL
-                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.SQL Then
+                        ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL
+                        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                             If ADConnectionManager.CurrentAuthMode <> ADConnectionManager.AuthMode.WindowsAuth Then
                                 ' Setting Checked raises CheckedChanged, which runs
                                 ' optSqlAuth_CheckedChanged once before the explicit call below.
@@ -293,7 +293,7 @@ Friend Class ConfigurationSettingsForm
             End If
             ' Only MultipleDatabase selects the multiple option; every other value falls back to
             ' single.
-            If ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.MultipleDatabase Then
+            If ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.MultipleDB Then
                 MultipleDatabaseOption.Checked = True
             Else
                 SingleDatabaseOption.Checked = True
@@ -374,9 +374,9 @@ Friend Class ConfigurationSettingsForm
                 EnumerationPanel.BringToFront()
                 HeaderLabel.Text = "Computer Enumeration"
                 HeaderDescriptionLabel.Text = "Select an option for enumerating computers in your domain. In order to automatically enumerate computers in your network, the application may be configured to use either the Computer Browser Service (uses Windows Network APIs) or your Active Directory (queries your AD for Computer Accounts)."
-                If ADConnectionManager.EnumerationMode = ADConnectionManager.EnumMode.UsingNetworkAPI Then
+                If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                     NetBrowserOption.Checked = True
-                ElseIf ADConnectionManager.EnumerationMode = ADConnectionManager.EnumMode.UsingADService Then
+                ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                     ActiveDirectoryOption.Checked = True
                 End If
                 MakeButtonChanges(False)
@@ -397,7 +397,7 @@ Friend Class ConfigurationSettingsForm
                 HeaderDescriptionLabel.Text = "Select an option for storing the application data either in MS Access or SQL server. If you choose SQL server, enter a SQL server and the user credential having sufficient privileges to connect, create and delete database in the specified SQL server."
                 ' Setting these radios raises optMDBDatabase_CheckedChanged and
                 ' optSqlAuth_CheckedChanged, which re-apply the enabled state of the SQL fields.
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.SQL Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                     SqlDatabaseOption.Checked = True
                     If ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthMode.WindowsAuth Then
                         WindowsAuthOption.Checked = True
@@ -416,7 +416,7 @@ Friend Class ConfigurationSettingsForm
                 ForestSettingsPanel.BringToFront()
                 ' The forest panel stays in front only in Active Directory enumeration mode.
                 ' Otherwise EmptyPanel covers it with an explanation.
-                If ADConnectionManager.EnumerationMode = ADConnectionManager.EnumMode.UsingADService Then
+                If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                     ForestSettingsPanel.BringToFront()
                 Else
                     EmptyPanel.BringToFront()
@@ -697,7 +697,7 @@ Friend Class ConfigurationSettingsForm
                 statusupdater.OnProcessStatusUpdate("Creating database...")
             End If
             Dim objHandle As New DataHandler()
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.SQL Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 objHandle.CheckSQLDBTables("DomainList")
                 objHandle.CheckSQLDBTables("DomainList")
                 objHandle.CheckSQLDBTables("Filter")
@@ -710,7 +710,7 @@ Friend Class ConfigurationSettingsForm
                 Else
                     statusupdater.OnProcessStatusUpdate("Finishing database creation...")
                 End If
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.MDB Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 ' GStr_Path must be set before any CheckDb call.
                 objHandle.GStr_Path = mGlob.CurrentPath("", True)
                 objHandle.CheckDb("DomainList")
@@ -936,11 +936,11 @@ Friend Class ConfigurationSettingsForm
         Dim strEnumModeDesc As String = String.Empty
         Try
             If NetBrowserOption.Checked = True Then
-                ADConnectionManager.EnumerationMode = ADConnectionManager.EnumMode.UsingNetworkAPI
+                ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService
                 strEnumModeDesc = "Browser Service"
                 ConnectionsPanel.Enabled = True
             ElseIf ActiveDirectoryOption.Checked = True Then
-                ADConnectionManager.EnumerationMode = ADConnectionManager.EnumMode.UsingADService
+                ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory
                 strEnumModeDesc = "Active Directory"
                 ConnectionsPanel.Enabled = True
             End If
@@ -1247,7 +1247,7 @@ Friend Class ConfigurationSettingsForm
                                         ADConnectionManager.SQLServerUserName = strUserName
                                         ADConnectionManager.SQLServerUserPassword = ProfileManagment.GetPasswordForProfile(strUserName)
                                         ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthMode.SQLAuth
-                                        ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.SQL
+                                        ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL
                                         blnIsSaved = True
 
                                         Me.DialogResult = Windows.Forms.DialogResult.OK
@@ -1279,7 +1279,7 @@ Friend Class ConfigurationSettingsForm
                                 CheckandCreateDatabaseSettings(strConfigPath, "SQL", blnIsWindowsAuth, strSQLServerName, strUserName, ADConnectionManager.EnumerationMode, blnIsSingleDBMode)
                                 ADConnectionManager.SQLServerName = strSQLServerName
                                 ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthMode.WindowsAuth
-                                ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.SQL
+                                ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL
                                 blnIsSaved = True
                                 Me.DialogResult = Windows.Forms.DialogResult.OK
 
@@ -1311,7 +1311,7 @@ Friend Class ConfigurationSettingsForm
                         blnIsWindowsAuth = False
                     End If
                     CheckandCreateDatabaseSettings(strConfigPath, "MDB", blnIsWindowsAuth, strSQLServerName, strUserName, ADConnectionManager.EnumerationMode, blnIsSingleDBMode)
-                    ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.MDB
+                    ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
                     Me.DialogResult = Windows.Forms.DialogResult.OK
                     blnIsSaved = True
                     ' Close the configuration settings 
@@ -1423,12 +1423,12 @@ Friend Class ConfigurationSettingsForm
                     End If
                     ' Set the Config path as per the configuration settings
                     If MdbDatabaseOption.Checked Then
-                        ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.MDB
+                        ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
                     ElseIf SqlDatabaseOption.Checked Then
                         ' Choosing SQL here restores the saved auth mode only when the stored back
                         ' end is already SQL. Unlike SetDataBaseOptions, it does not set
                         ' BackEndDatabase to SQL.
-                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.SQL Then
+                        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                             If ADConnectionManager.CurrentAuthMode <> ADConnectionManager.AuthMode.WindowsAuth Then
                                 SqlAuthOption.Checked = True
                                 SqlUserNameComboBox.Text = ADConnectionManager.SQLServerUserName
@@ -1714,9 +1714,9 @@ Friend Class ConfigurationSettingsForm
         ' False.
         Try
             If Me.MultipleDatabaseOption.Checked Then
-                ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.MultipleDatabase
+                ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.MultipleDB
             Else
-                ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.SingleDatabase
+                ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.SingleDB
             End If
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "OptMultipleDB_CheckedChanged")

@@ -92,14 +92,14 @@ Friend Class CriteriaForm
 		
 		If expandOK Then
 			
-			If ADConnectionManager.BackEndDatabase = BackEndDBType.MSAccess Then
+			If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 				accObj = CreateObject("ADODB.Connection")
 				accObj2 = CreateObject("ADODB.Recordset")
 				expandOK = OpenConnection(accObj, GObj_DataHandler.DbName("TempScheduleInfo"))
 				If expandOK Then
 					rsOpened = OpenRecordSet(accObj2, "Select * from tbltCustomList where ReportID = " & Quotes(ReportName), accObj, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic, CursorLocationEnum.adUseClient)
 				End If
-			ElseIf ADConnectionManager.BackEndDatabase = BackEndDBType.MSSQLServer Then 
+			ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then 
 				
 				expandOK = OpenDBConnectionEx(accObj, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
 				DescStr = GObj_DataHandler.GetTableResName("TempScheduleInfo")
@@ -125,16 +125,16 @@ Friend Class CriteriaForm
 					
 					' Recordsets and connections must be closed with the helpers of the back end
 					' that opened them.
-					If ADConnectionManager.BackEndDatabase = BackEndDBType.MSAccess Then
+					If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 						CloseRecordset(accObj2, True)
-					ElseIf ADConnectionManager.BackEndDatabase = BackEndDBType.MSSQLServer Then 
+					ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then 
 						CloseRecordsetEx(accObj2)
 					End If
 				End If
 				
-				If ADConnectionManager.BackEndDatabase = BackEndDBType.MSAccess Then
+				If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 					CloseConnection(accObj)
-				ElseIf ADConnectionManager.BackEndDatabase = BackEndDBType.MSSQLServer Then 
+				ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then 
 					CloseDBConnectionEx(accObj)
 				End If
 			End If

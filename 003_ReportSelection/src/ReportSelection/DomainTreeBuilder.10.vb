@@ -217,10 +217,10 @@ Err_LoadCategories:
         If (CommonForm.Name = "frmBuiltinReport") Or (CommonForm.Name = "frmPowerSearchReports") Then
             ' For Domains and Users and Groups on an Access back end, the back end is switched to
             ' SQL for this collection. The original value is saved in BackEndDatabaseBackUp.
-            If (ADConnectionManager.BackEndDatabase = BackEndDatabase.BackEndAccess) And ((CObj(CommonForm).BRSelectionInfoObject.ReportCategory = "Domains") Or _
+            If (ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) And ((CObj(CommonForm).BRSelectionInfoObject.ReportCategory = "Domains") Or _
    (CObj(CommonForm).BRSelectionInfoObject.ReportCategory = "Users and Groups")) Then
                 ADConnectionManager.BackEndDatabaseBackUp = ADConnectionManager.BackEndDatabase
-                ADConnectionManager.BackEndDatabase = BackEndDatabase.BackEndSQL
+                ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL
             End If
             With CObj(CommonForm)
 
@@ -233,9 +233,9 @@ Err_LoadCategories:
             End With
             ' The back end is restored only when the saved value is Access, and the backup is then
             ' reset to Unknown.
-            If ADConnectionManager.BackEndDatabaseBackUp = BackEndDatabase.BackEndAccess Then
+            If ADConnectionManager.BackEndDatabaseBackUp = DomainTreeBuilder.DatabaseType.MDB Then
                 ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseBackUp
-                ADConnectionManager.BackEndDatabaseBackUp = BackEndDatabase.BackEndUnknown
+                ADConnectionManager.BackEndDatabaseBackUp = DomainTreeBuilder.DatabaseType.MDB
             End If
         Else
             If (refreshWhat = AppConstants.SourceControl2.SourceControlTreeView) Or (lstr_ActiveControl = "tvwEnterprise") Then

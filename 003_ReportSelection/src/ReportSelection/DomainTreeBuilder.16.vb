@@ -28,7 +28,7 @@ Partial Module DomainTreeBuilder
 
         ' Connections are opened only for an Access back end. For any other back end both flags
         ' stay False and the method goes straight to CleanUp with nothing open.
-        If ADConnectionManager.BackEndDatabase = eBackEndDatabase.eMSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             ConnSource = CreateObject("ADODB.Connection")
             ConnDestination = CreateObject("ADODB.Connection")
             rsData = CreateObject("ADODB.Recordset")
@@ -58,7 +58,7 @@ Partial Module DomainTreeBuilder
                     ConnDestination.Execute("Delete from " & strReportTable & " Where [TaskName] =" & Quotes(strTaskName), , 128S)
                 End If
 
-                If ADConnectionManager.BackEndDatabase = eBackEndDatabase.eMSAccess Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     ' A forward-only, read-only, client-side cursor is enough because the rows are
                     ' read once in order.
                     bolIsOpened = OpenRecordSet(rsData, strSQL, ConnSource, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)

@@ -213,7 +213,7 @@ Handle_Err:
             If MissingParametersDetails = "12" Then
                 Return
             End If
-            If BackEndDatabase = DatabaseEnum.DB_AccessDB Then
+            If BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 ADOConnection = CreateObject("ADODB.Connection")
                 blnRst = OpenConnection(ADOConnection, GObj_DataHandler.DbName("TempScheduleInfo"))
                 If blnRst = True Then
@@ -251,7 +251,7 @@ Handle_Err:
 
                 ' The tblCriteria2 query runs even when "2" is excluded. bresult1 is reused here
                 ' to hold its result.
-                If BackEndDatabase = DatabaseEnum.DB_AccessDB Then
+                If BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     bresult1 = OpenRecordSet(ADORecordset, "Select * from tblCriteria2 where ReportID = " & Quotes(strReportID), ADOConnection, CursorTypeEnum.adOpenDynamic, ARKWECommon.mGlob.LockTypeEnum.adLockPessimistic, CursorLocationEnum.adUseClient)
                 Else
                     bresult1 = OpenRecordsetEx(ADOConnection, ADORecordset, "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName & GObj_DataHandler.GetTableResName("TempScheduleInfo") & "tblCriteria2] where ReportID = " & Quotes(strReportID))
@@ -269,7 +269,7 @@ Handle_Err:
                             lngCriteriaCount = lngCriteriaCount + 1
                             ADORecordset.MoveNext()
                         End While
-                        If BackEndDatabase = DatabaseEnum.DB_AccessDB Then
+                        If BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                             CloseRecordset(ADORecordset, True)
                         Else
                             CloseRecordsetEx(ADORecordset)
@@ -277,7 +277,7 @@ Handle_Err:
 
                     End If
                 End If
-                If BackEndDatabase = DatabaseEnum.DB_AccessDB Then
+                If BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     CloseConnection(ADOConnection)
                 Else
                     CloseDBConnectionEx(ADOConnection)

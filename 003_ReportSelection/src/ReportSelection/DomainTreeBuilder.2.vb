@@ -22,7 +22,7 @@ Partial Module DomainTreeBuilder
             Else
                 sDomainName = AStr_DomainName
             End If
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.EEBackendDatabaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objCn = CreateObject("ADODB.Connection")
                 objRs = CreateObject("ADODB.Recordset")
                 bOpen = OpenConnection(objCn, CurrentPath("ARKMain.lst", True))
@@ -30,7 +30,7 @@ Partial Module DomainTreeBuilder
                 bOpen = OpenDBConnectionEx(objCn, ADConnectionManager.GetSQLDBName)
             End If
             If bOpen Then
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.EEBackendDatabaseType.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     ' Single quotes in the domain name are doubled so they stay inside the SQL
                     ' literal: a'b becomes a''b.
                     bOpenRs = OpenRecordSet(objRs, "Select distinct * from tblADServers where DomainName='" & Replace(sDomainName, "'", "''") & "'", objCn,
@@ -187,14 +187,14 @@ Partial Module DomainTreeBuilder
                 End If
                 ' The recordset is closed only when the connection opened, and with the helper
                 ' that matches the backend that opened it.
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.EEBackendDatabaseType.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     CloseRecordset(objRs, True)
                 Else
                     CloseRecordsetEx(objRs)
                 End If
             End If
             ' The connection close runs whether or not the open succeeded.
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.EEBackendDatabaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 CloseConnection(objCn)
             Else
                 CloseDBConnectionEx(objCn)

@@ -135,7 +135,7 @@ ErrorHandler:
         strHostInputOptionValue = 0
         strProfileName = vbNullString
         ProfileType = AppConstants.ScanProfileType2.spTypeUnknown
-        If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DBMS.Access) Then
+        If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
             If (blnFromSchedule) Then
                 strDBName = MainModule.GObj_DataHandler.DbName("TempScheduleInfo")
             Else
@@ -159,7 +159,7 @@ ErrorHandler:
         If (Not ISEmpty(strTaskName)) Then
             strWhere = strWhere & " And [TaskName] = " & Quotes(strTaskName)
         End If
-        If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DBMS.Access) Then
+        If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
             cn = CreateObject("ADODB.Connection")
             blnRetValue = ARKWECommon.mGlob.OpenConnection(cn, strDBName)
             If (blnRetValue) Then
@@ -184,14 +184,14 @@ ErrorHandler:
                     strProfileName = rsSettings("Profile Name").Value
                     ProfileType = rsSettings("Profile Type").Value
                 End If
-                If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DBMS.Access) Then
+                If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
                     ARKWECommon.mGlob.CloseRecordset(rsSettings, True)
                 Else
                     CloseRecordsetEx(rsSettings)
                 End If
             End If
 
-            If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DBMS.Access) Then
+            If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
                 Call ARKWECommon.mGlob.CloseConnection(cn)
             Else
                 CloseDBConnectionEx(cn)
@@ -202,12 +202,12 @@ ErrorHandler:
 ' never opened.
 ErrorHandlerExit:
         GetReportHostInputOption = strHostInputOptionValue
-        If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DBMS.Access) Then
+        If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
             Call ARKWECommon.mGlob.CloseRecordset(rsSettings, True)
         Else
             CloseRecordsetEx(rsSettings)
         End If
-        If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DBMS.Access) Then
+        If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
             Call ARKWECommon.mGlob.CloseConnection(cn)
         Else
             CloseDBConnectionEx(cn)
@@ -236,7 +236,7 @@ ErrorHandler:
 
         blnRetValue = True
         blnSuccess = False
-        If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DBMS.Access) Then
+        If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
             If (blnFromSchedule) Then
                 strDBName = MainModule.GObj_DataHandler.DbName("TempScheduleInfo")
             Else
@@ -257,7 +257,7 @@ ErrorHandler:
             strSQLDelete = strSQLDelete & " And [TaskName] = " & Quotes(strTaskName)
         End If
 
-        If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DBMS.Access) Then
+        If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
             cn = CreateObject("ADODB.Connection")
             blnRetValue = ARKWECommon.mGlob.OpenConnection(cn, strDBName)
             If (blnRetValue) Then
@@ -294,14 +294,14 @@ ErrorHandler:
                 rsSettings("Profile Name") = strProfileName
                 rsSettings("Profile Type") = ProfileType
                 rsSettings.Update
-                If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DBMS.Access) Then
+                If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
                     ARKWECommon.mGlob.CloseRecordset(rsSettings, True)
                 Else
                     CloseRecordsetEx(rsSettings)
                 End If
             End If
 
-            If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DBMS.Access) Then
+            If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
                 Call ARKWECommon.mGlob.CloseConnection(cn)
             Else
                 CloseDBConnectionEx(cn)
@@ -309,12 +309,12 @@ ErrorHandler:
         End If
 ' Closes again on both paths, as in GetReportHostInputOption.
 ErrorHandlerExit:
-        If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DBMS.Access) Then
+        If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
             Call ARKWECommon.mGlob.CloseRecordset(rsSettings, True)
         Else
             CloseRecordsetEx(rsSettings)
         End If
-        If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DBMS.Access) Then
+        If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
             Call ARKWECommon.mGlob.CloseConnection(cn)
         Else
             CloseDBConnectionEx(cn)
@@ -506,7 +506,7 @@ ErrorHandler:
         Dim strWhere As String
         Dim strDBName As String
         Dim strTableName As String = String.Empty
-        If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DBMS.Access) Then
+        If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
             If (blnFromSchedule) Then
                 strDBName = MainModule.GObj_DataHandler.DbName("TempScheduleInfo")
             Else
@@ -533,7 +533,7 @@ ErrorHandler:
             ' SetReportHostInputOption leaves when the task name is empty.
             strWhere = strWhere + " AND [TaskName] IS NULL"
         End If
-        If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DBMS.Access) Then
+        If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
             Call Zap(tempTableName, strDBName, strWhere)
         Else
             Call ZapSQLTable(tempTableName, strDBName, strWhere)

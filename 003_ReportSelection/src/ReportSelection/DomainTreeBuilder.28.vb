@@ -14,7 +14,7 @@ Partial Module DomainTreeBuilder
         Dim blnResult As Boolean = False
         Dim blnRecordsetOpened As Boolean = False
         Try
-            If ADConnectionManager.BackEndDatabase = eBackendDB.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objConn = CreateObject("ADODB.Connection")
                 objRS = CreateObject("ADODB.Recordset")
                 blnResult = mGlob.OpenConnection(objConn, GObj_DataHandler.DbName("Filter"))
@@ -23,7 +23,7 @@ Partial Module DomainTreeBuilder
             End If
 
             If blnResult = True Then
-                If ADConnectionManager.BackEndDatabase = eBackendDB.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     blnRecordsetOpened = mGlob.OpenRecordSet(objRS, "Select * from tblCustomPropertySettings", objConn, mGlob.CursorTypeEnum.adOpenDynamic, mGlob.LockTypeEnum.adLockPessimistic, mGlob.CursorLocationEnum.adUseClient)
                 Else
                     ' On SQL Server the table name is the GetSQLTablesName prefix followed by
@@ -52,14 +52,14 @@ Partial Module DomainTreeBuilder
 
 
 
-                    If ADConnectionManager.BackEndDatabase = eBackendDB.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         mGlob.CloseRecordset(objRS, True)
                     Else
                         CloseRecordsetEx(objRS)
                     End If
                 End If
 
-                If ADConnectionManager.BackEndDatabase = eBackendDB.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseConnection(objConn)
                 Else
                     CloseDBConnectionEx(objConn)
@@ -69,13 +69,13 @@ Partial Module DomainTreeBuilder
         Catch ex As Exception
             GetActionPaneSetting = False
         Finally
-            If ADConnectionManager.BackEndDatabase = eBackendDB.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseRecordset(objRS, True)
             Else
                 CloseRecordsetEx(objRS)
             End If
 
-            If ADConnectionManager.BackEndDatabase = eBackendDB.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)
@@ -86,7 +86,7 @@ Partial Module DomainTreeBuilder
     Sub SetActionPaneAlertSetting(ByRef blnActionPaneAlertSetting As Boolean)
         Dim objConn As Object = Nothing
         Try
-            If ADConnectionManager.BackEndDatabase = eBackendDB.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objConn = CreateObject("ADODB.Connection")
                 If mGlob.OpenConnection(objConn, GObj_DataHandler.DbName("Filter")) Then
                     ' 128 is ADO's adExecuteNoRecords option, so no recordset is built for the
@@ -106,7 +106,7 @@ Partial Module DomainTreeBuilder
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "mGlob", "SetActionPaneAlertSetting")
         Finally
-            If ADConnectionManager.BackEndDatabase = eBackendDB.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)
@@ -117,7 +117,7 @@ Partial Module DomainTreeBuilder
     Sub SetShowActionPaneSetting(ByRef blnShowActionPaneSetting As Boolean)
         Dim objConn As Object = Nothing
         Try
-            If ADConnectionManager.BackEndDatabase = eBackendDB.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objConn = CreateObject("ADODB.Connection")
                 If mGlob.OpenConnection(objConn, GObj_DataHandler.DbName("Filter")) Then
                     objConn.Execute("Update tblCustomPropertySettings set [Property Value] = '" & IIf(blnShowActionPaneSetting, "Y", "N") & "' WHERE [Property Name] = 'ShowActionPane'", , 128S)
@@ -135,7 +135,7 @@ Partial Module DomainTreeBuilder
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "mGlob", "SetShowActionPaneSetting")
         Finally
-            If ADConnectionManager.BackEndDatabase = eBackendDB.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)
@@ -146,7 +146,7 @@ Partial Module DomainTreeBuilder
     Sub SetAutoHideModeSetting(ByRef blnAutoHideModeSetting As Boolean)
         Dim objConn As Object = Nothing
         Try
-            If ADConnectionManager.BackEndDatabase = eBackendDB.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objConn = CreateObject("ADODB.Connection")
                 If mGlob.OpenConnection(objConn, GObj_DataHandler.DbName("Filter")) Then
                     objConn.Execute("Update tblCustomPropertySettings set [Property Value] = '" & IIf(blnAutoHideModeSetting, "Y", "N") & "' WHERE [Property Name] = 'AutoHideMode'", , 128S)
@@ -163,7 +163,7 @@ Partial Module DomainTreeBuilder
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "mGlob", "SetAutoHideModeSetting")
         Finally
-            If ADConnectionManager.BackEndDatabase = eBackendDB.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)
@@ -266,13 +266,13 @@ ErrorHandler:
             ' A non-empty DomainProfileName skips domain enumeration, so only the optional root
             ' node is added.
             If String.IsNullOrEmpty(DomainProfileName) Then
-                If ADConnectionManager.EnumerationMode = eEnumMode.enumOLDWAY Then
+                If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                     mGlob.WriteToLog(Err.Number, "GetDomainsEX - Started", "ARKWE-Main-mGlob", "FillTreeWithDomainsEX")
 
                     LoadDomainTree(ATTreeView, ABOnlyDomains, ABWithRoot, AStr_SelPict, AB_Forced)
 
                     mGlob.WriteToLog(Err.Number, "GetDomainsEX - Ended", "ARKWE-Main-mGlob", "FillTreeWithDomainsEX")
-                ElseIf ADConnectionManager.EnumerationMode = eEnumMode.enumNEWWAY Then
+                ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                     ADConnectionManager.GetADDomainsEX(ATTreeView, ABOnlyDomains, ABWithRoot, AStr_SelPict, AB_Forced)
                 End If
             End If
@@ -298,9 +298,9 @@ ErrorHandler:
         LockWindowUpdate(ATTreeView.FindForm.Handle.ToInt32)
         Processing = True
         Dim m_blnErrorOccured As Boolean = False
-        If ADConnectionManager.EnumerationMode = eEnumMode.enumOLDWAY Then
+        If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
             PopulateDomainNodes(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
-        ElseIf ADConnectionManager.EnumerationMode = eEnumMode.enumNEWWAY Then
+        ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
             Dim strDomainToEnumerate As String = String.Empty
             ' The domain comes from the node text when a root is shown and a node is given.
             ' Otherwise AStr_DomainName is used.

@@ -30,27 +30,27 @@ Partial Module DomainTreeBuilder
         ' A busy node means a fresh search. The stored domain and server tables are emptied first,
         ' so the HasData check below finds no rows and the domain list is gathered again.
         If boolShowBusyNode Then
-            If ADConnectionManager.BackEndDatabase = BackEndDB.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 Dim strDBPath As String = mGlob.CurrentPath("ARKMain.lst", True)
                 Zap("tblDomains", mGlob.CurrentPath("ARKMain.lst", True), "")
                 Zap("tblServers", mGlob.CurrentPath("ARKMain.lst", True), "")
                 strQuery = ARKWE_MDB_DOMAIN_QUERY
-            ElseIf ADConnectionManager.BackEndDatabase = BackEndDB.MSSQLServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]", ADConnectionManager.GetSQLDBName(), "")
                 ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]", ADConnectionManager.GetSQLDBName(), "")
                 strQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
             End If
         Else
-            If ADConnectionManager.BackEndDatabase = BackEndDB.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 strQuery = ARKWE_MDB_DOMAIN_QUERY
-            ElseIf ADConnectionManager.BackEndDatabase = BackEndDB.MSSQLServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 strQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
             End If
         End If
 
         ' When the domain table is empty, domains are gathered into it before it is read. This
         ' happens after clearing and on first use.
-        If Not HasData(strQuery, IIf(ADConnectionManager.BackEndDatabase = BackEndDB.MSSQLServer, _
+        If Not HasData(strQuery, IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL, _
                                      ADConnectionManager.GetSQLDBName(), mGlob.CurrentPath("ARKMain.lst", True))) Then
 
             ' Only the "greencomputer" folder image stamps the refresh time.
@@ -63,7 +63,7 @@ Partial Module DomainTreeBuilder
         objDB = CreateObject("ADODB.Connection")
         objADORS = CreateObject("ADODB.Recordset")
 
-        If ADConnectionManager.BackEndDatabase = BackEndDB.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             objDB = CreateObject("ADODB.Connection")
             objADORS = CreateObject("ADODB.Recordset")
             Dim db As String = mGlob.CurrentPath("ARKMain.lst", True)
@@ -71,7 +71,7 @@ Partial Module DomainTreeBuilder
             If blnOpenConnection Then
                 blnOpenRecordSet = mGlob.OpenRecordSet(objADORS, ARKWE_MDB_DOMAIN_QUERY, objDB, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             End If
-        ElseIf ADConnectionManager.BackEndDatabase = BackEndDB.MSSQLServer Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             blnOpenConnection = OpenDBConnectionEx(objDB, MainModule.GObj_DataHandler.SingleSQLDbName("DomainList"))
             If blnOpenConnection Then
                 blnOpenRecordSet = mGlob.OpenRecordsetEx(objDB, objADORS, "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]")
@@ -123,7 +123,7 @@ Partial Module DomainTreeBuilder
 
 ' Cleanup picks its close calls by the same back-end test used when opening.
 PROC_EXIT:
-        If ADConnectionManager.BackEndDatabase = BackEndDB.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             mGlob.CloseRecordset(objADORS, True)
             mGlob.CloseConnection(objDB)
         Else

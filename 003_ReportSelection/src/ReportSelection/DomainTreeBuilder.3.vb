@@ -44,7 +44,7 @@ Partial Module DomainTreeBuilder
 
             End If
 
-            If ADConnectionManager.BackEndDatabase = BackEnd.MDB Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objServer = CreateObject("ADODB.Connection")
                 rs = CreateObject("ADODB.Recordset")
                 lock_bolSuccess = mGlob.OpenConnection(objServer, mGlob.CurrentPath("ARKMain.lst", True))
@@ -54,7 +54,7 @@ Partial Module DomainTreeBuilder
 
             If lock_bolSuccess = True Then
 
-                If ADConnectionManager.BackEndDatabase = BackEnd.MDB Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     ' Single quotes are doubled so the name stays inside the SQL literal, e.g. a'b
                     ' becomes 'a''b'. DISTINCT drops repeated rows before they reach the tree.
                     lock_bolRetVal = mGlob.OpenRecordSet(rs, "Select distinct * from tblADServers where DomainName='" & Replace(lock_strDomainName, "'", "''") & "'", objServer, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
@@ -320,7 +320,7 @@ Partial Module DomainTreeBuilder
 ' Reached normally and through the GoTo on an empty result. It sits inside the success check, so
 ' the recordset is closed only when the connection opened.
 lblExit:
-                If ADConnectionManager.BackEndDatabase = BackEnd.MDB Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(rs, True)
                 Else
                     CloseRecordsetEx(rs)
@@ -330,7 +330,7 @@ lblExit:
 
 
             ' The connection close runs whether or not the open succeeded.
-            If ADConnectionManager.BackEndDatabase = BackEnd.MDB Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objServer)
             Else
                 CloseDBConnectionEx(objServer)
@@ -368,28 +368,28 @@ lblExit:
         ' A forced refresh empties both the domain and the server tables, so the HasData check
         ' below finds no rows and the list is rebuilt.
         If ABForced Then
-            If ADConnectionManager.BackEndDatabase = BackEnd.MDB Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 Zap("tblDomains", mGlob.CurrentPath("ARKMain.lst", True), "")
                 Zap("tblServers", mGlob.CurrentPath("ARKMain.lst", True), "")
 
                 strDomainQuery = ARKWE_MDB_DOMAIN_QUERY
-            ElseIf ADConnectionManager.BackEndDatabase = BackEnd.SQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]", ADConnectionManager.GetSQLDBName(), "")
                 ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]", ADConnectionManager.GetSQLDBName(), "")
                 strDomainQuery = "Select * from " & "[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
             End If
 
         Else
-            If ADConnectionManager.BackEndDatabase = BackEnd.MDB Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 strDomainQuery = ARKWE_MDB_DOMAIN_QUERY
-            ElseIf ADConnectionManager.BackEndDatabase = BackEnd.SQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 strDomainQuery = "Select * from " & "[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
             End If
         End If
 
         ' HasData gets the SQL database name on the SQL back end and the MDB path otherwise.
         ' GetDomainList receives the MDB path on both back ends.
-        If Not HasData(strDomainQuery, IIf((ADConnectionManager.BackEndDatabase = BackEnd.SQL), ADConnectionManager.GetSQLDBName(), mGlob.CurrentPath("ARKMain.lst", True))) Then
+        If Not HasData(strDomainQuery, IIf((ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL), ADConnectionManager.GetSQLDBName(), mGlob.CurrentPath("ARKMain.lst", True))) Then
             ' The refresh time is recorded only for trees that use the greencomputer picture.
             If AStr_SelPict = "greencomputer" Then
                 TreeLastRefreshed = Now
@@ -397,7 +397,7 @@ lblExit:
             ARKWECommon.Utilities.GetDomainList(mGlob.CurrentPath("ARKMain.lst", True))
         End If
 
-        If ADConnectionManager.BackEndDatabase = BackEnd.MDB Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             objDomain = CreateObject("ADODB.Connection")
             rsDomain = CreateObject("ADODB.Recordset")
             ' The domain rows are read from the database named by the data handler for DomainList,
@@ -406,7 +406,7 @@ lblExit:
             If bol_RetVal Then
                 blnRetVal = mGlob.OpenRecordSet(rsDomain, ARKWE_MDB_DOMAIN_QUERY, objDomain, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             End If
-        ElseIf ADConnectionManager.BackEndDatabase = BackEnd.SQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             bol_RetVal = OpenDBConnectionEx(objDomain, GObj_DataHandler.SingleSQLDbName("DomainList"))
             If bol_RetVal Then
                 blnRetVal = mGlob.OpenRecordsetEx(objDomain, rsDomain, "Select * from " & "[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]")
@@ -460,7 +460,7 @@ lblExit:
 ' Both the normal path and the error path (Resume lblExit) end here. The recordset and connection
 ' may never have been opened.
 lblExit:
-        If ADConnectionManager.BackEndDatabase = BackEnd.MDB Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             mGlob.CloseRecordset(rsDomain, True)
             mGlob.CloseConnection(objDomain)
         Else

@@ -30,9 +30,9 @@ Partial Module DomainTreeBuilder
 
         ' The table name differs by backend. SQL Server tables carry the prefix returned by
         ' GetSQLTablesName.
-        If ADConnectionManager.BackEndDatabase = BackendDatabase.ARKWEAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             strQuery = ARKWE_MDB_COMPUTER_QUERY
-        ElseIf ADConnectionManager.BackEndDatabase = BackendDatabase.ARKWESQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             strQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblServers]"
         End If
         PopulateDomainNodes = True
@@ -43,16 +43,16 @@ Partial Module DomainTreeBuilder
 
         ' When no rows exist yet for this domain, its computers are collected first, so the read
         ' below can find them.
-        If Not HasData(strLocalQuery, CStr(IIf(ADConnectionManager.BackEndDatabase = BackendDatabase.ARKWEAccess, mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName))) Then
+        If Not HasData(strLocalQuery, CStr(IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName))) Then
             Utilities.GetComputersInDomain(strDomainName, mGlob.CurrentPath("ARKMain.lst", True))
         End If
 
-        If ADConnectionManager.BackEndDatabase = ARKWECommon.BackendDatabase.ARKWEAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             ptrTrustConnectionADO = CreateObject("ADODB.Connection")
             ptrTrustRecordSetADO = CreateObject("ADODB.Recordset")
             mGlob.OpenConnection(ptrTrustConnectionADO, mGlob.CurrentPath("ARKMain.lst", True))
             mGlob.OpenRecordSet(ptrTrustRecordSetADO, "Select * from tblServers where DomainName='" & Replace(strDomainName, "'", "''") & "'", ptrTrustConnectionADO, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
-        ElseIf ADConnectionManager.BackEndDatabase = ARKWECommon.BackendDatabase.ARKWESQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             ' Under SQL Server the recordset is opened only if the connection opens. Otherwise the
             ' recordset stays Nothing, the EOF read raises an error, and the error path logs it
             ' and runs the cleanup.
@@ -205,7 +205,7 @@ Partial Module DomainTreeBuilder
 ' Every path ends here: normal completion, the empty-result jump, and Resume after an error. The
 ' recordset and connection are closed with the calls that match the backend that opened them.
 MOVEON:
-        If ADConnectionManager.BackEndDatabase = BackendDatabase.ARKWEAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             Call mGlob.CloseRecordset(ptrTrustRecordSetADO, True)
             Call mGlob.CloseConnection(ptrTrustConnectionADO)
         Else

@@ -17,14 +17,14 @@ Partial Module DomainTreeBuilder
         Dim strSQL As String, cnn As Object = Nothing, rs As Object = Nothing
         Dim strAccessDB As String
 
-        If ADConnectionManager.BackEndDatabase = BackendDatabase.AccessDatabase Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             strStatus = ""
             strSQL = "Select [ReportStatus] from tblStatus where [CurrentWindowHandle]=" & Quotes(windowhandle)
             cnn = VB.CreateObject("ADODB.Connection")
             rs = VB.CreateObject("ADODB.Recordset")
             strAccessDB = "ARKBR.ark"
             If OpenConnection(cnn, CurrentPath(strAccessDB, True)) Then 'Open local Access database
-                If OpenRecordSet(rs, strSQL, cnn, mGlob.CursorTypeEnum.CursorTypeStatic, mGlob.LockTypeEnum.LockOptimistic, mGlob.CursorLocationEnum.UseClient) Then
+                If OpenRecordSet(rs, strSQL, cnn, mGlob.CursorTypeEnum.adOpenStatic, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient) Then
                     If Not rs.Eof Then
                         strStatus = rs("ReportStatus").value
                     End If
@@ -33,7 +33,7 @@ Partial Module DomainTreeBuilder
             End If
 
             CloseConnection(cnn)
-        ElseIf ADConnectionManager.BackEndDatabase = BackendDatabase.SingleSQLDatabase Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             If OpenDBConnectionEx(cnn, ADConnectionManager.GetSQLDBName()) Then
                 strStatus = ""
 
@@ -52,7 +52,7 @@ Partial Module DomainTreeBuilder
 ' Both the normal path and the error handler reach this label. Only the Access objects are
 ' released here.
 L0:
-        If ADConnectionManager.BackEndDatabase = BackendDatabase.AccessDatabase Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             If Not cnn Is Nothing Then
                 CloseConnection(cnn)
             End If
@@ -82,7 +82,7 @@ L1:
         Try
             blnIncludeSubFolderOption = False
             iSubFolderLevelOption = 0
-            If ADConnectionManager.BackEndDatabase = BackendDatabase.AccessDatabase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 cnn = VB.CreateObject("ADODB.Connection")
                 ' On Access, strDBFullPath is the path of the file opened through Jet. On SQL it
                 ' is passed to OpenDBConnectionEx as the database name.
@@ -101,7 +101,7 @@ L1:
                     End If
                     cnn.Close()
                 End If
-            ElseIf ADConnectionManager.BackEndDatabase = BackendDatabase.SingleSQLDatabase Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 ' strResName sits between the prefix and the table name and is used only on SQL.
                 ' For example, "P_" plus "Reports" gives [P_ReportstblSharedFoldersList].
                 strSQL = "SELECT * FROM [" & ADConnectionManager.GetSQLTablesName() & strResName & "tblSharedFoldersList] WHERE [Folder Path] = " & Quotes(varSharedFolder) & " AND [ReportID] = " & Quotes(strReportID)
@@ -117,12 +117,12 @@ L1:
                 End If
             End If
         Catch ex As Exception
-            If ADConnectionManager.BackEndDatabase = BackendDatabase.AccessDatabase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 If rs IsNot Nothing AndAlso rs.State Then rs.Close()
                 If cnn IsNot Nothing AndAlso cnn.State Then cnn.Close()
                 cnn = Nothing
                 rs = Nothing
-            ElseIf ADConnectionManager.BackEndDatabase = BackendDatabase.SingleSQLDatabase Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 CloseRecordsetEx(rs)
                 CloseDBConnectionEx(cnn)
             End If
@@ -188,7 +188,7 @@ L0:
         rs = Nothing
 
 
-        If ADConnectionManager.BackEndDatabase = BackendDatabase.AccessDatabase Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             If Not IsSearchReport Then
                 strFile = GObj_DataHandler.DbName("Reports")
             Else
@@ -218,7 +218,7 @@ L0:
             _strWhere = " WHERE [TaskName] = " & Quotes(strReportName)
         End If
 
-        If ADConnectionManager.BackEndDatabase = BackendDatabase.AccessDatabase Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             cnn = VB.CreateObject("ADODB.Connection")
             blnResult = OpenConnection(cnn, strFile)
         Else
@@ -227,9 +227,9 @@ L0:
         ' Set after the open, so a failed open returns 0.
         iHostInputOption = 0
         If blnResult Then
-            If ADConnectionManager.BackEndDatabase = BackendDatabase.AccessDatabase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 rs = VB.CreateObject("ADODB.Recordset")
-                blnResult = OpenRecordSet(rs, "SELECT [Host Input Option], [Profile Name], [Profile Type] FROM " & _strHostInput & _strWhere, cnn, mGlob.CursorTypeEnum.CursorTypeStatic, mGlob.LockTypeEnum.LockReadOnly, mGlob.CursorLocationEnum.UseClient)
+                blnResult = OpenRecordSet(rs, "SELECT [Host Input Option], [Profile Name], [Profile Type] FROM " & _strHostInput & _strWhere, cnn, mGlob.CursorTypeEnum.adOpenStatic, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             Else
                 blnResult = OpenRecordsetEx(cnn, rs, "SELECT [Host Input Option], [Profile Name], [Profile Type] FROM " & _strHostInput & _strWhere)
             End If
@@ -242,13 +242,13 @@ L0:
                     strProfileName = rs("Profile Name").Value
                     ProfileType = rs("Profile Type").Value
                 End If
-                If ADConnectionManager.BackEndDatabase = BackendDatabase.AccessDatabase Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     CloseRecordset(rs, True)
                 Else
                     CloseRecordsetEx(rs)
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = BackendDatabase.AccessDatabase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 CloseConnection(cnn)
             Else
                 CloseDBConnectionEx(cnn)
@@ -257,7 +257,7 @@ L0:
 L0:
         ' The return value is assigned here so that it is also returned after an error.
         GetPermissionReportHostInputOption = iHostInputOption
-        If ADConnectionManager.BackEndDatabase = BackendDatabase.AccessDatabase Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             CloseRecordset(rs, True)
             CloseConnection(cnn)
         Else
@@ -284,7 +284,7 @@ L1:
         cnn = Nothing
         rs = Nothing
 
-        If ADConnectionManager.BackEndDatabase = BackendDatabase.AccessDatabase Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             If Not IsSearchReport Then
                 strFile = GObj_DataHandler.DbName("Reports")
             Else
@@ -310,7 +310,7 @@ L1:
             strQuery = "Delete from " & _strHostInput & " WHERE [TaskName] = " & Quotes(strSearchReportName)
         End If
 
-        If ADConnectionManager.BackEndDatabase = BackendDatabase.AccessDatabase Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             cnn = VB.CreateObject("ADODB.Connection")
             blnResult = OpenConnection(cnn, strFile)
         Else
@@ -320,11 +320,11 @@ L1:
             ' 128 is the ADO option for a command that returns no rows, so no recordset is built
             ' for the delete.
             cnn.Execute(strQuery, , 128S) 'Execute statement that should not return records
-            If ADConnectionManager.BackEndDatabase = BackendDatabase.AccessDatabase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 rs = VB.CreateObject("ADODB.Recordset")
                 ' WHERE 1=2 matches no rows but gives an updatable recordset with the table's
                 ' columns, which AddNew needs.
-                blnResult = OpenRecordSet(rs, "SELECT * FROM " & _strHostInput & " WHERE 1=2", cnn, mGlob.CursorTypeEnum.CursorTypeStatic, mGlob.LockTypeEnum.LockPessimistic, mGlob.CursorLocationEnum.UseClient)
+                blnResult = OpenRecordSet(rs, "SELECT * FROM " & _strHostInput & " WHERE 1=2", cnn, mGlob.CursorTypeEnum.adOpenStatic, mGlob.LockTypeEnum.adLockPessimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
                 blnResult = OpenRecordsetEx(cnn, rs, "SELECT * FROM " & _strHostInput & " WHERE 1=2")
             End If
@@ -340,13 +340,13 @@ L1:
                 rs("Profile Name") = strProfileName
                 rs("Profile Type") = ProfileType
                 rs.Update()
-                If ADConnectionManager.BackEndDatabase = BackendDatabase.AccessDatabase Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     CloseRecordset(rs, True)
                 Else
                     CloseRecordsetEx(rs)
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = BackendDatabase.AccessDatabase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 CloseConnection(cnn)
             Else
                 CloseDBConnectionEx(cnn)
@@ -354,7 +354,7 @@ L1:
         End If
 ' Reached after the normal path as well as after an error, so the closes here run in both cases.
 L0:
-        If ADConnectionManager.BackEndDatabase = BackendDatabase.AccessDatabase Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             CloseRecordset(rs, True)
             CloseConnection(cnn)
         Else

@@ -151,7 +151,7 @@ Partial Module DomainTreeBuilder
         Dim strHostsSelected As String = String.Empty
 
         Try
-            If ADConnectionManager.BackEndDatabase = BackEndType.MDB Then '' If it is MDB
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then '' If it is MDB
                 If strreportname = DomainTreeBuilder.REPORT_ID Then
                     strSQLDbName = GObj_DataHandler.DbName(POWER_SEARCH)
                 Else
@@ -173,9 +173,9 @@ Partial Module DomainTreeBuilder
 
             '' To remove all the  values which we have in the configuration table for this report
             strSQLQuery = "[Report Name] = " & Quotes(strreportname)
-            If ADConnectionManager.BackEndDatabase = BackEndType.MDB Then  '' If the back end database is MS-Access
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then  '' If the back end database is MS-Access
                 Zap(strTableName, strSQLDbName, strSQLQuery)
-            ElseIf ADConnectionManager.BackEndDatabase = BackEndType.MSSQL Then  '' If the back end database is SQL Server
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then  '' If the back end database is SQL Server
                 If strreportname = DomainTreeBuilder.REPORT_ID Then
                     ZapSQLTable(strTableName, ADConnectionManager.GetSQLDBName(), strSQLQuery)
                 Else

@@ -56,7 +56,7 @@ Optional ByVal ReportGeneratedDate As String = Nothing) As Boolean
         Try
 
             ' Evaluation builds create the mailer in test-domain mode.
-            If gVssEvalType = VSSEvalType.EVAL Then
+            If gVssEvalType = VSSEvalType.VssEvalTypeEval Then
                 IsTestDomain = True
             Else
                 IsTestDomain = False
@@ -745,9 +745,9 @@ L1:
 
             ' Access stores profiles in a file under the application path, and SQL uses the
             ' configured database name.
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.Database.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 strDBPath = CurrentPath(ENTERPRISE_USER_PROFILE_DATABASE, True)
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.Database.SQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 strDBPath = ADConnectionManager.GetSQLDBName
             End If
 

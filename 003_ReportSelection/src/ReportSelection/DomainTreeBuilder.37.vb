@@ -26,12 +26,12 @@ Partial Module DomainTreeBuilder
         Dim intCount As Int32 = 0
         ' Access opens its own ADO objects here. SQL Server gets its connection from
         ' OpenDBConnectionEx, and the later close calls must use the matching backend's routines.
-        If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabaseTypes.AccessDatabase Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             'Creating object of recordset and connection
             objConnection = CreateObject("ADODB.Connection")
             objRecord = CreateObject("ADODB.RecordSet")
             OpenDatabaseFlag = mGlob.OpenConnection(objConnection, strDatabase)
-        ElseIf ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabaseTypes.SQLServerDatabase Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             OpenDatabaseFlag = OpenDBConnectionEx(objConnection, strDatabase)
         End If
         If OpenDatabaseFlag Then
@@ -47,7 +47,7 @@ Partial Module DomainTreeBuilder
                     If Not objRecord.EOF Then
                         intCount = CInt(objRecord("Field1").Value)
                     End If
-                    If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabaseTypes.AccessDatabase Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         'Release the open recordset
                         mGlob.CloseRecordset(objRecord, True)
                     Else
@@ -55,7 +55,7 @@ Partial Module DomainTreeBuilder
                     End If
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabaseTypes.AccessDatabase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objConnection)
             Else
                 CloseDBConnectionEx(objConnection)
@@ -67,7 +67,7 @@ Exit_GoTo:
         GetRecordCount = intCount
         'if connection is open if crash occurs.
         If Not objConnection Is Nothing Then
-            If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabaseTypes.AccessDatabase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objConnection)
             Else
                 CloseDBConnectionEx(objConnection)
@@ -75,7 +75,7 @@ Exit_GoTo:
         End If
         'if recordset is open if crash occurs.
         If Not objConnection Is Nothing Then
-            If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabaseTypes.AccessDatabase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseRecordset(objRecord, True)
             Else
                 CloseRecordsetEx(objRecord)
@@ -179,7 +179,7 @@ Err_GoTo:
             Dim isopenflag As Boolean = False
 
             'Delete all account list for the selected report before inserting again.
-            If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabaseTypes.AccessDatabase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 ' Existing rows for this ReportID are deleted first, so saving again replaces the
                 ' list instead of appending to it.
                 Zap("tblAccountsList", strDBName, "[ReportID] = " & Quotes(strReportID))
@@ -194,7 +194,7 @@ Err_GoTo:
 
             If isopenflag Then
                 Dim isrsopen As Boolean = False
-                If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabaseTypes.AccessDatabase Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     objRs = CreateObject("ADODB.Recordset")
                     isrsopen = mGlob.OpenRecordSet(objRs, "Select * from [tblAccountsList] where 1=2", objConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 Else
@@ -219,13 +219,13 @@ Err_GoTo:
                         objRs("ReportID").Value = strReportID
                         objRs.Update()
                     Next i
-                    If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabaseTypes.AccessDatabase Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         Call mGlob.CloseRecordset(objRs, True)
                     Else
                         CloseRecordsetEx(objRs)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabaseTypes.AccessDatabase Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     Call mGlob.CloseConnection(objConn)
                 Else
                     CloseDBConnectionEx(objConn)
@@ -420,7 +420,7 @@ Err_GoTo:
         Dim objConn = Nothing
         Dim objRs = Nothing
         Try
-            If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabaseTypes.AccessDatabase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objConn = CreateObject("ADODB.Connection")
                 objRs = CreateObject("ADODB.Recordset")
                 If mGlob.OpenConnection(objConn, MainModule.GObj_DataHandler.DbName("Filter")) Then
@@ -460,17 +460,17 @@ Err_GoTo:
             ' Writes the backend marker ("MDB" or "SQL") and the current server, authentication,
             ' enumeration and creation settings to Settings\SQLServerDetails.xml. The flag passed
             ' is True only when CurrentAuthMode is 0.
-            mGlob.CheckandCreateDatabaseSettings(Path.Combine(mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), CStr(IIf(ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabaseTypes.AccessDatabase, MDB_DATABASE, SQL_DATABASE)), CBool(IIf(ADConnectionManager.CurrentAuthMode = 0, True, False)), ADConnectionManager.SQLServerName, ADConnectionManager.SQLServerUserName, ADConnectionManager.EnumerationMode, CBool(ADConnectionManager.SQLDatabaseCreation))
+            mGlob.CheckandCreateDatabaseSettings(Path.Combine(mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), CStr(IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, MDB_DATABASE, SQL_DATABASE)), CBool(IIf(ADConnectionManager.CurrentAuthMode = 0, True, False)), ADConnectionManager.SQLServerName, ADConnectionManager.SQLServerUserName, ADConnectionManager.EnumerationMode, CBool(ADConnectionManager.SQLDatabaseCreation))
 
         Catch ex As Exception
             mGlob.WriteToLog(Err().Number, Err().Description, "mGlob", "SetEnumerationSetting")
         Finally
-            If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabaseTypes.AccessDatabase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseRecordset(objRs, True)
             Else
                 CloseRecordsetEx(objRs)
             End If
-            If ADConnectionManager.BackEndDatabase = mGlob.BackEndDatabaseTypes.AccessDatabase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)

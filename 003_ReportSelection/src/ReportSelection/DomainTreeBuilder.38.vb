@@ -115,26 +115,26 @@ Partial Module DomainTreeBuilder
                 ' Both branches set the mode from intautohideMode alone: 0 gives Slow and any
                 ' other value gives Fast. If FindEnumMode leaves it unchanged it stays 0, so Slow.
                 If intautohideMode = 0 Then
-                    ADConnectionManager.EnumerationMode = ADConnectionManager.EnumMode.Slow
+                    ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService
                 Else
-                    ADConnectionManager.EnumerationMode = ADConnectionManager.EnumMode.Fast
+                    ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory
                 End If
-                If ADConnectionManager.EnumerationMode = ADConnectionManager.EnumMode.Slow Then
+                If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                     ' The radio buttons are synced only when the settings form exists; the mode
                     ' itself is set either way.
                     If frmConfigurationSettings Is Nothing = False Then frmConfigurationSettings.rbSlow.Checked = True
-                ElseIf ADConnectionManager.EnumerationMode = ADConnectionManager.EnumMode.Fast Then
+                ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                     If Not frmConfigurationSettings Is Nothing Then frmConfigurationSettings.rbFast.Checked = True
                 End If
             Else
                 If intautohideMode = 0 Then
-                    ADConnectionManager.EnumerationMode = ADConnectionManager.EnumMode.Slow
+                    ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService
                 Else
-                    ADConnectionManager.EnumerationMode = ADConnectionManager.EnumMode.Fast
+                    ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory
                 End If
-                If ADConnectionManager.EnumerationMode = ADConnectionManager.EnumMode.Slow Then
+                If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                     If frmConfigurationSettings Is Nothing = False Then frmConfigurationSettings.rbSlow.Checked = True
-                ElseIf ADConnectionManager.EnumerationMode = ADConnectionManager.EnumMode.Fast Then
+                ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                     If frmConfigurationSettings Is Nothing = False Then frmConfigurationSettings.rbFast.Checked = True
                 End If
             End If

@@ -138,14 +138,14 @@ ModErr:
             ' Access opens its own ADO connection on the Power Search database file and uses bare
             ' table names. SQL Server prefixes each table with the tables name and the Power
             ' Search resource name.
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 varConn = CreateObject("ADODB.Connection")
                 blnOpenDbFlag = OpenConnection(varConn, MainModule.GObj_DataHandler.DbName(POWER_SEARCH))
             Else
                 blnOpenDbFlag = OpenDBConnectionEx(varConn, MainModule.GObj_DataHandler.SingleSQLDbName(POWER_SEARCH))
             End If
             If blnOpenDbFlag Then
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     varRs = CreateObject("ADODB.Recordset")
                     blnOpenRS = OpenRecordSet(varRs, "Select * from [tblSearchReports]", varConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 Else
@@ -168,13 +168,13 @@ ModErr:
                         End If
                         varRs.MoveNext()
                     End While
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         CloseRecordset(varRs, True)
                     Else
                         CloseRecordsetEx(varRs)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     CloseConnection(varConn)
                 Else
                     CloseDBConnectionEx(varConn)
@@ -202,14 +202,14 @@ ModErr:
         Dim blnOpenRSFlag As Boolean = False
         Dim strValue As String
         Try
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 varConn = CreateObject("ADODB.Connection")
                 blnOpenDBFlag = OpenConnection(varConn, MainModule.GObj_DataHandler.DbName(POWER_SEARCH))
             Else
                 blnOpenDBFlag = OpenDBConnectionEx(varConn, MainModule.GObj_DataHandler.SingleSQLDbName(POWER_SEARCH))
             End If
             If blnOpenDBFlag = True Then
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     varRs = CreateObject("ADODB.Recordset")
                     blnOpenRSFlag = OpenRecordSet(varRs, "Select * from [" & strTableName & "] where [TaskName]=" & Quotes(strTaskName), varConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 Else
@@ -230,13 +230,13 @@ ModErr:
                             varRs.Movenext()
                         End While
                     End If
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         CloseRecordset(varRs, True)
                     Else
                         CloseRecordsetEx(varRs)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     CloseConnection(varConn)
                 Else
                     CloseDBConnectionEx(varConn)
@@ -263,14 +263,14 @@ ModErr:
         Dim blnOpenRSFlag As Boolean = False
         Dim strValue As String
         Try
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 varConn = CreateObject("ADODB.Connection")
                 blnOpenDBFlag = OpenConnection(varConn, MainModule.GObj_DataHandler.DbName(POWER_SEARCH))
             Else
                 blnOpenDBFlag = OpenDBConnectionEx(varConn, MainModule.GObj_DataHandler.SingleSQLDbName(POWER_SEARCH))
             End If
             If blnOpenDBFlag = True Then
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     varRs = CreateObject("ADODB.Recordset")
                     blnOpenRSFlag = OpenRecordSet(varRs, "Select * from [tblSelectedCommonPermissions] where [TaskName]=" & Quotes(strTaskName), varConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 Else
@@ -287,13 +287,13 @@ ModErr:
                         End If
                         varRs.Movenext()
                     End While
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         CloseRecordset(varRs, True)
                     Else
                         CloseRecordsetEx(varRs)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     CloseConnection(varConn)
                 Else
                     CloseDBConnectionEx(varConn)
@@ -319,14 +319,14 @@ ModErr:
         Dim blnOpenRSFlag As Boolean = False
         Dim strValue As String
         Try
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 varConn = CreateObject("ADODB.Connection")
                 blnOpenDBFlag = OpenConnection(varConn, MainModule.GObj_DataHandler.DbName(POWER_SEARCH))
             Else
                 blnOpenDBFlag = OpenDBConnectionEx(varConn, MainModule.GObj_DataHandler.SingleSQLDbName(POWER_SEARCH))
             End If
             If blnOpenDBFlag = True Then
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     varRs = CreateObject("ADODB.Recordset")
                     blnOpenRSFlag = OpenRecordSet(varRs, "Select * from [tblSelectedBasicPermissions] where [TaskName]=" & Quotes(strTaskName), varConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 Else
@@ -342,13 +342,13 @@ ModErr:
                         End If
                         varRs.Movenext()
                     End While
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         CloseRecordset(varRs, True)
                     Else
                         CloseRecordsetEx(varRs)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     CloseConnection(varConn)
                 Else
                     CloseDBConnectionEx(varConn)
@@ -375,14 +375,14 @@ ModErr:
         Dim blnOpenRSFlag As Boolean = False
         Dim strValue As String
         Try
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 varConn = CreateObject("ADODB.Connection")
                 blnOpenDBFlag = OpenConnection(varConn, MainModule.GObj_DataHandler.DbName(POWER_SEARCH))
             Else
                 blnOpenDBFlag = OpenDBConnectionEx(varConn, MainModule.GObj_DataHandler.SingleSQLDbName(POWER_SEARCH))
             End If
             If blnOpenDBFlag = True Then
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     varRs = CreateObject("ADODB.Recordset")
                     blnOpenRSFlag = OpenRecordSet(varRs, "Select * from [tblSelectedAdvancedPermissions] where [TaskName]=" & Quotes(strTaskName), varConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 Else
@@ -398,13 +398,13 @@ ModErr:
                         End If
                         varRs.Movenext()
                     End While
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         CloseRecordset(varRs, True)
                     Else
                         CloseRecordsetEx(varRs)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     CloseConnection(varConn)
                 Else
                     CloseDBConnectionEx(varConn)

@@ -26,7 +26,7 @@ Partial Module DomainTreeBuilder
 
         Try
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objSearchDbConnection = CreateObject("ADODB.Connection")
                 blnIsConnectionOpen = OpenConnection(objSearchDbConnection, GObj_DataHandler.DbName(POWER_SEARCH))
             Else
@@ -34,7 +34,7 @@ Partial Module DomainTreeBuilder
             End If
 
             If (blnIsConnectionOpen) Then
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     objRecordSet = CreateObject("ADODB.Recordset")
                     blnStatus = OpenRecordSet(objRecordSet, "Select * from [tblSearchReports] where [TaskName]=" & Quotes(ReportName),
                                        objSearchDbConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
@@ -60,13 +60,13 @@ Partial Module DomainTreeBuilder
                         IsBasic = objRecordSet.Fields("IsBasic").value.ToString
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.Access Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         CloseRecordset(objRecordSet)
                     Else
                         CloseRecordsetEx(objRecordSet)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     CloseConnection(objSearchDbConnection)
                 Else
                     CloseDBConnectionEx(objSearchDbConnection)
@@ -94,7 +94,7 @@ Partial Module DomainTreeBuilder
         Dim Count As Integer
         Dim shareFolderwrapperInstance As ShareFolderWrapper
         Try
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objSearchDbConnection = CreateObject("ADODB.Connection")
                 blnIsConnectionOpen = OpenConnection(objSearchDbConnection, GObj_DataHandler.DbName(POWER_SEARCH))
             Else
@@ -102,7 +102,7 @@ Partial Module DomainTreeBuilder
             End If
             If (blnIsConnectionOpen) Then
 
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     objRecordSet = CreateObject("ADODB.Recordset")
                     blnStatus = OpenRecordSet(objRecordSet, "Select * from [tblSharedFoldersList] where [TaskName]=" & Quotes(strTaskName),
                                        objSearchDbConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
@@ -131,13 +131,13 @@ Partial Module DomainTreeBuilder
                             objRecordSet.Movenext()
                         End While
                     End If
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.Access Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         CloseRecordset(objRecordSet)
                     Else
                         CloseRecordsetEx(objRecordSet)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     CloseConnection(objSearchDbConnection)
                 Else
                     CloseDBConnectionEx(objSearchDbConnection)
@@ -155,7 +155,7 @@ Partial Module DomainTreeBuilder
         Dim blnStatus As Boolean = False
 
         Try
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objSearchDbConnection = CreateObject("ADODB.Connection")
                 blnIsConnectionOpen = OpenConnection(objSearchDbConnection, GObj_DataHandler.DbName(POWER_SEARCH))
             Else
@@ -165,7 +165,7 @@ Partial Module DomainTreeBuilder
             If (blnIsConnectionOpen) Then
 
 
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     objRecordSet = CreateObject("ADODB.Recordset")
                     blnStatus = OpenRecordSet(objRecordSet, "Select * from [tblSharedFoldersList] where [TaskName]=" & Quotes(strTaskName),
                                        objSearchDbConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
@@ -184,13 +184,13 @@ Partial Module DomainTreeBuilder
                         End While
 
                     End If
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.Access Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         CloseRecordset(objRecordSet)
                     Else
                         CloseRecordsetEx(objRecordSet)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     CloseConnection(objSearchDbConnection)
                 Else
                     CloseDBConnectionEx(objSearchDbConnection)
@@ -210,19 +210,19 @@ Partial Module DomainTreeBuilder
 
         Try
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objSearchDbConnection = CreateObject("ADODB.Connection")
                 blnIsConnectionOpen = OpenConnection(objSearchDbConnection, mGlob.CurrentPath(POWER_SEARCH_DB))
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.SQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 blnIsConnectionOpen = OpenDBConnectionEx(objSearchDbConnection, ADConnectionManager.GetSQLDBName())
             End If
             If (blnIsConnectionOpen) Then
 
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     objRecordSet = CreateObject("ADODB.Recordset")
                     blnStatus = mGlob.OpenRecordSet(objRecordSet, "Select * from [tblAccountsList] where [TaskName] = " & Quotes(strReportName),
                                             objSearchDbConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
 
                     blnStatus = OpenRecordsetEx(objSearchDbConnection, objRecordSet, "Select * from [" & ADConnectionManager.GetSQLTablesName() & "PowerSearchtblAccountsList] where [TaskName] = " & Quotes(strReportName))
 
@@ -232,13 +232,13 @@ Partial Module DomainTreeBuilder
                         lstAccountNames.Add(objRecordSet("Account Name").Value)
                         objRecordSet.MoveNext()
                     End While
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.Access Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         CloseRecordset(objRecordSet)
                     Else
                         CloseRecordsetEx(objRecordSet)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.enmBackEndDatabase.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     CloseConnection(objSearchDbConnection)
                 Else
                     CloseDBConnectionEx(objSearchDbConnection)

@@ -57,9 +57,9 @@ Partial Module DomainTreeBuilder
 
         ' If the back end is neither Access nor SQL Server, the query stays empty.
         Dim strSQLQueryForComputers As String = String.Empty
-        If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MS_ACCESS Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             strSQLQueryForComputers = ARKWE_MDB_COMPUTER_QUERY
-        ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MS_SQLSERVER Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             ' The SQL table name is the configured table prefix followed by MainDBtblServers.
             strSQLQueryForComputers = "Select * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblServers]"
         End If
@@ -69,7 +69,7 @@ Partial Module DomainTreeBuilder
         ' The check counts any row for the domain, whatever its Server Type, so a domain with only
         ' non-member rows counts as scanned and is not enumerated again. Quotes in the domain name
         ' are doubled for the where clause, so O'Brien becomes 'O''Brien'.
-        Dim IsDomainIsScanned As Boolean = HasData(SqlQueryToReadDomainItems, CStr(IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MS_ACCESS, mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName())))
+        Dim IsDomainIsScanned As Boolean = HasData(SqlQueryToReadDomainItems, CStr(IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName())))
 
         ' check for the computers list in the database. If not found in the back-end, then enumerate it again
         If Not IsDomainIsScanned Then
@@ -77,9 +77,9 @@ Partial Module DomainTreeBuilder
             ' enumerate the computers and add them into the database
             objTheComputer.ErrorLogFileName = mGlob.CurrentPath("ARKWEErrorLog.Log", True)
 
-            If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MS_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objTheComputer.IsMDB = True
-            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MS_SQLSERVER Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 objTheComputer.IsMDB = False
 
                 ' open computer table
@@ -92,14 +92,14 @@ Partial Module DomainTreeBuilder
             objTheComputer.GetComputersInDomain(strDomainName, mGlob.CurrentPath("ARKMain.lst", True), 0)
             ' The enumeration recordset and its connection are closed here. The tree is read
             ' through a separate connection opened below.
-            If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MS_SQLSERVER Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 CloseRecordsetEx(rsSQLComputersEx)
                 CloseDBConnectionEx(rsSQLComputers)
             End If
             objTheComputer = Nothing
         End If
 
-        If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MS_ACCESS Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             objComputersADO = CreateObject("ADODB.Connection")
             mRS = CreateObject("ADODB.Recordset")
 
@@ -107,7 +107,7 @@ Partial Module DomainTreeBuilder
             ' open recordset for that domain
             mGlob.OpenRecordSet(mRS, "Select * from tblServers where DomainName='" & Replace(strDomainName, "'", "''") & "' and [Server Type]='Member'", objComputersADO, ARKWECommon.mGlob.CursorTypeEnum.adOpenForwardOnly, ARKWECommon.mGlob.LockTypeEnum.adLockReadOnly, ARKWECommon.mGlob.CursorLocationEnum.adUseClient)
 
-        ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MS_SQLSERVER Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             'add into tblservers server table in SQL database
             If OpenDBConnectionEx(objComputersADO, ADConnectionManager.GetSQLDBName()) Then
                 mGlob.OpenRecordsetEx(objComputersADO, mRS, "Select * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblServers] where DomainName='" & Replace(strDomainName, "'", "''") & "' and [Server Type]='Member'")
@@ -159,7 +159,7 @@ Partial Module DomainTreeBuilder
         End If
 
 cleanup:
-        If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MS_ACCESS Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             mGlob.CloseRecordset(mRS, True)
             mGlob.CloseConnection(objComputersADO)
         Else
@@ -195,9 +195,9 @@ Err1:
         Processing = True
         ' In LIVE mode the tree comes from tblServers, scanning the domain first if it has no
         ' rows. Every other mode reads tblADServers. FROM_BACKEND_DATABASE may rescan it first.
-        If (ADConnectionManager.EnumerationMode = EnumerationMode.LIVE) Then
+        If (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService) Then
             Call GetComputersInDomain_OnlyWORKSTATIONS(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
-        ElseIf (ADConnectionManager.EnumerationMode = EnumerationMode.FROM_BACKEND_DATABASE) Then
+        ElseIf (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory) Then
 
             Dim strDomain As String = String.Empty
             If ABWithRoot And (Not ANodeDomain Is Nothing) Then
@@ -210,7 +210,7 @@ Err1:
             Dim DBPrefix As String = String.Empty
             ' Only the SQL Server tables carry the MainDB prefix. The Access table names have
             ' none.
-            If (ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MS_SQLSERVER) Then
+            If (ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL) Then
                 DBPrefix = "MainDB"
             End If
 
@@ -229,7 +229,7 @@ Err1:
                 Call ADConnectionManager.ShowStatusEnumeration1("enumerate", ADConnectionManager.ServerEnumUserName, ADConnectionManager.ServerEnumPassword, ADConnectionManager.IsLocalBinding, ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot, False)
                 AddNodes_OnlyWORKSTATIONS(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
             Else
-                If (ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MS_ACCESS) Then
+                If (ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
                     Call Zap("tblADServers", mGlob.CurrentPath("ARKMain.lst", True), "DomainName=" & Quotes(strDomain))
                 Else
                     Call ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & DBPrefix & "tblADServers" & "]", ADConnectionManager.GetSQLDBName(), "DomainName=" & Quotes(strDomain))
@@ -297,7 +297,7 @@ Err1:
                 strDomainName = AStr_DomainName
             End If
 
-            If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MS_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 
                 mCn = CreateObject("ADODB.Connection")
                 mRS = CreateObject("ADODB.Recordset")
@@ -309,7 +309,7 @@ Err1:
             End If
 
             If bolOK Then
-                If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MS_ACCESS Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     SQLQueryforComputers = "Select * from tblADServers where DomainName='" & Replace(strDomainName, "'", "''") & "' and [Server Type]='Member'"
                     bFlg = mGlob.OpenRecordSet(mRS, SQLQueryforComputers, mCn, ARKWECommon.mGlob.CursorTypeEnum.adOpenForwardOnly, ARKWECommon.mGlob.LockTypeEnum.adLockReadOnly, ARKWECommon.mGlob.CursorLocationEnum.adUseClient)
                 Else
@@ -359,14 +359,14 @@ Err1:
                     End If
                 End If
 
-                If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MS_ACCESS Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(mRS, True)
                 Else
                     CloseRecordsetEx(mRS)
                 End If
             End If
 
-            If ADConnectionManager.BackEndDatabase = BackEndDatabaseType.MS_ACCESS Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(mCn)
             Else
                 CloseDBConnectionEx(mCn)

@@ -88,9 +88,9 @@ Partial Module DomainTreeBuilder
 
   System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
   Processing = True
-  If ADConnectionManager.EnumerationMode = ENUMERATION_MODE.ADSI Then
+  If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
    GetDomainsCombo(cboReference, ABOnlyDomains, ABWithRoot, AStr_SelPict, AB_Forced)
-  ElseIf ADConnectionManager.EnumerationMode = ENUMERATION_MODE.AD Then
+  ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
    ADConnectionManager.GetDomainsComboAD(cboReference, ABOnlyDomains, ABWithRoot, AStr_SelPict, AB_Forced)
   End If
 
@@ -120,26 +120,26 @@ Partial Module DomainTreeBuilder
   ' A forced refresh empties both the domain and the server caches. That leaves the check below
   ' finding no rows, so both tables are rebuilt.
   If ABForced Then
-   If ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MDB Then
+   If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
     Zap("tblDomains", mGlob.CurrentPath("ARKMain.lst", True), "")
     Zap("tblServers", mGlob.CurrentPath("ARKMain.lst", True), "")
     temp_sql = ARKWE_MDB_DOMAIN_QUERY
-   ElseIf ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.SQL Then
+   ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
     ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "MainDBtblDomains]", ADConnectionManager.GetSQLDBName, "")
     ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "MainDBtblServers]", ADConnectionManager.GetSQLDBName, "")
     temp_sql = "Select * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblDomains]"
    End If
   Else
-   If ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MDB Then
+   If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
     temp_sql = ARKWE_MDB_DOMAIN_QUERY
-   ElseIf ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.SQL Then
+   ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
     temp_sql = "Select * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblDomains]"
    End If
   End If
 
   ' IIf evaluates both arguments, so GetSQLDBName and CurrentPath are both called whichever
   ' backend is active.
-  If Not HasData(temp_sql, IIf(ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.SQL, ADConnectionManager.GetSQLDBName, mGlob.CurrentPath("ARKMain.lst", True))) Then
+  If Not HasData(temp_sql, IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL, ADConnectionManager.GetSQLDBName, mGlob.CurrentPath("ARKMain.lst", True))) Then
    If AStr_SelPict = "greencomputer" Then
     ' The refresh time is stamped only for the "greencomputer" picture and only when the cache is
     ' actually reloaded.
@@ -147,7 +147,7 @@ Partial Module DomainTreeBuilder
    End If
    objARK = CreateObject("NTFSSecurityAuditorSupport.ARKInfo")
    objARK.ErrorLogFileName = mGlob.CurrentPath("ARKWEErrorLog.Log", True)
-   If ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MDB Then
+   If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
     objARK.IsMDB = True
    Else
     objARK.IsMDB = False
@@ -160,7 +160,7 @@ Partial Module DomainTreeBuilder
     objARK.rsSQLConnct = objRsSQLConnct
    End If
    objARK.GetDomainList(mGlob.CurrentPath("ARKMain.lst", True))
-   If ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.SQL Then
+   If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
     CloseRecordsetEx(objRsSQLConnct)
     CloseDBConnectionEx(objSQLConn)
    End If
@@ -168,14 +168,14 @@ Partial Module DomainTreeBuilder
 
   End If
 
-  If ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MDB Then
+  If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
    objConn = CreateObject("ADODB.Connection")
    objRS = CreateObject("ADODB.Recordset")
    bl_open_connection = mGlob.OpenConnection(objConn, MainModule.GObj_DataHandler.DbName("DomainList"))
    If bl_open_connection Then
     bl_open_recordset = mGlob.OpenRecordSet(objRS, ARKWE_MDB_DOMAIN_QUERY, objConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
    End If
-  ElseIf ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.SQL Then
+  ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
    bl_open_connection = OpenDBConnectionEx(objConn, MainModule.GObj_DataHandler.SingleSQLDbName("DomainList"))
    If bl_open_connection Then
     bl_open_recordset = OpenRecordsetEx(objConn, objRS, "Select * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblDomains]")
@@ -195,7 +195,7 @@ Partial Module DomainTreeBuilder
 
 ' On an error, execution resumes here so the recordset and connection are still closed.
 L0:
-  If ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MDB Then
+  If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
    mGlob.CloseRecordset(objRS, True)
    mGlob.CloseConnection(objConn)
    Return bl_outcome
@@ -222,9 +222,9 @@ L1:
   System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
   Processing = True
 
-  If ADConnectionManager.EnumerationMode = ENUMERATION_MODE.ADSI Then
+  If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
    GetComputersInDomainForCombo(cboReference, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
-  ElseIf ADConnectionManager.EnumerationMode = ENUMERATION_MODE.AD Then
+  ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
    Dim DomainName As String = String.Empty
    Dim bindingOptions As String = String.Empty
 
@@ -235,7 +235,7 @@ L1:
    End If
    Dim strTableName As String = String.Empty
    ' Under SQL the AD server table name carries a "MainDB" part, while the MDB table has none.
-   If ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.SQL Then strTableName = "MainDB"
+   If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then strTableName = "MainDB"
 
    If ADConnectionManager.GetBindingOptions(DomainName, bindingOptions, Nothing) Then
     Dim bl_IsThisALocalMachine As Boolean
@@ -251,7 +251,7 @@ L1:
    Else
     ' Without binding options, the cached AD servers for this domain are deleted before the combo
     ' is filled from what remains.
-    If ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MDB Then
+    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
      Zap("tblADServers", mGlob.CurrentPath("ARKMain.lst", True), "DomainName=" & Quotes(DomainName))
     Else
      ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & strTableName & "tblADServers]", ADConnectionManager.GetSQLDBName, "DomainName=" & Quotes(DomainName))
@@ -291,20 +291,20 @@ L1:
    strDom = AStr_DomainName
   End If
 
-  If ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MDB Then
+  If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
    temp_sql = ARKWE_MDB_COMPUTER_QUERY
-  ElseIf ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.SQL Then
+  ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
    temp_sql = "Select * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblServers]"
   End If
 
   ' Single quotes are doubled so the domain fits inside a SQL literal, for example a'b becomes
   ' a''b. The component is called only when no cached row exists for this domain.
-  If Not HasData(temp_sql & " where DomainName='" & Replace(strDom, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MDB, mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName)) Then
+  If Not HasData(temp_sql & " where DomainName='" & Replace(strDom, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName)) Then
    objARK = CreateObject("NTFSSecurityAuditorSupport.ARKInfo")
    objARK.ErrorLogFileName = mGlob.CurrentPath("ARKWEErrorLog.Log", True)
-   If ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MDB Then
+   If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
     objARK.IsMDB = True
-   ElseIf ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.SQL Then
+   ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
     objARK.IsMDB = False
     If Not GetSQLRecordSet(objSQLConn, objRsSQLConnct, ADConnectionManager.GetSQLDBName, "Select * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblServers] where 1=2") Then
      Return bl_outcome
@@ -312,19 +312,19 @@ L1:
     objARK.rsSQLConnct = objRsSQLConnct
    End If
    objARK.GetComputersInDomain(strDom, mGlob.CurrentPath("ARKMain.lst", True), GET_COMPUTER_FOR_TYPE.COMBO_DATA_FOR_SINGLE_DOMAIN)
-   If ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.SQL Then
+   If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
     CloseRecordsetEx(objRsSQLConnct)
     CloseDBConnectionEx(objSQLConn)
    End If
    objARK = Nothing
   End If
 
-  If ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MDB Then
+  If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
    objConn = CreateObject("ADODB.Connection")
    objRS = CreateObject("ADODB.Recordset")
    mGlob.OpenConnection(objConn, mGlob.CurrentPath("ARKMain.lst", True))
    mGlob.OpenRecordSet(objRS, "Select * from tblServers where DomainName='" & Replace(strDom, "'", "''") & "'", objConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
-  ElseIf ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.SQL Then
+  ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
    bl_open_connection = OpenDBConnectionEx(objConn, ADConnectionManager.GetSQLDBName)
    If bl_open_connection Then bl_open_recordset = OpenRecordsetEx(objConn, objRS, "Select * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblServers] where DomainName='" & Replace(strDom, "'", "''") & "'")
   End If
@@ -349,7 +349,7 @@ L1:
    End If
   End If
 L0:
-  If ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MDB Then
+  If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
    mGlob.CloseRecordset(objRS, True)
    mGlob.CloseConnection(objConn)
    Return bl_outcome

@@ -43,25 +43,25 @@ Partial Module DomainTreeBuilder
         ' returns True.
         GetComputersInDomain1 = True
         lstr_SQL = String.Empty
-        If BackEndDatabase = ADConnectionManager.BackEndDatatabaseTypes.ARKWE_MDB_Access Then
+        If BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             lstr_SQL = ARKWE_MDB_COMPUTER_QUERY
-        ElseIf BackEndDatabase = ADConnectionManager.BackEndDatatabaseTypes.ARKWE_SQL_Server Then
+        ElseIf BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             lstr_SQL = "Select * from [" & GetSQLTablesName() & "MainDBtblServers]"
         End If
         ' The check query has no domain filter. Any stored row for any domain skips the collection
         ' from the domain.
-        If Not HasData(lstr_SQL, IIf(BackEndDatabase = ADConnectionManager.BackEndDatatabaseTypes.ARKWE_MDB_Access, mGlob.CurrentPath("ARKMain.lst", True), GetSQLDBName())) Then
+        If Not HasData(lstr_SQL, IIf(BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, mGlob.CurrentPath("ARKMain.lst", True), GetSQLDBName())) Then
             GetComputersInDomain(lstr_domain, mGlob.CurrentPath("ARKMain.lst", True))
         End If
 
-        If BackEndDatabase = ADConnectionManager.BackEndDatatabaseTypes.ARKWE_MDB_Access Then
+        If BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             lobj_DB_Computer = CreateObject("ADODB.Connection")
             objRS_Computer = CreateObject("ADODB.Recordset")
             mGlob.OpenConnection(lobj_DB_Computer, mGlob.CurrentPath("ARKMain.lst", True))
             ' Single quotes are doubled so a name such as O'Brien becomes O''Brien and stays
             ' inside the SQL literal.
             mGlob.OpenRecordSet(objRS_Computer, "Select * from tblServers where DomainName='" & Replace(lstr_domain, "'", "''") & "'", lobj_DB_Computer, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
-        ElseIf BackEndDatabase = ADConnectionManager.BackEndDatatabaseTypes.ARKWE_SQL_Server Then
+        ElseIf BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             ' If the connection does not open, no recordset is opened. Reading EOF below then
             ' raises an error, which goes to errHandle.
             If OpenDBConnectionEx(lobj_DB_Computer, GetSQLDBName) Then
@@ -238,7 +238,7 @@ errHandle:
 ExitHandle:
         ' Cleanup runs on every path and chooses the close calls by backend type. The objects may
         ' still be Nothing if opening failed.
-        If BackEndDatabase = ADConnectionManager.BackEndDatatabaseTypes.ARKWE_MDB_Access Then
+        If BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             CloseRecordset(objRS_Computer, True)
             CloseConnection(lobj_DB_Computer)
 

@@ -35,7 +35,7 @@ Partial Module DomainTreeBuilder
 
         Try
 
-            If SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB Then
+            If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objConn = CreateObject("ADODB.Connection")
                 blnConnectionOpen = mGlob.OpenConnection(objConn, GObj_DataHandler.DbName(POWER_SEARCH))
             Else
@@ -43,7 +43,7 @@ Partial Module DomainTreeBuilder
             End If
 
             If blnConnectionOpen Then
-                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB Then
+                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     objRSADType = CreateObject("ADODB.Recordset")
                     blnRecordSetOpen = mGlob.OpenRecordSet(objRSADType, "Select * from [tblAccountEnumerationInfo] where [TaskName]=" & Quotes(strTaskName), objConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 Else
@@ -74,14 +74,14 @@ Partial Module DomainTreeBuilder
                         Loop
                     End If
 
-                    If SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB Then
+                    If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         mGlob.CloseRecordset(objRSADType, True)
                     Else
                         CloseRecordsetEx(objRSADType)
                     End If
                 End If
 
-                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB Then
+                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseConnection(objConn)
                 Else
                     CloseDBConnectionEx(objConn)
@@ -117,7 +117,7 @@ Partial Module DomainTreeBuilder
         Dim strErrDesc As String = String.Empty
 
         Try
-            If SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB Then
+            If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objConnection = CreateObject("ADODB.Connection")
                 objRSADType = CreateObject("ADODB.Recordset")
                 objConnection.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & Astr_DbName)
@@ -127,9 +127,9 @@ Partial Module DomainTreeBuilder
 
             ' An ADO State of zero means closed, so nothing is queried when the open failed.
             If objConnection.State Then
-                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB Then
+                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     objRSADType.Open(strQuery, objConnection, CursorType.adOpenForwardOnly, LockTypeEnum.adLockReadOnly)
-                ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.SQLDB Then
+                ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                     mGlob.OpenRecordsetEx(objConnection, objRSADType, strQuery)
                 End If
 
@@ -198,7 +198,7 @@ Partial Module DomainTreeBuilder
         Try
 
             If strResource = "Resources-Folders" Then
-                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB Then
+                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     ' Folder and file reports are keyed by the host in UNC form, so host SRV01
                     ' gives Src = '\\SRV01'. Share reports are keyed by the domain name instead.
                     strConnStr = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes("\\" & GObj_DataHandler.GStr_Host) & " And ReportName = " & Quotes("Folders")
@@ -210,23 +210,23 @@ Partial Module DomainTreeBuilder
 
                 ' IIf evaluates both arguments, so DbName and SingleSQLDbName are both called
                 ' whichever back end is active.
-                GetReportStatusWithTableName(strConnStr, IIf(SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB, GObj_DataHandler.DbName("Resources"), GObj_DataHandler.SingleSQLDbName("Resources")), ReportGenerated, Status)
+                GetReportStatusWithTableName(strConnStr, IIf(SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, GObj_DataHandler.DbName("Resources"), GObj_DataHandler.SingleSQLDbName("Resources")), ReportGenerated, Status)
             ElseIf strResource = "Resources-Files" Then
-                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB Then
+                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     strConnStr = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes("\\" & GObj_DataHandler.GStr_Host) & " And ReportName = " & Quotes("Files")
                 Else
                     strConnStr = "Select ReportStatus,ReportDate from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName & "ResourcetblStatus] Where Src=" & Quotes("\\" & GObj_DataHandler.GStr_Host) & " And ReportName = " & Quotes("Files")
                 End If
 
-                GetReportStatusWithTableName(strConnStr, IIf(SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB, GObj_DataHandler.DbName("Resources"), GObj_DataHandler.SingleSQLDbName("Resources")), ReportGenerated, Status)
+                GetReportStatusWithTableName(strConnStr, IIf(SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, GObj_DataHandler.DbName("Resources"), GObj_DataHandler.SingleSQLDbName("Resources")), ReportGenerated, Status)
             ElseIf strResource = "Domains-Shares" Then
-                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB Then
+                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     strConnStr = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes(GObj_DataHandler.GStr_Domain) & " And ReportName = " & Quotes("Shares")
                 Else
                     strConnStr = "Select ReportStatus,ReportDate from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName & "StandardDomtblStatus] Where Src=" & Quotes(GObj_DataHandler.GStr_Domain) & " And ReportName = " & Quotes("Shares")
                 End If
 
-                GetReportStatusWithTableName(strConnStr, IIf(SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB, GObj_DataHandler.DbName("Domains"), GObj_DataHandler.SingleSQLDbName("Domains")), ReportGenerated, Status)
+                GetReportStatusWithTableName(strConnStr, IIf(SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, GObj_DataHandler.DbName("Domains"), GObj_DataHandler.SingleSQLDbName("Domains")), ReportGenerated, Status)
             End If
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "SELLETO-Main-mGlob", "GetReportCollectionDate")
@@ -283,7 +283,7 @@ Partial Module DomainTreeBuilder
 
         Try
 
-            If SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB Then
+            If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objConn = CreateObject("ADODB.Connection")
                 objRSADType = CreateObject("ADODB.Recordset")
                 blnConnectionOpen = mGlob.OpenConnection(objConn, GObj_DataHandler.DbName("Filter"))
@@ -293,7 +293,7 @@ Partial Module DomainTreeBuilder
 
             If blnConnectionOpen Then
 
-                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB Then
+                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     blnRecordSetOpen = mGlob.OpenRecordSet(objRSADType, "Select * from tblCustomPropertySettings", objConn, mGlob.CursorTypeEnum.adOpenDynamic, mGlob.LockTypeEnum.adLockPessimistic, mGlob.CursorLocationEnum.adUseClient)
                 Else
                     blnRecordSetOpen = mGlob.OpenRecordsetEx(objConn, objRSADType, "Select * from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & GObj_DataHandler.GetTableResName("Filter") & "tblCustomPropertySettings]")
@@ -312,14 +312,14 @@ Partial Module DomainTreeBuilder
                         GetStartupWizardSetting = True
                     Loop
 
-                    If SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB Then
+                    If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         mGlob.CloseRecordset(objRSADType, True)
                     Else
                         CloseRecordsetEx(objRSADType)
                     End If
                 End If
 
-                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB Then
+                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseConnection(objConn)
                 Else
                     CloseDBConnectionEx(objConn)
@@ -328,13 +328,13 @@ Partial Module DomainTreeBuilder
         Catch ex As Exception
             GetStartupWizardSetting = False
         Finally
-            If SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB Then
+            If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseRecordset(objRSADType, True)
             Else
                 CloseRecordsetEx(objRSADType)
             End If
 
-            If SELLETOCommon.ADConnectionManager.BackEndDatabase = DatabaseType.AccessDB Then
+            If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objConn)
             Else
                 CloseDBConnectionEx(objConn)

@@ -394,9 +394,9 @@ Err_Trap:
             End If
 
             If blnDBCreation = True Then
-                ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.Enable
+                ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.MultipleDB
             Else
-                ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.Disable
+                ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.SingleDB
             End If
 
             ' For SQL authentication the password is looked up by user name. For Windows

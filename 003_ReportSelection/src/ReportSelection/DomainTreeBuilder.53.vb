@@ -16,9 +16,9 @@ Partial Module DomainTreeBuilder
         ' If the settings file does not exist yet, it is created with MDB_DATABASE as the back end
         ' whatever strdatabase holds. Only an existing file takes the caller's value.
         If Not File.Exists(System.IO.Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml")) Then
-            ARKWECommon.mGlob.CheckandCreateDatabaseSettings(System.IO.Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), MDB_DATABASE, IIf(ARKWECommon.ADConnectionManager.CurrentAuthMode = ARKWECommon.clsADConnectionManager.AUTHMode.WindowsAuthentication, True, False), ARKWECommon.ADConnectionManager.SQLServerName, ARKWECommon.ADConnectionManager.SQLServerUserName, ARKWECommon.ADConnectionManager.EnumerationMode, ARKWECommon.ADConnectionManager.SQLDatabaseCreation = ARKWECommon.clsADConnectionManager.ADODBCreation.CreateNewDatabase)
+            ARKWECommon.mGlob.CheckandCreateDatabaseSettings(System.IO.Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), MDB_DATABASE, IIf(ARKWECommon.ADConnectionManager.CurrentAuthMode = ARKWECommon.mGlob.AuthenticationMode.WindowsAuthentication, True, False), ARKWECommon.ADConnectionManager.SQLServerName, ARKWECommon.ADConnectionManager.SQLServerUserName, ARKWECommon.ADConnectionManager.EnumerationMode, ARKWECommon.ADConnectionManager.SQLDatabaseCreation = ARKWECommon.mGlob.SQLDatabaseCreation.MultipleDB)
         Else
-            ARKWECommon.mGlob.CheckandCreateDatabaseSettings(System.IO.Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), strdatabase, IIf(ARKWECommon.ADConnectionManager.CurrentAuthMode = ARKWECommon.clsADConnectionManager.AUTHMode.WindowsAuthentication, True, False), ARKWECommon.ADConnectionManager.SQLServerName, ARKWECommon.ADConnectionManager.SQLServerUserName, ARKWECommon.ADConnectionManager.EnumerationMode, ARKWECommon.ADConnectionManager.SQLDatabaseCreation = ARKWECommon.clsADConnectionManager.ADODBCreation.CreateNewDatabase)
+            ARKWECommon.mGlob.CheckandCreateDatabaseSettings(System.IO.Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), strdatabase, IIf(ARKWECommon.ADConnectionManager.CurrentAuthMode = ARKWECommon.mGlob.AuthenticationMode.WindowsAuthentication, True, False), ARKWECommon.ADConnectionManager.SQLServerName, ARKWECommon.ADConnectionManager.SQLServerUserName, ARKWECommon.ADConnectionManager.EnumerationMode, ARKWECommon.ADConnectionManager.SQLDatabaseCreation = ARKWECommon.mGlob.SQLDatabaseCreation.MultipleDB)
         End If
         Exit Sub
 Err_Handler:
@@ -145,7 +145,7 @@ Err_Handler:
             Else
                 strDomain = AStr_DomainName
             End If
-            If ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.clsADConnectionManager.DBType.MDB Then
+            If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 cn = CreateObject("ADODB.Connection")
                 rs = CreateObject("ADODB.Recordset")
                 blnOK = ARKWECommon.mGlob.OpenConnection(cn, ARKWECommon.mGlob.CurrentPath("ARKMain.lst", True))
@@ -153,7 +153,7 @@ Err_Handler:
                 blnOK = OpenDBConnectionEx(cn, ARKWECommon.ADConnectionManager.GetSQLDBName())
             End If
             If blnOK Then
-                If ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.clsADConnectionManager.DBType.MDB Then
+                If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     ' Apostrophes are doubled so the name stays inside the SQL string literal; for
                     ' example, a'b becomes a''b.
                     blnAvailable = ARKWECommon.mGlob.OpenRecordSet(rs, "Select distinct * from tblADServers where DomainName='" & Replace(strDomain, "'", "''") & "'", cn, ARKWECommon.mGlob.CursorTypeEnum.adOpenForwardOnly, ARKWECommon.mGlob.LockTypeEnum.adLockReadOnly, ARKWECommon.mGlob.CursorLocationEnum.adUseClient)
@@ -304,13 +304,13 @@ Err_Handler:
                 End If
                 ' The recordset is closed through the same back end that opened it, and only when
                 ' the connection opened.
-                If ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.clsADConnectionManager.DBType.MDB Then
+                If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     ARKWECommon.mGlob.CloseRecordset(rs, True)
                 Else
                     CloseRecordsetEx(rs)
                 End If
             End If
-            If ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.clsADConnectionManager.DBType.MDB Then
+            If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 ARKWECommon.mGlob.CloseConnection(cn)
             Else
                 CloseDBConnectionEx(cn)

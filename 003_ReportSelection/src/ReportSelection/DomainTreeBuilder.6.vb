@@ -63,9 +63,9 @@ Partial Module DomainTreeBuilder
         GetComputersInDomain = True
 
         'Check if the data is available in db
-        If ARKWECommon.ADConnectionManager.BackEndDatabase = GClin_BackEnd.MSAccessDB Then
+        If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             lstrSQL = ARKWE_MDB_COMPUTER_QUERY
-        ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = GClin_BackEnd.MSSQLServer Then
+        ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             ' On SQL Server the table name carries the prefix returned by GetSQLTablesName.
             lstrSQL = "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]"
         End If
@@ -75,12 +75,12 @@ Partial Module DomainTreeBuilder
         ' When no rows exist for this domain, the computer list is fetched from the directory
         ' before the read below. The fetch is given the ARKMain.lst path whichever back end is
         ' active.
-        If (HasData(lstrSQL, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = GClin_BackEnd.MSAccessDB, mGlob.CurrentPath("ARKMain.lst", True), ARKWECommon.ADConnectionManager.GetSQLDBName())) = (False)) Then
+        If (HasData(lstrSQL, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, mGlob.CurrentPath("ARKMain.lst", True), ARKWECommon.ADConnectionManager.GetSQLDBName())) = (False)) Then
             Call ARKWECommon.Utilities.GetComputersInDomain(lstr_Domain, mGlob.CurrentPath("ARKMain.lst", True))
         End If
 
         'If both ads and sql contain data then populate the tree with db data
-        If ARKWECommon.ADConnectionManager.BackEndDatabase = GClin_BackEnd.MSAccessDB Then
+        If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             objDomConn = CreateObject("ADODB.Connection")
             objDomRS = CreateObject("ADODB.Recordset")
 
@@ -90,7 +90,7 @@ Partial Module DomainTreeBuilder
             Call mGlob.OpenRecordSet(objDomRS, "Select * from tblServers where DomainName='" & lstrDomainSql _
                             & "'", objDomConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
 
-        ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = GClin_BackEnd.MSSQLServer Then
+        ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             ' The recordset is opened only if the connection succeeds.
             If Not OpenDBConnectionEx(objDomConn, ARKWECommon.ADConnectionManager.GetSQLDBName()) = False Then
                 Call mGlob.OpenRecordsetEx(objDomConn, objDomRS, "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & "MainDBtblServers] where DomainName='" & lstrDomainSql & "'")
@@ -324,7 +324,7 @@ Partial Module DomainTreeBuilder
 L2:
         ' This cleanup is reached both on the normal path and from the error handler. The close
         ' calls must match the back end used to open the connection.
-        If ARKWECommon.ADConnectionManager.BackEndDatabase = GClin_BackEnd.MSAccessDB Then
+        If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             Call mGlob.CloseRecordset(objDomRS, True)
 
             Call mGlob.CloseConnection(objDomConn)

@@ -124,7 +124,7 @@ Namespace ReportSelection
       Dim strReportName As String = ""
       Try
         ' The flag is read from ARKWECommon.mGlob, without a CheckEval call first.
-        If ARKWECommon.mGlob.gVssEvalType = ARKWECommon.mGlob.VSSEvalType.VSS_EVAL Then '22436 , for showing properties in Evaluation verion
+        If ARKWECommon.mGlob.gVssEvalType = ARKWECommon.mGlob.VSSEvalType.VssEvalTypeEval Then '22436 , for showing properties in Evaluation verion
           bIsEvaluation = True
         Else
           bIsEvaluation = False
@@ -181,7 +181,7 @@ Namespace ReportSelection
         objLicenseInfo.CheckEval(False, "Windows", "9.0")
         ' CheckEval runs first so that Valuestore holds the current evaluation state before it is
         ' read.
-        If Valuestore.gVssEvalType = Valuestore.VSSEvalType.VSS_EVAL Then '22436 , for showing properties in Evaluation verion
+        If Valuestore.gVssEvalType = Valuestore.VSSEvalType.VssEvalTypeEval Then '22436 , for showing properties in Evaluation verion
           bIsEvaluation = True
         Else
           bIsEvaluation = False
@@ -222,7 +222,7 @@ Namespace ReportSelection
                                 bIsEvaluation, objExportSettings.ReportName, String.Empty, objConnection, dicHeader, _
                                 lngEvaluationCount, "HTML", ADConnectionManager.BackEndDatabase = 1 AndAlso Not objExportSettings.IsSQLExportSupported, 0, gstrLicenseType, False)
 
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DefaultFormat.ms_Access Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
           If objExportSettings.SQLQueryListExpEmail.Count > 0 Then
             ' Every query in SQLQueryListExpEmail is exported in turn, and strQuery is used only
             ' when that list is empty.
@@ -317,7 +317,7 @@ Namespace ReportSelection
       Dim objEmailReportVewer As Pelvera.DirectoryServices.Mailer = Nothing
       Try
         objLicenseInfo.CheckEval(False, "Windows", "9.0")
-        If Valuestore.gVssEvalType = Valuestore.VSSEvalType.VSS_EVAL Then
+        If Valuestore.gVssEvalType = Valuestore.VSSEvalType.VssEvalTypeEval Then
           bIsEvaluation = True
         Else
           bIsEvaluation = False
@@ -388,7 +388,7 @@ Namespace ReportSelection
           End If
         End If
         intResult = 0
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DefaultFormat.ms_Access Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
           ' The query is built from all entries of lstQuery, and the list itself is passed as
           ' well.
           intResult = objEmailReportVewer.ShowEmailDialogForMDB(objEmailReportVewer.MakeQueryForMultiple(lstQuery), strDBFullPath, False, Nothing, "", Nothing, Nothing, Nothing, False, Nothing, "", "", lstQuery, gstrLicenseType)
@@ -444,7 +444,7 @@ Namespace ReportSelection
       Dim objEmailReportVewer As Pelvera.DirectoryServices.Mailer = Nothing
       Try
         MainModule.CheckEval(False)
-        If ARKWECommon.mGlob.gVssEvalType = ARKWECommon.mGlob.VSSEvalType.VSS_EVAL Then
+        If ARKWECommon.mGlob.gVssEvalType = ARKWECommon.mGlob.VSSEvalType.VssEvalTypeEval Then
           bIsEvaluation = True
         Else
           bIsEvaluation = False
@@ -511,7 +511,7 @@ Namespace ReportSelection
           objEmailReportVewer.AddReportHeader("Server ", strHostName)
         End If
 
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DefaultFormat.ms_Access Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
           intResult = objEmailReportVewer.ShowEmailDialogForMDB(strQuery, strDBFullPath, False, Nothing, "", Nothing, Nothing, Nothing, False, Nothing, "", "", Nothing, gstrLicenseType)
         Else
           intResult = objEmailReportVewer.ShowEmailDialog(strQuery, ADConnectionManager.CurrentAuthMode, strDBFullPath, ADConnectionManager.SQLServerName, ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword, False, Nothing, "", Nothing, Nothing, Nothing, False, Nothing, "", "", gstrLicenseType)

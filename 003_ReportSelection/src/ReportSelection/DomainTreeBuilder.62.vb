@@ -121,7 +121,7 @@ Partial Module DomainTreeBuilder
 
             ' An Access back end needs only the query and the file path. The SQL Server branch
             ' also passes the auth mode, server and credentials from ADConnectionManager.
-            If ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.enumBackEndDatabase.enumMSAccess Then
+            If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 iRetCode = objMailer.ShowEmailDialogForMDB(strQuery, strDBFullPath, False, Nothing, "", Nothing, Nothing, Nothing, False, Nothing, "", "", Nothing, ARKWECommon.mGlob.gstrLicenseType)
             Else
                 iRetCode = objMailer.ShowEmailDialog(strQuery, ARKWECommon.ADConnectionManager.CurrentAuthMode, strDBFullPath, ARKWECommon.ADConnectionManager.SQLServerName, ARKWECommon.ADConnectionManager.SQLServerUserName, ARKWECommon.ADConnectionManager.SQLServerUserPassword, False, Nothing, "", Nothing, Nothing, Nothing, False, Nothing, "", "", ARKWECommon.mGlob.gstrLicenseType)
@@ -297,7 +297,7 @@ ErrHand:
             DTScprcompSavedProfiles.Columns.Add(Lpc_DataSource)
 
             ' Copy the contents of the sql prof detail table  to access table
-            If ADConnectionManager.BackEndDatabaseBackUp = ADConnectionManager.enumBackEndDatabase.enumMSSQLServer Then
+            If ADConnectionManager.BackEndDatabaseBackUp = DomainTreeBuilder.DatabaseType.SQL Then
                 DBName = ADConnectionManager.GetSQLDBName
 
                 Dim strsql As String = "[" & DBName & "].[dbo].[" & ADConnectionManager.GetSQLTablesName & "SCPRCOMPtblSavedProfileDetails]"
@@ -365,7 +365,7 @@ ErrHand:
             DTScprcompSavedProfiles.Columns.Add(LpcColVersion)
             DTScprcompSavedProfiles.Columns.Add(LpcColObsolete)
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.enumBackEndDatabase.enumMSSQLServer Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 DBName = ADConnectionManager.GetSQLDBName
 
                 ' The spaces around the first dot are accepted in a T-SQL multi-part name.

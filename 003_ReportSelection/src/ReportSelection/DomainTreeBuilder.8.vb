@@ -248,7 +248,7 @@ Namespace ReportSelection
                         If GObj_DataHandler.GStr_Tab = "Domains-Trust" Then
                             blnReturn = True
                         Else
-                            If (ADConnectionManager.EnumerationMode = ComputerEnumeration.LDAPEnumeration) Then
+                            If (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory) Then
 
                                 ' A domain that answers the ping needs no host dialog. sScanOption
                                 ' stays 0, the DC, server and workstation flags stay False, and
@@ -324,7 +324,7 @@ Namespace ReportSelection
                         End If
                     End If
                 ElseIf ((GObj_DataHandler.GStr_Resource = "NetworkConfigurations" Or GObj_DataHandler.GStr_Resource = "OSInfos" Or GObj_DataHandler.GStr_Resource = "PrinterInfos" Or GObj_DataHandler.GStr_Resource = "HardwareInfos" Or GObj_DataHandler.GStr_Resource = "IEConfigurations" Or GObj_DataHandler.GStr_Resource = "DisplayConfigurations" Or GObj_DataHandler.GStr_Resource = "ComputerStatusInfos" Or GObj_DataHandler.GStr_Resource = "EnvironmentInfos" Or GObj_DataHandler.GStr_Resource = "Inventory Summary") And ShowDialog = True) Then
-                    If (ADConnectionManager.EnumerationMode = ComputerEnumeration.LDAPEnumeration) Then
+                    If (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory) Then
                         ' Binding credentials for the domain are loaded into the
                         ' ADConnectionManager fields before the ping. The Domains branch does not
                         ' load them at this point.
@@ -360,7 +360,7 @@ Namespace ReportSelection
 
                         End If
 
-                    ElseIf (ADConnectionManager.EnumerationMode = ComputerEnumeration.DefaultNTLMEnumeration) Then
+                    ElseIf (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService) Then
 
                         frmSelectHosts.GStrDomain = GObj_DataHandler.GstrCustomDomainName
                         If (GObj_DataHandler.GStr_Tab.Contains("-")) Then
@@ -482,7 +482,7 @@ Namespace ReportSelection
                     End If
                     blnIsFromSQLDB = True
                     obj.BackEndDatabase = ADConnectionManager.BackEndDatabase
-                    If (ADConnectionManager.EnumerationMode = ComputerEnumeration.LDAPEnumeration) Then
+                    If (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory) Then
                         If (blnIsPinging = False) Then
                             If (sScanOption = 0) Then
 
@@ -532,7 +532,7 @@ Namespace ReportSelection
                         If ADConnectionManager.BackEndDatabase = 1 Then
                             TableName = ADConnectionManager.GetSQLTablesName() & "MainDB"
                         End If
-                        If ADConnectionManager.EnumerationMode = ComputerEnumeration.LDAPEnumeration Then
+                        If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                             ' On the file back end the computer list is looked up in ARKMain.lst;
                             ' on the SQL back end it is looked up in the database from
                             ' GetSQLDBName.
@@ -580,7 +580,7 @@ Namespace ReportSelection
                     obj.DC = blnDCCheck
                     obj.Servers = blnServerCheck
                     obj.Computers = blnWorkstationCheck
-                    If (ADConnectionManager.EnumerationMode = ComputerEnumeration.LDAPEnumeration) Then
+                    If (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory) Then
                         If (blnIsPinging = False) Then
                             If (blnReturn = True) Then
                                 Dim sTempTableNames As String = String.Empty
@@ -589,7 +589,7 @@ Namespace ReportSelection
                                     sTempTableNames = mGlob.GetSQLTablesPrefixName(GObj_DataHandler.GStr_Resource, GObj_DataHandler.Gstr_TableTimeStamp)
                                     strMainDbName = "MainDB"
                                 End If
-                                If ADConnectionManager.EnumerationMode = ComputerEnumeration.LDAPEnumeration Then
+                                If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                                     'Save the computer list for other reports
                                     If (HasData("Select * from [" & mGlob.GetSQLTablesPrefixName(GObj_DataHandler.GStr_Resource, "") & "tblADServers] where DomainName='" & Replace(sObjectDomainName, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = 1, mGlob.CurrentPath("ArkMain.lst", True), GObj_DataHandler.SingleSQLDbName("."))) = False) Then
                                         blnStatus = ADConnectionManager.CopyDatafromTabletoAnotherTable(sObjectDomainName, IIf(ADConnectionManager.BackEndDatabase = 0, GObj_DataHandler.DbName(GObj_DataHandler.GStr_Resource), GObj_DataHandler.SingleSQLDbName(GObj_DataHandler.GStr_Resource)), sTempTableNames, blnDCCheck, blnServerCheck, blnWorkstationCheck)

@@ -46,7 +46,7 @@ Partial Module DomainTreeBuilder
         If Not ShowDialog And (obj.GStr_Tab = "Resources-Folders" Or obj.GStr_Tab = "Resources-Files" Or obj.GStr_Tab = "Domains-Summary" Or obj.GStr_Tab = "Domains-Shares" Or obj.GStr_Tab = "Domains-Applications" Or obj.GStr_Resource = "NetworkConfigurations" Or obj.GStr_Resource = "OSInfos" Or obj.GStr_Resource = "PrinterInfos" Or obj.GStr_Resource = "HardwareInfos" Or obj.GStr_Resource = "IEConfigurations" Or obj.GStr_Resource = "DisplayConfigurations" Or obj.GStr_Resource = "ComputerStatusInfos" Or obj.GStr_Resource = "EnvironmentInfos") Then
             If obj.GStr_Tab = "Resources-Folders" Then
                 Dim strReportStatusQuery As String = String.Empty, strReportDateQuery As String = String.Empty
-                If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     ' Resource status rows are keyed by UNC host name, e.g. host SRV is stored as
                     ' \\SRV.
                     strReportStatusQuery = "Select ReportStatus from tblStatus Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Folders")
@@ -60,13 +60,13 @@ Partial Module DomainTreeBuilder
                 ' picking one.
                 ShowDialog = Not HasData(strReportStatusQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")))
                 If Not ShowDialog Then
-                    If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus) Else GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus)
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus) Else GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus)
                     ' Runs after the status read so it sees the stored ReportGenerated value.
                     MakeForcedRefresh(ReportGenerated, ShowDialog, ABForced)
                 End If
             ElseIf obj.GStr_Tab = "Resources-Files" Then
                 Dim strReportStatusQuery As String = String.Empty, strReportDateQuery As String = String.Empty
-                If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     strReportStatusQuery = "Select ReportStatus from tblStatus Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Files")
                     strReportDateQuery = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Files")
                 Else
@@ -75,7 +75,7 @@ Partial Module DomainTreeBuilder
                 End If
                 ShowDialog = Not HasData(strReportStatusQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")))
                 If Not ShowDialog Then
-                    If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus) Else GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus)
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus) Else GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus)
                     MakeForcedRefresh(ReportGenerated, ShowDialog, ABForced)
                 End If
             ElseIf obj.GStr_Tab = "Domains-Summary" Or obj.GStr_Tab = "Domains-Shares" Or obj.GStr_Tab = "Domains-Applications" Then
@@ -83,16 +83,16 @@ Partial Module DomainTreeBuilder
                 ' Mid from 9 gives "Shares", the ReportName stored in the status table.
                 GStr_Resource = Mid(obj.GStr_Tab, InStr(obj.GStr_Tab, "-") + 1)
                 Dim strReportStatusQuery As String = String.Empty, strReportDateQuery As String = String.Empty
-                If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     strReportStatusQuery = "Select ReportStatus from tblStatus Where Src=" & Quotes(obj.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource)
                     strReportDateQuery = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes(obj.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource)
-                ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                     strReportStatusQuery = "Select ReportStatus from [" & ADConnectionManager.GetSQLTablesName() & "StandardDomtblStatus] Where Src=" & Quotes(obj.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource)
                     strReportDateQuery = "Select ReportStatus,ReportDate from [" & ADConnectionManager.GetSQLTablesName() & "StandardDomtblStatus] Where Src=" & Quotes(obj.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource)
                 End If
                 ShowDialog = Not HasData(strReportStatusQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Domains"), obj.SingleSQLDbName("Domains")))
                 If Not ShowDialog Then
-                    If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Domains"), obj.SingleSQLDbName("Domains")), ReportGenerated, ReportStatus) Else GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Domains"), obj.SingleSQLDbName("Domains")), ReportGenerated, ReportStatus)
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Domains"), obj.SingleSQLDbName("Domains")), ReportGenerated, ReportStatus) Else GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Domains"), obj.SingleSQLDbName("Domains")), ReportGenerated, ReportStatus)
                     MakeForcedRefresh(ReportGenerated, ShowDialog, ABForced)
                 End If
             ElseIf obj.GStr_Resource = "EnvironmentInfos" Then
@@ -168,7 +168,7 @@ Partial Module DomainTreeBuilder
             objReporting = CreateObjectForWelraTor(strDBTable)
             ' Set on the shared handler before it is handed to the reporting object on the next
             ' line.
-            If ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then MainModule.GObj_DataHandler.Gstr_TableTimeStamp = SetTimeStamp(obj.GStr_Resource)
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then MainModule.GObj_DataHandler.Gstr_TableTimeStamp = SetTimeStamp(obj.GStr_Resource)
             objReporting.GObj_DataHandler = MainModule.GObj_DataHandler
 
             If obj.GStr_Resource = "Events" Then
@@ -180,7 +180,7 @@ Partial Module DomainTreeBuilder
                 objReporting.Enumerate = obj.GFrm.Enumerate
                 objReporting.SubFolderLevel = obj.GFrm.SubFolderLevel
                 objReporting.HideIdenticalPermissions = obj.GFrm.HideIdenticalPermissions
-                If ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then objReporting.Gstr_TableTimeStamp = "Resource"
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then objReporting.Gstr_TableTimeStamp = "Resource"
                 blnIsCmp = True
                 ' blnIsCmp is preset True so the grid is filled even without collecting; a
                 ' cancelled dialog only loads the stored collection date.
@@ -201,7 +201,7 @@ Partial Module DomainTreeBuilder
                 End If
                 blnIsCmp = True
                 objReporting.BackEndDatabase = ADConnectionManager.BackEndDatabase
-                If ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then objReporting.Gstr_TableTimeStamp = "StandardDom"
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then objReporting.Gstr_TableTimeStamp = "StandardDom"
                 ' With enumeration mode 1 and scan option 0, the whole-domain computer list is
                 ' saved first and enumMode becomes 1, so Collect below receives 1.
                 If ADConnectionManager.EnumerationMode = 1 Then
@@ -235,23 +235,23 @@ Partial Module DomainTreeBuilder
                 ' report remains.
                 If blnGo = False AndAlso obj.GFrm.IsCancelled Then
                     Dim strSqlCmd As String = String.Empty
-                    If ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then strSqlCmd = ADConnectionManager.GetSQLTablesName() & "MainDB"
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then strSqlCmd = ADConnectionManager.GetSQLTablesName() & "MainDB"
                     If ADConnectionManager.EnumerationMode = 1 Then
                         ' Single quotes in the domain are doubled so the name stays one SQL
                         ' literal, e.g. a'b becomes 'a''b'. Rows here mean servers were already
                         ' saved for this domain, and then nothing is deleted.
-                        If Not HasData("Select * from [" & ADConnectionManager.GetSQLTablesName() & strSqlCmd & "tblADServers] where DomainName='" & Replace(strCustomDomain, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess, ARKWECommon.mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
+                        If Not HasData("Select * from [" & ADConnectionManager.GetSQLTablesName() & strSqlCmd & "tblADServers] where DomainName='" & Replace(strCustomDomain, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, ARKWECommon.mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
                             If obj.GStr_Tab <> "Domains-Trust" Then
                                 ' UBound is read once; GetTables is called again for each table
                                 ' name.
                                 For lngCount = 0 To UBound(GetTables(obj.GStr_Tab))
-                                    If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                                         Zap(GetTables(obj.GStr_Tab)(lngCount), obj.DbName("."), "DomainName=" & Quotes(obj.GStr_Domain))
                                     Else
                                         ZapSQLTable(GetTables(obj.GStr_Tab)(lngCount), obj.SingleSQLDbName("."), "DomainName=" & Quotes(obj.GStr_Domain))
                                     End If
                                 Next lngCount
-                                If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                                     Zap("tblStatus", obj.DbName("."), "Src=" & Quotes(obj.GStr_Domain) & " And ReportName=" & Quotes(obj.CollectionKey()))
                                 Else
                                     ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & obj.GetTableResName(".") & "tblStatus]", obj.SingleSQLDbName("."), "Src=" & Quotes(obj.GStr_Domain) & " And ReportName=" & Quotes(obj.CollectionKey()))
@@ -281,9 +281,9 @@ Partial Module DomainTreeBuilder
                 If objReporting.IsCustomized Then obj.GFrm.Tag = obj.GFrm.Tag & "V"
                 If objReporting.IsFiltered Then obj.GFrm.Tag = obj.GFrm.Tag & "F"
 
-                If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     FillDGrid(obj.GGrid, objReporting.Query, obj.DbName("."), "", False, True)
-                ElseIf ADConnectionManager.BackEndDatabase = DatabaseType.SqlServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                     FillDGridSQL(obj.GGrid, objReporting.Query, obj.SingleSQLDbName("."), "", False, True)
                 End If
                 obj.GFrm.ReportViewerSQLQuery = objReporting.Query

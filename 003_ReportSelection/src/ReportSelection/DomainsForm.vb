@@ -230,11 +230,11 @@ Friend Class DomainsForm
         SetDataHandler(Me, CStr_ResourceCategoryName, Nothing, Nothing)
 
 
-        If ADConnectionManager.BackEndDatabase = BackEndDB.Access Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 
             'Check Access DB Tables Exists or not..if not then Create
             GObj_DataHandler.CheckDb(".")
-        ElseIf ADConnectionManager.BackEndDatabase = BackEndDB.SqlServer Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             'Check SQL DB Tables Exists or not..if not then Create
             GObj_DataHandler.CheckSQLDBTables(".")
             GObj_DataHandler.CheckSQLDBTables(".")
@@ -279,7 +279,7 @@ Friend Class DomainsForm
 
         ' Add Domains and its strip panel appear only when enumerating through Active Directory
         ' Services.
-        If ARKWECommon.ADConnectionManager.EnumerationMode = EnumerationOption.ActiveDirectoryServices Then
+        If ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
             Me.AddDomainButton.Visible = True
             StripPanel.Visible = True
         Else
@@ -670,7 +670,7 @@ ErrorHandler:
         Try
             ' Same mode test that decides in Load whether the Add Domains button is shown; other
             ' modes only get a message.
-            If (ADConnectionManager.EnumerationMode = EnumerationOption.ActiveDirectoryServices) Then
+            If (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory) Then
                 Dim strDomainName As String
                 Dim strServerName As String
                 strDomainName = ""

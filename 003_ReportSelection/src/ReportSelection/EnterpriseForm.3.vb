@@ -92,7 +92,7 @@ Partial Friend Class EnterpriseForm
                             ' For the Users and Groups and Domains reports on the DataBase
                             ' backend, the backend is switched to BackEndDatabaseBackUp before the
                             ' profile type is read. The order of the next three steps matters.
-                            If ADConnectionManager.BackEndDatabase = ARKWE.DBType.DataBase And (SelectedBuiltinReportName = "Users and Groups" Or SelectedBuiltinReportName = "Domains") Then
+                            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB And (SelectedBuiltinReportName = "Users and Groups" Or SelectedBuiltinReportName = "Domains") Then
                                 ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseBackUp
                             End If
 
@@ -107,13 +107,13 @@ Partial Friend Class EnterpriseForm
                             If SelectedBuiltinReportName = "Users and Groups" Or SelectedBuiltinReportName = "Domains" Then
                                 DomainTreeBuilder.CopyComputerSavedProfileDetails(strCurProfile)
                                 DomainTreeBuilder.CopyComputerSavedProfiles(strCurProfile)
-                                ADConnectionManager.BackEndDatabase = ARKWE.DBType.DataBase
+                                ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
                             End If 'Task : 32293
                             'KW:18068 Ends
 
-                            If ADConnectionManager.BackEndDatabase = ARKWE.DBType.DataBase Then
+                            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                                 ApplyScanProfileToSelectedReports(tvwApplyToReports, _hostInputOption, strCurProfile, xsProfileType)
-                            ElseIf ADConnectionManager.BackEndDatabase = ARKWE.DBType.ReportServer Then
+                            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                                 ApplyScanProfileToSelectedReportsSQL(tvwApplyToReports, _hostInputOption, strCurProfile, xsProfileType)
                             End If
                         End If
@@ -136,7 +136,7 @@ Partial Friend Class EnterpriseForm
                                 Dim xsProfileType As AppConstants.ScanProfileType2
                                 ' This follows the same backend switch, profile type read and
                                 ' reset order as the domain-report branch.
-                                If ADConnectionManager.BackEndDatabase = ARKWE.DBType.DataBase And (SelectedBuiltinReportName = "Users and Groups" Or SelectedBuiltinReportName = "Domains") Then
+                                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB And (SelectedBuiltinReportName = "Users and Groups" Or SelectedBuiltinReportName = "Domains") Then
                                     ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseBackUp
                                 End If
 
@@ -147,13 +147,13 @@ Partial Friend Class EnterpriseForm
                                 If SelectedBuiltinReportName = "Users and Groups" Or SelectedBuiltinReportName = "Domains" Then
                                     DomainTreeBuilder.CopyComputerSavedProfileDetails(strCurProfile)
                                     DomainTreeBuilder.CopyComputerSavedProfiles(strCurProfile)
-                                    ADConnectionManager.BackEndDatabase = ARKWE.DBType.DataBase
+                                    ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
                                 End If 'Task : 32293
                                 'KW:18068 Ends
 
-                                If ADConnectionManager.BackEndDatabase = ARKWE.DBType.DataBase Then
+                                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                                     ApplyScanProfileToSelectedReports(tvwApplyToReports, _hostInputOption, strCurProfile, xsProfileType)
-                                ElseIf ADConnectionManager.BackEndDatabase = ARKWE.DBType.ReportServer Then
+                                ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                                     ApplyScanProfileToSelectedReportsSQL(tvwApplyToReports, _hostInputOption, strCurProfile, xsProfileType)
                                 End If
                             End If

@@ -24,14 +24,14 @@ Partial Friend Class EnterpriseForm
 
         ' Ordinary reports use the Reports database and search tasks use Power Search. Only SQL
         ' Server gets a table prefix; with Access the prefix stays empty.
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseEnum.Access Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             objCnReports = CreateObject("ADODB.Connection")
             If gobjReportInfo.IsSearchReport = False Then
                 blnReportsSuccess = mGlob.OpenConnection(objCnReports, MainModule.GObj_DataHandler.DbName("Reports"))
             Else
                 blnReportsSuccess = mGlob.OpenConnection(objCnReports, MainModule.GObj_DataHandler.DbName("Power Search"))
             End If
-        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseEnum.SqlServer Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             If gobjReportInfo.IsSearchReport = False Then
                 blnReportsSuccess = DomainTreeBuilder.OpenDBConnectionEx(objCnReports, MainModule.GObj_DataHandler.SingleSQLDbName("Reports"))
                 strTablePrefix = MainModule.GObj_DataHandler.GetTableResName("Reports")
@@ -56,12 +56,12 @@ Partial Friend Class EnterpriseForm
                 objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [TaskName] = " & DomainTreeBuilder.Quotes(gobjReportInfo.TempReportName) & " and [Enum Object Type] = " & DomainTreeBuilder.Quotes(strSTab), , CShort(128))
             End If
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseEnum.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 lngEOrsReports = CreateObject("ADODB.Recordset")
                 ' The "where 1=2" filter opens an empty recordset with the table's columns, so
                 ' rows can be added without reading existing ones.
                 blnAddNew = mGlob.OpenRecordSet(lngEOrsReports, "Select * from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where 1=2", objCnReports, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseEnum.SqlServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 blnAddNew = mGlob.OpenRecordsetEx(objCnReports, lngEOrsReports, "Select * from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where 1=2")
 
             End If
@@ -85,14 +85,14 @@ Partial Friend Class EnterpriseForm
                         lngEOrsReports.Update()
                     End With
                 Next
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseEnum.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(lngEOrsReports, True)
                 Else
                     DomainTreeBuilder.CloseRecordsetEx(lngEOrsReports)
                 End If
             End If
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseEnum.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objCnReports)
             Else
                 DomainTreeBuilder.CloseDBConnectionEx(objCnReports)
@@ -114,14 +114,14 @@ Partial Friend Class EnterpriseForm
         Dim strTempReportName As String
         Dim strTablePrefix As String = String.Empty
 
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseEnum.Access Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             objCnReports = CreateObject("ADODB.Connection")
             If gobjReportInfo.IsSearchReport = False Then
                 blnReportsSuccess = mGlob.OpenConnection(objCnReports, MainModule.GObj_DataHandler.DbName("Reports"))
             Else
                 blnReportsSuccess = mGlob.OpenConnection(objCnReports, MainModule.GObj_DataHandler.DbName("Power Search"))
             End If
-        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseEnum.SqlServer Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             If gobjReportInfo.IsSearchReport = False Then
                 blnReportsSuccess = DomainTreeBuilder.OpenDBConnectionEx(objCnReports, MainModule.GObj_DataHandler.SingleSQLDbName("Reports"))
                 strTablePrefix = MainModule.GObj_DataHandler.GetTableResName("Reports")
@@ -145,10 +145,10 @@ Partial Friend Class EnterpriseForm
                 objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [TaskName] = " & DomainTreeBuilder.Quotes(gobjReportInfo.TempReportName) & " and [Enum Object Type] = " & DomainTreeBuilder.Quotes(strSTab), , CShort(128))
             End If
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseEnum.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objEOrsReports = CreateObject("ADODB.Recordset")
                 blnAddNew = mGlob.OpenRecordSet(objEOrsReports, "Select * from tblHostsListForObjectEnum where 1=2", objCnReports, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseEnum.SqlServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 blnAddNew = mGlob.OpenRecordsetEx(objCnReports, objEOrsReports, "Select * from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where 1=2")
             End If
 
@@ -168,13 +168,13 @@ Partial Friend Class EnterpriseForm
                     objEOrsReports("Enum Object Type") = strSTab
                     objEOrsReports.Update()
                 Next
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseEnum.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(objEOrsReports, True)
                 Else
                     DomainTreeBuilder.CloseRecordsetEx(objEOrsReports)
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseEnum.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objCnReports)
             Else
                 DomainTreeBuilder.CloseDBConnectionEx(objCnReports)
@@ -261,7 +261,7 @@ ErrorHandler:
         ' LockWindowUpdate(0) at the end.
         LockWindowUpdate(Handle.ToInt32)
 
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseEnum.Access Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             objCnReports = CreateObject("ADODB.Connection")
             blnReportCnSuccess = mGlob.OpenConnection(objCnReports, MainModule.GObj_DataHandler.DbName("Power Search"))
         Else
@@ -273,7 +273,7 @@ ErrorHandler:
             ' Saved hosts are always read from the Power Search database by TaskName, whatever the
             ' report type.
             strQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblHostsListForObjectEnum] where [TaskName] = " & DomainTreeBuilder.Quotes(strReportName)
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseEnum.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objEOrsMasterList = CreateObject("ADODB.Recordset")
                 blnShowReportsRecordsets = mGlob.OpenRecordSet(objEOrsMasterList, strQuery, objCnReports, mGlob.CursorTypeEnum.adOpenDynamic, mGlob.LockTypeEnum.adLockPessimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
@@ -313,14 +313,14 @@ ErrorHandler:
                     Loop
                 End If
 
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseEnum.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(objEOrsMasterList, True)
                 Else
                     DomainTreeBuilder.CloseRecordsetEx(objEOrsMasterList)
                 End If
             End If
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseEnum.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objCnReports)
             Else
                 DomainTreeBuilder.CloseDBConnectionEx(objCnReports)

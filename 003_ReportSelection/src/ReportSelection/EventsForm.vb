@@ -172,7 +172,7 @@ Partial Friend Class EventsForm
         DomainTreeBuilder.SetDataHandler(Me, ResourceName, Nothing, Nothing)
 
         'Database object used for this form
-        If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.DatabaseType.Access2000) Then
+        If (SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
             MainModule.GObj_DataHandler.CheckDb(".")
         Else
             MainModule.GObj_DataHandler.CheckSQLDBTables(".")
@@ -214,7 +214,7 @@ Partial Friend Class EventsForm
 
 
         'If Directory Service OFF - don't show this option
-        If SELLETOCommon.ADConnectionManager.EnumerationMode = SELLETOCommon.ADConnectionManager.OptionSelected.ActiveDirectoryServices Then
+        If SELLETOCommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
             Me.AddDomainsButton.Visible = True
             Me.StripPanel.Visible = True
         Else
@@ -480,7 +480,7 @@ ProcessErr:
     Private Sub cmdAddDomain_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles AddDomainsButton.Click
         Try
             ' Checked again here even though Load hides the button outside Active Directory mode.
-            If SELLETOCommon.ADConnectionManager.EnumerationMode = SELLETOCommon.ADConnectionManager.OptionSelected.ActiveDirectoryServices Then
+            If SELLETOCommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                 SELLETOCommon.ADConnectionManager.GetBindingOptions("", False, Nothing)
                 DomainTreeBuilder.CommonForm = Me
                 Call DomainTreeBuilder.RefreshData(116, AppConstants.SourceControl2.SourceControlTreeView)

@@ -304,33 +304,33 @@ Friend Class FolderEnumerationForm
         Try
             System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
             strComputerName = ServerName
-            If ARKWECommon.ADConnectionManager.BackEndDatabase = BackendDatabases.DatabaseAccess Then
+            If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 ' Host names are stored with a leading "\\", so the name is prefixed and compared
                 ' in upper case.
                 strSQL = "Select * from tblShares Where UCase([Host Name])=" & DomainTreeBuilder.Quotes("\\" & UCase(strComputerName))
-            ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = BackendDatabases.DatabaseSQLServer Then
+            ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 strSQL = "Select * from [" & ADConnectionManager.GetSQLTablesName & "ResourcetblShares] Where UPPER([Host Name])=" & DomainTreeBuilder.Quotes("\\" & UCase(strComputerName))
             End If
             ' When no shares are stored for this host, the computer is scanned and its shares are
             ' written to the database. The query below then reads them back.
-            If DomainTreeBuilder.HasData(strSQL, CStr(IIf(ADConnectionManager.BackEndDatabase = BackendDatabases.DatabaseAccess, MainModule.GObj_DataHandler.DbName("Resources"), MainModule.GObj_DataHandler.SingleSQLDbName("Resources")))) = False Then
+            If DomainTreeBuilder.HasData(strSQL, CStr(IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Resources"), MainModule.GObj_DataHandler.SingleSQLDbName("Resources")))) = False Then
 
                 c_tree.Nodes.Clear()
                 Dim strdomain As String = String.Empty
                 Dim strpwd As String = String.Empty
                 ARKWECommon.ADConnectionManager.GetUserNamePasswordForDomain(DomainName, strdomain, strpwd)
                 ' A "where 1=2" query returns no rows, only the column layout of the shares table.
-                ARKWECommon.Utilities.GetSharesInComputer(CStr(IIf(ADConnectionManager.BackEndDatabase = BackendDatabases.DatabaseAccess, MainModule.GObj_DataHandler.DbName("Resources"), ADConnectionManager.GetSQLDBName)), CStr(IIf(ADConnectionManager.BackEndDatabase = BackendDatabases.DatabaseAccess, "Select * from tblShares where 1=2", "Select * from [" & ADConnectionManager.GetSQLTablesName & "ResourcetblShares] where 1=2")), strComputerName, strdomain, strpwd, Me.Handle.ToInt32())
+                ARKWECommon.Utilities.GetSharesInComputer(CStr(IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Resources"), ADConnectionManager.GetSQLDBName)), CStr(IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, "Select * from tblShares where 1=2", "Select * from [" & ADConnectionManager.GetSQLTablesName & "ResourcetblShares] where 1=2")), strComputerName, strdomain, strpwd, Me.Handle.ToInt32())
                 System.Windows.Forms.Cursor.Current = Cursors.Default
                 Me.BringToFront()
             End If
             System.Windows.Forms.Cursor.Current = Cursors.Default
-            If ARKWECommon.ADConnectionManager.BackEndDatabase = BackendDatabases.DatabaseAccess Then
+            If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objConn = CreateObject("ADODB.Connection")
                 objRSet = CreateObject("ADODB.Recordset")
                 ARKWECommon.mGlob.OpenConnection(objConn, MainModule.GObj_DataHandler.DbName("Resources"))
-                ARKWECommon.mGlob.OpenRecordSet(objRSet, "Select * from tblShares where [Host Name] = " & DomainTreeBuilder.Quotes("\\" & strComputerName) & " order by [Shares Name]", objConn, ARKWECommon.mGlob.CursorTypeEnum.adOpenDynamic, ARKWECommon.mGlob.LockTypeEnum.adLockPessimistic, ARKWECommon.mGlob.CursorLocationEnum.adUseClientBatch)
-            ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = BackendDatabases.DatabaseSQLServer Then
+                ARKWECommon.mGlob.OpenRecordSet(objRSet, "Select * from tblShares where [Host Name] = " & DomainTreeBuilder.Quotes("\\" & strComputerName) & " order by [Shares Name]", objConn, ARKWECommon.mGlob.CursorTypeEnum.adOpenDynamic, ARKWECommon.mGlob.LockTypeEnum.adLockPessimistic, ARKWECommon.mGlob.CursorLocationEnum.adUseClient)
+            ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 If DomainTreeBuilder.OpenDBConnectionEx(objConn, MainModule.GObj_DataHandler.SingleSQLDbName("Resources")) = True Then
                     ARKWECommon.mGlob.OpenRecordsetEx(objConn, objRSet, "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName & MainModule.GObj_DataHandler.GetTableResName("Resources") & "tblShares] where [Host Name] = " & DomainTreeBuilder.Quotes("\\" & strComputerName) & " order by [Shares Name]")
                 End If
@@ -345,10 +345,10 @@ Friend Class FolderEnumerationForm
 
             DomainTreeBuilder.LockWindowUpdate(0)
             Me.Enabled = True
-            If ARKWECommon.ADConnectionManager.BackEndDatabase = BackendDatabases.DatabaseAccess Then
+            If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 ARKWECommon.mGlob.CloseRecordset(objRSet, True)
                 ARKWECommon.mGlob.CloseConnection(objConn)
-            ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = BackendDatabases.DatabaseSQLServer Then
+            ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 DomainTreeBuilder.CloseRecordsetEx(objRSet)
                 DomainTreeBuilder.CloseDBConnectionEx(objConn)
             End If

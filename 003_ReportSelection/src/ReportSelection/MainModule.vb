@@ -416,7 +416,7 @@ L0:
             DH.CheckDb("EvalSettings")
             ' SQL tables are checked only for the SQL back end and only when the connection inputs
             ' are valid. IIf passes True for Windows authentication.
-            If ADConnectionManager.BackEndDatabase = BackEnd.SQLbase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 If DomainTreeBuilder.IsValidDBInputs(ADConnectionManager.SQLServerName, IIf(ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthMode.WindowsAuth, True, False), ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword) Then
                     DH.CheckSQLDBTables("DomainList")
                     DH.CheckSQLDBTables("Filter")
@@ -457,7 +457,7 @@ L0:
             DomainTreeBuilder.Zap("tblADDomains", CurrentPath("ARKMain.lst", True), "")
             DomainTreeBuilder.Zap("tblADServers", CurrentPath("ARKMain.lst", True), "")
 
-            If ADConnectionManager.BackEndDatabase = BackEnd.SQLbase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 If DomainTreeBuilder.IsValidDBInputs(ADConnectionManager.SQLServerName, IIf(ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthMode.WindowsAuth, True, False), ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword) Then
                     GObj_DataHandler.CheckSQLDBTables("DomainList")
                     GObj_DataHandler.CheckSQLDBTables("Filter")
@@ -468,9 +468,9 @@ L0:
             End If
 
             DomainTreeBuilder.TreeLastRefreshed = Now
-            If ADConnectionManager.BackEndDatabase = BackEnd.MDBbase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 Utilities.GetDomainList(CurrentPath("ARKMain.lst", True))
-            ElseIf ADConnectionManager.BackEndDatabase = BackEnd.SQLbase Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 If DomainTreeBuilder.IsValidDBInputs(ADConnectionManager.SQLServerName, IIf(ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthMode.WindowsAuth, True, False), ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword) Then
                     GObj_DataHandler.CheckSQLDBTables("DomainList")
                     ' The "where 1=2" query returns no rows and only proves the table is
@@ -493,7 +493,7 @@ L0:
             GObj_DataHandler.CheckDb("Filter")
             GObj_DataHandler.CheckDb("DomainList")
             GObj_DataHandler.CheckDb("Enumerator")
-            If ADConnectionManager.BackEndDatabase = BackEnd.SQLbase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 If DomainTreeBuilder.IsValidDBInputs(ADConnectionManager.SQLServerName, IIf(ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthMode.WindowsAuth, True, False), ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword) Then
                     ' Table names are the configured prefix plus a fixed suffix in brackets. For
                     ' example, a prefix "P" gives "[PMainDBtblDomains]".
@@ -811,15 +811,15 @@ L0:
             ' row.
             Select Case stBackEndType
                 Case "MDB"
-                    ADConnectionManager.BackEndDatabase = BackEnd.MDBbase
+                    ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
                 Case Else
-                    ADConnectionManager.BackEndDatabase = BackEnd.SQLbase
+                    ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL
             End Select
 
             If (bIsSQLCeateDatab = True) Then
-                ADConnectionManager.SQLDatabaseCreation = SQLDatabaseCreation.CreateDB
+                ADConnectionManager.SQLDatabaseCreation = SQLDatabaseCreation.MultipleDB
             Else
-                ADConnectionManager.SQLDatabaseCreation = SQLDatabaseCreation.IgnoreCreateDB
+                ADConnectionManager.SQLDatabaseCreation = SQLDatabaseCreation.SingleDB
             End If
 
             ' When bIsSingleDb is False, SQL authentication is used and the password comes from
@@ -832,7 +832,7 @@ L0:
             End If
 
             'If SQL base is current base then
-            If ADConnectionManager.BackEndDatabase = BackEnd.SQLbase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 If (bIsSingleDb = False) Then
                     ' Under SQL authentication, an empty server name, user name or password forces
                     ' the first-time load path.
@@ -857,7 +857,7 @@ L0:
             DomainTreeBuilder.Zap("tblADDomains", CurrentPath("ARKMain.lst", True), "")
             DomainTreeBuilder.Zap("tblADServers", CurrentPath("ARKMain.lst", True), "")
 
-            If ADConnectionManager.BackEndDatabase = BackEnd.SQLbase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 If DomainTreeBuilder.IsValidDBInputs(ADConnectionManager.SQLServerName, IIf(ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthMode.WindowsAuth, True, False), ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword) Then
                     GObj_DataHandler.CheckSQLDBTables("DomainList")
                     GObj_DataHandler.CheckSQLDBTables("Filter")
@@ -867,9 +867,9 @@ L0:
             End If
 
             DomainTreeBuilder.TreeLastRefreshed = Now
-            If ADConnectionManager.BackEndDatabase = BackEnd.MDBbase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 Utilities.GetDomainList(CurrentPath("ARKMain.lst", True))
-            ElseIf ADConnectionManager.BackEndDatabase = BackEnd.SQLbase Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 If DomainTreeBuilder.IsValidDBInputs(ADConnectionManager.SQLServerName, IIf(ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthMode.WindowsAuth, True, False), ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword) Then
                     GObj_DataHandler.CheckSQLDBTables("DomainList")
                     ' The "where 1=2" query returns no rows and only proves the table is
@@ -898,7 +898,7 @@ L0:
             GObj_DataHandler.CheckDb("TempScheduleInfo")
             GObj_DataHandler.CheckDb("Reports")
 
-            If ADConnectionManager.BackEndDatabase = BackEnd.SQLbase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 If DomainTreeBuilder.IsValidDBInputs(ADConnectionManager.SQLServerName, IIf(ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthMode.WindowsAuth, True, False), ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword) Then
                     'zapping datas in SQL tables
                     DomainTreeBuilder.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]", ADConnectionManager.GetSQLDBName(), "")

@@ -13,6 +13,7 @@ Namespace ReportSelection
         '------------------------------------------------------------
         Public WithEvents tvwSharedFolderListServers As System.Windows.Forms.TreeView
         Public WithEvents frShareListServerSelection As System.Windows.Forms.Panel
+        Friend WithEvents AddServer As System.Windows.Forms.Button
         Friend WithEvents ReuseEnumerationCheckBox As System.Windows.Forms.CheckBox
         Friend WithEvents SavedProfilesComboBox As System.Windows.Forms.ComboBox
 
@@ -146,8 +147,8 @@ Namespace ReportSelection
             Dim nreportcheck As Integer
             ' tblDomains and tblServers are passed to Zap only with the Access backend in
             ' ArkweSecurity mode, and this happens on every load of the wizard.
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.databaseType.MsAccess Then
-                If ADConnectionManager.EnumerationMode = ADConnectionManager.enumerationType.ArkweSecurity Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+                If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                     Zap("tblDomains", mGlob.CurrentPath("ARKMain.lst", True), "")
                     Zap("tblServers", mGlob.CurrentPath("ARKMain.lst", True), "")
                 End If
@@ -169,9 +170,9 @@ Namespace ReportSelection
             AllowEdits = False
             ' Only the Access and SQL Server backends get the table check, and any other backend
             ' skips it.
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.databaseType.MsAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 MainModule.GObj_DataHandler.CheckDb("Reports")
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.databaseType.SqlServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 MainModule.GObj_DataHandler.CheckSQLDBTables("Reports")
             End If
 
@@ -208,9 +209,9 @@ Namespace ReportSelection
             cmdCancel.Text = "&Next"
             cmdOK.Enabled = False
             cmdCancel.Enabled = False
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.databaseType.MsAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 MainModule.GObj_DataHandler.CheckDb("Enumerator")
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.databaseType.SqlServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 MainModule.GObj_DataHandler.CheckSQLDBTables("Enumerator")
             End If
             tvwUserListServers.HideSelection = False
@@ -273,7 +274,7 @@ Namespace ReportSelection
                 DomainTreeBuilder.LoadSavedAccountProfiles(ReportCombo)
                 DomainTreeBuilder.LoadSavedAccountProfiles(DomainCombo)
             End If
-            If ADConnectionManager.EnumerationMode = ADConnectionManager.enumerationType.NativeSecurity And GroupRadio.Checked Then
+            If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory And GroupRadio.Checked Then
                 ToolbarButton.Visible = True
             Else
                 ToolbarButton.Visible = False

@@ -80,23 +80,23 @@ Partial Class PermissionWizardForm
                     ' Only account-based reports (221-299) store an account list. Report 220 and
                     ' below store folders and options only.
                     If lngReportNo > 220 Then
-                        If (ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MSACCESS) Then
+                        If (ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
                             Call DomainTreeBuilder.SaveAccountsListForScanProfile(Me.lvwSelectedAccounts, String.Empty, SelectedReport.ReportKey, GObj_DataHandler.DbName("Reports"))
-                        ElseIf (ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MSSQL) Then
+                        ElseIf (ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL) Then
                             Call DomainTreeBuilder.SaveAccountsListForScanProfileSQL(Me.lvwSelectedAccounts, String.Empty, SelectedReport.ReportKey, ADConnectionManager.GetSQLDBName())
                         End If
                     End If
                     ' Each save picks its store by backend: the Access file from
                     ' DbName("Reports"), or the SQL database from GetSQLDBName(). With any other
                     ' backend value nothing is saved here, but report preparation still runs.
-                    If (ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MSACCESS) Then
+                    If (ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
                         Call Me.SaveSharedFolders(Me.lvwFolders, SelectedReport.ReportKey, FolderSelections, GObj_DataHandler.DbName("Reports"))
-                    ElseIf (ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MSSQL) Then
+                    ElseIf (ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL) Then
                         Call Me.SaveSharedFoldersToDatabase(Me.lvwFolders, SelectedReport.ReportKey, FolderSelections, ADConnectionManager.GetSQLDBName())
                     End If
-                    If (ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MSACCESS) Then
+                    If (ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
                         Call DomainTreeBuilder.SaveFolderPermBuiltinReportLevelOptions(GObj_DataHandler.DbName("Reports"), SelectedReport.ReportKey, Me.chkHideIdenticalPermissions.CheckState = System.Windows.Forms.CheckState.Checked, GObj_DataHandler.GetTableResName("Reports"), Me.chkIncludeMembership.CheckState = System.Windows.Forms.CheckState.Checked, Me.chkIncludeSID.CheckState = System.Windows.Forms.CheckState.Checked, "Y", "Y", "", "", "", "", "")
-                    ElseIf (ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MSSQL) Then
+                    ElseIf (ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL) Then
                         Call DomainTreeBuilder.SaveFolderPermBuiltinReportLevelOptionsSQL(ADConnectionManager.GetSQLDBName(), SelectedReport.ReportKey, Me.chkHideIdenticalPermissions.CheckState = System.Windows.Forms.CheckState.Checked, GObj_DataHandler.GetTableResName("Reports"), Me.chkIncludeMembership.CheckState = System.Windows.Forms.CheckState.Checked, Me.chkIncludeSID.CheckState = System.Windows.Forms.CheckState.Checked, "Y", "Y", "", "", "", "", "")
                     End If
                     ' Runs after the account, folder and option saves.
@@ -161,9 +161,9 @@ Partial Class PermissionWizardForm
                         ' read-only and system files count as found. On the SQL backend this same
                         ' file-name check decides whether the tables are checked.
                         If (Len(Dir(my_UserFileName, FileAttribute.Hidden Or FileAttribute.ReadOnly Or FileAttribute.System)) = 0) Then
-                            If (ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MSACCESS) Then
+                            If (ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
                                 Call GObj_DataHandler.CheckDb("Enumerator")
-                            ElseIf (ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MSSQL) Then
+                            ElseIf (ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL) Then
                                 Call GObj_DataHandler.CheckSQLDBTables("Enumerator")
                             End If
                         End If
@@ -419,7 +419,7 @@ Partial Class PermissionWizardForm
                         Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
                         ' IIf evaluates both arguments, so DbName and SingleSQLDbName are both
                         ' called whichever backend is active.
-                        If (Me.IsReportStatusMissing(Me.tvwSelected.Nodes.Item("dc"), "Reports-Enumeration-UserGroups", CStr(IIf(ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MSACCESS, GObj_DataHandler.DbName("Enumerator"), GObj_DataHandler.SingleSQLDbName("Enumerator"))))) Then
+                        If (Me.IsReportStatusMissing(Me.tvwSelected.Nodes.Item("dc"), "Reports-Enumeration-UserGroups", CStr(IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, GObj_DataHandler.DbName("Enumerator"), GObj_DataHandler.SingleSQLDbName("Enumerator"))))) Then
                             ' User groups are enumerated only when status is missing and a "dc"
                             ' server exists. BuildAccountTypeFilter still runs either way.
                             If Me.tvwSelected.Nodes.Item("dc").FirstNode IsNot Nothing Then
@@ -436,7 +436,7 @@ Partial Class PermissionWizardForm
                         End If
                     Else
                         Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
-                        If (Me.IsReportStatusMissing(Me.tvwSelected.Nodes.Item("shares"), "Reports-Enumeration-Shares", CStr(IIf(ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MSACCESS, GObj_DataHandler.DbName("Enumerator"), GObj_DataHandler.SingleSQLDbName("Enumerator"))))) Then
+                        If (Me.IsReportStatusMissing(Me.tvwSelected.Nodes.Item("shares"), "Reports-Enumeration-Shares", CStr(IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, GObj_DataHandler.DbName("Enumerator"), GObj_DataHandler.SingleSQLDbName("Enumerator"))))) Then
                             Call Me.EnumerateSharesFromSelection()
                         End If
                         Call Me.LoadSharedFoldersFromDatabase(Me.lvwFolders, GObj_DataHandler.DbName("Enumerator"), Me.FolderSelections)
@@ -486,7 +486,7 @@ Partial Class PermissionWizardForm
                 ' at step 5.
                 If (lngReportNo > 200 And lngReportNo < 300 And lngReportNo > 220) Then
                     Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
-                    If (Me.IsReportStatusMissing(Me.tvwSelected.Nodes.Item("shares"), "Reports-Enumeration-Shares", CStr(IIf(ADConnectionManager.BackEndDatabase = BACKEND_DATABASE.MSACCESS, GObj_DataHandler.DbName("Enumerator"), GObj_DataHandler.SingleSQLDbName("Enumerator"))))) Then
+                    If (Me.IsReportStatusMissing(Me.tvwSelected.Nodes.Item("shares"), "Reports-Enumeration-Shares", CStr(IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, GObj_DataHandler.DbName("Enumerator"), GObj_DataHandler.SingleSQLDbName("Enumerator"))))) Then
                         Call Me.EnumerateSharesFromSelection()
                     End If
                     Call Me.LoadSharedFoldersFromDatabase(Me.lvwFolders, GObj_DataHandler.DbName("Enumerator"), Me.FolderSelections)

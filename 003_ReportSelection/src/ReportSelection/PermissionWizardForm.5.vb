@@ -40,7 +40,7 @@ Partial Friend Class PermissionWizardForm
             strAdditionalCondn = "(" & Microsoft.VisualBasic.Left(strAdditionalCondn, Len(strAdditionalCondn) - 1) & ")"
             ' On Access the table is plain [tblShares]. On SQL Server the name carries the
             ' GetSQLTablesName prefix plus "Enumeration".
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objCon = CreateObject("ADODB.Connection")
                 If SELLETOCommon.mGlob.OpenConnection(objCon, sADODBDatabasepath) = True Then
                     objRecset = CreateObject("ADODB.Recordset")
@@ -56,7 +56,7 @@ Partial Friend Class PermissionWizardForm
                     End If
                     SELLETOCommon.mGlob.CloseConnection(objCon)
                 End If
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSSql Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 If DomainTreeBuilder.OpenDBConnectionEx(objCon, sADODBDatabasepath) = True Then
                     If SELLETOCommon.mGlob.OpenRecordsetEx(objCon, objRecset, "Select * from [" & ADConnectionManager.GetSQLTablesName() & "EnumerationtblShares] where [Server Name] in " & strAdditionalCondn) Then
                         Do While Not objRecset.EOF
@@ -77,7 +77,7 @@ Partial Friend Class PermissionWizardForm
 
     End Sub
 
-    Private Sub OnSelectSharesClick(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdAdd.Click
+    Private Sub OnSelectSharesClick(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles AddServer.Click
         On Error Resume Next
         DomainTreeBuilder.IsInputAlreadyGiven = True
         ' The dialog reads these settings from gobjReportInfo, so they must all be set before
@@ -91,9 +91,9 @@ Partial Friend Class PermissionWizardForm
 
         ' These report keys browse shared folders. Every other key browses servers.
         If SelectedReport.ReportKey = "Report213" Or SelectedReport.ReportKey = "Report222" Or SelectedReport.ReportKey = "Report211" Or SelectedReport.ReportKey = "Report213" Or SelectedReport.ReportKey = "Report214" Then
-            SearchCriteria.EnumObjectType = ADConnectionManager.GroupEnumObjectType.oSharedFolder
+            SearchCriteria.EnumObjectType = "Reports-Enumeration-Shares"
         Else
-            SearchCriteria.EnumObjectType = ADConnectionManager.GroupEnumObjectType.oServers
+            SearchCriteria.EnumObjectType = "Reports-Enumeration-UserGroups"
         End If
 
         My.Forms.frmEnterpriseWithShares.gobjReportInfo = SearchCriteria
@@ -138,10 +138,10 @@ Partial Friend Class PermissionWizardForm
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
             ' Shares are enumerated only when some host has no "Reports-Enumeration-Shares" status
             ' row. Otherwise the list comes straight from the stored data.
-            If AnyHostMissingStatus(colServerlist, "Reports-Enumeration-Shares", IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSAccess, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator"))) = True Then
+            If AnyHostMissingStatus(colServerlist, "Reports-Enumeration-Shares", IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator"))) = True Then
                 EnumerateSharesForServers(colServerlist)
             End If
-            PopulateSharesListView(lvwFolders, IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSAccess, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), FolderSelections, colServerlist)
+            PopulateSharesListView(lvwFolders, IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), FolderSelections, colServerlist)
             UpdateActionButtonStates()
             'Start Fix 5273
             cmdCancel.Enabled = DomainTreeBuilder.IsAnySharedFolderSelectedInListview(lvwFolders)
@@ -162,10 +162,10 @@ Partial Friend Class PermissionWizardForm
 
 
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
-            If AnyHostMissingStatus(colServerlist, "Reports-Enumeration-Shares", IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSAccess, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator"))) = True Then
+            If AnyHostMissingStatus(colServerlist, "Reports-Enumeration-Shares", IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator"))) = True Then
                 EnumerateSharesForServers(colServerlist)
             End If
-            PopulateSharesListView(lvwFolders, IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSAccess, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), FolderSelections, colServerlist)
+            PopulateSharesListView(lvwFolders, IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Enumerator"), MainModule.GObj_DataHandler.SingleSQLDbName("Enumerator")), FolderSelections, colServerlist)
             UpdateActionButtonStates()
             'Start Fix 5273
             cmdCancel.Enabled = DomainTreeBuilder.IsAnySharedFolderSelectedInListview(lvwFolders)
@@ -177,7 +177,7 @@ Partial Friend Class PermissionWizardForm
     Public Sub LoadAllAccountsListToListView(ByRef objgrdview As DataGridView, ByRef strServerName As String, ByRef strFilter As String, ByRef strDBName As String)
         On Error Resume Next
         Dim strQuery As String = String.Empty
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             If DomainTreeBuilder.ISEmpty(strFilter) Then
                 ' Without a filter there is no ORDER BY, so row order is whatever the database
                 ' returns.
@@ -187,7 +187,7 @@ Partial Friend Class PermissionWizardForm
                 ' list of quoted account types, such as 'User','Local Group'.
                 strQuery = "Select [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name] = " & DomainTreeBuilder.Quotes("\\" & strServerName) & " And [Account Type] in (" & strFilter & ") order by [Account Name]"
             End If
-        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSSql Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             If DomainTreeBuilder.ISEmpty(strFilter) Then
                 ' The SQL Server query names the database in a three-part name, because the
                 ' connection below is opened with an empty database argument.
@@ -206,7 +206,7 @@ Partial Friend Class PermissionWizardForm
 
         ' Cleared first, so the grid is left empty if opening or filling fails.
         objgrdview.DataSource = Nothing
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             If DomainTreeBuilder.OpenOLEDBConnection(objOLEDBcon, strDBName) = True Then
                 objadapter = New System.Data.OleDb.OleDbDataAdapter(strQuery, objOLEDBcon)
                 ObjDs = New DataSet()
@@ -215,7 +215,7 @@ Partial Friend Class PermissionWizardForm
             End If
             ' Close is called whether or not the open succeeded.
             DomainTreeBuilder.CloseOLEDBConnection(objOLEDBcon)
-        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSSql Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             If DomainTreeBuilder.OpenSQLConnection(objSQLcon, "") Then
                 objSQLadapter = New SqlClient.SqlDataAdapter(strQuery, objSQLcon)
                 ObjDs = New DataSet()
@@ -328,7 +328,7 @@ Partial Friend Class PermissionWizardForm
                     If Not String.IsNullOrEmpty(servername) Then
                         ' The Access status table is "tblStatus" and the SQL Server one is
                         ' "BRtblStatus". Both take the GetSQLTablesName prefix.
-                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSAccess Then
+                        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                             strTAbleName = ""
                         Else
                             strTAbleName = "BR"
@@ -389,9 +389,9 @@ Partial Friend Class PermissionWizardForm
                 iCount = iCount + 1
             Next strServerName
             ' Only the database or tables matching the active back end are checked.
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 MainModule.GObj_DataHandler.CheckDb("Enumerator")
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSSql Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 MainModule.GObj_DataHandler.CheckSQLDBTables("Enumerator")
             End If
         End If
@@ -433,7 +433,7 @@ Partial Friend Class PermissionWizardForm
             strtmp_Servernames = Microsoft.VisualBasic.Left(strtmp_Servernames, Len(strtmp_Servernames) - 1)
         End If
 
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             If DomainTreeBuilder.ISEmpty(strFilter) Then
                 ' DISTINCT gives one row per account, type and server, even when several servers
                 ' are listed together.
@@ -441,7 +441,7 @@ Partial Friend Class PermissionWizardForm
             Else
                 strQuery = "Select distinct [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name] in (" & strtmp_Servernames & ")  And [Account Type] in (" & strFilter & ") order by [Account Name]"
             End If
-        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSSql Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             If DomainTreeBuilder.ISEmpty(strFilter) Then
                 strQuery = "Select distinct [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & "EnumerationtblAllAccounts] where [Server Name] in ( " & strtmp_Servernames & ")"
             Else
@@ -458,7 +458,7 @@ Partial Friend Class PermissionWizardForm
         Dim objSQLadapter As SqlClient.SqlDataAdapter
 
         objgrdview.DataSource = Nothing
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             If DomainTreeBuilder.OpenOLEDBConnection(objOLEDBcon, strDBName) = True Then
                 objadapter = New System.Data.OleDb.OleDbDataAdapter(strQuery, objOLEDBcon)
                 ObjDs = New DataSet()
@@ -466,7 +466,7 @@ Partial Friend Class PermissionWizardForm
                 objgrdview.DataSource = ObjDs.Tables("ResultTable")
             End If
             DomainTreeBuilder.CloseOLEDBConnection(objOLEDBcon)
-        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabases.oMSSql Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             If DomainTreeBuilder.OpenSQLConnection(objSQLcon, "") Then
                 objSQLadapter = New SqlClient.SqlDataAdapter(strQuery, objSQLcon)
                 ObjDs = New DataSet()

@@ -56,7 +56,7 @@ Partial Friend Class PermissionWizardForm
         End If
 
     End Sub
-    Private Sub ShowAccountInputTooltip(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles AccountHelpButton.Click
+    Private Sub ShowAccountInputTooltip(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles HelpButton.Click
 
         Dim strBody As String
         Dim objWindow As System.Windows.Forms.IWin32Window
@@ -121,7 +121,7 @@ Partial Friend Class PermissionWizardForm
         FolderToolTip.RemoveAll()
 
     End Sub
-    Private Sub CreateProfileClick(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles CreateProfileButton.Click
+    Private Sub CreateProfileClick(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles ClearButton.Click
         Try
 
             ' Exceptions from profile creation are ignored here without logging.
@@ -268,7 +268,7 @@ Partial Friend Class PermissionWizardForm
     End Sub
     Private Sub NoOpPaintHandler(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.PaintEventArgs) Handles frUserListServerSelection.Paint
     End Sub
-    Private Sub AddDomainsClick(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles AddDomainsButton.Click
+    Private Sub AddDomainsClick(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles BackButton.Click
 
         Try
             ' The domain tree is filled only when forest enumeration reports success.
@@ -279,7 +279,7 @@ Partial Friend Class PermissionWizardForm
             mGlob.WriteToLog(Err.Number, Err.Description, "ARKWE-Main-frmBRWizardForPermission", "cmdAddDomain_Click")
         End Try
     End Sub
-    Private Sub AddDomainsToolClick(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles AddDomainsToolButton.Click
+    Private Sub AddDomainsToolClick(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles ToolbarButton.Click
 
         Try
 
@@ -467,7 +467,7 @@ ErrorHandler:
         Loop
 
     End Sub
-    Private Sub LoadDomainAccountsClick(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles LoadDomainAccountsButton.Click
+    Private Sub LoadDomainAccountsClick(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles ApplyButton.Click
 
         'Code Change For Adding Multiple Domains
         Dim objLoadDialog As New ARKWE.frmAccLoadDlg

@@ -24,15 +24,15 @@ Partial Friend Class PermissionWizardForm
         cnAllDCAccounts = Nothing
         rsAllDCAccounts = Nothing
 
-        If ADConnectionManager.BackEndDatabase = BackEnd.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             ' Server names are matched with a leading double backslash, so the store must hold
             ' them in that form: "SRV01" is looked up as "\\SRV01".
             strSQLAllDCAccounts = "Select [Account Name],[Account Type],[Server Name] from [tblDCAllAccounts] where [Server Name] = " & DomainTreeBuilder.Quotes("\\" & strServerName)
-        ElseIf ADConnectionManager.BackEndDatabase = BackEnd.MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             strSQLAllDCAccounts = "Select [Account Name],[Account Type],[Server Name] from [" & ADConnectionManager.GetSQLTablesName() & strDBName & "].dbo.[EnumerationtblDCAllAccounts] where [Server Name] = " & DomainTreeBuilder.Quotes("\\" & strServerName)
         End If
 
-        If ADConnectionManager.BackEndDatabase = BackEnd.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             cnAllDCAccounts = CreateObject("ADODB.Connection")
             rsAllDCAccounts = CreateObject("ADODB.Recordset")
 
@@ -68,7 +68,7 @@ Partial Friend Class PermissionWizardForm
 
             ' This close runs whether or not the connection or recordset opened.
             mGlob.CloseConnection(cnAllDCAccounts)
-        ElseIf ADConnectionManager.BackEndDatabase = BackEnd.MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             'Open the connection to the database
             'And Retrieve the data from the table tblDCAllAccounts in the RecordSet
             If DomainTreeBuilder.OpenDBConnectionEx(cnAllDCAccounts, strDBName) Then
@@ -133,13 +133,13 @@ Partial Friend Class PermissionWizardForm
         cnAllWksAccounts = Nothing
         rsAllWksAccounts = Nothing
 
-        If ADConnectionManager.BackEndDatabase = BackEnd.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             strSQLAllWksAccounts = "Select [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name]= " & DomainTreeBuilder.Quotes("\\" & ServerName)
-        ElseIf ADConnectionManager.BackEndDatabase = BackEnd.MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             strSQLAllWksAccounts = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & ADConnectionManager.GetSQLTablesName() & "EnumerationtblAllAccounts] where [Server Name]= " & DomainTreeBuilder.Quotes("\\" & ServerName)
         End If
 
-        If ADConnectionManager.BackEndDatabase = BackEnd.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             cnAllWksAccounts = CreateObject("ADODB.Connection")
             rsAllWksAccounts = CreateObject("ADODB.Recordset")
 
@@ -162,7 +162,7 @@ Partial Friend Class PermissionWizardForm
                 End If
             End If
             mGlob.CloseConnection(cnAllWksAccounts)
-        ElseIf ADConnectionManager.BackEndDatabase = BackEnd.MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             'Open the connection to the database
             'And Retrieve the data from the table tblAllAccounts in the RecordSet
             If DomainTreeBuilder.OpenDBConnectionEx(cnAllWksAccounts, strDBName) Then

@@ -519,7 +519,7 @@ Partial Friend Class PermissionWizardForm
 
     End Sub
 
-    Private Sub OnResetClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles ClearAccountsButton.Click
+    Private Sub OnResetClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles RefreshButton.Click
 
         Try
             If lvwSelectedAccounts.Items.Count > 0 Then
@@ -535,11 +535,11 @@ Partial Friend Class PermissionWizardForm
         End Try
     End Sub
 
-    Private Sub OnShowUserProfileTip(ByVal sender As Object, ByVal e As EventArgs) Handles UserProfileTipButton.Click
+    Private Sub OnShowUserProfileTip(ByVal sender As Object, ByVal e As EventArgs) Handles BrowseButton.Click
         DomainTreeBuilder.ShowTipForUserProfile(ReportToolTip, DomainCombo, DomainCombo)
     End Sub
 
-    Private Sub OnShowFolderProfileTip(ByVal sender As Object, ByVal e As System.EventArgs) Handles FolderProfileTipButton.Click
+    Private Sub OnShowFolderProfileTip(ByVal sender As Object, ByVal e As System.EventArgs) Handles ExportButton.Click
 
         ' Uses the same routine as the user-profile tip. Only the third argument differs, which
         ' here is the share-profile combo.

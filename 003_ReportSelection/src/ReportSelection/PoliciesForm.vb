@@ -200,7 +200,7 @@ Friend Class PoliciesForm
         ' The database check depends on the back end: SQLite uses CheckDb, any other back end uses
         ' CheckSQLDBTables.
         SetDataHandler(Me, mResourceCategoryName, Nothing, Nothing)
-        If ADConnectionManager.BackEndDatabase = DatabaseType.SQLLITE Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             MainModule.GObj_DataHandler.CheckDb(".")
         Else
             MainModule.GObj_DataHandler.CheckSQLDBTables(".")
@@ -241,7 +241,7 @@ Friend Class PoliciesForm
         DomainTreeBuilder.GI_ActiveWindows = CShort(DomainTreeBuilder.GI_ActiveWindows + 1)
 
         'Add Domain button and Panel should be visible only if Enumeration Mode is set to ActiveDirectory
-        If ADConnectionManager.EnumerationMode = EnumerationModeInfo.ActiveDirectory Then
+        If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
             AddDomainsButton.Visible = True
             TreeStripPanel.Visible = True
         Else
@@ -662,7 +662,7 @@ ErrorHandler:
         Try
             ' The button is only visible in Active Directory mode, but the mode is checked again
             ' here.
-            If ADConnectionManager.EnumerationMode = EnumerationModeInfo.ActiveDirectory Then
+            If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                 Call ADConnectionManager.GetBindingOptions("", False, Nothing)
                 Call DomainTreeBuilder.RefreshData(System.Windows.Forms.Keys.F5, SourceControl2.SourceControlTreeView)
             Else

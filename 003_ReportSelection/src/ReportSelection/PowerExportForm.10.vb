@@ -38,19 +38,19 @@ Partial Friend Class PowerExportForm
         Dim oNode As TreeNode
         Dim sTableResName As String = String.Empty
 
-        If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSAccess Then
+        If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             Cn = CreateObject("ADODB.Connection")
             OpenDBConnection = SELLETOCommon.mGlob.OpenConnection(Cn, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
-        ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSSQL Then
+        ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             OpenDBConnection = DomainTreeBuilder.OpenDBConnectionEx(Cn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             sTableResName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
 
         If OpenDBConnection = True Then
-            If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSAccess Then
+            If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 Rs = CreateObject("ADODB.Recordset")
                 OpenRS = SELLETOCommon.mGlob.OpenRecordSet(Rs, "Select * from tblScheduledReports", Cn, SELLETOCommon.mGlob.CursorTypeEnum.adOpenForwardOnly, SELLETOCommon.mGlob.LockTypeEnum.adLockReadOnly, SELLETOCommon.mGlob.CursorLocationEnum.adUseClient)
-            ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSSQL Then
+            ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 ' The table name is built from the SQL table prefix, then the resource name, then
                 ' the table, all in one bracketed identifier; sTableResName is set only on the SQL
                 ' Server path.
@@ -69,14 +69,14 @@ Partial Friend Class PowerExportForm
                     Rs.MoveNext()
                 Loop
 
-                If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSAccess Then
+                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     SELLETOCommon.mGlob.CloseRecordset(Rs, True)
                 Else
                     DomainTreeBuilder.CloseRecordsetEx(Rs)
                 End If
             End If
 
-            If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSAccess Then
+            If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 SELLETOCommon.mGlob.CloseConnection(Cn)
             Else
                 DomainTreeBuilder.CloseDBConnectionEx(Cn)
@@ -252,7 +252,7 @@ Partial Friend Class PowerExportForm
 
         displaytabname = DomainTreeBuilder.GetInternalTabNameFromDisplayTabName(sSTab)
 
-        If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSAccess Then
+        If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             Cn = CreateObject("ADODB.Connection")
             ' Quotes turns the tab name into a quoted SQL literal for the STab filter.
             Query = "Select * from tblSchedules where [STab] = " & DomainTreeBuilder.Quotes(displaytabname)
@@ -261,7 +261,7 @@ Partial Friend Class PowerExportForm
                 Rs = CreateObject("ADODB.Recordset")
                 openrs = SELLETOCommon.mGlob.OpenRecordSet(Rs, Query, Cn, SELLETOCommon.mGlob.CursorTypeEnum.adOpenForwardOnly, SELLETOCommon.mGlob.LockTypeEnum.adLockReadOnly, SELLETOCommon.mGlob.CursorLocationEnum.adUseClient)
             End If
-        ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSSQL Then
+        ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             ProductVerName = String.Empty
 
             ProductVerName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
@@ -297,14 +297,14 @@ Partial Friend Class PowerExportForm
                     Rs.MoveNext()
                 Loop
 
-                If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSAccess Then
+                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     SELLETOCommon.mGlob.CloseRecordset(Rs, True)
                 Else
                     DomainTreeBuilder.CloseRecordsetEx(Rs)
                 End If
             End If
 
-            If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSAccess Then
+            If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 SELLETOCommon.mGlob.CloseConnection(Cn)
             Else
                 DomainTreeBuilder.CloseDBConnectionEx(Cn)
@@ -395,7 +395,7 @@ ErrorHandler:
 
         ConfigureGridColumns(grid, False)
 
-        If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSAccess Then
+        If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             Cn = CreateObject("ADODB.Connection")
 
             Query = "Select * from tblSchedules where [STab] = " & DomainTreeBuilder.Quotes(displaytabname)
@@ -405,7 +405,7 @@ ErrorHandler:
                 Rs = CreateObject("ADODB.Recordset")
                 openrs = SELLETOCommon.mGlob.OpenRecordSet(Rs, Query, Cn, SELLETOCommon.mGlob.CursorTypeEnum.adOpenForwardOnly, SELLETOCommon.mGlob.LockTypeEnum.adLockReadOnly, SELLETOCommon.mGlob.CursorLocationEnum.adUseClient)
             End If
-        ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSSQL Then
+        ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             Dim ProductVerName As String
             ProductVerName = ""
 
@@ -436,14 +436,14 @@ ErrorHandler:
                     Rs.MoveNext()
                 Loop
 
-                If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSAccess Then
+                If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     SELLETOCommon.mGlob.CloseRecordset(Rs, True)
                 Else
                     DomainTreeBuilder.CloseRecordsetEx(Rs)
                 End If
             End If
 
-            If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSAccess Then
+            If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 SELLETOCommon.mGlob.CloseConnection(Cn)
             Else
                 DomainTreeBuilder.CloseDBConnectionEx(Cn)

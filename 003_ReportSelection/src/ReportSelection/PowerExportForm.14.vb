@@ -27,10 +27,10 @@ Partial Friend Class PowerExportForm
         strRep = Strings.Left(strRep, Len(strRep) - 1)
         ' Only the SQL Server branch sets a table prefix. Access uses none. Any other backend
         ' leaves blnFlag False, so nothing is deleted.
-        If ADConnectionManager.BackEndDatabase = BackDbType.eMSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             colDBObj = CreateObject("ADODB.Connection")
             blnFlag = OpenConnection(colDBObj, DbName("TempScheduleInfo"))
-        ElseIf ADConnectionManager.BackEndDatabase = BackDbType.eMsSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             blnFlag = DomainTreeBuilder.OpenDBConnectionEx(colDBObj, SingleSQLDbName("TempScheduleInfo"))
             strTblName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
@@ -70,7 +70,7 @@ Partial Friend Class PowerExportForm
                 End If
             End If
             ' The connection is closed with the helper that matches the backend it was opened for.
-            If ADConnectionManager.BackEndDatabase = BackDbType.eMSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 CloseConnection(colDBObj)
             Else
                 DomainTreeBuilder.CloseDBConnectionEx(colDBObj)

@@ -134,20 +134,20 @@ Partial Friend Class PowerExportForm
         ' match the backend that opened it. With any other backend, connected stays False and
         ' nothing is loaded. The table prefix is used only for SQL Server and stays empty for
         ' Access.
-        If BackEndDatabase = ADConnectionManager.eBackEndDatabase.MSAccess Then
+        If BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             connection = CreateObject("ADODB.Connection")
             connected = OpenConnection(connection, GObj_DataHandler.DbName("TempScheduleInfo"))
-        ElseIf BackEndDatabase = ADConnectionManager.eBackEndDatabase.MSSQLServer Then
+        ElseIf BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             connected = DomainTreeBuilder.OpenDBConnectionEx(connection, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             tablePrefix = GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
 
         sql = "Select * from [" & GetSQLTablesName() & tablePrefix & "tblSharedFoldersList] where [ReportID] = " & DomainTreeBuilder.Quotes(reportId)
         If connected Then
-            If BackEndDatabase = ADConnectionManager.eBackEndDatabase.MSAccess Then
+            If BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 recordset = CreateObject("ADODB.Recordset")
                 recordsetOpened = OpenRecordSet(recordset, sql, connection)
-            ElseIf BackEndDatabase = ADConnectionManager.eBackEndDatabase.MSSQLServer Then
+            ElseIf BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 recordsetOpened = OpenRecordsetEx(connection, recordset, sql)
             End If
             If recordsetOpened Then
@@ -220,14 +220,14 @@ Partial Friend Class PowerExportForm
                     folderList.Items(LCase(folderPath)).Checked = True
                     recordset.MoveNext()
                 Loop
-                If BackEndDatabase = ADConnectionManager.eBackEndDatabase.MSAccess Then
+                If BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     CloseRecordset(recordset)
                 Else
                     DomainTreeBuilder.CloseRecordsetEx(recordset)
                 End If
             End If
 
-            If BackEndDatabase = ADConnectionManager.eBackEndDatabase.MSAccess Then
+            If BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 CloseConnection(connection)
             Else
                 DomainTreeBuilder.CloseDBConnectionEx(connection)

@@ -19,23 +19,23 @@ Partial Friend Class PowerExportForm
 		Dim Test As Boolean
 		Try
 			m_DomainNameUserName = New List(Of ARKWECommon.DomainUserNameandPasswordInfo)
-			If ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+			If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 				m_cn = CreateObject("ADODB.Connection")
 				CnStatus = mGlob.OpenConnection(m_cn, GObj_DataHandler.DbName("TempScheduleInfo"))
-			ElseIf ADConnectionManager.BackEndDatabase = eADConnectionManager.SQL Then
+			ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
 				CnStatus = DomainTreeBuilder.OpenDBConnectionEx(m_cn, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
 				TempScheduleInfo = GObj_DataHandler.GetTableResName("TempScheduleInfo")
 			End If
 			Dim Obj_Enumerator As New WelraTor.Enumerator
 			If CnStatus Then
 				'Open Cn Started
-				If ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+				If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 					m_rs = CreateObject("ADODB.Recordset")
 					' 3 is adUseClient. A client-side cursor gives a real RecordCount, and the
 					' ReDim below depends on it. A server-side cursor can report -1.
 					m_rs.CursorLocation = 3
 					rsStatus = mGlob.OpenRecordSet(m_rs, "Select * from [tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(p_Action) & " And [Enum Object Type] = " & DomainTreeBuilder.Quotes("Reports-Enumeration-Shares"), m_cn)
-				ElseIf ADConnectionManager.BackEndDatabase = eADConnectionManager.SQL Then
+				ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
 					' The client cursor is needed here too, so that RecordCount is valid for
 					' sizing HostArr.
 					rsStatus = DomainTreeBuilder.OpenRecordsetEx_WithLocation(m_cn, m_rs, "Select * from [" & ADConnectionManager.GetSQLTablesName & TempScheduleInfo & "tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(p_Action) & " And [Enum Object Type] = " & DomainTreeBuilder.Quotes("Reports-Enumeration-Shares"), DomainTreeBuilder.CursorLocation.adUseClient)
@@ -48,9 +48,9 @@ Partial Friend Class PowerExportForm
 						GObj_DataHandler.GStr_Resource = "Reports"
 						GObj_DataHandler.GStr_Tab = "Reports-Enumeration-Shares"
 						Obj_Enumerator.GObj_DataHandler = GObj_DataHandler
-						If ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+						If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 							GObj_DataHandler.CheckDb("Enumerator")
-						ElseIf ADConnectionManager.BackEndDatabase = eADConnectionManager.SQL Then
+						ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
 							GObj_DataHandler.CheckSQLDBTables("Enumerator")
 						End If
 						' HostArr is only sized when rows exist. With no rows the loop below never
@@ -82,14 +82,14 @@ Partial Friend Class PowerExportForm
 						m_DomainNameUserName.Add(tempDomainNameUserName)
 						m_rs.MoveNext()
 					Loop
-					If ARKWECommon.ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+					If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 						ARKWECommon.mGlob.CloseRecordset(m_rs)
 					Else
 						DomainTreeBuilder.CloseRecordsetEx(m_rs)
 					End If
 				End If
 				'Open Cn End
-				If ARKWECommon.ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+				If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 					ARKWECommon.mGlob.CloseConnection(m_cn)
 				Else
 					DomainTreeBuilder.CloseDBConnectionEx(m_cn)
@@ -122,17 +122,17 @@ Partial Friend Class PowerExportForm
 		strHostList = BuildHostList(p_strActName)
 		If DomainTreeBuilder.ISEmpty(strHostList) = False Then
 			'Open Cn Started
-			If ARKWECommon.ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+			If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 				cn = CreateObject("ADODB.Connection")
 				CnStatus = mGlob.OpenConnection(cn, DBfilename)
-			ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = eADConnectionManager.SQL Then
+			ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
 				CnStatus = DomainTreeBuilder.OpenDBConnectionEx(cn, DBfilename)
 			End If
 			If CnStatus Then
-				If ARKWECommon.ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+				If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 					rs = CreateObject("ADODB.Recordset")
 					status = mGlob.OpenRecordSet(rs, "Select * from [tblShares] where [Server Name] in " & strHostList, cn)
-				ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = eADConnectionManager.SQL Then
+				ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
 					status = mGlob.OpenRecordsetEx(cn, rs, "Select * from [" & ADConnectionManager.GetSQLTablesName() & tblResName & "tblShares] where [Server Name] in " & strHostList)
 				End If
 				If status = True Then
@@ -141,13 +141,13 @@ Partial Friend Class PowerExportForm
 						AddSharedFolderItem(lvwFolders, LCase(rs.Fields("Share Path").Value), DicFolderList, rs.Fields("DomainName").value)
 						rs.MoveNext()
 					Loop
-					If ARKWECommon.ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+					If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 						ARKWECommon.mGlob.CloseRecordset(rs)
 					Else
 						DomainTreeBuilder.CloseRecordsetEx(rs)
 					End If
 				End If
-				If ARKWECommon.ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+				If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 					ARKWECommon.mGlob.CloseConnection(cn)
 				Else
 					DomainTreeBuilder.CloseDBConnectionEx(cn)
@@ -166,21 +166,21 @@ Partial Friend Class PowerExportForm
 		Dim rsStatus As Boolean = False
 		Dim tblResName As String = String.Empty
 		
-		If ARKWECommon.ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+		If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 			cnConnection = CreateObject("ADODB.Connection")
 			cnStatus = mGlob.OpenConnection(cnConnection, GObj_DataHandler.DbName("TempScheduleInfo"))
-		ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = eADConnectionManager.SQL Then
+		ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
 			cnStatus = DomainTreeBuilder.OpenDBConnectionEx(cnConnection, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
 			tblResName = GObj_DataHandler.GetTableResName("TempScheduleInfo")
 		End If
 		
 		If cnStatus = True Then
-			If ARKWECommon.ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+			If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 				rsObjects = CreateObject("ADODB.Recordset")
 				' Unlike LoadComputerDomains, this reads every host row for the report, whatever
 				' its Enum Object Type.
 				rsStatus = mGlob.OpenRecordSet(rsObjects, "Select * from [tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(ReportName), cnConnection)
-			ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = eADConnectionManager.SQL Then
+			ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
 				rsStatus = mGlob.OpenRecordsetEx(cnConnection, rsObjects, "Select * from [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(ReportName))
 			End If
 			If rsStatus = True Then
@@ -196,13 +196,13 @@ Partial Friend Class PowerExportForm
 					FinalValue = FinalValue & DomainTreeBuilder.Quotes("\\" & tempName) & ","
 					rsObjects.MoveNext()
 				Loop
-				If ARKWECommon.ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+				If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 					ARKWECommon.mGlob.CloseRecordset(rsObjects)
 				Else
 					DomainTreeBuilder.CloseRecordsetEx(rsObjects)
 				End If
 			End If
-			If ARKWECommon.ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+			If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 				ARKWECommon.mGlob.CloseConnection(cnConnection)
 			Else
 				DomainTreeBuilder.CloseDBConnectionEx(cnConnection)
@@ -330,23 +330,23 @@ Partial Friend Class PowerExportForm
 		' With no items this exits before the delete below, so rows already saved for the report
 		' are left as they were.
 		If TempListView.Items.Count = 0 Then Exit Sub
-		If ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+		If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 			cn = CreateObject("ADODB.Connection")
 			' Existing rows for this ReportID are deleted first, so saving again replaces the
 			' folder list instead of duplicating it.
 			DomainTreeBuilder.Zap("tblSharedFoldersList", Dbname, "[ReportID] = " & DomainTreeBuilder.Quotes(p_SchedName))
 			CnStatus = mGlob.OpenConnection(cn, Dbname)
-		ElseIf ADConnectionManager.BackEndDatabase = eADConnectionManager.SQL Then
+		ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
 			DomainTreeBuilder.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & tblResName & "tblSharedFoldersList]", Dbname, "[ReportID] = " & DomainTreeBuilder.Quotes(p_SchedName))
 			CnStatus = DomainTreeBuilder.OpenDBConnectionEx(cn, Dbname)
 		End If
 		If CnStatus Then
-			If ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+			If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 				rs = CreateObject("ADODB.Recordset")
 				' The 1=2 filter matches no rows. It opens an empty recordset with the table's
 				' columns, ready for AddNew.
 				status = mGlob.OpenRecordSet(rs, "Select * from [tblSharedFoldersList] where 1=2", cn, 0, 3)
-			ElseIf ADConnectionManager.BackEndDatabase = eADConnectionManager.SQL Then
+			ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
 				status = mGlob.OpenRecordsetEx(cn, rs, "Select * from [" & ADConnectionManager.GetSQLTablesName() & tblResName & "tblSharedFoldersList] where 1=2")
 			End If
 			If status = True Then
@@ -375,13 +375,13 @@ Partial Friend Class PowerExportForm
 					rs.Fields("DomainName").Value = strDomainName
 					rs.Update()
 				Next 
-				If ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+				If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 					ARKWECommon.mGlob.CloseRecordset(rs)
 				Else
 					DomainTreeBuilder.CloseRecordsetEx(rs)
 				End If
 			End If
-			If ADConnectionManager.BackEndDatabase = eADConnectionManager.MSAccess Then
+			If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 				ARKWECommon.mGlob.CloseConnection(cn)
 			Else
 				DomainTreeBuilder.CloseDBConnectionEx(cn)

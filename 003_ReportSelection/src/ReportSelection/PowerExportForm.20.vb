@@ -400,10 +400,10 @@ ErrorHandler:
         On Error Resume Next
 
         'Create the connection object and open the schedules database
-        If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSACCESS Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             objConnectionObject = CreateObject("ADODB.Connection")
             blnConnectionOpened = OpenConnection(objConnectionObject, GObj_DataHandler.DbName("TempScheduleInfo"))
-        ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             blnConnectionOpened = OpenDBConnectionEx(objConnectionObject, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             ' Only SQL Server uses a table resource name, which is put together with the prefix
             ' from GetSQLTablesName when the query is built.
@@ -412,14 +412,14 @@ ErrorHandler:
 
         If blnConnectionOpened Then
 
-            If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 'Open the schedule recordset
                 objMainRecordset = CreateObject("ADODB.Recordset")
                 blnRecordSetOpened = _
                     OpenRecordSet(objMainRecordset, _
                                   "Select * from [tblScheduledReports]", objConnectionObject, CursorTypeEnum.adOpenForwardOnly, _
                                   LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSSQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 blnRecordSetOpened = OpenRecordsetEx(objConnectionObject, objMainRecordset, "Select * from [" & ADConnectionManager.GetSQLTablesName() & strDatabaseTableName & "tblScheduledReports]")
             End If
 
@@ -461,7 +461,7 @@ ErrorHandler:
                 Loop
 
                 'Close the recordset
-                If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSACCESS Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     ' The recordset and connection are closed with the helpers that match the
                     ' backend that opened them.
                     Call CloseRecordset(objMainRecordset, True)
@@ -471,7 +471,7 @@ ErrorHandler:
             End If
 
             'Close the schedules connection object
-            If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 Call CloseConnection(objConnectionObject)
             Else
                 CloseDBConnectionEx(objConnectionObject)
@@ -491,7 +491,7 @@ ErrorHandler:
         Call UpdateScheduleLabel()
     End Sub
 
-    Private Sub OnReportTreeChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles UDWeek.ValueChanged
+    Private Sub OnReportTreeChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles WeekIntervalUpDown.ValueChanged
         Call UpdateScheduleLabel()
     End Sub
 

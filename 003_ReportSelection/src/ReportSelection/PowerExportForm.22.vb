@@ -26,11 +26,11 @@ Partial Friend Class PowerExportForm
         bRecordsPresent = False
         Try
             Cursor.Current = Cursors.WaitCursor
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBMS.MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 'Open Connection
                 objAdoDBConnection = CreateObject("ADODB.Connection")
                 bOpenConn = OpenConnection(objAdoDBConnection, GObj_DataHandler.DbName("TempScheduleInfo"))
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBMS.MSSQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 bOpenConn = DomainTreeBuilder.OpenDBConnectionEx(objAdoDBConnection, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
                 strNamePrefix = GObj_DataHandler.GetTableResName("TempScheduleInfo")
             End If
@@ -39,11 +39,11 @@ Partial Friend Class PowerExportForm
             ' read.
             SQLStr = "Select distinct * from [" & ADConnectionManager.GetSQLTablesName & strNamePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(objSelectedReportName) & " And [Enum Object Type] = " & DomainTreeBuilder.Quotes(objSelectedEnumObjectType)
             If bOpenConn = True Then
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBMS.MSACCESS Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     'Open RecordSet
                     oRs = CreateObject("ADODB.Recordset")
                     bOpenRecSet = OpenRecordSet(oRs, SQLStr, objAdoDBConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBMS.MSSQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                     bOpenRecSet = OpenRecordsetEx(objAdoDBConnection, oRs, SQLStr)
                 End If
                 If bOpenRecSet = True Then
@@ -65,13 +65,13 @@ Partial Friend Class PowerExportForm
                     Loop
                     ' Each recordset and connection is closed with the helper that matches the
                     ' backend that opened it.
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBMS.MSACCESS Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         CloseRecordset(oRs)
                     Else
                         DomainTreeBuilder.CloseRecordsetEx(oRs)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBMS.MSACCESS Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     ' Close the database connection
                     CloseConnection(objAdoDBConnection)
                 Else
@@ -133,7 +133,7 @@ Partial Friend Class PowerExportForm
         cmdNext.Enabled = (lvwSelectedAccounts.Items.Count > 0)
     End Sub
 
-    Private Sub ShowAccountEntryTip(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles cmdAccountTip.Click
+    Private Sub ShowAccountEntryTip(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles RemoveServerButton.Click
         ShowBalloonTip("Enter user or group account names for which you" & vbNewLine & "would like to view permissions on files/folders. " & vbNewLine & vbNewLine & "Example. " & vbNewLine & "For Builtin account, BUILTIN\Administrators" & vbNewLine & "For domain account, <Domain Name>\<Account Name>" & vbNewLine & "For WellKnown SID, <Account Name>" & vbNewLine & "For Local account, <Server Name>\<Account Name>", ReportTitleTextBox, "Specify User/Group Accounts", ToolTipIcon.Info)
         ShowBalloonTip("Enter user or group account names for which you" & vbNewLine & "would like to view permissions on files/folders. " & vbNewLine & vbNewLine & "Example. " & vbNewLine & "For Builtin account, BUILTIN\Administrators" & vbNewLine & "For domain account, <Domain Name>\<Account Name>" & vbNewLine & "For WellKnown SID, <Account Name>" & vbNewLine & "For Local account, <Server Name>\<Account Name>", ReportTitleTextBox, "Specify User/Group Accounts", ToolTipIcon.Info)
     End Sub
@@ -204,7 +204,7 @@ Partial Friend Class PowerExportForm
         End Try
     End Sub
 
-    Private Sub CreateAccountProfileClick(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles cmdCreateAccountProf.Click
+    Private Sub CreateAccountProfileClick(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles RefreshButton.Click
         DomainTreeBuilder.CreateAccountProfile(FrequencyComboBox)
     End Sub
 
@@ -286,7 +286,7 @@ Partial Friend Class PowerExportForm
         Dim strReportdName As String = String.Empty
 
         Try
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBMS.MSACCESS Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 'Open Connection
                 objAdoDBConnection = CreateObject("ADODB.Connection")
                 bOpenConn = OpenConnection(objAdoDBConnection, GObj_DataHandler.DbName("TempScheduleInfo"))
@@ -300,7 +300,7 @@ Partial Friend Class PowerExportForm
                 ' recordset. The delete and the insert below are separate statements, so if the
                 ' insert fails, no row is left for this report and object type.
                 objAdoDBConnection.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strNamePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(strReportdName) & " and [Enum Object Type] = " & DomainTreeBuilder.Quotes(objSelectedEnumObjectType), , CShort(128))
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBMS.MSACCESS Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     'Open RecordSet
                     oRs = CreateObject("ADODB.Recordset")
                     ' The "where 1=2" filter matches no rows. It opens an empty, updatable
@@ -319,14 +319,14 @@ Partial Friend Class PowerExportForm
                     oRs("HostOption") = 3
                     oRs("ProfileName") = strActiveProfile
                     oRs.Update()
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBMS.MSACCESS Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         'Close Recordset
                         CloseRecordset(oRs)
                     Else
                         DomainTreeBuilder.CloseRecordsetEx(oRs)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBMS.MSACCESS Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     ' Close the database connection
                     CloseConnection(objAdoDBConnection)
                 Else

@@ -54,10 +54,10 @@ Partial Friend Class PowerExportForm
         Execute = False
         RecAffected = False
         Dim TableName As String = String.Empty
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDBType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             Conn = CreateObject("ADODB.Connection")
             Execute = mGlob.OpenConnection(Conn, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
-        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDBType.MSSqlServer Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             Execute = DomainTreeBuilder.OpenDBConnectionEx(Conn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             TableName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
@@ -74,13 +74,13 @@ Partial Friend Class PowerExportForm
                 ReportData = ReportName
                 server = String.Empty
                 SelectedDC.TryGetValue(selDC, server)
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDBType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     Rs = CreateObject("ADODB.Recordset")
                     ' "where 1=2" opens an empty recordset that carries only the table's columns
                     ' and is used just to AddNew one row. The recordset is opened and closed again
                     ' for every host.
                     RecAffected = mGlob.OpenRecordSet(Rs, "Select * from tblHostsListForObjectEnum where 1=2", Conn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDBType.MSSqlServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                     RecAffected = mGlob.OpenRecordsetEx(Conn, Rs, "Select * from [" & ADConnectionManager.GetSQLTablesName() & TableName & "tblHostsListForObjectEnum] where 1=2")
                 End If
 
@@ -96,7 +96,7 @@ Partial Friend Class PowerExportForm
                     ' rows go back to SelectedDC and "WKC" rows to SelectedWk.
                     Rs("ProfileName") = "DC"
                     Rs.Update()
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDBType.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         mGlob.CloseRecordset(Rs, True)
                     Else
                         DomainTreeBuilder.CloseRecordsetEx(Rs)
@@ -107,10 +107,10 @@ Partial Friend Class PowerExportForm
             For Each selworkgroup In SelectedWk.Keys
                 workgrp = String.Empty
                 SelectedWk.TryGetValue(selworkgroup, workgrp)
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDBType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     Rs = CreateObject("ADODB.Recordset")
                     RecAffected = mGlob.OpenRecordSet(Rs, "Select * from tblHostsListForObjectEnum where 1=2", Conn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDBType.MSSqlServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                     RecAffected = mGlob.OpenRecordsetEx(Conn, Rs, "Select * from [" & ADConnectionManager.GetSQLTablesName() & TableName & "tblHostsListForObjectEnum] where 1=2")
                 End If
 
@@ -122,7 +122,7 @@ Partial Friend Class PowerExportForm
                     Rs("HostOption") = 0
                     Rs("ProfileName") = "WKC"
                     Rs.Update()
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDBType.MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         mGlob.CloseRecordset(Rs, True)
                     Else
                         DomainTreeBuilder.CloseRecordsetEx(Rs)
@@ -132,7 +132,7 @@ Partial Friend Class PowerExportForm
             Next
             ' The connection is closed only inside this branch, since it is in use only when
             ' Execute is true.
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(Conn)
             Else
                 DomainTreeBuilder.CloseDBConnectionEx(Conn)
@@ -156,10 +156,10 @@ Partial Friend Class PowerExportForm
         Dim strsql As String
         Dim TableName As String = String.Empty
         System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDBType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             Conn = CreateObject("ADODB.Connection")
             Connected = mGlob.OpenConnection(Conn, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
-        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDBType.MSSqlServer Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             Connected = DomainTreeBuilder.OpenDBConnectionEx(Conn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             TableName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
@@ -172,10 +172,10 @@ Partial Friend Class PowerExportForm
         strsql = "Select * from [" & ADConnectionManager.GetSQLTablesName() & TableName & "tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(data)
         If Connected Then
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 rs = CreateObject("ADODB.Recordset")
                 RecAffected = mGlob.OpenRecordSet(rs, strsql, Conn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDBType.MSSqlServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 RecAffected = mGlob.OpenRecordsetEx(Conn, rs, strsql)
             End If
             If RecAffected Then
@@ -202,13 +202,13 @@ Partial Friend Class PowerExportForm
                     End If
                     rs.MoveNext()
                 End While
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDBType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(rs, True)
                 Else
                     DomainTreeBuilder.CloseRecordsetEx(rs)
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(Conn)
             Else
                 DomainTreeBuilder.CloseDBConnectionEx(Conn)
@@ -303,11 +303,11 @@ Partial Friend Class PowerExportForm
         End If
     End Sub
 
-    Private Sub OnFormLoad(ByVal sender As Object, ByVal e As EventArgs) Handles crq.Click
+    Private Sub OnFormLoad(ByVal sender As Object, ByVal e As EventArgs) Handles ExecuteButton.Click
 
-        ' Runs on crq.Click. The domain tree is filled only in the Based_On_AD enumeration mode;
+        ' Runs on ExecuteButton.Click. The domain tree is filled only in the Based_On_AD enumeration mode;
         ' otherwise the tree is left as it is.
-        If ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.EnumerationModeEnum.Based_On_AD Then
+        If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
             Dim ADserverName As String = ""
             ' check for the credential
             ADConnectionManager.GetBindingOptions(ADserverName, False)

@@ -287,7 +287,7 @@ Namespace ReportSelection
                 WriteToLog(Err.Number, Err.Description, "ARKWE-Main-frmPowerExport", "cmdEditUserProf_Click")
             End Try
         End Sub
-        Private Sub OnResetClick(eventSender As Object, eventArgs As EventArgs) Handles ResetAccountsButton.Click
+        Private Sub OnResetClick(eventSender As Object, eventArgs As EventArgs) Handles InfoButton.Click
             Try
                 If lvwSelectedAccounts.Items.Count > 0 Then
                     lvwSelectedAccounts.Items.Clear()
@@ -301,17 +301,17 @@ Namespace ReportSelection
                 If Not gTaskSettings.Mode = "Create" Then
                     If (gTaskSettings.ScheduledReportCategory = ReportCategory.BuiltinReportCategory_PERMISSIONS_REPORTS) Then
 
-                        DomainTreeBuilder.LoadAccountsListForScanProfilePowerExport(lvwSelectedAccounts, Trim(TxtTaskName.Text), tvwReports.SelectedNode.Name, IIf(ADConnectionManager.BackEndDatabase = eBackEndDatabase.MSAccess, GObj_DataHandler.DbName("TempScheduleInfo"), GObj_DataHandler.SingleSQLDbName("TempScheduleInfo")), GObj_DataHandler.GetTableResName("TempScheduleInfo"))
+                        DomainTreeBuilder.LoadAccountsListForScanProfilePowerExport(lvwSelectedAccounts, Trim(TxtTaskName.Text), tvwReports.SelectedNode.Name, IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, GObj_DataHandler.DbName("TempScheduleInfo"), GObj_DataHandler.SingleSQLDbName("TempScheduleInfo")), GObj_DataHandler.GetTableResName("TempScheduleInfo"))
                     End If
                 End If
             Catch exp As Exception
                 WriteToLog(Err.Number, Err.Description, "ARKWE-Main-frmPowerExport", "cmdReset_Click")
             End Try
         End Sub
-        Private Sub ShowUserProfileTip(eventSender As Object, eventArgs As EventArgs) Handles UserProfileTipButton.Click
+        Private Sub ShowUserProfileTip(eventSender As Object, eventArgs As EventArgs) Handles UpButton.Click
             DomainTreeBuilder.ShowTipForUserProfile(HelpToolTip2, ReportTypeComboBox, ReportTypeComboBox)
         End Sub
-        Private Sub ShowShareProfileTip(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles ShareProfileTipButton.Click
+        Private Sub ShowShareProfileTip(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles SaveButton.Click
             DomainTreeBuilder.ShowTipForUserProfile(HelpToolTip2, ReportTypeComboBox, ReportFormatComboBox)
         End Sub
         Private Sub OnSavedShareProfileChanged(eventSender As Object, eventArgs As EventArgs) Handles ReportFormatComboBox.SelectedIndexChanged

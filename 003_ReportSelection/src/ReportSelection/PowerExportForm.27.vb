@@ -78,7 +78,7 @@ Partial Friend Class PowerExportForm
 
     End Function
 
-    Private Sub SyncEnabledWithCheckBox(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles crx.CheckedChanged
+    Private Sub SyncEnabledWithCheckBox(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DefaultOptionRadio.CheckedChanged
         ' The button's enabled state depends only on DefaultOptionRadio; the checkbox state is not
         ' read here.
         ErrorDetailsButton.Enabled = CBool(IIf(DefaultOptionRadio.Checked, True, False))

@@ -130,7 +130,7 @@ Partial Friend Class PowerExportForm
     Private Sub OnSettingsChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cboday.SelectedIndexChanged
         UpdateScheduleLabel()
     End Sub
-    Private Sub OnRefreshRequested(ByVal sender As Object, ByVal e As System.EventArgs) Handles cboWeek.SelectedIndexChanged
+    Private Sub OnRefreshRequested(ByVal sender As Object, ByVal e As System.EventArgs) Handles WeekOrdinalCombo.SelectedIndexChanged
         UpdateScheduleLabel()
     End Sub
     Private Sub OnReportCategoryChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cboReportCategory.SelectedIndexChanged
@@ -260,14 +260,14 @@ Partial Friend Class PowerExportForm
             LoadHostList(tvwReports.SelectedNode.Name, "Reports-Enumeration-UserGroups")
             ' IIf is an ordinary function, so both DbName and SingleSQLDbName run on every call.
             ' Only the result for the current back-end database is passed on.
-            PopulateHostListView(lvwAccountsList, tvwReports.SelectedNode.Name, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DatabaseType.msAC, GObj_DataHandler.DbName("Enumerator"), GObj_DataHandler.SingleSQLDbName("Enumerator")))
+            PopulateHostListView(lvwAccountsList, tvwReports.SelectedNode.Name, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, GObj_DataHandler.DbName("Enumerator"), GObj_DataHandler.SingleSQLDbName("Enumerator")))
         ElseIf WeeklyOptionRadio.Checked Then
             ' The profile placeholder entry is skipped, so nothing is loaded until a real profile
             ' is chosen.
             If IntervalComboBox2.SelectedItem.ToString() <> "--Select a Profile--" Then
                 DomainTreeBuilder.GetComputerListView(IntervalComboBox2.SelectedItem.ToString(), Arrselected)
                 ComputerList = New List(Of String)()
-                SelectHostsForProfile(Arrselected, "Reports-Enumeration-UserGroups", IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DatabaseType.msAC, GObj_DataHandler.DbName("Enumerator"), GObj_DataHandler.SingleSQLDbName("Enumerator")), ComputerList, GObj_DataHandler.GetTableResName("Enumerator"))
+                SelectHostsForProfile(Arrselected, "Reports-Enumeration-UserGroups", IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, GObj_DataHandler.DbName("Enumerator"), GObj_DataHandler.SingleSQLDbName("Enumerator")), ComputerList, GObj_DataHandler.GetTableResName("Enumerator"))
                 If ComputerList.Count > 0 Then
                     ' The selected accounts are cleared only when the profile yields at least one
                     ' host. An empty result keeps the earlier selection.
@@ -275,7 +275,7 @@ Partial Friend Class PowerExportForm
                     PrepareHostsForEnumeration(ComputerList)
                 End If
 
-                Me.BuildAccountTypeFilter(lvwAccountsList, Arrselected, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.DatabaseType.msAC, GObj_DataHandler.DbName("Enumerator"), GObj_DataHandler.SingleSQLDbName("Enumerator")))
+                Me.BuildAccountTypeFilter(lvwAccountsList, Arrselected, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, GObj_DataHandler.DbName("Enumerator"), GObj_DataHandler.SingleSQLDbName("Enumerator")))
 
 
             End If

@@ -53,12 +53,12 @@ Partial Friend Class PowerExportForm
         ' Access97 uses an ADODB connection to the TempScheduleInfo database. SQL uses
         ' DomainTreeBuilder's connection and a table name prefix. Any other back end opens
         ' nothing, so no node is checked.
-        If ADConnectionManager.BackEndDatabase = eBackEndDatabase.Access97 Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             connection = CreateObject("ADODB.Connection")
             connected = OpenConnection(connection, GObj_DataHandler.DbName("TempScheduleInfo"))
 
             recordset = CreateObject("ADODB.Recordset")
-        ElseIf ADConnectionManager.BackEndDatabase = eBackEndDatabase.SQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             connected = DomainTreeBuilder.OpenDBConnectionEx(connection, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             tablePrefix = GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
@@ -82,7 +82,7 @@ Partial Friend Class PowerExportForm
             Next
 
             ' The connection is closed by the routine that matches the back end that opened it.
-            If ADConnectionManager.BackEndDatabase = eBackEndDatabase.Access97 Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 CloseConnection(connection)
             Else
                 DomainTreeBuilder.CloseDBConnectionEx(connection)

@@ -113,13 +113,13 @@ Partial Friend Class PowerExportForm
 
                 ' sSource stays empty for any backend other than Access or SQL Server. A new
                 ' backend database is requested only for SQL Server with IgnoreOpenExistingDB.
-                If ADConnectionManager.BackEndDatabase = BackEndDb.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     sSource = "MDB"
-                ElseIf ADConnectionManager.BackEndDatabase = BackEndDb.MSSqlServer Then
+                ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                     sSource = "SQL"
 
 
-                    If ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.IgnoreOpenExistingDB Then
+                    If ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.MultipleDB Then
                         bCreateNewBackEndDB = True
                     Else
                         bCreateNewBackEndDB = False
@@ -128,10 +128,10 @@ Partial Friend Class PowerExportForm
                 End If
 
                 ' iEnumerationMode keeps its default of 0 when the mode is neither ADSI nor LAPI.
-                If ADConnectionManager.EnumerationMode = DomainEnumerationMode.ADSI Then
-                    iEnumerationMode = DomainEnumerationMode.ADSI
-                ElseIf ADConnectionManager.EnumerationMode = DomainEnumerationMode.LAPI Then
-                    iEnumerationMode = DomainEnumerationMode.LAPI
+                If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
+                    iEnumerationMode = mGlob.ServerEnumeration.ActiveDirectory
+                ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
+                    iEnumerationMode = mGlob.ServerEnumeration.BrowserService
                 End If
 
                 ' Both branches make the same CheckandCreateTaskSettings call; only the message

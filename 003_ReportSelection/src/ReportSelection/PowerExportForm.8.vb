@@ -167,7 +167,7 @@ Partial Friend Class PowerExportForm
                     databaseType = "MDB"
                 ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = 1 Then
                     databaseType = "SQL"
-                    If ARKWECommon.ADConnectionManager.SQLDatabaseCreation = ARKWECommon.mGlob.SQLDatabaseCreation.dbcCOMMON Then
+                    If ARKWECommon.ADConnectionManager.SQLDatabaseCreation = ARKWECommon.mGlob.SQLDatabaseCreation.SingleDB Then
                         isCommonDatabase = True
                     Else
                         isCommonDatabase = False

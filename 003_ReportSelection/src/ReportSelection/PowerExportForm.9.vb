@@ -114,7 +114,7 @@ Partial Friend Class PowerExportForm
                     lAccessType = "MDB"
                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                     lAccessType = "SQL"
-                    If ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.SQLDatabaseCreationSeparate Then
+                    If ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.MultipleDB Then
                         SQLDatabaseCreation = True
                     Else
                         SQLDatabaseCreation = False

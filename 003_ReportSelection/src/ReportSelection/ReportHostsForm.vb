@@ -122,18 +122,18 @@ errorHandel:
 
         ' With a backend other than Access or SQL Server, bServerFlag stays False. Nothing is
         ' read, but the grid is still reshaped below.
-        If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             Cn1 = CreateObject("ADODB.Connection")
             bServerFlag = mGlob.OpenConnection(Cn1, DBname)
-        ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             bServerFlag = DomainTreeBuilder.OpenDBConnectionEx(Cn1, DBname)
         End If
 
         If bServerFlag Then
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 rs1 = CreateObject("ADODB.Recordset")
                 RecFlag1 = mGlob.OpenRecordSet(rs1, SqlSel, Cn1, mGlob.CursorTypeEnum.adOpenDynamic, mGlob.LockTypeEnum.adLockPessimistic, mGlob.CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 RecFlag1 = mGlob.OpenRecordsetEx(Cn1, rs1, SqlSel)
             End If
 
@@ -184,7 +184,7 @@ errorHandel:
                                         SqlSel = "Select * from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblDomainSummaryHostsList] where DomainName = " & DomainTreeBuilder.Quotes(WorkgroupName) & " and [TaskName]=" & DomainTreeBuilder.Quotes(taskname)
                                     End If
 
-                                    If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+                                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                                         rs = CreateObject("ADODB.Recordset")
                                         RecFlag = mGlob.OpenRecordSet(rs, SqlSel, Cn1, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
                                     Else
@@ -203,7 +203,7 @@ errorHandel:
                                             flxHosts.Rows(flxHosts.RowCount - 1).Cells(1).Value = ServerName
                                             rs.MoveNext()
                                         Loop
-                                        If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+                                        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                                             mGlob.CloseRecordset(rs, True)
                                         Else
                                             DomainTreeBuilder.CloseRecordsetEx(rs)
@@ -224,7 +224,7 @@ errorHandel:
                     End If
                     rs1.MoveNext()
                 Loop
-                If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(rs1, True)
                 Else
                     DomainTreeBuilder.CloseRecordsetEx(rs1)
@@ -232,7 +232,7 @@ errorHandel:
             End If
             ' Recordsets and connections are closed by the same backend-specific helper family
             ' that opened them.
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(Cn1)
             Else
                 DomainTreeBuilder.CloseDBConnectionEx(Cn1)
@@ -306,13 +306,13 @@ errorHandel:
         End If
 
         '---For SMT-- Used temp table in case of schedule reports
-        If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             If gblnIsForSchdule = True Then
                 UsedModel = MainModule.GObj_DataHandler.DbName("TempScheduleInfo")
             Else
                 UsedModel = MainModule.GObj_DataHandler.DbName("Schedule")
             End If
-        ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             If gblnIsForSchdule = True Then
                 UsedModel = MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo")
                 strTableName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
@@ -423,18 +423,18 @@ errorHandel:
             SqlSel = "Select [Account Name] from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblAccountsList] where [ReportID] = " & DomainTreeBuilder.Quotes(Rid)
         End If
 
-        If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             Cn1 = CreateObject("ADODB.Connection")
             bServerFlag = mGlob.OpenConnection(Cn1, DBname)
-        ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             bServerFlag = DomainTreeBuilder.OpenDBConnectionEx(Cn1, DBname)
         End If
 
         If bServerFlag Then
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 rs1 = CreateObject("ADODB.Recordset")
                 RecFlag1 = mGlob.OpenRecordSet(rs1, SqlSel, Cn1, mGlob.CursorTypeEnum.adOpenDynamic, mGlob.LockTypeEnum.adLockPessimistic, mGlob.CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 RecFlag1 = mGlob.OpenRecordsetEx(Cn1, rs1, SqlSel)
             End If
             If RecFlag1 Then
@@ -443,14 +443,14 @@ errorHandel:
                     flxHosts.Rows(flxHosts.RowCount - 1).Cells(0).Value = rs1("Account Name").Value
                     rs1.MoveNext()
                 Loop
-                If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(rs1, True)
                 Else
                     DomainTreeBuilder.CloseRecordsetEx(rs1)
                 End If
             End If
 
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(Cn1)
             Else
                 DomainTreeBuilder.CloseDBConnectionEx(Cn1)
@@ -477,18 +477,18 @@ errorHandel:
         Else
             SqlSel = "Select [Folder Path],[Folder Level], [Include subFolders] from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblSharedFoldersList] where [ReportID] = " & DomainTreeBuilder.Quotes(Rid)
         End If
-        If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             Cn1 = CreateObject("ADODB.Connection")
             bServerFlag = mGlob.OpenConnection(Cn1, DBname)
-        ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             bServerFlag = DomainTreeBuilder.OpenDBConnectionEx(Cn1, DBname)
         End If
 
         If bServerFlag Then
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 rs1 = CreateObject("ADODB.Recordset")
                 RecFlag1 = mGlob.OpenRecordSet(rs1, SqlSel, Cn1, mGlob.CursorTypeEnum.adOpenDynamic, mGlob.LockTypeEnum.adLockPessimistic, mGlob.CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 RecFlag1 = mGlob.OpenRecordsetEx(Cn1, rs1, SqlSel)
             End If
             If RecFlag1 Then
@@ -514,13 +514,13 @@ errorHandel:
 
                     rs1.MoveNext()
                 Loop
-                If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(rs1, True)
                 Else
                     DomainTreeBuilder.CloseRecordsetEx(rs1)
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(Cn1)
             Else
                 DomainTreeBuilder.CloseDBConnectionEx(Cn1)

@@ -62,7 +62,7 @@ Partial Friend Class ReportWizardForm
             End If
 
             If _selectionInfo.ReportCategory = "Users and Groups" Or _selectionInfo.ReportCategory = "Domains" Then
-                ADConnectionManager.BackEndDatabase = clsEnums.ReportDatabase.None
+                ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
             End If
         ElseIf optDomServers1.Checked Then
             _domainCheckedCount = 0 : _childCheckedCount = 0
@@ -85,7 +85,7 @@ Partial Friend Class ReportWizardForm
                     Else
                         ' Server mode stores the domain name plus the two credential outputs of
                         ' GetUserNamePasswordForDomain, in the same slot index.
-                        If ADConnectionManager.EnumerationMode = clsEnums.DatabaseEnumerationMode.Server Then
+                        If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                             _domainCheckedCount = _domainCheckedCount + 1
                             ReDim Preserve GobjArrDomainNew(_domainCheckedCount), varHostConUN(_domainCheckedCount), varHostConPwd(_domainCheckedCount)
                             strDomKey = "" : strUserName = ""
@@ -103,7 +103,7 @@ Partial Friend Class ReportWizardForm
                             ADConnectionManager.GetUserNamePasswordForDomain(oDomainNode.Text, strDomKey, strUserName)
                             varHostConUN(_domainCheckedCount - 1) = strDomKey
                             varHostConPwd(_domainCheckedCount - 1) = strUserName
-                        ElseIf ADConnectionManager.EnumerationMode = clsEnums.DatabaseEnumerationMode.Domain Then
+                        ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                             dictDomainMchCollection = New Dictionary(Of String, String)
                             ADConnectionManager.ShowStatusForAllDomains(oDomainNode.Text, dictDomainMchCollection)
                             ' From here on the machines are read from DomainMachines, not from the
@@ -183,7 +183,7 @@ Partial Friend Class ReportWizardForm
             End If
 
             ' In Domain mode, only the list this report actually uses is passed to ADTableZap.
-            If ADConnectionManager.EnumerationMode = clsEnums.DatabaseEnumerationMode.Domain And Not (_selectionInfo.ReportKey = "Report1" Or _selectionInfo.ReportKey = "Report4") Then
+            If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory And Not (_selectionInfo.ReportKey = "Report1" Or _selectionInfo.ReportKey = "Report4") Then
                 If _selectionInfo.ReportKey = "Report2" Or _selectionInfo.ReportKey = "Report3" Or _
                     _selectionInfo.ReportKey = "Report5" Or _selectionInfo.ReportKey = "Report6" Or _
                     _selectionInfo.ReportKey = "Report7" Then
@@ -191,7 +191,7 @@ Partial Friend Class ReportWizardForm
                 Else
                     ADTableZap(varDomCol)
                 End If
-            ElseIf ADConnectionManager.EnumerationMode = clsEnums.DatabaseEnumerationMode.Domain And (_selectionInfo.ReportKey = "Report1" Or _selectionInfo.ReportKey = "Report4") Then
+            ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory And (_selectionInfo.ReportKey = "Report1" Or _selectionInfo.ReportKey = "Report4") Then
                 ADTableZap(GobjArrDomainNew)
             End If
         Else
@@ -202,7 +202,7 @@ Partial Friend Class ReportWizardForm
 
             Do Until oDomainNode Is Nothing
                 If _isOnlyDomainReport = False Then
-                    If ADConnectionManager.EnumerationMode = clsEnums.DatabaseEnumerationMode.Server Then
+                    If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                         _domainCheckedCount = _domainCheckedCount + 1 : ReDim Preserve GobjArrDomainNew(_domainCheckedCount)
                         GobjArrDomainNew(_domainCheckedCount - 1) = oDomainNode.Text
                         ReDim Preserve varHostConUN(_domainCheckedCount), varHostConPwd(_domainCheckedCount)
@@ -216,7 +216,7 @@ Partial Friend Class ReportWizardForm
                         ADConnectionManager.GetUserNamePasswordForDomain(oDomainNode.Text, strUserName, strPassWord)
                         varHostConUN(_domainCheckedCount - 1) = strUserName
                         varHostConPwd(_domainCheckedCount - 1) = strPassWord
-                    ElseIf ADConnectionManager.EnumerationMode = clsEnums.DatabaseEnumerationMode.Domain Then
+                    ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                         dictDomainMchCollection = New Dictionary(Of String, String)
                         ADConnectionManager.ShowStatusForAllDomains(oDomainNode.Text, dictDomainMchCollection)
                         dictDomainMchCollection = ADConnectionManager.DomainMachines
@@ -238,7 +238,7 @@ Partial Friend Class ReportWizardForm
                         Next
                     End If
                 Else
-                    If ADConnectionManager.EnumerationMode = clsEnums.DatabaseEnumerationMode.Server Then
+                    If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                         _domainCheckedCount = _domainCheckedCount + 1 : ReDim Preserve GobjArrDomainNew(_domainCheckedCount)
                         GobjArrDomainNew(_domainCheckedCount - 1) = oDomainNode.Text
                         ReDim Preserve varHostConUN(_domainCheckedCount), varHostConPwd(_domainCheckedCount)
@@ -252,7 +252,7 @@ Partial Friend Class ReportWizardForm
                         ADConnectionManager.GetUserNamePasswordForDomain(oDomainNode.Text, strUserName, strPassWord)
                         varHostConUN(_domainCheckedCount - 1) = strUserName
                         varHostConPwd(_domainCheckedCount - 1) = strPassWord
-                    ElseIf ADConnectionManager.EnumerationMode = clsEnums.DatabaseEnumerationMode.Domain Then
+                    ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                         If _selectionInfo.ReportKey = "Report1" Or _selectionInfo.ReportKey = "Report4" Then
                             _domainCheckedCount = _domainCheckedCount + 1 : ReDim Preserve GobjArrDomainNew(_domainCheckedCount)
                             GobjArrDomainNew(_domainCheckedCount - 1) = oDomainNode.Text
@@ -266,12 +266,12 @@ Partial Friend Class ReportWizardForm
                 oDomainNode = oDomainNode.NextNode
             Loop
 
-            If ADConnectionManager.EnumerationMode = clsEnums.DatabaseEnumerationMode.Server Then
+            If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                 ' In Server mode, a list goes to ADTableZap only when it holds at least one entry.
                 If _domainCheckedCount > 0 Then ADTableZap(GobjArrDomainNew)
                 If _childCheckedCount > 0 Then ADTableZap(varDomCol)
-            ElseIf ADConnectionManager.EnumerationMode = clsEnums.DatabaseEnumerationMode.Domain Then
-                If ADConnectionManager.EnumerationMode = clsEnums.DatabaseEnumerationMode.Domain And Not (_selectionInfo.ReportKey = "Report1" Or _selectionInfo.ReportKey = "Report4") Then
+            ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
+                If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory And Not (_selectionInfo.ReportKey = "Report1" Or _selectionInfo.ReportKey = "Report4") Then
                     If _selectionInfo.ReportKey = "Report2" Or _selectionInfo.ReportKey = "Report3" Or _
                         _selectionInfo.ReportKey = "Report5" Or _selectionInfo.ReportKey = "Report6" Or _
                         _selectionInfo.ReportKey = "Report7" Then
@@ -279,7 +279,7 @@ Partial Friend Class ReportWizardForm
                     Else
                         ADTableZap(varDomCol)
                     End If
-                ElseIf ADConnectionManager.EnumerationMode = clsEnums.DatabaseEnumerationMode.Domain And (_selectionInfo.ReportKey = "Report1" Or _selectionInfo.ReportKey = "Report4") Then
+                ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory And (_selectionInfo.ReportKey = "Report1" Or _selectionInfo.ReportKey = "Report4") Then
                     ADTableZap(GobjArrDomainNew)
                 End If
             End If

@@ -43,7 +43,7 @@ Namespace ReportSelection
 
                             ' Unlike the checked-tree branch below, every mode other than
                             ' ActiveDirectory takes the Else path here.
-                            If ADConnectionManager.EnumerationMode = Enumeration.ActiveDirectory Then
+                            If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                                 Call ADConnectionManager.GetBindingOptions(strDomainName, False, Nothing)
                                 Call ADConnectionManager.GetUserNamePasswordForDomain(strDomainName, strUserName, strPassword)
                                 listSelectedDomains.Add(New With {.DomainName = strDomainName, _
@@ -101,7 +101,7 @@ Namespace ReportSelection
                         TnodeReference = tvwReference.FirstNode
                         '   check domain or host, add if only checked
                         If tvwReference.Checked = True AndAlso tvwReference.ImageKey <> "domainerror" Then
-                            If ADConnectionManager.EnumerationMode = Enumeration.ActiveDirectory Then
+                            If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
 
                                 _domainCheckedCount = _domainCheckedCount + 1
                                 ' Get a domain controller name and credentials for use in enumeration of domains
@@ -114,7 +114,7 @@ Namespace ReportSelection
 
                                 strUserName = "" : strPassword = ""
 
-                            ElseIf ADConnectionManager.EnumerationMode = Enumeration.NonActiveDirectory Then
+                            ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                                 dictDomainServers = New System.Collections.Generic.Dictionary(Of String, String)
                                 ADConnectionManager.ShowStatusForAllDomains(strDomainName, dictDomainServers)
                                 dictDomainServers = ADConnectionManager.DomainMachines
@@ -156,7 +156,7 @@ Namespace ReportSelection
 
                 Else
                     '   Get all computers of the selected scan profile.
-                    If (ADConnectionManager.BackEndDatabase = BackEndType.ListFiles) And _
+                    If (ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) And _
                        ((_selectionInfo.ReportCategory = "Users and Groups") Or _
                         (_selectionInfo.ReportCategory = "Domains")) Then
                         ' For these two categories a ListFiles backend is swapped for the backup
@@ -204,7 +204,7 @@ Namespace ReportSelection
                     For Each tvwNode In tvwReference.Nodes
                         If tvwNode.Checked And Not tvwNode.ImageKey = "domainerror" Then
                             If tvwNode.Tag = "server" Or tvwNode.Tag = "DC" Then
-                                If ADConnectionManager.EnumerationMode = Enumeration.ActiveDirectory Then
+                                If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                                     Call ADConnectionManager.GetBindingOptions(strDomainName, False, Nothing)
                                 End If
                                 strUserName = "" : strPassword = ""
@@ -617,7 +617,7 @@ Namespace ReportSelection
                 ' ListFiles uses an ADO connection to the Schedule database. Other backends use
                 ' the SQL database, with the table name prefixed. The 128 is adExecuteNoRecords,
                 ' since the insert returns no rows.
-                If ADConnectionManager.BackEndDatabase = BackEndType.ListFiles Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     objConnection = CreateObject("ADODB.Connection")
                     If mGlob.OpenConnection(objConnection, MainModule.GObj_DataHandler.DbName("Schedule")) Then
                         objConnection.Execute("insert into tbltCustomList (ReportID,NodeText,NodeTag) values (" & _

@@ -87,7 +87,7 @@ Partial Friend Class ReportWizardForm
             End If
             ' This runs on both the check and the uncheck event. The Enumerate button shows only
             ' in multi-domain mode and is enabled only while optDomServers1 is checked.
-            If ARKWECommon.ADConnectionManager.EnumerationMode = ARKWECommon.ADConnectionManager.EnumerationType.MultipleDomainServers Then
+            If ARKWECommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                 EnumerateButton.Visible = True
                 If optDomServers1.Checked Then
                     EnumerateButton.Enabled = True

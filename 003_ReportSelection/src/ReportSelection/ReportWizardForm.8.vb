@@ -85,7 +85,7 @@ Partial Friend Class ReportWizardForm
                 ' For these two categories the back end is set to Unknown only while ADTableZap
                 ' runs, then restored from BackEndDatabaseBackUp. ADTableZap catches its own
                 ' errors, so the restore is still reached when saving fails.
-                ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Unknown
+                ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
             End If
             Call ADTableZap(varServer)
             If _selectionInfo.ReportCategory = "Users and Groups" Or _selectionInfo.ReportCategory = "Domains" Then
@@ -141,7 +141,7 @@ Partial Friend Class ReportWizardForm
         Dim varcollComps As List(Of String)
 
         Try
-            If ADConnectionManager.EnumerationMode = mGlob.enumMode.Targeystring Then
+            If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
 
                 '----------------START get domain list from scan profile and load domain servers
                 varLocalDomain = New Object
@@ -171,13 +171,13 @@ Partial Friend Class ReportWizardForm
                 'transfer all results to database
 
                 If _selectionInfo.ReportCategory = "Users and Groups" Or _selectionInfo.ReportCategory = "Domains" Then
-                    ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Unknown
+                    ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
                 End If
                 Call ADTableZap(varDomain)
                 If _selectionInfo.ReportCategory = "Users and Groups" Or _selectionInfo.ReportCategory = "Domains" Then
                     ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseBackUp
                 End If
-            ElseIf ADConnectionManager.EnumerationMode = mGlob.enumMode.AdObject Then
+            ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                 ' Report1 and Report4 only need domain names, so no computers or credentials are
                 ' collected for them.
                 If _selectionInfo.ReportKey = "Report1" Or _selectionInfo.ReportKey = "Report4" Then
@@ -197,7 +197,7 @@ Partial Friend Class ReportWizardForm
                     'transfer all results to database
 
                     If _selectionInfo.ReportCategory = "Users and Groups" Or _selectionInfo.ReportCategory = "Domains" Then
-                        ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Unknown
+                        ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
                     End If
                     Call ADTableZap(varDomain)
                     If _selectionInfo.ReportCategory = "Users and Groups" Or _selectionInfo.ReportCategory = "Domains" Then
@@ -260,7 +260,7 @@ Partial Friend Class ReportWizardForm
 
                     'transfer all results to database
                     If _selectionInfo.ReportCategory = "Users and Groups" Or _selectionInfo.ReportCategory = "Domains" Then
-                        ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Unknown
+                        ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
                     End If
                     ' The list saved here is the one built from GetComputerListView, not
                     ' varServer.
@@ -383,7 +383,7 @@ Partial Friend Class ReportWizardForm
 
     End Sub
 
-    Private Sub AddDomainClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles clx.Click
+    Private Sub AddDomainClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles EnumerateButton.Click
         Try
             Dim varDC As String = ""
             ' An empty domain name is passed by reference to GetBindingOptions.

@@ -227,19 +227,19 @@ ErrHandler:
         End Try
     End Sub
 
-    Private Sub ShowComputerProfileTip(ByVal e As System.Object, ByVal o As System.EventArgs) Handles ProfileInfoButton.Click
+    Private Sub ShowComputerProfileTip(ByVal e As System.Object, ByVal o As System.EventArgs) Handles RefreshButton.Click
         DomainTreeBuilder.ShowTipForComputerProfile(FieldToolTip, SavedProfilesComboBox, SavedProfilesComboBox)
 
     End Sub
 
-    Private Sub EnableCancelButton(ByVal e As System.Object, ByVal o As System.EventArgs) Handles FirstOptionButton.CheckedChanged
+    Private Sub EnableCancelButton(ByVal e As System.Object, ByVal o As System.EventArgs) Handles DefaultOption.CheckedChanged
         ' Either option changing enables Cancel; nothing in this form disables it again.
         cmdCancel.Enabled = True
 
 
     End Sub
 
-    Private Sub EnableCancelOnClick(ByVal e As System.Object, ByVal o As System.EventArgs) Handles SecondOptionButton.CheckedChanged
+    Private Sub EnableCancelOnClick(ByVal e As System.Object, ByVal o As System.EventArgs) Handles CriteriaOption.CheckedChanged
         cmdCancel.Enabled = True
 
     End Sub

@@ -125,11 +125,11 @@ Partial Friend Class ReportWizardForm
             _isCancelled2 = False
             optDomServers0.Checked = True
             WriteToLog(Err.Number, "", "ARKWE-Main-frmBRWizard", "frmBRWizard_Load")
-            If ADConnectionManager.BackEndDatabase = eDatabase.edbJetEngine Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 WriteToLog(Err.Number, "", "ARKWE-Main-frmBRWizard", "frmBRWizard_Load")
                 MainModule.GObj_DataHandler.CheckDb("Reports")
                 WriteToLog(Err.Number, "", "ARKWE-Main-frmBRWizard", "frmBRWizard_Load")
-            ElseIf ADConnectionManager.BackEndDatabase = eDatabase.edbSQLEngine Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 MainModule.GObj_DataHandler.CheckSQLDBTables("Reports")
             End If
             WriteToLog(Err.Number, "", "ARKWE-Main-frmBRWizard", "frmBRWizard_Load")
@@ -171,9 +171,9 @@ Partial Friend Class ReportWizardForm
             cmdCancel.Text = "&Next"
             cmdOK.Enabled = False
             cmdCancel.Enabled = False
-            If ADConnectionManager.BackEndDatabase = eDatabase.edbJetEngine Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 MainModule.GObj_DataHandler.CheckDb("Enumerator")
-            ElseIf ADConnectionManager.BackEndDatabase = eDatabase.edbSQLEngine Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 MainModule.GObj_DataHandler.CheckSQLDBTables("Enumerator")
             End If
             _currentDomain = "."
@@ -184,14 +184,14 @@ Partial Friend Class ReportWizardForm
                 Me.Text = "Built-in Reports Wizard" & " (" & _selectionInfo.ReportName & ")"
                 ' Profiles are loaded from the backup backend only when the current one is Jet and
                 ' the category is one of these two.
-                If (ADConnectionManager.BackEndDatabase = eDatabase.edbJetEngine) And (_selectionInfo.ReportCategory = "Users and Groups" Or _selectionInfo.ReportCategory = "Domains") Then
+                If (ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) And (_selectionInfo.ReportCategory = "Users and Groups" Or _selectionInfo.ReportCategory = "Domains") Then
                     ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseBackUp
                 End If
                 DomainTreeBuilder.LoadSavedProfiles(SavedProfilesComboBox)
                 ' For these two categories the backend always ends as Jet, whatever it was before
                 ' the swap above.
                 If _selectionInfo.ReportCategory = "Users and Groups" Or _selectionInfo.ReportCategory = "Domains" Then
-                    ADConnectionManager.BackEndDatabase = eDatabase.edbJetEngine
+                    ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
                 End If
                 Call HandleNextStep(cmdCancel, New System.EventArgs())
             Else
@@ -199,12 +199,12 @@ Partial Friend Class ReportWizardForm
                 fraGroupsList.Visible = False
                 fraCriteria.Visible = False
                 fraReportSelection.Visible = True
-                If ADConnectionManager.BackEndDatabase = eDatabase.edbJetEngine And (_selectionInfo.ReportCategory = "Users and Groups" Or _selectionInfo.ReportCategory = "Domains") Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB And (_selectionInfo.ReportCategory = "Users and Groups" Or _selectionInfo.ReportCategory = "Domains") Then
                     ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseBackUp
                 End If
                 DomainTreeBuilder.LoadSavedProfiles(SavedProfilesComboBox)
                 If _selectionInfo.ReportCategory = "Users and Groups" Or _selectionInfo.ReportCategory = "Domains" Then
-                    ADConnectionManager.BackEndDatabase = eDatabase.edbJetEngine
+                    ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
                 End If
                 LoadReportsForCategory(_selectionInfo.ReportCategory)
                 tvwBuiltinReports.ExpandAll()

@@ -280,7 +280,7 @@ ErrHandler:
                 rptdblocation = "MainDB"
             End If
 
-            If ADConnectionManager.EnumerationMode = ADConnectionManager.EnumerationModes.NativeNT Then
+            If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                 Dim cmpservername As String
                 cmpservername = "Select * from [" & ADConnectionManager.GetSQLTablesName & rptdblocation & "tblServers] where DomainName = " & Quotes(GStrDomain) & " And [Host Name] = " & Quotes(servername)
 
@@ -288,7 +288,7 @@ ErrHandler:
                     MsgBox("The specified host was not found in the '" & GStrDomain & "' domain", MsgBoxStyle.Exclamation, "ARKWE")
                     Exit Function
                 End If
-            ElseIf ADConnectionManager.EnumerationMode = ADConnectionManager.EnumerationModes.ActiveDirectory Then
+            ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                 Dim cmpservername As String
                 cmpservername = "Select * from [" & ADConnectionManager.GetSQLTablesName & rptdblocation & "tblADServers] where DomainName = " & Quotes(GStrDomain) & " And [Host Name] = " & Quotes(servername)
 
@@ -545,7 +545,7 @@ ErrHandler:
                     If ADConnectionManager.BackEndDatabase = 1 Then
                         dbrptname = "MainDB"
                     End If
-                    If ADConnectionManager.EnumerationMode = ADConnectionManager.EnumerationModes.NativeNT Then
+                    If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
 
                         Dim strchkserver As String
                         strchkserver = "Select * from [" & ADConnectionManager.GetSQLTablesName & dbrptname & "tblServers] where DomainName =" & Quotes(GStrDomain)
@@ -564,7 +564,7 @@ ErrHandler:
                             End If
                         End If
 
-                    ElseIf ADConnectionManager.EnumerationMode = ADConnectionManager.EnumerationModes.ActiveDirectory Then
+                    ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
 
                         ' In AD mode with "entire domain" chosen, the host list is emptied so no
                         ' hand-picked hosts remain on screen.

@@ -212,7 +212,7 @@ Partial Friend Class SystemInfoForm
         SetDataHandler(Me, m_ResourceCategoryName, Nothing, Nothing)
         ' An Access back end is checked with CheckDb, and any other back end with
         ' CheckSQLDBTables.
-        If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.eBackEndDatabase.MSAccess Then
+        If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             GObj_DataHandler.CheckDb(m_ResourceCategoryName)
         Else
             GObj_DataHandler.CheckSQLDBTables(m_ResourceCategoryName)
@@ -266,7 +266,7 @@ Partial Friend Class SystemInfoForm
         Me.Refresh()
 
         'To enable or disable Add Domain button
-        If SELLETOCommon.ADConnectionManager.EnumerationMode = eEnumerationMode.ActiveDirectory Then
+        If SELLETOCommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
             Me.AddDomainButton.Visible = True
             Me.StripPanel.Visible = True
         Else
@@ -425,7 +425,7 @@ Partial Friend Class SystemInfoForm
         Select Case Button.Name
             Case "mnuRefreshDomain", "MnuPopupRefreshDomain"
                 CommonForm = Me
-                RefreshData(eRefreshDataType.eRefreshDomain, AppConstants.SourceControl2.SourceControlTreeView)
+                RefreshData(Keys.F5, AppConstants.SourceControl2.SourceControlTreeView)
                 ' Toolbar icons are enabled only when the grid has rows after the refresh.
                 Call DisableToolBarIcons(GObj_DataHandler.GStr_Resource, tbrTools, IIf(Grd1.Rows.Count > 0, True, False))
                 If Grd1.Rows.Count > 0 Then
@@ -435,7 +435,7 @@ Partial Friend Class SystemInfoForm
                 End If
             Case "mnuRefreshData", "MnuPopupRefresh"
                 CommonForm = Me
-                RefreshData(eRefreshDataType.eRefreshData, AppConstants.SourceControl2.SourceControlNothing)
+                RefreshData(Keys.F5, AppConstants.SourceControl2.SourceControlNothing)
                 Call DisableToolBarIcons(GObj_DataHandler.GStr_Resource, tbrTools, IIf(Grd1.Rows.Count > 0, True, False))
 
             Case "export", "MnuPopupExport"
@@ -641,7 +641,7 @@ ErrHandler:
     Private Sub RefreshButtonEX_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
 
         CommonForm = Me
-        RefreshData(eRefreshDataType.eRefreshDomain, AppConstants.SourceControl2.SourceControlTreeView)
+        RefreshData(Keys.F5, AppConstants.SourceControl2.SourceControlTreeView)
 
     End Sub
 
@@ -699,7 +699,7 @@ ErrHandler:
 
             ' Domains can be added only in Active Directory enumeration mode. Other modes show an
             ' information message instead.
-            If SELLETOCommon.ADConnectionManager.EnumerationMode = SELLETOCommon.eEnumerationMode.ActiveDirectory Then
+            If SELLETOCommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
 
                 'Refresh if the Filter criteria changed
                 Dim objCredential As SELLETOCommon.BindOptions
@@ -707,7 +707,7 @@ ErrHandler:
 
                 CommonForm = Me
 
-                RefreshData(eRefreshDataType.eRefreshDomain, AppConstants.SourceControl2.SourceControlTreeView)
+                RefreshData(Keys.F5, AppConstants.SourceControl2.SourceControlTreeView)
             Else
                 System.Windows.Forms.MessageBox.Show(SELLETOCommon.mGlob.GC_REPLY_APPEND_COMPUTERS_IN_DOMAIN.ToString(), SELLETOCommon.mGlob.PRODUCT_NAME, MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If

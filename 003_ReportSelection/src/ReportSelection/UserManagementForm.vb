@@ -161,7 +161,7 @@ Friend Partial Class UserManagementForm
 
         SetDataHandler(Me, GStr_MainCategory, Nothing, Nothing)
 
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEnd.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             Call GObj_DataHandler.CheckDb(".")
         Else
             GObj_DataHandler.CheckSQLDBTables(".")
@@ -198,7 +198,7 @@ Friend Partial Class UserManagementForm
 
         ' Adding domains by hand is offered only when computers are enumerated through ADSI; the
         ' click handler checks the mode again.
-        If ADConnectionManager.EnumerationMode = ADConnectionManager.EADObjectModel.ADSI Then
+        If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
             Me.AddDomainsButton.Visible = True
             Me.StripPanel.Visible = True
         Else
@@ -470,7 +470,7 @@ ErrorHandler:
 
     Private Sub cmdAddDomain_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles AddDomainsButton.Click
         Try
-            If ADConnectionManager.EnumerationMode = ADConnectionManager.EADObjectModel.ADSI Then
+            If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                 Dim DomainName As String = String.Empty
                 Dim ConnectionStatus As Boolean = False
                 ADConnectionManager.GetBindingOptions(DomainName, ConnectionStatus, Me)

@@ -58,18 +58,6 @@ Namespace My
         <Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows"), _
          Global.System.ComponentModel.EditorBrowsable(Global.System.ComponentModel.EditorBrowsableState.Never)> _
         Friend NotInheritable Class MyWindows
-            Public m_AddHost As Global.Pelvera.Hyper_V.UI.AddHost
-            Public m_DataCollector As Global.Pelvera.Hyper_V.UI.DataCollector
-            Public m_frmAddCounters As Global.Pelvera.Hyper_V.UI.frmAddCounters
-            Public m_HostWindow As Global.Pelvera.Hyper_V.UI.HostWindow
-            Public m_LiveWindow As Global.Pelvera.Hyper_V.UI.LiveWindow
-            Public m_MainWindow As Global.Pelvera.Hyper_V.UI.MainWindow
-            Public m_PerformanceWindow As Global.Pelvera.Hyper_V.UI.PerformanceWindow
-            Public m_Scheduler As Global.Pelvera.Hyper_V.UI.Scheduler
-            Public m_WCounterSelection As Global.Pelvera.Hyper_V.UI.WCounterSelection
-            Public m_WCustomize As Global.Pelvera.Hyper_V.UI.WCustomize
-            Public m_WdomainSelection As Global.Pelvera.Hyper_V.UI.WdomainSelection
-
             ''' <summary>
             ''' Each thread starts with Nothing here and builds its own table, so the constructor
             ''' check below only sees windows created on the same thread.
