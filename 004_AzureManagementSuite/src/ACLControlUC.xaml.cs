@@ -310,7 +310,7 @@ namespace Azure_Management_Suite
                 {
                     objDataHandler.CheckSQLiteDB(ReportCategory);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.SQLServer)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     objDataHandler.CheckSQLDB(ReportCategory);
                 }

@@ -183,7 +183,7 @@ namespace Azure_Management_Suite
                     {
                         dataHandler.CheckSQLiteDB(ReportCategory);
                     }
-                    else if (Azure_Management_Suite_Common.Common.BackEndDatabase == Azure_Management_Suite_Common.Common.DatabaseOption.SQLEXPRESS)
+                    else if (Azure_Management_Suite_Common.Common.BackEndDatabase == Azure_Management_Suite_Common.Common.DatabaseOption.SQL)
                     {
 
                         dataHandler.CheckSQLDB(ReportCategory);
@@ -271,15 +271,15 @@ namespace Azure_Management_Suite
                 gridViewQueryResult.Columns.Clear();
                 if (Azure_Management_Suite_Common.Common.BackEndDatabase == Azure_Management_Suite_Common.Common.DatabaseOption.SQLite)
                 {
-                    Azure_Management_Suite_Common.Common.OpenSQLiteConnection(strDatabaseName, "DisplayValues", ref SQLiteCn);
+                    Azure_Management_Suite_Common.Common.OpenSQLiteConnection(strDatabaseName, "DisplayValues", out SQLiteCn);
                     SQLitecmd = new SQLiteDataAdapter(strqUERY, SQLiteCn);
                     ds = new DataSet();
                     SQLitecmd.Fill(ds, "ResultTable");
 
                 }
-                else if (Azure_Management_Suite_Common.Common.BackEndDatabase == Azure_Management_Suite_Common.Common.DatabaseOption.SQLEXPRESS)
+                else if (Azure_Management_Suite_Common.Common.BackEndDatabase == Azure_Management_Suite_Common.Common.DatabaseOption.SQL)
                 {
-                    Azure_Management_Suite_Common.Common.OpenSQLConnection(strDatabaseName, ref cn, "DisplayValues");
+                    Azure_Management_Suite_Common.Common.OpenSQLConnection(strDatabaseName, out cn, "DisplayValues");
                     cmd = new SqlDataAdapter(strqUERY, cn);
                     ds = new DataSet();
                     cmd.Fill(ds, "ResultTable");
@@ -875,7 +875,7 @@ namespace Azure_Management_Suite
             {
                 if (Azure_Management_Suite_Common.Common.BackEndDatabase == Azure_Management_Suite_Common.Common.DatabaseOption.SQLite)
                 {
-                    Azure_Management_Suite_Common.Common.OpenSQLiteConnection(strDatabasePath, "GetNetworkDetails", ref cn);
+                    Azure_Management_Suite_Common.Common.OpenSQLiteConnection(strDatabasePath, "GetNetworkDetails", out cn);
                     using (SQLiteCommand command = new SQLiteCommand(strCommonQuery, cn))
                     using (SQLiteDataReader reader = command.ExecuteReader())
                         dataTable.Load(reader);
@@ -892,9 +892,9 @@ namespace Azure_Management_Suite
                         }
                     }
                 }
-                else if (Azure_Management_Suite_Common.Common.BackEndDatabase == Azure_Management_Suite_Common.Common.DatabaseOption.SQLEXPRESS)
+                else if (Azure_Management_Suite_Common.Common.BackEndDatabase == Azure_Management_Suite_Common.Common.DatabaseOption.SQL)
                 {
-                    Azure_Management_Suite_Common.Common.OpenSQLConnection(strDatabasePath, ref cnSQL, "GetNetworkDetails");
+                    Azure_Management_Suite_Common.Common.OpenSQLConnection(strDatabasePath, out cnSQL, "GetNetworkDetails");
                     using (SqlCommand command = new SqlCommand(strCommonQuery, cnSQL))
                     using (SqlDataReader reader = command.ExecuteReader())
                         dataTable.Load(reader);
@@ -1094,7 +1094,7 @@ namespace Azure_Management_Suite
             string FilterDeleteQuery = "";
             try
             {
-                blnResult = Azure_Management_Suite_Common.Common.OpenSQLiteConnection(strDatabasePath, "UpdateRecords", ref cn);
+                blnResult = Azure_Management_Suite_Common.Common.OpenSQLiteConnection(strDatabasePath, "UpdateRecords", out cn);
                 if (blnResult == true)
                 {
                     strQuery = "Select * from tblFilter Where RName=" + strQuote(ReportName);
@@ -1153,7 +1153,7 @@ namespace Azure_Management_Suite
 
                 if (Azure_Management_Suite_Common.Common.BackEndDatabase == Azure_Management_Suite_Common.Common.DatabaseOption.SQLite)
                 {
-                    Azure_Management_Suite_Common.Common.OpenSQLiteConnection(strDatabasePath, "GetFilterConditions", ref cn);
+                    Azure_Management_Suite_Common.Common.OpenSQLiteConnection(strDatabasePath, "GetFilterConditions", out cn);
                     strQuery = "Select * from tblFilter Where RName=" + strQuote(ReportName);
                     strQuery += " Order by Sno";
                     SQLiteDataAdapter DA = new SQLiteDataAdapter(strQuery, cn);

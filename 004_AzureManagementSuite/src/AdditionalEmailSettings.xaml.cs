@@ -3,8 +3,6 @@ using System.Security;
 using System.Windows;
 using System.Data.SQLite;
 using Pelvera.Enterprise.Services.Logging;
-using Pelvera.Enterprise.Services.CustomActions;
-using Pelvera.Enterprise.Services.Constants.Logging;
 using Azure_Management_Suite_Common;
 namespace Azure_Management_Suite
 {

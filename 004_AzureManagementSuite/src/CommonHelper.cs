@@ -1,7 +1,3 @@
-using Pelvera.Common.Serialization;
-using Pelvera.AzureManagementSuite.Common;
-using Microsoft.WindowsAPICodePack.Taskbar;
-using Pelvera.AzureManagementSuite;
 using System.Windows;
 
 namespace Azure_Management_Suite

@@ -191,7 +191,7 @@ namespace Azure_Management_Suite
 
                                     // The name of the database to check is fixed here and in the
                                     // Windows branch below.
-                                    if (Common.CheckSQLExistence(sSQLServerName, "SELLETOAzure", Common.AuthenticationMode.SQL, sSQLUserName, sSQLPassword, ref sSQLException))
+                                    if (Common.CheckSQLExistence(sSQLServerName, "ARKWEAzure", Common.AuthenticationMode.SQLAuthentication, sSQLUserName, sSQLPassword, ref sSQLException))
                                     {
                                         mGlob.CheckandCreateDatabaseSettings(sSettingsPath, "SQL", sWindowsAuth, sSQLServerName, sSQLUserName, sIsSingleDB);
 
@@ -202,15 +202,15 @@ namespace Azure_Management_Suite
                                         Common.SQLServerName = sSQLServerName;
                                         Common.SQLServerUserName = sSQLUserName;
                                         Common.SQLServerUserPassword = sSQLPassword;
-                                        Common.CurrentAuthMode = Common.AuthenticationMode.SQL;
+                                        Common.CurrentAuthMode = Common.AuthenticationMode.SQLAuthentication;
 
                                         if (XDatabase.IsChecked == true)
                                         {
-                                            Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.CreateSingleDatabase;
+                                            Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.SingleDB;
                                         }
                                         else
                                         {
-                                            Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.NewDatabase;
+                                            Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.MultipleDB;
                                         }
 
                                         bRetVal = true;
@@ -237,7 +237,7 @@ namespace Azure_Management_Suite
 
                             // The user name and password are passed even for Windows
                             // authentication. Whatever is in the boxes is forwarded unchanged.
-                            if (Common.CheckSQLExistence(sSQLServerName, "SELLETOAzure", Common.AuthenticationMode.Windows, sSQLUserName, sSQLPassword, ref sSQLException))
+                            if (Common.CheckSQLExistence(sSQLServerName, "ARKWEAzure", Common.AuthenticationMode.WindowsAuthentication, sSQLUserName, sSQLPassword, ref sSQLException))
                             {
                                 // In this branch the Common user name and password are left as
                                 // they were. Only the server name and mode change.
@@ -245,15 +245,15 @@ namespace Azure_Management_Suite
 
                                 Common.BackEndDatabase = Common.DatabaseOption.SQL;
                                 Common.SQLServerName = sSQLServerName;
-                                Common.CurrentAuthMode = Common.AuthenticationMode.Windows;
+                                Common.CurrentAuthMode = Common.AuthenticationMode.WindowsAuthentication;
 
                                 if (XDatabase.IsChecked == true)
                                 {
-                                    Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.CreateSingleDatabase;
+                                    Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.SingleDB;
                                 }
                                 else
                                 {
-                                    Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.NewDatabase;
+                                    Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.MultipleDB;
                                 }
 
                                 bRetVal = true;
@@ -479,11 +479,11 @@ namespace Azure_Management_Suite
                     // The tenant name is locked in the editor, so an edit can change the client ID
                     // and the redirect URI.
                     UserConFig.txtTenantName.IsEnabled = false;
-                    UserConFig.txtUserName.Text = SelectedListBoxItem.ClientID;
+                    UserConFig.txtClientID.Text = SelectedListBoxItem.ClientID;
                     UserConFig.txtTenantName.Text = SelectedListBoxItem.TenantName;
-                    UserConFig.txtRedirectURL.Text = SelectedListBoxItem.redirectURI;
+                    UserConFig.txtReturnURI.Text = SelectedListBoxItem.redirectURI;
                     UserConFig.Title = "Edit tenant";
-                    UserConFig.txtHeaderInfo.Text = "Edit Tenant Name, Native Client application Id and Redirect URL of the Client application.";
+                    UserConFig.txtHeader.Text = "Edit Tenant Name, Native Client application Id and Redirect URL of the Client application.";
                     UserConFig.ShowDialog();
 
                     if (UserConFig.DialogResult == true)
@@ -722,13 +722,13 @@ namespace Azure_Management_Suite
                             if (iswindowsAuthentication == "False")
                             {
                                 NEWSQLAuthentication.IsChecked = true;
-                                Common.CurrentAuthMode = Common.AuthenticationMode.SQL;
+                                Common.CurrentAuthMode = Common.AuthenticationMode.SQLAuthentication;
                                 grdAuthentication.IsEnabled = true;
                             }
                             else
                             {
                                 WindowsAuthentication.IsChecked = true;
-                                Common.CurrentAuthMode = Common.AuthenticationMode.Windows;
+                                Common.CurrentAuthMode = Common.AuthenticationMode.WindowsAuthentication;
                                 grdAuthentication.IsEnabled = false;
                             }
 
@@ -747,12 +747,12 @@ namespace Azure_Management_Suite
                             if (IsSingleCRMDB == "False")  // Create a New Database
                             {
                                 XNew.IsChecked = true;
-                                Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.NewDatabase;
+                                Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.MultipleDB;
                             }
                             else  // Have a Single Database
                             {
                                 XDatabase.IsChecked = true;
-                                Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.CreateSingleDatabase;
+                                Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.SingleDB;
                             }
                         }
                         else
@@ -768,12 +768,12 @@ namespace Azure_Management_Suite
                             if (isDBDedicated == "False")
                             {
                                 NEWSQLAuthentication.IsChecked = true;
-                                Common.CurrentAuthMode = Common.AuthenticationMode.SQL;
+                                Common.CurrentAuthMode = Common.AuthenticationMode.SQLAuthentication;
                             }
                             else
                             {
                                 WindowsAuthentication.IsChecked = true;
-                                Common.CurrentAuthMode = Common.AuthenticationMode.Windows;
+                                Common.CurrentAuthMode = Common.AuthenticationMode.WindowsAuthentication;
                             }
 
                             Common.SQLServerName = dr["SQLServerName"].ToString();
@@ -788,12 +788,12 @@ namespace Azure_Management_Suite
                             if (IsSingleCRMDB == "False")  // Create a New Database
                             {
                                 XNew.IsChecked = true;
-                                Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.NewDatabase;
+                                Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.MultipleDB;
                             }
                             else  // Have a Single Database
                             {
                                 XDatabase.IsChecked = true;
-                                Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.CreateSingleDatabase;
+                                Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.SingleDB;
                             }
                         }
                     }

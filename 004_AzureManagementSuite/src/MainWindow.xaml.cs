@@ -13,8 +13,8 @@ namespace Azure_Management_Suite
         /// </summary>
         public MainWindow()
         {
-            // Loads an empty grid from the XAML; the window holds no controls and no logic of its
-            // own.
+            // Hosts the Azure module (AzureUserControl) from the XAML; the window has no logic of
+            // its own.
             InitializeComponent();
         }
     }

@@ -31,6 +31,7 @@ namespace Azure_Management_Suite
         private string strWHERE = "";
         public string ReportCategory;
         public string ReportName;
+        public CostAnalysisInput SelectedDateRange;
         private bool IsLoadedu;
         public string strCommonQuery { get; set; }
         public List<string> lstExportQuery { get; set; }
@@ -596,7 +597,7 @@ namespace Azure_Management_Suite
             {
                 if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
-                    Common.OpenSQLiteConnection(strDatabasePath, "GetNetworkDetails", ref objSQLiteConnection);
+                    Common.OpenSQLiteConnection(strDatabasePath, "GetNetworkDetails", out objSQLiteConnection);
                     if (strTabName1 != null)
                     {
                         string strfield = "";
@@ -628,7 +629,7 @@ namespace Azure_Management_Suite
                 }
                 else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
-                    Common.OpenSQLConnection(strDatabasePath, ref objSQLConnection, "GetNetworkDetails");
+                    Common.OpenSQLConnection(strDatabasePath, out objSQLConnection, "GetNetworkDetails");
                     using (var cmd = new SqlCommand(strCommonQuery, objSQLConnection))
                     {
                         using (var sdr = cmd.ExecuteReader())
@@ -787,7 +788,7 @@ namespace Azure_Management_Suite
                 {
                     FilterToolbar.Visibility = System.Windows.Visibility.Collapsed;
                 }
-                Common.OpenSQLiteConnection(strDatabasePath, "UpdateRecords", ref objSQLiteConnection);
+                Common.OpenSQLiteConnection(strDatabasePath, "UpdateRecords", out objSQLiteConnection);
                 strquery = "Select * from tblFilter Where RName=" + Format(ReportName);
                 if (strTabName != null)
                 {
@@ -1152,6 +1153,7 @@ namespace Azure_Management_Suite
                         objcostanalysis.ReportName = reportname;
                         objcostanalysis.ReportCategory = resourcename;
                         objcostanalysis.DatabaseName = strDatabaseName;
+                        objcostanalysis.SelectedDateRange = SelectedDateRange;
                         await objcostanalysis.CollectReport();
                         strqUERY = objcostanalysis.Query;
                         strFields = objcostanalysis.Fields;
@@ -1312,14 +1314,14 @@ namespace Azure_Management_Suite
 
                 if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
-                    Common.OpenSQLiteConnection(strPath, "DisplayValues", ref teConnection);
+                    Common.OpenSQLiteConnection(strPath, "DisplayValues", out teConnection);
                     sqliteda = new SQLiteDataAdapter(query, teConnection);
                     dss = new DataSet();
                     sqliteda.Fill(dss, "ResultTable");
                 }
                 else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
-                    Common.OpenSQLConnection(strPath, ref cn, "DisplayValues");
+                    Common.OpenSQLConnection(strPath, out cn, "DisplayValues");
                     da = new SqlDataAdapter(query, cn);
                     dss = new DataSet();
                     da.Fill(dss, "ResultTable");
@@ -1741,7 +1743,7 @@ namespace Azure_Management_Suite
             DataTable objData = new DataTable();
             try
             {
-                isExistDB = Common.OpenSQLiteConnection(strDatabasePath, "UpdateRecords", ref objSQLiteConnection);
+                isExistDB = Common.OpenSQLiteConnection(strDatabasePath, "UpdateRecords", out objSQLiteConnection);
                 if (isExistDB)
                 {
                     strquery = "Select * from tblFilter Where RName=" + Format(ReportName);
@@ -1794,7 +1796,7 @@ namespace Azure_Management_Suite
             {
                 if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
-                    Common.OpenSQLiteConnection(strDatabasePath, "GetFilterConditions", ref objSQLiteConnection);
+                    Common.OpenSQLiteConnection(strDatabasePath, "GetFilterConditions", out objSQLiteConnection);
                     strquery = "Select * from tblFilter Where RName=" + Format(ReportName);
                     if (strTabName != null)
                     {

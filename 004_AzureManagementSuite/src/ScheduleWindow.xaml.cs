@@ -1578,16 +1578,16 @@ namespace Azure_Management_Suite
         private void btnAdditionalinfo_Click( object sender, RoutedEventArgs e )
         {
             AdditionalEmailSettings dlgAdditionalInfo = new AdditionalEmailSettings( );
-            dlgAdditionalInfo.toTxt.Text = toTxt.Text;
+            dlgAdditionalInfo.txtToAddress.Text = toTxt.Text;
             dlgAdditionalInfo.ShowDialog( );
             if( (bool) dlgAdditionalInfo.DialogResult )
             {
-                objEmailSettings.FromAddress = dlgAdditionalInfo.fromTxt.Text.Trim( );
-                objEmailSettings.SMTPServer = dlgAdditionalInfo.webProxyTxt.Text.Trim( );
-                objEmailSettings.ToAddress = dlgAdditionalInfo.toTxt.Text.Trim( );
-                objEmailSettings.Subject = dlgAdditionalInfo.subjectTxt.Text.Trim( );
+                objEmailSettings.FromAddress = dlgAdditionalInfo.txtFromAddress.Text.Trim( );
+                objEmailSettings.SMTPServer = dlgAdditionalInfo.txtSMTPName.Text.Trim( );
+                objEmailSettings.ToAddress = dlgAdditionalInfo.txtToAddress.Text.Trim( );
+                objEmailSettings.Subject = dlgAdditionalInfo.txtDisplayName.Text.Trim( );
                 // The body is stored as plain text taken from the rich text document.
-                objEmailSettings.BodyContent = new TextRange( dlgAdditionalInfo.bodyTxt.Document.ContentStart, dlgAdditionalInfo.bodyTxt.Document.ContentEnd ).Text;
+                objEmailSettings.BodyContent = new TextRange( dlgAdditionalInfo.rtbMessage.Document.ContentStart, dlgAdditionalInfo.rtbMessage.Document.ContentEnd ).Text;
                 if(!string.IsNullOrEmpty(objEmailSettings.ToAddress))
                 {
                     toTxt.Text = objEmailSettings.ToAddress;
@@ -1749,10 +1749,10 @@ namespace Azure_Management_Suite
                 objCreateWriteSettingsForScheduleTask.TenantDetails.TenantName = lstItem.TenantName;
                 objCreateWriteSettingsForScheduleTask.TenantDetails.UserName = lstItem.UserName;
                 objCreateWriteSettingsForScheduleTask.DatabaseDetails = new DatabaseInfo();
-                if(Common.BackEndDatabase == Common.DatabaseOption.SQLServer)
+                if(Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     objCreateWriteSettingsForScheduleTask.DatabaseDetails.BackEnd = "SQL";
-                    if( Common.SQLDatabaseCreated == Common.SQLDatabaseCreation.Created )
+                    if( Common.SQLDatabaseCreated == Common.SQLDatabaseCreation.SingleDB )
                     {
                         objCreateWriteSettingsForScheduleTask.DatabaseDetails.IsSingleDatabaseSupported = true;
                     }

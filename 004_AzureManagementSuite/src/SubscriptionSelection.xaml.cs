@@ -13,16 +13,13 @@ using System.Windows.Input;
 using System.Windows.Media.Animation;
 using System.Data.SqlClient;
 using System.Data.OleDb;
-using Pelvera.Common.Serialization;
 using System.Security.Cryptography;
 using System.IO;
 using System.Security;
-using Pelvera.AzureManagementSuite.Common;
 using System.Management;
 using System.Security.Principal;
 using Pelvera.Enterprise.Services;
 using Pelvera.Enterprise.Services.Logging;
-using Pelvera.AzureManagementSuite.ConfigPointDataSetTableAdapters;
 using System.Data.SQLite;
 using System.Windows.Threading;
 using Microsoft.Win32;
@@ -31,7 +28,6 @@ using System.Net.Http.Headers;
 using System.ServiceModel.Description;
 using Microsoft.IdentityModel.Clients.ActiveDirectory;
 using System.Windows.Forms;
-using static Pelvera.AzureManagementSuite.Common.HCSVData;
 using Azure_Management_Suite_Common;
 
 namespace Azure_Management_Suite

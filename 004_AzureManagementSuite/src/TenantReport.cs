@@ -6,7 +6,6 @@ using Microsoft.Azure.Common.Authentication.Models;
 using Microsoft.Azure;
 using Microsoft.Azure.Insights;
 using Microsoft.Azure.Insights.Models;
-using Microsoft.WindowsAPICodePack.Taskbar;
 using Microsoft.IdentityModel.Clients.ActiveDirectory;
 using Microsoft.Azure.Management.Compute;
 using System.Windows.Xps.Packaging;

@@ -4,7 +4,6 @@ using System.Security.Cryptography;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Ink;
-using Pelvera.AzureManagementSuite.Common;
 
 namespace Azure_Management_Suite
 {

@@ -11,6 +11,7 @@ using Azure_Management_Suite_Common;
 using CommonProject;
 using Microsoft.VisualBasic;
 using Pelvera.Enterprise.Services.Logging;
+using Product = Azure_Management_Suite_Common.Product;
 
 namespace AzureSchedule
 {
@@ -531,7 +532,7 @@ namespace AzureSchedule
                     {
                         string strSettingsPath = Product.CurrentPath("Settings", true);
                         string strSQLFile = Path.Combine(strSettingsPath, "SQLServerDetails.xml");
-                        Common.BackEndDatabase = Common.DatabaseOption.SQLServer;
+                        Common.BackEndDatabase = Common.DatabaseOption.SQL;
                         // If the SQL Server details file is missing, the back end is still set to
                         // SQL Server, but the server, user and authentication values are left as
                         // they were.
@@ -550,26 +551,26 @@ namespace AzureSchedule
                                 // other value, including empty, selects Windows authentication.
                                 if (strWindowAuth == "False")
                                 {
-                                    Common.CurrentAuthMode = Common.AuthenticationMode.SQLAuth;
+                                    Common.CurrentAuthMode = Common.AuthenticationMode.SQLAuthentication;
                                 }
                                 else
                                 {
-                                    Common.CurrentAuthMode = Common.AuthenticationMode.Windows;
+                                    Common.CurrentAuthMode = Common.AuthenticationMode.WindowsAuthentication;
                                 }
                                 Common.SQLServerName = setting["SQLServerName"].ToString();
                                 Common.SQLServerUserName = setting["SQLServerUserName"].ToString();
                                 // The password is not read from the XML file. It is looked up by
                                 // the SQL user name.
                                 Common.SQLServerUserPassword = ProfileManagement.GetPasswordForProfile(Common.SQLServerUserName);
-                                // When single-database support is on, the database is marked as
-                                // not yet created. Otherwise it is marked as created.
+                                // When single-database support is on, the one shared database is
+                                // used. Otherwise each machine gets its own database.
                                 if (objDBInfo.IsSingleDatabaseSupported)
                                 {
-                                    Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.NotCreated;
+                                    Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.SingleDB;
                                 }
                                 else
                                 {
-                                    Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.Created;
+                                    Common.SQLDatabaseCreated = Common.SQLDatabaseCreation.MultipleDB;
                                 }
                             }
                         }
@@ -639,7 +640,7 @@ namespace AzureSchedule
                 {
                     objData.CheckSQLiteDB(resourcename);
                 }
-                else if (Common.BackEndDatabase == Common.DatabaseOption.SQLServer)
+                else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
                     objData.CheckSQLDB(resourcename);
                 }

@@ -16,7 +16,7 @@ Partial Public Class Reportswindow
             ' OriginalSource is typed as Object, so Name is resolved at run time; a source without
             ' a Name member throws, and the empty Catch below swallows it.
             If String.Equals(e.OriginalSource.Name.ToString(), "btnConnectDomain", StringComparison.InvariantCultureIgnoreCase) Then
-                autovalidationshow.Visibility = Windows.Visibility.Collapsed
+                autovalidationshow.Visibility = System.Windows.Visibility.Collapsed
                 DomainUserName = txtDomainUsername.Text.Trim
                 Password = txtDomainPassword.Password.Trim
                 Dim ddomain As String = cboDomain.Text
@@ -49,11 +49,11 @@ Partial Public Class Reportswindow
                     Else
                         ' Connection failed: show the message filled in by
                         ' ConnectToDomainWithUpdater.
-                        Me.autovalidationshow.Visibility = Windows.Visibility.Visible
+                        Me.autovalidationshow.Visibility = System.Windows.Visibility.Visible
                         Me.autovalidationshow.Content = errorMessage
                     End If
                 Else
-                    Me.autovalidationshow.Visibility = Windows.Visibility.Visible
+                    Me.autovalidationshow.Visibility = System.Windows.Visibility.Visible
                     Me.autovalidationshow.Content = errorMessage
                 End If
             End If
@@ -124,7 +124,7 @@ Partial Public Class Reportswindow
                     Exit Function
                 End If
 
-                If mGlob.IsValidAccountName(DomainUserName.Trim.ToString()) Then
+                If Hyper_V_Suite_Common.mGlob.IsValidAccountName(DomainUserName.Trim.ToString()) Then
                     ValidateContextDetails = True
                     If Not validationbit Then
                         If String.IsNullOrEmpty(Password.Trim.ToString) Then
@@ -160,7 +160,7 @@ Partial Public Class Reportswindow
     End Sub
 
     Private Sub Add_Hostbtnok(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        Me.SuccessMessageBox.Visibility = Windows.Visibility.Collapsed
+        Me.SuccessMessageBox.Visibility = System.Windows.Visibility.Collapsed
     End Sub
 
     ''' <summary>
@@ -169,7 +169,7 @@ Partial Public Class Reportswindow
     ''' </summary>
     Private Sub btnValidateHost_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Try
-            Me.GrdAutoValidEnter.Visibility = Windows.Visibility.Collapsed
+            Me.GrdAutoValidEnter.Visibility = System.Windows.Visibility.Collapsed
 
             ' Trimmed, so a domain of only spaces becomes empty and CanConnectToDomain rejects it.
             enterdomain = GetDomTxt.Text.Trim
@@ -177,7 +177,7 @@ Partial Public Class Reportswindow
             Password = txtDomPassword.Password.Trim
             validationbit = ChkCurrentUser.IsChecked
             SaveinToFile = ChkSaveCredentials.IsChecked
-            Me.Validatedomalert.Visibility = Windows.Visibility.Visible
+            Me.Validatedomalert.Visibility = System.Windows.Visibility.Visible
             Me.ValidatedomalertText.Text = "Validating Domain " + "'" + enterdomain + "'"
             ' Disabled so the user cannot leave this step while validation runs.
             Me.Previousbutton.IsEnabled = False
@@ -289,7 +289,7 @@ Partial Public Class Reportswindow
             strDomainName = enterdomain
             If validationbit Then
                 uncredssp = True
-                If mGlob.ISEmpty(m_Domain.Name) Then
+                If Hyper_V_Suite_Common.mGlob.ISEmpty(m_Domain.Name) Then
                     ConnectionUser = System.Environment.UserDomainName + "\" + System.Environment.UserName
                 Else
                     ConnectionUser = m_Domain.Name
@@ -328,7 +328,7 @@ Partial Public Class Reportswindow
                 End If
                 ' Connection details go to Settings\ConnectionDetails.xml first; the in-memory
                 ' connection table is updated only if that file write succeeds. secPort is 0 here.
-                If UpdateSettingConnectionDetailsFile(System.IO.Path.Combine(mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strDomainName, secPort, uncredssp, ConnectionUser, ConnectionState, DbStatus) Then
+                If UpdateSettingConnectionDetailsFile(System.IO.Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strDomainName, secPort, uncredssp, ConnectionUser, ConnectionState, DbStatus) Then
                     ADConnectionManager.SaveInConnectionTable(Nothing, strDomainName, sid, secPort, uncredssp, ConnectionUser, ConnectionState, DbStatus, ConnectionPassword, False, AddDomain)
                 End If
             End If
@@ -392,12 +392,12 @@ Partial Public Class Reportswindow
         ' Assumes sender is a StackPanel whose third child is a Button; any other layout throws
         ' InvalidCastException or ArgumentOutOfRangeException.
         Dim btn As Button = CType(CType(sender, StackPanel).Children(2), Button)
-        btn.Visibility = Windows.Visibility.Visible
+        btn.Visibility = System.Windows.Visibility.Visible
     End Sub
 
     Private Sub Folder_MouseLeave(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Dim btn As Button = CType(CType(sender, StackPanel).Children(2), Button)
-        btn.Visibility = Windows.Visibility.Collapsed
+        btn.Visibility = System.Windows.Visibility.Collapsed
     End Sub
 
     Private Sub RefreshDomain_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)

@@ -383,7 +383,7 @@ Partial Public Class DataCollector
     End Function
 
     ''' <summary>
-    ''' Returns True only for a non-empty name that mGlob.IsValidAccountName accepts. Every other
+    ''' Returns True only for a non-empty name that Hyper_V_Suite_Common.mGlob.IsValidAccountName accepts. Every other
     ''' case shows a message and returns False. An exception is logged, and the result stays False.
     ''' </summary>
     Public Function IsValidRunAsName(ByVal strRunAsUserName As String) As Boolean
@@ -396,7 +396,7 @@ Partial Public Class DataCollector
             blnRetValue = False
 
             If Not String.IsNullOrEmpty(strRunAsUserName) Then
-                If mGlob.IsValidAccountName(strRunAsUserName) Then
+                If Hyper_V_Suite_Common.mGlob.IsValidAccountName(strRunAsUserName) Then
                     blnRetValue = True
                     IsValidRunAsName = blnRetValue
                 Else
@@ -409,7 +409,7 @@ Partial Public Class DataCollector
                 MessageBox.Show("Enter a value for 'Run As'.", "SELLETO", MessageBoxButton.OK, MessageBoxImage.Exclamation)
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err().Number, Err().Description, "Hyper-V_Suite-Main-DataCollector", "IsValidRunAsName")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err().Number, Err().Description, "Hyper-V_Suite-Main-DataCollector", "IsValidRunAsName")
         End Try
 
     End Function
@@ -489,7 +489,7 @@ Partial Public Class DataCollector
             End If
 
             strTableName = "[" & ADConnectionManager.GetSQLTablesName() & strBackEndDatabaseType & "tblScheduleInterval" & "]"
-            strCondition = " WHERE [TaskName] = " & mGlob.Quotes(strTaskName)
+            strCondition = " WHERE [TaskName] = " & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName)
 
             ' Backend 0 opens the connection through late-bound ADODB. Backend 1 uses the
             ' OpenDBConnectionEx helper. Any other value opens nothing, and no values are read.
@@ -497,7 +497,7 @@ Partial Public Class DataCollector
                 cn = CreateObject("ADODB.Connection")
                 blnSuccess = mGloblive.OpenConnection(cn, strDatabaseName)
             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                blnSuccess = mGlob.OpenDBConnectionEx(cn, strDatabaseName)
+                blnSuccess = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(cn, strDatabaseName)
             End If
 
             If blnSuccess Then
@@ -506,10 +506,10 @@ Partial Public Class DataCollector
                     rs = CreateObject("ADODB.Recordset")
                     ' The query has no space after FROM. The opening "[" of the table name keeps
                     ' it a separate token.
-                    blnOpenRecordSet = mGlob.OpenRecordSet(rs, "Select [Interval],[Unit],[IsSystemStartup] FROM" & strTableName & strCondition, cn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                    blnOpenRecordSet = ARKWECommon.mGlob.OpenRecordSet(rs, "Select [Interval],[Unit],[IsSystemStartup] FROM" & strTableName & strCondition, cn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
 
                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                    blnOpenRecordSet = mGlob.OpenRecordsetEx(cn, rs, "Select [Interval],[Unit],[IsSystemStartup] FROM" & strTableName & strCondition)
+                    blnOpenRecordSet = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(cn, rs, "Select [Interval],[Unit],[IsSystemStartup] FROM" & strTableName & strCondition)
 
                 End If
 
@@ -528,7 +528,7 @@ Partial Public Class DataCollector
 
 
         Catch ex As Exception
-            mGlob.WriteToLog(Err().Number, ex.Message, "Hyper-V_Suite-Main-DataCollector", "FindScheduleInterval")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err().Number, ex.Message, "Hyper-V_Suite-Main-DataCollector", "FindScheduleInterval")
         End Try
 
     End Sub
@@ -554,7 +554,7 @@ Partial Public Class DataCollector
             strCounter.Add("VM Summary")
 
         Catch ex As Exception
-            mGlob.WriteToLog(Err().Number, ex.Message, "Hyper-V_Suite-Main-DataCollector", "InitalCounter")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err().Number, ex.Message, "Hyper-V_Suite-Main-DataCollector", "InitalCounter")
         End Try
     End Sub
 End Class

@@ -89,7 +89,7 @@ Partial Public Class DataCollector
 #End Region
 
 #Region "Save Task Details"
-    Private Sub SaveIntervalForScheduleInDB(ByVal taskname As String, ByVal time As [Integer], ByVal unit As String, ByVal isStartup As Boolean)
+    Private Sub SaveIntervalForScheduleInDB(ByVal taskname As String, ByVal time As Integer, ByVal unit As String, ByVal isStartup As Boolean)
         Dim bStatus As Boolean
         Dim ors As Object = Nothing
         Dim ocn As Object = Nothing

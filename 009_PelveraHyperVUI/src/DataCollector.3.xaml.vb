@@ -47,7 +47,7 @@ Partial Public Class DataCollector
                               End Sub)
             ' Only a VstrIsDomain of exactly "Y" counts as a domain login; any other value,
             ' Nothing included, passes False.
-            listVMs = mGlob.GetVMList(strHost, strUserName, strPassword, IIf(VstrIsDomain = "Y", True, False))
+            listVMs = Hyper_V_Suite_Common.mGlob.GetVMList(strHost, strUserName, strPassword, IIf(VstrIsDomain = "Y", True, False))
         Catch sExc As Exception
             WriteToLog(Err.Number, sExc.Message, "Hyper-V_Suite-Main-DataCollector", "LoadVMs")
         End Try
@@ -206,7 +206,7 @@ Partial Public Class DataCollector
                     MessageBox.Show("Enter a valid user name in domain\username format.", "ARKWE", MessageBoxButton.OK, MessageBoxImage.Error)
                     Return (False)
                 Else
-                    If (mGlob.IsValidAccountName(VpgHostSelection.eat.Text.Trim().ToString())) = True Then
+                    If (Hyper_V_Suite_Common.mGlob.IsValidAccountName(VpgHostSelection.eat.Text.Trim().ToString())) = True Then
                         success = True
                         If VpgHostSelection.dzk.IsChecked = False Then
                             If (String.IsNullOrEmpty(VpgHostSelection.dzn.Password.Trim().ToString())) Then

@@ -47,19 +47,19 @@ Partial Public Class pgExport
       ' dialog instance is reused, so values from an earlier opening stay unless server or sender
       ' is empty.
       If objScheduledTask.Mode <> "Create" Then
-        objAdditionalMailSettings.txtMailserver.Text = mGlob.strmailserver
-        objAdditionalMailSettings.txtFromAddress.Text = mGlob.strfromaddress
-        objAdditionalMailSettings.txtSubject.Text = mGlob.strmailsubject
-        objAdditionalMailSettings.RichTextMailbody.Text = mGlob.strmailbody
+        objAdditionalMailSettings.txtMailserver.Text = Hyper_V_Suite_Common.mGlob.strmailserver
+        objAdditionalMailSettings.txtFromAddress.Text = Hyper_V_Suite_Common.mGlob.strfromaddress
+        objAdditionalMailSettings.txtSubject.Text = Hyper_V_Suite_Common.mGlob.strmailsubject
+        objAdditionalMailSettings.RichTextMailbody.Text = Hyper_V_Suite_Common.mGlob.strmailbody
         objAdditionalMailSettings.txtPort.Text = txtToAddress.Text.Trim
         ret = objAdditionalMailSettings.ShowDialog()
         ' Only OK copies the dialog back into mGlob; cancelling leaves the stored settings
         ' unchanged.
         If ret = System.Windows.Forms.DialogResult.OK Then
-          mGlob.strmailbody = objAdditionalMailSettings.RichTextMailbody.Text
-          mGlob.strmailsubject = objAdditionalMailSettings.txtSubject.Text
-          mGlob.strfromaddress = objAdditionalMailSettings.txtFromAddress.Text
-          mGlob.strmailserver = objAdditionalMailSettings.txtMailserver.Text
+          Hyper_V_Suite_Common.mGlob.strmailbody = objAdditionalMailSettings.RichTextMailbody.Text
+          Hyper_V_Suite_Common.mGlob.strmailsubject = objAdditionalMailSettings.txtSubject.Text
+          Hyper_V_Suite_Common.mGlob.strfromaddress = objAdditionalMailSettings.txtFromAddress.Text
+          Hyper_V_Suite_Common.mGlob.strmailserver = objAdditionalMailSettings.txtMailserver.Text
           txtToAddress.Text = objAdditionalMailSettings.txtPort.Text.Trim
         End If
       Else
@@ -70,23 +70,23 @@ Partial Public Class pgExport
         ' Checked again because the lookup of previous settings may still leave server or sender
         ' empty.
         If objAdditionalMailSettings.txtMailserver.Text = "" Or objAdditionalMailSettings.txtFromAddress.Text = "" Then
-          objAdditionalMailSettings.RichTextMailbody.Text = mGlob.strmailbody
-          objAdditionalMailSettings.txtSubject.Text = mGlob.strmailsubject
-          objAdditionalMailSettings.txtFromAddress.Text = mGlob.strfromaddress
-          objAdditionalMailSettings.txtMailserver.Text = mGlob.strmailserver
+          objAdditionalMailSettings.RichTextMailbody.Text = Hyper_V_Suite_Common.mGlob.strmailbody
+          objAdditionalMailSettings.txtSubject.Text = Hyper_V_Suite_Common.mGlob.strmailsubject
+          objAdditionalMailSettings.txtFromAddress.Text = Hyper_V_Suite_Common.mGlob.strfromaddress
+          objAdditionalMailSettings.txtMailserver.Text = Hyper_V_Suite_Common.mGlob.strmailserver
         End If
         objAdditionalMailSettings.txtPort.Text = txtToAddress.Text.Trim
         ret = objAdditionalMailSettings.ShowDialog()
         If ret = System.Windows.Forms.DialogResult.OK Then
-          mGlob.strmailbody = objAdditionalMailSettings.RichTextMailbody.Text
-          mGlob.strmailsubject = objAdditionalMailSettings.txtSubject.Text
-          mGlob.strfromaddress = objAdditionalMailSettings.txtFromAddress.Text
-          mGlob.strmailserver = objAdditionalMailSettings.txtMailserver.Text
+          Hyper_V_Suite_Common.mGlob.strmailbody = objAdditionalMailSettings.RichTextMailbody.Text
+          Hyper_V_Suite_Common.mGlob.strmailsubject = objAdditionalMailSettings.txtSubject.Text
+          Hyper_V_Suite_Common.mGlob.strfromaddress = objAdditionalMailSettings.txtFromAddress.Text
+          Hyper_V_Suite_Common.mGlob.strmailserver = objAdditionalMailSettings.txtMailserver.Text
           txtToAddress.Text = objAdditionalMailSettings.txtPort.Text.Trim
         End If
       End If
     Catch ex As Exception
-      mGlob.WriteToLog(Err.Number, Err.Description, "ScheduleExport", "cmdAdditionalSettings_Click")
+      Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "ScheduleExport", "cmdAdditionalSettings_Click")
     End Try
 
   End Sub
@@ -120,13 +120,13 @@ Partial Public Class pgExport
   ''' Function for getting the folder name
   '''</summary>
   Public Function ActivateDlg(ByRef hWindow As Integer)
-    Dim bi As mGlob.BrowseInfo
+    Dim bi As Hyper_V_Suite_Common.mGlob.BrowseInfo
     Dim pathid As Integer
     Dim path As String = ""
     Dim tmp As Short
     bi.hWndOwner = hWindow
     '' Set the flags to reflect the information to be displayed
-    bi.ulFlags = mGlob.BIF_RETURNONLYFSDIRS
+    bi.ulFlags = Hyper_V_Suite_Common.mGlob.BIF_RETURNONLYFSDIRS
     pathid = mGlob.SHBrowseForFolder(bi) ' Invoke the browser
     ' Zero means no folder was chosen, and the caller gets an empty string.
     If pathid = 0 Then

@@ -154,14 +154,14 @@ Public Class HostWindow
             ' profiles or the temp table.
             If bStoreApplet And Not String.IsNullOrEmpty(password) Then
                 'Add profile 
-                Hyper_V_Suite_Common.ProfileManagment.AddProfile(username, password)
+                ARKWECommon.ProfileManagment.AddProfile(username, password)
                 'remove the host entry from the temptable
                 Hyper_V_Suite_Common.ADConnectionManager.RemoveEntryFromTempTable(hostname)
             ElseIf Not String.IsNullOrEmpty(password) Then
                 'Check and Update Profile Credentials
-                If Hyper_V_Suite_Common.ProfileManagment.IsProfileExists(username) Then
+                If ARKWECommon.ProfileManagment.IsProfileExists(username) Then
                     'Add profile 
-                    Hyper_V_Suite_Common.ProfileManagment.AddProfile(username, password)
+                    ARKWECommon.ProfileManagment.AddProfile(username, password)
                     'remove the host entry from the temptable
                     Hyper_V_Suite_Common.ADConnectionManager.RemoveEntryFromTempTable(hostname)
                 End If
@@ -169,7 +169,7 @@ Public Class HostWindow
 
             ' Runs before the save so that licChar is the value stored in the connection
             ' table.
-            Hyper_V_Suite_Common.Utilities.GetHostMachineInfo(hostname, username, password, licChar)
+            ARKWECommon.Utilities.GetHostMachineInfo(hostname, username, password, licChar)
 
             ' The connection is saved only if the settings file exists or can be created. The
             ' database is written only if the table save returns True.

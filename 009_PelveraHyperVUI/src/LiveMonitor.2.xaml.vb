@@ -254,7 +254,7 @@ Partial Public Class LiveWindow
             If Not IsNothing(CounterTable) AndAlso CounterTable.Rows.Count > 0 Then
                 ' Host-level counters are the rows with an empty VMName, so rows for that
                 ' host's VMs are left out.
-                strFilter = "HostName =" & mGlob.Quotes(hostname) & "AND  VMName ='" & String.Empty & "'"
+                strFilter = "HostName =" & Hyper_V_Suite_Common.mGlob.Quotes(hostname) & "AND  VMName ='" & String.Empty & "'"
                 rowfound = CounterTable.Select(strFilter)
                 If rowfound.Length > 0 Then
                     For Each row As DataRow In rowfound
@@ -278,7 +278,7 @@ Partial Public Class LiveWindow
         Dim strFilter As String = ""
         Try
             If Not IsNothing(CounterTable) AndAlso CounterTable.Rows.Count > 0 Then
-                strFilter = "HostName =" & mGlob.Quotes(hostname) & "AND  VMName ='" & vmname & "'"
+                strFilter = "HostName =" & Hyper_V_Suite_Common.mGlob.Quotes(hostname) & "AND  VMName ='" & vmname & "'"
                 rowfound = CounterTable.Select(strFilter)
                 If rowfound.Length > 0 Then
                     For Each row As DataRow In rowfound

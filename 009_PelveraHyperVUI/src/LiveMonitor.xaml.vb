@@ -287,7 +287,7 @@ Partial Public Class LiveWindow
                 Dim c As CounterClass
                 ' Every item must be a CounterClass; an invalid cast is logged and the window
                 ' stays open with partly filled lists.
-                For Each c In Me.lstPerformanceCounters.Items
+                For Each c As Object In Me.lstPerformanceCounters.Items
 
                     ' The match is exact, trailing space included. Such rows add only their
                     ' CounterVariable to lstVMSummary and produce no counter path.

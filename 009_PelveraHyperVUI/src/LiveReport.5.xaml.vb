@@ -38,7 +38,7 @@ Partial Public Class LiveReport
         Dim HardDisk As New List(Of String)
         Dim SQLQUeryString As String
         Try
-            If ADConnectionManager.BackEndDatabase = DBType.SQL Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQL Then
                 ' Only SQL Server tables carry the per-task prefix. The task name is embedded in a
                 ' bracketed table name, so any "]" in it is doubled.
                 tblPrefix = mGlob.GObj_Monitor_DataHandler.GetTableResName("DataCollector") & TaskName.Replace("]", "]]") & "_"
@@ -55,12 +55,12 @@ Partial Public Class LiveReport
                 FromDate = dtnow.AddHours(-recTimeInterval)
             End If
             SQLQUeryString = ""
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
 
                 ' Access needs #...# date literals. The SQL Server query below passes the same
                 ' fixed-format timestamp as a quoted string instead.
                 SQLQUeryString = "Select [Hard Disk Name] From [" & tblPrefix & "tblVMSummaryMonitor] WHERE [Host Name] =" & Quotes(Host) & "AND [VM Name] =" & Quotes(VMname) & "AND [Time Stamped Recorded] >= #" & FromDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtnow.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-            ElseIf ADConnectionManager.BackEndDatabase = DBType.SQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQL Then
 
                 SQLQUeryString = "Select [Hard Disk Name] From [" & ADConnectionManager.GetSQLTablesName() & tblPrefix & "tblVMSummaryMonitor] WHERE [Host Name] =" & Quotes(Host) & "AND [VM Name] =" & Quotes(VMname) & "AND [Time Stamped Recorded] >= " & Quotes(FromDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dtnow.ToString("yyyy-MM-dd HH:mm:ss")) & ""
 
@@ -91,10 +91,10 @@ Partial Public Class LiveReport
             ' Removes the comma left after the last counter column.
             selectfield = selectfield.TrimEnd(",")
 
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 TStamp = mGlob.OpenOLEDBConnection(oOLEDBConnection, CounterMachine)
                 From = "SELECT " & selectfield & "From [" & tblPrefix & "tblVMSummaryMonitor] WHERE [Host Name] =" & Quotes(Host) & "AND [VM Name] =" & Quotes(VMname) & "AND [Time Stamped Recorded] >= #" & FromDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtnow.ToString("yyyy-MM-dd HH:mm:ss") & "#"
-            ElseIf ADConnectionManager.BackEndDatabase = DBType.SQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQL Then
                 TStamp = Hyper_V_Suite_Common.mGlob.OpenSQLConnection(sqlconn, ADConnectionManager.GetSQLDBName())
                 From = "SELECT " & selectfield & "From [" & ADConnectionManager.GetSQLTablesName() & tblPrefix & "tblVMSummaryMonitor] WHERE [Host Name] =" & Quotes(Host) & "AND [VM Name] =" & Quotes(VMname) & "AND [Time Stamped Recorded] >= " & Quotes(FromDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dtnow.ToString("yyyy-MM-dd HH:mm:ss")) & ""
             End If
@@ -102,12 +102,12 @@ Partial Public Class LiveReport
             ' When the connection cannot be opened, nothing is read or added, and the method ends
             ' without logging.
             If TStamp Then
-                If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                     oOLEDBDataAdapter = New OleDbDataAdapter(From, oOLEDBConnection)
                     dtCounter = New DataTable()
                     oOLEDBDataAdapter.Fill(dtCounter)
 
-                ElseIf ADConnectionManager.BackEndDatabase = DBType.SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQL Then
                     sqlda = New SqlDataAdapter(From, sqlconn)
                     dtCounter = New DataTable()
                     sqlda.Fill(dtCounter)
@@ -199,12 +199,12 @@ Partial Public Class LiveReport
 
                 ' The connection is closed only on this path, after reading. The adapters and the
                 ' table are disposed in Finally on every path.
-                If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
 
                     oOLEDBDataAdapter = Nothing
                     mGlob.CloseOLEDBConnection(oOLEDBConnection)
 
-                ElseIf ADConnectionManager.BackEndDatabase = DBType.SQL Then
+                ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQL Then
 
                     sqlda = Nothing
 

@@ -22,39 +22,6 @@ Partial Public Class LiveReport
     Dim intTimerInerval As Double
 
 
-    Private Sub objBackGroundWorker_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles objtmrBackGroundWorker.DoWork
-        ' DHost and DVM must be assigned before the worker runs; Count on Nothing throws.
-        If DHost.Count > 0 Then
-            For Each strHost In DHost.Keys
-                ' A new list per host keeps the reports selected for one host out of the next.
-                lstReport = New List(Of String)
-                GetHostPerformaceMetrics(strHost, TaskName)
-                mGloblive.GetSelectedReports(IIf(ADConnectionManager.BackEndDatabase = BackEnd.XML, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), TaskName, strHost, lstReport)
-                SelectedHost = strHost
-                GetResourcewisePerformaceMetrics(True)
-            Next
-
-        End If
-        If DVM.Count > 0 Then
-            ' Each entry maps a virtual machine name to the host it runs on.
-            For Each strVM In DVM
-                lstReport = New List(Of String)
-                GetVMwisePerformaceMetricsNew(TaskName, strVM.Value)
-                SelectedVM = strVM.Key
-                SelectedHost = strVM.Value
-                mGloblive.GetSelectedReportsForVM(IIf(ADConnectionManager.BackEndDatabase = BackEnd.XML, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), TaskName, strVM.Value, strVM.Key, lstReport)
-                GetResourcewisePerformaceMetrics(True)
-            Next
-        End If
-        ' DoWork runs off the UI thread, so the list views are only touched through the
-        ' Dispatcher.
-        Me.Dispatcher.Invoke(New System.Action(Sub()
-                                                   FillGridIntoHost()
-                                                   FillGridIntoVM()
-                                               End Sub))
-        Me.Dispatcher.Invoke(New System.Action(Sub() RefreshHostDisplay()))
-        Me.Dispatcher.Invoke(New System.Action(Sub() RefreshVMDisplay()))
-    End Sub
 
     Private Sub FillGridIntoHost()
         Try

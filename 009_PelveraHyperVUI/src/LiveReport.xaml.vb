@@ -197,9 +197,9 @@ Partial Public Class LiveReport
         Dim strLogModeFilePath As String = ""
         Try
             ' With neither backend selected the path stays empty and is passed on as is.
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.Access Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
                 strLogModeFilePath = GetCollectorFilePath(TaskName, "DataCollector", CurrentPath())
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.MSSQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSQL Then
                 strLogModeFilePath = GObj_Monitor_DataHandler.SingleSQLDbName("DataCollector")
             End If
 
@@ -302,13 +302,13 @@ Partial Public Class LiveReport
 
         'For updation / clearing existing items
         ParentNode.Items.Clear()
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.Access Then
+        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
             objCn = CreateObject("ADODB.Connection")
             objRs = CreateObject("ADODB.Recordset")
             blnRes = OpenConnection(objCn, GObj_Monitor_DataHandler.DbName("MonitorSchedule"))
 
             isSuccess = OpenRecordSet(objRs, "Select * From tblScheduleMain", objCn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClientBatch)
-        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSQL Then
             blnRes = OpenDBConnectionEx(objCn, GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule"))
             strConn = GObj_Monitor_DataHandler.GetTableResName("MonitorSchedule")
             isSuccess = OpenRecordsetEx(objCn, objRs, "Select * From [" + ADConnectionManager.GetSQLTablesName + strConn + "tblScheduleMain]")
@@ -332,14 +332,14 @@ Partial Public Class LiveReport
                     ' Some Error occured during deleting/updating the 
                     ' delete Task details from Scheduler application DB
                     If Err.Number <> 0 Then
-                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.Access Then
+                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
                             ' The stored task no longer exists in the scheduler, so its rows are
                             ' removed from all four schedule tables, keyed on the task name.
                             Zap("tblScheduleMain", CurrentPath("ScheduleMonitor.lst"), "[TaskName]=" & Quotes(objRs("TaskName")))
                             Zap("tblScheduleReports", CurrentPath("ScheduleMonitor.lst"), "[TaskName]=" & Quotes(objRs("TaskName")))
                             Zap("tblSchedules", CurrentPath("ScheduleMonitor.lst"), "[TaskName]=" & Quotes(objRs("TaskName").Value))
                             Zap("tblScheduleTaskDetails", CurrentPath("ScheduleMonitor.lst"), "[TaskName]=" & Quotes(objRs("TaskName").Value))
-                        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.MSSQL Then
+                        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSQL Then
                             ' The SQL backend keeps the same four tables under a "MonitorInfo"
                             ' prefix after the configured table-name prefix.
                             ZapSQLTable("[" + ADConnectionManager.GetSQLTablesName() + "MonitorInfotblScheduleMain]", ADConnectionManager.GetSQLDBName(), "[TaskName]=" & Quotes(objRs("TaskName")))
@@ -364,14 +364,14 @@ Partial Public Class LiveReport
 
             End If
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.Access Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
                 CloseRecordset(objRs, True)
             Else
                 CloseRecordsetEx(objRs)
             End If
         End If
 
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.Access Then
+        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
             CloseConnection(objCn)
         Else
             CloseDBConnectionEx(objCn)

@@ -93,7 +93,7 @@ Partial Public Class LiveWindow
                             chkCounter.IsChecked = True
                         End If
                     Catch ex As Exception
-                        mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCounterForVM -Checked")
+                        Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCounterForVM -Checked")
                     End Try
 
                     ' The handlers are attached only after IsChecked is set. That way ticking a
@@ -141,7 +141,7 @@ Partial Public Class LiveWindow
                             chkCounter.IsChecked = True
                         End If
                     Catch ex As Exception
-                        mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerfomanceCounterforVM -checked")
+                        Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerfomanceCounterforVM -checked")
                     End Try
 
                     AddHandler chkCounter.Checked, AddressOf chkCounter_checked
@@ -177,7 +177,7 @@ Partial Public Class LiveWindow
                         End If
 
                     Catch ex As Exception
-                        mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCOunterForVM-Checked")
+                        Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCOunterForVM-Checked")
                     End Try
 
                     AddHandler chkCounter.Checked, AddressOf chkCounter_checked
@@ -210,7 +210,7 @@ Partial Public Class LiveWindow
                         End If
 
                     Catch ex As Exception
-                        mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCOunterForVM-Checked")
+                        Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCOunterForVM-Checked")
                     End Try
 
                     AddHandler chkCounter.Checked, AddressOf chkCounter_checked
@@ -227,7 +227,7 @@ Partial Public Class LiveWindow
                 Next
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCounterForHost")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCounterForHost")
         End Try
     End Sub
 
@@ -273,7 +273,7 @@ Partial Public Class LiveWindow
                             chkCounter.IsChecked = True
                         End If
                     Catch ex As Exception
-                        mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCOunterForHost-Checked")
+                        Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCOunterForHost-Checked")
 
                     End Try
 
@@ -320,7 +320,7 @@ Partial Public Class LiveWindow
                         End If
 
                     Catch ex As Exception
-                        mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCOunterForHost-Checked")
+                        Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCOunterForHost-Checked")
 
                     End Try
 
@@ -355,7 +355,7 @@ Partial Public Class LiveWindow
                             chkCounter.IsChecked = True
                         End If
                     Catch ex As Exception
-                        mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCOunterForHost-Checked")
+                        Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCOunterForHost-Checked")
 
                     End Try
 
@@ -396,7 +396,7 @@ Partial Public Class LiveWindow
                         End If
 
                     Catch ex As Exception
-                        mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCOunterForHost-Checked")
+                        Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCOunterForHost-Checked")
 
                     End Try
 
@@ -417,7 +417,7 @@ Partial Public Class LiveWindow
             End If
         Catch ex As Exception
             ' Rows added before the failure stay under tvItem.
-            mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCounterForHost")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCounterForHost")
         End Try
     End Sub
 

@@ -45,7 +45,7 @@ Partial Public Class LiveWindow
             CurNode = New System.Windows.Controls.TreeViewItem
             ' The Access back end opens the local HyperVMain.lst through ADODB. Any other back end
             ' goes through the SQL helpers.
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.Access Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
                 objConnection = CreateObject("ADODB.Connection")
                 objRecordSet = CreateObject("ADODB.Recordset")
 
@@ -54,7 +54,7 @@ Partial Public Class LiveWindow
                 bResult = OpenDBConnectionEx(objConnection, ADConnectionManager.GetSQLDBName())
             End If
             If bResult = True Then
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.Access Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
                     ' Single quotes in the domain name are doubled so the name stays inside the
                     ' SQL literal. For example, a'b becomes 'a''b'.
                     bOpenRecordSet = OpenRecordSet(objRecordSet, "Select distinct * from tblADServers where DomainName='" & Replace(msDomainName, "'", "''") & "'", objConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
@@ -107,12 +107,12 @@ Partial Public Class LiveWindow
                         objRecordSet.MoveNext()
                     End While
                 End If
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.Access Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
                     CloseRecordset(objRecordSet, True)
                 Else
                     CloseRecordsetEx(objRecordSet)
                 End If
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.Access Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
                     CloseConnection(objConnection)
                 Else
                     CloseDBConnectionEx(objConnection)
@@ -129,12 +129,12 @@ Partial Public Class LiveWindow
             If ATTree.Items.Count = 0 Then
                 FilterDomain(ATTree)
             End If
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.Access Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
                 CloseRecordset(objRecordSet, True)
             Else
                 CloseRecordsetEx(objRecordSet)
             End If
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.Access Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
                 CloseConnection(objConnection)
             Else
                 CloseDBConnectionEx(objConnection)
@@ -165,7 +165,7 @@ Partial Public Class LiveWindow
             Dim strdomainName As String = String.Empty
             strdomainName = astrdomName
             Dim strdblocal As String = String.Empty
-            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.SQL) Then
+            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQL) Then
                 strdblocal = "MainDB"
             End If
             dlg02.GetADComputersInDomain(Hyper_V_Suite_Common.ADConnectionManager.ServerEnumUserName, Hyper_V_Suite_Common.ADConnectionManager.ServerEnumPassword, Hyper_V_Suite_Common.ADConnectionManager.IsLocalBinding, atretree, Dom_node, False, strserverenum, astrdomName, True)

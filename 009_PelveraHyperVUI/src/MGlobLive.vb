@@ -71,12 +71,12 @@ Public Module mGloblive
 
                 ' The connection entry is saved with port 0 and no SSL, since those values are
                 ' never changed in this function.
-                If CheckandCreateConnectionSettings(Path.Combine(mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strDomainName, intPortNumber, blnUseSSl, strUserName, True, strConStatus) Then
+                If CheckandCreateConnectionSettings(Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strDomainName, intPortNumber, blnUseSSl, strUserName, True, strConStatus) Then
                     ADConnectionManager.SaveInConnectionTable(Nothing, strDomainName, strServer, intPortNumber, blnUseSSl, strUserName, True, strConStatus, strPassword, True, False)
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "mGlob-Live", "ConnectToDomainWithUpdater")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "mGlob-Live", "ConnectToDomainWithUpdater")
         End Try
         ' The result reflects only the domain bind: if a later step throws, the error is logged
         ' and True is still returned.
@@ -103,7 +103,7 @@ Public Module mGloblive
             End If
 
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "mGlob-Live", "CheckandCreateConnectionSettings")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "mGlob-Live", "CheckandCreateConnectionSettings")
         Finally
             dsConnectionSettings = Nothing
         End Try
@@ -133,23 +133,23 @@ Public Module mGloblive
         End If
         strTableName = "[" & ADConnectionManager.GetSQLTablesName & strTablePrefixName & "tblScheduleTaskDetails]"
         ' With an empty task name no WHERE clause is added, so rows from every task are read.
-        If Not mGlob.ISEmpty(strTaskName) Then
-            strSQLStatement = " WHERE [TaskName] = " & mGlob.Quotes(strTaskName)
+        If Not Hyper_V_Suite_Common.mGlob.ISEmpty(strTaskName) Then
+            strSQLStatement = " WHERE [TaskName] = " & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName)
         End If
 
         If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
             objConnectionObject = CreateObject("ADODB.Connection")
             blnConnection = OpenConnection(objConnectionObject, strDatabaseName)
         Else
-            blnConnection = mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
+            blnConnection = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
         End If
 
         If (blnConnection) Then
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
                 objRecordsetObject = CreateObject("ADODB.Recordset")
-                blnRecordset = mGlob.OpenRecordSet(objRecordsetObject, "SELECT [Host Name], [VM Name], [IsHostResource] FROM " & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnRecordset = ARKWECommon.mGlob.OpenRecordSet(objRecordsetObject, "SELECT [Host Name], [VM Name], [IsHostResource] FROM " & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
-                blnRecordset = mGlob.OpenRecordsetEx(objConnectionObject, objRecordsetObject, "SELECT [Host Name], [VM Name], [IsHostResource] FROM " & strTableName & strSQLStatement)
+                blnRecordset = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(objConnectionObject, objRecordsetObject, "SELECT [Host Name], [VM Name], [IsHostResource] FROM " & strTableName & strSQLStatement)
             End If
             If blnRecordset Then
                 Do While Not objRecordsetObject.EOF
@@ -180,27 +180,27 @@ Public Module mGloblive
                     objRecordsetObject.MoveNext()
                 Loop
                 If ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access Then
-                    mGlob.CloseRecordset(objRecordsetObject, True)
+                    ARKWECommon.mGlob.CloseRecordset(objRecordsetObject, True)
                 Else
-                    mGlob.CloseRecordsetEx(objRecordsetObject)
+                    Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordsetObject)
                 End If
             End If
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                mGlob.CloseConnection(objConnectionObject)
+                ARKWECommon.mGlob.CloseConnection(objConnectionObject)
             Else
-                mGlob.CloseDBConnectionEx(objConnectionObject)
+                Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnectionObject)
             End If
         End If
 CleanUp:
         If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-            mGlob.CloseRecordset(objRecordsetObject, True)
+            ARKWECommon.mGlob.CloseRecordset(objRecordsetObject, True)
         Else
-            mGlob.CloseRecordsetEx(objRecordsetObject)
+            Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordsetObject)
         End If
         If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-            mGlob.CloseConnection(objConnectionObject)
+            ARKWECommon.mGlob.CloseConnection(objConnectionObject)
         Else
-            mGlob.CloseDBConnectionEx(objConnectionObject)
+            Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnectionObject)
         End If
         Exit Sub
 ErrHandler:
@@ -231,23 +231,23 @@ ErrHandler:
         strTableName = "[" & ADConnectionManager.GetSQLTablesName & strTablePrefixName & "tblScheduleTaskDetails]"
         ' The task filter is always applied here. The host filter is added only when a task name
         ' is given.
-        strSQLStatement = " WHERE [TaskName] = " & mGlob.Quotes(strTaskName)
-        If Not mGlob.ISEmpty(strTaskName) Then
-            strSQLStatement = strSQLStatement & " AND [Host Name] = " & mGlob.Quotes(strHostName)
+        strSQLStatement = " WHERE [TaskName] = " & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName)
+        If Not Hyper_V_Suite_Common.mGlob.ISEmpty(strTaskName) Then
+            strSQLStatement = strSQLStatement & " AND [Host Name] = " & Hyper_V_Suite_Common.mGlob.Quotes(strHostName)
         End If
         If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
             objConnectionObject = CreateObject("ADODB.Connection")
             blnConnection = OpenConnection(objConnectionObject, strDatabaseName)
         Else
-            blnConnection = mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
+            blnConnection = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
         End If
 
         If (blnConnection) Then
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
                 objRecordsetObject = CreateObject("ADODB.Recordset")
-                blnRecordset = mGlob.OpenRecordSet(objRecordsetObject, "SELECT [VM Name] FROM " & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnRecordset = ARKWECommon.mGlob.OpenRecordSet(objRecordsetObject, "SELECT [VM Name] FROM " & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
-                blnRecordset = mGlob.OpenRecordsetEx(objConnectionObject, objRecordsetObject, "SELECT [VM Name] FROM " & strTableName & strSQLStatement)
+                blnRecordset = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(objConnectionObject, objRecordsetObject, "SELECT [VM Name] FROM " & strTableName & strSQLStatement)
             End If
             If blnRecordset Then
                 Do While Not objRecordsetObject.EOF
@@ -263,29 +263,29 @@ ErrHandler:
                 Loop
 
                 If ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access Then
-                    mGlob.CloseRecordset(objRecordsetObject, True)
+                    ARKWECommon.mGlob.CloseRecordset(objRecordsetObject, True)
                 Else
-                    mGlob.CloseRecordsetEx(objRecordsetObject)
+                    Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordsetObject)
                 End If
 
             End If
             If ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access Then
-                mGlob.CloseConnection(objConnectionObject)
+                ARKWECommon.mGlob.CloseConnection(objConnectionObject)
             Else
-                mGlob.CloseDBConnectionEx(objConnectionObject)
+                Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnectionObject)
             End If
         End If
 CleanUp:
         If ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access Then
-            mGlob.CloseRecordset(objRecordsetObject, True)
+            ARKWECommon.mGlob.CloseRecordset(objRecordsetObject, True)
         Else
-            mGlob.CloseRecordsetEx(objRecordsetObject)
+            Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordsetObject)
         End If
 
         If ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access Then
-            mGlob.CloseConnection(objConnectionObject)
+            ARKWECommon.mGlob.CloseConnection(objConnectionObject)
         Else
-            mGlob.CloseDBConnectionEx(objConnectionObject)
+            Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnectionObject)
         End If
         Exit Sub
 ErrHandler:
@@ -316,23 +316,23 @@ ErrHandler:
                 strPerformanceCounterName = "MonitorInfo"
             End If
             strTableName = "[" & ADConnectionManager.GetSQLTablesName & strPerformanceCounterName & "tblSelectedCounters]"
-            strSQLStatement = " WHERE [Task Name] = " & mGlob.Quotes(strTaskName)
+            strSQLStatement = " WHERE [Task Name] = " & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName)
             ' Host and counter group filters are added only when a task name is given; otherwise
             ' only the task filter applies.
-            If Not mGlob.ISEmpty(strTaskName) Then strSQLStatement = strSQLStatement & " AND [Host Name] = " & mGlob.Quotes(strHost) & " AND [Counters] = " & mGlob.Quotes(strCounter)
+            If Not Hyper_V_Suite_Common.mGlob.ISEmpty(strTaskName) Then strSQLStatement = strSQLStatement & " AND [Host Name] = " & Hyper_V_Suite_Common.mGlob.Quotes(strHost) & " AND [Counters] = " & Hyper_V_Suite_Common.mGlob.Quotes(strCounter)
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
                 objConnectionObject = CreateObject("ADODB.Connection")
                 blnConnection = OpenConnection(objConnectionObject, strDatabaseName)
             Else
-                blnConnection = mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
+                blnConnection = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
             End If
 
             If blnConnection Then
                 If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
                     objRecordSetObject = CreateObject("ADODB.Recordset")
-                    blnRecordset = mGlob.OpenRecordSet(objRecordSetObject, "SELECT [Counter Name], [Counter Variable],[Counters] FROM " & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                    blnRecordset = ARKWECommon.mGlob.OpenRecordSet(objRecordSetObject, "SELECT [Counter Name], [Counter Variable],[Counters] FROM " & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 Else
-                    blnRecordset = mGlob.OpenRecordsetEx(objConnectionObject, objRecordSetObject, "SELECT [Counter Name], [Counter Variable],[Counters] FROM " & strTableName & strSQLStatement)
+                    blnRecordset = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(objConnectionObject, objRecordSetObject, "SELECT [Counter Name], [Counter Variable],[Counters] FROM " & strTableName & strSQLStatement)
                 End If
                 If blnRecordset Then
 
@@ -348,30 +348,30 @@ ErrHandler:
                     Loop
 
                     If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                        mGlob.CloseRecordset(objRecordSetObject, True)
+                        ARKWECommon.mGlob.CloseRecordset(objRecordSetObject, True)
                     Else
-                        mGlob.CloseRecordsetEx(objRecordSetObject)
+                        Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordSetObject)
                     End If
                 End If
 
                 If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                    mGlob.CloseConnection(objConnectionObject)
+                    ARKWECommon.mGlob.CloseConnection(objConnectionObject)
                 Else
-                    mGlob.CloseDBConnectionEx(objConnectionObject)
+                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnectionObject)
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor", "GetPerformanceCounterFromDB")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor", "GetPerformanceCounterFromDB")
         Finally
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                mGlob.CloseRecordset(objRecordSetObject, True)
+                ARKWECommon.mGlob.CloseRecordset(objRecordSetObject, True)
             Else
-                mGlob.CloseRecordsetEx(objRecordSetObject)
+                Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordSetObject)
             End If
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                mGlob.CloseConnection(objConnectionObject)
+                ARKWECommon.mGlob.CloseConnection(objConnectionObject)
             Else
-                mGlob.CloseDBConnectionEx(objConnectionObject)
+                Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnectionObject)
             End If
         End Try
     End Sub
@@ -399,21 +399,21 @@ ErrHandler:
                 strPerformanceCounterName = "MonitorInfo"
             End If
             strTableName = "[" & ADConnectionManager.GetSQLTablesName & strPerformanceCounterName & "tblSelectedCounters]"
-            strSQLStatement = " WHERE [Task Name] = " & mGlob.Quotes(strTaskName)
-            If Not mGlob.ISEmpty(strTaskName) Then strSQLStatement = strSQLStatement & " AND [Host Name] = " & mGlob.Quotes(strHost) & " AND [Counters] = " & mGlob.Quotes(strCounter)
+            strSQLStatement = " WHERE [Task Name] = " & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName)
+            If Not Hyper_V_Suite_Common.mGlob.ISEmpty(strTaskName) Then strSQLStatement = strSQLStatement & " AND [Host Name] = " & Hyper_V_Suite_Common.mGlob.Quotes(strHost) & " AND [Counters] = " & Hyper_V_Suite_Common.mGlob.Quotes(strCounter)
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
                 objConnectionObject = CreateObject("ADODB.Connection")
                 blnConnection = OpenConnection(objConnectionObject, strDatabaseName)
             Else
-                blnConnection = mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
+                blnConnection = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
             End If
 
             If blnConnection Then
                 If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
                     objRecordSetObject = CreateObject("ADODB.Recordset")
-                    blnRecordset = mGlob.OpenRecordSet(objRecordSetObject, "SELECT [Counter Name], [Counter Variable],[Counters] FROM " & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                    blnRecordset = ARKWECommon.mGlob.OpenRecordSet(objRecordSetObject, "SELECT [Counter Name], [Counter Variable],[Counters] FROM " & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 Else
-                    blnRecordset = mGlob.OpenRecordsetEx(objConnectionObject, objRecordSetObject, "SELECT [Counter Name], [Counter Variable],[Counters] FROM " & strTableName & strSQLStatement)
+                    blnRecordset = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(objConnectionObject, objRecordSetObject, "SELECT [Counter Name], [Counter Variable],[Counters] FROM " & strTableName & strSQLStatement)
                 End If
                 If blnRecordset Then
 
@@ -432,30 +432,30 @@ ErrHandler:
                     Loop
 
                     If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                        mGlob.CloseRecordset(objRecordSetObject, True)
+                        ARKWECommon.mGlob.CloseRecordset(objRecordSetObject, True)
                     Else
-                        mGlob.CloseRecordsetEx(objRecordSetObject)
+                        Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordSetObject)
                     End If
                 End If
 
                 If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                    mGlob.CloseConnection(objConnectionObject)
+                    ARKWECommon.mGlob.CloseConnection(objConnectionObject)
                 Else
-                    mGlob.CloseDBConnectionEx(objConnectionObject)
+                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnectionObject)
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor", "GetPerformanceCounterFromDB")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor", "GetPerformanceCounterFromDB")
         Finally
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                mGlob.CloseRecordset(objRecordSetObject, True)
+                ARKWECommon.mGlob.CloseRecordset(objRecordSetObject, True)
             Else
-                mGlob.CloseRecordsetEx(objRecordSetObject)
+                Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordSetObject)
             End If
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                mGlob.CloseConnection(objConnectionObject)
+                ARKWECommon.mGlob.CloseConnection(objConnectionObject)
             Else
-                mGlob.CloseDBConnectionEx(objConnectionObject)
+                Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnectionObject)
             End If
         End Try
     End Sub
@@ -483,15 +483,15 @@ ErrHandler:
                 strPerformanceCounterName = "MonitorInfo"
             End If
             strTableName = "[" & ADConnectionManager.GetSQLTablesName & strPerformanceCounterName & "tblSelectedCounters]"
-            strSQLStatement = " WHERE [Task Name] = " & mGlob.Quotes(strTaskName)
+            strSQLStatement = " WHERE [Task Name] = " & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName)
             ' The added filters restrict the rows to one host, one VM and one counter group of the
             ' task.
-            If Not mGlob.ISEmpty(strTaskName) Then strSQLStatement = strSQLStatement & " AND [Host Name] = " & mGlob.Quotes(strHost) & " AND [VM Name] =" & mGlob.Quotes(strVMName) & "  AND [Counters] = " & mGlob.Quotes(strCounter)
+            If Not Hyper_V_Suite_Common.mGlob.ISEmpty(strTaskName) Then strSQLStatement = strSQLStatement & " AND [Host Name] = " & Hyper_V_Suite_Common.mGlob.Quotes(strHost) & " AND [VM Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strVMName) & "  AND [Counters] = " & Hyper_V_Suite_Common.mGlob.Quotes(strCounter)
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
                 objConnectionObject = CreateObject("ADODB.Connection")
                 blnConnection = OpenConnection(objConnectionObject, strDatabaseName)
             Else
-                blnConnection = mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
+                blnConnection = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
             End If
 
             If blnConnection Then
@@ -499,9 +499,9 @@ ErrHandler:
 
                 If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
                     objRecordSetObject = CreateObject("ADODB.Recordset")
-                    blnRecordset = mGlob.OpenRecordSet(objRecordSetObject, "SELECT [Counter Name], [Counter Variable],[Counters] FROM " & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                    blnRecordset = ARKWECommon.mGlob.OpenRecordSet(objRecordSetObject, "SELECT [Counter Name], [Counter Variable],[Counters] FROM " & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 Else
-                    blnRecordset = mGlob.OpenRecordsetEx(objConnectionObject, objRecordSetObject, "SELECT [Counter Name], [Counter Variable],[Counters] FROM " & strTableName & strSQLStatement)
+                    blnRecordset = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(objConnectionObject, objRecordSetObject, "SELECT [Counter Name], [Counter Variable],[Counters] FROM " & strTableName & strSQLStatement)
                 End If
                 If blnRecordset Then
                     Do While Not objRecordSetObject.EOF
@@ -511,19 +511,19 @@ ErrHandler:
                         objRecordSetObject.MoveNext()
                     Loop
                     If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                        mGlob.CloseRecordset(objRecordSetObject, True)
+                        ARKWECommon.mGlob.CloseRecordset(objRecordSetObject, True)
                     Else
-                        mGlob.CloseRecordsetEx(objRecordSetObject)
+                        Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordSetObject)
                     End If
                 End If
                 If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                    mGlob.CloseConnection(objConnectionObject)
+                    ARKWECommon.mGlob.CloseConnection(objConnectionObject)
                 Else
-                    mGlob.CloseDBConnectionEx(objConnectionObject)
+                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnectionObject)
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor", "GetVMPerformanceCounterFromDB")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor", "GetVMPerformanceCounterFromDB")
         End Try
     End Sub
 #End Region
@@ -547,23 +547,23 @@ ErrHandler:
             strTablePrefixName = "MonitorInfo"
         End If
         strTableName = "[" & ADConnectionManager.GetSQLTablesName & strTablePrefixName & "tblScheduleTaskDetails]"
-        strSQLStatement = " WHERE [TaskName] = " & mGlob.Quotes(strTaskName)
+        strSQLStatement = " WHERE [TaskName] = " & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName)
         ' Matching an empty VM name limits the result to reports scheduled for the host itself
         ' rather than for its VMs. In SQL, a NULL VM name does not equal an empty string, so such
         ' rows are not returned.
-        If Not mGlob.ISEmpty(strTaskName) Then strSQLStatement = strSQLStatement & " And [Host Name] = " & mGlob.Quotes(strhost) & " And [VM Name] = " & mGlob.Quotes(String.Empty)
+        If Not Hyper_V_Suite_Common.mGlob.ISEmpty(strTaskName) Then strSQLStatement = strSQLStatement & " And [Host Name] = " & Hyper_V_Suite_Common.mGlob.Quotes(strhost) & " And [VM Name] = " & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty)
         If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
             objConnectionObject = CreateObject("ADODB.Connection")
             blnConnection = OpenConnection(objConnectionObject, strDatabaseName)
         Else
-            blnConnection = mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
+            blnConnection = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
         End If
         If blnConnection Then
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
                 objRecordsetObject = CreateObject("ADODB.Recordset")
-                blnRecordset = mGlob.OpenRecordSet(objRecordsetObject, "SELECT [Report Name] FROM " & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnRecordset = ARKWECommon.mGlob.OpenRecordSet(objRecordsetObject, "SELECT [Report Name] FROM " & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
-                blnRecordset = mGlob.OpenRecordsetEx(objConnectionObject, objRecordsetObject, "SELECT [Report Name] FROM " & strTableName & strSQLStatement)
+                blnRecordset = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(objConnectionObject, objRecordsetObject, "SELECT [Report Name] FROM " & strTableName & strSQLStatement)
             End If
             If blnRecordset Then
                 Do While Not objRecordsetObject.EOF
@@ -574,27 +574,27 @@ ErrHandler:
                     objRecordsetObject.MoveNext()
                 Loop
                 If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                    mGlob.CloseRecordset(objRecordsetObject, True)
+                    ARKWECommon.mGlob.CloseRecordset(objRecordsetObject, True)
                 Else
-                    mGlob.CloseRecordsetEx(objRecordsetObject)
+                    Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordsetObject)
                 End If
             End If
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                mGlob.CloseConnection(objConnectionObject)
+                ARKWECommon.mGlob.CloseConnection(objConnectionObject)
             Else
-                mGlob.CloseDBConnectionEx(objConnectionObject)
+                Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnectionObject)
             End If
         End If
 CleanUp:
         If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-            mGlob.CloseRecordset(objRecordsetObject, True)
+            ARKWECommon.mGlob.CloseRecordset(objRecordsetObject, True)
         Else
-            mGlob.CloseRecordsetEx(objRecordsetObject)
+            Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordsetObject)
         End If
         If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-            mGlob.CloseConnection(objConnectionObject)
+            ARKWECommon.mGlob.CloseConnection(objConnectionObject)
         Else
-            mGlob.CloseDBConnectionEx(objConnectionObject)
+            Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnectionObject)
         End If
         Exit Sub
 ErrHandler:
@@ -626,19 +626,19 @@ ErrHandler:
                 strMonitorName = "MonitorInfo"
             End If
             strTableName = "[" & ADConnectionManager.GetSQLTablesName & strMonitorName & "tblScheduleInterval]"
-            strSQLStatement = " WHERE [TaskName] = " & mGlob.Quotes(strTaskName)
+            strSQLStatement = " WHERE [TaskName] = " & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName)
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
                 objConnectionObject = CreateObject("ADODB.Connection")
                 blnConnection = OpenConnection(objConnectionObject, strDatabaseName)
             ElseIf (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.MSSQL) Then
-                blnConnection = mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
+                blnConnection = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
             End If
             If blnConnection Then
                 If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
                     objRecordSetObject = CreateObject("ADODB.Recordset")
-                    blnRecordset = mGlob.OpenRecordSet(objRecordSetObject, "Select [Interval],[Unit] FROM" & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                    blnRecordset = ARKWECommon.mGlob.OpenRecordSet(objRecordSetObject, "Select [Interval],[Unit] FROM" & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 ElseIf (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.MSSQL) Then
-                    blnRecordset = mGlob.OpenRecordsetEx(objConnectionObject, objRecordSetObject, "Select [Interval],[Unit] FROM" & strTableName & strSQLStatement)
+                    blnRecordset = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(objConnectionObject, objRecordSetObject, "Select [Interval],[Unit] FROM" & strTableName & strSQLStatement)
                 End If
                 If blnRecordset Then
                     Do While Not objRecordSetObject.EOF
@@ -651,7 +651,7 @@ ErrHandler:
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor", "FindScheduleInterval")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor", "FindScheduleInterval")
         End Try
     End Sub
 #End Region
@@ -729,21 +729,21 @@ ErrHandle:
             strTablePrefixName = "MonitorInfo"
         End If
         strTableName = "[" & ADConnectionManager.GetSQLTablesName & strTablePrefixName & "tblScheduleTaskDetails]"
-        strSQLStatement = " WHERE [TaskName] = " & mGlob.Quotes(strTaskName)
+        strSQLStatement = " WHERE [TaskName] = " & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName)
 
-        If Not mGlob.ISEmpty(strTaskName) Then strSQLStatement = strSQLStatement & " And [Host Name] = " & mGlob.Quotes(strhost) & "And [VM Name] = " & mGlob.Quotes(VMName)
+        If Not Hyper_V_Suite_Common.mGlob.ISEmpty(strTaskName) Then strSQLStatement = strSQLStatement & " And [Host Name] = " & Hyper_V_Suite_Common.mGlob.Quotes(strhost) & "And [VM Name] = " & Hyper_V_Suite_Common.mGlob.Quotes(VMName)
         If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
             objConnectionObject = CreateObject("ADODB.Connection")
             blnConnection = OpenConnection(objConnectionObject, strDatabaseName)
         Else
-            blnConnection = mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
+            blnConnection = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
         End If
         If blnConnection Then
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
                 objRecordsetObject = CreateObject("ADODB.Recordset")
-                blnRecordset = mGlob.OpenRecordSet(objRecordsetObject, "SELECT [Report Name] FROM " & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnRecordset = ARKWECommon.mGlob.OpenRecordSet(objRecordsetObject, "SELECT [Report Name] FROM " & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
-                blnRecordset = mGlob.OpenRecordsetEx(objConnectionObject, objRecordsetObject, "SELECT [Report Name] FROM " & strTableName & strSQLStatement)
+                blnRecordset = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(objConnectionObject, objRecordsetObject, "SELECT [Report Name] FROM " & strTableName & strSQLStatement)
             End If
             If blnRecordset Then
                 Do While Not objRecordsetObject.EOF
@@ -754,27 +754,27 @@ ErrHandle:
                     objRecordsetObject.MoveNext()
                 Loop
                 If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                    mGlob.CloseRecordset(objRecordsetObject, True)
+                    ARKWECommon.mGlob.CloseRecordset(objRecordsetObject, True)
                 Else
-                    mGlob.CloseRecordsetEx(objRecordsetObject)
+                    Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordsetObject)
                 End If
             End If
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                mGlob.CloseConnection(objConnectionObject)
+                ARKWECommon.mGlob.CloseConnection(objConnectionObject)
             Else
-                mGlob.CloseDBConnectionEx(objConnectionObject)
+                Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnectionObject)
             End If
         End If
 CleanUp:
         If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-            mGlob.CloseRecordset(objRecordsetObject, True)
+            ARKWECommon.mGlob.CloseRecordset(objRecordsetObject, True)
         Else
-            mGlob.CloseRecordsetEx(objRecordsetObject)
+            Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordsetObject)
         End If
         If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-            mGlob.CloseConnection(objConnectionObject)
+            ARKWECommon.mGlob.CloseConnection(objConnectionObject)
         Else
-            mGlob.CloseDBConnectionEx(objConnectionObject)
+            Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnectionObject)
         End If
         Exit Sub
 ErrHandler:
@@ -803,21 +803,21 @@ ErrHandler:
             strTablePrefixName = "MonitorInfo"
         End If
         strTableName = "[" & ADConnectionManager.GetSQLTablesName & strTablePrefixName & "tblHostsCredential]"
-        strSQLStatement = " WHERE [TaskName] = " & mGlob.Quotes(strTaskName)
+        strSQLStatement = " WHERE [TaskName] = " & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName)
 
-        If Not mGlob.ISEmpty(strTaskName) Then strSQLStatement = strSQLStatement & " And [Host Name] = " & mGlob.Quotes(strHost)
+        If Not Hyper_V_Suite_Common.mGlob.ISEmpty(strTaskName) Then strSQLStatement = strSQLStatement & " And [Host Name] = " & Hyper_V_Suite_Common.mGlob.Quotes(strHost)
         If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
             objConnectionObject = CreateObject("ADODB.Connection")
             blnConnection = OpenConnection(objConnectionObject, strDatabaseName)
         Else
-            blnConnection = mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
+            blnConnection = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objConnectionObject, strDatabaseName)
         End If
         If blnConnection Then
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
                 objRecordsetObject = CreateObject("ADODB.Recordset")
-                blnRecordset = mGlob.OpenRecordSet(objRecordsetObject, "SELECT [User Name],[Password] FROM " & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnRecordset = ARKWECommon.mGlob.OpenRecordSet(objRecordsetObject, "SELECT [User Name],[Password] FROM " & strTableName & strSQLStatement, objConnectionObject, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
-                blnRecordset = mGlob.OpenRecordsetEx(objConnectionObject, objRecordsetObject, "SELECT [User Name],[Password] FROM " & strTableName & strSQLStatement)
+                blnRecordset = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(objConnectionObject, objRecordsetObject, "SELECT [User Name],[Password] FROM " & strTableName & strSQLStatement)
             End If
             If blnRecordset Then
 
@@ -831,27 +831,27 @@ ErrHandler:
                 Loop
 
                 If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                    mGlob.CloseRecordset(objRecordsetObject, True)
+                    ARKWECommon.mGlob.CloseRecordset(objRecordsetObject, True)
                 Else
-                    mGlob.CloseRecordsetEx(objRecordsetObject)
+                    Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordsetObject)
                 End If
             End If
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                mGlob.CloseConnection(objConnectionObject)
+                ARKWECommon.mGlob.CloseConnection(objConnectionObject)
             Else
-                mGlob.CloseDBConnectionEx(objConnectionObject)
+                Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnectionObject)
             End If
         End If
 CleanUp:
         If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-            mGlob.CloseRecordset(objRecordsetObject, True)
+            ARKWECommon.mGlob.CloseRecordset(objRecordsetObject, True)
         Else
-            mGlob.CloseRecordsetEx(objRecordsetObject)
+            Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordsetObject)
         End If
         If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-            mGlob.CloseConnection(objConnectionObject)
+            ARKWECommon.mGlob.CloseConnection(objConnectionObject)
         Else
-            mGlob.CloseDBConnectionEx(objConnectionObject)
+            Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnectionObject)
         End If
         Exit Sub
 ErrHandler:
@@ -888,7 +888,7 @@ ErrHandler:
                 blnConn = False
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "mGlobLive", "EstablishVirtualConnection")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "mGlobLive", "EstablishVirtualConnection")
         End Try
         Return blnConn
     End Function
@@ -916,7 +916,7 @@ ErrHandler:
                 blnConn = False
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "mGlobLive", "EstablishVirtualV2Connection")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "mGlobLive", "EstablishVirtualV2Connection")
         End Try
         Return blnConn
     End Function
@@ -947,16 +947,16 @@ ErrHandler:
             objRs = CreateObject("ADODB.Recordset")
             ' For Access the domains are read from the HyperVMain.lst database in the application
             ' path rather than from a caller-supplied database.
-            blnConn = OpenConnection(objConnection, mGlob.CurrentPath("HyperVMain.lst", True))
+            blnConn = OpenConnection(objConnection, ARKWECommon.mGlob.CurrentPath("HyperVMain.lst", True))
         ElseIf (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.MSSQL) Then
-            blnConn = mGlob.OpenDBConnectionEx(objConnection, ADConnectionManager.GetSQLDBName())
+            blnConn = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objConnection, ADConnectionManager.GetSQLDBName())
         End If
         If blnConn Then
             'Fecth Domain Details(Domain and Connection Credencial)
             If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-                blnRS = mGlob.OpenRecordSet(objRs, "Select distinct * from tblADDomains", objConnection, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnRS = ARKWECommon.mGlob.OpenRecordSet(objRs, "Select distinct * from tblADDomains", objConnection, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             ElseIf (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.MSSQL) Then
-                blnRS = mGlob.OpenRecordsetEx(objConnection, objRs, "Select distinct * from [" & ADConnectionManager.GetSQLTablesName() & strTableName & "tblADDomains]")
+                blnRS = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(objConnection, objRs, "Select distinct * from [" & ADConnectionManager.GetSQLTablesName() & strTableName & "tblADDomains]")
             End If
             If blnRS Then
                 Do While Not objRs.EOF
@@ -974,19 +974,19 @@ ErrHandler:
         End If
 CleanUp:
         If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-            mGlob.CloseRecordset(objRs, True)
+            ARKWECommon.mGlob.CloseRecordset(objRs, True)
         Else
-            mGlob.CloseRecordsetEx(objRs)
+            Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRs)
         End If
         If (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.Access) Then
-            mGlob.CloseConnection(objConnection)
+            ARKWECommon.mGlob.CloseConnection(objConnection)
             Return blnReturn
         Else
-            mGlob.CloseDBConnectionEx(objConnection)
+            Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnection)
             Return blnReturn
         End If
 ErrHandle:
-        mGlob.WriteToLog(Err.Number, Err.Description, "Hyper-V Suite-mGlob", "GetDomainsAD")
+        Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "Hyper-V Suite-mGlob", "GetDomainsAD")
         Resume CleanUp
     End Function
 

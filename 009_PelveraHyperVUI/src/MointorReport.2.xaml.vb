@@ -111,7 +111,7 @@ Partial Public Class MointorReport
 
                     For Each er As ErrorRecord In Psh.Streams.Error
 
-                        mGlob.WriteToLog(Err.Number, er.Exception.Message, "Live Monitor-Report", "GetCounterFromHost-CollectCounter")
+                        Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, er.Exception.Message, "Live Monitor-Report", "GetCounterFromHost-CollectCounter")
 
                     Next
 
@@ -138,7 +138,7 @@ Partial Public Class MointorReport
             End If
 
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "GetPerformanceCounterForHost")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "GetPerformanceCounterForHost")
         Finally
             ' The Finally block releases the runspace and the PowerShell instance on the success
             ' path and after a logged failure alike.
@@ -175,7 +175,7 @@ Partial Public Class MointorReport
             ' nothing when lb is Nothing.
             ValidateListBoxItems(lb, g)
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "FillGridIntoHost")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "FillGridIntoHost")
         End Try
     End Sub
     Private Sub FillGridIntoVM()
@@ -196,7 +196,7 @@ Partial Public Class MointorReport
             Next
             ValidateListBoxItems(lb, g)
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "FillGridIntoVM")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "FillGridIntoVM")
         End Try
 
     End Sub
@@ -255,7 +255,7 @@ Partial Public Class MointorReport
 
             End Select
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "SaveCounterValueToChartCollection")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "SaveCounterValueToChartCollection")
         End Try
     End Sub
 
@@ -301,7 +301,7 @@ Partial Public Class MointorReport
                 VMStorageStats = Nothing
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "ClearChartCollection")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "ClearChartCollection")
         End Try
     End Sub
 
@@ -321,13 +321,13 @@ Partial Public Class MointorReport
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "ValidateListBoxItems")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "ValidateListBoxItems")
         End Try
     End Sub
     Private Sub ValidateTabControl()
         Try
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "ValidateTabControl")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "ValidateTabControl")
         End Try
     End Sub
 #Region "Chart Collection"
@@ -354,8 +354,8 @@ Partial Public Class MointorReport
             CounterVariable = Path.Substring(startindex + 1)
             ' VMName is matched against an empty string, so only host-level rows of CounterTable
             ' match. A counter with no such row is dropped without being charted.
-            HostFileter = "HostName = " & mGlob.Quotes(HostName) & " And VMName = " & mGlob.Quotes(String.Empty) _
-                                             & " And CounterVariable =" & mGlob.Quotes(CounterVariable)
+            HostFileter = "HostName = " & Hyper_V_Suite_Common.mGlob.Quotes(HostName) & " And VMName = " & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) _
+                                             & " And CounterVariable =" & Hyper_V_Suite_Common.mGlob.Quotes(CounterVariable)
             Dim rows() As DataRow = CounterTable.Select(HostFileter)
             If IsNothing(rows) = False AndAlso rows.Length > 0 Then
                 ' hshMemory holds only this one sample and is passed to the update call.
@@ -379,7 +379,7 @@ Partial Public Class MointorReport
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "CollectHostMemory")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "CollectHostMemory")
         Finally
             item = Nothing
 
@@ -407,8 +407,8 @@ Partial Public Class MointorReport
             startindex = Path.LastIndexOf("\")
             CounterVariable = Path.Substring(startindex + 1)
             Dim lstInstance As New List(Of String)
-            HostFileter = "HostName = " & mGlob.Quotes(HostName) & " And VMName = " & mGlob.Quotes(String.Empty) _
-                                            & " And CounterVariable =" & mGlob.Quotes(CounterVariable)
+            HostFileter = "HostName = " & Hyper_V_Suite_Common.mGlob.Quotes(HostName) & " And VMName = " & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) _
+                                            & " And CounterVariable =" & Hyper_V_Suite_Common.mGlob.Quotes(CounterVariable)
             Dim rows() As DataRow = CounterTable.Select(HostFileter)
             If IsNothing(rows) = False AndAlso rows.Length > 0 Then
 
@@ -430,7 +430,7 @@ Partial Public Class MointorReport
                 item = Nothing
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "CollectHostProcessor")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "CollectHostProcessor")
         Finally
 
         End Try
@@ -453,8 +453,8 @@ Partial Public Class MointorReport
             End If
             startindex = Path.LastIndexOf("\")
             CounterVariable = Path.Substring(startindex + 1)
-            HostFileter = "HostName = " & mGlob.Quotes(HostName) & " And VMName = " & mGlob.Quotes(String.Empty) _
-                                            & " And CounterVariable =" & mGlob.Quotes(CounterVariable)
+            HostFileter = "HostName = " & Hyper_V_Suite_Common.mGlob.Quotes(HostName) & " And VMName = " & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) _
+                                            & " And CounterVariable =" & Hyper_V_Suite_Common.mGlob.Quotes(CounterVariable)
             Dim rows() As DataRow = CounterTable.Select(HostFileter)
             If IsNothing(rows) = False AndAlso rows.Length > 0 Then
                 ' hshNetwork holds just this sample for UpdateHostNetwork. HNetworkStats keeps the
@@ -479,7 +479,7 @@ Partial Public Class MointorReport
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "CollectHostNetwork")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "CollectHostNetwork")
         Finally
         End Try
     End Sub

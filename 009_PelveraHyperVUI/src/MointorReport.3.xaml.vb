@@ -31,7 +31,7 @@ Partial Public Class MointorReport
             counter_variable = InstanceCounter.Substring(index + 1)
             ' Host-level rows are the ones with an empty VMName. Only counters registered in
             ' CounterTable for this host are charted.
-            hsearchquery = "HostName = " & mGlob.Quotes(hostname) & " And VMName = " & mGlob.Quotes(String.Empty) & " And CounterVariable =" & mGlob.Quotes(counter_variable)
+            hsearchquery = "HostName = " & Hyper_V_Suite_Common.mGlob.Quotes(hostname) & " And VMName = " & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " And CounterVariable =" & Hyper_V_Suite_Common.mGlob.Quotes(counter_variable)
             hsearchrows = CounterTable.Select(hsearchquery)
             ' Select returns an empty array when nothing matches. The sample is then dropped
             ' without being stored or drawn.
@@ -63,7 +63,7 @@ Partial Public Class MointorReport
         Catch ex As Exception
             ' Errors are logged and swallowed, so a failing sample never reaches the caller. Its
             ' lookup and redraw are simply skipped.
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "CollectHostStorage")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "CollectHostStorage")
         Finally
 
         End Try
@@ -89,7 +89,7 @@ Partial Public Class MointorReport
             vmInstanceList = New List(Of String)
             Dim ReadIO = New mGloblive.ChartCollection(Of PerfCounter)(queueCount)
             Dim MemoryChart = New PerfCounter
-            vmsearchquery = "HostName = " & mGlob.Quotes(hostname) & " And VMName = " & mGlob.Quotes(vmname) & " And CounterVariable =" & mGlob.Quotes(counter_variable)
+            vmsearchquery = "HostName = " & Hyper_V_Suite_Common.mGlob.Quotes(hostname) & " And VMName = " & Hyper_V_Suite_Common.mGlob.Quotes(vmname) & " And CounterVariable =" & Hyper_V_Suite_Common.mGlob.Quotes(counter_variable)
             vmsearchrows = CounterTable.Select(vmsearchquery)
             If Not IsNothing(vmsearchrows) AndAlso vmsearchrows.Length > 0 Then
                 GetVMStats(counter_variable, "VM Memory", vmname, Instance, ReadIO)
@@ -109,7 +109,7 @@ Partial Public Class MointorReport
             End If
 
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "CollectVMMemory")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "CollectVMMemory")
         Finally
 
         End Try
@@ -130,7 +130,7 @@ Partial Public Class MointorReport
             counter_variable = InstanceCounter.Substring(index + 1)
             If IsNothing(VMProcessorStats) Then VMProcessorStats = New mGloblive.ChartCollection(Of PerfCounter)(queueCount)
             vmInstanceList = New List(Of String)
-            vmsearchquery = "HostName = " & mGlob.Quotes(hostname) & " And VMName = " & mGlob.Quotes(vmname) & " And CounterVariable =" & mGlob.Quotes(counter_variable)
+            vmsearchquery = "HostName = " & Hyper_V_Suite_Common.mGlob.Quotes(hostname) & " And VMName = " & Hyper_V_Suite_Common.mGlob.Quotes(vmname) & " And CounterVariable =" & Hyper_V_Suite_Common.mGlob.Quotes(counter_variable)
             vmsearchrows = CounterTable.Select(vmsearchquery)
             If Not IsNothing(vmsearchrows) AndAlso vmsearchrows.Length > 0 Then
                 Dim ReadIO = New mGloblive.ChartCollection(Of PerfCounter)(queueCount)
@@ -150,7 +150,7 @@ Partial Public Class MointorReport
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "CollectVMProcessor")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "CollectVMProcessor")
         Finally
 
         End Try
@@ -170,7 +170,7 @@ Partial Public Class MointorReport
             Dim index As Integer = InstanceCounter.LastIndexOf("\")
             counter_variable = InstanceCounter.Substring(index + 1)
             If IsNothing(VMNetworkStats) Then VMNetworkStats = New mGloblive.ChartCollection(Of PerfCounter)(queueCount)
-            vmsearchquery = "HostName = " & mGlob.Quotes(hostname) & " And VMName = " & mGlob.Quotes(vmname) & " And CounterVariable =" & mGlob.Quotes(counter_variable)
+            vmsearchquery = "HostName = " & Hyper_V_Suite_Common.mGlob.Quotes(hostname) & " And VMName = " & Hyper_V_Suite_Common.mGlob.Quotes(vmname) & " And CounterVariable =" & Hyper_V_Suite_Common.mGlob.Quotes(counter_variable)
             vmsearchrows = CounterTable.Select(vmsearchquery)
             If Not IsNothing(vmsearchrows) AndAlso vmsearchrows.Length > 0 Then
                 Dim ReadIO = New mGloblive.ChartCollection(Of PerfCounter)(queueCount)
@@ -189,7 +189,7 @@ Partial Public Class MointorReport
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "CollectVMNetwork")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "CollectVMNetwork")
         Finally
 
         End Try
@@ -209,7 +209,7 @@ Partial Public Class MointorReport
             Dim index As Integer = InstanceCounter.LastIndexOf("\")
             counter_variable = InstanceCounter.Substring(index + 1)
             If IsNothing(VMStorageStats) Then VMStorageStats = New mGloblive.ChartCollection(Of PerfCounter)(queueCount)
-            vmsearchquery = "HostName = " & mGlob.Quotes(hostname) & " And VMName = " & mGlob.Quotes(vmname) & " And CounterVariable =" & mGlob.Quotes(counter_variable)
+            vmsearchquery = "HostName = " & Hyper_V_Suite_Common.mGlob.Quotes(hostname) & " And VMName = " & Hyper_V_Suite_Common.mGlob.Quotes(vmname) & " And CounterVariable =" & Hyper_V_Suite_Common.mGlob.Quotes(counter_variable)
             vmsearchrows = CounterTable.Select(vmsearchquery)
             If Not IsNothing(vmsearchrows) AndAlso vmsearchrows.Length > 0 Then
                 Dim ReadIO = New mGloblive.ChartCollection(Of PerfCounter)(queueCount)
@@ -229,7 +229,7 @@ Partial Public Class MointorReport
             End If
 
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "CollectVMStorage")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "CollectVMStorage")
         Finally
 
         End Try
@@ -283,7 +283,7 @@ Partial Public Class MointorReport
                     If parentqueue.queue.Count > 5 Then HStorageStats.RemoveItem(queue.queue.Item(0))
             End Select
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "GetHostStats")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "GetHostStats")
         Finally
             parentqueue.Clear()
             parentqueue = Nothing
@@ -343,7 +343,7 @@ Partial Public Class MointorReport
 
             End Select
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "GetVMStats")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "GetVMStats")
         Finally
             parentqueue.Clear()
             parentqueue = Nothing
@@ -398,7 +398,7 @@ Partial Public Class MointorReport
             End Select
 
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "InitalizeHost")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "InitalizeHost")
         End Try
     End Sub
 

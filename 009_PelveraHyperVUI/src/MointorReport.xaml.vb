@@ -103,7 +103,7 @@ Partial Public Class MointorReport
             End If
         Catch ex As Exception
             ' Inside a Catch, Err is filled from the caught exception, so Err.Number matches ex.
-            mGlob.WriteToLog(Err.Number, ex.Message, animationType, "UserControl_Loaded")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, animationType, "UserControl_Loaded")
         End Try
     End Sub
 
@@ -232,7 +232,7 @@ Partial Public Class MointorReport
             gvColumn.Width = 450
             GridView.Columns.Add(gvColumn)
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, animationType, "LoadColumnsIntoListView")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, animationType, "LoadColumnsIntoListView")
         End Try
     End Sub
 
@@ -277,7 +277,7 @@ Partial Public Class MointorReport
             objgridview.Columns.Add(gvColumn)
 
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, animationType, "LoadHostColumnsIntoListView")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, animationType, "LoadHostColumnsIntoListView")
         End Try
 
     End Sub
@@ -329,7 +329,7 @@ Partial Public Class MointorReport
             gvColumn.Width = 450
             objgridview.Columns.Add(gvColumn)
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, animationType, "LoadVMColumnsIntoListView")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, animationType, "LoadVMColumnsIntoListView")
         End Try
     End Sub
 
@@ -368,7 +368,7 @@ Partial Public Class MointorReport
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, animationType, "UserControl_Unloaded")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, animationType, "UserControl_Unloaded")
         End Try
 
     End Sub
@@ -408,7 +408,7 @@ Partial Public Class MointorReport
                     GetVMSummary(lstSelectedVM, UserName, Password, blnSaveasPDF)
                 End If
             Catch ex As Exception
-                mGlob.WriteToLog(Err.Number, ex.Message, animationType, "GetCounterFromHost-PowerShell")
+                Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, animationType, "GetCounterFromHost-PowerShell")
             End Try
             ' This runs even after a logged failure, so the graph is refreshed and loading ends
             ' either way. The PDF path never touches the UI.
@@ -423,7 +423,7 @@ Partial Public Class MointorReport
             ' This is set even when fetching failed or when both lists were empty.
             chartInitialized = True
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, animationType, "GetCounterFromHost")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, animationType, "GetCounterFromHost")
         End Try
     End Sub
 

@@ -175,8 +175,8 @@ Public Class PerformanceJobPanel
     'Export the report into excel, html or PDF file
     '******************************************************************
     Private Sub btnExport_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        Dim ExportInfoEmailInfo As Hyper_V_Suite_Common.ExportSettingsInfo
-        ExportInfoEmailInfo = New Hyper_V_Suite_Common.ExportSettingsInfo
+        Dim ExportInfoEmailInfo As ARKWECommon.ExportSettingsInfo
+        ExportInfoEmailInfo = New ARKWECommon.ExportSettingsInfo
         Dim hostname = mGloblive.PSelectedHost
         ExportInfoEmailInfo.HostName = hostname
         ExportInfoEmailInfo.ApplicationDirectoryPath = Hyper_V_Suite_Common.mGlob.CurrentPath()

@@ -85,7 +85,7 @@ Partial Public Class PerformanceReports
             blnTabAdded = False
             ' The table check matches the backend: an Access database check or a SQL Server table
             ' check.
-            If ADConnectionManager.BackEndDatabase = Common.DataBaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                 mGlob.GObj_Monitor_DataHandler.CheckDb(MODULE_NAME)
             Else
                 mGlob.GObj_Monitor_DataHandler.CheckSQLDBTables(MODULE_NAME)
@@ -111,7 +111,7 @@ Partial Public Class PerformanceReports
             lstLegends.Clear()
             Dim objReport As New Hyper_V_Suite_Monitor_Analyzer.PerformanceReport
             If SelectedReport.Count > 0 Then
-                ' The loop leaves StrCategory and mGlob.ReportName set to the last key of
+                ' The loop leaves StrCategory and Hyper_V_Suite_Common.mGlob.ReportName set to the last key of
                 ' SelectedReport. A category passed in is overwritten whenever SelectedReport is
                 ' not empty.
                 For Each itm As KeyValuePair(Of String, String) In SelectedReport
@@ -1014,13 +1014,13 @@ Partial Public Class PerformanceReports
                     ' set before that call.
                     Me.SelectedVM = col5.VMName
                     Me.SelectedHost = col5.HostName
-                    ' mGlob.ReportName holds the last key of SelectedReport, set while collecting
+                    ' Hyper_V_Suite_Common.mGlob.ReportName holds the last key of SelectedReport, set while collecting
                     ' the chart data.
                     query = QueryForSelectedReport(Hyper_V_Suite_Common.mGlob.ReportName, ReportType, "", "")
                     ' IIf evaluates both arguments, so DbName and SingleSQLDbName are both called
                     ' whatever the backend. Only the matching result is kept. The last host's
                     ' value is the one used below.
-                    strDatabasePath = IIf(ADConnectionManager.BackEndDatabase = Common.DataBaseType.Access, mGlob.GObj_Monitor_DataHandler.DbName(MODULE_NAME), _
+                    strDatabasePath = IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access, mGlob.GObj_Monitor_DataHandler.DbName(MODULE_NAME), _
                                           mGlob.GObj_Monitor_DataHandler.SingleSQLDbName(MODULE_NAME))
                     ' The columns are cleared so the grid fill below rebuilds them from the new
                     ' query.
@@ -1032,7 +1032,7 @@ Partial Public Class PerformanceReports
                 For Each col6 In Me.lstHost
                     Me.SelectedHost = col6.HostName
                     query = QueryForSelectedReport(Hyper_V_Suite_Common.mGlob.ReportName, ReportType, "", "")
-                    strDatabasePath = IIf(ADConnectionManager.BackEndDatabase = Common.DataBaseType.Access, mGlob.GObj_Monitor_DataHandler.DbName(MODULE_NAME), _
+                    strDatabasePath = IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access, mGlob.GObj_Monitor_DataHandler.DbName(MODULE_NAME), _
                                           mGlob.GObj_DataHandler.SingleSQLDbName(MODULE_NAME))
                     objListView.ItemsSource = Nothing
                     gridView.Columns.Clear()
@@ -1047,7 +1047,7 @@ Partial Public Class PerformanceReports
             ReportViewerQuery = ReportViewerQuery.Replace("&", "UNION ")
             ReportViewerQuery = ReportViewerQuery.TrimEnd(" ")
             Me.ReportViewerQuery = ReportViewerQuery
-            If ADConnectionManager.BackEndDatabase = Common.DataBaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                 ' The grid fill method matches the backend.
                 mGlob.FillDGridEx(objListView, gridView, ReportViewerQuery, strDatabasePath, "", False, True, False)
             Else
@@ -1100,7 +1100,7 @@ Partial Public Class PerformanceReports
             ' The counter column comes first and the summary column second. FillChart depends on
             ' this order: it reads column 0 as the value and column 1 as the axis label.
             strFields = "[" & strCounter & "],[" & strReportTypeField & "]"
-            If ADConnectionManager.BackEndDatabase = Common.DataBaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                 ' The table name is the report table plus the summary suffix. For example, "VM
                 ' Processor" with "Day" gives tblVMProcessorDaily. SQL Server adds the
                 ' GetSQLTablesName() prefix in front.
@@ -1108,7 +1108,7 @@ Partial Public Class PerformanceReports
                 ' DISTINCT drops repeated value and label pairs, so a point collected twice with
                 ' the same value is charted once.
                 Query = "SELECT DISTINCT " & strFields & " FROM  [" & strTableName & "]" & strWhereClause
-            ElseIf ADConnectionManager.BackEndDatabase = Common.DataBaseType.SqlServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SqlServer Then
                 Dim strTableName As String = ADConnectionManager.GetSQLTablesName() + GetTableNameForSelectedReport(strReportName) & GetTableNameForReportType(strReportType)
                 Query = "SELECT DISTINCT " & strFields & " FROM [" & strTableName & "]" & strWhereClause
             End If
@@ -1159,7 +1159,7 @@ Partial Public Class PerformanceReports
                 ' Host reports filter on host only; VM reports also filter on VM name.
                 strWhereClause = " Where [Host Name]=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedHost)
             End If
-            If ADConnectionManager.BackEndDatabase = Common.DataBaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                 Dim strTableName As String = GetTableNameForSelectedReport(strReportName) & GetTableNameForReportType(strReportType)
                 If String.Equals("VM Summary", strReportName, StringComparison.InvariantCultureIgnoreCase) = True Then
                     Query = "SELECT" & strFields & " FROM  [" & strTableName & "]" & strWhereClause
@@ -1168,7 +1168,7 @@ Partial Public Class PerformanceReports
                     ' of the UNION therefore has the same column list.
                     Query = "SELECT * FROM  [" & strTableName & "]" & strWhereClause
                 End If
-            ElseIf ADConnectionManager.BackEndDatabase = Common.DataBaseType.SqlServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SqlServer Then
                 Dim strTableName As String = ADConnectionManager.GetSQLTablesName() + GetTableNameForSelectedReport(strReportName) & GetTableNameForReportType(strReportType)
                 If String.Equals("VM Summary", strReportName, StringComparison.InvariantCultureIgnoreCase) = True Then
                     Query = "SELECT" & strFields & " FROM  [" & strTableName & "]" & strWhereClause
@@ -1305,7 +1305,7 @@ Partial Public Class PerformanceReports
             ' After any fill, chart-style changes redraw the chart.
             blnTabHeader = True
             ' Both database-name calls run here too, because IIf evaluates both branches.
-            strDBPath = IIf(ADConnectionManager.BackEndDatabase = Common.DataBaseType.Access, mGlob.GObj_Monitor_DataHandler.DbName(MODULE_NAME), _
+            strDBPath = IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access, mGlob.GObj_Monitor_DataHandler.DbName(MODULE_NAME), _
                                       mGlob.GObj_Monitor_DataHandler.SingleSQLDbName(MODULE_NAME))
             Dim mQuery As String = QueryForSelectedReportIntoChart(strReport, ReportType, strInstanceName, CompareField)
             ' FillChart records the database used for the chart. Export and e-mail pass this name
@@ -1320,7 +1320,7 @@ Partial Public Class PerformanceReports
                     strInstanceName = ""
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = Common.DataBaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                 ' For an Access backend, the database is read through the Jet OLE DB provider with
                 ' the file as Data Source.
                 Dim sConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & strDBPath
@@ -1330,7 +1330,7 @@ Partial Public Class PerformanceReports
                 dt = New DataTable
                 ' The fill reads every row of the query into dt.
                 da.Fill(dt)
-            ElseIf ADConnectionManager.BackEndDatabase = Common.DataBaseType.SqlServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SqlServer Then
                 ' The SQL connection is opened just for this fill and closed right after it.
                 Hyper_V_Suite_Common.mGlob.OpenSQLConnection(sqlConn, strDBPath)
                 command = New SqlCommand(mQuery, sqlConn)
@@ -1848,7 +1848,7 @@ Partial Public Class PerformanceReports
                                         Dim intCount1 As Integer = 0
                                         Dim col3 As SolidColorBrush
                                         GenerateColor(col3)
-                                        ' For VMs the category is mGlob.ReportName; for hosts each
+                                        ' For VMs the category is Hyper_V_Suite_Common.mGlob.ReportName; for hosts each
                                         ' SelectedReport key is used.
                                         FillChart(catName, Me.SelectedVM, Hyper_V_Suite_Common.mGlob.ReportName, Me.cboChartStyle.SelectedItem.Content.ToString, cat.InstanceName, blnFromVM, intCount1, col3)
                                         intCount += intCount1

@@ -1046,7 +1046,7 @@ Class PgCounterSelection
                 DictionaryList.Add("% Hypervisor Run Time", "The percentage of time spent by the virtual processor in hypervisor code.")
                 DictionaryList.Add("% Total Run Time", "The percentage of time spent by the virtual processor in guest and hypervisor code.")
 
-                For Each c In DictionaryList
+                For Each c As KeyValuePair(Of String, String) In DictionaryList
                     tvCountersVAC = New StackPanel()
                     tvCountersVAC.Orientation = Orientation.Horizontal
                     el = New CheckBox()
@@ -1082,7 +1082,7 @@ Class PgCounterSelection
                 DictionaryList.Add("Bytes/sec", "This counter represents the total number of bytes that have traversed the network adapter.")
                 DictionaryList.Add("Bytes Received/sec", "This counter represents the total number of bytes per second traversing the network adapter.")
 
-                For Each c In DictionaryList
+                For Each c As KeyValuePair(Of String, String) In DictionaryList
                     tvCountersVAC = New StackPanel()
                     tvCountersVAC.Orientation = Orientation.Horizontal
                     el = New CheckBox()
@@ -1117,7 +1117,7 @@ Class PgCounterSelection
                 DictionaryList.Add("Read Bytes/Sec", "This counter represents the total number of bytes that have been read per second on this virtual device.")
                 DictionaryList.Add("Write Bytes/Sec", "This counter represents the total number of bytes that have been written per second on this virtual device.")
 
-                For Each c In DictionaryList
+                For Each c As KeyValuePair(Of String, String) In DictionaryList
 
                     'Add the Counter to the Tree View
                     tvCountersVAC = New StackPanel()
@@ -1172,7 +1172,7 @@ Class PgCounterSelection
                 DictionaryList.Add("Pool NonPaged Bytes", "Pool Nonpaged Bytes is the size, in bytes, of the nonpaged pool, an area of system memory (physical memory used by the operating system) for objects that cannot be written to disk, but must remain in physical memory as long as they are allocated.  Memory\\Pool Nonpaged Bytes is calculated differently than Process\\Pool Nonpaged Bytes, so it might not equal Process\\Pool Nonpaged Bytes\\_Total.  This counter displays the last observed value only; it is not an average.")
                 DictionaryList.Add("Pool Paged Bytes", "Pool Paged Bytes is the size, in bytes, of the paged pool, an area of system memory (physical memory used by the operating system) for objects that can be written to disk when they are not being used.  Memory\\Pool Paged Bytes is calculated differently than Process\\Pool Paged Bytes, so it might not equal Process\\Pool Paged Bytes\\_Total. This counter displays the last observed value only; it is not an average.")
                 DictionaryList.Add("Pages/sec", "Pages/sec is the rate at which pages are read from or written to disk to resolve hard page faults. This counter is a primary indicator of the kinds of faults that cause system-wide delays.  It is the sum of Memory\\Pages Input/sec and Memory\\Pages Output/sec.  It is counted in numbers of pages, so it can be compared to other counts of pages, such as Memory\\Page Faults/sec, without conversion. It includes pages retrieved to satisfy faults in the file system cache (usually requested by applications) non-cached mapped memory files.")
-                For Each c In DictionaryList
+                For Each c As KeyValuePair(Of String, String) In DictionaryList
 
                     tvCountersFP = New StackPanel()
                     tvCountersFP.Orientation = Orientation.Horizontal
@@ -1205,7 +1205,7 @@ Class PgCounterSelection
                 DictionaryList.Add("% Total Run Time", "The percentage of time spent by the processor in guest and hypervisor code.")
                 DictionaryList.Add("% Idle Time", "The percentage of time spent by the processor in an idle state.")
 
-                For Each c In DictionaryList
+                For Each c As KeyValuePair(Of String, String) In DictionaryList
                     tvCountersFP = New StackPanel()
                     tvCountersFP.Orientation = Orientation.Horizontal
                     el = New CheckBox()
@@ -1239,7 +1239,7 @@ Class PgCounterSelection
                 DictionaryList.Add("Output Queue Length", "Output Queue Length is the length of the output packet queue (in packets). If this is longer than two, there are delays and the bottleneck should be found and eliminated, if possible. Since the requests are queued by the Network Driver Interface Specification (NDIS) in this implementation, this will always be 0.")
                 DictionaryList.Add("Current Bandwidth", "Current Bandwidth is an estimate of the current bandwidth of the network interface in bits per second (BPS).  For interfaces that do not vary in bandwidth or for those where no accurate estimation can be made, this value is the nominal bandwidth.")
 
-                For Each c In DictionaryList
+                For Each c As KeyValuePair(Of String, String) In DictionaryList
                     tvCountersFP = New StackPanel()
                     tvCountersFP.Orientation = Orientation.Horizontal
 
@@ -1280,7 +1280,7 @@ Class PgCounterSelection
                 DictionaryList.Add("Avg. Disk sec/Write", "Avg. Disk sec/Write is the average time, in seconds, of a write of data to the disk.")
                 DictionaryList.Add("Avg. Disk Queue Length", "Avg. Disk Queue Length is the average number of both read and write requests that were queued for the selected disk during the sample interval.")
 
-                For Each c In DictionaryList
+                For Each c As KeyValuePair(Of String, String) In DictionaryList
                     tvCountersFP = New StackPanel()
                     tvCountersFP.Orientation = Orientation.Horizontal
                     el = New CheckBox
@@ -1454,7 +1454,7 @@ Class PgCounterSelection
                 End If
 
 
-                For Each c In tmpDict
+                For Each c As KeyValuePair(Of String, String) In tmpDict
                     tvCountersC = New StackPanel()
                     tvCountersC.Orientation = Orientation.Horizontal
                     el = New CheckBox()
@@ -1542,7 +1542,7 @@ Class PgCounterSelection
                     Next
                 End If
 
-                For Each c In tmpDict
+                For Each c As KeyValuePair(Of String, String) In tmpDict
                     tvCountersVM = New StackPanel()
                     tvCountersVM.Orientation = Orientation.Horizontal
                     el = New CheckBox()
@@ -1632,7 +1632,7 @@ Class PgCounterSelection
                     Next
                 End If
 
-                For Each c In tmpDict
+                For Each c As KeyValuePair(Of String, String) In tmpDict
                     tvCountersVM = New StackPanel()
                     tvCountersVM.Orientation = Orientation.Horizontal
                     el = New CheckBox()
@@ -1707,7 +1707,7 @@ Class PgCounterSelection
                     Next
                 End If
 
-                For Each c In tmpDict
+                For Each c As KeyValuePair(Of String, String) In tmpDict
                     tvCountersVM = New StackPanel()
                     tvCountersVM.Orientation = Orientation.Horizontal
                     el = New CheckBox()
@@ -1784,7 +1784,7 @@ Class PgCounterSelection
                     Next
                 End If
 
-                For Each c In tmpDict
+                For Each c As KeyValuePair(Of String, String) In tmpDict
                     tvCountersVM = New StackPanel()
                     tvCountersVM.Orientation = Orientation.Horizontal
                     el = New CheckBox()
@@ -1854,7 +1854,7 @@ Class PgCounterSelection
             varDictionaryList.Add("Maximum Disk Size (GB)", "Hard Disk")
             varDictionaryList.Add("Current Disk Size (GB)", "Hard Disk")
 
-            For Each c In varDictionaryList
+            For Each c As KeyValuePair(Of String, String) In varDictionaryList
                 tvCounter = New StackPanel
                 tvCounter.Orientation = Orientation.Horizontal
                 checkedCounter = New CheckBox()

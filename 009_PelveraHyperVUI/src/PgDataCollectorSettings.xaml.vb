@@ -40,35 +40,35 @@ Public Class PgDataCollectorSettings
     Private Sub CboScheduleTaskSelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs) Handles cboScheduleTask.SelectionChanged
 
         If Me.cboScheduleTask.SelectedIndex = 0 Then
-            Me.FrmScheduleInfo0.Visibility = Windows.Visibility.Visible
+            Me.FrmScheduleInfo0.Visibility = System.Windows.Visibility.Visible
         Else
-            Me.FrmScheduleInfo0.Visibility = Windows.Visibility.Hidden
+            Me.FrmScheduleInfo0.Visibility = System.Windows.Visibility.Hidden
         End If
 
         If Me.cboScheduleTask.SelectedIndex = 1 Then
-            Me.FrmScheduleInfo1.Visibility = Windows.Visibility.Visible
+            Me.FrmScheduleInfo1.Visibility = System.Windows.Visibility.Visible
         Else
-            Me.FrmScheduleInfo1.Visibility = Windows.Visibility.Hidden
+            Me.FrmScheduleInfo1.Visibility = System.Windows.Visibility.Hidden
         End If
 
         If Me.cboScheduleTask.SelectedIndex = 2 Then
-            Me.FrmScheduleInfo2.Visibility = Windows.Visibility.Visible
+            Me.FrmScheduleInfo2.Visibility = System.Windows.Visibility.Visible
         Else
-            Me.FrmScheduleInfo2.Visibility = Windows.Visibility.Hidden
+            Me.FrmScheduleInfo2.Visibility = System.Windows.Visibility.Hidden
         End If
 
         If Me.cboScheduleTask.SelectedIndex = 3 Then
-            Me.FrmScheduleInfo3.Visibility = Windows.Visibility.Visible
+            Me.FrmScheduleInfo3.Visibility = System.Windows.Visibility.Visible
         Else
-            Me.FrmScheduleInfo3.Visibility = Windows.Visibility.Hidden
+            Me.FrmScheduleInfo3.Visibility = System.Windows.Visibility.Hidden
         End If
 
         ' The idle panel is FrmScheduleInfo4 and it shows for index 5. Startup and logon show no
         ' panel.
         If Me.cboScheduleTask.SelectedIndex = 5 Then
-            Me.FrmScheduleInfo4.Visibility = Windows.Visibility.Visible
+            Me.FrmScheduleInfo4.Visibility = System.Windows.Visibility.Visible
         Else
-            Me.FrmScheduleInfo4.Visibility = Windows.Visibility.Hidden
+            Me.FrmScheduleInfo4.Visibility = System.Windows.Visibility.Hidden
         End If
 
         Select Case Me.cboScheduleTask.SelectedIndex

@@ -328,7 +328,7 @@ Partial Public Class PgHostSelection
         ' On MSSQL the name becomes "[" & prefix & "MonitorInfotblScheduleTaskDetails]". On
         ' Access it is "[" & prefix & "tblScheduleTaskDetails]".
         Dim strTableName As String = "[" & ADConnectionManager.GetSQLTablesName() & iSQLTables & "tblScheduleTaskDetails]"
-        ' The task name is passed through mGlob.Quotes before it is joined into the WHERE
+        ' The task name is passed through Hyper_V_Suite_Common.mGlob.Quotes before it is joined into the WHERE
         ' clause.
         Dim strCondition As String = " WHERE [TaskName] = " & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName)
 

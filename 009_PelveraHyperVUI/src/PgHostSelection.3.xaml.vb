@@ -76,7 +76,7 @@ Partial Public Class PgHostSelection
             Me.cboHostName.Items.Add(cboitm0)
 
             Dim sprt2 = New Controls.Separator
-            sprt2.Background = Windows.Media.Brushes.Black
+            sprt2.Background = System.Windows.Media.Brushes.Black
             Me.cboHostName.Items.Add(sprt2)
 
 
@@ -100,7 +100,7 @@ Partial Public Class PgHostSelection
                 cboitm1.FontWeight = FontWeights.Bold
                 Me.cboHostName.Items.Add(cboitm1)
                 Dim sprt = New Controls.Separator
-                sprt.Background = Windows.Media.Brushes.Black
+                sprt.Background = System.Windows.Media.Brushes.Black
                 Me.cboHostName.Items.Add(sprt)
 
 
@@ -207,12 +207,12 @@ Partial Public Class PgHostSelection
 
         Try
 
-            Me.popupConnectWithUpdater.Visibility = Windows.Visibility.Collapsed
+            Me.popupConnectWithUpdater.Visibility = System.Windows.Visibility.Collapsed
             ' This flag tells cboCredentials_SelectionChanged that the domain dialog's radio
             ' buttons are the ones to set.
             m_blnIsDomainDialog = True
             Me.txtDomain.Clear()
-            Me.progressStatus.Visibility = Windows.Visibility.Collapsed
+            Me.progressStatus.Visibility = System.Windows.Visibility.Collapsed
             Me.rdoCurrentUser.IsChecked = True
 
             Me.txtPwd.Clear()
@@ -232,38 +232,6 @@ Partial Public Class PgHostSelection
         End Try
     End Sub
 
-    ''' <summary>
-    ''' Connect with connection updater
-    ''' </summary>
-    ''' <param name="sender"></param>
-    ''' <param name="e"></param>
-    ''' <remarks></remarks>
-    Private Sub btnConnect_Click(sender As Object, e As RoutedEventArgs)
-
-        Try
-
-            Me.popupConnectWithUpdater.Visibility = Windows.Visibility.Collapsed
-            m_strSelectedADDomain = Me.txtDomain.Text.Trim
-            m_strUserName = Me.cbodomainUserName.Text.ToString().Trim
-            m_strPassword = Me.txtPwd.Password.Trim
-            ' Both dialogs write the same fields, so the last dialog submitted determines what the
-            ' background task uses.
-            m_blnIsCurrentUser = Me.rdoCurrentUser.IsChecked
-            OptConnectToServer = Me.ChkSav.IsChecked
-            Me.progressStatus.Visibility = Windows.Visibility.Visible
-            Me.txtDisplayStatus.Text = "Validating Domain '" & m_strSelectedADDomain & "'"
-            Me.btnSavecred.IsEnabled = False
-
-            ' ConnectToDomains runs on a thread-pool thread and reads only the fields captured
-            ' above, never the controls, because WPF controls belong to the UI thread. Any UI
-            ' change from that method must go through Me.Dispatcher.
-            Dim addDomainTask As Task = Task.Factory.StartNew(Sub() ConnectToDomains())
-
-        Catch ex As Exception
-
-        End Try
-
-    End Sub
 
     Private Sub btnClose_Click(sender As Object, e As RoutedEventArgs)
         Me.cboCredentials.IsEnabled = (True)
@@ -547,7 +515,7 @@ Partial Public Class PgHostSelection
                         tvItemDomain = New TreeViewItem()
                         tvItemDomainDummy = New TreeViewItem()
                         tvItemDomain.Header = stkDomainPnl
-                        tvItemDomain.Visibility = Windows.Visibility.Visible
+                        tvItemDomain.Visibility = System.Windows.Visibility.Visible
                         tvItemDomain.Tag = "Domain"
                         ' The dummy child gives the node an expander, so ExpandedEvent can fire
                         ' and OnTreeNodeExpanded can fill the real children later.
@@ -599,7 +567,7 @@ Partial Public Class PgHostSelection
                             tvItemDomain = New TreeViewItem()
                             tvItemDomainDummy = New TreeViewItem()
                             tvItemDomain.Header = stkDomainPnl
-                            tvItemDomain.Visibility = Windows.Visibility.Visible
+                            tvItemDomain.Visibility = System.Windows.Visibility.Visible
                             tvItemDomain.Tag = "Domain"
                             tvItemDomain.Items.Add(tvItemDomainDummy)
                             tvItemDomain.Margin = New Thickness(4)
@@ -679,12 +647,12 @@ Partial Public Class PgHostSelection
     Private Sub btnNext_Click(sender As Object, e As RoutedEventArgs)
         Try
 
-            Me.DockPanel8.Visibility = Windows.Visibility.Collapsed
+            Me.DockPanel8.Visibility = System.Windows.Visibility.Collapsed
             ' The emptiness check uses the untrimmed text, so a name made only of spaces passes
             ' and is stored trimmed as empty.
             If (String.IsNullOrEmpty(Me.txtHostName.Text)) Then
 
-                Me.DockPanel8.Visibility = Windows.Visibility.Visible
+                Me.DockPanel8.Visibility = System.Windows.Visibility.Visible
                 Me.lblError.Text = ("Enter a Host Name.")
             Else
                 m_strSelectedHost = Me.txtHostName.Text.Trim
@@ -693,7 +661,7 @@ Partial Public Class PgHostSelection
                 m_blnIsCurrentUser = Me.lrdoCurrentUser.IsChecked
                 OptConnectToServer = Me.lChkSav.IsChecked
                 Me.txtDisplayStatusHost.Text = "Validating Host '" & m_strSelectedHost & "'"
-                Me.ProgStatus.Visibility = Windows.Visibility.Visible
+                Me.ProgStatus.Visibility = System.Windows.Visibility.Visible
                 Me.btnSav.IsEnabled = False
 
                 ' ValidateHost runs on a thread-pool thread, reading the fields captured above
@@ -710,11 +678,6 @@ Partial Public Class PgHostSelection
 
     End Sub
 
-    Private Sub btnClose_Click_1(sender As Object, e As RoutedEventArgs)
-        Me.popupOOOHosts.IsOpen = False
-        Me.popupOOOHosts.StaysOpen = False
-
-    End Sub
 
     Private Sub cboHostName_MouseEnter(sender As Object, e As Input.MouseEventArgs)
         Me.HostNamePopup.IsOpen = True

@@ -241,7 +241,7 @@ Partial Public Class PgHostSelection
             If ListofCounterCategory.Count <> 0 Then
 
                 'To Expand Subnodes under TreeView.
-                Me.celeCounter.AddHandler(TreeViewItem.ExpandedEvent, New Windows.RoutedEventHandler(AddressOf ParentNode_Expanded))
+                Me.celeCounter.AddHandler(TreeViewItem.ExpandedEvent, New System.Windows.RoutedEventHandler(AddressOf ParentNode_Expanded))
                 ' Clearing before the loop keeps Indexing equal to each new node's position in
                 ' the tree.
                 Me.celeCounter.Items.Clear()
@@ -255,7 +255,7 @@ Partial Public Class PgHostSelection
                         ParentNode = New TreeViewItem
                         TempNode = New TreeViewItem
                         ParentNode.Header = parentTextBlock
-                        ParentNode.Visibility = Windows.Visibility.Visible
+                        ParentNode.Visibility = System.Windows.Visibility.Visible
                         ParentNode.Tag = "Host Counters"
                         ' The empty placeholder child gives the node an expander arrow, so its
                         ' counters can be filled lazily when it is first expanded.
@@ -271,7 +271,7 @@ Partial Public Class PgHostSelection
                         ParentNode = New TreeViewItem
                         TempNode = New TreeViewItem
                         ParentNode.Header = parentTextBlock
-                        ParentNode.Visibility = Windows.Visibility.Visible
+                        ParentNode.Visibility = System.Windows.Visibility.Visible
                         ParentNode.Tag = "Host Counters"
                         ParentNode.Items.Add(TempNode)
                         ParentNode.Margin = New Thickness(4)
@@ -283,7 +283,7 @@ Partial Public Class PgHostSelection
                         ParentNode = New TreeViewItem
                         TempNode = New TreeViewItem
                         ParentNode.Header = parentTextBlock
-                        ParentNode.Visibility = Windows.Visibility.Visible
+                        ParentNode.Visibility = System.Windows.Visibility.Visible
                         ParentNode.Tag = "Host Counters"
                         ParentNode.Items.Add(TempNode)
                         ParentNode.Margin = New Thickness(4)
@@ -304,7 +304,7 @@ Partial Public Class PgHostSelection
                             Dim ParentNod As TreeViewItem = New TreeViewItem
                             Dim TempNod As TreeViewItem = New TreeViewItem
                             ParentNod.Header = parentTextBlo
-                            ParentNod.Visibility = Windows.Visibility.Visible
+                            ParentNod.Visibility = System.Windows.Visibility.Visible
                             ParentNod.Tag = "Host Counters"
                             ParentNod.Items.Add(TempNod)
                             ParentNod.Margin = New Thickness(0)
@@ -318,7 +318,7 @@ Partial Public Class PgHostSelection
                         ParentNode = New TreeViewItem
                         TempNode = New TreeViewItem
                         ParentNode.Header = parentTextBlock
-                        ParentNode.Visibility = Windows.Visibility.Visible
+                        ParentNode.Visibility = System.Windows.Visibility.Visible
                         ParentNode.Tag = "Host Counters"
                         ParentNode.Items.Add(TempNode)
                         ParentNode.Margin = New Thickness(4)
@@ -354,7 +354,7 @@ Partial Public Class PgHostSelection
         ParentNodecounter = New TreeViewItem
         ' Each call registers the handler again; AlreadyExpandedList in ParentNode_Expanded
         ' stops repeated fills.
-        Me.celeCounter.AddHandler(TreeViewItem.ExpandedEvent, New Windows.RoutedEventHandler(AddressOf ParentNode_Expanded))
+        Me.celeCounter.AddHandler(TreeViewItem.ExpandedEvent, New System.Windows.RoutedEventHandler(AddressOf ParentNode_Expanded))
 
 
         txtBlockheader = New TextBlock
@@ -362,7 +362,7 @@ Partial Public Class PgHostSelection
         ParentNodecounter = New TreeViewItem
         TempNodecounter = New TreeViewItem
         ParentNodecounter.Header = txtBlockheader
-        ParentNodecounter.Visibility = Windows.Visibility.Visible
+        ParentNodecounter.Visibility = System.Windows.Visibility.Visible
         ParentNodecounter.Tag = "Host Favourite Counters"
         ParentNodecounter.Items.Add(TempNodecounter)
         ParentNodecounter.Margin = New Thickness(4)
@@ -382,7 +382,7 @@ Partial Public Class PgHostSelection
         ' the exception reaches the caller.
         Dim hill As TreeViewItem = DirectCast(celeCounter.Items(Indexing), TreeViewItem)
         ParentNodecounter = New TreeViewItem
-        Me.celeCounter.AddHandler(TreeViewItem.ExpandedEvent, New Windows.RoutedEventHandler(AddressOf ParentNode_Expanded))
+        Me.celeCounter.AddHandler(TreeViewItem.ExpandedEvent, New System.Windows.RoutedEventHandler(AddressOf ParentNode_Expanded))
 
 
         txtBlockheader = New TextBlock
@@ -390,7 +390,7 @@ Partial Public Class PgHostSelection
         ParentNodecounter = New TreeViewItem
         TempNodecounter = New TreeViewItem
         ParentNodecounter.Header = txtBlockheader
-        ParentNodecounter.Visibility = Windows.Visibility.Visible
+        ParentNodecounter.Visibility = System.Windows.Visibility.Visible
         ParentNodecounter.Tag = "VM Favourite Counters"
         ParentNodecounter.Items.Add(TempNodecounter)
         ParentNodecounter.Margin = New Thickness(4)
@@ -409,7 +409,7 @@ Partial Public Class PgHostSelection
         ' Requires at least three top-level items; otherwise this throws to the caller.
         Dim hill As TreeViewItem = DirectCast(celeCounter.Items(Indexing), TreeViewItem)
         ParentNodecounter = New TreeViewItem
-        Me.celeCounter.AddHandler(TreeViewItem.ExpandedEvent, New Windows.RoutedEventHandler(AddressOf ParentNode_Expanded))
+        Me.celeCounter.AddHandler(TreeViewItem.ExpandedEvent, New System.Windows.RoutedEventHandler(AddressOf ParentNode_Expanded))
 
 
         txtBlockheader = New TextBlock
@@ -417,7 +417,7 @@ Partial Public Class PgHostSelection
         ParentNodecounter = New TreeViewItem
         TempNodecounter = New TreeViewItem
         ParentNodecounter.Header = txtBlockheader
-        ParentNodecounter.Visibility = Windows.Visibility.Visible
+        ParentNodecounter.Visibility = System.Windows.Visibility.Visible
         ParentNodecounter.Tag = "VM Summary Counter"
         ParentNodecounter.Items.Add(TempNodecounter)
         ParentNodecounter.Margin = New Thickness(4)
@@ -441,7 +441,7 @@ Partial Public Class PgHostSelection
             If ListofCounterCategory.Count <> 0 Then
 
                 'To Expand Subnodes under TreeView.
-                Me.celeCounter.AddHandler(TreeViewItem.ExpandedEvent, New Windows.RoutedEventHandler(AddressOf ParentNode_Expanded))
+                Me.celeCounter.AddHandler(TreeViewItem.ExpandedEvent, New System.Windows.RoutedEventHandler(AddressOf ParentNode_Expanded))
                 Me.celeCounter.Items.Clear()
 
 
@@ -454,7 +454,7 @@ Partial Public Class PgHostSelection
                     ParentNode = New TreeViewItem
                     TempNode = New TreeViewItem
                     ParentNode.Header = parentTextBlock
-                    ParentNode.Visibility = Windows.Visibility.Visible
+                    ParentNode.Visibility = System.Windows.Visibility.Visible
                     ' Starts expanded so the subcategory nodes below are visible without a
                     ' click.
                     ParentNode.IsExpanded = True
@@ -483,7 +483,7 @@ Partial Public Class PgHostSelection
                             Dim ParentNod As TreeViewItem = New TreeViewItem
                             Dim TempNod As TreeViewItem = New TreeViewItem
                             ParentNod.Header = parentTextBlo
-                            ParentNod.Visibility = Windows.Visibility.Visible
+                            ParentNod.Visibility = System.Windows.Visibility.Visible
                             ParentNod.Tag = "VM Counters"
                             ParentNod.Items.Add(TempNod)
                             ParentNod.Margin = New Thickness(0)
@@ -507,7 +507,7 @@ Partial Public Class PgHostSelection
                             Dim ParentNod As TreeViewItem = New TreeViewItem
                             Dim TempNod As TreeViewItem = New TreeViewItem
                             ParentNod.Header = parentTextBlo
-                            ParentNod.Visibility = Windows.Visibility.Visible
+                            ParentNod.Visibility = System.Windows.Visibility.Visible
                             ParentNod.Tag = "VM Counters"
                             ParentNod.Items.Add(TempNod)
                             ParentNod.Margin = New Thickness(0)
@@ -529,7 +529,7 @@ Partial Public Class PgHostSelection
                             Dim ParentNod As TreeViewItem = New TreeViewItem
                             Dim TempNod As TreeViewItem = New TreeViewItem
                             ParentNod.Header = parentTextBlo
-                            ParentNod.Visibility = Windows.Visibility.Visible
+                            ParentNod.Visibility = System.Windows.Visibility.Visible
                             ParentNod.Tag = "VM Counters"
                             ParentNod.Items.Add(TempNod)
                             ParentNod.Margin = New Thickness(0)
@@ -550,7 +550,7 @@ Partial Public Class PgHostSelection
                             Dim ParentNod As TreeViewItem = New TreeViewItem
                             Dim TempNod As TreeViewItem = New TreeViewItem
                             ParentNod.Header = parentTextBlo
-                            ParentNod.Visibility = Windows.Visibility.Visible
+                            ParentNod.Visibility = System.Windows.Visibility.Visible
                             ParentNod.Tag = "VM Counters"
                             ParentNod.Items.Add(TempNod)
                             ParentNod.Margin = New Thickness(0)

@@ -415,15 +415,15 @@ Partial Public Class PgHostSelection
         Dim lstHostDomains As New List(Of String)
         Dim taskEnumDomains As Task
         Try
-            tvMain.Visibility = Windows.Visibility.Collapsed
+            tvMain.Visibility = System.Windows.Visibility.Collapsed
 
             ' The loading control replaces whatever spFinal held, and the tree stays hidden
             ' until the enumerated domains are shown.
             Dim ldngOnStart As New Loading
             spFinal.Children.Clear()
             spFinal.Children.Insert(0, ldngOnStart)
-            btnCancel.Visibility = Windows.Visibility.Collapsed
-            spFinal.Visibility = Windows.Visibility.Visible
+            btnCancel.Visibility = System.Windows.Visibility.Collapsed
+            spFinal.Visibility = System.Windows.Visibility.Visible
             If rbBrowserService.IsChecked = True Then
                 ' Only the browser-service path resets the stop flag before enumeration
                 ' starts.
@@ -447,7 +447,7 @@ Partial Public Class PgHostSelection
             ' This expects the button to be the second child of the panel. Any other layout
             ' makes the cast fail, and the error is swallowed.
             Dim btnDomainInfoView As Button = DirectCast(stack.Children(1), Button)
-            btnDomainInfoView.Visibility = Windows.Visibility.Visible
+            btnDomainInfoView.Visibility = System.Windows.Visibility.Visible
         Catch ex As Exception
         End Try
     End Sub
@@ -455,7 +455,7 @@ Partial Public Class PgHostSelection
         Try
             Dim stack As StackPanel = DirectCast(sender, StackPanel)
             Dim btnDomainInfoView As Button = DirectCast(stack.Children(1), Button)
-            btnDomainInfoView.Visibility = Windows.Visibility.Collapsed
+            btnDomainInfoView.Visibility = System.Windows.Visibility.Collapsed
         Catch ex As Exception
         End Try
     End Sub

@@ -549,7 +549,7 @@ Partial Public Class ReportsNewWindow : Inherits UserControl
             ' The network is enumerated only when the stored server table has no rows for this
             ' domain. Otherwise the stored rows are listed as they are.
             If Not Hyper_V_Suite_Common.mGlob.HasData(strCheckQuery, strDataSource) Then
-                Hyper_V_Suite_Common.Utilities.GetComputersInDomain(strDomain, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), strUserName, strPassword, blnIsLocal)
+                ARKWECommon.Utilities.GetComputersInDomain(strDomain, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), strUserName, strPassword, blnIsLocal)
             End If
 
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = BackEndDatabaseType.AccessDatabase Then
@@ -619,7 +619,7 @@ Partial Public Class ReportsNewWindow : Inherits UserControl
     End Sub
 
     Private Sub ToolbarAcitivity()
-        ' Branches on mGlob.ReportName, not on the name passed to the constructor. Memory,
+        ' Branches on Hyper_V_Suite_Common.mGlob.ReportName, not on the name passed to the constructor. Memory,
         ' CurrentStatus and unlisted names leave both declared tabs in place.
         Select Case Hyper_V_Suite_Common.mGlob.ReportName
             Case "Summary"
@@ -964,16 +964,16 @@ Partial Public Class ReportsNewWindow : Inherits UserControl
             ' already exists, which refreshes its password. It is never written with an empty
             ' password.
             If strresult = True And Not String.IsNullOrEmpty(strPassword) Then
-                Hyper_V_Suite_Common.ProfileManagment.AddProfile(strUserName, strPassword)
+                ARKWECommon.ProfileManagment.AddProfile(strUserName, strPassword)
                 Hyper_V_Suite_Common.ADConnectionManager.RemoveEntryFromTempTable(strHostName)
-            ElseIf Not String.IsNullOrEmpty(strPassword) AndAlso Hyper_V_Suite_Common.ProfileManagment.IsProfileExists(strUserName) Then
-                Hyper_V_Suite_Common.ProfileManagment.AddProfile(strUserName, strPassword)
+            ElseIf Not String.IsNullOrEmpty(strPassword) AndAlso ARKWECommon.ProfileManagment.IsProfileExists(strUserName) Then
+                ARKWECommon.ProfileManagment.AddProfile(strUserName, strPassword)
                 Hyper_V_Suite_Common.ADConnectionManager.RemoveEntryFromTempTable(strHostName)
             End If
 
             ' strVersion is passed ByRef and becomes the value stored for the host in
             ' HostCredentails.
-            Hyper_V_Suite_Common.Utilities.GetHostMachineInfo(strHostName, strUserName, strPassword, strVersion)
+            ARKWECommon.Utilities.GetHostMachineInfo(strHostName, strUserName, strPassword, strVersion)
             ' AndAlso means the connection row is saved only when the settings file exists or
             ' was created, and the host is added to HostCredentails only when both steps
             ' succeed. Port is always 0 and status always "Connected".
@@ -1110,7 +1110,7 @@ Partial Public Class ReportsNewWindow : Inherits UserControl
 
             cboUserName.Items.Clear()
 
-            ProfileList = Hyper_V_Suite_Common.ProfileManagment.GetProfiles()
+            ProfileList = ARKWECommon.ProfileManagment.GetProfiles()
 
             For Each Profile As String In ProfileList
                 cboUserName.Items.Add(Profile)

@@ -292,7 +292,7 @@ Partial Public Class Reportswindow
             ' Lists the domain's computers only when the table holds no row for this domain
             ' yet. Later selections of the same domain read the stored rows.
             If Hyper_V_Suite_Common.mGlob.HasData(strString & " where DomainName='" & Replace(domainName, "'", "''") & "'", IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())) = False Then
-                Call Hyper_V_Suite_Common.Utilities.GetComputersInDomain(domainName, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), strUserName, strPassword, IsLocalCredential)
+                Call ARKWECommon.Utilities.GetComputersInDomain(domainName, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), strUserName, strPassword, IsLocalCredential)
             End If
 
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
@@ -373,7 +373,7 @@ Partial Public Class Reportswindow
 
     Private Sub SaveExtractionWizard(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
 
-        Dim oInfo As New Hyper_V_Suite_Common.ExportSettingsInfo
+        Dim oInfo As New ARKWECommon.ExportSettingsInfo
         oInfo.HostName = SelectedHost
         oInfo.ReportGenerateDate = ReportDate
         oInfo.ApplicationDirectoryPath = Hyper_V_Suite_Common.mGlob.CurrentPath("", True)

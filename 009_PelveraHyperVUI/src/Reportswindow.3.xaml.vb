@@ -80,7 +80,7 @@ Partial Public Class Reportswindow
             With newTab
                 ' A WPF element name cannot contain spaces, so "Show All" becomes "ShowAll".
                 .Name = mstrHeader.Replace(" ", "")
-                .Visibility = Windows.Visibility.Visible
+                .Visibility = System.Windows.Visibility.Visible
                 .Header = mstrHeader
                 .Content = mContent
                 .VerticalAlignment = VerticalAlignment.Stretch

@@ -9,8 +9,8 @@ Imports System.Windows.Media.Imaging
 Imports Hyper_V_Suite_Common
 Imports Hyper_V_Suite_Common.mVariables
 Imports Hyper_V_Suite_Common.mGlob
-Imports Hyper_V_Suite_Common.Utilities
-Imports Hyper_V_Suite_Common.ProfileManagment
+Imports ARKWECommon.Utilities
+Imports ARKWECommon.ProfileManagment
 Imports Hyper_V_Suite_Common.ADConnectionManager
 #End Region
 
@@ -128,7 +128,7 @@ Partial Public Class Reportswindow
                 actualValue = "0"
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "frmVMInfo", "GetFieldValueForChart")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "frmVMInfo", "GetFieldValueForChart")
         End Try
         Return actualValue
     End Function
@@ -165,7 +165,7 @@ Partial Public Class Reportswindow
                 cmd.Fill(dtResultTable)
 
             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                mGlob.OpenSQLConnection(SqlCon, DBName)
+                Hyper_V_Suite_Common.mGlob.OpenSQLConnection(SqlCon, DBName)
 
                 Dim command As New SqlCommand(mystr, SqlCon)
                 Dim cmd As New SqlDataAdapter(command)
@@ -271,7 +271,7 @@ Partial Public Class Reportswindow
             End If
 
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "frmVMInfo", "FillChart")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "frmVMInfo", "FillChart")
         Finally
             SqlCon = Nothing
             oledbCon = Nothing
@@ -429,7 +429,7 @@ Partial Public Class Reportswindow
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "WDomainSelection", "Host_Checked")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "WDomainSelection", "Host_Checked")
         End Try
     End Sub
 
@@ -473,7 +473,7 @@ Partial Public Class Reportswindow
             GetHostMachineInfo(hostName, userName, FQDN, hostMachineName)
             ' The host is added to the connection table only when the settings file exists or
             ' could be created. It is added to bzh only after the connection table save succeeds.
-            If CheckandCreateConnectionSettings(Path.Combine(mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), hostName, 0, determineUsage, userName, usePremiseCheck, status) Then
+            If CheckandCreateConnectionSettings(Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), hostName, 0, determineUsage, userName, usePremiseCheck, status) Then
                 If SaveInConnectionTable(Nothing, hostName, hostMachineName, 0, determineUsage, userName, usePremiseCheck, status, pwd, True, True) Then
                     Dim tempConnTable = ConnectionTable
                     SaveConnectionIntoDB(tempConnTable)
@@ -494,7 +494,7 @@ Partial Public Class Reportswindow
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Reportswindow", "AddHostIntoConnectionTable")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Reportswindow", "AddHostIntoConnectionTable")
         End Try
 
     End Sub
@@ -516,7 +516,7 @@ Partial Public Class Reportswindow
                 resultStatus = True
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "Reportswindow", "CheckandCreateConnectionSettings")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "Reportswindow", "CheckandCreateConnectionSettings")
         Finally
             newconfiguration = Nothing
         End Try
@@ -539,7 +539,7 @@ Partial Public Class Reportswindow
                     blnValid = False
                     Exit Try
                 End If
-                If mGlob.IsValidAccountName(q4xABZ.Trim().ToString()) = True Then
+                If Hyper_V_Suite_Common.mGlob.IsValidAccountName(q4xABZ.Trim().ToString()) = True Then
                     blnValid = True
                     If Not bzm Then
                         If String.IsNullOrEmpty(AOE6WZ.Trim().ToString()) Then
@@ -561,7 +561,7 @@ Partial Public Class Reportswindow
             End If
             blnValid = True
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "Reportswindow", "ValidateContextDetails")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "Reportswindow", "ValidateContextDetails")
         End Try
         Return blnValid
     End Function

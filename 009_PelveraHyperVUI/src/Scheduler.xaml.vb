@@ -220,34 +220,34 @@ Public Class Scheduler
                     ' If the dialog fields and the stored globals are all empty, the
                     ' previously saved server and sender fill the dialog. If only one dialog
                     ' field is empty, both are taken from the globals.
-                    If frmMailSettings.ypum.Text = String.Empty AndAlso _
-                       frmMailSettings.dtn.Text = String.Empty AndAlso _
+                    If frmMailSettings.txtMailserver.Text = String.Empty AndAlso _
+                       frmMailSettings.txtFromAddress.Text = String.Empty AndAlso _
                        strmailserver = String.Empty AndAlso _
                        strfromaddress = String.Empty Then
-                        mGlob.GetPreviousSettings(frmMailSettings.ypum.Text, frmMailSettings.dtn.Text)
-                    ElseIf frmMailSettings.ypum.Text = "" OrElse frmMailSettings.dtn.Text = "" Then
-                        frmMailSettings.ypum.Text = strmailserver
-                        frmMailSettings.dtn.Text = strfromaddress
+                        mGlob.GetPreviousSettings(frmMailSettings.txtMailserver.Text, frmMailSettings.txtFromAddress.Text)
+                    ElseIf frmMailSettings.txtMailserver.Text = "" OrElse frmMailSettings.txtFromAddress.Text = "" Then
+                        frmMailSettings.txtMailserver.Text = strmailserver
+                        frmMailSettings.txtFromAddress.Text = strfromaddress
                     End If
                     ' The mail dialog opens only while the server or the sender is still
                     ' missing. Its To field is prefilled from the delivery page.
-                    If frmMailSettings.ypum.Text = "" Or frmMailSettings.dtn.Text = "" Then
+                    If frmMailSettings.txtMailserver.Text = "" Or frmMailSettings.txtFromAddress.Text = "" Then
                         frmMailSettings.cIHt2.Text = pgDelivery.a2Od2.Text.Trim
                         Dim dlgRes As System.Windows.Forms.DialogResult = New System.Windows.Forms.DialogResult
                         dlgRes = frmMailSettings.ShowDialog
                         If dlgRes = System.Windows.Forms.DialogResult.OK Then
-                            strmailbody = frmMailSettings.dtm.Text
-                            strmailsubject = frmMailSettings.yhFAV.Text
-                            strfromaddress = frmMailSettings.dtn.Text
-                            strmailserver = frmMailSettings.ypum.Text
+                            strmailbody = frmMailSettings.RichTextMailbody.Text
+                            strmailsubject = frmMailSettings.txtSubject.Text
+                            strfromaddress = frmMailSettings.txtFromAddress.Text
+                            strmailserver = frmMailSettings.txtMailserver.Text
                         ElseIf dlgRes = System.Windows.Forms.DialogResult.Cancel Then
                             ' Cancel keeps the wizard on the delivery page. Any result other
                             ' than OK or Cancel carries on without copying the dialog fields.
                             intStep = intStep - 1 : Exit Sub
                         End If
                     Else
-                        strmailserver = frmMailSettings.ypum.Text
-                        strfromaddress = frmMailSettings.dtn.Text
+                        strmailserver = frmMailSettings.txtMailserver.Text
+                        strfromaddress = frmMailSettings.txtFromAddress.Text
                     End If
                 End If
             End If
@@ -1257,11 +1257,11 @@ L1:
             Me.pgDelivery.a2Od2.Text = objSettings.DisplayName
             Me.pgDelivery.QOPZ1.SelectedItem = objSettings.EmailFormat
             Me.pgDelivery.ehy.IsChecked = IIf(objSettings.ISZIP = True, True, False)
-            frmMailSettings.ypum.Text = objSettings.SMTPServer
-            frmMailSettings.dtn.Text = objSettings.FromAddress
-            frmMailSettings.yhFAV.Text = objSettings.MailSubject
+            frmMailSettings.txtMailserver.Text = objSettings.SMTPServer
+            frmMailSettings.txtFromAddress.Text = objSettings.FromAddress
+            frmMailSettings.txtSubject.Text = objSettings.MailSubject
             frmMailSettings.cIHt2.Text = pgDelivery.a2Od2.Text.Trim
-            frmMailSettings.dtm.Text = objSettings.MailBody
+            frmMailSettings.RichTextMailbody.Text = objSettings.MailBody
         End If
         Me.pgDelivery.eht.Text = objSettings.ExportPath
         For Each itm As System.Windows.Controls.ComboBoxItem In pgDelivery.QOPZ1.Items

@@ -201,9 +201,9 @@ Partial Public Class VMSettingsReport
                 GObj_DataHandler.GstrCustomDomainName = SelectedDomain
                 GObj_DataHandler.GStr_Host = SelectedHost
             End If
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.enuBackEndDatabase.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 GObj_DataHandler.CheckDb(".")
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.enuBackEndDatabase.SQLServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQLServer Then
                 GObj_DataHandler.CheckSQLDBTables(".")
             End If
             GObj_DataHandler.GStr_Tab = ResourceCategoryName
@@ -224,7 +224,7 @@ Partial Public Class VMSettingsReport
                 GenerateReportForVM(ABForced, True, ReportGenerated, ReportStatus, "", ReportViewerTbl)
 
             End If
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.enuBackEndDatabase.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 ' Access and SQL Server use different grid fillers. Both run the query and
                 ' database name left on GFrm by the report call above.
                 Hyper_V_Suite_Common.mGlob.WriteToLog(0, "Query -" & ReportViewerSQLQuery, ReportDBName, "NodeClicked")
@@ -331,7 +331,7 @@ Partial Public Class VMSettingsReport
                     End If
                 Case "GetHostsinDomainForBrowserService"
                     DirectCast(Me, ContentControl).Dispatcher.Invoke(New Action(AddressOf HostbrowsingStartBind))
-                    Me.GetHostsInDomainForBrowserService(SelectedDomain, ParentNodeHostBrowsing, Hyper_V_Suite_Common.Utilities.strUserName, Hyper_V_Suite_Common.Utilities.strPassword, False)
+                    Me.GetHostsInDomainForBrowserService(SelectedDomain, ParentNodeHostBrowsing, ARKWECommon.Utilities.strUserName, ARKWECommon.Utilities.strPassword, False)
 
             End Select
         Catch ex As Exception
@@ -381,9 +381,9 @@ Partial Public Class VMSettingsReport
         Try
             pDomain = Domain
             GetHostsinDomainForBrowserService = True
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.enuBackEndDatabase.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 SQLstr = "Select * from [tblServers]"
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.enuBackEndDatabase.SQLServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQLServer Then
                 SQLstr = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]"
             End If
             ' Single quotes are doubled because the domain is placed inside a quoted SQL literal.
@@ -392,15 +392,15 @@ Partial Public Class VMSettingsReport
             ' IIf evaluates both branches, so CurrentPath and GetSQLDBName are both called
             ' whatever the backend. When the store has no rows for this domain, its computers are
             ' enumerated first so the query below has something to return.
-            If Hyper_V_Suite_Common.mGlob.HasData(SQLstr & " where DomainName='" & SQLDomain & "'", IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.enuBackEndDatabase.MSAccess, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName)) = False Then
-                Hyper_V_Suite_Common.Utilities.GetComputersInDomain(pDomain, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), strUsername, strPassword, blnIsLocalUse)
+            If Hyper_V_Suite_Common.mGlob.HasData(SQLstr & " where DomainName='" & SQLDomain & "'", IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName)) = False Then
+                ARKWECommon.Utilities.GetComputersInDomain(pDomain, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), strUsername, strPassword, blnIsLocalUse)
             End If
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.enuBackEndDatabase.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 oCn = CreateObject("ADODB.Connection")
                 oRs = CreateObject("ADODB.Recordset")
                 mGloblive.OpenConnection(oCn, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))
                 Hyper_V_Suite_Common.mGlob.OpenRecordSet(oRs, "Select * from tblServers where DomainName='" & SQLDomain & "'", oCn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.enuBackEndDatabase.SQLServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.SQLServer Then
                 If Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(oCn, ADConnectionManager.GetSQLDBName) Then
                     Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(oCn, oRs, "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers] where DomainName='" & SQLDomain & "'")
                 End If
@@ -442,13 +442,13 @@ Partial Public Class VMSettingsReport
 
             ' Each backend is closed with the helper that matches the one that opened it:
             ' CloseRecordset/CloseConnection for Access, and the Ex versions for SQL Server.
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.enuBackEndDatabase.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 Hyper_V_Suite_Common.mGlob.CloseRecordset(oRs, True)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(oRs)
             End If
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.enuBackEndDatabase.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(oCn)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(oCn)

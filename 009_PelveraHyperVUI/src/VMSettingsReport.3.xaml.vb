@@ -103,7 +103,7 @@ Partial Public Class VMSettingsReport
             PopUpAddDomain.IsOpen = True
             PopUpAddDomain.StaysOpen = True
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "btnAddDomain_Click")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "btnAddDomain_Click")
         End Try
     End Sub
 
@@ -232,7 +232,7 @@ Partial Public Class VMSettingsReport
                 Next
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "WDomainSelection", "FillTreeViewNodes")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "WDomainSelection", "FillTreeViewNodes")
         End Try
     End Sub
 
@@ -331,7 +331,7 @@ Partial Public Class VMSettingsReport
             End If
             mGlob.ReportTreeView = tvwConfiguredHost
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "FillTreeviewNodes")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "FillTreeviewNodes")
         End Try
     End Sub
 
@@ -411,7 +411,7 @@ Partial Public Class VMSettingsReport
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "CollectorTask", "btnDeleteHost_Click")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "CollectorTask", "btnDeleteHost_Click")
         End Try
     End Sub
 
@@ -507,7 +507,7 @@ Partial Public Class VMSettingsReport
             End If
             cjx(domainName, domainNode, userName, password, isLocal)
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "HostEnumerationInBrowserService")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "HostEnumerationInBrowserService")
         End Try
     End Sub
 
@@ -530,7 +530,7 @@ Partial Public Class VMSettingsReport
             End If
             LoadServersInAD(domainNode, domainName, userName, password, isLocal)
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "HostEnumerationInActiveDirectory")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "HostEnumerationInActiveDirectory")
         End Try
     End Sub
 

@@ -57,7 +57,7 @@ Partial Public Class VMSettingsReport
                                                      MarkNoHost(objNode)
                                                  End Sub))
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "VMSettingReport", "LoadServers")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "VMSettingReport", "LoadServers")
         End Try
     End Sub
 
@@ -88,7 +88,7 @@ Partial Public Class VMSettingsReport
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "VMSettingsReport", "cboUserName_SelectedIndexChanged")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "VMSettingsReport", "cboUserName_SelectedIndexChanged")
         End Try
     End Sub
 
@@ -157,7 +157,7 @@ Partial Public Class VMSettingsReport
                 tskEnumareteHosts.ContinueWith(AddressOf UpdateComputersTreeView)
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "GetHostFromDomains")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "GetHostFromDomains")
         End Try
     End Sub
 
@@ -175,7 +175,7 @@ Partial Public Class VMSettingsReport
                     strErrorMessage = "Enter a valid user name in domain\username format."
                     Return False
                 End If
-                If mGlob.IsValidAccountName(strDomainUserName.Trim().ToString()) Then
+                If Hyper_V_Suite_Common.mGlob.IsValidAccountName(strDomainUserName.Trim().ToString()) Then
                     rtn = True
                     If Not blnDefault Then
                         If String.IsNullOrEmpty(strDomainPassword.Trim().ToString()) Then
@@ -194,7 +194,7 @@ Partial Public Class VMSettingsReport
                 rtn = True
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "VMSettingsReport", "ValidateContextDetails")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "VMSettingsReport", "ValidateContextDetails")
         End Try
         Return rtn
     End Function
@@ -280,7 +280,7 @@ Partial Public Class VMSettingsReport
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "VMSettingsReport", "cbodomainUserName_SelectionChanged")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "VMSettingsReport", "cbodomainUserName_SelectionChanged")
         End Try
     End Sub
     Private Sub BindComputers()
@@ -339,7 +339,7 @@ Partial Public Class VMSettingsReport
 
             If blnDefault Then
                 blnIsCurrentUser = True
-                If mGlob.ISEmpty(UserContext.Current.SelectedUser.Name) Then
+                If Hyper_V_Suite_Common.mGlob.ISEmpty(UserContext.Current.SelectedUser.Name) Then
                     strUserName = Environment.UserDomainName & "\" & Environment.UserName
                 Else
                     strUserName = UserContext.Current.SelectedUser.Name
@@ -390,12 +390,12 @@ Partial Public Class VMSettingsReport
 
                 ' The connection-table entry is saved only if the configuration file was
                 ' written.
-                If CreateMachineConfigurationFile(Path.Combine(mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strServerName, intConnectionProtocol, blnIsCurrentUser, strUserName, blnIsProfileUser, strDisplayServerName) Then
+                If CreateMachineConfigurationFile(Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strServerName, intConnectionProtocol, blnIsCurrentUser, strUserName, blnIsProfileUser, strDisplayServerName) Then
                     ADConnectionManager.SaveInConnectionTable(Nothing, strServerName, processID, intConnectionProtocol, blnIsCurrentUser, strUserName, blnIsProfileUser, strDisplayServerName, strPassword, False, isAlreadyMonitored)
                 End If
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "VMSettingsReport", "ConnectToServerWithUpdater")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "VMSettingsReport", "ConnectToServerWithUpdater")
         End Try
         Return cnnSuccess
     End Function
@@ -418,7 +418,7 @@ Partial Public Class VMSettingsReport
             End If
 
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "VMSettingsReport", "ValidateConnectionDetails")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "VMSettingsReport", "ValidateConnectionDetails")
         End Try
         Return rtnValue
     End Function
@@ -487,7 +487,7 @@ Partial Public Class VMSettingsReport
             If frm.DialogResult = True Then
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "btnAddHostConfig_Click")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "btnAddHostConfig_Click")
         End Try
 
     End Sub

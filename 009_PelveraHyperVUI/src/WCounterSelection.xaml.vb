@@ -122,7 +122,7 @@ Partial Public Class WCounterSelection
     Private Sub frmPerformanceCounter_Load(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Dim lstResourceList As New List(Of String)
         ' Apply To is shown only in VM mode.
-        btnApplyTo.Visibility = Windows.Visibility.Hidden
+        btnApplyTo.Visibility = System.Windows.Visibility.Hidden
         ' This order is the order of the resource nodes, and FillCountersForVM relies on each
         ' entry producing exactly one node.
         lstResourceList.Add("Memory")
@@ -136,7 +136,7 @@ Partial Public Class WCounterSelection
             FillCountersForHost(Me.SelectedHost, lstResourceList)
             GetHostFavouritePerformanceCounter(Me.SelectedHost)
         ElseIf mVariables.IS_RESOURCE_VM = True Then
-            btnApplyTo.Visibility = Windows.Visibility.Visible
+            btnApplyTo.Visibility = System.Windows.Visibility.Visible
             FillCountersForVM(Me.SelectedHost, lstResourceList)
             GetVMFavouritePerformanceCounter(Me.SelectedHost)
         End If
@@ -159,7 +159,7 @@ Partial Public Class WCounterSelection
         Catch ex As Exception
             ' If the dialog fails, the error is only logged, and lstAppliedVM is not
             ' reassigned.
-            mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "btnApplyTo_Click")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "btnApplyTo_Click")
         End Try
     End Sub
 
@@ -184,7 +184,7 @@ Partial Public Class WCounterSelection
                 Exit Sub
             End If
 
-            HostNode.Visibility = Windows.Visibility.Visible
+            HostNode.Visibility = System.Windows.Visibility.Visible
             ' AddHandler is called again by GetHostFavouritePerformanceCounter, so in host
             ' mode ParentNode_Expanded runs twice for every expansion. The AlreadyExpandedList
             ' check is what makes the second call do nothing. Expanded is a bubbling routed
@@ -206,7 +206,7 @@ Partial Public Class WCounterSelection
                     tmpNodeChild = New TreeViewItem
                     tmpNodeChildChild = New TreeViewItem
                     tmpNodeChild.Header = lblDirectory
-                    tmpNodeChild.Visibility = Windows.Visibility.Visible
+                    tmpNodeChild.Visibility = System.Windows.Visibility.Visible
                     tmpNodeChild.Tag = "Host Counters"
                     ' An empty child so the node shows an expander; ParentNode_Expanded
                     ' replaces it with the real counters.
@@ -219,7 +219,7 @@ Partial Public Class WCounterSelection
                     tmpNodeChild = New TreeViewItem
                     tmpNodeChildChild = New TreeViewItem
                     tmpNodeChild.Header = lblDirectory
-                    tmpNodeChild.Visibility = Windows.Visibility.Visible
+                    tmpNodeChild.Visibility = System.Windows.Visibility.Visible
                     tmpNodeChild.Tag = "Host Counters"
                     tmpNodeChild.Items.Add(tmpNodeChildChild)
                     tmpNodeChild.Margin = New System.Windows.Thickness(4)
@@ -230,7 +230,7 @@ Partial Public Class WCounterSelection
                     tmpNodeChild = New TreeViewItem
                     tmpNodeChildChild = New TreeViewItem
                     tmpNodeChild.Header = lblDirectory
-                    tmpNodeChild.Visibility = Windows.Visibility.Visible
+                    tmpNodeChild.Visibility = System.Windows.Visibility.Visible
                     tmpNodeChild.Tag = "Host Counters"
                     tmpNodeChild.Items.Add(tmpNodeChildChild)
                     tmpNodeChild.Margin = New System.Windows.Thickness(4)
@@ -238,7 +238,7 @@ Partial Public Class WCounterSelection
                 End If
             Next
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Data Collector", "FillCountersForHost")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Data Collector", "FillCountersForHost")
         End Try
     End Sub
 
@@ -299,7 +299,7 @@ Partial Public Class WCounterSelection
             ' time, so every expansion reaches ParentNode_Expanded twice. Only the
             ' AlreadyExpandedList check keeps a node from being filled twice.
             tvwPerformanceCounters.AddHandler(TreeViewItem.ExpandedEvent, New System.Windows.RoutedEventHandler(AddressOf ParentNode_Expanded))
-            VirtualMachine.Visibility = Windows.Visibility.Visible
+            VirtualMachine.Visibility = System.Windows.Visibility.Visible
             tmpNode.Items.Clear()
             tmpNode.IsExpanded = True
 
@@ -309,7 +309,7 @@ Partial Public Class WCounterSelection
                 tmpNodeChild = New TreeViewItem
                 tmpNodeChildChild = New TreeViewItem
                 tmpNodeChild.Header = lblDirectory
-                tmpNodeChild.Visibility = Windows.Visibility.Visible
+                tmpNodeChild.Visibility = System.Windows.Visibility.Visible
                 ' Resource nodes start expanded so their category names show at once. Live
                 ' counters are still loaded only when a category node itself is expanded.
                 tmpNodeChild.IsExpanded = True
@@ -340,7 +340,7 @@ Partial Public Class WCounterSelection
                             tmpNodeChild = New TreeViewItem
                             tmpNodeChildChild = New TreeViewItem
                             tmpNodeChild.Header = lblCounter
-                            tmpNodeChild.Visibility = Windows.Visibility.Visible
+                            tmpNodeChild.Visibility = System.Windows.Visibility.Visible
                             tmpNodeChild.Tag = "VM Counters"
                             tmpNodeChild.Items.Add(tmpNodeChildChild)
                             tmpNodeChild.Margin = New System.Windows.Thickness(0)
@@ -357,7 +357,7 @@ Partial Public Class WCounterSelection
                             tmpNodeChild = New TreeViewItem
                             tmpNodeChildChild = New TreeViewItem
                             tmpNodeChild.Header = lblCounter
-                            tmpNodeChild.Visibility = Windows.Visibility.Visible
+                            tmpNodeChild.Visibility = System.Windows.Visibility.Visible
                             tmpNodeChild.Tag = "VM Counters"
                             tmpNodeChild.Items.Add(tmpNodeChildChild)
                             tmpNodeChild.Margin = New System.Windows.Thickness(0)
@@ -375,7 +375,7 @@ Partial Public Class WCounterSelection
                             tmpNodeChild = New TreeViewItem
                             tmpNodeChildChild = New TreeViewItem
                             tmpNodeChild.Header = lblCounter
-                            tmpNodeChild.Visibility = Windows.Visibility.Visible
+                            tmpNodeChild.Visibility = System.Windows.Visibility.Visible
                             tmpNodeChild.Tag = "VM Counters"
                             tmpNodeChild.Items.Add(tmpNodeChildChild)
                             tmpNodeChild.Margin = New System.Windows.Thickness(0)
@@ -394,7 +394,7 @@ Partial Public Class WCounterSelection
                             tmpNodeChild = New TreeViewItem
                             tmpNodeChildChild = New TreeViewItem
                             tmpNodeChild.Header = lblCounter
-                            tmpNodeChild.Visibility = Windows.Visibility.Visible
+                            tmpNodeChild.Visibility = System.Windows.Visibility.Visible
                             tmpNodeChild.Tag = "VM Counters"
                             tmpNodeChild.Items.Add(tmpNodeChildChild)
                             tmpNodeChild.Margin = New System.Windows.Thickness(0)
@@ -404,7 +404,7 @@ Partial Public Class WCounterSelection
                 iCount = iCount + 1
             Next
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Data Collector", "FillCountersForVM")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Data Collector", "FillCountersForVM")
         End Try
     End Sub
 
@@ -484,7 +484,7 @@ Partial Public Class WCounterSelection
             End If
             Mouse.OverrideCursor = Nothing
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Data Collector", "ParentNode_Expanded")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Data Collector", "ParentNode_Expanded")
         Finally
             ' Reset here as well, so the wait cursor never outlives an exception from a remote
             ' query.
@@ -634,7 +634,7 @@ Partial Public Class WCounterSelection
                 Next
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCounterForHost")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCounterForHost")
         End Try
     End Sub
 
@@ -766,7 +766,7 @@ Partial Public Class WCounterSelection
                 Next
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCounterForHost")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCounterForHost")
         End Try
     End Sub
 
@@ -923,7 +923,7 @@ Partial Public Class WCounterSelection
             End If
 
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Data Collector", "GetPerformanceCounterForHost")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Data Collector", "GetPerformanceCounterForHost")
         End Try
     End Sub
 
@@ -945,7 +945,7 @@ Partial Public Class WCounterSelection
                     GetVMStoragePerformanceCounters(strServerName, strCounterCategory, lstParentTreeview)
             End Select
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Data Collector", "GetPerformanceCounterForVM")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Data Collector", "GetPerformanceCounterForVM")
         End Try
     End Sub
 
@@ -1005,7 +1005,7 @@ Partial Public Class WCounterSelection
                 lstParentTreeview.Items.Add(tmp)
             Next
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "Data Collector", "GetVMMemoryPerformanceCounters")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Data Collector", "GetVMMemoryPerformanceCounters")
         End Try
     End Sub
 
@@ -1075,7 +1075,7 @@ Partial Public Class WCounterSelection
             Next
 
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetVMProcessorPerformanceCounters")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetVMProcessorPerformanceCounters")
         End Try
 
     End Sub
@@ -1132,7 +1132,7 @@ Partial Public Class WCounterSelection
                 lstParentTreeview.Items.Add(tmp)
             Next
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetVMNetworkPerformanceCounters")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetVMNetworkPerformanceCounters")
         End Try
 
     End Sub
@@ -1187,7 +1187,7 @@ Partial Public Class WCounterSelection
                 lstParentTreeview.Items.Add(tmp)
             Next
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetVMStoragePerformanceCounters")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetVMStoragePerformanceCounters")
         End Try
     End Sub
 

@@ -415,7 +415,7 @@ Partial Public Class WdomainSelection
             ' The domain is enumerated over the network only when no rows for it are stored
             ' yet. Later expansions read the stored rows.
             If Not Hyper_V_Suite_Common.mGlob.HasData(strSQLQuery, IIf(ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseType.Access, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName)) Then
-                Hyper_V_Suite_Common.Utilities.GetComputersInDomain(FilterDomain, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), strUsername, strPassword, blnIsLocalBinding)
+                ARKWECommon.Utilities.GetComputersInDomain(FilterDomain, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), strUsername, strPassword, blnIsLocalBinding)
             End If
 
             Dim oRs

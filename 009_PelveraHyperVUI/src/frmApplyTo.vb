@@ -31,7 +31,7 @@ Public Class frmApplyTo
                 lstVMs.Items.Add(strvmname)
             Next
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "LoadAllVMToListFromTree")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "LoadAllVMToListFromTree")
         End Try
     End Sub
 

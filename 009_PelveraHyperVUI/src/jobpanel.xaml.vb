@@ -107,7 +107,7 @@ Partial Public Class JobPanel
         rptTable.erf = ReportTab
         ' Modal dialog; the report is rebuilt only when it returns OK.
         Dim rslt As System.Windows.Forms.DialogResult = rCust.ShowDialog
-        If (rslt = Windows.Forms.DialogResult.OK) Then
+        If (rslt = System.Windows.Forms.DialogResult.OK) Then
             If ReportTab Is Nothing Then rptTable.erf = Selected_Tab
             rptTable.TabClicked(False, "", "")
         End If
@@ -122,7 +122,7 @@ Partial Public Class JobPanel
         rptTable.ere = ReportTreeView
         rptTable.erf = ReportTab
         Dim rslt As System.Windows.Forms.DialogResult = rcust.ShowDialog
-        If (rslt = Windows.Forms.DialogResult.OK) Then
+        If (rslt = System.Windows.Forms.DialogResult.OK) Then
             If rptTable.erf Is Nothing Then rptTable.erf = Selected_Tab
             rptTable.TabClicked(False, "", "")
         End If

@@ -77,7 +77,7 @@ Partial Public Module mGlob
                     End If
 
                     ' The Access file path is passed here whatever backend is selected.
-                    Hyper_V_Suite_Common.Utilities.GetDomainList(CurrentPath("HyperVMain.lst", True))
+                    ARKWECommon.Utilities.GetDomainList(CurrentPath("HyperVMain.lst", True))
 
                 End If
 
@@ -164,7 +164,7 @@ Partial Public Module mGlob
                 ' Single quotes in the domain name are doubled before going into the SQL literal,
                 ' e.g. a'b becomes a''b. The same escaping is used in every query below.
                 If HasData(sTmp & " where DomainName='" & Replace(sSub, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = DataStorage.Microsoft_Access, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName())) = False Then
-                    Hyper_V_Suite_Common.Utilities.GetComputersInDomain(sSub, CurrentPath("HyperVMain.lst", True), Username, Password, blnLocalCred)
+                    ARKWECommon.Utilities.GetComputersInDomain(sSub, CurrentPath("HyperVMain.lst", True), Username, Password, blnLocalCred)
                 End If
 
                 If ADConnectionManager.BackEndDatabase = DataStorage.Microsoft_Access Then

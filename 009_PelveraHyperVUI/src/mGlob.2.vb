@@ -247,7 +247,7 @@ ErrEsc:
                         Hyper_V_Suite_Common.mGlob.TreeLastRefreshed = Now
                     End If
 
-                    Hyper_V_Suite_Common.Utilities.GetDomainList(Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))
+                    ARKWECommon.Utilities.GetDomainList(Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))
 
                 End If
             End With
@@ -396,7 +396,7 @@ ErrEsc:
                         Hyper_V_Suite_Common.mGlob.TreeLastRefreshed = Now
                     End If
 
-                    Hyper_V_Suite_Common.Utilities.GetDomainList(Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))
+                    ARKWECommon.Utilities.GetDomainList(Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))
 
                 End If
             End With

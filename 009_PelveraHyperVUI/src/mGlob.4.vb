@@ -12,7 +12,7 @@ Partial Public Module mGlob
         Dim objRs As Object = Nothing
         Dim objHostList As Object = Nothing
         Dim varCount As Object = Nothing
-        Dim eProfileType As Hyper_V_Suite_Common.mVariables.ScanProfileTypeEnum
+        Dim eProfileType As ScanProfileTypeEnum
 
         objCn = Nothing
         objRs = Nothing
@@ -80,7 +80,7 @@ L1:
     ''' <summary>
     ''' Returns the default result when Initialize fails or an error is logged.
     ''' </summary>
-    Public Function ShowScanProfileDialog(ByVal creationDisposition As Hyper_V_Suite_Common.mVariables.ScanProfileCreationDispositionEnum, ByVal strProfileName As String, ByRef varProfileInfo As Object, Optional ByVal spFlags As Object = 1) As Hyper_V_Suite_Common.mVariables.ScanProfileDialogResultEnum
+    Public Function ShowScanProfileDialog(ByVal creationDisposition As ScanProfileCreationDispositionEnum, ByVal strProfileName As String, ByRef varProfileInfo As Object, Optional ByVal spFlags As Object = 1) As ScanProfileDialogResultEnum
         On Error GoTo L1
         Dim eDialogResult As ScanProfileDialogResultEnum = Nothing
         Dim objScanProfile As ScanProfile
@@ -113,7 +113,7 @@ L1:
     ''' <summary>
     ''' Opens the profile manager and returns the button result.
     ''' </summary>
-    Public Function ShowProfileManagerDialog(ByVal dialogButtons As Hyper_V_Suite_Common.mVariables.ScanProfileDialogStyleEnum, ByRef varProfileInfo As Object, Optional ByVal spFlags As Integer = 1) As Hyper_V_Suite_Common.mVariables.ScanProfileDialogResultEnum
+    Public Function ShowProfileManagerDialog(ByVal dialogButtons As ScanProfileDialogStyleEnum, ByRef varProfileInfo As Object, Optional ByVal spFlags As Integer = 1) As ScanProfileDialogResultEnum
         On Error GoTo L1
         Dim eDialogResult As ScanProfileDialogResultEnum = Nothing
         Dim objScanProfile As ScanProfile
@@ -154,7 +154,7 @@ L1:
     ''' Returns True when OK was pressed and the profile info is marked dirty, or when the applied
     ''' profile vanished from the refreshed list.
     ''' </summary>
-    Public Function InvokeScanProfileMgr(ByVal dialogButtons As Hyper_V_Suite_Common.mVariables.ScanProfileDialogStyleEnum, ByRef dialogResult As Hyper_V_Suite_Common.mVariables.ScanProfileDialogResultEnum, Optional ByRef objProfilesCombo As System.Windows.Forms.ComboBox = Nothing, Optional ByVal strCurrentlyAppliedProfileName As String = "IsMissing", Optional ByRef varNewlyAppliedProfileName As String = "IsMissing") As Boolean
+    Public Function InvokeScanProfileMgr(ByVal dialogButtons As ScanProfileDialogStyleEnum, ByRef dialogResult As ScanProfileDialogResultEnum, Optional ByRef objProfilesCombo As System.Windows.Forms.ComboBox = Nothing, Optional ByVal strCurrentlyAppliedProfileName As String = "IsMissing", Optional ByRef varNewlyAppliedProfileName As String = "IsMissing") As Boolean
         On Error GoTo L1
         Dim varPresent As Boolean
         Dim varSPInfo As Object = Nothing
@@ -168,7 +168,7 @@ L1:
         End If
 
         dialogResult = ShowProfileManagerDialog(dialogButtons, varSPInfo)
-        If dialogResult = Hyper_V_Suite_Common.mVariables.ScanProfileDialogResultEnum.spdrOkButtonPressed Then
+        If dialogResult = ScanProfileDialogResultEnum.spdrOkButtonPressed Then
             If varNewlyAppliedProfileName <> "IsMissing" Then
                 varNewlyAppliedProfileName = varSPInfo.ProfileName
             End If
@@ -213,9 +213,9 @@ L1:
     ''' Opens the editor to create or update a profile. Returns True on OK, or when the applied
     ''' profile is missing from the refreshed list.
     ''' </summary>
-    Public Function InvokeScanProfileDialog(ByRef objProfilesCombo As System.Windows.Forms.ComboBox, ByVal strCurrentlyAppliedProfileName As String, ByVal creationDisposition As Hyper_V_Suite_Common.mVariables.ScanProfileCreationDispositionEnum, ByRef strNewlyAppliedProfileName As String, Optional ByVal spFlags As Integer = 1) As Boolean
+    Public Function InvokeScanProfileDialog(ByRef objProfilesCombo As System.Windows.Forms.ComboBox, ByVal strCurrentlyAppliedProfileName As String, ByVal creationDisposition As ScanProfileCreationDispositionEnum, ByRef strNewlyAppliedProfileName As String, Optional ByVal spFlags As Integer = 1) As Boolean
         On Error GoTo L1
-        Dim dialogResult As Hyper_V_Suite_Common.mVariables.ScanProfileDialogResultEnum
+        Dim dialogResult As ScanProfileDialogResultEnum
         Dim varSPInfo As Object = Nothing
         Dim varPresent As Boolean
 
@@ -223,13 +223,13 @@ L1:
         strNewlyAppliedProfileName = Nothing
 
         ' Any other disposition shows no dialog, and dialogResult keeps its default value.
-        If creationDisposition = Hyper_V_Suite_Common.mVariables.ScanProfileCreationDispositionEnum.scdCreateCurrentProfile Then
+        If creationDisposition = ScanProfileCreationDispositionEnum.scdCreateCurrentProfile Then
             dialogResult = ShowScanProfileDialog(creationDisposition, vbNullString, varSPInfo, spFlags)
-        ElseIf creationDisposition = Hyper_V_Suite_Common.mVariables.ScanProfileCreationDispositionEnum.scdUpdateCurrentProfile Then
+        ElseIf creationDisposition = ScanProfileCreationDispositionEnum.scdUpdateCurrentProfile Then
             dialogResult = ShowScanProfileDialog(creationDisposition, strCurrentlyAppliedProfileName, varSPInfo, spFlags)
         End If
 
-        If dialogResult = Hyper_V_Suite_Common.mVariables.ScanProfileDialogResultEnum.spdrOkButtonPressed Then
+        If dialogResult = ScanProfileDialogResultEnum.spdrOkButtonPressed Then
             ' varSPInfo is filled by the dialog and is read only after OK.
             strNewlyAppliedProfileName = varSPInfo.ProfileName
             InvokeScanProfileDialog = True

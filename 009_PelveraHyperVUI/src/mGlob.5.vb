@@ -87,7 +87,7 @@ Partial Public Module mGlob
                 ' IsLocalBinding takes the flag returned by the credential lookup.
                 ADConnectionManager.IsLocalBinding = ab_LocalCredFail
             End If
-            Hyper_V_Suite_Common.Utilities.GetComputersInDomain(AStrDomain, CurrentPath("HyperVMain.lst", True), Astr_Domain, AStr_Account, ab_LocalCredFail)
+            ARKWECommon.Utilities.GetComputersInDomain(AStrDomain, CurrentPath("HyperVMain.lst", True), Astr_Domain, AStr_Account, ab_LocalCredFail)
 
         End If
 

@@ -122,7 +122,7 @@ ErrHandler:
     ''' Returns the Host Input Option of the first row matching the report, and the task if one is
     ''' given. Returns 0 when the connection, the recordset or the row is missing, or on any error.
     ''' </summary>
-    Function GetReportHostInputOption(ByVal strReportName As String, ByVal strTaskName As String, ByVal blnFromSchedule As Boolean, ByRef strProfileName As String, ByRef ProfileType As Hyper_V_Suite_Common.mVariables.ScanProfileTypeEnum) As Short
+    Function GetReportHostInputOption(ByVal strReportName As String, ByVal strTaskName As String, ByVal blnFromSchedule As Boolean, ByRef strProfileName As String, ByRef ProfileType As ScanProfileTypeEnum) As Short
         On Error GoTo ErrHandler
         Dim hostInputOption As Short
         Dim connection As Object
@@ -266,7 +266,7 @@ ErrHandler:
     ''' Builds the report header properties and the row limit, then exports through the Access path,
     ''' the SQL-format path or the SQL Server path. Errors are logged and not raised.
     ''' </summary>
-    Function ExportReportUsingReportServicesForReports(ByRef objExportSettings As Hyper_V_Suite_Common.ExportSettingsInfo, ByVal strDatabaseName As String, ByVal strQuery As String, Optional ByVal FrmVMSettings As Boolean = False, Optional ByVal grdData As DataTable = Nothing) As Boolean
+    Function ExportReportUsingReportServicesForReports(ByRef objExportSettings As ARKWECommon.ExportSettingsInfo, ByVal strDatabaseName As String, ByVal strQuery As String, Optional ByVal FrmVMSettings As Boolean = False, Optional ByVal grdData As DataTable = Nothing) As Boolean
         Dim objExcelApp As Object = Nothing
         Dim objSQLExport As Hyper_V_Suite_Common.SQLExportInfo = Nothing
         Dim blnEvalChk As Boolean

@@ -156,7 +156,7 @@ Partial Public Module mGlob
             ' The Access branch passes only the database path. The SQL Server branch also passes
             ' the server name, the authentication mode and the credentials from
             ' ADConnectionManager.
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.AccessDatabase Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.AccessDatabase Then
                 mailReturnValue = mailer.ShowEmailDialogForMDB(strQuery, strDBFullPath, FrmVmSettings, Nothing, "Attributes", Nothing, Nothing, Nothing, False, MyDict, "", "", Nothing, gstrReportsLicenseType)
             Else
                 mailReturnValue = mailer.ShowEmailDialog(strQuery, ADConnectionManager.CurrentAuthMode, strDBFullPath, ADConnectionManager.SQLServerName, ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword, FrmVmSettings, Nothing, "Attributes", Nothing, Nothing, Nothing, False, MyDict, "", "", gstrReportsLicenseType)
@@ -181,7 +181,7 @@ Partial Public Module mGlob
         End Try
     End Function
 
-    Public Function ExportReportUsingReportServicesForAnalyzer(ByRef objExportSettings As Hyper_V_Suite_Common.ExportSettingsInfo, ByVal strDatabaseName As String, ByVal strQuery As String, Optional ByVal FrmVMSettings As Boolean = False, Optional ByVal grdData As DataTable = Nothing) As Boolean
+    Public Function ExportReportUsingReportServicesForAnalyzer(ByRef objExportSettings As ARKWECommon.ExportSettingsInfo, ByVal strDatabaseName As String, ByVal strQuery As String, Optional ByVal FrmVMSettings As Boolean = False, Optional ByVal grdData As DataTable = Nothing) As Boolean
         Dim ObjSQLExp As Hyper_V_Suite_Common.SQLExportInfo = Nothing
         Dim objExport As Pelvera.ReportServices.Main = Nothing
         Dim blnEvalVersion As Boolean
@@ -251,7 +251,7 @@ Partial Public Module mGlob
             ' gstrAnalyzerRecordLimit.
             objExport = New Pelvera.ReportServices.Main("Admin Report Kit for Windows Enterprise", "ARKWE", "9.0", CurrentPath("", True), CurrentPath("ARKWEHyperVErrorLog.Log", True), blnEvalVersion, objExportSettings.ReportName, "", retunvalue, MyDict, gstrAnalyzerRecordLimit, "HTML", False, 0, gstrAnalyzerLicenseType, FrmVMSettings)
 
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.AccessDatabase Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.AccessDatabase Then
                 ' When SQLQueryListExpEmail has entries, each one is exported and strQuery is not
                 ' used. strQuery is used only when that list is empty.
                 If objExportSettings.SQLQueryListExpEmail.Count > 0 Then
@@ -406,7 +406,7 @@ Partial Public Module mGlob
             Dim mailReturnValue As Integer
             ' Access uses only the database path. SQL Server also needs the connection details
             ' from ADConnectionManager.
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDB.AccessDatabase Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.AccessDatabase Then
                 mailReturnValue = mailer.ShowEmailDialogForMDB(strQuery, strDBFullPath, FrmVmSettings, Nothing, "Attributes", Nothing, Nothing, Nothing, False, MyDict, "", "", Nothing, gstrAnalyzerLicenseType)
 
             Else

@@ -32,7 +32,7 @@ Partial Public Class pgConMGR
 
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "MakeNewConnection")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "MakeNewConnection")
         End Try
     End Sub
 
@@ -136,7 +136,7 @@ Partial Public Class pgConMGR
             End If
 
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "ToolSettings", "SaveConnectionIntoDB")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "ToolSettings", "SaveConnectionIntoDB")
         Finally
             If ADConnectionManager.BackEndDatabase = 0 Then
                 CloseRecordset(rs, True)
@@ -162,7 +162,7 @@ Partial Public Class pgConMGR
             ADConnectionManager.EnumerateDomainsInForest()
             LoadConnection(ADConnectionManager.ConnectionTable)
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "EnumerateDomainsInForest")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "EnumerateDomainsInForest")
         End Try
     End Sub
 
@@ -196,7 +196,7 @@ Partial Public Class pgConMGR
                 Connect.IsEnabled = False
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "InvalidateEditItems")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "InvalidateEditItems")
         End Try
     End Sub
 
@@ -249,7 +249,7 @@ Partial Public Class pgConMGR
                 ' carried over to it.
                 lstConnections.ItemsSource = obs
             Catch ex As Exception
-                mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "LoadExistingConnection")
+                Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "LoadExistingConnection")
             End Try
         Finally
             rows = Nothing
@@ -268,7 +268,7 @@ Partial Public Class pgConMGR
                 LoadConnection(ADConnectionManager.ConnectionTable)
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "delete_Click")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "delete_Click")
         End Try
     End Sub
 
@@ -282,7 +282,7 @@ Partial Public Class pgConMGR
                 LoadConnection(ADConnectionManager.ConnectionTable)
             End If
         Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "Connect_Click")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "pgConMGR", "Connect_Click")
         End Try
 
     End Sub

@@ -33,7 +33,7 @@ Partial Public Class pgDomainSelection
         Dim strInfo As String = String.Empty
         ' Only SQL Server puts "Info" between the table prefix and tblScheduleTaskDetails;
         ' Access uses the prefix followed directly by tblScheduleTaskDetails.
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DatabaseType.SQLServer Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.SQLServer Then
             strInfo = "Info"
         End If
 
@@ -41,7 +41,7 @@ Partial Public Class pgDomainSelection
 
         strCondition = " WHERE [TaskName] = " & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName) & " And [Host Name] = " & Hyper_V_Suite_Common.mGlob.Quotes(strHostName)
 
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DatabaseType.Access Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.Access Then
             objConnection = CreateObject("ADODB.Connection")
             blnIsOpen = mGloblive.OpenConnection(objConnection, strDatabaseName)
         Else
@@ -49,7 +49,7 @@ Partial Public Class pgDomainSelection
         End If
 
         If blnIsOpen Then
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DatabaseType.Access Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.Access Then
                 objRecordset = CreateObject("ADODB.Recordset")
                 ' Forward-only and read-only is enough because the rows are read once, in
                 ' order.
@@ -72,7 +72,7 @@ Partial Public Class pgDomainSelection
                 Loop
 
 
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DatabaseType.Access Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.Access Then
                     Hyper_V_Suite_Common.mGlob.CloseRecordset(objRecordset, True)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordset)
@@ -80,7 +80,7 @@ Partial Public Class pgDomainSelection
 
             End If
 
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DatabaseType.Access Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.Access Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(objConnection)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnection)
@@ -91,13 +91,13 @@ Partial Public Class pgDomainSelection
 ' helpers get called a second time on success and must accept objects that are already closed or
 ' still Nothing.
 CleanUp:
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DatabaseType.Access Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.Access Then
             Hyper_V_Suite_Common.mGlob.CloseRecordset(objRecordset, True)
         Else
             Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objRecordset)
         End If
 
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DatabaseType.Access Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.Access Then
             Hyper_V_Suite_Common.mGlob.CloseConnection(objConnection)
         Else
             Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConnection)

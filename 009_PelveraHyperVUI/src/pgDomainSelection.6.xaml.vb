@@ -157,17 +157,17 @@ Partial Public Class pgDomainSelection
     ''' first tab and reloads the saved profiles.
     ''' </summary>
     Private Sub expanderMain_Collapsed(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        If subOverlayedGrid.Visibility = Windows.Visibility.Collapsed Then
-            subOverlayedGrid.Visibility = Windows.Visibility.Visible
+        If subOverlayedGrid.Visibility = System.Windows.Visibility.Collapsed Then
+            subOverlayedGrid.Visibility = System.Windows.Visibility.Visible
             cboDomain.Focus()
             textDomains.Text = "<"
             txtDomains_RefreshAD.Text = "<"
             chkContext.IsChecked = True
             tabSelection.SelectedIndex = 0
             LoadExistingProfiles(cbodomainUserName)
-            subOverlayedGrid.Visibility = Windows.Visibility.Visible
-        ElseIf subOverlayedGrid.Visibility = Windows.Visibility.Visible Then
-            subOverlayedGrid.Visibility = Windows.Visibility.Collapsed
+            subOverlayedGrid.Visibility = System.Windows.Visibility.Visible
+        ElseIf subOverlayedGrid.Visibility = System.Windows.Visibility.Visible Then
+            subOverlayedGrid.Visibility = System.Windows.Visibility.Collapsed
             textDomains.Text = ">"
             txtDomains_RefreshAD.Text = ">"
         End If
@@ -226,8 +226,8 @@ Partial Public Class pgDomainSelection
             Dim ldapDi As Hyper_V_Suite_Controls.Loading = New Hyper_V_Suite_Controls.Loading()
             treeviewCol.Children.Clear()
             treeviewCol.Children.Insert(0, ldapDi)
-            LdapStatus.Visibility = Windows.Visibility.Collapsed
-            treeviewCol.Visibility = Windows.Visibility.Visible
+            LdapStatus.Visibility = System.Windows.Visibility.Collapsed
+            treeviewCol.Visibility = System.Windows.Visibility.Visible
             If rdADLDSclick.IsChecked = True Then
                 ' dictDomain and mregKey are passed for both argument pairs, so the same
                 ' collections are filled and then handed to the continuation.
@@ -270,13 +270,13 @@ Partial Public Class pgDomainSelection
     ''' </summary>
     Private Sub btnAdvancedPreviewDomain_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         Try
-            tbError.Visibility = Windows.Visibility.Collapsed
+            tbError.Visibility = System.Windows.Visibility.Collapsed
             StrDomain = txtDomain.Text.Trim
             strContextUser = txtContextUser.Text.ToString().Trim()
             strContextPassword = txtContextPassword.Password.Trim()
             UseCurrentContext = CType(chkDomainContext.IsChecked, Boolean)
             UseNewContext = CType(chkContextpoup.IsChecked, Boolean)
-            pnlCaption.Visibility = Windows.Visibility.Visible
+            pnlCaption.Visibility = System.Windows.Visibility.Visible
             lblCaption.Text = "Validating Domain '" & StrDomain & "'"
             dlgDomainSelection.IsEnabled = False
             ' The task is neither awaited nor observed. Its outcome reaches the UI only through
@@ -501,7 +501,7 @@ Partial Public Class pgDomainSelection
     End Function
 
     Private Sub popProfileInfo_Opened(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        Me.subOverlayedGrid.Visibility = Windows.Visibility.Collapsed
+        Me.subOverlayedGrid.Visibility = System.Windows.Visibility.Collapsed
     End Sub
 
 
@@ -512,7 +512,7 @@ Partial Public Class pgDomainSelection
             ' This routed handler sees clicks from every child element. Only btnConnectDomain is
             ' handled. A source without a Name member throws, and the empty catch swallows it.
             If String.Equals(e.OriginalSource.Name.ToString(), "btnConnectDomain", System.StringComparison.InvariantCultureIgnoreCase) Then
-                loading.Visibility = Windows.Visibility.Collapsed
+                loading.Visibility = System.Windows.Visibility.Collapsed
                 strContextUser = txtDomainName.Text.Trim()
                 strContextPassword = txtDomainPassword.Password.Trim()
                 strdomainip = txtIp.Text
@@ -533,12 +533,12 @@ Partial Public Class pgDomainSelection
                             Dim t As System.Threading.Tasks.Task = System.Threading.Tasks.Task.Factory.StartNew(Sub() Me.GetHostFromADs(dictConnectedDomain, lstConnectedDomain, dictConnectedHyperVHost, lstConnectedHyperVHost, dummy))
                         End If
                     Else
-                        loading.Visibility = Windows.Visibility.Visible
+                        loading.Visibility = System.Windows.Visibility.Visible
                         loading.Content = strValDomainMessage
                         Exit Sub
                     End If
                 Else
-                    loading.Visibility = Windows.Visibility.Visible
+                    loading.Visibility = System.Windows.Visibility.Visible
                     loading.Content = strValDomainMessage
                 End If
             End If
@@ -580,12 +580,12 @@ Partial Public Class pgDomainSelection
             ' A placeholder is added only when the tree has no items, so repeated cancels do not
             ' stack placeholders.
             If tvServersHyp.Items.Count = 0 Then
-                Dim spHost As New Windows.Controls.StackPanel()
+                Dim spHost As New System.Windows.Controls.StackPanel()
                 spHost.Orientation = Orientation.Horizontal
 
                 Dim lblNoHost As New TextBlock()
                 Dim thNoHost As New System.Windows.Controls.TreeViewItem()
-                Dim imgNoHost As New Windows.Controls.Image()
+                Dim imgNoHost As New System.Windows.Controls.Image()
                 imgNoHost.Source = New System.Windows.Media.Imaging.BitmapImage(New Uri("/Images/nodomain.png", UriKind.Relative))
                 imgNoHost.Height = 15
                 spHost.Children.Add(imgNoHost)
@@ -603,19 +603,19 @@ Partial Public Class pgDomainSelection
     End Sub
 
     Private Sub MouseEnterTreeView(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        Dim spNodeInfo As Windows.Controls.StackPanel = CType(sender, Windows.Controls.StackPanel)
+        Dim spNodeInfo As System.Windows.Controls.StackPanel = CType(sender, System.Windows.Controls.StackPanel)
         Dim buttonNodeRefresh As System.Windows.Controls.Button
         ' The StackPanel must have a Button as its third child. Otherwise the index or cast
         ' throws, and nothing in this handler catches it.
         buttonNodeRefresh = spNodeInfo.Children(2)
-        buttonNodeRefresh.Visibility = Windows.Visibility.Visible
+        buttonNodeRefresh.Visibility = System.Windows.Visibility.Visible
     End Sub
 
     Private Sub MouseLeaveTreeView(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        Dim spNodeInfo As Windows.Controls.StackPanel = CType(sender, Windows.Controls.StackPanel)
+        Dim spNodeInfo As System.Windows.Controls.StackPanel = CType(sender, System.Windows.Controls.StackPanel)
         Dim buttonNodeRefresh As System.Windows.Controls.Button
         buttonNodeRefresh = spNodeInfo.Children(2)
-        buttonNodeRefresh.Visibility = Windows.Visibility.Collapsed
+        buttonNodeRefresh.Visibility = System.Windows.Visibility.Collapsed
     End Sub
 
     Private Sub btnRefreshDomain_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)

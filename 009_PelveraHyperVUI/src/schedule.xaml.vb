@@ -180,12 +180,12 @@ Public Class Schedule
             grdlstTask.Visibility = Visibility.Collapsed
             gdvSchDetails.Visibility = Visibility.Visible
             lstSummary.Visibility = Visibility.Visible
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 DBConnection = CreateObject("ADODB.Connection")
                 DBRs = CreateObject("ADODB.Recordset")
                 Call OpenConnection(DBConnection, GObj_DataHandler.DbName("Schedule"))
                 Call OpenRecordSet(DBRs, "Select Distinct [TaskName], [Report Name], [Export], [Export Path], [Export Format],[Email],[To Address] from [tblScheduledReports] where TaskName=" & Quotes(SelectedItem) & " order by [Report Name]", DBConnection, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic, CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSQL Then
                 If OpenDBConnectionEx(DBConnection, GObj_DataHandler.SingleSQLDbName("Schedule")) Then
                     _DBResName = GObj_DataHandler.GetTableResName("Schedule")
                     OpenRecordsetEx(DBConnection, DBRs, "Select Distinct [TaskName], [Report Name], [Export], [Export Path], [Export Format],[Email],[To Address] from [" & ADConnectionManager.GetSQLTablesName & _DBResName & "tblScheduledReports] where TaskName=" & Quotes(SelectedItem) & " order by [Report Name]")
@@ -230,10 +230,10 @@ Public Class Schedule
             Loop
             lstSummary.ItemsSource = listrecents
             Me.Cursor = Cursors.Arrow
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 CloseRecordset(DBRs, True)
                 CloseConnection(DBConnection)
-            ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSQL Then
                 CloseRecordsetEx(DBRs)
                 CloseDBConnectionEx(DBConnection)
             End If
@@ -319,14 +319,14 @@ Public Class Schedule
             WriteToLog(Err.Number, Err.Description, "frmSchedule", "FillTreeWithTasks - retrieve RunAs")
             Exit Sub
         End If
-        If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
             DBConnection = CreateObject("ADODB.Connection")
             DBRs = CreateObject("ADODB.Recordset")
             blnConnected = OpenConnection(DBConnection, GObj_DataHandler.DbName("Schedule"))
             If blnConnected Then
                 blnOpened = OpenRecordSet(DBRs, "Select * From tblScheduleMain", DBConnection, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic, CursorLocationEnum.adUseClient)
             End If
-        ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSQL Then
             blnConnected = OpenDBConnectionEx(DBConnection, GObj_DataHandler.SingleSQLDbName("Schedule"))
             If blnConnected Then
                 _DBResName = GObj_DataHandler.GetTableResName("Schedule")
@@ -370,10 +370,10 @@ Public Class Schedule
         DisableButtons(IIf(lstDisplay.Items.Count = 0, False, True))
         objScheduler = Nothing
         objJob = Nothing
-        If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
             CloseRecordset(DBRs, True)
             CloseConnection(DBConnection)
-        ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSQL Then
             CloseRecordsetEx(DBRs)
             CloseDBConnectionEx(DBConnection)
         End If
@@ -408,14 +408,14 @@ Public Class Schedule
             gdvSchDetails.Visibility = Visibility.Collapsed
             lstSummary.Visibility = Visibility.Collapsed
             Err.Clear()
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 DBConnection = CreateObject("ADODB.Connection")
                 DBRs = CreateObject("ADODB.Recordset")
                 blnConnected = OpenConnection(DBConnection, GObj_DataHandler.DbName("Schedule"))
                 If blnConnected Then
                     blnOpened = OpenRecordSet(DBRs, "Select * From tblScheduleMain", DBConnection, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic, CursorLocationEnum.adUseClient)
                 End If
-            ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSQL Then
                 blnConnected = OpenDBConnectionEx(DBConnection, GObj_DataHandler.SingleSQLDbName("Schedule"))
                 If blnConnected Then
                     _DBResName = GObj_DataHandler.GetTableResName("Schedule")
@@ -455,10 +455,10 @@ Public Class Schedule
             lstDisplay.ItemsSource = _scheduleItems
             Me.Cursor = Cursors.Arrow
             DisableButtons(IIf(lstDisplay.Items.Count = 0, False, True))
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 CloseRecordset(DBRs, True)
                 CloseConnection(DBConnection)
-            ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSQL Then
                 CloseRecordsetEx(DBRs)
                 CloseDBConnectionEx(DBConnection)
             End If
@@ -510,12 +510,12 @@ Public Class Schedule
             Exit Function
         End If
         ParentNode.Items.Clear()
-        If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
             DBConnection = CreateObject("ADODB.Connection")
             DBRs = CreateObject("ADODB.Recordset")
             blnConnected = OpenConnection(DBConnection, GObj_DataHandler.DbName("Schedule"))
             blnOpened = OpenRecordSet(DBRs, "Select * From tblScheduleMain", DBConnection, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic, CursorLocationEnum.adUseClient)
-        ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSQL Then
             blnConnected = OpenDBConnectionEx(DBConnection, GObj_DataHandler.SingleSQLDbName("Schedule"))
             _DBResName = GObj_DataHandler.GetTableResName("Schedule")
             blnOpened = OpenRecordsetEx(DBConnection, DBRs, "Select * From [" & ADConnectionManager.GetSQLTablesName & _DBResName & "tblScheduleMain]")
@@ -529,11 +529,11 @@ Public Class Schedule
                     Err.Clear()
                     objJob = objScheduler.Job(DBRs("TaskName").value)
                     If Err.Number <> 0 Then
-                        If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+                        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                             Zap("tblScheduleMain", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(DBRs("TaskName")))
                             Zap("tblScheduledReports", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(DBRs("TaskName")))
                             Zap("tblSchedules", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(DBRs("TaskName").Value))
-                        ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+                        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSQL Then
                             ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "InfotblScheduleMain]", ADConnectionManager.GetSQLDBName, "[TaskName]=" & Quotes(DBRs("TaskName")))
                             ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "InfotblScheduledReports]", ADConnectionManager.GetSQLDBName, "[TaskName]=" & Quotes(DBRs("TaskName")))
                             ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "InfotblSchedules]", ADConnectionManager.GetSQLDBName, "[TaskName]=" & Quotes(DBRs("TaskName").Value))
@@ -549,13 +549,13 @@ Public Class Schedule
                     DBRs.MoveNext()
                 Loop
             End If
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 CloseRecordset(DBRs, True)
             Else
                 CloseRecordsetEx(DBRs)
             End If
         End If
-        If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
             CloseConnection(DBConnection)
         Else
             CloseDBConnectionEx(DBConnection)
@@ -591,12 +591,12 @@ Public Class Schedule
             blnResult = True
             Err.Clear()
             ParentNode.Items.Clear()
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 DBConnection = CreateObject("ADODB.Connection")
                 DBRs = CreateObject("ADODB.Recordset")
                 blnConnected = OpenConnection(DBConnection, GObj_DataHandler.DbName("Schedule"))
                 blnOpened = OpenRecordSet(DBRs, "Select * From tblScheduleMain", DBConnection, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic, CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSQL Then
                 blnConnected = OpenDBConnectionEx(DBConnection, GObj_DataHandler.SingleSQLDbName("Schedule"))
                 _DBResName = GObj_DataHandler.GetTableResName("Schedule")
                 blnOpened = OpenRecordsetEx(DBConnection, DBRs, "Select * From [" & ADConnectionManager.GetSQLTablesName & _DBResName & "tblScheduleMain]")
@@ -618,11 +618,11 @@ Public Class Schedule
                             If Err.Number <> 0 Then
                                 WriteToLog(Err.Number, Err.Description, "frmSchedule", "FillTreeWithTasks-2")
                             End If
-                        ElseIf ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+                        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                             Zap("tblScheduleMain", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(DBRs("TaskName").Value))
                             Zap("tblScheduledReports", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(DBRs("TaskName").Value))
                             Zap("tblSchedules", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(DBRs("TaskName").Value))
-                        ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+                        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSQL Then
                             ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "InfotblScheduleMain]", ADConnectionManager.GetSQLDBName, "[TaskName]=" & Quotes(DBRs("TaskName").Value))
                             ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "InfotblScheduledReports]", ADConnectionManager.GetSQLDBName, "[TaskName]=" & Quotes(DBRs("TaskName").Value))
                             ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "InfotblSchedules]", ADConnectionManager.GetSQLDBName, "[TaskName]=" & Quotes(DBRs("TaskName").Value))
@@ -630,13 +630,13 @@ Public Class Schedule
                         DBRs.MoveNext()
                     Loop
                 End If
-                If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                     CloseRecordset(DBRs, True)
                 Else
                     CloseRecordsetEx(DBRs)
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 CloseConnection(DBConnection)
             Else
                 CloseDBConnectionEx(DBConnection)
@@ -699,7 +699,7 @@ Public Class Schedule
         Else
             Exit Sub
         End If
-        GetTaskExportFormat(strTaskName, IIf(ADConnectionManager.BackEndDatabase = DBType.MSAccess, GObj_DataHandler.DbName("Schedule"), GObj_DataHandler.SingleSQLDbName("Schedule")), _scheduledTask.TaskExportFormat, GObj_DataHandler.GetTableResName("Schedule"))
+        GetTaskExportFormat(strTaskName, IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess, GObj_DataHandler.DbName("Schedule"), GObj_DataHandler.SingleSQLDbName("Schedule")), _scheduledTask.TaskExportFormat, GObj_DataHandler.GetTableResName("Schedule"))
         _scheduledTask.Initialize()
         _scheduledTask.Mode = "Edit"
         _scheduledTask.TaskName = strTaskName
@@ -734,14 +734,14 @@ L0:
         Dim DBRs As Object = Nothing
         blnConnected = False
         Dim blnOpened As Boolean = False
-        If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
             DBConnection = CreateObject("ADODB.Connection")
             blnConnected = OpenConnection(DBConnection, DBName)
         Else
             blnConnected = OpenDBConnectionEx(DBConnection, DBName)
         End If
         If blnConnected Then
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 DBRs = CreateObject("ADODB.Recordset")
                 blnOpened = OpenRecordSet(DBRs, "Select [Export Format] from [tblScheduledReports] where taskname=" & Quotes(TaskName), DBConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
@@ -749,13 +749,13 @@ L0:
             End If
             If blnOpened Then
                 ExportFormat = DBRs("Export Format").value
-                If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                     CloseRecordset(DBRs, True)
                 Else
                     CloseRecordsetEx(DBRs)
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 CloseConnection(DBConnection)
             Else
                 CloseDBConnectionEx(DBConnection)
@@ -793,7 +793,7 @@ L0:
         If Err.Number <> 0 Then
             Err.Clear()
         End If
-        If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
             Zap("tblScheduleMain", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(TaskName))
             Zap("tblSchedules", CurrentPath("HyperVInfo.src", True), "[TaskName]=" & Quotes(TaskName))
             Zap("tblScheduledReports", CurrentPath("HyperVInfo.src", True), "[TaskName] = " & Quotes(TaskName))
@@ -877,31 +877,31 @@ L0:
         Dim blnOpened As Boolean = False
         strExportPath = Nothing
         Dim _DBResName As String = String.Empty
-        If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+        If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
             DBConnection = CreateObject("ADODB.Connection")
             blnConnected = OpenConnection(DBConnection, GObj_DataHandler.DbName("Schedule"))
-        ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSQL Then
             blnConnected = OpenDBConnectionEx(DBConnection, GObj_DataHandler.SingleSQLDbName("Schedule"))
             _DBResName = GObj_DataHandler.GetTableResName("Schedule")
         End If
         If blnConnected Then
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 DBRs = CreateObject("ADODB.Recordset")
                 blnOpened = OpenRecordSet(DBRs, "Select distinct [Export Path] from tblScheduledReports Where TaskName = " & Quotes(TaskName), DBConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = DBType.MSSQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSQL Then
                 blnOpened = OpenRecordsetEx(DBConnection, DBRs, "Select distinct [Export Path] from [" & ADConnectionManager.GetSQLTablesName & _DBResName & "tblScheduledReports] Where TaskName = " & Quotes(TaskName))
             End If
             If blnOpened Then
                 If Not DBRs.EOF Then
                     strExportPath = DBRs("Export Path").value
                 End If
-                If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                     CloseRecordset(DBRs, True)
                 Else
                     CloseRecordsetEx(DBRs)
                 End If
             End If
-            If ADConnectionManager.BackEndDatabase = DBType.MSAccess Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
                 CloseConnection(DBConnection)
             Else
                 CloseDBConnectionEx(DBConnection)
@@ -935,7 +935,7 @@ L0:
         Else
             Exit Sub
         End If
-        GetTaskExportFormat(strTaskName, IIf(ADConnectionManager.BackEndDatabase = DBType.MSAccess, GObj_DataHandler.DbName("Schedule"), GObj_DataHandler.SingleSQLDbName("Schedule")), _scheduledTask.TaskExportFormat, GObj_DataHandler.GetTableResName("Schedule"))
+        GetTaskExportFormat(strTaskName, IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess, GObj_DataHandler.DbName("Schedule"), GObj_DataHandler.SingleSQLDbName("Schedule")), _scheduledTask.TaskExportFormat, GObj_DataHandler.GetTableResName("Schedule"))
         _scheduledTask.Initialize()
         _scheduledTask.Mode = "Edit"
         _scheduledTask.TaskName = strTaskName

@@ -62,7 +62,7 @@ Namespace ARKWE
         ''' checks MDAC and loads the saved connection. Exceptions are logged, not rethrown.
         ''' </summary>
         Private Sub InitializeARKWE()
-            Dim objNewEval As New EvaluationComponent
+            Dim objNewEval As New EvaluationComponent.EvaluationComponentObject
             Dim strDatabase As String = "MDB"
             Dim isDBCreate As Boolean = True
             Dim isServerAuthenticated As Boolean = True
@@ -113,12 +113,12 @@ Namespace ARKWE
                     ARKWECommon.ADConnectionManager.SQLDatabaseCreation = ARKWECommon.mGlob.SQLDatabaseCreation.SingleDB
                 End If
                 If isServerAuthenticated = False Then
-                    ARKWECommon.ADConnectionManager.CurrentAuthMode = ARKWECommon.mGlob.SQLServerAuthModeSelection.SQLAuth
+                    ARKWECommon.ADConnectionManager.CurrentAuthMode = ARKWECommon.mGlob.AuthenticationMode.SQLAuthentication
                     ' In SQL authentication mode, the password is taken from the stored profile
                     ' that matches the SQL user name.
                     ARKWECommon.ADConnectionManager.SQLServerUserPassword = ARKWECommon.ProfileManagment.GetPasswordForProfile(ARKWECommon.ADConnectionManager.SQLServerUserName)
                 Else
-                    ARKWECommon.ADConnectionManager.CurrentAuthMode = ARKWECommon.mGlob.SQLServerAuthModeSelection.WinAuth
+                    ARKWECommon.ADConnectionManager.CurrentAuthMode = ARKWECommon.mGlob.AuthenticationMode.WindowsAuthentication
                 End If
                 ' An SQL back end using SQL authentication with no server, user or password is
                 ' also treated as a first-time load.

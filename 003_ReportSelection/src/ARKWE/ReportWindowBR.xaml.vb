@@ -453,7 +453,7 @@ Partial Public Class ReportWindowBR
             For intQueryCounter = 0 To UBound(mobjBRSelectonInfo.SharedFolderList)
                 IsFirstRow = (intQueryCounter = 0)
                 ' Entries that are empty after Trim add neither a statement nor a separator.
-                If Not (DomainTreeBuilder.ISEmpty(Trim(mobjBRSelectonInfo.SharedFolderList(intQueryCounter)))) Then
+                If Not (mGlob.ISEmpty(Trim(mobjBRSelectonInfo.SharedFolderList(intQueryCounter)))) Then
 
                     objreportMain.PutUNCFolderPathName(mobjBRSelectonInfo.SharedFolderList(intQueryCounter))
                     strSingleQueryStatement = objreportMain.Query
@@ -597,7 +597,7 @@ Partial Public Class ReportWindowBR
 
             For intRptCounter = 0 To UBound(mobjBRSelectonInfo.SharedFolderList)
                 Dim IsFirstRow = (intRptCounter = 0)
-                If Not (DomainTreeBuilder.ISEmpty(Trim(mobjBRSelectonInfo.SharedFolderList(intRptCounter)))) Then
+                If Not (mGlob.ISEmpty(Trim(mobjBRSelectonInfo.SharedFolderList(intRptCounter)))) Then
                     objreportMain.PutUNCFolderPathName(mobjBRSelectonInfo.SharedFolderList(intRptCounter))
 
                     ' A statement is skipped only when it equals, ignoring case, everything built

@@ -302,8 +302,8 @@ Public Class ReportWindowCntrl
 
     Private Sub btnCustomize_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         Try
-            frmCustomView.ShowDialog()
-            frmCustomView = Nothing
+            CustomizeForm.ShowDialog()
+            CustomizeForm = Nothing
             DisplayListView = New System.Windows.Controls.ListView()
             ' After the dialog, DisplayListView points at the list DomainTreeBuilder now holds, so
             ' sorting and later item checks work on that list. The query and database are captured
@@ -313,7 +313,7 @@ Public Class ReportWindowCntrl
             Selected_ReportQuery = DomainTreeBuilder.ReportViewerSQLQuery
             Selected_ReportDB = DomainTreeBuilder.ReportDBName
 
-            If frmCustomView.ViewCustomized = True Then
+            If CustomizeForm.ViewCustomized = True Then
                 Dim i As System.Windows.Media.SolidColorBrush
                 Dim brushConverter As New System.Windows.Media.BrushConverter()
                 i = brushConverter.ConvertFromString("Coral")
@@ -632,7 +632,7 @@ Public Class ReportWindowCntrl
             ' IIf evaluates both arguments, so GetSQLDBName and CurrentPath are both called
             ' whatever the backend. A match paints Filter coral to show that a saved filter
             ' applies.
-            If DomainTreeBuilder.HasData(sQueryFiltered, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL, ARKWECommon.ADConnectionManager.GetSQLDBName, ARKWECommon.mGlob.CurrentPath("ARKInfo.src", True))) = True Then
+            If mGlob.HasData(sQueryFiltered, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL, ARKWECommon.ADConnectionManager.GetSQLDBName, ARKWECommon.mGlob.CurrentPath("ARKInfo.src", True))) = True Then
                 Dim i As System.Windows.Media.SolidColorBrush
                 Dim brushConverter As New System.Windows.Media.BrushConverter()
                 i = brushConverter.ConvertFromString("Coral")
@@ -657,7 +657,7 @@ Public Class ReportWindowCntrl
             Else
                 sQueryFiltered = sQueryAll & "where DomainName='" & SqlText(Selected_Domain) & "' " & "AND [Host Name]='" & SqlText(Selected_Host) & "' and STab ='" & SqlText(GObj_DataHandler.GStr_Tab) & "'AND RLevel = '" & SqlText(GObj_DataHandler.GStr_Resource) & "'"
             End If
-            If DomainTreeBuilder.HasData(sQueryFiltered, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL, ARKWECommon.ADConnectionManager.GetSQLDBName, ARKWECommon.mGlob.CurrentPath("ARKInfo.src", True))) = True Then
+            If mGlob.HasData(sQueryFiltered, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL, ARKWECommon.ADConnectionManager.GetSQLDBName, ARKWECommon.mGlob.CurrentPath("ARKInfo.src", True))) = True Then
                 Dim i As System.Windows.Media.SolidColorBrush
                 Dim brushConverter As New System.Windows.Media.BrushConverter()
                 i = brushConverter.ConvertFromString("Coral")

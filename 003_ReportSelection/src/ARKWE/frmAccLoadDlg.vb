@@ -121,7 +121,7 @@ Public Class frmAccLoadDlg
     ''' </summary>
     Private Sub frmAccLoadDlg_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
-            If ADConnectionManager.EnumerationMode = Active_Directory_Helper.EnumerationType.ENTERPRISE Then
+            If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                 Me.AddDomainsButton.Visible = True
             Else
                 Me.AddDomainsButton.Visible = False
@@ -570,10 +570,10 @@ Public Class frmAccLoadDlg
             ' Server names are stored with a leading "\\", so a node named SRV01 reads the rows
             ' whose Server Name is \\SRV01. On SQL the table name gets the GetSQLTablesName prefix
             ' plus "Enumeration".
-            sqlstr = "Select [Account Name],[Account Type],[Server Name] from [tblDCAllAccounts] where [Server Name] = " & DomainTreeBuilder.Quotes("\\" + strServerName)
+            sqlstr = "Select [Account Name],[Account Type],[Server Name] from [tblDCAllAccounts] where [Server Name] = " & mGlob.Quotes("\\" + strServerName)
         Else
             If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
-                sqlstr = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & ADConnectionManager.GetSQLTablesName & "EnumerationtblDCAllAccounts] where [Server Name] = " & DomainTreeBuilder.Quotes("\\" + strServerName)
+                sqlstr = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & ADConnectionManager.GetSQLTablesName & "EnumerationtblDCAllAccounts] where [Server Name] = " & mGlob.Quotes("\\" + strServerName)
             End If
         End If
         If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
@@ -595,7 +595,7 @@ Public Class frmAccLoadDlg
             End If
             mGlob.CloseConnection(Connection)
         ElseIf ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
-            If DomainTreeBuilder.OpenDBConnectionEx(Connection, strDBName) Then
+            If mGlob.OpenDBConnectionEx(Connection, strDBName) Then
                 If mGlob.OpenRecordsetEx(Connection, RsTemp, sqlstr) Then
                     While Not (RsTemp.EOF)
                         If blnCancel Then
@@ -606,7 +606,7 @@ Public Class frmAccLoadDlg
                         RsTemp.MoveNext()
                     End While
                 End If
-                DomainTreeBuilder.CloseDBConnectionEx(Connection)
+                mGlob.CloseDBConnectionEx(Connection)
             End If
         End If
     End Sub
@@ -640,10 +640,10 @@ Public Class frmAccLoadDlg
         RsTemp = Nothing
         Connection = Nothing
         If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.MDB Then
-            sqlstr = "Select [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name]= " & DomainTreeBuilder.Quotes("\\" + ServerName)
+            sqlstr = "Select [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name]= " & mGlob.Quotes("\\" + ServerName)
         Else
             If ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
-                sqlstr = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts] where [Server Name]= " & DomainTreeBuilder.Quotes("\\" + ServerName)
+                sqlstr = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts] where [Server Name]= " & mGlob.Quotes("\\" + ServerName)
             End If
         End If
 
@@ -664,7 +664,7 @@ Public Class frmAccLoadDlg
             End If
             mGlob.CloseConnection(Connection)
         ElseIf ADConnectionManager.BackEndDatabase = ReportSelection.DomainTreeBuilder.DatabaseType.SQL Then
-            If DomainTreeBuilder.OpenDBConnectionEx(Connection, strDBName) Then
+            If mGlob.OpenDBConnectionEx(Connection, strDBName) Then
                 If mGlob.OpenRecordsetEx(Connection, RsTemp, sqlstr) Then
                     While Not (RsTemp.EOF)
                         If blnCancel Then
@@ -675,7 +675,7 @@ Public Class frmAccLoadDlg
                         RsTemp.MoveNext()
                     End While
                 End If
-                DomainTreeBuilder.CloseDBConnectionEx(Connection)
+                mGlob.CloseDBConnectionEx(Connection)
             End If
         End If
     End Sub
@@ -802,7 +802,7 @@ Public Class frmAccLoadDlg
     End Sub
 
     Private Sub tsRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        If ADConnectionManager.EnumerationMode = Active_Directory_Helper.EnumerationType.ENTERPRISE Then
+        If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
             ADConnectionManager.GetBindingOptions("", False, Nothing)
             DomainTreeBuilder.FillTreeWithDomains(Me.tvwUserListServers, False, False, "computers", False)
         End If
@@ -907,7 +907,7 @@ Public Class frmAccLoadDlg
         Try
             Me.tvwUserListServers.Nodes.Clear()
 
-            If ADConnectionManager.EnumerationMode = Active_Directory_Helper.EnumerationType.ENTERPRISE Then
+            If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                 Me.AddDomainsButton.Visible = True
             Else
                 Me.AddDomainsButton.Visible = False
@@ -923,7 +923,7 @@ Public Class frmAccLoadDlg
     ''' Same fill order as Load, after calling GetBindingOptions with an empty domain name.
     ''' </summary>
     Private Sub tsAdd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AddDomainsButton.Click
-        If ADConnectionManager.EnumerationMode = Active_Directory_Helper.EnumerationType.ENTERPRISE Then
+        If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
             ADConnectionManager.GetBindingOptions("", False, Nothing)
             DomainTreeBuilder.FillTreeWithScanProfileComputersWithDomains(Me.tvwUserListServers, False, False, "computers", True, True)
             DomainTreeBuilder.FillTreeWithDomainsEXWithSeperator(Me.tvwUserListServers, False, False, "computers", False)

@@ -30,7 +30,7 @@ Public Class frmChooseComputers
         Select Case GStr_SrcFrmName
             Case "frmSelectHosts"
                 If GStr_SrcFrmName = "frmSelectHosts" Then
-                    objControl = frmSelectHosts.lstFavourites
+                    objControl = SelectHostsForm.lstFavourites
                 End If
 
                 ' Only a frmSelectHosts caller gets results. For other callers OK just closes the
@@ -57,7 +57,7 @@ Public Class frmChooseComputers
         Select Case GStr_SrcFrmName
             Case "frmSchedule"
                 DomainTreeBuilder.FillTreeWithDomains(tvwEnterprise, False, True, "unchecked", False)
-                Me.Text = "Select Domains/Servers for " + DomainTreeBuilder.Quotes(gstrTaskName)
+                Me.Text = "Select Domains/Servers for " + mGlob.Quotes(gstrTaskName)
 
                 If GStr_DomLst <> "" Then
                     ' The list is comma separated, so "A,B\S1" gives two entries. Entries without
@@ -76,10 +76,10 @@ Public Class frmChooseComputers
                 tvwEnterprise.ShowLines = True
                 tvwEnterprise.ShowPlusMinus = True
                 DomainTreeBuilder.FillTreeWithComputers1(tvwEnterprise, Nothing, False, "uncheckednew", GStrDomainName, False)
-                Me.Text = "Select Servers for " + DomainTreeBuilder.Quotes(GStrDomainName)
+                Me.Text = "Select Servers for " + mGlob.Quotes(GStrDomainName)
 
                 If GStr_SrcFrmName = "frmSelectHosts" Then
-                    objControl = frmSelectHosts.lstFavourites
+                    objControl = SelectHostsForm.lstFavourites
                 End If
 
                 For LCounter = 0 To objControl.Items.Count - 1

@@ -112,7 +112,7 @@ Partial Public Class frmEnterpriseWithShares
                                 ' If the profile type cannot be read, the dialog aborts before
                                 ' anything is applied for this profile.
                                 If DomainTreeBuilder.GetScanProfileType(strScanProfileName, scanprofiletype) = False Then
-                                    MsgBox("Unable to retrive profile type for " & DomainTreeBuilder.Quotes(strScanProfileName) & ". The profile cannot be applied.", vbExclamation, "ARKWE")
+                                    MsgBox("Unable to retrive profile type for " & mGlob.Quotes(strScanProfileName) & ". The profile cannot be applied.", vbExclamation, "ARKWE")
                                     Exit Sub
 
                                 End If
@@ -141,7 +141,7 @@ Partial Public Class frmEnterpriseWithShares
                             If VB6.GetItemData(cboScanProfiles, cboScanProfiles.SelectedIndex) <> -1 Then
                                 strScanProfileName = VB6.GetItemString(Me.cboScanProfiles, cboScanProfiles.SelectedIndex)
                                 If DomainTreeBuilder.GetScanProfileType(strScanProfileName, scanprofiletype) = False Then
-                                    MsgBox("Unable to retrive profile type for " & DomainTreeBuilder.Quotes(strScanProfileName) & ". The profile cannot be applied.", vbExclamation, "ARKWE")
+                                    MsgBox("Unable to retrive profile type for " & mGlob.Quotes(strScanProfileName) & ". The profile cannot be applied.", vbExclamation, "ARKWE")
                                     Exit Sub
                                 End If
                                 If ADConnectionManager.BackEndDatabase = 0 Then
@@ -166,7 +166,7 @@ Partial Public Class frmEnterpriseWithShares
                                 If VB6.GetItemData(cboScanProfiles, cboScanProfiles.SelectedIndex) <> -1 Then
                                     strScanProfileName = VB6.GetItemString(Me.cboScanProfiles, cboScanProfiles.SelectedIndex)
                                     If DomainTreeBuilder.GetScanProfileType(strScanProfileName, scanprofiletype) = False Then
-                                        MsgBox("Unable to retrive profile type for " & DomainTreeBuilder.Quotes(strScanProfileName) & ". The profile cannot be applied.", vbExclamation, "ARKWE")
+                                        MsgBox("Unable to retrive profile type for " & mGlob.Quotes(strScanProfileName) & ". The profile cannot be applied.", vbExclamation, "ARKWE")
                                         Exit Sub
                                     End If
 
@@ -240,7 +240,7 @@ Partial Public Class frmEnterpriseWithShares
                                 If VB6.GetItemData(cboScanProfiles, cboScanProfiles.SelectedIndex) <> -1 Then
                                     strScanProfileName = VB6.GetItemString(Me.cboScanProfiles, cboScanProfiles.SelectedIndex)
                                     If DomainTreeBuilder.GetScanProfileType(strScanProfileName, scanprofiletype) = False Then
-                                        MsgBox("Unable to retrive profile type for " & DomainTreeBuilder.Quotes(strScanProfileName) & ". The profile cannot be applied.", vbExclamation, "ARKWE")
+                                        MsgBox("Unable to retrive profile type for " & mGlob.Quotes(strScanProfileName) & ". The profile cannot be applied.", vbExclamation, "ARKWE")
                                         Exit Sub
                                     End If
                                     Dim lst As New List(Of String)

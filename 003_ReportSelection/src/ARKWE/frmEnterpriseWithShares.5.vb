@@ -37,14 +37,14 @@ Partial Public Class frmEnterpriseWithShares
             objConn = CreateObject("ADODB.Connection")
             blnConnected = mGlob.OpenConnection(objConn, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
         Else
-            blnConnected = DomainTreeBuilder.OpenDBConnectionEx(objConn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            blnConnected = mGlob.OpenDBConnectionEx(objConn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             strTableRes = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
 
         If blnConnected Then
             ' strTableRes stays empty on back end 0, so the table name then carries only the
             ' GetSQLTablesName prefix.
-            strSQL = "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTableRes & "tblSchedules] where [STab] = " & DomainTreeBuilder.Quotes(strSTab)
+            strSQL = "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTableRes & "tblSchedules] where [STab] = " & mGlob.Quotes(strSTab)
             If ADConnectionManager.BackEndDatabase = 0 Then
                 objRS = CreateObject("ADODB.Recordset")
                 blnRSOpened = mGlob.OpenRecordSet(objRS, strSQL, objConn, mGlob.CursorTypeEnum.adOpenDynamic, mGlob.LockTypeEnum.adLockPessimistic, mGlob.CursorLocationEnum.adUseClient)
@@ -68,9 +68,9 @@ Partial Public Class frmEnterpriseWithShares
                                     objHostRS = CreateObject("ADODB.Recordset")
                                     ' On back end 0 the hosts table is named without the prefix
                                     ' and resource name.
-                                    blnHostRSOpened = mGlob.OpenRecordSet(objHostRS, "Select DomainName, [Host Name] from tblDomainSummaryHostsList where DomainName = " & DomainTreeBuilder.Quotes(objRS("Src Name").value), objConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                                    blnHostRSOpened = mGlob.OpenRecordSet(objHostRS, "Select DomainName, [Host Name] from tblDomainSummaryHostsList where DomainName = " & mGlob.Quotes(objRS("Src Name").value), objConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
                                 Else
-                                    blnHostRSOpened = mGlob.OpenRecordsetEx(objConn, objHostRS, "Select DomainName, [Host Name] from [" & ADConnectionManager.GetSQLTablesName() & strTableRes & "tblDomainSummaryHostsList] where DomainName = " & DomainTreeBuilder.Quotes(objRS("Src Name").value))
+                                    blnHostRSOpened = mGlob.OpenRecordsetEx(objConn, objHostRS, "Select DomainName, [Host Name] from [" & ADConnectionManager.GetSQLTablesName() & strTableRes & "tblDomainSummaryHostsList] where DomainName = " & mGlob.Quotes(objRS("Src Name").value))
                                 End If
 
                                 If blnHostRSOpened Then
@@ -97,7 +97,7 @@ Partial Public Class frmEnterpriseWithShares
                                     If ADConnectionManager.BackEndDatabase = 0 Then
                                         mGlob.CloseRecordset(objHostRS, True)
                                     Else
-                                        DomainTreeBuilder.CloseRecordsetEx(objHostRS)
+                                        mGlob.CloseRecordsetEx(objHostRS)
                                     End If
                                 End If
                             End If
@@ -145,12 +145,12 @@ Partial Public Class frmEnterpriseWithShares
             objConn = CreateObject("ADODB.Connection")
             blnConnected = mGlob.OpenConnection(objConn, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
         Else
-            blnConnected = DomainTreeBuilder.OpenDBConnectionEx(objConn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            blnConnected = mGlob.OpenDBConnectionEx(objConn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             strTableRes = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
 
         If blnConnected Then
-            strSQL = "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTableRes & "tblSchedules] where [STab] = " & DomainTreeBuilder.Quotes(strSTab)
+            strSQL = "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTableRes & "tblSchedules] where [STab] = " & mGlob.Quotes(strSTab)
             If ADConnectionManager.BackEndDatabase = 0 Then
                 objRS = CreateObject("ADODB.Recordset")
                 blnRSOpened = mGlob.OpenRecordSet(objRS, strSQL, objConn, mGlob.CursorTypeEnum.adOpenDynamic, mGlob.LockTypeEnum.adLockPessimistic, mGlob.CursorLocationEnum.adUseClient)
@@ -183,14 +183,14 @@ Partial Public Class frmEnterpriseWithShares
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     mGlob.CloseRecordset(objRS, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(objRS)
+                    mGlob.CloseRecordsetEx(objRS)
                 End If
             End If
 
             If ADConnectionManager.BackEndDatabase = 0 Then
                 mGlob.CloseConnection(objConn)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(objConn)
+                mGlob.CloseDBConnectionEx(objConn)
             End If
         End If
 

@@ -166,7 +166,7 @@ Partial Public Class frmEnterpriseWithShares
                     CloseDBConnectionEx(cnaddReports)
                 End If
                 ' Only the last report node's name reaches here, as in RebuildHostListFromNodes.
-                SaveReportHostInputOption(strReportName)
+                SaveReportHostInputOption(strReportName, Nothing, True, AppConstants.HostInputOption2.HostInputOptionFromNetwork, Nothing, CType(0, AppConstants.ScanProfileType2))
             End If
         Catch
         End Try

@@ -32,10 +32,10 @@ Partial Public Class frmEnterpriseWithShares
             End If
         ElseIf BackEndDatabase = 1 Then
             If gobjReportInfo.IsSearchReport = False Then
-                blnRetVal = DomainTreeBuilder.OpenDBConnectionEx(rsFind, GObj_DataHandler.SingleSQLDbName("Reports"))
+                blnRetVal = mGlob.OpenDBConnectionEx(rsFind, GObj_DataHandler.SingleSQLDbName("Reports"))
                 strResource = GObj_DataHandler.GetTableResName("Reports")
             Else
-                blnRetVal = DomainTreeBuilder.OpenDBConnectionEx(rsFind, GObj_DataHandler.SingleSQLDbName("Power Search"))
+                blnRetVal = mGlob.OpenDBConnectionEx(rsFind, GObj_DataHandler.SingleSQLDbName("Power Search"))
                 strResource = GObj_DataHandler.GetTableResName("Power Search")
             End If
         End If
@@ -89,14 +89,14 @@ Partial Public Class frmEnterpriseWithShares
                 If BackEndDatabase = 0 Then
                     CloseRecordset(objObjectInfo, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(objObjectInfo)
+                    mGlob.CloseRecordsetEx(objObjectInfo)
                 End If
             End If
 
             If BackEndDatabase = 0 Then
                 CloseConnection(rsFind)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(rsFind)
+                mGlob.CloseDBConnectionEx(rsFind)
             End If
         End If
     End Sub
@@ -111,7 +111,7 @@ Partial Public Class frmEnterpriseWithShares
         Dim strNodeName As String
         Dim strResource As String = String.Empty
 
-        blnRetVal = DomainTreeBuilder.OpenDBConnectionEx(objOpenRep, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+        blnRetVal = mGlob.OpenDBConnectionEx(objOpenRep, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
         If blnRetVal Then
             strResource = GObj_DataHandler.GetTableResName("TempScheduleInfo")
             ' i is a Short, so more than 32767 nodes overflows into the error handler. An empty
@@ -146,8 +146,8 @@ Partial Public Class frmEnterpriseWithShares
         End If
 
 Handler:
-        DomainTreeBuilder.CloseDBConnectionEx(objSchedules)
-        DomainTreeBuilder.CloseDBConnectionEx(objOpenRep)
+        mGlob.CloseDBConnectionEx(objSchedules)
+        mGlob.CloseDBConnectionEx(objOpenRep)
         Exit Sub
 errHandler:
         WriteToLog(Err.Number, Err.Description, "ARKWE-Main-frmEnterpriseWithShare", "ApplyScanProfileToSelectedReportsSQL")
@@ -181,7 +181,7 @@ errHandler:
             objConnection = CreateObject("ADODB.Connection")
             blnRetVal = OpenConnection(objConnection, GObj_DataHandler.DbName("Power Search"))
         Else
-            blnRetVal = DomainTreeBuilder.OpenDBConnectionEx(objConnection, GObj_DataHandler.SingleSQLDbName("Power Search"))
+            blnRetVal = mGlob.OpenDBConnectionEx(objConnection, GObj_DataHandler.SingleSQLDbName("Power Search"))
             strResource = GObj_DataHandler.GetTableResName("Power Search")
         End If
 
@@ -230,14 +230,14 @@ errHandler:
                 If BackEndDatabase = 0 Then
                     CloseRecordset(objRecordset, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(objRecordset)
+                    mGlob.CloseRecordsetEx(objRecordset)
                 End If
             End If
 
             If BackEndDatabase = 0 Then
                 CloseConnection(objConnection)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(objConnection)
+                mGlob.CloseDBConnectionEx(objConnection)
             End If
         End If
 

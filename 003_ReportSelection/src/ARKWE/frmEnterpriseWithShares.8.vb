@@ -215,10 +215,10 @@ ErrHandler:
                 End If
 
                 'application name and server name validated
-                strQuery = "Select * from [" + ARKWECommon.ADConnectionManager.GetSQLTablesName + TableName + "tblStatus]where [Src] = " & DomainTreeBuilder.Quotes("\\" & strTempname) & "  And [ReportName] = " & DomainTreeBuilder.Quotes(strReportName)
+                strQuery = "Select * from [" + ARKWECommon.ADConnectionManager.GetSQLTablesName + TableName + "tblStatus]where [Src] = " & mGlob.Quotes("\\" & strTempname) & "  And [ReportName] = " & mGlob.Quotes(strReportName)
                 ' The first server with no matching status row ends the search and yields True. An
                 ' empty list yields False.
-                If Not DomainTreeBuilder.HasData(strQuery, DBName) Then
+                If Not mGlob.HasData(strQuery, DBName) Then
                     blnServerExists = True
                     Exit For
                 End If
@@ -388,7 +388,7 @@ ErrHandler:
                         ' Builds a comma-separated list of quoted UNC-style names, for example
                         ' "\\SRV1","\\SRV2". The trailing comma is trimmed before the list goes
                         ' into the IN clause.
-                        strTempQueryList = strTempQueryList + DomainTreeBuilder.Quotes("\\" & strServername) & ","
+                        strTempQueryList = strTempQueryList + mGlob.Quotes("\\" & strServername) & ","
                     Next
                 End If
 
@@ -424,15 +424,15 @@ ErrHandler:
 
                 ElseIf (ARKWECommon.ADConnectionManager.BackEndDatabase = 1) Then
                     'SQL Server database support
-                    If (DomainTreeBuilder.OpenDBConnectionEx(cnADO, strApplicationName) = True) Then
+                    If (mGlob.OpenDBConnectionEx(cnADO, strApplicationName) = True) Then
                         If (ARKWECommon.mGlob.OpenRecordsetEx(cnADO, rstSelect, "Select * from [" + ARKWECommon.ADConnectionManager.GetSQLTablesName + TableName + "tblShares] where [Server Name] in (" + strTempQueryList + ")") = True) Then
                             Do While Not rstSelect.EOF
                                 AddShareNode(rstSelect("DomainName").Value, rstSelect("Server Name").Value, rstSelect("Share Path").Value, DomianNode, IncludeSubfolder, ISProfile)
                                 rstSelect.MoveNext()
                             Loop
-                            DomainTreeBuilder.CloseRecordsetEx(rstSelect)
+                            mGlob.CloseRecordsetEx(rstSelect)
                         End If
-                        DomainTreeBuilder.CloseDBConnectionEx(cnADO)
+                        mGlob.CloseDBConnectionEx(cnADO)
                     End If
                 End If
             End If

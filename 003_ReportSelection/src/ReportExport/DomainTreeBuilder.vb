@@ -1,4 +1,4 @@
-Namespace ReportExport
+Namespace ReportSelection
 Partial Module DomainTreeBuilder
     Public Sub GetScheduledReportUserAndShareListSelectionProperties(ByRef strTaskName As String, ByRef strDBName As String, _
                                                                     ByVal strResName As String, _

@@ -13,12 +13,12 @@ Partial Class AboutForm
     End Sub
 
     Private Sub cmdLicAgreement_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdLicAgreement.Click
-        App.Forms.frmLicense.ShowDialog()
+        My.Forms.frmLicense.ShowDialog()
     End Sub
 
     Private Sub cmdActivate_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdActivate.Click
         ' The panel is rebuilt after the check so that any new licence state shows at once.
-        MainModule.CheckEval(True)
+        mGlob.CheckEval(True)
         ShowLicenseInfo()
     End Sub
 
@@ -65,7 +65,7 @@ Partial Class AboutForm
         ' Each call appends to whatever text is already there, and Activate calls this again, so
         ' the box is cleared first to keep the details from showing twice.
         Me.txtLicenseInfo.Text = Nothing
-        If DomainTreeBuilder.ISEmpty(Trim(ARKWECommon.mGlob.gstrLicenseType)) Then
+        If mGlob.ISEmpty(Trim(ARKWECommon.mGlob.gstrLicenseType)) Then
             temp = "Unable to retrieve license information from the license files." & vbNewLine & vbNewLine & _
                      "Please uninstall and reinstall the application or contact technical support at support@northwindlabs.example with the product name and version for more information."
             Me.SetLicenseInfo(Me.txtLicenseInfo, temp)

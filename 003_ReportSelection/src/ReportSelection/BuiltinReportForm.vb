@@ -228,7 +228,7 @@ Partial Friend Class BuiltinReportForm
                 ' Off the UI thread, only the Text assignments are queued with BeginInvoke. They
                 ' can therefore land after the Visible, BringToFront and Top changes that follow.
                 If txtStatusTitle.InvokeRequired Then
-                    txtStatusTitle.BeginInvoke(New UiInvokeHandler(Sub() txtStatusTitle.Text = "Generating report '" & objSelectionInfo.ReportName & "'." & vbCrLf & "This may take several minutes to complete. Please wait..."))
+                    txtStatusTitle.BeginInvoke(New MethodInvoker(Sub() txtStatusTitle.Text = "Generating report '" & objSelectionInfo.ReportName & "'." & vbCrLf & "This may take several minutes to complete. Please wait..."))
                 Else
                     txtStatusTitle.Text = "Generating report '" & objSelectionInfo.ReportName & "'." & vbCrLf & "This may take several minutes to complete. Please wait..."
                 End If
@@ -238,12 +238,12 @@ Partial Friend Class BuiltinReportForm
                 Me.StatusPanel.Location = Me.Grd1.Location
 
                 If txtStatus.InvokeRequired Then
-                    txtStatus.BeginInvoke(New UiInvokeHandler(Sub() txtStatus.Text = ""))
+                    txtStatus.BeginInvoke(New MethodInvoker(Sub() txtStatus.Text = ""))
                 Else
                     txtStatus.Text = ""
                 End If
                 If txtCurrentlyProcessedFolderName.InvokeRequired Then
-                    txtCurrentlyProcessedFolderName.BeginInvoke(New UiInvokeHandler(Sub() txtCurrentlyProcessedFolderName.Text = ""))
+                    txtCurrentlyProcessedFolderName.BeginInvoke(New MethodInvoker(Sub() txtCurrentlyProcessedFolderName.Text = ""))
                 Else
                     txtCurrentlyProcessedFolderName.Text = ""
                 End If
@@ -741,13 +741,13 @@ Partial Friend Class BuiltinReportForm
                     ' thread until it returns. The lambda captures blnRefresh after it was forced
                     ' to True.
                     If Me.InvokeRequired Then
-                        Me.Invoke(New UiInvokeHandler(Sub() objReports.CollectBuiltinReports(objSelectionInfo.ReportKey, Me.Handle.ToInt32(), blnRefresh, objSelectionInfo.DomainList, objSelectionInfo.DomainUserNameList, objSelectionInfo.DomainPasswordList, Nothing, Nothing, Nothing, Nothing)))
+                        Me.Invoke(New MethodInvoker(Sub() objReports.CollectBuiltinReports(objSelectionInfo.ReportKey, Me.Handle.ToInt32(), blnRefresh, objSelectionInfo.DomainList, objSelectionInfo.DomainUserNameList, objSelectionInfo.DomainPasswordList, Nothing, Nothing, Nothing, Nothing)))
                     Else
                         objReports.CollectBuiltinReports(objSelectionInfo.ReportKey, Me.Handle.ToInt32(), blnRefresh, objSelectionInfo.DomainList, objSelectionInfo.DomainUserNameList, objSelectionInfo.DomainPasswordList, Nothing, Nothing, Nothing, Nothing)
                     End If
                 Else
                     If Me.InvokeRequired Then
-                        Me.Invoke(New UiInvokeHandler(Sub() objReports.CollectBuiltinReports(objSelectionInfo.ReportKey, Me.Handle.ToInt32(), blnRefresh, objSelectionInfo.DomainList, objSelectionInfo.DomainUserNameList, objSelectionInfo.DomainPasswordList, Nothing, Nothing, Nothing, objSelectionInfo.GroupsList)))
+                        Me.Invoke(New MethodInvoker(Sub() objReports.CollectBuiltinReports(objSelectionInfo.ReportKey, Me.Handle.ToInt32(), blnRefresh, objSelectionInfo.DomainList, objSelectionInfo.DomainUserNameList, objSelectionInfo.DomainPasswordList, Nothing, Nothing, Nothing, objSelectionInfo.GroupsList)))
                     Else
                         objReports.CollectBuiltinReports(objSelectionInfo.ReportKey, Me.Handle.ToInt32(), blnRefresh, objSelectionInfo.DomainList, objSelectionInfo.DomainUserNameList, objSelectionInfo.DomainPasswordList, Nothing, Nothing, Nothing, objSelectionInfo.GroupsList)
                     End If
@@ -775,7 +775,7 @@ Partial Friend Class BuiltinReportForm
                         objProcessingDlg.SetReportDescription("Collecting privileges for accounts of selected host...")
                     End If
                     If Me.InvokeRequired Then
-                        Me.Invoke(New UiInvokeHandler(Sub() objReports.CollectBuiltinReports(objSelectionInfo.ReportKey, Me.Handle.ToInt32(), blnRefresh, Nothing, Nothing, Nothing, objSelectionInfo.ServerList, objSelectionInfo.ServerUserNameList, objSelectionInfo.ServerPasswordList, Nothing)))
+                        Me.Invoke(New MethodInvoker(Sub() objReports.CollectBuiltinReports(objSelectionInfo.ReportKey, Me.Handle.ToInt32(), blnRefresh, Nothing, Nothing, Nothing, objSelectionInfo.ServerList, objSelectionInfo.ServerUserNameList, objSelectionInfo.ServerPasswordList, Nothing)))
                     Else
                         objReports.CollectBuiltinReports(objSelectionInfo.ReportKey, Me.Handle.ToInt32(), blnRefresh, Nothing, Nothing, Nothing, objSelectionInfo.ServerList, objSelectionInfo.ServerUserNameList, objSelectionInfo.ServerPasswordList, Nothing)
                     End If
@@ -784,7 +784,7 @@ Partial Friend Class BuiltinReportForm
                         objProcessingDlg.SetReportDescription("Collecting members of Local Administrators group for selected host...")
                     End If
                     If Me.InvokeRequired Then
-                        Me.Invoke(New UiInvokeHandler(Sub() objReports.CollectBuiltinReports(objSelectionInfo.ReportKey, Me.Handle.ToInt32(), blnRefresh, Nothing, Nothing, Nothing, objSelectionInfo.ServerList, objSelectionInfo.ServerUserNameList, objSelectionInfo.ServerPasswordList, objSelectionInfo.GroupsList)))
+                        Me.Invoke(New MethodInvoker(Sub() objReports.CollectBuiltinReports(objSelectionInfo.ReportKey, Me.Handle.ToInt32(), blnRefresh, Nothing, Nothing, Nothing, objSelectionInfo.ServerList, objSelectionInfo.ServerUserNameList, objSelectionInfo.ServerPasswordList, objSelectionInfo.GroupsList)))
                     Else
                         objReports.CollectBuiltinReports(objSelectionInfo.ReportKey, Me.Handle.ToInt32(), blnRefresh, Nothing, Nothing, Nothing, objSelectionInfo.ServerList, objSelectionInfo.ServerUserNameList, objSelectionInfo.ServerPasswordList, objSelectionInfo.GroupsList)
                     End If

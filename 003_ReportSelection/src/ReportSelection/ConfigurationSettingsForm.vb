@@ -599,7 +599,7 @@ Friend Class ConfigurationSettingsForm
                     If MessageBox.Show("Are you sure you want to remove the selected user profile(s)?", "Remove Profile", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes Then
                         ' The stored credential goes first, then its description row, and the list
                         ' item last, because the first two steps read its text.
-                        StoredCredential.Delete(lstProfiles.SelectedItems(0).Text.ToString(), StoredCredentialType.DomainVisible)
+                        StoredCredential.Delete(lstProfiles.SelectedItems(0).Text.ToString(), StoredCredentialType.Generic)
                         RemoveProfileDetails(lstProfiles.SelectedItems(0).Text.ToString(), Path.Combine(mGlob.CurrentPath("Settings", True), "ProfileDetails.xml"))
                         lstProfiles.SelectedItems(0).Remove()
                     End If
@@ -642,7 +642,7 @@ Friend Class ConfigurationSettingsForm
             ' With no status window attached, UpdaterUI is Nothing and progress text is skipped.
             If statusupdater.UpdaterUI IsNot Nothing Then
                 If statusupdater.UpdaterUI.InvokeRequired Then
-                    statusupdater.UpdaterUI.Invoke(New MethodInvoker((Sub() statusupdater.OnProcessStatusUpdate("Loading profile....."))))
+                    statusupdater.UpdaterUI.Invoke(New MethodInvoker(Sub() statusupdater.OnProcessStatusUpdate("Loading profile.....")))
                 Else
                     statusupdater.OnProcessStatusUpdate("Loading profile.....")
                 End If
@@ -656,7 +656,7 @@ Friend Class ConfigurationSettingsForm
                 AddItemToListView(item, strDescription)
                 If statusupdater.UpdaterUI IsNot Nothing Then
                     If statusupdater.UpdaterUI.InvokeRequired Then
-                        statusupdater.UpdaterUI.Invoke(New MethodInvoker((Sub() statusupdater.OnProcessStatusUpdate("Loading profile" + ":" + Space(1) + item))))
+                        statusupdater.UpdaterUI.Invoke(New MethodInvoker(Sub() statusupdater.OnProcessStatusUpdate("Loading profile" + ":" + Space(1) + item)))
                     Else
                         statusupdater.OnProcessStatusUpdate("Loading profile" + ":" + Space(1) + item)
                     End If
@@ -666,7 +666,7 @@ Friend Class ConfigurationSettingsForm
                 RemoveProfile.Enabled = True
                 If Me.lstProfiles.InvokeRequired Then
                     ' Selecting the first item gives Edit and Remove a default target.
-                    Me.lstProfiles.Invoke(New MethodInvoker((Sub() Me.lstProfiles.Items(0).Selected = True)))
+                    Me.lstProfiles.Invoke(New MethodInvoker(Sub() Me.lstProfiles.Items(0).Selected = True))
                 Else
                     Me.lstProfiles.Items(0).Selected = True
                 End If
@@ -692,7 +692,7 @@ Friend Class ConfigurationSettingsForm
         ' gets the status messages.
         Try
             If statusupdater.UpdaterUI.InvokeRequired Then
-                statusupdater.UpdaterUI.Invoke(New MethodInvoker((Sub() statusupdater.OnProcessStatusUpdate("Creating database..."))))
+                statusupdater.UpdaterUI.Invoke(New MethodInvoker(Sub() statusupdater.OnProcessStatusUpdate("Creating database...")))
             Else
                 statusupdater.OnProcessStatusUpdate("Creating database...")
             End If
@@ -706,7 +706,7 @@ Friend Class ConfigurationSettingsForm
 
                 ' end database creation
                 If statusupdater.UpdaterUI.InvokeRequired Then
-                    statusupdater.UpdaterUI.Invoke(New MethodInvoker((Sub() statusupdater.OnProcessStatusUpdate("Finishing database creation..."))))
+                    statusupdater.UpdaterUI.Invoke(New MethodInvoker(Sub() statusupdater.OnProcessStatusUpdate("Finishing database creation...")))
                 Else
                     statusupdater.OnProcessStatusUpdate("Finishing database creation...")
                 End If
@@ -720,7 +720,7 @@ Friend Class ConfigurationSettingsForm
 
             ' Update Eval settings in SQL
             If statusupdater.UpdaterUI.InvokeRequired Then
-                statusupdater.UpdaterUI.Invoke(New MethodInvoker((Sub() statusupdater.OnProcessStatusUpdate("Checking evaluation status..."))))
+                statusupdater.UpdaterUI.Invoke(New MethodInvoker(Sub() statusupdater.OnProcessStatusUpdate("Checking evaluation status...")))
             Else
                 statusupdater.OnProcessStatusUpdate("Checking evaluation status...")
             End If
@@ -751,11 +751,11 @@ Friend Class ConfigurationSettingsForm
             If Me.lstProfiles.InvokeRequired Then
                 ' The lambda checks ContainsKey on the UI thread itself, so the check and the add
                 ' happen together there.
-                Me.lstProfiles.Invoke(New MethodInvoker((Sub()
+                Me.lstProfiles.Invoke(New MethodInvoker(Sub()
                                                              If (Not Me.lstProfiles.Items.ContainsKey(item.Text)) Then
                                                                  Me.lstProfiles.Items.Add(item.Text, item.Text, "user").SubItems.Add(strDescription)
                                                              End If
-                                                         End Sub)))
+                                                         End Sub))
             Else
                 If (Not Me.lstProfiles.Items.ContainsKey(item.Text)) Then
                     Me.lstProfiles.Items.Add(item.Text, item.Text, "user").SubItems.Add(strDescription)
@@ -868,8 +868,8 @@ Friend Class ConfigurationSettingsForm
                 ds.ReadXml(FilePath)
                 If ds.Tables.Count > 0 Then
                     ' The brackets are required because the column name contains a space. The name
-                    ' passes through DomainTreeBuilder.Quotes before it joins the filter.
-                    dRows = ds.Tables("Profile Details").Select("[Profile Name]=" + DomainTreeBuilder.Quotes(ProfileName))
+                    ' passes through mGlob.Quotes before it joins the filter.
+                    dRows = ds.Tables("Profile Details").Select("[Profile Name]=" + mGlob.Quotes(ProfileName))
                     For Each drow In dRows
                         Description = drow("Description").ToString()
                         Exit For
@@ -903,7 +903,7 @@ Friend Class ConfigurationSettingsForm
             If File.Exists(FilePath) Then
                 ds.ReadXml(FilePath)
                 If ds.Tables.Count > 0 Then
-                    dRows = ds.Tables("Profile Details").Select("[Profile Name]=" + DomainTreeBuilder.Quotes(ProfileName))
+                    dRows = ds.Tables("Profile Details").Select("[Profile Name]=" + mGlob.Quotes(ProfileName))
                     ' Select returns an array, so removing rows from the table inside this loop
                     ' does not disturb the iteration.
                     For Each drow In dRows
@@ -1761,7 +1761,7 @@ Friend Class ConfigurationSettingsForm
                     If NewUserProfile.DialogResult = Windows.Forms.DialogResult.OK Then
                         ' Remove the existing User Profile
                         If ProfileManagment.IsProfileExists(NewUserProfile.txtUserName.Text) = True Then
-                            StoredCredential.Delete(NewUserProfile.txtUserName.Text, StoredCredentialType.DomainVisible)
+                            StoredCredential.Delete(NewUserProfile.txtUserName.Text, StoredCredentialType.Generic)
                             RemoveProfileDetails(NewUserProfile.txtUserName.Text, Path.Combine(mGlob.CurrentPath("Settings", True), "ProfileDetails.xml"))
                         End If
 

@@ -157,10 +157,10 @@ Friend Class CriteriaForm
 	End Sub
 	
 	Private Sub cmdAdd_Click(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles cmdAdd.Click
-        frmGroupInfo.gAcctNamesTree = tvwAccounts
+        AddGroupForm.gAcctNamesTree = tvwAccounts
 
-		frmGroupInfo.ShowDialog()
-		frmGroupInfo = Nothing
+		AddGroupForm.ShowDialog()
+		AddGroupForm = Nothing
 		
 	End Sub
 	

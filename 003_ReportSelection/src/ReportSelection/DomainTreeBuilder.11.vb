@@ -149,7 +149,7 @@ Partial Module DomainTreeBuilder
     Public Sub SetDataHandler1(ByRef AFrm As Object, ByVal AStr_Resource As String)
 
         With AFrm
-            GObj_DataHandler.GFrm = AFrm
+            GObj_DataHandler.ParentForm = AFrm
             ' Set the global object properties for data handling
             GObj_DataHandler.GGrid = .Grd1
             GObj_DataHandler.GStr_Domain = ""
@@ -175,7 +175,7 @@ Partial Module DomainTreeBuilder
     Public Sub SetDataHandler(ByRef AFrm As Object, ByVal AStr_Resource As String, Optional ByVal SelectedListView As System.Windows.Controls.ListView = Nothing, Optional ByVal SelectedReport As System.Windows.Controls.ListBoxItem = Nothing)
 
         With AFrm
-            GObj_DataHandler.GFrm = AFrm
+            GObj_DataHandler.ParentForm = AFrm
             ' Set the global object properties for data handling
             GObj_DataHandler.GStr_Domain = ""
             GObj_DataHandler.GStr_Host = ""

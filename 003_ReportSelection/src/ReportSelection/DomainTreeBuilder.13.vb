@@ -19,14 +19,14 @@ Partial Module DomainTreeBuilder
 
         Select Case AStr_Resource
             Case "Resources"
-                LObj_Collector.ListOfShares = GObj_DataHandler.GFrm.ListOfShares
-                LObj_Collector.ListOption = GObj_DataHandler.GFrm.ListOption
-                LObj_Collector.ListWhat = GObj_DataHandler.GFrm.ListWhat
-                LObj_Collector.Enumerate = GObj_DataHandler.GFrm.Enumerate
-                LObj_Collector.SubFolderLevel = GObj_DataHandler.GFrm.SubFolderLevel
-                LObj_Collector.HideIdenticalPermissions = GObj_DataHandler.GFrm.HideIdenticalPermissions
+                LObj_Collector.ListOfShares = GObj_DataHandler.ParentForm.ListOfShares
+                LObj_Collector.ListOption = GObj_DataHandler.ParentForm.ListOption
+                LObj_Collector.ListWhat = GObj_DataHandler.ParentForm.ListWhat
+                LObj_Collector.Enumerate = GObj_DataHandler.ParentForm.Enumerate
+                LObj_Collector.SubFolderLevel = GObj_DataHandler.ParentForm.SubFolderLevel
+                LObj_Collector.HideIdenticalPermissions = GObj_DataHandler.ParentForm.HideIdenticalPermissions
             Case "Registrys"
-                LObj_Collector.RegDisplayType = GObj_DataHandler.GFrm.DisplayType
+                LObj_Collector.RegDisplayType = GObj_DataHandler.ParentForm.DisplayType
         End Select
         Exit Sub
 ErrHnd:

@@ -93,13 +93,13 @@ Partial Module DomainTreeBuilder
       Case 0, 1, 2, 3, 4
         ' The invariant "G" format keeps the date text the same whatever the user's regional
         ' settings are.
-        Dim strTime As String = ATaskInfo.m_strStartDate.ToString("G", CultureInfo.InvariantCulture)
+        Dim strTime As String = CDate(ATaskInfo.m_strStartDate).ToString("G", CultureInfo.InvariantCulture)
         JI.StartDate = strTime
         strTime = ATaskInfo.m_strStartTime
         JI.StartTime = strTime
 
         If ATaskInfo.m_blnEndDate = True Then
-          strTime = ATaskInfo.m_strEndDate.ToString("G", CultureInfo.InvariantCulture)
+          strTime = CDate(ATaskInfo.m_strEndDate).ToString("G", CultureInfo.InvariantCulture)
           JI.EndDate = strTime
         Else
           ' An empty end date removes any end date left from an earlier save.
@@ -171,7 +171,7 @@ Partial Module DomainTreeBuilder
         If SchedTrigger.ScheduleRunType = CType(7, PelveraTaskScheduler.ScheduleTaskRunType) Then
 
           'to set the start date and time
-          strStartDate = ATaskInfo.m_strStartDate.ToString("yyyy-MM-dd")
+          strStartDate = CDate(ATaskInfo.m_strStartDate).ToString("yyyy-MM-dd")
           ' The start time is parsed with the current culture and rewritten in 12-hour form, for
           ' example "02:30:00 PM".
           strStartTime = Convert.ToDateTime(ATaskInfo.m_strStartTime).ToString("hh:mm:ss tt")

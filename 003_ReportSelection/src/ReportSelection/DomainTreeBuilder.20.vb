@@ -93,13 +93,13 @@ Partial Module DomainTreeBuilder
 
         strSQL = String.Empty
 
-        If ADConnectionManager.BackEndDatabase = QueryEngine.Access Then 'Access
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then 'Access
             If ISEmpty(strFilter) Then
                 strSQL = "Select [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name] = " & Quotes("\\" & strServerName)
             Else
                 strSQL = "Select [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name] = " & Quotes("\\" & strServerName) & " And [Account Type] in (" & strFilter & ") order by [Account Name]"
             End If
-        ElseIf ADConnectionManager.BackEndDatabase = QueryEngine.SQLServer Then 'SQL
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then 'SQL
             If ISEmpty(strFilter) Then
                 strSQL = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & ADConnectionManager.GetSQLTablesName() & "EnumerationtblAllAccounts] where [Server Name] = " & Quotes("\\" & strServerName)
             Else
@@ -112,7 +112,7 @@ Partial Module DomainTreeBuilder
         objCon = Nothing
         objgrdview.DataSource = Nothing
 
-        If ADConnectionManager.BackEndDatabase = QueryEngine.Access Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 
             If OpenOLEDBConnection(objOLECon, strDBName) Then
                 objADP = New OleDbDataAdapter(strSQL, objOLECon)
@@ -123,7 +123,7 @@ Partial Module DomainTreeBuilder
 
             CloseOLEDBConnection(objOLECon)
 
-        ElseIf ADConnectionManager.BackEndDatabase = QueryEngine.SQLServer Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
 
             If OpenSQLConnection(objCon, "") Then
                 objSQLADP = New SqlDataAdapter(strSQL, objCon)
@@ -178,7 +178,7 @@ Partial Module DomainTreeBuilder
         blnOpen = False
 
         'Zap the table before saving
-        If ADConnectionManager.BackEndDatabase = QueryEngine.Access Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             Zap("tblAccountsList", strDBName, "[ReportID] = " & Quotes(strReportID))
             objCon = CreateObject("ADODB.Connection")
             blnOpen = OpenConnection(objCon, strDBName)
@@ -189,7 +189,7 @@ Partial Module DomainTreeBuilder
 
         If blnOpen Then
 
-            If ADConnectionManager.BackEndDatabase = QueryEngine.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objRS = CreateObject("ADODB.Recordset")
                 blnOpen = OpenRecordSet(objRS, "Select * from [tblAccountsList] where 1=2", objCon, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
@@ -208,7 +208,7 @@ Partial Module DomainTreeBuilder
                     objRS.Update()
                 Next
 
-                If ADConnectionManager.BackEndDatabase = QueryEngine.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     CloseRecordset(objRS, True)
                 Else
                     CloseRecordsetEx(objRS)
@@ -216,7 +216,7 @@ Partial Module DomainTreeBuilder
 
             End If
 
-            If ADConnectionManager.BackEndDatabase = QueryEngine.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 CloseConnection(objCon)
             Else
                 CloseDBConnectionEx(objCon)
@@ -224,13 +224,13 @@ Partial Module DomainTreeBuilder
 
         End If
 
-        If ADConnectionManager.BackEndDatabase = QueryEngine.Access Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             CloseRecordset(objRS, True)
         Else
             CloseRecordsetEx(objRS)
         End If
 
-        If ADConnectionManager.BackEndDatabase = QueryEngine.Access Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             CloseConnection(objCon)
         Else
             CloseDBConnectionEx(objCon)

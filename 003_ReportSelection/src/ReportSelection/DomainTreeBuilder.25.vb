@@ -864,26 +864,7 @@ ErrHandler:
 
     End Function
 
-    '***********************************************************************************************
-    '   Name            :   ISEmpty
-    '   Purpose         :   Checks if the passed in string is an empty string
-    '
-    '   Inputs          :   Name    -   String
-    '   Outputs         :   Boolean. True if string is empty
-    '   Function        :   Trims the passed in string and checks if == to "" or vbnullstring
-    '***********************************************************************************************
 
-    Public Function ISEmpty(ByVal strName As String) As Boolean
-
-        ' Trim turns Nothing into "", so Nothing, "" and whitespace-only strings all count as
-        ' empty.
-        If Trim(strName) = "" Then
-            ISEmpty = True
-        Else
-            ISEmpty = False
-        End If
-
-    End Function
     Private Function ConvertTextByMode(ByVal strInput As String, _
                                        ByVal enumClientOS As AppConstants.CaseConversion) As String
         Dim strOutput As String

@@ -57,7 +57,7 @@ Partial Module DomainTreeBuilder
             If strFolderText = "greencomputer" Then
                 TreeLastRefreshed = Now
             End If
-            Utilities.GetDomainList(mGlob.CurrentPath("ARKMain.lst", True))
+            ARKWECommon.Utilities.GetDomainList(mGlob.CurrentPath("ARKMain.lst", True))
         End If
 
         objDB = CreateObject("ADODB.Connection")

@@ -44,7 +44,7 @@ Partial Module DomainTreeBuilder
         ' When no rows exist yet for this domain, its computers are collected first, so the read
         ' below can find them.
         If Not HasData(strLocalQuery, CStr(IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName))) Then
-            Utilities.GetComputersInDomain(strDomainName, mGlob.CurrentPath("ARKMain.lst", True))
+            ARKWECommon.Utilities.GetComputersInDomain(strDomainName, mGlob.CurrentPath("ARKMain.lst", True))
         End If
 
         If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then

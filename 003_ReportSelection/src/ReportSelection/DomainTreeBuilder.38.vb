@@ -30,7 +30,7 @@ Partial Module DomainTreeBuilder
 
         Try
             bOpen = False
-            If ADConnectionManager.BackEndDatabase = Connection.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
 
                 adoConRef = CreateObject("ADODB.Connection")
                 adoRecRef = CreateObject("ADODB.Recordset")
@@ -42,7 +42,7 @@ Partial Module DomainTreeBuilder
             End If
 
             If bOpen = True Then
-                If ADConnectionManager.BackEndDatabase = Connection.SQLServer Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                     bRecOpen = ARKWECommon.mGlob.OpenRecordSet(adoRecRef, "Select * from tblCustomPropertySettings", adoConRef, mGlob.CursorTypeEnum.adOpenDynamic, mGlob.LockTypeEnum.adLockPessimistic, mGlob.CursorLocationEnum.adUseClient)
                 Else
                     bRecOpen = mGlob.OpenRecordsetEx(adoConRef, adoRecRef, "Select * from [" & ADConnectionManager.GetSQLTablesName() & GObj_DataHandler.GetTableResName("Filter") & "tblCustomPropertySettings]")
@@ -63,14 +63,14 @@ Partial Module DomainTreeBuilder
                         ' leaves the result False even though the read succeeded.
                         GetConfigPaneSetting = True
                     Loop
-                    If ADConnectionManager.BackEndDatabase = Connection.SQLServer Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                         bUSense = True
                         mGlob.CloseRecordset(adoRecRef, bUSense)
                     Else
                         CloseRecordsetEx(adoRecRef)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = Connection.SQLServer Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                     mGlob.CloseConnection(adoConRef)
                 Else
                     CloseDBConnectionEx(adoConRef)
@@ -81,13 +81,13 @@ Partial Module DomainTreeBuilder
         Finally
             ' The close calls are repeated here on both back ends so the recordset and connection
             ' are also closed when an exception skips the calls above.
-            If ADConnectionManager.BackEndDatabase = Connection.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 bUSense = True
                 mGlob.CloseRecordset(adoRecRef, bUSense)
             Else
                 CloseRecordsetEx(adoRecRef)
             End If
-            If ADConnectionManager.BackEndDatabase = Connection.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 mGlob.CloseConnection(adoConRef)
             Else
                 CloseDBConnectionEx(adoConRef)
@@ -122,9 +122,9 @@ Partial Module DomainTreeBuilder
                 If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
                     ' The radio buttons are synced only when the settings form exists; the mode
                     ' itself is set either way.
-                    If frmConfigurationSettings Is Nothing = False Then frmConfigurationSettings.rbSlow.Checked = True
+                    If ConfigurationSettingsForm Is Nothing = False Then ConfigurationSettingsForm.NetBrowserOption.Checked = True
                 ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
-                    If Not frmConfigurationSettings Is Nothing Then frmConfigurationSettings.rbFast.Checked = True
+                    If Not ConfigurationSettingsForm Is Nothing Then ConfigurationSettingsForm.ActiveDirectoryOption.Checked = True
                 End If
             Else
                 If intautohideMode = 0 Then
@@ -133,9 +133,9 @@ Partial Module DomainTreeBuilder
                     ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory
                 End If
                 If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
-                    If frmConfigurationSettings Is Nothing = False Then frmConfigurationSettings.rbSlow.Checked = True
+                    If ConfigurationSettingsForm Is Nothing = False Then ConfigurationSettingsForm.NetBrowserOption.Checked = True
                 ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
-                    If frmConfigurationSettings Is Nothing = False Then frmConfigurationSettings.rbFast.Checked = True
+                    If ConfigurationSettingsForm Is Nothing = False Then ConfigurationSettingsForm.ActiveDirectoryOption.Checked = True
                 End If
             End If
         Catch ex As Exception
@@ -156,7 +156,7 @@ Partial Module DomainTreeBuilder
 
             sLayers = String.Empty
 
-            If ADConnectionManager.BackEndDatabase = Connection.StandAloneDatabase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 sLayers = "StandardDom"
             End If
 
@@ -259,7 +259,7 @@ Partial Module DomainTreeBuilder
 
             ' Only the stand-alone back end opens a connection; other back ends return False and
             ' leave objConnectionObject unchanged.
-            If ADConnectionManager.BackEndDatabase = Connection.StandAloneDatabase Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 
                 ' An auth mode other than 0 or 1 leaves strConnection empty, so Open throws and
                 ' the error is logged with False returned.

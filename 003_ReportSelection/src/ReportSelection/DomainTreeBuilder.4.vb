@@ -42,7 +42,7 @@ Partial Module DomainTreeBuilder
             ' A forced call has just emptied the domain table, so this check always rebuilds the
             ' cache then. Otherwise it rebuilds only when the cached query returns no rows.
             If Not HasData(LStr_Temp, CStr(IIf(ADConnectionManager.BackEndDatabase = 1, ADConnectionManager.GetSQLDBName, mGlob.CurrentPath("ARKMain.lst", True)))) Then
-                Utilities.GetDomainList(mGlob.CurrentPath("ARKMain.lst", True))
+                ARKWECommon.Utilities.GetDomainList(mGlob.CurrentPath("ARKMain.lst", True))
             End If
 
             If ADConnectionManager.BackEndDatabase = 0 Then

@@ -51,7 +51,7 @@ Partial Module DomainTreeBuilder
         ' The check query has no domain filter. Any stored row for any domain skips the collection
         ' from the domain.
         If Not HasData(lstr_SQL, IIf(BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, mGlob.CurrentPath("ARKMain.lst", True), GetSQLDBName())) Then
-            GetComputersInDomain(lstr_domain, mGlob.CurrentPath("ARKMain.lst", True))
+            ARKWECommon.Utilities.GetComputersInDomain(lstr_domain, mGlob.CurrentPath("ARKMain.lst", True))
         End If
 
         If BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then

@@ -40,12 +40,12 @@ Partial Module DomainTreeBuilder
         Try
             ' The window opens only if it is not already showing. ShowDialog blocks until the user
             ' closes it.
-            If My.Forms.frmConfigurationSettings.Visible = False Then
-                My.Forms.frmConfigurationSettings.ToSelectNodeTag = strNodeName
-                My.Forms.frmConfigurationSettings.ShowDialog()
+            If My.Forms.ConfigurationSettingsForm.Visible = False Then
+                My.Forms.ConfigurationSettingsForm.ToSelectNodeTag = strNodeName
+                My.Forms.ConfigurationSettingsForm.ShowDialog()
                 ' Releasing the default instance makes My.Forms create a new form next time, so
                 ' ToSelectNodeTag is applied to a fresh window.
-                My.Forms.frmConfigurationSettings = Nothing
+                My.Forms.ConfigurationSettingsForm = Nothing
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "ARKWE-Main-mGlob", "ShowDatabaseSettings")

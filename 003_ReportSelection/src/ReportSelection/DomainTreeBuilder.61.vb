@@ -443,7 +443,7 @@ Namespace ReportSelection
       Dim bExecutionSuccess As Boolean = False
       Dim objEmailReportVewer As Pelvera.DirectoryServices.Mailer = Nothing
       Try
-        MainModule.CheckEval(False)
+        mGlob.CheckEval(False)
         If ARKWECommon.mGlob.gVssEvalType = ARKWECommon.mGlob.VSSEvalType.VssEvalTypeEval Then
           bIsEvaluation = True
         Else

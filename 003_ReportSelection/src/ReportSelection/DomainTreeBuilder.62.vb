@@ -100,7 +100,7 @@ Partial Module DomainTreeBuilder
                                                                    "ARKWE", _
                                                                    "9.0", _
                                                                    strReportTitle, _
-                                                                   ARKWECommon.mGlob.CurrentPath(), _
+                                                                   ARKWECommon.mGlob.CurrentPath(""), _
                                                                   ARKWECommon.mGlob.CurrentPath("ARKWEErrorLog.Log"), isEvaluation, EvalCount, SMTPServer, FromAddress)
 
             ' The header text gets a second pass that uses "-" instead. After the block above,
@@ -229,11 +229,11 @@ Partial Module DomainTreeBuilder
                             ' array is returned directly rather than cloned. An unmatched display
                             ' section falls out of the Select and returns Nothing without an
                             ' error.
-                            resourcetable(0) = "[" & GetSQLTablesPrefixName("DisplayConfigurations") & "tblMonitorInfo]"
+                            resourcetable(0) = "[" & GetSQLTablesPrefixName("DisplayConfigurations", "") & "tblMonitorInfo]"
                             Return resourcetable
                         Case "Video Adapter Info"
                             ReDim resourcetable(0)
-                            resourcetable(0) = "[" & GetSQLTablesPrefixName("DisplayConfigurations") & "tblVideoAdapterInfo]"
+                            resourcetable(0) = "[" & GetSQLTablesPrefixName("DisplayConfigurations", "") & "tblVideoAdapterInfo]"
                             Return resourcetable
                     End Select
                 Case "ComputerStatusInfos"

@@ -383,15 +383,6 @@ Partial Module DomainTreeBuilder
     adUseClient = 3
   End Enum
 
-  ''' <summary>
-  ''' Values equal ADO's LockTypeEnum constants.
-  ''' </summary>
-  Public Enum LockTypeEnum
-    adLockReadOnly = 1
-    adLockPessimistic = 2
-    adLockOptimistic = 3
-    adLockBatchOptimistic = 4
-  End Enum
 
 #End Region
 

@@ -44,17 +44,17 @@ Partial Module DomainTreeBuilder
         wEvents = Nothing
 
         ' Without a report form there is no grid to fill and no dialog owner.
-        If GObj_DataHandler.GFrm Is Nothing Then
+        If GObj_DataHandler.ParentForm Is Nothing Then
             Exit Sub
         End If
 
         ' Dropping all columns clears the previous report before a stored report is reloaded or a
         ' new scan runs.
-        GObj_DataHandler.GFrm.Grd1.ColumnCount = 0
-        GObj_DataHandler.GFrm.Grd1.Refresh()
+        GObj_DataHandler.ParentForm.Grd1.ColumnCount = 0
+        GObj_DataHandler.ParentForm.Grd1.Refresh()
         ' The report form's window handle as an integer. It is passed to Collect for the inventory
         ' resources below.
-        lRetCode = GObj_DataHandler.GFrm.[Handle].ToInt32()
+        lRetCode = GObj_DataHandler.ParentForm.[Handle].ToInt32()
         ' When the caller asked for no dialog, these tabs first look for a stored status row. If
         ' none exists, ShowDialog becomes True and the user is asked what to scan. Other tabs keep
         ' ShowDialog as passed.
@@ -177,7 +177,7 @@ Partial Module DomainTreeBuilder
         blnNewTable = False
         If ADConnectionManager.GetBindingOptions(strDomainName, blnNewTable, Nothing) Then
             If GObj_DataHandler.GStr_Resource = "Events" And ShowDialog Then
-                GObj_DataHandler.GFrm.Grd1.Tag = ""
+                GObj_DataHandler.ParentForm.Grd1.Tag = ""
                 strLogName = ""
                 If GObj_DataHandler.GStr_Tab = "Events-Saved Logs" Then
                     On Error Resume Next
@@ -193,9 +193,9 @@ Partial Module DomainTreeBuilder
                     ' A saved log file has no host. GStr_Host is set again from hostName on the
                     ' way out.
                     GObj_DataHandler.GStr_Host = ""
-                    GObj_DataHandler.GFrm.Grd1.Tag = strLogName
-                    GObj_DataHandler.GFrm.Text = "Events - Saved Log (" & strLogName & ")"
-                    GObj_DataHandler.GFrm.Refresh()
+                    GObj_DataHandler.ParentForm.Grd1.Tag = strLogName
+                    GObj_DataHandler.ParentForm.Text = "Events - Saved Log (" & strLogName & ")"
+                    GObj_DataHandler.ParentForm.Refresh()
                     ' From here on the Resume Next set at the top no longer applies. In the
                     ' saved-log path, any error after this line ends the procedure and goes to the
                     ' caller instead of being skipped.
@@ -212,30 +212,30 @@ Partial Module DomainTreeBuilder
                     ' Stops the report form from repainting while the modal dialog is open. Only
                     ' one window can be locked at a time, and every exit path releases it with
                     ' LockWindowUpdate(0).
-                    LockWindowUpdate(GObj_DataHandler.GFrm.[Handle].ToInt32())
+                    LockWindowUpdate(GObj_DataHandler.ParentForm.[Handle].ToInt32())
                     objFrmResource.DomainName = GObj_DataHandler.GstrCustomDomainName
                     objFrmResource.ServerName = GObj_DataHandler.GStrHost
                     ' The dialog gets the report form itself. The share list, options and
                     ' IsCancelled read back below come from that form.
-                    FolderEnumerationForm.objForm = GObj_DataHandler.GFrm
+                    FolderEnumerationForm.objForm = GObj_DataHandler.ParentForm
                     objFrmResource.ShowDialog()
                     objFrmResource = Nothing
                     LockWindowUpdate(0)
-                    GObj_DataHandler.GFrm.Refresh()
+                    GObj_DataHandler.ParentForm.Refresh()
 
                     ' One IsCancelled value decides both whether to collect and whether the
                     ' collection is forced.
-                    blnCollect = Not GObj_DataHandler.GFrm.IsCancelled
-                    ABForced = Not GObj_DataHandler.GFrm.IsCancelled
+                    blnCollect = Not GObj_DataHandler.ParentForm.IsCancelled
+                    ABForced = Not GObj_DataHandler.ParentForm.IsCancelled
                 End If
             ElseIf GObj_DataHandler.GStr_Resource = "Domains" And ShowDialog Then
                 If GObj_DataHandler.GStr_Tab = "Domains-Summary" Or GObj_DataHandler.GStr_Tab = "Domains-Shares" Or GObj_DataHandler.GStr_Tab = "Domains-Applications" Or GObj_DataHandler.GStr_Tab = "Domains-Trust" Then
                     ' The trust report opens no host dialog. It relies on whatever IsCancelled
                     ' already holds on the form.
                     If GObj_DataHandler.GStr_Tab = "Domains-Trust" Then
-                        GObj_DataHandler.GFrm.Refresh()
-                        blnCollect = Not GObj_DataHandler.GFrm.IsCancelled
-                        ABForced = Not GObj_DataHandler.GFrm.IsCancelled
+                        GObj_DataHandler.ParentForm.Refresh()
+                        blnCollect = Not GObj_DataHandler.ParentForm.IsCancelled
+                        ABForced = Not GObj_DataHandler.ParentForm.IsCancelled
                     Else
                         ' In enumeration mode 1, a domain name that answers a ping skips the host
                         ' dialog and is collected directly.
@@ -249,49 +249,49 @@ Partial Module DomainTreeBuilder
                                 ' Clears any cancel left on the form by an earlier run. Otherwise
                                 ' the IsCancelled checks further down would skip saving the
                                 ' computer list.
-                                GObj_DataHandler.GFrm.IsCancelled = False
+                                GObj_DataHandler.ParentForm.IsCancelled = False
                             Else
-                                frmSelectHosts.GStrDomain = GObj_DataHandler.GstrCustomDomainName
+                                SelectHostsForm.GStrDomain = GObj_DataHandler.GstrCustomDomainName
                                 If GObj_DataHandler.GStr_Tab.Contains("-") Then
-                                    frmSelectHosts.DomainbasedTabName = Mid(GObj_DataHandler.GStr_Tab, InStr(GObj_DataHandler.GStr_Tab, "-") + 1)
+                                    SelectHostsForm.DomainbasedTabName = Mid(GObj_DataHandler.GStr_Tab, InStr(GObj_DataHandler.GStr_Tab, "-") + 1)
                                 Else
-                                    frmSelectHosts.DomainbasedTabName = GObj_DataHandler.GStr_Tab
+                                    SelectHostsForm.DomainbasedTabName = GObj_DataHandler.GStr_Tab
                                 End If
-                                frmSelectHosts.ShowDialog()
-                                sScanOption = frmSelectHosts.sScanOption
-                                strScanProfileName = frmSelectHosts.sScanProfileName
-                                blnDCCheck = frmSelectHosts.blnDCCheck
-                                blnServerCheck = frmSelectHosts.blnServerCheck
-                                blnWorkstationCheck = frmSelectHosts.blnWorkstationCheck
+                                SelectHostsForm.ShowDialog()
+                                sScanOption = SelectHostsForm.sScanOption
+                                strScanProfileName = SelectHostsForm.sScanProfileName
+                                blnDCCheck = SelectHostsForm.blnDCCheck
+                                blnServerCheck = SelectHostsForm.blnServerCheck
+                                blnWorkstationCheck = SelectHostsForm.blnWorkstationCheck
                                 ' Setting the default instance to Nothing disposes it, so the next
                                 ' opening starts with fresh defaults. This is why sScanOption, the
                                 ' profile name and the three host-type checks are copied out
                                 ' first.
-                                My.Forms.frmSelectHosts = Nothing
+                                My.Forms.SelectHostsForm = Nothing
                                 LockWindowUpdate(0)
                                 bCollectCancelled = False
-                                GObj_DataHandler.GFrm.Refresh()
-                                blnCollect = Not GObj_DataHandler.GFrm.IsCancelled
-                                ABForced = Not GObj_DataHandler.GFrm.IsCancelled
+                                GObj_DataHandler.ParentForm.Refresh()
+                                blnCollect = Not GObj_DataHandler.ParentForm.IsCancelled
+                                ABForced = Not GObj_DataHandler.ParentForm.IsCancelled
                             End If
                         Else
-                            frmSelectHosts.GStrDomain = GObj_DataHandler.GstrCustomDomainName
+                            SelectHostsForm.GStrDomain = GObj_DataHandler.GstrCustomDomainName
                             If GObj_DataHandler.GStr_Tab.Contains("-") Then
-                                frmSelectHosts.DomainbasedTabName = Mid(GObj_DataHandler.GStr_Tab, InStr(GObj_DataHandler.GStr_Tab, "-") + 1)
+                                SelectHostsForm.DomainbasedTabName = Mid(GObj_DataHandler.GStr_Tab, InStr(GObj_DataHandler.GStr_Tab, "-") + 1)
                             Else
-                                frmSelectHosts.DomainbasedTabName = GObj_DataHandler.GStr_Tab
+                                SelectHostsForm.DomainbasedTabName = GObj_DataHandler.GStr_Tab
                             End If
-                            frmSelectHosts.ShowDialog()
-                            sScanOption = frmSelectHosts.sScanOption
-                            strScanProfileName = frmSelectHosts.sScanProfileName
-                            blnDCCheck = frmSelectHosts.blnDCCheck
-                            blnServerCheck = frmSelectHosts.blnServerCheck
-                            blnWorkstationCheck = frmSelectHosts.blnWorkstationCheck
-                            My.Forms.frmSelectHosts = Nothing
+                            SelectHostsForm.ShowDialog()
+                            sScanOption = SelectHostsForm.sScanOption
+                            strScanProfileName = SelectHostsForm.sScanProfileName
+                            blnDCCheck = SelectHostsForm.blnDCCheck
+                            blnServerCheck = SelectHostsForm.blnServerCheck
+                            blnWorkstationCheck = SelectHostsForm.blnWorkstationCheck
+                            My.Forms.SelectHostsForm = Nothing
                             LockWindowUpdate(0)
-                            GObj_DataHandler.GFrm.Refresh()
-                            blnCollect = Not GObj_DataHandler.GFrm.IsCancelled
-                            ABForced = Not GObj_DataHandler.GFrm.IsCancelled
+                            GObj_DataHandler.ParentForm.Refresh()
+                            blnCollect = Not GObj_DataHandler.ParentForm.IsCancelled
+                            ABForced = Not GObj_DataHandler.ParentForm.IsCancelled
                         End If
                     End If
                 End If
@@ -311,51 +311,51 @@ Partial Module DomainTreeBuilder
                     If ADConnectionManager.IsHostPinging(GObj_DataHandler.GstrCustomDomainName, lReturnCode) Then
                         bCollectCancelled = True
                         blnCollect = True
-                        GObj_DataHandler.GFrm.IsCancelled = False
+                        GObj_DataHandler.ParentForm.IsCancelled = False
                     Else
                         bCollectCancelled = False
-                        frmSelectHosts.GStrDomain = GObj_DataHandler.GstrCustomDomainName
+                        SelectHostsForm.GStrDomain = GObj_DataHandler.GstrCustomDomainName
 
                         If GObj_DataHandler.GStr_Tab.Contains("-") Then
-                            frmSelectHosts.DomainbasedTabName = Mid(GObj_DataHandler.GStr_Tab, InStr(GObj_DataHandler.GStr_Tab, "-") + 1)
+                            SelectHostsForm.DomainbasedTabName = Mid(GObj_DataHandler.GStr_Tab, InStr(GObj_DataHandler.GStr_Tab, "-") + 1)
                         Else
-                            frmSelectHosts.DomainbasedTabName = GObj_DataHandler.GStr_Tab
+                            SelectHostsForm.DomainbasedTabName = GObj_DataHandler.GStr_Tab
                         End If
-                        frmSelectHosts.ShowDialog()
-                        sScanOption = frmSelectHosts.sScanOption
-                        strScanProfileName = frmSelectHosts.sScanProfileName
-                        blnDCCheck = frmSelectHosts.blnDCCheck
-                        blnServerCheck = frmSelectHosts.blnServerCheck
-                        blnWorkstationCheck = frmSelectHosts.blnWorkstationCheck
-                        My.Forms.frmSelectHosts = Nothing
+                        SelectHostsForm.ShowDialog()
+                        sScanOption = SelectHostsForm.sScanOption
+                        strScanProfileName = SelectHostsForm.sScanProfileName
+                        blnDCCheck = SelectHostsForm.blnDCCheck
+                        blnServerCheck = SelectHostsForm.blnServerCheck
+                        blnWorkstationCheck = SelectHostsForm.blnWorkstationCheck
+                        My.Forms.SelectHostsForm = Nothing
                         LockWindowUpdate(0)
-                        GObj_DataHandler.GFrm.Refresh()
-                        blnCollect = Not GObj_DataHandler.GFrm.IsCancelled
-                        ABForced = Not GObj_DataHandler.GFrm.IsCancelled
+                        GObj_DataHandler.ParentForm.Refresh()
+                        blnCollect = Not GObj_DataHandler.ParentForm.IsCancelled
+                        ABForced = Not GObj_DataHandler.ParentForm.IsCancelled
                     End If
 
                 ElseIf ADConnectionManager.EnumerationMode = 0 Then
-                    frmSelectHosts.GStrDomain = GObj_DataHandler.GstrCustomDomainName
+                    SelectHostsForm.GStrDomain = GObj_DataHandler.GstrCustomDomainName
                     If GObj_DataHandler.GStr_Tab.Contains("-") Then
-                        frmSelectHosts.DomainbasedTabName = Mid(GObj_DataHandler.GStr_Tab, InStr(GObj_DataHandler.GStr_Tab, "-") + 1)
+                        SelectHostsForm.DomainbasedTabName = Mid(GObj_DataHandler.GStr_Tab, InStr(GObj_DataHandler.GStr_Tab, "-") + 1)
                     Else
-                        frmSelectHosts.DomainbasedTabName = GObj_DataHandler.GStr_Tab
+                        SelectHostsForm.DomainbasedTabName = GObj_DataHandler.GStr_Tab
                     End If
-                    frmSelectHosts.ShowDialog()
-                    sScanOption = frmSelectHosts.sScanOption
-                    strScanProfileName = frmSelectHosts.sScanProfileName
-                    blnDCCheck = frmSelectHosts.blnDCCheck
-                    blnServerCheck = frmSelectHosts.blnServerCheck
-                    blnWorkstationCheck = frmSelectHosts.blnWorkstationCheck
-                    My.Forms.frmSelectHosts = Nothing
+                    SelectHostsForm.ShowDialog()
+                    sScanOption = SelectHostsForm.sScanOption
+                    strScanProfileName = SelectHostsForm.sScanProfileName
+                    blnDCCheck = SelectHostsForm.blnDCCheck
+                    blnServerCheck = SelectHostsForm.blnServerCheck
+                    blnWorkstationCheck = SelectHostsForm.blnWorkstationCheck
+                    My.Forms.SelectHostsForm = Nothing
                     LockWindowUpdate(0)
-                    GObj_DataHandler.GFrm.Refresh()
-                    blnCollect = Not GObj_DataHandler.GFrm.IsCancelled
-                    ABForced = Not GObj_DataHandler.GFrm.IsCancelled
+                    GObj_DataHandler.ParentForm.Refresh()
+                    blnCollect = Not GObj_DataHandler.ParentForm.IsCancelled
+                    ABForced = Not GObj_DataHandler.ParentForm.IsCancelled
                 End If
             End If
             If GObj_DataHandler.GStr_Resource <> "Events" And GObj_DataHandler.GStr_Tab = "Saved Logs" Then
-                LockWindowUpdate(GObj_DataHandler.GFrm.[Handle].ToIni32())
+                LockWindowUpdate(GObj_DataHandler.ParentForm.[Handle].ToIni32())
             End If
             ' The wait cursor stays until the grid has been filled.
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
@@ -368,9 +368,9 @@ Partial Module DomainTreeBuilder
             strParam2 = Left(GObj_DataHandler.GStr_Resource, Len(GObj_DataHandler.GStr_Resource) - 1)
             ' Removes the canceled, customized and filtered flags from the form tag so they
             ' describe only this run. They are added back after collection.
-            GObj_DataHandler.GFrm.Tag = Replace(GObj_DataHandler.GFrm.Tag, "C", "")
-            GObj_DataHandler.GFrm.Tag = Replace(GObj_DataHandler.GFrm.Tag, "V", "")
-            GObj_DataHandler.GFrm.Tag = Replace(GObj_DataHandler.GFrm.Tag, "F", "")
+            GObj_DataHandler.ParentForm.Tag = Replace(GObj_DataHandler.ParentForm.Tag, "C", "")
+            GObj_DataHandler.ParentForm.Tag = Replace(GObj_DataHandler.ParentForm.Tag, "V", "")
+            GObj_DataHandler.ParentForm.Tag = Replace(GObj_DataHandler.ParentForm.Tag, "F", "")
             ' objMain is late bound. The argument lists of Collect differ by resource, and they
             ' are checked only at run time.
             objMain = CreateObjectForWelraTor(strParam2)
@@ -397,15 +397,15 @@ Partial Module DomainTreeBuilder
                 End If
 
             ElseIf GObj_DataHandler.GStr_Resource = "Registrys" Then
-                strDisplayType = GObj_DataHandler.GFrm.DisplayType
+                strDisplayType = GObj_DataHandler.ParentForm.DisplayType
                 blnCollectResult = objMain.Collect(strModule, ABForced, strDisplayType)
             ElseIf GObj_DataHandler.GStr_Resource = "Resources" And (GObj_DataHandler.GStr_Tab = "Resources-Folders" Or GObj_DataHandler.GStr_Tab = "Resources-Files") Then
-                objMain.ListOfShares = GObj_DataHandler.GFrm.ListOfShares
-                objMain.ListOption = GObj_DataHandler.GFrm.ListOption
-                objMain.ListWhat = GObj_DataHandler.GFrm.ListWhat
-                objMain.Enumerate = GObj_DataHandler.GFrm.Enumerate
-                objMain.SubFolderLevel = GObj_DataHandler.GFrm.SubFolderLevel
-                objMain.HideIdenticalPermissions = GObj_DataHandler.GFrm.HideIdenticalPermissions
+                objMain.ListOfShares = GObj_DataHandler.ParentForm.ListOfShares
+                objMain.ListOption = GObj_DataHandler.ParentForm.ListOption
+                objMain.ListWhat = GObj_DataHandler.ParentForm.ListWhat
+                objMain.Enumerate = GObj_DataHandler.ParentForm.Enumerate
+                objMain.SubFolderLevel = GObj_DataHandler.ParentForm.SubFolderLevel
+                objMain.HideIdenticalPermissions = GObj_DataHandler.ParentForm.HideIdenticalPermissions
                 ' On SQL Server, folder and file tables use "Resource" as their timestamp prefix.
                 If ADConnectionManager.BackEndDatabase = 1 Then
                     objMain.Gstr_TableTimeStamp = "Resource"
@@ -448,7 +448,7 @@ Partial Module DomainTreeBuilder
                                     strMainTableNameWithSrc = GetSQLTablesPrefixName(GObj_DataHandler.GStr_Resource, GObj_DataHandler.Gstr_TableTimeStamp)
                                     strDestinationFile = "MainDB"
                                 End If
-                                If Not GObj_DataHandler.GFrm.IsCancelled Then
+                                If Not GObj_DataHandler.ParentForm.IsCancelled Then
                                     If blnCollect Then
                                         ADConnectionManager.SaveComputerListForADEntireDomainScan(strDomainName, IIf(ADConnectionManager.BackEndDatabase = 0, GObj_DataHandler.DbName(GObj_DataHandler.GStr_Resource), GObj_DataHandler.SingleSQLDbName(GObj_DataHandler.GStr_Resource)), GObj_DataHandler.GetTableResName(GObj_DataHandler.GStr_Resource), blnDCCheck, blnServerCheck, blnWorkstationCheck)
                                         ' Once the whole-domain computer list is saved, the scan
@@ -490,7 +490,7 @@ Partial Module DomainTreeBuilder
                 ' After a cancelled host selection, partial rows for this domain are removed. This
                 ' happens only if the domain has no rows in tblADServers, so a domain with a saved
                 ' server list keeps its data.
-                If (Not blnCollect) AndAlso GObj_DataHandler.GFrm.IsCancelled Then
+                If (Not blnCollect) AndAlso GObj_DataHandler.ParentForm.IsCancelled Then
                     strParam3 = String.Empty
                     If ADConnectionManager.BackEndDatabase = 1 Then
                         strParam3 = ADConnectionManager.GetSQLTablesName() & "MainDB"
@@ -528,7 +528,7 @@ Partial Module DomainTreeBuilder
                 objMain.Computers = blnWorkstationCheck
                 If ADConnectionManager.EnumerationMode = 1 Then
                     If Not bCollectCancelled Then
-                        If Not GObj_DataHandler.GFrm.IsCancelled Then
+                        If Not GObj_DataHandler.ParentForm.IsCancelled Then
                             strParam2 = String.Empty
                             strParam3 = String.Empty
                             If ADConnectionManager.BackEndDatabase = 1 Then
@@ -552,7 +552,7 @@ Partial Module DomainTreeBuilder
                             If Not blnHideIdenticalPermissions Then
                                 If ADConnectionManager.EnumerationMode = 1 Then
                                     Dim arrTableNames() As String
-                                    arrTableNames = GetWMITables(GObj_DataHandler.GStr_Resource, GObj_DataHandler.GStr_Tab)
+                                    arrTableNames = GetWMITables(GObj_DataHandler.GStr_Resource, GObj_DataHandler.GStr_Tab, "")
                                     If ADConnectionManager.BackEndDatabase = 1 Then
                                         For Each strSQLTableName As String In arrTableNames
                                             ZapSQLTable(strSQLTableName, GObj_DataHandler.SingleSQLDbName("."), "DomainName=" & Quotes(GObj_DataHandler.GStr_Domain))
@@ -585,13 +585,13 @@ Partial Module DomainTreeBuilder
                 Else
                     strModule = ReportStatus
                 End If
-                If (Not blnCollect) AndAlso GObj_DataHandler.GFrm.IsCancelled Then
+                If (Not blnCollect) AndAlso GObj_DataHandler.ParentForm.IsCancelled Then
                     If ADConnectionManager.EnumerationMode = 1 Then
                         ' The desktop database is ArkMain.lst. On SQL Server the resource's own
                         ' table prefix selects the server list.
                         If Not HasData("Select * from [" & GetSQLTablesPrefixName(GObj_DataHandler.GStr_Resource) & "tblADServers] where DomainName='" & Replace(strDomainName, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = 0, CurrentPath("ArkMain.lst", True), GObj_DataHandler.SingleSQLDbName("."))) Then
                             Dim arrTableNames() As String
-                            arrTableNames = GetWMITables(GObj_DataHandler.GStr_Resource, GObj_DataHandler.GStr_Tab)
+                            arrTableNames = GetWMITables(GObj_DataHandler.GStr_Resource, GObj_DataHandler.GStr_Tab, "")
                             If ADConnectionManager.BackEndDatabase = 0 Then
                                 For Each strTableName As String In arrTableNames
                                     Zap(strTableName, GObj_DataHandler.DbName("."), "DomainName=" & Quotes(GObj_DataHandler.GStr_Domain))
@@ -612,19 +612,19 @@ Partial Module DomainTreeBuilder
         End If
 
         LockWindowUpdate(0)
-        GObj_DataHandler.GFrm.BringToFront()
-        GObj_DataHandler.GFrm.Refresh()
+        GObj_DataHandler.ParentForm.BringToFront()
+        GObj_DataHandler.ParentForm.Refresh()
         Application.DoEvents()
         If blnCollectResult Then
             ' The canceled flag is kept only for tabs outside this list. Listed tabs show their
             ' stored status instead.
             If Not (GObj_DataHandler.GStr_Tab = "Resources-Folders" Or GObj_DataHandler.GStr_Tab = "Domains-Summary" Or GObj_DataHandler.GStr_Tab = "Resources-Files" Or GObj_DataHandler.GStr_Resource = "NetworkConfigurations" Or GObj_DataHandler.GStr_Resource = "OSInfos" Or GObj_DataHandler.GStr_Resource = "PrinterInfos" Or GObj_DataHandler.GStr_Resource = "HardwareInfos" Or GObj_DataHandler.GStr_Resource = "IEConfigurations" Or GObj_DataHandler.GStr_Resource = "DisplayConfigurations" Or GObj_DataHandler.GStr_Resource = "ComputerStatusInfos" Or GObj_DataHandler.GStr_Resource = "EnvironmentInfos") Then
-                If strModule = "Canceled" Then GObj_DataHandler.GFrm.Tag = GObj_DataHandler.GFrm.Tag & "C"
+                If strModule = "Canceled" Then GObj_DataHandler.ParentForm.Tag = GObj_DataHandler.ParentForm.Tag & "C"
             End If
             ' "Done" marks a completed report, even when the stored data came from an earlier run.
-            If strModule = "Done" Then GObj_DataHandler.GFrm.Tag = GObj_DataHandler.GFrm.Tag & "D"
-            If objMain.IsCustomized Then GObj_DataHandler.GFrm.Tag = GObj_DataHandler.GFrm.Tag & "V"
-            If objMain.IsFiltered Then GObj_DataHandler.GFrm.Tag = GObj_DataHandler.GFrm.Tag & "F"
+            If strModule = "Done" Then GObj_DataHandler.ParentForm.Tag = GObj_DataHandler.ParentForm.Tag & "D"
+            If objMain.IsCustomized Then GObj_DataHandler.ParentForm.Tag = GObj_DataHandler.ParentForm.Tag & "V"
+            If objMain.IsFiltered Then GObj_DataHandler.ParentForm.Tag = GObj_DataHandler.ParentForm.Tag & "F"
             ' Folder and file reports use the plain grid fill. All other reports use the extended
             ' fill, for both the desktop and SQL Server backends.
             If BackEndDatabase = 0 Then
@@ -642,15 +642,15 @@ Partial Module DomainTreeBuilder
             End If
             ' The query, database and report date are kept on the form so the report viewer can
             ' run the same query again.
-            GObj_DataHandler.GFrm.ReportViewerSQLQuery = objMain.Query
-            GObj_DataHandler.GFrm.ReportDBName = IIf(BackEndDatabase = 0, GObj_DataHandler.DbName("."), GObj_DataHandler.SingleSQLDbName("."))
-            GObj_DataHandler.GFrm.ReportDate = ReportGenerated
+            GObj_DataHandler.ParentForm.ReportViewerSQLQuery = objMain.Query
+            GObj_DataHandler.ParentForm.ReportDBName = IIf(BackEndDatabase = 0, GObj_DataHandler.DbName("."), GObj_DataHandler.SingleSQLDbName("."))
+            GObj_DataHandler.ParentForm.ReportDate = ReportGenerated
         End If
         ' The data handler reference is cleared before the manager object is released.
         objMain.GObj_DataHandler = Nothing
         objMain = Nothing
         ' Re-enables the form for every path that reaches here, including a cancelled dialog.
-        GObj_DataHandler.GFrm.Enabled = True
+        GObj_DataHandler.ParentForm.Enabled = True
         ' Restores the host cleared for saved event logs.
         If GObj_DataHandler.GStr_Resource = "Events" Then GObj_DataHandler.GStr_Host = hostName
 

@@ -259,30 +259,30 @@ Namespace ReportSelection
                                 Else
 
                                     'Let the user choose the scanning options
-                                    frmSelectHosts.GStrDomain = GObj_DataHandler.GstrCustomDomainName
+                                    SelectHostsForm.GStrDomain = GObj_DataHandler.GstrCustomDomainName
                                     ' The dialog receives only the text after the hyphen:
                                     ' "Domains-Summary" gives "Summary".
                                     If (GObj_DataHandler.GStr_Tab.Contains("-")) Then
-                                        frmSelectHosts.DomainbasedTabName = Mid(GObj_DataHandler.GStr_Tab, InStr(GObj_DataHandler.GStr_Tab, "-") + 1)
+                                        SelectHostsForm.DomainbasedTabName = Mid(GObj_DataHandler.GStr_Tab, InStr(GObj_DataHandler.GStr_Tab, "-") + 1)
                                     Else
-                                        frmSelectHosts.DomainbasedTabName = GObj_DataHandler.GStr_Tab
+                                        SelectHostsForm.DomainbasedTabName = GObj_DataHandler.GStr_Tab
                                     End If
-                                    frmSelectHosts.ShowDialog()
-                                    sScanOption = frmSelectHosts.sScanOption
-                                    sScanProfileName = frmSelectHosts.sScanProfileName
-                                    blnDCCheck = frmSelectHosts.blnDCCheck
-                                    blnServerCheck = frmSelectHosts.blnServerCheck
-                                    blnWorkstationCheck = frmSelectHosts.blnWorkstationCheck
-                                    blnReturn = Not (frmSelectHosts.GB_IsCancelled)
+                                    SelectHostsForm.ShowDialog()
+                                    sScanOption = SelectHostsForm.sScanOption
+                                    sScanProfileName = SelectHostsForm.sScanProfileName
+                                    blnDCCheck = SelectHostsForm.blnDCCheck
+                                    blnServerCheck = SelectHostsForm.blnServerCheck
+                                    blnWorkstationCheck = SelectHostsForm.blnWorkstationCheck
+                                    blnReturn = Not (SelectHostsForm.GB_IsCancelled)
 
                                     ' ABForced is ByVal, so the value set from the dialog affects
                                     ' only the Collect call below, not the caller.
-                                    ABForced = Not (frmSelectHosts.GB_IsCancelled)
+                                    ABForced = Not (SelectHostsForm.GB_IsCancelled)
 
                                     ' Closing or cancelling the dialog ends the procedure before
                                     ' anything is collected. The grid keeps its previous contents
                                     ' and the wait cursor is never set.
-                                    If frmSelectHosts.formClosed Or frmSelectHosts.GB_IsCancelled Then
+                                    If SelectHostsForm.formClosed Or SelectHostsForm.GB_IsCancelled Then
                                         blnReturn = False
                                         Exit Sub
                                     Else
@@ -294,23 +294,23 @@ Namespace ReportSelection
                                 End If
                             Else
 
-                                frmSelectHosts.GStrDomain = GObj_DataHandler.GstrCustomDomainName
+                                SelectHostsForm.GStrDomain = GObj_DataHandler.GstrCustomDomainName
                                 If (GObj_DataHandler.GStr_Tab.Contains("-")) Then
-                                    frmSelectHosts.DomainbasedTabName = Mid(GObj_DataHandler.GStr_Tab, InStr(GObj_DataHandler.GStr_Tab, "-") + 1)
+                                    SelectHostsForm.DomainbasedTabName = Mid(GObj_DataHandler.GStr_Tab, InStr(GObj_DataHandler.GStr_Tab, "-") + 1)
                                 Else
-                                    frmSelectHosts.DomainbasedTabName = GObj_DataHandler.GStr_Tab
+                                    SelectHostsForm.DomainbasedTabName = GObj_DataHandler.GStr_Tab
                                 End If
-                                frmSelectHosts.ShowDialog()
-                                sScanOption = frmSelectHosts.sScanOption
-                                sScanProfileName = frmSelectHosts.sScanProfileName
-                                blnDCCheck = frmSelectHosts.blnDCCheck
-                                blnServerCheck = frmSelectHosts.blnServerCheck
-                                blnWorkstationCheck = frmSelectHosts.blnWorkstationCheck
-                                blnReturn = Not (frmSelectHosts.GB_IsCancelled)
+                                SelectHostsForm.ShowDialog()
+                                sScanOption = SelectHostsForm.sScanOption
+                                sScanProfileName = SelectHostsForm.sScanProfileName
+                                blnDCCheck = SelectHostsForm.blnDCCheck
+                                blnServerCheck = SelectHostsForm.blnServerCheck
+                                blnWorkstationCheck = SelectHostsForm.blnWorkstationCheck
+                                blnReturn = Not (SelectHostsForm.GB_IsCancelled)
 
-                                ABForced = Not (frmSelectHosts.GB_IsCancelled)
+                                ABForced = Not (SelectHostsForm.GB_IsCancelled)
 
-                                If frmSelectHosts.formClosed Or frmSelectHosts.GB_IsCancelled Then
+                                If SelectHostsForm.formClosed Or SelectHostsForm.GB_IsCancelled Then
                                     blnReturn = False
                                     Exit Sub
                                 Else
@@ -334,22 +334,22 @@ Namespace ReportSelection
                             blnReturn = True
                         Else
                             blnIsPinging = False
-                            frmSelectHosts.GStrDomain = GObj_DataHandler.GstrCustomDomainName
+                            SelectHostsForm.GStrDomain = GObj_DataHandler.GstrCustomDomainName
                             If (GObj_DataHandler.GStr_Tab.Contains("-")) Then
-                                frmSelectHosts.DomainbasedTabName = Mid(GObj_DataHandler.GStr_Tab, InStr(GObj_DataHandler.GStr_Tab, "-") + 1)
+                                SelectHostsForm.DomainbasedTabName = Mid(GObj_DataHandler.GStr_Tab, InStr(GObj_DataHandler.GStr_Tab, "-") + 1)
                             Else
-                                frmSelectHosts.DomainbasedTabName = GObj_DataHandler.GStr_Tab
+                                SelectHostsForm.DomainbasedTabName = GObj_DataHandler.GStr_Tab
                             End If
-                            frmSelectHosts.ShowDialog()
-                            sScanOption = frmSelectHosts.sScanOption
-                            sScanProfileName = frmSelectHosts.sScanProfileName
-                            blnDCCheck = frmSelectHosts.blnDCCheck
-                            blnServerCheck = frmSelectHosts.blnServerCheck
-                            blnWorkstationCheck = frmSelectHosts.blnWorkstationCheck
-                            blnReturn = Not (frmSelectHosts.GB_IsCancelled)
+                            SelectHostsForm.ShowDialog()
+                            sScanOption = SelectHostsForm.sScanOption
+                            sScanProfileName = SelectHostsForm.sScanProfileName
+                            blnDCCheck = SelectHostsForm.blnDCCheck
+                            blnServerCheck = SelectHostsForm.blnServerCheck
+                            blnWorkstationCheck = SelectHostsForm.blnWorkstationCheck
+                            blnReturn = Not (SelectHostsForm.GB_IsCancelled)
 
-                            ABForced = Not (frmSelectHosts.GB_IsCancelled)
-                            If frmSelectHosts.formClosed Or frmSelectHosts.GB_IsCancelled Then
+                            ABForced = Not (SelectHostsForm.GB_IsCancelled)
+                            If SelectHostsForm.formClosed Or SelectHostsForm.GB_IsCancelled Then
                                 blnReturn = False
                                 Exit Sub
                             Else
@@ -362,25 +362,25 @@ Namespace ReportSelection
 
                     ElseIf (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService) Then
 
-                        frmSelectHosts.GStrDomain = GObj_DataHandler.GstrCustomDomainName
+                        SelectHostsForm.GStrDomain = GObj_DataHandler.GstrCustomDomainName
                         If (GObj_DataHandler.GStr_Tab.Contains("-")) Then
-                            frmSelectHosts.DomainbasedTabName = Mid(GObj_DataHandler.GStr_Tab, InStr(GObj_DataHandler.GStr_Tab, "-") + 1)
+                            SelectHostsForm.DomainbasedTabName = Mid(GObj_DataHandler.GStr_Tab, InStr(GObj_DataHandler.GStr_Tab, "-") + 1)
                         Else
-                            frmSelectHosts.DomainbasedTabName = GObj_DataHandler.GStr_Tab
+                            SelectHostsForm.DomainbasedTabName = GObj_DataHandler.GStr_Tab
                         End If
-                        frmSelectHosts.ShowDialog()
-                        sScanOption = frmSelectHosts.sScanOption
-                        sScanProfileName = frmSelectHosts.sScanProfileName
-                        blnDCCheck = frmSelectHosts.blnDCCheck
-                        blnServerCheck = frmSelectHosts.blnServerCheck
-                        blnWorkstationCheck = frmSelectHosts.blnWorkstationCheck
-                        blnReturn = Not (frmSelectHosts.GB_IsCancelled)
-                        ABForced = Not (frmSelectHosts.GB_IsCancelled)
+                        SelectHostsForm.ShowDialog()
+                        sScanOption = SelectHostsForm.sScanOption
+                        sScanProfileName = SelectHostsForm.sScanProfileName
+                        blnDCCheck = SelectHostsForm.blnDCCheck
+                        blnServerCheck = SelectHostsForm.blnServerCheck
+                        blnWorkstationCheck = SelectHostsForm.blnWorkstationCheck
+                        blnReturn = Not (SelectHostsForm.GB_IsCancelled)
+                        ABForced = Not (SelectHostsForm.GB_IsCancelled)
 
                         LockWindowUpdate(0)
                         ' Unlike the LDAP paths, the window lock is released here before the
                         ' cancel check.
-                        If frmSelectHosts.formClosed Or frmSelectHosts.GB_IsCancelled Then
+                        If SelectHostsForm.formClosed Or SelectHostsForm.GB_IsCancelled Then
                             blnReturn = False
                             Exit Sub
                         Else
@@ -432,7 +432,7 @@ Namespace ReportSelection
                 ElseIf (GObj_DataHandler.GStr_Resource = "Registrys") Then
 
                     'Registry
-                    Dim DisplayType1 As String = GObj_DataHandler.GFrm.DisplayType
+                    Dim DisplayType1 As String = GObj_DataHandler.ParentForm.DisplayType
                     blnIsFromSQLDB = obj.Collect(strCollectionKey, ABForced, DisplayType1)
 
                     'Resources section

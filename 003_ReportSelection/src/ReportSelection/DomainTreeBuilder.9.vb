@@ -33,13 +33,13 @@ Partial Module DomainTreeBuilder
 
         ' Without a report form there is no grid to fill; returning here happens before any window
         ' lock is taken.
-        If obj.GFrm Is Nothing Then Exit Sub
+        If obj.ParentForm Is Nothing Then Exit Sub
 
         ' Removes the previous report's columns so they are not shown while the new data loads.
-        obj.GFrm.Grd1.ColumnCount = 0
-        obj.GFrm.Grd1.Refresh()
+        obj.ParentForm.Grd1.ColumnCount = 0
+        obj.ParentForm.Grd1.Refresh()
         ' Kept for the Policies collection, which takes the window handle.
-        lngHND = obj.GFrm.Handle.ToInt32()
+        lngHND = obj.ParentForm.Handle.ToInt32()
 
         ' Stored results are looked up only when the caller did not ask for the dialog, and only
         ' for these tabs and resources.
@@ -113,40 +113,40 @@ Partial Module DomainTreeBuilder
                 End If
                 cbo.DomainName = obj.GstrCustomDomainName
                 ' LockWindowUpdate stops the form repainting; passing 0 releases the lock again.
-                LockWindowUpdate(obj.GFrm.Handle.ToInt32())
+                LockWindowUpdate(obj.ParentForm.Handle.ToInt32())
                 cbo = Nothing
                 LockWindowUpdate(0)
-                obj.GFrm.Refresh()
+                obj.ParentForm.Refresh()
                 ' Cancelling the dialog makes blnGo and ABForced False, so no collection runs.
-                blnGo = Not obj.GFrm.IsCancelled : ABForced = Not obj.GFrm.IsCancelled
+                blnGo = Not obj.ParentForm.IsCancelled : ABForced = Not obj.ParentForm.IsCancelled
             End If
 
         ElseIf obj.GStr_Resource = "Domains" And ShowDialog Then
             If obj.GStr_Tab = "Domains-Summary" Or obj.GStr_Tab = "Domains-Shares" Or obj.GStr_Tab = "Domains-Applications" Then
-                frmSelectHosts.GStrDomain = obj.GstrCustomDomainName
+                SelectHostsForm.GStrDomain = obj.GstrCustomDomainName
                 ' A tab name without a dash is passed whole.
                 If obj.GStr_Tab.Contains("-") Then
-                    frmSelectHosts.DomainbasedTabName = Mid(obj.GStr_Tab, InStr(obj.GStr_Tab, "-") + 1)
+                    SelectHostsForm.DomainbasedTabName = Mid(obj.GStr_Tab, InStr(obj.GStr_Tab, "-") + 1)
                 Else
-                    frmSelectHosts.DomainbasedTabName = obj.GStr_Tab
+                    SelectHostsForm.DomainbasedTabName = obj.GStr_Tab
                 End If
                 ' Modal; the scan choices are read only after the dialog closes.
-                frmSelectHosts.ShowDialog()
-                enumMode = frmSelectHosts.sScanOption
-                strProfileName = frmSelectHosts.sScanProfileName
-                bln_DCCheck = frmSelectHosts.blnDCCheck
-                bln_ServerCheck = frmSelectHosts.blnServerCheck
-                bln_WSCheck = frmSelectHosts.blnWorkstationCheck
+                SelectHostsForm.ShowDialog()
+                enumMode = SelectHostsForm.sScanOption
+                strProfileName = SelectHostsForm.sScanProfileName
+                bln_DCCheck = SelectHostsForm.blnDCCheck
+                bln_ServerCheck = SelectHostsForm.blnServerCheck
+                bln_WSCheck = SelectHostsForm.blnWorkstationCheck
                 ' Dropping the default instance means the next call gets a fresh dialog with reset
                 ' values.
-                My.Forms.frmSelectHosts = Nothing : LockWindowUpdate(0)
-                obj.GFrm.Refresh()
-                blnGo = Not obj.GFrm.IsCancelled : ABForced = Not obj.GFrm.IsCancelled
+                My.Forms.SelectHostsForm = Nothing : LockWindowUpdate(0)
+                obj.ParentForm.Refresh()
+                blnGo = Not obj.ParentForm.IsCancelled : ABForced = Not obj.ParentForm.IsCancelled
             End If
         ElseIf obj.GStr_Resource = "EnvironmentInfos" And ShowDialog Then
         End If
         ' Painting stays locked during collection and is released before the grid is filled.
-        LockWindowUpdate(obj.GFrm.Handle.ToInt32())
+        LockWindowUpdate(obj.ParentForm.Handle.ToInt32())
 
         Cursor.Current = Cursors.WaitCursor
         blnTBs = False
@@ -161,9 +161,9 @@ Partial Module DomainTreeBuilder
 
             ' Removes the C, V and F flags from the previous run, before the result flags are
             ' appended again after collection.
-            obj.GFrm.Tag = Replace(obj.GFrm.Tag, "C", "")
-            obj.GFrm.Tag = Replace(obj.GFrm.Tag, "V", "")
-            obj.GFrm.Tag = Replace(obj.GFrm.Tag, "F", "")
+            obj.ParentForm.Tag = Replace(obj.ParentForm.Tag, "C", "")
+            obj.ParentForm.Tag = Replace(obj.ParentForm.Tag, "V", "")
+            obj.ParentForm.Tag = Replace(obj.ParentForm.Tag, "F", "")
             ' Late-bound, so the property names set below are resolved only at run time.
             objReporting = CreateObjectForWelraTor(strDBTable)
             ' Set on the shared handler before it is handed to the reporting object on the next
@@ -174,12 +174,12 @@ Partial Module DomainTreeBuilder
             If obj.GStr_Resource = "Events" Then
             ElseIf obj.GStr_Resource = "Registrys" Then
             ElseIf obj.GStr_Resource = "Resources" And (obj.GStr_Tab = "Resources-Folders" Or obj.GStr_Tab = "Resources-Files") Then
-                objReporting.ListOfShares = obj.GFrm.ListOfShares
-                objReporting.ListOption = obj.GFrm.ListOption
-                objReporting.ListWhat = obj.GFrm.ListWhat
-                objReporting.Enumerate = obj.GFrm.Enumerate
-                objReporting.SubFolderLevel = obj.GFrm.SubFolderLevel
-                objReporting.HideIdenticalPermissions = obj.GFrm.HideIdenticalPermissions
+                objReporting.ListOfShares = obj.ParentForm.ListOfShares
+                objReporting.ListOption = obj.ParentForm.ListOption
+                objReporting.ListWhat = obj.ParentForm.ListWhat
+                objReporting.Enumerate = obj.ParentForm.Enumerate
+                objReporting.SubFolderLevel = obj.ParentForm.SubFolderLevel
+                objReporting.HideIdenticalPermissions = obj.ParentForm.HideIdenticalPermissions
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then objReporting.Gstr_TableTimeStamp = "Resource"
                 blnIsCmp = True
                 ' blnIsCmp is preset True so the grid is filled even without collecting; a
@@ -207,7 +207,7 @@ Partial Module DomainTreeBuilder
                 If ADConnectionManager.EnumerationMode = 1 Then
                     If enumMode = 0 Then
                         If obj.GStr_Tab <> "Domains-Trust" Then
-                            If Not obj.GFrm.IsCancelled Then
+                            If Not obj.ParentForm.IsCancelled Then
                                 If blnGo Then
                                     ADConnectionManager.SaveComputerListForADEntireDomainScan(strCustomDomain, obj.DbName(obj.GStr_Resource), MainModule.GObj_DataHandler.SingleSQLDbName(obj.GStr_Resource), bln_DCCheck, bln_ServerCheck, bln_WSCheck)
                                     enumMode = 1
@@ -233,7 +233,7 @@ Partial Module DomainTreeBuilder
                 ' A cancelled domain dialog with no saved server list for the domain removes that
                 ' domain's rows from every table of the tab, and its status row, so no partial
                 ' report remains.
-                If blnGo = False AndAlso obj.GFrm.IsCancelled Then
+                If blnGo = False AndAlso obj.ParentForm.IsCancelled Then
                     Dim strSqlCmd As String = String.Empty
                     If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then strSqlCmd = ADConnectionManager.GetSQLTablesName() & "MainDB"
                     If ADConnectionManager.EnumerationMode = 1 Then
@@ -269,32 +269,32 @@ Partial Module DomainTreeBuilder
 
             ' Unlocked before the grid fills so the form can repaint the new data.
             LockWindowUpdate(0)
-            obj.GFrm.BringToFront()
-            obj.GFrm.Refresh()
+            obj.ParentForm.BringToFront()
+            obj.ParentForm.Refresh()
             Application.DoEvents()
 
             ' The grid, query and database name are updated only when collection reports success;
             ' the report date is set in either case.
             If blnIsCmp Then
-                If sCaption = "Canceled" Then obj.GFrm.Tag = obj.GFrm.Tag & "C"
-                If sCaption = "Done" Then obj.GFrm.Tag = obj.GFrm.Tag & "D"
-                If objReporting.IsCustomized Then obj.GFrm.Tag = obj.GFrm.Tag & "V"
-                If objReporting.IsFiltered Then obj.GFrm.Tag = obj.GFrm.Tag & "F"
+                If sCaption = "Canceled" Then obj.ParentForm.Tag = obj.ParentForm.Tag & "C"
+                If sCaption = "Done" Then obj.ParentForm.Tag = obj.ParentForm.Tag & "D"
+                If objReporting.IsCustomized Then obj.ParentForm.Tag = obj.ParentForm.Tag & "V"
+                If objReporting.IsFiltered Then obj.ParentForm.Tag = obj.ParentForm.Tag & "F"
 
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     FillDGrid(obj.GGrid, objReporting.Query, obj.DbName("."), "", False, True)
                 ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                     FillDGridSQL(obj.GGrid, objReporting.Query, obj.SingleSQLDbName("."), "", False, True)
                 End If
-                obj.GFrm.ReportViewerSQLQuery = objReporting.Query
-                obj.GFrm.ReportDBName = MainModule.GObj_DataHandler.DbName(".")
-                obj.GFrm.ReportDate = ReportGenerated
+                obj.ParentForm.ReportViewerSQLQuery = objReporting.Query
+                obj.ParentForm.ReportDBName = MainModule.GObj_DataHandler.DbName(".")
+                obj.ParentForm.ReportDate = ReportGenerated
             End If
 
             objReporting.GObj_DataHandler = Nothing
             objReporting = Nothing
-            obj.GFrm.Enabled = True
-            obj.GFrm.ReportDate = ReportGenerated
+            obj.ParentForm.Enabled = True
+            obj.ParentForm.ReportDate = ReportGenerated
             If obj.GStr_Resource = "Events" Then obj.GStr_Host = sHost
             Cursor.Current = Cursors.Default
             SetStatus()

@@ -36,7 +36,7 @@ Partial Friend Class EnterpriseForm
                 ' Deleting first replaces any earlier schedule row for this report tab, so
                 ' applying a profile again leaves one row per tab. 128 is ADO's
                 ' adExecuteNoRecords, since the delete returns no rows.
-                obj_com.Execute("Delete from tblSchedules where [STab] = " & DomainTreeBuilder.Quotes(strSelectedReportTabName), , 128S)
+                obj_com.Execute("Delete from tblSchedules where [STab] = " & mGlob.Quotes(strSelectedReportTabName), , 128S)
                 DomainTreeBuilder.SetReportHostInputOption(strSelectedReportTabName, Nothing, True, pCheckedOption, pScanProfileName, pScanProfileUpdation)
 
                 ' "WHERE 1=2" opens an empty recordset that still carries the table's columns,
@@ -93,7 +93,7 @@ ApplyScanProfileToSelectedReports_Err:
 			
 			If pCurrentNode.Nodes(lngLoopCounter).text = "Domains-Trust" Then
 				
-				MsgBox("A Scan Profile cannot be applied to " & DomainTreeBuilder.Quotes(pCurrentNode.Nodes(lngLoopCounter).Text) & " report.", MsgBoxStyle.Information, "ARKWE")
+				MsgBox("A Scan Profile cannot be applied to " & mGlob.Quotes(pCurrentNode.Nodes(lngLoopCounter).Text) & " report.", MsgBoxStyle.Information, "ARKWE")
 				bolAllowed = False
 			End If
 		Next 
@@ -394,7 +394,7 @@ ApplyScanProfileToSelectedReports_Err:
 				bolRecordsetOpened = mGlob.OpenRecordSet(obj_rs, "Select * from tblDomainSummaryHostsList where 1=2", obj_com, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 			End If
 		ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-			bolConnected = DomainTreeBuilder.OpenDBConnectionEx(obj_com, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+			bolConnected = mGlob.OpenDBConnectionEx(obj_com, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
 			' On the SQL back end the table name is the tables prefix plus this resource name plus
 			' the table. On the local back end both parts stay empty.
 			strTableResName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
@@ -406,7 +406,7 @@ ApplyScanProfileToSelectedReports_Err:
 		If bolConnected Then
 			' This delete runs even if the recordset did not open. In that case the domain is left
 			' with no stored hosts.
-			obj_com.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTableResName & "tblDomainSummaryHostsList] where DomainName = " & DomainTreeBuilder.Quotes(pDomainName), , 128S)
+			obj_com.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTableResName & "tblDomainSummaryHostsList] where DomainName = " & mGlob.Quotes(pDomainName), , 128S)
 			If bolRecordsetOpened Then
 				' The Collection is 1-based and is emptied as it is written, so the caller's
 				' collection is empty afterwards.
@@ -420,13 +420,13 @@ ApplyScanProfileToSelectedReports_Err:
 				If ADConnectionManager.BackEndDatabase = 0 Then
 					mGlob.CloseRecordset(obj_rs, True)
 				Else
-					DomainTreeBuilder.CloseRecordsetEx(obj_rs)
+					mGlob.CloseRecordsetEx(obj_rs)
 				End If
 			End If
 			If ADConnectionManager.BackEndDatabase = 0 Then
 				mGlob.CloseConnection(obj_com)
 			Else
-				DomainTreeBuilder.CloseDBConnectionEx(obj_com)
+				mGlob.CloseDBConnectionEx(obj_com)
 			End If
 		End If
 	End Sub
@@ -452,7 +452,7 @@ ApplyScanProfileToSelectedReports_Err:
 				bolRecordsetOpened = mGlob.OpenRecordSet(obj_rs, "Select * from tblDomainSummaryHostsList where 1=2", obj_com, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
 			End If
 		ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-			bolConnected = DomainTreeBuilder.OpenDBConnectionEx(obj_com, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+			bolConnected = mGlob.OpenDBConnectionEx(obj_com, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
 			strTableResName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
 			If bolConnected Then
 				bolRecordsetOpened = mGlob.OpenRecordsetEx(obj_com, obj_rs, "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTableResName & "tblDomainSummaryHostsList] where 1=2")
@@ -460,7 +460,7 @@ ApplyScanProfileToSelectedReports_Err:
 		End If
 		
 		If bolConnected Then
-			obj_com.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTableResName & "tblDomainSummaryHostsList] where DomainName = " & DomainTreeBuilder.Quotes(pDomainName), , 128S)
+			obj_com.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTableResName & "tblDomainSummaryHostsList] where DomainName = " & mGlob.Quotes(pDomainName), , 128S)
 			If bolRecordsetOpened Then
 				' One row with an empty host name is written for each list entry, and the caller's
 				' list is emptied.
@@ -474,13 +474,13 @@ ApplyScanProfileToSelectedReports_Err:
 				If ADConnectionManager.BackEndDatabase = 0 Then
 					mGlob.CloseRecordset(obj_rs, True)
 				Else
-					DomainTreeBuilder.CloseRecordsetEx(obj_rs)
+					mGlob.CloseRecordsetEx(obj_rs)
 				End If
 			End If
 			If ADConnectionManager.BackEndDatabase = 0 Then
 				mGlob.CloseConnection(obj_com)
 			Else
-				DomainTreeBuilder.CloseDBConnectionEx(obj_com)
+				mGlob.CloseDBConnectionEx(obj_com)
 			End If
 		End If
 	End Sub

@@ -98,7 +98,7 @@ Partial Friend Class EnterpriseForm
 
                             ' If this exits, BackEndDatabase stays on the value set just above.
                             If DomainTreeBuilder.GetScanProfileType(strCurProfile, xsProfileType) = False Then
-                                MsgBox("Unable to retrive profile type for " & DomainTreeBuilder.Quotes(strCurProfile) & ". The profile cannot be applied.", MsgBoxStyle.Exclamation, "ARKWE")
+                                MsgBox("Unable to retrive profile type for " & mGlob.Quotes(strCurProfile) & ". The profile cannot be applied.", MsgBoxStyle.Exclamation, "ARKWE")
                                 Exit Sub
                             End If
                             ' This runs whatever the starting backend was. After copying the
@@ -141,7 +141,7 @@ Partial Friend Class EnterpriseForm
                                 End If
 
                                 If DomainTreeBuilder.GetScanProfileType(strCurProfile, xsProfileType) = False Then
-                                    MsgBox("Unable to retrive profile type for " & DomainTreeBuilder.Quotes(strCurProfile) & ". The profile cannot be applied.", MsgBoxStyle.Exclamation, "ARKWE")
+                                    MsgBox("Unable to retrive profile type for " & mGlob.Quotes(strCurProfile) & ". The profile cannot be applied.", MsgBoxStyle.Exclamation, "ARKWE")
                                     Exit Sub
                                 End If
                                 If SelectedBuiltinReportName = "Users and Groups" Or SelectedBuiltinReportName = "Domains" Then
@@ -177,7 +177,7 @@ Partial Friend Class EnterpriseForm
                                     ' Permission reports read the profile type without the backend
                                     ' switch used by the other branches.
                                     If DomainTreeBuilder.GetScanProfileType(strCurProfile, xsProfileType) = False Then
-                                        MsgBox("Unable to retrive profile type for " & DomainTreeBuilder.Quotes(strCurProfile) & ". The profile cannot be applied.", MsgBoxStyle.Exclamation, "ARKWE")
+                                        MsgBox("Unable to retrive profile type for " & mGlob.Quotes(strCurProfile) & ". The profile cannot be applied.", MsgBoxStyle.Exclamation, "ARKWE")
                                         Exit Sub
                                     End If
                                     Dim cllTmpDirectoryComputers As List(Of String)
@@ -252,7 +252,7 @@ Partial Friend Class EnterpriseForm
                                     'KW:18068 starts
                                     Dim xsProfileType As AppConstants.ScanProfileType2
                                     If DomainTreeBuilder.GetScanProfileType(strCurProfile, xsProfileType) = False Then
-                                        MsgBox("Unable to retrive profile type for " & DomainTreeBuilder.Quotes(strCurProfile) & ". The profile cannot be applied.", MsgBoxStyle.Exclamation, "ARKWE")
+                                        MsgBox("Unable to retrive profile type for " & mGlob.Quotes(strCurProfile) & ". The profile cannot be applied.", MsgBoxStyle.Exclamation, "ARKWE")
                                         Exit Sub
                                     End If
                                     Dim cllTmpDirectoryComputers As List(Of String)

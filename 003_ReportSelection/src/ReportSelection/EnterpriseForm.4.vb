@@ -31,7 +31,7 @@ Partial Friend Class EnterpriseForm
             objConnection = CreateObject("ADODB.Connection")
             blnSuccess = ARKWECommon.mGlob.OpenConnection(objConnection, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
         ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = 1 Then
-            blnSuccess = DomainTreeBuilder.OpenDBConnectionEx(objConnection, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            blnSuccess = mGlob.OpenDBConnectionEx(objConnection, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             strTableResName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
 
@@ -50,7 +50,7 @@ Partial Friend Class EnterpriseForm
                     ' 128 is the ADO adExecuteNoRecords option, so the delete builds no recordset.
                     ' strTableResName is only set for the SQL Server backend and stays empty on
                     ' Access.
-                    objConnection.Execute("Delete from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName & strTableResName & "tblSchedules] where [STab] = " & DomainTreeBuilder.Quotes(strReportName), , CShort(128))
+                    objConnection.Execute("Delete from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName & strTableResName & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName), , CShort(128))
                 End If
 
                 DomainTreeBuilder.SaveReportHostInputOption(strReportName, Nothing, True, hostInputOption, scanProfileName, profileType)
@@ -80,7 +80,7 @@ Partial Friend Class EnterpriseForm
                         If deleteTable = True Then
                             ' Blank names and the placeholder node "No Servers/Workstations found"
                             ' (compared case-insensitively) are never written.
-                            If Not (DomainTreeBuilder.ISEmpty(strServerName)) And Not (strServerName.ToLower = "No Servers/Workstations found".ToLower) Then
+                            If Not (mGlob.ISEmpty(strServerName)) And Not (strServerName.ToLower = "No Servers/Workstations found".ToLower) Then
                                 objRecordSet.AddNew()
                                 If fromSubScope Then
                                     objRecordSet("Src Name") = strServerName
@@ -108,7 +108,7 @@ Partial Friend Class EnterpriseForm
                     If ARKWECommon.ADConnectionManager.BackEndDatabase = 0 Then
                         ARKWECommon.mGlob.CloseRecordset(objRecordSet, True)
                     Else
-                        DomainTreeBuilder.CloseRecordsetEx(objRecordSet)
+                        mGlob.CloseRecordsetEx(objRecordSet)
                     End If
                 End If
 
@@ -116,7 +116,7 @@ Partial Friend Class EnterpriseForm
             If ARKWECommon.ADConnectionManager.BackEndDatabase = 0 Then    'Native
                 ARKWECommon.mGlob.CloseConnection(objConnection)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(objConnection)    'MSSql
+                mGlob.CloseDBConnectionEx(objConnection)    'MSSql
             End If
         End If
 
@@ -142,7 +142,7 @@ Partial Friend Class EnterpriseForm
             objConnection = CreateObject("ADODB.Connection")
             blnSuccess = ARKWECommon.mGlob.OpenConnection(objConnection, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
         ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = 1 Then
-            blnSuccess = DomainTreeBuilder.OpenDBConnectionEx(objConnection, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            blnSuccess = mGlob.OpenDBConnectionEx(objConnection, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             strTableResName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
 
@@ -152,7 +152,7 @@ Partial Friend Class EnterpriseForm
 
                 ' Runs for every report, so the table always ends up holding only the hosts passed
                 ' in this call.
-                objConnection.Execute("Delete from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName & strTableResName & "tblSchedules] where [STab] = " & DomainTreeBuilder.Quotes(strReportName), , CShort(128))
+                objConnection.Execute("Delete from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName & strTableResName & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName), , CShort(128))
                 DomainTreeBuilder.SaveReportHostInputOption(strReportName, Nothing, True, hostInputOption, scanProfileName, profileType)
 
                 If ARKWECommon.ADConnectionManager.BackEndDatabase = 0 Then
@@ -167,7 +167,7 @@ Partial Friend Class EnterpriseForm
                         Dim strReportSrc As String = vbNullString
                         strServerName = hostTree.Nodes(intLoop).Name
                         strReportSrc = Mid(strServerName, InStr(strServerName, "\") + 1)
-                        If Not (DomainTreeBuilder.ISEmpty(strServerName)) And Not (strServerName.ToLower = "No Servers/Workstations found".ToLower) Then
+                        If Not (mGlob.ISEmpty(strServerName)) And Not (strServerName.ToLower = "No Servers/Workstations found".ToLower) Then
                             objRecordSet.AddNew()
 
                             If fromSubScope Then ' if Entire Report is selected then we are giving the option for loading from subscope so this flag is used to decide whether to load the subScope or not
@@ -189,7 +189,7 @@ Partial Friend Class EnterpriseForm
                     If ARKWECommon.ADConnectionManager.BackEndDatabase = 0 Then
                         ARKWECommon.mGlob.CloseRecordset(objRecordSet, True)
                     Else
-                        DomainTreeBuilder.CloseRecordsetEx(objRecordSet)
+                        mGlob.CloseRecordsetEx(objRecordSet)
                     End If
                 End If
 
@@ -197,7 +197,7 @@ Partial Friend Class EnterpriseForm
             If ARKWECommon.ADConnectionManager.BackEndDatabase = 0 Then    'Native
                 ARKWECommon.mGlob.CloseConnection(objConnection)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(objConnection)    'MSSql
+                mGlob.CloseDBConnectionEx(objConnection)    'MSSql
             End If
         End If
 

@@ -328,14 +328,14 @@ Partial Friend Class EnterpriseForm
             objReportRS = CreateObject("ADODB.Connection")
             DoSelect = SELLETOCommon.mGlob.OpenConnection(objReportRS, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
         Else
-            DoSelect = DomainTreeBuilder.OpenDBConnectionEx(objReportRS, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            DoSelect = mGlob.OpenDBConnectionEx(objReportRS, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             sqlQueryResName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
 
         If DoSelect Then
 
             SqlQuery = "Select * from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & sqlQueryResName & "tblSchedules] where [STab] = " & _
-                       DomainTreeBuilder.Quotes(computerName)
+                       mGlob.Quotes(computerName)
 
             If SELLETOCommon.ADConnectionManager.BackEndDatabase = 0 Then
                 objDomainSelectOption = CreateObject("ADODB.Recordset")
@@ -360,9 +360,9 @@ Partial Friend Class EnterpriseForm
                             Else
                                 If SELLETOCommon.ADConnectionManager.BackEndDatabase = 0 Then
                                     objDomainRS = CreateObject("ADODB.Recordset")
-                                    blnIsDomainOpen = SELLETOCommon.mGlob.OpenRecordSet(objDomainRS, "Select DomainName, [Host Name] from tblDomainSummaryHostsList where DomainName = " & DomainTreeBuilder.Quotes(objDomainSelectOption("Src Name").value), objReportRS, SELLETOCommon.mGlob.CursorTypeEnum.adOpenForwardOnly, SELLETOCommon.mGlob.LockTypeEnum.adLockReadOnly, SELLETOCommon.mGlob.CursorLocationEnum.adUseClient)
+                                    blnIsDomainOpen = SELLETOCommon.mGlob.OpenRecordSet(objDomainRS, "Select DomainName, [Host Name] from tblDomainSummaryHostsList where DomainName = " & mGlob.Quotes(objDomainSelectOption("Src Name").value), objReportRS, SELLETOCommon.mGlob.CursorTypeEnum.adOpenForwardOnly, SELLETOCommon.mGlob.LockTypeEnum.adLockReadOnly, SELLETOCommon.mGlob.CursorLocationEnum.adUseClient)
                                 Else
-                                    blnIsDomainOpen = SELLETOCommon.mGlob.OpenRecordsetEx(objReportRS, objDomainRS, "Select DomainName, [Host Name] from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & sqlQueryResName & "tblDomainSummaryHostsList] where DomainName = " & DomainTreeBuilder.Quotes(objDomainSelectOption("Src Name").value))
+                                    blnIsDomainOpen = SELLETOCommon.mGlob.OpenRecordsetEx(objReportRS, objDomainRS, "Select DomainName, [Host Name] from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & sqlQueryResName & "tblDomainSummaryHostsList] where DomainName = " & mGlob.Quotes(objDomainSelectOption("Src Name").value))
                                 End If
 
                                 If blnIsDomainOpen Then
@@ -393,7 +393,7 @@ Partial Friend Class EnterpriseForm
                                     If SELLETOCommon.ADConnectionManager.BackEndDatabase = 0 Then
                                         SELLETOCommon.mGlob.CloseRecordset(objDomainRS, True)
                                     Else
-                                        DomainTreeBuilder.CloseRecordsetEx(objDomainRS)
+                                        mGlob.CloseRecordsetEx(objDomainRS)
                                     End If
 
                                 End If

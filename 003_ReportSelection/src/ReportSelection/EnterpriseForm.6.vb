@@ -35,19 +35,19 @@ Partial Friend Class EnterpriseForm
 
         ' Only Access uses a new ADODB connection with an unprefixed table. Every other backend
         ' goes through OpenDBConnectionEx and gets a table prefix.
-        If ADConnectionManager.BackEndDatabase = clsCommon.DatabaseTypes.Type_MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             objConnection = VB.CreateObject("ADODB.Connection")
             blnConnected = mGlob.OpenConnection(objConnection, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
         Else
-            blnConnected = DomainTreeBuilder.OpenDBConnectionEx(objConnection, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            blnConnected = mGlob.OpenDBConnectionEx(objConnection, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             strTablePrefix = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
 
         If blnConnected = True Then
             ' The table name is the SQL tables name, then the prefix (empty for Access), then
             ' tblSchedules.
-            strSQL = "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblSchedules] where [STab] = " & DomainTreeBuilder.Quotes(strScheduleTab)
-            If ADConnectionManager.BackEndDatabase = clsCommon.DatabaseTypes.Type_MSAccess Then
+            strSQL = "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblSchedules] where [STab] = " & mGlob.Quotes(strScheduleTab)
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objRecordset = VB.CreateObject("ADODB.Recordset")
                 blnRecordsetOpened = mGlob.OpenRecordSet(objRecordset, strSQL, objConnection, mGlob.CursorTypeEnum.adOpenDynamic, mGlob.LockTypeEnum.adLockPessimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
@@ -81,18 +81,18 @@ Partial Friend Class EnterpriseForm
                     End While
                 End If
 
-                If ADConnectionManager.BackEndDatabase = clsCommon.DatabaseTypes.Type_MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(objRecordset, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(objRecordset)
+                    mGlob.CloseRecordsetEx(objRecordset)
                 End If
 
             End If
             ' The connection is closed whenever it opened, even if the recordset did not.
-            If ADConnectionManager.BackEndDatabase = clsCommon.DatabaseTypes.Type_MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objConnection)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(objConnection)
+                mGlob.CloseDBConnectionEx(objConnection)
             End If
         End If
 
@@ -118,11 +118,11 @@ Partial Friend Class EnterpriseForm
         blnConnected = False
         blnRecordsetOpened = False
         strTablePrefix = String.Empty
-        If ADConnectionManager.BackEndDatabase = clsCommon.DatabaseTypes.Type_MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             objConnection = VB.CreateObject("ADODB.Connection")
             blnConnected = mGlob.OpenConnection(objConnection, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
-        ElseIf ADConnectionManager.BackEndDatabase = clsCommon.DatabaseTypes.Type_MSAccess2k7 Then
-            blnConnected = DomainTreeBuilder.OpenDBConnectionEx(objConnection, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+            blnConnected = mGlob.OpenDBConnectionEx(objConnection, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             strTablePrefix = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
 
@@ -134,13 +134,13 @@ Partial Friend Class EnterpriseForm
                 ' Existing rows for this report and object type are deleted first, so saving again
                 ' replaces the list instead of adding duplicates. 128 is adExecuteNoRecords, so no
                 ' recordset is built for the delete.
-                objConnection.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(strReportName) & " and [Enum Object Type] = " & DomainTreeBuilder.Quotes(strEnumObjectType), , 128S)
-                If ADConnectionManager.BackEndDatabase = clsCommon.DatabaseTypes.Type_MSAccess Then
+                objConnection.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(strReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strEnumObjectType), , 128S)
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     objRecordset = VB.CreateObject("ADODB.Recordset")
                     ' The 1=2 filter returns no rows. The recordset is opened only to get the
                     ' table's columns for AddNew.
                     blnRecordsetOpened = mGlob.OpenRecordSet(objRecordset, "Select * from tblHostsListForObjectEnum where 1=2", objConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = clsCommon.DatabaseTypes.Type_MSAccess2k7 Then
+                ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     blnRecordsetOpened = mGlob.OpenRecordsetEx(objConnection, objRecordset, "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblHostsListForObjectEnum] where 1=2")
                 End If
 
@@ -156,18 +156,18 @@ Partial Friend Class EnterpriseForm
                         ' Each host is written as its own row as soon as it is added.
                         objRecordset.Update()
                     Next
-                    If ADConnectionManager.BackEndDatabase = clsCommon.DatabaseTypes.Type_MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         mGlob.CloseRecordset(objRecordset, True)
                     Else
-                        DomainTreeBuilder.CloseRecordsetEx(objRecordset)
+                        mGlob.CloseRecordsetEx(objRecordset)
                     End If
 
                 End If
             Next
-            If ADConnectionManager.BackEndDatabase = clsCommon.DatabaseTypes.Type_MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objConnection)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(objConnection)
+                mGlob.CloseDBConnectionEx(objConnection)
             End If
             ' After the loop, strReportName holds the last report's name, or is empty when
             ' objReports has no nodes. Only that one name is passed on.
@@ -191,11 +191,11 @@ Partial Friend Class EnterpriseForm
         Dim strReportName As String
         Dim strHostName As String
 
-        If ADConnectionManager.BackEndDatabase = clsCommon.DatabaseTypes.Type_MSAccess Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             objConnection = VB.CreateObject("ADODB.Connection")
             blnConnected = mGlob.OpenConnection(objConnection, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
-        ElseIf ADConnectionManager.BackEndDatabase = clsCommon.DatabaseTypes.Type_MSAccess2k7 Then
-            blnConnected = DomainTreeBuilder.OpenDBConnectionEx(objConnection, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+            blnConnected = mGlob.OpenDBConnectionEx(objConnection, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             strTablePrefix = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
 
@@ -204,12 +204,12 @@ Partial Friend Class EnterpriseForm
             For intReportIndex = 0 To objReports.Nodes.Count - 1
                 strReportName = objReports.Nodes(intReportIndex).name
 
-                objConnection.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(strReportName) & " and [Enum Object Type] = " & DomainTreeBuilder.Quotes(strEnumObjectType), , 128S)
+                objConnection.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(strReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strEnumObjectType), , 128S)
 
-                If ADConnectionManager.BackEndDatabase = clsCommon.DatabaseTypes.Type_MSAccess Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     objRecordset = VB.CreateObject("ADODB.Recordset")
                     blnRecordsetOpened = mGlob.OpenRecordSet(objRecordset, "Select * from tblHostsListForObjectEnum where 1=2", objConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = clsCommon.DatabaseTypes.Type_MSAccess2k7 Then
+                ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     blnRecordsetOpened = mGlob.OpenRecordsetEx(objConnection, objRecordset, "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblHostsListForObjectEnum] where 1=2")
                 End If
 
@@ -224,18 +224,18 @@ Partial Friend Class EnterpriseForm
                         objRecordset("Enum Object Type") = strEnumObjectType
                         objRecordset.Update()
                     Next
-                    If ADConnectionManager.BackEndDatabase = clsCommon.DatabaseTypes.Type_MSAccess Then
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         mGlob.CloseRecordset(objRecordset, True)
                     Else
-                        DomainTreeBuilder.CloseRecordsetEx(objRecordset)
+                        mGlob.CloseRecordsetEx(objRecordset)
                     End If
 
                 End If
             Next
-            If ADConnectionManager.BackEndDatabase = clsCommon.DatabaseTypes.Type_MSAccess Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objConnection)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(objConnection)
+                mGlob.CloseDBConnectionEx(objConnection)
             End If
 
         End If

@@ -33,11 +33,11 @@ Partial Friend Class EnterpriseForm
             End If
         ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             If gobjReportInfo.IsSearchReport = False Then
-                blnReportsSuccess = DomainTreeBuilder.OpenDBConnectionEx(objCnReports, MainModule.GObj_DataHandler.SingleSQLDbName("Reports"))
+                blnReportsSuccess = mGlob.OpenDBConnectionEx(objCnReports, MainModule.GObj_DataHandler.SingleSQLDbName("Reports"))
                 strTablePrefix = MainModule.GObj_DataHandler.GetTableResName("Reports")
 
             Else
-                blnReportsSuccess = DomainTreeBuilder.OpenDBConnectionEx(objCnReports, MainModule.GObj_DataHandler.SingleSQLDbName("Power Search"))
+                blnReportsSuccess = mGlob.OpenDBConnectionEx(objCnReports, MainModule.GObj_DataHandler.SingleSQLDbName("Power Search"))
                 strTablePrefix = MainModule.GObj_DataHandler.GetTableResName("Power Search")
             End If
         End If
@@ -49,11 +49,11 @@ Partial Friend Class EnterpriseForm
                 ' so the stored list becomes the current selection. With no child nodes, the table
                 ' is left with no hosts for this tab. The value 128 is the ADO adExecuteNoRecords
                 ' option, so the delete builds no recordset.
-                objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(strTempReportName) & " and [Enum Object Type] = " & DomainTreeBuilder.Quotes(strSTab), , CShort(128))
+                objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(strTempReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strSTab), , CShort(128))
             Else
                 ' Search tasks are keyed by TaskName (the temporary report name), not by Report
                 ' Name. The rows added below still carry both values.
-                objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [TaskName] = " & DomainTreeBuilder.Quotes(gobjReportInfo.TempReportName) & " and [Enum Object Type] = " & DomainTreeBuilder.Quotes(strSTab), , CShort(128))
+                objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [TaskName] = " & mGlob.Quotes(gobjReportInfo.TempReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strSTab), , CShort(128))
             End If
 
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
@@ -88,14 +88,14 @@ Partial Friend Class EnterpriseForm
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(lngEOrsReports, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(lngEOrsReports)
+                    mGlob.CloseRecordsetEx(lngEOrsReports)
                 End If
             End If
 
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objCnReports)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(objCnReports)
+                mGlob.CloseDBConnectionEx(objCnReports)
             End If
 
             ' This runs whenever the connection opened, even if the insert recordset did not. It
@@ -123,11 +123,11 @@ Partial Friend Class EnterpriseForm
             End If
         ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             If gobjReportInfo.IsSearchReport = False Then
-                blnReportsSuccess = DomainTreeBuilder.OpenDBConnectionEx(objCnReports, MainModule.GObj_DataHandler.SingleSQLDbName("Reports"))
+                blnReportsSuccess = mGlob.OpenDBConnectionEx(objCnReports, MainModule.GObj_DataHandler.SingleSQLDbName("Reports"))
                 strTablePrefix = MainModule.GObj_DataHandler.GetTableResName("Reports")
 
             Else
-                blnReportsSuccess = DomainTreeBuilder.OpenDBConnectionEx(objCnReports, MainModule.GObj_DataHandler.SingleSQLDbName("Power Search"))
+                blnReportsSuccess = mGlob.OpenDBConnectionEx(objCnReports, MainModule.GObj_DataHandler.SingleSQLDbName("Power Search"))
                 strTablePrefix = MainModule.GObj_DataHandler.GetTableResName("Power Search")
             End If
         End If
@@ -140,9 +140,9 @@ Partial Friend Class EnterpriseForm
             If gobjReportInfo.IsSearchReport = False Then
                 ' As in SaveHostListForReport, the existing rows for this report or task and tab
                 ' are removed before the list is rewritten. An empty list therefore clears them.
-                objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(strTempReportName) & " and [Enum Object Type] = " & DomainTreeBuilder.Quotes(strSTab), , CShort(128))
+                objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(strTempReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strSTab), , CShort(128))
             Else
-                objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [TaskName] = " & DomainTreeBuilder.Quotes(gobjReportInfo.TempReportName) & " and [Enum Object Type] = " & DomainTreeBuilder.Quotes(strSTab), , CShort(128))
+                objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [TaskName] = " & mGlob.Quotes(gobjReportInfo.TempReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strSTab), , CShort(128))
             End If
 
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
@@ -171,13 +171,13 @@ Partial Friend Class EnterpriseForm
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(objEOrsReports, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(objEOrsReports)
+                    mGlob.CloseRecordsetEx(objEOrsReports)
                 End If
             End If
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objCnReports)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(objCnReports)
+                mGlob.CloseDBConnectionEx(objCnReports)
             End If
         End If
     End Sub
@@ -190,7 +190,7 @@ Partial Friend Class EnterpriseForm
         Dim strReportName As String
         Dim strTablePrefix As String = String.Empty
 
-        If DomainTreeBuilder.OpenDBConnectionEx(objCnReports, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo")) Then
+        If mGlob.OpenDBConnectionEx(objCnReports, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo")) Then
 
             strTablePrefix = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
             Dim strTempRlevel As String
@@ -201,7 +201,7 @@ Partial Friend Class EnterpriseForm
                     strReportName = .Name
 
                     '1. Delete the Existing record for Report Name
-                    objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblSchedules] where [STab] = " & DomainTreeBuilder.Quotes(strReportName), , CShort(128))
+                    objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName), , CShort(128))
 
                     '3. Save report setting for existing / newly created report
                     DomainTreeBuilder.SetReportHostInputOption(strReportName, Nothing, True, objEOrsHost, strHostName, lngPermScanOption)
@@ -233,8 +233,8 @@ Partial Friend Class EnterpriseForm
         End If
 
 CleanUp:
-        DomainTreeBuilder.CloseDBConnectionEx(objEOrsReports)
-        DomainTreeBuilder.CloseDBConnectionEx(objCnReports)
+        mGlob.CloseDBConnectionEx(objEOrsReports)
+        mGlob.CloseDBConnectionEx(objCnReports)
         Exit Sub
 
 ' Any error is logged and then jumps to CleanUp, so the remaining reports are not processed, but
@@ -265,14 +265,14 @@ ErrorHandler:
             objCnReports = CreateObject("ADODB.Connection")
             blnReportCnSuccess = mGlob.OpenConnection(objCnReports, MainModule.GObj_DataHandler.DbName("Power Search"))
         Else
-            blnReportCnSuccess = DomainTreeBuilder.OpenDBConnectionEx(objCnReports, MainModule.GObj_DataHandler.SingleSQLDbName("Power Search"))
+            blnReportCnSuccess = mGlob.OpenDBConnectionEx(objCnReports, MainModule.GObj_DataHandler.SingleSQLDbName("Power Search"))
             strTablePrefix = MainModule.GObj_DataHandler.GetTableResName("Power Search")
         End If
 
         If blnReportCnSuccess Then
             ' Saved hosts are always read from the Power Search database by TaskName, whatever the
             ' report type.
-            strQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblHostsListForObjectEnum] where [TaskName] = " & DomainTreeBuilder.Quotes(strReportName)
+            strQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblHostsListForObjectEnum] where [TaskName] = " & mGlob.Quotes(strReportName)
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objEOrsMasterList = CreateObject("ADODB.Recordset")
                 blnShowReportsRecordsets = mGlob.OpenRecordSet(objEOrsMasterList, strQuery, objCnReports, mGlob.CursorTypeEnum.adOpenDynamic, mGlob.LockTypeEnum.adLockPessimistic, mGlob.CursorLocationEnum.adUseClient)
@@ -316,14 +316,14 @@ ErrorHandler:
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(objEOrsMasterList, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(objEOrsMasterList)
+                    mGlob.CloseRecordsetEx(objEOrsMasterList)
                 End If
             End If
 
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(objCnReports)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(objCnReports)
+                mGlob.CloseDBConnectionEx(objCnReports)
             End If
         End If
 

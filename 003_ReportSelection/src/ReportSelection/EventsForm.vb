@@ -110,7 +110,7 @@ Partial Friend Class EventsForm
 
         Select Case item.Name
             Case "applyprofile"
-                result = DomainTreeBuilder.InvokeScanProfileMgr(AppConstants.DialogStyle.scmForEvents, _
+                result = DomainTreeBuilder.InvokeScanProfileMgr(AppConstants.DialogStyle.spDialogStyleApplyCancel, _
                 newscanprofiledata, Me.cboScanProfiles, Me.ScanProfileName, strScanProfileDescription)
                 ' Reapplies the profile when the dialog reports Apply or the manager returns True.
                 If newscanprofiledata = AppConstants.ProfileDialogResult.spDialogResultApply _
@@ -205,7 +205,7 @@ Partial Friend Class EventsForm
         ' "backup"), not by Tag. The System tab is named "systemex" while its Tag is "system".
         ' Picking a different tab raises SelectedIndexChanged, which runs tabMode_Click a second
         ' time.
-        If Not DomainTreeBuilder.ISEmpty(mstrScanProfileNameFromAP) Then
+        If Not mGlob.ISEmpty(mstrScanProfileNameFromAP) Then
             tabMode.SelectedTab = tabMode.TabPages(mstrScanProfileNameFromAP)
         End If
 

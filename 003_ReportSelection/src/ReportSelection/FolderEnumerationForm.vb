@@ -307,13 +307,13 @@ Friend Class FolderEnumerationForm
             If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 ' Host names are stored with a leading "\\", so the name is prefixed and compared
                 ' in upper case.
-                strSQL = "Select * from tblShares Where UCase([Host Name])=" & DomainTreeBuilder.Quotes("\\" & UCase(strComputerName))
+                strSQL = "Select * from tblShares Where UCase([Host Name])=" & mGlob.Quotes("\\" & UCase(strComputerName))
             ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-                strSQL = "Select * from [" & ADConnectionManager.GetSQLTablesName & "ResourcetblShares] Where UPPER([Host Name])=" & DomainTreeBuilder.Quotes("\\" & UCase(strComputerName))
+                strSQL = "Select * from [" & ADConnectionManager.GetSQLTablesName & "ResourcetblShares] Where UPPER([Host Name])=" & mGlob.Quotes("\\" & UCase(strComputerName))
             End If
             ' When no shares are stored for this host, the computer is scanned and its shares are
             ' written to the database. The query below then reads them back.
-            If DomainTreeBuilder.HasData(strSQL, CStr(IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Resources"), MainModule.GObj_DataHandler.SingleSQLDbName("Resources")))) = False Then
+            If mGlob.HasData(strSQL, CStr(IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, MainModule.GObj_DataHandler.DbName("Resources"), MainModule.GObj_DataHandler.SingleSQLDbName("Resources")))) = False Then
 
                 c_tree.Nodes.Clear()
                 Dim strdomain As String = String.Empty
@@ -329,10 +329,10 @@ Friend Class FolderEnumerationForm
                 objConn = CreateObject("ADODB.Connection")
                 objRSet = CreateObject("ADODB.Recordset")
                 ARKWECommon.mGlob.OpenConnection(objConn, MainModule.GObj_DataHandler.DbName("Resources"))
-                ARKWECommon.mGlob.OpenRecordSet(objRSet, "Select * from tblShares where [Host Name] = " & DomainTreeBuilder.Quotes("\\" & strComputerName) & " order by [Shares Name]", objConn, ARKWECommon.mGlob.CursorTypeEnum.adOpenDynamic, ARKWECommon.mGlob.LockTypeEnum.adLockPessimistic, ARKWECommon.mGlob.CursorLocationEnum.adUseClient)
+                ARKWECommon.mGlob.OpenRecordSet(objRSet, "Select * from tblShares where [Host Name] = " & mGlob.Quotes("\\" & strComputerName) & " order by [Shares Name]", objConn, ARKWECommon.mGlob.CursorTypeEnum.adOpenDynamic, ARKWECommon.mGlob.LockTypeEnum.adLockPessimistic, ARKWECommon.mGlob.CursorLocationEnum.adUseClient)
             ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-                If DomainTreeBuilder.OpenDBConnectionEx(objConn, MainModule.GObj_DataHandler.SingleSQLDbName("Resources")) = True Then
-                    ARKWECommon.mGlob.OpenRecordsetEx(objConn, objRSet, "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName & MainModule.GObj_DataHandler.GetTableResName("Resources") & "tblShares] where [Host Name] = " & DomainTreeBuilder.Quotes("\\" & strComputerName) & " order by [Shares Name]")
+                If mGlob.OpenDBConnectionEx(objConn, MainModule.GObj_DataHandler.SingleSQLDbName("Resources")) = True Then
+                    ARKWECommon.mGlob.OpenRecordsetEx(objConn, objRSet, "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName & MainModule.GObj_DataHandler.GetTableResName("Resources") & "tblShares] where [Host Name] = " & mGlob.Quotes("\\" & strComputerName) & " order by [Shares Name]")
                 End If
             End If
             tvwShares.Nodes.Clear()
@@ -349,8 +349,8 @@ Friend Class FolderEnumerationForm
                 ARKWECommon.mGlob.CloseRecordset(objRSet, True)
                 ARKWECommon.mGlob.CloseConnection(objConn)
             ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-                DomainTreeBuilder.CloseRecordsetEx(objRSet)
-                DomainTreeBuilder.CloseDBConnectionEx(objConn)
+                mGlob.CloseRecordsetEx(objRSet)
+                mGlob.CloseDBConnectionEx(objConn)
             End If
 
         Catch ex As Exception

@@ -49,13 +49,13 @@ Namespace ReportSelection
         Public iEnumerationMode As Integer = 0
 
         Public Function AskForRegister() As Boolean
-            Call frmAbout.ShowDialog()
+            Call AboutForm.ShowDialog()
             ' Setting the default form instance to Nothing makes the next access create a new
             ' form.
-            frmAbout = Nothing
+            AboutForm = Nothing
             ' The result is True when, after the dialog closes, the evaluation type is anything
             ' but None.
-            AskForRegister = gFennodexEvalType <> FENNODEXEvalType.None
+            AskForRegister = mGlob.gVssEvalType <> mGlob.VSSEvalType.VSSEvalTypeExpired
         End Function
         Public Function CheckRequiredDlls_tmp() As Boolean
             ' With Resume Next, a failed CreateObject does not stop the loop, so every ProgID is
@@ -469,7 +469,7 @@ L0:
 
             DomainTreeBuilder.TreeLastRefreshed = Now
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
-                Utilities.GetDomainList(CurrentPath("ARKMain.lst", True))
+                ARKWECommon.Utilities.GetDomainList(CurrentPath("ARKMain.lst", True))
             ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 If DomainTreeBuilder.IsValidDBInputs(ADConnectionManager.SQLServerName, IIf(ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthMode.WindowsAuth, True, False), ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword) Then
                     GObj_DataHandler.CheckSQLDBTables("DomainList")
@@ -480,7 +480,7 @@ L0:
                         'Failed to retrieve the SQL table info. So we are exiting
                         Exit Sub
                     End If
-                    Utilities.GetDomainList(CurrentPath("ARKMain.lst", True))
+                    ARKWECommon.Utilities.GetDomainList(CurrentPath("ARKMain.lst", True))
                 End If
             End If
             Call HasPrinter()
@@ -729,7 +729,7 @@ L0:
                     Exit Try
                 End If
                 ' Only the first selected row is used, because Exit Try leaves after one pass.
-                DRows = DataBaseDetails.Tables("Database Details").Select("[DATABASE]<>" + DomainTreeBuilder.Quotes(""))
+                DRows = DataBaseDetails.Tables("Database Details").Select("[DATABASE]<>" + mGlob.Quotes(""))
                 For Each DRow As DataRow In DRows
                     DBFile = DRow.Item("DATABASE").ToString
                     ' With Option Strict Off, the column text is converted to Boolean. Text other
@@ -765,7 +765,7 @@ L0:
                 If (DataBaseDetails.Tables.Count <= 0) Then
                     Exit Try
                 End If
-                Dim DRows As DataRow() = DataBaseDetails.Tables("Database Details").Select("[DATABASE]<>" + DomainTreeBuilder.Quotes(""))
+                Dim DRows As DataRow() = DataBaseDetails.Tables("Database Details").Select("[DATABASE]<>" + mGlob.Quotes(""))
                 For Each DRow As DataRow In DRows
                     DBFile = DRow.Item("DATABASE").ToString
                     ' A missing EnumMode column or non-numeric text throws. The function then
@@ -868,7 +868,7 @@ L0:
 
             DomainTreeBuilder.TreeLastRefreshed = Now
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
-                Utilities.GetDomainList(CurrentPath("ARKMain.lst", True))
+                ARKWECommon.Utilities.GetDomainList(CurrentPath("ARKMain.lst", True))
             ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 If DomainTreeBuilder.IsValidDBInputs(ADConnectionManager.SQLServerName, IIf(ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthMode.WindowsAuth, True, False), ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword) Then
                     GObj_DataHandler.CheckSQLDBTables("DomainList")
@@ -879,7 +879,7 @@ L0:
                         'Failed to retrieve the SQL table info. So we are exiting
                         Exit Sub
                     End If
-                    Utilities.GetDomainList(CurrentPath("ARKMain.lst", True))
+                    ARKWECommon.Utilities.GetDomainList(CurrentPath("ARKMain.lst", True))
                 End If
             End If
             Call HasPrinter()

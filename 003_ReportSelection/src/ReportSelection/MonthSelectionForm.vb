@@ -81,9 +81,9 @@ Partial Friend Class MonthSelectionForm
         ' Any error in this handler is passed to WriteToLog and the load stops there. Boxes not
         ' yet reached keep the ticked state set in the designer.
         On Error GoTo EH
-        ' When DomainTreeBuilder.ISEmpty reports the trimmed value empty, the Else branch ticks
+        ' When mGlob.ISEmpty reports the trimmed value empty, the Else branch ticks
         ' every month.
-        If Not DomainTreeBuilder.ISEmpty(Trim(m_TaskMonthsSel.m_varMonthsSel)) Then
+        If Not mGlob.ISEmpty(Trim(m_TaskMonthsSel.m_varMonthsSel)) Then
             MonthNames = DomainTreeBuilder.GetMonthNames()
             If Not IsNothing(MonthNames) Then
                 Dim i As Int16

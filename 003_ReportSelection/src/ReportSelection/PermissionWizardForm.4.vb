@@ -21,7 +21,7 @@ Partial Friend Class PermissionWizardForm
         Dim domainName As String
         ' Deletes every saved folder row for this report first, so the rows written below replace
         ' the earlier list instead of adding to it.
-        DomainTreeBuilder.Zap("tblSharedFoldersList", databasePath, "[ReportID] = " & DomainTreeBuilder.Quotes(reportId))
+        DomainTreeBuilder.Zap("tblSharedFoldersList", databasePath, "[ReportID] = " & mGlob.Quotes(reportId))
         cn = CreateObject("ADODB.Connection")
         If OpenConnection(cn, databasePath) Then
             rs = CreateObject("ADODB.Recordset")
@@ -128,13 +128,13 @@ L1:
                 ' Access and SQL back ends store status in differently named tables. The SQL name
                 ' takes the prefix from GetSQLTablesName.
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    query = "Select * from tblStatus where [Src] = " & DomainTreeBuilder.Quotes("\\" & serverName) & " " & " And [ReportName] = " & DomainTreeBuilder.Quotes(reportName)
+                    query = "Select * from tblStatus where [Src] = " & mGlob.Quotes("\\" & serverName) & " " & " And [ReportName] = " & mGlob.Quotes(reportName)
                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                    query = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "BRtblStatus] where [Src] = " & DomainTreeBuilder.Quotes("\\" & serverName) & " " & " And [ReportName] = " & DomainTreeBuilder.Quotes(reportName)
+                    query = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "BRtblStatus] where [Src] = " & mGlob.Quotes("\\" & serverName) & " " & " And [ReportName] = " & mGlob.Quotes(reportName)
                 End If
                 ' Returns True at the first server with no status row for this report. An empty
                 ' node, or a BackEndDatabase other than 0 or 1, gives False or an empty query.
-                If Not DomainTreeBuilder.HasData(query, databasePath) Then
+                If Not mGlob.HasData(query, databasePath) Then
                     isMissing = True
                     Exit Do
                 End If
@@ -192,7 +192,7 @@ L1:
         If chkLocalGroup.CheckState = CheckState.Checked Then
             accountTypes = accountTypes & "'" & chkLocalGroup.Text & "',"
         End If
-        If Not DomainTreeBuilder.ISEmpty(accountTypes) Then
+        If Not mGlob.ISEmpty(accountTypes) Then
             ' Removes the trailing comma, for example "'User','X'," becomes "'User','X'".
             accountTypes = Strings.Left(accountTypes, Len(accountTypes) - 1)
         End If
@@ -312,7 +312,7 @@ L1:
                     End If
                     ' Each server is quoted with the "\\" prefix to match how [Server Name] is
                     ' stored in tblShares.
-                    serverFilter = serverFilter & DomainTreeBuilder.Quotes("\\" & serverName) & ","
+                    serverFilter = serverFilter & mGlob.Quotes("\\" & serverName) & ","
                     childNode = childNode.NextNode
                 Loop
             End If

@@ -28,7 +28,7 @@ Partial Friend Class PermissionWizardForm
                     If InStr(strMachineName, "\") <> 0 Then
                         strMachineName = Mid(strMachineName, InStr(strMachineName, "\") + 1)
                     End If
-                    strAdditionalCondn = strAdditionalCondn & DomainTreeBuilder.Quotes("\\" & strMachineName) & ","
+                    strAdditionalCondn = strAdditionalCondn & mGlob.Quotes("\\" & strMachineName) & ","
                 Next
             End If
         End If
@@ -57,15 +57,15 @@ Partial Friend Class PermissionWizardForm
                     SELLETOCommon.mGlob.CloseConnection(objCon)
                 End If
             ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-                If DomainTreeBuilder.OpenDBConnectionEx(objCon, sADODBDatabasepath) = True Then
+                If mGlob.OpenDBConnectionEx(objCon, sADODBDatabasepath) = True Then
                     If SELLETOCommon.mGlob.OpenRecordsetEx(objCon, objRecset, "Select * from [" & ADConnectionManager.GetSQLTablesName() & "EnumerationtblShares] where [Server Name] in " & strAdditionalCondn) Then
                         Do While Not objRecset.EOF
                             AddFolderToList(lvwFolders, objRecset("Share Path").Value, FolderSelections, objRecset("DomainName").value)
                             objRecset.MoveNext()
                         Loop
-                        DomainTreeBuilder.CloseRecordsetEx(objRecset)
+                        mGlob.CloseRecordsetEx(objRecset)
                     End If
-                    DomainTreeBuilder.CloseDBConnectionEx(objCon)
+                    mGlob.CloseDBConnectionEx(objCon)
                 End If
             End If
         End If
@@ -178,22 +178,22 @@ Partial Friend Class PermissionWizardForm
         On Error Resume Next
         Dim strQuery As String = String.Empty
         If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
-            If DomainTreeBuilder.ISEmpty(strFilter) Then
+            If mGlob.ISEmpty(strFilter) Then
                 ' Without a filter there is no ORDER BY, so row order is whatever the database
                 ' returns.
-                strQuery = "Select [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name] = " & DomainTreeBuilder.Quotes("\\" & strServerName)
+                strQuery = "Select [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name] = " & mGlob.Quotes("\\" & strServerName)
             Else
                 ' strFilter is inserted as-is into IN (...). It must already be a comma-separated
                 ' list of quoted account types, such as 'User','Local Group'.
-                strQuery = "Select [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name] = " & DomainTreeBuilder.Quotes("\\" & strServerName) & " And [Account Type] in (" & strFilter & ") order by [Account Name]"
+                strQuery = "Select [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name] = " & mGlob.Quotes("\\" & strServerName) & " And [Account Type] in (" & strFilter & ") order by [Account Name]"
             End If
         ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-            If DomainTreeBuilder.ISEmpty(strFilter) Then
+            If mGlob.ISEmpty(strFilter) Then
                 ' The SQL Server query names the database in a three-part name, because the
                 ' connection below is opened with an empty database argument.
-                strQuery = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & "EnumerationtblAllAccounts] where [Server Name] = " & DomainTreeBuilder.Quotes("\\" & strServerName)
+                strQuery = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & "EnumerationtblAllAccounts] where [Server Name] = " & mGlob.Quotes("\\" & strServerName)
             Else
-                strQuery = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & "EnumerationtblAllAccounts] where [Server Name] = " & DomainTreeBuilder.Quotes("\\" & strServerName) & " And [Account Type] in (" & strFilter & ") order by [Account Name]"
+                strQuery = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & "EnumerationtblAllAccounts] where [Server Name] = " & mGlob.Quotes("\\" & strServerName) & " And [Account Type] in (" & strFilter & ") order by [Account Name]"
             End If
         End If
 
@@ -335,7 +335,7 @@ Partial Friend Class PermissionWizardForm
                         End If
                         ' A server without a status row for this report needs enumeration. The
                         ' function returns True if any server lacks a row.
-                        If (DomainTreeBuilder.HasData("Select * from [" & ADConnectionManager.GetSQLTablesName() & strTAbleName & "tblStatus" & "] where [Src] = " & DomainTreeBuilder.Quotes("\\" & servername) & "  And [ReportName] = " & DomainTreeBuilder.Quotes(strTmp_ReportName), sADODBDatabasepath) = False) Then
+                        If (mGlob.HasData("Select * from [" & ADConnectionManager.GetSQLTablesName() & strTAbleName & "tblStatus" & "] where [Src] = " & mGlob.Quotes("\\" & servername) & "  And [ReportName] = " & mGlob.Quotes(strTmp_ReportName), sADODBDatabasepath) = False) Then
                             CheckServersNeedingEnumeration = True
                             If Not String.IsNullOrEmpty(servername) Then
                                 ' listdelServers belongs to the caller and is added to, never
@@ -411,7 +411,7 @@ Partial Friend Class PermissionWizardForm
         If (chkLocalGroup.CheckState = System.Windows.Forms.CheckState.Checked) Then
             strAccType = strAccType & "'" & chkLocalGroup.Text & "',"
         End If
-        If (DomainTreeBuilder.ISEmpty(strAccType) = False) Then
+        If (mGlob.ISEmpty(strAccType) = False) Then
             strAccType = Microsoft.VisualBasic.Left(strAccType, Len(strAccType) - 1)
         End If
         UpdateRemoveButtonStates()
@@ -429,12 +429,12 @@ Partial Friend Class PermissionWizardForm
         Next strServerNameorServername
 
         ' Removes the trailing comma: "'\\A','\\B'," becomes "'\\A','\\B'".
-        If DomainTreeBuilder.ISEmpty(strtmp_Servernames) = False Then
+        If mGlob.ISEmpty(strtmp_Servernames) = False Then
             strtmp_Servernames = Microsoft.VisualBasic.Left(strtmp_Servernames, Len(strtmp_Servernames) - 1)
         End If
 
         If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
-            If DomainTreeBuilder.ISEmpty(strFilter) Then
+            If mGlob.ISEmpty(strFilter) Then
                 ' DISTINCT gives one row per account, type and server, even when several servers
                 ' are listed together.
                 strQuery = "Select distinct [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name] in ( " & strtmp_Servernames & ")"
@@ -442,7 +442,7 @@ Partial Friend Class PermissionWizardForm
                 strQuery = "Select distinct [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name] in (" & strtmp_Servernames & ")  And [Account Type] in (" & strFilter & ") order by [Account Name]"
             End If
         ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-            If DomainTreeBuilder.ISEmpty(strFilter) Then
+            If mGlob.ISEmpty(strFilter) Then
                 strQuery = "Select distinct [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & "EnumerationtblAllAccounts] where [Server Name] in ( " & strtmp_Servernames & ")"
             Else
                 strQuery = "Select distinct [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & "EnumerationtblAllAccounts] where [Server Name] in (" & strtmp_Servernames & ")  And [Account Type] in (" & strFilter & ") order by [Account Name]"

@@ -30,7 +30,7 @@ Partial Friend Class PermissionWizardForm
                 lvwSelectedAccounts.Items.Add(LCase(strSelAccName), strSelAccName, "")
                 SearchTextBox.Text = String.Empty
             Else
-                MessageBox.Show(DomainTreeBuilder.Quotes(strSelAccName) & " already exists in the list.", "ARKWE", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                MessageBox.Show(mGlob.Quotes(strSelAccName) & " already exists in the list.", "ARKWE", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
         Else
             MessageBox.Show("Enter a valid account name in Domain Name\Account Name format.", "ARKWE", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -227,8 +227,8 @@ Partial Friend Class PermissionWizardForm
 
         ' Existing rows for this ReportID are deleted first, so saving again replaces the report's
         ' folder list rather than adding duplicates.
-        DomainTreeBuilder.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "BRtblSharedFoldersList]", strFilePath, "[ReportID] = " & DomainTreeBuilder.Quotes(lngReportID))
-        If (DomainTreeBuilder.OpenDBConnectionEx(objAdodbConnection, strFilePath) = True) Then
+        DomainTreeBuilder.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "BRtblSharedFoldersList]", strFilePath, "[ReportID] = " & mGlob.Quotes(lngReportID))
+        If (mGlob.OpenDBConnectionEx(objAdodbConnection, strFilePath) = True) Then
             ' The "where 1=2" filter opens an empty recordset that still has the table's columns,
             ' which is all AddNew needs.
             If (mGlob.OpenRecordsetEx(objAdodbConnection, objAdodbRecordSet, "Select * from [" & ADConnectionManager.GetSQLTablesName() & "BRtblSharedFoldersList] where 1=2")) Then
@@ -259,9 +259,9 @@ Partial Friend Class PermissionWizardForm
                         objAdodbRecordSet.Update()
                     End If
                 Next lngCounter
-                DomainTreeBuilder.CloseRecordsetEx(objAdodbRecordSet)
+                mGlob.CloseRecordsetEx(objAdodbRecordSet)
             End If
-            DomainTreeBuilder.CloseDBConnectionEx(objAdodbConnection)
+            mGlob.CloseDBConnectionEx(objAdodbConnection)
         End If
     End Sub
     Private Sub NoOpClickHandler(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)

@@ -27,9 +27,9 @@ Partial Friend Class PermissionWizardForm
         If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             ' Server names are matched with a leading double backslash, so the store must hold
             ' them in that form: "SRV01" is looked up as "\\SRV01".
-            strSQLAllDCAccounts = "Select [Account Name],[Account Type],[Server Name] from [tblDCAllAccounts] where [Server Name] = " & DomainTreeBuilder.Quotes("\\" & strServerName)
+            strSQLAllDCAccounts = "Select [Account Name],[Account Type],[Server Name] from [tblDCAllAccounts] where [Server Name] = " & mGlob.Quotes("\\" & strServerName)
         ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-            strSQLAllDCAccounts = "Select [Account Name],[Account Type],[Server Name] from [" & ADConnectionManager.GetSQLTablesName() & strDBName & "].dbo.[EnumerationtblDCAllAccounts] where [Server Name] = " & DomainTreeBuilder.Quotes("\\" & strServerName)
+            strSQLAllDCAccounts = "Select [Account Name],[Account Type],[Server Name] from [" & ADConnectionManager.GetSQLTablesName() & strDBName & "].dbo.[EnumerationtblDCAllAccounts] where [Server Name] = " & mGlob.Quotes("\\" & strServerName)
         End If
 
         If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
@@ -71,7 +71,7 @@ Partial Friend Class PermissionWizardForm
         ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             'Open the connection to the database
             'And Retrieve the data from the table tblDCAllAccounts in the RecordSet
-            If DomainTreeBuilder.OpenDBConnectionEx(cnAllDCAccounts, strDBName) Then
+            If mGlob.OpenDBConnectionEx(cnAllDCAccounts, strDBName) Then
                 If mGlob.OpenRecordsetEx(cnAllDCAccounts, rsAllDCAccounts, strSQLAllDCAccounts) Then
                     While Not rsAllDCAccounts.EOF
                         If _cancelRequested Then Exit While
@@ -88,7 +88,7 @@ Partial Friend Class PermissionWizardForm
                 End If
 
                 ' On this path the close runs only when the connection opened.
-                DomainTreeBuilder.CloseDBConnectionEx(cnAllDCAccounts)
+                mGlob.CloseDBConnectionEx(cnAllDCAccounts)
             End If
         End If
     End Sub
@@ -134,9 +134,9 @@ Partial Friend Class PermissionWizardForm
         rsAllWksAccounts = Nothing
 
         If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
-            strSQLAllWksAccounts = "Select [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name]= " & DomainTreeBuilder.Quotes("\\" & ServerName)
+            strSQLAllWksAccounts = "Select [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name]= " & mGlob.Quotes("\\" & ServerName)
         ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-            strSQLAllWksAccounts = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & ADConnectionManager.GetSQLTablesName() & "EnumerationtblAllAccounts] where [Server Name]= " & DomainTreeBuilder.Quotes("\\" & ServerName)
+            strSQLAllWksAccounts = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & ADConnectionManager.GetSQLTablesName() & "EnumerationtblAllAccounts] where [Server Name]= " & mGlob.Quotes("\\" & ServerName)
         End If
 
         If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
@@ -165,7 +165,7 @@ Partial Friend Class PermissionWizardForm
         ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             'Open the connection to the database
             'And Retrieve the data from the table tblAllAccounts in the RecordSet
-            If DomainTreeBuilder.OpenDBConnectionEx(cnAllWksAccounts, strDBName) Then
+            If mGlob.OpenDBConnectionEx(cnAllWksAccounts, strDBName) Then
                 If mGlob.OpenRecordsetEx(cnAllWksAccounts, rsAllWksAccounts, strSQLAllWksAccounts) Then
                     While Not rsAllWksAccounts.EOF
                         If _cancelRequested Then Exit While
@@ -181,7 +181,7 @@ Partial Friend Class PermissionWizardForm
                     End While
                 End If
 
-                DomainTreeBuilder.CloseDBConnectionEx(cnAllWksAccounts)
+                mGlob.CloseDBConnectionEx(cnAllWksAccounts)
             End If
         End If
     End Sub

@@ -128,7 +128,7 @@ Friend Class PoliciesForm
         Dim s_strStatus As String = ""
         Select Case mnuToolStripMenuItem.Name
             Case "applyprofile"
-                cancel = DomainTreeBuilder.InvokeScanProfileMgr(DialogStyle.GRole, resultbutton, Me.cboScanProfiles, Me.ScanProfileName, s_strComputer)
+                cancel = DomainTreeBuilder.InvokeScanProfileMgr(DialogStyle.spDialogStyleApplyCancel, resultbutton, Me.cboScanProfiles, Me.ScanProfileName, s_strComputer)
                 ' The profile is applied when the dialog reports Apply or the call returns True.
                 ' Both sides are always evaluated.
                 If resultbutton = ProfileDialogResult.spDialogResultApply Or cancel = True Then

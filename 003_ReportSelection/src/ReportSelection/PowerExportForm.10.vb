@@ -42,7 +42,7 @@ Partial Friend Class PowerExportForm
             Cn = CreateObject("ADODB.Connection")
             OpenDBConnection = SELLETOCommon.mGlob.OpenConnection(Cn, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
         ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-            OpenDBConnection = DomainTreeBuilder.OpenDBConnectionEx(Cn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            OpenDBConnection = mGlob.OpenDBConnectionEx(Cn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             sTableResName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
 
@@ -72,14 +72,14 @@ Partial Friend Class PowerExportForm
                 If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     SELLETOCommon.mGlob.CloseRecordset(Rs, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(Rs)
+                    mGlob.CloseRecordsetEx(Rs)
                 End If
             End If
 
             If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 SELLETOCommon.mGlob.CloseConnection(Cn)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(Cn)
+                mGlob.CloseDBConnectionEx(Cn)
             End If
         End If
     End Sub
@@ -219,7 +219,7 @@ Partial Friend Class PowerExportForm
             .ColumnCount = 0
             .ColumnCount = 1
             ' An empty header picks the default for the grid kind; any given header wins.
-            If DomainTreeBuilder.ISEmpty(headerText) Then
+            If mGlob.ISEmpty(headerText) Then
                 If isDomainGrid Then
                     .Columns(0).HeaderText = "DomainName"
                 Else
@@ -255,7 +255,7 @@ Partial Friend Class PowerExportForm
         If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             Cn = CreateObject("ADODB.Connection")
             ' Quotes turns the tab name into a quoted SQL literal for the STab filter.
-            Query = "Select * from tblSchedules where [STab] = " & DomainTreeBuilder.Quotes(displaytabname)
+            Query = "Select * from tblSchedules where [STab] = " & mGlob.Quotes(displaytabname)
             oRetVal = SELLETOCommon.mGlob.OpenConnection(Cn, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
             If oRetVal = True Then
                 Rs = CreateObject("ADODB.Recordset")
@@ -266,8 +266,8 @@ Partial Friend Class PowerExportForm
 
             ProductVerName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
 
-            oRetVal = DomainTreeBuilder.OpenDBConnectionEx(Cn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
-            Query = "Select * from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName & ProductVerName & "tblSchedules] where [STab] = " & DomainTreeBuilder.Quotes(displaytabname)
+            oRetVal = mGlob.OpenDBConnectionEx(Cn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            Query = "Select * from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName & ProductVerName & "tblSchedules] where [STab] = " & mGlob.Quotes(displaytabname)
             If oRetVal = True Then
                 openrs = SELLETOCommon.mGlob.OpenRecordsetEx(Cn, Rs, Query)
             End If
@@ -300,14 +300,14 @@ Partial Friend Class PowerExportForm
                 If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     SELLETOCommon.mGlob.CloseRecordset(Rs, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(Rs)
+                    mGlob.CloseRecordsetEx(Rs)
                 End If
             End If
 
             If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 SELLETOCommon.mGlob.CloseConnection(Cn)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(Cn)
+                mGlob.CloseDBConnectionEx(Cn)
             End If
         End If
 
@@ -398,7 +398,7 @@ ErrorHandler:
         If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             Cn = CreateObject("ADODB.Connection")
 
-            Query = "Select * from tblSchedules where [STab] = " & DomainTreeBuilder.Quotes(displaytabname)
+            Query = "Select * from tblSchedules where [STab] = " & mGlob.Quotes(displaytabname)
             oRetVal = SELLETOCommon.mGlob.OpenConnection(Cn, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
 
             If oRetVal Then
@@ -409,11 +409,11 @@ ErrorHandler:
             Dim ProductVerName As String
             ProductVerName = ""
 
-            oRetVal = DomainTreeBuilder.OpenDBConnectionEx(Cn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            oRetVal = mGlob.OpenDBConnectionEx(Cn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
 
             ProductVerName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
 
-            Query = "Select * from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName & ProductVerName & "tblSchedules] where [STab] = " & DomainTreeBuilder.Quotes(displaytabname)
+            Query = "Select * from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName & ProductVerName & "tblSchedules] where [STab] = " & mGlob.Quotes(displaytabname)
             If oRetVal Then
                 openrs = SELLETOCommon.mGlob.OpenRecordsetEx(Cn, Rs, Query)
             End If
@@ -439,14 +439,14 @@ ErrorHandler:
                 If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     SELLETOCommon.mGlob.CloseRecordset(Rs, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(Rs)
+                    mGlob.CloseRecordsetEx(Rs)
                 End If
             End If
 
             If SELLETOCommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 SELLETOCommon.mGlob.CloseConnection(Cn)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(Cn)
+                mGlob.CloseDBConnectionEx(Cn)
             End If
         End If
 

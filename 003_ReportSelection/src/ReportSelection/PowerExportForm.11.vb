@@ -251,7 +251,7 @@ Namespace ReportSelection
                 objConn = CreateObject("ADODB.Connection")
                 blnConnected = mGlob.OpenConnection(objConn, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                blnConnected = DomainTreeBuilder.OpenDBConnectionEx(objConn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+                blnConnected = mGlob.OpenDBConnectionEx(objConn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
                 TableStr = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
             End If
 
@@ -275,8 +275,8 @@ Namespace ReportSelection
                     'select criteria of all selected reports
                     If repID < 300 Then
                         MainModule.GObj_DataHandler.GStr_Tab = "Reports-" & RepName
-                        strSql = "Select * from [" & ADConnectionManager.GetSQLTablesName() & TableStr & "tblCriteria1] where [ReportID] = " & DomainTreeBuilder.Quotes(RepName)
-                        bCriteria1Valid = DomainTreeBuilder.HasData(strSql, IIf(ADConnectionManager.BackEndDatabase = 0, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"), MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo")))
+                        strSql = "Select * from [" & ADConnectionManager.GetSQLTablesName() & TableStr & "tblCriteria1] where [ReportID] = " & mGlob.Quotes(RepName)
+                        bCriteria1Valid = mGlob.HasData(strSql, IIf(ADConnectionManager.BackEndDatabase = 0, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"), MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo")))
                         ' allnull is True when tblCriteria1 has no rows for this report. Defaults
                         ' from the Reports object are then used instead of stored settings.
                         allnull = Not bCriteria1Valid
@@ -322,7 +322,7 @@ Namespace ReportSelection
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     mGlob.CloseConnection(objConn)
                 Else
-                    DomainTreeBuilder.CloseDBConnectionEx(objConn)
+                    mGlob.CloseDBConnectionEx(objConn)
                 End If
 
                 objRep = Nothing
@@ -364,17 +364,17 @@ Namespace ReportSelection
                 End If
                 ' The third argument 128 is the ADO adExecuteNoRecords option, so no recordset is
                 ' built for the delete or insert statements in this method.
-                cConnectionObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria1] where [ReportID] = " & DomainTreeBuilder.Quotes(cReportName), , 128S)
-                cConnectionObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria2] where [ReportID] = " & DomainTreeBuilder.Quotes(cReportName), , 128S)
+                cConnectionObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria1] where [ReportID] = " & mGlob.Quotes(cReportName), , 128S)
+                cConnectionObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria2] where [ReportID] = " & mGlob.Quotes(cReportName), , 128S)
             End If
-            Dim sqlCrit1 As String = "Select [Criteria1] from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria1] where ReportID = " & DomainTreeBuilder.Quotes(cReportName)
+            Dim sqlCrit1 As String = "Select [Criteria1] from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria1] where ReportID = " & mGlob.Quotes(cReportName)
             Dim cDb As String = IIf(ADConnectionManager.BackEndDatabase = 0, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"), MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
 
             ' Rows are inserted only when none exist for the report. After the deletes above this
             ' is always the case; on the first save it stops a second copy of existing rows.
-            If Not DomainTreeBuilder.HasData(sqlCrit1, cDb) Then
+            If Not mGlob.HasData(sqlCrit1, cDb) Then
                 For intKeyPos = 0 To intLower2
-                    cConnectionObj.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria1] ([ReportID], [Criteria1]) values(" & DomainTreeBuilder.Quotes(cReportName) & "," & DomainTreeBuilder.Quotes(cReportCriteria1(intKeyPos)) & ")", , 128S)
+                    cConnectionObj.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria1] ([ReportID], [Criteria1]) values(" & mGlob.Quotes(cReportName) & "," & mGlob.Quotes(cReportCriteria1(intKeyPos)) & ")", , 128S)
                 Next
             End If
 
@@ -384,13 +384,13 @@ Namespace ReportSelection
                 ' left untouched.
                 If (cReportCriteria2(0) <> "") Then
 
-                    Dim sqlCrit2 As String = "Select [Criteria2] from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria2] where ReportID = " & DomainTreeBuilder.Quotes(cReportName)
+                    Dim sqlCrit2 As String = "Select [Criteria2] from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria2] where ReportID = " & mGlob.Quotes(cReportName)
                     cDb = IIf(ADConnectionManager.BackEndDatabase = 0, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"), MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
 
-                    If Not DomainTreeBuilder.HasData(sqlCrit2, cDb) Then
+                    If Not mGlob.HasData(sqlCrit2, cDb) Then
 
                         For intKeyPos = 0 To intUpper2
-                            cConnectionObj.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria2] ([ReportID],[Criteria2]) values(" & DomainTreeBuilder.Quotes(cReportName) & "," & DomainTreeBuilder.Quotes(cReportCriteria2(intKeyPos)) & ")", , 128S)
+                            cConnectionObj.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria2] ([ReportID],[Criteria2]) values(" & mGlob.Quotes(cReportName) & "," & mGlob.Quotes(cReportCriteria2(intKeyPos)) & ")", , 128S)
                         Next
                     End If
                 End If
@@ -398,7 +398,7 @@ Namespace ReportSelection
 
             If (IsNothing(cCustomListCriteria2Arr) = False) Then
                 If (cCustomListCriteria2Arr(0) <> "") Then
-                    cConnectionObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tbltCustomList] where ReportID = " & DomainTreeBuilder.Quotes(cReportName), , 128S)
+                    cConnectionObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tbltCustomList] where ReportID = " & mGlob.Quotes(cReportName), , 128S)
 
                     For intKeyPos = 0 To UBound(cCustomListCriteria2Arr)
                         ' Each custom list entry is "text|tag", split at the first pipe into
@@ -407,7 +407,7 @@ Namespace ReportSelection
                         str2 = Mid(cCustomListCriteria2Arr(intKeyPos), 1, intPipePos - 1)
                         Dim strNodeTag As String
                         strNodeTag = Mid(cCustomListCriteria2Arr(intKeyPos), intPipePos + 1)
-                        cConnectionObj.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & cTable & "tbltCustomList] ([ReportID],[NodeText],[NodeTag]) values(" & DomainTreeBuilder.Quotes(cReportName) & "," & DomainTreeBuilder.Quotes(str2) & "," & DomainTreeBuilder.Quotes(strNodeTag) & " )", , 128S)
+                        cConnectionObj.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & cTable & "tbltCustomList] ([ReportID],[NodeText],[NodeTag]) values(" & mGlob.Quotes(cReportName) & "," & mGlob.Quotes(str2) & "," & mGlob.Quotes(strNodeTag) & " )", , 128S)
                     Next
 
                 End If

@@ -32,10 +32,10 @@ Partial Friend Class PowerExportForm
         Dim bIsOpen As Boolean = False
         Dim strDbType As String = String.Empty
         ' Any other back end leaves bIsOpen False, so nothing is read or written.
-        If ADConnectionManager.BackEndDatabase = vws.Access Then
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             DBCon = CreateObject("ADODB.Connection")
             bIsOpen = OpenConnection(DBCon, GObj_DataHandler.DbName("TempScheduleInfo"))
-        ElseIf ADConnectionManager.BackEndDatabase = vws.SQLServer Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             bIsOpen = OpenDBConnectionEx(DBCon, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             ' The table-name prefix is set only for SQL Server; with Access it stays empty, so the
             ' same SQL text is built for both.
@@ -48,12 +48,12 @@ Partial Friend Class PowerExportForm
         Dim slctdaddress As String = String.Empty
         If bIsOpen = True Then
 
-            If ADConnectionManager.BackEndDatabase = vws.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 oRs = CreateObject("ADODB.Recordset")
                 ' "where 1=2" returns no rows but carries the table's columns, so the recordset
                 ' serves only as a target for AddNew.
                 recset = OpenRecordSet(oRs, "Select * from tblScheduledReports where 1=2", DBCon, mGlob.CursorTypeEnum.adOpenDynamic, mGlob.LockTypeEnum.adLockPessimistic, mGlob.CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = vws.SQLServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                 recset = OpenRecordsetEx(DBCon, oRs, "Select * from [" & ADConnectionManager.GetSQLTablesName() & strDbType & "tblScheduledReports] where 1=2")
             End If
 
@@ -61,7 +61,7 @@ Partial Friend Class PowerExportForm
                 If (bClear = True) Then
                     Dim strSQL As String = "Select [Report Name] from [" & ADConnectionManager.GetSQLTablesName() & strDbType & "tblScheduledReports] where [Report Name] = " & Quotes(strNodeKey)
                     ' HasData is given the database name that matches the active back end.
-                    Dim strDBName As String = CStr(IIf(ADConnectionManager.BackEndDatabase = vws.Access, GObj_DataHandler.DbName("TempScheduleInfo"), GObj_DataHandler.SingleSQLDbName("TempScheduleInfo")))
+                    Dim strDBName As String = CStr(IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, GObj_DataHandler.DbName("TempScheduleInfo"), GObj_DataHandler.SingleSQLDbName("TempScheduleInfo")))
                     ' The default row is written only when the report has no row yet; existing
                     ' settings are never overwritten on this path.
                     If Not HasData(strSQL, strDBName) Then
@@ -145,7 +145,7 @@ Partial Friend Class PowerExportForm
                 End If
                 ' The recordset is closed only when it opened; the close call must match the back
                 ' end that opened it.
-                If ADConnectionManager.BackEndDatabase = vws.Access Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     Call CloseRecordset(oRs, True)
                 Else
                     Call CloseRecordsetEx(oRs)
@@ -153,7 +153,7 @@ Partial Friend Class PowerExportForm
             End If
 
             ' The connection is closed only when it opened.
-            If ADConnectionManager.BackEndDatabase = vws.Access Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 Call CloseConnection(DBCon)
             Else
                 CloseDBConnectionEx(DBCon)
@@ -200,7 +200,7 @@ Partial Friend Class PowerExportForm
         'for schedule properties
         Select Case (cboScheduleTask.Text)
             Case "Daily"
-                _scheduleSettings.m_lScheduleType = vWs.DailyTaskType
+                _scheduleSettings.m_lScheduleType = PelveraTaskScheduler.ScheduleTaskRunType.ScheduleDaily
                 _scheduleSettings.m_varvnInterval = (UDDay.Value)
             Case "Weekly"
                 Dim sdays As String
@@ -235,28 +235,28 @@ Partial Friend Class PowerExportForm
                 ' This drops the trailing " | " separator and upper-cases the rest, e.g. "Mon |
                 ' Thu | " becomes "MON | THU".
                 sdays = UCase(VB.Left(sdays, Len(sdays) - 3))
-                _scheduleSettings.m_lScheduleType = vWs.WeeklyTaskType
+                _scheduleSettings.m_lScheduleType = PelveraTaskScheduler.ScheduleTaskRunType.ScheduleWeekly
                 _scheduleSettings.m_varvnInterval = (WeekIntervalUpDown.Value)
                 _scheduleSettings.m_varvmsMax = sdays
             Case "Monthly"
                 If (OptDay.Checked = True) Then
-                    _scheduleSettings.m_lScheduleType = vWs.MonthlyTaskType1
+                    _scheduleSettings.m_lScheduleType = PelveraTaskScheduler.ScheduleTaskRunType.ScheduleMonthly
                     _scheduleSettings.m_varvnInterval = (UDMonthDay.Value)
                 Else
-                    _scheduleSettings.m_lScheduleType = vWs.MonthlyTaskType2
+                    _scheduleSettings.m_lScheduleType = PelveraTaskScheduler.ScheduleTaskRunType.ScheduleMonthlyDOW
                     ' The raw zero-based combo indexes are stored as they are.
                     _scheduleSettings.m_lRunWeek = cboday.SelectedIndex
                     _scheduleSettings.m_lWeekDays = WeekOrdinalCombo.SelectedIndex
                 End If
             Case "Once"
-                _scheduleSettings.m_lScheduleType = vWs.OneTimeTaskType
+                _scheduleSettings.m_lScheduleType = PelveraTaskScheduler.ScheduleTaskRunType.ScheduleEvent
                 _scheduleSettings.m_strStartDate = DtpOnce.Value.Date
             Case "At System startup"
-                _scheduleSettings.m_lScheduleType = vWs.AtBootTaskType
+                _scheduleSettings.m_lScheduleType = PelveraTaskScheduler.ScheduleTaskRunType.ScheduleAtSystemStart
             Case "At Logon"
-                _scheduleSettings.m_lScheduleType = vWs.AtLogonTaskType
+                _scheduleSettings.m_lScheduleType = PelveraTaskScheduler.ScheduleTaskRunType.ScheduleOnLogon
             Case "When idle"
-                _scheduleSettings.m_lScheduleType = vWs.OnIdleTaskType
+                _scheduleSettings.m_lScheduleType = PelveraTaskScheduler.ScheduleTaskRunType.ScheduleOnIdle
                 _scheduleSettings.m_varvnInterval = (UDMin.Value)
         End Select
 

@@ -20,7 +20,7 @@ Partial Friend Class PowerExportForm
         ' An empty selection exits here, so nothing is deleted when no report is selected.
         If objList.Items.Count = 0 Then Exit Sub
         For i = 0 To objList.Items.Count - 1
-            strRep = strRep & DomainTreeBuilder.Quotes(objList.Items(i)) & ","
+            strRep = strRep & mGlob.Quotes(objList.Items(i)) & ","
         Next
         ' This drops the trailing comma the loop leaves. Three items give three quoted entries
         ' joined by two commas, which forms the "not in" list.
@@ -29,21 +29,21 @@ Partial Friend Class PowerExportForm
         ' leaves blnFlag False, so nothing is deleted.
         If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             colDBObj = CreateObject("ADODB.Connection")
-            blnFlag = OpenConnection(colDBObj, DbName("TempScheduleInfo"))
+            blnFlag = OpenConnection(colDBObj, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
         ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-            blnFlag = DomainTreeBuilder.OpenDBConnectionEx(colDBObj, SingleSQLDbName("TempScheduleInfo"))
+            blnFlag = mGlob.OpenDBConnectionEx(colDBObj, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             strTblName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
 
         If blnFlag = True Then
             ' With a task name, the deletes only touch that task's rows. Without one, they apply
             ' to rows of every task.
-            If Not DomainTreeBuilder.ISEmpty(strTaskName) Then
+            If Not mGlob.ISEmpty(strTaskName) Then
                 ' 128 is the ADO option adExecuteNoRecords, so no recordset is built for these
                 ' deletes.
-                colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblScheduledReports] where [TaskName] = " & DomainTreeBuilder.Quotes(strTaskName) & " and  [Report Name] not in (" & strRep & ")", , 128S)
+                colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblScheduledReports] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and  [Report Name] not in (" & strRep & ")", , 128S)
                 ' tblSchedules keys reports by [STab], matched against the same list of names.
-                colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblSchedules] where [TaskName] = " & DomainTreeBuilder.Quotes(strTaskName) & " and [STab] not in (" & strRep & ")", , 128S)
+                colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblSchedules] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and [STab] not in (" & strRep & ")", , 128S)
             Else
                 colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblScheduledReports] where [Report Name] not in (" & strRep & ")", , 128S)
                 colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblSchedules] where [STab] not in (" & strRep & ")", , 128S)
@@ -51,19 +51,19 @@ Partial Friend Class PowerExportForm
             ' Each call purges one pair of tables: scan options and hosts list, or the two
             ' criteria tables.
             If blnScanOptions Then
-                If Not DomainTreeBuilder.ISEmpty(strTaskName) Then
-                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblDomainScanOption] where [TaskName] = " & DomainTreeBuilder.Quotes(strTaskName) & " and [Report Name] not in (" & strRep & ")", , 128S)
-                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblDomainSummaryHostsList] where [TaskName] = " & DomainTreeBuilder.Quotes(strTaskName) & " and [Report Name] not in (" & strRep & ")", , 128S)
+                If Not mGlob.ISEmpty(strTaskName) Then
+                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblDomainScanOption] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and [Report Name] not in (" & strRep & ")", , 128S)
+                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblDomainSummaryHostsList] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and [Report Name] not in (" & strRep & ")", , 128S)
                 Else
                     colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblDomainScanOption] where [Report Name] not in (" & strRep & ")", , 128S)
                     colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblDomainSummaryHostsList] where [Report Name] not in (" & strRep & ")", , 128S)
                 End If
             Else
-                If Not DomainTreeBuilder.ISEmpty(strTaskName) Then
+                If Not mGlob.ISEmpty(strTaskName) Then
                     ' The criteria tables are matched on [ReportID] against the same quoted list
                     ' of list items.
-                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblCriteria1] where [TaskName] = " & DomainTreeBuilder.Quotes(strTaskName) & " and [ReportID] not in (" & strRep & ")", , 128S)
-                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblCriteria2] where [TaskName] = " & DomainTreeBuilder.Quotes(strTaskName) & " and [ReportID] not in (" & strRep & ")", , 128S)
+                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblCriteria1] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and [ReportID] not in (" & strRep & ")", , 128S)
+                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblCriteria2] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and [ReportID] not in (" & strRep & ")", , 128S)
                 Else
                     colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblCriteria1] where [ReportID] not in (" & strRep & ")", , 128S)
                     colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblCriteria2] where [ReportID] not in (" & strRep & ")", , 128S)
@@ -73,7 +73,7 @@ Partial Friend Class PowerExportForm
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 CloseConnection(colDBObj)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(colDBObj)
+                mGlob.CloseDBConnectionEx(colDBObj)
             End If
         End If
         colDBObj = Nothing

@@ -138,11 +138,11 @@ Partial Friend Class PowerExportForm
             connection = CreateObject("ADODB.Connection")
             connected = OpenConnection(connection, GObj_DataHandler.DbName("TempScheduleInfo"))
         ElseIf BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-            connected = DomainTreeBuilder.OpenDBConnectionEx(connection, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            connected = mGlob.OpenDBConnectionEx(connection, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             tablePrefix = GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
 
-        sql = "Select * from [" & GetSQLTablesName() & tablePrefix & "tblSharedFoldersList] where [ReportID] = " & DomainTreeBuilder.Quotes(reportId)
+        sql = "Select * from [" & GetSQLTablesName() & tablePrefix & "tblSharedFoldersList] where [ReportID] = " & mGlob.Quotes(reportId)
         If connected Then
             If BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 recordset = CreateObject("ADODB.Recordset")
@@ -223,14 +223,14 @@ Partial Friend Class PowerExportForm
                 If BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     CloseRecordset(recordset)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(recordset)
+                    mGlob.CloseRecordsetEx(recordset)
                 End If
             End If
 
             If BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 CloseConnection(connection)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(connection)
+                mGlob.CloseDBConnectionEx(connection)
             End If
         End If
 
@@ -294,7 +294,7 @@ Partial Friend Class PowerExportForm
         If categoryId = 2 Then
             categoryNames = reportManager.GetReportCategoryNamesForID(categoryId)
         Else
-            If Not DomainTreeBuilder.ISEmpty(Me._lastErrorMessage) Then
+            If Not mGlob.ISEmpty(Me._lastErrorMessage) Then
                 ReDim categoryNames(0)
                 categoryNames(0) = Me._lastErrorMessage
             Else

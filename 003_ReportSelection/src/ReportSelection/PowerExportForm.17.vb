@@ -26,13 +26,13 @@ Partial Friend Class PowerExportForm
             conn = CreateObject("ADODB.Connection")
             connOpened = OpenConnection(conn, GObj_DataHandler.DbName("TempScheduleInfo"))
         ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-            connOpened = DomainTreeBuilder.OpenDBConnectionEx(conn, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            connOpened = mGlob.OpenDBConnectionEx(conn, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             tablePrefix = GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
 
         ' The table name is the SQL tables name plus a per-resource prefix. The prefix stays empty
         ' for Access, so the name reduces to the bare table.
-        sql = "Select * from [" & ADConnectionManager.GetSQLTablesName & tablePrefix & "tblHostsListForObjectEnum]" & " where [Report Name] = " & DomainTreeBuilder.Quotes(reportName) & " And [Enum Object Type] = " & DomainTreeBuilder.Quotes(objectType)
+        sql = "Select * from [" & ADConnectionManager.GetSQLTablesName & tablePrefix & "tblHostsListForObjectEnum]" & " where [Report Name] = " & mGlob.Quotes(reportName) & " And [Enum Object Type] = " & mGlob.Quotes(objectType)
         If connOpened Then
             If ADConnectionManager.BackEndDatabase = 0 Then
                 rs = CreateObject("ADODB.Recordset")
@@ -59,13 +59,13 @@ Partial Friend Class PowerExportForm
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     CloseRecordset(rs, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(rs)
+                    mGlob.CloseRecordsetEx(rs)
                 End If
             End If
             If ADConnectionManager.BackEndDatabase = 0 Then
                 CloseConnection(conn)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(conn)
+                mGlob.CloseDBConnectionEx(conn)
             End If
         End If
         ' Releases the redraw lock taken at the start, on both the connected and the unconnected
@@ -90,12 +90,12 @@ Partial Friend Class PowerExportForm
             conn = CreateObject("ADODB.Connection")
             connOpened = OpenConnection(conn, GObj_DataHandler.DbName("TempScheduleInfo"))
         ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-            connOpened = DomainTreeBuilder.OpenDBConnectionEx(conn, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            connOpened = mGlob.OpenDBConnectionEx(conn, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             tablePrefix = GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
         If connOpened = True Then
             rs = CreateObject("ADODB.Recordset")
-            rs = conn.Execute("Select count(*) as FldCount from [" & ADConnectionManager.GetSQLTablesName & tablePrefix & "tblHostsListForObjectEnum]" & " where [Report Name] = " & DomainTreeBuilder.Quotes(reportName) & " And [Enum Object Type] = " & DomainTreeBuilder.Quotes(objectType))
+            rs = conn.Execute("Select count(*) as FldCount from [" & ADConnectionManager.GetSQLTablesName & tablePrefix & "tblHostsListForObjectEnum]" & " where [Report Name] = " & mGlob.Quotes(reportName) & " And [Enum Object Type] = " & mGlob.Quotes(objectType))
             ' State is nonzero when Execute returned an open recordset. A count query always
             ' yields exactly one row, so FldCount can be read without an EOF check.
             If rs.state Then
@@ -106,7 +106,7 @@ Partial Friend Class PowerExportForm
             If ADConnectionManager.BackEndDatabase = 0 Then
                 CloseConnection(conn)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(conn)
+                mGlob.CloseDBConnectionEx(conn)
             End If
         End If
         HasNoHostEntries = hasEntries
@@ -132,18 +132,18 @@ Partial Friend Class PowerExportForm
             conn = CreateObject("ADODB.Connection")
             connOpened = OpenConnection(conn, GObj_DataHandler.DbName("TempScheduleInfo"))
         ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-            connOpened = DomainTreeBuilder.OpenDBConnectionEx(conn, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            connOpened = mGlob.OpenDBConnectionEx(conn, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             tablePrefix = GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
         If connOpened Then
             If ADConnectionManager.BackEndDatabase = 0 Then
                 rs = CreateObject("ADODB.Recordset")
-                rsOpened = OpenRecordSet(rs, "Select * from [tblHostsListForObjectEnum]" & " where [Report Name] = " & DomainTreeBuilder.Quotes(reportName) & " And [Enum Object Type] = " & DomainTreeBuilder.Quotes(objectType), conn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                rsOpened = OpenRecordSet(rs, "Select * from [tblHostsListForObjectEnum]" & " where [Report Name] = " & mGlob.Quotes(reportName) & " And [Enum Object Type] = " & mGlob.Quotes(objectType), conn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
                 ' Access keeps tblStatus without a prefix, so the passed prefix is cleared here.
                 ' It is ByVal, so the caller's value is unchanged.
                 statusTablePrefix = ""
             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                rsOpened = SELLETOCommon.mGlob.OpenRecordsetEx(conn, rs, "Select * from [" & ADConnectionManager.GetSQLTablesName & tablePrefix & "tblHostsListForObjectEnum]" & " where [Report Name] = " & DomainTreeBuilder.Quotes(reportName) & " And [Enum Object Type] = " & DomainTreeBuilder.Quotes(objectType))
+                rsOpened = SELLETOCommon.mGlob.OpenRecordsetEx(conn, rs, "Select * from [" & ADConnectionManager.GetSQLTablesName & tablePrefix & "tblHostsListForObjectEnum]" & " where [Report Name] = " & mGlob.Quotes(reportName) & " And [Enum Object Type] = " & mGlob.Quotes(objectType))
             End If
             If rsOpened Then
                 While Not rs.EOF
@@ -154,8 +154,8 @@ Partial Friend Class PowerExportForm
                     ' Status rows store the source with a leading "\\", so the bare host name is
                     ' prefixed to match. The query runs against statusSource, not the connection
                     ' opened above.
-                    statusSql = "Select * from [" & ADConnectionManager.GetSQLTablesName & statusTablePrefix & "tblStatus]" & " where [Src] = " & DomainTreeBuilder.Quotes("\\" & hostName) & "  And [ReportName] = " & DomainTreeBuilder.Quotes(reportShortName)
-                    If DomainTreeBuilder.HasData(statusSql, statusSource) = False Then
+                    statusSql = "Select * from [" & ADConnectionManager.GetSQLTablesName & statusTablePrefix & "tblStatus]" & " where [Src] = " & mGlob.Quotes("\\" & hostName) & "  And [ReportName] = " & mGlob.Quotes(reportShortName)
+                    If mGlob.HasData(statusSql, statusSource) = False Then
                         foundUnreported = True
                         ' One host without a status row is enough for a True result, so the scan
                         ' stops at the first one.
@@ -166,13 +166,13 @@ Partial Friend Class PowerExportForm
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     CloseRecordset(rs, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(rs)
+                    mGlob.CloseRecordsetEx(rs)
                 End If
             End If
             If ADConnectionManager.BackEndDatabase = 0 Then
                 CloseConnection(conn)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(conn)
+                mGlob.CloseDBConnectionEx(conn)
             End If
         End If
         HasUnreportedHosts = foundUnreported
@@ -198,7 +198,7 @@ Partial Friend Class PowerExportForm
             conn = CreateObject("ADODB.Connection")
             connOpened = OpenConnection(conn, GObj_DataHandler.DbName("TempScheduleInfo"))
         ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-            connOpened = DomainTreeBuilder.OpenDBConnectionEx(conn, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            connOpened = mGlob.OpenDBConnectionEx(conn, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             tablePrefix = GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
         ' The enumerator is created before the connection check and released at the end on every
@@ -211,9 +211,9 @@ Partial Friend Class PowerExportForm
                 ' adUseClient) ADO returns the real count, while a forward-only server cursor
                 ' reports -1.
                 rs.CursorLocation = 3
-                rsOpened = OpenRecordSet(rs, "Select * from [tblHostsListForObjectEnum]" & " where [Report Name] = " & DomainTreeBuilder.Quotes(reportName) & " And [Enum Object Type] = " & DomainTreeBuilder.Quotes(objectType), conn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                rsOpened = OpenRecordSet(rs, "Select * from [tblHostsListForObjectEnum]" & " where [Report Name] = " & mGlob.Quotes(reportName) & " And [Enum Object Type] = " & mGlob.Quotes(objectType), conn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                rsOpened = DomainTreeBuilder.OpenRecordsetEx_WithLocation(conn, rs, "Select * from [" & ADConnectionManager.GetSQLTablesName & tablePrefix & "tblHostsListForObjectEnum]" & " where [Report Name] = " & DomainTreeBuilder.Quotes(reportName) & " And [Enum Object Type] = " & DomainTreeBuilder.Quotes(objectType), DomainTreeBuilder.CursorLocation.adUseClient)
+                rsOpened = DomainTreeBuilder.OpenRecordsetEx_WithLocation(conn, rs, "Select * from [" & ADConnectionManager.GetSQLTablesName & tablePrefix & "tblHostsListForObjectEnum]" & " where [Report Name] = " & mGlob.Quotes(reportName) & " And [Enum Object Type] = " & mGlob.Quotes(objectType), DomainTreeBuilder.CursorLocation.adUseClient)
             End If
             If rsOpened = True Then
                 isEmptySet = rs.EOF
@@ -244,13 +244,13 @@ Partial Friend Class PowerExportForm
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     CloseRecordset(rs, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(rs)
+                    mGlob.CloseRecordsetEx(rs)
                 End If
             End If
             If ADConnectionManager.BackEndDatabase = 0 Then
                 CloseConnection(conn)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(conn)
+                mGlob.CloseDBConnectionEx(conn)
             End If
         End If
         hostEnumerator = Nothing
@@ -283,7 +283,7 @@ Partial Friend Class PowerExportForm
         If chkLocalGroup.CheckState = CheckState.Checked Then
             groupFilter = groupFilter & "'" & chkLocalGroup.Text & "'" & ","
         End If
-        If Not DomainTreeBuilder.ISEmpty(groupFilter) Then
+        If Not mGlob.ISEmpty(groupFilter) Then
             ' Drops the trailing comma left by the last appended entry. This runs only when at
             ' least one box was checked.
             groupFilter = Strings.Left(groupFilter, Len(groupFilter) - 1)
@@ -292,7 +292,7 @@ Partial Friend Class PowerExportForm
             conn = CreateObject("ADODB.Connection")
             connOpened = OpenConnection(conn, GObj_DataHandler.DbName("TempScheduleInfo"))
         ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-            connOpened = DomainTreeBuilder.OpenDBConnectionEx(conn, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            connOpened = mGlob.OpenDBConnectionEx(conn, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             tablePrefix = GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
         If connOpened Then
@@ -300,9 +300,9 @@ Partial Friend Class PowerExportForm
                 rs = CreateObject("ADODB.Recordset")
                 ' The object type is fixed to "Reports-Enumeration-UserGroups" here; the
                 ' objectType argument is not used in the query.
-                rsOpened = OpenRecordSet(rs, "Select * from [tblHostsListForObjectEnum]" & " where [Report Name] = " & DomainTreeBuilder.Quotes(reportName) & " And [Enum Object Type] = " & DomainTreeBuilder.Quotes("Reports-Enumeration-UserGroups"), conn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                rsOpened = OpenRecordSet(rs, "Select * from [tblHostsListForObjectEnum]" & " where [Report Name] = " & mGlob.Quotes(reportName) & " And [Enum Object Type] = " & mGlob.Quotes("Reports-Enumeration-UserGroups"), conn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                rsOpened = SELLETOCommon.mGlob.OpenRecordsetEx(conn, rs, "Select * from [" & ADConnectionManager.GetSQLTablesName & tablePrefix & "tblHostsListForObjectEnum]" & " where [Report Name] = " & DomainTreeBuilder.Quotes(reportName) & " And [Enum Object Type] = " & DomainTreeBuilder.Quotes("Reports-Enumeration-UserGroups"))
+                rsOpened = SELLETOCommon.mGlob.OpenRecordsetEx(conn, rs, "Select * from [" & ADConnectionManager.GetSQLTablesName & tablePrefix & "tblHostsListForObjectEnum]" & " where [Report Name] = " & mGlob.Quotes(reportName) & " And [Enum Object Type] = " & mGlob.Quotes("Reports-Enumeration-UserGroups"))
             End If
             If rsOpened Then
                 While Not rs.EOF
@@ -315,13 +315,13 @@ Partial Friend Class PowerExportForm
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     CloseRecordset(rs, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(rs)
+                    mGlob.CloseRecordsetEx(rs)
                 End If
             End If
             If ADConnectionManager.BackEndDatabase = 0 Then
                 CloseConnection(conn)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(conn)
+                mGlob.CloseDBConnectionEx(conn)
             End If
         End If
         UpdateRemoveButtonState()

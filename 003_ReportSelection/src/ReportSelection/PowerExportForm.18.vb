@@ -23,7 +23,7 @@ Partial Friend Class PowerExportForm
                 adoCon = CreateObject("ADODB.Connection")
                 bConnResult = mGlob.OpenConnection(adoCon, stDBFilename)
             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                bConnResult = DomainTreeBuilder.OpenDBConnectionEx(adoCon, stDBFilename)
+                bConnResult = mGlob.OpenDBConnectionEx(adoCon, stDBFilename)
             End If
 
             If bConnResult Then
@@ -31,11 +31,11 @@ Partial Friend Class PowerExportForm
                 ' Open recordset to check whether accounts list records already exist
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     rsAccountsList = CreateObject("ADODB.Recordset")
-                    bResult = mGlob.OpenRecordSet(rsAccountsList, "Select * from [tblAccountsList] where [ReportID] = " & DomainTreeBuilder.Quotes(stReportID), adoCon, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                    bResult = mGlob.OpenRecordSet(rsAccountsList, "Select * from [tblAccountsList] where [ReportID] = " & mGlob.Quotes(stReportID), adoCon, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                     ' For the SQL back end, the table name is the tables prefix, then the database
                     ' name, then the table, all inside one pair of brackets.
-                    bResult = mGlob.OpenRecordsetEx(adoCon, rsAccountsList, "Select * from [" & ADConnectionManager.GetSQLTablesName & stSQLDbName & "tblAccountsList] where [ReportID] = " & DomainTreeBuilder.Quotes(stReportID))
+                    bResult = mGlob.OpenRecordsetEx(adoCon, rsAccountsList, "Select * from [" & ADConnectionManager.GetSQLTablesName & stSQLDbName & "tblAccountsList] where [ReportID] = " & mGlob.Quotes(stReportID))
                 End If
 
                 If bResult Then
@@ -57,7 +57,7 @@ Partial Friend Class PowerExportForm
                     If ADConnectionManager.BackEndDatabase = 0 Then
                         mGlob.CloseRecordset(rsAccountsList, True)
                     Else
-                        DomainTreeBuilder.CloseRecordsetEx(rsAccountsList)
+                        mGlob.CloseRecordsetEx(rsAccountsList)
                     End If
                 End If
 
@@ -65,7 +65,7 @@ Partial Friend Class PowerExportForm
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     mGlob.CloseConnection(adoCon)
                 Else
-                    DomainTreeBuilder.CloseDBConnectionEx(adoCon)
+                    mGlob.CloseDBConnectionEx(adoCon)
                 End If
             End If
 
@@ -99,7 +99,7 @@ Partial Friend Class PowerExportForm
             adoCon = CreateObject("ADODB.Connection")
             bResult = mGlob.OpenConnection(adoCon, stFileName)
         ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-            bResult = DomainTreeBuilder.OpenDBConnectionEx(adoCon, stFileName)
+            bResult = mGlob.OpenDBConnectionEx(adoCon, stFileName)
         End If
 
         If bResult Then
@@ -108,9 +108,9 @@ Partial Friend Class PowerExportForm
 
                 ' Hosts are looked up by report name, while the accounts are saved under the
                 ' report ID.
-                bRecResult = mGlob.OpenRecordSet(rsAccountsList, "Select * from [tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(stReportName), adoCon, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                bRecResult = mGlob.OpenRecordSet(rsAccountsList, "Select * from [tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(stReportName), adoCon, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                bRecResult = mGlob.OpenRecordsetEx(adoCon, rsAccountsList, "Select * from [" & ADConnectionManager.GetSQLTablesName & stSQLDbName & "tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(stReportName))
+                bRecResult = mGlob.OpenRecordsetEx(adoCon, rsAccountsList, "Select * from [" & ADConnectionManager.GetSQLTablesName & stSQLDbName & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(stReportName))
             End If
 
             If bRecResult Then
@@ -132,14 +132,14 @@ Partial Friend Class PowerExportForm
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     mGlob.CloseRecordset(rsAccountsList, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(rsAccountsList)
+                    mGlob.CloseRecordsetEx(rsAccountsList)
                 End If
             End If
 
             If ADConnectionManager.BackEndDatabase = 0 Then
                 mGlob.CloseConnection(adoCon)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(adoCon)
+                mGlob.CloseDBConnectionEx(adoCon)
             End If
         End If
     End Sub
@@ -261,9 +261,9 @@ Partial Friend Class PowerExportForm
                     ' The database row is deleted before the list item, using the selected report
                     ' node's name as ReportID. A report node must be selected, or SelectedNode is
                     ' Nothing and this line throws.
-                    DomainTreeBuilder.Zap("tblAccountsList", MainModule.GObj_DataHandler.DbName("TempScheduleInfo"), "[ReportID] = " & DomainTreeBuilder.Quotes(tvwReports.SelectedNode.Name) & " And [Account Name] = " & DomainTreeBuilder.Quotes(lvwSelectedAccounts.SelectedItems(0).Text))
+                    DomainTreeBuilder.Zap("tblAccountsList", MainModule.GObj_DataHandler.DbName("TempScheduleInfo"), "[ReportID] = " & mGlob.Quotes(tvwReports.SelectedNode.Name) & " And [Account Name] = " & mGlob.Quotes(lvwSelectedAccounts.SelectedItems(0).Text))
                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                    DomainTreeBuilder.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo") & "tblAccountsList]", MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"), "[ReportID] = " & DomainTreeBuilder.Quotes(tvwReports.SelectedNode.Name) & " And [Account Name] = " & DomainTreeBuilder.Quotes(lvwSelectedAccounts.SelectedItems(0).Text))
+                    DomainTreeBuilder.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo") & "tblAccountsList]", MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"), "[ReportID] = " & mGlob.Quotes(tvwReports.SelectedNode.Name) & " And [Account Name] = " & mGlob.Quotes(lvwSelectedAccounts.SelectedItems(0).Text))
                 End If
 
                 ' Only the first selected account is removed, even when several are selected.
@@ -448,9 +448,9 @@ Partial Friend Class PowerExportForm
             oFolder.SharedFoldersListCollection = _collectedFolders
             oFolder.SourceSharedFoldersListview = lvwFolders
 
-            frmFolderOptions.gSharedFolderInfo = oFolder
-            frmFolderOptions.ShowDialog()
-            frmFolderOptions = Nothing
+            FolderOptionsForm.gSharedFolderInfo = oFolder
+            FolderOptionsForm.ShowDialog()
+            FolderOptionsForm = Nothing
             oFolder = Nothing
 
         Else
@@ -555,7 +555,7 @@ Partial Friend Class PowerExportForm
         ' Only the restricted version refuses a folder whose computer domain cannot be resolved.
         If Not mGlob.GB_FullVersion AndAlso DomainTreeBuilder.GetComputerNameFromUncPath(stFolderPath, stComputerName) Then
             If DomainTreeBuilder.GetComputerDomainName(stComputerName, Nothing, Nothing, True, Me.Handle.ToInt32, stDomainName, stDomainDns, oErrorInfo) Then
-                If DomainTreeBuilder.ISEmpty(stDomainName) Then
+                If mGlob.ISEmpty(stDomainName) Then
                     MsgBox("Unable to determine the domain to which the computer belongs.", MsgBoxStyle.Exclamation, "ARKWE")
                     Exit Sub
                 End If
@@ -576,7 +576,7 @@ Partial Friend Class PowerExportForm
         DomainTreeBuilder.GetComputerDomainName(stComputerName, Nothing, Nothing, True, Me.Handle.ToInt32, stDomainName, stDomainDns, oErrorInfo)
         ' The domain is kept only when both the NetBIOS name and the DNS name were resolved.
         ' Otherwise the item is added with an empty domain as its tag and image key.
-        If Not DomainTreeBuilder.ISEmpty(stDomainName) And Not DomainTreeBuilder.ISEmpty(stDomainDns) Then
+        If Not mGlob.ISEmpty(stDomainName) And Not mGlob.ISEmpty(stDomainDns) Then
             AddSharedFolderItem(lvwFolders, stFolderPath, _collectedFolders, stDomainName)
         Else
             AddSharedFolderItem(lvwFolders, stFolderPath, _collectedFolders, "")

@@ -23,7 +23,7 @@ Partial Friend Class PowerExportForm
 				m_cn = CreateObject("ADODB.Connection")
 				CnStatus = mGlob.OpenConnection(m_cn, GObj_DataHandler.DbName("TempScheduleInfo"))
 			ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-				CnStatus = DomainTreeBuilder.OpenDBConnectionEx(m_cn, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+				CnStatus = mGlob.OpenDBConnectionEx(m_cn, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
 				TempScheduleInfo = GObj_DataHandler.GetTableResName("TempScheduleInfo")
 			End If
 			Dim Obj_Enumerator As New WelraTor.Enumerator
@@ -34,11 +34,11 @@ Partial Friend Class PowerExportForm
 					' 3 is adUseClient. A client-side cursor gives a real RecordCount, and the
 					' ReDim below depends on it. A server-side cursor can report -1.
 					m_rs.CursorLocation = 3
-					rsStatus = mGlob.OpenRecordSet(m_rs, "Select * from [tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(p_Action) & " And [Enum Object Type] = " & DomainTreeBuilder.Quotes("Reports-Enumeration-Shares"), m_cn)
+					rsStatus = mGlob.OpenRecordSet(m_rs, "Select * from [tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(p_Action) & " And [Enum Object Type] = " & mGlob.Quotes("Reports-Enumeration-Shares"), m_cn)
 				ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
 					' The client cursor is needed here too, so that RecordCount is valid for
 					' sizing HostArr.
-					rsStatus = DomainTreeBuilder.OpenRecordsetEx_WithLocation(m_cn, m_rs, "Select * from [" & ADConnectionManager.GetSQLTablesName & TempScheduleInfo & "tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(p_Action) & " And [Enum Object Type] = " & DomainTreeBuilder.Quotes("Reports-Enumeration-Shares"), DomainTreeBuilder.CursorLocation.adUseClient)
+					rsStatus = DomainTreeBuilder.OpenRecordsetEx_WithLocation(m_cn, m_rs, "Select * from [" & ADConnectionManager.GetSQLTablesName & TempScheduleInfo & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(p_Action) & " And [Enum Object Type] = " & mGlob.Quotes("Reports-Enumeration-Shares"), DomainTreeBuilder.CursorLocation.adUseClient)
 				End If
 				If rsStatus Then
 					Test = m_rs.EOF
@@ -85,14 +85,14 @@ Partial Friend Class PowerExportForm
 					If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 						ARKWECommon.mGlob.CloseRecordset(m_rs)
 					Else
-						DomainTreeBuilder.CloseRecordsetEx(m_rs)
+						mGlob.CloseRecordsetEx(m_rs)
 					End If
 				End If
 				'Open Cn End
 				If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 					ARKWECommon.mGlob.CloseConnection(m_cn)
 				Else
-					DomainTreeBuilder.CloseDBConnectionEx(m_cn)
+					mGlob.CloseDBConnectionEx(m_cn)
 				End If
 			End If
 			' Test is only set from the recordset. It stays False when the connection or recordset
@@ -120,13 +120,13 @@ Partial Friend Class PowerExportForm
 		' The host list is spliced into the IN clause as-is. An empty list skips the query
 		' entirely.
 		strHostList = BuildHostList(p_strActName)
-		If DomainTreeBuilder.ISEmpty(strHostList) = False Then
+		If mGlob.ISEmpty(strHostList) = False Then
 			'Open Cn Started
 			If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 				cn = CreateObject("ADODB.Connection")
 				CnStatus = mGlob.OpenConnection(cn, DBfilename)
 			ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-				CnStatus = DomainTreeBuilder.OpenDBConnectionEx(cn, DBfilename)
+				CnStatus = mGlob.OpenDBConnectionEx(cn, DBfilename)
 			End If
 			If CnStatus Then
 				If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
@@ -144,13 +144,13 @@ Partial Friend Class PowerExportForm
 					If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 						ARKWECommon.mGlob.CloseRecordset(rs)
 					Else
-						DomainTreeBuilder.CloseRecordsetEx(rs)
+						mGlob.CloseRecordsetEx(rs)
 					End If
 				End If
 				If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 					ARKWECommon.mGlob.CloseConnection(cn)
 				Else
-					DomainTreeBuilder.CloseDBConnectionEx(cn)
+					mGlob.CloseDBConnectionEx(cn)
 				End If
 			End If
 		End If
@@ -170,7 +170,7 @@ Partial Friend Class PowerExportForm
 			cnConnection = CreateObject("ADODB.Connection")
 			cnStatus = mGlob.OpenConnection(cnConnection, GObj_DataHandler.DbName("TempScheduleInfo"))
 		ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-			cnStatus = DomainTreeBuilder.OpenDBConnectionEx(cnConnection, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+			cnStatus = mGlob.OpenDBConnectionEx(cnConnection, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
 			tblResName = GObj_DataHandler.GetTableResName("TempScheduleInfo")
 		End If
 		
@@ -179,9 +179,9 @@ Partial Friend Class PowerExportForm
 				rsObjects = CreateObject("ADODB.Recordset")
 				' Unlike LoadComputerDomains, this reads every host row for the report, whatever
 				' its Enum Object Type.
-				rsStatus = mGlob.OpenRecordSet(rsObjects, "Select * from [tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(ReportName), cnConnection)
+				rsStatus = mGlob.OpenRecordSet(rsObjects, "Select * from [tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(ReportName), cnConnection)
 			ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-				rsStatus = mGlob.OpenRecordsetEx(cnConnection, rsObjects, "Select * from [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(ReportName))
+				rsStatus = mGlob.OpenRecordsetEx(cnConnection, rsObjects, "Select * from [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(ReportName))
 			End If
 			If rsStatus = True Then
 				Do While rsObjects.EOF = False
@@ -193,19 +193,19 @@ Partial Friend Class PowerExportForm
 					' Each host is prefixed with "\\" and followed by a comma. For example,
 					' "CORP\PC1" and "PC2" become the quoted "\\PC1" and "\\PC2", each with a
 					' trailing comma.
-					FinalValue = FinalValue & DomainTreeBuilder.Quotes("\\" & tempName) & ","
+					FinalValue = FinalValue & mGlob.Quotes("\\" & tempName) & ","
 					rsObjects.MoveNext()
 				Loop
 				If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 					ARKWECommon.mGlob.CloseRecordset(rsObjects)
 				Else
-					DomainTreeBuilder.CloseRecordsetEx(rsObjects)
+					mGlob.CloseRecordsetEx(rsObjects)
 				End If
 			End If
 			If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 				ARKWECommon.mGlob.CloseConnection(cnConnection)
 			Else
-				DomainTreeBuilder.CloseDBConnectionEx(cnConnection)
+				mGlob.CloseDBConnectionEx(cnConnection)
 			End If
 		End If
 		' If no host was found the result stays empty, instead of becoming "()" in an IN clause.
@@ -334,11 +334,11 @@ Partial Friend Class PowerExportForm
 			cn = CreateObject("ADODB.Connection")
 			' Existing rows for this ReportID are deleted first, so saving again replaces the
 			' folder list instead of duplicating it.
-			DomainTreeBuilder.Zap("tblSharedFoldersList", Dbname, "[ReportID] = " & DomainTreeBuilder.Quotes(p_SchedName))
+			DomainTreeBuilder.Zap("tblSharedFoldersList", Dbname, "[ReportID] = " & mGlob.Quotes(p_SchedName))
 			CnStatus = mGlob.OpenConnection(cn, Dbname)
 		ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-			DomainTreeBuilder.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & tblResName & "tblSharedFoldersList]", Dbname, "[ReportID] = " & DomainTreeBuilder.Quotes(p_SchedName))
-			CnStatus = DomainTreeBuilder.OpenDBConnectionEx(cn, Dbname)
+			DomainTreeBuilder.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & tblResName & "tblSharedFoldersList]", Dbname, "[ReportID] = " & mGlob.Quotes(p_SchedName))
+			CnStatus = mGlob.OpenDBConnectionEx(cn, Dbname)
 		End If
 		If CnStatus Then
 			If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
@@ -378,13 +378,13 @@ Partial Friend Class PowerExportForm
 				If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 					ARKWECommon.mGlob.CloseRecordset(rs)
 				Else
-					DomainTreeBuilder.CloseRecordsetEx(rs)
+					mGlob.CloseRecordsetEx(rs)
 				End If
 			End If
 			If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
 				ARKWECommon.mGlob.CloseConnection(cn)
 			Else
-				DomainTreeBuilder.CloseDBConnectionEx(cn)
+				mGlob.CloseDBConnectionEx(cn)
 			End If
 		End If
 	End Sub

@@ -112,7 +112,7 @@ Partial Friend Class PowerExportForm
             mobjProcessingDialog = New ProgressDialogController()
             mobjProcessingDialog.DialogCaption = "Importing..."
             mobjProcessingDialog.DataCollectorObject = Me
-            mobjProcessingDialog.ProgressDialog = frmProgressDialog
+            mobjProcessingDialog.ProgressDialog = ProgressDialog
             mobjProcessingDialog.ShowDialog()
 
         End If
@@ -310,39 +310,39 @@ ErrorHandler:
             End If
 
             ' Set the reportID here
-            frmReportHosts.gstrReportID = strReportTabCaption
+            ReportHostsForm.gstrReportID = strReportTabCaption
 
             ' Set the variable so that the nextform can be shown
-            frmReportHosts.gblnIsForSchdule = True
+            ReportHostsForm.gblnIsForSchdule = True
 
             ' Set report type
-            frmReportHosts.gTaskType = CInt(IIf(Me.IsDeliveryOnly, TaskType.TaskTypeStandard, TaskType.TaskTypeBuiltin))
+            ReportHostsForm.gTaskType = CInt(IIf(Me.IsDeliveryOnly, TaskType.TaskTypeStandard, TaskType.TaskTypeBuiltin))
             ' Set report caption for all reports including custom reports (if report is opened from tab selection, caption is set in tab selection event)            
-            frmReportHosts.gstrReportTitle = Me.grdSummary.CurrentRow.Cells(0).Value
-            frmReportHosts.gstrTaskName = Trim(TxtTaskName.Text)
+            ReportHostsForm.gstrReportTitle = Me.grdSummary.CurrentRow.Cells(0).Value
+            ReportHostsForm.gstrTaskName = Trim(TxtTaskName.Text)
 
             ' Without accounts, the host selection made earlier is used.
             If Not RequiresAccounts Then
                 ' for new schedule refer host selection selected earlier
-                frmReportHosts.gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExportActionDefaultHostSelection
+                ReportHostsForm.gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExportActionDefaultHostSelection
 
             Else
                 If AccountSelectionRequired Then
                     ' Column 1 opens user selection and column 2 opens share selection. Any other
                     ' column leaves gCurrentAction as it was.
                     If eventArgs.ColumnIndex = 1 Then ' user selection clicked
-                        frmReportHosts.gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExportActionUserAndGroupSelection
+                        ReportHostsForm.gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExportActionUserAndGroupSelection
                     ElseIf eventArgs.ColumnIndex = 2 Then ' Share Selection is clicked from share option
-                        frmReportHosts.gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection
+                        ReportHostsForm.gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection
                     End If
 
                 ElseIf _foldersMode Then
-                    frmReportHosts.gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection
+                    ReportHostsForm.gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection
                 End If
             End If
 
-            frmReportHosts.ShowDialog()
-            frmReportHosts = Nothing
+            ReportHostsForm.ShowDialog()
+            ReportHostsForm = Nothing
 
         End If
 

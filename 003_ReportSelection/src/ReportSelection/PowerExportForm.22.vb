@@ -31,13 +31,13 @@ Partial Friend Class PowerExportForm
                 objAdoDBConnection = CreateObject("ADODB.Connection")
                 bOpenConn = OpenConnection(objAdoDBConnection, GObj_DataHandler.DbName("TempScheduleInfo"))
             ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-                bOpenConn = DomainTreeBuilder.OpenDBConnectionEx(objAdoDBConnection, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+                bOpenConn = mGlob.OpenDBConnectionEx(objAdoDBConnection, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
                 strNamePrefix = GObj_DataHandler.GetTableResName("TempScheduleInfo")
             End If
             ' The table name gets a prefix only on the MSSQL path, because strNamePrefix stays
             ' empty for Access. If the backend is neither, bOpenConn stays False and nothing is
             ' read.
-            SQLStr = "Select distinct * from [" & ADConnectionManager.GetSQLTablesName & strNamePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(objSelectedReportName) & " And [Enum Object Type] = " & DomainTreeBuilder.Quotes(objSelectedEnumObjectType)
+            SQLStr = "Select distinct * from [" & ADConnectionManager.GetSQLTablesName & strNamePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(objSelectedReportName) & " And [Enum Object Type] = " & mGlob.Quotes(objSelectedEnumObjectType)
             If bOpenConn = True Then
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     'Open RecordSet
@@ -68,14 +68,14 @@ Partial Friend Class PowerExportForm
                     If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         CloseRecordset(oRs)
                     Else
-                        DomainTreeBuilder.CloseRecordsetEx(oRs)
+                        mGlob.CloseRecordsetEx(oRs)
                     End If
                 End If
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     ' Close the database connection
                     CloseConnection(objAdoDBConnection)
                 Else
-                    DomainTreeBuilder.CloseDBConnectionEx(objAdoDBConnection)
+                    mGlob.CloseDBConnectionEx(objAdoDBConnection)
                 End If
             End If
             DomainTreeBuilder.LockWindowUpdate(0)
@@ -110,7 +110,7 @@ Partial Friend Class PowerExportForm
                 lvwSelectedAccounts.Items.Add(LCase(UserName), UserName, "")
                 ReportTitleTextBox.Text = String.Empty
             Else
-                MessageBox.Show(DomainTreeBuilder.Quotes(UserName) & " already exists in the list.", "ARKWE", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                MessageBox.Show(mGlob.Quotes(UserName) & " already exists in the list.", "ARKWE", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
         Else
             MessageBox.Show("Specify a valid account name in Domain\Account format.", "ARKWE", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -291,7 +291,7 @@ Partial Friend Class PowerExportForm
                 objAdoDBConnection = CreateObject("ADODB.Connection")
                 bOpenConn = OpenConnection(objAdoDBConnection, GObj_DataHandler.DbName("TempScheduleInfo"))
             Else
-                bOpenConn = DomainTreeBuilder.OpenDBConnectionEx(objAdoDBConnection, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+                bOpenConn = mGlob.OpenDBConnectionEx(objAdoDBConnection, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
                 strNamePrefix = GObj_DataHandler.GetTableResName("TempScheduleInfo")
             End If
             If bOpenConn = True Then
@@ -299,7 +299,7 @@ Partial Friend Class PowerExportForm
                 ' Option value 128 is ADO's adExecuteNoRecords, so the delete returns no
                 ' recordset. The delete and the insert below are separate statements, so if the
                 ' insert fails, no row is left for this report and object type.
-                objAdoDBConnection.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strNamePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(strReportdName) & " and [Enum Object Type] = " & DomainTreeBuilder.Quotes(objSelectedEnumObjectType), , CShort(128))
+                objAdoDBConnection.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strNamePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(strReportdName) & " and [Enum Object Type] = " & mGlob.Quotes(objSelectedEnumObjectType), , CShort(128))
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     'Open RecordSet
                     oRs = CreateObject("ADODB.Recordset")
@@ -323,14 +323,14 @@ Partial Friend Class PowerExportForm
                         'Close Recordset
                         CloseRecordset(oRs)
                     Else
-                        DomainTreeBuilder.CloseRecordsetEx(oRs)
+                        mGlob.CloseRecordsetEx(oRs)
                     End If
                 End If
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     ' Close the database connection
                     CloseConnection(objAdoDBConnection)
                 Else
-                    DomainTreeBuilder.CloseDBConnectionEx(objAdoDBConnection)
+                    mGlob.CloseDBConnectionEx(objAdoDBConnection)
                 End If
             End If
         Catch ex As System.Exception

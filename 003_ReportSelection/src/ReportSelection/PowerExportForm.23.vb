@@ -186,11 +186,11 @@ Partial Class PowerExportForm
         If BackEndDatabase = 0 Then
             ' Stored server names carry a UNC prefix, e.g. "SRV01" is matched as "\\SRV01". A
             ' BackEndDatabase value other than 0 or 1 leaves the query empty and loads nothing.
-            strQuery = "Select [Account Name],[Account Type],[Server Name] from [tblDCAllAccounts] where [Server Name] = " & DomainTreeBuilder.Quotes("\\" & strServerName)
+            strQuery = "Select [Account Name],[Account Type],[Server Name] from [tblDCAllAccounts] where [Server Name] = " & mGlob.Quotes("\\" & strServerName)
         ElseIf BackEndDatabase = 1 Then
             ' The SQL Server table is addressed as database.dbo.table, and its name is built from
             ' the GetSQLTablesName prefix.
-            strQuery = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & GetSQLTablesName() & "EnumerationtblDCAllAccounts] where [Server Name] = " & DomainTreeBuilder.Quotes("\\" & strServerName)
+            strQuery = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & GetSQLTablesName() & "EnumerationtblDCAllAccounts] where [Server Name] = " & mGlob.Quotes("\\" & strServerName)
         End If
 
         If BackEndDatabase = 0 Then
@@ -220,7 +220,7 @@ Partial Class PowerExportForm
             CloseConnection(objDBCon)
 
         ElseIf BackEndDatabase = 1 Then
-            If DomainTreeBuilder.OpenDBConnectionEx(objDBCon, strDBName) = True Then
+            If mGlob.OpenDBConnectionEx(objDBCon, strDBName) = True Then
                 If OpenRecordsetEx(objDBCon, objRs, strQuery) = True Then
                     While (Not objRs.EOF)
                         If _hasCustomSettings Then
@@ -233,7 +233,7 @@ Partial Class PowerExportForm
                         objRs.MoveNext()
                     End While
                 End If
-                DomainTreeBuilder.CloseDBConnectionEx(objDBCon)
+                mGlob.CloseDBConnectionEx(objDBCon)
             End If
         End If
     End Sub
@@ -269,9 +269,9 @@ Partial Class PowerExportForm
         objRs = Nothing
 
         If BackEndDatabase = 0 Then
-            strQuery = "Select [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name]= " & DomainTreeBuilder.Quotes("\\" & ServerName)
+            strQuery = "Select [Account Name],[Account Type],[Server Name] from [tblAllAccounts] where [Server Name]= " & mGlob.Quotes("\\" & ServerName)
         ElseIf BackEndDatabase = 1 Then
-            strQuery = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & GetSQLTablesName() & "EnumerationtblAllAccounts] where [Server Name]= " & DomainTreeBuilder.Quotes("\\" & ServerName)
+            strQuery = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & GetSQLTablesName() & "EnumerationtblAllAccounts] where [Server Name]= " & mGlob.Quotes("\\" & ServerName)
         End If
 
         If BackEndDatabase = 0 Then
@@ -293,7 +293,7 @@ Partial Class PowerExportForm
             End If
             CloseConnection(objDBCon)
         ElseIf BackEndDatabase = 1 Then
-            If DomainTreeBuilder.OpenDBConnectionEx(objDBCon, strDBName) = True Then
+            If mGlob.OpenDBConnectionEx(objDBCon, strDBName) = True Then
                 If OpenRecordsetEx(objDBCon, objRs, strQuery) = True Then
                     While (Not objRs.EOF)
                         If _hasCustomSettings Then
@@ -306,7 +306,7 @@ Partial Class PowerExportForm
                         objRs.MoveNext()
                     End While
                 End If
-                DomainTreeBuilder.CloseDBConnectionEx(objDBCon)
+                mGlob.CloseDBConnectionEx(objDBCon)
             End If
         End If
     End Sub

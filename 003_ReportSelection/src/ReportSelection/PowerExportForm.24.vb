@@ -58,7 +58,7 @@ Partial Friend Class PowerExportForm
             Conn = CreateObject("ADODB.Connection")
             Execute = mGlob.OpenConnection(Conn, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
         ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-            Execute = DomainTreeBuilder.OpenDBConnectionEx(Conn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            Execute = mGlob.OpenDBConnectionEx(Conn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             TableName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
         Dim selDC As String : Dim server As String
@@ -68,7 +68,7 @@ Partial Friend Class PowerExportForm
             ' Existing rows for this report and object type are deleted first, so the inserts
             ' below replace the saved hosts instead of adding to them. 128 is ADO's
             ' adExecuteNoRecords, so no recordset is built for the delete.
-            Conn.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & TableName & "tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(ReportData) & " and [Enum Object Type] = " & DomainTreeBuilder.Quotes(EnumObjectType), , 128S)
+            Conn.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & TableName & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(ReportData) & " and [Enum Object Type] = " & mGlob.Quotes(EnumObjectType), , 128S)
 
             For Each selDC In SelectedDC.Keys
                 ReportData = ReportName
@@ -99,7 +99,7 @@ Partial Friend Class PowerExportForm
                     If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         mGlob.CloseRecordset(Rs, True)
                     Else
-                        DomainTreeBuilder.CloseRecordsetEx(Rs)
+                        mGlob.CloseRecordsetEx(Rs)
                     End If
                 End If
             Next
@@ -125,7 +125,7 @@ Partial Friend Class PowerExportForm
                     If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                         mGlob.CloseRecordset(Rs, True)
                     Else
-                        DomainTreeBuilder.CloseRecordsetEx(Rs)
+                        mGlob.CloseRecordsetEx(Rs)
                     End If
                 End If
 
@@ -135,7 +135,7 @@ Partial Friend Class PowerExportForm
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(Conn)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(Conn)
+                mGlob.CloseDBConnectionEx(Conn)
             End If
         End If
 
@@ -160,7 +160,7 @@ Partial Friend Class PowerExportForm
             Conn = CreateObject("ADODB.Connection")
             Connected = mGlob.OpenConnection(Conn, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
         ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-            Connected = DomainTreeBuilder.OpenDBConnectionEx(Conn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            Connected = mGlob.OpenDBConnectionEx(Conn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             TableName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
         Dim strServerComputer As String
@@ -169,7 +169,7 @@ Partial Friend Class PowerExportForm
         Dim LType As String = String.Empty
         ' Rows are selected by report name only, so hosts saved under any Enum Object Type for
         ' this report are loaded.
-        strsql = "Select * from [" & ADConnectionManager.GetSQLTablesName() & TableName & "tblHostsListForObjectEnum] where [Report Name] = " & DomainTreeBuilder.Quotes(data)
+        strsql = "Select * from [" & ADConnectionManager.GetSQLTablesName() & TableName & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(data)
         If Connected Then
 
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
@@ -205,13 +205,13 @@ Partial Friend Class PowerExportForm
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(rs, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(rs)
+                    mGlob.CloseRecordsetEx(rs)
                 End If
             End If
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(Conn)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(Conn)
+                mGlob.CloseDBConnectionEx(Conn)
             End If
         End If
 

@@ -536,12 +536,12 @@ Partial Friend Class PowerExportForm
             DescriptionBox.Text = settings.DisplayName
             IntervalComboBox.SelectedItem = settings.EmailFormat
             EnableCheckBox.CheckState = CType(IIf(settings.ISZIP = True, System.Windows.Forms.CheckState.Checked, System.Windows.Forms.CheckState.Unchecked), System.Windows.Forms.CheckState)
-            _additionalMailSettings.txtMailServer.Text = settings.SMTPServer
-            _additionalMailSettings.txtFrom.Text = settings.FromAddress
-            _additionalMailSettings.txtSubject.Text = settings.MailSubject
+            _additionalMailSettings.SmtpServerBox.Text = settings.SMTPServer
+            _additionalMailSettings.FromAddressBox.Text = settings.FromAddress
+            _additionalMailSettings.MailSubjectBox.Text = settings.MailSubject
             ' The To field is filled from DescriptionBox, which was just set from DisplayName.
-            _additionalMailSettings.txtTo.Text = DescriptionBox.Text.Trim()
-            _additionalMailSettings.txtbody.Text = settings.MailBody
+            _additionalMailSettings.ToAddressBox.Text = DescriptionBox.Text.Trim()
+            _additionalMailSettings.MailBodyBox.Text = settings.MailBody
         End If
 
         txtExportPath.Text = settings.ExportPath
@@ -603,9 +603,9 @@ Partial Friend Class PowerExportForm
 
         ' The dialog works on _scheduleSettings. The label is refreshed only after the modal
         ' dialog returns.
-        frmAdvanced.m_AdvTaskInfo = _scheduleSettings
-        frmAdvanced.ShowDialog()
-        frmAdvanced = Nothing
+        AdvancedScheduleForm.m_AdvTaskInfo = _scheduleSettings
+        AdvancedScheduleForm.ShowDialog()
+        AdvancedScheduleForm = Nothing
         UpdateScheduleLabel()
     End Sub
 End Class

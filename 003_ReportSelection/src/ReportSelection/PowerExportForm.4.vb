@@ -4,7 +4,7 @@ Partial Friend Class PowerExportForm
 
     Private _collectedFolders As Collection
 
-    Private _scheduleSettings As CredentialInfo
+    Private _scheduleSettings As ScheduleSettings
     Public gTaskSettings As ExportTaskSettings
     Private _currentTaskName As String
 
@@ -29,11 +29,11 @@ Partial Friend Class PowerExportForm
             MsgBox("Criteria settings do not apply to this report", MsgBoxStyle.Exclamation, "ARKWE")
             Return
         End If
-        My.Forms.frmCriteria.gReportSettings = _reportSettings
-        My.Forms.frmCriteria.ShowDialog()
+        My.Forms.CriteriaForm.gReportSettings = _reportSettings
+        My.Forms.CriteriaForm.ShowDialog()
         ' Assigning Nothing to a My.Forms instance disposes it, so the next use builds a fresh
         ' form.
-        My.Forms.frmCriteria = Nothing
+        My.Forms.CriteriaForm = Nothing
         If _reportSettings.IsDirty = True Then
             ' Backend 0 opens an ADODB connection. Backend 1 uses the SQL helper and also needs
             ' the resolved table name. Any other value leaves isConnected False, so nothing is
@@ -42,7 +42,7 @@ Partial Friend Class PowerExportForm
                 cn = CreateObject("ADODB.Connection")
                 isConnected = ARKWECommon.mGlob.OpenConnection(cn, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
             ElseIf (ARKWECommon.ADConnectionManager.BackEndDatabase = 1) Then
-                isConnected = DomainTreeBuilder.OpenDBConnectionEx(cn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+                isConnected = mGlob.OpenDBConnectionEx(cn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
                 tableName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
             End If
             If isConnected = True Then
@@ -81,7 +81,7 @@ Partial Friend Class PowerExportForm
                 If (ARKWECommon.ADConnectionManager.BackEndDatabase = 0) Then
                     ARKWECommon.mGlob.CloseConnection(cn)
                 Else
-                    DomainTreeBuilder.CloseDBConnectionEx(cn)
+                    mGlob.CloseDBConnectionEx(cn)
                 End If
                 reports = Nothing
                 ' The node click handler is rerun with synthetic arguments, so the shown criteria
@@ -219,10 +219,10 @@ Partial Friend Class PowerExportForm
             End If
             My.Forms.frmEnterpriseWithShares = Nothing
         Else
-            My.Forms.frmEnterprise.gobjReportInfo = searchInfo
-            My.Forms.frmEnterprise.SelectedBuiltinReportName = SelectedBuiltinReportName
-            My.Forms.frmEnterprise.ShowDialog()
-            My.Forms.frmEnterprise = Nothing
+            My.Forms.EnterpriseForm.gobjReportInfo = searchInfo
+            My.Forms.EnterpriseForm.SelectedBuiltinReportName = SelectedBuiltinReportName
+            My.Forms.EnterpriseForm.ShowDialog()
+            My.Forms.EnterpriseForm = Nothing
         End If
         searchInfo = Nothing
         ' After the dialog closes, the view for the active mode is refreshed. User and group
@@ -252,8 +252,8 @@ Partial Friend Class PowerExportForm
     End Sub
 
     Private Sub OnMonthsClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdMonths.Click
-        My.Forms.frmMonths.m_TaskMonthsSel = _scheduleSettings
-        My.Forms.frmMonths.ShowDialog()
+        My.Forms.MonthSelectionForm.m_TaskMonthsSel = _scheduleSettings
+        My.Forms.MonthSelectionForm.ShowDialog()
         UpdateScheduleLabel()
     End Sub
 

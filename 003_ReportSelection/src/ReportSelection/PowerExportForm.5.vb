@@ -287,18 +287,18 @@ Namespace ReportSelection
                 AdConn = CreateObject("ADODB.Connection")
                 blnOpenStatus = ARKWECommon.mGlob.OpenConnection(AdConn, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
             ElseIf (ARKWECommon.ADConnectionManager.BackEndDatabase = 1) Then
-                blnOpenStatus = DomainTreeBuilder.OpenDBConnectionEx(AdConn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+                blnOpenStatus = mGlob.OpenDBConnectionEx(AdConn, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
                 SchedTableName = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
             End If
 
             If blnOpenStatus Then
                 If (ARKWECommon.ADConnectionManager.BackEndDatabase = 0) Then
                     RsTasks = CreateObject("ADODB.Recordset")
-                    blnRecStatus = ARKWECommon.mGlob.OpenRecordSet(RsTasks, "select Distinct [Export], [Export Path], [Export Format], [Print], [Printer], [Email], [Email Format], [To Address], [From Address],[Mail Subject], [Mail Body], [SMTP Server], [Is Zip], [Display Name] from tblscheduledreports Where [TaskName] =  " & DomainTreeBuilder.Quotes(TskName), AdConn, ARKWECommon.mGlob.CursorTypeEnum.adOpenDynamic, ARKWECommon.mGlob.LockTypeEnum.adLockPessimistic, ARKWECommon.mGlob.CursorLocationEnum.adUseClient)
+                    blnRecStatus = ARKWECommon.mGlob.OpenRecordSet(RsTasks, "select Distinct [Export], [Export Path], [Export Format], [Print], [Printer], [Email], [Email Format], [To Address], [From Address],[Mail Subject], [Mail Body], [SMTP Server], [Is Zip], [Display Name] from tblscheduledreports Where [TaskName] =  " & mGlob.Quotes(TskName), AdConn, ARKWECommon.mGlob.CursorTypeEnum.adOpenDynamic, ARKWECommon.mGlob.LockTypeEnum.adLockPessimistic, ARKWECommon.mGlob.CursorLocationEnum.adUseClient)
                 ElseIf (ARKWECommon.ADConnectionManager.BackEndDatabase = 1) Then
                     ' The table name is the SQL tables prefix, then the resolved schedule table
                     ' name, then tblscheduledreports, all inside one pair of brackets.
-                    blnRecStatus = ARKWECommon.mGlob.OpenRecordsetEx(AdConn, RsTasks, "select Distinct [Export], [Export Path], [Export Format], [Print], [Printer], [Email], [Email Format], [To Address], [From Address],[Mail Subject], [Mail Body], [SMTP Server], [Is Zip], [Display Name] from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & SchedTableName & "tblscheduledreports] Where [TaskName] =  " & DomainTreeBuilder.Quotes(TskName))
+                    blnRecStatus = ARKWECommon.mGlob.OpenRecordsetEx(AdConn, RsTasks, "select Distinct [Export], [Export Path], [Export Format], [Print], [Printer], [Email], [Email Format], [To Address], [From Address],[Mail Subject], [Mail Body], [SMTP Server], [Is Zip], [Display Name] from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & SchedTableName & "tblscheduledreports] Where [TaskName] =  " & mGlob.Quotes(TskName))
                 End If
                 If blnRecStatus Then
                     ' With no row for this task, the options stay at their Initialize values and
@@ -334,7 +334,7 @@ Namespace ReportSelection
                     If (ARKWECommon.ADConnectionManager.BackEndDatabase = 0) Then
                         ARKWECommon.mGlob.CloseRecordset(RsTasks, True)
                     Else
-                        DomainTreeBuilder.CloseRecordsetEx(RsTasks)
+                        mGlob.CloseRecordsetEx(RsTasks)
                     End If
                 End If
             End If
@@ -343,7 +343,7 @@ Namespace ReportSelection
             If (ARKWECommon.ADConnectionManager.BackEndDatabase = 0) Then
                 ARKWECommon.mGlob.CloseConnection(AdConn)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(AdConn)
+                mGlob.CloseDBConnectionEx(AdConn)
             End If
         End Sub
     End Class

@@ -59,7 +59,7 @@ Partial Friend Class PowerExportForm
 
             recordset = CreateObject("ADODB.Recordset")
         ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-            connected = DomainTreeBuilder.OpenDBConnectionEx(connection, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
+            connected = mGlob.OpenDBConnectionEx(connection, GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             tablePrefix = GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
 
@@ -68,7 +68,7 @@ Partial Friend Class PowerExportForm
                 ' Counts the rows in tblSchedules whose [STab] equals the node's Name. The table
                 ' name is built from GetSQLTablesName, then the prefix (set only for SQL), then
                 ' "tblSchedules".
-                recordset = connection.Execute("Select count(*) as FldCount from [" & ADConnectionManager.GetSQLTablesName() & tablePrefix & "tblSchedules] where " & columnName & " = " & DomainTreeBuilder.Quotes(reportTree.Nodes(index).Name))
+                recordset = connection.Execute("Select count(*) as FldCount from [" & ADConnectionManager.GetSQLTablesName() & tablePrefix & "tblSchedules] where " & columnName & " = " & mGlob.Quotes(reportTree.Nodes(index).Name))
                 If recordset.state Then
                     If recordset("FldCount").Value = 0 Then
                         allSelected = False
@@ -85,7 +85,7 @@ Partial Friend Class PowerExportForm
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 CloseConnection(connection)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(connection)
+                mGlob.CloseDBConnectionEx(connection)
             End If
         End If
 

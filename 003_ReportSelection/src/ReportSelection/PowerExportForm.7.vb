@@ -141,7 +141,7 @@ Partial Friend Class PowerExportForm
                     MsgBox("Task created successfully.", MsgBoxStyle.Information, "ARKWE")
                 Else
                     CheckandCreateTaskSettings(CurrentPath("Schedules.XML", True), Trim(TxtTaskName.Text), sSource, bCreateNewBackEndDB, iEnumerationMode)
-                    MsgBox(DomainTreeBuilder.Quotes(Trim(TxtTaskName.Text)) & " has been updated.", MsgBoxStyle.Information, "ARKWE")
+                    MsgBox(mGlob.Quotes(Trim(TxtTaskName.Text)) & " has been updated.", MsgBoxStyle.Information, "ARKWE")
                 End If
 
             End If

@@ -131,7 +131,7 @@ Partial Friend Class PowerExportForm
                 If gTaskSettings.Mode = "Create" Then
                     MsgBox("Task created successfully.", MsgBoxStyle.Information, "ARKWE")
                 Else
-                    MsgBox(DomainTreeBuilder.Quotes(Trim$(TxtTaskName.Text)) & " has been updated.", MsgBoxStyle.Information, "ARKWE")
+                    MsgBox(mGlob.Quotes(Trim$(TxtTaskName.Text)) & " has been updated.", MsgBoxStyle.Information, "ARKWE")
                 End If
 
                 ' The schedules file is written only after SaveSchedule succeeded, and after the
@@ -338,7 +338,7 @@ Partial Friend Class PowerExportForm
 			objConnection = CreateObject("ADODB.Connection")
 			blnConnected = OpenConnection(objConnection, MainModule.GObj_DataHandler.DbName("Schedule"))
 		ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-			blnConnected = DomainTreeBuilder.OpenDBConnectionEx(objConnection, MainModule.GObj_DataHandler.SingleSQLDbName("Schedule"))
+			blnConnected = mGlob.OpenDBConnectionEx(objConnection, MainModule.GObj_DataHandler.SingleSQLDbName("Schedule"))
 			lTableResName = MainModule.GObj_DataHandler.GetTableResName("Schedule")
 		End If
 
@@ -361,7 +361,7 @@ Partial Friend Class PowerExportForm
 			If ADConnectionManager.BackEndDatabase = 0 Then
 				CloseConnection(objConnection)
 			Else
-				DomainTreeBuilder.CloseDBConnectionEx(objConnection)
+				mGlob.CloseDBConnectionEx(objConnection)
 			End If
 		End If
 
@@ -370,7 +370,7 @@ ExitHandler:
 			CloseConnection(objConnection)
 			Exit Sub
 		End If
-		DomainTreeBuilder.CloseDBConnectionEx(objConnection)
+		mGlob.CloseDBConnectionEx(objConnection)
 		Exit Sub
 
 ErrorHandler:

@@ -142,7 +142,7 @@ Friend Class ProgressDialogController
             ' Off the UI thread, BeginInvoke queues the update and returns at once, so the label
             ' may change after this method has returned.
             If objProgressDlg.OverallDescriptionLabel.InvokeRequired() Then
-                objProgressDlg.OverallDescriptionLabel.BeginInvoke(New UiInvokeHandler(Sub()
+                objProgressDlg.OverallDescriptionLabel.BeginInvoke(New MethodInvoker(Sub()
                                                                                            objProgressDlg.OverallDescriptionLabel.Text = strDescription
                                                                                            objProgressDlg.OverallDescriptionLabel.Refresh()
                                                                                        End Sub))
@@ -162,7 +162,7 @@ Friend Class ProgressDialogController
         If objProgressDlg Is Nothing Then Exit Sub
         If mblnDialogShown Then
             If objProgressDlg.CurrentDescriptionLabel.InvokeRequired() Then
-                objProgressDlg.CurrentDescriptionLabel.BeginInvoke(New UiInvokeHandler(Sub()
+                objProgressDlg.CurrentDescriptionLabel.BeginInvoke(New MethodInvoker(Sub()
                                                                                            objProgressDlg.CurrentDescriptionLabel.Text = strDescription
                                                                                            objProgressDlg.CurrentDescriptionLabel.Refresh()
                                                                                        End Sub))
@@ -181,7 +181,7 @@ Friend Class ProgressDialogController
             ' In the queued path the field changes only when the UI thread runs the delegate. A
             ' read right after this call can still return the old value.
             If objProgressDlg.CancelButton.InvokeRequired() Then
-                objProgressDlg.CancelButton.BeginInvoke(New UiInvokeHandler(Sub()
+                objProgressDlg.CancelButton.BeginInvoke(New MethodInvoker(Sub()
                                                                                 blnCancelButtonEnabled = blnEnable
                                                                                 objProgressDlg.CancelButton.Enabled = blnEnable
                                                                             End Sub))
@@ -274,7 +274,7 @@ Friend Class ProgressDialogController
         If objProgressDlg Is Nothing Then Exit Sub
         If mblnDialogShown Then
             If objProgressDlg.OverallProgressBar.InvokeRequired Then
-                objProgressDlg.OverallProgressBar.BeginInvoke(New UiInvokeHandler(Sub()
+                objProgressDlg.OverallProgressBar.BeginInvoke(New MethodInvoker(Sub()
                                                                                       mspbVisible = blnShow
                                                                                       objProgressDlg.OverallProgressBar.Visible = blnShow
                                                                                   End Sub))
@@ -311,7 +311,7 @@ Friend Class ProgressDialogController
 
         If mblnDialogShown Then
             If objProgressDlg.InvokeRequired Then
-                objProgressDlg.BeginInvoke(New UiInvokeHandler(Sub()
+                objProgressDlg.BeginInvoke(New MethodInvoker(Sub()
                                                                    objProgressDlg.Text = strTitle
                                                                    objProgressDlg.Refresh()
                                                                End Sub))
@@ -362,7 +362,7 @@ Friend Class ProgressDialogController
             If lngCompleted >= 0 And lngTotal > 0 AndAlso mblnDialogShown Then
                 'Current position in bar (in percent)
                 If objProgressDlg.CurrentDescriptionLabel.InvokeRequired Then
-                    Call objProgressDlg.CurrentDescriptionLabel.BeginInvoke(New UiInvokeHandler(Sub()
+                    Call objProgressDlg.CurrentDescriptionLabel.BeginInvoke(New MethodInvoker(Sub()
                                                                                                     ' CInt rounds halves to the even number. For 3 of 8,
                                                                                                     ' 37.5 becomes 38, the title reads " 38% Completed"
                                                                                                     ' and the label reads "Finished 3 of 8".

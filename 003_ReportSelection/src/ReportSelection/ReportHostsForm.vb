@@ -115,9 +115,9 @@ errorHandel:
         Call DomainTreeBuilder.LockWindowUpdate(hWnd.ToInt32)
 
         If gblnIsForSchdule Then
-            SqlSel = "Select [Src Name],[RLevel], [STab] from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblSchedules] where [STab] = " & DomainTreeBuilder.Quotes(SrcTab)
+            SqlSel = "Select [Src Name],[RLevel], [STab] from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblSchedules] where [STab] = " & mGlob.Quotes(SrcTab)
         Else
-            SqlSel = "Select [Src Name],[RLevel], [STab] from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblSchedules] where TaskName=" & DomainTreeBuilder.Quotes(taskname) & " and [STab] = " & DomainTreeBuilder.Quotes(SrcTab)
+            SqlSel = "Select [Src Name],[RLevel], [STab] from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblSchedules] where TaskName=" & mGlob.Quotes(taskname) & " and [STab] = " & mGlob.Quotes(SrcTab)
         End If
 
         ' With a backend other than Access or SQL Server, bServerFlag stays False. Nothing is
@@ -126,7 +126,7 @@ errorHandel:
             Cn1 = CreateObject("ADODB.Connection")
             bServerFlag = mGlob.OpenConnection(Cn1, DBname)
         ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-            bServerFlag = DomainTreeBuilder.OpenDBConnectionEx(Cn1, DBname)
+            bServerFlag = mGlob.OpenDBConnectionEx(Cn1, DBname)
         End If
 
         If bServerFlag Then
@@ -179,9 +179,9 @@ errorHandel:
                                     ' Set even when the hosts query returns no rows.
                                     bIsAllServersOptionSelected = True
                                     If gblnIsForSchdule Then
-                                        SqlSel = "Select * from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblDomainSummaryHostsList] where DomainName = " & DomainTreeBuilder.Quotes(WorkgroupName)
+                                        SqlSel = "Select * from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblDomainSummaryHostsList] where DomainName = " & mGlob.Quotes(WorkgroupName)
                                     Else
-                                        SqlSel = "Select * from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblDomainSummaryHostsList] where DomainName = " & DomainTreeBuilder.Quotes(WorkgroupName) & " and [TaskName]=" & DomainTreeBuilder.Quotes(taskname)
+                                        SqlSel = "Select * from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblDomainSummaryHostsList] where DomainName = " & mGlob.Quotes(WorkgroupName) & " and [TaskName]=" & mGlob.Quotes(taskname)
                                     End If
 
                                     If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
@@ -206,7 +206,7 @@ errorHandel:
                                         If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                                             mGlob.CloseRecordset(rs, True)
                                         Else
-                                            DomainTreeBuilder.CloseRecordsetEx(rs)
+                                            mGlob.CloseRecordsetEx(rs)
                                         End If
                                     End If
                                 End If
@@ -227,7 +227,7 @@ errorHandel:
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(rs1, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(rs1)
+                    mGlob.CloseRecordsetEx(rs1)
                 End If
             End If
             ' Recordsets and connections are closed by the same backend-specific helper family
@@ -235,7 +235,7 @@ errorHandel:
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(Cn1)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(Cn1)
+                mGlob.CloseDBConnectionEx(Cn1)
             End If
         End If
 
@@ -418,16 +418,16 @@ errorHandel:
         ' A blank or whitespace-only task name, or Nothing, which Trim turns into an empty string,
         ' filters by report ID only.
         If Len(Trim(taskname)) <> 0 Then
-            SqlSel = "Select [Account Name] from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblAccountsList] where [TaskName] = " & DomainTreeBuilder.Quotes(taskname) & " And [ReportID] = " & DomainTreeBuilder.Quotes(Rid)
+            SqlSel = "Select [Account Name] from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblAccountsList] where [TaskName] = " & mGlob.Quotes(taskname) & " And [ReportID] = " & mGlob.Quotes(Rid)
         Else
-            SqlSel = "Select [Account Name] from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblAccountsList] where [ReportID] = " & DomainTreeBuilder.Quotes(Rid)
+            SqlSel = "Select [Account Name] from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblAccountsList] where [ReportID] = " & mGlob.Quotes(Rid)
         End If
 
         If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             Cn1 = CreateObject("ADODB.Connection")
             bServerFlag = mGlob.OpenConnection(Cn1, DBname)
         ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-            bServerFlag = DomainTreeBuilder.OpenDBConnectionEx(Cn1, DBname)
+            bServerFlag = mGlob.OpenDBConnectionEx(Cn1, DBname)
         End If
 
         If bServerFlag Then
@@ -446,14 +446,14 @@ errorHandel:
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(rs1, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(rs1)
+                    mGlob.CloseRecordsetEx(rs1)
                 End If
             End If
 
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(Cn1)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(Cn1)
+                mGlob.CloseDBConnectionEx(Cn1)
             End If
         End If
         DomainTreeBuilder.LockWindowUpdate(0&)
@@ -473,15 +473,15 @@ errorHandel:
 
 
         If Len(Trim(taskname)) <> 0 Then
-            SqlSel = "Select [Folder Path],[Folder Level], [Include subFolders] from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblSharedFoldersList] where [TaskName] = " & DomainTreeBuilder.Quotes(taskname) & " And [ReportID] = " & DomainTreeBuilder.Quotes(Rid)
+            SqlSel = "Select [Folder Path],[Folder Level], [Include subFolders] from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblSharedFoldersList] where [TaskName] = " & mGlob.Quotes(taskname) & " And [ReportID] = " & mGlob.Quotes(Rid)
         Else
-            SqlSel = "Select [Folder Path],[Folder Level], [Include subFolders] from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblSharedFoldersList] where [ReportID] = " & DomainTreeBuilder.Quotes(Rid)
+            SqlSel = "Select [Folder Path],[Folder Level], [Include subFolders] from [" & ADConnectionManager.GetSQLTablesName() & UsedModel & "tblSharedFoldersList] where [ReportID] = " & mGlob.Quotes(Rid)
         End If
         If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             Cn1 = CreateObject("ADODB.Connection")
             bServerFlag = mGlob.OpenConnection(Cn1, DBname)
         ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-            bServerFlag = DomainTreeBuilder.OpenDBConnectionEx(Cn1, DBname)
+            bServerFlag = mGlob.OpenDBConnectionEx(Cn1, DBname)
         End If
 
         If bServerFlag Then
@@ -517,13 +517,13 @@ errorHandel:
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     mGlob.CloseRecordset(rs1, True)
                 Else
-                    DomainTreeBuilder.CloseRecordsetEx(rs1)
+                    mGlob.CloseRecordsetEx(rs1)
                 End If
             End If
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 mGlob.CloseConnection(Cn1)
             Else
-                DomainTreeBuilder.CloseDBConnectionEx(Cn1)
+                mGlob.CloseDBConnectionEx(Cn1)
             End If
         End If
         DomainTreeBuilder.LockWindowUpdate(0&)

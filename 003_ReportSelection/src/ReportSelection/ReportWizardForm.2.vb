@@ -415,7 +415,7 @@ Err_:
                 Exit Sub
             End If
             If Not mGlob.GB_FullVersion Then
-                If Not DomainTreeBuilder.ISEmpty(strServerName) Then
+                If Not mGlob.ISEmpty(strServerName) Then
                     If Not DomainTreeBuilder.LookupEvaluationDomainList(strServerName, AppConstants.gvarAppEvaluationDomainList) Then
                         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
                         DomainTreeBuilder.ShowAppEvalDomainRestrictionMessage()

@@ -34,7 +34,7 @@ Namespace ReportSelection
                 blnReportingConStatus = mGlob.OpenConnection(objConReporting, strReportingDBName)
             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                 strReportingDBName = ADConnectionManager.GetSQLDBName()
-                If DomainTreeBuilder.OpenDBConnectionEx(objConReporting, strReportingDBName) Then
+                If mGlob.OpenDBConnectionEx(objConReporting, strReportingDBName) Then
                     blnReportingConStatus = True
                 End If
             End If
@@ -62,7 +62,7 @@ Namespace ReportSelection
                             ' Domains value. Single quotes are doubled so the text stays inside
                             ' the SQL literal. CStr turns the flag into True or False in the
                             ' query.
-                            If Not (DomainTreeBuilder.HasData(strTempSQL & " Where Name= '" & Replace(tvwCriteria1.Nodes(i).Text, "'", "''") & "' And ReportID= '" & Replace(ReportId, "'", "''") & "' And [All Domains]= " & CStr(blnAllDomains), strReportingDBName)) Then
+                            If Not (mGlob.HasData(strTempSQL & " Where Name= '" & Replace(tvwCriteria1.Nodes(i).Text, "'", "''") & "' And ReportID= '" & Replace(ReportId, "'", "''") & "' And [All Domains]= " & CStr(blnAllDomains), strReportingDBName)) Then
                                 rsConfigTable.AddNew()
                                 rsConfigTable("Name") = tvwCriteria1.Nodes(i).Text
                                 rsConfigTable("ReportID") = ReportId
@@ -102,7 +102,7 @@ Namespace ReportSelection
 
                             ' strDetail must match the value written below, or the duplicate check
                             ' tests a different value from the one inserted.
-                            If Not (DomainTreeBuilder.HasData(strTempSQL & " Where Detail= '" & Replace(strDetail, "'", "''") & "' And ReportID= '" & Replace(ReportId, "'", "''") & "' And [All Domains]= " & CStr(blnAllDomains), strReportingDBName)) Then
+                            If Not (mGlob.HasData(strTempSQL & " Where Detail= '" & Replace(strDetail, "'", "''") & "' And ReportID= '" & Replace(ReportId, "'", "''") & "' And [All Domains]= " & CStr(blnAllDomains), strReportingDBName)) Then
                                 rsConfigTable.AddNew()
                                 If intRID < 100 Then
                                     rsConfigTable("Detail") = tvwDetail.Nodes(i).Text
@@ -131,7 +131,7 @@ Namespace ReportSelection
                         ' A checked top-level node is saved alone, and its children are not looked
                         ' at. Children are saved one by one only when their parent is unchecked.
                         If nodTopLevelChild.Checked = True Then
-                            If Not (DomainTreeBuilder.HasData(strTempSQL & " Where Detail1= '" & Replace(nodTopLevelChild.Text, "'", "''") & "' And ReportID= '" & Replace(ReportId, "'", "''") & "' And [All Domains]= " & CStr(blnAllDomains), strReportingDBName)) Then
+                            If Not (mGlob.HasData(strTempSQL & " Where Detail1= '" & Replace(nodTopLevelChild.Text, "'", "''") & "' And ReportID= '" & Replace(ReportId, "'", "''") & "' And [All Domains]= " & CStr(blnAllDomains), strReportingDBName)) Then
                                 rsConfigTable.AddNew()
                                 rsConfigTable("Detail1") = nodTopLevelChild.Text
                                 rsConfigTable("ReportID") = ReportId
@@ -141,7 +141,7 @@ Namespace ReportSelection
                         Else
                             Do While Not (nodChild Is Nothing)
                                 If nodChild.Checked = True Then
-                                    If Not (DomainTreeBuilder.HasData(strTempSQL & " Where Detail1= '" & Replace(nodChild.Text, "'", "''") & "' And ReportID= '" & Replace(ReportId, "'", "''") & "' And [All Domains]= " & CStr(blnAllDomains), strReportingDBName)) Then
+                                    If Not (mGlob.HasData(strTempSQL & " Where Detail1= '" & Replace(nodChild.Text, "'", "''") & "' And ReportID= '" & Replace(ReportId, "'", "''") & "' And [All Domains]= " & CStr(blnAllDomains), strReportingDBName)) Then
                                         rsConfigTable.AddNew()
                                         rsConfigTable("Detail1") = nodChild.Text
                                         rsConfigTable("ReportID") = ReportId
@@ -154,7 +154,7 @@ Namespace ReportSelection
                                 If nodChild.Nodes.Count > 0 Then
                                     For Each nodX1 In nodChild.Nodes
                                         If nodX1.Checked = True Then
-                                            If Not (DomainTreeBuilder.HasData(strTempSQL & " Where Detail1= '" & Replace(nodX1.Text, "'", "''") & "' And ReportID= '" & Replace(ReportId, "'", "''") & "' And [All Domains]= " & CStr(blnAllDomains), strReportingDBName)) Then
+                                            If Not (mGlob.HasData(strTempSQL & " Where Detail1= '" & Replace(nodX1.Text, "'", "''") & "' And ReportID= '" & Replace(ReportId, "'", "''") & "' And [All Domains]= " & CStr(blnAllDomains), strReportingDBName)) Then
                                                 rsConfigTable.AddNew()
                                                 rsConfigTable("Detail1") = nodX1.Text
                                                 rsConfigTable("ReportID") = ReportId
@@ -174,7 +174,7 @@ Namespace ReportSelection
                     ' duplicate check and the insert, so "\\Server1" is stored as "Server1".
                     For j = 0 To CShort(UBound(strCriteria2))
                         If strCriteria2(j) <> "" Then
-                            If Not (DomainTreeBuilder.HasData(strTempSQL & " Where Detail1= '" & Replace(Replace(strCriteria2(j), "\", ""), "'", "''") & "' And ReportID= '" & Replace(ReportId, "'", "''") & "' And [All Domains]= " & CStr(blnAllDomains), strReportingDBName)) Then
+                            If Not (mGlob.HasData(strTempSQL & " Where Detail1= '" & Replace(Replace(strCriteria2(j), "\", ""), "'", "''") & "' And ReportID= '" & Replace(ReportId, "'", "''") & "' And [All Domains]= " & CStr(blnAllDomains), strReportingDBName)) Then
                                 rsConfigTable.AddNew()
                                 rsConfigTable("Detail1") = Replace(strCriteria2(j), "\", "")
                                 rsConfigTable("ReportID") = ReportId
@@ -191,8 +191,8 @@ Namespace ReportSelection
                     mGlob.CloseRecordset(rsConfigTable, True)
                     mGlob.CloseConnection(objConReporting)
                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                    DomainTreeBuilder.CloseRecordsetEx(rsConfigTable)
-                    DomainTreeBuilder.CloseDBConnectionEx(objConReporting)
+                    mGlob.CloseRecordsetEx(rsConfigTable)
+                    mGlob.CloseDBConnectionEx(objConReporting)
                 End If
             End If
 

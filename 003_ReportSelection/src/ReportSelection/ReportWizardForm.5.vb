@@ -621,18 +621,18 @@ Namespace ReportSelection
                     objConnection = CreateObject("ADODB.Connection")
                     If mGlob.OpenConnection(objConnection, MainModule.GObj_DataHandler.DbName("Schedule")) Then
                         objConnection.Execute("insert into tbltCustomList (ReportID,NodeText,NodeTag) values (" & _
-                                       DomainTreeBuilder.Quotes(_selectionInfo.ReportKey) & "," & _
-                                       DomainTreeBuilder.Quotes(strAccount) & "," & DomainTreeBuilder.Quotes(strTag) & ")", , CShort(128))
+                                       mGlob.Quotes(_selectionInfo.ReportKey) & "," & _
+                                       mGlob.Quotes(strAccount) & "," & mGlob.Quotes(strTag) & ")", , CShort(128))
                         mGlob.CloseConnection(objConnection)
                     End If
                 Else
-                    If DomainTreeBuilder.OpenDBConnectionEx(objConnection, MainModule.GObj_DataHandler.SingleSQLDbName("Schedule")) Then
+                    If mGlob.OpenDBConnectionEx(objConnection, MainModule.GObj_DataHandler.SingleSQLDbName("Schedule")) Then
                         objConnection.Execute("insert into [" & ADConnectionManager.GetSQLTablesName() & _
                                         MainModule.GObj_DataHandler.GetTableResName("Schedule") & _
                                        "tbltCustomList] (ReportID,NodeText,NodeTag) values (" & _
-                                       DomainTreeBuilder.Quotes(_selectionInfo.ReportKey) & "," & _
-                                       DomainTreeBuilder.Quotes(strAccount) & "," & DomainTreeBuilder.Quotes(strTag) & ")", , CShort(128))
-                        DomainTreeBuilder.CloseDBConnectionEx(objConnection)
+                                       mGlob.Quotes(_selectionInfo.ReportKey) & "," & _
+                                       mGlob.Quotes(strAccount) & "," & mGlob.Quotes(strTag) & ")", , CShort(128))
+                        mGlob.CloseDBConnectionEx(objConnection)
                     End If
                 End If
 
@@ -678,8 +678,8 @@ Namespace ReportSelection
             ' Deletes only rows that have no TaskName and match the report and the lowercased
             ' account text. Rows that belong to a task stay.
             Call DomainTreeBuilder.Zap("tbltCustomList", MainModule.GObj_DataHandler.DbName("Schedule"), "[ReportID] = " & _
-                      DomainTreeBuilder.Quotes(_selectionInfo.ReportKey) & " and [TaskName] is null " & _
-                      "and lcase([NodeText]) = " & LCase(DomainTreeBuilder.Quotes(stKeys)))
+                      mGlob.Quotes(_selectionInfo.ReportKey) & " and [TaskName] is null " & _
+                      "and lcase([NodeText]) = " & LCase(mGlob.Quotes(stKeys)))
             Windows.Forms.Cursor.Current = Windows.Forms.Cursors.Default
 
 

@@ -309,7 +309,7 @@ Found_OK1:
         ARKWECommon.mGlob.OpenConnection(xCon, MainModule.GObj_DataHandler.DbName("Schedule"))
         xRs.CursorLocation = ARKWECommon.mGlob.CursorLocationEnum.adUseClient
         ' Only this report's custom entries that have no TaskName are loaded.
-        ARKWECommon.mGlob.OpenRecordSet(xRs, "Select * from tbltCustomList where [ReportID] = " & DomainTreeBuilder.Quotes(_selectionInfo.ReportKey) & " and  [TaskName] is null", xCon, ARKWECommon.mGlob.CursorTypeEnum.adOpenDynamic, ARKWECommon.mGlob.LockTypeEnum.adLockPessimistic, ARKWECommon.mGlob.CursorLocationEnum.adUseClient)
+        ARKWECommon.mGlob.OpenRecordSet(xRs, "Select * from tbltCustomList where [ReportID] = " & mGlob.Quotes(_selectionInfo.ReportKey) & " and  [TaskName] is null", xCon, ARKWECommon.mGlob.CursorTypeEnum.adOpenDynamic, ARKWECommon.mGlob.LockTypeEnum.adLockPessimistic, ARKWECommon.mGlob.CursorLocationEnum.adUseClient)
 
         Do While Not xRs.EOF
             Dim nodeX As System.Windows.Forms.TreeNode

@@ -56,7 +56,7 @@ Partial Friend Class ReportWizardForm
                 ' For these two categories on the XML backend, the profile is read through
                 ' BackEndDatabaseBackUp. The switch must come before the read, and the switch back
                 ' must come after it.
-                If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabases.XMLDocument) And ((_selectionInfo.ReportCategory = "Users and Groups") Or (_selectionInfo.ReportCategory = "Domains")) Then
+                If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) And ((_selectionInfo.ReportCategory = "Users and Groups") Or (_selectionInfo.ReportCategory = "Domains")) Then
                     ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabaseBackUp
                 End If
                 GetComputerListView(Me.SavedProfilesComboBox.SelectedItem.ToString, ArrayList)
@@ -64,7 +64,7 @@ Partial Friend Class ReportWizardForm
                 ' This check looks only at the category, so for these two categories the backend
                 ' is left as XMLDocument whatever it was before.
                 If (_selectionInfo.ReportCategory = "Users and Groups") Or (_selectionInfo.ReportCategory = "Domains") Then
-                    ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabases.XMLDocument
+                    ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
                 End If
                 _childCheckedCount = ArrayList.Count
                 ' This gives exactly one slot per computer, for example 3 computers give indices 0
@@ -89,13 +89,13 @@ Partial Friend Class ReportWizardForm
                 If ARKWECommon.ADConnectionManager.EnumerationMode = 0 Then
                     Dim ArrDomainList1 As New Object
                     Dim ArrDomainList3 As New Object
-                    If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabases.XMLDocument) And ((_selectionInfo.ReportCategory = "Users and Groups") Or (_selectionInfo.ReportCategory = "Domains")) Then
+                    If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) And ((_selectionInfo.ReportCategory = "Users and Groups") Or (_selectionInfo.ReportCategory = "Domains")) Then
                         ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabaseBackUp
                     End If
                     GetDomainListForScanProfile(Me.SavedProfilesComboBox.SelectedItem.ToString, ArrDomainList1, ArrDomainList3)
 
                     If (_selectionInfo.ReportCategory = "Users and Groups") Or (_selectionInfo.ReportCategory = "Domains") Then
-                        ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabases.XMLDocument
+                        ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
                     End If
                     ' ArrDomainList3 carries the count and ArrDomainList1 the names. The array is
                     ' kept one slot longer than the entries, so 2 domains give indices 0 to 2,
@@ -114,13 +114,13 @@ Partial Friend Class ReportWizardForm
                     If _selectionInfo.ReportKey = "Report1" Then
                         Dim ArrDomainList1 As New Object
                         Dim ArrDomainList3 As New Object
-                        If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabases.XMLDocument) And ((_selectionInfo.ReportCategory = "Users and Groups") Or (_selectionInfo.ReportCategory = "Domains")) Then
+                        If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) And ((_selectionInfo.ReportCategory = "Users and Groups") Or (_selectionInfo.ReportCategory = "Domains")) Then
                             ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabaseBackUp
                         End If
                         GetDomainListForScanProfile(Me.SavedProfilesComboBox.SelectedItem.ToString, ArrDomainList1, ArrDomainList3)
 
                         If (_selectionInfo.ReportCategory = "Users and Groups") Or (_selectionInfo.ReportCategory = "Domains") Then
-                            ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabases.XMLDocument
+                            ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
                         End If
                         For l_int_Index As Integer = 0 To ArrDomainList3 - 1
                             _domainCheckedCount = _domainCheckedCount + 1
@@ -136,12 +136,12 @@ Partial Friend Class ReportWizardForm
                         Dim ArrayList As New List(Of String)
                         Dim ArrayList1 As New List(Of String)
                         Dim arrDomain As Long = 0
-                        If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabases.XMLDocument) And ((_selectionInfo.ReportCategory = "Users and Groups") Or (_selectionInfo.ReportCategory = "Domains")) Then
+                        If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) And ((_selectionInfo.ReportCategory = "Users and Groups") Or (_selectionInfo.ReportCategory = "Domains")) Then
                             ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabaseBackUp
                         End If
                         GetComputerListView(Me.SavedProfilesComboBox.SelectedItem.ToString, ArrayList)
                         If (_selectionInfo.ReportCategory = "Users and Groups") Or (_selectionInfo.ReportCategory = "Domains") Then
-                            ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabases.XMLDocument
+                            ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
                         End If
                         _childCheckedCount = ArrayList.Count
                         ReDim ArrComputers(_childCheckedCount - 1)
@@ -150,7 +150,7 @@ Partial Friend Class ReportWizardForm
                             ArrComputers(l_int_Index) = "\\" & ArrayList(l_int_Index).ToString
                         Next
 
-                        If (ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabases.XMLDocument) And ((_selectionInfo.ReportCategory = "Users and Groups") Or (_selectionInfo.ReportCategory = "Domains")) Then
+                        If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) And ((_selectionInfo.ReportCategory = "Users and Groups") Or (_selectionInfo.ReportCategory = "Domains")) Then
                             ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabaseBackUp
                         End If
                         ' This domain-qualified list goes into arrServerList2, which is returned
@@ -158,7 +158,7 @@ Partial Friend Class ReportWizardForm
                         ' below.
                         GetDomianwithComputerListView(Me.SavedProfilesComboBox.SelectedItem.ToString, ArrayList1)
                         If (_selectionInfo.ReportCategory = "Users and Groups") Or (_selectionInfo.ReportCategory = "Domains") Then
-                            ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabases.XMLDocument
+                            ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB
                         End If
 
                         arrDomain = ArrayList1.Count

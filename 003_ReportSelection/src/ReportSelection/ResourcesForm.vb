@@ -210,7 +210,7 @@ Friend Class ResourcesForm
     Select Case StrName
       Case "applyprofile"
 
-        Result = InvokeScanProfileMgr(AppConstants.DialogStyle.proResources, sel_profile, cboScanProfiles, ScanProfileName, strScopeName)
+        Result = InvokeScanProfileMgr(AppConstants.DialogStyle.spDialogStyleApplyCancel, sel_profile, cboScanProfiles, ScanProfileName, strScopeName)
         ' Or evaluates both operands. The tree is rebuilt when the dialog returned Apply or when
         ' the helper returned True.
         If sel_profile = AppConstants.ProfileDialogResult.spDialogResultApply Or Result = True Then

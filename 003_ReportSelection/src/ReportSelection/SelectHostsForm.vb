@@ -554,7 +554,7 @@ ErrHandler:
                         ' enumerated into ARKMain.lst. A count of 0 disables the dialog, and the
                         ' saved profile is then not loaded.
                         If Not HasData(strchkserver, IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName)) Then
-                            scnt = Utilities.GetComputersInDomain(GStrDomain, mGlob.CurrentPath("ARKMain.lst", True))
+                            scnt = ARKWECommon.Utilities.GetComputersInDomain(GStrDomain, mGlob.CurrentPath("ARKMain.lst", True))
                             If scnt = 0 Then '' No Computers Found
                                 Cursor.Current = Cursors.Default
                                 DisableControls(False)

@@ -97,7 +97,7 @@ Friend Class ServicesForm
         Select Case lobjMenuItem.Tag
             Case "apply profile"
                 'show scan profile dialog
-                lblnSuccessfull = InvokeScanProfileMgr(AppConstants.DialogStyle.spDialogStyleApply, lenuresult, cboScanProfiles, ScanProfileName, lstrProfileDescription)
+                lblnSuccessfull = InvokeScanProfileMgr(AppConstants.DialogStyle.spDialogStyleApplyCancel, lenuresult, cboScanProfiles, ScanProfileName, lstrProfileDescription)
                 ' Or evaluates both sides, so the profile is applied when the dialog returns Apply
                 ' or when the call reports success.
                 If lenuresult = AppConstants.ProfileDialogResult.spDialogResultApply Or lblnSuccessfull = True Then

@@ -100,7 +100,7 @@ Friend Partial Class UserManagementForm
         TmpItem = CType(eventSender, System.Windows.Forms.ToolStripMenuItem)
         Select Case TmpItem.Name
             Case "applyprofile"
-                UserOK = InvokeScanProfileMgr(AppConstants.DialogStyle.ctComputer, ARslt, cboScanProfiles, ScanProfileName, TmpResTypeName)
+                UserOK = InvokeScanProfileMgr(AppConstants.DialogStyle.spDialogStyleApplyCancel, ARslt, cboScanProfiles, ScanProfileName, TmpResTypeName)
                 ' The profile is applied when the dialog returned Apply or the call itself
                 ' returned True.
                 If ARslt = AppConstants.ProfileDialogResult.spDialogResultApply Or UserOK = True Then
@@ -325,7 +325,7 @@ Friend Partial Class UserManagementForm
         Select Case TmpItem.Name
             Case "mnuRefreshDomain", "MnuPopupRefreshDomain"
                 CommonForm = Me
-                RefreshData(vbKeyF5, AppConstants.SourceControl2.SourceControlTreeView)
+                RefreshData(Keys.F5, AppConstants.SourceControl2.SourceControlTreeView)
                 ' IIf returns Object, which is converted to Boolean here because Option Strict is
                 ' Off.
                 DisableToolBarIcons(GObj_DataHandler.GStr_Resource, tbrTools, IIf(ResultsGrid.Rows.Count > 0, True, False))
@@ -336,7 +336,7 @@ Friend Partial Class UserManagementForm
                 End If
             Case "mnuRefreshData", "MnuPopupRefresh"
                 CommonForm = Me
-                RefreshData(vbKeyF5, AppConstants.SourceControl2.SourceControlNothing)
+                RefreshData(Keys.F5, AppConstants.SourceControl2.SourceControlNothing)
                 DisableToolBarIcons(GObj_DataHandler.GStr_Resource, tbrTools, IIf(ResultsGrid.Rows.Count > 0, True, False))
             Case "export", "MnuPopupExport"
                 GetDomainHost(tvwEnterprise, GObj_DataHandler.GStr_Resource, DomainName, ServerName)
@@ -435,7 +435,7 @@ ErrorHandler:
     End Sub
 
     Private Sub MnuPopupRefreshData_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
-        Call RefreshData(KeyCodeConstants.vbKeyF5, AppConstants.SourceControl2.SourceControlTreeView)
+        Call RefreshData(Keys.F5, AppConstants.SourceControl2.SourceControlTreeView)
     End Sub
 
     Public Sub SetContextMenuFor(ByVal AStr_Type As String, Optional ByVal x As Single = 0, Optional ByVal Y As Single = 0)
@@ -475,7 +475,7 @@ ErrorHandler:
                 Dim ConnectionStatus As Boolean = False
                 ADConnectionManager.GetBindingOptions(DomainName, ConnectionStatus, Me)
                 CommonForm = Me
-                RefreshData(vbKeyF5, AppConstants.SourceControl2.SourceControlTreeView)
+                RefreshData(Keys.F5, AppConstants.SourceControl2.SourceControlTreeView)
 
             Else
                 MessageBox.Show("This option is applicable for enumerating computers in a domain using Active Directory Services.", SELLETOCommon.mGlob.PRODUCT_NAME, MessageBoxButtons.OK, MessageBoxIcon.Information)

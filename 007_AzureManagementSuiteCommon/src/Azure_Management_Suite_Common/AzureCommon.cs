@@ -62,7 +62,7 @@ namespace Azure_Management_Suite_Common
         /// Not raised through OnPropertyChanged, so a change after binding does not reach the
         /// screen.
         /// </summary>
-        public System.Windows.Visibility checkVisible { get; set; }
+        public dynamic checkVisible { get; set; } // a System.Windows.Visibility; dynamic so the class loads without WPF (Mono)
     }
 
     public class SubscriptionsCollection : AdditionalSchedule

@@ -13,9 +13,11 @@ namespace Azure_Management_Suite_Common
     /// </summary>
     public class DisplayStatus
     {
-        public static AccessText txtCollectingReport;
-        public static AccessText txtProgressReport;
-        public static AccessText txtProgress;
+        // Typed dynamic (they hold AccessText) so that the class also loads where WPF is absent
+        // (Mono): the collectors only set IsCanceled and call the methods below.
+        public static dynamic txtCollectingReport;
+        public static dynamic txtProgressReport;
+        public static dynamic txtProgress;
         public static bool IsCanceled;
         /// <summary>
         /// This function is used to Display the Current Status of Report Collection Progress.
@@ -28,22 +30,26 @@ namespace Azure_Management_Suite_Common
             {
                 // Application.Current is null outside a WPF application, and the resulting
                 // exception is logged instead of raised.
-                Dispatcher dispatcher = Application.Current.Dispatcher;
-                // The catch handles only errors from getting or queuing on the dispatcher, because
-                // errors inside the delegate are raised on the UI thread instead.
-                await dispatcher.BeginInvoke(new Action(() =>
-                {
-                    // A null or empty report name keeps the previous name shown, while the
-                    // progress text is always replaced, even with null.
-                    if (!String.IsNullOrEmpty(collectingReport))
-                        txtCollectingReport.Text = collectingReport;
-                    txtProgressReport.Text = progressReport;
-                }));
+                await QueueOnDispatcher(collectingReport, progressReport);
             }
             catch (Exception ex)
             {
                 LogService.WriteToLog("DisplayStatus", "AppendProgressStatus", ex.Message);
             }
+        }
+        // The catch of the caller handles only errors from getting or queuing on the dispatcher,
+        // because errors inside the delegate are raised on the UI thread instead.
+        private static Task QueueOnDispatcher(string collectingReport, string progressReport)
+        {
+            Dispatcher dispatcher = Application.Current.Dispatcher;
+            return dispatcher.BeginInvoke(new Action(() =>
+            {
+                // A null or empty report name keeps the previous name shown, while the
+                // progress text is always replaced, even with null.
+                if (!String.IsNullOrEmpty(collectingReport))
+                    txtCollectingReport.Text = collectingReport;
+                txtProgressReport.Text = progressReport;
+            })).Task;
         }
         /// <summary>
         /// This function is used to Display the Current Status of Report Collection Progress.
@@ -54,15 +60,9 @@ namespace Azure_Management_Suite_Common
         {
             try
             {
-                Dispatcher dispatcher = Application.Current.Dispatcher;
                 // The call is queued without waiting, so updates may appear after this method
                 // returns.
-                dispatcher.BeginInvoke(new Action(() =>
-                {
-                    if (!String.IsNullOrEmpty(collectingReport))
-                        txtCollectingReport.Text = collectingReport;
-                    txtProgressReport.Text = progressReport;
-                }));
+                QueueOnDispatcher(collectingReport, progressReport);
             }
             catch (Exception ex)
             {

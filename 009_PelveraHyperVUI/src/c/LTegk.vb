@@ -28,9 +28,9 @@ Partial Friend Class LTegk
         
         ' Deletes every .ldb, .ark and .mdb file in the current path, not just the test file. When
         ' nothing matches, Kill raises an error, which is swallowed and cleared below.
-        Kill(mGlob.CurrentPath("*.ldb", True))
-        Kill(mGlob.CurrentPath("*.ark", True))
-        Kill(mGlob.CurrentPath("*.mdb", True))
+        Kill(ARKWECommon.mGlob.CurrentPath("*.ldb", True))
+        Kill(ARKWECommon.mGlob.CurrentPath("*.ark", True))
+        Kill(ARKWECommon.mGlob.CurrentPath("*.mdb", True))
         Err.Clear()
         UpdateProcess("Checking data access components...")
         ' A late-bound ADOX.Catalog fails here when the data access components are not registered.
@@ -44,8 +44,8 @@ Partial Friend Class LTegk
         Err.Clear()
 
         'UPGRADE_WARNING: Couldn't resolve default property of object objCat. Click for more: 'ms-help://MS.VSCC.2003/commoner/redir/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-        If Not System.IO.File.Exists(mGlob.CurrentPath("Test.mdb", True)) Then _
-                        objCat.Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source =" & mGlob.CurrentPath("Test.mdb", True))
+        If Not System.IO.File.Exists(ARKWECommon.mGlob.CurrentPath("Test.mdb", True)) Then _
+                        objCat.Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source =" & ARKWECommon.mGlob.CurrentPath("Test.mdb", True))
 
 
         ' This check also covers Create being skipped. If Test.mdb already exists, Err stays zero
@@ -53,7 +53,7 @@ Partial Friend Class LTegk
         If Err.Number <> 0 Then
             MsgBox("Unable to create test database." & vbCrLf & vbCrLf & Err.Description, MsgBoxStyle.Critical)
 
-            Kill(mGlob.CurrentPath("test.mdb", True))
+            Kill(ARKWECommon.mGlob.CurrentPath("test.mdb", True))
             objCat = Nothing
             End
         End If
@@ -73,10 +73,10 @@ Partial Friend Class LTegk
 
         ' Success is judged by the return value. Err.Description in the message may be blank if
         ' OpenConnection handled its own error.
-        If Not Pelvera.Hyper_V.UI.mGloblive.OpenConnection(objMdacs, mGlob.CurrentPath("Test.mdb", True)) Then
+        If Not Pelvera.Hyper_V.UI.mGloblive.OpenConnection(objMdacs, ARKWECommon.mGlob.CurrentPath("Test.mdb", True)) Then
             MsgBox("Unable to open the test database." & vbCrLf & vbCrLf & Err.Description, MsgBoxStyle.Critical)
-            mGlob.CloseConnection(objMdacs)
-            Kill(mGlob.CurrentPath("test.mdb", True))
+            ARKWECommon.mGlob.CloseConnection(objMdacs)
+            Kill(ARKWECommon.mGlob.CurrentPath("test.mdb", True))
             End
         End If
 
@@ -88,7 +88,7 @@ Partial Friend Class LTegk
 
         ' This connection is separate from objMdacs. Using closes it before the Execute calls
         ' below.
-        Using mdbConnection As New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source =" & mGlob.CurrentPath("Test.mdb", True))
+        Using mdbConnection As New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source =" & ARKWECommon.mGlob.CurrentPath("Test.mdb", True))
             mdbConnection.Open()
             Dim dtTable As DataTable = mdbConnection.GetSchema("Tables")
 
@@ -111,8 +111,8 @@ Partial Friend Class LTegk
         ' only from the create.
         If Err.Number <> 0 Then
             MsgBox("Unable to create table." & vbCrLf & vbCrLf & Err.Description, MsgBoxStyle.Critical)
-            mGlob.CloseConnection(objMdacs)
-            Kill(mGlob.CurrentPath("test.mdb", True))
+            ARKWECommon.mGlob.CloseConnection(objMdacs)
+            Kill(ARKWECommon.mGlob.CurrentPath("test.mdb", True))
             End
         End If
 
@@ -122,16 +122,16 @@ Partial Friend Class LTegk
         objMdacs.Execute("insert into [test table] values ('one', 2, true,'Test')")
         If Err.Number <> 0 Then
             MsgBox("Unable to insert data.", MsgBoxStyle.Critical)
-            mGlob.CloseConnection(objMdacs)
-            Kill(mGlob.CurrentPath("test.mdb", True))
+            ARKWECommon.mGlob.CloseConnection(objMdacs)
+            Kill(ARKWECommon.mGlob.CurrentPath("test.mdb", True))
             End
         End If
 
-        mGlob.CloseConnection(objMdacs)
+        ARKWECommon.mGlob.CloseConnection(objMdacs)
 
         ' The test database is removed only after every step succeeded. The failure paths delete
         ' it themselves before ending.
-        Kill(mGlob.CurrentPath("test.mdb", True))
+        Kill(ARKWECommon.mGlob.CurrentPath("test.mdb", True))
         Err.Clear()
 
         UpdateProcess("Checking default databases....")
@@ -145,7 +145,7 @@ Partial Friend Class LTegk
             End
         End If
         ' GStr_Path must be set before CheckDb, which works relative to it.
-        objDatahandler.GStr_Path = mGlob.CurrentPath("", True)
+        objDatahandler.GStr_Path = ARKWECommon.mGlob.CurrentPath("", True)
 
         objDatahandler.CheckDb("DomainList")
         objDatahandler.CheckDb("Filter")
@@ -155,7 +155,7 @@ Partial Friend Class LTegk
         If ADConnectionManager.BackEndDatabase = PublicVariables.DataBaseType.SQLSERVER2008 Then
             If Pelvera.Hyper_V.UI.mGlob.IsValidDBInputs(ADConnectionManager.SQLServerName, IIf(ADConnectionManager.CurrentAuthMode = PublicVariables.AuthMode.SQLSERVER, True, False), ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword) Then
                 ' The SQL database name must be in place before CheckSQLDBTables runs.
-                mGlob.VIRTUALIZATIONSQLDBNAME = mGlob.GetDBNameForSQL(ADConnectionManager.SQLDatabaseCreation)
+                Hyper_V_Suite_Common.mGlob.VIRTUALIZATIONSQLDBNAME = Hyper_V_Suite_Common.mGlob.GetDBNameForSQL(ADConnectionManager.SQLDatabaseCreation)
                 objDatahandler.CheckSQLDBTables("DomainList")
                 objDatahandler.CheckSQLDBTables("Filter")
                 objDatahandler.CheckSQLDBTables("Schedule")
@@ -171,8 +171,8 @@ Partial Friend Class LTegk
         ' remaining steps still run.
         On Error Resume Next
 
-        If Not IO.Directory.Exists(mGlob.CurrentPath("Export", True)) Then MkDir(mGlob.CurrentPath("Export", True))
-        If Not IO.Directory.Exists(mGlob.CurrentPath("Settings", True)) Then MkDir(mGlob.CurrentPath("Settings", True))
+        If Not IO.Directory.Exists(ARKWECommon.mGlob.CurrentPath("Export", True)) Then MkDir(ARKWECommon.mGlob.CurrentPath("Export", True))
+        If Not IO.Directory.Exists(ARKWECommon.mGlob.CurrentPath("Settings", True)) Then MkDir(ARKWECommon.mGlob.CurrentPath("Settings", True))
 
         gobjConnectionMGR = New ConnectionManager()
 
@@ -185,17 +185,17 @@ Partial Friend Class LTegk
 
         ' Empties the cached domain, server and host tables in HyperVMain.lst so the domain list
         ' below is reloaded from scratch.
-        Call mGlob.Zap("tblDomains", mGlob.CurrentPath("HyperVMain.lst", True), "")
-        Call mGlob.Zap("tblServers", mGlob.CurrentPath("HyperVMain.lst", True), "")
-        Call mGlob.Zap("tblADDomains", mGlob.CurrentPath("HyperVMain.lst", True), "")
-        Call mGlob.Zap("tblADServers", mGlob.CurrentPath("HyperVMain.lst", True), "")
-        Call mGlob.Zap("tblHosts", mGlob.CurrentPath("HyperVMain.lst", True), "")
+        Call Hyper_V_Suite_Common.mGlob.Zap("tblDomains", ARKWECommon.mGlob.CurrentPath("HyperVMain.lst", True), "")
+        Call Hyper_V_Suite_Common.mGlob.Zap("tblServers", ARKWECommon.mGlob.CurrentPath("HyperVMain.lst", True), "")
+        Call Hyper_V_Suite_Common.mGlob.Zap("tblADDomains", ARKWECommon.mGlob.CurrentPath("HyperVMain.lst", True), "")
+        Call Hyper_V_Suite_Common.mGlob.Zap("tblADServers", ARKWECommon.mGlob.CurrentPath("HyperVMain.lst", True), "")
+        Call Hyper_V_Suite_Common.mGlob.Zap("tblHosts", ARKWECommon.mGlob.CurrentPath("HyperVMain.lst", True), "")
 
 
         If ADConnectionManager.BackEndDatabase = PublicVariables.DataBaseType.SQLSERVER2008 Then
             ' Here the name is set before the input check, so it is updated even when the SQL
             ' inputs are invalid.
-            mGlob.VIRTUALIZATIONSQLDBNAME = mGlob.GetDBNameForSQL(ADConnectionManager.SQLDatabaseCreation)
+            Hyper_V_Suite_Common.mGlob.VIRTUALIZATIONSQLDBNAME = Hyper_V_Suite_Common.mGlob.GetDBNameForSQL(ADConnectionManager.SQLDatabaseCreation)
             If Pelvera.Hyper_V.UI.mGlob.IsValidDBInputs(ADConnectionManager.SQLServerName, IIf(ADConnectionManager.CurrentAuthMode = PublicVariables.AuthMode.SQLSERVER, True, False), ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword) Then
                 UpdateProcess("Creating SQL databases...")
                 Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.CheckSQLDBTables("DomainList")
@@ -211,12 +211,12 @@ Partial Friend Class LTegk
             End If
         End If
 
-        mGlob.TreeLastRefreshed = Now
+        Hyper_V_Suite_Common.mGlob.TreeLastRefreshed = Now
         ObjARKInfo = CreateObject("HyperVSuiteSupport.ARKInfo")
-        ObjARKInfo.ErrorLogFileName = mGlob.CurrentPath("SELLETOHyperVErrorLog.Log", True)
+        ObjARKInfo.ErrorLogFileName = ARKWECommon.mGlob.CurrentPath("SELLETOHyperVErrorLog.Log", True)
         If ADConnectionManager.BackEndDatabase = PublicVariables.DataBaseType.MDB Then
             ObjARKInfo.IsMDB = True
-            ObjARKInfo.GetDomainList(mGlob.CurrentPath("HyperVMain.lst", True))
+            ObjARKInfo.GetDomainList(ARKWECommon.mGlob.CurrentPath("HyperVMain.lst", True))
         ElseIf ADConnectionManager.BackEndDatabase = PublicVariables.DataBaseType.SQLSERVER2008 Then
             If Pelvera.Hyper_V.UI.mGlob.IsValidDBInputs(ADConnectionManager.SQLServerName, IIf(ADConnectionManager.CurrentAuthMode = PublicVariables.AuthMode.SQLSERVER, True, False), ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword) Then
                 ObjARKInfo.IsMDB = False
@@ -224,17 +224,17 @@ Partial Friend Class LTegk
                 ' The query returns no rows (1=2 is never true); it only yields a recordset with
                 ' the table's columns for ARKInfo. On failure Exit Sub also skips every CheckDb
                 ' call and SQL table clear below.
-                If Not mGlob.GetSQLRecordSet(objSQLConnection, rsSQLConnct, ADConnectionManager.GetSQLDBName, "Select * from [" & _
+                If Not Hyper_V_Suite_Common.mGlob.GetSQLRecordSet(objSQLConnection, rsSQLConnct, ADConnectionManager.GetSQLDBName, "Select * from [" & _
                 ADConnectionManager.GetSQLTablesName & "MainDBtblDomains] where 1=2") Then
                     Exit Sub
                 End If
                 ObjARKInfo.rsSQLConnct = rsSQLConnct
-                ObjARKInfo.GetDomainList(mGlob.CurrentPath("HyperVMain.lst", True))
+                ObjARKInfo.GetDomainList(ARKWECommon.mGlob.CurrentPath("HyperVMain.lst", True))
             End If
         End If
-        If ADConnectionManager.BackEndDatabase = PublicVariables.DataBaseType.MDB Then mGlob.CloseRecordsetEx(rsSQLConnct) : mGlob.CloseDBConnectionEx(objSQLConnection)
+        If ADConnectionManager.BackEndDatabase = PublicVariables.DataBaseType.MDB Then Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsSQLConnct) : Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objSQLConnection)
         ObjARKInfo = Nothing
-        Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.GStr_Path = mGlob.CurrentPath("", True)
+        Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.GStr_Path = ARKWECommon.mGlob.CurrentPath("", True)
         ' GStr_Path was set on the line above; CheckDb depends on it.
         Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.CheckDb("Filter")
 
@@ -245,22 +245,22 @@ Partial Friend Class LTegk
         Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.CheckDb("Schedule")
 
         ' The monitor handler keeps its own path and must be set separately.
-        Pelvera.Hyper_V.UI.mGlob.GObj_Monitor_DataHandler.GStr_Path = mGlob.CurrentPath("", True)
+        Pelvera.Hyper_V.UI.mGlob.GObj_Monitor_DataHandler.GStr_Path = ARKWECommon.mGlob.CurrentPath("", True)
         Pelvera.Hyper_V.UI.mGlob.GObj_Monitor_DataHandler.CheckDb("MonitorSchedule")
         Pelvera.Hyper_V.UI.mGlob.GObj_Monitor_DataHandler.CheckDb("SavedProfiles")
         Pelvera.Hyper_V.UI.mGlob.GObj_Monitor_DataHandler.CheckDb("DomainList")
         If ADConnectionManager.BackEndDatabase = PublicVariables.DataBaseType.SQLSERVER2008 Then
             If Pelvera.Hyper_V.UI.mGlob.IsValidDBInputs(ADConnectionManager.SQLServerName, IIf(ADConnectionManager.CurrentAuthMode = PublicVariables.AuthMode.SQLSERVER, True, False), ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword) Then
                 ' Empties the SQL counterparts of the five tables cleared in HyperVMain.lst above.
-                mGlob.ZapSQLTable("[" & _
+                Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & _
                     ADConnectionManager.GetSQLTablesName & "MainDBtblDomains]", ADConnectionManager.GetSQLDBName, "")
-                mGlob.ZapSQLTable("[" & _
+                Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & _
                    ADConnectionManager.GetSQLTablesName & "MainDBtblServers]", ADConnectionManager.GetSQLDBName, "")
-                mGlob.ZapSQLTable("[" & _
+                Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & _
                     ADConnectionManager.GetSQLTablesName & "MainDBtblADDomains]", ADConnectionManager.GetSQLDBName, "")
-                mGlob.ZapSQLTable("[" & _
+                Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & _
                   ADConnectionManager.GetSQLTablesName & "MainDBtblADServers]", ADConnectionManager.GetSQLDBName, "")
-                mGlob.ZapSQLTable("[" & _
+                Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & _
                     ADConnectionManager.GetSQLTablesName & "MainDBtblHosts]", ADConnectionManager.GetSQLDBName, "")
             End If
         End If

@@ -1,0 +1,4 @@
+Partial Public Class pgCollectorSummary
+    Inherits System.Windows.Controls.Page
+
+End Class

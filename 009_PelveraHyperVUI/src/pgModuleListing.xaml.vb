@@ -1,0 +1,4 @@
+Partial Public Class pgModuleListing
+    Inherits System.Windows.Controls.Page
+
+End Class

@@ -1,0 +1,4 @@
+Partial Public Class pgReportSelection
+    Inherits System.Windows.Controls.Page
+
+End Class

@@ -1,0 +1,4 @@
+Partial Public Class pgSummary
+    Inherits System.Windows.Controls.Page
+
+End Class
