@@ -47,7 +47,7 @@ Partial Public Class frmEnterpriseWithShares
                         CheckTreeNodesFromSearch(tvwEnterprise, gobjReportInfo.TempReportName)
                     Else
                         If Not gobjReportInfo.IsPermissionsReport Then
-                            LoadHostsAccordingtoReportInput(tvwEnterprise, sNewReportName, gobjReportInfo.IsStandardReport)
+                            SyncScheduleNodes(tvwEnterprise, sNewReportName, gobjReportInfo.IsStandardReport)
                         End If
                     End If
                 End If

@@ -88,7 +88,7 @@ Partial Module DomainTreeBuilder
 
   System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
   Processing = True
-  If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
+  If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
    GetDomainsCombo(cboReference, ABOnlyDomains, ABWithRoot, AStr_SelPict, AB_Forced)
   ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
    ADConnectionManager.GetDomainsComboAD(cboReference, ABOnlyDomains, ABWithRoot, AStr_SelPict, AB_Forced)
@@ -222,7 +222,7 @@ L1:
   System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
   Processing = True
 
-  If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
+  If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.BrowserService Then
    GetComputersInDomainForCombo(cboReference, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
   ElseIf ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
    Dim DomainName As String = String.Empty

@@ -321,7 +321,7 @@ Partial Friend Class EnterpriseForm
                 ElseIf gobjReportInfo.IsSearchReport Then
                     LoadReportHostsIntoTree(tvwEnterprise, gobjReportInfo.TempReportName)
                 ElseIf Not (gobjReportInfo.IsPermissionsReport) Then
-                    SelectDefaultServerFromListviewForThisReport(tvwEnterprise, strText, gobjReportInfo.IsStandardReport)
+                    LoadTempScheduleHosts(tvwEnterprise, strText, gobjReportInfo.IsStandardReport)
                 End If
             ElseIf _hostInputOption = AppConstants.HostInputOption2.HostInputOptionFromScanProfile Then
                 DomainTreeBuilder.LoadSelectedScanProfile(_hostInputName, cboScanProfiles)

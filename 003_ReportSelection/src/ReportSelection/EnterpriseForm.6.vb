@@ -121,7 +121,7 @@ Partial Friend Class EnterpriseForm
         If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             objConnection = VB.CreateObject("ADODB.Connection")
             blnConnected = mGlob.OpenConnection(objConnection, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
-        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             blnConnected = mGlob.OpenDBConnectionEx(objConnection, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             strTablePrefix = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
@@ -140,7 +140,7 @@ Partial Friend Class EnterpriseForm
                     ' The 1=2 filter returns no rows. The recordset is opened only to get the
                     ' table's columns for AddNew.
                     blnRecordsetOpened = mGlob.OpenRecordSet(objRecordset, "Select * from tblHostsListForObjectEnum where 1=2", objConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+                ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                     blnRecordsetOpened = mGlob.OpenRecordsetEx(objConnection, objRecordset, "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblHostsListForObjectEnum] where 1=2")
                 End If
 
@@ -194,7 +194,7 @@ Partial Friend Class EnterpriseForm
         If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             objConnection = VB.CreateObject("ADODB.Connection")
             blnConnected = mGlob.OpenConnection(objConnection, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
-        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+        ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
             blnConnected = mGlob.OpenDBConnectionEx(objConnection, MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
             strTablePrefix = MainModule.GObj_DataHandler.GetTableResName("TempScheduleInfo")
         End If
@@ -209,7 +209,7 @@ Partial Friend Class EnterpriseForm
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     objRecordset = VB.CreateObject("ADODB.Recordset")
                     blnRecordsetOpened = mGlob.OpenRecordSet(objRecordset, "Select * from tblHostsListForObjectEnum where 1=2", objConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
-                ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+                ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
                     blnRecordsetOpened = mGlob.OpenRecordsetEx(objConnection, objRecordset, "Select * from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblHostsListForObjectEnum] where 1=2")
                 End If
 

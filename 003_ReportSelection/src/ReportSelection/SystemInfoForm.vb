@@ -702,14 +702,14 @@ ErrHandler:
             If SELLETOCommon.ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
 
                 'Refresh if the Filter criteria changed
-                Dim objCredential As SELLETOCommon.BindOptions
+                Dim objCredential As Boolean
                 objCredential = ADConnectionManager.GetBindingOptions("")
 
                 CommonForm = Me
 
                 RefreshData(Keys.F5, AppConstants.SourceControl2.SourceControlTreeView)
             Else
-                System.Windows.Forms.MessageBox.Show(SELLETOCommon.mGlob.GC_REPLY_APPEND_COMPUTERS_IN_DOMAIN.ToString(), SELLETOCommon.mGlob.PRODUCT_NAME, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                System.Windows.Forms.MessageBox.Show("This option is applicable for enumerating computers in a domain using Active Directory Services.", SELLETOCommon.mGlob.PRODUCT_NAME, MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
 
 
