@@ -28,7 +28,7 @@ Partial Public Module mGlob
         ' completes and never raises to the caller.
         On Error GoTo L0
 
-        Dim objCn As OleDb.OleDbConnection = Nothing
+        Dim objCn As System.Data.OleDb.OleDbConnection = Nothing
         Dim objCmd As OleDbDataAdapter = Nothing
         Dim strData As String = String.Empty
         Dim objDs As DataSet = Nothing
@@ -108,7 +108,7 @@ L0:
     End Sub
 
     '*** This function Close the OleDbConnection Object.
-    Public Sub CloseOLEDBConnection(ByRef dbConnection As OleDb.OleDbConnection)
+    Public Sub CloseOLEDBConnection(ByRef dbConnection As System.Data.OleDb.OleDbConnection)
         Try
             If dbConnection.State = ConnectionState.Open Then
                 dbConnection.Close()

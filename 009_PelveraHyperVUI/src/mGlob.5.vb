@@ -279,11 +279,11 @@ L1:
     ''' exception is swallowed and False is returned, and dbConnection may then hold a connection
     ''' that was created but not opened.
     ''' </summary>
-    Public Function OpenOLEDBConnection(ByRef dbConnection As OleDb.OleDbConnection, ByVal DataSource As String) As Boolean
+    Public Function OpenOLEDBConnection(ByRef dbConnection As System.Data.OleDb.OleDbConnection, ByVal DataSource As String) As Boolean
         Dim l_Flag As Boolean
         l_Flag = False
         Try
-            dbConnection = New OleDb.OleDbConnection("Provider = Microsoft.jet.oledb.4.0; data source = " & DataSource)
+            dbConnection = New System.Data.OleDb.OleDbConnection("Provider = Microsoft.jet.oledb.4.0; data source = " & DataSource)
             dbConnection.Open()
             l_Flag = True
         Catch _ex As Exception

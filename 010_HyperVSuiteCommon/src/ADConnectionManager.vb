@@ -58,4 +58,66 @@ Public Class ADConnectionManager
             Return False
         End Try
     End Function
+
+    ''' <summary>Which modules the UI lists: all, or the licensed ones only (the ShowModules setting).</summary>
+    Public Shared Property DisplayModules As Hyper_V_Suite_Common.DisplayModules = Hyper_V_Suite_Common.DisplayModules.ShowAll
+
+    ''' <summary>
+    ''' The stored credentials of a host added to the connection table (as GetBindingOptions finds a
+    ''' domain's, without binding): ServerEnumUserName and ServerEnumPassword, and through blnIsLocal
+    ''' whether the logon context is used. False when the host was never added or has no password.
+    ''' </summary>
+    Public Shared Function GetBindingOptionsForHost(ByVal strHostName As String, Optional ByRef blnIsLocal As Boolean = False, Optional parent As IWin32Window = Nothing) As Boolean
+        Try
+            ServerEnumUserName = String.Empty
+            ServerEnumPassword = String.Empty
+            If String.IsNullOrEmpty(strHostName) OrElse Not ConnectionTable.Rows.Contains(strHostName) Then
+                WriteToLog(0, "Selected host '" & strHostName & "' not in Connection table", "ARKWEHyperV-ADConnectionManager", "GetBindingOptionsForHost")
+                Return False
+            End If
+            blnIsLocal = CBool(ConnectionTable.Rows.Find(strHostName)("Is LogonContext"))
+            If blnIsLocal Then Return True
+            Dim strPassword As String = String.Empty
+            ServerEnumUserName = ConnectionTable.Rows.Find(strHostName)("User Name").ToString
+            FindCredentailsOfConnectionManager(strHostName, ServerEnumUserName, strPassword)
+            ServerEnumPassword = strPassword
+            Return Not String.IsNullOrEmpty(ServerEnumUserName) AndAlso Not String.IsNullOrEmpty(ServerEnumPassword)
+        Catch ex As Exception
+            WriteToLog(Err.Number, "Host=" & strHostName & Space(1) & Err.Description, "ARKWEHyperV-ADConnectionManager", "GetBindingOptionsForHost")
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The bind of the pop-up windows (add host/domain): a domain is bound over LDAP through its
+    ''' PDC; a name with no domain controller is taken as a host and bound over WMI to its
+    ''' virtualization namespace. Nothing is shown unless blnShowMessage: a failure comes back in
+    ''' strErrorMessage, the server bound in strServer.
+    ''' </summary>
+    Public Shared Function MakeDomainBindingForPopupWindow(ByVal strDomainName As String, ByVal strUserName As String, ByVal strPassword As String, ByRef strErrorMessage As String, ByVal blnIsLocal As Boolean, ByRef strServer As String, ByVal blnShowMessage As Boolean) As Boolean
+        Try
+            strErrorMessage = String.Empty
+            strServer = GetPDCName(strDomainName, strUserName, strPassword, Nothing)
+            If Not String.IsNullOrEmpty(strServer) Then
+                strServer = strServer.Replace("\\", "").Trim
+                Dim objEntry As DirectoryServices.DirectoryEntry = If(blnIsLocal, New DirectoryServices.DirectoryEntry("LDAP://" & strServer), New DirectoryServices.DirectoryEntry("LDAP://" & strServer, strUserName, strPassword))
+                ' Reading Guid makes the entry bind: bad credentials raise here.
+                If Not String.IsNullOrEmpty(objEntry.Guid.ToString) Then Return True
+            Else
+                strServer = strDomainName
+                If IsHostingComputerSystem(strDomainName, strUserName, strPassword, "", blnIsLocal) Then Return True
+                strErrorMessage = "The specified host does not exist, cannot be contacted or is not a Hyper-V host."
+            End If
+        Catch ex As Exception
+            strErrorMessage = ex.Message
+            WriteToLog(Err.Number, Err.Description, "ARKWEHyperV-ADConnectionManager", "MakeDomainBindingForPopupWindow for " & strDomainName)
+        End Try
+        If blnShowMessage AndAlso Not String.IsNullOrEmpty(strErrorMessage) Then MessageBox.Show(strErrorMessage, MsgboxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
+        Return False
+    End Function
 End Class
+
+Public Enum DisplayModules
+    ShowAll = 0
+    LicensedOnly = 1
+End Enum

@@ -22,4 +22,7 @@ Public Class EmailSettings
             _FromAddress = value
         End Set
     End Property
+
+    ' The SMTP account's password, kept beside the server in EmailSettings.xml (003 DomainTreeBuilder.35).
+    Public Property SMTPPassword As String
 End Class

@@ -476,7 +476,7 @@ namespace TaskCleaner
 								UserName = dataRow["SQLServerUserName"].ToString();
 								// The password is replaced only when a stored profile exists for
 								// the user name; otherwise the incoming value is left unchanged.
-								if (ARKWECommon.ProfileManagment.IsProfileExists(ref UserName))
+								if (ARKWECommon.ProfileManagment.IsProfileExists(UserName))
 								{
 									NetworkCredential networkCredential = (NetworkCredential)ARKWECommon.ProfileManagment.GetNetworkCredential(ref UserName);
 									Password = networkCredential.Password;
@@ -608,11 +608,11 @@ namespace TaskCleaner
 					Common.FindDatabase(text, ref text2, ref text3, ref text4);
 					if (text2)
 					{
-						Common.CurrentAuthMode = Common.AuthenticationMode.WindowsServerAuthentication;
+						Common.CurrentAuthMode = Common.AuthenticationMode.WindowsAuthentication;
 					}
 					else
 					{
-						Common.CurrentAuthMode = Common.AuthenticationMode.SQLServerAuthentication;
+						Common.CurrentAuthMode = Common.AuthenticationMode.SQLAuthentication;
 						Common.SQLServerName = text3;
 						Common.SQLServerUserName = text4;
 						// The password is looked up only for a SQL login. Windows authentication
@@ -639,7 +639,7 @@ namespace TaskCleaner
 			{
 				string text2 = "ARKWEAzure";
 				short num;
-				if (Common.CurrentAuthMode == Common.AuthenticationMode.WindowsServerAuthentication)
+				if (Common.CurrentAuthMode == Common.AuthenticationMode.WindowsAuthentication)
 				{
 					num = 0;
 				}

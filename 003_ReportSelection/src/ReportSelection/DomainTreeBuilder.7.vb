@@ -137,8 +137,8 @@ Partial Module DomainTreeBuilder
                     strQuery = "Select ReportStatus from tblStatus Where Src=" & Quotes(GObj_DataHandler.GStr_Domain) & " And ReportName = " & Quotes(strTableName)
                     strQueryWithStatus = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes(GObj_DataHandler.GStr_Domain) & " And ReportName = " & Quotes(strTableName)
                 ElseIf BackEndDatabase = 1 Then
-                    strQuery = "Select ReportStatus from [" & GetSQLTablesPrefixName(GObj_DataHandler.GStr_Resource) & "tblStatus] Where Src=" & Quotes(GObj_DataHandler.GStr_Domain) & " And ReportName = " & Quotes(strTableName)
-                    strQueryWithStatus = "Select ReportStatus,ReportDate from [" & GetSQLTablesPrefixName(GObj_DataHandler.GStr_Resource) & "tblStatus] Where Src=" & Quotes(GObj_DataHandler.GStr_Domain) & " And ReportName = " & Quotes(strTableName)
+                    strQuery = "Select ReportStatus from [" & GetSQLTablesPrefixName(GObj_DataHandler.GStr_Resource, "") & "tblStatus] Where Src=" & Quotes(GObj_DataHandler.GStr_Domain) & " And ReportName = " & Quotes(strTableName)
+                    strQueryWithStatus = "Select ReportStatus,ReportDate from [" & GetSQLTablesPrefixName(GObj_DataHandler.GStr_Resource, "") & "tblStatus] Where Src=" & Quotes(GObj_DataHandler.GStr_Domain) & " And ReportName = " & Quotes(strTableName)
                 End If
                 ShowDialog = Not HasData(strQuery, IIf(BackEndDatabase = 0, GObj_DataHandler.DbName(GObj_DataHandler.GStr_Resource), GObj_DataHandler.SingleSQLDbName(GObj_DataHandler.GStr_Resource)))
                 If Not ShowDialog Then
@@ -589,7 +589,7 @@ Partial Module DomainTreeBuilder
                     If ADConnectionManager.EnumerationMode = 1 Then
                         ' The desktop database is ArkMain.lst. On SQL Server the resource's own
                         ' table prefix selects the server list.
-                        If Not HasData("Select * from [" & GetSQLTablesPrefixName(GObj_DataHandler.GStr_Resource) & "tblADServers] where DomainName='" & Replace(strDomainName, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = 0, CurrentPath("ArkMain.lst", True), GObj_DataHandler.SingleSQLDbName("."))) Then
+                        If Not HasData("Select * from [" & GetSQLTablesPrefixName(GObj_DataHandler.GStr_Resource, "") & "tblADServers] where DomainName='" & Replace(strDomainName, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = 0, CurrentPath("ArkMain.lst", True), GObj_DataHandler.SingleSQLDbName("."))) Then
                             Dim arrTableNames() As String
                             arrTableNames = GetWMITables(GObj_DataHandler.GStr_Resource, GObj_DataHandler.GStr_Tab, "")
                             If ADConnectionManager.BackEndDatabase = 0 Then

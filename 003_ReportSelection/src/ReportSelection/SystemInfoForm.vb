@@ -446,7 +446,7 @@ Partial Friend Class SystemInfoForm
                 objExprtParams.DomainName = BLN_ActiveDirectorypath
                 objExprtParams.ServerName = BLN_hostDomain
                 objExprtParams.ReportGenerateDate = ReportDate
-                objExprtParams.ApplicationDirectoryPath = CurrentPath(, True)
+                objExprtParams.ApplicationDirectoryPath = CurrentPath("", True)
                 objExprtParams.ReportName = ReportHeaderName
 
                 ExportReportUsingReportServices(objExprtParams, ReportDBName, ReportViewerSQLQuery)

@@ -12,8 +12,8 @@ Imports ARKWEWMAN.mAccount
 Imports ARKWEWMAN.mDomains
 Imports ARKWEWMAN.mGroupPermission
 Imports System.Security.Principal
-Namespace ARKWEWMAN
-Partial Friend Class frmEnterpriseWithShare
+Namespace a
+Partial Friend Class ISIwn
     Inherits System.Windows.Forms.Form
 
     Private Const msDefaultMsg = "View and select Shares and Folders available from computers displayed below."

@@ -1,8 +1,8 @@
 Imports SELLETOCommon
 Imports WelraTor
 
-Namespace DomainScanner
-Partial Class frmEnterpriseWithShare
+Namespace a
+Partial Friend Class ISIwn
     Inherits System.Windows.Forms.Form
 
     Public WithEvents tvwEnterprise As System.Windows.Forms.TreeView

@@ -1,7 +1,7 @@
 Imports SELLETOCommon.mVariables
 
-Namespace NorbeVo
-Partial Friend Class frmEnterpriseWithShare
+Namespace a
+Partial Friend Class ISIwn
     Inherits System.Windows.Forms.Form
     Public gobjReportInfo As SELLETOCommon.SearchInfo
     Private objDataHandler As WelraTor.DataHandler

@@ -1,7 +1,7 @@
 Imports SELLETOCommon
 Imports SELLETOCommon.mGlob
-Namespace NorbeVo
-    Partial Friend Class frmScheduleNow
+Namespace a
+    Partial Friend Class ISIwn
         Inherits System.Windows.Forms.Form
         'SCAN PROFILES
         Private bAnyNodeChecked As Boolean

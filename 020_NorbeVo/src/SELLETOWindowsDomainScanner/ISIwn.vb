@@ -1,5 +1,5 @@
 Imports Microsoft.VisualBasic.Compatibility
-Namespace SELLETOWindowsDomainScanner
+Namespace a
 Partial Friend Class ISIwn
     Inherits System.Windows.Forms.Form
     ''' <summary>

@@ -6,7 +6,7 @@ Imports SELLETOCommon.mVariables
 
 Namespace a
 <Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
-Partial Friend Class frmEnterpriseWithShare
+Partial Friend Class ISIwn
 
     Inherits System.Windows.Forms.Form
 

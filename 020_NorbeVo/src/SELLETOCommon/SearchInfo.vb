@@ -1,0 +1,37 @@
+Namespace ARKWECommon
+''' <summary>
+''' What the share picker (ISIwn) is asked to do, set by the dialog that opens it: which report the
+''' hosts are for, whether domains may be picked, and which hosts list ("Enum Object Type") the
+''' selection is saved under.
+''' </summary>
+Public Class SearchInfo
+    ''' <summary>The text the picker shows above its tree.</summary>
+    Public Enum PowerExportActionEnum
+        WithShare = 0
+        PowerExport = 1
+        CrossDomain = 2
+        SelectServers = 3
+    End Enum
+
+    Public Property ReportID As String
+    ''' <summary>The report's name; a key may follow after "|".</summary>
+    Public Property ReportName As String
+    ''' <summary>The task name the selection of a search report is saved under.</summary>
+    Public Property TempReportName As String
+    Public Property EnumObjectType As String
+    Public Property HostSelectionDescriptionType As PowerExportActionEnum
+    Public Property AllowDomainSelection As Boolean
+    Public Property LoadOnlyDomain As Boolean
+    Public Property EnableApplyToOption As Boolean
+    Public Property IsDomainReport As Boolean
+    Public Property IsPermissionsReport As Boolean
+    Public Property IsSearchReport As Boolean
+    Public Property IsStandardReport As Boolean
+    ''' <summary>False: by object; True: by domain (the stored option is read per report).</summary>
+    Public Property OperationMode As Boolean
+    ''' <summary>-1 for no limit.</summary>
+    Public Property MaximumServerSelection As Integer
+    Public Property Currentstep As Integer
+    Public Property ReportsTreeview As TreeView
+End Class
+End Namespace
