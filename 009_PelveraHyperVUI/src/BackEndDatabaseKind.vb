@@ -12,6 +12,8 @@ Public Enum BackEndDatabaseKind As Integer
     OLDMDB = 0
     HyperVMain = 0
     eAccess = 0
+    AccessDB = 0
+    MDBDatabase = 0
     SQL = 1
     SQLDB = 1
     MSSQL = 1
@@ -21,6 +23,7 @@ Public Enum BackEndDatabaseKind As Integer
     Microsoft_SqlServer = 1
     eMSSqlServer = 1
     bedSqlDatabase = 1
+    MicrosoftSQL = 1
 End Enum
 
 ''' <summary>
@@ -30,3 +33,58 @@ Public Enum ReportHostInputOptionEnum As Integer
     HostInputOptionFromNetwork = 0
     HostInputOptionFromScanProfile = 1
 End Enum
+
+''' <summary>
+''' Values of ADConnectionManager.EnumerationMode under the names the Hyper-V UI gives them: 0 the
+''' browser service (NT domain enumeration), 1 Active Directory.
+''' </summary>
+Public Enum EnumerationModeKind As Integer
+    BrowserService = 0
+    NativeAPIs = 0
+    Browserwise = 0
+    BrowserMode = 0
+    Browser = 0
+    NT_API = 0
+    DomainBased = 0
+    UnderNT4Domain = 0
+    Domain = 0
+    ActiveDirectory = 1
+    UsingActiveDirectory = 1
+    ADwise = 1
+    FromAD = 1
+    AD_API = 1
+    ADBased = 1
+    Active = 1
+    ADS = 1
+    LDAPDirectory = 1
+    Computers = 1
+    ServerPendingNames = 1
+    UserDefinedServer = 1
+    UseSQLDB = 1
+    Current = 1
+End Enum
+
+''' <summary>Values of ADConnectionManager.CurrentAuthMode: 0 Windows, 1 SQL Server authentication.</summary>
+Public Enum AuthenticationModeKind As Integer
+    WindowsAuthentication = 0
+    IntegratedSecurity = 0
+    SQLAuthentication = 1
+    SqlPasswordAuthentication = 1
+    SQLServerAuthentication = 1
+End Enum
+
+''' <summary>The connection settings' kinds under the ADConnection names some pieces use.</summary>
+Public Class ADConnectionKinds
+    Public Enum AuthenticationMode As Integer
+        IntegratedSecurity = AuthenticationModeKind.IntegratedSecurity
+        SQLServerAuthentication = AuthenticationModeKind.SQLServerAuthentication
+    End Enum
+    Public Enum Database As Integer
+        MDB = BackEndDatabaseKind.MDB
+        SQL = BackEndDatabaseKind.SQL
+    End Enum
+    Public Enum DisplayModule As Integer
+        ShowAll = Hyper_V_Suite_Common.DisplayModules.ShowAll
+        LicensedOnly = Hyper_V_Suite_Common.DisplayModules.LicensedOnly
+    End Enum
+End Class

@@ -406,14 +406,6 @@ Public Class Collector
         grdEditTask.Visibility = Visibility.Collapsed
         lstSummary.Visibility = Visibility.Collapsed
         Err.Clear()
-        scheduler = CreateObject("HyperVSuiteScheduleMgr.JobScheduler")
-        scheduler.ScheduleHandle = "HyperVSuiteScheduleMgrLIB_1286"
-        ' Without the job scheduler no row can be built, so the list stays empty after the clear
-        ' above.
-        If Err.Number <> 0 Then
-            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "frmSchedule", "FillTreeWithTasks - retrieve RunAs")
-            Exit Sub
-        End If
         If ADConnectionManager.BackEndDatabase = 0 Then
             conn = CreateObject("ADODB.Connection")
             rsTasks = CreateObject("ADODB.Recordset")
@@ -435,7 +427,6 @@ Public Class Collector
                         Err.Clear()
                         taskFound = False
                         runAs = Nothing
-                        job = scheduler.Job(rsTasks("TaskName").value)
                         ' A Nothing job means the suite scheduler does not know the task. The same
                         ' details are then read from Task Scheduler 2.0, with the fixed schedule
                         ' text.

@@ -201,15 +201,15 @@ Partial Public Class DataCollector
     Public Function ValidateContextDetails() As Boolean
         Dim success As Boolean = False
         Try
-            If VpgHostSelection.dzk.IsChecked = False Then
-                If (String.IsNullOrEmpty(VpgHostSelection.eat.Text.Trim().ToString())) Then
+            If VpgHostSelection.chkConnectas.IsChecked = False Then
+                If (String.IsNullOrEmpty(VpgHostSelection.txtUserName.Text.Trim().ToString())) Then
                     MessageBox.Show("Enter a valid user name in domain\username format.", "ARKWE", MessageBoxButton.OK, MessageBoxImage.Error)
                     Return (False)
                 Else
-                    If (Hyper_V_Suite_Common.mGlob.IsValidAccountName(VpgHostSelection.eat.Text.Trim().ToString())) = True Then
+                    If (Hyper_V_Suite_Common.mGlob.IsValidAccountName(VpgHostSelection.txtUserName.Text.Trim().ToString())) = True Then
                         success = True
-                        If VpgHostSelection.dzk.IsChecked = False Then
-                            If (String.IsNullOrEmpty(VpgHostSelection.dzn.Password.Trim().ToString())) Then
+                        If VpgHostSelection.chkConnectas.IsChecked = False Then
+                            If (String.IsNullOrEmpty(VpgHostSelection.txtPassword.Password.Trim().ToString())) Then
                                 MessageBox.Show("Password field cannot be empty.", "ARKWE", MessageBoxButton.OK, MessageBoxImage.Error)
                                 success = False
                                 Return (False)
@@ -236,7 +236,7 @@ Partial Public Class DataCollector
 
     ''' <summary>
     ''' Reads the schedule, creates the task, then copies the schedule back into the settings page
-    ''' controls. Returns False only when GetScheduleInfo or CreateTask returns False.
+    ''' controls. Returns False only when GetScheduleInfo returns False or CreateSchedule returns Nothing.
     ''' </summary>
     Private Function SaveTaskDetails(ByRef TaskName As String, ByRef objScheduleInfo As ScheduleInfo) As Boolean
         Dim m_blnIsTaskExists As Boolean
@@ -252,7 +252,7 @@ Partial Public Class DataCollector
         ' Clears any error left by GetScheduleInfo so it does not carry into the task checks.
         Err.Clear()
         m_blnIsTaskExists = IsTaskExists(TaskName)
-        If CreateTask(TaskName, objScheduleInfo) = False Then
+        If CreateSchedule(TaskName, objScheduleInfo.m_strRunAs, objScheduleInfo.m_strPassword) Is Nothing Then
             Me.Cursor = Cursors.Arrow
             SaveTaskDetails = False
             Exit Function

@@ -161,7 +161,7 @@ ErrorHandler:
         Err.Clear()
 
         'create schedule object to be used by the scheduling component
-        Dim objScheduler As Object = CreateObject("HyperVSuiteScheduleMgr.JobScheduler")
+        Dim objScheduler As Object = New PelveraTaskScheduler.ScheduleTaskSettings
 
         If Err.Number <> 0 Then
             MsgBox("Unable to create schedule component.", MsgBoxStyle.Critical, "SELLETO")
@@ -170,9 +170,6 @@ ErrorHandler:
             SetDefaultsForSchedulingInfo = False
             Exit Function
         End If
-
-        'Initialize the object 
-        objScheduler.ScheduleHandle = "HyperVSuiteScheduleMgrLIB_1286"
 
         Err.Clear()
 

@@ -489,12 +489,12 @@ Partial Public Class MainForm
                 End If
 
                 If blnWindowsAuth = False Then
-                    ADConnectionManager.CurrentAuthMode = CurrentAuthMode.SQLAuthentication
+                    ADConnectionManager.CurrentAuthMode = SQLAuthenticationMode.SQLAuthentication
                     ' A stored password is fetched only for SQL authentication, keyed by the user
                     ' name read above. This must run before the completeness check that follows.
                     ADConnectionManager.SQLServerUserPassword = ProfileManagment.GetPasswordForProfile(ADConnectionManager.SQLServerUserName)
                 Else
-                    ADConnectionManager.CurrentAuthMode = CurrentAuthMode.WindowsAuthentication
+                    ADConnectionManager.CurrentAuthMode = SQLAuthenticationMode.WindowsAuthentication
                 End If
 
                 ' Under SQL Server with SQL authentication, an empty server name, user name or

@@ -172,6 +172,10 @@ Partial Public Class Reportswindow
     Public Sub CloseTab(ByVal tabItem As TabItem) Implements IActions.CloseTab
         Me.ReportTabs.Items.Remove(tabItem)
     End Sub
+    Private Sub tvwConfiguredHost_SelectedItemChanged(ByVal sender As Object, ByVal e As RoutedPropertyChangedEventArgs(Of Object)) Handles tvwConfiguredHost.SelectedItemChanged
+        NodeClicked(True, ReportDate, ReportStatus, True, tvwConfiguredHost)
+    End Sub
+
     Public Sub NodeClicked(ByVal ABForced As Boolean, ByRef ReportGenerated As String, ByRef ReportStatus As String, Optional ByVal ABShowDialog As Boolean = True, Optional ByVal Node As TreeView = Nothing)
         Dim lobjGridView As System.Windows.Controls.GridView
         Dim lblvwVMItems As System.Windows.Controls.ListView

@@ -83,10 +83,10 @@ Partial Public Class JobPanel
     End Sub
      
     Private Sub btnRefresh_Click1(sender As Object, e As RoutedEventArgs)
-        rptTable.ere = ReportTreeView
-        rptTable.erf = ReportTab
+        rptTable.tvwConfiguredHost = ReportTreeView
+        rptTable.ReportTabControl = ReportTab
         ' Falls back to Selected_Tab when no report tab is set.
-        If ReportTab Is Nothing Then rptTable.erf = Selected_Tab
+        If ReportTab Is Nothing Then rptTable.ReportTabControl = Selected_Tab
         rptTable.RefreshData()
     End Sub
      
@@ -103,12 +103,12 @@ Partial Public Class JobPanel
     Private Sub btnCustomize_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Dim rCust As New CustomizeReports
         rCust.SelectedDom = RDomainName
-        rptTable.ere = ReportTreeView
-        rptTable.erf = ReportTab
+        rptTable.tvwConfiguredHost = ReportTreeView
+        rptTable.ReportTabControl = ReportTab
         ' Modal dialog; the report is rebuilt only when it returns OK.
         Dim rslt As System.Windows.Forms.DialogResult = rCust.ShowDialog
         If (rslt = System.Windows.Forms.DialogResult.OK) Then
-            If ReportTab Is Nothing Then rptTable.erf = Selected_Tab
+            If ReportTab Is Nothing Then rptTable.ReportTabControl = Selected_Tab
             rptTable.TabClicked(False, "", "")
         End If
     End Sub
@@ -119,11 +119,11 @@ Partial Public Class JobPanel
         rptTable = New Reportswindow("")
         rcust.SelectedDom = RDomainName
         rcust.SelectedHos = RHostName
-        rptTable.ere = ReportTreeView
-        rptTable.erf = ReportTab
+        rptTable.tvwConfiguredHost = ReportTreeView
+        rptTable.ReportTabControl = ReportTab
         Dim rslt As System.Windows.Forms.DialogResult = rcust.ShowDialog
         If (rslt = System.Windows.Forms.DialogResult.OK) Then
-            If rptTable.erf Is Nothing Then rptTable.erf = Selected_Tab
+            If rptTable.ReportTabControl Is Nothing Then rptTable.ReportTabControl = Selected_Tab
             rptTable.TabClicked(False, "", "")
         End If
         rcust = Nothing

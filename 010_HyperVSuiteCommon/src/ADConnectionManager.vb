@@ -10,6 +10,14 @@ Public Class ADConnectionManager
     ''' Values of BackEndDatabase under the names the Hyper-V code gives them (also BackEndDB and
     ''' DatabaseType): the Access file database (HyperVMain.lst through ADODB) or SQL Server.
     ''' </summary>
+    ''' <summary>Values of EnumerationMode: hosts from the browser service (0) or Active Directory (1).</summary>
+    Public Enum EnumerationModeType As Integer
+        BrowserService = 0
+        Domain = 0
+        ActiveDirectory = 1
+        Forest = 1
+    End Enum
+
     Public Enum DBType As Integer
         Access = 0
         AccessDatabase = 0
@@ -119,5 +127,6 @@ End Class
 
 Public Enum DisplayModules
     ShowAll = 0
+    ShowAllModules = 0
     LicensedOnly = 1
 End Enum

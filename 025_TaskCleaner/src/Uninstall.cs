@@ -292,6 +292,9 @@ namespace TaskCleaner
 							generalException3.Message
 						});
 					}
+					// Scheduled tasks, stored profiles and task entries go before the data
+					// folders, since the task settings live under the product path.
+					DoCleanUP();
 					// Data folders are deleted only after the databases, since the SQL settings
 					// files live under the product path.
 					if (Directory.Exists(dataPath))

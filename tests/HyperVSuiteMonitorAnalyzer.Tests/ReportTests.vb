@@ -8,6 +8,12 @@ Imports Hyper_V_Suite_Common
 Public Class ReportTests
 
     ' Two days of host memory readings, 3 and 4 December 2026 (a Thursday and a Friday).
+    Public Shared Sub CollectedPub(ByVal data As DataFolder)
+        Collected(data)
+    End Sub
+    Public Shared Function ReportPub(ByVal data As DataFolder, ByVal type As String) As String
+        Return Report(data, type)
+    End Function
     Private Shared Sub Collected(ByVal data As DataFolder)
         Dim collector As String = data.Database("DataCollector", "Nightly")
         data.Execute(collector, "Create Table [tblHostMonitorMemory] ([Domain Name] Text(255),[Host Name] Text(255),[Instance Name] Text(255),[Counter Category] Text(255),[Time Stamped Recorded] DateTime,[Available MBytes] Double,[Pages/sec] Double)",
@@ -16,7 +22,24 @@ Public Class ReportTests
                      "insert into tblHostMonitorMemory values ('WORKGROUP','HV01','','Memory',#2026-12-04 15:40:00#,4000,10)")
     End Sub
 
+    ''' <summary>
+    ''' The progress dialog runs the report when it is activated; with no window manager (Xvfb)
+    ''' nothing activates it, so this does, as soon as it is open.
+    ''' </summary>
+    Private Shared Sub ActivateDialogWhenShown()
+        Dim timer As New System.Windows.Forms.Timer With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   For Each form As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms
+                                       timer.Stop()
+                                       form.GetType().GetMethod("OnActivated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, {EventArgs.Empty})
+                                       Exit For
+                                   Next
+                               End Sub
+        timer.Start()
+    End Sub
+
     Private Shared Function Report(ByVal data As DataFolder, ByVal type As String) As String
+        Dim file As String = data.Database("PerformanceReports")
         Dim perf As New PerformanceReport
         perf.GObj_DataHandler = data.Handler
         perf.HostName = "HV01"
@@ -27,8 +50,9 @@ Public Class ReportTests
         perf.CounterInstance = New List(Of CounterInstance)
         perf.lstHost = New List(Of PerformanceCollection) From {New PerformanceCollection With {.HostName = "HV01", .TaskName = "Nightly"}}
         perf.lstReport = New Dictionary(Of String, String) From {{"Host Memory", "Host Memory"}}
+        ActivateDialogWhenShown()
         perf.Collect("Host Memory", "", "", type, #12/1/2026#, #12/6/2026#)
-        Return data.Handler.GStr_Path & "MonitorPerfReport.ark"
+        Return file
     End Function
 
     <Fact>

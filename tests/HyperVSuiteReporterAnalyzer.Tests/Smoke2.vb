@@ -37,6 +37,9 @@ Public Class Smoke2
             Dim st As String = "", gen As String = ""
             Dim r = m.Collect(st, True, 0, , , gen)
             Console.WriteLine("ret=" & r & " status=" & st & " gen=" & gen)
+            Console.WriteLine(f.Log)
+            Console.WriteLine("custom=" & GetCustom(h))
+            Console.WriteLine("filter=" & GetFilter(h))
             Dim q As String = m.Query
             Console.WriteLine(q)
             Try

@@ -25,7 +25,7 @@ Public Class CategoryTests
         mHandler.GStr_Tab = resource & "-" & tab
         Assert.True(mHandler.CheckDb(resource))
         Dim db As String = mHandler.DbName(resource)
-        TestFolder.Execute(db, "Insert into tblDomainSummaryHostsList (DomainName, [Host Name]) Values ('ARKWE', '" & Environment.MachineName & "')")
+        TestFolder.Execute(db, "Insert into tblDomainSummaryHostsList (DomainName, [Host Name]) Values ('ARKWE', 'localhost')")
         Return db
     End Function
 
@@ -38,7 +38,7 @@ Public Class CategoryTests
 
         Assert.True(report.Collect(status, True, 0, 1))
 
-        Assert.Equal("Done", status)
-        Assert.Equal("Microsoft Windows Server 2016 Datacenter", TestFolder.Scalar(db, "Select [Operating System] from tblOperatingSystemConfiguration where DomainName = 'ARKWE'"))
+        Assert.True("Done" = status, mFolder.Log)
+        Assert.True("Microsoft Windows Server 2016 Datacenter" = TestFolder.Scalar(db, "Select [Operating System] from tblOperatingSystemConfiguration where DomainName = 'ARKWE'"), mFolder.Log)
     End Sub
 End Class

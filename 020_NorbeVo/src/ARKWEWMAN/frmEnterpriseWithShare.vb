@@ -31,7 +31,6 @@ Partial Friend Class ISIwn
     ''' Must be set before the form is shown. Load and Activated read it without checking for
     ''' Nothing.
     ''' </summary>
-    Public gobjReportInfo As SearchInfo
 
     Private mbAllowDomainSelection As Boolean
     Private mbIsUnlimitedServerSelectionAllowed As Boolean
@@ -40,17 +39,6 @@ Partial Friend Class ISIwn
     Private mstrScanProfile As String
     Private mScanProfileType As ScanProfileTypeEnum
 
-    Public WithEvents cmdEditProfile As System.Windows.Forms.Button
-    Public WithEvents optScanOption1 As System.Windows.Forms.RadioButton
-    Public WithEvents cboScanProfiles As System.Windows.Forms.ComboBox
-    Public WithEvents cmdNewProfile As System.Windows.Forms.Button
-    Public WithEvents tvwEnterprise As System.Windows.Forms.TreeView
-    Public WithEvents optScanOption0 As System.Windows.Forms.RadioButton
-    Public WithEvents cmdApplyTo As System.Windows.Forms.Button
-    Public WithEvents cmdOK As System.Windows.Forms.Button
-    Public WithEvents lblDescription As System.Windows.Forms.Label
-    Public WithEvents addstrip As System.Windows.Forms.ToolStrip
-    Public WithEvents img16by16 As System.Windows.Forms.ImageList
 
     Private Sub frmDomainForUsersAndGroups_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
         On Error GoTo ErrHnd
@@ -96,11 +84,11 @@ Partial Friend Class ISIwn
                 ' Permissions reports that are neither domain nor search reports get no
                 ' preselection.
                 If gobjReportInfo.IsDomainReport Then '' For domain report getting the domain list and preselection of existing domain of the report/searchinfo.
-                    PreselectDomainForDomainReportTeacher(tvwEnterprise, lstrTemp, gobjReportInfo.IsStandardReport)
+                    PreselectDomainForDomainReport(lstrTemp, gobjReportInfo.IsStandardReport)
                 ElseIf gobjReportInfo.IsSearchReport Then
-                    PreselectDomainForSearchReportTeacher(tvwEnterprise, gobjReportInfo.TempReportName)
+                    FillTreeWithSelectedHosts(tvwEnterprise, gobjReportInfo.TempReportName)
                 ElseIf gobjReportInfo.IsPermissionsReport = False Then '' For the rest is server list.
-                    Me.PreselectServerForNonDomainReports(tvwEnterprise, lstrTemp, gobjReportInfo.IsStandardReport)
+                    Me.PreselectServerNode(lstrTemp, gobjReportInfo.IsStandardReport)
                 End If
 
 
@@ -153,7 +141,7 @@ ErrHnd:
             cmdApplyTo.Enabled = False
         End If
 
-        SetHostSelectionOptionsAndEnable(gobjReportInfo.IsDomainReport, gobjReportInfo.IsStandardReport, gobjReportInfo.IsPermissionsReport)
+        SetReportOptions(gobjReportInfo.IsDomainReport, gobjReportInfo.IsStandardReport, gobjReportInfo.IsPermissionsReport)
 
         Dim lstrTemp As String
         If gobjReportInfo.IsSearchReport = False Then
@@ -179,7 +167,7 @@ ErrHnd:
 
         ' The add toolstrip is shown only when all domains are enumerated and the network tree
         ' option is in use.
-        If ADConnectionManager.EnumerationMode = EnumerationMode.AllDomains And optScanOption0.Checked Then
+        If ADConnectionManager.EnumerationMode = ADEnumerationMode.AllDomains And optScanOption0.Checked Then
             addstrip.Visible = True
         Else
             addstrip.Visible = False
@@ -227,10 +215,10 @@ ErrHnd:
                 End If
             End If
 
-            EnableCommandButtons()
+            SetScheduleOption()
         End If
 
-        If ADConnectionManager.EnumerationMode = EnumerationMode.AllDomains And optScanOption0.Checked Then
+        If ADConnectionManager.EnumerationMode = ADEnumerationMode.AllDomains And optScanOption0.Checked Then
             addstrip.Visible = True
         Else
             addstrip.Visible = False
@@ -439,7 +427,7 @@ ErrHnd:
             TraverseEachServerNodeAndEnumerateShares(lobjCurrentNode)
         End If
 
-        cmdOK.Enabled = HasValidSelection()
+        cmdOK.Enabled = IsEnterpriseNodeSelected()
 
         ' Nodes with no checkbox image and none of the listed tags are single-select computers.
         ' Choosing a "greencomputer" node resets the count to 1.

@@ -5,12 +5,9 @@ Namespace a
 Partial Friend Class ISIwn
     Inherits System.Windows.Forms.Form
 
-    Public WithEvents tvwEnterprise As System.Windows.Forms.TreeView
-    Public WithEvents cmdOK As System.Windows.Forms.Button
 
     Dim GObj_SharesInfo As SELLETOCommon.SharedFolderInfo
     Dim GObj_DataHandler As WelraTor.DataHandler
-    Public colSharedFoldersInfo As Collection
 
 
     Public Sub SearchSubNodes(ByRef PresentNode As System.Windows.Forms.TreeNode, ByRef SelectedComputers As Dictionary(Of String, String))
@@ -419,10 +416,10 @@ Partial Friend Class ISIwn
         LockWindowUpdate(ATTreeView.FindForm.Handle.ToInt32())
         mGlob.Processing = True
 
-        If ADConnectionManager.EnumerationMode = ADConnectionManager.EnumerationOptions.WinNTNetEnumeration Then
-            FillTreeWithComputers(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
+        If ADConnectionManager.EnumerationMode = ADEnumerationMode.WinNTNetEnumeration Then
+            hp(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
 
-        ElseIf ADConnectionManager.EnumerationMode = ADConnectionManager.EnumerationOptions.ServerEnuM Then
+        ElseIf ADConnectionManager.EnumerationMode = ADEnumerationMode.ServerEnuM Then
             StrDomain = String.Empty
 
             ' The domain comes from the node text when a root is used and a node was given,

@@ -243,7 +243,7 @@ Partial Public Class frmAccLoadDlg
 
         If ADConnectionManager.EnumerationMode = ADsEnumErrorCodes.SELLETO_AD_Server_Enumeration_Failed Then
             ' if failed use normal method
-            FillTreeWithComputersNEWForShares(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
+            GetComputersInDomainexForShares(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
         ElseIf ADConnectionManager.EnumerationMode = ADsEnumErrorCodes.SELLETO_AD_Server_Enumeration_AsWG Then
             ' The name comes from the node text when a root node is given, otherwise from
             ' AStr_DomainName.

@@ -109,7 +109,7 @@ Public Class ShareProfile
 
             ' For the file backend DatabasePath is a file path under AppPath. For SQL Server it
             ' holds the database name from GetSQLDBName.
-            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MDB) Then
+            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSACCESS) Then
                 objNewShareProfile.DatabasePath = IO.Path.Combine(AppPath, ENTERPRISE_SHARE_PROFILE_DATABASE)
             Else
                 objNewShareProfile.DatabasePath = SELLETOCommon.ADConnectionManager.GetSQLDBName()
@@ -140,7 +140,7 @@ Public Class ShareProfile
             objNewShareProfile.ErrorLogFile = ErrorLogFileName
             objNewShareProfile.AppPath = AppPath
 
-            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MDB) Then
+            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSACCESS) Then
                 objNewShareProfile.DatabasePath = IO.Path.Combine(AppPath, ENTERPRISE_SHARE_PROFILE_DATABASE)
             Else
                 objNewShareProfile.DatabasePath = SELLETOCommon.ADConnectionManager.GetSQLDBName()
@@ -162,7 +162,7 @@ Public Class ShareProfile
         Dim bProfileExists As Boolean = False
         Dim bHostlist As Boolean = False
         Try
-            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MDB) Then
+            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSACCESS) Then
                 ' Dir returns an empty string when no file matches, so a length of 0 means the
                 ' profile database is missing. The attribute mask lets hidden, read-only and
                 ' system files count as present.
@@ -183,7 +183,7 @@ Public Class ShareProfile
                 ' IIf evaluates both of its arguments, so CurrentPath and GetSQLDBName are both
                 ' called whatever the backend. Only the chosen result is passed on.
                 bDBSuccess = CreateSavedShareProfilesDatabase(
-                     CStr(IIf(SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MDB, SELLETOCommon.mGlob.CurrentPath(ENTERPRISE_SHARE_PROFILE_DATABASE, True), SELLETOCommon.ADConnectionManager.GetSQLDBName)))
+                     CStr(IIf(SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSACCESS, SELLETOCommon.mGlob.CurrentPath(ENTERPRISE_SHARE_PROFILE_DATABASE, True), SELLETOCommon.ADConnectionManager.GetSQLDBName)))
                 If Not bDBSuccess Then
                     Helpers.CommonFunctions.WriteToLogFile(mErrorLogFile, Err.Number, mADUnableToCreateProfileDB, MODULE_NAME, "InitializeShareProfileDB", String.Empty)
                 End If
@@ -191,7 +191,7 @@ Public Class ShareProfile
                 bDBSuccess = True
             End If
             
-            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MDB) Then
+            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSACCESS) Then
                 ' For the file backend the host list lives in the Enumeration.ark file. The same
                 ' Dir test decides whether it exists.
                 If (Len(Dir(SELLETOCommon.mGlob.CurrentPath(ENTERPRISE_ENUMERATOR, True), FileAttribute.Hidden Or FileAttribute.ReadOnly Or FileAttribute.System)) = 0) Then
@@ -211,7 +211,7 @@ Public Class ShareProfile
                 ' As above, IIf calls both CurrentPath and GetSQLDBName before picking the value
                 ' for the current backend.
                 bDBSuccess = CreateHostListDatabase(
-                     CStr(IIf(SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MDB, SELLETOCommon.mGlob.CurrentPath(ENTERPRISE_ENUMERATOR, True), SELLETOCommon.ADConnectionManager.GetSQLDBName)))
+                     CStr(IIf(SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSACCESS, SELLETOCommon.mGlob.CurrentPath(ENTERPRISE_ENUMERATOR, True), SELLETOCommon.ADConnectionManager.GetSQLDBName)))
                 If Not bDBSuccess Then
                     Helpers.CommonFunctions.WriteToLogFile(mErrorLogFile, Err.Number, mADUnableToCreateProfileDB, MODULE_NAME, "InitializeShareProfileDB", String.Empty)
                 End If
@@ -241,7 +241,7 @@ Public Class ShareProfile
         Dim bCreateSuccess As Boolean = False
 
         Try
-            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MDB) Then
+            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSACCESS) Then
                 If Len(Dir(strDatabasePath, FileAttribute.Hidden Or FileAttribute.ReadOnly)) = 0 Then
                     If Not Helpers.CommonFunctions.CreateMDB(strDatabasePath, mErrorLogFile) Then
                         ' Exit Try leaves bCreateSuccess False. The Finally block still runs.
@@ -296,7 +296,7 @@ Public Class ShareProfile
             'Close the database connection
             If objDatabaseConnection IsNot Nothing Then
                 ' The backend decides which close routine matches the open routine used above.
-                If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MDB) Then
+                If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSACCESS) Then
                     SELLETOCommon.mGlob.CloseConnection(objDatabaseConnection)
                 Else
                     SELLETOCommon.mGlob.CloseDBConnectionEx(objDatabaseConnection)
@@ -318,7 +318,7 @@ Public Class ShareProfile
         Dim bCreateSuccess As Boolean = False
 
         Try
-            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MDB) Then
+            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSACCESS) Then
                 ' Unlike the profile database, an existing file leaves the result False.
                 ' InitializeShareProfileDB only calls this after its own check found no file.
                 If Len(Dir(strDatabasePath, FileAttribute.Hidden Or FileAttribute.ReadOnly)) = 0 Then
@@ -400,7 +400,7 @@ Public Class ShareProfile
             'Close the database connection
             If objDatabaseConnection IsNot Nothing Then
                 ' The backend decides which close routine matches the open routine used above.
-                If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MDB) Then
+                If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSACCESS) Then
                     SELLETOCommon.mGlob.CloseConnection(objDatabaseConnection)
                 Else
                     SELLETOCommon.mGlob.CloseDBConnectionEx(objDatabaseConnection)
@@ -496,7 +496,7 @@ ErrHandler:
             objNewShareProfile.ScanProfileMode = ShareProfileInfo.Modes.Create
             objNewShareProfile.ErrorLogFile = ErrorLogFileName
 
-            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MDB) Then
+            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSACCESS) Then
                 objNewShareProfile.DatabasePath = IO.Path.Combine(AppPath, ENTERPRISE_SHARE_PROFILE_DATABASE)
             Else
                 objNewShareProfile.DatabasePath = SELLETOCommon.ADConnectionManager.GetSQLDBName()
@@ -520,7 +520,7 @@ ErrHandler:
             objNewShareProfile.ScanProfileMode = ShareProfileInfo.Modes.Create
             objNewShareProfile.ErrorLogFile = ErrorLogFileName
 
-            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MDB) Then
+            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSACCESS) Then
                 objNewShareProfile.DatabasePath = IO.Path.Combine(AppPath, ENTERPRISE_SHARE_PROFILE_DATABASE)
             Else
                 objNewShareProfile.DatabasePath = SELLETOCommon.ADConnectionManager.GetSQLDBName()
@@ -547,7 +547,7 @@ ErrHandler:
             objNewShareProfile.ScanProfileMode = ShareProfileInfo.Modes.Create
             objNewShareProfile.ErrorLogFile = ErrorLogFileName
 
-            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MDB) Then
+            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSACCESS) Then
                 objNewShareProfile.DatabasePath = IO.Path.Combine(AppPath, ENTERPRISE_SHARE_PROFILE_DATABASE)
             Else
                 objNewShareProfile.DatabasePath = SELLETOCommon.ADConnectionManager.GetSQLDBName()
@@ -577,7 +577,7 @@ ErrHandler:
             objNewShareProfile.ScanProfileMode = ShareProfileInfo.Modes.Create
             objNewShareProfile.ErrorLogFile = ErrorLogFileName
 
-            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MDB) Then
+            If (SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.enumBackEndDatabase.MSACCESS) Then
                 objNewShareProfile.DatabasePath = IO.Path.Combine(AppPath, ENTERPRISE_SHARE_PROFILE_DATABASE)
             Else
                 objNewShareProfile.DatabasePath = SELLETOCommon.ADConnectionManager.GetSQLDBName()

@@ -114,7 +114,7 @@ Public Class UserProfile
             frm.ReLoadProfiles()
             frm.ShowDialog()
         Catch ex As Exception
-            WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "InvokeUserProfileDialog", Nothing)
+            Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "InvokeUserProfileDialog", Nothing)
         End Try
     End Sub
 
@@ -126,7 +126,7 @@ Public Class UserProfile
             Dim frm As New frmAccountProfile()
             frm.ShowDialog()
         Catch ex As Exception
-            WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "InvokeUserProfileManager", Nothing)
+            Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "InvokeUserProfileManager", Nothing)
         End Try
     End Function
     ''' <summary>
@@ -158,7 +158,7 @@ Public Class UserProfile
                 ' On SQL the profile store counts as present when the prefixed
                 ' SCPRUSERtblSavedProfiles table exists. CheckProfileTableExistence receives the
                 ' database name and the full prefixed table name.
-                bUserProfileDatabaseExists = CheckProfileTableExistence(ADConnectionManager.GetSQLDBName, mstrErrorLogFileName, ADConnectionManager.GetSQLTablesName & "SCPRUSERtblSavedProfiles")
+                bUserProfileDatabaseExists = Helpers.CommonFunctions.CheckProfileTableExistence(ADConnectionManager.GetSQLDBName, mstrErrorLogFileName, ADConnectionManager.GetSQLTablesName & "SCPRUSERtblSavedProfiles")
             End If
 
             If bUserProfileDatabaseExists = False Then
@@ -169,7 +169,7 @@ Public Class UserProfile
                 If bResult = False Then
                     ' The same message is logged for either store, and the method name tells only
                     ' that it came from initialization.
-                    WriteToLogFile(mstrErrorLogFileName, Err.Number, strUnableCreatingDatbase, MODULE_NAME, "InitializeUserProfileDB", String.Empty)
+                    Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, Err.Number, strUnableCreatingDatbase, MODULE_NAME, "InitializeUserProfileDB", String.Empty)
                 End If
             Else
                 bResult = True
@@ -186,21 +186,21 @@ Public Class UserProfile
                 ' The enumeration store on SQL is judged by EnumerationtblShares.
                 ' CreateAccountEnumerationDatabase decides whether to add its tables by
                 ' EnumerationtblAllAccounts instead.
-                bEnumeratorDatabaseExists = CheckProfileTableExistence(ADConnectionManager.GetSQLDBName, mstrErrorLogFileName, ADConnectionManager.GetSQLTablesName & "EnumerationtblShares")
+                bEnumeratorDatabaseExists = Helpers.CommonFunctions.CheckProfileTableExistence(ADConnectionManager.GetSQLDBName, mstrErrorLogFileName, ADConnectionManager.GetSQLTablesName & "EnumerationtblShares")
 
             End If
 
             If bEnumeratorDatabaseExists = False Then
                 bResult = CreateAccountEnumerationDatabase(CStr(IIf((ADConnectionManager.BackEndDatabase = DatabaseOption.MDB), mGlob.CurrentPath(ENTERPRISE_ENUMERATOR, True), ADConnectionManager.GetSQLDBName)))
                 If bResult = False Then
-                    WriteToLogFile(mstrErrorLogFileName, Err.Number, strUnableCreatingDatbase, MODULE_NAME, "InitializeUserProfileDB", String.Empty)
+                    Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, Err.Number, strUnableCreatingDatbase, MODULE_NAME, "InitializeUserProfileDB", String.Empty)
                 End If
             Else
                 bResult = True
             End If
 
         Catch ex As Exception
-            WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "InitializeUserProfileDB", String.Empty)
+            Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "InitializeUserProfileDB", String.Empty)
         End Try
         Return bResult
     End Function
@@ -223,7 +223,7 @@ Public Class UserProfile
         Try
             If (ADConnectionManager.BackEndDatabase = DatabaseOption.MDB) Then
                 If Len(Dir(strDBFileName, vbReadOnly + vbHidden)) = 0 Then
-                    If CreateMDB(strDBFileName, mstrErrorLogFileName) = False Then
+                    If Helpers.CommonFunctions.CreateMDB(strDBFileName, mstrErrorLogFileName) = False Then
                         ' Returning inside Try still runs Finally. cnAccess is still Nothing here,
                         ' so nothing is closed.
                         Return False
@@ -243,9 +243,9 @@ Public Class UserProfile
                     bDBExists = True
                 End If
             Else
-                If CheckSQLExistence(strDBFileName, mstrErrorLogFileName) = False Then
+                If Helpers.CommonFunctions.CheckSQLExistence(strDBFileName, mstrErrorLogFileName) = False Then
                     'Create the new database
-                    If CreateSQLDatabase(strDBFileName, mstrErrorLogFileName) Then
+                    If Helpers.CommonFunctions.CreateSQLDatabase(strDBFileName, mstrErrorLogFileName) Then
                         If OpenDBConnectionEx(cnAccess, strDBFileName) Then
                             ' Mirrors the Access schema column for column: Text becomes nvarchar,
                             ' Number becomes Integer, YesNo becomes Bit and Memo becomes
@@ -265,7 +265,7 @@ Public Class UserProfile
                         ' created together. If a database already holds just the details table,
                         ' the second Create throws. The catch then logs it, and the function
                         ' returns False because bDBExists is still False at that point.
-                        If ResourceTableExistsSQL(cnAccess, strTableName, mstrErrorLogFileName) = False Then
+                        If Helpers.CommonFunctions.ResourceTableExistsSQL(cnAccess, strTableName, mstrErrorLogFileName) = False Then
                             cnAccess.Execute("Create table [" & ADConnectionManager.GetSQLTablesName & "SCPRUSERtblUserSavedProfiles] ([Profile Name] nvarchar(255), [Profile Type] Integer,[Scan Profile Name] nvarchar(255), [Version] nvarchar(20),[Is UserAccount] Bit,[Is LocalGroup] bit ,[Is GlobalGroup] bit,[Host Name] nvarchar(255),DomainName nvarchar(255))")
                             cnAccess.Execute("Create table [" & ADConnectionManager.GetSQLTablesName & "SCPRUSERtblUserSavedProfileDetails] ([Profile Name] nvarchar(150), [Profile Type] Integer, [Scan Profile Name] nvarchar(255), [Account Name] nvarchar(255) ,[Account Type] nvarchar(150),[Host Name] nvarchar(255))")
                             bDBExists = True
@@ -281,7 +281,7 @@ Public Class UserProfile
             ' returns whatever bDBExists held when the error was raised.
             lErrNumber = Err.Number
             strErrDescription = Err.Description
-            WriteToLogFile(mstrErrorLogFileName, lErrNumber, strErrDescription, MODULE_NAME, "CreateSavedProfilesDatabase", Nothing)
+            Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, lErrNumber, strErrDescription, MODULE_NAME, "CreateSavedProfilesDatabase", Nothing)
         Finally
             If cnAccess IsNot Nothing Then
                 If (ADConnectionManager.BackEndDatabase = DatabaseOption.MDB) Then
@@ -313,7 +313,7 @@ Public Class UserProfile
         Try
             If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 If Len(Dir(strDBFileName, vbReadOnly + vbHidden)) = 0 Then
-                    If CreateMDB(strDBFileName, mstrErrorLogFileName) = True Then
+                    If Helpers.CommonFunctions.CreateMDB(strDBFileName, mstrErrorLogFileName) = True Then
                         If OpenConnection(cnAccess, strDBFileName) Then
                             cnAccess.Execute("Create table [tblServers] (DomainName Text(255), [Host Name] Text(255))")
                             cnAccess.Execute("Create table [tblDomains] (DomainName Text(255))")
@@ -328,9 +328,9 @@ Public Class UserProfile
                     bDBExists = True
                 End If
             Else
-                If CheckSQLExistence(strDBFileName, mstrErrorLogFileName) = False Then
+                If Helpers.CommonFunctions.CheckSQLExistence(strDBFileName, mstrErrorLogFileName) = False Then
                     'Create the new database
-                    If CreateSQLDatabase(strDBFileName, mstrErrorLogFileName) Then
+                    If Helpers.CommonFunctions.CreateSQLDatabase(strDBFileName, mstrErrorLogFileName) Then
                         If OpenDBConnectionEx(cnAccess, strDBFileName) Then
                             cnAccess.Execute("Create table [" & ADConnectionManager.GetSQLTablesName & "SCPRUSERtblServers] (DomainName nvarchar(255), [Host Name] nvarchar(255))")
                             cnAccess.Execute("Create table [" & ADConnectionManager.GetSQLTablesName & "SCPRUSERtblDomains] (DomainName nvarchar(255))")
@@ -341,7 +341,7 @@ Public Class UserProfile
                 Else
                     If OpenDBConnectionEx(cnAccess, strDBFileName) Then
                         Dim strTableName As String = ADConnectionManager.GetSQLTablesName & "SCPRUSERtblServers"
-                        If ResourceTableExistsSQL(cnAccess, strTableName, mstrErrorLogFileName) = False Then
+                        If Helpers.CommonFunctions.ResourceTableExistsSQL(cnAccess, strTableName, mstrErrorLogFileName) = False Then
                             cnAccess.Execute("Create table [" & ADConnectionManager.GetSQLTablesName & "SCPRUSERtblServers] (DomainName nvarchar(255), [Host Name] nvarchar(255))")
                             cnAccess.Execute("Create table [" & ADConnectionManager.GetSQLTablesName & "SCPRUSERtblDomains] (DomainName nvarchar(255))")
                             bDBExists = True
@@ -356,7 +356,7 @@ Public Class UserProfile
             lErrNumber = Err.Number
             strErrDescription = Err.Description
             If String.IsNullOrEmpty(mstrErrorLogFileName) = False Then
-                WriteToLogFile(mstrErrorLogFileName, lErrNumber, strErrDescription, MODULE_NAME, "CreateHostListDatabase", Nothing)
+                Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, lErrNumber, strErrDescription, MODULE_NAME, "CreateHostListDatabase", Nothing)
             End If
             Return False
         Finally
@@ -389,7 +389,7 @@ Public Class UserProfile
         Try
             If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
                 If Len(Dir(strDBFileName, vbReadOnly + vbHidden)) = 0 Then
-                    If CreateMDB(strDBFileName, mstrErrorLogFileName) = False Then
+                    If Helpers.CommonFunctions.CreateMDB(strDBFileName, mstrErrorLogFileName) = False Then
                         Return False
                     End If
                     ' Open an instance of connection as we will use it heavily for multiple purposes.
@@ -409,9 +409,9 @@ Public Class UserProfile
                     bDBExists = True
                 End If
             Else
-                If CheckSQLExistence(strDBFileName, mstrErrorLogFileName) = False Then
+                If Helpers.CommonFunctions.CheckSQLExistence(strDBFileName, mstrErrorLogFileName) = False Then
                     'Create the new database
-                    If CreateSQLDatabase(strDBFileName, mstrErrorLogFileName) Then
+                    If Helpers.CommonFunctions.CreateSQLDatabase(strDBFileName, mstrErrorLogFileName) Then
                         If OpenDBConnectionEx(cnAccess, strDBFileName) Then
                             ' The 128 passed as the options argument of Execute, here and in the
                             ' Access branch, is ADO's adExecuteNoRecords, so no recordset is built
@@ -431,7 +431,7 @@ Public Class UserProfile
                     'Open DB Connection
                     If OpenDBConnectionEx(cnAccess, strDBFileName) Then
                         Dim strTableName As String = ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts"
-                        If ResourceTableExistsSQL(cnAccess, strTableName, mstrErrorLogFileName) = False Then
+                        If Helpers.CommonFunctions.ResourceTableExistsSQL(cnAccess, strTableName, mstrErrorLogFileName) = False Then
                             cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts] (DomainName nvarchar(255),[Server Name] nvarchar(255), [Account Name] nvarchar(255), [Account Type] nvarchar(25),[Account SID] nvarchar(255))", , 128S)
                             cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblShares](DomainName nvarchar(255), [Server Name] nvarchar(255), [Share Name] nvarchar(255), [Share Path] nvarchar(255))", , 128S)
                             cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber Integer, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , 128S)
@@ -448,7 +448,7 @@ Public Class UserProfile
             lErrNumber = Err.Number
             strErrDescription = Err.Description
             If String.IsNullOrEmpty(mstrErrorLogFileName) = False Then
-                WriteToLogFile(mstrErrorLogFileName, lErrNumber, strErrDescription, MODULE_NAME, "CreateAccountEnumerationDatabase", Nothing)
+                Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, lErrNumber, strErrDescription, MODULE_NAME, "CreateAccountEnumerationDatabase", Nothing)
             End If
             Return False
         Finally
@@ -477,7 +477,7 @@ Public Class UserProfile
 
             If (ADConnectionManager.BackEndDatabase = DatabaseOption.MDB ) Then
                 If Len(Dir(strDBFileName, vbReadOnly + vbHidden)) = 0 Then
-                    If CreateMDB(strDBFileName, mstrErrorLogFileName) = False Then
+                    If Helpers.CommonFunctions.CreateMDB(strDBFileName, mstrErrorLogFileName) = False Then
                         ' Exit Function returns the unassigned result, which is False, and Finally
                         ' still runs.
                         Exit Function
@@ -505,8 +505,8 @@ Public Class UserProfile
                     bDBExists = True
                 End If
             Else
-                If CheckSQLExistence(strDBFileName, mstrErrorLogFileName) = False Then  'Create the new database
-                    If CreateSQLDatabase(strDBFileName, mstrErrorLogFileName) Then
+                If Helpers.CommonFunctions.CheckSQLExistence(strDBFileName, mstrErrorLogFileName) = False Then  'Create the new database
+                    If Helpers.CommonFunctions.CreateSQLDatabase(strDBFileName, mstrErrorLogFileName) Then
                         If OpenDBConnectionEx(cnAccess, strDBFileName) Then
                             cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts] (DomainName nvarchar(255),[Server Name] nvarchar(255), [Account Name] nvarchar(255), [Account Type] nvarchar(25),[Account SID] nvarchar(255))", , 128S)
                             cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblShares](DomainName nvarchar(255), [Server Name] nvarchar(255), [Share Name] nvarchar(255), [Share Path] nvarchar(255))", , 128S)
@@ -521,7 +521,7 @@ Public Class UserProfile
                     'Open DB Connection
                     If OpenDBConnectionEx(cnAccess, strDBFileName) Then
                         Dim strTableName As String = ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts"
-                        If ResourceTableExistsSQL(cnAccess, strTableName, mstrErrorLogFileName) = False Then
+                        If Helpers.CommonFunctions.ResourceTableExistsSQL(cnAccess, strTableName, mstrErrorLogFileName) = False Then
                             cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts] (DomainName nvarchar(255),[Server Name] nvarchar(255), [Account Name] nvarchar(255), [Account Type] nvarchar(25),[Account SID] nvarchar(255))", , 128S)
                             cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblShares](DomainName nvarchar(255), [Server Name] nvarchar(255), [Share Name] nvarchar(255), [Share Path] nvarchar(255))", , 128S)
                             cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber Integer, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , 128S)
@@ -539,7 +539,7 @@ Public Class UserProfile
             lErrNumber = Err.Number
             strErrDescription = Err.Description
             If String.IsNullOrEmpty(mstrErrorLogFileName) = False Then
-                WriteToLogFile(mstrErrorLogFileName, lErrNumber, strErrDescription, MODULE_NAME, "CreateHostListDatabase", Nothing)
+                Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, lErrNumber, strErrDescription, MODULE_NAME, "CreateHostListDatabase", Nothing)
             End If
             Return False
         Finally
@@ -582,7 +582,7 @@ ErrHandler:
         ' With no log file name set, errors are neither passed to the helper nor written to a log
         ' here.
         If ISEmpty(mstrErrorLogFileName) = False Then
-            WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "GetDomains", Nothing)
+            Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "GetDomains", Nothing)
         End If
         bResult = False
         Resume ExitHandler
@@ -620,7 +620,7 @@ ExitHandler:
         Exit Function
 ErrHandler:
         If ISEmpty(mstrErrorLogFileName) = False Then
-            WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "EnumerateDomain", Nothing)
+            Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "EnumerateDomain", Nothing)
         End If
         bResult = False
         Resume ExitHandler
@@ -645,10 +645,10 @@ ErrHandler:
             Dim frm As New frmUserProfiles(objUserProfileInfo)
             ' The names are read straight from the store at DatabasePath into lstProfileList. Any
             ' exception is logged and the list is left as the reader left it.
-            GetUserSavedProfileListFromDB(objUserProfileInfo.DatabasePath, lstProfileList, objUserProfileInfo.ErrorLogFileName)
+            Helpers.CommonFunctions.GetUserSavedProfileListFromDB(objUserProfileInfo.DatabasePath, lstProfileList, objUserProfileInfo.ErrorLogFileName)
 
         Catch ex As Exception
-            WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "GetSavedUserProfile", Nothing)
+            Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "GetSavedUserProfile", Nothing)
         End Try
     End Sub
 
@@ -672,7 +672,7 @@ ErrHandler:
             frm.CreateNewAccountProfile(strNewProfileName)
             frm = Nothing
         Catch ex As Exception
-            WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CreateNewAccountProfile", Nothing)
+            Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CreateNewAccountProfile", Nothing)
         End Try
     End Sub
 
@@ -701,7 +701,7 @@ ErrHandler:
                 result = True
             End If
         Catch ex As Exception
-            WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "InvokeUserProfileDialog", Nothing)
+            Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "InvokeUserProfileDialog", Nothing)
         End Try
 
         Return result
@@ -727,13 +727,13 @@ ErrHandler:
             Else
                 objUserProfileInfo.DatabasePath = ADConnectionManager.GetSQLDBName
             End If
-            If GetUserProfileSavedAccounts(profilename, objUserProfileInfo.DatabasePath, dctAccount, objUserProfileInfo.ErrorLogFileName) Then
+            If Helpers.CommonFunctions.GetUserProfileSavedAccounts(profilename, objUserProfileInfo.DatabasePath, dctAccount, objUserProfileInfo.ErrorLogFileName) Then
                 If dctAccount.Keys.Count > 0 Then
                     result = True
                 End If
             End If
         Catch ex As Exception
-            WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "InvokeUserProfileDialog", Nothing)
+            Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "InvokeUserProfileDialog", Nothing)
         End Try
         Return result
     End Function

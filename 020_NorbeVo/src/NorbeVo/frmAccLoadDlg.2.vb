@@ -226,7 +226,7 @@ Partial Public Class frmAccLoadDlg
             tvwUserListServers.SelectedNode.SelectedImageKey = "unchecked1"
         End If
         ' The images were flipped first, so this check already includes the current click.
-        MMWznZ.Enabled = IsAnyServerNodeChecked()
+        cmdOK.Enabled = IsAnyServerNodeChecked()
 
         ' A root scan node enumerates its servers only when this click has just checked it.
         If Node.Tag = ROOT_SCAN And Node.ImageKey = "checked1" Then
@@ -386,7 +386,7 @@ Partial Public Class frmAccLoadDlg
 
     ''' <summary>
     ''' Returns True as soon as a checked server-type node is found. Roots are tested here, and each
-    ''' root is then passed to dd with the flag.
+    ''' root is then passed to AddParentCheckedNodeToCollection with the flag.
     ''' </summary>
     Private Function IsAnyServerNodeChecked() As Boolean
         Dim IsChecked As Boolean
@@ -398,8 +398,8 @@ Partial Public Class frmAccLoadDlg
                 IsChecked = True
                 Exit For
             End If
-            dd(RootNode, IsChecked)
-            ' The loop ends once IsChecked is True after dd, so later roots are not visited.
+            AddParentCheckedNodeToCollection(RootNode, IsChecked)
+            ' The loop ends once IsChecked is True after it, so later roots are not visited.
             If IsChecked Then
                 Exit For
             End If

@@ -236,7 +236,7 @@ Partial Public Class frmAccLoadDlg
             objgrdview.DataSource = CType(Nothing, DataTable)
         End If
         If SELLETOCommon.ADConnectionManager.BackEndDatabase = 0 Then
-            If OpenOLEDBConnection(adoconn, strDBName) Then
+            If Helpers.CommonFunctions.OpenOLEDBConnection(adoconn, strDBName) Then
                 adopter = New OleDb.OleDbDataAdapter(sqlcmd, adoconn)
                 adodset = New DataSet
                 adopter.Fill(adodset, "ResultTable")
@@ -245,9 +245,9 @@ Partial Public Class frmAccLoadDlg
                 End If
                 objgrdview.DataSource = adodset.Tables("ResultTable")
             End If
-            CloseOLEDBConnection(adoconn)
+            Helpers.CommonFunctions.CloseOLEDBConnection(adoconn)
         ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = 1 Then
-            If OpenSQLConnection(sqlconn, "", Nothing) Then
+            If OpenSQLConnection(sqlconn, "") Then
                 sqlpter = New SqlClient.SqlDataAdapter(sqlcmd, sqlconn)
                 adodset = New DataSet
                 sqlpter.Fill(adodset, "ResultTable")
@@ -257,7 +257,7 @@ Partial Public Class frmAccLoadDlg
                 objgrdview.DataSource = adodset.Tables("ResultTable")
                 sqlpter = Nothing
             End If
-            CloseSQLConnection(sqlconn, False, Nothing)
+            CloseSQLConnection(sqlconn, False)
         End If
 
     End Sub
@@ -289,8 +289,8 @@ Partial Public Class frmAccLoadDlg
     End Sub
 
     Private Sub cmdFind_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdFind.Click
-        If Not String.IsNullOrEmpty(txtFind.Text.Trim) Then
-            FindTreeViewItem(txtFind.Text, tvwUserListServers)
+        If Not String.IsNullOrEmpty(txtSearch.Text.Trim) Then
+            FindTreeViewItem(txtSearch.Text, tvwUserListServers)
         End If
     End Sub
 
@@ -343,7 +343,7 @@ Partial Public Class frmAccLoadDlg
     End Sub
 
     Private Sub CmdClear_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdClear.Click
-        txtFind.Clear()
+        txtSearch.Clear()
     End Sub
 
 End Class

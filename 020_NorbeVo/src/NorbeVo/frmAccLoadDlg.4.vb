@@ -12,12 +12,12 @@ Partial Public Class frmAccLoadDlg
             ' option are not kept.
             Me.tvwUserListServers.Nodes.Clear()
 
-            ' xc is shown only in EnumerationMode 1, the same mode its Click handler checks before
+            ' tsAdd is shown only in EnumerationMode 1, the same mode its Click handler checks before
             ' doing anything.
             If ADConnectionManager.EnumerationMode = 1 Then
-                Me.xc.Visible = True
+                Me.tsAdd.Visible = True
             Else
-                Me.xc.Visible = False
+                Me.tsAdd.Visible = False
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "cboHostOption_SelectedIndexChanged")
@@ -25,7 +25,7 @@ Partial Public Class frmAccLoadDlg
 
     End Sub
 
-    Private Sub cmdScan_Click(ByVal o As System.Object, ByVal [as] As System.EventArgs) Handles xc.Click
+    Private Sub cmdScan_Click(ByVal o As System.Object, ByVal [as] As System.EventArgs) Handles tsAdd.Click
 
         If ADConnectionManager.EnumerationMode = 1 Then
             Dim StrHostName As String = ""
@@ -170,7 +170,7 @@ Partial Public Class frmAccLoadDlg
         ATTreeView.Refresh()
         ' Redraw of the form is held until the LockWindowUpdate(0) call below. Keep the two paired
         ' on every path through this method.
-        a.HYMIw.LockWindowUpdate(ATTreeView.FindForm().Handle.ToInt32())
+        HYMIw.LockWindowUpdate(ATTreeView.FindForm().Handle.ToInt32())
         Processing = True
         ' A forced fill starts from an empty tree. In that case GetDomainsEXWithSeperator also
         ' wipes the cached domain and server tables.
@@ -188,7 +188,7 @@ Partial Public Class frmAccLoadDlg
         End If
 
         Processing = False
-        a.HYMIw.LockWindowUpdate(0)
+        HYMIw.LockWindowUpdate(0)
         Cursor.Current = Cursors.Default
     End Sub
 
@@ -234,7 +234,7 @@ Partial Public Class frmAccLoadDlg
                 ' the list had to be rebuilt.
                 TreeLastRefreshed = Now
             End If
-            Utilities.GetDomainList(CurrentPath("ARKMain.lst", True))
+            ARKWECommon.Utilities.GetDomainList(CurrentPath("ARKMain.lst", True))
         End If
 
         objConn = CreateObject("ADODB.Connection", "")

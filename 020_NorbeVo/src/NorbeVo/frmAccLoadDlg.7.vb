@@ -44,7 +44,7 @@ Partial Public Class frmAccLoadDlg
 
         If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
             strMainDBConnectString = "Select * from [tblServers]"
-        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.MicrosoftSQLServer Then
+        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
             strMainDBConnectString = "Select * from [" + ADConnectionManager.GetSQLTablesName + "MainDBtblServers]"
         End If
 
@@ -57,7 +57,7 @@ Partial Public Class frmAccLoadDlg
         ' Computers are resolved into the database only when it holds no row for this domain, so
         ' existing rows are never refreshed here.
         If blnGotData = False Then 'if no records were found using the function mGlob.HasData, then resolve computers in domain for that server
-            Utilities.GetComputersInDomain(strTempDomain, mGlob.CurrentPath("ARKMain.lst", True))
+            ARKWECommon.Utilities.GetComputersInDomain(strTempDomain, mGlob.CurrentPath("ARKMain.lst", True))
         End If
 
         If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
@@ -65,7 +65,7 @@ Partial Public Class frmAccLoadDlg
             objRS = CreateObject("ADODB.Recordset")
             mGlob.OpenConnection(objcon, mGlob.CurrentPath("ARKMain.lst", True))
             mGlob.OpenRecordSet(objRS, "Select * from tblServers where DomainName='" & strSafeDomain & "'", objcon, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
-        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.MicrosoftSQLServer Then
+        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
             If mGlob.OpenDBConnectionEx(objcon, ADConnectionManager.GetSQLDBName()) Then
                 mGlob.OpenRecordsetEx(objcon, objRS, "Select * from [" + ADConnectionManager.GetSQLTablesName() + "MainDBtblServers] where DomainName='" & strSafeDomain & "'")
             End If
@@ -267,7 +267,7 @@ ErrHandler:
         On Error Resume Next
         Dim objListItem As System.Windows.Forms.ListViewItem
         ' Check to see if the account already exists
-        If (Not (Utilities.ISEmpty(strAccountName))) Then
+        If (Not (ISEmpty(strAccountName))) Then
             ' Clears any earlier error so Err.Number reflects only this lookup.
             Err.Clear()
             objListItem = objListView.Items(LCase((strAccountName)))

@@ -93,7 +93,7 @@ Partial Public Class frmAccLoadDlg
 
     Private Sub cmdOK_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdOK.Click
         ' Without a valid selection the dialog stays open and no DialogResult is set.
-        If ValidateUserSelection() Then
+        If IsAnyServerNodeChecked() Then
             Me.DialogResult = Windows.Forms.DialogResult.OK
             Me.Close()
         Else
@@ -123,7 +123,7 @@ Partial Public Class frmAccLoadDlg
             FillTreeWithDomainsEXWithSeperator(tvwUserListServers, False, False, "computers", False)
             ' OK starts enabled only if the freshly filled tree already passes the same check that
             ' cmdOK_Click repeats.
-            cmdOK.Enabled = ValidateUserSelection()
+            cmdOK.Enabled = IsAnyServerNodeChecked()
         Catch ex As Exception
             ' Errors are logged and swallowed, so the dialog still opens, possibly with a partly
             ' filled tree.

@@ -3,7 +3,6 @@ Imports SELLETOCommon.mVariables
 Namespace a
 Partial Friend Class ISIwn
     Inherits System.Windows.Forms.Form
-    Public gobjReportInfo As SELLETOCommon.SearchInfo
     Private objDataHandler As WelraTor.DataHandler
 
 #Region " Private methods "
@@ -178,7 +177,7 @@ Partial Friend Class ISIwn
 
         Dim blnResult As Boolean
         Dim clsScanProfile As New ScanProfile
-        If clsScanProfile.Initialize(SELLETOCommon.mGlob.CurrentPath(), SELLETOCommon.mGlob.CurrentPath("SELLETOErrorLog.Log")) Then
+        If clsScanProfile.Initialize(SELLETOCommon.mGlob.CurrentPath(""), SELLETOCommon.mGlob.CurrentPath("SELLETOErrorLog.Log")) Then
             blnResult = clsScanProfile.GetProfileComputerList(strProfileName, strDomainName, varComputerList, varEntriesRead)
         End If
 
@@ -201,7 +200,7 @@ L1:     SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, "NTFSSecurit
 
         Dim blnResult As Boolean
         Dim clsScanProfile As New ScanProfile
-        If clsScanProfile.Initialize(SELLETOCommon.mGlob.CurrentPath(), SELLETOCommon.mGlob.CurrentPath("SELLETOErrorLog.Log")) Then
+        If clsScanProfile.Initialize(SELLETOCommon.mGlob.CurrentPath(""), SELLETOCommon.mGlob.CurrentPath("SELLETOErrorLog.Log")) Then
             blnResult = clsScanProfile.GetProfileDomainList(strProfileName, varDomainList, varEntriesRead)
         End If
 

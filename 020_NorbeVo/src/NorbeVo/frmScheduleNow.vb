@@ -6,20 +6,7 @@ Namespace a
         'SCAN PROFILES
         Private bAnyNodeChecked As Boolean
         Private bAnyNodeUnChecked As Boolean
-        Public gobjReportInfo As SELLETOCommon.SearchInfo
         Private pSchedNow As WelraTor.DataHandler
-        Public WithEvents cmdEditProfile As System.Windows.Forms.Button
-        Public WithEvents optScanOption1 As System.Windows.Forms.RadioButton
-        Public WithEvents cboScanProfiles As System.Windows.Forms.ComboBox
-        Public WithEvents cmdNewProfile As System.Windows.Forms.Button
-        Public WithEvents tvwEnterprise As System.Windows.Forms.TreeView
-        Public WithEvents optScanOption0 As System.Windows.Forms.RadioButton
-        Public WithEvents cmdApplyTo As System.Windows.Forms.Button
-        Public WithEvents cmdOK As System.Windows.Forms.Button
-        Public WithEvents FraSeparator As System.Windows.Forms.GroupBox
-        Public WithEvents tvwSelected As System.Windows.Forms.TreeView
-        Public WithEvents tvwApplyToReports As System.Windows.Forms.TreeView
-        Public WithEvents addstrip As System.Windows.Forms.ToolStrip
 
         ''' <summary>
         ''' Shows a message for every node whose text is "Domains-Trust" and returns False if any
@@ -269,7 +256,7 @@ Namespace a
 
             bOpenConnection = False
             'Check for database type
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 dbconn = CreateObject("ADODB.Connection")
                 bOpenConnection = OpenConnection(dbconn, pSchedNow.DbName("TempScheduleInfo"))
                 If (bOpenConnection = True) Then
@@ -278,7 +265,7 @@ Namespace a
                     ' table layout for AddNew.
                     check = OpenRecordSet(rs, "Select * from tblDomainSummaryHostsList where 1=2", dbconn, SELLETOCommon.mGlob.CursorTypeEnum.adOpenForwardOnly, SELLETOCommon.mGlob.LockTypeEnum.adLockOptimistic, SELLETOCommon.mGlob.CursorLocationEnum.adUseClient)
                 End If
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.SQLServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 bOpenConnection = OpenDBConnectionEx(dbconn, pSchedNow.SingleSQLDbName("TempScheduleInfo"))
                 strSqlTable = pSchedNow.GetTableResName("TempScheduleInfo")
                 If (bOpenConnection = True) Then
@@ -311,14 +298,14 @@ Namespace a
                     End While
                     ' Each back end is closed with its own helper, matching the one used to open
                     ' it.
-                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.Access Then
+                    If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         CloseRecordset(rs, True)
                     Else
                         CloseRecordsetEx(rs)
                     End If
 
                 End If
-                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DatabaseType.Access Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     CloseConnection(dbconn)
                 Else
                     CloseDBConnectionEx(dbconn)

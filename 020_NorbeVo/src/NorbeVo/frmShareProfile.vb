@@ -411,7 +411,7 @@ ByVal AStr_Search As String) As Int16
         On Error Resume Next
 
         Dim objReportInfo As SearchInfo = New SearchInfo
-        Dim odlgResultDlg As frmReportOutput
+        Dim odlgResultDlg As a.ISIwn
         Dim drDialogResult As System.Windows.Forms.DialogResult
 
         mGlob.IsInputAlreadyGiven = True
@@ -424,7 +424,7 @@ ByVal AStr_Search As String) As Int16
         objReportInfo.IsSearchReport = True
         objReportInfo.EnumObjectType = CStr(1)
         'Create report output dialog
-        odlgResultDlg = New frmReportOutput
+        odlgResultDlg = New a.ISIwn
         odlgResultDlg.gobjReportInfo = objReportInfo
 
         drDialogResult = New System.Windows.Forms.DialogResult
@@ -1059,14 +1059,14 @@ ErrorHandler:
         Dim blnRSSucess As Boolean = False
         SaveProfileInDB = False
         'open connection
-        If ADConnectionManager.BackEndDatabase = BackendDatabase.ACCESS Then
+        If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.ACCESS Then
             blnConnectionSucess = mGlob.OpenConnection(cnADOConn, objShareInfo.DatabasePath)
         Else
             blnConnectionSucess = mGlob.OpenDBConnectionEx(cnADOConn, objShareInfo.DatabasePath)
         End If
 
         If blnConnectionSucess Then
-            If ADConnectionManager.BackEndDatabase = BackendDatabase.ACCESS Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.ACCESS Then
                 blnRSSucess = mGlob.OpenRecordSet(rsADORecordSet, "SELECT * FROM [tblShareSavedProfileDetails] WHERE 1=2", cnADOConn)
             Else
                 blnRSSucess = mGlob.OpenRecordsetEx(cnADOConn, rsADORecordSet, "SELECT * FROM [" & GetSQLTablesName() & "SCPRSHAREtblShareSavedProfileDetails] WHERE 1=2")
@@ -1085,7 +1085,7 @@ ErrorHandler:
             End If
         End If
 
-        If ADConnectionManager.BackEndDatabase = BackendDatabase.ACCESS Then
+        If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.ACCESS Then
             CloseConnection(cnADOConn)
         Else
             CloseDBConnectionEx(cnADOConn)
@@ -1093,14 +1093,14 @@ ErrorHandler:
 
 CleanupAndExit:
         If Not rsADORecordSet Is Nothing Then
-            If ADConnectionManager.BackEndDatabase = BackendDatabase.ACCESS Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.ACCESS Then
                 CloseRecordset(rsADORecordSet)
             Else
                 CloseRecordsetEx(rsADORecordSet)
             End If
         End If
         If Not cnADOConn Is Nothing Then
-            If ADConnectionManager.BackEndDatabase = BackendDatabase.ACCESS Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.ACCESS Then
                 CloseConnection(cnADOConn)
             Else
                 CloseDBConnectionEx(cnADOConn)
@@ -1109,7 +1109,7 @@ CleanupAndExit:
         Exit Function
 ErrorHandler:
         If Not ISEmpty(objShareInfo.ErrorLogFile) Then
-            WriteToLogFile(objShareInfo.ErrorLogFile, Err.Number, Err.Description, MODULE_NAME, "SaveProfileInDB")
+            Helpers.CommonFunctions.WriteToLogFile(objShareInfo.ErrorLogFile, Err.Number, Err.Description, MODULE_NAME, "SaveProfileInDB")
         End If
         SaveProfileInDB = False
         Resume CleanupAndExit
@@ -1146,14 +1146,14 @@ ErrorHandler:
         Dim blnConnectionSucess As Boolean = False
         DeleteSavedProfile = False
         'open connection
-        If ADConnectionManager.BackEndDatabase = BackendDatabase.ACCESS Then
+        If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.ACCESS Then
             blnConnectionSucess = mGlob.OpenConnection(cnADOConn, strDatabaseName)
         Else
             blnConnectionSucess = mGlob.OpenDBConnectionEx(cnADOConn, strDatabaseName)
         End If
 
         If blnConnectionSucess Then
-            If ADConnectionManager.BackEndDatabase = BackendDatabase.ACCESS Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.ACCESS Then
                 cnADOConn.Execute("DELETE FROM [tblShareSavedProfileDetails] WHERE [Profile Name] = " & Quotes(strProfileName), , CShort(128))
             Else
                 cnADOConn.Execute("DELETE FROM [" & ADConnectionManager.GetSQLTablesName() & "SCPRSHAREtblShareSavedProfileDetails] WHERE [Profile Name] = " & Quotes(strProfileName), , CShort(128))
@@ -1161,7 +1161,7 @@ ErrorHandler:
             End If
         End If
 
-        If ADConnectionManager.BackEndDatabase = BackendDatabase.ACCESS Then
+        If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.ACCESS Then
             CloseConnection(cnADOConn)
         Else
             CloseDBConnectionEx(cnADOConn)
@@ -1178,7 +1178,7 @@ ErrorHandler:
         Dim strTable As String = String.Empty
         Try
             strCriteria = "[Profile Name]=" & Quotes(strProfileName)
-            If ADConnectionManager.BackEndDatabase = BackendDatabase.ACCESS Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.ACCESS Then
                 strTable = "[tblShareSavedProfileDetails]"
             Else
                 strTable = "[" & GetSQLTablesName() & "SCPRSHAREtblShareSavedProfileDetails]"

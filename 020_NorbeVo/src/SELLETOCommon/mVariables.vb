@@ -38,9 +38,12 @@ Public Module mVariables
         Access = 0
         ACCESS_DB = 0
         MSAccess = 0
+        MicrosoftAccess = 0
         SQLServerDatabase = 1
         SQLServer = 1
         MS_SQL_DB = 1
+        SQLBE = 1
+        DAO_JET = 0
     End Enum
 
     ''' <summary>
@@ -54,6 +57,12 @@ Public Module mVariables
         ServerEnuM = 1
         AllDomains = 1
         OnlineMode = 1
+    End Enum
+
+    ''' <summary>The enumeration modes under the names the account loader gives them.</summary>
+    Public Enum ADsEnumErrorCodes As Integer
+        SELLETO_AD_Server_Enumeration_Failed = 0
+        SELLETO_AD_Server_Enumeration_AsWG = 1
     End Enum
 
 End Module

@@ -2,15 +2,6 @@ Imports Microsoft.VisualBasic.Compatibility
 Namespace a
 Partial Friend Class ISIwn
     Inherits System.Windows.Forms.Form
-    ''' <summary>
-    ''' When OZM7V is False, IsEnterpriseNodeSelected returns True only if this equals 1.
-    ''' </summary>
-    Dim fz As Short
-    Public gobjReportInfo As SELLETOCommon.SearchInfo
-    Dim OZM7V As Boolean
-    Dim yrSiD As WelraTor.DataHandler
-    Public WithEvents tvwEnterprise As System.Windows.Forms.TreeView
-	Public WithEvents tvwApplyToReports As System.Windows.Forms.TreeView
 
     Private Sub DeleteSelectedReports(ByRef tvw As Object, ByRef DeleteICONS As Object, ByRef AllServers As Boolean, ByRef reportHostInputOpt As SELLETOCommon.mVariables.ReportHostInputOptionEnum, Optional ByVal szProfileName As String = "", Optional ByVal iScanProfType As SELLETOCommon.mVariables.ScanProfileTypeEnum = 0)
 		Dim cnt As Short
@@ -30,7 +21,7 @@ Partial Friend Class ISIwn
 		recordsEffected = False
         ' Worked out once before the loop. It only decides whether the "Domains-Trust" report is
         ' rewritten.
-        bDelReportsAllowed = gu(tvwApplyToReports, gobjReportInfo.IsDomainReport)
+        bDelReportsAllowed = AddDomains(tvwApplyToReports, gobjReportInfo.IsDomainReport)
 
 		If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.mVariables.ADODBConnDB.ACCESS Then
 			cn = CreateObject("ADODB.Connection")
@@ -122,7 +113,7 @@ Partial Friend Class ISIwn
     Private Function IsEnterpriseNodeSelected() As Boolean
         Dim oNode As TreeNode
         Dim strTag As String
-        If OZM7V Then
+        If mbAllowDomainSelection Then
             For Each oNode In tvwEnterprise.Nodes()
                 strTag = CType(oNode.Tag, System.String)
                 ' A node counts only if its image key is "checked1" and its tag is one of the
@@ -136,7 +127,7 @@ Partial Friend Class ISIwn
                     If IsEnterpriseNodeSelected = True Then Exit Function
                 End If
             Next
-        ElseIf fz = 1 Then
+        ElseIf miCheckedDomain = 1 Then
             IsEnterpriseNodeSelected = True
             Exit Function
         End If

@@ -21,7 +21,7 @@ Partial Friend Class ISIwn
 
 		Dim lStr_DomainName As String
 		Dim lArr_ScanProfiles As Object
-		Dim lArr_LstProfiles As List(Of String)
+		Dim lArr_LstProfiles As Object
 		Dim lArr_PTypeProfiles As Object
 		Dim lArr_DomainsForProfile As Object
 		Dim lArr_PisSharedProfiles As Object

@@ -26,34 +26,34 @@ Partial Friend Class ISIwn
         If RefreshDomains Then
             ' Emptying the domain and server tables here makes the HasData check below fail, which
             ' forces the domain list to be read again.
-            If ADConnectionManager.BackEndDatabase = ADConnectionManager.ConnectionTypes.MicrosoftAccess Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MicrosoftAccess Then
                 Zap("tblDomains", CurrentPath("ARKMain.lst", True), "")
                 Zap("tblServers", CurrentPath("ARKMain.lst", True), "")
                 sSQL = "Select * from [tblDomains]"
-            ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.ConnectionTypes.SQLServer Then
+            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.SQLServer Then
                 ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]", ADConnectionManager.GetSQLDBName(), "")
                 ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]", ADConnectionManager.GetSQLDBName(), "")
                 sSQL = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
             End If
-        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.ConnectionTypes.MicrosoftAccess Then
+        ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MicrosoftAccess Then
             sSQL = "Select * from [tblDomains]"
-        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.ConnectionTypes.SQLServer Then
+        ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.SQLServer Then
             sSQL = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
         End If
         ' An empty domain table, whether new or just cleared, is filled by GetDomainList before it
         ' is read.
-        If Not HasData(sSQL, IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.ConnectionTypes.SQLServer, ADConnectionManager.GetSQLDBName(), CurrentPath("ARKMain.lst", True))) Then
+        If Not HasData(sSQL, IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.SQLServer, ADConnectionManager.GetSQLDBName(), CurrentPath("ARKMain.lst", True))) Then
             ' TreeLastRefreshed is updated only for the "greencomputer" caller.
             If DomainNameField = "greencomputer" Then
                 TreeLastRefreshed = Now
             End If
-            Utilities.GetDomainList(CurrentPath("ARKMain.lst", True))
+            ARKWECommon.Utilities.GetDomainList(CurrentPath("ARKMain.lst", True))
         End If
         oConn = CreateObject("ADODB.Connection")
         oRs = CreateObject("ADODB.Recordset")
 
 
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.ConnectionTypes.MicrosoftAccess Then
+        If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MicrosoftAccess Then
             oConn = CreateObject("ADODB.Connection")
             oRs = CreateObject("ADODB.Recordset")
 
@@ -65,7 +65,7 @@ Partial Friend Class ISIwn
                 RSOpens = OpenRecordSet(oRs, "Select * from [tblDomains]", oConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             End If
 
-        ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.ConnectionTypes.SQLServer Then
+        ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.SQLServer Then
             Opens = OpenDBConnectionEx(oConn, yrSiD.SingleSQLDbName("DomainList"))
             If Opens Then
                 RSOpens = OpenRecordsetEx(oConn, oRs, "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]")
@@ -144,7 +144,7 @@ Partial Friend Class ISIwn
         ' expands nothing in the tree.
         GroupNode.Expand()
 Exiting:
-        If ADConnectionManager.BackEndDatabase = ADConnectionManager.ConnectionTypes.MicrosoftAccess Then
+        If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MicrosoftAccess Then
             CloseRecordset(oRs, True)
             CloseConnection(oConn)
         Else

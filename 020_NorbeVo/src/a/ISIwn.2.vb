@@ -39,7 +39,7 @@ Partial Friend Class ISIwn
             If gc = mVariables.ReportHostInputOptionEnum.SelectDirectly Then
                 ' Direct selection needs shares before anything is added. Exiting here leaves
                 ' tvwApplyToReports untouched and the dialog open.
-                If Me.SelectedShares = False Then
+                If Me.IsEnterpriseNodeSelected() = False Then
 
                     If (CBool(gobjReportInfo.AllowDomainSelection)) Then
                         MsgBox("Select Shares ", MsgBoxStyle.Exclamation, "SELLETO")
@@ -107,7 +107,7 @@ DoNotExit:
             '//
 
             If (gc = mVariables.ReportHostInputOptionEnum.SelectDirectly) Then
-                If Me.SelectedShares = False Then
+                If Me.IsEnterpriseNodeSelected() = False Then
                     '//
                     '//      Report must have a domain selected, if not then warn user.
                     '//
@@ -122,7 +122,7 @@ DoNotExit:
                 End If
                 ' The enterprise tree is added only for direct selection, and only after the
                 ' selection checks pass.
-                Call AddEnterpriseToRptTreeview(Me.tvwEnterprise, gobjReportInfo.IsStandardReport)
+                Call FillTreeReports(Me.tvwEnterprise, gobjReportInfo.IsStandardReport)
             End If
 
             If (gobjReportInfo.IsDomainReport = True) Then
@@ -132,9 +132,9 @@ DoNotExit:
                     If (AddDomains(Me.tvwApplyToReports, gobjReportInfo.IsDomainReport) = False) Then
                         Exit Sub
                     End If
-                    Call AddDomainControllerToRptTreeview(Me.tvwApplyToReports, Me.tvwSelected, gobjReportInfo.IsStandardReport, gc)
+                    Call DeleteSelectedReports(Me.tvwApplyToReports, Me.tvwSelected, gobjReportInfo.IsStandardReport, gc)
                 ElseIf (gc = mVariables.ReportHostInputOptionEnum.SelectFromRecentScanProfile) Then
-                    If (AddDomainProfiles(Me.tvwApplyToReports, gobjReportInfo.IsDomainReport) = False) Then
+                    If (CheckScanOptions(Me.tvwApplyToReports, gobjReportInfo.IsDomainReport) = False) Then
                         Exit Sub
                     End If
 
@@ -153,9 +153,9 @@ DoNotExit:
                             ' other back end leaves the tree unchanged, but the dialog still
                             ' closes with OK.
                             If (ADConnectionManager.BackEndDatabase = mVariables.BackEndDatabaseEnum.SQLServerDatabase) Then
-                                Call AddScanProfileDomainsToRptTreeview(Me.tvwApplyToReports, gc, strSelectedProfile, objProfileType)
+                                Call ApplyScanProfileToSelectedReportsSQL(Me.tvwApplyToReports, gc, strSelectedProfile, objProfileType)
                             ElseIf (ADConnectionManager.BackEndDatabase = mVariables.BackEndDatabaseEnum.AccessDatabase) Then
-                                Call AddAccessScanProfileDomainsToRptTreeview(Me.tvwApplyToReports, gc, strSelectedProfile, objProfileType)
+                                Call ApplyScanProfileToSelectedReports(Me.tvwApplyToReports, gc, strSelectedProfile, objProfileType)
                             End If
                         End If
                     End If
@@ -165,7 +165,7 @@ DoNotExit:
 
                 If gobjReportInfo.IsPermissionsReport = False Then
                     If (gc = mVariables.ReportHostInputOptionEnum.SelectDirectly) Then
-                        Call AddComputersToRptTreeview(Me.tvwApplyToReports, Me.tvwSelected, CBool(gobjReportInfo.IsStandardReport), gc)
+                        Call DeleteSelectedProReports(Me.tvwApplyToReports, Me.tvwSelected, CBool(gobjReportInfo.IsStandardReport), gc)
                     ElseIf (gc = mVariables.ReportHostInputOptionEnum.SelectFromRecentScanProfile) Then
                         If (Me.cboScanProfiles.Items.Count > 0) Then
                             If (Me.cboScanProfiles.SelectedIndex > -1) Then
@@ -175,9 +175,9 @@ DoNotExit:
                                     Exit Sub
                                 End If
                                 If (ADConnectionManager.BackEndDatabase = mVariables.BackEndDatabaseEnum.SQLServerDatabase) Then
-                                    Call AddScanProfileDomainsToRptTreeview(Me.tvwApplyToReports, gc, strSelectedProfile, objProfileType)
+                                    Call ApplyScanProfileToSelectedReportsSQL(Me.tvwApplyToReports, gc, strSelectedProfile, objProfileType)
                                 ElseIf (ADConnectionManager.BackEndDatabase = mVariables.BackEndDatabaseEnum.AccessDatabase) Then
-                                    Call AddAccessScanProfileDomainsToRptTreeview(Me.tvwApplyToReports, gc, strSelectedProfile, objProfileType)
+                                    Call ApplyScanProfileToSelectedReports(Me.tvwApplyToReports, gc, strSelectedProfile, objProfileType)
                                 End If
                             End If
                         End If
@@ -191,7 +191,7 @@ DoNotExit:
                         ' Any input option other than a recent scan profile reads hosts straight
                         ' from tvwSelected.
                         If (gc <> mVariables.ReportHostInputOptionEnum.SelectFromRecentScanProfile) Then
-                            Call ReportHostObjectsWOptions(Me.tvwApplyToReports, Me.tvwSelected, gobjReportInfo.EnumObjectType)
+                            Call SaveHostsForReportNodes(Me.tvwApplyToReports, Me.tvwSelected, gobjReportInfo.EnumObjectType)
                         Else
                             If (Me.cboScanProfiles.Items.Count > 0) Then
                                 If (Me.cboScanProfiles.SelectedIndex > -1) Then
@@ -237,7 +237,7 @@ DoNotExit:
                                     ' host input option is still saved and the dialog still closes
                                     ' with OK.
                                     If (listofsearch.Count > 0) Then
-                                        Call ReportHostObjectsWOptions(Me.tvwApplyToReports, gobjReportInfo.EnumObjectType, listofsearch)
+                                        Call SaveHostListForReportNodes(Me.tvwApplyToReports, gobjReportInfo.EnumObjectType, listofsearch)
                                     End If
 
                                     If (gobjReportInfo.IsPermissionsReport) Then
@@ -260,9 +260,9 @@ DoNotExit:
                             ' Search reports are keyed by TempReportName, all others by
                             ' ReportName.
                             If (gobjReportInfo.IsSearchReport = True) Then
-                                Call ReportHostDomainWOptions(Me.tvwSelected, gobjReportInfo.EnumObjectType, gobjReportInfo.TempReportName)
+                                Call SaveHostsForReport(Me.tvwSelected, gobjReportInfo.EnumObjectType, gobjReportInfo.TempReportName)
                             Else
-                                Call ReportHostDomainWOptions(Me.tvwSelected, gobjReportInfo.EnumObjectType, gobjReportInfo.ReportName)
+                                Call SaveHostsForReport(Me.tvwSelected, gobjReportInfo.EnumObjectType, gobjReportInfo.ReportName)
                             End If
                         Else
                             If (Me.cboScanProfiles.Items.Count > 0) Then
@@ -307,9 +307,9 @@ DoNotExit:
                                             ' The same choice between TempReportName and
                                             ' ReportName applies to hosts taken from a profile.
                                             If (gobjReportInfo.IsSearchReport = True) Then
-                                                Call ReportHostDomainWOptions(gobjReportInfo.EnumObjectType, ClistofMc, gobjReportInfo.TempReportName)
+                                                Call CollectHostsFromSQLTable(gobjReportInfo.EnumObjectType, ClistofMc, gobjReportInfo.TempReportName)
                                             Else
-                                                Call ReportHostDomainWOptions(gobjReportInfo.EnumObjectType, ClistofMc, gobjReportInfo.ReportName)
+                                                Call CollectHostsFromSQLTable(gobjReportInfo.EnumObjectType, ClistofMc, gobjReportInfo.ReportName)
                                             End If
                                         End If
                                         If (gobjReportInfo.IsPermissionsReport) Then

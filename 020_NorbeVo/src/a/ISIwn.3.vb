@@ -72,7 +72,7 @@ Partial Friend Class ISIwn
 
                             Select Case nCount
                                 Case 0
-                                    hf(rsADO("Src Name").value, True)
+                                    FindOrAddDomainAndSelectNodeinTree(rsADO("Src Name").value, True)
                                 Case Else
                                     'Here, we will look up the database Table tblDomainSummaryHostsList
                                     'for the Source Name and select the [Host Name] and Domain Name fields
@@ -98,7 +98,7 @@ Partial Friend Class ISIwn
                                             If sFindNode IsNot Nothing Then
                                                 sFindNode.Checked = False
                                             Else
-                                                Call hf(rsADO1("Domain Name").value, False)
+                                                Call FindOrAddDomainAndSelectNodeinTree(rsADO1("Domain Name").value, False)
                                             End If
 
                                             ' change this domain's and domain name's checked status
@@ -106,7 +106,7 @@ Partial Friend Class ISIwn
 
                                             ' The node is wrapped in click arguments with no
                                             ' button, zero clicks and position 0,0.
-                                            he(tvwEnterprise, New System.Windows.Forms.TreeNodeMouseClickEventArgs(tvwEnterprise.Nodes.Find(sKey, True)(0), System.Windows.Forms.MouseButtons.None, 0, 0, 0))
+                                            tvwEnterprise_NodeMouseClick(tvwEnterprise, New System.Windows.Forms.TreeNodeMouseClickEventArgs(tvwEnterprise.Nodes.Find(sKey, True)(0), System.Windows.Forms.MouseButtons.None, 0, 0, 0))
 
 
                                             ' Each host row has to advance here, or the inner loop
@@ -129,7 +129,7 @@ Partial Friend Class ISIwn
                     Else
                         Do While Not rsADO.EOF()
 
-                            hf(rsADO("Src Name").value, True)
+                            FindOrAddDomainAndSelectNodeinTree(rsADO("Src Name").value, True)
 
                             rsADO.MoveNext()
                         Loop
@@ -199,12 +199,12 @@ Partial Friend Class ISIwn
                             ' leading character and the first backslash. For example, "DCORP\PC01"
                             ' gives InStr = 6 and Mid(…, 2, 4) = "CORP". Without a backslash, the
                             ' length is negative, Mid raises, and the call is skipped.
-                            Call hf(Mid(rsADO("Src Name").value, 2, InStr(rsADO("Src Name").value, "\") - 2), False)
+                            Call FindOrAddDomainAndSelectNodeinTree(Mid(rsADO("Src Name").value, 2, InStr(rsADO("Src Name").value, "\") - 2), False)
                         End If
                         ' Checked is flipped here too, and Trim keeps stray spaces in Src Name
                         ' from blocking the key match.
                         tvwEnterprise.Nodes.Find(Trim(rsADO("Src Name").value), True)(0).Checked = IIf(tvwEnterprise.Nodes.Find(Trim(rsADO("Src Name").value), True)(0).Checked = True, False, True)
-                        he(tvwEnterprise, New System.Windows.Forms.TreeNodeMouseClickEventArgs(tvwEnterprise.Nodes.Find(Trim(rsADO("Src Name").value), True)(0), System.Windows.Forms.MouseButtons.None, 0, 0, 0))
+                        tvwEnterprise_NodeMouseClick(tvwEnterprise, New System.Windows.Forms.TreeNodeMouseClickEventArgs(tvwEnterprise.Nodes.Find(Trim(rsADO("Src Name").value), True)(0), System.Windows.Forms.MouseButtons.None, 0, 0, 0))
 
                         rsADO.MoveNext()
                     Loop

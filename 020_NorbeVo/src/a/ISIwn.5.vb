@@ -186,7 +186,7 @@ PROC_ERR:
         Dim bWorkGroup As Boolean = False
 
         If ADConnectionManager.EnumerationMode = ADEnumerationMode.ADApi Then
-            MHa60Z(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
+            GetComputersInDomainexForShares(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
         ElseIf ADConnectionManager.EnumerationMode = ADEnumerationMode.DirectoryEntry Then
             Dim strDomainName As String = String.Empty
             ' The domain name comes from the node text only when there is a root and a node.

@@ -37,25 +37,25 @@ Partial Friend Class ISIwn
 		Value = Nothing
 		bFound = False
 		i = False
-		If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabaseType.ARKWEAccess Then
+		If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 			Path = "Select * from [tblServers]"
-		ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabaseType.ARKWESQLServer Then 
+		ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then 
 			Path = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]"
 		End If
 		GetComputersInDomainexForShares = True
 		
 		' If the table holds no row for this domain, the computers are collected first so the
 		' query below has rows to read.
-		If Not HasData(Path & " where DomainName='" & sDomainFilter & "'", IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabaseType.ARKWEAccess, mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
-			Utilities.GetComputersInDomain(domainModified, mGlob.CurrentPath("ARKMain.lst", True))
+		If Not HasData(Path & " where DomainName='" & sDomainFilter & "'", IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access, mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
+			ARKWECommon.Utilities.GetComputersInDomain(domainModified, mGlob.CurrentPath("ARKMain.lst", True))
 		End If
 		
-		If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabaseType.ARKWEAccess Then
+		If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 			p = CreateObject("ADODB.Connection")
 			rs = CreateObject("ADODB.Recordset")
 			OpenConnection(p, mGlob.CurrentPath("ARKMain.lst", True))
 			OpenRecordSet(rs, "Select * from tblServers where DomainName='" & sDomainFilter & "'", p, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
-		ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabaseType.ARKWESQLServer Then 
+		ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then 
 			' If this connection fails, rs stays Nothing, and reading rs.EOF below raises an error
 			' that the handler logs.
 			If OpenDBConnectionEx(p, ADConnectionManager.GetSQLDBName()) Then
@@ -191,7 +191,7 @@ Partial Friend Class ISIwn
 			End If
 		End If
 Cleanup: 
-		If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackendDatabaseType.ARKWEAccess Then
+		If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 			CloseRecordset(rs, True)
 			CloseConnection(p)
 		Else

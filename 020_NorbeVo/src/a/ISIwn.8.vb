@@ -43,7 +43,7 @@ Partial Class ISIwn
             ATTreeView.Nodes.Clear()
         End If
 
-        If HYMIw.GetSavedProfiles(aryProfiles, ARKWECommon.mGlob.CurrentPath("ARKWEErrorLog.Log"), ARKWECommon.mGlob.CurrentPathNew) Then
+        If GetSavedProfiles(aryProfiles, ARKWECommon.mGlob.CurrentPath("ARKWEErrorLog.Log"), ARKWECommon.mGlob.CurrentPathNew("")) Then
             ' The counter is Short, so profile indexes must stay within 32,767.
             For i = 0 To UBound(aryProfiles)
 
@@ -159,14 +159,14 @@ Partial Class ISIwn
         If ABForced = True Then
 
             'Clear the DomainList
-            If ARKWECommon.ADConnectionManager.BackEndDatabase = DataHandler.BackEndDatabaseTypes.MSAccess Then
+            If ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSAccess Then
                 ARKWECommon.mGlob.Zap("tblDomains", ARKWECommon.mGlob.CurrentPath("ARKMain.lst"), "")
 
                 'Clear the Exchange Servers List
                 ARKWECommon.mGlob.Zap("tblServers", ARKWECommon.mGlob.CurrentPath("ARKMain.lst"), "")
 
                 SqlStr = "Select * from [tblDomains]"
-            ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DataHandler.BackEndDatabaseTypes.SQLServer Then
+            ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.SQLServer Then
                 'Clear the DomainList
                 ARKWECommon.mGlob.ZapSQLTable("[" & GetSQLTablesName() & "MainDBtblDomains]", GetSQLDBName, "")
 
@@ -176,15 +176,15 @@ Partial Class ISIwn
                 SqlStr = "Select * from [" & GetSQLTablesName() & "MainDBtblDomains]"
             End If
         Else
-            If ARKWECommon.ADConnectionManager.BackEndDatabase = DataHandler.BackEndDatabaseTypes.MSAccess Then
+            If ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSAccess Then
                 SqlStr = "Select * from [tblDomains]"
-            ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DataHandler.BackEndDatabaseTypes.SQLServer Then
+            ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.SQLServer Then
                 SqlStr = "Select * from [" & GetSQLTablesName() & "MainDBtblDomains]"
             End If
         End If
 
         'Checking Domainlist
-        If ARKWECommon.mGlob.HasData(SqlStr, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = DataHandler.BackEndDatabaseTypes.SQLServer, GetSQLDBName(), ARKWECommon.mGlob.CurrentPath("ARKMain.lst"))) = False Then
+        If ARKWECommon.mGlob.HasData(SqlStr, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.SQLServer, GetSQLDBName(), ARKWECommon.mGlob.CurrentPath("ARKMain.lst"))) = False Then
             ' TreeLastRefreshed is updated only when the picture key is "greencomputer".
             If AStr_SelPict = "greencomputer" Then
                 ARKWECommon.mGlob.TreeLastRefreshed = Now
@@ -196,7 +196,7 @@ Partial Class ISIwn
         'Initializing the ADO Recordset Object
         ado_Rs = CreateObject("ADODB.Recordset")
 
-        If ARKWECommon.ADConnectionManager.BackEndDatabase = DataHandler.BackEndDatabaseTypes.MSAccess Then
+        If ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSAccess Then
 
             ado_Conn = CreateObject("ADODB.Connection")
             'Initializing the ADO Recordset Object
@@ -208,7 +208,7 @@ Partial Class ISIwn
                 'get Domain List from the Global DB
                 blnOkResultdb = ARKWECommon.mGlob.OpenRecordSet(ado_Rs, "Select * from [tblDomains]", ado_Conn, 0, 1, 3)
             End If
-        ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = DataHandler.BackEndDatabaseTypes.SQLServer Then
+        ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.SQLServer Then
             blnOkMaindb = ARKWECommon.mGlob.OpenDBConnectionEx(ado_Conn, yrSiD.SingleSQLDbName("DomainList"))
 
             If blnOkMaindb = True Then
@@ -268,7 +268,7 @@ Partial Class ISIwn
 ' Both the normal path and the error path reach this cleanup. The close calls must match the back
 ' end used to open the objects.
 ExitPoint:
-        If ARKWECommon.ADConnectionManager.BackEndDatabase = DataHandler.BackEndDatabaseTypes.MSAccess Then
+        If ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSAccess Then
             ARKWECommon.mGlob.CloseRecordset(ado_Rs, True)
             ARKWECommon.mGlob.CloseConnection(ado_Conn)
         Else
@@ -296,7 +296,7 @@ LocalError:
 
         Dim strTableResName As String = String.Empty
 
-        If ARKWECommon.ADConnectionManager.BackEndDatabase = DataHandler.BackEndDatabaseTypes.MSAccess Then
+        If ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSAccess Then
             'Save/Update the Schedule database for Name of the Report to generate
             'Setting file and db file and subkey name for INI file
             If blnFromSchedule = True Then
@@ -331,7 +331,7 @@ LocalError:
             StrWhere = StrWhere & " AND [TaskName] IS NULL"
         End If
 
-        If ARKWECommon.ADConnectionManager.BackEndDatabase = DataHandler.BackEndDatabaseTypes.MSAccess Then
+        If ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSAccess Then
             ARKWECommon.mGlob.Zap(strADODB, strADOdbase, StrWhere)
         Else
             ARKWECommon.mGlob.ZapSQLTable(strADODB, strADOdbase, StrWhere)
@@ -367,7 +367,7 @@ LocalError:
         Dim strADOdbase As String
         Dim strTableResName As String = String.Empty
 
-        If ARKWECommon.ADConnectionManager.BackEndDatabase = DataHandler.BackEndDatabaseTypes.MSAccess Then
+        If ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSAccess Then
             'Save/Update the Schedule database for Name of the Report to generate
             'Setting file and db file and subkey name for INI file
             If blnFromSchedule = True Then
@@ -396,7 +396,7 @@ LocalError:
         End If
 
 
-        If ARKWECommon.ADConnectionManager.BackEndDatabase = DataHandler.BackEndDatabaseTypes.MSAccess Then
+        If ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSAccess Then
             ado_Con = CreateObject("ADODB.Connection")
             blnOk = ARKWECommon.mGlob.OpenConnection(ado_Con, strADOdbase)
 
@@ -438,7 +438,7 @@ LocalError:
                 ado_Rs("Profile Type") = ProfileType
 
                 ado_Rs.Update()
-                If ARKWECommon.ADConnectionManager.BackEndDatabase = DataHandler.BackEndDatabaseTypes.MSAccess Then
+                If ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSAccess Then
                     ARKWECommon.mGlob.CloseRecordset(ado_Rs, True)
                 Else
                     ARKWECommon.mGlob.CloseRecordsetEx(ado_Rs)
@@ -446,7 +446,7 @@ LocalError:
 
             End If
 
-            If ARKWECommon.ADConnectionManager.BackEndDatabase = DataHandler.BackEndDatabaseTypes.MSAccess Then
+            If ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSAccess Then
                 ARKWECommon.mGlob.CloseConnection(ado_Con)
             Else
                 ARKWECommon.mGlob.CloseDBConnectionEx(ado_Con)
@@ -455,13 +455,13 @@ LocalError:
 
 ' Cleanup runs on both normal and error paths.
 ExitPoint:
-        If ARKWECommon.ADConnectionManager.BackEndDatabase = DataHandler.BackEndDatabaseTypes.MSAccess Then
+        If ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSAccess Then
             ARKWECommon.mGlob.CloseRecordset(ado_Rs, True)
         Else
             ARKWECommon.mGlob.CloseRecordsetEx(ado_Rs)
         End If
 
-        If ARKWECommon.ADConnectionManager.BackEndDatabase = DataHandler.BackEndDatabaseTypes.MSAccess Then
+        If ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.MSAccess Then
             ARKWECommon.mGlob.CloseConnection(ado_Con)
         Else
             ARKWECommon.mGlob.CloseDBConnectionEx(ado_Con)

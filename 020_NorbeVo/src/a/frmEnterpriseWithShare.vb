@@ -12,28 +12,11 @@ Partial Friend Class ISIwn
 
     'Required by the Windows Form Designer
     Private components As System.ComponentModel.IContainer
-    Public ToolTip1 As System.Windows.Forms.ToolTip
     ''' <summary>
     ''' Because these fields are declared WithEvents, assigning a new control to one moves its
     ''' Handles-clause handlers to that control.
     ''' </summary>
-    Public WithEvents cmdEditProfile As System.Windows.Forms.Button
-    Public WithEvents optScanOption1 As System.Windows.Forms.RadioButton
-    Public WithEvents cboScanProfiles As System.Windows.Forms.ComboBox
-    Public WithEvents cmdNewProfile As System.Windows.Forms.Button
-    Public WithEvents tvwEnterprise As System.Windows.Forms.TreeView
-    Public WithEvents optScanOption0 As System.Windows.Forms.RadioButton
-    Public WithEvents Frame2 As System.Windows.Forms.GroupBox
-    Public WithEvents cmdApplyTo As System.Windows.Forms.Button
-    Public WithEvents cmdCancel As System.Windows.Forms.Button
-    Public WithEvents cmdOK As System.Windows.Forms.Button
-    Public WithEvents FraSeparator As System.Windows.Forms.GroupBox
-    Public WithEvents tvwSelected As System.Windows.Forms.TreeView
-    Public WithEvents tvwApplyToReports As System.Windows.Forms.TreeView
-    Public WithEvents lblDescription As System.Windows.Forms.Label
-    Friend WithEvents addstrip As System.Windows.Forms.ToolStrip
     Friend WithEvents ToolStripButton1 As System.Windows.Forms.ToolStripButton
-    Friend WithEvents img16by16 As System.Windows.Forms.ImageList
 
     Private Const FormIdentifier As String = "NTFSSecurityAuditor-DomainScanner-frmEnterpriseWithShare"
     Private Const DomainSelectionDescription As String = "Select one or more domains. Click on the Apply To button in order to apply the same list of domains for all the selected Reports."
@@ -48,7 +31,6 @@ Partial Friend Class ISIwn
     Dim mshtValue As Short
     Private mblnFlag6 As Boolean
     Dim mblnFlag7 As Boolean
-    Public gobjReportInfo As SearchInfo
     Dim mblnFlag8 As Boolean
     Dim mblnFlag9 As Boolean
     Private menmHostInputOption As mVariables.ReportHostInputOptionEnum
