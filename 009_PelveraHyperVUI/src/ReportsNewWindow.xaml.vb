@@ -455,7 +455,7 @@ Partial Public Class ReportsNewWindow : Inherits UserControl
                     ' Single quotes in the domain name are doubled for the SQL literal, so a'b
                     ' becomes a''b. Every query built from a domain name in this file follows
                     ' the same rule.
-                    ResultFound = Hyper_V_Suite_Common.mGlob.OpenRecordSet(objRSListView, "Select distinct * from tblADServers where DomainName='" & Replace(DomainName, "'", "''") & "'", objConn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClientBatch)
+                    ResultFound = Hyper_V_Suite_Common.mGlob.OpenRecordSet(objRSListView, "Select distinct * from tblADServers where DomainName='" & Replace(DomainName, "'", "''") & "'", objConn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClientBatch)
                 Else
                     ResultFound = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(objConn, objRSListView, "Select distinct * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "MainDBtblADServers] where DomainName='" & Replace(DomainName, "'", "''") & "'")
                 End If
@@ -556,7 +556,7 @@ Partial Public Class ReportsNewWindow : Inherits UserControl
                 objConn = CreateObject("ADODB.Connection")
                 objRS = CreateObject("ADODB.Recordset")
                 mGloblive.OpenConnection(objConn, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))
-                Hyper_V_Suite_Common.mGlob.OpenRecordSet(objRS, "Select * from tblServers where DomainName='" & Replace(strDomain, "'", "''") & "'", objConn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClientBatch)
+                Hyper_V_Suite_Common.mGlob.OpenRecordSet(objRS, "Select * from tblServers where DomainName='" & Replace(strDomain, "'", "''") & "'", objConn, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClientBatch)
             ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = BackEndDatabaseType.SQLDatabase Then
                 If Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objConn, Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName()) Then
                     Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(objConn, objRS, "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "MainDBtblServers] where DomainName='" & Replace(strDomain, "'", "''") & "'")

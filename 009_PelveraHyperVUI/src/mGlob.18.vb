@@ -31,12 +31,17 @@ Partial Module mGlob
         adLockPessimistic = 2
         adLockOptimistic = 3
         adLockBatchOptimistic = 4
+        [ReadOnly] = 1
+        Pessimistic = 2
+        Optimistic = 3
     End Enum
     Public Enum CursorTypeEnum
         adOpenForwardOnly = 0
         adOpenKeyset = 1
         adOpenDynamic = 2
         adOpenStatic = 3
+        ForwardOnly = 0
+        Dynamic = 2
     End Enum
     Public Enum TaskTypeEnum
         TaskTypeUnknown = -1
@@ -46,6 +51,8 @@ Partial Module mGlob
     Public Enum CursorLocationEnum
         adUseServer = 2
         adUseClient = 3
+        adUseClientBatch = 3
+        Client = 3
     End Enum
     Partial Public Class GetDomainsData
         ''' <summary>

@@ -259,10 +259,11 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
                 ' sTableName holds the last table created.
                 For Each key In lstReport.Keys
                     ReportName = key
-                    ' Only the counters whose key starts with the current report name are
-                    ' used, e.g. "Host Memory" picks up keys beginning with "Host Memory". The
-                    ' query is enumerated again by each call that receives it.
-                    Dim Counter As Object = (From kvp In Counters Where kvp.Key.StartsWith(ReportName) Select kvp)
+                    ' Only the counters of the current report are used: Counters maps each
+                    ' counter to its report, e.g. "Host Memory" picks up the counters whose value
+                    ' begins with "Host Memory". The query is enumerated again by each call that
+                    ' receives it.
+                    Dim Counter As Object = (From kvp In Counters Where kvp.Value.StartsWith(ReportName) Select kvp)
                     CheckAndCreateDBForReport(ReportName, PerformanceDB, ReportType, Counter, sTableName, "Summarize(By Day of week)")
                     If ISFromVM = True Then
                         If (String.Equals(ReportName, "VM Summary", StringComparison.InvariantCultureIgnoreCase)) Then

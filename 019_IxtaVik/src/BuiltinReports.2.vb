@@ -247,7 +247,7 @@ ErrorHandler:
         Dim Oarr() As String
         Dim conObj As Object
         Try
-            ' ed holds the root path for the whole audit. The loops below compare entries against
+            ' mstrCurrentFolderPath holds the root path for the whole audit. The loops below compare entries against
             ' it to skip the root.
             mstrCurrentFolderPath = strpath
             ShowStatus("", "", "Finding domain Controller.Please wait", False)
@@ -337,7 +337,7 @@ ErrorHandler:
                 Call FindSubFileLevelsPermissions(strpath, lngLevels, adCollArr)
                 For Each SelectedpathItem In adCollArr
                     ShowStatus(mstrCurrentFolderPath, System.IO.Path.GetFileName(SelectedpathItem), "", False)
-                    ' The root is the first entry of adCollArr and was already passed to gi before
+                    ' The root is the first entry of adCollArr and was already passed to GetFileObjectEffectivePermission before
                     ' this branch, so it is skipped here.
                     If Not String.Equals(mstrCurrentFolderPath, SelectedpathItem) Then
                         GetFileObjectEffectivePermission(strComputerDomain, SelectedpathItem, lbhidesamperm)
@@ -498,7 +498,7 @@ ErrorHandler:
                 Call FindSubFolderPermissions(strpath, lngLevels, alCollArrtmp)
                 For Each strCollArr In alCollArrtmp
                     ShowStatus(mstrCurrentFolderPath, System.IO.Path.GetFileName(strCollArr), "", False)
-                    ' The root is the first entry of alCollArrtmp and was already passed to gh
+                    ' The root is the first entry of alCollArrtmp and was already passed to GetFolderObjectEffectivePermission
                     ' above, so it is skipped here.
                     If Not String.Equals(strCollArr, mstrCurrentFolderPath) Then
                         GetFolderObjectEffectivePermission(strComputerDomain, strCollArr, lbhidesamperm)

@@ -475,8 +475,8 @@ Partial Public Class BuiltinReports
                 FindSubFolderPermissions(strFolderPath, lSubFolderLevel, ListOfSubFolders)
                 For Each SubFolder As String In ListOfSubFolders
                     ShowStatus(mstrCurrentFolderPath, IO.Path.GetFileName(SubFolder), "", False)
-                    ' The entry equal to ed, ignoring case, is skipped because GetAccesscontrol
-                    ' already ran for ed before the loop.
+                    ' The entry equal to mstrCurrentFolderPath, ignoring case, is skipped because GetAccesscontrol
+                    ' already ran for mstrCurrentFolderPath before the loop.
                     If String.Equals(SubFolder, mstrCurrentFolderPath, StringComparison.InvariantCultureIgnoreCase) Then
 
                     Else
@@ -530,7 +530,7 @@ Partial Public Class BuiltinReports
             ShareFolderName = GetShareFolderNameFromUNCPath(mstrCurrentFolderPath)
             ShareFolderName = IO.Path.GetFileName(ShareFolderName)
 
-            ' When strFolderpath is xn itself, the share name is xn; otherwise it is rebuilt from
+            ' When strFolderpath is mstrCurrentFolderPath itself, the share name is mstrCurrentFolderPath; otherwise it is rebuilt from
             ' the path. If GetShareFolderNameFromUNCPath returns "srv\share\sub", GetDirectoryName
             ' gives "srv\share" and the prefix makes "\\srv\share".
             If String.Equals(mstrCurrentFolderPath, strFolderpath) Then

@@ -458,7 +458,7 @@ Partial Public Class BuiltinReports
             ' A value of 0 writes to the local ARKBR.ark database through a recordset. Any other
             ' value inserts into SQL Server.
             If SELLETOCommon.ADConnectionManager.BackEndDatabase = 0 Then
-                ' SecFolderPath stores the value derived by go, not ShareFolderPath itself.
+                ' SecFolderPath stores the value derived by GetSharePathFromUNCPathForStoring, not ShareFolderPath itself.
                 GetSharePathFromUNCPathForStoring(ShareFolderPath, FolderName)
                 Dim DBPath As String = String.Empty
                 DBPath = CurrentPath("ARKBR.ark")

@@ -49,7 +49,7 @@ Partial Public Class BuiltinReports
                 If Not String.IsNullOrEmpty(objDirInfo) Then
                     ' Once g_blnCancel is set, the remaining siblings at this level are skipped.
                     If Not g_blnCancel Then
-                        ' fo runs before ja, and both run before the folder's children are
+                        ' ShowStatus runs before FindSubFolderPermissionsForNestedGroups, and both run before the folder's children are
                         ' visited, so a parent is always handled before its subfolders.
                         ShowStatus(mstrCurrentFolderPath, Path.GetFileName(objDirInfo), String.Empty, False)
                         FindSubFolderPermissionsForNestedGroups(StrServerName, objDirInfo, lbhidesamperm, AssignedDomainName)
@@ -107,7 +107,7 @@ Partial Public Class BuiltinReports
                 If blnOpenRS = True Then
                     For Each objNewDFSNamespace In CollectedShares.Shares
                         objRS.AddNew()
-                        ' Every row gets the same server value, "\\" followed by fg, e.g. fg "SRV"
+                        ' Every row gets the same server value, "\\" followed by mstrServerName, e.g. mstrServerName "SRV"
                         ' gives "\\SRV".
                         objRS("Server Name") = "\\" & mstrServerName
                         objRS("Share Name") = objNewDFSNamespace.Path
@@ -256,7 +256,7 @@ Partial Public Class BuiltinReports
                 strReportStatus = "C"
             End If
 
-            ' The date is stored as text in the current culture. hh is a 12-hour clock, so tt is
+            ' The date is stored as text in the current culture. CreateFileSecBulkInsertQuery is a 12-hour clock, so tt is
             ' what tells morning from afternoon.
             strReportFinishedDate = Format(Date.Now, "dd MMM, yyyy, hh:mm:ss tt")
             If mstrTabName = "Report16" Or mstrTabName = "Report17" Then

@@ -9,7 +9,7 @@ Partial Public Class BuiltinReports
         Try
             If (SELLETOCommon.ADConnectionManager.BackEndDatabase = 0) Then
                 ' The parent path is computed only for back end 0. Back end 1 passes the raw UNC
-                ' path to hd.
+                ' path to StoreFilePropertiesSQL.
                 GetSharePathFromUNCPathForStoring(uncPath, resourcePath)
                 ' The database file is checked and possibly swapped before the connection opens,
                 ' so the row goes to whichever file CurrentPath now resolves.
@@ -123,7 +123,7 @@ Partial Public Class BuiltinReports
             ' splits into "Read", "Write" and "", which is why empty entries are skipped below.
             rights = Split(combinedRights, "#")
             If SELLETOCommon.ADConnectionManager.BackEndDatabase = 0 Then
-                ' When gc returns True, a row with an empty right is written in addition to the
+                ' When IsEmptyList returns True, a row with an empty right is written in addition to the
                 ' rows below.
                 If IsEmptyList(rights) Then
                     StoreFileSecuirty(g_strFolderSecurityTable, AssignedServerName, shareName, resourceName, resourceType, userName, "", "", "", accessSource)
@@ -154,8 +154,8 @@ Partial Public Class BuiltinReports
                 End If
             End If
 
-            ' On back end 1 the rows only collect into grants, and hj receives them joined with
-            ' ";". Here hj is called even with an empty list. The group variant skips it in that
+            ' On back end 1 the rows only collect into grants, and InsertBulkFileSecurity receives them joined with
+            ' ";". Here InsertBulkFileSecurity is called even with an empty list. The group variant skips it in that
             ' case.
             If SELLETOCommon.ADConnectionManager.BackEndDatabase = 1 Then
                 grantList = String.Empty
@@ -191,7 +191,7 @@ Partial Public Class BuiltinReports
 
         Try
             ' Keys of groups are SID strings and their values are not read. The Try is outside the
-            ' loop, so a failure on one group skips all later groups and also skips the final hj
+            ' loop, so a failure on one group skips all later groups and also skips the final InsertBulkFileSecurity
             ' call.
             For Each entry As String In groups.Keys
 
@@ -301,7 +301,7 @@ Partial Public Class BuiltinReports
     Private Sub GetSharePathFromUNCPathForStoring(ByVal uncPath As String, ByRef sharePath As String)
         Dim path As String = String.Empty
         Try
-            ' When uncPath equals ed it is stored unchanged. Otherwise its parent directory is
+            ' When uncPath equals mstrCurrentFolderPath it is stored unchanged. Otherwise its parent directory is
             ' stored. For example, if GetShareFolderNameFromUNCPath gives "srv\share\a.txt", the
             ' result is "\\srv\share".
             If Not String.Equals(mstrCurrentFolderPath, uncPath) Then

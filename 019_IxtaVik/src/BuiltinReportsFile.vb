@@ -107,7 +107,7 @@ Partial Public Class BuiltinReports
             End If
 
             ' The walk starts at the passed directory when same-permission rows are kept, and at
-            ' xn when they are hidden.
+            ' mstrCurrentFolderPath when they are hidden.
             If lbhidesamperm = False Then
                 Targetdirectory = mstrCurrentFolderPath
             Else
@@ -129,8 +129,8 @@ Partial Public Class BuiltinReports
                 FindSubFileLevelsPermissions(Targetdirectory, bytquerytype, mSubfoldeNames)
                 For Each subfolder As String In mSubfoldeNames
                     UpdateLabels(mstrCurrentFolderPath, System.IO.Path.GetFileName(subfolder))
-                    ' The comparison is case-sensitive against ed as it stands after
-                    ' UpdateLabels; an entry equal to ed gets no row here.
+                    ' The comparison is case-sensitive against mstrCurrentFolderPath as it stands after
+                    ' UpdateLabels; an entry equal to mstrCurrentFolderPath gets no row here.
                     If Not String.Equals(mstrCurrentFolderPath, subfolder) Then
                         StoreFileobjectPermission(strComputerName, subfolder, lbhidesamperm)
                     End If
@@ -197,7 +197,7 @@ Partial Public Class BuiltinReports
             CheckResourceType(Targetdirectory, objectType)
 
 
-            ' The share name comes from xn, not from the object path, so every row in one walk
+            ' The share name comes from mstrCurrentFolderPath, not from the object path, so every row in one walk
             ' carries the same share.
             StrshareGroup = GetShareFolderNameFromUNCPath(mstrCurrentFolderPath)
             StrshareGroup = System.IO.Path.GetFileName(StrshareGroup)
@@ -212,7 +212,7 @@ Partial Public Class BuiltinReports
             ElseIf objectType = TYPE_FOLDER Then
 
                 lbIsFolder = True
-                ' The share root keeps xn as its path. Any other folder uses its parent instead:
+                ' The share root keeps mstrCurrentFolderPath as its path. Any other folder uses its parent instead:
                 ' for example, "srv\share\a\b" becomes "\\srv\share\a" once the leading
                 ' backslashes are added back.
                 If String.Equals(mstrCurrentFolderPath, Targetdirectory) Then

@@ -58,7 +58,7 @@ Public Class DataFolder
     Public Sub Dispose() Implements IDisposable.Dispose
         ADConnectionManager.BackEndDatabase = 0
         Try
-            If Environment.GetEnvironmentVariable("KEEPDATA") Is Nothing Then Directory.Delete(Root, True)
+            Directory.Delete(Root, True)
         Catch ex As IOException
         End Try
     End Sub

@@ -32,32 +32,6 @@ Public Class DataFolder
         Return folder
     End Function
 
-    ''' <summary>Creates an Access file under Root (through the ADODB stand-in) and runs the statements on it.</summary>
-    Public Function NewDatabase(ByVal name As String, ByVal ParamArray statements() As String) As String
-        Dim file As String = Path.Combine(Root, name)
-        Dim connect As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & file
-        CreateObject("ADOX.Catalog").Create(connect)
-        Dim cn As Object = CreateObject("ADODB.Connection")
-        cn.Open(connect)
-        For Each sql As String In statements
-            cn.Execute(sql)
-        Next
-        cn.Close()
-        Return file
-    End Function
-
-    Public Shared Function Scalar(ByVal database As String, ByVal sql As String) As Object
-        Dim cn As Object = CreateObject("ADODB.Connection")
-        cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & database)
-        Try
-            Dim rs As Object = cn.Execute(sql)
-            Scalar = If(rs.EOF, Nothing, rs.Fields(0).Value)
-            rs.Close()
-        Finally
-            cn.Close()
-        End Try
-    End Function
-
     Public Sub Dispose() Implements IDisposable.Dispose
         If mSaved IsNot Nothing Then File.WriteAllText(mGlob.ConfigurationFilePath, mSaved) Else File.Delete(mGlob.ConfigurationFilePath)
         mGlob.RefreshConfigurationData()

@@ -10,7 +10,7 @@ Public Class TestFolder
     Private ReadOnly mSaved As String
 
     Public Sub New()
-        Directory.CreateDirectory(Root)
+        Directory.CreateDirectory(Path.Combine(Root, "ARKWE 9.x"))
         Directory.CreateDirectory(ARKWECommon.mGlob.CommonAppDataPath)
         mSaved = If(File.Exists(ARKWECommon.mGlob.ConfigurationFilePath), File.ReadAllText(ARKWECommon.mGlob.ConfigurationFilePath), Nothing)
         File.WriteAllText(ARKWECommon.mGlob.ConfigurationFilePath, "<?xml version=""1.0""?><Configuration><CommonAppDataPath>" & Root & "</CommonAppDataPath></Configuration>")
