@@ -88,7 +88,7 @@ Partial Public Class LiveWindow
                         ' This is matched against the counter's own category from the dictionary,
                         ' not against instvm. For example, "Current Pressure" is ticked only if
                         ' saved with instance "Hyper-V Dynamic Memory VM".
-                        Dim checked = (From cname In lstCounterCategory Where cname.countername = cntr And cname.instancename = ctrHyperVDynamicMem).ToList()
+                        Dim checked = (From cname In lstCounterCategory Where cname.countername = cntr And cname.CounterCategory = ctrHyperVDynamicMem).ToList()
                         If checked.count > 0 Then
                             chkCounter.IsChecked = True
                         End If
@@ -100,8 +100,8 @@ Partial Public Class LiveWindow
                     ' saved favourite does not raise Checked as if the user had just chosen it.
                     ' Attaching them earlier would also run the handler before Content and Tag are
                     ' set.
-                    AddHandler chkCounter.Checked, AddressOf chkCounter_checked
-                    AddHandler chkCounter.Unchecked, AddressOf chkCounter_unchecked
+                    AddHandler chkCounter.Checked, AddressOf Counter_Checked
+                    AddHandler chkCounter.Unchecked, AddressOf Counter_Unchecked
                     chkCounter.Content = cntr
                     ' The tag is four fields joined by "|": category, VM, group label, tooltip. A
                     ' "|" inside any field would shift the fields after it for anything that
@@ -136,7 +136,7 @@ Partial Public Class LiveWindow
                     Try
                         ' Here the favourite must match both the counter name and the category
                         ' passed in as host.
-                        Dim checked = (From cname In lstCounterCategory Where cname.countername = cntr.Key And cname.instancename = instvm).ToList()
+                        Dim checked = (From cname In lstCounterCategory Where cname.countername = cntr.Key And cname.CounterCategory = instvm).ToList()
                         If checked.count > 0 Then
                             chkCounter.IsChecked = True
                         End If
@@ -144,8 +144,8 @@ Partial Public Class LiveWindow
                         Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerfomanceCounterforVM -checked")
                     End Try
 
-                    AddHandler chkCounter.Checked, AddressOf chkCounter_checked
-                    AddHandler chkCounter.Unchecked, AddressOf chkCounter_unchecked
+                    AddHandler chkCounter.Checked, AddressOf Counter_Checked
+                    AddHandler chkCounter.Unchecked, AddressOf Counter_Unchecked
                     chkCounter.Margin = New Thickness(4)
                     chkCounter.Content = cntr.Key
                     chkCounter.Tag = ctrHyperVHyperVVirtualProcessor & "|" & vm & "|" & "VM Processor" & "|" & cntr.Value
@@ -171,7 +171,7 @@ Partial Public Class LiveWindow
                     chkCounter = New CheckBox
 
                     Try
-                        Dim checked = (From cname In lstCounterCategory Where cname.countername = cntr.Key And cname.instancename = instvm).ToList()
+                        Dim checked = (From cname In lstCounterCategory Where cname.countername = cntr.Key And cname.CounterCategory = instvm).ToList()
                         If checked.count > 0 Then
                             chkCounter.IsChecked = True
                         End If
@@ -180,8 +180,8 @@ Partial Public Class LiveWindow
                         Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCOunterForVM-Checked")
                     End Try
 
-                    AddHandler chkCounter.Checked, AddressOf chkCounter_checked
-                    AddHandler chkCounter.Unchecked, AddressOf chkCounter_unchecked
+                    AddHandler chkCounter.Checked, AddressOf Counter_Checked
+                    AddHandler chkCounter.Unchecked, AddressOf Counter_Unchecked
                     chkCounter.Margin = New Thickness(4)
                     chkCounter.Content = cntr.Key
                     chkCounter.Tag = ctrHyperVVirutalNetwork & "|" & vm & "|" & "VM Network" & "|" & cntr.Value
@@ -204,7 +204,7 @@ Partial Public Class LiveWindow
                     chkCounter = New CheckBox
 
                     Try
-                        Dim checked = (From cname In lstCounterCategory Where cname.countername = cntr.Key And cname.instancename = instvm).ToList()
+                        Dim checked = (From cname In lstCounterCategory Where cname.countername = cntr.Key And cname.CounterCategory = instvm).ToList()
                         If checked.count > 0 Then
                             chkCounter.IsChecked = True
                         End If
@@ -213,8 +213,8 @@ Partial Public Class LiveWindow
                         Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFavouritePerformanceCOunterForVM-Checked")
                     End Try
 
-                    AddHandler chkCounter.Checked, AddressOf chkCounter_checked
-                    AddHandler chkCounter.Unchecked, AddressOf chkCounter_unchecked
+                    AddHandler chkCounter.Checked, AddressOf Counter_Checked
+                    AddHandler chkCounter.Unchecked, AddressOf Counter_Unchecked
                     chkCounter.Margin = New Thickness(4)
                     chkCounter.Content = cntr.Key
                     chkCounter.Tag = ctrHyperVVirtualStorage & "|" & vm & "|" & "Host Storage" & "|" & cntr.Value
@@ -268,7 +268,7 @@ Partial Public Class LiveWindow
                         ' A saved favourite counts only if both its counter name and its instance
                         ' name equal this category. If the list is Nothing, the Catch logs the
                         ' error and the box stays unticked.
-                        Dim checked = (From cname In lstCounterCategory Where cname.countername = cntr.Key And cname.instancename = inst).ToList()
+                        Dim checked = (From cname In lstCounterCategory Where cname.countername = cntr.Key And cname.CounterCategory = inst).ToList()
                         If checked.count > 0 Then
                             chkCounter.IsChecked = True
                         End If
@@ -279,9 +279,9 @@ Partial Public Class LiveWindow
 
                     ' The initial tick is set before the handlers are attached, so loading
                     ' favourites does not raise Checked.
-                    AddHandler chkCounter.Checked, AddressOf chkCounter_checked
+                    AddHandler chkCounter.Checked, AddressOf Counter_Checked
 
-                    AddHandler chkCounter.Unchecked, AddressOf chkCounter_unchecked
+                    AddHandler chkCounter.Unchecked, AddressOf Counter_Unchecked
                     chkCounter.Content = cntr.Key
                     ' The tag is four fields joined by "|": category, host, group label, tooltip.
                     ' None of the tooltip texts here may contain "|" without shifting the field
@@ -314,7 +314,7 @@ Partial Public Class LiveWindow
                     chkCounter = New CheckBox
 
                     Try
-                        Dim checked = (From cname In lstCounterCategory Where cname.countername = cntr.Key And cname.instancename = inst).ToList()
+                        Dim checked = (From cname In lstCounterCategory Where cname.countername = cntr.Key And cname.CounterCategory = inst).ToList()
                         If checked.count > 0 Then
                             chkCounter.IsChecked = True
                         End If
@@ -324,9 +324,9 @@ Partial Public Class LiveWindow
 
                     End Try
 
-                    AddHandler chkCounter.Checked, AddressOf chkCounter_checked
+                    AddHandler chkCounter.Checked, AddressOf Counter_Checked
 
-                    AddHandler chkCounter.Unchecked, AddressOf chkCounter_unchecked
+                    AddHandler chkCounter.Unchecked, AddressOf Counter_Unchecked
                     chkCounter.Margin = New Thickness(4)
                     chkCounter.Content = cntr.Key
                     chkCounter.Tag = processor & "|" & host & "|" & "Host Processor" & "|" & cntr.Value
@@ -350,7 +350,7 @@ Partial Public Class LiveWindow
                     chkCounter = New CheckBox
 
                     Try
-                        Dim checked = (From cname In lstCounterCategory Where cname.countername = cntr.Key And cname.instancename = inst).ToList()
+                        Dim checked = (From cname In lstCounterCategory Where cname.countername = cntr.Key And cname.CounterCategory = inst).ToList()
                         If checked.count > 0 Then
                             chkCounter.IsChecked = True
                         End If
@@ -359,9 +359,9 @@ Partial Public Class LiveWindow
 
                     End Try
 
-                    AddHandler chkCounter.Checked, AddressOf chkCounter_checked
+                    AddHandler chkCounter.Checked, AddressOf Counter_Checked
 
-                    AddHandler chkCounter.Unchecked, AddressOf chkCounter_unchecked
+                    AddHandler chkCounter.Unchecked, AddressOf Counter_Unchecked
                     chkCounter.Margin = New Thickness(4)
                     chkCounter.Content = cntr.Key
                     chkCounter.Tag = nic & "|" & host & "|" & "Host Network" & "|" & cntr.Value
@@ -389,7 +389,7 @@ Partial Public Class LiveWindow
                     chkCounter = New CheckBox
 
                     Try
-                        Dim checked = (From cname In lstCounterCategory Where cname.countername = cntr.Key And cname.instancename = inst).ToList()
+                        Dim checked = (From cname In lstCounterCategory Where cname.countername = cntr.Key And cname.CounterCategory = inst).ToList()
 
                         If checked.count > 0 Then
                             chkCounter.IsChecked = True
@@ -400,9 +400,9 @@ Partial Public Class LiveWindow
 
                     End Try
 
-                    AddHandler chkCounter.Checked, AddressOf chkCounter_checked
+                    AddHandler chkCounter.Checked, AddressOf Counter_Checked
 
-                    AddHandler chkCounter.Unchecked, AddressOf chkCounter_unchecked
+                    AddHandler chkCounter.Unchecked, AddressOf Counter_Unchecked
                     chkCounter.Margin = New Thickness(4)
                     chkCounter.Content = cntr.Key
                     chkCounter.Tag = ldisk & "|" & host & "|" & "Host Storage" & "|" & cntr.Value

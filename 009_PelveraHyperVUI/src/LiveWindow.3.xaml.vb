@@ -49,10 +49,10 @@ Partial Public Class LiveWindow
                     ' unchecked.
                     Try
 
-                        Dim exists As Object = (From a In lstCounterCategory Where a._HostName = strHostName _
-                                                                    And a._CategoryName = categoryName _
-                                                                    And a._CounterCategory = "Host Memory" _
-                                                                    And a._CounterName = counter.CounterName).ToList
+                        Dim exists As Object = (From a In lstCounterCategory Where a.HostName = strHostName _
+                                                                    And a.CounterCategory = categoryName _
+                                                                    And a.Attributes = "Host Memory" _
+                                                                    And a.CounterName = counter.CounterName).ToList
 
                         If exists.count > 0 Then
                             Counters.IsChecked = True
@@ -65,8 +65,8 @@ Partial Public Class LiveWindow
                     ' The handlers are attached only after IsChecked has been set from the
                     ' saved selection. Attaching them earlier would make pre-checking a saved
                     ' counter raise Counters_Checked as if the user had just selected it.
-                    AddHandler Counters.Checked, AddressOf Me.Counters_Checked
-                    AddHandler Counters.Unchecked, AddressOf Me.Counters_UnChecked
+                    AddHandler Counters.Checked, AddressOf Me.Counter_Checked
+                    AddHandler Counters.Unchecked, AddressOf Me.Counter_Unchecked
 
                     Counters.Content = counter.CounterName
                     ' The Tag is pipe-separated: source category, host, counter group label,
@@ -116,10 +116,10 @@ Partial Public Class LiveWindow
                     ' handler, leaving the nodes added so far.
                     If lstCounterCategory.Count > 0 Then
 
-                        Dim exists As Object = (From a In lstCounterCategory Where a._HostName = strHostName _
-                                                                   And a._CategoryName = categoryName _
-                                                                   And a._CounterCategory = "Host Processor" _
-                                                                   And a._CounterName = counter.CounterName).ToList
+                        Dim exists As Object = (From a In lstCounterCategory Where a.HostName = strHostName _
+                                                                   And a.CounterCategory = categoryName _
+                                                                   And a.Attributes = "Host Processor" _
+                                                                   And a.CounterName = counter.CounterName).ToList
 
                         If exists.Count > 0 Then
                             Counters.IsChecked = True
@@ -127,8 +127,8 @@ Partial Public Class LiveWindow
 
                     End If
 
-                    AddHandler Counters.Checked, AddressOf Me.Counters_Checked
-                    AddHandler Counters.Unchecked, AddressOf Me.Counters_UnChecked
+                    AddHandler Counters.Checked, AddressOf Me.Counter_Checked
+                    AddHandler Counters.Unchecked, AddressOf Me.Counter_Unchecked
 
                     Counters.Margin = New Thickness(4)
                     Counters.Content = counter.CounterName
@@ -182,8 +182,8 @@ Partial Public Class LiveWindow
 
                     Dim Counters As New CheckBox
 
-                    AddHandler Counters.Checked, AddressOf Me.Counters_Checked
-                    AddHandler Counters.Unchecked, AddressOf Me.Counters_UnChecked
+                    AddHandler Counters.Checked, AddressOf Me.Counter_Checked
+                    AddHandler Counters.Unchecked, AddressOf Me.Counter_Unchecked
 
                     Counters.Margin = New Thickness(4)
                     Counters.Content = kvp.Key
@@ -231,10 +231,10 @@ Partial Public Class LiveWindow
                     Dim Counters As New CheckBox
 
                     Try
-                        Dim exists As Object = (From a In lstCounterCategory Where a._HostName = strHostName _
-                                                                  And a._CategoryName = categoryName _
-                                                                  And a._CounterCategory = "Host Storage" _
-                                                                  And a._CounterName = kvp.Key).ToList
+                        Dim exists As Object = (From a In lstCounterCategory Where a.HostName = strHostName _
+                                                                  And a.CounterCategory = categoryName _
+                                                                  And a.Attributes = "Host Storage" _
+                                                                  And a.CounterName = kvp.Key).ToList
 
                         If exists.count > 0 Then
                             Counters.IsChecked = True
@@ -244,8 +244,8 @@ Partial Public Class LiveWindow
                     End Try
 
 
-                    AddHandler Counters.Checked, AddressOf Me.Counters_Checked
-                    AddHandler Counters.Unchecked, AddressOf Me.Counters_UnChecked
+                    AddHandler Counters.Checked, AddressOf Me.Counter_Checked
+                    AddHandler Counters.Unchecked, AddressOf Me.Counter_Unchecked
 
                     Counters.Margin = New Thickness(4)
                     Counters.Content = kvp.Key
@@ -374,11 +374,11 @@ Partial Public Class LiveWindow
 
 
                             If lstCounterCategory.Count > 0 Then
-                                exists = (From a In lstCounterCategory Where a._HostName = strHostName _
-                                                                             And a._VirtualMachineName = strVMName _
-                                                                             And a._CategoryName = strCategoryName _
-                                                                             And a._CounterCategory = "VM Memory" _
-                                                                             And a._CounterName = kvp.Key).ToList
+                                exists = (From a In lstCounterCategory Where a.HostName = strHostName _
+                                                                             And a.VMName = strVMName _
+                                                                             And a.CounterCategory = strCategoryName _
+                                                                             And a.Attributes = "VM Memory" _
+                                                                             And a.CounterName = kvp.Key).ToList
 
                                 If exists.count > 0 Then
 
@@ -389,8 +389,8 @@ Partial Public Class LiveWindow
                         Catch ex As Exception
                             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetVMMemoryPerformanceCOunter-Checked")
                         End Try
-                        AddHandler Counters.Checked, AddressOf Me.Counters_Checked
-                        AddHandler Counters.Unchecked, AddressOf Me.Counters_UnChecked
+                        AddHandler Counters.Checked, AddressOf Me.Counter_Checked
+                        AddHandler Counters.Unchecked, AddressOf Me.Counter_Unchecked
 
                         Counters.Margin = New Thickness(4)
                         Counters.Content = kvp.Key
@@ -523,11 +523,11 @@ Partial Public Class LiveWindow
 
                         Try
                             If lstCounterCategory.Count > 0 Then
-                                exists = (From a In lstCounterCategory Where a._HostName = strHostName _
-                                                                             And a._VirtualMachineName = strVMName _
-                                                                             And a._CategoryName = strCategoryName _
-                                                                             And a._CounterCategory = "VM Processor" _
-                                                                             And a._CounterName = kvp.Key).ToList
+                                exists = (From a In lstCounterCategory Where a.HostName = strHostName _
+                                                                             And a.VMName = strVMName _
+                                                                             And a.CounterCategory = strCategoryName _
+                                                                             And a.Attributes = "VM Processor" _
+                                                                             And a.CounterName = kvp.Key).ToList
 
                                 If exists.Count > 0 Then
 
@@ -538,8 +538,8 @@ Partial Public Class LiveWindow
                         Catch ex As Exception
                             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetVMProcessorPerformanceCOunters-Checked")
                         End Try
-                        AddHandler Counters.Checked, AddressOf Me.Counters_Checked
-                        AddHandler Counters.Unchecked, AddressOf Me.Counters_UnChecked
+                        AddHandler Counters.Checked, AddressOf Me.Counter_Checked
+                        AddHandler Counters.Unchecked, AddressOf Me.Counter_Unchecked
 
                         Counters.Margin = New Thickness(4)
                         Counters.Content = kvp.Key

@@ -443,34 +443,34 @@ Partial Public Class LiveWindow
             Next
 
             If cboUserName.Items.Count > 0 Then
-                If (Hyper_V_Suite_Common.mGlob.ISEmpty(Configure.objHostDetails.UserDatails.Name)) Then
+                If (Hyper_V_Suite_Common.mGlob.ISEmpty(My.Settings.CC_CurrentUser.Name)) Then
                     index = cboUserName.Items.IndexOf(Environment.UserDomainName & "\" & Environment.UserName)
                 Else
-                    index = cboUserName.Items.IndexOf(Configure.objHostDetails.UserDatails.Name)
+                    index = cboUserName.Items.IndexOf(My.Settings.CC_CurrentUser.Name)
                 End If
 
                 If index = -1 Then
-                    If (Hyper_V_Suite_Common.mGlob.ISEmpty(Configure.objHostDetails.UserDatails.Name)) Then
+                    If (Hyper_V_Suite_Common.mGlob.ISEmpty(My.Settings.CC_CurrentUser.Name)) Then
                         cboUserName.Items.Add(Environment.UserDomainName & "\" & Environment.UserName)
                     Else
-                        cboUserName.Items.Add(Configure.objHostDetails.UserDatails.Name)
+                        cboUserName.Items.Add(My.Settings.CC_CurrentUser.Name)
                     End If
                 End If
             Else
-                If (Hyper_V_Suite_Common.mGlob.ISEmpty(Configure.objHostDetails.UserDatails.Name)) Then
+                If (Hyper_V_Suite_Common.mGlob.ISEmpty(My.Settings.CC_CurrentUser.Name)) Then
                     cboUserName.Items.Add(Environment.UserDomainName & "\" & Environment.UserName)
                 Else
-                    cboUserName.Items.Add(Configure.objHostDetails.UserDatails.Name)
+                    cboUserName.Items.Add(My.Settings.CC_CurrentUser.Name)
                 End If
 
             End If
 
             If cboUserName.Items.Count > 0 Then
                 Dim defaultselected As Integer = 0
-                If (Hyper_V_Suite_Common.mGlob.ISEmpty(Configure.objHostDetails.UserDatails.Name)) Then
+                If (Hyper_V_Suite_Common.mGlob.ISEmpty(My.Settings.CC_CurrentUser.Name)) Then
                     defaultselected = cboUserName.Items.IndexOf(Environment.UserDomainName & "\" & Environment.UserName)
                 Else
-                    defaultselected = cboUserName.Items.IndexOf(Configure.objHostDetails.UserDatails.Name)
+                    defaultselected = cboUserName.Items.IndexOf(My.Settings.CC_CurrentUser.Name)
                 End If
                 ' Because the default was added when absent, IndexOf here does not return -1.
                 cboUserName.SelectedIndex = defaultselected

@@ -68,10 +68,10 @@ Partial Public Class LiveWindow
                 ' text is Processor but whose Tag differs loads nothing.
                 If CounterCategory = "Processor" Or header.Tag = "Processor" Then
                     If header.Tag = "Processor" Then
-                        GetHostCounters(SelectedHost, CounterCategory, ExpandedNode, CStr(header.Tag))
+                        GetPerformanceCounterForHost(SelectedHost, CounterCategory, ExpandedNode, CStr(header.Tag))
                     End If
                 Else
-                    GetHostCounters(SelectedHost, CounterCategory, ExpandedNode, "")
+                    GetPerformanceCounterForHost(SelectedHost, CounterCategory, ExpandedNode, "")
                 End If
             ElseIf ExpandedNode.Tag = "VM Counters" Then
                 header = New TextBlock
@@ -83,7 +83,7 @@ Partial Public Class LiveWindow
                 header = New TextBlock
                 header = CType(parentNode.Header, TextBlock)
                 VMName = header.Text
-                GetVMCounters(SelectedHost, CounterCategory, VMName, ExpandedNode)
+                GetPerformanceCounterForVM(SelectedHost, CounterCategory, VMName, ExpandedNode)
             ElseIf ExpandedNode.Tag = "Host Favourite Counters" Then
                 ' Clearing first removes the placeholder child. The order of the list below is the
                 ' order in which the groups are added.
@@ -94,7 +94,7 @@ Partial Public Class LiveWindow
                 HostFavourites.Add("Network Interface")
                 HostFavourites.Add("LogicalDisk")
                 For Each favouriteCategory As String In HostFavourites
-                    GetHostFavouriteCounters(SelectedHost, ExpandedNode, favouriteCategory)
+                    GetFavouritePerformanceCounterForHost(SelectedHost, ExpandedNode, favouriteCategory)
                 Next
             ElseIf ExpandedNode.Tag = "VM Favourite Counters" Then
                 ExpandedNode.Items.Clear()
@@ -104,7 +104,7 @@ Partial Public Class LiveWindow
                 VMFavourites.Add("Hyper-V Virtual Network Adapter")
                 VMFavourites.Add("Hyper-V Virtual Storage Device")
                 For Each favouriteCategory As String In VMFavourites
-                    GetVMFavouriteCounters(SelectedHost, ExpandedNode, favouriteCategory)
+                    GetFavouritePerformanceCounterForVM(SelectedHost, ExpandedNode, favouriteCategory)
                 Next
             ElseIf ExpandedNode.Tag = "VM Summary Counter" Then
                 ExpandedNode.Items.Clear()
@@ -155,8 +155,8 @@ Partial Public Class LiveWindow
                 ' The checked state is set above before these handlers are attached, so
                 ' pre-checking a counter that is already chosen does not raise
                 ' CounterCheckBox_Checked.
-                AddHandler chkCounter.Checked, AddressOf CounterCheckBox_Checked
-                AddHandler chkCounter.Unchecked, AddressOf CounterCheckBox_Unchecked
+                AddHandler chkCounter.Checked, AddressOf Counter_Checked
+                AddHandler chkCounter.Unchecked, AddressOf Counter_Unchecked
                 chkCounter.Content = SummaryItem.Key
                 ' The fields are separated by pipes: prefix, host, category and a blank last
                 ' field. Host HV01 with CPU Usage % gives "VM Summary |HV01|Processor| ".

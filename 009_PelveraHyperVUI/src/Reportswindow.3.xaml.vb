@@ -195,8 +195,8 @@ Partial Public Class Reportswindow
                     ' which read them.
                     If Not String.IsNullOrEmpty(SelectedDomain) Then
                         mGlob.GObj_DataHandler.GstrCustomDomainName = SelectedDomain
-                        c.RD.RDomainName = SelectedDomain
-                        c.RD.RHostName = SelectedHost
+                        JobPanel.RDomainName = SelectedDomain
+                        JobPanel.RHostName = SelectedHost
                     End If
                     If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = SQLType.MicrosoftAccess Then
                         mGlob.GObj_DataHandler.CheckDb(".")
@@ -253,17 +253,17 @@ Partial Public Class Reportswindow
                     Else
                         mGlob.FillDGridSQLEX(lblvwVMItems, lobjGridView, mGlob.GObj_DataHandler.GFrm.ReportViewerSQLQuery, mGlob.GObj_DataHandler.GFrm.ReportDBName, , , True, False)
                     End If
-                    c.RD.ReportViewerQuery = mGlob.GObj_DataHandler.GFrm.ReportViewerSQLQuery
+                    JobPanel.ReportViewerQuery = mGlob.GObj_DataHandler.GFrm.ReportViewerSQLQuery
                     Me.ReportViewerSQLQuery = mGlob.GObj_DataHandler.GFrm.ReportViewerSQLQuery
                     Me.ReportDBName = mGlob.GObj_DataHandler.GFrm.ReportDBName
-                    c.RD.RDBName = mGlob.GObj_DataHandler.GFrm.ReportDBName
-                    c.RD.RGeneratedDate = Me.ReportDate
+                    JobPanel.RDBName = mGlob.GObj_DataHandler.GFrm.ReportDBName
+                    JobPanel.RGeneratedDate = Me.ReportDate
                     If mGlob.GObj_DataHandler.GStr_Resource = "Summary" Then
                         ' For example, a resource of "Summary" on the "Management" tab gives
                         ' "Summary-Management".
-                        c.RD.RReportName = "Summary" & "-" & ReportTabs.SelectedItem.Header.Trim
+                        JobPanel.RReportName = "Summary" & "-" & ReportTabs.SelectedItem.Header.Trim
                     Else
-                        c.RD.RReportName = mGlob.GObj_DataHandler.GStr_Resource & "-" & ReportTabs.SelectedItem.Header.Trim
+                        JobPanel.RReportName = mGlob.GObj_DataHandler.GStr_Resource & "-" & ReportTabs.SelectedItem.Header.Trim
                     End If
 
                     ValidateListView(lblvwVMItems)

@@ -128,21 +128,21 @@ Partial Public Class Reportswindow
                     CType(obj, Object).ReportViewerSQLQuery = ReportDBName
                 End If
 
-                ' Copies what GFrm holds after the fill onto tFSN6 and this control, so all three
+                ' Copies what GFrm holds after the fill onto JobPanel and this control, so all three
                 ' agree.
-                tFSN6.ReportViewerQuery = GObj_DataHandler.GFrm.ReportViewerSQLQuery
+                JobPanel.ReportViewerQuery = GObj_DataHandler.GFrm.ReportViewerSQLQuery
                 ReportViewerSQLQuery = GObj_DataHandler.GFrm.ReportViewerSQLQuery
-                tFSN6.RDBName = GObj_DataHandler.GFrm.ReportDBName
+                JobPanel.RDBName = GObj_DataHandler.GFrm.ReportDBName
                 ReportDBName = GObj_DataHandler.GFrm.ReportDBName
 
-                tFSN6.RGeneratedDate = ReportDate
+                JobPanel.RGeneratedDate = ReportDate
 
                 ' The report name is "<resource>-<tab header>", e.g. resource "Host1" on tab
                 ' "Disks" gives "Host1-Disks".
                 If GObj_DataHandler.GStr_Resource = "Summary" Then
-                    tFSN6.RReportName = "Summary-" & (CType(tbcReports.SelectedItem, Object).Header.trim)
+                    JobPanel.RReportName = "Summary-" & (CType(tbcReports.SelectedItem, Object).Header.trim)
                 Else
-                    tFSN6.RReportName = GObj_DataHandler.GStr_Resource & "-" & (CType(tbcReports.SelectedItem, Object).Header.trim)
+                    JobPanel.RReportName = GObj_DataHandler.GStr_Resource & "-" & (CType(tbcReports.SelectedItem, Object).Header.trim)
                 End If
                 ValidateListView(lstviewResults)
                 ValidateToolBarControls()
@@ -160,7 +160,7 @@ Partial Public Class Reportswindow
   
     ''' <summary>
     ''' Finds btnCustomize and btnFilter in a ToolBar inside the tab's StackPanels and turns each
-    ''' Coral while tFSN6 reports it customized or filtered. If no ToolBar is found, the placeholder
+    ''' Coral while JobPanel reports it customized or filtered. If no ToolBar is found, the placeholder
     ''' buttons take the change and nothing visible happens.
     ''' </summary>
     Public Sub ValidateToolBarColor()
@@ -214,7 +214,7 @@ Partial Public Class Reportswindow
 
 
             End If
-            If tFSN6.IsCustomized = True Then
+            If JobPanel.IsCustomized = True Then
                 cmdEnableCustmization.Background = Brushes.Coral
                 cmdEnableCustmization.IsEnabled = True
             Else
@@ -222,7 +222,7 @@ Partial Public Class Reportswindow
                 ' enabled.
                 cmdEnableCustmization.Background = Nothing
             End If
-            If tFSN6.IsFiltered = True Then
+            If JobPanel.IsFiltered = True Then
                 cmdEnableFilter.Background = Brushes.Coral
                 cmdEnableFilter.IsEnabled = True
             Else

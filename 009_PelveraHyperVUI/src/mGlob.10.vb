@@ -283,17 +283,17 @@ Partial Public Module mGlob
                 If oProdInfo.IsFiltered Then
                     .GFrm.Tag = .GFrm.Tag & "F"
                 End If
-                ' Keeps the options form in step with the customized and filtered state of this
+                ' Keeps the report panels in step with the customized and filtered state of this
                 ' report.
                 If oProdInfo.IsCustomized = True Then
-                    frmReportOptions.tFSN6.IsCustomized = True
+                    JobPanel.IsCustomized = True
                 Else
-                    frmReportOptions.tFSN6.IsCustomized = False
+                    JobPanel.IsCustomized = False
                 End If
                 If oProdInfo.IsFiltered = True Then
-                    frmReportOptions.tFSN6.IsFiltered = True
+                    JobPanel.IsFiltered = True
                 Else
-                    frmReportOptions.tFSN6.IsFiltered = False
+                    JobPanel.IsFiltered = False
                 End If
 
                 If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase <> 0 Then

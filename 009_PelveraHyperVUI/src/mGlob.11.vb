@@ -49,7 +49,7 @@ Partial Public Module mGlob
             LockWindowUpdate(CInt(.GFrm.Handle.ToInt32()))
             System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
             Dim close_res As Boolean = False
-            Application.DoEvents()
+            System.Windows.Forms.Application.DoEvents()
             If close_res = True Then GoTo closing
             GridHost = CStr(IIf(Len(.GStr_Domain) = 0, .GStr_Host, .GStr_Domain))
             Res = .GStr_Resource
@@ -120,7 +120,7 @@ Partial Public Module mGlob
             End If
 finish:
             LockWindowUpdate(0)
-            Application.DoEvents()
+            System.Windows.Forms.Application.DoEvents()
             If Action = True Then
                 ' The "C" flag is set only for resources outside the credentialed list.
                 If Not (.GStr_Resource = "NetworkConfigurations" Or .GStr_Resource = "DVDDrive" Or .GStr_Resource = "Memory" Or .GStr_Resource = "IntegrationServices" Or .GStr_Resource = "CurrentStatus" Or .GStr_Resource = "HardDisk" Or .GStr_Resource = "Snapshots" Or .GStr_Resource = "Replication" Or .GStr_Resource = "Summary" Or .GStr_Resource = "Processor" Or .GStr_Resource = "Networking") Then
@@ -137,17 +137,17 @@ finish:
                 If obj.IsFiltered Then
                     .GFrm.Tag = .GFrm.Tag & "F"
                 End If
-                ' The shared template form mirrors the collector's flags and is reset on every
+                ' The report panels mirror the collector's flags and are reset on every
                 ' successful run.
                 If obj.IsCustomized Then
-                    frmReportTemplate65.IsCustomized = True
+                    JobPanel.IsCustomized = True
                 Else
-                    frmReportTemplate65.IsCustomized = False
+                    JobPanel.IsCustomized = False
                 End If
                 If obj.IsFiltered Then
-                    frmReportTemplate65.IsFiltered = True
+                    JobPanel.IsFiltered = True
                 Else
-                    frmReportTemplate65.IsFiltered = False
+                    JobPanel.IsFiltered = False
                 End If
                 .GFrm.ReportViewerSQLQuery = obj.Query
                 ' Access keeps data in the per-report database, while SQL Server uses the single

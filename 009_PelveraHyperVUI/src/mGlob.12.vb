@@ -44,7 +44,7 @@ Partial Public Module mGlob
                 LockWindowUpdate(.GFrm.Handle.ToInt32)
                 Cursor.Current = Cursors.WaitCursor
                 IsScanStatus = False
-                Application.DoEvents()
+                System.Windows.Forms.Application.DoEvents()
                 If IsScanStatus Then GoTo ExitSub2
                 Dim VarDb_Domain As String
                 Dim VarDb_Resource As String
@@ -121,7 +121,7 @@ Partial Public Module mGlob
                 End If
             End If
             LockWindowUpdate(0)
-            Application.DoEvents()
+            System.Windows.Forms.Application.DoEvents()
             If CollectStatus = True Then
 
 
@@ -142,14 +142,14 @@ Partial Public Module mGlob
                     .GFrm.Tag = .GFrm.Tag & "F"
                 End If
                 If (var.IsCustomized) Then
-                    frmSQLReport.CustomizedCB.IsCustomized = True
+                    JobPanel.IsCustomized = True
                 Else
-                    frmSQLReport.CustomizedCB.IsCustomized = False
+                    JobPanel.IsCustomized = False
                 End If
                 If (var.IsFiltered) Then
-                    frmSQLReport.FilterCB.IsFiltered = True
+                    JobPanel.IsFiltered = True
                 Else
-                    frmSQLReport.FilterCB.IsFiltered = False
+                    JobPanel.IsFiltered = False
                 End If
                 If (ADConnectionManager.BackEndDatabase = BackEndDatabaseOptions.MSSQLServer) Then
                 End If

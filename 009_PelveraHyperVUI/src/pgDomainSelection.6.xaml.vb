@@ -385,10 +385,10 @@ Partial Public Class pgDomainSelection
             strDomainName = StrDomain
             If UseCurrentContext = True Then
                 blnIsUseCurrentContext = True
-                If Hyper_V_Suite_Common.mGlob.ISEmpty(fmMain.objTab.selectNodeD.Name) Then
+                If Hyper_V_Suite_Common.mGlob.ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     strUserName = Environment.UserDomainName & "\" & System.Environment.UserName
                 Else
-                    strUserName = fmMain.objTab.selectNodeD.Name
+                    strUserName = My.Settings.CC_CurrentUser.Name
                 End If
             Else
                 blnIsUseCurrentContext = False

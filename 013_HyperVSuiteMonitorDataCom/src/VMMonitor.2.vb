@@ -41,7 +41,7 @@ Partial Public Class VMMonitor
 
                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
-                    ' For SQL Server the passed database name is ignored, and the name is looked
+                    ' For Access the passed database name is ignored, and the name is looked
                     ' up for this host instead.
                     strDatabaseName = ""
                     'Here we will get the actual DB Name
@@ -482,7 +482,7 @@ Partial Public Class VMMonitor
 
             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
-                ' For SQL Server the passed database name is ignored, and the name is looked up
+                ' For Access the passed database name is ignored, and the name is looked up
                 ' for this host instead.
                 strDatabaseName = ""
                 'Here we will get the actual DB Name

@@ -55,7 +55,7 @@ Partial Public Class VMMonitor
                 Exit Sub
             End If
             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                ' On SQL Server the passed database name is replaced by the .lst path built from
+                ' On Access the passed database name is replaced by the .lst path built from
                 ' the current path and TaskName.
                 strDatabaseName = ""
                 strDatabaseName = GetDBName(strHostName, "DataCollector", CurrentPath("", True))
@@ -296,7 +296,7 @@ Partial Public Class VMMonitor
                 Case "DataCollector"
                     strPrefix = "CollectorInfo"
             End Select
-            ' The "CollectorInfo" prefix is added only for the MS Access back end. Any ReportName
+            ' The "CollectorInfo" prefix is added only for the SQL Server back end. Any ReportName
             ' other than "DataCollector" adds nothing.
             strSQLPrefix = ADConnectionManager.GetSQLTablesName() & IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer, strPrefix, "")
         Catch ex As Exception

@@ -14,8 +14,8 @@ Partial Public Class VMMonitor
             Dim bl As Boolean = False
             Dim bRecsetOpen As Boolean = False
             Dim lstHostMemoryInstanceValue As KeyValuePair(Of String, String)
-            ' On the server path the strDatabaseName argument is discarded and replaced by the
-            ' collector database for HostName. Only the local task path uses the value passed in.
+            ' On the Access path the strDatabaseName argument is discarded and replaced by the
+            ' collector database for HostName. Only the SQL Server path uses the value passed in.
             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 strDatabaseName = ""
                 strDatabaseName = GetDBName(HostName, "DataCollector", mGlob.CurrentPath("", True))

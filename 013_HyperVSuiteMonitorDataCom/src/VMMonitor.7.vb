@@ -48,7 +48,7 @@ Partial Public Class VMMonitor
 
             If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                 strDatabaseName = ""
-                ' For the SQL Server back end, the passed database name is discarded and looked up
+                ' For the Access back end, the passed database name is discarded and looked up
                 ' again.
                 strDatabaseName = GetDBName(HostName, "DataCollector", CurrentPath("", True))
                 connectionAvailable = OpenConnection(oCmd, strDatabaseName)

@@ -29,14 +29,14 @@ Module mFunctions
                 blnRetValue = OpenConnection(objDBConnection, strDataBaseName)
             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 blnRetValue = OpenDBConnectionEx(objDBConnection, strDataBaseName)
-                ' PostgreSQL table names carry an extra "MonitorInfo" between the prefix and the
-                ' base name. With a prefix P, SQL Server reads [PtblSelectedCounters] and
-                ' PostgreSQL reads [PMonitorInfotblSelectedCounters].
+                ' SQL Server table names carry an extra "MonitorInfo" between the prefix and the
+                ' base name. With a prefix P, Access reads [PtblSelectedCounters] and SQL Server
+                ' reads [PMonitorInfotblSelectedCounters].
                 strExStr = "MonitorInfo"
             End If
 
-            ' blnRetValue stays False when the connection fails or the back end is neither SQL
-            ' Server nor PostgreSQL. Nothing is queried then, and HostCounters is returned
+            ' blnRetValue stays False when the connection fails or the back end is neither Access
+            ' nor SQL Server. Nothing is queried then, and HostCounters is returned
             ' unchanged.
             If blnRetValue Then
                 strTableName = "[" & ADConnectionManager.GetSQLTablesName() & strExStr & "tblSelectedCounters]"

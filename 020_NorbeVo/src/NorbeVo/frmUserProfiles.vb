@@ -10,6 +10,7 @@ Public Class frmUserProfiles
     Private Const MODULE_NAME As String = "frmUserProfiles"
     Private ReadOnly mobjInfo As UserProfileInfo
     Private mstrSavedProfile As String = String.Empty
+    Friend InfoTip As New ToolTip
     Friend cboProfiles As New ComboBox With {.Left = 110, .Top = 12, .Width = 300, .DropDownStyle = ComboBoxStyle.DropDownList}
     Friend txtProfileName As New TextBox With {.Left = 110, .Top = 42, .Width = 300}
     Friend lvwAccounts As New ListView With {.Left = 12, .Top = 72, .Width = 398, .Height = 200, .View = View.Details, .FullRowSelect = True}
@@ -98,17 +99,17 @@ Public Class frmUserProfiles
 
     ''' <summary>
     ''' Replaces the profile txtProfileName in the store with the listed accounts. False, with a
-    ''' message, for an empty name or list.
+    ''' balloon, for an empty name or list.
     ''' </summary>
     Public Function SaveProfile() As Boolean
         Dim strName As String = Trim(txtProfileName.Text)
         Dim objCn As Object = Nothing
         If strName = String.Empty Then
-            MsgBox("Profile name cannot be empty.", MsgBoxStyle.Exclamation, "Admin Report Kit for Windows Enterprise")
+            ShowBaloonTooltip(InfoTip, "Profile name cannot be empty.", txtProfileName, "Admin Report Kit for Windows Enterprise", ToolTipIcon.Warning)
             Return False
         End If
         If lvwAccounts.Items.Count = 0 Then
-            MsgBox("Select at least one user/group account.", MsgBoxStyle.Exclamation, "Admin Report Kit for Windows Enterprise")
+            ShowBaloonTooltip(InfoTip, "Select at least one user/group account.", lvwAccounts, "Admin Report Kit for Windows Enterprise", ToolTipIcon.Warning)
             Return False
         End If
         Try

@@ -55,6 +55,12 @@ Partial Friend Class ISIwn
     ''' </summary>
     <System.Diagnostics.DebuggerNonUserCode()> _
     Public Sub New()
+        ' The form's pieces name the one data handler yrSiD, objDataHandler, GObj_DataHandler
+        ' and pSchedNow.
+        yrSiD = mobjDataHandler
+        objDataHandler = mobjDataHandler
+        GObj_DataHandler = mobjDataHandler
+        pSchedNow = mobjDataHandler
         InitializeComponent()
     End Sub
 
