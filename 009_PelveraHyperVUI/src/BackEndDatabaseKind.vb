@@ -88,3 +88,23 @@ Public Class ADConnectionKinds
         LicensedOnly = Hyper_V_Suite_Common.DisplayModules.LicensedOnly
     End Enum
 End Class
+
+Namespace Global.Hyper_V_Suite_Common
+    ''' <summary>Values of ADConnectionManager.BackEndDatabase under the names the monitor pieces give them.</summary>
+    Public Enum TypebackEndDatabase As Integer
+        MSAccess = 0
+        MSSQLServer = 1
+    End Enum
+End Namespace
+
+''' <summary>The back end and SQL Server sign-in under the names the start-up check (c.LTegk) gives them.</summary>
+Public Class PublicVariables
+    Public Enum DataBaseType As Integer
+        MDB = BackEndDatabaseKind.MDB
+        SQLSERVER2008 = BackEndDatabaseKind.SQL
+    End Enum
+    Public Enum AuthMode As Integer
+        WINDOWS = AuthenticationModeKind.WindowsAuthentication
+        SQLSERVER = AuthenticationModeKind.SQLServerAuthentication
+    End Enum
+End Class

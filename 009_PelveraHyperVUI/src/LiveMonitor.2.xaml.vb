@@ -156,7 +156,7 @@ Partial Public Class LiveWindow
                 Next
                 ' The view is reloaded once, after every selected item has been taken out of
                 ' the table.
-                LoadCounterView(CounterTable)
+                AddCounterToListViewFromDataTable(CounterTable)
             Else
                 ' With nothing selected the first item is taken. If the list is empty,
                 ' SelectedItem stays Nothing and the check below skips the removal.
@@ -178,7 +178,7 @@ Partial Public Class LiveWindow
                             CounterTable.Rows.Remove(row)
                         Next
                     End If
-                    LoadCounterView(CounterTable)
+                    AddCounterToListViewFromDataTable(CounterTable)
                 End If
             End If
             ' Reselects the first remaining item so the next click has a target without the
@@ -317,7 +317,7 @@ Partial Public Class LiveWindow
             ElseIf IS_VM Then
                 FillFavouriteCounterForVM(SelectedHost)
                 FillCountersForVM(SelectedHost, lstCounterItems)
-                FillCounterForVMNew(SelectedHost)
+                AddVMSummaryNode(SelectedHost)
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "LoadCounters")
@@ -342,7 +342,7 @@ Partial Public Class LiveWindow
 
 
             If counters.Count <> 0 Then
-                tvCounterNew.AddHandler(System.Windows.Controls.TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf OnVMExpaned))
+                tvCounterNew.AddHandler(System.Windows.Controls.TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                 For Each item In counters
                     ' Category names become performance-counter category names: Network
                     ' becomes "Network Interface" and Storage becomes "LogicalDisk". Memory
@@ -441,7 +441,7 @@ Partial Public Class LiveWindow
 
         ' The handler is attached before Favorites is expanded below, so the Expanded event
         ' raised by that expansion reaches OnVMExpaned.
-        tvCounterNew.AddHandler(System.Windows.Controls.TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf OnVMExpaned))
+        tvCounterNew.AddHandler(System.Windows.Controls.TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
         tvCounterNew.Items.Clear()
         Dim workTextBlock As New System.Windows.Controls.TextBlock
         workTextBlock.Text = "Favorites"
@@ -470,7 +470,7 @@ Partial Public Class LiveWindow
         Dim childItem As System.Windows.Controls.TreeViewItem = Nothing
         Dim objParentItem As New System.Windows.Controls.TreeViewItem()
 
-        tvCounterNew.AddHandler(System.Windows.Controls.TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf OnVMExpaned))
+        tvCounterNew.AddHandler(System.Windows.Controls.TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
         tvCounterNew.Items.Clear()
         Dim workTextBlock As New System.Windows.Controls.TextBlock
         workTextBlock.Text = "Favorites"
@@ -502,7 +502,7 @@ Partial Public Class LiveWindow
         Try
             If counters.Count <> 0 Then
 
-                tvCounterNew.AddHandler(System.Windows.Controls.TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf OnVMExpaned))
+                tvCounterNew.AddHandler(System.Windows.Controls.TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                 For Each item In counters
                     Dim workTextBlock As New System.Windows.Controls.TextBlock
                     workTextBlock.Text = item

@@ -114,7 +114,7 @@ Partial Public Class LiveWindow
             ADConnectionManager.GetBindingCredentials(SelectedHost, UserName, Password, ISLocalCredential)
             Mouse.OverrideCursor = Nothing
             objStatusUpdater.StartProcess(Nothing, "LoadVMs", Nothing)
-            VMInfo(SelectedHost, "", hostVMlist)
+            LoadHost(SelectedHost, "", hostVMlist)
             cboHost.SelectedIndex = 2
             cmbSelectedHost.Text = hostName
 
@@ -192,7 +192,7 @@ Partial Public Class LiveWindow
 
                     ' Invoke is synchronous, so the task does not finish before the tree has
                     ' been filled from hashTable.
-                    Me.Dispatcher.Invoke(Sub() DisplayDataInTree(hashTable, hashOU))
+                    Me.Dispatcher.Invoke(Sub() FillTreeViewNodes(hashOU, hashTable))
                 Else
                     Me.Dispatcher.Invoke(Sub() WarningProcess(objDomainTreeViewItem, strValidateConnectionDetails))
                 End If
@@ -263,7 +263,7 @@ Partial Public Class LiveWindow
                     End If
                 End If
                 ' The connection table is updated only if the details file was written.
-                If Create_ConnectionDetails_File(IO.Path.Combine(CurrentPath("Settings", True), "ConnectionDetails.xml"), strDomainName, intPortNumber, bUseSameWindowsCredentials, strUserName, bRemoveSubDomain, strConnectionState) Then
+                If CheckandCreateConnectionSettings(IO.Path.Combine(CurrentPath("Settings", True), "ConnectionDetails.xml"), strDomainName, intPortNumber, bUseSameWindowsCredentials, strUserName, bRemoveSubDomain, strConnectionState) Then
                     ADConnectionManager.SaveInConnectionTable(Nothing, strDomainName, strOUpath, intPortNumber, bUseSameWindowsCredentials, strUserName, bRemoveSubDomain, strConnectionState, strPassword, False, blnFirstTime)
                 End If
             End If

@@ -101,8 +101,8 @@ Partial Public Class LiveWindow
         ' With blnAdd set, the dialog reopens on an existing selection, restoring host, VMs,
         ' chosen counters and interval from the caller's fields.
         If Me.blnAdd Then
-            Call LoadHostAndVMs(Me.SelectedHost, "", hostVMlist)
-            Call LoadSelectedCounters(CounterTable)
+            Call LoadHost(Me.SelectedHost, "", hostVMlist)
+            Call AddCounterToListViewFromDataTable(CounterTable)
             Me.cboHostVM.SelectedIndex = 2
             ' Exact, case-sensitive match; any other Units value leaves the interval selection as
             ' it was.
@@ -169,14 +169,14 @@ Partial Public Class LiveWindow
                     ' Starts collapsed; the panel's MouseEnter and MouseLeave handlers are wired
                     ' below.
                     btnEditHost.Visibility = System.Windows.Visibility.Collapsed
-                    AddHandler HostName.Click, AddressOf Selection_Change
-                    AddHandler btnEditHost.Click, AddressOf BtnEditHost_Click
+                    AddHandler HostName.Click, AddressOf btnHost_Click_1
+                    AddHandler btnEditHost.Click, AddressOf btnClose_Click_1
 
 
                     pnlItem.Children.Add(HostName)
                     pnlItem.Children.Add(btnEditHost)
-                    AddHandler pnlItem.MouseEnter, AddressOf BrdHost_MouseEnter
-                    AddHandler pnlItem.MouseLeave, AddressOf brdHost_MouseLeave
+                    AddHandler pnlItem.MouseEnter, AddressOf HostButtonMouseEnter
+                    AddHandler pnlItem.MouseLeave, AddressOf HostButtonMouseExit
                     ComboItem = New ComboBoxItem
                     ComboItem.Content = pnlItem
                     ' Inserting at index 0 lists hosts in reverse dictionary order, above the
@@ -201,7 +201,7 @@ Partial Public Class LiveWindow
             selectionToggle.Content = tx
             ' Wired to Click rather than Checked, so it fires on every click whatever the toggle
             ' state.
-            AddHandler selectionToggle.Click, AddressOf selectionToggle_Checked
+            AddHandler selectionToggle.Click, AddressOf btnHyperlink_Click
             pnlItem.Children.Add(selectionToggle)
             ComboItem = New ComboBoxItem
             ComboItem.Content = pnlItem
@@ -287,7 +287,7 @@ Partial Public Class LiveWindow
                 Dim c As CounterClass
                 ' Every item must be a CounterClass; an invalid cast is logged and the window
                 ' stays open with partly filled lists.
-                For Each c As Object In Me.lstPerformanceCounters.Items
+                For Each c In Me.lstPerformanceCounters.Items
 
                     ' The match is exact, trailing space included. Such rows add only their
                     ' CounterVariable to lstVMSummary and produce no counter path.
@@ -381,9 +381,9 @@ Partial Public Class LiveWindow
             ' IS_HOST takes precedence when both flags are set; with neither set, nothing is
             ' loaded.
             If IS_HOST Then
-                Call GetCounterForHost(lstCounterCategory, SelectedHost)
+                Call AddCounterIntoListview(lstCounterCategory, SelectedHost)
             ElseIf IS_VM Then
-                Call GetCounterForVM(lstCounterCategory, SelectedHost, SelectedVM)
+                Call AddVMCounterIntoListView(lstCounterCategory, SelectedHost, SelectedVM)
             End If
 
         Catch ex As Exception

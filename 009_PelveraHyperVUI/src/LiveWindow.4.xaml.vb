@@ -357,7 +357,7 @@ Partial Public Class LiveWindow
                     ' Only a host confirmed by IsHostingComputerSystem is added to the tree and
                     ' followed by writing ConnectionDetails.xml.
                     If Hyper_V_Suite_Common.mGlob.IsHostingComputerSystem(hostName, domainName, ADUserName, "", IsDomainHost) Then
-                        AddSelectedHosttoTree(hostName, domainName, ADUserName, IsDomainHost, IsUseSavedCredentials)
+                        AddHostIntoConnectionTable(hostName, domainName, ADUserName, IsDomainHost, IsUseSavedCredentials)
                         mGlob.WriteExistingConnection(System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"))
                         Dispatcher.Invoke(New Action(AddressOf HostAddedInTree))
                     Else

@@ -19,7 +19,7 @@ Partial Public Class LiveWindow
 
     Private strHostPassword As String
     Private bIsSaveCredencial, bIsLocalCredential As Boolean
-    Private _ADloginCredencial, objSelectedHosts As Dictionary(Of String, String())
+    Private _ADloginCredencial, objSelectedHosts As New Dictionary(Of String, String())
     Private objSelectedNode As TreeViewItem
     Private bReadOnly As Boolean
 #End Region
@@ -422,7 +422,7 @@ Partial Public Class LiveWindow
             Next
             ' The browse view is rebuilt from ConfiguredHostlist after all the selected hosts are
             ' saved.
-            BrowseHostMachine(ConfiguredHostlist)
+            LoadHost(ConfiguredHostlist)
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "btnAddHost_Click")
         End Try
@@ -579,7 +579,7 @@ Partial Public Class LiveWindow
                 _ADloginCredencial.Add(DomainName, New String() {_LoginName, _LoginName, _AllowAllDomain})
             End If
 
-            LoadServersInBrowser(DomainName, objTreeNode, _LoginName, _Password, _AllowAllDomain)
+            GetHostsinDomainForBrowserService(DomainName, objTreeNode, _LoginName, _Password, _AllowAllDomain)
 
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "HostEnumerationInBrowserService")

@@ -80,8 +80,8 @@ Partial Public Class LiveWindow
                         cb = New System.Windows.Controls.CheckBox
 
                         cb.Height = 15
-                        AddHandler cb.Checked, AddressOf OnNodeChecked
-                        AddHandler cb.Unchecked, AddressOf OnNodeUnChecked
+                        AddHandler cb.Checked, AddressOf Host_Checked
+                        AddHandler cb.Unchecked, AddressOf Host_UnChecked
                         cb.Content = objRecordSet("Host Name").value
                         cb.Margin = New System.Windows.Thickness(5, 0, 0, 0)
                         ' Each checkbox carries the domain, user name, password and
@@ -127,7 +127,7 @@ Partial Public Class LiveWindow
             ' node is left empty and is passed to FilterDomain.
             ATTree.Items.RemoveAt(0)
             If ATTree.Items.Count = 0 Then
-                FilterDomain(ATTree)
+                AddNoHostItemIntoTreeview(ATTree)
             End If
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
                 CloseRecordset(objRecordSet, True)
@@ -147,11 +147,11 @@ Partial Public Class LiveWindow
     ''' </summary>
     Public Function LoadServers() As Dictionary(Of String, String)
         Try
-            GetComputerinDomainAD(asr, SelectedDomain, "Computers", False)
+            GetComputerinDomainAD(m_TreeNode, SelectedDomain, "Computers", False)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "VMSettingReport", "LoadServers")
         End Try
-        Return ast
+        Return mConnectionDetails
     End Function
 #End Region
 
@@ -259,12 +259,12 @@ Partial Public Class LiveWindow
         Dim listDomains As New List(Of String)()
         listDomains.Clear()
         Dim dictDomains As New Dictionary(Of String, Boolean)()
-        If ADConnectionManager.EnumerationMode = ADConnectionManager.EnumerationType.BrowserService Then
+        If ADConnectionManager.EnumerationMode = EnumerationType.BrowserService Then
             GetDomainsForBrowserService(listDomains, "computers", False)
-        ElseIf ADConnectionManager.EnumerationMode = ADConnectionManager.EnumerationType.ActiveDirectory Then
+        ElseIf ADConnectionManager.EnumerationMode = EnumerationType.ActiveDirectory Then
             GetDomainsAD(dictDomains, "computers", False)
         End If
-        LoadDomainLive(listDomains, dictDomains)
+        FillTreeViewNodes(listDomains, dictDomains)
         Me.AlreadyExpandedList.Clear()
     End Sub
 

@@ -149,7 +149,7 @@ Partial Public Class PgHostSelection
         Dim index As Integer = 0
         Try
             cboUserName.Items.Clear()
-            lstProfiles = hyper_v_suite_common.ProfileManagment.GetProfiles()
+            lstProfiles = ProfileManagment.GetProfiles()
             For Each strProfileEntry As String In lstProfiles
                 cboUserName.Items.Add(strProfileEntry)
             Next
@@ -351,10 +351,10 @@ Partial Public Class PgHostSelection
                 ' already exists, which refreshes its stored password. Either way the domain's
                 ' temporary entry is dropped.
                 If bIsSavCred And Not String.IsNullOrEmpty(strPassword) Then
-                    hyper_v_suite_common.ProfileManagment.AddProfile(strUserName, strPassword)
+                    ProfileManagment.AddProfile(strUserName, strPassword)
                     hyper_v_suite_common.ADConnectionManager.RemoveEntryFromTempTable(sDomainSelected)
-                ElseIf Not String.IsNullOrEmpty(strPassword) AndAlso hyper_v_suite_common.ProfileManagment.IsProfileExists(strUserName) Then
-                    hyper_v_suite_common.ProfileManagment.AddProfile(strUserName, strPassword)
+                ElseIf Not String.IsNullOrEmpty(strPassword) AndAlso ProfileManagment.IsProfileExists(strUserName) Then
+                    ProfileManagment.AddProfile(strUserName, strPassword)
                     hyper_v_suite_common.ADConnectionManager.RemoveEntryFromTempTable(sDomainSelected)
                 End If
 
@@ -412,8 +412,8 @@ Partial Public Class PgHostSelection
 
                     ' A saved profile takes precedence over the temporary table. That table is
                     ' searched by its primary key, the user name, and column 2 holds the password.
-                    If hyper_v_suite_common.ProfileManagment.IsProfileExists(Me.cbodomainUserName.SelectedItem.ToString()) Then
-                        Me.txtPwd.Password = hyper_v_suite_common.ProfileManagment.GetPasswordForProfile(Me.cbodomainUserName.SelectedItem.ToString())
+                    If ProfileManagment.IsProfileExists(Me.cbodomainUserName.SelectedItem.ToString()) Then
+                        Me.txtPwd.Password = ProfileManagment.GetPasswordForProfile(Me.cbodomainUserName.SelectedItem.ToString())
                     ElseIf (hyper_v_suite_common.ADConnectionManager.TempProfileTable.Rows.Count > 0) Then
                         Dim foundrow As DataRow = (Nothing)
                         foundrow = hyper_v_suite_common.ADConnectionManager.TempProfileTable.Rows.Find(Me.cbodomainUserName.SelectedItem.Trim())
@@ -627,8 +627,8 @@ Partial Public Class PgHostSelection
 
                 If Not String.IsNullOrEmpty(Me.cboUserName.SelectedItem.ToString()) Then
 
-                    If hyper_v_suite_common.ProfileManagment.IsProfileExists(Me.cboUserName.SelectedItem.ToString()) Then
-                        Me.txtCredPwd.Password = hyper_v_suite_common.ProfileManagment.GetPasswordForProfile(Me.cboUserName.SelectedItem.ToString())
+                    If ProfileManagment.IsProfileExists(Me.cboUserName.SelectedItem.ToString()) Then
+                        Me.txtCredPwd.Password = ProfileManagment.GetPasswordForProfile(Me.cboUserName.SelectedItem.ToString())
                     ElseIf (hyper_v_suite_common.ADConnectionManager.TempProfileTable.Rows.Count > 0) Then
                         Dim foundrow As DataRow = (Nothing)
                         foundrow = hyper_v_suite_common.ADConnectionManager.TempProfileTable.Rows.Find(Me.cboUserName.SelectedItem.Trim())

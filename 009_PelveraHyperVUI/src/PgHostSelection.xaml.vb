@@ -142,7 +142,7 @@ Partial Public Class PgHostSelection
             ' IIf always evaluates both branches, so CurrentPath and SingleSQLDbName are both
             ' called whichever backend is active. Only the matching result is passed on, as a path
             ' for Access or a database name for SQL Server.
-            Call GetHostCredentials(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DBType.Access, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), TaskName, Hostname, HostUserName, Password, IsLocalUser)
+            Call GetHostCredentials(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), TaskName, Hostname, HostUserName, Password, IsLocalUser)
             cboConfiguredHost.Text = Hostname
             ' In edit mode the task's host is shown but cannot be changed.
             cboConfiguredHost.IsEnabled = False
@@ -155,7 +155,7 @@ Partial Public Class PgHostSelection
                     Me.IsLocalCredential = False
                 End If
             End If
-            Call LoadCounters(TaskName, IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DBType.Access, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")))
+            Call LoadCounters(TaskName, IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")))
 
             ' CounterTable stays Nothing when the task has no saved counters, so the tree is
             ' filled only when rows exist.
@@ -216,16 +216,16 @@ Partial Public Class PgHostSelection
 
             ' This is empty on Access, so the Access query reads [tblSelectedCounters] directly.
             ' On SQL Server it becomes part of the table name below.
-            msTableName = IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DBType.SQL, "MonitorInfo", "")
+            msTableName = IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SQL, "MonitorInfo", "")
 
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DBType.Access Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                 ' On Access the path passed in as argTableName is the database that gets opened.
                 bOpen = mGlob.OpenOLEDBConnection(cnOLEDB, argTableName)
-            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DBType.SQL Then
+            ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SQL Then
                 bOpen = Hyper_V_Suite_Common.mGlob.OpenSQLConnection(cnMSSQL, Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName())
             End If
             If bOpen Then ' Retrieve MonitorInfo from the DB
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DBType.Access Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                     sSQL = "Select [Host Name],[VM Name],[Counter Name],[Counter Variable],[Counters] From " & msTableName & "[tblSelectedCounters] Where [Task Name] = ?"
                     daOLEDB = New OleDbDataAdapter(sSQL, cnOLEDB)
                     ' OleDb binds parameters by the position of each ? and ignores their names, so
@@ -235,7 +235,7 @@ Partial Public Class PgHostSelection
                     dtCounters = New DataTable()
                     daOLEDB.Fill(dtCounters)
 
-                ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.DBType.SQL Then
+                ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SQL Then
                     ' The SQL Server table name is the configured prefix, then "MonitorInfo", then
                     ' "tblSelectedCounters", all inside one bracket pair. With a prefix of "X_"
                     ' this gives [X_MonitorInfotblSelectedCounters].

@@ -470,7 +470,7 @@ Partial Public Class Reportswindow
                 RemoveEntryFromTempTable(hostName)
             End If
 
-            GetHostMachineInfo(hostName, userName, FQDN, hostMachineName)
+            Utilities.GetHostMachineInfo(hostName, userName, FQDN, hostMachineName)
             ' The host is added to the connection table only when the settings file exists or
             ' could be created. It is added to bzh only after the connection table save succeeds.
             If CheckandCreateConnectionSettings(Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), hostName, 0, determineUsage, userName, usePremiseCheck, status) Then

@@ -161,7 +161,7 @@ Partial Public Module mGlob
                             End If
 
                             Dim bln_Result As Boolean
-                            bln_Result = Hyper_V_Suite_Common.ADConnectionManager.CollectADComputersInDomain(strDomainTemp, IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), TablePrefixName)
+                            bln_Result = Hyper_V_Suite_Common.ADConnectionManager.CollectADComputersInDomain(strDomainTemp, IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0, .DbName(.GStr_Resource), .SingleSQLDbName(.GStr_Resource)), TablePrefixName, True, True, True)
                             ' When enumeration fails and no host rows exist for the domain, the
                             ' domain's rows in this resource's tables and its tblStatus entry are
                             ' deleted. This keeps an old report from being shown as current.

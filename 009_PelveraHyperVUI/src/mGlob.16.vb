@@ -48,7 +48,7 @@ Partial Public Module mGlob
                 ' The network enumeration runs only when the stored server table has no rows for
                 ' this domain. The recordset below reads whatever the table holds after that step.
                 If HasData(strQuery, IIf(ADConnectionManager.BackEndDatabase = comon.TypebackEndDatabase.MSAccess, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName)) = False Then
-                    comon.Utilities.GetComputersInDomain(strHostName, CurrentPath("HyperVMain.lst", True), Username, Password, blnLocalCred)
+                    Utilities.GetComputersInDomain(strHostName, CurrentPath("HyperVMain.lst", True), Username, Password, blnLocalCred)
                 End If
 
                 If ADConnectionManager.BackEndDatabase = comon.TypebackEndDatabase.MSAccess Then

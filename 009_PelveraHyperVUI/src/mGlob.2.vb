@@ -35,7 +35,7 @@ Partial Public Module mGlob
         blnOpenStatus = False
         blnStatus = False
 
-        If ADConnectionManager.BackEndDatabase = AccessDB Then
+        If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.AccessDB Then
 
             If blnFromSchedule = True Then
 
@@ -74,7 +74,7 @@ Partial Public Module mGlob
         End If
         'Calling DB...
 
-        If ADConnectionManager.BackEndDatabase = AccessDB Then
+        If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.AccessDB Then
             ObjCon = CreateObject("ADODB.Connection")
             blnOpenStatus = (mGloblive.OpenConnection(ObjCon, strConStr))
             If (blnOpenStatus) Then
@@ -108,14 +108,14 @@ Partial Public Module mGlob
                     ' the function still returns 0.
                     IntScanOption = ObjRs("Scan Option").Value
                 End If
-                If ADConnectionManager.BackEndDatabase = AccessDB Then
+                If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.AccessDB Then
                     Hyper_V_Suite_Common.mGlob.CloseRecordset(ObjRs, True)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(ObjRs)
                 End If
 
             End If
-            If ADConnectionManager.BackEndDatabase = AccessDB Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.AccessDB Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(ObjCon)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(ObjCon)
@@ -127,7 +127,7 @@ Partial Public Module mGlob
 ErrHandler:
         GetDomainScanOption = IntScanOption
 
-        If ADConnectionManager.BackEndDatabase = AccessDB Then
+        If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.AccessDB Then
             Hyper_V_Suite_Common.mGlob.CloseRecordset(ObjRs, True)
             Hyper_V_Suite_Common.mGlob.CloseConnection(ObjCon)
         Else
@@ -209,12 +209,12 @@ ErrEsc:
             ' which forces the list to be rebuilt.
             If AB_Forced = True Then
 
-                If ADConnectionManager.BackEndDatabase = AccessDB Then
+                If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.AccessDB Then
                     Hyper_V_Suite_Common.mGlob.Zap("tblDomains", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "")
                     Hyper_V_Suite_Common.mGlob.Zap("tblServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "")
                     strSQl = HYPERV_MDB_DOMAIN_QUERY
                 Else
-                    If ADConnectionManager.BackEndDatabase = SQLServer Then
+                    If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SQLServer Then
                         Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]", ADConnectionManager.GetSQLDBName, "")
                         Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]", ADConnectionManager.GetSQLDBName, "")
                         strSQl = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
@@ -223,10 +223,10 @@ ErrEsc:
                 End If
             Else
 
-                If ADConnectionManager.BackEndDatabase = AccessDB Then
+                If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.AccessDB Then
                     strSQl = HYPERV_MDB_DOMAIN_QUERY
                 Else
-                    If ADConnectionManager.BackEndDatabase = SQLServer Then
+                    If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SQLServer Then
                         strSQl = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
                     End If
 
@@ -235,11 +235,10 @@ ErrEsc:
             End If
 
             '指定'HyperVMain.lst'是DB文件的路径
-            With ADConnectionManager
                 ' HasData is given the SQL Server database name or the HyperVMain.lst path,
                 ' depending on the back end. When the domain table is empty, GetDomainList
                 ' repopulates it before it is read below.
-                If Hyper_V_Suite_Common.mGlob.HasData(strSQl, IIf(.BackEndDatabase = SQLServer, .GetSQLDBName, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))) = False Then
+                If Hyper_V_Suite_Common.mGlob.HasData(strSQl, IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SQLServer, ADConnectionManager.GetSQLDBName, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))) = False Then
 
                     If AStr_SelPict = "greencomputer" Then
                         ' Stamped only for the "greencomputer" caller, and before the rebuild
@@ -250,9 +249,8 @@ ErrEsc:
                     ARKWECommon.Utilities.GetDomainList(Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))
 
                 End If
-            End With
 
-            If ADConnectionManager.BackEndDatabase = AccessDB Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.AccessDB Then
 
                 ObjCon = CreateObject("ADODB.Connection")
 
@@ -270,7 +268,7 @@ ErrEsc:
                 End If
 
             Else
-                If ADConnectionManager.BackEndDatabase = SQLServer Then
+                If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SQLServer Then
 
                     blnOpenStatus = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(ObjCon, GObj_DataHandler.SingleSQLDbName("DomainList"))
 
@@ -289,7 +287,7 @@ ErrEsc:
                     While Not ObjRs.EOF
                         ' The column is "DomainName" on SQL Server and "Domain Name" on Access.
                         ' Rows with a Null name are skipped.
-                        If ADConnectionManager.BackEndDatabase = SQLServer Then
+                        If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SQLServer Then
                             If Not IsDBNull(ObjRs("DomainName").Value) Then
                                 Domains.Add(ObjRs("DomainName").Value)
                             End If
@@ -313,7 +311,7 @@ ErrEsc:
         Finally
             ' Runs even when opening failed, so the close helpers may receive Nothing or unopened
             ' objects.
-            If ADConnectionManager.BackEndDatabase = AccessDB Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.AccessDB Then
                 Hyper_V_Suite_Common.mGlob.CloseRecordset(ObjRs, True)
                 Hyper_V_Suite_Common.mGlob.CloseConnection(ObjCon)
             Else
@@ -363,12 +361,12 @@ ErrEsc:
         Try
             If ABForced = True Then
 
-                If ADConnectionManager.BackEndDatabase = AccessDB Then
+                If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.AccessDB Then
                     Hyper_V_Suite_Common.mGlob.Zap("tblDomains", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "")
                     Hyper_V_Suite_Common.mGlob.Zap("tblServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "")
                     strSQl = HYPERV_MDB_DOMAIN_QUERY
                 Else
-                    If ADConnectionManager.BackEndDatabase = SQLServer Then
+                    If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SQLServer Then
                         Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]", ADConnectionManager.GetSQLDBName, "")
                         Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]", ADConnectionManager.GetSQLDBName, "")
                         strSQl = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
@@ -377,10 +375,10 @@ ErrEsc:
                 End If
             Else
 
-                If ADConnectionManager.BackEndDatabase = AccessDB Then
+                If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.AccessDB Then
                     strSQl = HYPERV_MDB_DOMAIN_QUERY
                 Else
-                    If ADConnectionManager.BackEndDatabase = SQLServer Then
+                    If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SQLServer Then
                         strSQl = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]"
                     End If
 
@@ -389,8 +387,7 @@ ErrEsc:
             End If
 
             '指定'HyperVMain.lst'是DB文件的路径
-            With ADConnectionManager
-                If Hyper_V_Suite_Common.mGlob.HasData(strSQl, IIf(.BackEndDatabase = SQLServer, .GetSQLDBName, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))) = False Then
+                If Hyper_V_Suite_Common.mGlob.HasData(strSQl, IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SQLServer, ADConnectionManager.GetSQLDBName, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))) = False Then
 
                     If AStr_SelPict = "greencomputer" Then
                         Hyper_V_Suite_Common.mGlob.TreeLastRefreshed = Now
@@ -399,9 +396,8 @@ ErrEsc:
                     ARKWECommon.Utilities.GetDomainList(Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))
 
                 End If
-            End With
 
-            If ADConnectionManager.BackEndDatabase = AccessDB Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.AccessDB Then
 
                 ObjCon = CreateObject("ADODB.Connection")
 
@@ -419,7 +415,7 @@ ErrEsc:
                 End If
 
             Else
-                If ADConnectionManager.BackEndDatabase = SQLServer Then
+                If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SQLServer Then
 
                     blnOpenStatus = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(ObjCon, GObj_DataHandler.SingleSQLDbName("DomainList"))
 
@@ -485,7 +481,7 @@ ErrEsc:
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "mGlob", "GetDomains")
 
         Finally
-            If ADConnectionManager.BackEndDatabase = AccessDB Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.AccessDB Then
                 Hyper_V_Suite_Common.mGlob.CloseRecordset(ObjRs, True)
                 Hyper_V_Suite_Common.mGlob.CloseConnection(ObjCon)
             Else

@@ -124,7 +124,7 @@ ErrHandler:
                 If dtVMTable.Count <> 0 Then
                     ' This runs on every non-empty fill, so each call attaches
                     ' ExperanderClicked once more.
-                    hostlists.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ExperanderClicked))
+                    hostlists.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                     objVMNode.Items.Clear()
                     For Each drVM As String In dtVMTable
 
@@ -163,7 +163,7 @@ ErrHandler:
             ElseIf Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.ADConnectionManager.EnumerationModeType.Forest Then
                 If lstDomains.Count <> 0 Then
 
-                    hostlists.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ExperanderClicked))
+                    hostlists.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                     objVMNode.Items.Clear()
                     For Each xPair As KeyValuePair(Of String, Boolean) In lstDomains
 
@@ -174,8 +174,8 @@ ErrHandler:
                         Dim pnlElement As New StackPanel()
                         If blnCheck = True Then
                             Dim chk As New CheckBox
-                            AddHandler chk.Checked, AddressOf vhostCheckbox_Checked
-                            AddHandler chk.Unchecked, AddressOf vhostCheckbox_Unchecked
+                            AddHandler chk.Checked, AddressOf Host_Checked
+                            AddHandler chk.Unchecked, AddressOf Host_Unchecked
                             chk.Height = 15
                             chk.Content = xPair.Key
                             chk.Margin = New Thickness(5, 0, 0, 0)

@@ -78,7 +78,7 @@ Partial Public Class pgDomainSelection
                 Next
                 Dim IsBind As Boolean
                 If IsNothing(ScanProfileName) Then
-                    If Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.ADConnectionManager.EnumType.enumADComputers Then 'AD Enumeration
+                    If Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = EnumerationModeKind.ActiveDirectory Then 'AD Enumeration
                         Mouse.OverrideCursor = Cursors.Wait
                         IsBind = Hyper_V_Suite_Common.ADConnectionManager.GetBindingOptions(SelectedDomain, False, Nothing)
                         If IsBind Then
@@ -99,7 +99,7 @@ Partial Public Class pgDomainSelection
                             Exit Sub
 
                         End If
-                    ElseIf Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = Hyper_V_Suite_Common.ADConnectionManager.EnumType.enumServers Then 'Server Enumeration
+                    ElseIf Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = EnumerationModeKind.BrowserService Then 'Server Enumeration
                         IsBind = Hyper_V_Suite_Common.ADConnectionManager.GetBindingOptions(SelectedDomain, False, Nothing)
                         If IsBind Then
                             ' GetBindingCredentials fills these shared fields by reference.
@@ -117,7 +117,7 @@ Partial Public Class pgDomainSelection
                             ' Without a binding, the cached tblADServers rows for this domain go
                             ' through Zap or ZapSQLTable before the tree is rebuilt. On SQL the
                             ' table name carries the GetSQLTablesName prefix plus MainDB.
-                            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBMode.DBModeMDB Then
+                            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                                 Hyper_V_Suite_Common.mGlob.Zap("tblADServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMonitorMain.lst", True), "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
                             Else
 
@@ -177,7 +177,7 @@ Partial Public Class pgDomainSelection
                 Else
 
                     Mouse.OverrideCursor = Cursors.Wait
-                    FillVMNode(ParentNode, htmlvms, IsHostChecked)
+                    FillVMTree(ParentNode, htmlvms, IsHostChecked)
                 End If
             End If
         Catch ex As Exception
@@ -256,7 +256,7 @@ Partial Public Class pgDomainSelection
                 Case "AddNodesForAD"
                     AddNodesForAD(ParentNode, SelectedDomain, "Computers")
                 Case "FillVMNode"
-                    FillVMNode(ParentNode, htmlvms, False)
+                    FillVMTree(ParentNode, htmlvms, False)
 
             End Select
         Catch ex As Exception
@@ -302,8 +302,8 @@ Partial Public Class pgDomainSelection
                     stkPanel = New StackPanel
                     stkPanel.Orientation = Orientation.Horizontal
                     chkHost = New CheckBox
-                    AddHandler chkHost.Checked, AddressOf HostCheckBox_Checked
-                    AddHandler chkHost.Unchecked, AddressOf HostCheckBox_Unchecked
+                    AddHandler chkHost.Checked, AddressOf Host_Checked
+                    AddHandler chkHost.Unchecked, AddressOf Host_Unchecked
                     chkHost.Height = 15
                     chkHost.Content = HostList(nLoop)
                     chkHost.Margin = New Thickness(5, 0, 0, 0)
@@ -348,7 +348,7 @@ Partial Public Class pgDomainSelection
             strDomainName = String.Empty
             strDomainName = strDomain
             strDBPrefix = String.Empty
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBMode.DBModeSQL Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SQL Then
                 strDBPrefix = "MainDB"
             End If
             ' This uses the server-enumeration credentials and IsLocalBinding set when the domain

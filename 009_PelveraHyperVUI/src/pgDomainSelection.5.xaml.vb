@@ -173,7 +173,7 @@ Partial Public Class pgDomainSelection
             node.Items.Clear()
 
             If v_Hostitems.Count > 0 Then
-                ReportTreeView.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf TreeViewItem_Expand))
+                ReportTreeView.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
 
                 For Each hostname As KeyValuePair(Of String, String) In v_Hostitems
 

@@ -213,7 +213,7 @@ Partial Public Class pgDomainSelection
             EditHostList = New Dictionary(Of String, String)()
             ' IIf evaluates both arguments, so both the Access file path and the SQL Server
             ' database name are looked up whatever the back end is.
-            Me.GetHsotDomain(IIf(mGlob.cADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eAccess, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True), mGlob.GObj_DataHandler.SingleSQLDbName("Schedule")), TaskName, EditHostDomainList, EditHostList)
+            Me.GetHsotDomain(IIf(ADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eAccess, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True), mGlob.GObj_DataHandler.SingleSQLDbName("Schedule")), TaskName, EditHostDomainList, EditHostList)
             Me.FillTreeviewNodes(EditHostDomainList)
         End If
     End Sub
@@ -263,8 +263,8 @@ Partial Public Class pgDomainSelection
                     DownButtonremove.Visibility = Visibility.Collapsed
 
                     Dim chkHost As CheckBox = New CheckBox()
-                    AddHandler chkHost.Checked, AddressOf chkHost_Checked
-                    AddHandler chkHost.Unchecked, AddressOf chkHost_Unchecked
+                    AddHandler chkHost.Checked, AddressOf Host_Checked
+                    AddHandler chkHost.Unchecked, AddressOf Host_Unchecked
                     chkHost.Height = 15
                     chkHost.Width = 110
                     chkHost.Content = Value1.Key
@@ -273,7 +273,7 @@ Partial Public Class pgDomainSelection
                     ' The host name is kept in the Tag so the click handler can tell which
                     ' host's button was pressed.
                     DownButtonremove.Tag = Value1.Key
-                    AddHandler DownButtonremove.Click, AddressOf DownButtonremove_Click
+                    AddHandler DownButtonremove.Click, AddressOf btnDeleteHost_Click
 
                     chkHost.Margin = New Thickness(5, 0, 0, 0)
                     ' Value(0) is the domain and Value(1) the "Y"/"N" checked flag, so every
@@ -287,8 +287,8 @@ Partial Public Class pgDomainSelection
 
                     ParentStack.Children.Add(chkHost)
                     ParentStack.Children.Add(DownButtonremove)
-                    AddHandler ParentStack.MouseEnter, AddressOf ParentStack_MouseEnter
-                    AddHandler ParentStack.MouseLeave, AddressOf ParentStack_MouseLeave
+                    AddHandler ParentStack.MouseEnter, AddressOf MouseEnterTreeView
+                    AddHandler ParentStack.MouseLeave, AddressOf MouseLeaveTreeView
 
 
                     ParentHost = New TreeViewItem()
@@ -371,16 +371,16 @@ Partial Public Class pgDomainSelection
         blnRetVal = False
         Dim IsDBOpenedEx As Boolean = False
 
-        If (mGlob.cADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eMSSqlServer) Then
+        If (ADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eMSSqlServer) Then
             ' Only SQL Server tables carry the "Info" prefix, placed after the table-name
             ' prefix: "[" + prefix + "InfotblScheduleTaskDetails]" on SQL Server, "[" + prefix
             ' + "tblScheduleTaskDetails]" on Access.
             Prefix = "Info"
         End If
-        strTable = "[" & mGlob.cADConnectionManager.GetSQLTablesName() & Prefix & "tblScheduleTaskDetails]"
+        strTable = "[" & ADConnectionManager.GetSQLTablesName() & Prefix & "tblScheduleTaskDetails]"
         strWhere = " WHERE [TaskName] = " & Quotes(strTaskName)
         'Open a connection and ActiveRecordSet
-        If (mGlob.cADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eAccess) Then
+        If (ADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eAccess) Then
             ' On Access the connection object is created here; on SQL Server
             ' OpenDBConnectionEx receives objConn still set to Nothing.
             objConn = CreateObject("ADODB.Connection")
@@ -389,7 +389,7 @@ Partial Public Class pgDomainSelection
             blnRetVal = OpenDBConnectionEx(objConn, strDatabaseName)
         End If
         If blnRetVal Then
-            If (mGlob.cADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eAccess) Then
+            If (ADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eAccess) Then
                 objRecSet = CreateObject("ADODB.Recordset")
 
                 ' Rows are read once from start to end, so a forward-only, read-only cursor is
@@ -418,7 +418,7 @@ Partial Public Class pgDomainSelection
                 Loop
             End If
             'Close the Connection and the RecordSet Object
-            If (mGlob.cADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eAccess) Then
+            If (ADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eAccess) Then
                 CloseRecordset(objRecSet, True)
             Else
                 CloseRecordsetEx(objRecSet)
@@ -426,7 +426,7 @@ Partial Public Class pgDomainSelection
         End If
         ' On the success path these close calls run again at Err_Exit, so the recordset and
         ' connection close helpers are each called twice.
-        If (mGlob.cADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eAccess) Then
+        If (ADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eAccess) Then
             CloseConnection(objConn)
         Else
             CloseDBConnectionEx(objConn)
@@ -434,12 +434,12 @@ Partial Public Class pgDomainSelection
 ' Also reached after a failed open, when objRecSet is still Nothing, so the close helpers get
 ' Nothing as well.
 Err_Exit:
-        If (mGlob.cADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eAccess) Then
+        If (ADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eAccess) Then
             CloseRecordset(objRecSet, True)
         Else
             CloseRecordsetEx(objRecSet)
         End If
-        If (mGlob.cADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eAccess) Then
+        If (ADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eAccess) Then
             CloseConnection(objConn)
         Else
             CloseDBConnectionEx(objConn)

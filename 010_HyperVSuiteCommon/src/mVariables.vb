@@ -9,6 +9,9 @@ Public Module mVariables
     Public IS_RESOURCE_DOMAIN As Boolean
     Public IS_RESOURCE_HOST As Boolean
     Public IS_RESOURCE_VM As Boolean
+    ''' <summary>The connection manager the UI makes at start (c.LTegk) and hands to the collectors.</summary>
+    Public gobjConnectionMGR As Object
+
 
     ''' <summary>The evaluation domain list of 018's mGlob, one list for both products.</summary>
     Public Property gvarAppEvaluationDomainList As Object

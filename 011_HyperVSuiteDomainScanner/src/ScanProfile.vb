@@ -18,6 +18,9 @@ Public Class ScanProfile
         CreateNew = 1
         ''' <summary>Replaces a profile of that name.</summary>
         CreateAlways = 2
+        ''' <summary>The UI's names: a new profile, or the profile in use saved again.</summary>
+        scdCreateCurrentProfile = CreateNew
+        scdUpdateCurrentProfile = CreateAlways
     End Enum
 
     Private Const MODULE_NAME As String = "ARKWEHyperV-DomainScanner-ScanProfile"
@@ -113,7 +116,34 @@ Public Class ScanProfile
         End Try
     End Function
 
+    ''' <summary>
+    ''' The domains the hosts of a profile were saved under (an array of String, each once) and
+    ''' their count; hosts saved without a domain (a computer list) add none.
+    ''' </summary>
+    Public Function GetProfileDomainList(ByVal strProfileName As String, ByRef varDomainList As Object, ByRef varEntriesRead As Object) As Boolean
+        Dim objCn As Object = Nothing
+        Dim objRs As Object
+        Dim lstDomains As New List(Of String)
+        Try
+            If Not OpenStore(objCn) Then Return False
+            objRs = Run(objCn, "SELECT DISTINCT [DomainName] FROM [tblSavedProfileDetails] WHERE [Profile Name] = ? AND [DomainName] <> ?", strProfileName, String.Empty)
+            While Not objRs.EOF
+                lstDomains.Add(CStr(objRs("DomainName").Value))
+                objRs.MoveNext()
+            End While
+            varDomainList = lstDomains.ToArray()
+            varEntriesRead = lstDomains.Count
+            Return True
+        Catch ex As Exception
+            Log(ex, "GetProfileDomainList")
+            Return False
+        Finally
+            CloseConnection(objCn)
+        End Try
+    End Function
+
     ''' <summary>The type a profile was saved with; False when there is no such profile.</summary>
+
     Public Function GetProfileType(ByVal strProfileName As String, ByRef eProfileType As ScanProfileTypeEnum) As Boolean
         Dim objCn As Object = Nothing
         Dim objRs As Object

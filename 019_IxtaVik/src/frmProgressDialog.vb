@@ -1,6 +1,6 @@
 Imports ARKWECommon
 
-Friend Class frmProgressDialog
+Public Class frmProgressDialog
 
     Inherits System.Windows.Forms.Form
     Public WithEvents gProcessingInfo As ProcessingDialog

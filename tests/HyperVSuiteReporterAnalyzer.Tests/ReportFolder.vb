@@ -48,7 +48,10 @@ Public Class ReportFolder
     Public ReadOnly Property Log As String
         Get
             Dim logFile As String = Path.Combine(Folder, "Hyper-V", "ARKWEHyperVErrorLog.Log")
-            Return If(File.Exists(logFile), File.ReadAllText(logFile), String.Empty)
+            If Not File.Exists(logFile) Then Return String.Empty
+            Using reader As New StreamReader(New FileStream(logFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+                Return reader.ReadToEnd()
+            End Using
         End Get
     End Property
 
