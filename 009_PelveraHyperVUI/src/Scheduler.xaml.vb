@@ -446,12 +446,12 @@ Public Class Scheduler
                 ' Formatting with the short date pattern and converting back with CDate drops
                 ' the time of day. The time is kept separately in m_strStartTime. Both
                 ' conversions follow the current culture.
-                objSchedule.m_strStartDate = CDate(VB6.Format(myTaskTrigger.StartDateTime, strCurdateformpattern, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1))
-                objSchedule.m_strEndDate = CDate(VB6.Format(myTaskTrigger.EndDateTime, strCurdateformpattern, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1))
+                objSchedule.m_strStartDate = CDate(Format(myTaskTrigger.StartDateTime, strCurdateformpattern))
+                objSchedule.m_strEndDate = CDate(Format(myTaskTrigger.EndDateTime, strCurdateformpattern))
                 objSchedule.m_strStartTime = myTaskTrigger.StartDateTime.ToString(strCurtimepattp)
                 varCurTime = Nothing : varCurDate = Nothing : objkeyListDays = Nothing
                 If myTaskTrigger.HasEndDate Then
-                    objSchedule.m_strEndDate = CDate(VB6.Format(myTaskTrigger.EndDateTime, strCurdateformpattern, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1))
+                    objSchedule.m_strEndDate = CDate(Format(myTaskTrigger.EndDateTime, strCurdateformpattern))
                     objSchedule.m_blnEndDate = myTaskTrigger.HasEndDate
                 End If
                 If myTaskTrigger.IsRepeated Then

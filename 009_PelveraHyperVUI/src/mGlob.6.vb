@@ -283,7 +283,7 @@ ErrHandler:
             objLicenseInfo.CheckEval(False, "Hyper-V", "2.0")
             ' The evaluation flag is passed to the report library. It also decides whether
             ' SQL-format export re-runs the queries or writes the grid contents.
-            If CommonProject.Valuestore.gVssEvalType = CommonProject.Valuestore.VSSEvalType.Eval_Ver Then
+            If CommonProject.Valuestore.gVssEvalType = CommonProject.Valuestore.VSSEvalType.VssEvalTypeEval Then
                 blnEvalChk = True
             Else
                 blnEvalChk = False

@@ -53,7 +53,7 @@ Partial Public Module mGlob
             '***************************
             licenseInfo.CheckEval(False, "Windows", "9.0")
             ' gVssEvalType is read only after CheckEval has run for the Windows 9.0 product.
-            If CommonProject.Valuestore.gVssEvalType = CommonProject.Valuestore.VSSEvalType.WindowsEval Then
+            If CommonProject.Valuestore.gVssEvalType = CommonProject.Valuestore.VSSEvalType.VssEvalTypeEval Then
                 booEvalVersion = True
             Else
                 booEvalVersion = False
@@ -172,7 +172,7 @@ Partial Public Module mGlob
         Catch
             ' A Catch block without a variable still fills the Err object, so Err.Number and
             ' Err.Description describe the exception caught here.
-            WriteToLog(Err.Number, Err.Description, "ARKWEHyperV-mMain", "EmailReportViewerDataEXUpdatedForReports")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "ARKWEHyperV-mMain", "EmailReportViewerDataEXUpdatedForReports")
             intCurString = 0
         Finally
             If Not mailer Is Nothing Then mailer = Nothing
@@ -194,7 +194,7 @@ Partial Public Module mGlob
 
             'Added to check the license type for the task iwdp-400
             '***************************
-            If gVssAnalyzerEvalType = VSSEvalType.AnalyzerEval Then
+            If gVssAnalyzerEvalType = VSSEvalType.VssEvalTypeEval Then
                 blnEvalVersion = True
             Else
                 blnEvalVersion = False
@@ -293,7 +293,7 @@ Partial Public Module mGlob
             ' earlier skips it.
             objExport.EndCustomExportprocess(retunvalue, "")
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, "ARKWEHyperV-mMain", "ExportReportUsingReportServicesForAnalyzer")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "ARKWEHyperV-mMain", "ExportReportUsingReportServicesForAnalyzer")
             blnReturn = False
         Finally
             retunvalue = Nothing
@@ -323,7 +323,7 @@ Partial Public Module mGlob
         Try
             'Added to check the license type for the task iwdp-400
             '***************************
-            If gVssAnalyzerEvalType = VSSEvalType.AnalyzerEval Then
+            If gVssAnalyzerEvalType = VSSEvalType.VssEvalTypeEval Then
                 booEvalVersion = True
             Else
                 booEvalVersion = False
@@ -422,7 +422,7 @@ Partial Public Module mGlob
             End If
         Catch
             ' Err.Number and Err.Description are filled by the exception caught here.
-            WriteToLog(Err.Number, Err.Description, "ARKWEHyperV-mMain", "EmailReportViewerDataEXUpdatedForAnalyzer")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "ARKWEHyperV-mMain", "EmailReportViewerDataEXUpdatedForAnalyzer")
             intCurString = 0
         Finally
             If Not mailer Is Nothing Then mailer = Nothing

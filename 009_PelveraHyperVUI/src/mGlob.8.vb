@@ -342,7 +342,7 @@ ErrorHandler:
         ' delete entries in favorites if entries are there and create a scan profile
         CreateScanProfileFromFavorites()
 
-        GObj_DataHandler = New DataHandler
+        GObj_DataHandler = New Hyper_V_Suite_Reporter_Analyzer.DataHandler
         ' Remove entries  from main ini  file
         Zap("tblDomains", CurrentPath("HyperVMain.lst", True), "")
         Zap("tblServers", CurrentPath("HyperVMain.lst", True), "")

@@ -137,7 +137,7 @@ Partial Public Module mGlob
             ' A missing settings file is first created with MDB and the current values, so
             ' FindDatabase always has a file to read.
             If Not File.Exists(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml")) Then
-                CheckandCreateDatabaseSettings(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), "MDB", IIf(CurrentAuthMode = SQLAuthenticationMode.WindowsAuthentication, True, False), SQLServerName, SQLServerUserName, EnumerationMode, CBool(SQLDatabaseCreation), IIf(DisplayModules = DisplayModulesMode.ShowAllModules, "ShowAll", "LicensedOnly"))
+                CheckandCreateDatabaseSettings(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), "MDB", IIf(CurrentAuthMode = SQLAuthenticationMode.WindowsAuthentication, True, False), SQLServerName, SQLServerUserName, EnumerationMode, CBool(SQLDatabaseCreation), IIf(ADConnectionManager.DisplayModules = DisplayModulesMode.ShowAllModules, "ShowAll", "LicensedOnly"))
             End If
             encodeFlag = False
             sqlDbCreation = False
@@ -220,10 +220,10 @@ Partial Public Module mGlob
             ' When the file is missing it is created as MDB whatever was passed in, and MDB is
             ' then applied.
             If Not File.Exists(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml")) Then
-                CheckandCreateDatabaseSettings(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), "MDB", IIf(CurrentAuthMode = SQLAuthenticationMode.WindowsAuthentication, True, False), SQLServerName, SQLServerUserName, EnumerationMode, CBool(SQLDatabaseCreation), IIf(DisplayModules = DisplayModulesMode.ShowAllModules, "ShowAll", "LicensedOnly"))
+                CheckandCreateDatabaseSettings(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), "MDB", IIf(CurrentAuthMode = SQLAuthenticationMode.WindowsAuthentication, True, False), SQLServerName, SQLServerUserName, EnumerationMode, CBool(SQLDatabaseCreation), IIf(ADConnectionManager.DisplayModules = DisplayModulesMode.ShowAllModules, "ShowAll", "LicensedOnly"))
                 strdatabase = "MDB"
             Else
-                CheckandCreateDatabaseSettings(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), strdatabase, IIf(CurrentAuthMode = SQLAuthenticationMode.WindowsAuthentication, True, False), SQLServerName, SQLServerUserName, EnumerationMode, CBool(SQLDatabaseCreation), IIf(DisplayModules = DisplayModulesMode.ShowAllModules, "ShowAll", "LicensedOnly"))
+                CheckandCreateDatabaseSettings(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), strdatabase, IIf(CurrentAuthMode = SQLAuthenticationMode.WindowsAuthentication, True, False), SQLServerName, SQLServerUserName, EnumerationMode, CBool(SQLDatabaseCreation), IIf(ADConnectionManager.DisplayModules = DisplayModulesMode.ShowAllModules, "ShowAll", "LicensedOnly"))
             End If
             If strdatabase = "MDB" Then
                 BackEndDatabase = DataBase.ACCESS
@@ -244,7 +244,7 @@ Partial Public Module mGlob
         rs = Nothing
         Try
             ' Writes every current in-memory setting back to the file, not only EnumerationMode.
-            CheckandCreateDatabaseSettings(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), IIf(BackEndDatabase = DataBase.ACCESS, "MDB", "SQL"), IIf(CurrentAuthMode = SQLAuthenticationMode.WindowsAuthentication, True, False), SQLServerName, SQLServerUserName, EnumerationMode, CBool(SQLDatabaseCreation), IIf(DisplayModules = DisplayModulesMode.ShowAllModules, "ShowAll", "LicensedOnly"))
+            CheckandCreateDatabaseSettings(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), IIf(BackEndDatabase = DataBase.ACCESS, "MDB", "SQL"), IIf(CurrentAuthMode = SQLAuthenticationMode.WindowsAuthentication, True, False), SQLServerName, SQLServerUserName, EnumerationMode, CBool(SQLDatabaseCreation), IIf(ADConnectionManager.DisplayModules = DisplayModulesMode.ShowAllModules, "ShowAll", "LicensedOnly"))
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "mGlob", "SetEnumerationSetting")
         Finally
@@ -314,7 +314,7 @@ Partial Public Module mGlob
             If EnumerationMode = DomainEnumerationMode.NT_API Then
                 GetDomains(ATTreeView, ABOnlyDomains, ABWithRoot, AStr_SelPict, AB_Forced)
             ElseIf EnumerationMode = DomainEnumerationMode.AD_API Then
-                GetDomainsAD(ATTreeView, ABOnlyDomains, ABWithRoot, AStr_SelPict, AB_Forced)
+                ADConnectionManager.GetDomainsAD(ATTreeView, ABOnlyDomains, ABWithRoot, AStr_SelPict, AB_Forced)
             End If
         End If
 

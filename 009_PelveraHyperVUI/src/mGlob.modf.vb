@@ -379,9 +379,8 @@ ProcERR:
 
 		objComboBox.Items.Clear()
 
-		' The placeholder carries item data -1, and saved profiles carry 0, so -1 marks "no
-		' profile chosen".
-		objComboBox.Items.Add(New VB6.ListBoxItem("--Select a Profile--", -1))
+		' The placeholder stands first, so index 0 marks "no profile chosen".
+		objComboBox.Items.Add("--Select a Profile--")
 
 		sProfiles = Nothing
 
@@ -390,7 +389,6 @@ ProcERR:
 			' items already added.
 			For intProfileCount = 0 To UBound(sProfiles)
 				intInsRow = objComboBox.Items.Add(sProfiles(intProfileCount))
-				VB6.SetItemData(objComboBox, intInsRow, 0)
 			Next intProfileCount
 		End If
 ProcEnd:
@@ -452,7 +450,7 @@ ProcERR:
 
 				ADConnectionManager.IsLocalBinding = blnIsLocalBinding
 
-				ADConnectionManager.ShowStatusEnumeration("enumerate", ADConnectionManager.ServerEnumUserName, ADConnectionManager.ServerEnumPassword, ADConnectionManager.IsLocalBinding, ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
+				ADConnectionManager.ShowStatusEnumeration1("enumerate", ADConnectionManager.ServerEnumUserName, ADConnectionManager.ServerEnumPassword, ADConnectionManager.IsLocalBinding, ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
 				AddNodes(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
 
 			Else

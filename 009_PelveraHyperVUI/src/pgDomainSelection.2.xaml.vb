@@ -288,7 +288,7 @@ ErrHandler:
                         If blnwithParsing Then
                             vmCheck.IsChecked = True
                         Else
-                            If VMlist.ContainsKey(xvm) Then
+                            If VMlist.Contains(xvm) Then
                                 vmCheck.IsChecked = True
                             End If
                         End If
@@ -375,7 +375,7 @@ ErrHandler:
             Try
 
                 ' Errors from the refresh are ignored so the check itself still stands.
-                RefreshHostNode(e.OriginalSource.Parent.Parent.Parent, False, True)
+                CheckOrUncheckVMs(e.OriginalSource.Parent.Parent.Parent, False, True)
             Catch ex As Exception
 
             End Try
@@ -425,7 +425,7 @@ ErrHandler:
 
             Try
 
-                RefreshHostNode(e.OriginalSource.Parent.Parent.Parent, False, True)
+                CheckOrUncheckVMs(e.OriginalSource.Parent.Parent.Parent, False, True)
             Catch ex As Exception
 
             End Try

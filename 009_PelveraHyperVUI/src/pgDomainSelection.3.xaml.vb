@@ -203,7 +203,7 @@ Partial Public Class pgDomainSelection
                     Me.Dispatcher.Invoke(New Action(AddressOf AddHostEnableStatusBar))
                     If ValidateContextDetails() Then
                         If Hyper_V_Suite_Common.mGlob.IsHostingComputerSystem(HostName, HostUserName, HostPassword, "", IsLocalCredentials) Then
-                            VerifyHV(HostName, HostUserName, HostPassword, IsLocalCredentials, IsUseHostCred)
+                            AddHostIntoConnectionTable(HostName, HostUserName, HostPassword, IsLocalCredentials, IsUseHostCred)
 
                             ' Connection details are written only after the host passes
                             ' IsHostingComputerSystem and VerifyHV returns.
@@ -220,7 +220,7 @@ Partial Public Class pgDomainSelection
                     Me.Dispatcher.Invoke(New Action(AddressOf EditHostEnableStatusBar))
                     If ValidateContextDetails() Then
                         If Hyper_V_Suite_Common.mGlob.IsHostingComputerSystem(HostName, HostUserName, HostPassword, "", IsLocalCredentials) Then
-                            VerifyHV(HostName, HostUserName, HostPassword, IsLocalCredentials, IsUseHostCred)
+                            AddHostIntoConnectionTable(HostName, HostUserName, HostPassword, IsLocalCredentials, IsUseHostCred)
 
                             mGlob.WriteExistingConnection(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"))
                         Else
@@ -250,7 +250,7 @@ Partial Public Class pgDomainSelection
                 Case "GetHostsinDomainForBrowserService"
                     ' ParentNode and SelectedDomain are read when this runs, so they reflect the
                     ' most recent expansion.
-                    GetHostsinDomainForBrowserService(SelectedDomain, ParentNode, Username, Password, IsLocalCredential)
+                    dlg02.GetHostsinDomainForBrowserService(SelectedDomain, ParentNode, Username, Password, IsLocalCredential)
 
 
                 Case "AddNodesForAD"

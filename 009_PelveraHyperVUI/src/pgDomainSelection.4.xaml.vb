@@ -81,8 +81,8 @@ Partial Public Class pgDomainSelection
 
                         chk = New CheckBox
                         chk.Height = 15
-                        AddHandler chk.Checked, AddressOf chkCheck
-                        AddHandler chk.Unchecked, AddressOf chkUncheck
+                        AddHandler chk.Checked, AddressOf Host_Checked
+                        AddHandler chk.Unchecked, AddressOf Host_Unchecked
                         chk.Content = rsDomain("Host Name").value
                         chk.Margin = New System.Windows.Thickness(5, 0, 0, 0)
                         ' Tag layout for a host checkbox: 0 is the domain, 1 the user name, 2
@@ -206,7 +206,7 @@ Partial Public Class pgDomainSelection
         If lstDomains.Count = 0 Then
             Exit Sub
         Else
-            tvDomains.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ScanProfileExpanded))
+            tvDomains.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf MyExpanded))
             firstItem.Items.Clear()
             Dim sstackpanel As New StackPanel
             sstackpanel.Orientation = Orientation.Horizontal
@@ -279,7 +279,7 @@ Partial Public Class pgDomainSelection
                 For Each sDomainName As KeyValuePair(Of String, String()) In dictDomainNameUsernamePasswordSD
                     strDomainName = sDomainName.Key
                     Dim arrRetVal() As String = sDomainName.Value
-                    PopulateVM(strDomainName, arrRetVal(1), arrRetVal(2), Boolean.Parse(arrRetVal(3).ToString), True)
+                    AddHostIntoConnectionTable(strDomainName, arrRetVal(1), arrRetVal(2), Boolean.Parse(arrRetVal(3).ToString), True)
                     ' The connection file is rewritten after each entry is populated. If a
                     ' later entry throws, the loop stops, but the entries already done stay
                     ' saved.
@@ -387,7 +387,7 @@ Partial Public Class pgDomainSelection
                 ' the same domain do not overwrite them.
                 dictDomainNameUsernamePrivate.Add(strDomainName, New String() {password, password, IsLocal})
             End If
-            FillTreeViewToPopulateTheVms(strDomainName, objNode, password, domainHostName, IsLocal)
+            dlg02.GetHostsinDomainForBrowserService(strDomainName, objNode, password, domainHostName, IsLocal)
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, pgDomainSelection.MODULE_NAME, "HostEnumerationInBrowserService")
         End Try
@@ -458,7 +458,7 @@ Partial Public Class pgDomainSelection
             ' BeginInvoke does not wait, so this method returns before the node has been
             ' filled.
             Dispatcher.BeginInvoke(Sub()
-                                       ADFillInActiveDirectory(objNode, strDomainName, strUserName, strPassword, IsLocal)
+                                       AddNodesForAD(objNode, strDomainName, IsLocal)
                                    End Sub)
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "VMSettingReport", "LoadServers")
@@ -519,8 +519,8 @@ Partial Public Class pgDomainSelection
                         Dim headerstackpanel As New StackPanel
                         If blnIsLocalBinding Then
                             Dim chkdomain As New CheckBox
-                            AddHandler chkdomain.Checked, AddressOf chkCheck
-                            AddHandler chkdomain.Unchecked, AddressOf chkUncheck
+                            AddHandler chkdomain.Checked, AddressOf Host_Checked
+                            AddHandler chkdomain.Unchecked, AddressOf Host_Unchecked
                             chkdomain.Height = 15
                             chkdomain.Content = sDomainName.Key
                             chkdomain.Margin = New System.Windows.Thickness(5, 0, 0, 0)

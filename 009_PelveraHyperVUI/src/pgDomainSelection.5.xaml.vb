@@ -229,8 +229,8 @@ Partial Public Class pgDomainSelection
                     stkpnlHosts.Children.Add(btnDeleteHost)
 
                     ' Add Mouse hover events
-                    AddHandler stkpnlHosts.MouseEnter, AddressOf Panel_MouseEnter
-                    AddHandler stkpnlHosts.MouseLeave, AddressOf Panel_MouseLeave
+                    AddHandler stkpnlHosts.MouseEnter, AddressOf MouseEnterTreeView
+                    AddHandler stkpnlHosts.MouseLeave, AddressOf MouseLeaveTreeView
 
                     ' Create nodes and add to the parent node
 
@@ -335,7 +335,7 @@ Partial Public Class pgDomainSelection
             txtDomain.Clear()
             expAdvanced.Visibility = System.Windows.Visibility.Hidden
             chkMainDomaincred.IsChecked = True
-            txtDomainName.Clear()
+            txtDomainName.Text = ""
             txtDomain.Focus()
             cmbProfiles.IsEnabled = False
             LoadExistingProfiles(cboDomains)
@@ -487,35 +487,35 @@ Partial Public Class pgDomainSelection
                 cboUserName.Items.Add(profile)
             Next
             If cboUserName.Items.Count > 0 Then
-                If ISEmpty(AppSession.Current.LoginUser.Name) Then
+                If ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     ' IndexOf compares strings case-sensitively, so a profile differing only in
                     ' case gets added a second time.
                     defaultValue = cboUserName.Items.IndexOf(Environment.UserDomainName + "\" + Environment.UserName)
                 Else
-                    defaultValue = cboUserName.Items.IndexOf(AppSession.Current.LoginUser.Name)
+                    defaultValue = cboUserName.Items.IndexOf(My.Settings.CC_CurrentUser.Name)
                 End If
                 If defaultValue = -1 Then
-                    If ISEmpty(AppSession.Current.LoginUser.Name) Then
+                    If ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                         cboUserName.Items.Add(Environment.UserDomainName + "\" + Environment.UserName)
                     Else
-                        cboUserName.Items.Add(AppSession.Current.LoginUser.Name)
+                        cboUserName.Items.Add(My.Settings.CC_CurrentUser.Name)
                     End If
                 End If
             Else
-                If ISEmpty(AppSession.Current.LoginUser.Name) Then
+                If ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     cboUserName.Items.Add(Environment.UserDomainName + "\" + Environment.UserName)
                 Else
-                    cboUserName.Items.Add(AppSession.Current.LoginUser.Name)
+                    cboUserName.Items.Add(My.Settings.CC_CurrentUser.Name)
                 End If
             End If
             ' Always true at this point, since the preferred entry was added when missing, so the
             ' selection lands on it.
             If cboUserName.Items.Count > 0 Then
                 Dim selecteditemIndex As Integer = 0
-                If ISEmpty(AppSession.Current.LoginUser.Name) Then
+                If ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     selecteditemIndex = cboUserName.Items.IndexOf(Environment.UserDomainName + "\" + Environment.UserName)
                 Else
-                    selecteditemIndex = cboUserName.Items.IndexOf(AppSession.Current.LoginUser.Name)
+                    selecteditemIndex = cboUserName.Items.IndexOf(My.Settings.CC_CurrentUser.Name)
                 End If
                 cboUserName.SelectedIndex = selecteditemIndex
             End If

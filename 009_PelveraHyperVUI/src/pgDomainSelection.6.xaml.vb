@@ -58,8 +58,8 @@ Partial Public Class pgDomainSelection
             Utilities.GetHostMachineInfo(strHostName, activeDirectoryPath, strType, strDisplayName)
             ' CheckandCreateConnectionSettings fails only when writing the settings file throws,
             ' so in practice this gate passes whenever the Settings folder is writable.
-            If Me.CheckandCreateConnectionSettings(IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strHostName, ADIdentifier.Host, blnIsUseCurrentContext, activeDirectoryPath, blnIsUseNewContext, status) Then
-                If ADConnectionManager.SaveInConnectionTable(Nothing, strHostName, strDisplayName, ADIdentifier.Host, blnIsUseCurrentContext, activeDirectoryPath, blnIsUseNewContext, status, strDomainName, True, True) Then
+            If Me.CheckandCreateConnectionSettings(IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strHostName, 0, blnIsUseCurrentContext, activeDirectoryPath, blnIsUseNewContext, status) Then
+                If ADConnectionManager.SaveInConnectionTable(Nothing, strHostName, strDisplayName, 0, blnIsUseCurrentContext, activeDirectoryPath, blnIsUseNewContext, status, strDomainName, True, True) Then
                     Dim dtConnectionTable As DataTable = ADConnectionManager.ConnectionTable
                     ' The table is written to the database and then assigned back to
                     ' ADConnectionManager.ConnectionTable.

@@ -240,7 +240,7 @@ Partial Public Class pgDomainSelection
             If DomainHostList.Count > 0 Then
                 ' Registered before the loop, so it is in place when each host is set expanded
                 ' at the end of its pass.
-                tvwConfiguredHost.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ActiveSelection))
+                tvwConfiguredHost.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                 For Each Value1 In DomainHostList
                     ParentStack = New StackPanel()
                     ParentStack.Orientation = Orientation.Horizontal

@@ -167,7 +167,13 @@ Partial Public Module mGlob
     Public Enum SQLDatabaseCreation
         SingleDB = 0
         MultipleDB = 1
+        ''' <summary>The UI's names: the SQL Server database is made on the first run (1) or stands already (0).</summary>
+        AlreadyExecuted = 0
+        FirstTimeExecute = 1
+        FileExists = 0
+        CreateNew = 1
     End Enum
+
 
     Public Enum UserFlagEnum
         ADS_UF_SCRIPT = &H1 'The logon script is executed. 

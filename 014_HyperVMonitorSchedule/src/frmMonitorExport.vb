@@ -23,7 +23,7 @@ Public Class frmMonitorExport
     Private mstr_SrcTask As String
     Private mstrFieldDisplayName As String
     Private gblnEvalExpired As Boolean
-    Public Property ValidatorInfo As Hyper_V_Suite_Common.ValidatorStreamInfo
+    Public Property ValidatorInfo As ARKWECommon.ValidatorStreamInfo
     Private Export As Boolean
     Private ReportName As String
     Private ReportGenerated As Date

@@ -371,7 +371,7 @@ Cont_Collect:
 		ObjHardDiskInfo.ScheduleVMCollection = Me.mscheduleVMCollection
 		' The collector gets the same timestamp key, connection and report name that the status
 		' lookup below uses.
-		ObjHardDiskInfo.CollectData(strTimestamp, objHostName, objReportName, objConnection, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
+		ObjHardDiskInfo.CollectData(strTimestamp, objHostName, strTimestamp, objConnection, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
 
 		varTemp = Nothing
 ' The error handler also resumes here, so the status is re-read even after a failure.

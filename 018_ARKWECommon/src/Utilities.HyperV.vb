@@ -1,6 +1,6 @@
 Imports System.Management
 
-' The credential forms of the host and domain look-ups that the Hyper-V UI calls.
+' The credential forms of the host and domain look-ups, and the report settings, that the Hyper-V UI uses.
 Partial Public Class Utilities
 
     ''' <summary>The account the last domain enumeration ran under (empty for the logged-on user).</summary>
@@ -51,4 +51,10 @@ Partial Public Class Utilities
         Return False
     End Function
 
+End Class
+
+''' <summary>The host and virtual machine a Hyper-V report was made for, shown in its header.</summary>
+Partial Public Class ExportSettingsInfo
+    Public Property HostName As String
+    Public Property VMName As String
 End Class

@@ -36,7 +36,7 @@ Partial Friend Class ReportExportForm
 
         With _dataHandler
             .GStr_Interactive = "N"
-            .GFrm = Me
+            .ParentForm = Me
             .GGrid = ResultGrid
         End With
         If _statusText = "Inventory" Then
@@ -121,11 +121,11 @@ Partial Friend Class ReportExportForm
             BackEndDatabase = Database.SQLServer
         End If
         If BackEndDatabase = Database.SQLServer Then
-            ADConnectionManager.BackEndDatabase = ARKWECommon.Database.SQLServer
+            ADConnectionManager.BackEndDatabase = Database.SQLServer
             If IsXmlExists Then
-                ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.DoNotCreateAndexist
+                ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.SingleDB
             Else
-                ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.CreateIfNotexist
+                ADConnectionManager.SQLDatabaseCreation = mGlob.SQLDatabaseCreation.MultipleDB
             End If
             strDbPath = FindDatabase(Path.Combine(CurrentPath("Settings"), "SQLServerDetails.xml"), _blnSQLAuth, SQLServerName, SQLServerUserName)
             If _blnSQLAuth Then

@@ -1,5 +1,5 @@
-Imports SELLETOCommon
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon
+Imports ARKWECommon.mGlob
 Imports WelraTor
 Imports NorbeVo
 Partial Friend Class ReportExportForm

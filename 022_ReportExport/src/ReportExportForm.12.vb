@@ -145,7 +145,7 @@ CleanUp:
 
         ' The domain's servers are loaded first if tblServers has none for it.
         If QueryHasRows("Select * from tblServers where DomainName='" & Replace(domainName, "'", "''") & "'", mGlob.CurrentPath("ARKMain.lst", True)) = False Then
-            Utilities.GetComputersInDomain(domainName, mGlob.CurrentPath("ARKMain.lst", True))
+            ARKWECommon.Utilities.GetComputersInDomain(domainName, mGlob.CurrentPath("ARKMain.lst", True))
         End If
 
         connection = CreateObject("ADODB.Connection", "")

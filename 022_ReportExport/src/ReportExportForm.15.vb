@@ -1,4 +1,4 @@
-Imports SELLETOCommon
+Imports ARKWECommon
 
 Partial Friend Class ReportExportForm
     Inherits Form

@@ -410,7 +410,7 @@ L1:
                         lngTotalUnits = 10
                     End If
                     _sqlExportInfo.lngTotalUnits = lngTotalUnits
-                    _sqlExportInfo.strUnitDisplayName = strCommonUnitDisplayName
+                    _sqlExportInfo.strUnitDisplayName = strUnitDisplayName
 
                     ' The full version hands the query to SQLExportInfo as is; the trial runs the
                     ' query here and caps the rows before they are written.

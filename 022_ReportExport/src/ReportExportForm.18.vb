@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
-Imports SELLETOCommon.mGlob
-Imports SELLETOCommon.ADExportManager
+Imports ARKWECommon.mGlob
+Imports ARKWECommon.ADExportManager
 Imports System.IO
 
 Partial Class ReportExportForm

@@ -187,7 +187,7 @@ CleanUp:
 
             End Select
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, "Schedule", "InitializeExportDetails")
+            ARKWECommon.mGlob.WriteToLog(Err.Number, Err.Description, "Schedule", "InitializeExportDetails")
         End Try
     End Sub
 
@@ -288,7 +288,7 @@ CleanUp:
             ValidatorInfo.OpenValidatorStream.Close()
             If bValidationFailed = True Then
                 If bEnableValidateReport = True Then
-                    WriteToLog(Err.Number, "Report generation has been stopped, since validation of the input share folders resulted in error", "Schedule", "PrepareFolderPermissionreport")
+                    ARKWECommon.mGlob.WriteToLog(Err.Number, "Report generation has been stopped, since validation of the input share folders resulted in error", "Schedule", "PrepareFolderPermissionreport")
                     Dim ObjMailerValidation As New Mailer("Admin Report Kit for Windows Enterprise", "ARKWE", "9.0", _
                                                     "Validation Info" & ".txt", _dataHandler.Gstr_ExportPath, _
                                                    ReportExportFolderPath("ARKWEErrorLog.Log"), bIsEvaluationMode, 10, strSMTPServer, strSMTPUserName)

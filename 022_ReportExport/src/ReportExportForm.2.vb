@@ -70,7 +70,7 @@ Partial Class ReportExportForm
         'end printer 
 
         With _dataHandler
-            .GFrm.ResultGrid.ColumnCount = 0
+            .ParentForm.ResultGrid.ColumnCount = 0
             .GStr_Resource = "Reports"
             If BackEndDatabase = 0 Then
                 .CheckDb(".")

@@ -1,5 +1,5 @@
-Imports SELLETOCommon
-Imports SELLETOCommon.mGlob
+Imports ARKWECommon
+Imports ARKWECommon.mGlob
 Imports WelraTor
 
 Partial Friend Class ReportExportForm

@@ -59,7 +59,7 @@ Partial Friend Class ReportExportForm
         With _dataHandler
             ' Removing every column clears the previous report's layout before this report fills
             ' the grid.
-            .GFrm.ResultGrid.ColumnCount = 0
+            .ParentForm.ResultGrid.ColumnCount = 0
             .GStr_Resource = "Reports"
             ' BackEndDatabase 0 means the Jet file database; any other value goes through the SQL
             ' helper routines.

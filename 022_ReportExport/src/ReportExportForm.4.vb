@@ -1,5 +1,5 @@
 Imports WelraTor
-Imports SELLETOCommon
+Imports ARKWECommon
 Imports Pelvera.Win
 Imports Pelvera.Common.Utilities
 Imports Pelvera.Common.Win.Misc

@@ -32,7 +32,7 @@ Partial Friend Class ReportExportForm
             If ChkPrinter = False Then Exit Sub
         End If
         With _dataHandler
-            .GFrm.ResultGrid.ColumnCount = 0
+            .ParentForm.ResultGrid.ColumnCount = 0
             .GStr_Resource = "Reports"
             .CheckDb(".")
 

@@ -56,10 +56,10 @@ Partial Friend Class ReportExportForm
 
         Dim gob_ADSIHandler As DataHandler = _dataHandler
         ' Clears the previous report's columns so the new result does not mix with old ones.
-        gob_ADSIHandler.GFrm.Grd1.ColumnCount = 0
+        gob_ADSIHandler.ParentForm.Grd1.ColumnCount = 0
 
 
-        If ScheduleModule.BackEndDatabase = mGlob.eBackEndDatabase.Access Then
+        If ScheduleModule.BackEndDatabase = mGlob.DatabaseOption.MDB Then
             Rec_Schedules = CreateObject("ADODB.RecordSet")
             ' 3 is adUseClient. The Open arguments 0 and 1 give a forward-only, read-only cursor.
             Rec_Schedules.CursorLocation = 3
@@ -98,7 +98,7 @@ Partial Friend Class ReportExportForm
             End If
 
             'Check DB and table exist
-            If ScheduleModule.BackEndDatabase = mGlob.eBackEndDatabase.Access Then
+            If ScheduleModule.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                 gob_ADSIHandler.CheckDb(".")
             Else
                 gob_ADSIHandler.CheckScheduleSQLDB(".", gob_ADSIHandler.Gstr_TableTimeStamp)
@@ -135,7 +135,7 @@ Partial Friend Class ReportExportForm
                     obj_Collector.Computers = True
                 End If
 
-                If ScheduleModule.BackEndDatabase = mGlob.eBackEndDatabase.Access Then
+                If ScheduleModule.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                     ' With scan option 1, the domain's host list is cleared with Zap and saved
                     ' again before collecting. The domain match ignores case.
                     If Sht_CollType = 1 Then
@@ -160,7 +160,7 @@ Partial Friend Class ReportExportForm
                     obj_Collector.Computers = True
                 End If
                 If Sht_CollType = 1 Then
-                    If ADConnectionManager.BackEndDatabase = mGlob.eBackEndDatabase.Access Then
+                    If ADConnectionManager.BackEndDatabase = mGlob.DatabaseOption.MDB Then
                         Zap("tblDomainSummaryHostsList", gob_ADSIHandler.DbName(gob_ADSIHandler.GStr_Resource), "lcase(DomainName) = " & ScheduleModule.Quotes(LCase(gob_ADSIHandler.GStr_Domain)))
                     Else
                         ZapSQLTable(ARKWECommon.mGlob.GetSQLTablesPrefixName(gob_ADSIHandler.GStr_Resource, gob_ADSIHandler.Gstr_TableTimeStamp) & "tblDomainSummaryHostsList", gob_ADSIHandler.SingleSQLDbName(gob_ADSIHandler.GStr_Resource), "LOWER(DomainName) = " & ScheduleModule.Quotes(LCase(gob_ADSIHandler.GStr_Domain)))

@@ -700,7 +700,7 @@ L1:
     ''' Writes one line: date (month-day-year, two-digit month and day), time (hh:mm:ss), three
     ''' spaces, then Module-Function, host, error number and message separated by tabs.
     ''' </summary>
-    Public Sub WriteToLogFile(ByVal strLogFilePathName As String, ByVal lngErrorNumber As Integer, ByVal strErrorMessage As String, ByVal strModuleName As String, ByVal strFunctionName As String, ByVal strHostName As String)
+    Public Sub WriteToLogFile(ByVal strLogFilePathName As String, ByVal lngErrorNumber As Integer, ByVal strErrorMessage As String, ByVal strModuleName As String, ByVal strFunctionName As String, Optional ByVal strHostName As String = "")
 
         'ConstantPattern : {ModuleName}-{FunctionName}{Tab}{ComputerName}{Tab}{ErrorNumber}{Tab}{ErrorDescription}
 
@@ -717,7 +717,7 @@ L1:
 
             Dim AvailSpaces As Short
             AvailSpaces = REPORT_FIELD_LEN - Len(strModuleName & "-" & strFunctionName)
-            Print(FileNumber, Format(Month(Now), "0#") & "-" & Format(Day(Now), "0#") & "-" & Format(Year(Now), "####"))
+            Print(FileNumber, Format(Month(Now), "0#") & "-" & Format(DateAndTime.Day(Now), "0#") & "-" & Format(Year(Now), "####"))
             Print(FileNumber, " " & Format(Hour(Now), "0#") & ":" & Format(Minute(Now), "0#") & ":" & Format(Second(Now), "0#"))
             PrintLine(FileNumber, Space(3) & strModuleName & "-" & strFunctionName & vbTab & strHostName & vbTab & lngErrorNumber & vbTab & strErrorMessage)
         End If
@@ -1050,7 +1050,7 @@ L1:
             If BackEndDatabase = 0 Then
                 blnDatabaseOpen = OpenOLEDBConnection(oConnection, strDBFullPath)
             Else
-                blnDatabaseOpen = frmExporter.OpenSQLConnection(sqlConnectionportal, strDBFullPath)
+                blnDatabaseOpen = ReportExportForm.OpenSQLConnection(sqlConnectionportal, strDBFullPath)
             End If
 
             If blnDatabaseOpen Then
@@ -1082,7 +1082,7 @@ L1:
                 If BackEndDatabase = 0 Then
                     CloseOLEDBConnection(oConnection)
                 Else
-                    frmExporter.CloseSQLConnection(sqlConnectionportal, False)
+                    ReportExportForm.CloseSQLConnection(sqlConnectionportal, False)
                 End If
             End If
 
@@ -1497,7 +1497,7 @@ L0:
             If BackEndDatabase = 0 Then
                 blnDatabaseOpen = OpenOLEDBConnection(oConnection, strDBFullPath)
             Else
-                blnDatabaseOpen = frmExporter.OpenSQLConnection(sqlConnectionportal, strDBFullPath)
+                blnDatabaseOpen = ReportExportForm.OpenSQLConnection(sqlConnectionportal, strDBFullPath)
             End If
 
 
@@ -1545,7 +1545,7 @@ L0:
             If BackEndDatabase = 0 Then
                 CloseOLEDBConnection(oConnection)
             Else
-                frmExporter.CloseSQLConnection(sqlConnectionportal, False)
+                ReportExportForm.CloseSQLConnection(sqlConnectionportal, False)
             End If
 
             Exit Try

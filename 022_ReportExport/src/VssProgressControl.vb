@@ -1,19 +1,15 @@
-Namespace Global.SELLETOSchedule
+''' <summary>
+''' The runner's progress count: one step per report export or mail, up to Maximum.
+''' </summary>
+Public Class VssProgressControl
+    Public Property Maximum As Integer
+    Public Property Value As Integer
 
-    ''' <summary>
-    ''' The runner's progress count: one step per report export or mail, up to Maximum.
-    ''' </summary>
-    Public Class VssProgressControl
-        Public Property Maximum As Integer
-        Public Property Value As Integer
+    Public Sub Initialize()
+        Value = 0
+    End Sub
 
-        Public Sub Initialize()
-            Value = 0
-        End Sub
-
-        Public Sub Increment()
-            If Value < Maximum Then Value += 1
-        End Sub
-    End Class
-
-End Namespace
+    Public Sub Increment()
+        If Value < Maximum Then Value += 1
+    End Sub
+End Class

@@ -1,18 +1,30 @@
 Imports Hyper_V_Suite_Common
 Public Class Smoke2
     <Theory>
-    <InlineData("Summary", "Summary", "tblSummaryInfo")>
-    <InlineData("Summary", "Management", "tblManagementInfo")>
-    <InlineData("CurrentStatus", "Summary", "tblCurrentStatus")>
-    <InlineData("Memory", "Summary", "tblMemoryStatus")>
-    <InlineData("Networking", "Summary", "tblVMNetworkingStatus")>
-    <InlineData("Processor", "Summary", "tblProcessorInfo")>
-    <InlineData("HardDisk", "Summary", "tblHardDiskInfo")>
-    <InlineData("IntegrationServices", "Summary", "tblIntegerationServices")>
-    <InlineData("DVDDrive", "Summary", "tblVMDVDDriveInfo")>
-    <InlineData("Replication", "Summary", "tblReplicationInfo")>
-    <InlineData("Snapshots", "Summary", "tblSnapshotsInfo")>
-    <InlineData("VMSettings", "Summary", "")>
+    <InlineData("Summary", "Summary", "")>
+    <InlineData("Summary", "Management", "")>
+    <InlineData("CurrentStatus", "Summary", "")>
+    <InlineData("Memory", "Summary", "")>
+    <InlineData("Networking", "Summary", "")>
+    <InlineData("Networking", "Advanced Features", "")>
+    <InlineData("Processor", "Summary", "")>
+    <InlineData("Processor", "NUMA Topology", "")>
+    <InlineData("Processor", "Configuration", "")>
+    <InlineData("HardDisk", "Summary", "")>
+    <InlineData("HardDisk", "Permissions", "")>
+    <InlineData("IntegrationServices", "Summary", "")>
+    <InlineData("DVDDrive", "Summary", "")>
+    <InlineData("Replication", "Summary", "")>
+    <InlineData("Snapshots", "Summary", "")>
+    <InlineData("Snapshots", "Memory", "")>
+    <InlineData("Snapshots", "Network", "")>
+    <InlineData("Snapshots", "Replication", "")>
+    <InlineData("Snapshots", "Processor", "")>
+    <InlineData("Snapshots", "Integration Services", "")>
+    <InlineData("Snapshots", "Management Actions", "")>
+    <InlineData("Snapshots", "Permissions", "")>
+    <InlineData("Snapshots", "Show All", "")>
+    <InlineData("VMSettings", "VMSettings", "")>
     Public Sub Collect(res As String, tab As String, table As String)
         Using f As New ReportFolder()
             Dim h = f.Handler
@@ -37,10 +49,7 @@ Public Class Smoke2
             Dim st As String = "", gen As String = ""
             Dim r = m.Collect(st, True, 0, , , gen)
             Console.WriteLine("ret=" & r & " status=" & st & " gen=" & gen)
-            Console.WriteLine(f.Log)
-            Console.WriteLine("custom=" & GetCustom(h))
-            Console.WriteLine("filter=" & GetFilter(h))
-            Dim q As String = m.Query
+                        Dim q As String = m.Query
             Console.WriteLine(q)
             Try
                 For Each row In f.Rows(h.DbName(res), q)
@@ -49,7 +58,7 @@ Public Class Smoke2
             Catch ex As Exception
                 Console.WriteLine("QUERY FAIL " & ex.Message)
             End Try
-            Console.WriteLine(f.Log)
+            Console.WriteLine(String.Join(vbLf, f.Log.Split(ChrW(10)).Where(Function(l) l.Contains(vbTab) AndAlso Not l.Contains("HyperVInfo.src"))))
         End Using
     End Sub
 End Class
