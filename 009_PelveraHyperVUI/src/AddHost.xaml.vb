@@ -792,10 +792,10 @@ Partial Public Class AddHost
 
             If blnIsConnectAsProviderCredentialForNewHost Then
                 blnCurrentIsLocalUser = True
-                If ISEmpty(NewCluster.frmClusterQuickSetting.efs.Name) Then
+                If ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     strCurrentUserName = Environment.UserDomainName & "\" & Environment.UserName
                 Else
-                    strCurrentUserName = NewCluster.frmClusterQuickSetting.efs.Name
+                    strCurrentUserName = My.Settings.CC_CurrentUser.Name
                 End If
             Else
                 blnCurrentIsLocalUser = False
@@ -1554,31 +1554,31 @@ Partial Public Class AddHost
             Next
 
             If cboUserName.Items.Count > 0 Then
-                If ISEmpty(NewCluster.frmClusterQuickSetting.efs.Name) Then
+                If ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     intIndex = cboUserName.Items.IndexOf(Environment.UserDomainName & "\" & Environment.UserName)
                 Else
-                    intIndex = cboUserName.Items.IndexOf(NewCluster.frmClusterQuickSetting.efs.Name)
+                    intIndex = cboUserName.Items.IndexOf(My.Settings.CC_CurrentUser.Name)
                 End If
 
                 If intIndex = -1 Then
-                    If ISEmpty(NewCluster.frmClusterQuickSetting.efs.Name) Then
+                    If ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                         cboUserName.Items.Add(Environment.UserDomainName & "\" & Environment.UserName)
                     Else
-                        cboUserName.Items.Add(NewCluster.frmClusterQuickSetting.efs.Name)
+                        cboUserName.Items.Add(My.Settings.CC_CurrentUser.Name)
                     End If
                 End If
-            ElseIf ISEmpty(NewCluster.frmClusterQuickSetting.efs.Name) Then
+            ElseIf ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                 cboUserName.Items.Add(Environment.UserDomainName & "\" & Environment.UserName)
             Else
-                cboUserName.Items.Add(NewCluster.frmClusterQuickSetting.efs.Name)
+                cboUserName.Items.Add(My.Settings.CC_CurrentUser.Name)
             End If
 
             If cboUserName.Items.Count > 0 Then
                 intSelectedIndex = 0
-                If ISEmpty(NewCluster.frmClusterQuickSetting.efs.Name) Then
+                If ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     intSelectedIndex = cboUserName.Items.IndexOf(Environment.UserDomainName & "\" & Environment.UserName)
                 Else
-                    intSelectedIndex = cboUserName.Items.IndexOf(NewCluster.frmClusterQuickSetting.efs.Name)
+                    intSelectedIndex = cboUserName.Items.IndexOf(My.Settings.CC_CurrentUser.Name)
                 End If
                 ' Setting the index raises SelectionChanged, which loads the stored password
                 ' for the selected account.

@@ -242,34 +242,34 @@ Partial Public Class DataCollector
                 m_objCollectorSummary.TextBox1.Text = m_objCollectorSummary.TextBox1.Text & " every "
                 ' An interval of 1 prints the singular "day". Any other value prints the number
                 ' followed by "days".
-                If m_objDataCollectorSettings.nudDayInterval.Text = 1 Then
+                If m_objDataCollectorSettings.UDDay.Text = 1 Then
                     m_objCollectorSummary.TextBox1.Text = m_objCollectorSummary.TextBox1.Text & "day"
                 Else
-                    m_objCollectorSummary.TextBox1.Text = m_objCollectorSummary.TextBox1.Text & m_objDataCollectorSettings.nudDayInterval.Text & " days"
+                    m_objCollectorSummary.TextBox1.Text = m_objCollectorSummary.TextBox1.Text & m_objDataCollectorSettings.UDDay.Text & " days"
                 End If
             Case "Weekly"
                 Dim sDay As String = ""
 
-                If m_objDataCollectorSettings.chkMonInWeekInterval.IsChecked Then
-                    sDay = sDay & Microsoft.VisualBasic.Left(CStr(m_objDataCollectorSettings.chkMonInWeekInterval.Content), 3) & ", "
+                If m_objDataCollectorSettings.Monday.IsChecked Then
+                    sDay = sDay & Microsoft.VisualBasic.Left(CStr(m_objDataCollectorSettings.Monday.Content), 3) & ", "
                 End If
-                If m_objDataCollectorSettings.chkTueInWeekInterval.IsChecked Then
-                    sDay = sDay & Microsoft.VisualBasic.Left(CStr(m_objDataCollectorSettings.chkTueInWeekInterval.Content), 3) & ", "
+                If m_objDataCollectorSettings.Tuesday.IsChecked Then
+                    sDay = sDay & Microsoft.VisualBasic.Left(CStr(m_objDataCollectorSettings.Tuesday.Content), 3) & ", "
                 End If
-                If m_objDataCollectorSettings.chkWedInWeekInterval.IsChecked Then
-                    sDay = sDay & Microsoft.VisualBasic.Left(CStr(m_objDataCollectorSettings.chkWedInWeekInterval.Content), 3) & ", "
+                If m_objDataCollectorSettings.Wednesday.IsChecked Then
+                    sDay = sDay & Microsoft.VisualBasic.Left(CStr(m_objDataCollectorSettings.Wednesday.Content), 3) & ", "
                 End If
-                If m_objDataCollectorSettings.chkThuInWeekInterval.IsChecked Then
-                    sDay = sDay & Microsoft.VisualBasic.Left(CStr(m_objDataCollectorSettings.chkThuInWeekInterval.Content), 3) & ", "
+                If m_objDataCollectorSettings.Thursday.IsChecked Then
+                    sDay = sDay & Microsoft.VisualBasic.Left(CStr(m_objDataCollectorSettings.Thursday.Content), 3) & ", "
                 End If
-                If m_objDataCollectorSettings.chkFriInWeekInterval.IsChecked Then
-                    sDay = sDay & Microsoft.VisualBasic.Left(CStr(m_objDataCollectorSettings.chkFriInWeekInterval.Content), 3) & ", "
+                If m_objDataCollectorSettings.Friday.IsChecked Then
+                    sDay = sDay & Microsoft.VisualBasic.Left(CStr(m_objDataCollectorSettings.Friday.Content), 3) & ", "
                 End If
-                If m_objDataCollectorSettings.chkSatInWeekInterval.IsChecked Then
-                    sDay = sDay & Microsoft.VisualBasic.Left(CStr(m_objDataCollectorSettings.chkSatInWeekInterval.Content), 3) & ", "
+                If m_objDataCollectorSettings.Saturday.IsChecked Then
+                    sDay = sDay & Microsoft.VisualBasic.Left(CStr(m_objDataCollectorSettings.Saturday.Content), 3) & ", "
                 End If
-                If m_objDataCollectorSettings.chkSunInWeekInterval.IsChecked Then
-                    sDay = sDay & Microsoft.VisualBasic.Left(CStr(m_objDataCollectorSettings.chkSunInWeekInterval.Content), 3) & ", "
+                If m_objDataCollectorSettings.Sunday.IsChecked Then
+                    sDay = sDay & Microsoft.VisualBasic.Left(CStr(m_objDataCollectorSettings.Sunday.Content), 3) & ", "
                 End If
 
                 ' If no weekday is checked, nothing is appended for the weekly part. Otherwise the
@@ -277,20 +277,20 @@ Partial Public Class DataCollector
                 If sDay <> "" Then
                     sDay = Microsoft.VisualBasic.Left(sDay, Len(sDay) - 2)
                     m_objCollectorSummary.TextBox1.Text = m_objCollectorSummary.TextBox1.Text & " every " & sDay & " of every "
-                    If m_objDataCollectorSettings.nudWeekInterval.Text = 1 Then
+                    If m_objDataCollectorSettings.UDWeek.Text = 1 Then
                         m_objCollectorSummary.TextBox1.Text = m_objCollectorSummary.TextBox1.Text & "week"
                     Else
-                        m_objCollectorSummary.TextBox1.Text = m_objCollectorSummary.TextBox1.Text & m_objDataCollectorSettings.nudWeekInterval.Text & " weeks"
+                        m_objCollectorSummary.TextBox1.Text = m_objCollectorSummary.TextBox1.Text & m_objDataCollectorSettings.UDWeek.Text & " weeks"
                     End If
                 End If
             Case "Monthly"
                 m_objCollectorSummary.TextBox1.Text = m_objCollectorSummary.TextBox1.Text & " on "
-                If m_objDataCollectorSettings.rbtnDayMonInterval.IsChecked Then
-                    m_objCollectorSummary.TextBox1.Text = m_objCollectorSummary.TextBox1.Text & "day " & m_objDataCollectorSettings.nudDateInMonInterval.Text
+                If m_objDataCollectorSettings.optDay.IsChecked Then
+                    m_objCollectorSummary.TextBox1.Text = m_objCollectorSummary.TextBox1.Text & "day " & m_objDataCollectorSettings.UDMonthDay.Text
 
                 Else
-                    If m_objDataCollectorSettings.rbtnWeeknd.IsChecked = True Then
-                        m_objCollectorSummary.TextBox1.Text = m_objCollectorSummary.TextBox1.Text & "the " & LCase(m_objDataCollectorSettings.cmbWeekInMonInterval.Text) & " " & Microsoft.VisualBasic.Left(m_objDataCollectorSettings.cboWeekday.Text, 3)
+                    If m_objDataCollectorSettings.optThe.IsChecked = True Then
+                        m_objCollectorSummary.TextBox1.Text = m_objCollectorSummary.TextBox1.Text & "the " & LCase(m_objDataCollectorSettings.cboWeek.Text) & " " & Microsoft.VisualBasic.Left(m_objDataCollectorSettings.cboday.Text, 3)
                     End If
                 End If
                 strMonth = "every month"
@@ -317,7 +317,7 @@ Partial Public Class DataCollector
                 m_objCollectorSummary.TextBox1.Text = m_objCollectorSummary.TextBox1.Text & " of " & strMonth
 
             Case "Once"
-                m_objCollectorSummary.TextBox1.Text = m_objCollectorSummary.TextBox1.Text & " on " & CStr(m_objDataCollectorSettings.dtpStartDate.SelectedDate)
+                m_objCollectorSummary.TextBox1.Text = m_objCollectorSummary.TextBox1.Text & " on " & CStr(m_objDataCollectorSettings.DtpOnce.SelectedDate)
             Case "At System startup"
                 m_objCollectorSummary.TextBox1.Text = "Run at system startup"
             Case "At Logon"

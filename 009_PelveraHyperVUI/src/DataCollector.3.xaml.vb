@@ -122,7 +122,7 @@ Partial Public Class DataCollector
 
                 ' The schedule is loaded only while dyo has no selection, so coming back to page 2
                 ' keeps what the user already changed.
-                If VpgDataCollectorSettings.dyo.SelectedIndex = -1 Then
+                If VpgDataCollectorSettings.cboScheduleTask.SelectedIndex = -1 Then
                     VlobjSchedule = New ScheduleInfo
                     Select Case gTaskSettings.Mode
                         Case "Edit"
@@ -133,15 +133,15 @@ Partial Public Class DataCollector
                             ' The schedule store depends on the backend: the ScheduleMonitor.lst
                             ' file for XML, otherwise the MonitorSchedule SQL database. The three
                             ' trailing variables are read back below.
-                            FindScheduleInterval(IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndType.XML, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), gTaskSettings.TaskName, integer_inc, schedule_freq, override_schedule_present)
-                            VpgDataCollectorSettings.dyj.Value = integer_inc
-                            VpgDataCollectorSettings.dyk.SelectedItem = schedule_freq
+                            FindScheduleInterval(IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), gTaskSettings.TaskName, integer_inc, schedule_freq, override_schedule_present)
+                            VpgDataCollectorSettings.dtpNumericValue.Value = integer_inc
+                            VpgDataCollectorSettings.cboInterval.SelectedItem = schedule_freq
 
                             ' Any value other than "Y" or "N" leaves the checkbox as it was.
                             If override_schedule_present = "Y" Then
-                                VpgDataCollectorSettings.ISoP4Z.IsChecked = True
+                                VpgDataCollectorSettings.chkStartUp.IsChecked = True
                             ElseIf override_schedule_present = "N" Then
-                                VpgDataCollectorSettings.ISoP4Z.IsChecked = False
+                                VpgDataCollectorSettings.chkStartUp.IsChecked = False
                             End If
                             VpgDataCollectorSettings.objScheduleInfo = VlobjSchedule
                             Units = VpgDataCollectorSettings.Units
@@ -155,20 +155,20 @@ Partial Public Class DataCollector
                 VlobjSchedule = VpgDataCollectorSettings.objScheduleInfo
 
             ElseIf VnuPage = 3 Then
-                If ValidateLoginDetails(Trim(VpgDataCollectorSettings.dyi.Text), gTaskSettings.Mode) = False Then
+                If ValidateLoginDetails(Trim(VpgDataCollectorSettings.txtTaskName.Text), gTaskSettings.Mode) = False Then
                     VnuPage = VnuPage - 1
                     Exit Sub
                 End If
                 ' A name is rejected only when it holds a character invalid in a file name and
                 ' also has no period.
-                If (Not VpgDataCollectorSettings.dyi.Text.Trim().IndexOfAny(Path.GetInvalidFileNameChars()) = -1) And VpgDataCollectorSettings.dyi.Text.Trim().Contains(".") = False Then
+                If (Not VpgDataCollectorSettings.txtTaskName.Text.Trim().IndexOfAny(Path.GetInvalidFileNameChars()) = -1) And VpgDataCollectorSettings.txtTaskName.Text.Trim().Contains(".") = False Then
                     MessageBox.Show("Task name contains some special characters. Remove them and click Next to save the task", "ARKWE", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                     VnuPage = VnuPage - 1
                     Exit Sub
                 End If
                 Units = VpgDataCollectorSettings.Units
                 Intervals = VpgDataCollectorSettings.Intervals
-                VpgCollectorSummary.dxy.Content = Trim(VpgDataCollectorSettings.dyi.Text)
+                VpgCollectorSummary.dxy.Content = Trim(VpgDataCollectorSettings.txtTaskName.Text)
                 ConstructHistoricalSummaryDataGrid()
                 ConstructCollectorSummaryDataGrid()
                 Me.DCFreme.Navigate(VpgCollectorSummary)
@@ -259,67 +259,67 @@ Partial Public Class DataCollector
         Else
             m_blnIsTaskExists = True
             objScheduleInfo.m_blnIsReCreated = Not (m_blnIsTaskExists)
-            VpgDataCollectorSettings.dyi.Text = objScheduleInfo.m_strTaskName
+            VpgDataCollectorSettings.txtTaskName.Text = objScheduleInfo.m_strTaskName
             If m_blnIsTaskExists = True Then
                 ' Schedule types below 3 map straight to the dyo index, higher ones shift down by
                 ' one: type 2 gives index 2, type 4 gives index 3.
-                VpgDataCollectorSettings.dyo.SelectedIndex = IIf(objScheduleInfo.m_lScheduleType < 3, objScheduleInfo.m_lScheduleType, objScheduleInfo.m_lScheduleType - 1)
+                VpgDataCollectorSettings.cboScheduleTask.SelectedIndex = IIf(objScheduleInfo.m_lScheduleType < 3, objScheduleInfo.m_lScheduleType, objScheduleInfo.m_lScheduleType - 1)
 
-                Select Case VpgDataCollectorSettings.dyo.Text
+                Select Case VpgDataCollectorSettings.cboScheduleTask.Text
                     Case "Daily"
-                        VpgDataCollectorSettings.B6ijd.Text = objScheduleInfo.m_varvnInterval
+                        VpgDataCollectorSettings.UDDay.Text = objScheduleInfo.m_varvnInterval
                     Case "Weekly"
-                        VpgDataCollectorSettings.dyr.Text = objScheduleInfo.m_varvnInterval
+                        VpgDataCollectorSettings.UDWeek.Text = objScheduleInfo.m_varvnInterval
                         ' A weekday box is checked when its caption, with "&" access-key markers
                         ' removed and uppercased, appears in m_varvmsMax; a caption "&Mon" is
                         ' matched as "MON".
-                        VpgDataCollectorSettings.gF03wZ.IsChecked = IIf(InStr(objScheduleInfo.m_varvmsMax, UCase(Replace(VpgDataCollectorSettings.gF03wZ.Content, "&", ""))) > 0, True, False)
+                        VpgDataCollectorSettings.Sunday.IsChecked = IIf(InStr(objScheduleInfo.m_varvmsMax, UCase(Replace(VpgDataCollectorSettings.Sunday.Content, "&", ""))) > 0, True, False)
 
-                        VpgDataCollectorSettings.hc8ywZ.IsChecked = IIf(InStr(objScheduleInfo.m_varvmsMax, UCase(Replace(VpgDataCollectorSettings.hc8ywZ.Content, "&", ""))) > 0, True, False)
+                        VpgDataCollectorSettings.Monday.IsChecked = IIf(InStr(objScheduleInfo.m_varvmsMax, UCase(Replace(VpgDataCollectorSettings.Monday.Content, "&", ""))) > 0, True, False)
 
-                        VpgDataCollectorSettings.dys.IsChecked = IIf(InStr(objScheduleInfo.m_varvmsMax, UCase(Replace(VpgDataCollectorSettings.dys.Content, "&", ""))) > 0, True, False)
+                        VpgDataCollectorSettings.Tuesday.IsChecked = IIf(InStr(objScheduleInfo.m_varvmsMax, UCase(Replace(VpgDataCollectorSettings.Tuesday.Content, "&", ""))) > 0, True, False)
 
-                        VpgDataCollectorSettings.dyt.IsChecked = IIf(InStr(objScheduleInfo.m_varvmsMax, UCase(Replace(VpgDataCollectorSettings.dyt.Content, "&", ""))) > 0, True, False)
+                        VpgDataCollectorSettings.Wednesday.IsChecked = IIf(InStr(objScheduleInfo.m_varvmsMax, UCase(Replace(VpgDataCollectorSettings.Wednesday.Content, "&", ""))) > 0, True, False)
 
-                        VpgDataCollectorSettings.CIa5T.IsChecked = IIf(InStr(objScheduleInfo.m_varvmsMax, UCase(Replace(VpgDataCollectorSettings.CIa5T.Content, "&", ""))) > 0, True, False)
+                        VpgDataCollectorSettings.Thursday.IsChecked = IIf(InStr(objScheduleInfo.m_varvmsMax, UCase(Replace(VpgDataCollectorSettings.Thursday.Content, "&", ""))) > 0, True, False)
 
-                        VpgDataCollectorSettings.dyu.IsChecked = IIf(InStr(objScheduleInfo.m_varvmsMax, UCase(Replace(VpgDataCollectorSettings.dyu.Content, "&", ""))) > 0, True, False)
+                        VpgDataCollectorSettings.Friday.IsChecked = IIf(InStr(objScheduleInfo.m_varvmsMax, UCase(Replace(VpgDataCollectorSettings.Friday.Content, "&", ""))) > 0, True, False)
 
-                        VpgDataCollectorSettings.uIfnt.IsChecked = IIf(InStr(objScheduleInfo.m_varvmsMax, UCase(Replace(VpgDataCollectorSettings.uIfnt.Content, "&", ""))) > 0, True, False)
+                        VpgDataCollectorSettings.Saturday.IsChecked = IIf(InStr(objScheduleInfo.m_varvmsMax, UCase(Replace(VpgDataCollectorSettings.Saturday.Content, "&", ""))) > 0, True, False)
 
                     Case "Monthly"
                         ' Type 2 selects the day-of-month form through dyx and dyy; any other type
                         ' selects the week-and-weekday form through dzb and dzc.
                         If objScheduleInfo.m_lScheduleType = 2 Then
-                            VpgDataCollectorSettings.dyx.IsChecked = True
-                            VpgDataCollectorSettings.dzc.IsEnabled = False
-                            VpgDataCollectorSettings.dzb.IsEnabled = False
+                            VpgDataCollectorSettings.optDay.IsChecked = True
+                            VpgDataCollectorSettings.cboday.IsEnabled = False
+                            VpgDataCollectorSettings.cboWeek.IsEnabled = False
 
-                            VpgDataCollectorSettings.dyy.IsEnabled = True
-                            VpgDataCollectorSettings.dyy.Text = objScheduleInfo.m_varvnInterval
+                            VpgDataCollectorSettings.UDMonthDay.IsEnabled = True
+                            VpgDataCollectorSettings.UDMonthDay.Text = objScheduleInfo.m_varvnInterval
 
                         Else
-                            VpgDataCollectorSettings.dza.IsChecked = True
-                            VpgDataCollectorSettings.dyy.IsEnabled = False
-                            VpgDataCollectorSettings.dzc.IsEnabled = True
-                            VpgDataCollectorSettings.dzb.IsEnabled = True
-                            VpgDataCollectorSettings.dzb.SelectedIndex = objScheduleInfo.m_lRunWeek
-                            VpgDataCollectorSettings.dzc.SelectedIndex = objScheduleInfo.m_lWeekDays
+                            VpgDataCollectorSettings.optThe.IsChecked = True
+                            VpgDataCollectorSettings.UDMonthDay.IsEnabled = False
+                            VpgDataCollectorSettings.cboday.IsEnabled = True
+                            VpgDataCollectorSettings.cboWeek.IsEnabled = True
+                            VpgDataCollectorSettings.cboWeek.SelectedIndex = objScheduleInfo.m_lRunWeek
+                            VpgDataCollectorSettings.cboday.SelectedIndex = objScheduleInfo.m_lWeekDays
                         End If
                     Case "Once"
-                        VpgDataCollectorSettings.flb9MZ.SelectedDate = objScheduleInfo.m_strStartDate
+                        VpgDataCollectorSettings.DtpOnce.SelectedDate = objScheduleInfo.m_strStartDate
 
                     ' Startup and logon schedules have no extra fields to fill.
                     Case "At System startup"
                     Case "At Logon"
                     Case "When idle"
-                        VpgDataCollectorSettings.Bki0lZ.Text = objScheduleInfo.m_varvnInterval
+                        VpgDataCollectorSettings.UDMin.Text = objScheduleInfo.m_varvnInterval
                 End Select
-                Select Case VpgDataCollectorSettings.dyo.SelectedIndex
+                Select Case VpgDataCollectorSettings.cboScheduleTask.SelectedIndex
                     Case 0, 1, 2, 3
                         ' Only the first four schedule indexes carry a start date and time; they
                         ' are joined as "#date time#".
-                        VpgDataCollectorSettings.T0rKR.Value = "#" & objScheduleInfo.m_strStartDate & " " & objScheduleInfo.m_strStartTime & "#"
+                        VpgDataCollectorSettings.dtpStartTime.Value = "#" & objScheduleInfo.m_strStartDate & " " & objScheduleInfo.m_strStartTime & "#"
                 End Select
             End If
         End If

@@ -104,7 +104,7 @@ ErrorHandler:
         PgDataCollectorSettingsinsta.dtpStartTime.Value = objSchedule.m_strStartTime
         PgDataCollectorSettingsinsta.cboMonth.SelectedIndex = 0
         PgDataCollectorSettingsinsta.cboDay.SelectedIndex = 0
-        PgDataCollectorSettingsinsta.udDay.Value = 5
+        PgDataCollectorSettingsinsta.udDay.SelectedItem = "5"
         PgDataCollectorSettingsinsta.clbMonthsForSchedule.Text = CStr(1)
         PgDataCollectorSettingsinsta.cboPickWeekDay.Text = CStr(1)
         PgDataCollectorSettingsinsta.chkWeekdays.IsChecked = True

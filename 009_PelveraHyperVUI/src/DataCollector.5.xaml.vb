@@ -69,44 +69,44 @@ Partial Public Class DataCollector
             Select Case uptExportSettings.cmbFrequency.Text
                 Case "Daily"
                     ost.ScheduleRunType = ScheduleTaskRunType.Daily
-                    ost.DaysInterval = Integer.Parse(uptExportSettings.Recurdays.Text.ToString)
+                    ost.DaysInterval = Integer.Parse(uptExportSettings.UDDay.Text.ToString)
 
 
                 Case "Weekly"
                     ost.ScheduleRunType = ScheduleTaskRunType.Weekly
-                    ost.WeeksInterval = Integer.Parse(uptExportSettings.RecurWeek.Text.ToString)
+                    ost.WeeksInterval = Integer.Parse(uptExportSettings.UDWeek.Text.ToString)
 
                     ' Joins the ticked days with " | " and no leading separator. Sunday and
                     ' Wednesday give "SUNDAY | WEDNESDAY". With no day ticked the string is empty.
                     strWeek = String.Empty
-                    strWeek = If(uptExportSettings.chkSun.IsChecked, "Sunday", "")
-                    strWeek = strWeek & If(uptExportSettings.chkmon.IsChecked, If(strWeek = String.Empty, "", " | ") & "Monday", "")
-                    strWeek = strWeek & If(uptExportSettings.chktue.IsChecked, If(strWeek = String.Empty, "", " | ") & "Tuesday", "")
-                    strWeek = strWeek & If(uptExportSettings.chkwed.IsChecked, If(strWeek = String.Empty, "", " | ") & "Wednesday", "")
-                    strWeek = strWeek & If(uptExportSettings.chtthur.IsChecked, If(strWeek = String.Empty, "", " | ") & "Thursday", "")
-                    strWeek = strWeek & If(uptExportSettings.chkfri.IsChecked, If(strWeek = String.Empty, "", " | ") & "Friday", "")
-                    strWeek = strWeek & If(uptExportSettings.chksat.IsChecked, If(strWeek = String.Empty, "", " | ") & "Saturday", "")
+                    strWeek = If(uptExportSettings.Sunday.IsChecked, "Sunday", "")
+                    strWeek = strWeek & If(uptExportSettings.Monday.IsChecked, If(strWeek = String.Empty, "", " | ") & "Monday", "")
+                    strWeek = strWeek & If(uptExportSettings.Tuesday.IsChecked, If(strWeek = String.Empty, "", " | ") & "Tuesday", "")
+                    strWeek = strWeek & If(uptExportSettings.Wednesday.IsChecked, If(strWeek = String.Empty, "", " | ") & "Wednesday", "")
+                    strWeek = strWeek & If(uptExportSettings.Thursday.IsChecked, If(strWeek = String.Empty, "", " | ") & "Thursday", "")
+                    strWeek = strWeek & If(uptExportSettings.Friday.IsChecked, If(strWeek = String.Empty, "", " | ") & "Friday", "")
+                    strWeek = strWeek & If(uptExportSettings.Saturday.IsChecked, If(strWeek = String.Empty, "", " | ") & "Saturday", "")
 
                     ost.SelectedWeekDays = strWeek.ToUpper
                 Case "Monthly"
-                    If uptExportSettings.rboMonth.IsChecked Then
+                    If uptExportSettings.optDay.IsChecked Then
                         ost.ScheduleRunType = ScheduleTaskRunType.MonthlyByDate
-                        ost.DayOfMonth = Integer.Parse(uptExportSettings.cmbMonthdates.Text.ToString)
+                        ost.DayOfMonth = Integer.Parse(uptExportSettings.UDMonthDay.Text.ToString)
                     Else
                         ost.ScheduleRunType = ScheduleTaskRunType.MonthlyByWeekDay
 
                         ' The combo positions are stored as the values, so the item order of both
                         ' combos defines what WeekPart and WeekDays mean. With no selection the
                         ' value is -1.
-                        ost.WeekPart = uptExportSettings.cmbMonthlyWeek.SelectedIndex
-                        ost.WeekDays = uptExportSettings.cmbMonthlyday.SelectedIndex
+                        ost.WeekPart = uptExportSettings.cboWeek.SelectedIndex
+                        ost.WeekDays = uptExportSettings.cboday.SelectedIndex
                     End If
                     ost.SelectedMonths = m_ScheduleInfo.m_varMonthsSel
                 Case "Once"
                     ost.ScheduleRunType = ScheduleTaskRunType.OneTime
                     ' A later step overwrites this start date when m_lScheduleType is 0 to 4.
-                    ost.StartDate = uptExportSettings.dpEnterStart.SelectedDate
-                    ost.StartTime = uptExportSettings.UpDownStartTime.Value.ToString("HH:mm")
+                    ost.StartDate = uptExportSettings.DtpOnce.SelectedDate
+                    ost.StartTime = uptExportSettings.dtpStartTime.Value.ToString("HH:mm")
 
                 Case "At System startup"
                     ost.ScheduleRunType = ScheduleTaskRunType.WhenSystemStarts
@@ -114,7 +114,7 @@ Partial Public Class DataCollector
                     ost.ScheduleRunType = ScheduleTaskRunType.WhenUserLogs
                 Case "When idle"
                     ost.ScheduleRunType = ScheduleTaskRunType.WhenMachineIdle
-                    ost.IdleInterval = Integer.Parse(uptExportSettings.updwnmint.Text.ToString)
+                    ost.IdleInterval = Integer.Parse(uptExportSettings.UDMin.Text.ToString)
 
             End Select
 
@@ -122,9 +122,9 @@ Partial Public Class DataCollector
             ' frequencies get a start time. Other positions keep any time already set.
             Select Case uptExportSettings.cmbFrequency.SelectedIndex
                 Case 0 To 2
-                    ost.StartTime = uptExportSettings.UpDownStartTime.Value.ToString("HH:mm")
+                    ost.StartTime = uptExportSettings.dtpStartTime.Value.ToString("HH:mm")
                 Case 3
-                    ost.StartTime = uptExportSettings.UpDownStartTime.Value.ToString("HH:mm")
+                    ost.StartTime = uptExportSettings.dtpStartTime.Value.ToString("HH:mm")
             End Select
 
             'Start and end date and repeat interval for all schedule types

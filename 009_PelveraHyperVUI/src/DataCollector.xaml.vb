@@ -393,8 +393,8 @@ Partial Public Class DataCollector
                 Case "Daily"
                     ' Integer.Parse throws on empty or non-numeric text. The Catch below then logs
                     ' the error and the evaluator is not started.
-                    lngmnt = Integer.Parse(PgDataCollectorSettings.txtdaily.Text.ToString())
-                    dtObj = PgDataCollectorSettings.dtpDailyTime.Value
+                    lngmnt = Integer.Parse(PgDataCollectorSettings.UDDay.Text.ToString())
+                    dtObj = PgDataCollectorSettings.dtpStartTime.Value
                     ' "HH:mm" gives a 24-hour time, so 2:05 PM becomes "14:05". Every schedule
                     ' type takes its time from dtpDailyTime.
                     strstarttime = dtObj.ToString("HH:mm")
@@ -414,18 +414,18 @@ Partial Public Class DataCollector
 
                     mGlob.CheckandCreateTaskSettingForDaily(Hyper_V_Suite_Common.mGlob.CurrentPath("TempMonitorSchedule.XML", True), Trim(PgDataCollectorSettings.txtTaskName.Text.Trim()), strTaskInterval, lngmnt, strstartdate, strenddate, strstarttime, blnRepeatStatus, intRepeatInt, intRepeatdur, strTaskMode)
                 Case "Weekly"
-                    lngmnt = Integer.Parse(PgDataCollectorSettings.txtweekly.Text.ToString())
+                    lngmnt = Integer.Parse(PgDataCollectorSettings.UDWeek.Text.ToString())
                     Dim strday As String = String.Empty
                     ' Checked days are joined with " | ", so Monday and Friday give "Monday |
                     ' Friday". With no day checked, the string is empty.
-                    strday = If(PgDataCollectorSettings.chkSunday.IsChecked, "Sunday", "")
-                    strday &= If(PgDataCollectorSettings.chkMonday.IsChecked, If(strday = String.Empty, "", " | ") & "Monday", "")
-                    strday &= If(PgDataCollectorSettings.chkTuesday.IsChecked, If(strday = String.Empty, "", " | ") & "Tuesday", "")
-                    strday &= If(PgDataCollectorSettings.chkWednesday.IsChecked, If(strday = String.Empty, "", " | ") & "Wednesday", "")
-                    strday &= If(PgDataCollectorSettings.chkThursday.IsChecked, If(strday = String.Empty, "", " | ") & "Thursday", "")
-                    strday &= If(PgDataCollectorSettings.chkFriday.IsChecked, If(strday = String.Empty, "", " | ") & "Friday", "")
-                    strday &= If(PgDataCollectorSettings.chkSaturday.IsChecked, If(strday = String.Empty, "", " | ") & "Saturday", "")
-                    dtObj = PgDataCollectorSettings.dtpDailyTime.Value
+                    strday = If(PgDataCollectorSettings.Sunday.IsChecked, "Sunday", "")
+                    strday &= If(PgDataCollectorSettings.Monday.IsChecked, If(strday = String.Empty, "", " | ") & "Monday", "")
+                    strday &= If(PgDataCollectorSettings.Tuesday.IsChecked, If(strday = String.Empty, "", " | ") & "Tuesday", "")
+                    strday &= If(PgDataCollectorSettings.Wednesday.IsChecked, If(strday = String.Empty, "", " | ") & "Wednesday", "")
+                    strday &= If(PgDataCollectorSettings.Thursday.IsChecked, If(strday = String.Empty, "", " | ") & "Thursday", "")
+                    strday &= If(PgDataCollectorSettings.Friday.IsChecked, If(strday = String.Empty, "", " | ") & "Friday", "")
+                    strday &= If(PgDataCollectorSettings.Saturday.IsChecked, If(strday = String.Empty, "", " | ") & "Saturday", "")
+                    dtObj = PgDataCollectorSettings.dtpStartTime.Value
                     strstarttime = dtObj.ToString("HH:mm")
                     strstartdate = objScheduleInfo.m_strStartDate
                     If objScheduleInfo.m_blnEndDate Then
@@ -442,17 +442,17 @@ Partial Public Class DataCollector
                 Case "Monthly"
                     ' Only one monthly mode is filled. The fields of the other mode stay False and
                     ' 0.
-                    If PgDataCollectorSettings.rdtnmonth.IsChecked Then
+                    If PgDataCollectorSettings.optDay.IsChecked Then
                         blnMonthly = True
-                        MonthlyNum = Integer.Parse(PgDataCollectorSettings.txtmonthofFirstCheckbox.Text.ToString())
+                        MonthlyNum = Integer.Parse(PgDataCollectorSettings.UDMonthDay.Text.ToString())
                     Else
                         ' SelectedIndex is -1 when nothing is selected, and that value is passed
                         ' on unchanged.
-                        MonthlyDayInt = PgDataCollectorSettings.cbDayofMonth.SelectedIndex
-                        MonthlyDayText = PgDataCollectorSettings.cbDayofWeektextperiodwise.SelectedIndex
+                        MonthlyDayInt = PgDataCollectorSettings.cboWeek.SelectedIndex
+                        MonthlyDayText = PgDataCollectorSettings.cboday.SelectedIndex
                     End If
                     Dim strMonths As String = objScheduleInfo.m_varMonthsSel
-                    dtObj = PgDataCollectorSettings.dtpDailyTime.Value
+                    dtObj = PgDataCollectorSettings.dtpStartTime.Value
                     strstarttime = dtObj.ToString("HH:mm")
                     strstartdate = objScheduleInfo.m_strStartDate
                     If objScheduleInfo.m_blnEndDate Then
@@ -469,8 +469,8 @@ Partial Public Class DataCollector
                 Case "Once"
                     ' A one-time run takes its date from the picker, not from objScheduleInfo's
                     ' start date.
-                    Dim strDate As String = PgDataCollectorSettings.dtpRunOnce.SelectedDate
-                    dtObj = PgDataCollectorSettings.dtpDailyTime.Value
+                    Dim strDate As String = PgDataCollectorSettings.DtpOnce.SelectedDate
+                    dtObj = PgDataCollectorSettings.dtpStartTime.Value
                     strstarttime = dtObj.ToString("HH:mm")
                     If objScheduleInfo.m_blnEndDate Then
                         strenddate = objScheduleInfo.m_strEndDate
@@ -488,7 +488,7 @@ Partial Public Class DataCollector
                 Case "At Logon"
                     mGlob.CheckandCreateTaskSettingForAtlogon(Hyper_V_Suite_Common.mGlob.CurrentPath("TempMonitorSchedule.XML", True), Trim(PgDataCollectorSettings.txtTaskName.Text.Trim()), strTaskInterval, strTaskMode)
                 Case "When idle"
-                    Dim Idleint As Integer = Integer.Parse(PgDataCollectorSettings.txtidlewaitfor.Text.ToString())
+                    Dim Idleint As Integer = Integer.Parse(PgDataCollectorSettings.UDMin.Text.ToString())
                     mGlob.CheckandCreateTaskSettingForIdle(Hyper_V_Suite_Common.mGlob.CurrentPath("TempMonitorSchedule.XML", True), Trim(PgDataCollectorSettings.txtTaskName.Text.Trim()), strTaskInterval, Idleint, strTaskMode)
             End Select
             Dim objProcess As New Process

@@ -28,11 +28,11 @@ Partial Public Class PgHostSelection
     Private dicCollectedInfo As Dictionary(Of String, String)
 
     Private Sub QueryRefreshDomains()
-        RefreshDomains()
+        RefreshDomain()
     End Sub
 
     Private Sub QueryLoadHosts()
-        LoadHosts()
+        LoadServers()
     End Sub
 
     Private Sub mtdPassValueToPopup()
@@ -43,10 +43,10 @@ Partial Public Class PgHostSelection
 
 
     Private Sub QueryPopulateADDomain()
-        PopulateADDomains(nodeDomain, SelectedDomain)
+        HostEnumerationInBrowser(nodeDomain, SelectedDomain)
     End Sub
     Private Sub QueryPopulateADHosts()
-        PopulateADHosts(nodeDomain, SelectedDomain)
+        HostEnumerationInActiveDirectory(nodeDomain, SelectedDomain)
     End Sub
     Private Sub DisplayADHosts()
         ' IsLocalBinding is passed as the blnDomain flag that AddNodesForAD receives.
@@ -54,7 +54,7 @@ Partial Public Class PgHostSelection
     End Sub
 
     Private Sub QueryGetClusterHostList()
-        GetClusterHostList(dicCollectedInfo)
+        LoadComboData(dicCollectedInfo)
 
         btnRefreshHost.IsEnabled = True
         textHost.Clear()
@@ -92,7 +92,7 @@ Partial Public Class PgHostSelection
 
     Private Sub QueryDisplayHosts(ByVal listHosts As List(Of String), ByVal dictHostDetails As Dictionary(Of String, Boolean))
 
-        PopulateClusterHosts(listHosts, dictHostDetails)
+        FillTreeViewNodes(listHosts, dictHostDetails)
         ' Export and refresh are re-enabled only after the host list is populated.
         btnExportResources.IsEnabled = True
         btnRefreshClusterHost.IsEnabled = True
@@ -135,11 +135,11 @@ Partial Public Class PgHostSelection
     End Sub
 
     Private Sub QueryPopulateADDomainNode(ByVal tvItem As TreeViewItem, ByVal DomainName As String)
-        PopulateADDomains(tvItem, DomainName)
+        HostEnumerationInBrowser(tvItem, DomainName)
     End Sub
 
     Private Sub QueryPopulateADHostsNode(ByVal tvItem As TreeViewItem, ByVal DomainName As String)
-        PopulateADHosts(tvItem, DomainName)
+        HostEnumerationInActiveDirectory(tvItem, DomainName)
     End Sub
 
 
@@ -309,7 +309,7 @@ Partial Public Class PgHostSelection
 
     Private Sub DisplayBrowsedHosts(ByVal listHosts As List(Of String), ByVal dictHostDetails As Dictionary(Of String, Boolean))
         stkPanelADLegend.Visibility = Visibility.Collapsed
-        PopulateClusterHosts(listHosts, dictHostDetails)
+        FillTreeViewNodes(listHosts, dictHostDetails)
         grdHostList.Visibility = Visibility.Visible
         stkPanelHostLoading.Visibility = Visibility.Collapsed
     End Sub
@@ -328,7 +328,7 @@ Partial Public Class PgHostSelection
         ' The legend is shown only for Active Directory results. The browser-service path
         ' collapses it.
         stkPanelADLegend.Visibility = Visibility.Visible
-        PopulateClusterHosts(listHosts, dictHostDetails)
+        FillTreeViewNodes(listHosts, dictHostDetails)
         grdHostList.Visibility = Visibility.Visible
         stkPanelHostLoading.Visibility = Visibility.Collapsed
     End Sub

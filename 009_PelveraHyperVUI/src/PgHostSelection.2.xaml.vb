@@ -131,8 +131,8 @@ Partial Public Class PgHostSelection
 
                     objitem.Children.Add(menuIte)
                     objitem.Children.Add(btnDelete)
-                    AddHandler objitem.MouseEnter, AddressOf StackPanelAddDeleteButton_MouseEnter
-                    AddHandler objitem.MouseLeave, AddressOf StackPanelAddDeleteButton_MouseLeave
+                    AddHandler objitem.MouseEnter, AddressOf stp_Mouse_Enter
+                    AddHandler objitem.MouseLeave, AddressOf stp_Mouse_Leave
 
                     Dim itm As New ComboBoxItem
                     itm.Content = objitem
@@ -289,7 +289,7 @@ Partial Public Class PgHostSelection
             objStatusUpdater.StartProcess(Nothing, "LoadVMs", Nothing)
 
 
-            LoadVMs(SelectedHost, "", hostVMlist)
+            LoadHost(SelectedHost, "", hostVMlist)
             ' HostDomains was cleared above, so this Add cannot meet a duplicate key. The
             ' dictionary holds a single entry after each load.
             HostDomains.Add(SelectedHost, sender.Tag.ToString())

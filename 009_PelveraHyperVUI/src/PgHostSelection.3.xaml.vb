@@ -155,36 +155,36 @@ Partial Public Class PgHostSelection
             Next
 
             If (cboUserName.Items.Count > 0) Then
-                If hyper_v_suite_common.ISEmpty(Connection.CurrentProfile.Name) Then
+                If hyper_v_suite_common.ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     index = cboUserName.Items.IndexOf(Environment.UserDomainName + "\" + Environment.UserName)
                 Else
-                    index = cboUserName.Items.IndexOf(Connection.CurrentProfile.Name)
+                    index = cboUserName.Items.IndexOf(My.Settings.CC_CurrentUser.Name)
                 End If
 
 
                 ' The default entry is appended when missing, so the IndexOf below always finds
                 ' it.
                 If index = -1 Then
-                    If hyper_v_suite_common.ISEmpty(Connection.CurrentProfile.Name) Then
+                    If hyper_v_suite_common.ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                         cboUserName.Items.Add(Environment.UserDomainName + "\" + Environment.UserName)
                     Else
-                        cboUserName.Items.Add(Connection.CurrentProfile.Name)
+                        cboUserName.Items.Add(My.Settings.CC_CurrentUser.Name)
                     End If
 
                 End If
             Else
-                If hyper_v_suite_common.ISEmpty(Connection.CurrentProfile.Name) Then
+                If hyper_v_suite_common.ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     cboUserName.Items.Add(Environment.UserDomainName + "\" + Environment.UserName)
                 Else
-                    cboUserName.Items.Add(Connection.CurrentProfile.Name)
+                    cboUserName.Items.Add(My.Settings.CC_CurrentUser.Name)
                 End If
             End If
             If cboUserName.Items.Count > 0 Then
                 Dim selectedUserIndex As Integer = (0)
-                If hyper_v_suite_common.ISEmpty(Connection.CurrentProfile.Name) Then
+                If hyper_v_suite_common.ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     selectedUserIndex = cboUserName.Items.IndexOf(Environment.UserDomainName + "\" + Environment.UserName)
                 Else
-                    selectedUserIndex = cboUserName.Items.IndexOf(Connection.CurrentProfile.Name)
+                    selectedUserIndex = cboUserName.Items.IndexOf(My.Settings.CC_CurrentUser.Name)
                 End If
                 ' Setting SelectedIndex raises SelectionChanged, which fills the password box for
                 ' that user.
@@ -303,10 +303,10 @@ Partial Public Class PgHostSelection
             If m_blnIsCurrentUser Then
 
                 bIsCurrentUser = True
-                If hyper_v_suite_common.ISEmpty(Connection.CurrentProfile.Name) Then
+                If hyper_v_suite_common.ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     strUserName = Environment.UserDomainName & "\" & Environment.UserName
                 Else
-                    strUserName = Connection.CurrentProfile.Name
+                    strUserName = My.Settings.CC_CurrentUser.Name
                 End If
 
             Else
@@ -360,7 +360,7 @@ Partial Public Class PgHostSelection
 
                 ' The in-memory connection table is updated only when the XML file was written.
                 ' iPortNumber is always 0 here.
-                If Me.SaveConnectionDetails(Path.Combine(hyper_v_suite_common.CurrentPath("Settings", True), "ConnectionDetails.xml"), sDomainSelected, iPortNumber, bIsCurrentUser, strUserName, bIsSavCred, strConnectionStatus) Then
+                If Me.CheckandCreateCollectionSettings(Path.Combine(hyper_v_suite_common.CurrentPath("Settings", True), "ConnectionDetails.xml"), sDomainSelected, iPortNumber, bIsCurrentUser, strUserName, bIsSavCred, strConnectionStatus) Then
                     hyper_v_suite_common.ADConnectionManager.SaveInConnectionTable(Nothing, sDomainSelected, strAdditionalInfo, iPortNumber, bIsCurrentUser, strUserName, bIsSavCred, strConnectionStatus, strPassword, False, bIsSelected)
                 End If
 
@@ -496,7 +496,7 @@ Partial Public Class PgHostSelection
             ' because Clear runs only inside the count checks.
             If hyper_v_suite_common.ADConnectionManager.EnumerationMode = 0 Then
                 If lstDomains.Count <> 0 Then
-                    tvHostSelection.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf OnTreeNodeExpanded))
+                    tvHostSelection.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf tvwNewNodeToBeAdded_Expanded))
                     rootTreeNode.Items.Clear()
                     For Each domainName As String In lstDomains
                         Dim stkDomainPnl As StackPanel = New StackPanel()
@@ -527,7 +527,7 @@ Partial Public Class PgHostSelection
                 End If
             ElseIf hyper_v_suite_common.ADConnectionManager.EnumerationMode = 1 Then
                 If Not dctComputers.Count = 0 Then
-                    tvHostSelection.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf OnTreeNodeExpanded))
+                    tvHostSelection.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf tvwNewNodeToBeAdded_Expanded))
                     rootTreeNode.Items.Clear()
                     For Each domainName As KeyValuePair(Of String, Boolean) In dctComputers
                         Dim nodeChecked As Boolean = domainName.Value
@@ -537,8 +537,8 @@ Partial Public Class PgHostSelection
                         ' 0. Handlers match on Tag "HOST" and "Domain" exactly.
                         If nodeChecked Then
                             Dim hostCheckBox As CheckBox = New CheckBox()
-                            AddHandler hostCheckBox.Checked, New RoutedEventHandler(AddressOf OnCheckBoxChecked)
-                            AddHandler hostCheckBox.Unchecked, New RoutedEventHandler(AddressOf OnCheckBoxUnChecked)
+                            AddHandler hostCheckBox.Checked, New RoutedEventHandler(AddressOf Host_Checked)
+                            AddHandler hostCheckBox.Unchecked, New RoutedEventHandler(AddressOf Host_UnChecked)
                             hostCheckBox.Height = 15
                             hostCheckBox.Content = domainName.Key
                             hostCheckBox.Margin = New Thickness(5, 0, 0, 0)

@@ -46,7 +46,7 @@ Partial Public Class PgHostSelection
                     End If
                 Next
                 'Refreshing
-                PopulateSelectedVariable(CounterTable)
+                AddCounterToListViewFromDataTable(CounterTable)
             Else
                 ' With nothing selected, the first listed counter is taken, so a click without a
                 ' selection removes it. The Nothing check below covers the case where no item
@@ -69,7 +69,7 @@ Partial Public Class PgHostSelection
                             CounterTable.Rows.Remove(r)
                         Next
                     End If
-                    PopulateSelectedVariable(CounterTable)
+                    AddCounterToListViewFromDataTable(CounterTable)
                 End If
             End If
 
@@ -172,12 +172,12 @@ Partial Public Class PgHostSelection
                 ' Each value array must have at least four entries, and entry 3 must parse as
                 ' "True" or "False"; otherwise the exception is swallowed and the remaining
                 ' domains are skipped.
-                AddNewConnection(str2, str3(1).ToString(), str3(2).ToString(), Boolean.Parse(str3(3).ToString), True)
+                AddHostIntoConnectionTable(str2, str3(1).ToString(), str3(2).ToString(), Boolean.Parse(str3(3).ToString), True)
                 ' The connection file is written inside the loop, so connections added before a
                 ' failing entry are already saved.
                 WriteExistingConnection(System.IO.Path.Combine(CurrentPath("Settings", True), "ConnectionDetails.xml"))
             Next
-            LoadTree(StatusDict)
+            LoadComboData(StatusDict)
 
         Catch ex As Exception
         End Try
@@ -210,14 +210,14 @@ Partial Public Class PgHostSelection
             ' IS_HOST is tested first, and choosing a host does not clear IS_VM, so this order
             ' decides which branch runs.
             If IS_HOST Then
-                GetCounters(lstCounterCategory, SelectedHost)
+                AddCounterIntoListview(lstCounterCategory, SelectedHost)
             ElseIf IS_VM Then
 
                 ' The counters go to SelectedVM first, then to each VM chosen through Apply To.
-                AddCounterCategoryInHostForVM(lstCounterCategory, SelectedHost, SelectedVM)
+                AddVMCounterIntoListView(lstCounterCategory, SelectedHost, SelectedVM)
                 If lstSelectedVM.Count > 0 Then
                     For Each vms As String In lstSelectedVM
-                        AddCounterCategoryInHostForVM(lstCounterCategory, SelectedHost, vms)
+                        AddVMCounterIntoListView(lstCounterCategory, SelectedHost, vms)
                     Next
                 End If
             End If
@@ -239,19 +239,19 @@ Partial Public Class PgHostSelection
             ' cboVM has already been emptied by then.
             If selectedItem.Tag = "Host" Then
                 SelectedHost = selectedItem.Content
-                hostcounter.Header = "Host Counters"
-                GetMetricsforReport(SelectedHost)
+                grpCounter.Header = "Host Counters"
+                GetHostCounterFromDataTable(lstCounterCategory, SelectedHost)
                 IS_HOST = True
-                PopulateCounterCategory()
+                LoadCounters()
 
             ElseIf selectedItem.Tag = "VM" Then
                 WarningData.Visibility = System.Windows.Visibility.Visible
-                hostcounter.Header = "VM Counters"
+                grpCounter.Header = "VM Counters"
 
                 SelectedVM = selectedItem.Content
                 IS_VM = True
                 IS_HOST = False
-                PopulateCounterCategory()
+                LoadCounters()
 
             End If
 
@@ -271,7 +271,7 @@ Partial Public Class PgHostSelection
         Dim ProcessName As String = e.ProcessName
         Select Case ProcessName
             Case "LoadVMs"
-                Me.Dispatcher.Invoke(Sub() StatusProperty())
+                Me.Dispatcher.Invoke(Sub() mtdPassValueToPopup())
                 hostVMlist = LoadVMs(SelectedHost, Username, Password)
         End Select
     End Sub
@@ -359,7 +359,7 @@ Partial Public Class PgHostSelection
         Dim IsLocal As Boolean
         Try
 
-            Me.Dispatcher.BeginInvoke(New Action(Sub() StatusProperty()))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() mtdPassValueToPopup()))
             ADConnectionManager.GetBindingCredentials(SelectedDomain, StrUserName, StrPassword, IsLocal)
 
             ADConnectionManager.IsLocalBinding = IsLocalCredential
@@ -380,7 +380,7 @@ Partial Public Class PgHostSelection
         Dim IsLocal As Boolean
         Try
 
-            Me.Dispatcher.BeginInvoke(New Action(Sub() StatusProperty()))
+            Me.Dispatcher.BeginInvoke(New Action(Sub() mtdPassValueToPopup()))
             ADConnectionManager.GetBindingCredentials(SelectedDomain, StrUserName, StrPassword, IsLocal)
             ADConnectionManager.IsLocalBinding = IsLocalCredential
             If Not DomainList.ContainsKey(SelectedDomain) Then
@@ -485,7 +485,7 @@ Partial Public Class PgHostSelection
             If Not HasData(strSQL, IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseValues.HyperVMain, CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName)) Then
 
                 '***** generating the XML file containing hoststo fetch values from the database.
-                GetComputersInDomain(tmpDomainName, CurrentPath("HyperVMain.lst", True), strUserName, strPassword, IsLocal)
+                Utilities.GetComputersInDomain(tmpDomainName, CurrentPath("HyperVMain.lst", True), strUserName, strPassword, IsLocal)
             End If
 
 
@@ -504,7 +504,7 @@ Partial Public Class PgHostSelection
             ' throws, which is logged below.
             While Not Rs_Bro.EOF
                 Dim tmpHostName As String = Rs_Bro("Host Name").Value
-                Me.Dispatcher.BeginInvoke(New Action(Sub() StatusProperty()))
+                Me.Dispatcher.BeginInvoke(New Action(Sub() mtdPassValueToPopup()))
                 Rs_Bro.MoveNext()
 
             End While

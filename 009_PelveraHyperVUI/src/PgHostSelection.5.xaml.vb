@@ -605,11 +605,11 @@ Partial Public Class PgHostSelection
                     'Fills host counter into tree
                     If CounetrCategoryName = "Processor" Or txtBlock.Tag = "Processor" Then
                         If txtBlock.Tag = "Processor" Then
-                            FillCounterVariable(SelectedHost, CounetrCategoryName, DocumentModselectedItem, txtBlock.Tag)
+                            GetPerformanceCounterForHost(SelectedHost, CounetrCategoryName, DocumentModselectedItem, txtBlock.Tag)
                         End If
 
                     Else
-                        FillCounterVariable(SelectedHost, CounetrCategoryName, DocumentModselectedItem, "")
+                        GetPerformanceCounterForHost(SelectedHost, CounetrCategoryName, DocumentModselectedItem, "")
                     End If
 
                 ElseIf DocumentModselectedItem.Tag = "VM Counters" Then
@@ -625,7 +625,7 @@ Partial Public Class PgHostSelection
                     txtBlock = DirectCast(touy.Header, TextBlock)
                     VMName = txtBlock.Text
 
-                    FillCounterVariableForVM(SelectedHost, CounetrCategoryName, VMName, DocumentModselectedItem)
+                    GetPerformanceCounterForVM(SelectedHost, CounetrCategoryName, VMName, DocumentModselectedItem)
 
                 ElseIf DocumentModselectedItem.Tag = "Host Favourite Counters" Then
                     'Fills host counter into tree
@@ -638,7 +638,7 @@ Partial Public Class PgHostSelection
 
                     For Each HostFavCategory As String In ListOFHostFAv
 
-                        FillFavCounterVariable(SelectedHost, DocumentModselectedItem, HostFavCategory)
+                        GetFavouritePerformanceCounterForHost(SelectedHost, DocumentModselectedItem, HostFavCategory)
 
                     Next
                 ElseIf DocumentModselectedItem.Tag = "VM Favourite Counters" Then
@@ -652,14 +652,14 @@ Partial Public Class PgHostSelection
 
                     For Each VMFavCategory As String In ListOFVmFAv
 
-                        FillFavCounterVariableVM(SelectedHost, DocumentModselectedItem, VMFavCategory)
+                        GetFavouritePerformanceCounterForVM(SelectedHost, DocumentModselectedItem, VMFavCategory)
 
                     Next
                 ElseIf DocumentModselectedItem.Tag = "VM Summary Counter" Then
 
                     ' Drops the placeholder before the summary counters are filled in.
                     DocumentModselectedItem.Items.Clear()
-                    FillSummaryCounterVairiable(SelectedHost, DocumentModselectedItem)
+                    GetFavouritePerformanceCounterForHost(SelectedHost, DocumentModselectedItem)
                 End If
             End If
             System.Windows.Input.Mouse.OverrideCursor = Nothing

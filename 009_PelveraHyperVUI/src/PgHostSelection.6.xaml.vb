@@ -59,7 +59,7 @@ Partial Public Class PgHostSelection
                         ' The lookup uses the counter's own category (strCounter), not
                         ' strCounterCategory. Otherwise the four Dynamic Memory counters would
                         ' never match and would always show unticked.
-                        Dim lstCounter As Object = (From counterobjects In lstCounterCategory Where counterobjects.categoryName = strCounter AndAlso counterobjects.counterName = perfCounterKey).ToList
+                        Dim lstCounter As Object = (From counterobjects In lstCounterCategory Where counterobjects.CounterCategory = strCounter AndAlso counterobjects.counterName = perfCounterKey).ToList
                         If lstCounter.count > 0 Then
                             cb.IsChecked = True
                         End If
@@ -69,8 +69,8 @@ Partial Public Class PgHostSelection
                     ' The handlers are attached only after IsChecked has been set. Pre-ticking
                     ' a counter that is already selected therefore never raises
                     ' cbPerformanceCounter_Checked.
-                    AddHandler cb.Checked, AddressOf cbPerformanceCounter_Checked
-                    AddHandler cb.Unchecked, AddressOf cbPerformanceCounter_Unchecked
+                    AddHandler cb.Checked, AddressOf chkAutoAdded_OnChecked
+                    AddHandler cb.Unchecked, AddressOf chkAutoAdded_OnUnchecked
                     cb.Content = perfCounterKey
                     ' The tag is four "|"-separated fields: category, VM name, group label and
                     ' description. For example: "Hyper-V Dynamic Memory VM|VM01|VM Memory|This
@@ -97,15 +97,15 @@ Partial Public Class PgHostSelection
                         ' A box is ticked when any selected entry has the same category and
                         ' counter name text. A counter name spelled differently from the
                         ' stored entry never matches.
-                        Dim lstCounter As Object = (From counterobjects In lstCounterCategory Where counterobjects.categoryName = strCounterCategory AndAlso counterobjects.counterName = perfCounter.Key).ToList
+                        Dim lstCounter As Object = (From counterobjects In lstCounterCategory Where counterobjects.CounterCategory = strCounterCategory AndAlso counterobjects.counterName = perfCounter.Key).ToList
                         If lstCounter.count > 0 Then
                             cb.IsChecked = True
                         End If
                     Catch ex As Exception
 
                     End Try
-                    AddHandler cb.Checked, AddressOf cbPerformanceCounter_Checked
-                    AddHandler cb.Unchecked, AddressOf cbPerformanceCounter_Unchecked
+                    AddHandler cb.Checked, AddressOf chkAutoAdded_OnChecked
+                    AddHandler cb.Unchecked, AddressOf chkAutoAdded_OnUnchecked
                     cb.Margin = New Thickness(4)
                     cb.Content = perfCounter.Key
                     ' For example, with strVM "VM01" and "% Guest Run Time", the tag is
@@ -129,15 +129,15 @@ Partial Public Class PgHostSelection
                     sp.Orientation = Orientation.Horizontal
                     Dim cb As New CheckBox
                     Try
-                        Dim lstCounter As Object = (From counterobjects In lstCounterCategory Where counterobjects.categoryName = strCounterCategory AndAlso counterobjects.counterName = perfCounter.Key).ToList
+                        Dim lstCounter As Object = (From counterobjects In lstCounterCategory Where counterobjects.CounterCategory = strCounterCategory AndAlso counterobjects.counterName = perfCounter.Key).ToList
                         If lstCounter.count > 0 Then
                             cb.IsChecked = True
                         End If
                     Catch ex As Exception
 
                     End Try
-                    AddHandler cb.Checked, AddressOf cbPerformanceCounter_Checked
-                    AddHandler cb.Unchecked, AddressOf cbPerformanceCounter_Unchecked
+                    AddHandler cb.Checked, AddressOf chkAutoAdded_OnChecked
+                    AddHandler cb.Unchecked, AddressOf chkAutoAdded_OnUnchecked
                     cb.Margin = New Thickness(4)
                     cb.Content = perfCounter.Key
                     ' Same four-field layout: category, VM name, group label "VM Network",
@@ -158,15 +158,15 @@ Partial Public Class PgHostSelection
                     sp.Orientation = Orientation.Horizontal
                     Dim cb As New CheckBox
                     Try
-                        Dim lstCounter As Object = (From counterobjects In lstCounterCategory Where counterobjects.categoryName = strCounterCategory AndAlso counterobjects.counterName = perfCounter.Key).ToList
+                        Dim lstCounter As Object = (From counterobjects In lstCounterCategory Where counterobjects.CounterCategory = strCounterCategory AndAlso counterobjects.counterName = perfCounter.Key).ToList
                         If lstCounter.count > 0 Then
                             cb.IsChecked = True
                         End If
                     Catch ex As Exception
 
                     End Try
-                    AddHandler cb.Checked, AddressOf cbPerformanceCounter_Checked
-                    AddHandler cb.Unchecked, AddressOf cbPerformanceCounter_Unchecked
+                    AddHandler cb.Checked, AddressOf chkAutoAdded_OnChecked
+                    AddHandler cb.Unchecked, AddressOf chkAutoAdded_OnUnchecked
                     cb.Margin = New Thickness(4)
                     cb.Content = perfCounter.Key
                     ' Same four-field layout, with the group label written exactly as given
@@ -212,7 +212,7 @@ Partial Public Class PgHostSelection
                     Try
                         ' The host category name is used directly for matching, since every
                         ' counter in a host branch belongs to strCounterCategory.
-                        Dim lstCounter As Object = (From counterobjects In lstCounterCategory Where counterobjects.categoryName = strCounterCategory AndAlso counterobjects.counterName = perfCounter.Key).ToList
+                        Dim lstCounter As Object = (From counterobjects In lstCounterCategory Where counterobjects.CounterCategory = strCounterCategory AndAlso counterobjects.counterName = perfCounter.Key).ToList
                         If lstCounter.count > 0 Then
                             cb.IsChecked = True
                         End If
@@ -221,8 +221,8 @@ Partial Public Class PgHostSelection
                     End Try
                     ' The handlers are attached after the pre-tick for the same reason as on
                     ' the VM side, so the initial IsChecked does not raise Checked.
-                    AddHandler cb.Checked, AddressOf cbPerformanceCounter_Checked
-                    AddHandler cb.Unchecked, AddressOf cbPerformanceCounter_Unchecked
+                    AddHandler cb.Checked, AddressOf chkAutoAdded_OnChecked
+                    AddHandler cb.Unchecked, AddressOf chkAutoAdded_OnUnchecked
                     cb.Content = perfCounter.Key
                     ' For example, with strHost "HOST1" the tag reads "Memory|HOST1|Host
                     ' Memory|Available MBytes is the amount of physical memory, ...".
@@ -245,15 +245,15 @@ Partial Public Class PgHostSelection
                     sp.Orientation = Orientation.Horizontal
                     Dim cb As New CheckBox
                     Try
-                        Dim lstCounter As Object = (From counterobjects In lstCounterCategory Where counterobjects.categoryName = strCounterCategory AndAlso counterobjects.counterName = perfCounter.Key).ToList
+                        Dim lstCounter As Object = (From counterobjects In lstCounterCategory Where counterobjects.CounterCategory = strCounterCategory AndAlso counterobjects.counterName = perfCounter.Key).ToList
                         If lstCounter.count > 0 Then
                             cb.IsChecked = True
                         End If
                     Catch ex As Exception
 
                     End Try
-                    AddHandler cb.Checked, AddressOf cbPerformanceCounter_Checked
-                    AddHandler cb.Unchecked, AddressOf cbPerformanceCounter_Unchecked
+                    AddHandler cb.Checked, AddressOf chkAutoAdded_OnChecked
+                    AddHandler cb.Unchecked, AddressOf chkAutoAdded_OnUnchecked
                     cb.Margin = New Thickness(4)
                     cb.Content = perfCounter.Key
                     ' In this branch strCounterCategory always holds "Hyper-V Hypervisor
@@ -276,15 +276,15 @@ Partial Public Class PgHostSelection
                     sp.Orientation = Orientation.Horizontal
                     Dim cb As New CheckBox
                     Try
-                        Dim lstCounter As Object = (From counterobjects In lstCounterCategory Where counterobjects.categoryName = strCounterCategory AndAlso counterobjects.counterName = perfCounter.Key).ToList
+                        Dim lstCounter As Object = (From counterobjects In lstCounterCategory Where counterobjects.CounterCategory = strCounterCategory AndAlso counterobjects.counterName = perfCounter.Key).ToList
                         If lstCounter.count > 0 Then
                             cb.IsChecked = True
                         End If
                     Catch ex As Exception
 
                     End Try
-                    AddHandler cb.Checked, AddressOf cbPerformanceCounter_Checked
-                    AddHandler cb.Unchecked, AddressOf cbPerformanceCounter_Unchecked
+                    AddHandler cb.Checked, AddressOf chkAutoAdded_OnChecked
+                    AddHandler cb.Unchecked, AddressOf chkAutoAdded_OnUnchecked
                     cb.Margin = New Thickness(4)
                     cb.Content = perfCounter.Key
                     ' The first field must equal the category text compared at pre-ticking, so
@@ -308,15 +308,15 @@ Partial Public Class PgHostSelection
                     sp.Orientation = Orientation.Horizontal
                     Dim cb As New CheckBox
                     Try
-                        Dim lstCounter As Object = (From counterobjects In lstCounterCategory Where counterobjects.categoryName = strCounterCategory AndAlso counterobjects.counterName = perfCounter.Key).ToList
+                        Dim lstCounter As Object = (From counterobjects In lstCounterCategory Where counterobjects.CounterCategory = strCounterCategory AndAlso counterobjects.counterName = perfCounter.Key).ToList
                         If lstCounter.count > 0 Then
                             cb.IsChecked = True
                         End If
                     Catch ex As Exception
 
                     End Try
-                    AddHandler cb.Checked, AddressOf cbPerformanceCounter_Checked
-                    AddHandler cb.Unchecked, AddressOf cbPerformanceCounter_Unchecked
+                    AddHandler cb.Checked, AddressOf chkAutoAdded_OnChecked
+                    AddHandler cb.Unchecked, AddressOf chkAutoAdded_OnUnchecked
                     cb.Margin = New Thickness(4)
                     cb.Content = perfCounter.Key
                     cb.Tag = "LogicalDisk|" + strHost + "|Host Storage|" + perfCounter.Value

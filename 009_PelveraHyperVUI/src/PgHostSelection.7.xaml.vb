@@ -33,7 +33,7 @@ Partial Public Class PgHostSelection
                         ' Matching is by counter name alone, so a counter chosen under another
                         ' category or machine with the same name also starts ticked here. If the
                         ' lookup throws, this Try leaves the box unticked and the list continues.
-                        Dim a = (From ct As CounterCategoryClass In lstCounterCategory Where ct.counter = counter.CounterName).ToList()
+                        Dim a = (From ct As CounterCategoryClass In lstCounterCategory Where ct.CounterName = counter.CounterName).ToList()
                         ' The initial tick is set before the handlers are attached, so pre-ticking
                         ' does not call SaveCheckDetailsToXML. Attaching the handlers first would
                         ' write every saved counter again while the tree is built.
@@ -42,8 +42,8 @@ Partial Public Class PgHostSelection
                         End If
                     Catch ex As Exception
                     End Try
-                    AddHandler chk.Checked, AddressOf SaveCheckDetailsToXML
-                    AddHandler chk.Unchecked, AddressOf SaveUncheckDetailsToXML
+                    AddHandler chk.Checked, AddressOf chkAutoAdded_OnChecked
+                    AddHandler chk.Unchecked, AddressOf chkAutoAdded_OnUnchecked
                     chk.Content = counter.CounterName
                     ' The Tag is pipe-separated: category, machine, display group, help text. The
                     ' save handlers receive this box, so the field order must stay the same in
@@ -79,13 +79,13 @@ Partial Public Class PgHostSelection
                     ' This lookup has no local Try. A failure here is caught by the outer handler,
                     ' which ends the list at this counter.
                     If lstCounterCategory.Count > 0 Then
-                        Dim xx = (From ct In lstCounterCategory Where ct.counter = counter.CounterName).ToList()
+                        Dim xx = (From ct In lstCounterCategory Where ct.CounterName = counter.CounterName).ToList()
                         If xx.Count > 0 Then
                             chk.IsChecked = True
                         End If
                     End If
-                    AddHandler chk.Checked, AddressOf SaveCheckDetailsToXML
-                    AddHandler chk.Unchecked, AddressOf SaveUncheckDetailsToXML
+                    AddHandler chk.Checked, AddressOf chkAutoAdded_OnChecked
+                    AddHandler chk.Unchecked, AddressOf chkAutoAdded_OnUnchecked
                     chk.Margin = New Thickness(4)
                     chk.Content = counter.CounterName
                     chk.Tag = category & "|" & clsName & "|" & "Host Processor" & "|" & counter.CounterHelp.ToString
@@ -123,8 +123,8 @@ Partial Public Class PgHostSelection
                     Dim sp As New StackPanel
                     sp.Orientation = System.Windows.Controls.Orientation.Horizontal
                     Dim chk As New CheckBox
-                    AddHandler chk.Checked, AddressOf SaveCheckDetailsToXML
-                    AddHandler chk.Unchecked, AddressOf SaveUncheckDetailsToXML
+                    AddHandler chk.Checked, AddressOf chkAutoAdded_OnChecked
+                    AddHandler chk.Unchecked, AddressOf chkAutoAdded_OnUnchecked
                     chk.Margin = New Thickness(4)
                     chk.Content = kvp.Key
                     chk.Tag = "Network Interface" & "|" & clsName & "|" & "Host Network" & "|" & kvp.Value.ToString
@@ -160,14 +160,14 @@ Partial Public Class PgHostSelection
                     sp.Orientation = System.Windows.Controls.Orientation.Horizontal
                     Dim chk As New CheckBox
                     Try
-                        Dim xx = (From ct In lstCounterCategory Where ct.counter = kvp.Key).ToList()
+                        Dim xx = (From ct In lstCounterCategory Where ct.CounterName = kvp.Key).ToList()
                         If xx.count > 0 Then
                             chk.IsChecked = True
                         End If
                     Catch ex As Exception
                     End Try
-                    AddHandler chk.Checked, AddressOf SaveCheckDetailsToXML
-                    AddHandler chk.Unchecked, AddressOf SaveUncheckDetailsToXML
+                    AddHandler chk.Checked, AddressOf chkAutoAdded_OnChecked
+                    AddHandler chk.Unchecked, AddressOf chkAutoAdded_OnUnchecked
                     chk.Margin = New Thickness(4)
                     chk.Content = kvp.Key
                     chk.Tag = "LogicalDisk" & "|" & clsName & "|" & "Host Storage" & "|" & kvp.Value.ToString
@@ -240,15 +240,15 @@ Partial Public Class PgHostSelection
                     Dim chk As New CheckBox
                     Try
                         If lstCounterCategory.Count > 0 Then
-                            Dim xx = (From ct In lstCounterCategory Where ct.counter = kvp.Key).ToList()
+                            Dim xx = (From ct In lstCounterCategory Where ct.CounterName = kvp.Key).ToList()
                             If xx.Count > 0 Then
                                 chk.IsChecked = True
                             End If
                         End If
                     Catch ex As Exception
                     End Try
-                    AddHandler chk.Checked, AddressOf SaveCheckDetailsToXML
-                    AddHandler chk.Unchecked, AddressOf SaveUncheckDetailsToXML
+                    AddHandler chk.Checked, AddressOf chkAutoAdded_OnChecked
+                    AddHandler chk.Unchecked, AddressOf chkAutoAdded_OnUnchecked
                     chk.Margin = New Thickness(4)
                     chk.Content = kvp.Key
                     ' The second field is the VM name, not the host, so saved entries identify the
@@ -325,7 +325,7 @@ Partial Public Class PgHostSelection
                     Try
 
                         If lstCounterCategory.Count > 0 Then
-                            Dim xx = (From ct In lstCounterCategory Where ct.counter = kvp.Key).ToList()
+                            Dim xx = (From ct In lstCounterCategory Where ct.CounterName = kvp.Key).ToList()
                             If xx.Count > 0 Then
                                 chk.IsChecked = True
                             End If
@@ -333,8 +333,8 @@ Partial Public Class PgHostSelection
 
                     Catch ex As Exception
                     End Try
-                    AddHandler chk.Checked, AddressOf SaveCheckDetailsToXML
-                    AddHandler chk.Unchecked, AddressOf SaveUncheckDetailsToXML
+                    AddHandler chk.Checked, AddressOf chkAutoAdded_OnChecked
+                    AddHandler chk.Unchecked, AddressOf chkAutoAdded_OnUnchecked
                     chk.Margin = New Thickness(4)
                     chk.Content = kvp.Key
                     chk.Tag = KEY_DMAC_PROCESSOR & "|" & vmName & "|" & "VM Processor" & "|" & kvp.Value

@@ -479,7 +479,7 @@ Partial Public Class PgHostSelection
                 GetDomainsAD(dictDomainList, "computers", False)
         End Select
 
-        AddDomainsToNetworkTree(lstDomainList, dictDomainList)
+        FillTreeViewNodes(lstDomainList, dictDomainList)
         ' This is cleared after the rebuild so that no node of the new tree counts as already
         ' expanded.
         AlreadyExpandedList.Clear()

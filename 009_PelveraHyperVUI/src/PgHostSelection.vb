@@ -129,7 +129,7 @@ Partial Public Class PgHostSelection
             ' still has a child.
             ATTree.Items.RemoveAt(0)
             If ATTree.Items.Count = 0 Then
-                DummyParentNode(ATTree)
+                UpdateEmptyNode(ATTree)
             End If
 
             ' These closes run again in Finally so the recordset and connection are released even
@@ -493,16 +493,16 @@ Partial Public Class PgHostSelection
 
             If IS_HOST = True Then
 
-                ShowOSInfoforHost(SelectedHost, counters)
+                FillCountersForHost(SelectedHost, counters)
 
                 ' Get the Host info
-                GetHostOSInfo(SelectedHost)
+                AddFavTreeForHost(SelectedHost)
 
             ElseIf IS_VM = True Then
                 tbGroupForVMCounter.Visibility = System.Windows.Visibility.Visible
-                ShowCounterControlForVM(SelectedHost, counters)
-                GetVMOSInfo(SelectedHost)
-                GetVMHWInfo(SelectedHost)
+                FillCountersForVM(SelectedHost, counters)
+                AddFavTreeForVM(SelectedHost)
+                AddSummaryTreeForVM(SelectedHost)
 
             End If
 
@@ -598,7 +598,7 @@ Partial Public Class PgHostSelection
                     ' written as "", so every row added here is host-level.
                     CounterTable.Rows.Add(counterCat.HostName, "", counterCat.CounterCategory, counterCat.CounterName, counterCat.Attributes)
                 Next
-                WriteXmlforCounterTable(CounterTable)
+                AddCounterToListViewFromDataTable(CounterTable)
             End If
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "AddCounterIntoListview")

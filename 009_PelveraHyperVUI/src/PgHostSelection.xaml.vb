@@ -160,13 +160,13 @@ Partial Public Class PgHostSelection
             ' CounterTable stays Nothing when the task has no saved counters, so the tree is
             ' filled only when rows exist.
             If Not IsNothing(Me.CounterTable) AndAlso Me.CounterTable.Rows.Count > 0 Then
-                PopulateTreeView(Me.CounterTable)
+                AddCounterToListViewFromDataTable(Me.CounterTable)
             End If
             Me.SelectedHost = Hostname
             Me.Username = HostUserName
             Me.Password = Password
             objStatusUpdater.StartProcess(Nothing, "LoadVMs", Nothing)
-            Call LoadVMs(Me.SelectedHost, "", hostVMlist)
+            Call LoadHost(Me.SelectedHost, "", hostVMlist)
             cbo_Interval.SelectedIndex = 2
             cboConfiguredHost.Text = Hostname
             ' SelectedHost was set to Hostname above, so the key checked and the key added are the
@@ -187,7 +187,7 @@ Partial Public Class PgHostSelection
             ' Any failure while loading the configured hosts is ignored, so the page still opens.
             Try
                 mGlob.LoadHostFromDB(ConfiguredHosts, "VM Performance Analyzer", False)
-                LoadHost(ConfiguredHosts)
+                LoadComboData(ConfiguredHosts)
             Catch ex As Exception
             End Try
 

@@ -445,7 +445,7 @@ Partial Public Class Reportswindow
         Dim strConsString As String = String.Empty
         Dim dt As New DataTable()
         Try
-            cboHostd.Items.Clear()
+            cboHost.Items.Clear()
             ' IIf evaluates both arguments, so DbName and SingleSQLDbName are both called whatever
             ' the back end is.
             strConsString = IIf(ADConnectionManager.BackEndDatabase = SoftwareSettings.Access, GObj_DataHandler.DbName(ResourceCategoryName), GObj_DataHandler.SingleSQLDbName(ResourceCategoryName))
@@ -473,14 +473,14 @@ Partial Public Class Reportswindow
 
             For Each details In x
                 ' Blank names and duplicates are skipped, so each host appears once.
-                If String.IsNullOrWhiteSpace(details.HostName) = False And cboHostd.Items.Contains(details.HostName) = False Then
-                    cboHostd.Items.Add(details.HostName)
+                If String.IsNullOrWhiteSpace(details.HostName) = False And cboHost.Items.Contains(details.HostName) = False Then
+                    cboHost.Items.Add(details.HostName)
                 End If
             Next
             ' The first host is preselected. With no rows, or a back end that is neither Access
             ' nor SQL Server, the picker stays empty.
-            If cboHostd.Items.Count <> 0 Then
-                cboHostd.SelectedItem = cboHostd.Items(0)
+            If cboHost.Items.Count <> 0 Then
+                cboHost.SelectedItem = cboHost.Items(0)
             End If
         Catch Ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "frmVMInfo", "LoadHost")

@@ -240,39 +240,39 @@ Partial Public Class Reportswindow
             Next
 
             If cboUserName.Items.Count > 0 Then
-                If Hyper_V_Suite_Common.mGlob.ISEmpty(d.r.efs.Name) Then
+                If Hyper_V_Suite_Common.mGlob.ISEmpty(My.Settings.CC_CurrentUser.Name) Then
 
                     itmIndex = cboUserName.Items.IndexOf(Environment.UserDomainName + "\" + Environment.UserName)
 
                 Else
 
-                    itmIndex = cboUserName.Items.IndexOf(d.r.efs.Name)
+                    itmIndex = cboUserName.Items.IndexOf(My.Settings.CC_CurrentUser.Name)
                 End If
                 If (itmIndex = -1) Then
-                    If Hyper_V_Suite_Common.mGlob.ISEmpty(d.r.efs.Name) Then
+                    If Hyper_V_Suite_Common.mGlob.ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                         cboUserName.Items.Add(Environment.UserDomainName & "\" & Environment.UserName)
                     Else
-                        cboUserName.Items.Add(d.r.efs.Name)
+                        cboUserName.Items.Add(My.Settings.CC_CurrentUser.Name)
                     End If
                 End If
             Else
-                If Hyper_V_Suite_Common.mGlob.ISEmpty(d.r.efs.Name) Then
+                If Hyper_V_Suite_Common.mGlob.ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     cboUserName.Items.Add(Environment.UserDomainName & "\" & Environment.UserName)
                 Else
-                    cboUserName.Items.Add(d.r.efs.Name)
+                    cboUserName.Items.Add(My.Settings.CC_CurrentUser.Name)
                 End If
             End If
 
 
             If cboUserName.Items.Count > 0 Then
                 Dim index As Integer = 0
-                If Hyper_V_Suite_Common.mGlob.ISEmpty(d.r.efs.Name) Then
+                If Hyper_V_Suite_Common.mGlob.ISEmpty(My.Settings.CC_CurrentUser.Name) Then
 
                     index = (cboUserName.Items.IndexOf(Environment.UserDomainName & "\" & Environment.UserName))
 
                 Else
 
-                    index = (cboUserName.Items.IndexOf(d.r.efs.Name))
+                    index = (cboUserName.Items.IndexOf(My.Settings.CC_CurrentUser.Name))
                 End If
                 cboUserName.SelectedIndex = index
             End If

@@ -249,8 +249,8 @@ Partial Public Class Reportswindow
         Try
 
             ' With no field selected, SelectedItem is Nothing and this line throws before
-            ' CreateChart. The empty Catch means nothing is charted and no error is shown.
-            CreateChart(cboFields.SelectedItem.ToString, cboChartStyle.Text)
+            ' FillChart. The empty Catch means nothing is charted and no error is shown.
+            FillChart(cboFields.SelectedItem.ToString, cboHost.Text)
 
         Catch ex As Exception
 
@@ -259,7 +259,7 @@ Partial Public Class Reportswindow
 
     Private Sub btnSave_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
 
-        Dim objChart As Chart = DetermineReportChart()
+        Dim objChart As Chart = GetReportChart()
         Dim objfiledialog As SaveFileDialog
 
 
@@ -339,10 +339,10 @@ Partial Public Class Reportswindow
                     ' view.
                     If ReportTabControl.SelectedItem.Header.trim = "Chart" Then
                         ' The field list and host list are filled before the first host is
-                        ' selected and the chart is drawn, because CreateChart reads the
+                        ' selected and the chart is drawn, because FillChart reads the
                         ' current combo box selections.
-                        LoadBarChartFieldList()
-                        PopulateReportHostList()
+                        FillReportView()
+                        LoadHost()
                         ' The first host is the default selection. If the host list is empty,
                         ' nothing is selected.
                         If Me.cboHost.Items.Count >= 1 Then
@@ -350,7 +350,7 @@ Partial Public Class Reportswindow
                         End If
 
                         If Not IsNothing(Me.cboFields.SelectedItem.ToString) Then
-                            CreateChart(Me.cboFields.SelectedItem.ToString, Me.cboChartStyle.Text)
+                            FillChart(Me.cboFields.SelectedItem.ToString, Me.cboHost.Text)
                         End If
                         SetStatus()
                     Else

@@ -203,16 +203,16 @@ Public Class Scheduler
             Dim blnModified As Boolean = False
             ' IsChecked is nullable. An indeterminate box makes the comparison Nothing, which
             ' If treats as False.
-            If pgDelivery.ehr.IsChecked = blnModified And pgDelivery.ehv.IsChecked = blnModified Then
+            If pgDelivery.chkExport.IsChecked = blnModified And pgDelivery.chkEmail.IsChecked = blnModified Then
                 MessageBox.Show("Select Export or E-mail option.", "ARKWE", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                 intStep = intStep - 1 : Exit Sub
-            ElseIf pgDelivery.ehv.IsChecked = True Then
-                If pgDelivery.a2Od2.Text = "" Then
+            ElseIf pgDelivery.chkEmail.IsChecked = True Then
+                If pgDelivery.txtToAddress.Text = "" Then
                     MessageBox.Show("Enter a value for To address.", "ARKWE", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                     intStep = intStep - 1 : Exit Sub
                 Else
                     Dim blnvalidate As String = String.Empty
-                    Dim bln As Boolean = Me.GetAndValidateEmailAddress(pgDelivery.a2Od2, blnvalidate)
+                    Dim bln As Boolean = Me.GetAndValidateEmailAddress(pgDelivery.txtToAddress, blnvalidate)
                     If bln = False Then
                         MessageBox.Show("Enter a valid To address.", "ARKWE", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                         intStep = intStep - 1 : Exit Sub
@@ -232,7 +232,7 @@ Public Class Scheduler
                     ' The mail dialog opens only while the server or the sender is still
                     ' missing. Its To field is prefilled from the delivery page.
                     If frmMailSettings.txtMailserver.Text = "" Or frmMailSettings.txtFromAddress.Text = "" Then
-                        frmMailSettings.cIHt2.Text = pgDelivery.a2Od2.Text.Trim
+                        frmMailSettings.txtToAddress.Text = pgDelivery.txtToAddress.Text.Trim
                         Dim dlgRes As System.Windows.Forms.DialogResult = New System.Windows.Forms.DialogResult
                         dlgRes = frmMailSettings.ShowDialog
                         If dlgRes = System.Windows.Forms.DialogResult.OK Then
@@ -1251,22 +1251,22 @@ L1:
     ''' is selected afterwards, and if no item matches, the earlier selection stays.
     ''' </summary>
     Private Sub LoadDeliveryOptions(ByRef objSettings As c.vJHqtZ)
-        Me.pgDelivery.ehr.IsChecked = IIf(objSettings.ExportReport = True, True, False)
-        Me.pgDelivery.ehv.IsChecked = IIf(objSettings.EmailReport = True, True, False)
-        If pgDelivery.ehv.IsChecked Then
-            Me.pgDelivery.a2Od2.Text = objSettings.DisplayName
-            Me.pgDelivery.QOPZ1.SelectedItem = objSettings.EmailFormat
-            Me.pgDelivery.ehy.IsChecked = IIf(objSettings.ISZIP = True, True, False)
+        Me.pgDelivery.chkExport.IsChecked = IIf(objSettings.ExportReport = True, True, False)
+        Me.pgDelivery.chkEmail.IsChecked = IIf(objSettings.EmailReport = True, True, False)
+        If pgDelivery.chkEmail.IsChecked Then
+            Me.pgDelivery.txtToAddress.Text = objSettings.DisplayName
+            Me.pgDelivery.cboExportType.SelectedItem = objSettings.EmailFormat
+            Me.pgDelivery.chkcompress.IsChecked = IIf(objSettings.ISZIP = True, True, False)
             frmMailSettings.txtMailserver.Text = objSettings.SMTPServer
             frmMailSettings.txtFromAddress.Text = objSettings.FromAddress
             frmMailSettings.txtSubject.Text = objSettings.MailSubject
-            frmMailSettings.cIHt2.Text = pgDelivery.a2Od2.Text.Trim
+            frmMailSettings.txtToAddress.Text = pgDelivery.txtToAddress.Text.Trim
             frmMailSettings.RichTextMailbody.Text = objSettings.MailBody
         End If
-        Me.pgDelivery.eht.Text = objSettings.ExportPath
-        For Each itm As System.Windows.Controls.ComboBoxItem In pgDelivery.QOPZ1.Items
+        Me.pgDelivery.txtExportPath.Text = objSettings.ExportPath
+        For Each itm As System.Windows.Controls.ComboBoxItem In pgDelivery.cboExportType.Items
             If itm.Content = objSettings.ExportFormat Then
-                Me.pgDelivery.QOPZ1.SelectedItem = itm
+                Me.pgDelivery.cboExportType.SelectedItem = itm
             End If
         Next
     End Sub
@@ -1638,8 +1638,8 @@ L1:
         Try
             ' Entries containing "@" are used as typed. Any other entry is looked up in the
             ' directory as a display name.
-            If Not String.IsNullOrEmpty(pgDelivery.a2Od2.Text.Trim()) Then
-                strToAddresses = pgDelivery.a2Od2.Text.Split(";"c)
+            If Not String.IsNullOrEmpty(pgDelivery.txtToAddress.Text.Trim()) Then
+                strToAddresses = pgDelivery.txtToAddress.Text.Split(";"c)
                 For i = 0 To strToAddresses.GetUpperBound(0)
                     If Not String.IsNullOrEmpty(strToAddresses(i)) Then
                         If strToAddresses(i).Contains("@") Then
@@ -1717,18 +1717,18 @@ L1:
     ''' mail dialog. The subject and body come from the module-level strings.
     ''' </summary>
     Private Sub SaveDeliveryOptions(ByRef objSettings As c.vJHqtZ)
-        objSettings.ExportReport = Me.pgDelivery.ehr.IsChecked
-        objSettings.ExportPath = Me.pgDelivery.eht.Text.Trim
-        objSettings.ExportFormat = Me.pgDelivery.QOPZ1.Text.ToString
-        objSettings.EmailReport = Me.pgDelivery.ehv.IsChecked
-        objSettings.SentAddress = Me.pgDelivery.a2Od2.Text.Trim
+        objSettings.ExportReport = Me.pgDelivery.chkExport.IsChecked
+        objSettings.ExportPath = Me.pgDelivery.txtExportPath.Text.Trim
+        objSettings.ExportFormat = Me.pgDelivery.cboExportType.Text.ToString
+        objSettings.EmailReport = Me.pgDelivery.chkEmail.IsChecked
+        objSettings.SentAddress = Me.pgDelivery.txtToAddress.Text.Trim
         ' SentAddress and DisplayName hold the same text. Directory lookups later turn it into
         ' addresses.
-        objSettings.DisplayName = Me.pgDelivery.a2Od2.Text.Trim
+        objSettings.DisplayName = Me.pgDelivery.txtToAddress.Text.Trim
         mGlob.GetPreviousSettings(objSettings.SMTPServer, objSettings.FromAddress)
         objSettings.MailBody = strmailbody
         objSettings.MailSubject = strmailsubject
-        Dim chkBool As Boolean? = Me.pgDelivery.ehy.IsChecked
+        Dim chkBool As Boolean? = Me.pgDelivery.chkcompress.IsChecked
         If chkBool = True Then
             objSettings.ISZIP = True
         Else

@@ -16,7 +16,28 @@ Partial Friend NotInheritable Class MySettings
             Return defaultInstance
         End Get
     End Property
+
+    ''' <summary>
+    ''' The account the connect-as lists put first; with no name kept, the logged-on user is used.
+    ''' </summary>
+    <Global.System.Configuration.UserScopedSettingAttribute()> _
+    Public Property CC_CurrentUser() As ConnectAsUser
+        Get
+            If Me("CC_CurrentUser") Is Nothing Then Me("CC_CurrentUser") = New ConnectAsUser()
+            Return CType(Me("CC_CurrentUser"), ConnectAsUser)
+        End Get
+        Set(ByVal value As ConnectAsUser)
+            Me("CC_CurrentUser") = value
+        End Set
+    End Property
 End Class
+
+''' <summary>A user account as the settings keep it (DOMAIN\name).</summary>
+<Global.System.Serializable()> _
+Public Class ConnectAsUser
+    Public Property Name As String = ""
+End Class
+
 
 Namespace My
     

@@ -206,8 +206,8 @@ Partial Public Module mGlob
             DomainNameData = DomainName
             tv = ATreeView
             objProcessingDlg = New ProgressDialog
-            Dim objfrmProgressDialog As New frmProgressDialog
-            objProcessingDlg.ProcessingDialog = objfrmProgressDialog
+            Dim objfrmProgressDialog As New IxtaVik.frmProgressDialog
+            objProcessingDlg.ProgressDialog = objfrmProgressDialog
             objfrmProgressDialog.ProgressBar.Style = ProgressBarStyle.Marquee
             ' The dialog is handed this object as its data collector. Only PrepareReport reads the
             ' fields set above.

@@ -49,7 +49,37 @@ Public Class ADConnectionManager
         Return MarkHost(DomainName, IsHost)
     End Function
 
+    ''' <summary>
+    ''' Removes a host from the stored host list (tblHosts of HyperVMain.lst, or MainDBtblHosts of
+    ''' the SQL Server database), the rows that SaveConnectionIntoDB writes.
+    ''' </summary>
+    Public Shared Sub DeleteHostEntryInDB(ByVal HostName As String)
+        Dim objCn As Object = Nothing
+        Dim sqlConn As SqlClient.SqlConnection = Nothing
+        Try
+            If BackEndDatabase = 0 Then
+                If Not OpenConnection(objCn, CurrentPath("HyperVMain.lst", True)) Then Exit Sub
+                Dim objCmd As Object = CreateObject("ADODB.Command")
+                objCmd.ActiveConnection = objCn
+                objCmd.CommandText = "DELETE FROM [tblHosts] WHERE [Host Name] = ?"
+                objCmd.Parameters.Append(objCmd.CreateParameter("", 202, 1, 255, HostName))
+                objCmd.Execute()
+            ElseIf OpenSQLConnection(sqlConn, GetSQLDBName()) Then
+                Using objCommand As New SqlClient.SqlCommand("DELETE FROM [" & GetSQLTablesName() & "MainDBtblHosts] WHERE [Host Name] = @HostName", sqlConn)
+                    objCommand.Parameters.AddWithValue("@HostName", HostName)
+                    objCommand.ExecuteNonQuery()
+                End Using
+            End If
+        Catch ex As Exception
+            WriteToLog(Err.Number, ex.Message, "ADConnectionManager", "DeleteHostEntryInDB")
+        Finally
+            CloseConnection(objCn)
+            If sqlConn IsNot Nothing Then sqlConn.Close()
+        End Try
+    End Sub
+
     ' Rows saved before the column existed count as domains.
+
     Private Shared Function MarkHost(ByVal DomainName As String, ByVal IsHost As Boolean) As Boolean
         Try
             If Not ConnectionTable.Columns.Contains("IsHost") Then

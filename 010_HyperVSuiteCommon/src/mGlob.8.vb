@@ -172,6 +172,7 @@ Partial Public Module mGlob
         FirstTimeExecute = 1
         FileExists = 0
         CreateNew = 1
+        Create = 1
     End Enum
 
 

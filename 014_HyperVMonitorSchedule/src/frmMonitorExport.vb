@@ -94,7 +94,7 @@ Public Class frmMonitorExport
                                "")
         Me.Text = "Data Collector Task - " & mstr_SrcTask
         Hyper_V_Suite_Common.mGlob.WriteToLog(0, "Start Time " & Date.Now, "Monitor", "frmMonitorExport_Load")
-        If Not CheckEval() Then
+        If Not New CommonProject.LicenseInfo().CheckEval(False, "Hyper-V", "2.0.0") Then
             mblnContinue = False
             Me.Close()
             Exit Sub
@@ -133,14 +133,14 @@ Public Class frmMonitorExport
         IsSingleDB = False
 
         If strDBName = "MDB" Then
-            objGlob.BackEndDatabase = MDB
+            objGlob.BackEndDatabase = DatabaseOption.MDB
         Else
-            objGlob.BackEndDatabase = SQL
+            objGlob.BackEndDatabase = DatabaseOption.SQL
         End If
 
-        If objGlob.BackEndDatabase = SQL Then
-            BackEndDatabase = SQL
-            SQLDatabaseCreation = If(blnIsDBCreatedNow = True, SQLDatabaseCreation.SingleDB, SQLDatabaseCreation.MutipleDB)
+        If objGlob.BackEndDatabase = DatabaseOption.SQL Then
+            BackEndDatabase = DatabaseOption.SQL
+            ADConnectionManager.SQLDatabaseCreation = If(blnIsDBCreatedNow = True, ARKWECommon.mGlob.SQLDatabaseCreation.SingleDB, ARKWECommon.mGlob.SQLDatabaseCreation.MultipleDB)
 
             strTemp = objGlob.FindDatabase(System.IO.Path.Combine(CurrentPath("Settings", True), "SQLServerDetails.xml"),
                                            IsSingleDB,
@@ -157,10 +157,10 @@ Public Class frmMonitorExport
                 SQLServerUserName = objGlob.SQLServerUserName
             End If
             SQLServerName = objGlob.SQLServerName
-            VIRTUALIZATIONSQLDBNAME = GetDBNameForSQL(SQLDatabaseCreation)
+            VIRTUALIZATIONSQLDBNAME = GetDBNameForSQL(ADConnectionManager.SQLDatabaseCreation)
         End If
 
-        If objGlob.BackEndDatabase = MDB Then
+        If objGlob.BackEndDatabase = DatabaseOption.MDB Then
             If Len(Dir(CurrentPath("HyperVInfo.src", True), vbNormal)) = 0 Then
                 objGlob.WriteToLogFile(strTaskFolderPath & "\SELLETOHyperVErrorLog.Log",
                                        0,
@@ -175,13 +175,13 @@ Public Class frmMonitorExport
 
         LblStatus.Text = "Initializing..."
 
-        objGlob.FindScheduleInterval(IIf(BackEndDatabase = MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
+        objGlob.FindScheduleInterval(IIf(BackEndDatabase = DatabaseOption.MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
                                       mstr_SrcTask,
                                       interval,
                                       units)
         SetIntervalForSchedule(interval, units)
         objGlob.WriteToLogFile(strTaskFolderPath & "\SELLETOHyperVErrorLog.Log", Err.Number, interval & "-" & units, "Monitor", "Load", "")
-        If objGlob.BackEndDatabase = MDB Then
+        If objGlob.BackEndDatabase = DatabaseOption.MDB Then
             If Not HasData("Select * from tblScheduleMain where lcase(TaskName) = " & Quotes(LCase(mstr_SrcTask)),
                            CurrentPath("ScheduleMonitor.lst", True)) Then
                 objGlob.WriteToLogFile(strTaskFolderPath & "\SELLETOHyperVErrorLog.Log",
@@ -341,7 +341,7 @@ Public Class frmMonitorExport
         Dim lstHost As New Dictionary(Of String, String)
 
         Try
-            objGlob.GetSelectedHosts(IIf(objGlob.BackEndDatabase = MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
+            objGlob.GetSelectedHosts(IIf(objGlob.BackEndDatabase = DatabaseOption.MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
                                       "",
                                       mstr_SrcTask,
                                       lstHost)
@@ -408,25 +408,25 @@ Public Class frmMonitorExport
 
                 myMonitor.ErrorLogFilePath = strTaskFolderPath & "\SELLETOHyperVErrorLog.Log"
 
-                objGlob.GetSelectedHostVMS(IIf(objGlob.BackEndDatabase = MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
+                objGlob.GetSelectedHostVMS(IIf(objGlob.BackEndDatabase = DatabaseOption.MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
                                              "",
                                              mstr_SrcTask,
                                              strHost,
                                              lstVMs)
 
-                objGlob.GetHsotDomain(IIf(objGlob.BackEndDatabase = MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
+                objGlob.GetHsotDomain(IIf(objGlob.BackEndDatabase = DatabaseOption.MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
                                       mstr_SrcTask,
                                       strHost,
                                       strDomain)
 
-                objGlob.GetDomainCredential(IIf(objGlob.BackEndDatabase = MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("Schedule")),
+                objGlob.GetDomainCredential(IIf(objGlob.BackEndDatabase = DatabaseOption.MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("Schedule")),
                                         mstr_SrcTask,
                                         strDomain,
                                         strUser,
                                         strPassword)
 
 
-                objGlob.GetSelectedCounterForHostAndVM(IIf(objGlob.BackEndDatabase = MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("Schedule")),
+                objGlob.GetSelectedCounterForHostAndVM(IIf(objGlob.BackEndDatabase = DatabaseOption.MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("Schedule")),
                                       Me.mstr_SrcTask,
                                       strHost,
                                       lstCounterPath,
@@ -594,7 +594,7 @@ Public Class frmMonitorExport
 
                 Err.Clear()
                 Dim reportCount As Integer = 0
-                objGlob.GetSelectedHosts(IIf(objGlob.BackEndDatabase = MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
+                objGlob.GetSelectedHosts(IIf(objGlob.BackEndDatabase = DatabaseOption.MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
                                      "",
                                      mstr_SrcTask,
                                      lstHost)
@@ -603,7 +603,7 @@ Public Class frmMonitorExport
                     If lstHost.Count > 0 Then
                         For Each strHostName In lstHost.Keys
                             Dim strReportTitle As New List(Of String)
-                            objGlob.GetSelectedReports(IIf(objGlob.BackEndDatabase = MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
+                            objGlob.GetSelectedReports(IIf(objGlob.BackEndDatabase = DatabaseOption.MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
                                                        mstr_SrcTask,
                                                        strHostName,
                                                        strReportTitle,
@@ -724,7 +724,7 @@ Public Class frmMonitorExport
 
                 myMonitor = New VMMonitor
 
-                objGlob.GetSelectedReports(IIf(objGlob.BackEndDatabase = MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
+                objGlob.GetSelectedReports(IIf(objGlob.BackEndDatabase = DatabaseOption.MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
                                            mstr_SrcTask, host,
                                            strReportTitle,
                                            0,
@@ -739,7 +739,7 @@ Public Class frmMonitorExport
                 myMonitor.ErrorLogFilePath = strTaskFolderPath & "\SELLETOHyperVErrorLog.Log"
                 If strHostName = "Y" Then
                     blnIncludeVm = True
-                    objGlob.GetSelectedHostVMS(IIf(objGlob.BackEndDatabase = MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
+                    objGlob.GetSelectedHostVMS(IIf(objGlob.BackEndDatabase = DatabaseOption.MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
                                                "",
                                           mstr_SrcTask,
                                           host,
@@ -747,7 +747,7 @@ Public Class frmMonitorExport
 
                 ElseIf strHostName = "N" Then
                     blnIncludeVm = False
-                    objGlob.GetSelectedHostVMS(IIf(objGlob.BackEndDatabase = MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
+                    objGlob.GetSelectedHostVMS(IIf(objGlob.BackEndDatabase = DatabaseOption.MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
                                                "",
                                           mstr_SrcTask,
                                           host,
@@ -761,12 +761,12 @@ Public Class frmMonitorExport
                     Dim strDomain As String = String.Empty
                     Dim strUserName As String = String.Empty
                     Dim strPassword As String = String.Empty
-                    objGlob.GetHsotDomain(IIf(objGlob.BackEndDatabase = MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
+                    objGlob.GetHsotDomain(IIf(objGlob.BackEndDatabase = DatabaseOption.MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
                                           mstr_SrcTask,
                                           host,
                                           strDomain)
 
-                    objGlob.GetDomainCredential(IIf(objGlob.BackEndDatabase = MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("Schedule")),
+                    objGlob.GetDomainCredential(IIf(objGlob.BackEndDatabase = DatabaseOption.MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("Schedule")),
                                                 mstr_SrcTask,
                                                 strDomain,
                                                 strUserName,
@@ -786,7 +786,7 @@ Public Class frmMonitorExport
                     End If
 
                     strVMMasterSummaryTitle = strReportname
-                    objGlob.IsSchedule = True
+                    Hyper_V_Suite_Common.mGlob.IsSchedule = True
                     myMonitor.Collect(str,
                                       True,
                                       0,

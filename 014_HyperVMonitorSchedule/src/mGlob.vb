@@ -96,7 +96,7 @@ Public Class mGlob
             Dim int_gap As Short
             int_gap = 90 - Len(strModuleName & "-" & strFunctionName)
 
-            Print(iFileNumber, Format(Month(Now), "0#") & "-" & Format(Day(Now), "0#") & "-" & Format(Year(Now), "####"))
+            Print(iFileNumber, Format(Month(Now), "0#") & "-" & Format(DateAndTime.Day(Now), "0#") & "-" & Format(Year(Now), "####"))
             Print(iFileNumber, " " & Format(Hour(Now), "0#") & ":" & Format(Minute(Now), "0#") & ":" & Format(Second(Now), "0#"))
             PrintLine(iFileNumber, Space(3) & strModuleName & "-" & strFunctionName & vbTab & strHostName & vbTab & CStr(lngErrorNumber) & vbTab & strErrorMessage)
 

@@ -16,7 +16,7 @@ Public Class frmExporter
     ''' A new instance is created for each report row. It holds that row's TaskInfo log stream and
     ''' its timings.
     ''' </summary>
-    Public Property ValidatorInfo As Hyper_V_Suite_Common.ValidatorStreamInfo
+    Public Property ValidatorInfo As ARKWECommon.ValidatorStreamInfo
     Private Declare Function HideCaret Lib "user32" (ByVal hwnd As Integer) As Integer
 
     Dim IsAlreadyExecuted As Boolean
@@ -85,16 +85,16 @@ Public Class frmExporter
         Else
             blnMDBFound = False
             If exportfilepath = "MDB" Then
-                mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB
+                mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB
             Else
-                mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.SQL
+                mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL
             End If
-            If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.SQL Then
-                Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.SQL
+            If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
+                Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL
                 If blnIsSingleDatabase = True Then
-                    Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.ManualCreation
+                    Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.SingleDB
                 Else
-                    Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.AutoCreation
+                    Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.MultipleDB
                 End If
                 strSQLDatabase = mGlob.FindDatabase(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), blnMDBFound, mGlob.SQLServerName, mGlob.SQLServerUserName)
 
@@ -102,13 +102,13 @@ Public Class frmExporter
                 ' password is looked up. Otherwise the profile password for the returned user name
                 ' is loaded.
                 If blnMDBFound = True Then
-                    mGlob.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.Windows
+                    mGlob.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.WindowsAuthentication
                     Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 1
                 Else
                     mGlob.CurrentAuthMode = 1
-                    mGlob.SQLServerUserPassword = Hyper_V_Suite_Common.ProfileManagment.GetPasswordForProfile(mGlob.SQLServerUserName)
+                    mGlob.SQLServerUserPassword = ARKWECommon.ProfileManagment.GetPasswordForProfile(mGlob.SQLServerUserName)
                     Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 1
-                    Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword = Hyper_V_Suite_Common.ProfileManagment.GetPasswordForProfile(mGlob.SQLServerUserName)
+                    Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword = ARKWECommon.ProfileManagment.GetPasswordForProfile(mGlob.SQLServerUserName)
                     Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName = mGlob.SQLServerUserName
                 End If
                 Hyper_V_Suite_Common.ADConnectionManager.SQLServerName = mGlob.SQLServerName
@@ -116,7 +116,7 @@ Public Class frmExporter
             End If
         End If
 
-        If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB Then
+        If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             If Len(Dir(Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True))) = 0 Then
                 mGlob.WriteToLogFile(Hyper_V_Suite_Common.mGlob.CurrentPath("ARKWEHyperVErrorLog.Log", True), 0, "Could not find the Schedule information database.", "Schedule", "form_load", Nothing)
                 blnCanContinue = False
@@ -127,7 +127,7 @@ Public Class frmExporter
         LblStatus.Text = "Initializing..."
         txtStatus.Text = "Initializing..."
 
-        If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB Then
+        If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             ' End terminates the process at once when the task has no schedule row. Nothing is
             ' logged.
             If (Hyper_V_Suite_Common.mGlob.HasData("Select * from tblScheduleMain where lcase(TaskName) = " & Hyper_V_Suite_Common.mGlob.Quotes(LCase(strTaskName)), Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True)) = False) Then
@@ -141,7 +141,7 @@ Public Class frmExporter
             End If
         End If
 
-        If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB Then
+        If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             objScheduleConn = CreateObject("ADODB.Connection")
             objScheduleRS = CreateObject("ADODB.Recordset")
             objScheduleConn.Open("Provider=Microsoft.Jet.OLEDB.4.0;" & "Data Source=" & Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True))
@@ -149,7 +149,7 @@ Public Class frmExporter
             objScheduleRS.Open("Select * from tblScheduleMain where lcase(TaskName) = " & Hyper_V_Suite_Common.mGlob.Quotes(LCase(strTaskName)), objScheduleConn, 2, 3)
         Else
             If Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objScheduleConn, Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName()) Then
-                mGlob.OpenRecordsetEx_WithLocation(objScheduleConn, objScheduleRS, "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "InfotblScheduleMain] where LOWER(TaskName) = " & Hyper_V_Suite_Common.mGlob.Quotes(LCase(strTaskName)), Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                Hyper_V_Suite_Common.mGlob.OpenRecordsetExWithLocation(objScheduleConn, objScheduleRS, "Select * from [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "InfotblScheduleMain] where LOWER(TaskName) = " & Hyper_V_Suite_Common.mGlob.Quotes(LCase(strTaskName)), Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
             Else
                 End
             End If
@@ -192,7 +192,7 @@ Public Class frmExporter
 
         mGlob.WriteToLogFile(Hyper_V_Suite_Common.mGlob.CurrentPath("ARKWEHyperVErrorLog.Log", True), 0, "Schedule Start - " & strTaskName, "Schedule", "Activate", Nothing)
 
-        If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB Then
+        If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             ' 0 and 1 are adOpenForwardOnly and adLockReadOnly. The processing loop only moves
             ' forward through the rows.
             objScheduleRS.Open("Select * From tblScheduledReports Where lcase(TaskName) = " & Hyper_V_Suite_Common.mGlob.Quotes(LCase(strTaskName)), objScheduleConn, 0, 1)
@@ -328,7 +328,7 @@ Public Class frmExporter
             Err.Clear()
             ' Timestamp folder name. Colons are not allowed in Windows paths, so a time such as
             ' 2:05:09 PM becomes 2.05.09 PM. The time text follows the current culture.
-            .Gstr_ExportPath = strExportFolder & "\" & Format(Today, "yyyy-MM-dd") & " " & Replace(CStr(TimeOfDay), ":", ".")
+            .Gstr_ExportPath = strExportFolder & "\" & Microsoft.VisualBasic.Format(Today, "yyyy-MM-dd") & " " & Replace(CStr(TimeOfDay), ":", ".")
             mGlob.ReportExportPath = .Gstr_ExportPath
             If Len(Dir(.Gstr_ExportPath, FileAttribute.ReadOnly Or FileAttribute.Hidden Or FileAttribute.System Or FileAttribute.Directory)) = 0 Then
                 If Not mGlob.CreateFolder(.Gstr_ExportPath) Then
@@ -356,7 +356,7 @@ Public Class frmExporter
                 End If
                 strTab = Mid(strLastReport, InStr(strLastReport, "-") + 1).Trim
 
-                ValidatorInfo = New Hyper_V_Suite_Common.ValidatorStreamInfo()
+                ValidatorInfo = New ARKWECommon.ValidatorStreamInfo()
                 ' The file is opened in append mode, so a second run into the same timestamp
                 ' folder adds to the existing TaskInfo file.
                 ValidatorInfo.OpenStream = New StreamWriter(.Gstr_ExportPath & "\" & "TaskInfo(" & objScheduleRS("Report Name").Value & ").txt", True)
@@ -428,7 +428,7 @@ Public Class frmExporter
         Dim strMailDB As String
 
         With gobj_DataHandler
-            If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB Then
+            If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 .CheckDb(".")
                 objConn = CreateObject("ADODB.Connection")
                 objConn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & gobj_DataHandler.DbName(.GStr_Resource))
@@ -444,7 +444,7 @@ Public Class frmExporter
 
             ' vssHosts maps host name to a flag. "Y" clears ScheduleVMCollection; any other value
             ' loads that host's chosen VMs into it.
-            mGlob.GetSelectedHosts(IIf(mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True), gobj_DataHandler.SingleSQLDbName("Schedule")), objScheduleRS("Report Name").Value, strTaskName, vssHosts)
+            mGlob.GetSelectedHosts(IIf(mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True), gobj_DataHandler.SingleSQLDbName("Schedule")), objScheduleRS("Report Name").Value, strTaskName, vssHosts)
 
             For Each strHost As String In vssHosts.Keys
                 Dim strSelected As String = String.Empty
@@ -453,11 +453,11 @@ Public Class frmExporter
                     Hyper_V_Suite_Common.mVariables.IS_RESOURCE_HOST = True
                     .GStr_Host = strHost
                     strDomain = String.Empty
-                    mGlob.GetHsotDomain(IIf(mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True), gobj_DataHandler.SingleSQLDbName("Schedule")), objScheduleRS("Report Name").Value, strTaskName, strHost, strDomain)
+                    mGlob.GetHsotDomain(IIf(mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True), gobj_DataHandler.SingleSQLDbName("Schedule")), objScheduleRS("Report Name").Value, strTaskName, strHost, strDomain)
                     .GStr_Domain = strDomain
                     strUserName = String.Empty
                     strPassword = String.Empty
-                    mGlob.GetDomainCredential(IIf(mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True), gobj_DataHandler.SingleSQLDbName("Schedule")), strTaskName, strHost, strUserName, strPassword)
+                    mGlob.GetDomainCredential(IIf(mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True), gobj_DataHandler.SingleSQLDbName("Schedule")), strTaskName, strHost, strUserName, strPassword)
                     objManager.ConnectAsUserName = strUserName
                     objManager.ConnectAsUserPassword = strPassword
                     ' objManager is reused for every host, so the VM list is set on each pass.
@@ -467,15 +467,15 @@ Public Class frmExporter
                     Hyper_V_Suite_Common.mVariables.IS_RESOURCE_HOST = True
                     .GStr_Host = strHost
                     strDomain = String.Empty
-                    mGlob.GetHsotDomain(IIf(mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True), gobj_DataHandler.SingleSQLDbName("Schedule")), objScheduleRS("Report Name").Value, strTaskName, strHost, strDomain)
+                    mGlob.GetHsotDomain(IIf(mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True), gobj_DataHandler.SingleSQLDbName("Schedule")), objScheduleRS("Report Name").Value, strTaskName, strHost, strDomain)
                     .GStr_Domain = strDomain
                     strUserName = String.Empty
                     strPassword = String.Empty
-                    mGlob.GetDomainCredential(IIf(mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True), gobj_DataHandler.SingleSQLDbName("Schedule")), strTaskName, strHost, strUserName, strPassword)
+                    mGlob.GetDomainCredential(IIf(mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True), gobj_DataHandler.SingleSQLDbName("Schedule")), strTaskName, strHost, strUserName, strPassword)
                     objManager.ConnectAsUserName = strUserName
                     objManager.ConnectAsUserPassword = strPassword
                     lstVMs = New List(Of String)
-                    mGlob.GetSelectedHostVMS(IIf(mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True), gobj_DataHandler.SingleSQLDbName("Schedule")), objScheduleRS("Report Name").Value, strTaskName, strHost, lstVMs)
+                    mGlob.GetSelectedHostVMS(IIf(mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True), gobj_DataHandler.SingleSQLDbName("Schedule")), objScheduleRS("Report Name").Value, strTaskName, strHost, lstVMs)
                     objManager.ScheduleVMCollection = lstVMs
                 End If
 
@@ -498,7 +498,7 @@ Public Class frmExporter
                 LblStatus.Text = "Exporting report..."
                 If bln_ExportInDifferntXlSheets Then
                     strExportDB = String.Empty
-                    If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB Then
+                    If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                         strExportDB = .DbName(".")
                     Else
                         strExportDB = .SingleSQLDbName("Schedule")
@@ -520,7 +520,7 @@ Public Class frmExporter
                         blnIsZip = False
                     End If
                     strMailDB = String.Empty
-                    If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB Then
+                    If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                         strMailDB = .DbName(".")
                     Else
                         strMailDB = .SingleSQLDbName(".")
@@ -537,7 +537,7 @@ Public Class frmExporter
             gOBJ_frmvssProg.Increment()
         End With
 
-        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB Then
+        If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
             Hyper_V_Suite_Common.mGlob.CloseConnection(objConn)
         Else
             Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objConn)
@@ -604,7 +604,7 @@ Public Class frmExporter
             ' Record limit rule: "Unlimited" gives -1, a numeric string gives that number, and an
             ' empty value gives 10. Any other text makes CLng throw, which is logged, and nothing
             ' is exported.
-            Hyper_V_Suite_Common.mGlob.strTotalUnits = CommonProject.Valuestore.WindowsEvalLimit
+            Hyper_V_Suite_Common.mGlob.strTotalUnits = CommonProject.Valuestore.HyperVEvalLimit
             If Hyper_V_Suite_Common.mGlob.strTotalUnits = "Unlimited" Then
                 Hyper_V_Suite_Common.mGlob.gstrReportsRecordLimit = -1
             ElseIf Not Hyper_V_Suite_Common.mGlob.ISEmpty(Hyper_V_Suite_Common.mGlob.strTotalUnits) Then
@@ -616,7 +616,7 @@ Public Class frmExporter
             objExporter = New Pelvera.ReportServices.ScheduleExporter("Admin Report Kit for Windows Enterprise", "ARKWE", "9.0", strExportPath, Hyper_V_Suite_Common.mGlob.CurrentPath("ARKWEHyperVErrorLog.Log", True), blnIsEval, strReportTitle, Now.ToString(), strExportFormat, objExportInfo, dicHeaders, Hyper_V_Suite_Common.mGlob.gstrReportsRecordLimit, 0, Hyper_V_Suite_Common.mGlob.gstrReportsLicenseType)
             ' ADConnectionManager.BackEndDatabase selects the export path. EndCustomExportprocess
             ' runs after the export in both branches.
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB Then
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 objExporter.ScheduleReportExportMDB(objExportInfo, strDBName, strQuery, blnVMSettings, Nothing, "Attributes", Nothing, Nothing, Nothing, False, dicColors, "", False)
                 objExporter.EndCustomExportprocess(objExportInfo, "")
             Else
@@ -729,7 +729,7 @@ Public Class frmExporter
             objMailer.AddReportHeader("Report Name", strReportName)
             objMailer.AddReportHeader("Host Name", hostName)
 
-            If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.MDB Then
+            If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                 objMailer.SendMailInScheduleModeUsingMDB(ToAddress, Subject, body, strExportFormat, IsZipNeed, strQuery, strDBFullPath, "", FrmVmSettings, Nothing, "Attributes", Nothing, Nothing, Nothing, False, dicColors, "", "", Nothing, Hyper_V_Suite_Common.mGlob.gstrReportsLicenseType)
             Else
                 objMailer.SendMailInScheduleMode(ToAddress, Subject, body, strExportFormat, IsZipNeed, strQuery, Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode, strDBFullPath, Hyper_V_Suite_Common.ADConnectionManager.SQLServerName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserName, Hyper_V_Suite_Common.ADConnectionManager.SQLServerUserPassword, "", FrmVmSettings, Nothing, "Attributes", Nothing, Nothing, Nothing, False, dicColors, "", "", Hyper_V_Suite_Common.mGlob.gstrReportsLicenseType)
@@ -753,7 +753,7 @@ Public Class frmExporter
         Dim strSQL As String = String.Empty
 
         Try
-            If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.BackendDBSource.SQL Then
+            If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL Then
 
                 If Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objTempConn, strDatabase) Then
 

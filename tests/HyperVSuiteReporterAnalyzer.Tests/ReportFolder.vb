@@ -2,7 +2,8 @@ Imports Hyper_V_Suite_Common
 
 ''' <summary>
 ''' A fresh folder as the report databases' path (DataHandler.GStr_Path) and the product's data
-''' folder (logs), with a DataHandler pointing at it.
+''' folder (logs), with a DataHandler pointing at it, and the report manager of a resource as the
+''' scheduled run (017) creates it.
 ''' </summary>
 Public Class ReportFolder
     Implements IDisposable
@@ -15,9 +16,36 @@ Public Class ReportFolder
         mGlob.CommonAppDataPath = Folder
         ARKWECommon.mGlob.CommonAppDataPath = Folder
         File.WriteAllText(Path.Combine(Folder, "ARKWEConfiguration.xml"), "<?xml version=""1.0""?><Configuration><CommonAppDataPath>" & Folder & "</CommonAppDataPath></Configuration>")
-        Handler.GStr_Path = Folder & Path.DirectorySeparatorChar
+        Handler.GStr_Path = Folder & "\"
         Handler.GStr_Domain = "WORKGROUP"
     End Sub
+
+    ''' <summary>Selects a report (resource, tab) of one host, one VM (of the host) or the domain (both Nothing).</summary>
+    Public Function Report(ByVal resource As String, ByVal tab As String, Optional ByVal host As String = Nothing, Optional ByVal vm As String = Nothing) As Object
+        mVariables.IS_RESOURCE_VM = vm IsNot Nothing
+        mVariables.IS_RESOURCE_HOST = host IsNot Nothing AndAlso vm Is Nothing
+        mVariables.IS_RESOURCE_DOMAIN = host Is Nothing AndAlso vm Is Nothing
+        Handler.GStr_Resource = resource
+        Handler.GStr_Tab = tab
+        Handler.GStr_Host = host
+        Handler.Gstr_VM = vm
+        Dim manager As Object = Nothing
+        Select Case resource
+            Case "Summary" : manager = New VMSummaryInfo()
+            Case "CurrentStatus" : manager = New VMCurrentStatusInfo()
+            Case "Memory" : manager = New VMMemoryStatusInfo()
+            Case "Networking" : manager = New VMNetworkingStatusInfo()
+            Case "Processor" : manager = New VMProcessorInfo()
+            Case "HardDisk" : manager = New VMHardDiskInfo()
+            Case "IntegrationServices" : manager = New VMIntegerationServicesInfo()
+            Case "DVDDrive" : manager = New VMDVDDriveInfo()
+            Case "Replication" : manager = New VMReplicationStatusInfo()
+            Case "Snapshots" : manager = New VMSnapshotsInfo()
+            Case "VMSettings" : manager = New VMSettingsInfo()
+        End Select
+        manager.GObj_DataHandler = Handler
+        Return manager
+    End Function
 
     ''' <summary>The rows of a query on one of the folder's databases, column name to text.</summary>
     Public Function Rows(ByVal database As String, ByVal sql As String) As List(Of Dictionary(Of String, String))
@@ -38,10 +66,12 @@ Public Class ReportFolder
         Return result
     End Function
 
-    Public Sub Execute(ByVal database As String, ByVal sql As String)
+    Public Sub Execute(ByVal database As String, ByVal ParamArray statements() As String)
         Dim cn As Object = CreateObject("ADODB.Connection")
         cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & database)
-        cn.Execute(sql, , 128)
+        For Each sql As String In statements
+            cn.Execute(sql, , 128)
+        Next
         cn.Close()
     End Sub
 

@@ -14,6 +14,7 @@ Public Class SystemInformationTests
                 "Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))",
                 "Insert into [tblDomainSummaryHostsList] Values ('ARKWE', 'localhost')")
             Dim os As New OSInfo With {.AppPath = data.Root, .DomainName = "ARKWE", .ErrorLogFileName = data.Root & "SELLETOErrorLog.Log"}
+            ActivateDialogWhenShown()
             os.CollectData("OSInfo", "OSInfos", "Operating System Configuration", db, 1, True, 0)
             Dim rows = DataFolder.Rows(db, "Select [Host Name], [Operating System] from tblOperatingSystemConfiguration")
             Assert.Equal({"localhost|Microsoft Windows Server 2016 Datacenter"}, rows)

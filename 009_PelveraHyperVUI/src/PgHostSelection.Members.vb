@@ -1,0 +1,102 @@
+Imports System.Windows
+Imports System.Windows.Controls
+Imports System.Windows.Media.Imaging
+
+''' <summary>
+''' The members of the collector's host selection page that its other pieces call and that stand
+''' nowhere else: the VM counter categories, the host check the Next button starts, the domain
+''' enumeration steps and the empty-node marker.
+''' </summary>
+Partial Public Class PgHostSelection
+    Inherits Page
+
+    ' Performance counter categories whose instances are the VMs of a host.
+    Private Const KEY_DMAC_MEMORY As String = "Hyper-V Dynamic Memory VM"
+    Private Const KEY_DMAC_PROCESSOR As String = "Hyper-V Hypervisor Virtual Processor"
+
+#Region "Host check"
+    ''' <summary>
+    ''' Worker step of the Next button: the host and credentials it captured are checked and, for a
+    ''' Hyper-V host, saved as a connection (CheckConnection).
+    ''' </summary>
+    Private Sub ValidateHost()
+        _ServerName = m_strSelectedHost
+        _DomainName = m_strUserName
+        _GroupName = m_strPassword
+        _IsNTLoginSelected = m_blnIsCurrentUser
+        _IsLocalBinding = OptConnectToServer
+        CheckConnection()
+    End Sub
+
+    Private Sub OnSuccessfulConnection()
+        ProgStatus.Visibility = Visibility.Collapsed
+        btnSav.IsEnabled = True
+        txtHostName.Clear()
+        txtCredPwd.Clear()
+        SelectedHost = _ServerName
+        mGlob.LoadHostFromDB(ConfiguredHosts, "VM Performance Analyzer", False)
+        LoadComboData(ConfiguredHosts)
+    End Sub
+
+    Private Sub OnFailedCredentials()
+        ProgStatus.Visibility = Visibility.Collapsed
+        btnSav.IsEnabled = True
+        DockPanel8.Visibility = Visibility.Visible
+        lblError.Text = "'" & _ServerName & "' is not a Hyper-V host or cannot be reached."
+    End Sub
+#End Region
+
+#Region "Domain enumeration"
+    ''' <summary>Worker step: the domains of the browser service.</summary>
+    Private Sub EnumDomainsByBrowserService(ByVal lstDomains As List(Of String), ByVal dictDomains As Dictionary(Of String, Boolean))
+        mGlob.GetDomainsForBrowserService(lstDomains, "computers", False)
+        Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = 0
+    End Sub
+
+    ''' <summary>Worker step: the domains and hosts Active Directory gives.</summary>
+    Private Sub EnumDomainsByActiveDirectory(ByVal lstDomains As List(Of String), ByVal dictDomains As Dictionary(Of String, Boolean))
+        mGlob.GetDomainsAD(dictDomains, "computers", False)
+        Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = 1
+    End Sub
+
+    ''' <summary>Continuation of the enumeration: the tree replaces the loading control.</summary>
+    Private Sub ShowEnumeratedDomains(ByVal lstDomains As List(Of String), ByVal dictDomains As Dictionary(Of String, Boolean))
+        Me.Dispatcher.BeginInvoke(New Action(Sub()
+                                                 FillTreeViewNodes(lstDomains, dictDomains)
+                                                 spFinal.Children.Clear()
+                                                 spFinal.Visibility = Visibility.Collapsed
+                                                 tvMain.Visibility = Visibility.Visible
+                                                 btnCancel.Visibility = Visibility.Visible
+                                             End Sub))
+    End Sub
+
+    ''' <summary>End of the server listing of the expanded domain: its hosts go under it.</summary>
+    Private Sub UpdateStatus()
+        AddNodesForAD(Me.DomainItem, Me.SelectedDomain, Hyper_V_Suite_Common.ADConnectionManager.IsLocalBinding)
+    End Sub
+
+    Private Sub StatusPropertyClear()
+        objStatusUpdater.OnProcessStatusUpdate(String.Empty)
+    End Sub
+
+    ''' <summary>A domain node that got no host shows "No Host Found".</summary>
+    Private Sub UpdateEmptyNode(ByVal tvItem As TreeViewItem)
+        Dim sp As New StackPanel
+        sp.Orientation = Orientation.Horizontal
+        Dim img As New Image
+        img.Source = New BitmapImage(New Uri("/Images/nodomain.png", UriKind.Relative))
+        img.Height = 15
+        sp.Children.Add(img)
+        Dim tb As New TextBlock
+        tb.Text = "No Host Found"
+        sp.Children.Add(tb)
+        Dim item As New TreeViewItem
+        item.Header = sp
+        item.Tag = "NoHost"
+        item.Margin = New Thickness(4)
+        tvItem.Items.Add(item)
+        tvItem.IsExpanded = True
+    End Sub
+#End Region
+
+End Class
