@@ -14,6 +14,8 @@ Public Enum BackEndDatabaseKind As Integer
     eAccess = 0
     AccessDB = 0
     MDBDatabase = 0
+    XML = 0
+
     SQL = 1
     SQLDB = 1
     MSSQL = 1

@@ -868,10 +868,13 @@ EditTask_Error:
             Call Hyper_V_Suite_Common.mGlob.ZapTableSQL("[" & ADConnectionManager.GetSQLTablesName & mGlob.GObj_Monitor_DataHandler.GetTableResName("DataCollector") & taskName & "_tblVMMonitorStorage]", ADConnectionManager.GetSQLDBName)
         End If
 
-        ' ToList takes a snapshot of the matching rows first. Removing items from schItem while
-        ' the Where query is still enumerating it would throw, because the collection changed
-        ' during enumeration.
-        matches = schItem.Where(Function(item) item.TaskName = deletedTask).ToList()
+        ' The matching rows are collected first. Removing items from schItem while still
+        ' enumerating it would throw, because the collection changed during enumeration. (A loop,
+        ' not a lambda: a lambda cannot use locals of a method with On Error Resume Next.)
+        matches = New List(Of Object)
+        For Each item As Object In schItem
+            If item.TaskName = deletedTask Then matches.Add(item)
+        Next
         For Each itm In matches
             schItem.Remove(itm)
         Next

@@ -5,6 +5,8 @@ Public Class CollectorSample
     Public Property HostName As String
     Public Property Counter As String
     Public Property InstanceName As String
+    Public Property VMName As String
+
 
     ''' <summary>
     ''' Returns a new sample without changing this one; HostName, Counter and InstanceName stay

@@ -84,7 +84,7 @@ Partial Public Class DataCollector
         Try
             If VnuPage = 1 Then
                 'Host-vm selection 
-                Me.DCFreme.Navigate(VpgHostSelection)
+                Me.Frame1.Navigate(VpgHostSelection)
 
             ElseIf VnuPage = 2 Then
 
@@ -147,15 +147,15 @@ Partial Public Class DataCollector
                             Units = VpgDataCollectorSettings.Units
                             Intervals = VpgDataCollectorSettings.Intervals
                         Case Else
-                            GetScheduleInfo(VlobjSchedule)
+                            GetDefaultSchedule(VlobjSchedule)
                             VpgDataCollectorSettings.objScheduleInfo = VlobjSchedule
                     End Select
                 End If
-                Me.DCFreme.Navigate(VpgDataCollectorSettings)
+                Me.Frame1.Navigate(VpgDataCollectorSettings)
                 VlobjSchedule = VpgDataCollectorSettings.objScheduleInfo
 
             ElseIf VnuPage = 3 Then
-                If ValidateLoginDetails(Trim(VpgDataCollectorSettings.txtTaskName.Text), gTaskSettings.Mode) = False Then
+                If IsvalidTaskName(Trim(VpgDataCollectorSettings.txtTaskName.Text), gTaskSettings.Mode) = False Then
                     VnuPage = VnuPage - 1
                     Exit Sub
                 End If
@@ -171,20 +171,20 @@ Partial Public Class DataCollector
                 VpgCollectorSummary.dxy.Content = Trim(VpgDataCollectorSettings.txtTaskName.Text)
                 ConstructHistoricalSummaryDataGrid()
                 ConstructCollectorSummaryDataGrid()
-                Me.DCFreme.Navigate(VpgCollectorSummary)
+                Me.Frame1.Navigate(VpgCollectorSummary)
             ElseIf VnuPage = 4 Then
 
 
             End If
             ' The back button is enabled from page 2 on; this code never disables it again.
             If VnuPage > 1 Then
-                AbDta.IsEnabled = True
+                btnprev.IsEnabled = True
             End If
             ' Page 3 is the last page, so its button reads Finish.
             If VnuPage = 3 Then ' Summary page
-                duy.Content = "_Finish"
+                btnNext.Content = "_Finish"
             Else
-                duy.Content = "_Next"
+                btnNext.Content = "_Next"
             End If
             AlignMarkerImage()
             SetStyleClass()
@@ -244,7 +244,7 @@ Partial Public Class DataCollector
         ' not stop the rest and the function still returns True.
         On Error Resume Next
         Me.Cursor = Cursors.Wait
-        If GetScheduleInfo(objScheduleInfo) = False Then
+        If GetTaskDetails(TaskName, objScheduleInfo) = False Then
             Me.Cursor = Cursors.Arrow
             SaveTaskDetails = False
             Exit Function

@@ -172,14 +172,14 @@ Partial Public Class DataCollector
         Dim sTemp As String = ""
         Try
 
-            sTblname = GetDataTableName(AreaName)
+            sTblname = GetTableName(AreaName)
             objDao = CreateObject("ADODB.Connection")
             ' The connection is closed in Finally on both success and failure.
             objDao.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sDbPath)
             ' For an existing table only counters without a column are added, so repeated runs
             ' with the same counters add nothing.
-            If TableExistsNew(sDbPath, sTblname) Then
-                vlst = GetMDBColumnName(objDao, sTblname)
+            If IsTableExistsInMDB(sDbPath, sTblname) Then
+                vlst = GetAllColumnsFromTableMDB(objDao, sTblname)
                 For Each drVar As DataRow In dvData
                     sTemp = drVar("CounterVariable").ToString
                     ' Jet field names cannot contain a period, so "A.B" becomes column "AB".
@@ -266,7 +266,7 @@ Partial Public Class DataCollector
                     rs = CreateObject("ADODB.Recordset")
                     ' "where 1=2" returns no rows. It opens an updatable recordset only to allow
                     ' AddNew, and success confirms the table exists.
-                    blnTblExists = OpenRecordSet(rs, "Select * from tblScheduledReports where 1=2", objdatabase, CursorTypeEnum.adoKeyset, LockTypeEnum.adoLockOptimistic, CursorLocationEnum.adoUseClient)
+                    blnTblExists = OpenRecordSet(rs, "Select * from tblScheduledReports where 1=2", objdatabase, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSql Then
                     blnTblExists = OpenRecordsetEx(objdatabase, rs, "Select * from [" & ADConnectionManager.GetSQLTablesName() & strDatabaseName & "tblScheduledReports] where 1=2")
                 End If

@@ -212,6 +212,8 @@ Partial Public Class DataCollector
             Dim dthostVm() As DataRow
             Dim CheckVMAvailablity As Boolean
             Me.Cursor = System.Windows.Input.Cursors.Wait
+            m_SavedTaskRows.Clear()
+            ClearTaskDetailsRows(PgDataCollectorSettings.txtTaskName.Text.Trim())
             For Each tempstrhost In dicHostCred.Keys.Distinct()
                 ' The report list is reset for every host, so entries never carry over from one
                 ' host to the next.
@@ -227,7 +229,7 @@ Partial Public Class DataCollector
                 ' IIf evaluates both DbName and SingleSQLDbName whichever back end is active.
                 dbLocation = IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0, mGlob.GObj_Monitor_DataHandler.DbName("DataCollector"), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("DataCollector"))
                 'Storinghosts
-                SaveDataCollectorHostDetails(dbLocation, tempstrhost, dtDatacollectorInfo)
+                FormTableCreateQuery(dbLocation, tempstrhost, dtDatacollectorInfo)
                 lstHosts = New List(Of String)
                 ' Dictionary keys are unique, so this yields at most one pair. lstHosts ends up
                 ' empty or holding only this host, and the match is case-sensitive.
@@ -334,7 +336,7 @@ Partial Public Class DataCollector
                 If (result = System.Windows.Forms.DialogResult.OK) Then
                     strUsername = credential.UserName
                     strPwd = credential.PassWord
-                    CreateSchedulerNew(PgDataCollectorSettings.txtTaskName.Text.Trim(), strUsername, strPwd)
+                    CreateSchedule(PgDataCollectorSettings.txtTaskName.Text.Trim(), strUsername, strPwd)
                     ' When the task cannot be found, the wizard stays open and no message is
                     ' shown.
                     If Not mGlob.IsTaskExist(strTaskName) Then Exit Sub

@@ -206,7 +206,7 @@ Partial Public Class VMSettingsReport
             ' Reports" category.
             DictAllHostNames.Clear()
             LoadHostFromDB(DictAllHostNames, "VM Reports", False)
-            PopulateExistingHosts(DictAllHostNames)
+            FillTreeviewNodes(DictAllHostNames)
             ' The flag is set only after every setup step returns. If a step throws, the next
             ' Loaded repeats the whole setup.
             bIsLoaded = True

@@ -232,11 +232,11 @@ Partial Public Class LiveReport
     End Sub
 
     Private Sub ParentNode_Collapsed(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        ' Tasks are loaded only once. If AddTreeTask fails, blnFormExist stays False, so the next
+        ' Tasks are loaded only once. If FillTreeWithTasks fails, blnFormExist stays False, so the next
         ' collapse tries again.
         If Not blnFormExist Then
             tbcVertical.Visibility = Visibility.Collapsed
-            If Not AddTreeTask Then
+            If Not FillTreeWithTasks() Then
                 MsgBox("Unable to load Scheduled Tasks for '" & Environ("COMPUTERNAME") & "'", MsgBoxStyle.Information, GStr_MsgCap)
                 Exit Sub
             Else
@@ -476,7 +476,7 @@ Partial Public Class LiveReport
                         End If
                         ' Charts are drawn once at once with the new counters, and the timer then
                         ' drives later refreshes.
-                        LoadCharts(True)
+                        CallCollect(True)
                         tmrUpdater = New System.Windows.Forms.Timer
                         ' The Windows Forms interval is whole milliseconds, so the Double is
                         ' rounded to Integer. For example, 2500.4 gives 2500, and 2500.5 gives

@@ -38,7 +38,7 @@ Partial Public Class LiveReport
             ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1 Then
                 SelectMStr = "Select [Instance Name] From [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & cTabName & "tblVMMonitorNetwork] WHERE [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(HostName) & "AND [VM Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & "AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(filterTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(SelectfilterTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
             End If
-            PopulateInstanceList(StartTime, "tblVMMonitorNetwork", AVMInstanceList, SelectMStr)
+            LiveBackEndInstanceNames(StartTime, "tblVMMonitorNetwork", AVMInstanceList, SelectMStr)
             mddata = "[Instance Name],[Time Stamped Recorded],"
             For Each item As String In CounterList.Keys
                 Dim tCount = item
@@ -182,7 +182,7 @@ Partial Public Class LiveReport
             ElseIf Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 1 Then
                 SelectMStr = "Select [Instance Name] From [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & cTabName & "tblVMMonitorStorage] WHERE [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(HostName) & "AND [VM Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & "AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(filterTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(SelectfilterTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
             End If
-            PopulateInstanceList(StartTime, "tblVMMonitorStorage", AVMInstanceList, SelectMStr)
+            LiveBackEndInstanceNames(StartTime, "tblVMMonitorStorage", AVMInstanceList, SelectMStr)
             mddata = "[Instance Name],[Time Stamped Recorded],"
             For Each item As String In CounterList.Keys
                 Dim tCount = item

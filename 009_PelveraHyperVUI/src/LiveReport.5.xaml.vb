@@ -68,7 +68,7 @@ Partial Public Class LiveReport
 
             ' Disk names found in the same time window decide whether the main query also selects
             ' [Hard Disk Name] and splits the rows per disk.
-            GetHardDiskName(CounterMachine, "tblVMSummaryMonitor", HardDisk, SQLQUeryString)
+            LiveBackEndInstanceNames(CounterMachine, "tblVMSummaryMonitor", HardDisk, SQLQUeryString)
 
             ' The column list always starts with the timestamp, because every row read below takes
             ' its TimeStamp from it.

@@ -479,7 +479,7 @@ Partial Public Class LiveReport
                     LoadHostPerformanceCounters(strHostname, TaskName)
                     mGloblive.GetSelectedReports(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst"), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), TaskName, strHostname, lstReport)
                     SelectedHost = strHostname
-                    AssignDataToControlForHost(False)
+                    CallCollect(False)
                 Next
             Else
                 Me.Dispatcher.Invoke(Sub() Me.GridHost.Visibility = System.Windows.Visibility.Collapsed)
@@ -494,7 +494,7 @@ Partial Public Class LiveReport
                     SelectedVM = KeyVal.Key
                     SelectedHost = KeyVal.Value
                     mGloblive.GetSelectedReportsForVM(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst"), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), TaskName, KeyVal.Value, KeyVal.Key, lstReport)
-                    AssignDataToControlForHost(False)
+                    CallCollect(False)
                 Next
             Else
                 Me.Dispatcher.Invoke(Sub() Me.grdVMSection.Visibility = System.Windows.Visibility.Collapsed)

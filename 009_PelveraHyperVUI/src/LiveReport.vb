@@ -62,7 +62,7 @@ Partial Public Class LiveReport
             End If
             ' The instance names used later to group rows come from listObjectsCombo, which is
             ' passed here together with the instance query.
-            JmUmp(DSNName, "tblHostMonitorMemory", listObjectsCombo, SelQuery)
+            LiveBackEndInstanceNames(DSNName, "tblHostMonitorMemory", listObjectsCombo, SelQuery)
             ' The two fixed columns come first because rows are filtered by Instance Name and
             ' timed by Time Stamped Recorded below. For example, keys "A" and "B" give "[Instance
             ' Name],[Time Stamped Recorded],[A],[B]" once the trailing comma is trimmed. An empty
@@ -235,7 +235,7 @@ Partial Public Class LiveReport
             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                 SelQuery = "Select [" & "Instance Name" + "] From [" + ADConnectionManager.GetSQLTablesName() + vyResTableNames + "tblHostMonitorProcessor] WHERE [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(HostName) & "AND [Time Stamped Recorded] >= " + Hyper_V_Suite_Common.mGlob.Quotes(dDateMinusTime.ToString("yyyy-MM-dd HH:mm:ss")) + " AND [Time Stamped Recorded] <= " + Hyper_V_Suite_Common.mGlob.Quotes(dCurrDate.ToString("yyyy-MM-dd HH:mm:ss")) + ""
             End If
-            JmUmp(DSNName, "tblHostMonitorProcessor", listObjectsCombo, SelQuery)
+            LiveBackEndInstanceNames(DSNName, "tblHostMonitorProcessor", listObjectsCombo, SelQuery)
             strSQL = "[Instance Name]" & "," & "[Time Stamped Recorded]" & ","
             For Each CounterDetails As String In hProcessorCounters.Keys
                 Dim sCounterName As String = CounterDetails

@@ -198,7 +198,7 @@ Partial Public Class LiveReport
         Try
             ' With neither backend selected the path stays empty and is passed on as is.
             If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Access Then
-                strLogModeFilePath = GetCollectorFilePath(TaskName, "DataCollector", CurrentPath())
+                strLogModeFilePath = GetCollectorFilePath(TaskName, "DataCollector", CurrentPath(""))
             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSSQL Then
                 strLogModeFilePath = GObj_Monitor_DataHandler.SingleSQLDbName("DataCollector")
             End If
@@ -206,23 +206,23 @@ Partial Public Class LiveReport
 
             Select Case [Ctype]
                 Case "Host Memory"
-                    GetHostMemoryPerf(strLogModeFilePath, lstHostMemory, shost, blnDispaly)
+                    CollectHostMemory(strLogModeFilePath, lstHostMemory, shost, blnDispaly)
                 Case "Host Processor"
-                    GetHostProcessorPerf(strLogModeFilePath, lstHostProcessor, shost, blnDispaly)
+                    CollectHostProcessor(strLogModeFilePath, lstHostProcessor, shost, blnDispaly)
                 Case "Host Network"
-                    GetHostNetworkPerf(strLogModeFilePath, lstHostNetwork, shost, blnDispaly)
+                    CollectHostNetwork(strLogModeFilePath, lstHostNetwork, shost, blnDispaly)
                 Case "Host Storage"
-                    GetHostStoragePerf(strLogModeFilePath, lstHostStorage, shost, blnDispaly)
+                    CollectHostStorage(strLogModeFilePath, lstHostStorage, shost, blnDispaly)
                 Case "VM Memory"
-                    GetVMMemoryPerf(strLogModeFilePath, SelectedVM, lstVMMemory, shost, blnDispaly)
+                    CollectVMMemory(strLogModeFilePath, SelectedVM, lstVMMemory, shost, blnDispaly)
                 Case "VM Processor"
-                    GetVMProcessorPerf(strLogModeFilePath, SelectedVM, lstVMProcessor, shost, blnDispaly)
+                    CollectVMProcessor(strLogModeFilePath, SelectedVM, lstVMProcessor, shost, blnDispaly)
                 Case "VM Network"
-                    GetVMNetworkPerf(strLogModeFilePath, SelectedVM, lstVMNetwork, shost, blnDispaly)
+                    CollectVMNetwork(strLogModeFilePath, SelectedVM, lstVMNetwork, shost, blnDispaly)
                 Case "VM Storage"
-                    GetVMStoragePerf(strLogModeFilePath, SelectedVM, lstVMStorage, shost, blnDispaly)
+                    CollectVMStorage(strLogModeFilePath, SelectedVM, lstVMStorage, shost, blnDispaly)
                 Case "VM Summary"
-                    GetVMSummaryPerf(strLogModeFilePath, SelectedVM, lstVMSummary, shost, blnDispaly)
+                    CollectVMSummary(strLogModeFilePath, SelectedVM, lstVMSummary, shost, blnDispaly)
             End Select
 
         Catch ex As Exception
@@ -352,7 +352,7 @@ Partial Public Class LiveReport
                         ' state, adding the node or recording the name.
                         Err.Clear()
                         Dim strState As String = GetTaskState(objTask.State)
-                        Call AddTask(ParentNode, Trim(objRs("TaskName").Value), strState)
+                        Call AddTaskNode(ParentNode, Trim(objRs("TaskName").Value), strState)
                         lstTasks.Add(objRs("TaskName").Value)
                         'For debugging purposes only
                         If Err.Number <> 0 Then

@@ -76,6 +76,32 @@ Partial Public Class LiveWindow
 #End Region
 
 #Region "Browse hosts"
+    ''' <summary>
+    ''' The browser-service option (the third of the browse options, beside the directory and the
+    ''' host-name ones that OptAD_Checked handles): the domains the network browser lists.
+    ''' </summary>
+    Private Sub optNetBrowser_Checked(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles optNetBrowser.Checked
+        Try
+            treepnl_ClearHosts.Visibility = Visibility.Hidden
+            pnltreeNodes.Children.Clear()
+            pnltreeNodes.Children.Insert(0, New Hyper_V_Suite_Controls.Loading())
+            treeHostview.Visibility = Visibility.Hidden
+            pnltreeNodes.Visibility = Visibility.Visible
+            Dim objtask As Task = Task.Factory.StartNew(AddressOf GetHostMachinefromBrowser)
+            objtask.ContinueWith(AddressOf GetTreeViewNodes)
+        Catch ex As Exception
+            WriteToLog(Err.Number, ex.Message, MODULE_NAME, "optNetBrowser_Checked")
+        End Try
+    End Sub
+
+    ''' <summary>Worker step of the browser-service option: the domains of the network browser.</summary>
+    Private Sub GetHostMachinefromBrowser()
+        lstBrowseDomains = New List(Of String)
+        dicBrowseNodes = New Dictionary(Of String, Boolean)
+        mGlob.GetDomainsForBrowserService(lstBrowseDomains, "computers", False)
+        ADConnectionManager.EnumerationMode = EnumerationType.BrowserService
+    End Sub
+
     ''' <summary>Worker step of the directory option: the domains with their stored hosts.</summary>
     Private Sub GetHostMachinefromAD()
         lstBrowseDomains = New List(Of String)

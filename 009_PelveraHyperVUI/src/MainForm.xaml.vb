@@ -12,6 +12,9 @@ Partial Public Class MainForm
     Public ModuleStatus As New List(Of Boolean)
     Dim lvw_L As New System.Windows.Forms.ListView
     Private strModuleName As String = "MainForm - Hyper - V"
+    ''' <summary>The evaluation component, made at start; without it the program ends.</summary>
+    Private objMgr As EvaluationComponent.EvaluationComponentObject
+
     Private csrArrowCursor As Cursor
 
     Public Shared ReadOnly _tempList As DependencyProperty = DependencyProperty.Register _
@@ -435,6 +438,7 @@ Partial Public Class MainForm
 
                 'try to create instance. Also check for null
                 Err.Clear()
+                objMgr = New EvaluationComponent.EvaluationComponentObject
 
                 If Err.Number > 0 Or objMgr Is Nothing Then
                     MsgBox("Unable to create evaluation component.", MsgBoxStyle.Critical, GStr_MsgCap)
@@ -507,7 +511,7 @@ Partial Public Class MainForm
 
                 mGlob.FindEnumMode(System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), ADConnectionManager.EnumerationMode)
 
-                Dim mDacStatus As New Pelvera.Hyper_V.mCommon.mDACComponents
+                Dim mDacStatus As New c.LTegk
                 mDacStatus.CheckMDAC()
                 WriteToLog(0, "", "", "")
 

@@ -66,7 +66,7 @@ Public Class PerformanceJobPanel
                 .FilterIndex = 2
                 Dim dF = .FileName.ToString()
                 .OverwritePrompt = True
-                .InitialDirectory = Hyper_V_Suite_Common.mGlob.CurrentPath()
+                .InitialDirectory = Hyper_V_Suite_Common.mGlob.CurrentPath("")
             End With
             bSaveSuccess = saveFileDlg.ShowDialog()
 
@@ -109,7 +109,7 @@ Public Class PerformanceJobPanel
         Try
             ' The same six settings are copied when the Chart tab is selected, so keep both lists
             ' in step.
-            objPerformanceReports.ReportsTabControl = mGloblive.PReportTab
+            objPerformanceReports.ReportTabControl = mGloblive.PReportTab
             objPerformanceReports.SelectedHost = mGloblive.PSelectedHost
             objPerformanceReports.SelectedVM = mGloblive.PSelectedVM
             objPerformanceReports.StartTime = mGloblive.PStartTime
@@ -179,7 +179,7 @@ Public Class PerformanceJobPanel
         ExportInfoEmailInfo = New ARKWECommon.ExportSettingsInfo
         Dim hostname = mGloblive.PSelectedHost
         ExportInfoEmailInfo.HostName = hostname
-        ExportInfoEmailInfo.ApplicationDirectoryPath = Hyper_V_Suite_Common.mGlob.CurrentPath()
+        ExportInfoEmailInfo.ApplicationDirectoryPath = Hyper_V_Suite_Common.mGlob.CurrentPath("")
         ExportInfoEmailInfo.ReportName = mGloblive.PReportTab.SelectedItem.Header.ToString
         ExportInfoEmailInfo.ReportGenerateDate = DateTime.Now.ToString()
         ' strDBName and strViewQuery come from the last LoadReportView, and are Nothing if it has
@@ -340,7 +340,7 @@ Public Class PerformanceJobPanel
                     Dim strSelectedTab = JobReportTabControl.SelectedItem.Header.trim
                     ' The Chart tab only passes the selection on. Any other tab reloads the table.
                     If strSelectedTab = "Chart" Then
-                        objPerformanceReports.ReportsTabControl = mGloblive.PReportTab
+                        objPerformanceReports.ReportTabControl = mGloblive.PReportTab
                         objPerformanceReports.SelectedHost = mGloblive.PSelectedHost
                         objPerformanceReports.SelectedVM = mGloblive.PSelectedVM
                         objPerformanceReports.StartTime = mGloblive.PStartTime

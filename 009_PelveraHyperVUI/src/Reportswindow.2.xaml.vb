@@ -204,7 +204,7 @@ Partial Public Class Reportswindow
 
                     If Me.ValidateContextDetails = True Then
                         If Hyper_V_Suite_Common.mGlob.IsHostingComputerSystem(bzl, q4xABZ, AOE6WZ, "", bzm) = True Then
-                            Me.FillHostDetails(bzl, q4xABZ, AOE6WZ, bzm, bzn)
+                            Me.AddHostIntoConnectionTable(bzl, q4xABZ, AOE6WZ, bzm, bzn)
                             ' The connection file is rewritten only after the host is
                             ' confirmed by IsHostingComputerSystem.
                             mGlob.WriteExistingConnection(System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"))
@@ -225,7 +225,7 @@ Partial Public Class Reportswindow
 
                     If Me.ValidateContextDetails = True Then
                         If Hyper_V_Suite_Common.mGlob.IsHostingComputerSystem(bzl, q4xABZ, AOE6WZ, "", bzm) = True Then
-                            Me.FillHostDetails(bzl, q4xABZ, AOE6WZ, bzm, bzn)
+                            Me.AddHostIntoConnectionTable(bzl, q4xABZ, AOE6WZ, bzm, bzn)
                             mGlob.WriteExistingConnection(System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"))
 
                         Else
@@ -389,7 +389,7 @@ Partial Public Class Reportswindow
     End Sub
 
     Private Sub CreateTaskOnFly(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        Dim ofrm As New EdiSchTaskSelection
+        Dim ofrm As New CustomizeReports
         ofrm.SelectedDom = SelectedDomain
         ' These are Windows Forms dialogs. The tab is refreshed only when the dialog returns
         ' OK.
@@ -401,7 +401,7 @@ Partial Public Class Reportswindow
 
     Private Sub CreateTaskPolicy(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
 
-        Dim ofrm As New EdiPolTaskSelection
+        Dim ofrm As New CustomizeReportsbyhost
 
         ofrm.SelectedDom = SelectedDomain
         ofrm.SelectedHos = SelectedHost

@@ -186,7 +186,7 @@ Partial Public Class Reportswindow
             System.Windows.Input.Mouse.OverrideCursor = Cursors.Wait
             ' Without a tree, nothing runs except the cursor change and its reset in Finally.
             If Not IsNothing(Node) Then
-                ValidateTreeNode(Node)
+                LoadSelectedResourceNode(Node)
                 ' Domain nodes build no report. With nothing selected, this line throws and the
                 ' error is logged.
                 If Not (Node.SelectedItem.Tag = "Domain") Then

@@ -25,12 +25,12 @@ Partial Public Class Reportswindow
         Dim tvSelected As New System.Windows.Controls.TreeView
 
         Try
-            tvSelected = GetSelectedServer
+            tvSelected = tvwConfiguredHost
 
-            Call SetAdministratorJob(tvSelected)
+            Call LoadSelectedResourceNode(tvSelected)
 
 
-            ' Domain nodes stop here, after SetAdministratorJob but before blnLoaded is set or any
+            ' Domain nodes stop here, after LoadSelectedResourceNode but before blnLoaded is set or any
             ' store is checked, so the report tab is left untouched.
             If tvSelected.SelectedItem.Tag = "Domain" Then Exit Sub
             blnLoaded = True

@@ -271,12 +271,12 @@ Partial Public Class Reportswindow
                 If ADConnectionManager.BackEndDatabase = SoftwareSettings.Access Then
                     ' Single quotes are doubled to keep the domain name inside the SQL literal,
                     ' e.g. a'b becomes 'a''b'.
-                    blnRs = OpenRecordSet(objRecordset, "Select distinct * from tblADServers where DomainName='" & Replace(strDomainName, "'", "''") & "'", objConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                    blnRs = OpenRecordSet(objRecordset, "Select distinct * from tblADServers where DomainName='" & Microsoft.VisualBasic.Replace(strDomainName, "'", "''") & "'", objConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
                 Else
 
                     ' The table name is the prefix from GetSQLTablesName followed by
                     ' MainDBtblADServers, in brackets.
-                    blnRs = OpenRecordsetEx(objConnection, objRecordset, "Select distinct * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblADServers] where DomainName='" & Replace(strDomainName, "'", "''") & "'")
+                    blnRs = OpenRecordsetEx(objConnection, objRecordset, "Select distinct * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblADServers] where DomainName='" & Microsoft.VisualBasic.Replace(strDomainName, "'", "''") & "'")
                 End If
                 If blnRs Then
                     Do While Not objRecordset.EOF
@@ -290,8 +290,8 @@ Partial Public Class Reportswindow
                         chkSItem = New System.Windows.Controls.CheckBox
                         chkSItem.Height = 15
                         ' Each host checkbox shares the same Checked and Unchecked handlers.
-                        AddHandler chkSItem.Checked, AddressOf chkSelectItem_Checked
-                        AddHandler chkSItem.Unchecked, AddressOf chkSelectItem_Unchecked
+                        AddHandler chkSItem.Checked, AddressOf tvDomains_Checked
+                        AddHandler chkSItem.Unchecked, AddressOf tvDomains_UnChecked
                         ' The checkbox text is the "Host Name" field of the current record.
                         chkSItem.Content = objRecordset("Host Name").value
                         chkSItem.Margin = New Thickness(5, 0, 0, 0)
@@ -327,10 +327,10 @@ Partial Public Class Reportswindow
         Finally
             ' Runs on success and on failure alike. It removes the first child of ATTree, which
             ' was there before the host nodes appended above. When nothing is left, the node goes
-            ' to ClearVMAddedNode.
+            ' to Emptyhost.
             ATTree.Items.RemoveAt(0)
             If ATTree.Items.Count = 0 Then
-                ClearVMAddedNode(ATTree)
+                Emptyhost(ATTree)
             End If
             ' Closing here also covers the path where an exception skipped the closes above.
             If ADConnectionManager.BackEndDatabase = SoftwareSettings.Access Then
@@ -429,7 +429,7 @@ Partial Public Class Reportswindow
             GetDomainsAD(objDomains, "computers", False)
         End If
 
-        LoadDomainsForDisplay(UvJEz, objDomains)
+        FillTreeViewNodes(UvJEz, objDomains)
         ' Cleared so every domain node is loaded again on its next expansion.
         AlreadyExpandedList.Clear()
     End Sub

@@ -351,8 +351,8 @@ Partial Public Class Reportswindow
         Dim subFolder1 As TreeViewItem = Nothing
 #End Region
         If arrDomain.Count <> 0 Then
-            ' Expanded events from any item in the tree are routed to cdi.
-            eqs.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf cdi))
+            ' Expanded events from any item in the tree are routed to DomainNodeExpand.
+            eqs.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf DomainNodeExpand))
             rootFolder = CType(eqs.Items(0), TreeViewItem)
             rootFolder.Items.Clear()
             Dim stackForest As StackPanel = New StackPanel()

@@ -303,11 +303,11 @@ Partial Public Class Reportswindow
             For Each kvp As KeyValuePair(Of String, String()) In iFyOIZ
                 title = kvp.Key
                 Dim items As String() = kvp.Value
-                AddVHost(title, items(1).ToString(), items(2).ToString(), Boolean.Parse(items(3).ToString()), True)
+                AddHostIntoConnectionTable(title, items(1).ToString(), items(2).ToString(), Boolean.Parse(items(3).ToString()), True)
                 mGlob.WriteExistingConnection(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"))
             Next
             ' The grid is refreshed once, after all hosts have been processed.
-            Populate_grid_hosts(bzh)
+            FillTreeViewNodes(bzh)
 
         Catch ex As Exception
         End Try
@@ -369,7 +369,7 @@ Partial Public Class Reportswindow
                 ' handler returns without waiting. Exceptions inside the task do not reach
                 ' this Catch.
                 Dim t = New Task(Sub()
-                                     tvSource_Selected(_tviSource, Nothing, Nothing, False, True)
+                                     NodeClicked(False, ReportDate, ReportStatus, True, tvSource)
                                  End Sub)
                 t.Start()
 

@@ -109,8 +109,8 @@ Partial Public Class Reportswindow
 
                         If isdomadmin Then
                             Dim chk = New CheckBox()
-                            AddHandler chk.Checked, AddressOf cblDomainAdminHOST_Checked
-                            AddHandler chk.Unchecked, AddressOf cblDomainAdminHOST_UnChecked
+                            AddHandler chk.Checked, AddressOf tvDomains_Checked
+                            AddHandler chk.Unchecked, AddressOf tvDomains_UnChecked
                             chk.Height = 15
                             chk.Content = item.Key
                             chk.Margin = New Thickness(5, 0, 0, 0)
@@ -172,7 +172,7 @@ Partial Public Class Reportswindow
             ' that were listed.
             objActiveDirNode.Items.Clear()
             If hostConfig.Count > 0 Then
-                tvHost.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf HostConfigExpand))
+                tvHost.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                 For Each domain In hostConfig
                     newStackPanel = New StackPanel
                     newStackPanel.Orientation = Orientation.Horizontal
@@ -474,7 +474,7 @@ Partial Public Class Reportswindow
             If Not userList.ContainsKey(sDomWrkGroup) Then
                 userList.Add(sDomWrkGroup, {Username, Username, CType(IsCredential, String)})
             End If
-            LoadServersInBrowserService(sDomWrkGroup, objActiveDirNode, Username, Password, IsCredential)
+            GetHostsinDomainForBrowserService(sDomWrkGroup, objActiveDirNode, Username, Password, IsCredential)
 
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Reportswindow", "HostEnumerationInBrowserService")

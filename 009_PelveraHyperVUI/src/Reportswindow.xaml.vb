@@ -213,7 +213,7 @@ Partial Public Class Reportswindow
 
         If b_Flag_Loaded = False Then
 
-            CustomizeTreeView()
+            ArrangeReportTabs()
             ' The time is recorded when the tree is first built, at the first load.
             GDt_TreeLastRefresh = System.DateTime.Now
 
@@ -221,7 +221,7 @@ Partial Public Class Reportswindow
             SetDataHandler(Me, Me.ResourceCategoryName)
             ' Only one backend is checked: Access databases go through CheckDb, while any
             ' other backend goes through CheckSQLDBTables.
-            If ADConnectionManager.BackEndDatabase = mGlob.enumBackEndDatabase.Access Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                 GObj_DataHandler.CheckDb(ResourceCategoryName)
             Else
                 GObj_DataHandler.CheckSQLDBTables(ResourceCategoryName)
@@ -231,7 +231,7 @@ Partial Public Class Reportswindow
             ' tree.
             dictHosts.Clear()
             LoadHostFromDB(dictHosts, "VM Reports", False)
-            LoadHostNodes(dictHosts)
+            FillTreeViewNodes(dictHosts)
 
             ' The flag is set only after the database check and host loading have finished. If
             ' either throws, the exception leaves this handler and the next Loaded runs the
@@ -376,8 +376,8 @@ Partial Public Class Reportswindow
     Private Sub TaskRun(ByVal lTree As TreeView)
         Try
             ' BeginInvoke only queues the work on the dispatcher and returns at once. This
-            ' Catch covers the queuing, not exceptions thrown later inside TaskRunControl.
-            Dispatcher.BeginInvoke(New Action(Sub() TaskRunControl(Me, lTree)), New Object() {})
+            ' Catch covers the queuing, not exceptions thrown later inside NodeClicked.
+            Dispatcher.BeginInvoke(New Action(Sub() NodeClicked(True, ReportDate, ReportStatus, True, lTree)), New Object() {})
         Catch es As Exception
             WriteToLog(Err.Number, es.Message, "Reportswindow", "TaskRun")
         End Try
@@ -387,9 +387,9 @@ Partial Public Class Reportswindow
 
     Private Sub TaskNodeSelected(ByVal lTree As TreeView)
         Try
-            ' As in TaskRun, exceptions raised inside TaskNodeSelectedControl happen after
+            ' As in TaskRun, exceptions raised inside LoadSelectedResourceNode happen after
             ' this method has returned and are not caught here.
-            Dispatcher.BeginInvoke(New Action(Sub() TaskNodeSelectedControl(Me, lTree)), New Object() {})
+            Dispatcher.BeginInvoke(New Action(Sub() LoadSelectedResourceNode(lTree)), New Object() {})
         Catch es As Exception
             WriteToLog(Err.Number, es.Message, "Reportswindow", "TaskNodeSelected")
         End Try

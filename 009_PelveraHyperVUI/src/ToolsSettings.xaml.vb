@@ -199,8 +199,8 @@ Public Class ToolsSettings
                 End If
 
                 Call mGlob.GetPreviousSettings(strdomainname, strDirectory)
-                emailSettingsPage.eno.Text = strdomainname
-                emailSettingsPage.Yx0FcZ.Text = strDirectory
+                emailSettingsPage.TextBox1.Text = strdomainname
+                emailSettingsPage.TextBox2.Text = strDirectory
                 profileManagerPage.LoadExistingProfiles()
                 ' The table is assigned back after LoadConnection, so ConnectionTable holds it as
                 ' the page left it.
@@ -354,12 +354,12 @@ Public Class ToolsSettings
                 Return
             End If
 
-            ' If neither ene nor enf is checked, EnumerationMode keeps the value set while
+            ' If neither optNetBrowser nor optAD is checked, EnumerationMode keeps the value set while
             ' loading.
-            If configSettingsPage.ene.IsChecked = True Then
+            If configSettingsPage.optNetBrowser.IsChecked = True Then
                 ADConnectionManager.EnumerationMode = EnumerationMode.NativeAPIs
             Else
-                If configSettingsPage.enf.IsChecked = True Then
+                If configSettingsPage.optAD.IsChecked = True Then
                     ADConnectionManager.EnumerationMode = EnumerationMode.UsingActiveDirectory
                 End If
             End If
@@ -506,9 +506,9 @@ Public Class ToolsSettings
                 End If
 
                 If ADConnectionManager.EnumerationMode = EnumerationMode.NativeAPIs Then
-                    configSettingsPage.ene.IsChecked = True
+                    configSettingsPage.optNetBrowser.IsChecked = True
                 ElseIf ADConnectionManager.EnumerationMode = EnumerationMode.UsingActiveDirectory Then
-                    configSettingsPage.enf.IsChecked = True
+                    configSettingsPage.optAD.IsChecked = True
                 End If
             Else
                 If pos = 0 Then
@@ -517,9 +517,9 @@ Public Class ToolsSettings
                     ADConnectionManager.EnumerationMode = EnumerationMode.UsingActiveDirectory
                 End If
                 If ADConnectionManager.EnumerationMode = EnumerationMode.NativeAPIs Then
-                    configSettingsPage.ene.IsChecked = True
+                    configSettingsPage.optNetBrowser.IsChecked = True
                 ElseIf ADConnectionManager.EnumerationMode = EnumerationMode.UsingActiveDirectory Then
-                    configSettingsPage.enf.IsChecked = True
+                    configSettingsPage.optAD.IsChecked = True
                 End If
             End If
         Catch ex As Exception
@@ -639,8 +639,8 @@ Public Class ToolsSettings
         Dim strDirectory As String = String.Empty
         ValidateEmailSettings = False
         Try
-            domainname = emailSettingsPage.eno.Text
-            strDirectory = emailSettingsPage.Yx0FcZ.Text
+            domainname = emailSettingsPage.TextBox1.Text
+            strDirectory = emailSettingsPage.TextBox2.Text
             If String.IsNullOrEmpty(domainname) AndAlso String.IsNullOrEmpty(strDirectory) Then
                 ValidateEmailSettings = True
                 Exit Function
@@ -655,11 +655,11 @@ Public Class ToolsSettings
                     End If
                 Else
                     MsgBox("Enter 'From' address.", MsgBoxStyle.Exclamation, "SELLETOHyper-V")
-                    emailSettingsPage.Yx0FcZ.Focus()
+                    emailSettingsPage.TextBox2.Focus()
                 End If
             Else
                 MsgBox("Enter SMTP server name.", MsgBoxStyle.Exclamation, "SELLETOHyper-V")
-                emailSettingsPage.eno.Focus()
+                emailSettingsPage.TextBox1.Focus()
             End If
         Catch ex As Exception
             Call Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ValidateEmailSettings")

@@ -187,7 +187,7 @@ Partial Public Class VMSettingsReport
                 If ADConnectionManager.GetBindingOptionsForHost(SelectedHost, False, Nothing) Then
                     objStatusUpdater.StartProcess(Nothing, "LoadVMs", Nothing)
                 Else
-                    LoadVM(chkDomain, mobjListOfWorkstations)
+                    FillHosts(chkDomain, mobjListOfWorkstations)
                 End If
 
                 Exit Sub
@@ -270,25 +270,25 @@ Partial Public Class VMSettingsReport
                 cboUserName.Items.Add(objProfileItem)
             Next
             If cboUserName.Items.Count > 0 Then
-                If ISEmpty(ProfileSettings.Current.cProfiles.Name) Then
+                If ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     intIndex = cboUserName.Items.IndexOf(Environment.UserDomainName & "\" & Environment.UserName)
                 Else
-                    intIndex = cboUserName.Items.IndexOf(ProfileSettings.Current.cProfiles.Name)
+                    intIndex = cboUserName.Items.IndexOf(My.Settings.CC_CurrentUser.Name)
                 End If
                 ' The name is appended only when it is missing, so it is never listed twice.
                 If intIndex = -1 Then
-                    If ISEmpty(ProfileSettings.Current.cProfiles.Name) Then
+                    If ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                         cboUserName.Items.Add(Environment.UserDomainName & "\" & Environment.UserName)
                     Else
-                        cboUserName.Items.Add(ProfileSettings.Current.cProfiles.Name)
+                        cboUserName.Items.Add(My.Settings.CC_CurrentUser.Name)
                     End If
                 End If
 
             Else
-                If ISEmpty(ProfileSettings.Current.cProfiles.Name) Then
+                If ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     cboUserName.Items.Add(Environment.UserDomainName & "\" & Environment.UserName)
                 Else
-                    cboUserName.Items.Add(ProfileSettings.Current.cProfiles.Name)
+                    cboUserName.Items.Add(My.Settings.CC_CurrentUser.Name)
                 End If
             End If
 
@@ -297,10 +297,10 @@ Partial Public Class VMSettingsReport
             ' below finds it.
             If cboUserName.Items.Count > 0 Then
                 Dim SelectedIndex As Integer = 0
-                If ISEmpty(ProfileSettings.Current.cProfiles.Name) Then
+                If ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     SelectedIndex = cboUserName.Items.IndexOf(Environment.UserDomainName & "\" & Environment.UserName)
                 Else
-                    SelectedIndex = cboUserName.Items.IndexOf(ProfileSettings.Current.cProfiles.Name)
+                    SelectedIndex = cboUserName.Items.IndexOf(My.Settings.CC_CurrentUser.Name)
                 End If
                 cboUserName.SelectedIndex = SelectedIndex
             End If
@@ -329,13 +329,13 @@ Partial Public Class VMSettingsReport
             For Each kvp As KeyValuePair(Of String, String()) In dictHostDisplay
                 strIP = kvp.Key
                 stringArr = kvp.Value
-                WriteToXMLAD(strIP, stringArr(1).ToString(), stringArr(2).ToString(), Boolean.Parse(stringArr(3).ToString()), True)
+                AddHostIntoConnectionTable(strIP, stringArr(1).ToString(), stringArr(2).ToString(), Boolean.Parse(stringArr(3).ToString()), True)
 
                 ' The connection file is rewritten once per entry, inside the loop.
                 mGlob.WriteExistingConnection(IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"))
             Next
             ' The tree is rebuilt from dictHost after all entries are written.
-            PopulateHostTreeView(dictHost)
+            FillTreeviewNodes(dictHost)
 
         Catch ex As Exception
 

@@ -193,8 +193,8 @@ Partial Public Class VMSettingsReport
                     ' cannot be expanded, and DomainTreeViewItem_Expanded ignores them.
                     If isHost Then
                         hostCheckBox = New CheckBox()
-                        AddHandler hostCheckBox.Checked, AddressOf cjz
-                        AddHandler hostCheckBox.Unchecked, AddressOf cka
+                        AddHandler hostCheckBox.Checked, AddressOf Host_Checked
+                        AddHandler hostCheckBox.Unchecked, AddressOf Host_Unchecked
                         hostCheckBox.Height = 15
                         hostCheckBox.Content = domainEntry.Key
                         hostCheckBox.Margin = New Thickness(5, 0, 0, 0)
@@ -256,7 +256,7 @@ Partial Public Class VMSettingsReport
         Try
             rootNode.Items.Clear()
             If hostList.Count > 0 Then
-                tvwConfiguredHost.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ckc))
+                tvwConfiguredHost.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                 For Each hostEntry In hostList
                     headerPanel = New StackPanel()
                     headerPanel.Orientation = Orientation.Horizontal
@@ -290,11 +290,11 @@ Partial Public Class VMSettingsReport
                     hostNode = New TreeViewItem()
                     childNode = New TreeViewItem()
                     hostNode.Header = headerPanel
-                    AddHandler headerPanel.MouseEnter, AddressOf r5SwzZ
-                    AddHandler headerPanel.MouseLeave, AddressOf clg
+                    AddHandler headerPanel.MouseEnter, AddressOf ctl_MouseEnter
+                    AddHandler headerPanel.MouseLeave, AddressOf ctl_MouseLeave
                     hostNode.Visibility = Visibility.Visible
                     hostNode.Tag = "HOST"
-                    ' This placeholder child makes the host node show an expander; ckc handles the
+                    ' This placeholder child makes the host node show an expander; ParentNode_Expanded handles the
                     ' expansion.
                     hostNode.Items.Add(childNode)
                     hostNode.Margin = New Thickness(4)
@@ -462,7 +462,7 @@ Partial Public Class VMSettingsReport
                     ' The lookup runs on a pool thread. The Finally below resets the cursor as
                     ' soon as the task is queued, so the wait cursor does not cover the lookup
                     ' itself.
-                    enumerationTask = Task.Factory.StartNew(New Action(AddressOf cls))
+                    enumerationTask = Task.Factory.StartNew(New Action(AddressOf StartHostEnumerationInBrowserService))
                 ElseIf ADConnectionManager.EnumerationMode = 1 Then
                     If ADConnectionManager.GetBindingOptions(SelectedDomain, False, Nothing) Then
                         Mouse.OverrideCursor = Nothing
@@ -473,7 +473,7 @@ Partial Public Class VMSettingsReport
                         Exit Sub
                     End If
                     Mouse.OverrideCursor = Nothing
-                    enumerationTask = Task.Factory.StartNew(New Action(AddressOf clt))
+                    enumerationTask = Task.Factory.StartNew(New Action(AddressOf StartHostEnumerationInActiveDirectory))
                 End If
             End If
         Catch ex As Exception
@@ -505,7 +505,7 @@ Partial Public Class VMSettingsReport
                 ' isLocal as "True" or "False"; the password is not stored.
                 DomainsCredential.Add(domainName, New String() {userName, userName, CStr(isLocal)})
             End If
-            cjx(domainName, domainNode, userName, password, isLocal)
+            GetHostsinDomainForBrowserService(domainName, domainNode, userName, password, isLocal)
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "HostEnumerationInBrowserService")
         End Try

@@ -250,7 +250,7 @@ Partial Public Class VMSettingsReport
             ' The window is disabled while validation runs so the copied values cannot be
             ' changed in the UI mid-task.
             wndEnumerateDomains.IsEnabled = False
-            Dim tskValidate As Task = Task.Factory.StartNew(AddressOf ValidateSelectedDomain)
+            Dim tskValidate As Task = Task.Factory.StartNew(AddressOf BindComputers)
         Catch ex As Exception
         End Try
     End Sub
@@ -339,10 +339,10 @@ Partial Public Class VMSettingsReport
 
             If blnDefault Then
                 blnIsCurrentUser = True
-                If Hyper_V_Suite_Common.mGlob.ISEmpty(UserContext.Current.SelectedUser.Name) Then
+                If Hyper_V_Suite_Common.mGlob.ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     strUserName = Environment.UserDomainName & "\" & Environment.UserName
                 Else
-                    strUserName = UserContext.Current.SelectedUser.Name
+                    strUserName = My.Settings.CC_CurrentUser.Name
                 End If
             Else
                 blnIsCurrentUser = False
@@ -390,7 +390,7 @@ Partial Public Class VMSettingsReport
 
                 ' The connection-table entry is saved only if the configuration file was
                 ' written.
-                If CreateMachineConfigurationFile(Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strServerName, intConnectionProtocol, blnIsCurrentUser, strUserName, blnIsProfileUser, strDisplayServerName) Then
+                If CheckandCreateConnectionSettings(Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strServerName, intConnectionProtocol, blnIsCurrentUser, strUserName, blnIsProfileUser, strDisplayServerName) Then
                     ADConnectionManager.SaveInConnectionTable(Nothing, strServerName, processID, intConnectionProtocol, blnIsCurrentUser, strUserName, blnIsProfileUser, strDisplayServerName, strPassword, False, isAlreadyMonitored)
                 End If
             End If

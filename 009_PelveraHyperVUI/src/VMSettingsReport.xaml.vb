@@ -132,10 +132,10 @@ Partial Public Class VMSettingsReport
             ' assumes item 0 is the empty placeholder child that PopulateDomainList adds
             ' before any host rows, because new host nodes are appended after it.
             ATTree.Items.RemoveAt(0)
-            ' cks runs only when the node holds no children once the placeholder is gone,
+            ' MarkNoHost runs only when the node holds no children once the placeholder is gone,
             ' which means no hosts were added for this domain.
             If ATTree.Items.Count = 0 Then
-                cks(ATTree)
+                MarkNoHost(ATTree)
             End If
 
             If ADConnectionManager.BackEndDatabase = 0 Then
@@ -202,7 +202,7 @@ Partial Public Class VMSettingsReport
 
             ' The expanded handler is attached to the whole tree and catches ExpandedEvent
             ' from every domain node as it bubbles up.
-            Me.etp.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ckc))
+            Me.tvwEnterprise.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
 
             rootTree.Items.Clear()
 

@@ -282,7 +282,7 @@ Partial Public Class WCustomize
                 ' IIf evaluates both branches, so CurrentPath and SingleSQLDbName both run
                 ' whatever the back end is. Access gets the file path and other back ends get the
                 ' SQL database name.
-                mGloblive.GetPerformanceCounterFromDB(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ConnectionManager.DatabaseType.Access, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), Me.TaskName, strHost, strCounterType, lstCounterList)
+                mGloblive.GetPerformanceCounterFromDB(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), Me.TaskName, strHost, strCounterType, lstCounterList)
                 ' A category with no saved counters gets no root node and does not advance
                 ' intUpdate. For example, if memory is empty and processor has counters, the
                 ' processor root lands at index 0.
@@ -529,7 +529,7 @@ Partial Public Class WCustomize
             trvhost.Items.Clear()
             For Each strCounterType As String In lstCounter
                 Dim lstCounterList As New Dictionary(Of String, String)
-                mGloblive.GetPerformanceCounterFromDB(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ConnectionManager.DatabaseType.Access, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), Me.TaskName, strHost, strCounterType, lstCounterList)
+                mGloblive.GetPerformanceCounterFromDB(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), Me.TaskName, strHost, strCounterType, lstCounterList)
                 If lstCounterList.Count > 0 Then
                     Select Case strCounterType
                         Case "VM Memory"

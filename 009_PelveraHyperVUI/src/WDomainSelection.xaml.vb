@@ -328,7 +328,7 @@ Partial Public Class WdomainSelection
 
                             ' With no binding options, no lookup runs, and the node is filled
                             ' only from the rows the server table holds after this call.
-                            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseType.Access Then
+                            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                                 Hyper_V_Suite_Common.mGlob.Zap("tblADServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMonitorMain.lst", True), "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
                             Else
                                 Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "MainDBtblADServers]", ADConnectionManager.GetSQLDBName, "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
@@ -403,9 +403,9 @@ Partial Public Class WdomainSelection
             ' The result is set to True up front and never changed; failures are only logged.
             GetHostsinDomainForBrowserService = True
 
-            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                 strSQLQuery = "Select * from [tblServers]"
-            ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseType.SQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SQL Then
                 strSQLQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblServers]"
             End If
 
@@ -414,17 +414,17 @@ Partial Public Class WdomainSelection
             strSQLQuery = strSQLQuery & " where DomainName='" & Replace(FilterDomain, "'", "''") & "'"
             ' The domain is enumerated over the network only when no rows for it are stored
             ' yet. Later expansions read the stored rows.
-            If Not Hyper_V_Suite_Common.mGlob.HasData(strSQLQuery, IIf(ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseType.Access, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName)) Then
+            If Not Hyper_V_Suite_Common.mGlob.HasData(strSQLQuery, IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), ADConnectionManager.GetSQLDBName)) Then
                 ARKWECommon.Utilities.GetComputersInDomain(FilterDomain, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), strUsername, strPassword, blnIsLocalBinding)
             End If
 
             Dim oRs
-            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                 sqlConnec = CreateObject("ADODB.Connection")
                 oRs = CreateObject("ADODB.Recordset")
                 mGloblive.OpenConnection(sqlConnec, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))
                 Hyper_V_Suite_Common.mGlob.OpenRecordSet(oRs, "Select * from tblServers where DomainName='" & Replace(FilterDomain, "'", "''") & "'", sqlConnec, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
-            ElseIf ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseType.SQL Then
+            ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SQL Then
                 If Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(sqlConnec, ADConnectionManager.GetSQLDBName) Then
                     Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(sqlConnec, oRs, "Select * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblServers] where DomainName='" & Replace(FilterDomain, "'", "''") & "'")
                 End If
@@ -470,13 +470,13 @@ Partial Public Class WdomainSelection
                 End If
                 oRs.MoveNext()
             End While
-            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                 Hyper_V_Suite_Common.mGlob.CloseRecordset(oRs, True)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(oRs)
             End If
 
-            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                 Hyper_V_Suite_Common.mGlob.CloseConnection(sqlConnec)
             Else
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(sqlConnec)
@@ -581,7 +581,7 @@ Partial Public Class WdomainSelection
             Dim strDomain As String = String.Empty
             strDomain = strDomainName
             Dim strTablePrefix As String = String.Empty
-            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseType.SQL Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.SQL Then
                 strTablePrefix = "MainDB"
             End If
 
@@ -617,7 +617,7 @@ Partial Public Class WdomainSelection
             trNode.Items.Clear()
 
             'Browse the Hyper-V Hosts and assign the node tag as Host
-            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseType.Access Then
+            If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                 sqlConnec = CreateObject("ADODB.Connection")
                 sqlRes = CreateObject("ADODB.Recordset")
                 bConnect = mGloblive.OpenConnection(sqlConnec, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))
@@ -626,7 +626,7 @@ Partial Public Class WdomainSelection
             End If
 
             If bConnect = True Then
-                If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseType.Access Then
+                If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                     value = Hyper_V_Suite_Common.mGlob.OpenRecordSet(sqlRes, "Select distinct * from tblADServers where DomainName='" & Replace(strHostname, "'", "''") & "'", sqlConnec, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
                 Else
                     value = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(sqlConnec, sqlRes, "Select distinct * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblADServers] where DomainName='" & Replace(strHostname, "'", "''") & "'")
@@ -670,13 +670,13 @@ Partial Public Class WdomainSelection
                     End While
                 End If
 
-                If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseType.Access Then
+                If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                     Hyper_V_Suite_Common.mGlob.CloseRecordset(sqlRes, True)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(sqlRes)
                 End If
 
-                If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseType.Access Then
+                If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
                     Hyper_V_Suite_Common.mGlob.CloseConnection(sqlConnec)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(sqlConnec)

@@ -124,7 +124,7 @@ Public Class frmAddCounters
                 TmpHostCounter = New Dictionary(Of String, String)
                 ' IIf is an ordinary function, so both the XML path and the SQL name are computed
                 ' on every call whatever the back end. Its result is typed Object.
-                GetPerformanceCounterFromDB(IIf(ADConnectionManager.BackEndDatabase = Database_Category.XML, _
+                GetPerformanceCounterFromDB(IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access, _
                                                 CurrentPath("ScheduleMonitor.lst", True), _
                                                 GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), _
                                             TmpPcollInst.TaskName, TmpPcollInst.HostName, _
@@ -181,7 +181,7 @@ Public Class frmAddCounters
                 TmpVMCounter = New Dictionary(Of String, String)
                 TaskID = VMperfInstance.TaskName
                 strHostName = VMperfInstance.HostName
-                GetVMPerformanceCounterFromDB(IIf(ADConnectionManager.BackEndDatabase = Database_Category.XML, _
+                GetVMPerformanceCounterFromDB(IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access, _
                                                 CurrentPath("ScheduleMonitor.lst", True), _
                                                 GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), _
                                               TaskID, strHostName, VMperfInstance.VMName, _

@@ -171,7 +171,7 @@ Partial Public Class pgConMGR
 
         If lstConnections.Items.Count > 0 AndAlso lstConnections.SelectedItems.Count > 0 Then
             SelectedDomain = lstConnections.SelectedItems(0).Domain
-            ADConnectionManager.EditExistingConnection(SelectedDomain)
+            ADConnectionManager.EditExistingConnection(SelectedDomain, New System.Windows.Forms.DataGridView())
             LoadConnection(ADConnectionManager.ConnectionTable)
         End If
     End Sub
@@ -264,7 +264,7 @@ Partial Public Class pgConMGR
                 SelectedDomain = lstConnections.SelectedItems(0).Domain
                 ' The grid is reloaded from ConnectionTable, so it reflects whatever
                 ' DeleteConnectionEntry left there.
-                ADConnectionManager.DeleteConnectionEntry(SelectedDomain)
+                ADConnectionManager.DeleteConnectionEntry(SelectedDomain, New System.Windows.Forms.DataGridView())
                 LoadConnection(ADConnectionManager.ConnectionTable)
             End If
         Catch ex As Exception
@@ -273,11 +273,10 @@ Partial Public Class pgConMGR
     End Sub
 
     Private Sub Connect_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Connect.Click
-        Dim X As ADConnectionManager = New ADConnectionManager
         Dim status As Boolean
         Try
             If lstConnections.SelectedItems.Count > 0 Then
-                X.ShowProcessStatusForWPFUI("LDAPCONNECTIONFORWPFUI", lstConnections.SelectedItems(0).Domain, lstConnections.SelectedItems(0).User, status)
+                ShowProcessStatusForWPFUI("LDAPCONNECTIONFORWPFUI", lstConnections.SelectedItems(0).Domain, lstConnections.SelectedItems(0).User, status)
                 ' The reload picks up the Connection Status written by the connection test.
                 LoadConnection(ADConnectionManager.ConnectionTable)
             End If

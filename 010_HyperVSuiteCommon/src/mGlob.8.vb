@@ -167,12 +167,14 @@ Partial Public Module mGlob
     Public Enum SQLDatabaseCreation
         SingleDB = 0
         MultipleDB = 1
-        ''' <summary>The UI's names: the SQL Server database is made on the first run (1) or stands already (0).</summary>
+        ''' <summary>The UI's names: the SQL Server database is made by the program (1) or stands already (0).</summary>
         AlreadyExecuted = 0
         FirstTimeExecute = 1
         FileExists = 0
         CreateNew = 1
         Create = 1
+        BuildinSQL = 1
+        SPecifySQl = 0
     End Enum
 
 

@@ -99,6 +99,7 @@ Public Class frmMonitorExport
             Me.Close()
             Exit Sub
         End If
+        mblnContinue = True
 
         strDBName = String.Empty
         blnIsDBCreatedNow = False

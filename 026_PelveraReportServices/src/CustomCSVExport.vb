@@ -1,6 +1,6 @@
 Imports Pelvera.ReportServices.mGlob
 Imports System.IO
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Data.SqlClient
 Imports System.Data.SQLite
 Imports System.Windows.Forms

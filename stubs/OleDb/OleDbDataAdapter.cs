@@ -69,6 +69,61 @@ namespace OleDb
         }
     }
 
+    public sealed class OleDbConnection : DbConnection
+    {
+        private ConnectionState state = ConnectionState.Closed;
+        public override string ConnectionString { get; set; }
+        public override string Database { get { return ""; } }
+        public override string DataSource { get { return ConnectionString; } }
+        public override string ServerVersion { get { return ""; } }
+        public override ConnectionState State { get { return state; } }
+        public override void ChangeDatabase(string databaseName) { }
+        public override void Open() { var cn = new ADODB.Connection(); cn.Open(ConnectionString); cn.Close(); state = ConnectionState.Open; }
+        public override void Close() { state = ConnectionState.Closed; }
+        protected override DbTransaction BeginDbTransaction(IsolationLevel isolationLevel) { throw new NotSupportedException(); }
+        protected override DbCommand CreateDbCommand() { return new OleDbCommand { Connection = this }; }
+    }
+
+    /// <summary>A forward-only reader over the rows a command read.</summary>
+    public sealed class OleDbDataReader : DbDataReader
+    {
+        private readonly DataTableReader r;
+        public OleDbDataReader(DataTable table) { r = table.CreateDataReader(); }
+        public override object this[int ordinal] { get { return r[ordinal]; } }
+        public override object this[string name] { get { return r[name]; } }
+        public override int Depth { get { return 0; } }
+        public override int FieldCount { get { return r.FieldCount; } }
+        public override bool HasRows { get { return r.HasRows; } }
+        public override bool IsClosed { get { return r.IsClosed; } }
+        public override int RecordsAffected { get { return -1; } }
+        public override bool GetBoolean(int ordinal) { return r.GetBoolean(ordinal); }
+        public override byte GetByte(int ordinal) { return r.GetByte(ordinal); }
+        public override long GetBytes(int ordinal, long dataOffset, byte[] buffer, int bufferOffset, int length) { return r.GetBytes(ordinal, dataOffset, buffer, bufferOffset, length); }
+        public override char GetChar(int ordinal) { return r.GetChar(ordinal); }
+        public override long GetChars(int ordinal, long dataOffset, char[] buffer, int bufferOffset, int length) { return r.GetChars(ordinal, dataOffset, buffer, bufferOffset, length); }
+        public override string GetDataTypeName(int ordinal) { return r.GetDataTypeName(ordinal); }
+        public override DateTime GetDateTime(int ordinal) { return r.GetDateTime(ordinal); }
+        public override decimal GetDecimal(int ordinal) { return r.GetDecimal(ordinal); }
+        public override double GetDouble(int ordinal) { return r.GetDouble(ordinal); }
+        public override IEnumerator GetEnumerator() { return r.GetEnumerator(); }
+        public override Type GetFieldType(int ordinal) { return r.GetFieldType(ordinal); }
+        public override float GetFloat(int ordinal) { return r.GetFloat(ordinal); }
+        public override Guid GetGuid(int ordinal) { return r.GetGuid(ordinal); }
+        public override short GetInt16(int ordinal) { return r.GetInt16(ordinal); }
+        public override int GetInt32(int ordinal) { return r.GetInt32(ordinal); }
+        public override long GetInt64(int ordinal) { return r.GetInt64(ordinal); }
+        public override string GetName(int ordinal) { return r.GetName(ordinal); }
+        public override int GetOrdinal(string name) { return r.GetOrdinal(name); }
+        public override string GetString(int ordinal) { return r.GetString(ordinal); }
+        public override object GetValue(int ordinal) { return r.GetValue(ordinal); }
+        public override int GetValues(object[] values) { return r.GetValues(values); }
+        public override bool IsDBNull(int ordinal) { return r.IsDBNull(ordinal); }
+        public override bool NextResult() { return r.NextResult(); }
+        public override bool Read() { return r.Read(); }
+        public override void Close() { r.Close(); }
+        public override DataTable GetSchemaTable() { return r.GetSchemaTable(); }
+    }
+
     public sealed class OleDbCommandBuilder : DbCommandBuilder
     {
         public OleDbCommandBuilder(OleDbDataAdapter adapter) { DataAdapter = adapter; }
@@ -84,6 +139,8 @@ namespace OleDb
     {
         private readonly OleDbParameterCollection parameters = new OleDbParameterCollection();
 
+        public OleDbCommand() { }
+
         public OleDbCommand(string commandText, string connectionString)
         {
             CommandText = commandText;
@@ -91,6 +148,7 @@ namespace OleDb
         }
 
         public string ConnectionString { get; private set; }
+        public new OleDbConnection Connection { get { return (OleDbConnection)DbConnection; } set { DbConnection = value; } }
         public new OleDbParameterCollection Parameters { get { return parameters; } }
         public override string CommandText { get; set; }
         public override int CommandTimeout { get; set; }
@@ -105,7 +163,17 @@ namespace OleDb
         public override void Prepare() { }
         public override int ExecuteNonQuery() { throw new NotSupportedException(); }
         public override object ExecuteScalar() { throw new NotSupportedException(); }
-        protected override DbDataReader ExecuteDbDataReader(CommandBehavior behavior) { throw new NotSupportedException(); }
+        public new OleDbDataReader ExecuteReader() { return (OleDbDataReader)ExecuteDbDataReader(CommandBehavior.Default); }
+
+        /// <summary>The rows of the select, read through the command's open connection.</summary>
+        protected override DbDataReader ExecuteDbDataReader(CommandBehavior behavior)
+        {
+            var table = new DataTable();
+            var adapter = new OleDbDataAdapter(CommandText, Connection.ConnectionString);
+            foreach (DbParameter p in parameters) adapter.SelectCommand.Parameters.Add(p);
+            adapter.Fill(table);
+            return new OleDbDataReader(table);
+        }
 
         /// <summary>The SQL with each parameter name (@Name) written as Jet's positional "?".</summary>
         internal string JetText()

@@ -1,3 +1,4 @@
+Imports System.IO.Compression
 Imports System.Reflection
 Imports HyperVSchedule
 
@@ -117,11 +118,15 @@ Public Class ScheduleRunTests
 
         Dim run As String = RunTask()
 
-        Dim csv As String = File.ReadAllText(Path.Combine(run, ThisHost & "-Memory - Summary.csv"))
-        Assert.Contains("WEB01", csv)
-        Assert.Contains("SQL01", csv)
+        Dim csv As String = File.ReadAllText(Path.Combine(run, ThisHost & "-Memory - Summary.CSV"))
+        Assert.Contains("""WEB01"",""Running"",""4096""", csv)
+        Assert.Contains("""SQL01"",""Turned off"",""8192""", csv)
         Assert.Contains("WEB01.vhdx", File.ReadAllText(Path.Combine(run, ThisHost & "-HardDisk - Summary.HTML")))
-        Assert.Equal("PK", File.ReadAllText(Path.Combine(run, ThisHost & "-VMSettings - VMSettings.XLSX")).Substring(0, 2))
+        Using workbook As New ZipArchive(File.OpenRead(Path.Combine(run, ThisHost & "-VMSettings - VMSettings.XLSX")))
+            Using sheet As New StreamReader(workbook.GetEntry("xl/worksheets/sheet1.xml").Open())
+                Assert.Contains("<x:v>Startup Memory (MB)</x:v></x:c><x:c t=""str""><x:v>4096</x:v>", sheet.ReadToEnd())
+            End Using
+        End Using
         For Each report As String In {"Memory - Summary", "HardDisk - Summary", "VMSettings - VMSettings"}
             Dim info As String = File.ReadAllText(Path.Combine(run, "TaskInfo(" & report & ").txt"))
             Assert.Contains("Task Name: " & Task, info)
@@ -137,7 +142,7 @@ Public Class ScheduleRunTests
     Public Sub ChosenVMsOfAHostLimitTheReportToThem()
         SaveReport("CurrentStatus - Summary", "CSV", False, {ThisHost, "SQL01"})
 
-        Dim csv As String = File.ReadAllText(Path.Combine(RunTask(), ThisHost & "-CurrentStatus - Summary.csv"))
+        Dim csv As String = File.ReadAllText(Path.Combine(RunTask(), ThisHost & "-CurrentStatus - Summary.CSV"))
 
         Assert.Contains("SQL01", csv)
         Assert.DoesNotContain("WEB01", csv)
@@ -148,20 +153,19 @@ Public Class ScheduleRunTests
         CommonProject.Valuestore.HyperVEvalLimit = "1"
         SaveReport("Memory - Summary", "CSV", False, {ThisHost, ""})
 
-        Dim csv As String = File.ReadAllText(Path.Combine(RunTask(), ThisHost & "-Memory - Summary.csv"))
+        Dim csv As String = File.ReadAllText(Path.Combine(RunTask(), ThisHost & "-Memory - Summary.CSV"))
 
-        Assert.True(csv.Contains("WEB01") Xor csv.Contains("SQL01"))
+        Assert.Equal(1, csv.Split({vbLf}, StringSplitOptions.None).Count(Function(line) line.StartsWith("""" & ThisHost & """")))
     End Sub
 
     <Fact>
     Public Sub AnUnknownHostIsLoggedAndGivesAnEmptyReport()
-        SaveReport("Memory - Summary", "CSV", True, {"NOSUCHHOST", ""})
+        SaveReport("Memory - Summary", "CSV", False, {"NOSUCHHOST", ""})
 
         Dim run As String = RunTask()
 
         Assert.Contains("Unable to Bind to computer", Log)
-        Dim csv As String = File.ReadAllText(Path.Combine(run, "NOSUCHHOST-Memory - Summary.csv"))
-        Assert.DoesNotContain("WEB01", csv)
+        Assert.Contains("No data is available", File.ReadAllText(Path.Combine(run, "NOSUCHHOST-Memory - Summary.CSV")))
         Assert.Contains("Ended at: ", File.ReadAllText(Path.Combine(run, "TaskInfo(Memory - Summary).txt")))
     End Sub
 

@@ -1,3 +1,5 @@
+Imports System.Windows.Forms
+
 ''' <summary>
 ''' The processing dialog starts its collector's job when it is activated; with no window manager
 ''' (Xvfb) nothing activates it, so this does, as soon as it is open (from the modal loop that

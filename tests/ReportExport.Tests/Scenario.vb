@@ -6,7 +6,7 @@ Imports System.Reflection
 ''' configuration file points at a fresh temporary folder), and the runner's form taken through
 ''' the rest of its start behind the licence check.
 ''' </summary>
-Public Class Scenario
+Friend Class Scenario
     Implements IDisposable
 
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "ReportExportTests-" & Guid.NewGuid().ToString("N"))

@@ -1,0 +1,107 @@
+Imports System.Windows
+Imports System.Windows.Controls
+Imports System.Windows.Input
+
+' The steps of the host and domain work that the status updater runs off the UI thread, shown
+' through the loading panel of the host pane, and the row and node helpers the trees join.
+Partial Public Class Reportswindow
+
+    ''' <summary>The node a drag of the module browser starts from; selecting it loads nothing.</summary>
+    Private _dragStartAdditionNode As TreeViewItem
+
+    Private Sub ShowProgress(ByVal strText As String)
+        progresstext.Text = strText
+        progress.IsIndeterminate = True
+        panelLoadin.Visibility = Visibility.Visible
+        lblError.Content = ""
+    End Sub
+
+    Private Sub ManageProgPnl()
+        ShowProgress("Adding host '" & bzl & "'...")
+    End Sub
+
+    Private Sub EditProgPnl()
+        ShowProgress("Updating host '" & bzl & "'...")
+    End Sub
+
+    Private Sub ConnectDomainCheck()
+        ShowProgress("Connecting to '" & SelectedDomain & "' domain...")
+    End Sub
+
+    Private Sub GetHostsinDomainForBrowserProgPnl()
+        ShowProgress("Collecting host list for '" & SelectedDomain & "' domain...")
+    End Sub
+
+    ''' <summary>The host was added: the panel closes and the host list is drawn again with it.</summary>
+    Private Sub IconActioned()
+        StopProgress()
+        popup.Visibility = Visibility.Collapsed
+        FillTreeViewNodes(bzh)
+    End Sub
+
+    Private Sub NotHyperVMachine()
+        StopProgress()
+        lblError.Content = "'" & bzl & "' is not a Hyper-V host or cannot be reached with the given credentials."
+    End Sub
+
+    Private Sub EditHostNotHyperVMachine()
+        StopProgress()
+        lblError.Content = "'" & bzl & "' is not a Hyper-V host; its details were not changed."
+    End Sub
+
+    Private Sub StopProgress()
+        progress.IsIndeterminate = False
+        panelLoadin.Visibility = Visibility.Collapsed
+        Mouse.OverrideCursor = Nothing
+    End Sub
+
+    ''' <summary>The domain's hosts were read into bze: the wait ends and a domain with none is marked.</summary>
+    Private Sub ProcessDictionary()
+        Mouse.OverrideCursor = Nothing
+        If bzk IsNot Nothing Then Emptyhost(bzk)
+    End Sub
+
+    ''' <summary>
+    ''' One host row under the domain node, checked to be added, with the domain and credentials it
+    ''' was listed with in its Tag (as the rows that AddNodesForAD writes).
+    ''' </summary>
+    Private Sub AddTreeViewitemHost(ByVal strHost As String, ByVal trvParent As TreeViewItem, ByVal strDomainName As String, ByVal strUserName As String, ByVal strPassword As String, ByVal blnLocalCred As Boolean)
+        Dim objHeader As New StackPanel With {.Orientation = Orientation.Horizontal}
+        Dim chkHost As New CheckBox With {.Height = 15, .Content = strHost, .Margin = New Thickness(5, 0, 0, 0)}
+        AddHandler chkHost.Checked, AddressOf tvDomains_Checked
+        AddHandler chkHost.Unchecked, AddressOf tvDomains_UnChecked
+        chkHost.Tag = New String() {strDomainName, strUserName, strPassword, CStr(blnLocalCred)}
+        objHeader.Children.Add(chkHost)
+        trvParent.Items.Add(New TreeViewItem With {.Header = objHeader, .Tag = "HOST", .Margin = New Thickness(4)})
+    End Sub
+
+    ''' <summary>
+    ''' A host with no stored way to bind: its VMs are not listed, and the credentials popup asks
+    ''' for an account to connect with.
+    ''' </summary>
+    Private Sub HandleHostBindingFailure(ByVal objHostNode As TreeViewItem, ByVal lstVMs As List(Of String))
+        objHostNode.Items.Clear()
+        If lstVMs IsNot Nothing Then lstVMs.Clear()
+        txtUserName.Text = SelectedHost
+        cboCredentialUserName.IsEnabled = False
+        popCredential.IsOpen = True
+        popCredential.StaysOpen = True
+    End Sub
+
+    Private Sub ShowAddRemoveButton(ByVal sender As Object, ByVal e As MouseEventArgs)
+        CType(sender, StackPanel).Children(2).Visibility = Visibility.Visible
+    End Sub
+
+    Private Sub HideAddRemoveButton(ByVal sender As Object, ByVal e As MouseEventArgs)
+        CType(sender, StackPanel).Children(2).Visibility = Visibility.Collapsed
+    End Sub
+
+    Private Sub StartHostEnumerationInBrowserService()
+        HostEnumerationInBrowserService(mActiveDirNode, SelectedDomain)
+    End Sub
+
+    Private Sub StartHostEnumerationInActiveDirectory()
+        HostEnumerationInActiveDirectory(mActiveDirNode, SelectedDomain)
+    End Sub
+
+End Class
