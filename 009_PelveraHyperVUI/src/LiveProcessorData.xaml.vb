@@ -46,7 +46,7 @@ Partial Public Class LiveReport
                 sQuery = "Select [Instance Name] From [" & ADConnectionManager.GetSQLTablesName & sTableResName & "tblVMMonitorMemory] WHERE [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(sHostName) & "AND [VM Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(sGuestName) & "AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtDiff.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dtNow.ToString("yyyy-MM-dd HH:mm:ss")) & ""
             End If
 
-            GetInstanceList(sSourceName, "tblVMMonitorMemory", listInstance, sQuery)
+            LiveBackEndInstanceNames(sSourceName, "tblVMMonitorMemory", listInstance, sQuery)
 
             sFieldnames = "[Instance Name],[Time Stamped Recorded],"
             For Each sCounter As String In alCounter.Keys
@@ -199,7 +199,7 @@ Partial Public Class LiveReport
                 sQuery = "Select [Instance Name] From [" & sTableResName & "tblVMMonitorProcessor] WHERE [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(sHostName) & "AND [VM Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(sGuestName) & "AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtDiff.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dtNow.ToString("yyyy-MM-dd HH:mm:ss")) & ""
             End If
 
-            GetInstanceList(sSourceName, "tblVMMonitorProcessor", listInstance, sQuery)
+            LiveBackEndInstanceNames(sSourceName, "tblVMMonitorProcessor", listInstance, sQuery)
 
             sFieldnames = "[Instance Name],[Time Stamped Recorded],"
             For Each sCounter As String In alCounter.Keys

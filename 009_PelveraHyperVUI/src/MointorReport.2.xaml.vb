@@ -218,7 +218,7 @@ Partial Public Class MointorReport
                 Case "Host Network"
                     CollectHostNetwork(SelectedHost, PathForCounter, InstName, CookedValue, dateValue, StartCollection, counter)
                 Case "Host Storage"
-                    CollectHostStorage(SelectedHost, PathForCounter, InstName, CookedValue, dateValue, StartCollection, counter)
+                    CollectStorage(SelectedHost, PathForCounter, InstName, CookedValue, dateValue, StartCollection, counter)
                 Case "VM Memory"
                     ' The sample goes to the first selected VM whose name appears in the path, and
                     ' Exit For keeps it from reaching any other VM. With "VM1" listed before
@@ -362,7 +362,7 @@ Partial Public Class MointorReport
                 ' HMemoryStats accumulates every sample for the host.
                 hshMemory = New ChartCollection(Of PerfCounter)(_IntervalCollection)
                 item = New PerfCounter
-                GetInstanceName(CounterVariable, counter, HostName, InstName, hshMemory)
+                GetHostStats(CounterVariable, "Host Memory", HostName, InstName, hshMemory)
                 Dim TempStats = item.Generate(CookedValue, TimeStamp.ToLongTimeString)
                 TempStats.Counter = CounterVariable
                 TempStats.HostName = HostName
@@ -413,7 +413,7 @@ Partial Public Class MointorReport
             If IsNothing(rows) = False AndAlso rows.Length > 0 Then
 
                 item = New PerfCounter
-                GetInstanceName(CounterVariable, counter, HostName, InstName, hshProcessor)
+                GetHostStats(CounterVariable, "Host Processor", HostName, InstName, hshProcessor)
 
                 Dim TempStats = item.Generate(CookedValue, TimeStamp.ToLongTimeString)
                 TempStats.Counter = CounterVariable
@@ -461,7 +461,7 @@ Partial Public Class MointorReport
                 ' running series.
                 hshNetwork = New ChartCollection(Of PerfCounter)(_IntervalCollection)
                 item = New PerfCounter
-                GetInstanceName(CounterVariable, counter, HostName, InstName, hshNetwork)
+                GetHostStats(CounterVariable, "Host Network", HostName, InstName, hshNetwork)
 
                 Dim TempStats = item.Generate(CookedValue, TimeStamp.ToLongTimeString)
                 TempStats.Counter = CounterVariable

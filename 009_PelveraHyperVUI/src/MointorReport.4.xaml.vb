@@ -39,7 +39,7 @@ Partial Public Class MointorReport
                 Next
                 ' If no ListBox or Grid child was found, lb or mygrid is still Nothing when passed
                 ' on.
-                ViewCharts(lb, mygrid)
+                ValidateListBoxItems(lb, mygrid)
             Else
                 For Each itemx As Object In tabLivePerformance.SelectedItem.content.content.children
                     If itemx.GetType().ToString() = "System.Windows.Controls.ListBox" Then
@@ -58,7 +58,7 @@ Partial Public Class MointorReport
                         mygrid = itemx
                     End If
                 Next
-                ViewCharts(lb, mygrid)
+                ValidateListBoxItems(lb, mygrid)
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "FillCountertIntoTabControlListView")

@@ -32,7 +32,7 @@ Partial Public Class MointorReport
             ''' </summary>
             Public Sub UpdateStorageChartData()
                 Dim matches As Object
-                Dim selectedTab As TabItem = Me.CounterState.Owner.tBVuoZ.SelectedItem
+                Dim selectedTab As TabItem = Me.CounterState.Owner.tabLivePerformance.SelectedItem
                 matches = From state In mGloblive.vmHome.VMList Where (state.HostVMName = Me.CounterState.HostVMName And state.Counter = ("Storage") And state.CounterName = Me.CounterState.CounterName And state.InstanceName = Me.CounterState.InstanceName)
                 For Each item As Object In matches
                     item.CounterData = Me.Chart.queue
@@ -55,7 +55,7 @@ Partial Public Class MointorReport
             ''' </summary>
             Public Sub AddStorageChartReport()
                 Dim report As CounterReport
-                Dim selectedTab As TabItem = Me.CounterState.Owner.tBVuoZ.SelectedItem
+                Dim selectedTab As TabItem = Me.CounterState.Owner.tabLivePerformance.SelectedItem
                 report = New CounterReport()
                 report.HostVMName = Me.CounterState.HostVMName
                 report.Counter = ("Storage")
@@ -182,7 +182,7 @@ Partial Public Class MointorReport
             ''' </summary>
             Public Sub UpdateMemoryChartData()
                 Dim matches As Object
-                Dim selectedTab As TabItem = Me.CounterState.Owner.tBVuoZ.SelectedItem
+                Dim selectedTab As TabItem = Me.CounterState.Owner.tabLivePerformance.SelectedItem
                 matches = From state In mGloblive.vmHome.VMList Where (state.HostVMName = Me.CounterState.HostVMName And state.Counter = ("Memory") And state.CounterName = Me.CounterState.CounterName And state.InstanceName = Me.CounterState.InstanceName)
                 For Each item As Object In matches
                     item.CounterData = Me.Chart.queue
@@ -201,7 +201,7 @@ Partial Public Class MointorReport
             ''' </summary>
             Public Sub AddMemoryChartReport()
                 Dim report As CounterReport
-                Dim selectedTab As TabItem = Me.CounterState.Owner.tBVuoZ.SelectedItem
+                Dim selectedTab As TabItem = Me.CounterState.Owner.tabLivePerformance.SelectedItem
                 report = New CounterReport()
                 report.HostVMName = Me.CounterState.HostVMName
                 report.Counter = ("Memory")

@@ -346,14 +346,14 @@ Partial Public Class MointorReport
                 blnUnloaded = True
 
                 If Not IsNothing(tmrUpdater) Then
-                    ' The timer is stopped before ClearMonitor so no further tick arrives. It is a
+                    ' The timer is stopped before ClearChartCollection so no further tick arrives. It is a
                     ' Windows Forms timer, so ticks run on this UI thread and cannot interleave
                     ' with this handler.
                     tmrUpdater.Stop()
                     tmrUpdater.Dispose()
                 End If
 
-                ClearMonitor()
+                ClearChartCollection()
 
                 ' Dispose does not stop a DoWork that is already running. Setting the WithEvents
                 ' field to Nothing detaches its Handles handlers.
@@ -394,14 +394,14 @@ Partial Public Class MointorReport
                     ' parallel. WaitAll blocks until both finish, and a failure in either arrives
                     ' as one AggregateException.
                     HostCounterTask = Task.Factory.StartNew(Sub()
-                                                                GetHostPerfCounterData(blnSaveasPDF)
+                                                                GetPerformanceCounterForHost(Not chartInitialized)
                                                             End Sub)
                     VMCounterTask = Task.Factory.StartNew(Sub()
-                                                              GetVMCounterData(blnSaveasPDF)
+                                                              GetVMSummary(lstSelectedVM, UserName, Password, blnSaveasPDF)
                                                           End Sub)
                     Task.WaitAll(HostCounterTask, VMCounterTask)
                 ElseIf lstCounter.Count > 0 Then
-                    GetHostPerfCounterData(blnSaveasPDF)
+                    GetPerformanceCounterForHost(Not chartInitialized)
                 ElseIf lstVMSummary.Count > 0 Then
                     ' With no host counters, only the VM summary is fetched, not the per-VM
                     ' counter data.

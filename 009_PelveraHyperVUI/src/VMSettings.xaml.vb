@@ -45,7 +45,7 @@ Partial Public Class VMSettingsReport
                 ' the Clear below only runs when there is something to add.
                 If lstDomain.Count <> 0 Then
                     Dim itm As New TreeViewItem
-                    tvDomains.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf tvDomains_Expanded))
+                    tvDomains.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                     Dim datagriditem As New TreeViewItem
                     datagriditem = Nothing
                     ParentNode.Items.Clear()
@@ -88,7 +88,7 @@ Partial Public Class VMSettingsReport
             ElseIf ADConnectionManager.EnumerationMode = ADConnectionManager.enuEnumerationMode.AD Then
                 If lstHost.Count <> 0 Then
                     Dim itm As New TreeViewItem
-                    tvDomains.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf tvDomains_Expanded))
+                    tvDomains.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                     Dim datagriditem As New TreeViewItem
                     datagriditem = Nothing
                     ParentNode.Items.Clear()
@@ -342,7 +342,7 @@ Partial Public Class VMSettingsReport
     Public Function LoadServers() As Dictionary(Of String, String)
         Try
             DirectCast(Me, ContentControl).Dispatcher.Invoke(New Action(AddressOf StartDomainBind))
-            GetDomainsForBrowserService(ParentNodeHostBrowsing, SelectedDomain, "Computers", False)
+            GetComputerinDomainAD(ParentNodeHostBrowsing, SelectedDomain, "Computers", False)
             ' BeginInvoke queues the stop without waiting for the UI thread. The result is Nothing
             ' when loading throws.
             DirectCast(Me, ContentControl).Dispatcher.BeginInvoke(New Action(AddressOf StopDomainBind))

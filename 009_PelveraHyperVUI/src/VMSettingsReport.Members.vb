@@ -1,4 +1,6 @@
+Imports System.Windows
 Imports System.Windows.Controls
+Imports System.Windows.Input
 
 ' The domain sign-in values the connect and validate handlers copy from the controls, and the
 ' steps that run the host look-ups off the UI thread.
@@ -36,5 +38,71 @@ Partial Public Class VMSettingsReport
     Private Sub UpdateComputersTreeView(ByVal tskDone As Task)
         Dispatcher.Invoke(New Action(AddressOf MarkNoHost))
     End Sub
+
+    Private Sub ShowProgress(ByVal strText As String)
+        progresstext.Text = strText
+        progress.IsIndeterminate = True
+        panelLoadin.Visibility = Visibility.Visible
+        lblError.Content = ""
+    End Sub
+
+    Private Sub HideProgress()
+        progress.IsIndeterminate = False
+        panelLoadin.Visibility = Visibility.Collapsed
+        Mouse.OverrideCursor = Nothing
+    End Sub
+
+    Private Sub StartAddHost()
+        ShowProgress("Adding host '" & strName & "'...")
+    End Sub
+
+    Private Sub StartEdiHost()
+        ShowProgress("Updating host '" & strName & "'...")
+    End Sub
+
+    ''' <summary>The host was added: the panel closes and the host list is drawn again with it.</summary>
+    Private Sub StopAddHost()
+        HideProgress()
+        FillTreeviewNodes(lstConfiguredHost)
+    End Sub
+
+    Private Sub NotHyperVHost()
+        HideProgress()
+        lblError.Content = "'" & strName & "' is not a Hyper-V host or cannot be reached with the given credentials."
+    End Sub
+
+    Private Sub StopEdiHost()
+        HideProgress()
+        lblError.Content = "'" & strName & "' is not a Hyper-V host; its details were not changed."
+    End Sub
+
+    Private Sub StartDomainConnect()
+        ShowProgress("Connecting to '" & SelectedDomain & "' domain...")
+    End Sub
+
+    Private Sub StartDomainBind()
+        ShowProgress("Collecting host list for '" & SelectedDomain & "' domain...")
+    End Sub
+
+    Private Sub StopDomainBind()
+        HideProgress()
+    End Sub
+
+    Private Sub HostbrowsingStartBind()
+        ShowProgress("Collecting VM list for '" & SelectedHost & "' host...")
+    End Sub
+
+    Private Sub HostbrowsingStopBind()
+        HideProgress()
+    End Sub
+
+    ''' <summary>
+    ''' Saves the confirmed host (its version, the credential profile when asked, the connection
+    ''' row) and tells whether the connection table now holds it.
+    ''' </summary>
+    Private Function QueryForHostDetails(ByVal strHostName As String, ByVal strUserName As String, ByVal strPassword As String, ByVal blnLocalCred As Boolean, ByVal blnProfileCred As Boolean) As Boolean
+        AddHostIntoConnectionTable(strHostName, strUserName, strPassword, blnLocalCred, blnProfileCred)
+        Return ADConnectionManager.ConnectionTable IsNot Nothing AndAlso ADConnectionManager.ConnectionTable.Select("[Domain Name]=" & Quotes(strHostName)).Length > 0
+    End Function
 
 End Class

@@ -18,7 +18,14 @@ Public Class ADConnectionManager
         Forest = 1
     End Enum
 
+    ''' <summary>Values of EnumerationMode under the names the VM settings report gives them.</summary>
+    Public Enum enuEnumerationMode As Integer
+        BrowserAPI = 0
+        AD = 1
+    End Enum
+
     Public Enum DBType As Integer
+
         Access = 0
         AccessDatabase = 0
         AccessDB = 0

@@ -47,7 +47,7 @@ Imports IxtaVik.Helpers.mFunctions
     ''' </summary>
     Public Property EnumMode() As Integer
         Get
-            ' Compared with ADConnectionManager.ConnectionMethod.ADConnection when the scan
+            ' Compared with ADConnectionManager.ConnectionMethod.APIConnection when the scan
             ' option is 0, to choose tblServers or tblADServers as the host list.
             Return _EnumMode
         End Get
@@ -376,10 +376,10 @@ ErrorHandler:
         ' - if collect for all hosts, get data from tblServers
         ' - if collect for specific hosts get from XXtblDomainSummary
         If iScanOption = 0 Then
-            ' With option 0, the enumeration mode picks the host list. An AD connection reads
+            ' With option 0, the enumeration mode picks the host list. API enumeration reads
             ' tblServers after calling GetSelectedComputerinDomains; any other mode reads
             ' tblADServers.
-            If Me.EnumMode = SELLETOCommon.ADConnectionManager.ConnectionMethod.ADConnection Then
+            If Me.EnumMode = SELLETOCommon.ADConnectionManager.ConnectionMethod.APIConnection Then
                 GetSelectedComputerinDomains(mstrDomainName, strDatabaseName, "HardwareInfos", TimeStamp, DC, Servers, Computers)
                 strSourceTablesPrefixName = strDatabaseName
                 ' Source and target tables share the prefix returned by GetSQLTablesPrefixName
@@ -425,10 +425,10 @@ ErrorHandler:
         ' Cancel becomes available only now, once the host count is known and the loop is
         ' about to begin.
         objProcessingDlg.EnableCancelButton(True)
-        ' The SQL Server back end opens recordsets with explicit ADO cursor options. Inserts
+        ' The Access back end opens recordsets with explicit ADO cursor options. Inserts
         ' use a forward-only, optimistic, client-side recordset, and the host list uses a
         ' forward-only, read-only one. Other back ends go through the Ex helpers.
-        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
             blnConnSource = OpenConnection(objConnSource, strDatabaseName)
             ' The condition 1=2 matches no row. The result is an empty recordset with the
             ' target table's columns, used only to add new rows.
@@ -562,27 +562,27 @@ ErrorHandler:
                         End While
                         ' Closed here only when the source recordset opened. The cleanup at
                         ' the end handles the other cases.
-                        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+                        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                             CloseRecordset(objRSSource, True)
                         Else
                             CloseRecordsetEx(objRSSource)
                         End If
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+                    If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                         CloseConnection(mConnection)
                     Else
                         CloseDBConnectionEx(mConnection)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+                If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                     CloseRecordset(objRS, True)
                 Else
                     CloseRecordsetEx(objRS)
                 End If
             End If
 
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseConnection(objConnSource)
             Else
                 CloseDBConnectionEx(objConnSource)
@@ -598,28 +598,28 @@ ErrorHandler:
         ' objRSSource are still opened above and get closed only here. Any error raised during
         ' this pass is skipped under On Error Resume Next.
         If objRS IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseRecordset(objRS, True)
             Else
                 CloseRecordsetEx(objRS)
             End If
         End If
         If objRSSource IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseRecordset(objRSSource, True)
             Else
                 CloseRecordsetEx(objRSSource)
             End If
         End If
         If objConnSource IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseConnection(objConnSource)
             Else
                 CloseDBConnectionEx(objConnSource)
             End If
         End If
         If mConnection IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseConnection(mConnection)
             Else
                 CloseDBConnectionEx(mConnection)
@@ -695,7 +695,7 @@ ErrorHandler:
         ' - if collect for all hosts, get data from tblServers
         ' - if collect for specific hosts get from XXtblDomainSummary
         If iScanOption = 0 Then
-            If Me.EnumMode = SELLETOCommon.ADConnectionManager.ConnectionMethod.ADConnection Then
+            If Me.EnumMode = SELLETOCommon.ADConnectionManager.ConnectionMethod.APIConnection Then
                 GetSelectedComputerinDomains(mstrDomainName, strDatabaseName, "HardwareInfos", TimeStamp, DC, Servers, Computers)
                 strSourceTablesPrefixName = strDatabaseName
                 strSourceTableName = GetSQLTablesPrefixName("HardwareInfos", TimeStamp) & "tblServers"
@@ -728,7 +728,7 @@ ErrorHandler:
         objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
         objProcessingDlg.SetProgress(lngCounter, lngRecordCount)
         objProcessingDlg.EnableCancelButton(True)
-        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
             blnConnSource = OpenConnection(objConnSource, strDatabaseName)
             blnRS = OpenRecordSet(objRS, "select * from " & GetSQLTablesPrefixName("HardwareInfos", TimeStamp) & "tblPhysicalMemory where 1=2", objConnSource, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
@@ -893,27 +893,27 @@ ErrorHandler:
                             objRSSource.MoveNext()
                         End While
 
-                        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+                        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                             CloseRecordset(objRSSource, True)
                         Else
                             CloseRecordsetEx(objRSSource)
                         End If
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+                    If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                         CloseConnection(mConnection)
                     Else
                         CloseDBConnectionEx(mConnection)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+                If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                     CloseRecordset(objRS, True)
                 Else
                     CloseRecordsetEx(objRS)
                 End If
             End If
 
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseConnection(objConnSource)
             Else
                 CloseDBConnectionEx(objConnSource)
@@ -925,28 +925,28 @@ ErrorHandler:
         colSourceDataCollection = Nothing
 
         If objRS IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseRecordset(objRS, True)
             Else
                 CloseRecordsetEx(objRS)
             End If
         End If
         If objRSSource IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseRecordset(objRSSource, True)
             Else
                 CloseRecordsetEx(objRSSource)
             End If
         End If
         If objConnSource IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseConnection(objConnSource)
             Else
                 CloseDBConnectionEx(objConnSource)
             End If
         End If
         If mConnection IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseConnection(mConnection)
             Else
                 CloseDBConnectionEx(mConnection)
@@ -1020,7 +1020,7 @@ ErrorHandler:
         ' - if collect for all hosts, get data from tblServers
         ' - if collect for specific hosts get from XXtblDomainSummary
         If iScanOption = 0 Then
-            If Me.EnumMode = SELLETOCommon.ADConnectionManager.ConnectionMethod.ADConnection Then
+            If Me.EnumMode = SELLETOCommon.ADConnectionManager.ConnectionMethod.APIConnection Then
                 GetSelectedComputerinDomains(mstrDomainName, strDatabaseName, "HardwareInfos", TimeStamp, DC, Servers, Computers)
                 strSourceTablesPrefixName = strDatabaseName
                 strSourceTableName = GetSQLTablesPrefixName("HardwareInfos", TimeStamp) & "tblServers"
@@ -1051,7 +1051,7 @@ ErrorHandler:
         objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
         objProcessingDlg.SetProgress(lngCounter, lngRecordCount)
         objProcessingDlg.EnableCancelButton(True)
-        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
             blnConnSource = OpenConnection(objConnSource, strDatabaseName)
             blnRS = OpenRecordSet(objRS, "select * from " & GetSQLTablesPrefixName("HardwareInfos", TimeStamp) & "tblProcessors where 1=2", objConnSource, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
@@ -1178,27 +1178,27 @@ ErrorHandler:
                             objProcessingDlg.SetProgress(lngCounter, lngRecordCount)
                             objRSSource.MoveNext()
                         End While
-                        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+                        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                             CloseRecordset(objRSSource, True)
                         Else
                             CloseRecordsetEx(objRSSource)
                         End If
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+                    If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                         CloseConnection(mConnection)
                     Else
                         CloseDBConnectionEx(mConnection)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+                If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                     CloseRecordset(objRS, True)
                 Else
                     CloseRecordsetEx(objRS)
                 End If
             End If
 
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseConnection(objConnSource)
             Else
                 CloseDBConnectionEx(objConnSource)
@@ -1210,28 +1210,28 @@ ErrorHandler:
         colSourceDataCollection = Nothing
 
         If objRS IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseRecordset(objRS, True)
             Else
                 CloseRecordsetEx(objRS)
             End If
         End If
         If objRSSource IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseRecordset(objRSSource, True)
             Else
                 CloseRecordsetEx(objRSSource)
             End If
         End If
         If objConnSource IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseConnection(objConnSource)
             Else
                 CloseDBConnectionEx(objConnSource)
             End If
         End If
         If mConnection IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseConnection(mConnection)
             Else
                 CloseDBConnectionEx(mConnection)
@@ -1312,7 +1312,7 @@ ErrorHandler:
         ' - if collect for all hosts, get data from tblServers
         ' - if collect for specific hosts get from XXtblDomainSummary
         If iScanOption = 0 Then
-            If Me.EnumMode = SELLETOCommon.ADConnectionManager.ConnectionMethod.ADConnection Then
+            If Me.EnumMode = SELLETOCommon.ADConnectionManager.ConnectionMethod.APIConnection Then
                 GetSelectedComputerinDomains(mstrDomainName, strDatabaseName, "HardwareInfos", TimeStamp, DC, Servers, Computers)
                 strSourceTablesPrefixName = strDatabaseName
                 strSourceTableName = GetSQLTablesPrefixName("HardwareInfos", TimeStamp) & "tblServers"
@@ -1343,7 +1343,7 @@ ErrorHandler:
         objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
         objProcessingDlg.SetProgress(lngCounter, lngRecordCount)
         objProcessingDlg.EnableCancelButton(True)
-        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
             blnConnSource = OpenConnection(objConnSource, strDatabaseName)
             blnRS = OpenRecordSet(objRS, "select * from " & GetSQLTablesPrefixName("HardwareInfos", TimeStamp) & "tblDiskDrives where 1=2", objConnSource, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
@@ -1471,27 +1471,27 @@ ErrorHandler:
                             objRSSource.MoveNext()
                         End While
 
-                        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+                        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                             CloseRecordset(objRSSource, True)
                         Else
                             CloseRecordsetEx(objRSSource)
                         End If
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+                    If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                         CloseConnection(mConnection)
                     Else
                         CloseDBConnectionEx(mConnection)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+                If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                     CloseRecordset(objRS, True)
                 Else
                     CloseRecordsetEx(objRS)
                 End If
             End If
 
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseConnection(objConnSource)
             Else
                 CloseDBConnectionEx(objConnSource)
@@ -1503,28 +1503,28 @@ ErrorHandler:
         colSourceDataCollection = Nothing
 
         If objRS IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseRecordset(objRS, True)
             Else
                 CloseRecordsetEx(objRS)
             End If
         End If
         If objRSSource IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseRecordset(objRSSource, True)
             Else
                 CloseRecordsetEx(objRSSource)
             End If
         End If
         If objConnSource IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseConnection(objConnSource)
             Else
                 CloseDBConnectionEx(objConnSource)
             End If
         End If
         If mConnection IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseConnection(mConnection)
             Else
                 CloseDBConnectionEx(mConnection)
@@ -1620,7 +1620,7 @@ ErrorHandler:
         ' - if collect for all hosts, get data from tblServers
         ' - if collect for specific hosts get from XXtblDomainSummary
         If iScanOption = 0 Then
-            If Me.EnumMode = SELLETOCommon.ADConnectionManager.ConnectionMethod.ADConnection Then
+            If Me.EnumMode = SELLETOCommon.ADConnectionManager.ConnectionMethod.APIConnection Then
                 GetSelectedComputerinDomains(mstrDomainName, strDatabaseName, "HardwareInfos", TimeStamp, DC, Servers, Computers)
                 strSourceTablesPrefixName = strDatabaseName
                 strSourceTableName = GetSQLTablesPrefixName("HardwareInfos", TimeStamp) & "tblServers"
@@ -1651,7 +1651,7 @@ ErrorHandler:
         objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
         objProcessingDlg.SetProgress(lngCounter, lngRecordCount)
         objProcessingDlg.EnableCancelButton(True)
-        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
             blnConnSource = OpenConnection(objConnSource, strDatabaseName)
             blnRS = OpenRecordSet(objRS, "select * from " & GetSQLTablesPrefixName("HardwareInfos", TimeStamp) & "tblHardwareSummary where 1=2", objConnSource, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
@@ -1729,7 +1729,7 @@ ErrorHandler:
                                 ' Code to retrive the Operating System Information
                                 '=====================================================================================
                                 Err.Clear()
-                                If GetOSInfoOfComputer(strHostName, mstrUserName, mstrPassword, objConErrors, strSystemDir, strWinSystemDir, strSystemLocale, strBootDevice, mblnReportCollectionCanceled, False) = False Then
+                                If GetOSInfoOfComputer(strHostName, mstrUserName, mstrPassword, objConErrors, strSystemDir, strWinSystemDir, strSystemLocale, strBootDevice, "Nothing", mblnReportCollectionCanceled) = False Then
                                     If Not IsNothing(objConErrors) Then
                                         SetErrorInfo(strDatabaseName, strHostName, mstrTabName, "Operating System Information", objConErrors(0), objConErrors(1), strTableHWInfo, "GetHardwareSummary", "HardwareInfos", TimeStamp)
                                         objConErrors = Nothing
@@ -1898,27 +1898,27 @@ ErrorHandler:
                             objProcessingDlg.SetProgress(lngCounter, lngRecordCount)
                             objRSSource.MoveNext()
                         End While
-                        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+                        If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                             CloseRecordset(objRSSource, True)
                         Else
                             CloseRecordsetEx(objRSSource)
                         End If
                     End If
 
-                    If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+                    If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                         CloseConnection(mConnection)
                     Else
                         CloseDBConnectionEx(mConnection)
                     End If
                 End If
-                If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+                If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                     CloseRecordset(objRS, True)
                 Else
                     CloseRecordsetEx(objRS)
                 End If
             End If
 
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseConnection(objConnSource)
             Else
                 CloseDBConnectionEx(objConnSource)
@@ -1928,28 +1928,28 @@ ErrorHandler:
         objService = Nothing
 
         If objRS IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseRecordset(objRS, True)
             Else
                 CloseRecordsetEx(objRS)
             End If
         End If
         If objRSSource IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseRecordset(objRSSource, True)
             Else
                 CloseRecordsetEx(objRSSource)
             End If
         End If
         If objConnSource IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseConnection(objConnSource)
             Else
                 CloseDBConnectionEx(objConnSource)
             End If
         End If
         If mConnection IsNot Nothing Then
-            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.SQLServer Then
+            If ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackendDatabaseType.Access Then
                 CloseConnection(mConnection)
             Else
                 CloseDBConnectionEx(mConnection)

@@ -68,7 +68,15 @@ namespace System.Windows.Controls.DataVisualization.Charting
 
     public class ColumnSeries : DataPointSeries { }
     public class BarSeries : DataPointSeries { }
-    public class LineSeries : DataPointSeries { }
+    /// <summary>A line series; PolylineStyle is the style of its line.</summary>
+    public class LineSeries : DataPointSeries
+    {
+        public static readonly DependencyProperty PolylineStyleProperty =
+            DependencyProperty.Register("PolylineStyle", typeof(Style), typeof(LineSeries));
+
+        public Style PolylineStyle { get { return (Style)GetValue(PolylineStyleProperty); } set { SetValue(PolylineStyleProperty, value); } }
+    }
+
     public class AreaSeries : DataPointSeries { }
     public class PieSeries : DataPointSeries { }
 

@@ -35,7 +35,7 @@ Public Class Runner
         Dim units As String = ""
         glob.FindScheduleInterval(mGlob.CurrentPath("ScheduleMonitor.lst", True), task, interval, units)
         CallPrivate("SetIntervalForSchedule", interval, units)
-        Return True
+        Return mGlob.HasData("Select * from tblScheduleMain where lcase(TaskName) = " & mGlob.Quotes(LCase(task)), mGlob.CurrentPath("ScheduleMonitor.lst", True))
     End Function
 
     ''' <summary>Starts the runner for a task; returns whether its Load went through.</summary>
@@ -47,7 +47,7 @@ Public Class Runner
                                                                 Application.ExitThread()
                                                             End Sub
                                  ' The window and its status line, as when shown.
-                                 Dim handles() As IntPtr = {Form.Handle, Form.LblStatus.Handle}
+                                 Dim windows() As IntPtr = {Form.Handle, Form.LblStatus.Handle}
                                  loaded = Load(task)
                                  ready.Set()
                                  If Not loaded Then Return

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Services, shares and event logs of a computer, set up as the report engine's wrappers set
-''' them up for an interactive run (this machine, described by the WMI stand-in).
+''' them up for an interactive run.
 ''' </summary>
 <Collection("IxtaVik")>
 Public Class ServiceTests
@@ -14,14 +14,20 @@ Public Class ServiceTests
             Dim services As New Service With {.IsInteractive = "Y"}
             ActivateDialogWhenShown()
             services.CollectData(Environment.MachineName, "Services", db)
-            Console.WriteLine(String.Join(vbLf, DataFolder.Rows(db, "Select * from tblServices")))
-            Console.WriteLine(String.Join(vbLf, DataFolder.Rows(db, "Select * from tblDependencies")))
-            Console.WriteLine(String.Join(vbLf, DataFolder.Rows(db, "Select * from tblError")))
-            Console.WriteLine(String.Join(vbLf, DataFolder.Rows(db, "Select * from tblStatus")))
+            Dim host As String = "\\" & Environment.MachineName
+            Assert.Equal({host & "|RpcSs|Running|Event Log", host & "|Spooler|Stopped|", host & "|vmms|Running|"},
+                         DataFolder.Rows(db, "Select [Host Name], [Service Name], [Current State], [Group] from tblServices order by [Service Name]"))
+            Assert.Equal({host & "|Hyper-V Virtual Machine Management|RpcSs", host & "|Print Spooler|RpcSs"},
+                         DataFolder.Rows(db, "Select * from tblDependencies order by [Display Name]"))
         End Using
     End Sub
+
+    ''' <summary>
+    ''' The share walk checks for pending input (GetInputState, user32) before each host, which
+    ''' cannot run here: the walk stops there and is logged, before the NetAPI share enumeration.
+    ''' </summary>
     <Fact>
-    Public Sub SharesOfTheListedHosts()
+    Public Sub SharesOfTheListedHostsStopAtTheInputCheck()
         Using data As New DataFolder()
             Dim db As String = data.NewDatabase("ARKDom.ark",
                 "Create Table [tblDisk]               (DomainName Text(255),[Host Name] TEXT(255), [Share Name] TEXT(255), [Share Type] Text(30), Comment Memo, Provider TEXT(255), Path MEMO, [Current Uses] TEXT(15), [Maximum Uses] TEXT(15), [IP Address] TEXT(255))",
@@ -33,24 +39,26 @@ Public Class ServiceTests
                 .ScanProfileQuery = "Select * from [tblDomainSummaryHostsList] where DomainName='ARKWE'"}
             ActivateDialogWhenShown()
             shares.CollectSharesinDomain("DC01", "ARKWE", "", "", "Shares", db, 1, "")
-            Console.WriteLine(String.Join(vbLf, DataFolder.Rows(db, "Select * from tblDisk")))
-            Console.WriteLine(String.Join(vbLf, DataFolder.Rows(db, "Select * from tblError")))
-            Console.WriteLine(String.Join(vbLf, DataFolder.Rows(db, "Select * from tblStatus")))
-            Console.WriteLine(String.Join(vbLf, data.LogLines.Where(Function(l) l.Contains("Share"))))
+            Assert.Empty(DataFolder.Rows(db, "Select * from tblDisk"))
+            Assert.Contains(data.LogLines, Function(l) l.Contains("SupportInfo-GetShareDetails") AndAlso l.Contains("GetInputState"))
         End Using
     End Sub
+
+    ''' <summary>
+    ''' A remote event log is read through EventLog(log, computer); Mono's EventLog has no remote
+    ''' logs and gives an empty one, so the run ends done with no rows and no error.
+    ''' </summary>
     <Fact>
-    Public Sub RemoteEventLog()
+    Public Sub RemoteEventLogIsReadEmpty()
         Using data As New DataFolder()
             Dim db As String = data.NewDatabase("ARKEvt.ark",
                 "Create Table [tblSystem]      ([Host Name] TEXT(255), [Source] TEXT(255), [Computer Name] TEXT(255), [User Name] TEXT(255), [Event Date] DATE, [Event Time] TEXT(15), [Event ID] Text(15), [Event Type] TEXT(15), Category TEXT(255), Description MEMO)")
             Dim events As New Events With {.IsInteractive = "Y", .ConnectAsUser = "ARKWE\Administrator", .ConnectAsPassword = "Arkwe.Admin1"}
             ActivateDialogWhenShown()
             events.CollectData("DC01", "System", db)
-            Console.WriteLine(String.Join(vbLf, DataFolder.Rows(db, "Select * from tblSystem")))
-            Console.WriteLine(String.Join(vbLf, DataFolder.Rows(db, "Select * from tblError")))
-            Console.WriteLine(String.Join(vbLf, DataFolder.Rows(db, "Select * from tblStatus")))
-            Console.WriteLine(String.Join(vbLf, data.LogLines.Where(Function(l) l.Contains("Event"))))
+            Assert.Empty(DataFolder.Rows(db, "Select * from tblSystem"))
+            Assert.Empty(DataFolder.Rows(db, "Select * from tblError"))
+            Assert.Equal({"DC01|System|D"}, DataFolder.Rows(db, "Select Src, ReportName, ReportStatus from tblStatus"))
         End Using
     End Sub
 End Class

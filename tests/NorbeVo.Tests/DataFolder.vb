@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Points the product's data folder (the configuration's CommonAppDataPath: the profile stores,
-''' ARKMain.lst and the error log) at a fresh temporary folder for one test, and puts the old
-''' configuration back.
+''' the report Access files and the error log) at a fresh temporary folder for one test, creates
+''' the schedule stores there as the host program does, and puts the old configuration back.
 ''' </summary>
 Public Class DataFolder
     Implements IDisposable
@@ -16,6 +16,9 @@ Public Class DataFolder
         Directory.CreateDirectory(UserData)
         File.WriteAllText(ARKWECommon.mGlob.ConfigurationFilePath, "<?xml version=""1.0""?><Configuration><CommonAppDataPath>" & Root & "</CommonAppDataPath></Configuration>")
         ARKWECommon.mGlob.RefreshConfigurationData()
+        Dim handler As New WelraTor.DataHandler With {.GStr_Path = UserData & "\"}
+        handler.CheckDb("Schedule")
+        handler.CheckDb("TempScheduleInfo")
     End Sub
 
     Public ReadOnly Property Log As String
@@ -24,6 +27,21 @@ Public Class DataFolder
             Return If(IO.File.Exists(file), IO.File.ReadAllText(file), String.Empty)
         End Get
     End Property
+
+    ''' <summary>Runs act on the open form of type T once it is loaded and active (a modal loop keeps ticking).</summary>
+    Public Shared Sub WhenOpen(Of T As Form)(ByVal act As Action(Of T))
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   For Each form As Form In Application.OpenForms
+                                       If TypeOf form Is T AndAlso form Is Form.ActiveForm Then
+                                           timer.Stop()
+                                           act(DirectCast(form, T))
+                                           Exit For
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If mSaved IsNot Nothing Then File.WriteAllText(ARKWECommon.mGlob.ConfigurationFilePath, mSaved) Else File.Delete(ARKWECommon.mGlob.ConfigurationFilePath)

@@ -1,44 +1,43 @@
+''' <summary>The share picker (a.ISIwn) opened the way frmShareProfile opens it to add servers' shares.</summary>
 <Collection("NorbeVo")>
 Public Class SharePickerTests
 
-    Private Shared Sub Dump(ByVal nodes As TreeNodeCollection, ByVal indent As String, ByVal sb As Text.StringBuilder)
-        For Each n As TreeNode In nodes
-            sb.AppendLine(indent & n.Name & " | " & n.Text & " | " & CStr(n.Tag) & " | " & n.ImageKey)
-            Dump(n.Nodes, indent & "  ", sb)
-        Next
+    Private Shared Function PermissionSearch() As ARKWECommon.SearchInfo
+        Return New ARKWECommon.SearchInfo With {.IsPermissionsReport = True, .ReportID = "Report277", .ReportName = "Report277", .OperationMode = True,
+            .HostSelectionDescriptionType = ARKWECommon.SearchInfo.PowerExportActionEnum.SelectServers, .IsSearchReport = True, .EnumObjectType = "1"}
+    End Function
+
+    <Fact>
+    Public Sub OpensAndCancelClosesIt()
+        Using data As New DataFolder()
+            Dim picker As New a.ISIwn With {.gobjReportInfo = PermissionSearch()}
+            DataFolder.WhenOpen(Of a.ISIwn)(Sub(f) f.cmdCancel.PerformClick())
+            Assert.Equal(DialogResult.Cancel, picker.ShowDialog())
+            ' Load read no saved host option for the report: the network tree option is on.
+            Assert.True(picker.optScanOption0.Checked)
+            ' Activated ran once; Mono has no user32 LockWindowUpdate, so the tree fill stops at
+            ' its first window lock, is logged once, and the dialog stays usable.
+            Assert.Equal(1, data.Log.Split({vbLf}, StringSplitOptions.None).Count(Function(l) l.Contains("Form_Activate")))
+        End Using
     End Sub
 
     <Fact>
-    Public Sub Explore()
+    Public Sub OkWithoutReportInfoIsLoggedAndKeepsTheDialogOpen()
         Using data As New DataFolder()
-            Dim dh As New WelraTor.DataHandler
-            dh.GStr_Path = data.UserData & "\"
-            Console.WriteLine("checkdb " & dh.CheckDb("DomainList") & " " & dh.CheckDb("TempScheduleInfo") & " " & dh.CheckDb("Schedule"))
-            Console.WriteLine(String.Join(",", Directory.GetFiles(data.UserData)))
-            Dim cn As Object = CreateObject("ADODB.Connection")
-            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dh.DbName("DomainList"))
-            Dim rs As Object = cn.Execute("SELECT * FROM tblDomains")
-            For i As Integer = 0 To rs.Fields.Count - 1 : Console.Write(rs.Fields(i).Name & ";") : Next
-            Console.WriteLine()
-            rs = cn.Execute("SELECT * FROM tblServers")
-            For i As Integer = 0 To rs.Fields.Count - 1 : Console.Write(rs.Fields(i).Name & ";") : Next
-            Console.WriteLine()
-            cn.Execute("INSERT INTO tblDomains ([DomainName]) VALUES ('ARKWE')")
-            cn.Close()
-            Dim picker As New a.ISIwn
-            picker.gobjReportInfo = New ARKWECommon.SearchInfo With {.ReportName = "Report277", .ReportID = "Report277", .AllowDomainSelection = True, .MaximumServerSelection = -1, .IsPermissionsReport = True, .IsSearchReport = True, .OperationMode = True, .TempReportName = "Report277", .EnumObjectType = "1"}
-            Dim sb As New Text.StringBuilder
-            AddHandler picker.Activated, Sub() Console.WriteLine("activated")
-            AddHandler picker.Shown, Sub()
-                                         Application.DoEvents()
-                                         picker.GetType().GetMethod("OnActivated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(picker, {EventArgs.Empty})
-                                         Application.DoEvents()
-                                         Dump(picker.tvwEnterprise.Nodes, "", sb)
-                                         picker.cmdCancel.PerformClick()
-                                     End Sub
-            Console.WriteLine("result " & picker.ShowDialog().ToString())
-            Console.WriteLine(sb.ToString())
-            Console.WriteLine("LOG: " & data.Log)
+            Dim picker As New a.ISIwn With {.gobjReportInfo = PermissionSearch()}
+            Dim result As DialogResult = DialogResult.Abort
+            DataFolder.WhenOpen(Of a.ISIwn)(Sub(f)
+                                                Dim info As ARKWECommon.SearchInfo = f.gobjReportInfo
+                                                f.gobjReportInfo = Nothing
+                                                f.cmdOK.PerformClick()
+                                                result = f.DialogResult
+                                                ' Closing reads it again.
+                                                f.gobjReportInfo = info
+                                                f.cmdCancel.PerformClick()
+                                            End Sub)
+            picker.ShowDialog()
+            Assert.Equal(DialogResult.None, result)
+            Assert.Contains("frmEnterpriseWithShare-CmdOkClick", data.Log)
         End Using
     End Sub
 End Class

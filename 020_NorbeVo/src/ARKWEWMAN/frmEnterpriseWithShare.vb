@@ -101,7 +101,9 @@ Partial Friend Class ISIwn
         End If
 ExitHnd:
         ' Reached on success and after an error, so window updates are unlocked and the cursor is
-        ' restored either way.
+        ' restored either way. A failing unlock is skipped: going back to ErrHnd from here would
+        ' loop for ever.
+        On Error Resume Next
         LockWindowUpdate(0&)
         Cursor.Current = Cursors.Default
         Exit Sub

@@ -1,0 +1,106 @@
+Imports NorbeVo
+
+''' <summary>Share and account profiles saved from their dialogs and read back through ShareProfile / UserProfile.</summary>
+<Collection("NorbeVo")>
+Public Class ProfileTests
+
+    Private Shared Function Shares(data As DataFolder) As ShareProfile
+        Return New ShareProfile With {.AppPath = data.UserData, .ErrorLogFileName = Path.Combine(data.UserData, "ARKWEErrorLog.Log")}
+    End Function
+
+    Private Shared Function NewShareDialog(ByVal data As DataFolder) As frmShareProfile
+        Dim profiles As ShareProfile = Shares(data)
+        profiles.InitializeShareProfileDB()
+        Return New frmShareProfile(New ShareProfileInfo With {.DatabasePath = Path.Combine(data.UserData, ShareProfile.ENTERPRISE_SHARE_PROFILE_DATABASE), .ErrorLogFile = profiles.ErrorLogFileName})
+    End Function
+
+    Private Shared Function SaveShares(ByVal dialog As frmShareProfile, ByVal name As String, ByVal path As String) As DialogResult
+        Dim result As DialogResult = DialogResult.Abort
+        DataFolder.WhenOpen(Of frmShareProfile)(Sub(f)
+                                                    f.txtProfileName.Text = name
+                                                    f.LoadExistingShares(New List(Of ARKWECommon.ShareDomainWrapper) From {New ARKWECommon.ShareDomainWrapper With {.SharePath = path, .DomainName = "ARKWE"}})
+                                                    f.cmdOK.PerformClick()
+                                                    result = f.DialogResult
+                                                    If f.Visible Then f.Close()
+                                                End Sub)
+        dialog.ShowDialog()
+        Return result
+    End Function
+
+    <Fact>
+    Public Sub ShareProfileIsSavedAndLoadedBack()
+        Using data As New DataFolder()
+            Assert.Equal(DialogResult.OK, SaveShares(NewShareDialog(data), "Finance", "\\fs01\finance"))
+            Dim names As New List(Of String)
+            Shares(data).GetSavedShareProfile(names)
+            Assert.Equal({"Finance"}, names)
+            Dim saved As List(Of ARKWECommon.ShareDomainWrapper) = Nothing
+            Assert.True(Shares(data).GetProfileDetails("Finance", saved))
+            Assert.Equal("\\fs01\finance", saved.Single().SharePath)
+            Assert.Equal("ARKWE", saved.Single().DomainName)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ANewShareProfileCannotTakeASavedName()
+        Using data As New DataFolder()
+            SaveShares(NewShareDialog(data), "Finance", "\\fs01\finance")
+            Assert.Equal(DialogResult.None, SaveShares(NewShareDialog(data), "Finance", "\\fs02\other"))
+            Dim saved As List(Of ARKWECommon.ShareDomainWrapper) = Nothing
+            Shares(data).GetProfileDetails("Finance", saved)
+            Assert.Equal("\\fs01\finance", saved.Single().SharePath)
+        End Using
+    End Sub
+
+    Private Shared Function Accounts(ByVal data As DataFolder) As UserProfile
+        Return New UserProfile With {.AppPath = data.UserData, .ErrorLogFileName = Path.Combine(data.UserData, "ARKWEErrorLog.Log")}
+    End Function
+
+    ''' <summary>In the account loader: a server with two accounts, one of them clicked, then OK.</summary>
+    Private Shared Sub PickAccountInLoader(ByVal loader As frmAccLoadDlg)
+        Dim server As TreeNode = loader.tvwUserListServers.Nodes.Add("DDC01", "DC01", "unchecked1", "unchecked1")
+        server.Tag = "server"
+        frmAccLoadDlg.AddItem(server, "Administrator", "User", False)
+        frmAccLoadDlg.AddItem(server, "Domain Admins", "GlobalGroup", False)
+        Dim click As New TreeNodeMouseClickEventArgs(server.Nodes(0), MouseButtons.Left, 1, 0, 0)
+        GetType(TreeView).GetMethod("OnNodeMouseClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(loader.tvwUserListServers, {click})
+        loader.cmdOK.PerformClick()
+    End Sub
+
+    <Fact>
+    Public Sub AccountsPickedInTheLoaderAreSavedAsAProfileAndLoadedBack()
+        Using data As New DataFolder()
+            DataFolder.WhenOpen(Of frmUserProfiles)(Sub(f)
+                                                        f.txtProfileName.Text = "Admins"
+                                                        DataFolder.WhenOpen(Of frmAccLoadDlg)(AddressOf PickAccountInLoader)
+                                                        f.cmdAddAccounts.PerformClick()
+                                                        f.cmdSave.PerformClick()
+                                                        f.cmdClose.PerformClick()
+                                                    End Sub)
+            Dim name As String = String.Empty
+            Accounts(data).CreateNewAccountProfile(name)
+            Assert.Equal("Admins", name)
+            Dim saved As Dictionary(Of String, List(Of String)) = Nothing
+            Assert.True(Accounts(data).GetProfileDetails("Admins", saved))
+            Assert.Equal({"Administrator|User"}, saved("DC01"))
+            Assert.Single(saved)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnAccountProfileWithoutANameIsNotSaved()
+        Using data As New DataFolder()
+            DataFolder.WhenOpen(Of frmUserProfiles)(Sub(f)
+                                                        f.AddAccount("DC01", "Administrator", "User")
+                                                        f.cmdSave.PerformClick()
+                                                        f.cmdClose.PerformClick()
+                                                    End Sub)
+            Dim name As String = String.Empty
+            Accounts(data).CreateNewAccountProfile(name)
+            Assert.Equal(String.Empty, name)
+            Dim names As New List(Of String)
+            Accounts(data).GetSavedUserProfile(names)
+            Assert.Empty(names)
+        End Using
+    End Sub
+End Class
