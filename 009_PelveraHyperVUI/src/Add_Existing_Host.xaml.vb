@@ -75,7 +75,7 @@ Partial Public Class Reportswindow
             If ADConnectionManager.EnumerationMode = GetServerMode.FromAD Then
 
                 progressTask = Task.Factory.StartNew(Sub()
-                                                         GetDomainsAD(servers, mGloblocal.m_QueryState, False)
+                                                         GetDomainsAD(servers, "computers", False)
                                                      End Sub)
                 ' The continuation runs whether the listing task succeeded or failed.
                 ' Dispatcher.Invoke is needed because continuations run off the UI thread.
@@ -89,7 +89,7 @@ Partial Public Class Reportswindow
             ElseIf ADConnectionManager.EnumerationMode = GetServerMode.BrowserMode Then
 
                 progressTask = Task.Factory.StartNew(Sub()
-                                                         mGloblive.GetDomains(servers, mGloblocal.m_QueryState, False)
+                                                         mGlob.GetDomainsAD(servers, "computers", False)
                                                      End Sub)
                 progressTask.ContinueWith(
                     Sub()
@@ -289,10 +289,10 @@ Partial Public Class Reportswindow
             strDomainName = enterdomain
             If validationbit Then
                 uncredssp = True
-                If Hyper_V_Suite_Common.mGlob.ISEmpty(m_Domain.Name) Then
+                If Hyper_V_Suite_Common.mGlob.ISEmpty(My.Settings.CC_CurrentUser.Name) Then
                     ConnectionUser = System.Environment.UserDomainName + "\" + System.Environment.UserName
                 Else
-                    ConnectionUser = m_Domain.Name
+                    ConnectionUser = My.Settings.CC_CurrentUser.Name
                 End If
             Else
                 uncredssp = False
@@ -328,7 +328,7 @@ Partial Public Class Reportswindow
                 End If
                 ' Connection details go to Settings\ConnectionDetails.xml first; the in-memory
                 ' connection table is updated only if that file write succeeds. secPort is 0 here.
-                If UpdateSettingConnectionDetailsFile(System.IO.Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strDomainName, secPort, uncredssp, ConnectionUser, ConnectionState, DbStatus) Then
+                If CheckandCreateConnectionSettings(System.IO.Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strDomainName, secPort, uncredssp, ConnectionUser, ConnectionState, DbStatus) Then
                     ADConnectionManager.SaveInConnectionTable(Nothing, strDomainName, sid, secPort, uncredssp, ConnectionUser, ConnectionState, DbStatus, ConnectionPassword, False, AddDomain)
                 End If
             End If

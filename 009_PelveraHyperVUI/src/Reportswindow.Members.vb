@@ -104,4 +104,45 @@ Partial Public Class Reportswindow
         HostEnumerationInActiveDirectory(mActiveDirNode, SelectedDomain)
     End Sub
 
+    ' The domain sign-in the domain popups copy from their controls on the UI thread, for the
+    ' connect and validate steps that run on worker tasks.
+    Private enterdomain As String = ""
+    Private DomainUserName As String = ""
+    Private validationbit As Boolean
+    Private SaveinToFile As Boolean
+    ''' <summary>Set while a domain is being validated in the validate popup.</summary>
+    Private bIsValidating As Boolean
+
+    ''' <summary>The domains kept in the connection table (rows not marked as hosts), in the domain list.</summary>
+    Private Sub bindcombo()
+        cboDomain.Items.Clear()
+        If ADConnectionManager.ConnectionTable Is Nothing Then Exit Sub
+        For Each row As DataRow In ADConnectionManager.ConnectionTable.Rows
+            Dim blnHost As Boolean = ADConnectionManager.ConnectionTable.Columns.Contains("IsHost") AndAlso Not IsDBNull(row("IsHost")) AndAlso CBool(row("IsHost"))
+            If Not blnHost AndAlso Not cboDomain.Items.Contains(row("Domain Name").ToString()) Then cboDomain.Items.Add(row("Domain Name").ToString())
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Validates and connects the domain entered in the validate popup (on a worker task); on
+    ''' success the popup closes and the domain list is read again, otherwise the reason shows.
+    ''' </summary>
+    Private Sub ConnectToDomain()
+        Dim strErrorMessage As String = ""
+        Dim blnConnected As Boolean = CanConnectToDomain(strErrorMessage) AndAlso ConnectToServerWithUpdater(strErrorMessage)
+        Dispatcher.Invoke(Sub()
+                              Previousbutton.IsEnabled = True
+                              If blnConnected Then
+                                  Validatedomalert.Visibility = Visibility.Collapsed
+                                  AddDomAdd.IsEnabled = True
+                                  ValidateDomainPopup.IsOpen = False
+                                  ValidateDomainPopup.StaysOpen = False
+                                  bIsValidating = False
+                                  RefreshDomain()
+                              Else
+                                  ValidatedomalertText.Text = strErrorMessage
+                              End If
+                          End Sub)
+    End Sub
+
 End Class
