@@ -110,3 +110,12 @@ Public Class PublicVariables
         SQLSERVER = AuthenticationModeKind.SQLServerAuthentication
     End Enum
 End Class
+
+''' <summary>
+''' How the settings check a SQL Server with CheckSQLExistence (its authentication argument):
+''' signing in as the SQL user given (Check, 1) or with the Windows account (GetSystems, 0).
+''' </summary>
+Public Enum SQLActionEvent As Integer
+    GetSystems = 0
+    Check = 1
+End Enum

@@ -133,4 +133,83 @@ Partial Public Class MointorReport
         If objTab IsNot Nothing Then ShowListbox(objTab, False)
     End Sub
 
+    ''' <summary>
+    ''' True: one live reading of the chosen counters (each timer tick). False: the counters are set
+    ''' up, so switching between the host and VM tabs works again.
+    ''' </summary>
+    Private Sub ShowOrHideLiveStatus(ByVal blnCollect As Boolean)
+        If blnCollect Then
+            GetCounterFromHost(False)
+        Else
+            ISLoad2 = True
+        End If
+    End Sub
+
+    ''' <summary>The tab of the host whose counters are monitored.</summary>
+    Private Sub LoadHostCounters()
+        AddMonitorTab(SelectedHost)
+    End Sub
+
+    ''' <summary>The tab of the VM last added to strVMList.</summary>
+    Private Sub LoadVMCounters()
+        Dim arrVMs() As String = strVMList.TrimEnd(","c).Split(","c)
+        AddMonitorTab(arrVMs(arrVMs.Length - 1))
+    End Sub
+
+    Private Sub AddMonitorTab(ByVal strName As String)
+        If String.IsNullOrEmpty(strName) Then Exit Sub
+        For Each objTab As TabItem In tabLivePerformance.Items
+            If objTab.Tag IsNot Nothing AndAlso String.Equals(objTab.Tag.ToString(), strName) Then Exit Sub
+        Next
+        CreateHostTabItem(strName, strName)
+    End Sub
+
+    ''' <summary>The first reading, taken off the UI thread; the cards are made from it.</summary>
+    Private Sub LoadCounterCharts()
+        Task.Factory.StartNew(Sub() GetCounterFromHost(False))
+    End Sub
+
+    ''' <summary>Live readings follow every sample interval until the monitoring is stopped.</summary>
+    Private Sub StartLiveTimer()
+        boolStopLive = False
+        tmrUpdater = New System.Windows.Forms.Timer With {.Interval = Math.Max(1, CInt(IntSampleInterval))}
+        tmrUpdater.Start()
+    End Sub
+
+    ''' <summary>The cards show as the chart type chosen (column, bar, line, or the figures).</summary>
+    Private Sub Perfmon()
+        Dim strStyle As String = cboChartStyle.Text
+        For Each objCard As CounterReport In mGloblive.vmHome.VMList
+            objCard.ColumnVisibility = If(strStyle.Contains("Column"), "Visible", "Collapsed")
+            objCard.BarVisibility = If(strStyle.Contains("Bar"), "Visible", "Collapsed")
+            objCard.LineVisibility = If(strStyle.Contains("Line"), "Visible", "Collapsed")
+            objCard.DataVisibility = If(strStyle.Contains("Data"), "Visible", "Collapsed")
+        Next
+    End Sub
+
+    Private Sub ShowHostSummary()
+        SetValueOnGraph()
+    End Sub
+
+    Private Sub ShowVMSummary()
+        SetValueOnGraph()
+    End Sub
+
+    ''' <summary>The first card of the tab is selected.</summary>
+    Private Sub SelectHostSummary()
+        SelectFirstCard()
+    End Sub
+
+    Private Sub SelectVMSummary()
+        SelectFirstCard()
+    End Sub
+
+    Private Sub SelectFirstCard()
+        Dim objTab As TabItem = TryCast(tabLivePerformance.SelectedItem, TabItem)
+        If objTab Is Nothing Then Exit Sub
+        For Each objChild As Object In objTab.Content.Content.Children
+            If TypeOf objChild Is ListBox AndAlso CType(objChild, ListBox).Items.Count > 0 Then CType(objChild, ListBox).SelectedIndex = 0
+        Next
+    End Sub
+
 End Class

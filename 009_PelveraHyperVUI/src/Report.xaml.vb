@@ -366,7 +366,7 @@ Partial Public Class MointorReport
                 If Not IsNothing(CounterTableRows) Then
                     If CounterTableRows.Length > 0 Then
 
-                        GetDataOnPeriodicBasis(countername, "VM Summary", vmname, InstanceName, SummaryCounterValue)
+                        GetVMStats(countername, "VM Summary", vmname, InstanceName, SummaryCounterValue)
 
                         ' Only the time of day is kept, as a culture-formatted string, and the
                         ' date is dropped.
@@ -380,11 +380,10 @@ Partial Public Class MointorReport
                         SummaryCounterValue.Add(CurrentStats)
                         If islocalcredential Then
                             ' The chart refresh is queued on the UI thread without waiting.
-                            ' islocalcredential picks the local or the remote summary chart.
-                            Me.Dispatcher.BeginInvoke(New Action(AddressOf UpdateVMSummaryChart))
+                            Me.Dispatcher.BeginInvoke(New Action(AddressOf SetValueOnGraph))
 
                         Else
-                            Me.Dispatcher.BeginInvoke(New Action(AddressOf UpdateRemoteVMSummaryChart))
+                            Me.Dispatcher.BeginInvoke(New Action(AddressOf SetValueOnGraph))
 
                         End If
 

@@ -17,7 +17,9 @@ Partial Module mGlob
     Public Enum AuthenticationMode
         WindowsAuthentication = 0
         SQLAuthentication = 1
+        SQLServerAuthentication = 1
     End Enum
+
     Public Enum DatabaseOption
         MDB = 0
         SQL = 1

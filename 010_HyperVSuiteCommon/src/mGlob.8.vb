@@ -175,6 +175,8 @@ Partial Public Module mGlob
         Create = 1
         BuildinSQL = 1
         SPecifySQl = 0
+        NewDatabases = 1
+        ExistingDatabases = 0
     End Enum
 
 

@@ -28,6 +28,11 @@ namespace OleDb
             SelectCommand = new OleDbCommand(selectCommandText, selectConnectionString);
         }
 
+        public OleDbDataAdapter(string selectCommandText, OleDbConnection selectConnection)
+        {
+            SelectCommand = new OleDbCommand(selectCommandText, selectConnection);
+        }
+
         public new OleDbCommand SelectCommand
         {
             get { return (OleDbCommand)base.SelectCommand; }
@@ -67,11 +72,20 @@ namespace OleDb
                 cn.Close();
             }
         }
+
+        /// <summary>Adds the rows of the select to the data set's table of that name (made when missing).</summary>
+        public new int Fill(DataSet dataSet, string srcTable)
+        {
+            DataTable table = dataSet.Tables.Contains(srcTable) ? dataSet.Tables[srcTable] : dataSet.Tables.Add(srcTable);
+            return Fill(table);
+        }
     }
 
     public sealed class OleDbConnection : DbConnection
     {
         private ConnectionState state = ConnectionState.Closed;
+        public OleDbConnection() { }
+        public OleDbConnection(string connectionString) { ConnectionString = connectionString; }
         public override string ConnectionString { get; set; }
         public override string Database { get { return ""; } }
         public override string DataSource { get { return ConnectionString; } }
@@ -82,6 +96,18 @@ namespace OleDb
         public override void Close() { state = ConnectionState.Closed; }
         protected override DbTransaction BeginDbTransaction(IsolationLevel isolationLevel) { throw new NotSupportedException(); }
         protected override DbCommand CreateDbCommand() { return new OleDbCommand { Connection = this }; }
+
+        /// <summary>"Tables": a row (TABLE_NAME, TABLE_TYPE) for each table of the database, read through ADOX.</summary>
+        public override DataTable GetSchema(string collectionName)
+        {
+            if (!string.Equals(collectionName, "Tables", StringComparison.OrdinalIgnoreCase)) throw new NotSupportedException(collectionName);
+            var table = new DataTable("Tables");
+            table.Columns.Add("TABLE_NAME", typeof(string));
+            table.Columns.Add("TABLE_TYPE", typeof(string));
+            var cat = new ADOX.Catalog { ActiveConnection = ConnectionString };
+            foreach (ADOX.Table t in cat.Tables) table.Rows.Add(t.Name, t.Type);
+            return table;
+        }
     }
 
     /// <summary>A forward-only reader over the rows a command read.</summary>
@@ -147,7 +173,14 @@ namespace OleDb
             ConnectionString = connectionString;
         }
 
-        public string ConnectionString { get; private set; }
+        public OleDbCommand(string commandText, OleDbConnection connection)
+        {
+            CommandText = commandText;
+            Connection = connection;
+        }
+
+        private string connectionString;
+        public string ConnectionString { get { return connectionString ?? Connection?.ConnectionString; } private set { connectionString = value; } }
         public new OleDbConnection Connection { get { return (OleDbConnection)DbConnection; } set { DbConnection = value; } }
         public new OleDbParameterCollection Parameters { get { return parameters; } }
         public override string CommandText { get; set; }
@@ -162,14 +195,19 @@ namespace OleDb
         public override void Cancel() { }
         public override void Prepare() { }
         public override int ExecuteNonQuery() { throw new NotSupportedException(); }
-        public override object ExecuteScalar() { throw new NotSupportedException(); }
+        /// <summary>The first column of the first row of the select (null when there is none).</summary>
+        public override object ExecuteScalar()
+        {
+            using (DbDataReader r = ExecuteDbDataReader(CommandBehavior.Default))
+                return r.Read() && r.FieldCount > 0 ? r.GetValue(0) : null;
+        }
         public new OleDbDataReader ExecuteReader() { return (OleDbDataReader)ExecuteDbDataReader(CommandBehavior.Default); }
 
         /// <summary>The rows of the select, read through the command's open connection.</summary>
         protected override DbDataReader ExecuteDbDataReader(CommandBehavior behavior)
         {
             var table = new DataTable();
-            var adapter = new OleDbDataAdapter(CommandText, Connection.ConnectionString);
+            var adapter = new OleDbDataAdapter(CommandText, ConnectionString);
             foreach (DbParameter p in parameters) adapter.SelectCommand.Parameters.Add(p);
             adapter.Fill(table);
             return new OleDbDataReader(table);

@@ -23,11 +23,11 @@ Friend Class Scenario
         File.WriteAllText(ARKWECommon.mGlob.ConfigurationFilePath, "<?xml version=""1.0""?><Configuration><CommonAppDataPath>" & Root & "</CommonAppDataPath></Configuration>")
         ARKWECommon.mGlob.RefreshConfigurationData()
         File.WriteAllText(Path.Combine(UserData, "Settings", "SQLServerDetails.xml"), "<DATABASEPROFILE />")
-        ' The settings database as the report engine creates it; opened again it gains the
-        ' task tables of later versions (tblScheduledReports).
+        ' The settings database as the report engine creates it, with the task table of later
+        ' versions (the engine's definition).
         Dim handler As New WelraTor.DataHandler With {.GStr_Path = UserData & Path.DirectorySeparatorChar}
         handler.CheckDb("Schedule")
-        handler.CheckDb("Schedule")
+        Execute("Create Table [tblScheduledReports]  ([TaskName] Text(255), [Report Name] Text(55), [Export] Text(1), [Export Path] Text(255), [Export Format] Text(25), [Print] Text(1), [Printer] Text(255), [File Name] Text(255), [Report Title] Text(255),[Email] text(6),[Email Format] text(6),[To Address] memo,[From Address] memo,[Mail Subject] Text(255),[Mail Body] memo,[SMTP Server] text(50),[Is Zip] text(6),[Display Name] memo,[CanValidate] Text(6),[SkipCollection] Text(6),[ValdSMTPServer] Text(50),[ValdMailBody] memo,[ValdMailSubject] Text(255),[ValdFromAddress] memo,[ValdToAddress] memo)")
     End Sub
 
     ''' <summary>A task as the schedule manager saves it: Schedules.XML, tblScheduleMain and one tblScheduledReports row per report.</summary>

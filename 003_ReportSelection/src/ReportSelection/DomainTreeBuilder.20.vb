@@ -2,7 +2,7 @@ Imports ARKWECommon
 Imports ARKWECommon.mGlob
 Imports Microsoft.Win32
 
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Data.SqlClient
 
 Namespace ReportSelection

@@ -193,7 +193,7 @@ ErrHandler:
 
                 ' The profile is always named "Favorites", is host based, and replaces any
                 ' existing profile of that name.
-                blnSuccess = objSP.CreateProfileFromComputerList("Favorites", NorbeVo.ScanProfile.ScanProfileTypeEnum.PROFILE_TYPE_HOST_BASED, NorbeVo.ScanProfile.ScanProfileCreationDispositionEnum.SCAN_PROFILE_CREATION_DISPOSITION_OVERWRITE_EXISTING, varSelectedComputerList)
+                blnSuccess = objSP.CreateProfileFromComputerList("Favorites", ARKWECommon.mVariables.ScanProfileTypeEnum.PROFILE_TYPE_HOST_BASED, NorbeVo.ScanProfile.ScanProfileCreationDispositionEnum.SCAN_PROFILE_CREATION_DISPOSITION_OVERWRITE_EXISTING, varSelectedComputerList)
 
             End If
 

@@ -6,7 +6,7 @@ Imports Microsoft.VisualBasic.Compatibility.VB6
 Imports Microsoft.Win32
 Imports System.ComponentModel
 
-Imports System.Data.OleDb
+Imports OleDb
 
 Imports ARKWECommon
 Imports WelraTor

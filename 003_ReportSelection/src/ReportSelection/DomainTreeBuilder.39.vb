@@ -294,11 +294,11 @@ ErrHandler:
         CloseSQLConnection(dbConnection, True)
 
     End Sub
-    Public Function OpenOLEDBSQLConnection(ByRef dbConnection As System.Data.OleDb.OleDbConnection, ByVal DataSource As String) As Boolean
+    Public Function OpenOLEDBSQLConnection(ByRef dbConnection As OleDb.OleDbConnection, ByVal DataSource As String) As Boolean
         OpenOLEDBSQLConnection = False
         Try
             ' Opens a Jet 4.0 file at the DataSource path.
-            dbConnection = New System.Data.OleDb.OleDbConnection("Provider = Microsoft.jet.oledb.4.0; data source = " & DataSource)
+            dbConnection = New OleDb.OleDbConnection("Provider = Microsoft.jet.oledb.4.0; data source = " & DataSource)
 
             dbConnection.Open()
             OpenOLEDBSQLConnection = True

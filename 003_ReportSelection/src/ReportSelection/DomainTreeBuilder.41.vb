@@ -1,5 +1,5 @@
 Imports System.Security.Principal
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.IO
 Imports System.Data.SqlClient
 Imports VB = Microsoft.VisualBasic

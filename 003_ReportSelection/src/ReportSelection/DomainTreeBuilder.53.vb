@@ -1,7 +1,7 @@
 Imports VB = Microsoft.VisualBasic
 Imports System.IO
 Imports System.Data
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Drawing.Printing
 Imports System.Runtime.InteropServices
 

@@ -16,14 +16,14 @@ Partial Friend Class EnterpriseForm
         _applyToAll = False
         _childNodeSelected = False
 
-        If gobjReportInfo.HostSelectionDescriptionType = SELLETO.SearchInfo.PowerExportActionEnum.PowerExportActionDefaultHostSelection Then
+        If gobjReportInfo.HostSelectionDescriptionType = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExportActionDefaultHostSelection Then
             lblDescription.Text = "Select one or more domains. Click on the Apply To button in order to apply the same list of domains for all the selected Reports."
             tvwEnterprise.CheckBoxes = True
             tvwEnterprise.ImageList = Nothing
-        ElseIf gobjReportInfo.HostSelectionDescriptionType = SELLETO.SearchInfo.PowerExportActionEnum.PowerExportActionUserAndGroupSelection Then
+        ElseIf gobjReportInfo.HostSelectionDescriptionType = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExportActionUserAndGroupSelection Then
             lblDescription.Text = "Select a server to view available users and groups."
             tvwEnterprise.CheckBoxes = False
-        ElseIf gobjReportInfo.HostSelectionDescriptionType = SELLETO.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection Then
+        ElseIf gobjReportInfo.HostSelectionDescriptionType = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection Then
             lblDescription.Text = SelectServersPrompt
             tvwEnterprise.CheckBoxes = True
             tvwEnterprise.ImageList = Nothing

@@ -17,7 +17,7 @@ Partial Friend Class EnterpriseForm
     Private _applyToAll As Boolean
     Dim _childNodeSelected As Boolean
 
-    Public gobjReportInfo As ARKWE.SearchInfo
+    Public gobjReportInfo As ARKWECommon.SearchInfo
 
     Private _allowDomainSelection As Boolean
     Private _isSaved As Boolean

@@ -9,7 +9,7 @@ Imports WelraTor
 Imports PelveraTaskScheduler
 Imports ARKWECommon
 Imports NorbeVo.ScanProfile
-Imports System.Data.OleDb
+Imports OleDb
 
 Namespace ReportSelection
     Partial Module MainModule
@@ -345,7 +345,7 @@ L0:
 
             Dim exists As Boolean = False
 
-            Using connection As New System.Data.OleDb.OleDbConnection( _
+            Using connection As New OleDb.OleDbConnection( _
                        "Provider=Microsoft.Jet.OLEDB.4.0" & ";Data Source =" & CurrentPath("Test.mdb", True))
                 connection.Open()
 

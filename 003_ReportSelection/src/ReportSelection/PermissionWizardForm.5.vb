@@ -87,7 +87,7 @@ Partial Friend Class PermissionWizardForm
         SearchCriteria.EnableApplyToOption = False
         SearchCriteria.OperationMode = True
         SearchCriteria.ReportName = SelectedReport.ReportKey
-        SearchCriteria.HostSelectionDescriptionType = SELLETO.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection
+        SearchCriteria.HostSelectionDescriptionType = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection
 
         ' These report keys browse shared folders. Every other key browses servers.
         If SelectedReport.ReportKey = "Report213" Or SelectedReport.ReportKey = "Report222" Or SelectedReport.ReportKey = "Report211" Or SelectedReport.ReportKey = "Report213" Or SelectedReport.ReportKey = "Report214" Then
@@ -208,7 +208,7 @@ Partial Friend Class PermissionWizardForm
         objgrdview.DataSource = Nothing
         If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             If DomainTreeBuilder.OpenOLEDBConnection(objOLEDBcon, strDBName) = True Then
-                objadapter = New System.Data.OleDb.OleDbDataAdapter(strQuery, objOLEDBcon)
+                objadapter = New OleDb.OleDbDataAdapter(strQuery, objOLEDBcon)
                 ObjDs = New DataSet()
                 objadapter.Fill(ObjDs, "ResultTable")
                 objgrdview.DataSource = ObjDs.Tables("ResultTable")
@@ -460,7 +460,7 @@ Partial Friend Class PermissionWizardForm
         objgrdview.DataSource = Nothing
         If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
             If DomainTreeBuilder.OpenOLEDBConnection(objOLEDBcon, strDBName) = True Then
-                objadapter = New System.Data.OleDb.OleDbDataAdapter(strQuery, objOLEDBcon)
+                objadapter = New OleDb.OleDbDataAdapter(strQuery, objOLEDBcon)
                 ObjDs = New DataSet()
                 objadapter.Fill(ObjDs, "ResultTable")
                 objgrdview.DataSource = ObjDs.Tables("ResultTable")

@@ -174,7 +174,7 @@ Partial Friend Class PermissionWizardForm
 
     Private SelectedReport As ARKWE.BuiltinReportSelectionInfo
 
-    Private SearchCriteria As ARKWE.SearchInfo
+    Private SearchCriteria As ARKWECommon.SearchInfo
 
     Private IsValid As Boolean
 

@@ -326,7 +326,7 @@ Partial Friend Class PowerExportForm
                     varvmslist.Add("Second")
                     varvmslist.Add("Third")
                     varvmslist.Add("Fourth")
-                    varvmslist.Add("last")
+                    varvmslist.Add("Last")
 
                     ' IndexOf is case-sensitive and gives -1 when there is no match. The list
                     ' order must match WeekOrdinalCombo and cboday, because these indexes are

@@ -324,20 +324,20 @@ ErrorHandler:
             ' Without accounts, the host selection made earlier is used.
             If Not RequiresAccounts Then
                 ' for new schedule refer host selection selected earlier
-                ReportHostsForm.gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExportActionDefaultHostSelection
+                ReportHostsForm.gCurrentAction = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExportActionDefaultHostSelection
 
             Else
                 If AccountSelectionRequired Then
                     ' Column 1 opens user selection and column 2 opens share selection. Any other
                     ' column leaves gCurrentAction as it was.
                     If eventArgs.ColumnIndex = 1 Then ' user selection clicked
-                        ReportHostsForm.gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExportActionUserAndGroupSelection
+                        ReportHostsForm.gCurrentAction = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExportActionUserAndGroupSelection
                     ElseIf eventArgs.ColumnIndex = 2 Then ' Share Selection is clicked from share option
-                        ReportHostsForm.gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection
+                        ReportHostsForm.gCurrentAction = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection
                     End If
 
                 ElseIf _foldersMode Then
-                    ReportHostsForm.gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection
+                    ReportHostsForm.gCurrentAction = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection
                 End If
             End If
 

@@ -556,7 +556,7 @@ Partial Friend Class PowerExportForm
 
             objgrdview.DataSource = Nothing
             If OpenOLEDBConnection(ObjConn, strDBName) Then
-                Objadp = New System.Data.OleDb.OleDbDataAdapter(strSql, ObjConn)
+                Objadp = New OleDb.OleDbDataAdapter(strSql, ObjConn)
                 ObjDs = New DataSet
                 Objadp.Fill(ObjDs, "ResultTable")
                 'in this case key is important as in this update assigning new datasource to grid was causing error

@@ -140,7 +140,7 @@ Partial Friend Class PowerExportForm
         Dim reportTree As Object
         Dim isShareSelection As Boolean
         Dim isUserGroupSelection As Boolean
-        Dim searchInfo As ARKWE.SearchInfo
+        Dim searchInfo As ARKWECommon.SearchInfo
         ' The button's TabIndex picks the mode: 7 is domain, 53 is user and group, 65 is shared
         ' folders, and any other value is server. Changing the tab order therefore changes which
         ' selection runs.
@@ -148,7 +148,7 @@ Partial Friend Class PowerExportForm
         Dim selectedReport As String = ""
         Dim selectedReportId As String = ""
 
-        searchInfo = New ARKWE.SearchInfo
+        searchInfo = New ARKWECommon.SearchInfo
         _isDomainReport = (buttonIndex = 7)
         isUserGroupSelection = (buttonIndex = 53)
         isShareSelection = (buttonIndex = 65)
@@ -193,13 +193,13 @@ Partial Friend Class PowerExportForm
                 searchInfo.EnumObjectType = "Reports-Enumeration-UserGroups"
                 searchInfo.IsPermissionsReport = True
                 searchInfo.Currentstep = _currentStep
-                searchInfo.HostSelectionDescriptionType = ARKWE.SearchInfo.PowerExportActionEnum.PowerExportActionUserAndGroupSelection
+                searchInfo.HostSelectionDescriptionType = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExportActionUserAndGroupSelection
                 searchInfo.ReportsTreeview = CType(reportTree, System.Windows.Forms.TreeView)
             ElseIf isShareSelection Then
                 searchInfo.EnumObjectType = "Reports-Enumeration-Shares"
                 searchInfo.EnableApplyToOption = False
                 searchInfo.IsPermissionsReport = True
-                searchInfo.HostSelectionDescriptionType = ARKWE.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection
+                searchInfo.HostSelectionDescriptionType = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection
                 searchInfo.ReportsTreeview = CType(reportTree, System.Windows.Forms.TreeView)
             Else
                 searchInfo.ReportsTreeview = tvwServerReports

@@ -27,7 +27,7 @@ Friend Class ReportHostsForm
     Public gstrTaskName As String
     Public gTaskType As DomainTreeBuilder.TaskType
     Public gblnIsForSchdule As Boolean
-    Public gCurrentAction As ARKWE.SearchInfo.PowerExportActionEnum
+    Public gCurrentAction As ARKWECommon.SearchInfo.PowerExportActionEnum
     Private IsOnlyDomainReport As Boolean
     Private gblnAtFormLoad As Boolean
     Private mobjtype As AppConstants.PermissionObjectType
@@ -321,17 +321,17 @@ errorHandel:
                 strTableName = MainModule.GObj_DataHandler.GetTableResName("Schedule")
             End If
         End If
-        If gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExportActionDefaultHostSelection Then
+        If gCurrentAction = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExportActionDefaultHostSelection Then
             ' Names cross here. The local UsedModel holds the database name, and strTableName
             ' becomes the table prefix. For Access, strTableName is never assigned above.
             CheckAppliedFileScanProfileinReport(UsedModel, gstrTaskName, gblnIsForSchdule, gstrReportID, IsOnlyDomainReport, strTableName)
-        ElseIf gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection Then
+        ElseIf gCurrentAction = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection Then
             LoadSharedFolderName(UsedModel, gstrTaskName, gstrReportID, strTableName)
             DomainTreeBuilder.GetFolderPermBuiltinReportLevelOptions(UsedModel, gstrReportID, LoginUsed, strTableName, UserPermission, SidInfo, LoginName, LoginID, LoginDomain, LoginIDDomain, strReportOption1, strReportOption2, strReportOption3, "")
             chkHideIdenticalPermissions.CheckState = IIf(LoginUsed = True, CheckState.Checked, CheckState.Unchecked)
             chkIncludeMembership.CheckState = IIf(UserPermission = True, CheckState.Checked, CheckState.Unchecked)
             chkIncludeSid.CheckState = IIf(SidInfo = True, CheckState.Checked, CheckState.Unchecked)
-        ElseIf gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExportActionUserAndGroupSelection Then
+        ElseIf gCurrentAction = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExportActionUserAndGroupSelection Then
             LoadSourceAccountsName(UsedModel, gstrTaskName, gstrReportID, strTableName)
         End If
         Cursor.Current = Cursors.Default
@@ -349,9 +349,9 @@ errorHandel:
         chkHideIdenticalPermissions.Visible = False
         lblHideIdenticalPerm.Visible = False
         chkHideIdenticalPermissions.Enabled = False
-        If gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExportActionDefaultHostSelection Then
+        If gCurrentAction = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExportActionDefaultHostSelection Then
             Me.Text = "Selected Servers/Domains"
-        ElseIf gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection Then
+        ElseIf gCurrentAction = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExoprtActionSharedFolderSelection Then
             Me.Text = "Selected shared folders"
             mobjtype = DomainTreeBuilder.GetPermReportObjectTypeForID(gstrReportID)
             ' Other object types keep the designer's text, which mentions files.
@@ -364,7 +364,7 @@ errorHandel:
             chkHideIdenticalPermissions.Visible = True
             lblHideIdenticalPerm.Visible = True
             cmdClose.Top = chkHideIdenticalPermissions.Top + chkHideIdenticalPermissions.Height + 200
-        ElseIf gCurrentAction = ARKWE.SearchInfo.PowerExportActionEnum.PowerExportActionUserAndGroupSelection Then
+        ElseIf gCurrentAction = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExportActionUserAndGroupSelection Then
             Me.Text = "Selected user/group accounts"
         End If
         gblnAtFormLoad = False

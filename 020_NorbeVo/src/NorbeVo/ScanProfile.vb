@@ -7,7 +7,7 @@ Namespace NorbeVo
 ''' tblSavedProfileDetails one row a computer), or on SQL Server in the SCPRCOMP tables of the
 ''' configured database. Errors are written to the log given to Initialize and end in False.
 ''' </summary>
-Public Class ScanProfile
+Partial Public Class ScanProfile
 
     Public Enum ScanProfileCreationDispositionEnum
         CREATE_NEW_SCAN_PROFILE = 1

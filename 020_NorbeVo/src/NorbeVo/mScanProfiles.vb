@@ -47,33 +47,16 @@ Public Module mScanProfiles
         strNewProfileName = String.Empty
         Try
             If Not objScanProfile.Initialize(strDataPath, strErrorLogFile) Then Return False
-            Dim strName As String = Trim(InputBox("Scan profile name:", "Scan Profile", strProfileName))
-            If strName = String.Empty Then Return False
-            Dim objPicker As New a.ISIwn
-            objPicker.gobjReportInfo = New ARKWECommon.SearchInfo With {.ReportName = strName, .TempReportName = strName, .AllowDomainSelection = True, .MaximumServerSelection = -1, .IsSearchReport = True}
-            If objPicker.ShowDialog() <> DialogResult.OK Then Return False
-            ' Server nodes are keyed "D" & domain & "\" & host; the profile keeps "domain\host".
-            Dim lstComputers As New List(Of String)
-            AddCheckedServers(objPicker.tvwEnterprise.Nodes, lstComputers)
-            If Not objScanProfile.CreateProfileFromComputerList(strName, ARKWECommon.mVariables.ScanProfileTypeEnum.PROFILE_TYPE_HOST_BASED, ScanProfile.ScanProfileCreationDispositionEnum.SCAN_PROFILE_CREATION_DISPOSITION_OVERWRITE_EXISTING, lstComputers) Then Return False
-            strNewProfileName = strName
+            If objScanProfile.InvokeDialog(eDisposition, strProfileName, Nothing) <> ScanProfile.ScanProfileDialogResultEnum.spdrOkButtonPressed Then Return False
+            strNewProfileName = objScanProfile.ProfileName
             LoadSavedProfiles(objComboBox, strErrorLogFile, strDataPath)
-            objComboBox.Text = strName
+            objComboBox.Text = strNewProfileName
             Return True
         Catch ex As Exception
             Helpers.CommonFunctions.WriteToLogFile(strErrorLogFile, Err.Number, ex.Message, MODULE_NAME, "InvokeScanProfileDialog")
             Return False
         End Try
     End Function
-
-    Private Sub AddCheckedServers(ByVal objNodes As TreeNodeCollection, ByVal lstComputers As List(Of String))
-        For Each objNode As TreeNode In objNodes
-            If CStr(objNode.Tag) = "server" AndAlso (objNode.Checked OrElse objNode.ImageKey = "checked1") AndAlso Not lstComputers.Contains(Mid(objNode.Name, 2)) Then
-                lstComputers.Add(Mid(objNode.Name, 2))
-            End If
-            AddCheckedServers(objNode.Nodes, lstComputers)
-        Next
-    End Sub
 
 End Module
 End Namespace

@@ -5,11 +5,17 @@ Namespace ARKWECommon
 ''' selection is saved under.
 ''' </summary>
 Public Class SearchInfo
-    ''' <summary>The text the picker shows above its tree.</summary>
+    ''' <summary>
+    ''' The text the picker shows above its tree, under the names of the share picker and of the
+    ''' reporter's host dialogs: domains (the default), a server's users and groups, shares and folders.
+    ''' </summary>
     Public Enum PowerExportActionEnum
-        WithShare = 0
+        PowerExportActionDefaultHostSelection = 0
+        CrossDomain = 0
+        PowerExportActionUserAndGroupSelection = 1
         PowerExport = 1
-        CrossDomain = 2
+        PowerExoprtActionSharedFolderSelection = 2
+        WithShare = 2
         SelectServers = 3
     End Enum
 
