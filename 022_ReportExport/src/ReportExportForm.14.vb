@@ -6,7 +6,7 @@ Imports Microsoft.Win32
 Imports System
 Imports System.IO
 Imports System.Data
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Drawing
 Imports System.Runtime.InteropServices
 Imports System.Security

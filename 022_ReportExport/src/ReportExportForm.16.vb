@@ -203,7 +203,7 @@ L1:
     End Sub
 
     '"This function closes the opend DB Connection"
-    Public Sub CloseOLEDBConnection(ByRef dbConnection As System.Data.OleDb.OleDbConnection)
+    Public Sub CloseOLEDBConnection(ByRef dbConnection As OleDb.OleDbConnection)
         ' If dbConnection is passed as Nothing, the State check throws, and the empty Catch
         ' swallows the error.
         Try
@@ -229,12 +229,12 @@ L1:
     End Sub
 
     '"This function opens the given DataSource Connection"
-    Public Function OpenOLEDBConnection(ByRef dbConnection As System.Data.OleDb.OleDbConnection, ByVal DataSource As String) As Boolean
+    Public Function OpenOLEDBConnection(ByRef dbConnection As OleDb.OleDbConnection, ByVal DataSource As String) As Boolean
         Dim Flag As Boolean = False
         Try
             ' On failure the function returns False. dbConnection may then hold a connection
             ' object that was created but not opened.
-            dbConnection = New System.Data.OleDb.OleDbConnection("Provider = Microsoft.jet.oledb.4.0; data source = " & DataSource)
+            dbConnection = New OleDb.OleDbConnection("Provider = Microsoft.jet.oledb.4.0; data source = " & DataSource)
             dbConnection.Open()
             Flag = True
         Catch ex As Exception

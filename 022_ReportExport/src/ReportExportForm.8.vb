@@ -1,6 +1,6 @@
 Imports VB = Microsoft.VisualBasic
 Imports System.IO
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Environment
 Imports ARKWECommon.mGlob
 Imports System.ComponentModel

@@ -1,6 +1,6 @@
 Imports System.IO
 Imports System.IO.Packaging
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Data.SqlClient
 Imports System.Net.Mail
 Imports System.Net.Mime

@@ -490,7 +490,7 @@ Namespace ARKWE
                 End If
                 ' Runs whether or not a report was opened, including after a cancelled dialog.
                 If BuiltinReportForm.CollectedRecordCount = 0 Then
-                    DomainTreeBuilder.lstView.Visibility = Visibility.Hidden
+                    ReportViews.lstView.Visibility = Visibility.Hidden
                 End If
                 _selectedlstBoxItem.IsSelected = False
             Catch ex As Exception

@@ -386,8 +386,8 @@ Partial Public Class ReportWindowBR
             ' DomainTreeBuilder holds a single list view and grid view. WPF can raise Loaded again
             ' when the control re-enters the visual tree, and each time this points them at this
             ' instance, so the control loaded last is the one they refer to.
-            DomainTreeBuilder.lstView = ReportListView
-            DomainTreeBuilder.grdView = ReportGridView
+            ReportViews.lstView = ReportListView
+            ReportViews.grdView = ReportGridView
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, m_ModuleName, "ReportWindowBR_Loaded")

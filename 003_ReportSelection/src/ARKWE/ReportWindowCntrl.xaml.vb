@@ -217,9 +217,9 @@ Public Class ReportWindowCntrl
             ' DomainTreeBuilder holds one list and grid at a time, so it is pointed back at this
             ' control's views.
             DomainTreeBuilder.SetDataHandler(Me, ResourceName, SelectedView, Selected_Report)
-            DomainTreeBuilder.lstView = DisplayListView
-            DomainTreeBuilder.grdView = ReportGridView
-            DomainTreeBuilder.lstView.Visibility = Visibility.Visible
+            ReportViews.lstView = DisplayListView
+            ReportViews.grdView = ReportGridView
+            ReportViews.lstView.Visibility = Visibility.Visible
         End If
     End Sub
     Private Sub mnuOpen_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
@@ -261,12 +261,12 @@ Public Class ReportWindowCntrl
             frm.ShowDialog()
             frm = Nothing
             If BuiltinReportForm.CollectedRecordCount > 0 Then
-                DomainTreeBuilder.lstView = DisplayListView
-                SelectedView = DomainTreeBuilder.lstView
+                ReportViews.lstView = DisplayListView
+                SelectedView = ReportViews.lstView
                 Selected_ReportQuery = DomainTreeBuilder.ReportViewerSQLQuery
                 Selected_ReportDB = DomainTreeBuilder.ReportDBName
                 ToolbarVisibility()
-                DomainTreeBuilder.lstView.Visibility = Windows.Visibility.Visible
+                ReportViews.lstView.Visibility = Windows.Visibility.Visible
                 BackPanel.Visibility = Visibility.Collapsed
                 If FilterForm.blnFilterApplied = True Then
                     Dim i As System.Windows.Media.SolidColorBrush
@@ -308,7 +308,7 @@ Public Class ReportWindowCntrl
             ' After the dialog, DisplayListView points at the list DomainTreeBuilder now holds, so
             ' sorting and later item checks work on that list. The query and database are captured
             ' again for Export and E-mail.
-            DisplayListView = DomainTreeBuilder.lstView
+            DisplayListView = ReportViews.lstView
             DisplayListView.Visibility = Visibility.Visible
             Selected_ReportQuery = DomainTreeBuilder.ReportViewerSQLQuery
             Selected_ReportDB = DomainTreeBuilder.ReportDBName
@@ -588,18 +588,18 @@ Public Class ReportWindowCntrl
             ' report is built, so NodeClicked1 builds this panel's report.
             GObj_DataHandler.GStr_Resource = ResourceName
             GObj_DataHandler.GStr_Tab = TabName
-            DomainTreeBuilder.lstView = DisplayListView
-            DomainTreeBuilder.grdView = ReportGridView
+            ReportViews.lstView = DisplayListView
+            ReportViews.grdView = ReportGridView
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
 
-            DomainTreeBuilder.lstView.Visibility = Visibility.Visible
+            ReportViews.lstView.Visibility = Visibility.Visible
             BackPanel.Visibility = Visibility.Collapsed
             DomainTreeBuilder.NodeClicked1(o, False, Domain, Host, False, Domainname, HostName)
             ' Domain goes in empty. If NodeClicked1 leaves it blank, the report counts as not
             ' generated and the list is swapped for the no-data panel.
             If String.IsNullOrWhiteSpace(Domain) Then
                 ARKWECommon.mGlob.WriteToLog(Err.Number, "Report not generated", _moduleName, "tvwEnterprise_SelectedItemChanged")
-                DomainTreeBuilder.lstView.Visibility = Visibility.Collapsed
+                ReportViews.lstView.Visibility = Visibility.Collapsed
                 BackPanel.Visibility = Visibility.Visible
                 Exit Sub
             End If
@@ -666,13 +666,13 @@ Public Class ReportWindowCntrl
                 CustomizeButton.Background = Nothing
             End If
             ' With rows, the list becomes the selected view and the whole toolbar is enabled.
-            If DomainTreeBuilder.lstView.Items.Count > 0 Then
-                SelectedView = DomainTreeBuilder.lstView
-                DomainTreeBuilder.Selected_listView = DomainTreeBuilder.lstView
+            If ReportViews.lstView.Items.Count > 0 Then
+                SelectedView = ReportViews.lstView
+                ReportViews.Selected_listView = ReportViews.lstView
                 ToolbarVisibility()
             Else
 
-                DomainTreeBuilder.lstView.Visibility = Visibility.Collapsed
+                ReportViews.lstView.Visibility = Visibility.Collapsed
                 BackPanel.Visibility = Visibility.Visible
                 ' With no rows, Filter stays enabled only when a saved filter exists (coral). This
                 ' lets the user still change the filter that emptied the report.
@@ -1004,8 +1004,8 @@ ErrHandler:
                 Dim o As Object = Nothing
                 GObj_DataHandler.GStr_Resource = ResourceName
                 GObj_DataHandler.GStr_Tab = TabName
-                DomainTreeBuilder.lstView = DisplayListView
-                DomainTreeBuilder.grdView = ReportGridView
+                ReportViews.lstView = DisplayListView
+                ReportViews.grdView = ReportGridView
                 ' Blank or whitespace host text is passed on as an empty host.
                 If String.IsNullOrWhiteSpace(Host) Then
                     DomainTreeBuilder.NodeClicked1(o, True, sHostName, HostName, True, Domainname, "")

@@ -169,11 +169,6 @@ Namespace ReportSelection
         ''' Until CommonForm is set, this holds a fresh, never-shown Form.
         ''' </summary>
         Private _commonFormInstance As Form = New Form
-        Public lstView As New System.Windows.Controls.ListView
-        Public grdView As New GridView
-        Public _lstView As System.Windows.Controls.ListView = New System.Windows.Controls.ListView
-
-        Private _selectedReportItem As ListBoxItem = New ListBoxItem
 
         Public previousnode As TreeNode
 
@@ -187,24 +182,6 @@ Namespace ReportSelection
             End Get
             Set(ByVal value As Form)
                 _commonFormInstance = value
-            End Set
-        End Property
-
-        Public Property Selected_listView() As System.Windows.Controls.ListView
-            Get
-                Return _lstView
-            End Get
-            Set(ByVal value As System.Windows.Controls.ListView)
-                _lstView = value
-            End Set
-        End Property
-
-        Public Property mSelected_Report() As ListBoxItem
-            Get
-                Return _selectedReportItem
-            End Get
-            Set(ByVal value As ListBoxItem)
-                _selectedReportItem = value
             End Set
         End Property
 

@@ -36,7 +36,7 @@ Namespace ReportSelection
 
         ''' <summary>The rows on screen: the report list's items or the report form's grid.</summary>
         Public Shared Function ShownRows(ByVal objReportForm As Object) As DataView
-            If objReportForm Is Nothing Then Return TryCast(DomainTreeBuilder.lstView.ItemsSource, DataView)
+            If objReportForm Is Nothing Then Return TryCast(ReportViews.lstView.ItemsSource, DataView)
             Dim grid As DataGridView = FindGrid(DirectCast(objReportForm, Control))
             If grid Is Nothing Then Return Nothing
             If TypeOf grid.DataSource Is DataTable Then Return DirectCast(grid.DataSource, DataTable).DefaultView
@@ -128,7 +128,7 @@ Namespace ReportSelection
         End Sub
 
         Private Function ListColumns() As System.Windows.Controls.GridView
-            Return TryCast(DomainTreeBuilder.lstView.View, System.Windows.Controls.GridView)
+            Return TryCast(ReportViews.lstView.View, System.Windows.Controls.GridView)
         End Function
 
         Private Function GridColumns() As DataGridViewColumnCollection
