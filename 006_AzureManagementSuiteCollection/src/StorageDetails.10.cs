@@ -66,8 +66,8 @@ namespace Azure_Management_Suite_Collection
                         strStorageAccountName = account.Name;
 						var keys = await storageManagementClient.StorageAccounts.ListKeysAsync(strResourceGroupName, strStorageAccountName, cancellationToken);
             			var key1 = keys.StorageAccountKeys.Key1;
-						// The true argument makes the file client use HTTPS endpoints.
-						var storageAccount = new Microsoft.WindowsAzure.Storage.CloudStorageAccount(new Microsoft.WindowsAzure.Storage.Auth.StorageCredentials(strStorageAccountName, key1), true);
+						// The file client's endpoints come from the storage setting.
+						var storageAccount = Microsoft.WindowsAzure.Storage.CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(strStorageAccountName, key1));
 						var fileClient = storageAccount.CreateCloudFileClient();
 						string strGeneratedsedon = string.Empty;
 						

@@ -61,8 +61,8 @@ namespace Azure_Management_Suite_Collection
 
 
 
-                            // The second argument selects HTTPS endpoints for the file client.
-                            CloudStorageAccount csa = new CloudStorageAccount(new StorageCredentials(StorageName, storageKey), true);
+                            // The file client's endpoints come from the storage setting.
+                            CloudStorageAccount csa = CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(StorageName, storageKey));
                             CloudFileClient fileClient = csa.CreateCloudFileClient();
 
 

@@ -67,8 +67,8 @@ namespace Azure_Management_Suite_Collection
                     storageAccountName = resultStorage.Name;
                     storageAccountListKeys = await storClient.StorageAccounts.ListKeysAsync(rgName, storageAccountName, cancellationToken);
                     key1 = storageAccountListKeys.StorageAccountKeys.Key1;
-                    // Passing true selects HTTPS endpoints for the blob client.
-                    cloudStorage = new CloudStorageAccount(new StorageCredentials(storageAccountName, key1), true);
+                    // The account's endpoints come from the storage setting.
+                    cloudStorage = CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(storageAccountName, key1));
                     blobClient = cloudStorage.CreateCloudBlobClient();
 
                     foreach (var container in blobClient.ListContainers())

@@ -55,11 +55,11 @@ namespace Azure_Management_Suite_Collection
                             }
 
                             // Only the primary key is used to open the blob client, which talks to
-                            // the account over HTTPS.
+                            // the account at the endpoints of the storage setting.
                             StorageAccountGetKeysResponse response = client.StorageAccounts.GetKeys(account.Name);
                             string accountName = account.Name;
                             string key = response.PrimaryKey;
-                            CloudStorageAccount cloudStorageAccount = new CloudStorageAccount(new Microsoft.WindowsAzure.Storage.Auth.StorageCredentials(accountName, key), true);
+                            CloudStorageAccount cloudStorageAccount = CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(accountName, key));
                             CloudBlobClient blobClient = cloudStorageAccount.CreateCloudBlobClient();
                             foreach (CloudBlobContainer container in blobClient.ListContainers())
                             {

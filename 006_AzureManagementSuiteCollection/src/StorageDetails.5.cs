@@ -48,7 +48,7 @@ namespace Azure_Management_Suite_Collection
 					// Only Key1 is used to open the account; the key list is fetched per account,
 					// once per iteration.
 					string key = (await storageManagementClient.StorageAccounts.ListKeysAsync(text, text2, default(CancellationToken))).StorageAccountKeys.Key1;
-					foreach (CloudBlobContainer cloudBlobContainer in new Microsoft.WindowsAzure.Storage.CloudStorageAccount(new Microsoft.WindowsAzure.Storage.Auth.StorageCredentials(text2, key), true).CreateCloudBlobClient().ListContainers(null, ContainerListingDetails.None))
+					foreach (CloudBlobContainer cloudBlobContainer in Microsoft.WindowsAzure.Storage.CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(text2, key)).CreateCloudBlobClient().ListContainers(null, ContainerListingDetails.None))
 					{
 						List<IListBlobItem> list = new List<IListBlobItem>();
 						ProcessDirectoryBlobs(cloudBlobContainer, ref list);
@@ -151,7 +151,7 @@ namespace Azure_Management_Suite_Collection
 						Microsoft.WindowsAzure.Management.Storage.Models.StorageAccountGetKeysResponse storageAccountGetKeysResponse = Microsoft.WindowsAzure.Management.Storage.StorageAccountOperationsExtensions.GetKeys(storageManagementClient.StorageAccounts, storageAccount.Name);
 						string text = storageAccount.Name;
 						string primaryKey = storageAccountGetKeysResponse.PrimaryKey;
-						CloudStorageAccount cloudStorageAccount = new CloudStorageAccount(new Microsoft.WindowsAzure.Storage.Auth.StorageCredentials(text, primaryKey), true);
+						CloudStorageAccount cloudStorageAccount = CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(text, primaryKey));
 						Microsoft.WindowsAzure.Storage.Blob.CloudBlobClient cloudBlobClient = cloudStorageAccount.CreateCloudBlobClient();
 						foreach (CloudBlobContainer cloudBlobContainer in cloudBlobClient.ListContainers(null, ContainerListingDetails.None))
 						{

@@ -69,7 +69,7 @@ namespace Azure_Management_Suite_Collection
                     accountkeys = await storgaeclient.StorageAccounts.ListKeysAsync(resourcegroup, storageaccountname, cancellationToken);
                     accountkey = accountkeys.StorageAccountKeys.Key1;
                     StorageCredentials creds = new StorageCredentials(storageaccountname, accountkey);
-                    CloudStorageAccount acc = new CloudStorageAccount(creds, true);
+                    CloudStorageAccount acc = CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(storageaccountname, accountkey));
                     CloudQueueClient queueblobClient = acc.CreateCloudQueueClient();
                                 
                     string SessionDateTimeFormat = string.Empty;

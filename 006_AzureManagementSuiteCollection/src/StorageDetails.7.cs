@@ -69,8 +69,8 @@ namespace Azure_Management_Suite_Collection
                         strstorageAccountName = account.Name;
                         string strPrimaryKey = returnedKeys.PrimaryKey;
 
-                        // The second argument selects HTTPS endpoints for the queue client.
-                        CloudStorageAccount cloudStorageAccount = new CloudStorageAccount(new StorageCredentials(strstorageAccountName, strPrimaryKey), true);
+                        // The queue client's endpoints come from the storage setting.
+                        CloudStorageAccount cloudStorageAccount = CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(strstorageAccountName, strPrimaryKey));
 
                         CloudQueueClient queueClient = cloudStorageAccount.CreateCloudQueueClient();
 

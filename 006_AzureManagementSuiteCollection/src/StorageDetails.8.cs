@@ -50,7 +50,7 @@ namespace Azure_Management_Suite_Collection
                     Microsoft.WindowsAzure.Management.Storage.Models.StorageAccountGetKeysResponse accountkeyresponse = storageClient.StorageAccounts.GetKeys(account.Name);
                     SAAname = account.Name;
                     SAPKey = accountkeyresponse.PrimaryKey;
-                    CloudStorageAccount storageaccount = new CloudStorageAccount(new StorageCredentials(SAAname, SAPKey), true);
+                    CloudStorageAccount storageaccount = CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(SAAname, SAPKey));
                     CloudQueueClient queueclient = storageaccount.CreateCloudQueueClient();
                     string includeParam = String.Empty;
                     if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
@@ -147,7 +147,7 @@ namespace Azure_Management_Suite_Collection
                     Azure.StorageAccountListKeysResponse listAccountKeys = storageClient.StorageAccounts.ListKeys(account.Name);
                     string SAAname = account.Name;
                     SAPKey = listAccountKeys.PrimaryKey;
-                    storageaccount = new CloudStorageAccount(new StorageCredentials(SAAname, SAPKey), true);
+                    storageaccount = CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(SAAname, SAPKey));
                     CloudQueueClient queueclient = storageaccount.CreateCloudQueueClient();
                     string includeParam = String.Empty;
                     if (Common.BackEndDatabase == Common.DatabaseOption.SQL)

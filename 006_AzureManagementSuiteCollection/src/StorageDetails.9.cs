@@ -66,8 +66,8 @@ namespace Azure_Management_Suite_Collection
                     // full access.
                     var key1 = prop.StorageAccountKeys.Key1;
 
-                    // The second argument selects HTTPS endpoints for the file service.
-                    CloudStorageAccount cStorageAccount = new CloudStorageAccount(new StorageCredentials(resourceName, key1), true);
+                    // The file service's endpoints come from the storage setting.
+                    CloudStorageAccount cStorageAccount = CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(resourceName, key1));
                     CloudFileClient fileClient = cStorageAccount.CreateCloudFileClient();
 
                     // Session index and timestamp are the same for every share of the run, so this
@@ -207,7 +207,7 @@ namespace Azure_Management_Suite_Collection
                         _azurestoragename = account.Name;
                         var key1 = prop.PrimaryKey;
 
-                        CloudStorageAccount cStorageAccount = new CloudStorageAccount(new StorageCredentials(_azurestoragename, key1), true);
+                        CloudStorageAccount cStorageAccount = CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(_azurestoragename, key1));
                         CloudFileClient fileClient = cStorageAccount.CreateCloudFileClient();
 
                         String strGeneratedon = String.Empty;

@@ -198,7 +198,7 @@ Partial Friend Class ReportExportForm
 
         With _dataHandler
 
-            .ParentForm.Grd1.ColumnCount = 0
+            .ParentForm.ResultGrid.ColumnCount = 0
 
             .GStr_Resource = "Reports"
             ScheduleModule.ReportExportPath = .Gstr_ExportPath

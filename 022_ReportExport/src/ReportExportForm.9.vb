@@ -56,7 +56,7 @@ Partial Friend Class ReportExportForm
 
         Dim gob_ADSIHandler As DataHandler = _dataHandler
         ' Clears the previous report's columns so the new result does not mix with old ones.
-        gob_ADSIHandler.ParentForm.Grd1.ColumnCount = 0
+        gob_ADSIHandler.ParentForm.ResultGrid.ColumnCount = 0
 
 
         If ScheduleModule.BackEndDatabase = mGlob.DatabaseOption.MDB Then

@@ -54,6 +54,21 @@ namespace ADODB
             Db = OpenFile(path);
         }
 
+        // Mono opens native libraries with RTLD_GLOBAL, and both the system libsqlite3 (Mono.Data.Sqlite)
+        // and System.Data.SQLite's SQLite.Interop.dll export the sqlite3_* functions: in a process that
+        // uses both, the one loaded second had its calls bound into the first ("bad parameter or other
+        // API misuse", or a crash). Loaded first with RTLD_DEEPBIND, each keeps its calls to itself.
+        [DllImport("libdl.so.2")]
+        private static extern IntPtr dlopen(string file, int mode);
+
+        static Connection()
+        {
+            const int RTLD_NOW = 2, RTLD_DEEPBIND = 8;
+            string interop = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SQLite.Interop.dll");
+            if (File.Exists(interop)) dlopen(interop, RTLD_NOW | RTLD_DEEPBIND);
+            dlopen("libsqlite3.so.0", RTLD_NOW | RTLD_DEEPBIND);
+        }
+
         internal static SqliteConnection OpenFile(string path)
         {
             var db = new SqliteConnection("Data Source=" + path + ";Version=3");

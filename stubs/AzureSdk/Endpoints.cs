@@ -38,6 +38,28 @@ namespace AzureSdkStandIn
         public static string Authority(string tenant) { return new Uri(BaseUri, tenant).ToString(); }
 
         /// <summary>
+        /// Where the storage services are: ARKWE_AZURE_STORAGEURL (for example
+        /// http://127.0.0.1:44322/), else the Azure stand-in's storage ports on loopback. As with
+        /// the storage emulator, blob, queue, table and file answer on that port and the next three,
+        /// path-style (the account name is the first path segment, as the storage library does
+        /// for IP endpoints).
+        /// </summary>
+        public const string StorageSetting = "ARKWE_AZURE_STORAGEURL";
+        public const string DefaultStorageUrl = "http://127.0.0.1:44322/";
+
+        /// <summary>A storage connection string of the account with its four service endpoints and its key.</summary>
+        public static string StorageConnectionString(string accountName, string accountKey)
+        {
+            string s = Environment.GetEnvironmentVariable(StorageSetting);
+            Uri root = new Uri(string.IsNullOrEmpty(s) ? DefaultStorageUrl : s);
+            string[] services = { "Blob", "Queue", "Table", "File" };
+            var text = new StringBuilder();
+            for (int i = 0; i < services.Length; i++)
+                text.Append(services[i] + "Endpoint=" + new UriBuilder(root) { Port = root.Port + i, Path = accountName }.Uri.ToString().TrimEnd('/') + ";");
+            return text + "AccountName=" + accountName + ";AccountKey=" + accountKey;
+        }
+
+        /// <summary>
         /// A path ("/subscriptions/..") or a full URL (a nextLink, or one built for
         /// management.azure.com) as a URL under the base address: path and query are kept.
         /// </summary>

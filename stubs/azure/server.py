@@ -13,12 +13,15 @@ It serves, under one base address:
     /{subscriptionId}/services/... (cloud services, role operations, certificates, images,
     storage services, virtual networks, network security groups, SQL servers);
   - Graph: /{tenant}/users, groups, servicePrincipals, applications, directoryObjects.
+On plain HTTP, from the storage port on, the storage services of the storage accounts (blob,
+queue and file: list, properties, container ACLs, peeked messages), path-style with Shared Key.
 Changes (VM power state, deletions, role assignments) are kept in memory until restart.
 """
 import argparse
 import base64
 import copy
 import datetime
+import email.utils
 import hashlib
 import hmac
 import json
@@ -30,6 +33,7 @@ import threading
 import time
 import urllib.parse
 import uuid
+import xml.sax.saxutils
 from http.server import BaseHTTPRequestHandler, ThreadingHTTPServer
 
 ARM_PAGE = 100
@@ -167,21 +171,22 @@ class Tenant:
         return "/".join([parts[0]] + parts[1::2])
 
 
-RELATIVE_TIME = re.compile(r"^@now-(\d+)d(?:(\d\d):(\d\d))?$")
+RELATIVE_TIME = re.compile(r"^@now([-+])(\d+)d(?:(\d\d):(\d\d))?$")
 
 
 def resolve_times(obj, start):
     """Times in the data file may be relative to the server's start: "@now-6d" is six days ago,
-    "@now-6d09:30" is 09:30 UTC six days ago, so the activity log and usage stay recent."""
+    "@now-6d09:30" is 09:30 UTC six days ago, "@now+30d" a month ahead, so the activity log and
+    usage stay recent."""
     if isinstance(obj, dict):
         return {k: resolve_times(v, start) for k, v in obj.items()}
     if isinstance(obj, list):
         return [resolve_times(v, start) for v in obj]
     m = RELATIVE_TIME.match(obj) if isinstance(obj, str) else None
     if m:
-        when = start - datetime.timedelta(days=int(m.group(1)))
-        if m.group(2):
-            when = when.replace(hour=int(m.group(2)), minute=int(m.group(3)), second=0, microsecond=0)
+        when = start + datetime.timedelta(days=int(m.group(2)) * (1 if m.group(1) == "+" else -1))
+        if m.group(3):
+            when = when.replace(hour=int(m.group(3)), minute=int(m.group(4)), second=0, microsecond=0)
         return iso(when)
     return obj
 
@@ -848,10 +853,232 @@ class Handler(BaseHTTPRequestHandler):
         raise HttpError(404, "Request_ResourceNotFound", "Unknown Graph path")
 
 
+# ---- storage services -------------------------------------------------------------------------
+# Offsets from the storage port, laid out as the storage emulator lays them out (blob, queue,
+# table, file); the table service is not served.
+STORAGE_SERVICES = {"blob": 0, "queue": 1, "file": 3}
+STORAGE_PAGE = 5000
+
+
+def http_date(text):
+    return email.utils.format_datetime(parse_time(text), usegmt=True)
+
+
+def etag(*parts):
+    return '"0x8D%s"' % hashlib.sha1("|".join(str(p) for p in parts).encode()).hexdigest()[:13].upper()
+
+
+def esc(value):
+    return xml.sax.saxutils.escape(str(value))
+
+
+def parent_of(path):
+    return path.rsplit("/", 1)[0] if "/" in path else ""
+
+
+class StorageHandler(BaseHTTPRequestHandler):
+    """The blob, queue and file services of the tenant's storage accounts (the "_storage" part of
+    a storage account in the data file), on plain HTTP, one port per service, path-style:
+    /{account}/{container}/{blob}, /{account}/{queue}/messages, /{account}/{share}/{path}.
+    A request must carry a Shared Key Authorization header for the account (its signature is not
+    checked). Answers are XML, as the storage services send them."""
+    server_version = "AzureStandIn-Storage/1.0"
+    protocol_version = "HTTP/1.1"
+    log_message = Handler.log_message
+
+    def do_GET(self):
+        self.dispatch(False)
+
+    def do_HEAD(self):
+        self.dispatch(True)
+
+    def dispatch(self, head):
+        self.head = head
+        url = urllib.parse.urlsplit(self.path)
+        parts = [urllib.parse.unquote(x) for x in url.path.split("/")[1:]]
+        while parts and not parts[-1]:
+            parts.pop()
+        q = {k.lower(): v[-1] for k, v in urllib.parse.parse_qs(url.query, keep_blank_values=True).items()}
+        try:
+            with self.server.tenant.lock:
+                self.account, store = self.find_account(parts[0] if parts else "")
+                auth = self.headers.get("Authorization", "")
+                if not re.match(r"^SharedKey(Lite)? %s:\S+$" % re.escape(self.account), auth, re.I):
+                    raise HttpError(403, "AuthenticationFailed", "Server failed to authenticate the request. Make sure the value of Authorization header is formed correctly including the signature.")
+                getattr(self, self.server.service)(store, parts[1:], q)
+        except HttpError as e:
+            self.send_xml(e.status, "<Error><Code>%s</Code><Message>%s</Message></Error>" % (esc(e.code), esc(e.message)), {"x-ms-error-code": e.code})
+        except Exception as e:  # a fault of the stand-in: tell the caller
+            self.send_xml(500, "<Error><Code>InternalError</Code><Message>%s</Message></Error>" % esc("%s: %s" % (type(e).__name__, e)))
+
+    def find_account(self, name):
+        for s in self.server.tenant.data.get("subscriptions", []):
+            accounts = [(r["name"], r) for r in s.get("resources", []) if r["type"].lower() == "microsoft.storage/storageaccounts"]
+            accounts += [(a["Name"], a) for a in s.get("classic", {}).get("storageServices", [])]
+            for n, a in accounts:
+                if n.lower() == name.lower():
+                    return n, a.get("_storage", {})
+        raise HttpError(404, "ResourceNotFound", "The specified resource does not exist.")
+
+    def send_xml(self, status, body, headers=None):
+        data = ('<?xml version="1.0" encoding="utf-8"?>' + body).encode() if body else b""
+        out = {"Content-Length": str(len(data)), "x-ms-request-id": str(uuid.uuid4()),
+               "x-ms-version": self.headers.get("x-ms-version", "2018-03-28")}
+        if data:
+            out["Content-Type"] = "application/xml"
+        out.update(headers or {})
+        self.send_response(status)
+        for k, v in out.items():
+            self.send_header(k, v)
+        self.end_headers()
+        if data and not self.head:
+            self.wfile.write(data)
+
+    def endpoint(self):
+        return "http://%s/%s/" % (self.headers.get("Host"), self.account)
+
+    @staticmethod
+    def named(items, name, code, what):
+        for i in items:
+            if i["name"] == name:
+                return i
+        raise HttpError(404, code, "The specified %s does not exist." % what)
+
+    @staticmethod
+    def unsupported():
+        raise HttpError(501, "NotImplemented", "The stand-in does not answer this storage request.")
+
+    def enumeration(self, entries, q, attributes=""):
+        """One page of (name, xml) entries, after marker, at most maxresults, and its NextMarker."""
+        entries = sorted(entries, key=lambda e: e[0])
+        if q.get("marker"):
+            entries = [e for e in entries if e[0] >= q["marker"]]
+        size = int(q.get("maxresults") or STORAGE_PAGE)
+        head = "".join("<%s>%s</%s>" % (t, esc(q[k]), t) for k, t in (("prefix", "Prefix"), ("marker", "Marker"), ("maxresults", "MaxResults"), ("delimiter", "Delimiter")) if q.get(k))
+        return ('<EnumerationResults ServiceEndpoint="%s"%s>%s' % (esc(self.endpoint()), attributes, head),
+                "".join(x for _, x in entries[:size]), "<NextMarker>%s</NextMarker></EnumerationResults>" % esc(entries[size][0] if len(entries) > size else ""))
+
+    def listing(self, outer, entries, q, attributes=""):
+        start, body, end = self.enumeration(entries, q, attributes)
+        self.send_xml(200, "%s<%s>%s</%s>%s" % (start, outer, body, outer, end))
+
+    # ---- blob ---------------------------------------------------------------------------------------
+    def blob(self, store, rest, q):
+        containers = store.get("containers", [])
+        if not rest and q.get("comp") == "list":
+            meta = "<Metadata />" if "metadata" in q.get("include", "") else ""
+            return self.listing("Containers", [(c["name"], "<Container><Name>%s</Name><Properties><Last-Modified>%s</Last-Modified><Etag>%s</Etag><LeaseStatus>unlocked</LeaseStatus><LeaseState>available</LeaseState>%s</Properties>%s</Container>" % (
+                esc(c["name"]), http_date(c["lastModified"]), etag(c["name"], c["lastModified"]),
+                "<PublicAccess>%s</PublicAccess>" % c["publicAccess"] if c.get("publicAccess") else "", meta))
+                for c in containers if c["name"].startswith(q.get("prefix", ""))], q)
+        if not rest or q.get("restype") != "container" or len(rest) != 1:
+            self.unsupported()
+        c = self.named(containers, rest[0], "ContainerNotFound", "container")
+        if q.get("comp") == "acl":
+            headers = {"Last-Modified": http_date(c["lastModified"]), "ETag": etag(c["name"], c["lastModified"])}
+            if c.get("publicAccess"):
+                headers["x-ms-blob-public-access"] = c["publicAccess"]
+            policies = "".join("<SignedIdentifier><Id>%s</Id><AccessPolicy>%s%s<Permission>%s</Permission></AccessPolicy></SignedIdentifier>" % (
+                esc(p["id"]), "<Start>%s</Start>" % p["start"] if p.get("start") else "", "<Expiry>%s</Expiry>" % p["expiry"] if p.get("expiry") else "", esc(p["permission"]))
+                for p in c.get("policies", []))
+            return self.send_xml(200, "<SignedIdentifiers>%s</SignedIdentifiers>" % policies, headers)
+        if q.get("comp") == "list":
+            prefix, delimiter = q.get("prefix", ""), q.get("delimiter", "")
+            entries, prefixes = [], set()
+            for b in c.get("blobs", []):
+                if not b["name"].startswith(prefix):
+                    continue
+                below = b["name"][len(prefix):]
+                if delimiter and delimiter in below:
+                    p = prefix + below[:below.index(delimiter) + len(delimiter)]
+                    if p not in prefixes:
+                        prefixes.add(p)
+                        entries.append((p, "<BlobPrefix><Name>%s</Name></BlobPrefix>" % esc(p)))
+                    continue
+                kind = b.get("type", "BlockBlob")
+                entries.append((b["name"], "<Blob><Name>%s</Name><Properties><Creation-Time>%s</Creation-Time><Last-Modified>%s</Last-Modified><Etag>%s</Etag>"
+                                "<Content-Length>%d</Content-Length><Content-Type>%s</Content-Type><Content-Encoding /><Content-Language /><Content-MD5 /><Cache-Control /><Content-Disposition />%s"
+                                "<BlobType>%s</BlobType><LeaseStatus>unlocked</LeaseStatus><LeaseState>available</LeaseState><ServerEncrypted>true</ServerEncrypted></Properties></Blob>" % (
+                    esc(b["name"]), http_date(b.get("created", b["lastModified"])), http_date(b["lastModified"]), etag(c["name"], b["name"], b["lastModified"]),
+                    b.get("size", 0), esc(b.get("contentType", "application/octet-stream")),
+                    "<x-ms-blob-sequence-number>0</x-ms-blob-sequence-number>" if kind == "PageBlob" else "", kind)))
+            return self.listing("Blobs", entries, q, ' ContainerName="%s"' % esc(c["name"]))
+        self.unsupported()
+
+    # ---- queue --------------------------------------------------------------------------------------
+    def queue(self, store, rest, q):
+        queues = store.get("queues", [])
+        if not rest and q.get("comp") == "list":
+            meta = "<Metadata />" if "metadata" in q.get("include", "") else ""
+            return self.listing("Queues", [(x["name"], "<Queue><Name>%s</Name>%s</Queue>" % (esc(x["name"]), meta))
+                                           for x in queues if x["name"].startswith(q.get("prefix", ""))], q)
+        if not rest:
+            self.unsupported()
+        x = self.named(queues, rest[0], "QueueNotFound", "queue")
+        now = now_utc()
+        live = [(m, parse_time(m["inserted"]) + datetime.timedelta(seconds=m.get("timeToLiveSeconds", 7 * 24 * 3600))) for m in x.get("messages", [])]
+        live = [(m, expires) for m, expires in live if expires > now]
+        if len(rest) == 1 and q.get("comp") == "metadata":
+            return self.send_xml(200, "", {"x-ms-approximate-messages-count": str(len(live))})
+        if len(rest) == 2 and rest[1] == "messages" and q.get("peekonly", "").lower() == "true":
+            count = int(q.get("numofmessages") or 1)
+            if not 1 <= count <= 32:
+                raise HttpError(400, "OutOfRangeQueryParameterValue", "One of the query parameters specified in the request URI is outside the permissible range.")
+            return self.send_xml(200, "<QueueMessagesList>%s</QueueMessagesList>" % "".join(
+                "<QueueMessage><MessageId>%s</MessageId><InsertionTime>%s</InsertionTime><ExpirationTime>%s</ExpirationTime><DequeueCount>%d</DequeueCount><MessageText>%s</MessageText></QueueMessage>" % (
+                    esc(m["id"]), http_date(m["inserted"]), email.utils.format_datetime(expires, usegmt=True), m.get("dequeueCount", 0),
+                    base64.b64encode(m["text"].encode()).decode()) for m, expires in live[:count]))
+        self.unsupported()
+
+    # ---- file ---------------------------------------------------------------------------------------
+    def file(self, store, rest, q):
+        shares = store.get("shares", [])
+        if not rest and q.get("comp") == "list":
+            return self.listing("Shares", [(x["name"], "<Share><Name>%s</Name><Properties><Last-Modified>%s</Last-Modified><Etag>%s</Etag><Quota>%d</Quota></Properties></Share>" % (
+                esc(x["name"]), http_date(x["lastModified"]), etag(x["name"], x["lastModified"]), x.get("quota", 5120)))
+                for x in shares if x["name"].startswith(q.get("prefix", ""))], q)
+        if not rest:
+            self.unsupported()
+        share = self.named(shares, rest[0], "ShareNotFound", "share")
+        path = "/".join(rest[1:])
+        files = {f["path"]: f for f in share.get("files", [])}
+        dirs = {d["path"]: d for d in share.get("directories", [])}
+        for f in files:  # the folders a file lies in
+            d = parent_of(f)
+            while d and d not in dirs:
+                dirs[d] = {"path": d, "lastModified": share["lastModified"]}
+                d = parent_of(d)
+        restype = q.get("restype")
+        if not path and restype == "share" and "comp" not in q:
+            return self.send_xml(200, "", {"Last-Modified": http_date(share["lastModified"]), "ETag": etag(share["name"], share["lastModified"]),
+                                           "x-ms-share-quota": str(share.get("quota", 5120))})
+        if restype == "directory":
+            if path and path not in dirs:
+                raise HttpError(404, "ResourceNotFound", "The specified resource does not exist.")
+            if q.get("comp") == "list":
+                entries = [(d.rsplit("/", 1)[-1], "<Directory><Name>%s</Name><Properties /></Directory>" % esc(d.rsplit("/", 1)[-1])) for d in dirs if parent_of(d) == path]
+                entries += [(f.rsplit("/", 1)[-1], "<File><Name>%s</Name><Properties><Content-Length>%d</Content-Length></Properties></File>" % (esc(f.rsplit("/", 1)[-1]), files[f].get("size", 0)))
+                            for f in files if parent_of(f) == path]
+                start, body, end = self.enumeration(entries, q, ' ShareName="%s" DirectoryPath="%s"' % (esc(share["name"]), esc(path)))
+                return self.send_xml(200, "%s<Entries>%s</Entries>%s" % (start, body, end))
+            if "comp" not in q:
+                changed = dirs[path]["lastModified"] if path else share["lastModified"]
+                return self.send_xml(200, "", {"Last-Modified": http_date(changed), "ETag": etag(share["name"], path, changed), "x-ms-server-encrypted": "true"})
+        if path and restype is None and not q and self.head:
+            f = files.get(path)
+            if f is None:
+                raise HttpError(404, "ResourceNotFound", "The specified resource does not exist.")
+            return self.send_xml(200, "", {"Content-Length": str(f.get("size", 0)), "Content-Type": f.get("contentType", "application/octet-stream"),
+                                           "Last-Modified": http_date(f["lastModified"]), "ETag": etag(share["name"], path, f["lastModified"]),
+                                           "x-ms-type": "File", "x-ms-server-encrypted": "true"})
+        self.unsupported()
+
+
 def main():
     p = argparse.ArgumentParser(description=__doc__)
     here = os.path.dirname(os.path.abspath(__file__))
     p.add_argument("--port", type=int, default=44321)
+    p.add_argument("--storage-port", type=int, default=44322, help="blob service port; queue +1, file +3 (plain HTTP)")
     p.add_argument("--data", default=os.path.join(here, "data"))
     p.add_argument("--state", required=True, help="folder with cert.pem, key.pem and the token signing secret")
     args = p.parse_args()
@@ -864,10 +1091,14 @@ def main():
     server = ThreadingHTTPServer(("127.0.0.1", args.port), Handler)
     server.daemon_threads = True
     server.tenant = Tenant(args.data, secret)
+    for service, offset in STORAGE_SERVICES.items():
+        storage = ThreadingHTTPServer(("127.0.0.1", args.storage_port + offset), StorageHandler)
+        storage.daemon_threads, storage.tenant, storage.service = True, server.tenant, service
+        threading.Thread(target=storage.serve_forever, daemon=True).start()
     context = ssl.SSLContext(ssl.PROTOCOL_TLS_SERVER)
     context.load_cert_chain(os.path.join(args.state, "cert.pem"), os.path.join(args.state, "key.pem"))
     server.socket = context.wrap_socket(server.socket, server_side=True)
-    print("Azure stand-in on https://127.0.0.1:%d/" % args.port, flush=True)
+    print("Azure stand-in on https://127.0.0.1:%d/, storage on http://127.0.0.1:%d/" % (args.port, args.storage_port), flush=True)
     server.serve_forever()
 
 

@@ -3,10 +3,14 @@
 # background, once; makes Mono trust its self-signed certificate; waits until it answers.
 # Port: AZURE_STANDIN_PORT (default 44321); the programs find it through ARKWE_AZURE_BASEURL
 # (default https://localhost:44321/: Mono checks the host name, which the certificate names).
+# Storage services (plain HTTP, path-style): blob on AZURE_STANDIN_STORAGEPORT (default 44322),
+# queue on the next port, file on the third after it; the programs find them through
+# ARKWE_AZURE_STORAGEURL (default http://127.0.0.1:44322/).
 # Certificate, key, signing secret, log and pid live in AZURE_STANDIN_STATE.
 set -euo pipefail
 here="$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)"
 port="${AZURE_STANDIN_PORT:-44321}"
+storage_port="${AZURE_STANDIN_STORAGEPORT:-44322}"
 state="${AZURE_STANDIN_STATE:-${TMPDIR:-/tmp}/azure-standin}"
 mkdir -p "$state"
 
@@ -43,7 +47,7 @@ if answers; then
   exit 0
 fi
 
-nohup python3 "$here/server.py" --port "$port" --data "$here/data" --state "$state" >>"$state/server.log" 2>&1 &
+nohup python3 "$here/server.py" --port "$port" --storage-port "$storage_port" --data "$here/data" --state "$state" >>"$state/server.log" 2>&1 &
 echo $! > "$state/server.pid"
 for _ in $(seq 1 50); do
   if answers; then

@@ -136,6 +136,25 @@ namespace AzureManagementSuiteCollection.Tests
             Assert.True(rows.Rows.Cast<DataRow>().Any(r => r.ItemArray.Contains(expected)), Log);
         }
 
+        // Each report reads the accounts' contents from the storage services, with the account keys.
+        [Theory]
+        [InlineData("Account and Blobs", "banners/spring.jpg")]
+        [InlineData("Blobs SAS", "cdn-read")]
+        [InlineData("Queues", "orders")]
+        [InlineData("Queues Storage Summary", "rebuild-index")]
+        [InlineData("File Shares Summary", "webcontent")]
+        [InlineData("File Shares and Directories", "ssl")]
+        [InlineData("File Shares and Files", "web.config")]
+        public async Task StorageReportsAreCollected(string reportName, string expected)
+        {
+            SignIn();
+            string db = Database("StorageAccounts");
+            Storage report = new Storage { ClientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, ReportName = reportName, DatabaseName = db };
+            await report.CollectReport();
+            DataTable rows = Read(db, report.Query);
+            Assert.True(rows.Rows.Cast<DataRow>().Any(r => r.ItemArray.Contains(expected)), Log);
+        }
+
         [Fact]
         public async Task SqlServersAreCollected()
         {

@@ -35,8 +35,8 @@ Friend Class Scenario
         ARKWECommon.mGlob.CheckandCreateTaskSettings(ARKWECommon.mGlob.CurrentPath("Schedules.XML"), task, "MDB", False, 1)
         Execute("Insert Into tblScheduleMain Values (" & Q(task) & ", " & Q(taskType) & ")")
         For Each report As String In reports
-            Execute("Insert Into tblScheduledReports ([TaskName], [Report Name], [Export], [Export Path], [Export Format], [Print], [Printer], [Email], [Email Format], [Is Zip]) Values (" &
-                    Q(task) & ", " & Q(report) & ", 'N', " & Q(ExportRoot) & ", 'CSV', 'N', '', 'N', 'CSV', 'N')")
+            Execute("Insert Into tblScheduledReports ([TaskName], [Report Name], [Export], [Export Path], [Export Format], [Print], [Printer], [File Name], [Report Title], [Email], [Email Format], [To Address], [From Address], [Mail Subject], [Mail Body], [SMTP Server], [Is Zip]) Values (" &
+                    Q(task) & ", " & Q(report) & ", 'Y', " & Q(ExportRoot) & ", 'CSV', 'N', '', '', '', 'N', '', '', '', '', '', '', 'N')")
         Next
     End Sub
 

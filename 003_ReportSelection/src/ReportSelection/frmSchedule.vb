@@ -3,7 +3,7 @@ Imports ARKWECommon
 Namespace ReportSelection
     ''' <summary>
     ''' The Power Export scheduled tasks: every task saved in the schedule database
-    ''' (tblScheduledReports) with its schedule as the Task Scheduler holds it. A task is edited in
+    ''' (tblScheduleMain) with its schedule as the Task Scheduler holds it. A task is edited in
     ''' PowerExportForm, deleted (scheduler entry and saved reports) or run at once.
     ''' </summary>
     Friend Class frmSchedule
@@ -42,9 +42,9 @@ Namespace ReportSelection
             Return MainModule.GObj_DataHandler.SingleSQLDbName("Schedule")
         End Function
 
-        Private Function ScheduledReportsTable() As String
-            If ADConnectionManager.BackEndDatabase = 0 Then Return "[tblScheduledReports]"
-            Return "[" & ADConnectionManager.GetSQLTablesName() & MainModule.GObj_DataHandler.GetTableResName("Schedule") & "tblScheduledReports]"
+        Private Function ScheduleTable(ByVal strTable As String) As String
+            If ADConnectionManager.BackEndDatabase = 0 Then Return "[" & strTable & "]"
+            Return "[" & ADConnectionManager.GetSQLTablesName() & MainModule.GObj_DataHandler.GetTableResName("Schedule") & strTable & "]"
         End Function
 
         Private Function OpenScheduleDb(ByRef objConnection As Object) As Boolean
@@ -61,7 +61,7 @@ Namespace ReportSelection
             Dim objConnection As Object = Nothing, rsTasks As Object = Nothing
             Try
                 If OpenScheduleDb(objConnection) Then
-                    rsTasks = objConnection.Execute("Select distinct [TaskName] from " & ScheduledReportsTable() & " order by [TaskName]")
+                    rsTasks = objConnection.Execute("Select distinct [TaskName] from " & ScheduleTable("tblScheduleMain") & " order by [TaskName]")
                     Do While Not rsTasks.EOF
                         If Not IsDBNull(rsTasks.Fields("TaskName").Value) Then lstTasks.Add(CStr(rsTasks.Fields("TaskName").Value))
                         rsTasks.MoveNext()
@@ -116,18 +116,20 @@ Namespace ReportSelection
             Return objSettings
         End Function
 
-        ''' <summary>Removes the task from the Task Scheduler and its reports from the schedule database.</summary>
+        ''' <summary>Removes the task from the Task Scheduler, and it and its reports from the schedule database.</summary>
         Public Function DeleteTask(ByVal strTaskName As String) As Boolean
             Dim objConnection As Object = Nothing
             Try
                 Dim objScheduler As New PelveraTaskScheduler.ScheduleTaskSettings
                 If objScheduler.IsTaskExists(strTaskName) Then objScheduler.DeleteTask(strTaskName)
                 If OpenScheduleDb(objConnection) Then
-                    Dim cmdDeleteRows As Object = CreateObject("ADODB.Command")
-                    cmdDeleteRows.ActiveConnection = objConnection
-                    cmdDeleteRows.CommandText = "Delete from " & ScheduledReportsTable() & " where [TaskName] = ?"
-                    cmdDeleteRows.Parameters.Append(cmdDeleteRows.CreateParameter("TaskName", 202, 1, 255, strTaskName))
-                    cmdDeleteRows.Execute()
+                    For Each strTable As String In New String() {"tblScheduledReports", "tblScheduleMain"}
+                        Dim cmdDeleteRows As Object = CreateObject("ADODB.Command")
+                        cmdDeleteRows.ActiveConnection = objConnection
+                        cmdDeleteRows.CommandText = "Delete from " & ScheduleTable(strTable) & " where [TaskName] = ?"
+                        cmdDeleteRows.Parameters.Append(cmdDeleteRows.CreateParameter("TaskName", 202, 1, 255, strTaskName))
+                        cmdDeleteRows.Execute()
+                    Next
                     objConnection.Close()
                 End If
                 Return True
