@@ -1,37 +1,144 @@
+Imports System.IO.Compression
+Imports System.Text.RegularExpressions
+
+''' <summary>
+''' "ARKWE WindowsSchedule.exe &lt;task&gt;" behind its licence check, against Access files of the
+''' ADODB stand-in, the directory stand-in (arkwe.test) and the SMTP sink.
+''' </summary>
 Public Class RunTests
 
-    Private Shared Sub Dump(s As Scenario)
-        Dim files = Directory.GetFiles(s.Root, "*", SearchOption.AllDirectories)
-        Console.WriteLine(String.Join(vbLf, files))
-        Console.WriteLine(s.Log)
-        For Each f In files.Where(Function(x) x.EndsWith(".txt") OrElse x.ToLower.EndsWith(".csv"))
-            Console.WriteLine("== " & f) : Console.WriteLine(File.ReadAllText(f))
-        Next
-    End Sub
-
     <Fact>
-    Public Sub ProbeInventory()
+    Public Sub BuiltinTaskExportsAndMailsIntoItsDatedFolder()
         Using s As New Scenario()
-            s.AddTask("Dom", "Inventory", "Domains-Domains")
-            s.Execute("Insert Into tblSchedules ([TaskName], [Src Name], [RLevel], [STab]) Values ('Dom', 'arkwe.test', 'Domain', 'Domains-Domains')",
-                      "Update tblScheduledReports Set [Export] = 'Y'")
-            s.Run("Dom")
-            Dump(s)
+            Dim subject As String = "Weekly DCs " & Guid.NewGuid().ToString("N")
+            s.AddTask("Weekly DCs", "Built-in", "Report4")
+            s.Execute("Insert Into tblSchedules ([TaskName], [Src Name], [RLevel], [STab]) Values ('Weekly DCs', 'arkwe.test', 'Domain', 'Report4')",
+                      "Update tblScheduledReports Set [Email] = 'Y', [To Address] = 'ops@arkwe.test', [From Address] = 'reports@arkwe.test', [Mail Subject] = " & Scenario.Q(subject) & ", [Mail Body] = 'Weekly run', [SMTP Server] = '127.0.0.1:2525', [Is Zip] = 'Y'")
+            s.Run("Weekly DCs")
+            Dim folder As String = s.RunFolder("Weekly DCs")
+            Assert.Matches("^\d{4}-\d{2}-\d{2} \d{2}\.\d{2}\.\d{2}$", Path.GetFileName(folder))
+            Dim info As String = File.ReadAllText(Path.Combine(folder, "TaskInfo(List of Domain Controllers).txt"))
+            Assert.Contains("Task Name: Weekly DCs", info)
+            Assert.Contains("Report Name: List of Domain Controllers", info)
+            Assert.Contains("Ended at: ", info)
+            Assert.Contains("""DomainName"",""ServerName"",""ServerType"",""OSType""", File.ReadAllText(Path.Combine(folder, "List of Domain Controllers.CSV")))
+            Assert.Empty(Directory.GetFiles(folder, "*.ark"))
+            Dim mail As String = MailWithSubject(subject)
+            Assert.NotNull(mail)
+            Assert.Contains("To: ops@arkwe.test", mail)
+            Assert.Contains("From: reports@arkwe.test", mail)
+            Assert.Contains("Weekly run", mail)
+            Assert.Contains("filename=""List of Domain Controllers.zip""", mail)
         End Using
     End Sub
 
     <Fact>
-    Public Sub ProbePermissions()
+    Public Sub PrinterThatIsNotInstalledSkipsTheReport()
         Using s As New Scenario()
-            Dim share = Path.Combine(s.Root, "share")
+            Dim subject As String = "Printed " & Guid.NewGuid().ToString("N")
+            s.AddTask("Printed", "Built-in", "Report4")
+            s.Execute("Insert Into tblSchedules ([TaskName], [Src Name], [RLevel], [STab]) Values ('Printed', 'arkwe.test', 'Domain', 'Report4')",
+                      "Update tblScheduledReports Set [Print] = 'Y', [Printer] = 'Office Laser', [Email] = 'Y', [To Address] = 'ops@arkwe.test', [From Address] = 'reports@arkwe.test', [Mail Subject] = " & Scenario.Q(subject) & ", [SMTP Server] = '127.0.0.1:2525'")
+            s.Run("Printed")
+            Dim folder As String = s.RunFolder("Printed")
+            Assert.True(File.Exists(Path.Combine(folder, "TaskInfo(List of Domain Controllers).txt")))
+            Assert.Empty(Directory.GetFiles(folder, "*.CSV"))
+            Assert.Null(MailWithSubject(subject))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InventoryTaskExportsTheResourceReport()
+        Using s As New Scenario()
+            s.AddTask("Domain inventory", "Inventory", "Domains-Domains")
+            s.Execute("Insert Into tblSchedules ([TaskName], [Src Name], [RLevel], [STab]) Values ('Domain inventory', 'arkwe.test', 'Domain', 'Domains-Domains')")
+            s.Run("Domain inventory")
+            Dim folder As String = s.RunFolder("Domain inventory")
+            Assert.Contains("Task Name: Domain inventory", File.ReadAllText(Path.Combine(folder, "TaskInfo(Domains-Domains).txt")))
+            Assert.Contains("Source,arkwe.test", File.ReadAllText(Path.Combine(folder, "arkwe.test-Domains-Domains.CSV")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PermissionTaskExportsThroughTheScheduleExporter()
+        Using s As New Scenario()
+            Dim share As String = Path.Combine(s.Root, "share")
             Directory.CreateDirectory(Path.Combine(share, "a"))
-            File.WriteAllText(Path.Combine(share, "one.txt"), "1")
-            s.AddTask("Perms", "Built-in", "Report211")
-            s.Execute("Insert Into tblSharedFoldersList ([TaskName], [ReportID], [Server Name], [Folder Path], [Folder Level], [Include subFolders], DomainName) Values ('Perms', 'Report211', 'HV01', " & Scenario.Q(share) & ", 0, True, 'arkwe.test')",
-                      "Insert Into tblFolderPermReportLevelOptions ([TaskName], [ReportID], [Hide Identical Permissions], [Include Membership], [Include SID]) Values ('Perms', 'Report211', 'N', 'N', 'N')",
-                      "Update tblScheduledReports Set [Export] = 'Y'")
-            s.Run("Perms")
-            Dump(s)
+            Dim subject As String = "Share perms " & Guid.NewGuid().ToString("N")
+            s.AddTask("Share perms", "Built-in", "Report211")
+            s.Execute("Update tblScheduledReports Set [Email] = 'Y', [To Address] = 'ops@arkwe.test', [From Address] = 'reports@arkwe.test', [Mail Subject] = " & Scenario.Q(subject) & ", [Mail Body] = 'Folder rights', [SMTP Server] = '127.0.0.1:2525'",
+                      "Insert Into tblSharedFoldersList ([TaskName], [ReportID], [Server Name], [Folder Path], [Folder Level], [Include subFolders], DomainName) Values ('Share perms', 'Report211', 'HV01', " & Scenario.Q(share) & ", 0, True, 'arkwe.test')",
+                      "Insert Into tblFolderPermReportLevelOptions ([TaskName], [ReportID], [Hide Identical Permissions], [Include Membership], [Include SID]) Values ('Share perms', 'Report211', 'N', 'N', 'N')")
+            s.Run("Share perms")
+            Dim folder As String = s.RunFolder("Share perms")
+            Assert.Contains("""Folder Path"",""Sub-Folders"",""Owner"",""User Name""", File.ReadAllText(Path.Combine(folder, "List of permissions for folders.CSV")))
+            Assert.Contains("Task Name: Share perms", File.ReadAllText(Path.Combine(folder, "TaskInfo.txt")))
+            Assert.Contains("Task ended at: ", File.ReadAllText(Path.Combine(folder, "TaskStatus.txt")))
+            ' Mono reads no ACLs: the walk reached the share and its folder.
+            Assert.Equal(2, Regex.Matches(s.Log, "GetFolderObjectPermissions\t5").Count)
+            ' The mail goes to the task's recipient with its subject and body.
+            Dim mail As String = MailWithSubject(subject)
+            Assert.Contains("To: ops@arkwe.test", mail)
+            Assert.Contains("From: reports@arkwe.test", mail)
+            Assert.Contains("Folder rights", mail)
+            Assert.Contains("filename=""List of permissions for folders.csv""", mail)
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData("CSV")>
+    <InlineData("HTML")>
+    <InlineData("XLSX")>
+    Public Sub ExportStopsAtTheEvaluationCap(ByVal format As String)
+        Using s As New Scenario()
+            Dim database As String = Path.Combine(s.Root, "ARKBR.ark")
+            CreateObject("ADOX.Catalog").Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & database)
+            Dim cn As Object = CreateObject("ADODB.Connection")
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & database)
+            cn.Execute("Create Table tblUsers (UserName Text(50))")
+            For i As Integer = 1 To 15
+                cn.Execute("Insert Into tblUsers Values ('user" & i & "')")
+            Next
+            cn.Close()
+            Dim form As New ReportExportForm()
+            Scenario.Set(form, "_taskName", "Users")
+            ScheduleModule.BackEndDatabase = 0
+            Scenario.Invoke(form, "ExportReportInSchedule", "List of User accounts", "Select UserName From tblUsers", database, s.ExportRoot, format, "ARKWE", "")
+            Dim file As String = Path.Combine(s.ExportRoot, "List of User accounts." & format)
+            Dim text As String
+            If format = "XLSX" Then
+                Using zip As New ZipArchive(IO.File.OpenRead(file))
+                    text = String.Concat(zip.Entries.Select(Function(e) New StreamReader(e.Open()).ReadToEnd()))
+                End Using
+            Else
+                text = IO.File.ReadAllText(file)
+            End If
+            Assert.Contains("user10", text)
+            Assert.DoesNotContain("user11", text)
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData("Monthly shares")>
+    <InlineData("")>
+    Public Sub TaskThatIsNotScheduledFindsNoBackEnd(ByVal task As String)
+        Using s As New Scenario()
+            s.AddTask("Weekly DCs", "Built-in", "Report4")
+            ' The start ends here (nothing is run) when the task has no entry in Schedules.XML.
+            Assert.Equal("", ScheduleModule.FindTaskBackEndDB(ARKWECommon.mGlob.CurrentPath("Schedules.XML"), task, False))
+            Assert.False(CBool(Scenario.Invoke(New ReportExportForm(), "QueryHasRows", "Select * from tblScheduleMain where lcase(TaskName) = " & ScheduleModule.Quotes(LCase(task)), s.Info)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StartStopsAtTheLicenceCheck()
+        Using s As New Scenario()
+            s.AddTask("Weekly DCs", "Built-in", "Report4")
+            Dim form As New ReportExportForm()
+            Scenario.Invoke(form, "OnFormLoad", form, EventArgs.Empty)
+            Assert.False(CBool(Scenario.Get(form, "_initializationOk")))
+            Assert.Contains("ARKWE - Power Export Task - ", s.Log)
+            Assert.False(Directory.Exists(Path.Combine(s.ExportRoot, "Weekly DCs")))
         End Using
     End Sub
 End Class

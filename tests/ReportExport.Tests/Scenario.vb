@@ -120,3 +120,23 @@ Friend Class Scenario
         Directory.Delete(Root, True)
     End Sub
 End Class
+
+''' <summary>The SMTP sink of stubs/smtp (started by .ci/run): one .eml a message in its mail folder.</summary>
+Friend Module Sink
+    Public Function MailWithSubject(ByVal subject As String) As String
+        Dim dir As String = Environment.GetEnvironmentVariable("SMTP_SINK_DIR")
+        Dim up As String = AppDomain.CurrentDomain.BaseDirectory
+        Do While dir Is Nothing AndAlso up IsNot Nothing
+            If Directory.Exists(Path.Combine(up, "stubs", "smtp")) Then dir = Path.Combine(up, "stubs", "smtp", "mail")
+            up = Path.GetDirectoryName(up.TrimEnd(Path.DirectorySeparatorChar))
+        Loop
+        For attempt As Integer = 1 To 20
+            For Each file As String In Directory.GetFiles(dir, "*.eml")
+                Dim text As String = IO.File.ReadAllText(file)
+                If text.Contains("Subject: " & subject) Then Return text
+            Next
+            Threading.Thread.Sleep(100)
+        Next
+        Return Nothing
+    End Function
+End Module

@@ -36,11 +36,16 @@ Namespace ReportSelection
 
         ''' <summary>The rows on screen: the report list's items or the report form's grid.</summary>
         Public Shared Function ShownRows(ByVal objReportForm As Object) As DataView
-            If objReportForm Is Nothing Then Return TryCast(ReportViews.lstView.ItemsSource, DataView)
+            If objReportForm Is Nothing Then Return ListRows()
             Dim grid As DataGridView = FindGrid(DirectCast(objReportForm, Control))
             If grid Is Nothing Then Return Nothing
             If TypeOf grid.DataSource Is DataTable Then Return DirectCast(grid.DataSource, DataTable).DefaultView
             Return TryCast(grid.DataSource, DataView)
+        End Function
+
+        ''' <summary>The report list's rows (a method of its own: WPF types load only when it runs).</summary>
+        Private Shared Function ListRows() As DataView
+            Return TryCast(ReportViews.lstView.ItemsSource, DataView)
         End Function
 
         Private Shared Function FindGrid(ByVal parent As Control) As DataGridView
@@ -153,11 +158,31 @@ Namespace ReportSelection
                 For Each col As DataGridViewColumn In cols
                     lstColumns.Items.Add(col.HeaderText, col.Visible)
                 Next
-            ElseIf ListColumns() IsNot Nothing Then
-                For Each col As System.Windows.Controls.GridViewColumn In ListColumns().Columns
-                    lstColumns.Items.Add(CStr(col.Header), col.Width <> 0)
-                Next
+            Else
+                LoadListColumns()
             End If
+        End Sub
+
+        ''' <summary>The report list's columns (methods of their own: WPF types load only when they run).</summary>
+        Private Sub LoadListColumns()
+            If ListColumns() Is Nothing Then Exit Sub
+            For Each col As System.Windows.Controls.GridViewColumn In ListColumns().Columns
+                lstColumns.Items.Add(CStr(col.Header), col.Width <> 0)
+            Next
+        End Sub
+
+        Private Sub SaveListColumns()
+            If ListColumns() Is Nothing Then Exit Sub
+            Dim blnHidden As Boolean = False
+            For i As Integer = 0 To lstColumns.Items.Count - 1
+                Dim col As System.Windows.Controls.GridViewColumn = ListColumns().Columns(i)
+                If lstColumns.GetItemChecked(i) Then
+                    If col.Width = 0 Then col.Width = Double.NaN
+                Else
+                    col.Width = 0 : blnHidden = True
+                End If
+            Next
+            ViewCustomized = blnHidden
         End Sub
 
         Private Sub cmdOK_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdOK.Click
@@ -166,17 +191,8 @@ Namespace ReportSelection
                 For i As Integer = 0 To lstColumns.Items.Count - 1
                     cols(i).Visible = lstColumns.GetItemChecked(i)
                 Next
-            ElseIf ListColumns() IsNot Nothing Then
-                Dim blnHidden As Boolean = False
-                For i As Integer = 0 To lstColumns.Items.Count - 1
-                    Dim col As System.Windows.Controls.GridViewColumn = ListColumns().Columns(i)
-                    If lstColumns.GetItemChecked(i) Then
-                        If col.Width = 0 Then col.Width = Double.NaN
-                    Else
-                        col.Width = 0 : blnHidden = True
-                    End If
-                Next
-                ViewCustomized = blnHidden
+            Else
+                SaveListColumns()
             End If
             DialogResult = DialogResult.OK
             Close()
