@@ -956,7 +956,7 @@ class StorageHandler(BaseHTTPRequestHandler):
         size = int(q.get("maxresults") or STORAGE_PAGE)
         head = "".join("<%s>%s</%s>" % (t, esc(q[k]), t) for k, t in (("prefix", "Prefix"), ("marker", "Marker"), ("maxresults", "MaxResults"), ("delimiter", "Delimiter")) if q.get(k))
         return ('<EnumerationResults ServiceEndpoint="%s"%s>%s' % (esc(self.endpoint()), attributes, head),
-                "".join(x for _, x in entries[:size]), "<NextMarker>%s</NextMarker></EnumerationResults>" % esc(entries[size][0] if len(entries) > size else ""))
+                "".join(x for _, x in entries[:size]), ("<NextMarker>%s</NextMarker>" % esc(entries[size][0]) if len(entries) > size else "<NextMarker />") + "</EnumerationResults>")
 
     def listing(self, outer, entries, q, attributes=""):
         start, body, end = self.enumeration(entries, q, attributes)
@@ -966,10 +966,9 @@ class StorageHandler(BaseHTTPRequestHandler):
     def blob(self, store, rest, q):
         containers = store.get("containers", [])
         if not rest and q.get("comp") == "list":
-            meta = "<Metadata />" if "metadata" in q.get("include", "") else ""
-            return self.listing("Containers", [(c["name"], "<Container><Name>%s</Name><Properties><Last-Modified>%s</Last-Modified><Etag>%s</Etag><LeaseStatus>unlocked</LeaseStatus><LeaseState>available</LeaseState>%s</Properties>%s</Container>" % (
+            return self.listing("Containers", [(c["name"], "<Container><Name>%s</Name><Properties><Last-Modified>%s</Last-Modified><Etag>%s</Etag><LeaseStatus>unlocked</LeaseStatus><LeaseState>available</LeaseState>%s</Properties></Container>" % (
                 esc(c["name"]), http_date(c["lastModified"]), etag(c["name"], c["lastModified"]),
-                "<PublicAccess>%s</PublicAccess>" % c["publicAccess"] if c.get("publicAccess") else "", meta))
+                "<PublicAccess>%s</PublicAccess>" % c["publicAccess"] if c.get("publicAccess") else ""))
                 for c in containers if c["name"].startswith(q.get("prefix", ""))], q)
         if not rest or q.get("restype") != "container" or len(rest) != 1:
             self.unsupported()
@@ -1009,8 +1008,7 @@ class StorageHandler(BaseHTTPRequestHandler):
     def queue(self, store, rest, q):
         queues = store.get("queues", [])
         if not rest and q.get("comp") == "list":
-            meta = "<Metadata />" if "metadata" in q.get("include", "") else ""
-            return self.listing("Queues", [(x["name"], "<Queue><Name>%s</Name>%s</Queue>" % (esc(x["name"]), meta))
+            return self.listing("Queues", [(x["name"], "<Queue><Name>%s</Name></Queue>" % esc(x["name"]))
                                            for x in queues if x["name"].startswith(q.get("prefix", ""))], q)
         if not rest:
             self.unsupported()
