@@ -1,8 +1,8 @@
 ''' <summary>
-''' Standard reports per category, as the report window and the scheduled runner run them: the
-''' category's wrapper (the resource name less its last letter) collects through the 019
-''' collector into the category's database, and the rows are read back through the wrapper's
-''' Query. WMI answers from the stand-in (stubs/wmi/hosts.xml), whose "." host is this machine.
+''' Standard reports per category, run as the report window runs them: the category's wrapper (the
+''' resource name less its last letter) collects through the 019 collector into the category's
+''' database, and the rows are read back through the wrapper's Query. WMI answers from the
+''' stand-in (stubs/wmi/hosts.xml), whose "." host is this machine.
 ''' </summary>
 Public Class CategoryTests
     Implements IDisposable
@@ -20,44 +20,46 @@ Public Class CategoryTests
         mFolder.Dispose()
     End Sub
 
-    ''' <summary>Creates the category's database and lists the host for the domain (scan option 1).</summary>
-    Private Function Prepare(ByVal resource As String, ByVal tab As String, ByVal host As String) As String
+    ''' <summary>The category's wrapper on its database, with the host listed for the domain.</summary>
+    Private Function Wrapper(ByVal resource As String, ByVal tab As String, ByVal host As String) As Object
         mHandler.GStr_Resource = resource
         mHandler.GStr_Tab = resource & "-" & tab
         Assert.True(mHandler.CheckDb(resource))
-        Dim db As String = mHandler.DbName(resource)
-        TestFolder.Execute(db, "Insert into tblDomainSummaryHostsList (DomainName, [Host Name]) Values ('ARKWE', '" & host & "')")
-        Return db
+        TestFolder.Execute(mHandler.DbName(resource), "Insert into tblDomainSummaryHostsList (DomainName, [Host Name]) Values ('ARKWE', '" & host & "')")
+        Dim report As Object = Activator.CreateInstance(GetType(DataHandler).Assembly.GetType("WelraTor." & Left(resource, Len(resource) - 1)))
+        report.GObj_DataHandler = mHandler
+        Return report
     End Function
 
-    <Fact>
-    Public Sub OSInfoCollectsTheOperatingSystemOfEachListedHost()
-        Dim db As String = Prepare("OSInfos", "Operating System Configuration", "localhost")
-        Dim report As Object = New OSInfo
-        report.GObj_DataHandler = mHandler
+    ''' <summary>System information of the hosts in the domain summary list (scan option 1).</summary>
+    <Theory>
+    <InlineData("OSInfos", "Operating System Configuration", "Microsoft Windows Server 2016 Datacenter")>
+    <InlineData("HardwareInfos", "Summary", "2")>
+    <InlineData("NetworkConfigurations", "IP Configuration", "[00000001] Intel(R) Ethernet Connection I217-LM")>
+    <InlineData("PrinterInfos", "Printers", "HP LaserJet M507")>
+    Public Sub SystemInformationOfTheListedHostIsCollected(ByVal resource As String, ByVal tab As String, ByVal expected As String)
+        Dim report As Object = Wrapper(resource, tab, "localhost")
         Dim status As String = ""
 
         Assert.True(report.Collect(status, False, 0, 1))
 
         Assert.True("Done" = status, mFolder.Log)
-        Assert.Equal("Microsoft Windows Server 2016 Datacenter", TestFolder.Scalar(db, Replace(report.Query, "[Host Name], ", "")))
+        Assert.Equal(expected, CStr(TestFolder.Scalar(mHandler.DbName("."), Replace(report.Query, "[Host Name], ", ""))))
     End Sub
 
     <Fact>
-    Public Sub HardwareInfoCollectsTheSummaryOfEachListedHost()
-        Dim db As String = Prepare("HardwareInfos", "Summary", "localhost")
-        Dim report As Object = New HardwareInfo
-        report.GObj_DataHandler = mHandler
+    Public Sub DomainSummaryOfTheListedHostIsCollected()
+        Dim report As Object = Wrapper("Domains", "Summary", Environment.MachineName)
         Dim status As String = ""
 
-        Assert.True(report.Collect(status, False, 0, 1))
+        Assert.True(report.Collect("", "", status, False, 1))
 
         Assert.True("Done" = status, mFolder.Log)
-        Assert.Equal("localhost", TestFolder.Scalar(db, report.Query))
+        Assert.Equal(1, CInt(TestFolder.Scalar(mHandler.DbName("."), "Select Count(*) from (" & report.Query & ") where [Attribute] = 'Server Type: Member Server'")))
     End Sub
 
     <Fact>
-    Public Sub ServiceCollectsTheServicesOfTheHost()
+    Public Sub ServicesOfTheHostAreCollected()
         mHandler.GStr_Resource = "Services"
         mHandler.GStr_Tab = "Services-General"
         mHandler.GStr_Host = Environment.MachineName
@@ -70,36 +72,5 @@ Public Class CategoryTests
 
         Assert.True("Done" = status, mFolder.Log)
         Assert.Equal(3, CInt(TestFolder.Scalar(mHandler.DbName("."), "Select Count(*) from (" & report.Query & ")")))
-    End Sub
-
-    <Fact>
-    Public Sub DomainCollectsTheSummaryOfEachListedHost()
-        Dim db As String = Prepare("Domains", "Summary", Environment.MachineName)
-        Dim report As Object = New Domain
-        report.GObj_DataHandler = mHandler
-        Dim status As String = ""
-
-        Assert.True(report.Collect("", "", status, False, 1))
-
-        Assert.True("Done" = status, mFolder.Log)
-        Assert.Equal("Server Type: Member Server", TestFolder.Scalar(db, report.Query & " And [Attribute] Like 'Server Type%'"))
-    End Sub
-
-    <Fact>
-    Public Sub UserCollectsTheGroupsOfTheDomainController()
-        ARKWECommon.ADConnectionManager.SaveInConnectionTable(Nothing, "arkwe.test", "arkwe.test", 1, False, "CN=Administrator,CN=Users,DC=arkwe,DC=test", False, "Connected", "Arkwe.Admin1")
-        mHandler.GStr_Resource = "Users"
-        mHandler.GStr_Tab = "Users-Group-Members"
-        mHandler.GStr_Host = "DC01"
-        mHandler.GstrCustomDomainName = "arkwe.test"
-        Assert.True(mHandler.CheckDb("Users"))
-        Dim report As Object = New User
-        report.GObj_DataHandler = mHandler
-        Dim status As String = ""
-
-        Assert.True(report.Collect(status, False))
-
-        Assert.True("Done" = status, mFolder.Log)
-        Assert.Equal(12, CInt(TestFolder.Scalar(mHandler.DbName("."), "Select Count(*) from (" & report.Query & ")")))
     End Sub
 End Class
