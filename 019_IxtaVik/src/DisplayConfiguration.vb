@@ -150,7 +150,7 @@ Public Class DisplayConfiguration
 
         objProcessingDlg = New ProcessingDialog
 
-        Dim objProgress As New ProgressBar
+        Dim objProgress As New ProgressDialog
         objProcessingDlg.ProgressDialog = objProgress
         objProcessingDlg.DataCollectorObject = Me
         ' Schedule mode is chosen only when IsInteractive is exactly "N". Any other value,
@@ -184,7 +184,7 @@ ErrHandle:
             objProcessingDlg.SetReportDescription("Preparing to collect report...")
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
             If objProcessingDlg.IsScheduleMode = False Then
-                Dim objProgress As ProgressBar
+                Dim objProgress As ProgressDialog
                 ' A new worker for each call, so the handlers added below are attached once to
                 ' this instance and not stacked on an earlier one.
                 ProcessingDialog.mBackGroundWorker = New System.ComponentModel.BackgroundWorker
@@ -192,11 +192,11 @@ ErrHandle:
                 AddHandler ProcessingDialog.mBackGroundWorker.RunWorkerCompleted, AddressOf mBackGroundWorker_RunWorkerCompleted
 
                 ProcessingDialog.mBackGroundWorker.RunWorkerAsync()
-                objProgress = New ProgressBar
+                objProgress = New ProgressDialog
                 If objProgress.InvokeRequired Then
-                    objProgress.Invoke(New System.Windows.Forms.MethodInvoker(Sub() objProgress = New ProgressBar))
+                    objProgress.Invoke(New System.Windows.Forms.MethodInvoker(Sub() objProgress = New ProgressDialog))
                 Else
-                    objProgress = New ProgressBar
+                    objProgress = New ProgressDialog
                 End If
             Else
                 ' Only these two tab names collect data. Any other name collects nothing but still

@@ -37,6 +37,7 @@ Public Class CategoryTests
     <InlineData("HardwareInfos", "Summary", "2")>
     <InlineData("NetworkConfigurations", "IP Configuration", "[00000001] Intel(R) Ethernet Connection I217-LM")>
     <InlineData("PrinterInfos", "Printers", "HP LaserJet M507")>
+    <InlineData("DisplayConfigurations", "Video Adapter Info", "Matrox G200eR2")>
     Public Sub SystemInformationOfTheListedHostIsCollected(ByVal resource As String, ByVal tab As String, ByVal expected As String)
         Dim report As Object = Wrapper(resource, tab, "localhost")
         Dim status As String = ""
