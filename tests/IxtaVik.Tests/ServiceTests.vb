@@ -23,11 +23,11 @@ Public Class ServiceTests
     End Sub
 
     ''' <summary>
-    ''' The share walk checks for pending input (GetInputState, user32) before each host, which
-    ''' cannot run here: the walk stops there and is logged, before the NetAPI share enumeration.
+    ''' The share walk reads each listed host's shares through NetAPI (NetShareEnum), which cannot
+    ''' run here: the host's enumeration stops there and is logged, and no share is stored.
     ''' </summary>
     <Fact>
-    Public Sub SharesOfTheListedHostsStopAtTheInputCheck()
+    Public Sub SharesOfTheListedHostsStopAtTheShareEnumeration()
         Using data As New DataFolder()
             Dim db As String = data.NewDatabase("ARKDom.ark",
                 "Create Table [tblDisk]               (DomainName Text(255),[Host Name] TEXT(255), [Share Name] TEXT(255), [Share Type] Text(30), Comment Memo, Provider TEXT(255), Path MEMO, [Current Uses] TEXT(15), [Maximum Uses] TEXT(15), [IP Address] TEXT(255))",
@@ -40,7 +40,7 @@ Public Class ServiceTests
             ActivateDialogWhenShown()
             shares.CollectSharesinDomain("DC01", "ARKWE", "", "", "Shares", db, 1, "")
             Assert.Empty(DataFolder.Rows(db, "Select * from tblDisk"))
-            Assert.Contains(data.LogLines, Function(l) l.Contains("SupportInfo-GetShareDetails") AndAlso l.Contains("GetInputState"))
+            Assert.Contains(data.LogLines, Function(l) l.Contains("SupportInfo-EnumerateSharesInCompuer") AndAlso l.Contains("netapi32"))
         End Using
     End Sub
 

@@ -15,9 +15,10 @@ Public Class SharePickerTests
             Assert.Equal(DialogResult.Cancel, picker.ShowDialog())
             ' Load read no saved host option for the report: the network tree option is on.
             Assert.True(picker.optScanOption0.Checked)
-            ' Activated ran once; Mono has no user32 LockWindowUpdate, so the tree fill stops at
-            ' its first window lock, is logged once, and the dialog stays usable.
-            Assert.Equal(1, data.Log.Split({vbLf}, StringSplitOptions.None).Count(Function(l) l.Contains("Form_Activate")))
+            ' Activated filled the tree: the scan profiles (none saved) above the domains, whose
+            ' list is read through NetAPI, which cannot run here and is logged.
+            Assert.Equal({"Scan Profiles (Computers)"}, picker.tvwEnterprise.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
+            Assert.Contains("GetDomainList", data.Log)
         End Using
     End Sub
 

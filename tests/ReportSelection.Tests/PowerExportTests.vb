@@ -1,9 +1,8 @@
 Public Class PowerExportTests
     ''' <summary>
-    ''' The wizard's Finish (ShowCurrentStep/NavigateNext locks the window through user32 first,
-    ''' which Mono lacks, so the test takes the steps that follow): the schedule page saved as a
-    ''' Task Scheduler task that runs "ARKWE WindowsSchedule.exe &lt;task&gt;", the task saved in
-    ''' ARKInfo.src; then the scheduled tasks list shows it and deletes it.
+    ''' The wizard's Finish on the schedule page of a new task (as the last Next leaves it): the
+    ''' schedule saved as a Task Scheduler task that runs "ARKWE WindowsSchedule.exe &lt;task&gt;", the
+    ''' task saved, the wizard closed; then the scheduled tasks list shows it and deletes it.
     ''' </summary>
     <Fact>
     Public Sub AFinishedTaskIsScheduledListedAndDeleted()
@@ -13,17 +12,22 @@ Public Class PowerExportTests
             Using form As New PowerExportForm()
                 form.SelectedBuiltinReportName = "Domains"
                 form.gTaskSettings = settings
-                form.Show()
-                ' The schedule page of a new task, as NavigateNext opens it.
+                ' The schedule page of a new task, as NavigateNext opens it, and Next turned Finish.
                 DataFolder.Set(form, "_scheduleSettings", New ScheduleSettings())
                 DataFolder.Invoke(form, "LoadDefaultSchedule", DataFolder.Get(form, "_scheduleSettings"))
                 form.TxtTaskName.Text = "Nightly Domains"
                 form.cboScheduleTask.Text = "Daily"
                 form.UDDay.Value = 2
                 form.dtpStartTime.Value = New Date(2024, 1, 1, 22, 30, 0)
-                DataFolder.Get(form, "_scheduleSettings").m_strTaskName = "Nightly Domains"
-                Assert.True(CBool(DataFolder.Invoke(form, "SaveSchedule", "Create")), data.Log)
-                DataFolder.Invoke(form, "SaveTaskInDatabase", "Nightly Domains", False)
+                form.cmdNext.Text = "&Finish"
+                Dim message As String = Nothing
+                DataFolder.WhenOpen(Of Form)(Sub(m)
+                                                 message = CStr(DataFolder.Get(m, "msgbox_text"))
+                                                 m.Close()
+                                             End Sub)
+                DataFolder.Invoke(form, "ShowCurrentStep")
+                Assert.Equal("Task created successfully.", message)
+                Assert.True(form.IsDisposed)
             End Using
 
             Dim task = New PelveraTaskScheduler.ScheduleTaskSettings().LoadScheduleSettings("Nightly Domains")
