@@ -120,6 +120,19 @@ namespace AzureManagementSuiteCommon.Tests
         }
 
         [Fact]
+        public void DeliveryToAnUnreachableMailServerIsLogged()
+        {
+            Directory.CreateDirectory(CommonProject.Product.CurrentPath("Export", true).Replace('\\', Path.DirectorySeparatorChar));
+            CommonProject.Valuestore.AzureEvalLimit = "10";
+            ExportSettingsInfo settings = new ExportSettingsInfo { ReportName = "Virtual Machines", ReportGenerateDate = "today", SQLQueryListExpEmail = new List<string> { "SELECT Name, State FROM VMs" } };
+            string log = CommonProject.Product.CurrentPath(Common.ERROR_LOG_FILE_NAME, true).Replace('\\', Path.DirectorySeparatorChar);
+            Directory.CreateDirectory(Path.GetDirectoryName(log));
+            // Port 1 on this machine: nothing listens, so the send fails as with a wrong SMTP host.
+            new Deliveryoptions().EmailReportScheduleViewerDataExport(settings, Database(3), "admin@example.test", "Unsent", "Scheduled report", "127.0.0.1:1", "reports@example.test", "CSV", false);
+            Assert.Contains("Mailer\tSendMailInScheduleMode", File.ReadAllText(log));
+        }
+
+        [Fact]
         public void ScheduledDeliveryMailsTheReport()
         {
             // The SMTP sink of stubs/smtp (started by .ci/run) keeps each message in its mail folder.
