@@ -35,7 +35,7 @@ Partial Public Class Reports
     Private _isAuditReport As Boolean
     Private _isBasic As Boolean
     Private _auditReportInfoSelection As SELLETOCommon.AuditInfoSelection
-    Friend WithEvents Worker As System.ComponentModel.BackgroundWorker
+    Friend WithEvents Worker As New System.ComponentModel.BackgroundWorker
     Private _ValidatorInfo As SELLETOCommon.ValidatorStreamInfo
     Private _hideIdenticalPermissions As Boolean
 
