@@ -335,6 +335,17 @@ ODBC_Handler:
         End Try
     End Function
 
+    ''' <summary>Runs strQuery on an open connection with its "?" values bound in order (text), and returns the recordset.</summary>
+    Public Function OpenRecordsetWithValues(ByVal objCnSrc As Object, ByVal strQuery As String, ByVal lstValues As List(Of String)) As Object
+        Dim objCmd As Object = CreateObject("ADODB.Command")
+        objCmd.ActiveConnection = objCnSrc
+        objCmd.CommandText = strQuery
+        For Each strValue As String In lstValues
+            objCmd.Parameters.Append(objCmd.CreateParameter("", 202, 1, Math.Max(1, Len(strValue)), strValue))
+        Next
+        Return objCmd.Execute()
+    End Function
+
     Public Function OpenRecordsetExWithLocation(ByRef objCnSrc As Object, ByRef objRsSrc As Object, ByVal strQuery As String, ByVal Location As mGlob.CursorLocationEnum) As Boolean
         OpenRecordsetExWithLocation = False
 

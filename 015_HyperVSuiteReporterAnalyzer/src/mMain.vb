@@ -42,6 +42,7 @@ ErrorHandler:
         Dim lstr_SQLQuery As String
         Dim lstr_FilterCondition As String = ""
         Dim lstr_InfoTable As String = String.Empty
+        Dim lstValues As New List(Of String)
 
         With AObj_DataHandler
             If ADConnectionManager.BackEndDatabase = 0 Then
@@ -54,14 +55,8 @@ ErrorHandler:
             End If
 
             If lobj_Conn.State Then
-                lstr_SQLQuery = "Select * from [" & lstr_InfoTable & "tblFilter] Where RLevel=" & Quotes(.GStr_Resource) & " And STab=" & Quotes(.GStr_Tab)
-                lstr_SQLQuery = lstr_SQLQuery & IIf(Len(.GStr_Domain) = 0, "", " And DomainName=" & Quotes(.GStr_Domain))
-                lstr_SQLQuery = lstr_SQLQuery & IIf(Len(.GStr_Host) = 0, "", " And [Host Name]=" & Quotes(.GStr_Host)) & " Order By Sno"
-                If ADConnectionManager.BackEndDatabase = 0 Then
-                    lobj_RS.Open(lstr_SQLQuery, lobj_Conn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly)
-                Else
-                    OpenRecordsetEx(lobj_Conn, lobj_RS, lstr_SQLQuery)
-                End If
+                lstr_SQLQuery = "Select * from [" & lstr_InfoTable & "tblFilter] Where " & TabCondition(AObj_DataHandler, lstValues) & " Order By Sno"
+                lobj_RS = OpenRecordsetWithValues(lobj_Conn, lstr_SQLQuery, lstValues)
                 If lobj_RS.State Then
                     Do Until lobj_RS.EOF
                         lstr_FilterCondition = lstr_FilterCondition & lobj_RS("Conditions").Value
@@ -100,6 +95,7 @@ ErrorHandler:
         Dim lstr_SQLQuery As String
         Dim lstr_Fields As String = ""
         Dim lstr_InfoTable As String = String.Empty
+        Dim lstValues As New List(Of String)
 
         With AObj_DataHandler
             If ADConnectionManager.BackEndDatabase = 0 Then
@@ -112,14 +108,8 @@ ErrorHandler:
             End If
 
             If lobj_Conn.State Then
-                lstr_SQLQuery = "Select SFields from [" & lstr_InfoTable & "tblCustomView] Where RLevel=" & Quotes(.GStr_Resource) & " And STab=" & Quotes(.GStr_Tab)
-                lstr_SQLQuery = lstr_SQLQuery & IIf(Len(.GStr_Domain) = 0, "", " And DomainName=" & Quotes(.GStr_Domain))
-                lstr_SQLQuery = lstr_SQLQuery & IIf(Len(.GStr_Host) = 0, "", " And [Host Name]=" & Quotes(.GStr_Host))
-                If ADConnectionManager.BackEndDatabase = 0 Then
-                    lobj_RS.Open(lstr_SQLQuery, lobj_Conn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly)
-                Else
-                    OpenRecordsetEx(lobj_Conn, lobj_RS, lstr_SQLQuery)
-                End If
+                lstr_SQLQuery = "Select SFields from [" & lstr_InfoTable & "tblCustomView] Where " & TabCondition(AObj_DataHandler, lstValues)
+                lobj_RS = OpenRecordsetWithValues(lobj_Conn, lstr_SQLQuery, lstValues)
                 If lobj_RS.State Then
                     If Not lobj_RS.EOF Then lstr_Fields = lobj_RS("SFields").Value
                     lobj_RS.Close()
@@ -196,11 +186,9 @@ ErrorHandler:
 
             ' The status row replaces "Error" when it reads C or D, and no row at all gives
             ' "NotCollected".
-            If ADConnectionManager.BackEndDatabase = 0 Then
-                Rs_SQL.Open("Select ReportStatus,ReportDate from " & strStatusTable & " Where Src=" & Quotes(AStr_Key) & IIf(StatusOf = "", "", " And ReportName=" & Quotes(StatusOf)), Cn_SQL, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly)
-            Else
-                OpenRecordsetEx(Cn_SQL, Rs_SQL, "Select ReportStatus,ReportDate from " & strStatusTable & " Where Src=" & Quotes(AStr_Key) & IIf(StatusOf = "", "", " And ReportName=" & Quotes(StatusOf)))
-            End If
+            Dim lstValues As New List(Of String) From {AStr_Key}
+            If StatusOf <> "" Then lstValues.Add(StatusOf)
+            Rs_SQL = OpenRecordsetWithValues(Cn_SQL, "Select ReportStatus,ReportDate from " & strStatusTable & " Where Src=?" & IIf(StatusOf = "", "", " And ReportName=?"), lstValues)
             If Rs_SQL.State Then
                 If Rs_SQL.EOF Then
                     StrStatusInfo = "NotCollected"
@@ -229,6 +217,17 @@ ErrorHandler:
         WriteToLog(Err.Number, Err.Description, "mMain", "GetReportStatus")
         StrStatusInfo = "Error"
         Resume Cleanup
+    End Function
+
+    ' The rows of tblFilter / tblCustomView saved for the current resource and tab, and the domain
+    ' and host when set: the condition, with its values added to lstValues in order.
+    Private Function TabCondition(ByVal AObj_DataHandler As DataHandler, ByVal lstValues As List(Of String)) As String
+        With AObj_DataHandler
+            TabCondition = "RLevel=? And STab=?"
+            lstValues.Add(.GStr_Resource) : lstValues.Add(.GStr_Tab)
+            If Len(.GStr_Domain) <> 0 Then TabCondition &= " And DomainName=?" : lstValues.Add(.GStr_Domain)
+            If Len(.GStr_Host) <> 0 Then TabCondition &= " And [Host Name]=?" : lstValues.Add(.GStr_Host)
+        End With
     End Function
 
 End Module

@@ -168,7 +168,8 @@ ErrHand:
     ''' </summary>
     Private Sub CollectDomain(ByVal strTable As String)
         Dim strListTable As String = ""
-        Dim strWhere As String = "DomainName = " & Quotes(mstrDomainName)
+        Dim strWhere As String = "DomainName = ?"
+        Dim lstValues As New List(Of String) From {mstrDomainName}
         Dim objConnection As Object = Nothing
         Dim objHosts As Object = Nothing
         Dim lstHosts As New List(Of String)
@@ -184,11 +185,13 @@ ErrHand:
                 strListTable = GetSQLTablesPrefixName(ReportName, TimeStamp) & "tblDomainSummaryHostsList"
             ElseIf miScanOption = 2 Then
                 strListTable = GetSQLTablesPrefixName(ReportName, TimeStamp) & "tblProfileComputerList"
-                strWhere = strWhere & " AND [Profile Name] = " & Quotes(mstrScanProfileName)
+                strWhere = strWhere & " AND [Profile Name] = ?"
+                lstValues.Add(mstrScanProfileName)
             End If
 
             If ADConnectionManager.BackEndDatabase = 0 Then
-                If OpenConnection(objConnection, mstrReportDBName) AndAlso OpenRecordSet(objHosts, "SELECT * from " & strListTable & " WHERE " & strWhere, objConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient) Then
+                If OpenConnection(objConnection, mstrReportDBName) Then
+                    objHosts = OpenRecordsetWithValues(objConnection, "SELECT * from " & strListTable & " WHERE " & strWhere, lstValues)
                     Do While Not objHosts.EOF
                         lstHosts.Add(objHosts("Host Name").Value)
                         objHosts.MoveNext()
@@ -197,7 +200,8 @@ ErrHand:
                 End If
                 CloseConnection(objConnection)
             Else
-                If OpenDBConnectionEx(objConnection, mstrReportDBName) AndAlso OpenRecordsetEx(objConnection, objHosts, "SELECT * from " & strListTable & " WHERE " & strWhere) Then
+                If OpenDBConnectionEx(objConnection, mstrReportDBName) Then
+                    objHosts = OpenRecordsetWithValues(objConnection, "SELECT * from " & strListTable & " WHERE " & strWhere, lstValues)
                     Do While Not objHosts.EOF
                         lstHosts.Add(objHosts("Host Name").Value)
                         objHosts.MoveNext()

@@ -12,6 +12,7 @@ namespace TaskCleaner
 		[STAThread]
 		private static void Main()
 		{
+			CommonProject.Product.RefreshConfigurationData();
 			Application.EnableVisualStyles();
 			Application.SetCompatibleTextRenderingDefault(false);
 			Uninstall wizard = new Uninstall();
