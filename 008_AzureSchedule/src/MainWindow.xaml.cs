@@ -445,14 +445,14 @@ namespace AzureSchedule
                 }
                 // Delivery runs once per tab, so a tabbed report is exported or emailed once for
                 // each tab.
-                DeliveryReports(objTaskSettings, Query, DBName);
+                DeliveryReports(objTaskSettings, Query, DBName, TabName);
             }
             catch (Exception ex)
             {
                 LogService.WriteToLog("Schedule-Window", "TabSelected", new string[] { ex.Message });
             }
         }
-        private void DeliveryReports(AzureTaskSettings objTaskSettings, string Query, string DBName)
+        private void DeliveryReports(AzureTaskSettings objTaskSettings, string Query, string DBName, string TabName)
         {
             Deliveryoptions objDel = null;
             ExportSettingsInfo objExpEmail = null;
@@ -473,7 +473,8 @@ namespace AzureSchedule
                     }
                     else
                     {
-                        objExpEmail.ReportName = objTaskSettings.ReportDetails.ReportName;
+                        // A tab's export is named as the report window names it, "<report> - <tab>".
+                        objExpEmail.ReportName = objTaskSettings.ReportDetails.ReportName + (TabName == "" ? "" : " - " + TabName);
                     }
                     objExpEmail.ApplicationDirectoryPath = folderName;
                     objExpEmail.ReportGenerateDate = System.DateTime.Now.ToString();

@@ -255,11 +255,12 @@ Public Class CustomCSVExport
                     If sBuilder.ToString.EndsWith(",") Then sBuilder.Remove(sBuilder.Length - 1, 1)
                     .WriteLine(sBuilder.ToString)
                     ' The cap counts rows after they are written. With EVAL_RECORD_COUNT = 50, the
-                    ' 50th row is written, EvalCounter reaches 50 and the loop stops. EvalCounter
-                    ' is never reset in this class, so the count runs across every Append call.
+                    ' 50th row is written, EvalCounter reaches 50 and the loop stops; -1 sets no
+                    ' cap. EvalCounter is never reset in this class, so the count runs across
+                    ' every Append call.
                     If IsEval Then
                         EvalCounter += 1
-                        If EvalCounter >= EVAL_RECORD_COUNT Then
+                        If EVAL_RECORD_COUNT <> -1 AndAlso EvalCounter >= EVAL_RECORD_COUNT Then
                             ' EvalLimiter is read by the grid and table methods; this loop does
                             ' not read it.
                             EvalLimiter = True
@@ -391,7 +392,7 @@ Public Class CustomCSVExport
                     .WriteLine(sBuilder.ToString)
                     If IsEval Then
                         EvalCounter += 1
-                        If EvalCounter >= EVAL_RECORD_COUNT Then
+                        If EVAL_RECORD_COUNT <> -1 AndAlso EvalCounter >= EVAL_RECORD_COUNT Then
                             EvalLimiter = True
                             Exit While
                         End If
@@ -521,7 +522,7 @@ Public Class CustomCSVExport
                     .WriteLine(sBuilder.ToString)
                     If IsEval Then
                         EvalCounter += 1
-                        If EvalCounter >= EVAL_RECORD_COUNT Then
+                        If EVAL_RECORD_COUNT <> -1 AndAlso EvalCounter >= EVAL_RECORD_COUNT Then
                             EvalLimiter = True
                             Exit While
                         End If
@@ -735,7 +736,7 @@ Public Class CustomCSVExport
                     .WriteLine(sBuilder.ToString)
                     If IsEval Then
                         EvalCounter += 1
-                        If EvalCounter >= EVAL_RECORD_COUNT Then
+                        If EVAL_RECORD_COUNT <> -1 AndAlso EvalCounter >= EVAL_RECORD_COUNT Then
                             EvalLimiter = True
                             Exit While
                         End If
@@ -933,7 +934,7 @@ Public Class CustomCSVExport
                     .WriteLine(sBuilder.ToString)
                     If IsEval Then
                         EvalCounter += 1
-                        If EvalCounter >= EVAL_RECORD_COUNT Then
+                        If EVAL_RECORD_COUNT <> -1 AndAlso EvalCounter >= EVAL_RECORD_COUNT Then
                             EvalLimiter = True
                             Exit While
                         End If
@@ -1070,7 +1071,7 @@ Public Class CustomCSVExport
                         .WriteLine(sBuilder.ToString)
                         If IsEval Then
                             EvalCounter += 1
-                            If EvalCounter >= EVAL_RECORD_COUNT Then
+                            If EVAL_RECORD_COUNT <> -1 AndAlso EvalCounter >= EVAL_RECORD_COUNT Then
                                 EvalLimiter = True
                                 Exit For
                             End If
@@ -1138,7 +1139,7 @@ Public Class CustomCSVExport
                         .WriteLine(sBuilder.ToString)
                         If IsEval Then
                             EvalCounter += 1
-                            If EvalCounter >= EVAL_RECORD_COUNT Then
+                            If EVAL_RECORD_COUNT <> -1 AndAlso EvalCounter >= EVAL_RECORD_COUNT Then
                                 EvalLimiter = True
                                 Exit For
                             End If
@@ -1241,7 +1242,7 @@ Public Class CustomCSVExport
                         ' Only data rows count toward the cap; title and subtitle lines do not.
                         If IsEval Then
                             EvalCounter += 1
-                            If EvalCounter >= EVAL_RECORD_COUNT Then
+                            If EVAL_RECORD_COUNT <> -1 AndAlso EvalCounter >= EVAL_RECORD_COUNT Then
                                 EvalLimiter = True
                                 Exit For
                             End If

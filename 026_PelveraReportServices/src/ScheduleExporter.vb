@@ -189,13 +189,13 @@ L0:
     'SQL
     Public Sub ScheduleReportExportSQL(ByVal CustomformatObject As Object, ByVal SQLQuery As String, ByVal DatabaseName As String, ByVal SqlServername As String, ByVal AuthenticationMode As AuthenticationMode, ByVal UserName As String, ByVal Password As String,
                                        Optional IsHighlightNeeded As Boolean = False, Optional ByVal ItemstoHighlightwithColor As Dictionary(Of String, String) = Nothing, Optional ByVal Columnkey As String = "", Optional ByVal ItemstoHiglight As List(Of String) = Nothing, Optional ByVal PermissionstoHighlight As List(Of String) = Nothing, Optional ByVal AccounttoHighlight As List(Of String) = Nothing, Optional ByVal IsCompareACLs As Boolean = False, Optional ByVal ItemstoHighlightwithBackColor As Dictionary(Of String, String) = Nothing, Optional ColumnName As String = "", Optional ByVal IncludeGrouping As Boolean = False)
-        ' In an evaluation build, once EvalCounter reaches EVAL_RECORD_COUNT the whole query is
-        ' skipped before connecting. The counter lives in mGlob, is shared by all exporters and is
-        ' reset by the constructor.
+        ' In an evaluation build, once EvalCounter reaches EVAL_RECORD_COUNT (-1: no limit) the
+        ' whole query is skipped before connecting. The counter lives in mGlob, is shared by all
+        ' exporters and is reset by the constructor.
         Try
             ' Referring to License Validation in Assembly
             If IsEval Then
-                If EvalCounter >= EVAL_RECORD_COUNT Then
+                If EVAL_RECORD_COUNT <> -1 AndAlso EvalCounter >= EVAL_RECORD_COUNT Then
                     Exit Sub
                 End If
             End If
@@ -282,7 +282,7 @@ L0:
         Try
             ' Referring to License Validation in Assembly
             If IsEval Then
-                If EvalCounter >= EVAL_RECORD_COUNT Then
+                If EVAL_RECORD_COUNT <> -1 AndAlso EvalCounter >= EVAL_RECORD_COUNT Then
                     Exit Sub
                 End If
             End If
@@ -346,7 +346,7 @@ L0:
         Try
             ' Referring to License Validation in Assembly
             If IsEval Then
-                If EvalCounter >= EVAL_RECORD_COUNT Then
+                If EVAL_RECORD_COUNT <> -1 AndAlso EvalCounter >= EVAL_RECORD_COUNT Then
                     Exit Sub
                 End If
             End If

@@ -55,14 +55,15 @@ namespace Azure_Management_Suite_Common
                 dctReportHeaderInfo.Add("Report Name", objExportSettingsInfo.ReportName);
                 dctReportHeaderInfo.Add("Generated on", objExportSettingsInfo.ReportGenerateDate);
 
-                // The limit string maps to a count: "Unlimited" gives -1, null gives 10, and any
-                // other text must parse as a whole number, for example "25" gives 25.
+                // The limit string maps to a count: "Unlimited" gives -1, no value (null or "", as
+                // before the licence engine reports a limit) gives 10, and any other text must
+                // parse as a whole number, for example "25" gives 25.
                 strEvalMaxRecordCount = Valuestore.AzureEvalLimit;
                 if (strEvalMaxRecordCount == "Unlimited")
                 {
                     lEvalMaxSubscriptionCount = -1;
                 }
-                else if (strEvalMaxRecordCount != null)
+                else if (!string.IsNullOrEmpty(strEvalMaxRecordCount))
                 {
                     // Text that is not numeric throws FormatException here, so the export never
                     // starts and only a log entry records why.
@@ -156,7 +157,7 @@ namespace Azure_Management_Suite_Common
                 {
                     MaximumRecord = -1;
                 }
-                else if (strMaximumRecord != null)
+                else if (!string.IsNullOrEmpty(strMaximumRecord))
                 {
                     MaximumRecord = Convert.ToInt32(strMaximumRecord);
                 }
@@ -216,14 +217,14 @@ namespace Azure_Management_Suite_Common
                 dctReportHeaderInfo.Add("Report Name", objExportSettingsInfo.ReportName);
                 dctReportHeaderInfo.Add("Generated on", objExportSettingsInfo.ReportGenerateDate);
 
-                // The same limit mapping applies: "Unlimited" gives -1, null gives 10, otherwise
-                // the parsed number.
+                // The same limit mapping applies: "Unlimited" gives -1, null or "" gives 10,
+                // otherwise the parsed number.
                 strMaximumRecord = Valuestore.AzureEvalLimit;
                 if (strMaximumRecord == "Unlimited")
                 {
                     lMaximumEvalRecordCount = -1;
                 }
-                else if (strMaximumRecord != null)
+                else if (!string.IsNullOrEmpty(strMaximumRecord))
                 {
                     lMaximumEvalRecordCount = Convert.ToInt64(strMaximumRecord);
                 }
@@ -279,14 +280,14 @@ namespace Azure_Management_Suite_Common
                 //check for eval.
                 objLicenseCheck.CheckEval(false, "Azure", "1.0");
 
-                // A null limit gives 10 records, and "Unlimited" gives -1.
+                // A null or empty limit gives 10 records, and "Unlimited" gives -1.
                 strMaximumRecord = Valuestore.AzureEvalLimit;
 
                 if (strMaximumRecord == "Unlimited")
                 {
                     intMaximumRecord = -1;
                 }
-                else if (strMaximumRecord != null)
+                else if (!string.IsNullOrEmpty(strMaximumRecord))
                 {
                     intMaximumRecord = Convert.ToInt32(strMaximumRecord);
                 }
