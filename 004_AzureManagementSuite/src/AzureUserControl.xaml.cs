@@ -771,6 +771,23 @@ namespace Azure_Management_Suite
 
 		private void grid_SelectionChanged(object sender, SelectionChangedEventArgs e)
 		{
+			try
+			{
+				// The pop-up lists the chosen category's reports; the pick opens as a left-panel
+				// click does, and clearing it lets the same report be picked again.
+				ListBox listBox = sender as ListBox;
+				ReportLists report = listBox.SelectedItem as ReportLists;
+				if (report != null)
+				{
+					_selctedReportCategory.Ispopopen = false;
+					listBox.SelectedItem = null;
+					ResoruceGroup_Click(report.ReportCategory, report.ReportName);
+				}
+			}
+			catch (Exception e1)
+			{
+				LogService.WriteToLog("Azure module", "grid_SelectionChanged", e1.Message);
+			}
 		}
 
 		private void ToggleReport_Click(object sender, RoutedEventArgs e)
@@ -867,10 +884,10 @@ namespace Azure_Management_Suite
 					// instances of this control.
 					lstItemCollection.Add(listBoxItem2);
 				}
-				// The ListBox Tag supplies the category and the AccessText supplies the report
-				// name. The two list boxes tagged "StorageAccounts" both route to the same
-				// category.
-				ResoruceGroup_Click(obj.Tag.ToString(), accessText.Text);
+				// The item's Tag, where it has one (the Tenant list's items), or else the ListBox
+				// Tag supplies the category, and the AccessText supplies the report name. The two
+				// list boxes tagged "StorageAccounts" both route to the same category.
+				ResoruceGroup_Click((listBoxItem2.Tag ?? obj.Tag).ToString(), accessText.Text);
 			}
 			catch
 			{

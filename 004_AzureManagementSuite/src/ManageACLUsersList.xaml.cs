@@ -82,8 +82,7 @@ namespace Azure_Management_Suite
         }
 
         /// <summary>
-        /// This handler is not wired in the XAML, so it runs only if attached elsewhere. It copies
-        /// the highlighted rows, not the ticked ones.
+        /// The Add button's click. It copies the highlighted rows, not the ticked ones.
         /// </summary>
         private void btnAddSelectedAccounts_Click(object sender, RoutedEventArgs e)
         {
