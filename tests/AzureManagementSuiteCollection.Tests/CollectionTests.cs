@@ -15,7 +15,7 @@ namespace AzureManagementSuiteCollection.Tests
 {
     // Collections against the Azure stand-in (stubs/azure/start.sh) into the tenant's SQLite file.
     // Product paths, the tenant and the back end are process-wide, so every test stays in this class.
-    public class CollectionTests : IDisposable
+    public partial class CollectionTests : IDisposable
     {
         const string Tenant = "contoso.onmicrosoft.com";
         const string ClientId = "d4000000-0000-4000-8000-000000000001";
