@@ -39,9 +39,9 @@ namespace Azure_Management_Suite_Common
                 //check for eval
                 objLicenseCheck.CheckEval(false, "Azure", "1.0");
 
-                // IsEval is set from the global eval type after CheckEval, so it must follow that
-                // call to see the current licence state.
-                if (Valuestore.gFennodexEvalType == Valuestore.FENNODEXEvalType.FennodexEvalTypeEval)
+                // IsEval is set from the licence state that CheckEval leaves in gVssEvalType, so it
+                // must follow that call. An evaluation copy, running or expired, is limited.
+                if (Valuestore.gVssEvalType == Valuestore.VSSEvalType.VssEvalTypeEval || Valuestore.gVssEvalType == Valuestore.VSSEvalType.VSSEvalTypeExpired)
                 {
                     objExportSettingsInfo.IsEval = true;
                 }
