@@ -10,7 +10,7 @@ using Xunit;
 namespace AzureManagementSuiteCommon.Tests
 {
     // Product paths and the back end are process-wide, so every test stays in this one class.
-    public class CommonTests : IDisposable
+    public partial class CommonTests : IDisposable
     {
         readonly string root = Path.Combine(Path.GetTempPath(), "amsc" + Guid.NewGuid().ToString("N"));
         readonly string azure;
