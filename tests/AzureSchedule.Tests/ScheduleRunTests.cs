@@ -18,7 +18,7 @@ namespace AzureSchedule.Tests
     // cannot load): a VM schedule as the schedule manager saves it, read from
     // Task Settings\<task>\TaskSettings.xml as the runner reads it and carried out through the
     // analyzer the runner calls, against the Azure stand-in (stubs/azure/start.sh).
-    public class ScheduleRunTests : IDisposable
+    public partial class ScheduleRunTests : IDisposable
     {
         const string Tenant = "contoso.onmicrosoft.com";
         const string ClientId = "d4000000-0000-4000-8000-000000000001";
