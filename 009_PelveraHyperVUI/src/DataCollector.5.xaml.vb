@@ -202,11 +202,11 @@ Partial Public Class DataCollector
                 ' Each area group gets fixed leading columns. An area not listed here gets only
                 ' counter columns.
                 If (AreaName = "Host Memory" Or AreaName = "Host Processor" Or AreaName = "Host Network" Or AreaName = "Host Storage") Then
-                    sCreateCmd = "DomainName Text(255), [Host Name] Text(255),[Counter Category] Text(255),[Instance Name] Text(255),[Time Stamped Recorded] Date,"
+                    sCreateCmd = "[Domain Name] Text(255), [Host Name] Text(255),[Counter Category] Text(255),[Instance Name] Text(255),[Time Stamped Recorded] Date,"
                 ElseIf (AreaName = "VM Memory" Or AreaName = "VM Processor" Or AreaName = "VM Network" Or AreaName = "VM Storage") Then
-                    sCreateCmd = "DomainName Text(255), [Host Name] Text(255),[VM Name] Text(255),[Instance Name] Text(255),[Time Stamped Recorded] Date,"
+                    sCreateCmd = "[Domain Name] Text(255), [Host Name] Text(255),[VM Name] Text(255),[Instance Name] Text(255),[Time Stamped Recorded] Date,"
                 ElseIf AreaName = "VM Summary" Then
-                    sCreateCmd = "DomainName Text(255), [Host Name] Text(255),[VM Name] Text(255),[Time Stamped Recorded] Date,"
+                    sCreateCmd = "[Domain Name] Text(255), [Host Name] Text(255),[VM Name] Text(255),[Time Stamped Recorded] Date,[Hard Disk Name] memo,"
                 End If
 
                 For Each drVar As DataRow In dvData
@@ -221,14 +221,6 @@ Partial Public Class DataCollector
                     End If
                     sCreateCmd = sCreateCmd & "[" & sTemp & "] Double,"
                 Next
-                If String.Equals(AreaName, "VM Summary", StringComparison.InvariantCultureIgnoreCase) Then
-                    ' This is a substring test on the whole column list. It adds a memo column, so
-                    ' the field is not held to 255 characters.
-                    If sCreateCmd.Contains("Maximum Disk Size") Or sCreateCmd.Contains("Current Disk Size") Then
-                        sCreateCmd = sCreateCmd & "[Hard Disk Name] memo,"
-                    End If
-                End If
-
                 sCreateCmd = sCreateCmd.TrimEnd(",")
                 objDao.execute("Create Table [" & sTblname & "](" & sCreateCmd & ")", , 128S)
             End If

@@ -87,11 +87,11 @@ Partial Public Class DataCollector
                     ' anything else (VM Summary) has VM Name but no Instance Name. Each prefix
                     ' ends with a comma so the counter columns can be appended directly.
                     If Astr_Table = "Host Memory" Or Astr_Table = "Host Processor" Or Astr_Table = "Host Network" Or Astr_Table = "Host Storage" Then
-                        Astr_SQLColumnName = "DomainName nvarchar(255),[Host Name] nvarchar(255),[Counter Category] nvarchar(255),[Instance Name] nvarchar(255),[Time Stamped Recorded] DateTime,"
+                        Astr_SQLColumnName = "[Domain Name] nvarchar(255),[Host Name] nvarchar(255),[Counter Category] nvarchar(255),[Instance Name] nvarchar(255),[Time Stamped Recorded] DateTime,"
                     ElseIf Astr_Table = "VM Memory" Or Astr_Table = "VM Processor" Or Astr_Table = "VM Network" Or Astr_Table = "VM Storage" Then
-                        Astr_SQLColumnName = "DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Instance Name] nvarchar(255),[Time Stamped Recorded] DateTime,"
+                        Astr_SQLColumnName = "[Domain Name] nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Instance Name] nvarchar(255),[Time Stamped Recorded] DateTime,"
                     Else
-                        Astr_SQLColumnName = "DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Time Stamped Recorded] DateTime,"
+                        Astr_SQLColumnName = "[Domain Name] nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Time Stamped Recorded] DateTime,[Hard Disk Name] nvarchar(max),"
                     End If
                     For Each Arow_Column In ARows_EventTableColumns
                         Astr_ColumnName = Arow_Column("CounterVariable").ToString()
@@ -106,11 +106,6 @@ Partial Public Class DataCollector
                         End If
                         Astr_SQLColumnName = Astr_SQLColumnName & "[" & Astr_ColumnName & "] Float,"
                     Next
-                    ' VM Summary gets a text column for the disk name only when one of the
-                    ' disk-size counters is among its columns.
-                    If String.Equals(Astr_Table, "VM Summary", StringComparison.InvariantCultureIgnoreCase) AndAlso (Astr_SQLColumnName.Contains("Maximum Disk Size") Or Astr_SQLColumnName.Contains("Current Disk Size")) Then
-                        Astr_SQLColumnName = Astr_SQLColumnName & "[Hard Disk Name] nvarchar(max),"
-                    End If
                     ' The prefix always contributes at least its fixed columns, so the list is
                     ' never empty after the last comma is removed.
                     Astr_SQLColumnName = Astr_SQLColumnName.TrimEnd(",")

@@ -234,7 +234,7 @@ Partial Friend Class LTegk
         End If
         If ADConnectionManager.BackEndDatabase = PublicVariables.DataBaseType.MDB Then Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsSQLConnct) : Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objSQLConnection)
         ObjARKInfo = Nothing
-        Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.GStr_Path = ARKWECommon.mGlob.CurrentPath("", True)
+        Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.GStr_Path = Hyper_V_Suite_Common.mGlob.CurrentPath("", True)
         ' GStr_Path was set on the line above; CheckDb depends on it.
         Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.CheckDb("Filter")
 
@@ -245,7 +245,7 @@ Partial Friend Class LTegk
         Pelvera.Hyper_V.UI.mGlob.GObj_DataHandler.CheckDb("Schedule")
 
         ' The monitor handler keeps its own path and must be set separately.
-        Pelvera.Hyper_V.UI.mGlob.GObj_Monitor_DataHandler.GStr_Path = ARKWECommon.mGlob.CurrentPath("", True)
+        Pelvera.Hyper_V.UI.mGlob.GObj_Monitor_DataHandler.GStr_Path = Hyper_V_Suite_Common.mGlob.CurrentPath("", True)
         Pelvera.Hyper_V.UI.mGlob.GObj_Monitor_DataHandler.CheckDb("MonitorSchedule")
         Pelvera.Hyper_V.UI.mGlob.GObj_Monitor_DataHandler.CheckDb("SavedProfiles")
         Pelvera.Hyper_V.UI.mGlob.GObj_Monitor_DataHandler.CheckDb("DomainList")
