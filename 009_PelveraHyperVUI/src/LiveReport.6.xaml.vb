@@ -468,6 +468,8 @@ Partial Public Class LiveReport
             ' SetDescriptionForStatus, so this call comes first.
             mGloblive.FindScheduleInterval(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst"), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), TaskName, eAv0D, udKQIZ)
 
+            recTimeInterval = eAv0D
+            recTimeUnit = udKQIZ
             GetValueForTimePeriod(eAv0D, udKQIZ, wj8SD)
             If DHost.Count > 0 Then
                 Me.Dispatcher.Invoke(Sub() Me.GridHost.Visibility = System.Windows.Visibility.Visible)
@@ -493,6 +495,7 @@ Partial Public Class LiveReport
                     LoadVMPerformanceCounters(TaskName, KeyVal.Value)
                     SelectedVM = KeyVal.Key
                     SelectedHost = KeyVal.Value
+                    GetVMStatus(KeyVal.Value, "", KeyVal.Key)
                     mGloblive.GetSelectedReportsForVM(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst"), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), TaskName, KeyVal.Value, KeyVal.Key, lstReport)
                     CallCollect(False)
                 Next

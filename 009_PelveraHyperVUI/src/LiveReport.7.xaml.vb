@@ -68,10 +68,10 @@ Partial Public Class LiveReport
         Dim strDomain As String = ""
         Try
             ' The XML back end reads credentials from the schedule list file, any other back end
-            ' from the MonitorSchedule database; the password and domain are filled in through the
+            ' from the MonitorSchedule database; the user and password are filled in through the
             ' call.
-            mGloblive.GetCredentialsForHost(IIf(ADConnectionManager.BackEndDatabase = BackEnd.XML, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), strHost, strUser, strPassword, strDomain)
-            Dim DVMStatus = GetVMState(strUser, strPassword, strDomain, "", VMName, Nothing)
+            mGloblive.GetCredentialsForHost(IIf(ADConnectionManager.BackEndDatabase = BackEnd.XML, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), TaskName, strHost, strUser, strPassword)
+            Dim DVMStatus = GetVMState(strHost, strUser, strPassword, "", VMName, Nothing)
             If DVMStatus.Count > 0 Then
                 For Each Itm In DVMStatus
 

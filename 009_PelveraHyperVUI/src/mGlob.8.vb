@@ -208,6 +208,7 @@ ErrHandler:
                 ADConnectionManager.ConnectionTable.Rows.Remove(DeletedRow)
             Next
             ADConnectionManager.DeleteHostEntryInDB(HostName)
+            WriteExistingConnection(System.IO.Path.Combine(CurrentPath("Settings", True), "ConnectionDetails.xml"))
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "ARKWEHyperV-mMain", "DeleteHostEntry")
         Finally

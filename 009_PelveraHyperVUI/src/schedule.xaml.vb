@@ -765,7 +765,7 @@ L0:
     End Function
 
     Private Sub cmdDelete_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        Dim strTaskXML As String = ""
+        Dim strTaskXML As String = _tasknameselected
         If Not ISEmpty(_tasknameselected) Then
             If MsgBox("Are you sure you want to delete the task '" & _tasknameselected & "'?", MsgBoxStyle.YesNo + MsgBoxStyle.Question + MsgBoxStyle.DefaultButton2, GStr_MsgCap) = MsgBoxResult.No Then
                 Exit Sub
@@ -966,7 +966,7 @@ L0:
     ''' item.
     ''' </summary>
     Private Sub btnDelete_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        Dim strTaskXML As String = ""
+        Dim strTaskXML As String = _tasknameselected
         If Not ISEmpty(_tasknameselected) Then
             If MsgBox("Are you sure you want to delete the task '" & _tasknameselected & "'?", MsgBoxStyle.YesNo + MsgBoxStyle.Question + MsgBoxStyle.DefaultButton2, GStr_MsgCap) = MsgBoxResult.No Then
                 Exit Sub
