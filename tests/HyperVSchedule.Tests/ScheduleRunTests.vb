@@ -10,7 +10,7 @@ Imports HyperVSchedule
 ''' WEB01 and SQL01), exported through 026 into &lt;Export Path&gt;\&lt;task&gt;\&lt;date time&gt;, mailed to the
 ''' SMTP sink of stubs/smtp (started by .ci/run), with its TaskInfo(&lt;report&gt;).txt.
 ''' </summary>
-Public Class ScheduleRunTests
+Partial Public Class ScheduleRunTests
     Implements IDisposable
 
     Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "HyperVScheduleTests-" & Guid.NewGuid().ToString("N"))
