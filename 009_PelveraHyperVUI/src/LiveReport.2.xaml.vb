@@ -95,7 +95,7 @@ Partial Public Class LiveReport
                 Dim strHostIsSelected As String = ""
                 ' A BackEndDatabase of 0 reads the schedule from the local ScheduleMonitor.lst
                 ' file. Any other value reads it from the MonitorSchedule SQL database.
-                mGloblive.GetSelectedHosts(IIf(ADConnectionManager.BackEndDatabase = 0, ARKWECommon.mGlob.CurrentPath("ScheduleMonitor.lst", True), objTask.SingleSQLDbName("MonitorSchedule")), strMainNode, TaskHost, TaskVM, strHostIsSelected)
+                mGloblive.GetSelectedHosts(IIf(ADConnectionManager.BackEndDatabase = 0, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), objTask.SingleSQLDbName("MonitorSchedule")), strMainNode, TaskHost, TaskVM, strHostIsSelected)
                 ' When "Y", hosts are shown with their VMs under each one. Otherwise VMs sit
                 ' directly under the task and take their host from the VmDict values.
                 If strHostIsSelected = "Y" Then
@@ -354,7 +354,7 @@ Partial Public Class LiveReport
                 Dim HostDict As New Dictionary(Of String, String)
                 Dim VMDict As New Dictionary(Of String, String)
 
-                mGloblive.GetSelectedHosts(IIf(ADConnectionManager.BackEndDatabase = 0, ARKWECommon.mGlob.CurrentPath("ScheduleMonitor.lst", True), obj1.SingleSQLDbName("MonitorSchedule")), TaskName, HostDict, VMDict, strHostIsSelected)
+                mGloblive.GetSelectedHosts(IIf(ADConnectionManager.BackEndDatabase = 0, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), obj1.SingleSQLDbName("MonitorSchedule")), TaskName, HostDict, VMDict, strHostIsSelected)
                 DHost = New Dictionary(Of String, String)
                 DVM = New Dictionary(Of String, String)
 
