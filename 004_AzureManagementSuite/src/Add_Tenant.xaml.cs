@@ -109,6 +109,7 @@ namespace Azure_Management_Suite
                     TenantReport.ClientId = txtClientID.Text;
                     TenantReport.NativeRedirectUri = new Uri(txtReturnURI.Text);
                     TenantReport.UserName = strPath.Item2;
+                    TenantReport.ClientSecret = txtClientSecret.Password;
                     // Setting DialogResult also closes the window when it was opened with
                     // ShowDialog, and the caller reads true as a stored tenant.
                     this.DialogResult = true;

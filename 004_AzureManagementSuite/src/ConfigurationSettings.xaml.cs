@@ -367,6 +367,7 @@ namespace Azure_Management_Suite
                     TenantReport.TenantName = settingFileName.TenantName;
                     TenantReport.NativeRedirectUri = new Uri(settingFileName.redirectURI);
                     TenantReport.UserName = settingFileName.UserName;
+                    TenantReport.ClientSecret = settingFileName.ClientSecret;
 
                     Common.TenantName = settingFileName.TenantName;
                     Common.TenantUserName = settingFileName.UserName;
@@ -425,7 +426,7 @@ namespace Azure_Management_Suite
                     // An empty list needs no duplicate scan. Both branches add the same item.
                     if (lstConnections.Items.Count == 0)
                     {
-                        lstItemsConnectionPP.Add(new ListSettingsItem { TenantName = TenantReport.TenantName, ClientID = TenantReport.ClientId, redirectURI = TenantReport.NativeRedirectUri.AbsoluteUri, UserName = TenantReport.UserName, Status = "Connected" });
+                        lstItemsConnectionPP.Add(new ListSettingsItem { TenantName = TenantReport.TenantName, ClientID = TenantReport.ClientId, redirectURI = TenantReport.NativeRedirectUri.AbsoluteUri, UserName = TenantReport.UserName, ClientSecret = TenantReport.ClientSecret, Status = "Connected" });
                     }
                     else
                     {
@@ -439,14 +440,14 @@ namespace Azure_Management_Suite
                             }
                         }
 
-                        lstItemsConnectionPP.Add(new ListSettingsItem { TenantName = TenantReport.TenantName, ClientID = TenantReport.ClientId, redirectURI = TenantReport.NativeRedirectUri.AbsoluteUri, UserName = TenantReport.UserName, Status = "Connected" });
+                        lstItemsConnectionPP.Add(new ListSettingsItem { TenantName = TenantReport.TenantName, ClientID = TenantReport.ClientId, redirectURI = TenantReport.NativeRedirectUri.AbsoluteUri, UserName = TenantReport.UserName, ClientSecret = TenantReport.ClientSecret, Status = "Connected" });
 
                         lstConnections.ItemsSource = lstItemsConnectionPP;
                     }
 
                     // Persisted only after the in-memory list is updated. A duplicate returns
                     // before this, so the file is not touched.
-                    mGlob.CheckandCreateTenantSettings(connectionFile, TenantReport.TenantName, TenantReport.UserName, TenantReport.ClientId, TenantReport.NativeRedirectUri.ToString());
+                    mGlob.CheckandCreateTenantSettings(connectionFile, TenantReport.TenantName, TenantReport.UserName, TenantReport.ClientId, TenantReport.NativeRedirectUri.ToString(), TenantReport.ClientSecret);
                     if (lstItemsConnectionPP.Count > 0)
                     {
                         // Always selects the first row, not the one just added.
@@ -482,6 +483,7 @@ namespace Azure_Management_Suite
                     UserConFig.txtClientID.Text = SelectedListBoxItem.ClientID;
                     UserConFig.txtTenantName.Text = SelectedListBoxItem.TenantName;
                     UserConFig.txtReturnURI.Text = SelectedListBoxItem.redirectURI;
+                    UserConFig.txtClientSecret.Password = SelectedListBoxItem.ClientSecret;
                     UserConFig.Title = "Edit tenant";
                     UserConFig.txtHeader.Text = "Edit Tenant Name, Native Client application Id and Redirect URL of the Client application.";
                     UserConFig.ShowDialog();
@@ -904,7 +906,7 @@ namespace Azure_Management_Suite
                 {
                     foreach (DataRow dr in dsTAProfile.Tables["Tenant Details"].Rows)
                     {
-                        lstItemsConnectionPP.Add(new ListSettingsItem { TenantName = dr["TenantName"].ToString(), ClientID = dr["ClientID"].ToString(), redirectURI = dr["ReDirectURL"].ToString(), UserName = dr["UserName"].ToString(), Status = "Connected" });
+                        lstItemsConnectionPP.Add(new ListSettingsItem { TenantName = dr["TenantName"].ToString(), ClientID = dr["ClientID"].ToString(), redirectURI = dr["ReDirectURL"].ToString(), UserName = dr["UserName"].ToString(), ClientSecret = dr.Table.Columns.Contains("ClientSecret") ? dr["ClientSecret"].ToString() : "", Status = "Connected" });
                     }
 
                     if (lstItemsConnectionPP.Count > 0)

@@ -108,7 +108,7 @@ namespace Azure_Management_Suite
         /// <summary>
         /// Function to Check and Create the Tenant XML with specific columns
         /// </summary>
-        public static void CheckandCreateTenantSettings(String SettingsFileName, string TenantName, string strUserName, string strClientID, string strredirectURL)
+        public static void CheckandCreateTenantSettings(String SettingsFileName, string TenantName, string strUserName, string strClientID, string strredirectURL, string strClientSecret = "")
         {
             DataSet dsProfile = new DataSet("TENANTPROFILE");
             try
@@ -118,7 +118,7 @@ namespace Azure_Management_Suite
                 {
                     dsProfile.WriteXml(SettingsFileName);
                 }
-                CreateTenantXMLFile(SettingsFileName, TenantName, strUserName, strClientID, strredirectURL);
+                CreateTenantXMLFile(SettingsFileName, TenantName, strUserName, strClientID, strredirectURL, strClientSecret);
             }
             catch (Exception ex)
             {
@@ -129,7 +129,7 @@ namespace Azure_Management_Suite
         /// <summary>
         /// To create or update the Tenant XML file
         /// </summary>
-        private static void CreateTenantXMLFile(string FilePath, string TenantName, string strUserName, string strClientID, string strredirectURL)
+        private static void CreateTenantXMLFile(string FilePath, string TenantName, string strUserName, string strClientID, string strredirectURL, string strClientSecret)
         {
             // Keeps one row per user name: an existing user's row is overwritten, a new user gets
             // an appended row.
@@ -144,11 +144,13 @@ namespace Azure_Management_Suite
                     dtDetails.Columns.Add("UserName");
                     dtDetails.Columns.Add("ClientID");
                     dtDetails.Columns.Add("ReDirectURL");
+                    dtDetails.Columns.Add("ClientSecret");
                     DataRow drDetails = dtDetails.NewRow();
                     drDetails[0] = TenantName;
                     drDetails[1] = strUserName;
                     drDetails[2] = strClientID;
                     drDetails[3] = strredirectURL;
+                    drDetails[4] = strClientSecret;
                     dtDetails.Rows.Add(drDetails);
                     if (!dsProfile.Tables.Contains(dtDetails.TableName))
                     {
@@ -161,6 +163,7 @@ namespace Azure_Management_Suite
                     // matched on UserName; if the file already has two rows with the same user
                     // name, setting the key throws and the failure is only logged.
                     dsProfile.Tables[0].PrimaryKey = new DataColumn[] { dsProfile.Tables[0].Columns["UserName"] };
+                    if (!dsProfile.Tables[0].Columns.Contains("ClientSecret")) dsProfile.Tables[0].Columns.Add("ClientSecret");
                     DataRow drDetails = dsProfile.Tables[0].Rows.Find(strUserName);
                     if (drDetails == null)
                     {
@@ -169,6 +172,7 @@ namespace Azure_Management_Suite
                         drDetails[1] = strUserName;
                         drDetails[2] = strClientID;
                         drDetails[3] = strredirectURL;
+                        drDetails["ClientSecret"] = strClientSecret;
                         dsProfile.Tables[0].Rows.Add(drDetails);
                     }
                     else
@@ -179,6 +183,7 @@ namespace Azure_Management_Suite
                         drDetails[1] = strUserName;
                         drDetails[2] = strClientID;
                         drDetails[3] = strredirectURL;
+                        drDetails["ClientSecret"] = strClientSecret;
                     }
                 }
                 dsProfile.AcceptChanges();

@@ -41,6 +41,7 @@ namespace Azure_Management_Suite
                             ClientID = dRow["ClientID"].ToString(),
                             redirectURI = dRow["ReDirectURL"].ToString(),
                             UserName = dRow["UserName"].ToString(),
+                            ClientSecret = dRow.Table.Columns.Contains("ClientSecret") ? dRow["ClientSecret"].ToString() : "",
                             Status = "Connected"
                         });
 

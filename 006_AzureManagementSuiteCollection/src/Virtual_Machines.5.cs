@@ -123,14 +123,14 @@ namespace Azure_Management_Suite_Collection
                         Id = m.Id;
                         location = m.Location;
                         name = m.Name;
-                        extensions = m.Resources;
+                        extensions = m.Resources ?? new List<VirtualMachineExtension>();
                         vmSize = m.HardwareProfile.VmSize;
 
 
-                        string output1 = "";
+                        string output1 = GetDetailsFromID("resourceGroups", Id) + ",";
 
                         // Each pass replaces output1, so after the loop it holds only the last
-                        // extension's value. It is empty when the machine has no extensions.
+                        // extension's value. A machine without extensions keeps its own resource group.
                         foreach(VirtualMachineExtension vme in extensions){
                             Id1 = vme.Name;
                             asID1 = vme.Id;

@@ -265,6 +265,7 @@ namespace Azure_Management_Suite_Collection
     }
 
     /// <summary>One page of a Resource Manager list answer: its values and the link to the next page.</summary>
+    [JsonObject]
     public class JsonPage<T> : IPage<T>
     {
         [JsonProperty("value")]

@@ -176,9 +176,9 @@ namespace Azure_Management_Suite_Collection
                     AddColumns();
                     myDT.TableName = TableName;
                     myDT.Rows.Clear();
-                    // The token is taken with TenantId, so TenantId must already be set before
-                    // this refresh runs.
-                    string accessToken = Login(TenantId, clientSecret, clientId);
+                    // The token is taken for the tenant by its name, the authority the sign-in
+                    // of the other collectors uses too.
+                    string accessToken = Login(strTenantName, clientSecret, clientId);
                     await GetSubscriptions(accessToken);
                     // The timestamp is reset only after the subscription details are gathered, so
                     // a slow collection does not shorten the next reuse window.

@@ -461,6 +461,8 @@ class Handler(BaseHTTPRequestHandler):
                 return self.generic_list(s, group["name"], q)
             if rlow[2] == "deployments":
                 return self.deployments(s, group["name"], rest[3:], rlow[3:], q)
+            if rlow[2:5] == ["providers", "microsoft.resources", "deployments"]:
+                return self.deployments(s, group["name"], rest[5:], rlow[5:], q)
             if rlow[2] == "providers":
                 return self.provider_resource(method, s, group["name"], rest[3:], rlow[3:], q)
         if rlow[0] == "providers":
@@ -496,10 +498,15 @@ class Handler(BaseHTTPRequestHandler):
         return [r for s in self.tenant.data.get("subscriptions", []) for r in s.get("resources", [])]
 
     def view(self, r, expand_instance_view):
-        """A resource as Resource Manager shows it: a VM's instance view only on request."""
+        """A resource as Resource Manager shows it: a VM's instance view only on request, and its
+        extensions (when it has any) in "resources"."""
         out = copy.deepcopy(r)
-        if r["type"].lower() == "microsoft.compute/virtualmachines" and not expand_instance_view:
-            out.get("properties", {}).pop("instanceView", None)
+        if r["type"].lower() == "microsoft.compute/virtualmachines":
+            if not expand_instance_view:
+                out.get("properties", {}).pop("instanceView", None)
+            extensions = [copy.deepcopy(x) for x in self.all_resources() if x["id"].lower().startswith(r["id"].lower() + "/extensions/")]
+            if extensions:
+                out["resources"] = extensions
         return out
 
     def generic_list(self, s, group, q):
