@@ -46,6 +46,8 @@ namespace Azure_Management_Suite
 		{
 			try
 			{
+				// The configured data folder is read before any path below is taken.
+				CommonProject.Product.RefreshConfigurationData();
 				// Turns on visual styles for the Windows Forms help viewer used by btnHelp_Click.
 				System.Windows.Forms.Application.EnableVisualStyles();
 				this.AddItemToModuleList();

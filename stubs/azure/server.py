@@ -722,12 +722,25 @@ class Handler(BaseHTTPRequestHandler):
     def classic_subscriptions(self):
         out = []
         for s in self.tenant.data.get("subscriptions", []):
-            c = dict(s.get("classic", {}).get("subscription", {}))
+            classic = s.get("classic", {})
+            # Every subscription carries its quotas and what it uses of them: the default quotas
+            # and the counts of its classic services unless the data gives them.
+            c = {"MaximumCoreCount": 20, "MaximumStorageAccounts": 100, "MaximumHostedServices": 20,
+                 "MaximumVirtualNetworkSites": 50, "MaximumLocalNetworkSites": 20, "MaximumDnsServers": 9,
+                 "CurrentHostedServices": len(classic.get("hostedServices", [])),
+                 "CurrentStorageAccounts": len(classic.get("storageServices", [])),
+                 "CurrentCoreCount": sum(self.cores(r.get("RoleSize")) for h in classic.get("hostedServices", [])
+                                         for d in h.get("Deployments", []) for r in d.get("Roles", []))}
+            c.update(classic.get("subscription", {}))
             c.update({"SubscriptionId": s["subscriptionId"], "SubscriptionName": s["displayName"],
                       "SubscriptionStatus": {"Enabled": "Active"}.get(s.get("state", "Enabled"), s.get("state")),
                       "ActiveDirectoryTenantId": self.tenant.tenant_id})
             out.append(c)
         self.send_json(200, {"Subscriptions": out})
+
+    def cores(self, size):
+        sizes = self.tenant.data.get("vmSizes", {}).get("*", [])
+        return next((x["numberOfCores"] for x in sizes if x["name"] == size), 0)
 
     def classic(self, method, seg, low, q):
         s = self.tenant.subscription(seg[0])
