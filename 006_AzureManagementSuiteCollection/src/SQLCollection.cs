@@ -249,7 +249,7 @@ namespace Azure_Management_Suite_Collection
                             }
                             else
                             {
-                                FieldValue = item.ToString();
+                                FieldValue = item is DateTime ? ((DateTime)item).ToString("yyyy-MM-dd HH:mm:ss") : item.ToString();
                             }
                             strValues = strValues + ReplaceQuoteSqlite(FieldValue) + ",";
                         };

@@ -85,8 +85,8 @@ namespace Azure_Management_Suite_Collection
                             sbInsert.Append(ReplaceQuoteSqlite(queuemsg.Id) + ",");
                             sbInsert.Append(0 + ",");
                             sbInsert.Append(queuemsg.DequeueCount + ",");
-                            sbInsert.Append(ReplaceQuoteSqlite(insertedtime.ToString()) + ",");
-                            sbInsert.Append(ReplaceQuoteSqlite(expiretime.ToString()) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(insertedtime.ToString("yyyy-MM-dd HH:mm:ss")) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(expiretime.ToString("yyyy-MM-dd HH:mm:ss")) + ",");
                             sbInsert.Append(ReplaceQuoteSqlite("") + ",");
                             sbInsert.Append(ReplaceQuoteSqlite(SAAname) + ",");
                             sbInsert.Append(ReplaceQuoteSqlite(sbName) + ",");
@@ -180,8 +180,8 @@ namespace Azure_Management_Suite_Collection
                             sbInsert.Append(ReplaceQuoteSqlite(queuemsg.Id) + ",");
                             sbInsert.Append(0 + ",");
                             sbInsert.Append(queuemsg.DequeueCount + ",");
-                            sbInsert.Append(ReplaceQuoteSqlite(insertedtime.ToString()) + ",");
-                            sbInsert.Append(ReplaceQuoteSqlite(expiretime.ToString()) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(insertedtime.ToString("yyyy-MM-dd HH:mm:ss")) + ",");
+                            sbInsert.Append(ReplaceQuoteSqlite(expiretime.ToString("yyyy-MM-dd HH:mm:ss")) + ",");
                             sbInsert.Append(ReplaceQuoteSqlite("") + ",");
                             sbInsert.Append(ReplaceQuoteSqlite(SAAname) + ",");
                             sbInsert.Append(ReplaceQuoteSqlite(storageAccountName) + ",");

@@ -252,7 +252,7 @@ namespace Azure_Management_Suite_Collection
                     else if (start != null)
                     {
                         TimeSpan duration = eventData.EventTimestamp - start.EventTimestamp;
-                        dtdata.Rows.Add(start.EventTimestamp.ToLocalTime(), eventData.EventTimestamp.ToLocalTime(), duration.Days + ":" + duration.Hours + ":" + duration.Minutes + ":" + duration.Seconds, start.CorrelationId, eventData.CorrelationId);
+                        dtdata.Rows.Add(start.EventTimestamp.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss"), eventData.EventTimestamp.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss"), duration.Days + ":" + duration.Hours + ":" + duration.Minutes + ":" + duration.Seconds, start.CorrelationId, eventData.CorrelationId);
                         start = null;
                     }
                 }

@@ -447,7 +447,7 @@ class Handler(BaseHTTPRequestHandler):
             return self.send_json(200, t.arm_subscription(s))
         if "providers" in rlow and "microsoft.authorization" in rlow:
             i = rlow.index("microsoft.authorization")
-            if i > 0 and rlow[i - 1] == "providers":
+            if i > 0 and rlow[i - 1] == "providers" and i + 1 < len(rlow):
                 return self.authorization(method, "/" + "/".join(seg[:2 + i - 1]), seg[2 + i + 1:], low[2 + i + 1:], q, s)
         if rlow == ["resources"]:
             return self.generic_list(s, None, q)
