@@ -84,7 +84,7 @@ namespace Azure_Management_Suite_Collection
             try
             {
                 JObject rateCard = JObject.Parse(await rest.Get(string.Format("https://management.azure.com/subscriptions/{0}/providers/Microsoft.Commerce/RateCard?api-version=2015-06-01-preview&$filter=OfferDurableId eq 'MS-AZR-0003P' and Currency eq 'USD' and Locale eq 'en-US' and RegionInfo eq 'US'", subscription.Key), accessToken));
-                Dictionary<string, double> rates = rateCard["Meters"].ToDictionary(m => (string)m["MeterId"], m => m["MeterRates"].Values<double>().FirstOrDefault());
+                Dictionary<string, double> rates = rateCard["Meters"].ToDictionary(m => (string)m["MeterId"], m => m["MeterRates"].Children<JProperty>().Select(r => (double)r.Value).FirstOrDefault());
                 string url = string.Format("https://management.azure.com/subscriptions/{0}/providers/Microsoft.Commerce/UsageAggregates?api-version=2015-06-01-preview&reportedStartTime={1}&reportedEndTime={2}&aggregationGranularity=Daily&showDetails=true",
                     subscription.Key, Uri.EscapeDataString(objCostAnalysisInput.StartDate.ToString("yyyy-MM-ddT00:00:00+00:00")), Uri.EscapeDataString(objCostAnalysisInput.EndDate.ToString("yyyy-MM-ddT00:00:00+00:00")));
                 while (!string.IsNullOrEmpty(url))
