@@ -16,8 +16,7 @@ namespace Azure_Management_Suite_Collection
             List<DynamicTableEntity> lstEvents = new List<DynamicTableEntity>();
             try
             {
-                // Passing true makes the client use HTTPS endpoints for the storage account.
-                CloudStorageAccount storageAccount = new CloudStorageAccount(new StorageCredentials(accountName, Key), true);
+                CloudStorageAccount storageAccount = CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(accountName, Key));
                 CloudTableClient tableClient = storageAccount.CreateCloudTableClient();
                 CloudTable table = tableClient.GetTableReference(EventLogsTableName);
                 TableQuery query = new TableQuery();

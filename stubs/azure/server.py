@@ -14,7 +14,8 @@ It serves, under one base address:
     storage services, virtual networks, network security groups, SQL servers);
   - Graph: /{tenant}/users, groups, servicePrincipals, applications, directoryObjects.
 On plain HTTP, from the storage port on, the storage services of the storage accounts (blob,
-queue and file: list, properties, container ACLs, peeked messages), path-style with Shared Key.
+queue, table and file: list, properties, container ACLs, peeked messages, table entities),
+path-style with Shared Key.
 Changes (VM power state, deletions, role assignments) are kept in memory until restart.
 """
 import argparse
@@ -875,8 +876,8 @@ class Handler(BaseHTTPRequestHandler):
 
 # ---- storage services -------------------------------------------------------------------------
 # Offsets from the storage port, laid out as the storage emulator lays them out (blob, queue,
-# table, file); the table service is not served.
-STORAGE_SERVICES = {"blob": 0, "queue": 1, "file": 3}
+# table, file).
+STORAGE_SERVICES = {"blob": 0, "queue": 1, "table": 2, "file": 3}
 STORAGE_PAGE = 5000
 
 
@@ -1048,6 +1049,33 @@ class StorageHandler(BaseHTTPRequestHandler):
                     base64.b64encode(m["text"].encode()).decode()) for m, expires in live[:count]))
         self.unsupported()
 
+    # ---- table --------------------------------------------------------------------------------------
+    def table(self, store, rest, q):
+        """The entities of a table, as a query without a filter reads them (JSON, minimal metadata);
+        a property holding a time is sent with its Edm.DateTime annotation."""
+        if len(rest) != 1 or q.get("$filter"):
+            self.unsupported()
+        name = rest[0][:-2] if rest[0].endswith("()") else rest[0]
+        t = self.named(store.get("tables", []), name, "TableNotFound", "table")
+        values = []
+        for e in t.get("entities", []):
+            out = {"odata.etag": "W/\"datetime'%s'\"" % urllib.parse.quote(e.get("TIMESTAMP", iso(now_utc()))),
+                   "PartitionKey": e["PartitionKey"], "RowKey": e["RowKey"], "Timestamp": e.get("TIMESTAMP", iso(now_utc()))}
+            for k, v in e.items():
+                if k not in ("PartitionKey", "RowKey"):
+                    out[k] = v
+                    if isinstance(v, str) and re.match(r"^\d{4}-\d{2}-\d{2}T", v):
+                        out[k + "@odata.type"] = "Edm.DateTime"
+            values.append(out)
+        body = json.dumps({"odata.metadata": self.endpoint() + "$metadata#" + t["name"], "value": values}).encode()
+        self.send_response(200)
+        for k, v in {"Content-Type": "application/json;odata=minimalmetadata;streaming=true;charset=utf-8", "Content-Length": str(len(body)),
+                     "x-ms-request-id": str(uuid.uuid4()), "x-ms-version": self.headers.get("x-ms-version", "2018-03-28")}.items():
+            self.send_header(k, v)
+        self.end_headers()
+        if not self.head:
+            self.wfile.write(body)
+
     # ---- file ---------------------------------------------------------------------------------------
     def file(self, store, rest, q):
         shares = store.get("shares", [])
@@ -1096,7 +1124,7 @@ def main():
     p = argparse.ArgumentParser(description=__doc__)
     here = os.path.dirname(os.path.abspath(__file__))
     p.add_argument("--port", type=int, default=44321)
-    p.add_argument("--storage-port", type=int, default=44322, help="blob service port; queue +1, file +3 (plain HTTP)")
+    p.add_argument("--storage-port", type=int, default=44322, help="blob service port; queue +1, table +2, file +3 (plain HTTP)")
     p.add_argument("--data", default=os.path.join(here, "data"))
     p.add_argument("--state", required=True, help="folder with cert.pem, key.pem and the token signing secret")
     args = p.parse_args()

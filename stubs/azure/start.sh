@@ -4,7 +4,7 @@
 # Port: AZURE_STANDIN_PORT (default 44321); the programs find it through ARKWE_AZURE_BASEURL
 # (default https://localhost:44321/: Mono checks the host name, which the certificate names).
 # Storage services (plain HTTP, path-style): blob on AZURE_STANDIN_STORAGEPORT (default 44322),
-# queue on the next port, file on the third after it; the programs find them through
+# queue on the next port, table on the second after it, file on the third; the programs find them through
 # ARKWE_AZURE_STORAGEURL (default http://127.0.0.1:44322/).
 # Certificate, key, signing secret, log and pid live in AZURE_STANDIN_STATE.
 set -euo pipefail

@@ -96,6 +96,15 @@ namespace AzureManagementSuiteCollection.Tests
             Assert.Equal(new object[] { "web01", "contosoadmin", "admin@contoso.onmicrosoft.com" }, new[] { row["VM Name"], row["Target Account Name"], row["Change made by"] });
         }
 
+        // web01's boot diagnostics account lies in another resource group; its event log table
+        // holds a logon and the logoff that ends it.
+        [Fact]
+        public async Task LogonOfAVMIsReported()
+        {
+            DataRow row = Assert.Single(await VirtualMachines("User Log on/off History"));
+            Assert.Equal(new object[] { "web01", "contosoadmin", "0:8:30:0" }, new[] { row["VM Name"], row["Account Name"], row["Duration"] });
+        }
+
         // web02 and sql01 have no extensions.
         [Fact]
         public async Task HardwareOfEveryVMIsCollected()
