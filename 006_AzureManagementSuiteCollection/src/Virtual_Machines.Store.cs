@@ -252,7 +252,7 @@ namespace Azure_Management_Suite_Collection
                     else if (start != null)
                     {
                         TimeSpan duration = eventData.EventTimestamp - start.EventTimestamp;
-                        dtdata.Rows.Add(start.EventTimestamp.ToLocalTime(), eventData.EventTimestamp.ToLocalTime(), duration.Days + ":" + duration.Hours + ":" + duration.Minutes + ":" + duration.Seconds, start.CorrelationId, eventData.CorrelationId);
+                        dtdata.Rows.Add(start.EventTimestamp.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss"), eventData.EventTimestamp.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss"), duration.Days + ":" + duration.Hours + ":" + duration.Minutes + ":" + duration.Seconds, start.CorrelationId, eventData.CorrelationId);
                         start = null;
                     }
                 }
@@ -265,6 +265,7 @@ namespace Azure_Management_Suite_Collection
     }
 
     /// <summary>One page of a Resource Manager list answer: its values and the link to the next page.</summary>
+    [JsonObject]
     public class JsonPage<T> : IPage<T>
     {
         [JsonProperty("value")]

@@ -14,7 +14,8 @@ It serves, under one base address:
     storage services, virtual networks, network security groups, SQL servers);
   - Graph: /{tenant}/users, groups, servicePrincipals, applications, directoryObjects.
 On plain HTTP, from the storage port on, the storage services of the storage accounts (blob,
-queue and file: list, properties, container ACLs, peeked messages), path-style with Shared Key.
+queue, table and file: list, properties, container ACLs, peeked messages, table entities),
+path-style with Shared Key.
 Changes (VM power state, deletions, role assignments) are kept in memory until restart.
 """
 import argparse
@@ -447,7 +448,7 @@ class Handler(BaseHTTPRequestHandler):
             return self.send_json(200, t.arm_subscription(s))
         if "providers" in rlow and "microsoft.authorization" in rlow:
             i = rlow.index("microsoft.authorization")
-            if i > 0 and rlow[i - 1] == "providers":
+            if i > 0 and rlow[i - 1] == "providers" and i + 1 < len(rlow):
                 return self.authorization(method, "/" + "/".join(seg[:2 + i - 1]), seg[2 + i + 1:], low[2 + i + 1:], q, s)
         if rlow == ["resources"]:
             return self.generic_list(s, None, q)
@@ -461,6 +462,8 @@ class Handler(BaseHTTPRequestHandler):
                 return self.generic_list(s, group["name"], q)
             if rlow[2] == "deployments":
                 return self.deployments(s, group["name"], rest[3:], rlow[3:], q)
+            if rlow[2:5] == ["providers", "microsoft.resources", "deployments"]:
+                return self.deployments(s, group["name"], rest[5:], rlow[5:], q)
             if rlow[2] == "providers":
                 return self.provider_resource(method, s, group["name"], rest[3:], rlow[3:], q)
         if rlow[0] == "providers":
@@ -496,10 +499,15 @@ class Handler(BaseHTTPRequestHandler):
         return [r for s in self.tenant.data.get("subscriptions", []) for r in s.get("resources", [])]
 
     def view(self, r, expand_instance_view):
-        """A resource as Resource Manager shows it: a VM's instance view only on request."""
+        """A resource as Resource Manager shows it: a VM's instance view only on request, and its
+        extensions (when it has any) in "resources"."""
         out = copy.deepcopy(r)
-        if r["type"].lower() == "microsoft.compute/virtualmachines" and not expand_instance_view:
-            out.get("properties", {}).pop("instanceView", None)
+        if r["type"].lower() == "microsoft.compute/virtualmachines":
+            if not expand_instance_view:
+                out.get("properties", {}).pop("instanceView", None)
+            extensions = [copy.deepcopy(x) for x in self.all_resources() if x["id"].lower().startswith(r["id"].lower() + "/extensions/")]
+            if extensions:
+                out["resources"] = extensions
         return out
 
     def generic_list(self, s, group, q):
@@ -715,12 +723,25 @@ class Handler(BaseHTTPRequestHandler):
     def classic_subscriptions(self):
         out = []
         for s in self.tenant.data.get("subscriptions", []):
-            c = dict(s.get("classic", {}).get("subscription", {}))
+            classic = s.get("classic", {})
+            # Every subscription carries its quotas and what it uses of them: the default quotas
+            # and the counts of its classic services unless the data gives them.
+            c = {"MaximumCoreCount": 20, "MaximumStorageAccounts": 100, "MaximumHostedServices": 20,
+                 "MaximumVirtualNetworkSites": 50, "MaximumLocalNetworkSites": 20, "MaximumDnsServers": 9,
+                 "CurrentHostedServices": len(classic.get("hostedServices", [])),
+                 "CurrentStorageAccounts": len(classic.get("storageServices", [])),
+                 "CurrentCoreCount": sum(self.cores(r.get("RoleSize")) for h in classic.get("hostedServices", [])
+                                         for d in h.get("Deployments", []) for r in d.get("Roles", []))}
+            c.update(classic.get("subscription", {}))
             c.update({"SubscriptionId": s["subscriptionId"], "SubscriptionName": s["displayName"],
                       "SubscriptionStatus": {"Enabled": "Active"}.get(s.get("state", "Enabled"), s.get("state")),
                       "ActiveDirectoryTenantId": self.tenant.tenant_id})
             out.append(c)
         self.send_json(200, {"Subscriptions": out})
+
+    def cores(self, size):
+        sizes = self.tenant.data.get("vmSizes", {}).get("*", [])
+        return next((x["numberOfCores"] for x in sizes if x["name"] == size), 0)
 
     def classic(self, method, seg, low, q):
         s = self.tenant.subscription(seg[0])
@@ -855,8 +876,8 @@ class Handler(BaseHTTPRequestHandler):
 
 # ---- storage services -------------------------------------------------------------------------
 # Offsets from the storage port, laid out as the storage emulator lays them out (blob, queue,
-# table, file); the table service is not served.
-STORAGE_SERVICES = {"blob": 0, "queue": 1, "file": 3}
+# table, file).
+STORAGE_SERVICES = {"blob": 0, "queue": 1, "table": 2, "file": 3}
 STORAGE_PAGE = 5000
 
 
@@ -1028,6 +1049,33 @@ class StorageHandler(BaseHTTPRequestHandler):
                     base64.b64encode(m["text"].encode()).decode()) for m, expires in live[:count]))
         self.unsupported()
 
+    # ---- table --------------------------------------------------------------------------------------
+    def table(self, store, rest, q):
+        """The entities of a table, as a query without a filter reads them (JSON, minimal metadata);
+        a property holding a time is sent with its Edm.DateTime annotation."""
+        if len(rest) != 1 or q.get("$filter"):
+            self.unsupported()
+        name = rest[0][:-2] if rest[0].endswith("()") else rest[0]
+        t = self.named(store.get("tables", []), name, "TableNotFound", "table")
+        values = []
+        for e in t.get("entities", []):
+            out = {"odata.etag": "W/\"datetime'%s'\"" % urllib.parse.quote(e.get("TIMESTAMP", iso(now_utc()))),
+                   "PartitionKey": e["PartitionKey"], "RowKey": e["RowKey"], "Timestamp": e.get("TIMESTAMP", iso(now_utc()))}
+            for k, v in e.items():
+                if k not in ("PartitionKey", "RowKey"):
+                    out[k] = v
+                    if isinstance(v, str) and re.match(r"^\d{4}-\d{2}-\d{2}T", v):
+                        out[k + "@odata.type"] = "Edm.DateTime"
+            values.append(out)
+        body = json.dumps({"odata.metadata": self.endpoint() + "$metadata#" + t["name"], "value": values}).encode()
+        self.send_response(200)
+        for k, v in {"Content-Type": "application/json;odata=minimalmetadata;streaming=true;charset=utf-8", "Content-Length": str(len(body)),
+                     "x-ms-request-id": str(uuid.uuid4()), "x-ms-version": self.headers.get("x-ms-version", "2018-03-28")}.items():
+            self.send_header(k, v)
+        self.end_headers()
+        if not self.head:
+            self.wfile.write(body)
+
     # ---- file ---------------------------------------------------------------------------------------
     def file(self, store, rest, q):
         shares = store.get("shares", [])
@@ -1076,7 +1124,7 @@ def main():
     p = argparse.ArgumentParser(description=__doc__)
     here = os.path.dirname(os.path.abspath(__file__))
     p.add_argument("--port", type=int, default=44321)
-    p.add_argument("--storage-port", type=int, default=44322, help="blob service port; queue +1, file +3 (plain HTTP)")
+    p.add_argument("--storage-port", type=int, default=44322, help="blob service port; queue +1, table +2, file +3 (plain HTTP)")
     p.add_argument("--data", default=os.path.join(here, "data"))
     p.add_argument("--state", required=True, help="folder with cert.pem, key.pem and the token signing secret")
     args = p.parse_args()
