@@ -381,7 +381,7 @@ Partial Public Class DataHandler
                 Call AcnDB.execute("Create Table [tblShareSecurity]       (DomainName text(255),[Server Name] text(255), [SecShareName] TEXT(255), [UserName] TEXT(255), [Security] TEXT(255))", , 128)
 
                 ''tblLoggedOnUsers Table
-                Call AcnDB.execute("Create Table [tblLoggedOnUsers]    (DomainName text(255), [ServerName] text(255), UserName text(255))", , 128)
+                Call AcnDB.execute("Create Table [tblLoggedOnUsers]    (DomainName text(255), [Server Name] text(255), UserName text(255))", , 128)
 
                 ''tblPrinter Table
                 Call AcnDB.execute("Create Table [tblPrinter]          (DomainName Text(255),  [Server Name] TEXT(255),  PrinterName TEXT(255), ShareName TEXT(255), PortName TEXT(255),  DriverName TEXT(255), Comment TEXT(255))", , 128)

@@ -38,7 +38,7 @@ Partial Public Class Reports
                                           "Where" &
                                           " DomainName in " &
                                           " " &
-                                          "(Select detail1 from tblReportConfig Where detail1 <> null)"
+                                          "(Select detail1 from tblReportConfig Where detail1 is not null)"
 
             Case "Report2"
 
@@ -55,7 +55,7 @@ Partial Public Class Reports
                                           "And" &
                                           " tblOSDetails.DomainName in " &
                                           " " &
-                                          "(Select detail1 from tblReportConfig Where detail1 <> null)"
+                                          "(Select detail1 from tblReportConfig Where detail1 is not null)"
 
             Case "Report3"
 
@@ -94,11 +94,11 @@ Partial Public Class Reports
                                           " tblAppServers.[ServerName] = tblDomainMaster.[ServerName] " &
                                           " " &
                                           "And" &
-                                          " ( OSType in (Select Name from tblReportConfig Where Name <> null) or OSType like 'Error%') " &
+                                          " ( OSType in (Select Name from tblReportConfig Where Name is not null) or OSType like 'Error%') " &
                                           "And" &
                                           " tblAppServers.DomainName in " &
                                           " " &
-                                          "(Select detail1 from tblReportConfig Where detail1 <> null)"
+                                          "(Select detail1 from tblReportConfig Where detail1 is not null)"
 
             Case "Report6"
 
@@ -110,8 +110,8 @@ Partial Public Class Reports
                                           " " &
                                           "And" &
                                           " tblService.[ServerName] = tblDomainMaster.[ServerName]" &
-                                          " And ( OSType in (Select Name from tblReportConfig Where Name <> null) or OSType like 'Error%') " &
-                                          "And tblService.DomainName in (Select detail1 from tblReportConfig Where detail1 <> null)"
+                                          " And ( OSType in (Select Name from tblReportConfig Where Name is not null) or OSType like 'Error%') " &
+                                          "And tblService.DomainName in (Select detail1 from tblReportConfig Where detail1 is not null)"
 
             Case "Report7"
 
@@ -124,11 +124,11 @@ Partial Public Class Reports
                                           "And" &
                                           " tblAudit.[ServerName] = tblDomainMaster.[ServerName] " &
                                           "And" &
-                                          " tblAudit.DomainName in (Select detail1 from tblReportConfig Where detail1 <> null) " &
+                                          " tblAudit.DomainName in (Select detail1 from tblReportConfig Where detail1 is not null) " &
                                           "And " &
-                                          "(tblAudit.Auditstatus in (Select detail from tblreportconfig where detail <> null) " &
+                                          "(tblAudit.Auditstatus in (Select detail from tblreportconfig where detail is not null) " &
                                           "Or AuditStatus like 'Error%' or ostype like 'Error%') " &
-                                          "And (OSType in (Select name from tblreportconfig where name <> null) or ostype like 'Error%')"
+                                          "And (OSType in (Select name from tblreportconfig where name is not null) or ostype like 'Error%')"
 
             Case "Report8"
 
@@ -178,8 +178,8 @@ Partial Public Class Reports
                 ' domain are matched by server name alone. The ReportID test keeps out rows that
                 ' belong to the other user reports stored in tbluser.
                 sSQLQuery = " " &
-                                          "From tbluser where (type in (Select name from tblReportConfig where name <> null) or " & sCondition & ") " &
-                                          "And ReportID = 'Report8' And (DomainName in (Select detail1 from tblReportConfig where detail1 <> null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 <> null) and DomainName = ' ')"
+                                          "From tbluser where (type in (Select name from tblReportConfig where name is not null) or " & sCondition & ") " &
+                                          "And ReportID = 'Report8' And (DomainName in (Select detail1 from tblReportConfig where detail1 is not null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 is not null) and DomainName = ' ')"
 
 
             Case "Report9"
@@ -187,8 +187,8 @@ Partial Public Class Reports
                 ' A row is kept when its type is selected or it is an error row. The domain,
                 ' server and ReportID tests apply to both.
                 sSQLQuery = " " &
-                                          "From tbluser where (type in (Select name from tblReportConfig where name <> null) or UserName like 'Error:%') " &
-                                          "And ReportID = 'Report9' And (DomainName in (Select detail1 from tblReportConfig where detail1 <> null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 <> null) and DomainName= ' ')"
+                                          "From tbluser where (type in (Select name from tblReportConfig where name is not null) or UserName like 'Error:%') " &
+                                          "And ReportID = 'Report9' And (DomainName in (Select detail1 from tblReportConfig where detail1 is not null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 is not null) and DomainName= ' ')"
 
             Case "Report10"
 
@@ -216,8 +216,8 @@ Partial Public Class Reports
                 ' A group error row is kept only when its Type is one of the "<criterion> Info."
                 ' values built above. Rows of the selected types are kept regardless.
                 sSQLQuery = " " &
-                                          "From tbluser where (type in (Select name from tblReportConfig where name <> null) or (GroupName like 'Error%' and Type in " & strFieldName & ")) " &
-                                          "And ReportID = 'Report10' And (DomainName in (Select detail1 from tblReportConfig where detail1 <> null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 <> null) and DomainName = ' ')"
+                                          "From tbluser where (type in (Select name from tblReportConfig where name is not null) or (GroupName like 'Error%' and Type in " & strFieldName & ")) " &
+                                          "And ReportID = 'Report10' And (DomainName in (Select detail1 from tblReportConfig where detail1 is not null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 is not null) and DomainName = ' ')"
 
             Case "Report11"
 
@@ -228,9 +228,9 @@ Partial Public Class Reports
                 sSQLQuery = " " &
                                           "From tbluser " &
                                           "where " &
-                                          "(DomainName in (Select detail1 from tblReportConfig where detail1 <> null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 <> null) and DomainName = ' ') " &
-                                          "and (type in (Select name from tblReportConfig where name <> null) And " &
-                                          "Status in (Select detail from tblReportConfig where detail <> null) " &
+                                          "(DomainName in (Select detail1 from tblReportConfig where detail1 is not null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 is not null) and DomainName = ' ') " &
+                                          "and (type in (Select name from tblReportConfig where name is not null) And " &
+                                          "Status in (Select detail from tblReportConfig where detail is not null) " &
                                           "or UserName like 'Error%') " &
                                           "And ReportID = 'Report11'"
 
@@ -241,9 +241,9 @@ Partial Public Class Reports
                 sSQLQuery = " " &
                                           "From tbluser " &
                                           "where " &
-                                          "(DomainName in (Select detail1 from tblReportConfig where detail1 <> null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 <> null) and DomainName = ' ') " &
-                                          "And (type in (Select name from tblReportConfig where name <> null) And " &
-                                          "AccountStatus in (Select detail from tblReportConfig where detail <> null) " &
+                                          "(DomainName in (Select detail1 from tblReportConfig where detail1 is not null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 is not null) and DomainName = ' ') " &
+                                          "And (type in (Select name from tblReportConfig where name is not null) And " &
+                                          "AccountStatus in (Select detail from tblReportConfig where detail is not null) " &
                                           "or UserName like 'Error%') " &
                                           "And ReportID = 'Report12'"
 
@@ -255,8 +255,8 @@ Partial Public Class Reports
                 sSQLQuery = " " &
                                           "From tbluser " &
                                           "where " &
-                                          "(UserName like 'Error%' and ReportID = 'Report13' and (DomainName in (Select detail1 from tblReportConfig where detail1 <> null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 <> null) and DomainName = ' ')) or ((DomainName in (Select detail1 from tblReportConfig where detail1 <> null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 <> null) and DomainName = ' ') And type in (Select name from tblReportConfig where name <> null) And " &
-                                          "(PwdStatus in (Select detail from tblReportConfig where detail <> null) " &
+                                          "(UserName like 'Error%' and ReportID = 'Report13' and (DomainName in (Select detail1 from tblReportConfig where detail1 is not null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 is not null) and DomainName = ' ')) or ((DomainName in (Select detail1 from tblReportConfig where detail1 is not null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 is not null) and DomainName = ' ') And type in (Select name from tblReportConfig where name is not null) And " &
+                                          "(PwdStatus in (Select detail from tblReportConfig where detail is not null) " &
                                           "And ReportID = 'Report13'))"
 
 
@@ -271,8 +271,8 @@ Partial Public Class Reports
                 sSQLQuery = " " &
                                           "From tbluser " &
                                           "where " &
-                                          "(UserName = 'No members found' and ReportID = 'Report114' And trim(GroupName) in (Select detail from tblReportConfig where detail <> null) and (DomainName in (Select detail1 from tblReportConfig where detail1 <> null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 <> null) and [DomainName] = ' ')) or (UserName like 'Error%' and ReportID = 'Report114' And trim(GroupName) in (Select detail from tblReportConfig where detail <> null) and ([DomainName] in (Select detail1 from tblReportConfig where detail1 <> null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 <> null) and [DomainName] = ' ')) or (([DomainName] in (Select detail1 from tblReportConfig where detail1 <> null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 <> null) and [DomainName] = ' ') And type in (Select name from tblReportConfig where name <> null) And " &
-                                          "(trim(GroupName) in (Select detail from tblReportConfig where detail <> null) And ReportID = 'Report114'))"
+                                          "(UserName = 'No members found' and ReportID = 'Report114' And trim(GroupName) in (Select detail from tblReportConfig where detail is not null) and (DomainName in (Select detail1 from tblReportConfig where detail1 is not null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 is not null) and [DomainName] = ' ')) or (UserName like 'Error%' and ReportID = 'Report114' And trim(GroupName) in (Select detail from tblReportConfig where detail is not null) and ([DomainName] in (Select detail1 from tblReportConfig where detail1 is not null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 is not null) and [DomainName] = ' ')) or (([DomainName] in (Select detail1 from tblReportConfig where detail1 is not null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 is not null) and [DomainName] = ' ') And type in (Select name from tblReportConfig where name is not null) And " &
+                                          "(trim(GroupName) in (Select detail from tblReportConfig where detail is not null) And ReportID = 'Report114'))"
 
             Case "Report15"
 
@@ -280,9 +280,9 @@ Partial Public Class Reports
                 sSQLQuery = " " &
                                           "From tbluser " &
                                           "where " &
-                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 <> null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 <> null) and [DomainName] = ' ') " &
-                                          "And (type in (Select name from tblReportConfig where name <> null) And " &
-                                          "Privilege in (Select detail from tblReportConfig where detail <> null) " &
+                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 is not null) or [ServerName] in (Select detail1 from tblReportConfig where detail1 is not null) and [DomainName] = ' ') " &
+                                          "And (type in (Select name from tblReportConfig where name is not null) And " &
+                                          "Privilege in (Select detail from tblReportConfig where detail is not null) " &
                                           "or UserName like 'Error%') " &
                                           "And ReportID = 'Report15'"
 
@@ -304,8 +304,8 @@ Partial Public Class Reports
                     sSQLQuery = " " &
                                               "From tblShare " &
                                               "where " &
-                                              "([ShareType] in (Select name from tblReportConfig where name <> null)) or (ShareName like 'Error:%') " &
-                                              "And (DomainName in (Select detail1 from tblReportConfig where detail1 <> null)) or ([Server Name] in (Select detail1 from tblReportConfig where detail1 <> null)) and (DomainName = ' ')"
+                                              "([ShareType] in (Select name from tblReportConfig where name is not null)) or (ShareName like 'Error:%') " &
+                                              "And (DomainName in (Select detail1 from tblReportConfig where detail1 is not null)) or ([Server Name] in (Select detail1 from tblReportConfig where detail1 is not null)) and (DomainName = ' ')"
                 End If
 
             Case "Report17"
@@ -322,8 +322,8 @@ Partial Public Class Reports
                     sSQLQuery = " " &
                                                 "From tblShare,tblShareSecurity " &
                                                 "where " &
-                                                "([ShareType] in (Select name from tblReportConfig where name <> null)) or ([ShareName] like 'Error%') " &
-                                                "And (tblShare.DomainName in (Select detail1 from tblReportConfig where detail1 <> null)) or (tblShare.[Server Name] in (Select detail1 from tblReportConfig where detail1 <> null)) and (tblShare.DomainName = ' ') And (tblShare.DomainName = tblShareSecurity.DomainName) And (tblShare.[Server Name] = tblShareSecurity.[Server Name]) And (tblShare.ShareName = tblShareSecurity.SecShareName)"
+                                                "([ShareType] in (Select name from tblReportConfig where name is not null)) or ([ShareName] like 'Error%') " &
+                                                "And (tblShare.DomainName in (Select detail1 from tblReportConfig where detail1 is not null)) or (tblShare.[Server Name] in (Select detail1 from tblReportConfig where detail1 is not null)) and (tblShare.DomainName = ' ') And (tblShare.DomainName = tblShareSecurity.DomainName) And (tblShare.[Server Name] = tblShareSecurity.[Server Name]) And (tblShare.ShareName = tblShareSecurity.SecShareName)"
                 End If
 
             Case "Report18"
@@ -529,45 +529,45 @@ Partial Public Class Reports
                 sSQLQuery = " " &
                                           "From tblLoggedOnUsers " &
                                           "where " &
-                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 <> null) " &
+                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 is not null) " &
                                           " " &
-                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 <> null) and [DomainName] = ' ')"
+                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 is not null) and [DomainName] = ' ')"
 
             Case "Report302"
 
                 sSQLQuery = " " &
                                           "From tblPrinter " &
                                           "where " &
-                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 <> null) " &
+                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 is not null) " &
                                           " " &
-                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 <> null) and [DomainName] = ' ')"
+                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 is not null) and [DomainName] = ' ')"
 
             Case "Report303"
 
                 sSQLQuery = " " &
                                           "From tblDrive " &
                                           "where " &
-                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 <> null) " &
+                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 is not null) " &
                                           " " &
-                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 <> null) and [DomainName] = ' ')"
+                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 is not null) and [DomainName] = ' ')"
 
             Case "Report304"
 
                 sSQLQuery = " " &
                                           "From tblScheduledTasks " &
                                           "where " &
-                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 <> null) " &
+                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 is not null) " &
                                           " " &
-                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 <> null) and [DomainName] = ' ')"
+                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 is not null) and [DomainName] = ' ')"
 
             Case "Report305"
 
                 sSQLQuery = " " &
                                           "From tblInstalledApps " &
                                           "where " &
-                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 <> null) " &
+                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 is not null) " &
                                           " " &
-                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 <> null) and [DomainName] = ' ')"
+                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 is not null) and [DomainName] = ' ')"
 
             Case "Report318"
 
@@ -576,9 +576,9 @@ Partial Public Class Reports
                 sSQLQuery = " " &
                                           "From tblPrivileges " &
                                           "where " &
-                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 <> null) " &
+                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 is not null) " &
                                           " " &
-                                          "or [ServerName] in (Select detail1 from tblReportConfig where detail1 <> null) and [DomainName] = ' ')"
+                                          "or [ServerName] in (Select detail1 from tblReportConfig where detail1 is not null) and [DomainName] = ' ')"
 
             Case Else
 

@@ -52,7 +52,7 @@ Public Class CriteriaTests
         Dim report As New Reports
         report.GObj_DataHandler = mHandler
 
-        Assert.Contains("From tbluser where (type in (Select name from tblReportConfig where name <> null) or UserName like 'Error:%' or GroupName like 'Error:%') And ReportID = 'Report8'", report.Query)
+        Assert.Contains("From tbluser where (type in (Select name from tblReportConfig where name is not null) or UserName like 'Error:%' or GroupName like 'Error:%') And ReportID = 'Report8'", report.Query)
         Assert.StartsWith("Select distinct iif(DomainName =' ', [ServerName] , DomainName & '\' & [ServerName])as [Domain or Server]", report.Query)
     End Sub
 End Class
