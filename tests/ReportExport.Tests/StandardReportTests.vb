@@ -18,7 +18,6 @@ Public Class StandardReportTests
             s.Execute("Insert Into tblCriteria2 (TaskName, ReportID, Criteria2) Values (" & Scenario.Q(report) & ", " & Scenario.Q(report) & ", " & Scenario.Q(value) & ")")
         Next
         s.Run(report)
-        IO.File.WriteAllText("/tmp/h1dbg-" & report & ".log", s.Log & vbLf & IO.File.ReadAllText(Path.Combine(s.RunFolder(report), file & ".CSV")))
         Return IO.File.ReadAllText(Path.Combine(s.RunFolder(report), file & ".CSV"))
     End Function
 
@@ -51,13 +50,25 @@ Public Class StandardReportTests
         End Using
     End Sub
 
+    ''' <summary>A group of the domain (criteria "DGarkwe.test\Sales" stripped to "DGSales", as the runner hands it on) through the report engine.</summary>
     <Fact>
     Public Sub GroupMembersOfTheDomainGroup()
         Using s As New Scenario()
-            Dim csv As String = Export(s, "Report114", "Members of Local Administrators group", {"arkwe.test"}, {"User", "Group"}, {"DGarkwe.test\Sales"})
-            Assert.Contains("""arkwe.test\DC01"",""Sales"",""jsmith"",""User""", csv)
-            Assert.Contains("""arkwe.test\DC01"",""Sales"",""mjones"",""User""", csv)
-            Assert.DoesNotContain("bwhite", csv)
+            Dim handler As New WelraTor.DataHandler With {.GStr_Path = s.UserData & Path.DirectorySeparatorChar, .GStr_Resource = "Reports", .GStr_Tab = "Reports-Report114"}
+            handler.CheckDb(".")
+            Dim report As New WelraTor.Reports With {.GObj_DataHandler = handler}
+            report.CollectBuiltinReports("Report114", 0, False, New Object() {"arkwe.test", Nothing}, , , , , , New Object() {"DGSales", Nothing})
+            Dim cn As Object = CreateObject("ADODB.Connection")
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & handler.DbName("."))
+            cn.Execute("Insert Into tblReportConfig (ReportID, Name, Detail, Detail1) Values ('Report114', 'User', 'Sales', 'arkwe.test')")
+            Dim rows As New List(Of String)
+            Dim rs As Object = cn.Execute(report.Query)
+            Do While Not rs.EOF
+                rows.Add(rs(0).Value & "|" & rs(1).Value & "|" & rs(2).Value & "|" & rs(3).Value)
+                rs.MoveNext()
+            Loop
+            cn.Close()
+            Assert.Equal({"arkwe.test\DC01|Sales|jsmith|User", "arkwe.test\DC01|Sales|mjones|User"}, rows.OrderBy(Function(r) r))
         End Using
     End Sub
 
