@@ -132,7 +132,7 @@ Public MustInherit Class StandardCollector
     ''' <summary>An OS caption as the report criteria name it ("Microsoft Windows Server 2019 Standard" -> "Windows Server 2019").</summary>
     Protected Shared Function OSType(ByVal caption As Object) As String
         Dim text As String = Trim(Replace(CStr(If(caption, "")), "Microsoft ", ""))
-        For Each name As String In {"Windows Server 2019", "Windows Server 2016", "Windows Server 2012 R2", "Windows Server 2012", "Windows Server 2008 R2", "Windows Server 2008", "Windows 8.1", "Windows 8", "Windows 10", "Windows 11"}
+        For Each name As String In {"Windows Server 2019", "Windows Server 2016", "Windows Server 2012 R2", "Windows Server 2012", "Windows Server 2008 R2", "Windows Server 2008", "Windows 8.1", "Windows 8", "Windows 10"}
             If text.StartsWith(name, StringComparison.OrdinalIgnoreCase) Then Return name
         Next
         Return text

@@ -113,11 +113,10 @@ Public Class UsersGroups
 
     ''' <summary>Report114: the members (users and groups) of a group in each source; "No members found" for an empty group.</summary>
     Public Sub GetGroupMembers(ByVal sources As Object, ByVal groups As Object, ByVal scopes As Object, ByVal isDomain As Boolean)
-        Const Columns As String = "DomainName, [ServerName], GroupName, UserName, Type, ReportID"
         For Each group As String In StandardCollector.Sources(groups)
-            Dim members As New List(Of KeyValuePair(Of String, String))
             ForEachSource(sources, isDomain, "GetGroupMembers", "UserName", Nothing,
                 Sub(domain, dc)
+                    Dim members As New List(Of KeyValuePair(Of String, String))
                     Dim found As SearchResult = Search(domain, "(&(objectCategory=group)(sAMAccountName=" & group & "))", "primaryGroupToken").First()
                     For Each entry In Search(domain, "(memberOf=" & found.Path.Substring(found.Path.IndexOf("/"c, 7) + 1) & ")", "sAMAccountName", "objectCategory")
                         members.Add(New KeyValuePair(Of String, String)(CStr(Value(entry, "sAMAccountName")), If(CStr(Value(entry, "objectCategory")) = "group", "Group", "User")))
@@ -128,6 +127,7 @@ Public Class UsersGroups
                     WriteMembers(domain, dc, group, members)
                 End Sub,
                 Sub(host)
+                    Dim members As New List(Of KeyValuePair(Of String, String))
                     For Each member As ManagementBaseObject In Wmi(host, "Select Name From Win32_Group Where LocalAccount = True And Name = '" & Replace(group, "'", "\'") & "'").First().GetRelated(Nothing, "Win32_GroupUser", Nothing, Nothing, Nothing, "GroupComponent", False, Nothing)
                         members.Add(New KeyValuePair(Of String, String)(member("Domain") & "\" & member("Name"), If(CStr(member("__CLASS")) = "Win32_Group", "Group", "User")))
                     Next
@@ -141,7 +141,6 @@ Public Class UsersGroups
         For Each member In members
             Insert("tblUser", "DomainName, [ServerName], GroupName, UserName, Type, ReportID", domain, server, group, member.Key, member.Value, ReportID)
         Next
-        members.Clear()
     End Sub
 
     ''' <summary>

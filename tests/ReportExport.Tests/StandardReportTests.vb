@@ -42,6 +42,15 @@ Public Class StandardReportTests
     End Sub
 
     <Fact>
+    Public Sub UnreachableServerGivesItsErrorRow()
+        Using s As New Scenario()
+            Dim csv As String = Export(s, "Report9", "List of User accounts", {"LAB\FILESRV01", "LAB\NOHOST"}, {"Built-in User", "Custom User"})
+            Assert.Contains("""FILESRV01"",""Administrator"",""Built-in User""", csv)
+            Assert.Contains("""NOHOST"",""Error: The RPC server is unavailable.", csv)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DisabledUsersAreTheDisabledAccounts()
         Using s As New Scenario()
             Dim csv As String = Export(s, "Report11", "List of disabled user accounts", {"arkwe.test"}, {"Custom User"}, {"Disabled"})
