@@ -36,6 +36,7 @@ Partial Public Class DataHandler
                 Case "Resources", "Shares and Resources" : DbName = GStr_Path & "ARKResource.ark"
                 Case "Applications" : DbName = GStr_Path & "ARKApplication.ark"
                 Case "Reports" : DbName = GStr_Path & "ARKBR.ark"
+                Case "Registrys" : DbName = GStr_Path & "ARKRegistry.ark"
                 Case "TempScheduleInfo" : DbName = GStr_Path & "tmpSchduleInfo.ark"
 
                 Case "Enumerator" : DbName = GStr_Path & "Enumeration.ark"

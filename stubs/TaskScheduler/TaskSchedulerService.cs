@@ -249,6 +249,9 @@ namespace TaskSchedulerStandIn
             }
         }
 
+        // Triggers do not fire by themselves here (see the top), so no run is due: Task Scheduler's "never" value.
+        public DateTime NextRunTime => new DateTime(1899, 12, 30);
+
         public int NumberOfMissedRuns => 0;
 
         public RunningTask Run(object parameters)
