@@ -538,36 +538,36 @@ Partial Public Class Reports
                 sSQLQuery = " " &
                                           "From tblPrinter " &
                                           "where " &
-                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 <> null) " &
+                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 is not null) " &
                                           " " &
-                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 <> null) and [DomainName] = ' ')"
+                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 is not null) and [DomainName] = ' ')"
 
             Case "Report303"
 
                 sSQLQuery = " " &
                                           "From tblDrive " &
                                           "where " &
-                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 <> null) " &
+                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 is not null) " &
                                           " " &
-                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 <> null) and [DomainName] = ' ')"
+                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 is not null) and [DomainName] = ' ')"
 
             Case "Report304"
 
                 sSQLQuery = " " &
                                           "From tblScheduledTasks " &
                                           "where " &
-                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 <> null) " &
+                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 is not null) " &
                                           " " &
-                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 <> null) and [DomainName] = ' ')"
+                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 is not null) and [DomainName] = ' ')"
 
             Case "Report305"
 
                 sSQLQuery = " " &
                                           "From tblInstalledApps " &
                                           "where " &
-                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 <> null) " &
+                                          "([DomainName] in (Select detail1 from tblReportConfig where detail1 is not null) " &
                                           " " &
-                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 <> null) and [DomainName] = ' ')"
+                                          "or [Server Name] in (Select detail1 from tblReportConfig where detail1 is not null) and [DomainName] = ' ')"
 
             Case "Report318"
 
