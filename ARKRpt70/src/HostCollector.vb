@@ -1,3 +1,4 @@
+Imports System.DirectoryServices
 Imports System.IO
 Imports System.Management
 
@@ -62,12 +63,22 @@ Public MustInherit Class HostCollector
         If own Then rs.Close()
     End Sub
 
-    ''' <summary>The computers of a domain, from its directory (the connection manager's credentials).</summary>
+    ''' <summary>
+    ''' The computers of a domain (its DNS name), searched in its directory with the connection
+    ''' manager's account when one is set, else as the caller.
+    ''' </summary>
     Private Function DomainComputers(ByVal domain As String) As IEnumerable(Of String)
-        Dim names() As String = ARKWECommon.ADConnectionManager.FindObjectsFromAD(domain, ARKWECommon.ADConnectionManager.ServerEnumUserName,
-                                                                                ARKWECommon.ADConnectionManager.ServerEnumPassword, "(objectCategory=computer)")
-        If names Is Nothing OrElse names.Length = 0 Then Log(domain, "No computers were read from the directory.")
-        Return If(names, New String() {})
+        Dim user As String = ARKWECommon.ADConnectionManager.ServerEnumUserName
+        Using root As New DirectoryEntry("LDAP://" & domain & "/DC=" & domain.Replace(".", ",DC="), If(user = "", Nothing, user),
+                                         If(user = "", Nothing, ARKWECommon.ADConnectionManager.ServerEnumPassword)),
+              searcher As New DirectorySearcher(root, "(objectCategory=computer)", {"name"})
+            Try
+                Return searcher.FindAll().Cast(Of SearchResult)().Select(Function(r) CStr(r.Properties("name")(0))).ToList()
+            Catch ex As Exception
+                Log(domain, ex.Message)
+                Return New String() {}
+            End Try
+        End Using
     End Function
 
     ''' <summary>The instances a WQL query returns from a host's root\cimv2.</summary>
