@@ -48,7 +48,7 @@ Public MustInherit Class HostCollector
         End Try
     End Sub
 
-    ''' <summary>Appends one row to an open connection's table (or, with cn Nothing, to the open recordset rs).</summary>
+    ''' <summary>Appends one row to a table of the open connection, or to the open recordset rs when one is given.</summary>
     Protected Shared Sub AddRow(ByVal cn As Object, ByVal table As String, ByVal row As Dictionary(Of String, Object), Optional ByVal rs As Object = Nothing)
         Dim own As Boolean = rs Is Nothing
         If own Then
