@@ -198,7 +198,7 @@ Namespace ARKWE
                         End If
                         oBuiltinReportSelectedInfo = New BuiltinReportSelectionInfo
                         oBuiltinReportSelectedInfo.ReportName = ts.Text
-                        ' ReportKey is the item Tag set in XAML, Report1 to Report4 for this list.
+                        ' ReportKey is the item Tag set in XAML, the engine's permission report key.
                         lstBoxtemp = DirectCast(PermissionsListBox.SelectedItem, ListBoxItem)
                         oBuiltinReportSelectedInfo.ReportKey = CStr(lstBoxtemp.Tag)
                         ' The category is the control's name. Renaming PermissionsListBox in XAML
@@ -289,6 +289,7 @@ Namespace ARKWE
                         ' SelectedItem is typed Object, so .Tag is bound late at run time; this
                         ' relies on Option Strict Off.
                         oBuiltinReportSelectedInfo.ReportKey = ResourcesListBox.SelectedItem.Tag
+                        oBuiltinReportSelectedInfo.ReportCategory = "Shares and Resources"
                         ARKWECommon.mGlob.WriteToLog(Err.Number, strModule, "Shares and Resources", " Selected Report: " & oBuiltinReportSelectedInfo.ReportName)
                         oBuiltinReportSelectedInfo.IsDialogCancelled = True
                         frmResourcesReportOptions = New ReportWizardForm
@@ -392,8 +393,7 @@ Namespace ARKWE
                             usersGroups = New BuiltinReportForm
                             usersGroups.BRSelectionInfoObject = oBuiltinReportSelectedInfo
                             ' The expander name always equals this literal, so the branch rests on
-                            ' ReportKey alone. This list carries Report7 to Report16, so Collect
-                            ' runs for every item here.
+                            ' ReportKey alone: Report18 (Group Members) goes to CollectReport.
                             If UsersGroupsExpander.Name = "UsersGroupsExpander" And Not oBuiltinReportSelectedInfo.ReportKey = "Report18" Then
                                 usersGroups.Collect(False)
                             Else
@@ -475,8 +475,7 @@ Namespace ARKWE
                             MainTabControl.SelectedIndex = 0
                             usersGroups = New BuiltinReportForm
                             usersGroups.BRSelectionInfoObject = oBuiltinReportSelectedInfo
-                            ' For Report18 (Domain Controllers), nothing is collected here, and
-                            ' the view's query, database and generated date stay unset.
+                            ' Report18 is a Users and Groups report; no Domains item carries it.
                             If DomainsExpander.Name = "DomainsExpander" And Not oBuiltinReportSelectedInfo.ReportKey = "Report18" Then
                                 usersGroups.Collect(False)
                                 reportview1.Selected_ReportQuery = DomainTreeBuilder.ReportViewerSQLQuery
@@ -962,8 +961,8 @@ Namespace ARKWE
                 Dim grid As Grid = TryCast(lstbt.Content, Grid)
                 Dim ts As AccessText = TryCast(grid.Children(0), AccessText)
                 If lstbt.IsSelected = True Then
+                    _selectedlstBoxItem = lstbt
                     If lstItemCollection.Contains(lstbt) Then
-                        _selectedlstBoxItem = lstbt
                         lstItemCollection.Remove(lstbt)
                     End If
                     ClearSelection()

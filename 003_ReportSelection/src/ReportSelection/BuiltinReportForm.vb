@@ -580,6 +580,7 @@ Partial Friend Class BuiltinReportForm
             GObj_DataHandler.Gstr_TableTimeStamp = "BR"
         End If
         objReports.GObj_DataHandler = GObj_DataHandler
+        GObj_DataHandler.GStr_Resource = "Reports"
         Try
             GObj_DataHandler.GStr_Tab = "Reports-" & objSelectionInfo.ReportKey
         Catch ex As Exception
@@ -704,7 +705,6 @@ Partial Friend Class BuiltinReportForm
             ElseIf (ADConnectionManager.BackEndDatabase = 1) Then
                 strDBName = GObj_DataHandler.SingleSQLDbName("Reports")
             End If
-            GObj_DataHandler.GStr_Resource = "Reports"
             objReports.EnumMode = ADConnectionManager.EnumerationMode
             ReportName = objSelectionInfo.ReportName
 

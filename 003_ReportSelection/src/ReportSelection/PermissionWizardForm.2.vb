@@ -250,6 +250,8 @@ Namespace ReportSelection
                 DomainTreeBuilder.LoadSavedProfiles(SavedProfilesComboBox)
                 DomainTreeBuilder.LoadSavedAccountProfiles(DomainCombo)
 
+                ' The caller's report counts as newly chosen, so step 2 starts from fresh choices.
+                IsBusy = True
                 ''Has eliminated the case of reloading the frames
                 On Error Resume Next
                 ' Advances past step 1 at once, since the caller has already chosen the report.

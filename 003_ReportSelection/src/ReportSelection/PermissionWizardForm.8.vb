@@ -478,6 +478,70 @@ Partial Friend Class PermissionWizardForm
 
     End Sub
 
+    Private Sub OnRemoveAccountClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdRemoveAccntFromList.Click
+        RemoveListItem_rt(lvwSelectedAccounts)
+        UpdateRemoveButtonStates()
+    End Sub
+
+    ''' <summary>
+    ''' Back: one step back, with Next again in place of Finish (as the report wizard steps back).
+    ''' </summary>
+    Private Sub GoToPreviousStep(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdOK.Click
+        CurrentStep = CurrentStep - 1
+        If IsInputFromActionPane Then
+            lblInfo.Text = "Step " & CurrentStep - 1 & " of " & InitialStep - 1
+        Else
+            lblInfo.Text = "Step " & CurrentStep & " of " & InitialStep
+        End If
+        cmdCancel.Text = "&Next"
+        cmdCancel.Enabled = True
+        ToggleFrames()
+    End Sub
+
+    ''' <summary>
+    ''' Edit Folder Options: the options dialog on the selected folder's settings, as Power Export
+    ''' opens it; the dialog writes them back to the list and FolderSelections.
+    ''' </summary>
+    Private Sub OnEditFolderSettingsClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdEditFolderSettings.Click
+        If lvwFolders.SelectedItems.Count > 0 Then
+            Dim oFolder As SharedFolderInfo = FolderSelections.Item(lvwFolders.SelectedItems(0).Text)
+            oFolder.SharedFoldersListCollection = FolderSelections
+            oFolder.SourceSharedFoldersListview = lvwFolders
+            FolderOptionsForm.gSharedFolderInfo = oFolder
+            FolderOptionsForm.ShowDialog()
+            FolderOptionsForm = Nothing
+        Else
+            MessageBox.Show("Select a folder in the list", "ARKWE", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Import: adds the valid UNC paths of a text file (one a line) to the folder list, as Power
+    ''' Export's import does.
+    ''' </summary>
+    Private Sub OnImportFromFileClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdImportFolderUNCPathFromFile.Click
+        Try
+            Using dlgOpen As New OpenFileDialog With {.Filter = "Text Files (*.txt)|*.txt|All Files (*.*)|*.*"}
+                If dlgOpen.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
+                ImportFilePath = dlgOpen.FileName
+            End Using
+            For Each strFolderPath As String In IO.File.ReadAllLines(ImportFilePath)
+                strFolderPath = Trim(strFolderPath)
+                If strFolderPath.EndsWith("\") Then strFolderPath = strFolderPath.Substring(0, strFolderPath.Length - 1)
+                If IsValidUNCPath(strFolderPath) AndAlso Not ListItemPresent(lvwFolders, strFolderPath) Then
+                    Dim strComputerName As String = "", strDomain As String = "", strSid As String = "", memErrorNum As Object = Nothing
+                    GetComputerNameFromUncPath(strFolderPath, strComputerName)
+                    GetComputerDomainName(strComputerName, Nothing, Nothing, True, Me.Handle.ToInt32, strDomain, strSid, memErrorNum)
+                    AddFolderToList(lvwFolders, strFolderPath, FolderSelections, IIf(ISEmpty(strDomain) Or ISEmpty(strSid), "", strDomain))
+                    lvwFolders.Items(LCase(strFolderPath)).Checked = True
+                End If
+            Next
+            UpdateActionButtonStates()
+        Catch ex As Exception
+            mGlob.WriteToLog(Err.Number, ex.Message, "ARKWE-Main-frmBRWizardForPermission", "cmdImportFolderUNCPathFromFile_Click")
+        End Try
+    End Sub
+
     Private Sub OnSavedUserProfileSelected(ByVal sender As Object, ByVal e As System.EventArgs) Handles DomainCombo.SelectedIndexChanged
         ' A new dictionary is created for each selection, so only the chosen profile's accounts
         ' are passed to AddAccountsFromProfile.

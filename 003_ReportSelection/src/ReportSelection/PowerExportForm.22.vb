@@ -188,7 +188,7 @@ Partial Friend Class PowerExportForm
         My.Settings.Save()
     End Sub
 
-    Private Sub EditAccountProfileClick(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles cmdEditAccountProf.Click
+    Private Sub EditAccountProfileClick(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles AddButton.Click
         Dim sLoadLogFileName As String
         Dim sLoadedAccountProfName As String = String.Empty
         sLoadLogFileName = String.Empty
@@ -508,7 +508,7 @@ exitError1:
         Return bValidRunAsUserName
     End Function
 
-    Private Sub cmdBrowse_Click_Click(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles cmdBrowse.Click
+    Private Sub cmdBrowse_Click_Click(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles AddServerButton.Click
         Dim objfrmAccountLoad As ARKWE.frmAccLoadDlg = New ARKWE.frmAccLoadDlg()
         Dim objAccLoadDialogResult As DialogResult = Nothing
 
