@@ -7,14 +7,15 @@ Imports System.Xml.Linq
 ''' makes them), to 021's Reports.
 ''' </summary>
 Public Class ReportListTests
-    ''' <summary>The Tag of the control's list item that shows this text.</summary>
-    Private Shared Function ItemKey(ByVal text As String) As String
+    ''' <summary>The Tag of the item of the control's list that shows this text.</summary>
+    Private Shared Function ItemKey(ByVal list As String, ByVal text As String) As String
         Dim folder As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
         Do Until Directory.Exists(Path.Combine(folder.FullName, "003_ReportSelection"))
             folder = folder.Parent
         Loop
         Dim xaml As XDocument = XDocument.Load(Path.Combine(folder.FullName, "003_ReportSelection", "src", "ARKWE", "ARKWEControl.xaml"))
-        Return (From item In xaml.Descendants() Where item.Name.LocalName = "ListBoxItem" AndAlso item.Descendants().Any(Function(t) CStr(t.Attribute("Text")) = text) Select CStr(item.Attribute("Tag"))).Single()
+        Dim listBox As XElement = xaml.Descendants().Single(Function(e) CStr(e.Attribute(XName.Get("Name", "http://schemas.microsoft.com/winfx/2006/xaml"))) = list)
+        Return (From item In listBox.Elements() Where item.Descendants().Any(Function(t) CStr(t.Attribute("Text")) = text) Select CStr(item.Attribute("Tag"))).Single()
     End Function
 
     ''' <summary>The engine as BuiltinReportForm.CollectReport hands it the report key.</summary>
@@ -36,7 +37,7 @@ Public Class ReportListTests
         Using data As New DataFolder()
             ARKWECommon.mGlob.GB_FullVersion = True
             Try
-                Dim info As New ARKWE.BuiltinReportSelectionInfo With {.ReportName = "File and Folder Permissions", .ReportKey = ItemKey("File and Folder Permissions"), .ReportCategory = "PermissionsListBox", .IspermissionReport = True, .IsDialogCancelled = True}
+                Dim info As New ARKWE.BuiltinReportSelectionInfo With {.ReportName = "File and Folder Permissions", .ReportKey = ItemKey("PermissionsListBox", "File and Folder Permissions"), .ReportCategory = "PermissionsListBox", .IspermissionReport = True, .IsDialogCancelled = True}
                 Using wizard As New PermissionWizardForm With {.BRSelectionInfoObject = info, .IsInputFromActionPane = True}
                     DataFolder.WhenOpen(Of PermissionWizardForm)(Sub(f)
                                                                      For Each folder As String In folders
@@ -59,6 +60,58 @@ Public Class ReportListTests
             Finally
                 ARKWECommon.mGlob.GB_FullVersion = False
             End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A Users and Groups and a Domains item collect, for the domain, the report the engine names
+    ''' as the item does: the engine records that report's status for the domain (the rows come
+    ''' from the ARKRpt70 components).
+    ''' </summary>
+    <Theory>
+    <InlineData("UsersGroupsListBox", "Users", "List of User accounts")>
+    <InlineData("DomainsListBox", "Domain Controllers", "List of Domain Controllers")>
+    Public Sub AListItemCollectsTheReportItNames(ByVal list As String, ByVal item As String, ByVal title As String)
+        Using data As New DataFolder()
+            Dim key As String = ItemKey(list, item)
+            Dim reports As WelraTor.Reports = Engine(key)
+            Assert.Equal(title, reports.GetReportName(key))
+            Assert.True(MainModule.GObj_DataHandler.CheckDb("Reports"))
+
+            reports.CollectBuiltinReports(key, 0, True, New Object() {"arkwe.test", Nothing}, New Object() {"", Nothing}, New Object() {"", Nothing}, Nothing, Nothing, Nothing, Nothing)
+
+            Assert.Equal(key, TestScalar(MainModule.GObj_DataHandler.DbName("Reports"), "Select ReportName from tblStatus Where Src = 'arkwe.test'"))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The permission wizard's Back and Remove as the form joins them: on the folders step of an
+    ''' account report, Back returns to the accounts step with Next; Remove takes the selected
+    ''' account off the list and disables Next.
+    ''' </summary>
+    <Fact>
+    Public Sub TheWizardsBackAndRemoveButtonsWork()
+        Using data As New DataFolder()
+            Dim info As New ARKWE.BuiltinReportSelectionInfo With {.ReportName = "Permissions", .ReportKey = "Report222", .IspermissionReport = True, .IsDialogCancelled = True}
+            Using wizard As New PermissionWizardForm With {.BRSelectionInfoObject = info, .IsInputFromActionPane = True}
+                DataFolder.WhenOpen(Of PermissionWizardForm)(Sub(f)
+                                                                 f.SearchTextBox.Text = "ARKWE\jsmith"
+                                                                 DataFolder.Invoke(f, "AddTypedAccount", f, EventArgs.Empty)
+                                                                 f.cmdCancel.PerformClick()
+                                                                 Assert.True(f.frFolders.Visible)
+                                                                 f.cmdOK.PerformClick()
+                                                                 Assert.True(f.frSelectAccounts.Visible)
+                                                                 Assert.Equal("Step 1 of 2", f.lblInfo.Text)
+                                                                 Assert.Equal("&Next", f.cmdCancel.Text)
+                                                                 f.lvwSelectedAccounts.Items(0).Selected = True
+                                                                 f.cmdRemoveAccntFromList.PerformClick()
+                                                                 Assert.Empty(f.lvwSelectedAccounts.Items)
+                                                                 Assert.False(f.cmdCancel.Enabled)
+                                                                 f.Close()
+                                                             End Sub)
+                wizard.ShowDialog()
+            End Using
+            Assert.True(info.IsDialogCancelled)
         End Using
     End Sub
 
