@@ -507,9 +507,9 @@ Partial Friend Class PermissionWizardForm
             Dim oFolder As SharedFolderInfo = FolderSelections.Item(lvwFolders.SelectedItems(0).Text)
             oFolder.SharedFoldersListCollection = FolderSelections
             oFolder.SourceSharedFoldersListview = lvwFolders
-            FolderOptionsForm.gSharedFolderInfo = oFolder
-            FolderOptionsForm.ShowDialog()
-            FolderOptionsForm = Nothing
+            Using frmOptions As New FolderOptionsForm With {.gSharedFolderInfo = oFolder}
+                frmOptions.ShowDialog(Me)
+            End Using
         Else
             MessageBox.Show("Select a folder in the list", "ARKWE", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
         End If
