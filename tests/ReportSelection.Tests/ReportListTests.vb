@@ -65,13 +65,13 @@ Public Class ReportListTests
 
     ''' <summary>
     ''' A Users and Groups and a Domains item collect, for the domain, the report the engine names
-    ''' as the item does: the engine records that report's status for the domain (the rows come
-    ''' from the ARKRpt70 components).
+    ''' as the item does: the engine records that report's status for the domain, and the ARKRpt70
+    ''' component the report's rows.
     ''' </summary>
     <Theory>
-    <InlineData("UsersGroupsListBox", "Users", "List of User accounts")>
-    <InlineData("DomainsListBox", "Domain Controllers", "List of Domain Controllers")>
-    Public Sub AListItemCollectsTheReportItNames(ByVal list As String, ByVal item As String, ByVal title As String)
+    <InlineData("UsersGroupsListBox", "Users", "List of User accounts", "Select UserName from tblUser Where UserName = 'jsmith'")>
+    <InlineData("DomainsListBox", "Domain Controllers", "List of Domain Controllers", "Select ServerName from tblDomainMaster Where ServerName = 'DC01'")>
+    Public Sub AListItemCollectsTheReportItNames(ByVal list As String, ByVal item As String, ByVal title As String, ByVal row As String)
         Using data As New DataFolder()
             Dim key As String = ItemKey(list, item)
             Dim reports As WelraTor.Reports = Engine(key)
@@ -81,6 +81,7 @@ Public Class ReportListTests
             reports.CollectBuiltinReports(key, 0, True, New Object() {"arkwe.test", Nothing}, New Object() {"", Nothing}, New Object() {"", Nothing}, Nothing, Nothing, Nothing, Nothing)
 
             Assert.Equal(key, TestScalar(MainModule.GObj_DataHandler.DbName("Reports"), "Select ReportName from tblStatus Where Src = 'arkwe.test'"))
+            Assert.NotNull(TestScalar(MainModule.GObj_DataHandler.DbName("Reports"), row))
         End Using
     End Sub
 
