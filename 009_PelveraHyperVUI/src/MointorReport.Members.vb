@@ -12,12 +12,28 @@ Partial Public Class MointorReport
     ''' <summary>
     ''' Shows the points of objChart on the card of strHostVMName's counter, making the card at the
     ''' first sample. intKind is 0 host storage, 1 VM memory, 2 VM processor, 3 VM network, 4 VM storage.
+    ''' Storage and memory cards are kept by their chart states (MointorReport.5.xaml.vb).
     ''' </summary>
     Private Sub DrawChart(ByVal objChart As ChartCollection(Of PerfCounter), ByVal strHostVMName As String, ByVal intKind As Integer, ByVal strCounterName As String, ByVal strChartName As String, Optional ByVal strResolution As String = "")
         Dim objLast As PerfCounter = objChart.queue(objChart.queue.Count - 1)
-        If Not UpdateChartCards(ChartKinds(intKind), strHostVMName, strCounterName, objLast.InstanceName, objChart) Then
-            AddChartCard(ChartKinds(intKind), strHostVMName, strCounterName, objLast.InstanceName, objLast, objChart)
+        Dim strKind As String = ChartKinds(intKind)
+        Dim blnHasCard As Boolean = mGloblive.vmHome.VMList.Any(Function(objCard) objCard.HostVMName = strHostVMName AndAlso objCard.Counter = strKind AndAlso objCard.CounterName = strCounterName AndAlso objCard.InstanceName = objLast.InstanceName)
+        If strKind = "Storage" Then
+            Dim objState As New StorageCounterState With {.CounterName = strCounterName, .CounterValue = objLast.ByteCount, .InstanceName = objLast.InstanceName, .TimeStamp = CDate(objLast.Timestamp), .HostVMName = strHostVMName, .Owner = Me}
+            Dim objChartState As New StorageCounterState.StorageChartState With {.Chart = objChart, .CounterState = objState}
+            If blnHasCard Then objChartState.UpdateStorageChartData() Else objChartState.AddStorageChartReport()
+        ElseIf strKind = "Memory" Then
+            MemoryChart(strHostVMName, strCounterName, objLast, objChart, blnHasCard)
+        ElseIf Not UpdateChartCards(strKind, strHostVMName, strCounterName, objLast.InstanceName, objChart) Then
+            AddChartCard(strKind, strHostVMName, strCounterName, objLast.InstanceName, objLast, objChart)
         End If
+    End Sub
+
+    ''' <summary>The memory card of a host or VM counter: given the new points, or made at the first sample.</summary>
+    Private Sub MemoryChart(ByVal strHostVMName As String, ByVal strCounterName As String, ByVal objLast As PerfCounter, ByVal objChart As ChartCollection(Of PerfCounter), ByVal blnHasCard As Boolean)
+        Dim objState As New MemoryCounterState With {.CounterName = strCounterName, .CounterValue = objLast.ByteCount, .InstanceName = objLast.InstanceName, .TimeStamp = CDate(objLast.Timestamp), .HostVMName = strHostVMName, .Owner = Me}
+        Dim objChartState As New MemoryCounterState.MemoryChartState With {.Sample = objLast, .Chart = objChart, .CounterState = objState}
+        If blnHasCard Then objChartState.UpdateMemoryChartData() Else objChartState.AddMemoryChartReport()
     End Sub
 
     Private Sub SaveHostMem(ByVal strCounter As String, ByVal dblValue As Double, ByVal dtTime As Date, ByVal strInstance As String)
@@ -33,7 +49,7 @@ Partial Public Class MointorReport
     End Sub
 
     Private Sub UpdateHostMemory(ByVal strCounter As String, ByVal dblValue As Double, ByVal dtTime As Date, ByVal strInstance As String, ByVal objChart As ChartCollection(Of PerfCounter))
-        UpdateChartCards("Memory", SelectedHost, strCounter, strInstance, objChart)
+        MemoryChart(SelectedHost, strCounter, New PerfCounter With {.ByteCount = dblValue, .Timestamp = dtTime.ToLongTimeString, .Counter = strCounter, .HostName = SelectedHost, .InstanceName = strInstance}, objChart, True)
     End Sub
 
     Private Sub UpdateHostProcessor(ByVal strCounter As String, ByVal dblValue As Double, ByVal dtTime As Date, ByVal strInstance As String, ByVal objChart As ChartCollection(Of PerfCounter))
@@ -47,11 +63,12 @@ Partial Public Class MointorReport
     ''' <summary>The first sample of a host counter: its card, holding the samples kept so far.</summary>
     Private Sub SaveHostCard(ByVal strKind As String, ByVal objStats As ChartCollection(Of PerfCounter), ByVal strCounter As String, ByVal dblValue As Double, ByVal dtTime As Date, ByVal strInstance As String)
         Dim objChart As New ChartCollection(Of PerfCounter)(_IntervalCollection)
-        For Each objSample As PerfCounter In objStats.queue
-            If objSample.Counter = strCounter AndAlso objSample.HostName = SelectedHost AndAlso objSample.InstanceName = strInstance Then objChart.Add(objSample)
+        Dim objFilter As New CounterFilter With {.Counter = strCounter, .HostName = SelectedHost, .InstanceName = strInstance}
+        For Each objSample As PerfCounter In objStats.queue.Where(AddressOf objFilter.IsMatch1)
+            objChart.Add(objSample)
         Next
         Dim objLast As New PerfCounter With {.ByteCount = dblValue, .Timestamp = dtTime.ToLongTimeString, .Counter = strCounter, .HostName = SelectedHost, .InstanceName = strInstance}
-        AddChartCard(strKind, SelectedHost, strCounter, strInstance, objLast, objChart)
+        If strKind = "Memory" Then MemoryChart(SelectedHost, strCounter, objLast, objChart, False) Else AddChartCard(strKind, SelectedHost, strCounter, strInstance, objLast, objChart)
     End Sub
 
     ''' <summary>Points the cards of this counter at the new points; False when there is no card yet.</summary>
@@ -68,7 +85,7 @@ Partial Public Class MointorReport
 
     ''' <summary>
     ''' A new card, shown as a column chart (the other chart types stay to switch to), 250 by 200.
-    ''' Its label is "Name(Instance)"; memory cards keep the brackets also with no instance.
+    ''' Its label is "Name(Instance)", or the name alone with no instance.
     ''' </summary>
     Private Sub AddChartCard(ByVal strKind As String, ByVal strHostVMName As String, ByVal strCounterName As String, ByVal strInstance As String, ByVal objLast As PerfCounter, ByVal objChart As ChartCollection(Of PerfCounter))
         Dim objCard As New CounterReport With {.HostVMName = strHostVMName, .Counter = strKind, .CounterName = strCounterName, .InstanceName = strInstance, .CounterData = objChart.queue,
@@ -76,7 +93,7 @@ Partial Public Class MointorReport
                                                .BarVisibility = "Collapsed", .ColumnVisibility = "Visible", .LineVisibility = "Collapsed", .DataVisibility = "Collapsed",
                                                .ColumnChecked = True, .BarChecked = False, .LineChecked = False, .DataChecked = False,
                                                .ColumnEnabled = False, .BarEnabled = True, .LineEnabled = True, .DataEnabled = True, .Width = 250, .Height = 200}
-        objCard.CounterInstance = If(strKind = "Memory" OrElse Not Hyper_V_Suite_Common.mGlob.ISEmpty(strInstance), strCounterName & "(" & strInstance & ")", strCounterName)
+        objCard.CounterInstance = If(Not Hyper_V_Suite_Common.mGlob.ISEmpty(strInstance), strCounterName & "(" & strInstance & ")", strCounterName)
         Dim objTab As TabItem = TryCast(tabLivePerformance.SelectedItem, TabItem)
         If objTab IsNot Nothing AndAlso objTab.Tag IsNot Nothing AndAlso String.Equals(objTab.Tag.ToString(), strHostVMName) Then mGloblive.vmHome.TempVMList.Add(objCard)
         mGloblive.vmHome.VMList.Add(objCard)
