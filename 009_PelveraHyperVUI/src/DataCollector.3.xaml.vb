@@ -120,7 +120,7 @@ Partial Public Class DataCollector
                     Exit Sub
                 End If
 
-                ' The schedule is loaded only while dyo has no selection, so coming back to page 2
+                ' The schedule is loaded only while cboScheduleTask has no selection, so coming back to page 2
                 ' keeps what the user already changed.
                 If VpgDataCollectorSettings.cboScheduleTask.SelectedIndex = -1 Then
                     VlobjSchedule = New ScheduleInfo
@@ -194,7 +194,7 @@ Partial Public Class DataCollector
     End Sub
 
     ''' <summary>
-    ''' When dzk is checked no credentials are needed and the result is True. Otherwise the user
+    ''' When chkConnectas is checked no credentials are needed and the result is True. Otherwise the user
     ''' name must be non-empty and pass IsValidAccountName, and the password must be non-empty. An
     ''' exception leaves the last value of success.
     ''' </summary>
@@ -261,7 +261,7 @@ Partial Public Class DataCollector
             objScheduleInfo.m_blnIsReCreated = Not (m_blnIsTaskExists)
             VpgDataCollectorSettings.txtTaskName.Text = objScheduleInfo.m_strTaskName
             If m_blnIsTaskExists = True Then
-                ' Schedule types below 3 map straight to the dyo index, higher ones shift down by
+                ' Schedule types below 3 map straight to the cboScheduleTask index, higher ones shift down by
                 ' one: type 2 gives index 2, type 4 gives index 3.
                 VpgDataCollectorSettings.cboScheduleTask.SelectedIndex = IIf(objScheduleInfo.m_lScheduleType < 3, objScheduleInfo.m_lScheduleType, objScheduleInfo.m_lScheduleType - 1)
 
