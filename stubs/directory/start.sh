@@ -4,7 +4,7 @@
 # subset in ad.schema and a fresh copy of domain.ldif and configuration.ldif, plus a computer
 # account for this machine. Stops an instance it started before (and the package's own slapd
 # service, which holds the port), waits until the server answers, and maps the domain's and
-# its servers' names to 127.0.0.1 in /etc/hosts where they are missing. Needs root.
+# its servers' names (and the WMI stand-in's hosts) to 127.0.0.1 in /etc/hosts where they are missing. Needs root.
 set -e
 DIR="$(cd "$(dirname "$0")" && pwd)"
 DATA="${ARKWE_DIRECTORY_DATA:-/tmp/arkwe-directory}"
@@ -74,10 +74,11 @@ for i in $(seq 100); do
 done
 ldapsearch -x -LLL -H "$URL" -b "" -s base defaultNamingContext >/dev/null
 
-# The domain, its domain controller and the Hyper-V hosts resolve to this machine. The
-# workstations WS01 and WS02 stay unresolved, as computers that are switched off.
+# The domain, its domain controller and the Hyper-V hosts resolve to this machine, and so do
+# the WMI stand-in's hosts (stubs/wmi/hosts.xml) HVHOST02 and FILESRV01. The workstations WS01
+# and WS02 stay unresolved, as computers that are switched off.
 missing=""
-for name in arkwe.test dc01.arkwe.test DC01 hv01.arkwe.test HV01 hv02.arkwe.test HV02; do
+for name in arkwe.test dc01.arkwe.test DC01 hv01.arkwe.test HV01 hv02.arkwe.test HV02 HVHOST02 FILESRV01; do
     awk -v n="$name" 'BEGIN{f=1} !/^[[:space:]]*#/ {for (i=2; i<=NF && $i !~ /^#/; i++) if (tolower($i)==tolower(n)) f=0} END{exit f}' /etc/hosts \
         || missing="$missing $name"
 done
