@@ -7,6 +7,7 @@ Imports Hyper_V_Suite_Common
 
 Partial Public Class MainForm
     Inherits UserControl
+    Implements IActions
     ' Module Level
     Dim bln_CloseFlag As Boolean
     Public ModuleStatus As New List(Of Boolean)
@@ -244,10 +245,51 @@ Partial Public Class MainForm
                 If blnCreateReports = True Then
                     OpenNewTab("Schedule")
                 End If
+            ElseIf source.Tag = "vmCollector" Then
+                Dim blnCreateReports As Boolean = True
+                For Each item As TabItem In Me.MainTabControl.Items
+                    If item.Name = "Collector" Then
+                        blnCreateReports = False
+                        Me.MainTabControl.SelectedItem = item
+                        Exit For
+                    End If
+                Next
+                If blnCreateReports = True Then
+                    OpenNewTab("Collector")
+                End If
+            ElseIf source.Tag = "vmPerformanceReports" Then
+                Dim blnCreateReports As Boolean = True
+                For Each item As TabItem In Me.MainTabControl.Items
+                    If item.Name = "PerformanceReports" Then
+                        blnCreateReports = False
+                        Me.MainTabControl.SelectedItem = item
+                        Exit For
+                    End If
+                Next
+                If blnCreateReports = True Then
+                    OpenNewTab("PerformanceReports")
+                End If
+            ElseIf source.Tag = "vmLivePerformanceData" Then
+                Dim blnCreateReports As Boolean = True
+                For Each item As TabItem In Me.MainTabControl.Items
+                    If item.Name = "LivePerformanceData" Then
+                        blnCreateReports = False
+                        Me.MainTabControl.SelectedItem = item
+                        Exit For
+                    End If
+                Next
+                If blnCreateReports = True Then
+                    OpenNewTab("LivePerformanceData")
+                End If
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "MainForm", "ToggleReport_Click")
         End Try
+    End Sub
+
+    ''' <summary>A tab's own Close button (Collector, Scheduled Tasks) closes it here.</summary>
+    Public Sub CloseTab(ByVal tabItem As TabItem) Implements IActions.CloseTab
+        Me.MainTabControl.Items.Remove(tabItem)
     End Sub
 
     Private Sub AutoRefreshSchedulerTask()
@@ -310,7 +352,7 @@ Partial Public Class MainForm
                     Case "VMSettings"
                         contentTab = New VMSettingsReport(toolName)
                     Case "Schedule"
-                        contentTab = New Schedule
+                        contentTab = New Schedule(Me)
                     Case "ScheduleReport"
                         contentTab = New Scheduler
                     Case "Collector"

@@ -371,9 +371,9 @@ Partial Public Class VMSettingsReport
     End Sub
 
 
-    Private Sub tvwEnterprise_SelectedItemChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object)) Handles tvwConfiguredHost1.SelectedItemChanged
-        ' The handler is attached to tvwConfiguredHost1 but acts only when the source element
-        ' is named tvwConfiguredHost. Selection changes from any other tree are ignored.
+    Private Sub tvwEnterprise_SelectedItemChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object)) Handles tvwEnterprise.SelectedItemChanged, tvwConfiguredHost.SelectedItemChanged
+        ' Acts only when the source element is tvwConfiguredHost, the tree of configured hosts
+        ' and their VMs; a selection in the domain browser (tvwEnterprise) shows no report.
         If String.Equals(e.OriginalSource.Name.ToString, "tvwConfiguredHost", StringComparison.InvariantCultureIgnoreCase) Then
 
             Dim tvwConfiguredHost As New TreeView
@@ -484,6 +484,17 @@ Partial Public Class VMSettingsReport
     End Sub
 
     Private Sub btnAddHost_Click(sender As Object, e As RoutedEventArgs)
+    End Sub
+
+    ''' <summary>
+    ''' The Add Domain popup's connect-as box: checked, the domain is reached as the current user,
+    ''' so the user name, password and remember fields are disabled; unchecked, they are enabled.
+    ''' </summary>
+    Private Sub chkDomainConnectas_Checked(sender As Object, e As RoutedEventArgs) Handles chkDomainConnectas.Checked, chkDomainConnectas.Unchecked
+        Dim blnEnable As Boolean = (chkDomainConnectas.IsChecked = False)
+        cbodomainUserName.IsEnabled = blnEnable
+        txtdomainPassword.IsEnabled = blnEnable
+        chkdomainStoreApplet.IsEnabled = blnEnable
     End Sub
 
 

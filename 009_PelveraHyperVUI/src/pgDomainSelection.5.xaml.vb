@@ -429,7 +429,7 @@ Partial Public Class pgDomainSelection
     '''' <param name="sender"></param>
     '''' <param name="e"></param>
     '''' <remarks></remarks>
-    Private Sub chkMaincred_Checked(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
+    Private Sub chkMaincred_Checked(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles chkMaincred.Checked
         ' Assigning True inside the Checked handler does not raise Checked again, because the
         ' value is unchanged.
         chkMaincred.IsChecked = True

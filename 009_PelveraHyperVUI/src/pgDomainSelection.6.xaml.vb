@@ -287,7 +287,7 @@ Partial Public Class pgDomainSelection
         End Try
     End Sub
 
-    Private Sub popProfileInfo_Closed(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub popProfileInfo_Closed(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles popProfileInfo.Closed
         Try
             ExistingUserName = True
             tabSelection.IsEnabled = True
@@ -500,7 +500,7 @@ Partial Public Class pgDomainSelection
         Return blnReturn
     End Function
 
-    Private Sub popProfileInfo_Opened(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub popProfileInfo_Opened(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles popProfileInfo.Opened
         Me.subOverlayedGrid.Visibility = System.Windows.Visibility.Collapsed
     End Sub
 

@@ -45,6 +45,7 @@ Partial Public Class pgDomainSelection
     Private blnGotGrouped As Boolean
     Private blnDomainLoaded As Boolean
 
+    ' The elements the page's code reads (tvwConfiguredHost, the add-host and connect fields) stand in pgDomainSelection.xaml.
     Friend WithEvents btnShowHost As Button
     Friend WithEvents txtLeadingG As TextBlock
     Friend WithEvents txtListReports As TextBlock
@@ -53,22 +54,17 @@ Partial Public Class pgDomainSelection
     Friend WithEvents txtEditLeadingG As TextBlock
     Friend WithEvents txtEdit As TextBlock
     Friend WithEvents txtEditTrailingG As TextBlock
-    Friend WithEvents tvwConfiguredHost As TreeView
     Friend WithEvents ParentNode As TreeViewItem
     Friend WithEvents grdConfigureHost As Grid
     Friend WithEvents TabConfiguredHost As TabControl
     Friend WithEvents tabAddHost As TabItem
     Friend WithEvents grdAddHost As Grid
     Friend WithEvents lblHost As Label
-    Friend WithEvents txtHostName As TextBox
     Friend WithEvents chkConnectas As CheckBox
     Friend WithEvents lblUserName As Label
-    Friend WithEvents cboUserName As ComboBox
     Friend WithEvents lblPwd As Label
-    Friend WithEvents txtPassword As PasswordBox
     Friend WithEvents chkStoreApplet As CheckBox
     Friend WithEvents btnClose As Button
-    Friend WithEvents btnSav As Button
     Friend WithEvents tabSelectHosts As TabItem
     Friend WithEvents grdSelectHost As Grid
     Friend WithEvents optNetBrowser As RadioButton
@@ -86,9 +82,7 @@ Partial Public Class pgDomainSelection
     Friend WithEvents txtAddDomainName As TextBox
     Friend WithEvents chkDomainConnectas As CheckBox
     Friend WithEvents lbldomainUserName As Label
-    Friend WithEvents cbodomainUserName As ComboBox
     Friend WithEvents lbldomainPwd As Label
-    Friend WithEvents txtdomainPassword As PasswordBox
     Friend WithEvents chkdomainStoreApplet As CheckBox
     Friend WithEvents lblDomainError As Label
     Friend WithEvents panelLoadin As StackPanel
@@ -96,23 +90,17 @@ Partial Public Class pgDomainSelection
     Friend WithEvents progress As ProgressBar
     Friend WithEvents btnDomainOk As Button
     Friend WithEvents btnAddDomainC As Button
-    Friend WithEvents LoadingPanel As StackPanel
     Friend WithEvents tvwEnterprise As TreeView
     Friend WithEvents ParentHost As TreeViewItem
     Friend WithEvents btnDomainRefresh As Button
     Friend WithEvents Image1 As Image
     Friend WithEvents ConnectPopup As Popup
-    Friend WithEvents txtDomainName As TextBlock
     Friend WithEvents txtUserName As TextBox
     Friend WithEvents txtConnectAsPassword As PasswordBox
-    Friend WithEvents lblError As Label
     Friend WithEvents btnConnectDomain As Button
     Friend WithEvents btnDomainCancel As Button
-    Friend WithEvents panelConnectLoading As StackPanel
-    Friend WithEvents progressDomaintext As TextBlock
     Friend WithEvents ProgressConnectDomain As ProgressBar
     Friend WithEvents btndomainClose As Button
-    Friend WithEvents btnAddHost As Button
 
     Public Property Username() As String
         Get

@@ -687,6 +687,7 @@ Public Class Schedule
     End Sub
 
     Private Sub btnClose_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btnClose.Click
+        _action.CloseTab(Me.Parent)
     End Sub
 
     Private Sub cmdEditServ_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
