@@ -15,9 +15,9 @@ using System.Security.Principal;
 
 namespace System.DirectoryServices.AccountManagement
 {
-    public enum ContextType { Machine = 0, Domain = 1, ApplicationDirectory = 2 }
+    public enum ContextType { Machine = 0, Domain = 1 }
 
-    public enum IdentityType { SamAccountName = 0, Name = 1, UserPrincipalName = 2, DistinguishedName = 3, Sid = 4, Guid = 5 }
+    public enum IdentityType { SamAccountName = 0, Sid = 4, Guid = 5 }
 
     public enum GroupScope { Local = 0, Global = 1, Universal = 2 }
 
@@ -54,7 +54,6 @@ namespace System.DirectoryServices.AccountManagement
         // the directory, a machine context connects to the host.
         public PrincipalContext(ContextType contextType, string name, string userName, string password)
         {
-            if (contextType == ContextType.ApplicationDirectory) throw new NotSupportedException("Application directory contexts are not supported.");
             ContextType = contextType;
             Name = name;
             UserName = userName;
@@ -213,7 +212,6 @@ namespace System.DirectoryServices.AccountManagement
         public string Name { get { return Text(IsMachine ? "Name" : "name") ?? Text("cn"); } }
         public string DisplayName { get { return IsMachine ? Text("FullName") : Text("displayName"); } }
         public string Description { get { return IsMachine ? Text("Description") : Text("description"); } }
-        public string UserPrincipalName { get { return IsMachine ? null : Text("userPrincipalName"); } }
 
         public string DistinguishedName
         {
@@ -281,11 +279,8 @@ namespace System.DirectoryServices.AccountManagement
             {
                 case IdentityType.Sid: return p.Sid != null && string.Equals(p.Sid.Value, value, StringComparison.OrdinalIgnoreCase);
                 case IdentityType.Guid: return p.Guid.HasValue && p.Guid.Value == new Guid(value);
-                case IdentityType.Name: return string.Equals(p.Name, value, StringComparison.OrdinalIgnoreCase);
-                case IdentityType.UserPrincipalName: return string.Equals(p.UserPrincipalName, value, StringComparison.OrdinalIgnoreCase);
-                case IdentityType.DistinguishedName: return string.Equals(p.DistinguishedName, value, StringComparison.OrdinalIgnoreCase);
                 default:
-                    // DOMAIN\name names the account as well as the bare name.
+                    // By SamAccountName (DOMAIN\name names the account as well as the bare name).
                     string bare = value.Contains('\\') ? value.Substring(value.IndexOf('\\') + 1) : value;
                     return string.Equals(p.SamAccountName, bare, StringComparison.OrdinalIgnoreCase);
             }
@@ -298,7 +293,7 @@ namespace System.DirectoryServices.AccountManagement
 
     public abstract class AuthenticablePrincipal : Principal
     {
-        const int Disabled = 0x2, CannotChangePassword = 0x40, DontExpirePassword = 0x10000;
+        const int Disabled = 0x2, CannotChangePassword = 0x40;
 
         protected AuthenticablePrincipal(PrincipalContext context) { Context = context; }
 
@@ -315,11 +310,6 @@ namespace System.DirectoryServices.AccountManagement
         public bool UserCannotChangePassword
         {
             get { return IsMachine ? First("PasswordChangeable") is bool && !Flag("PasswordChangeable") : (Control & CannotChangePassword) != 0; }
-        }
-
-        public bool PasswordNeverExpires
-        {
-            get { return IsMachine ? First("PasswordExpires") is bool && !Flag("PasswordExpires") : (Control & DontExpirePassword) != 0; }
         }
 
         // The computers the account may log on from (userWorkstations, comma separated); empty: any.
@@ -340,11 +330,6 @@ namespace System.DirectoryServices.AccountManagement
         public UserPrincipal(PrincipalContext context) : base(context) { }
 
         public string EmailAddress { get { return IsMachine ? null : Text("mail"); } }
-
-        public static new UserPrincipal FindByIdentity(PrincipalContext context, IdentityType identityType, string identityValue)
-        {
-            return (UserPrincipal)Find(context, identityType, identityValue, true, false);
-        }
     }
 
     public class GroupPrincipal : Principal
@@ -444,8 +429,6 @@ namespace System.DirectoryServices.AccountManagement
 
     public class PrincipalSearcher : IDisposable
     {
-        public PrincipalSearcher() { }
-
         public PrincipalSearcher(Principal queryFilter) { QueryFilter = queryFilter; }
 
         public Principal QueryFilter { get; set; }
