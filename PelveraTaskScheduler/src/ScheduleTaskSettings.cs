@@ -7,6 +7,8 @@ using System.Xml;
 using System.Xml.Serialization;
 using Pelvera.Windows.Application.Schedule;
 
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("ARKWEScheduleMgr")]
+
 namespace PelveraTaskScheduler
 {
     /// <summary>

@@ -1,0 +1,34 @@
+''' <summary>
+''' The suite's job scheduler component (ARKWEScheduleMgr.JobScheduler) as the reporter's code
+''' reaches it: a task saved through it (SaveTask1) is found by the task-name checks.
+''' </summary>
+Public Class JobSchedulerTests
+    Private Shared Sub SaveDailyTask(ByVal name As String)
+        Dim info As New ScheduleSettings With {.m_strTaskName = name, .m_strTaskParameters = name, .m_strRunAs = "", .m_strPassword = "",
+            .m_lScheduleType = 0, .m_varvnInterval = "1", .m_strStartDate = "01/02/2025", .m_strStartTime = "22:30"}
+        Assert.True(DomainTreeBuilder.SaveTask1("Create", info))
+    End Sub
+
+    ''' <summary>The Power Export wizard's name for a temporary task passes over a name that is taken.</summary>
+    <Fact>
+    Public Sub TheTemporaryTaskNameSkipsAnExistingTask()
+        Using data As New DataFolder()
+            SaveDailyTask("__@ARKVolatileTask0@__")
+            Using form As New PowerExportForm()
+                Dim args() As Object = {""}
+                Assert.True(CBool(form.GetType().GetMethod("TryGetUniqueTempTaskName", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(form, args)))
+                Assert.Equal("__@ARKVolatileTask1@__", args(0))
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>CheckTaskName refuses the name of a registered task, whatever its case, and accepts a new one.</summary>
+    <Fact>
+    Public Sub CheckTaskNameComparesWithTheRegisteredTasks()
+        Using data As New DataFolder()
+            SaveDailyTask("Nightly Domains")
+            Assert.False(DomainTreeBuilder.CheckTaskName("nightly domains"))
+            Assert.True(DomainTreeBuilder.CheckTaskName("Weekly Users"))
+        End Using
+    End Sub
+End Class
