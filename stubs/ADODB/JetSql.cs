@@ -3,6 +3,7 @@
 // & concatenation, LCase/UCase/Len/Mid/Nz/Now()/Date(), Jet column types in CREATE TABLE and
 // ALTER TABLE ADD, ALTER TABLE ... ALTER COLUMN (the table is rebuilt with the new type).
 // Brackets, LIKE with % and _, IN/EXISTS subqueries and the rest are the same in both dialects.
+// Text compares without regard to case, as in Jet: text columns and string literals are COLLATE NOCASE.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -135,6 +136,8 @@ namespace ADODB
             {
                 Tok t = toks[k];
                 if (t.K == 'p' && t.T == "&") { o.Add(new Tok("||", 'p')); continue; }
+                // Jet compares text without regard to case, also where a side is no column (LCase(x) = 'Y').
+                if (t.K == 's') { o.Add(t); o.Add(new Tok(" COLLATE NOCASE", 'w')); continue; }
                 if (t.K != 'i') { o.Add(t); continue; }
                 int nx = k + 1;
                 while (nx < toks.Count && toks[nx].K == 'w') nx++;
