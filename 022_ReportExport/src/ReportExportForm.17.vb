@@ -443,7 +443,7 @@ L1:
                                                           exportpath, _
                                                           connstr, _
                                                           SQLServerName, _
-                                                          CurrentAuthMode, _
+                                                          IIf(CurrentAuthMode = ServerAuthenticationMode.SQLAuthentication, Pelvera.ReportServices.AuthenticationMode.SQLAuthentication, Pelvera.ReportServices.AuthenticationMode.WindowsAuthentication), _
                                                           SQLServerUserName, _
                                                           SQLServerUserPassword, _
                                                           False, _

@@ -23,4 +23,24 @@ Public Class ChosenHostsAndSignInTests
             Assert.Contains("Could not resolve host 'NOSUCHHOST'", s.Log)
         End Using
     End Sub
+
+    ''' <summary>A SQL Server task signing in with SQL Server authentication hands that mode to the exporter (which numbers it 2).</summary>
+    <Fact>
+    Public Sub SqlServerSignInReachesTheExporter()
+        Using s As New Scenario()
+            Dim form As New ReportExportForm()
+            Scenario.Set(form, "_taskName", "SQL users")
+            ScheduleModule.BackEndDatabase = 1
+            ScheduleModule.SQLServerName = "127.0.0.1,1"
+            ScheduleModule.SQLServerUserName = "sa"
+            ScheduleModule.SQLServerUserPassword = "Stand-in#1"
+            ScheduleModule.CurrentAuthMode = ARKWECommon.mGlob.AuthenticationMode.SQLAuthentication
+            Try
+                Scenario.Invoke(form, "ExportReportInSchedule", "List of User accounts", "Select UserName From tblUsers", "ARKWE", s.ExportRoot, "CSV", "ARKWE", "")
+            Finally
+                ScheduleModule.BackEndDatabase = 0
+            End Try
+            Assert.Equal(Pelvera.ReportServices.AuthenticationMode.SQLAuthentication, Pelvera.ReportServices.mGlob.CurrentAuthMode)
+        End Using
+    End Sub
 End Class
