@@ -28,11 +28,11 @@ Partial Public Class ADConnectionManager
             End If
             If dsConnections.Tables.Count > 0 Then
                 ConnectionTable = dsConnections.Tables("Profile Details")
-                ' DomainName becomes the key only when that column exists in the loaded file.
-                If ConnectionTable.Columns.Contains("DomainName") Then
-                    ConnectionTable.PrimaryKey = New DataColumn() {ConnectionTable.Columns("DomainName")}
+                ' Domain Name becomes the key only when that column exists in the loaded file.
+                If ConnectionTable.Columns.Contains("Domain Name") Then
+                    ConnectionTable.PrimaryKey = New DataColumn() {ConnectionTable.Columns("Domain Name")}
                 End If
-                arrRows = ConnectionTable.Select("DomainName<>''")
+                arrRows = ConnectionTable.Select("[Domain Name]<>''")
                 For Each drRow In arrRows
                 Next
             End If

@@ -135,6 +135,8 @@ Partial Friend Class ReportExportForm
                 SQLServerUserPassword = ARKWECommon.ProfileManagment.GetPasswordForProfile(SQLServerUserName)
             End If
         End If
+        ' The saved domain connections give the collectors the accounts to bind with.
+        ADConnectionManager.ReadExistingDomainConnections(Path.Combine(CurrentPath("Settings"), "ConnectionDetails.xml"))
 
         If intEnumMode = 0 Then
             _enumMode = 0

@@ -43,4 +43,29 @@ Public Class ChosenHostsAndSignInTests
             Assert.Equal(Pelvera.ReportServices.AuthenticationMode.SQLAuthentication, Pelvera.ReportServices.mGlob.CurrentAuthMode)
         End Using
     End Sub
+
+    ''' <summary>
+    ''' The runner's start reads the saved arkwe.test connection: the collectors' lookup for the domain
+    ''' gives its account and stored password, and the directory takes them.
+    ''' </summary>
+    <Fact>
+    Public Sub SavedDomainConnectionGivesTheAccount()
+        Using s As New Scenario()
+            Const account As String = "CN=Administrator,CN=Users,DC=arkwe,DC=test"
+            ARKWECommon.ProfileManagment.AddProfile(account, "Arkwe.Admin1")
+            ARKWECommon.ADConnectionManager.SaveInConnectionTableForEnumDomains("arkwe.test", "arkwe.test", 0, False, account, True, "Connected", "")
+            ARKWECommon.ADConnectionManager.ConnectionTable.WriteXml(Path.Combine(s.UserData, "Settings", "ConnectionDetails.xml"))
+            ARKWECommon.ADConnectionManager.ConnectionTable = New DataTable("Profile Details")
+            s.AddTask("Domain inventory", "Inventory", "Domains-Domains")
+            s.Execute("Insert Into tblSchedules ([TaskName], [Src Name], [RLevel], [STab]) Values ('Domain inventory', 'arkwe.test', 'Domain', 'Domains-Domains')")
+            s.Run("Domain inventory")
+            Dim user As String = "", password As String = ""
+            ARKWECommon.ADConnectionManager.GetUserNamePasswordForDomain("arkwe.test", user, password)
+            ARKWECommon.ADConnectionManager.ConnectionTable = New DataTable("Profile Details")
+            Assert.Equal(account, user)
+            Using entry As New DirectoryServices.DirectoryEntry("LDAP://arkwe.test", user, password)
+                Assert.NotNull(New DirectoryServices.DirectorySearcher(entry, "(sAMAccountName=Administrator)").FindOne())
+            End Using
+        End Using
+    End Sub
 End Class

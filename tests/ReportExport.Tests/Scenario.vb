@@ -55,7 +55,8 @@ Friend Class Scenario
 
     ''' <summary>
     ''' "ARKWE WindowsSchedule.exe &lt;task&gt;": what the form's Load does after the licence check for
-    ''' an Access task (the task's back end, its type and report category, the schedule rows), then
+    ''' an Access task (the task's back end, the saved domain connections, its type and report category,
+    ''' the schedule rows), then
     ''' its Activated handler, which runs the task and closes the form.
     ''' </summary>
     Public Function Run(ByVal task As String) As ReportExportForm
@@ -65,6 +66,7 @@ Friend Class Scenario
         [Set](form, "_initializationOk", True)
         Assert.Equal("MDB", ScheduleModule.FindTaskBackEndDB(ARKWECommon.mGlob.CurrentPath("Schedules.XML"), task, isSingleDB))
         ScheduleModule.BackEndDatabase = 0
+        ARKWECommon.ADConnectionManager.ReadExistingDomainConnections(Path.Combine(UserData, "Settings", "ConnectionDetails.xml"))
         [Set](form, "_enumMode", ScheduleModule.FindEnumMode(ARKWECommon.mGlob.CurrentPath("Schedules.XML"), task, False))
         Assert.True(CBool(Invoke(form, "QueryHasRows", "Select * from tblScheduleMain where lcase(TaskName) = " & ScheduleModule.Quotes(LCase(task)), Info)))
         Dim connection As Object = CreateObject("ADODB.Connection")
