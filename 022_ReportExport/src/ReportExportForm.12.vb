@@ -8,6 +8,7 @@ Partial Friend Class ReportExportForm
     ''' by column number.
     ''' </summary>
     Private Sub AutoSizeColumns(ByRef grid As Object)
+        If TypeOf grid Is DataGridView Then grid.AutoResizeColumns() : Exit Sub
         Dim colWidths() As Double = New Double(CInt(grid.Cols)) {}
 
         Dim rowIndex As Short

@@ -244,6 +244,7 @@ Partial Friend Class ReportExportForm
             PrepareFolderPermissionsReport(_recordset("Report Name").Value, _taskName, IIf(ScheduleModule.BackEndDatabase = 0, _dataHandler.DbName("Reports"), _dataHandler.SingleSQLDbName("Reports")), _dataHandler.Gstr_TableTimeStamp, email, emailFormat, toAddress, fromAddress, mailSubject, mailBody, smtpServer, isZip, _recordset("Export").value)
             _progressControl.Increment()
             .GStr_Tab = reportSettings.GetReportName(_recordset("Report Name").value)
+            If foundPrinter <> "" Then PrintReport(.GStr_Tab, ResultGrid)
 
             ' The domain is used when set, otherwise the host; the email block below picks the
             ' same value.

@@ -314,6 +314,7 @@ Partial Class ReportExportForm
                 End If
                 Call ExportReportInSchedule(.GStr_Tab, sqlStr, ProviderName, .Gstr_ExportPath, .Gstr_ExportFormat, SubItem, "")
             End If
+            If selectedPrinter <> "" Then PrintReport(.GStr_Tab, .GGrid)
             LblStatus.Text = "Emailing report..."
             If sendMail = "Y" Then
                 Dim bE As Boolean

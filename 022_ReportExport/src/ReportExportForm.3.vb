@@ -299,6 +299,7 @@ Partial Friend Class ReportExportForm
                 End If
                 ExportReportInSchedule(.GStr_Tab, reportQuery, exportDbPath, .Gstr_ExportPath, .Gstr_ExportFormat, exportHostName, "")
             End If
+            If printerName <> "" Then PrintReport(.GStr_Tab, .GGrid)
 
             ' This status is shown even when no mail is sent.
             LblStatus.Text = "Emailing report..."

@@ -194,6 +194,7 @@ Partial Friend Class ReportExportForm
                     Str_Target = Mid(Str_Temp1, InStr(Str_Temp1, "\") + 1)
                 End If
             End If
+            If Str_Temp <> "" Then PrintReport(.GStr_Tab, .GGrid)
 
             ' This status text is shown even when no mail is sent.
             LblStatus.Text = "Emailing report..."

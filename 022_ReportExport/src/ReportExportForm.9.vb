@@ -210,6 +210,7 @@ Partial Friend Class ReportExportForm
                 ExportReportInSchedule(Str_EmailBodyText, obj_Collector.DefaultQuery, strReportName, gob_ADSIHandler.Gstr_ExportPath, strExportType, Str_PCName, "")
 
             End If
+            If Bln_Isstandard Then PrintReport(gob_ADSIHandler.GStr_FileName, gob_ADSIHandler.GGrid)
             If strEmail = "Y" Then
 
                 If strResource <> "Users" Then
@@ -267,6 +268,7 @@ Partial Friend Class ReportExportForm
 
 
         objPrintReport.ProductName = "ARKWE"
+        objPrintReport.PrinterName = _printerName
         objPrintReport.EvalMsg = _evalMessage
         objPrintReport.Evalversion = False
         objPrintReport.FixedColShade = True

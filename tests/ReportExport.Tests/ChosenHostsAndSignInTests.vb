@@ -68,4 +68,21 @@ Public Class ChosenHostsAndSignInTests
             End Using
         End Using
     End Sub
+
+    ''' <summary>
+    ''' The report grid goes to the print component for the task's printer; a printer that is not
+    ''' installed (this machine has none) is refused and logged, and nothing is printed.
+    ''' </summary>
+    <Fact>
+    Public Sub PrintingRefusesAPrinterThatIsNotInstalled()
+        Using s As New Scenario()
+            Dim form As New ReportExportForm()
+            Scenario.Set(form, "_printerName", "Office Laser")
+            ScheduleModule.ReportExportPath = s.ExportRoot
+            form.ResultGrid.Columns.Add("ServerName", "ServerName")
+            form.ResultGrid.Rows.Add("DC01")
+            form.PrintReport("List of Domain Controllers", form.ResultGrid)
+            Assert.Contains("PrintReport" & vbTab & vbTab & "5" & vbTab & "The printer 'Office Laser' is not installed.", File.ReadAllText(Path.Combine(s.ExportRoot, "ARKWEErrorLog.Log")))
+        End Using
+    End Sub
 End Class
