@@ -3,7 +3,7 @@
 // & concatenation, LCase/UCase/Len/Mid/Nz/Now()/Date(), Jet column types in CREATE TABLE and
 // ALTER TABLE ADD, ALTER TABLE ... ALTER COLUMN (the table is rebuilt with the new type).
 // Brackets, LIKE with % and _, IN/EXISTS subqueries and the rest are the same in both dialects.
-// Text compares without regard to case, as in Jet: text columns and string literals are COLLATE NOCASE.
+// Text compares without regard to case, as in Jet: text columns and compared string literals are COLLATE NOCASE.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -132,12 +132,19 @@ namespace ADODB
         private static List<Tok> Expr(List<Tok> toks)
         {
             var o = new List<Tok>();
+            var inList = new Stack<bool>();
             for (int k = 0; k < toks.Count; k++)
             {
                 Tok t = toks[k];
                 if (t.K == 'p' && t.T == "&") { o.Add(new Tok("||", 'p')); continue; }
+                Tok prev = null, next = null;
+                for (int b = o.Count - 1; b >= 0 && prev == null; b--) if (o[b].K != 'w') prev = o[b];
+                for (int f = k + 1; f < toks.Count && next == null; f++) if (toks[f].K != 'w') next = toks[f];
+                if (t.T == "(") inList.Push(prev != null && prev.L == "in");
+                if (t.T == ")" && inList.Count > 0) inList.Pop();
                 // Jet compares text without regard to case, also where a side is no column (LCase(x) = 'Y').
-                if (t.K == 's') { o.Add(t); o.Add(new Tok(" COLLATE NOCASE", 'w')); continue; }
+                if (t.K == 's' && (IsComparison(prev) || IsComparison(next) || inList.Count > 0 && inList.Peek()))
+                { o.Add(t); o.Add(new Tok(" COLLATE NOCASE ", 'w')); continue; }
                 if (t.K != 'i') { o.Add(t); continue; }
                 int nx = k + 1;
                 while (nx < toks.Count && toks[nx].K == 'w') nx++;
@@ -163,6 +170,8 @@ namespace ADODB
             }
             return o;
         }
+
+        private static bool IsComparison(Tok t) { return t != null && (t.K == 'p' && "=|<>|!=|<|>|<=|>=".Split('|').Contains(t.T) || t.L == "like"); }
 
         /// <summary>Splits tokens at commas outside parentheses.</summary>
         private static List<List<Tok>> SplitTop(List<Tok> toks)
