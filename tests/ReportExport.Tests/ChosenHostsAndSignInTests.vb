@@ -52,6 +52,8 @@ Public Class ChosenHostsAndSignInTests
     Public Sub SavedDomainConnectionGivesTheAccount()
         Using s As New Scenario()
             Const account As String = "CN=Administrator,CN=Users,DC=arkwe,DC=test"
+            Dim store As String = Pelvera.Windows.Management.StoredCredential.StoreFolder
+            Pelvera.Windows.Management.StoredCredential.StoreFolder = s.Root
             ARKWECommon.ProfileManagment.AddProfile(account, "Arkwe.Admin1")
             ARKWECommon.ADConnectionManager.SaveInConnectionTableForEnumDomains("arkwe.test", "arkwe.test", 0, False, account, True, "Connected", "")
             ARKWECommon.ADConnectionManager.ConnectionTable.WriteXml(Path.Combine(s.UserData, "Settings", "ConnectionDetails.xml"))
@@ -62,6 +64,7 @@ Public Class ChosenHostsAndSignInTests
             Dim user As String = "", password As String = ""
             ARKWECommon.ADConnectionManager.GetUserNamePasswordForDomain("arkwe.test", user, password)
             ARKWECommon.ADConnectionManager.ConnectionTable = New DataTable("Profile Details")
+            Pelvera.Windows.Management.StoredCredential.StoreFolder = store
             Assert.Equal(account, user)
             Using entry As New DirectoryServices.DirectoryEntry("LDAP://arkwe.test", user, password)
                 Assert.NotNull(New DirectoryServices.DirectorySearcher(entry, "(sAMAccountName=Administrator)").FindOne())
