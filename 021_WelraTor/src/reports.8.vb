@@ -167,6 +167,7 @@ Partial Public Class Reports
 				
 				If poeObjectType = ObjectTypeEnum.ObjectTypeFolders Then
 					If strAppName <> "Report214" And strAppName <> "Report224" And strAppName <> "Report211" And strAppName <> "Report222" Then
+						objPermissionReport = CreatePermissionReport(strAppName)
 						objPermissionReport.GetFolderPermissions(arrTempObjects, arrTempTrustees, arrTempOptions, arrTabNames(0), arrTabNames(1), bScanValue)
 					ElseIf strAppName = "Report214" Or strAppName = "Report224" Or strAppName = "Report211" Or strAppName = "Report222" Then
 						objBuiltinReport = New IxtaVik.BuiltinReports
@@ -206,6 +207,7 @@ Partial Public Class Reports
 					End If
 				ElseIf poeObjectType = ObjectTypeEnum.ObjectTypeFiles Then
 					If strAppName <> "Report215" And strAppName <> "Report225" And strAppName <> "Report212" And strAppName <> "Report223" Then
+						objPermissionReport = CreatePermissionReport(strAppName)
 						objPermissionReport.GetFilePermissions(arrTempObjects, arrTempTrustees, arrTempOptions, arrTabNames(0), arrTabNames(1), bScanValue)
 					Else
 						objBuiltinReport = New IxtaVik.BuiltinReports
@@ -290,4 +292,13 @@ ErrorHandler:
 		End If
 		Resume ExitTheProc
 	End Sub
+
+	' The permission component that walks the folders (or files) of a report the built-in
+	' collector does not take, into the report database.
+	Private Function CreatePermissionReport(ByVal strAppName As String) As Object
+		CreatePermissionReport = CreateObject("NTFSSecurityAuditorRPT.Resources")
+		CreatePermissionReport.ErrorLogFileName = _dataHandler.GStr_Path & "SELLETOErrorLog.Log"
+		CreatePermissionReport.DBFileName = _dataHandler.DbName(".")
+		CreatePermissionReport.ReportID = strAppName
+	End Function
 End Class

@@ -64,6 +64,23 @@ Public Class ReportListTests
     End Sub
 
     ''' <summary>
+    ''' A folder report that the built-in collector does not take (Report213, permissions of a
+    ''' folder) goes to the permission component, which records the folder's sub-folders in the
+    ''' report's folder table (Mono reads no NTFS ACLs: no access entries).
+    ''' </summary>
+    <Fact>
+    Public Sub AFolderReportOfThePermissionComponentRecordsTheFolders()
+        Using data As New DataFolder()
+            Dim share As String = Path.Combine(data.Root, "share")
+            Directory.CreateDirectory(Path.Combine(share, "Finance"))
+            Dim reports As WelraTor.Reports = Engine("Report213")
+            Assert.True(MainModule.GObj_DataHandler.CheckDb("Reports"))
+            reports.Collect("Report213", 1, False, Nothing, Nothing, Nothing, New Object() {share, Nothing}, "", Nothing, False)
+            Assert.Equal(Path.Combine(share, "Finance"), TestScalar(MainModule.GObj_DataHandler.DbName("Reports"), "Select [Folder Path] from " & reports.Tables(0)))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' A Users and Groups and a Domains item collect, for the domain, the report the engine names
     ''' as the item does: the engine records that report's status for the domain, and the ARKRpt70
     ''' component the report's rows.
