@@ -245,41 +245,19 @@ Partial Public Class MainForm
                 If blnCreateReports = True Then
                     OpenNewTab("Schedule")
                 End If
-            ElseIf source.Tag = "vmCollector" Then
+            ElseIf source.Tag = "vmCollector" OrElse source.Tag = "vmPerformanceReports" OrElse source.Tag = "vmLivePerformanceData" Then
+                ' The monitor tabs are named as their Tags without "vm".
+                Dim strTab As String = CStr(source.Tag).Substring(2)
                 Dim blnCreateReports As Boolean = True
                 For Each item As TabItem In Me.MainTabControl.Items
-                    If item.Name = "Collector" Then
+                    If item.Name = strTab Then
                         blnCreateReports = False
                         Me.MainTabControl.SelectedItem = item
                         Exit For
                     End If
                 Next
                 If blnCreateReports = True Then
-                    OpenNewTab("Collector")
-                End If
-            ElseIf source.Tag = "vmPerformanceReports" Then
-                Dim blnCreateReports As Boolean = True
-                For Each item As TabItem In Me.MainTabControl.Items
-                    If item.Name = "PerformanceReports" Then
-                        blnCreateReports = False
-                        Me.MainTabControl.SelectedItem = item
-                        Exit For
-                    End If
-                Next
-                If blnCreateReports = True Then
-                    OpenNewTab("PerformanceReports")
-                End If
-            ElseIf source.Tag = "vmLivePerformanceData" Then
-                Dim blnCreateReports As Boolean = True
-                For Each item As TabItem In Me.MainTabControl.Items
-                    If item.Name = "LivePerformanceData" Then
-                        blnCreateReports = False
-                        Me.MainTabControl.SelectedItem = item
-                        Exit For
-                    End If
-                Next
-                If blnCreateReports = True Then
-                    OpenNewTab("LivePerformanceData")
+                    OpenNewTab(strTab)
                 End If
             End If
         Catch ex As Exception

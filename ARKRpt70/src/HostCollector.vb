@@ -1,21 +1,12 @@
-Imports System.DirectoryServices
-Imports System.IO
-Imports System.Management
-
 ''' <summary>
-''' What the host report components (Resources, SystemInfo) share: the properties every caller sets,
-''' the hosts of a call and the rows they write into the report database (DBFileName, an Access
-''' file). A server list holds hosts as given ("\\HOST", one empty slot at the end), written with
+''' What the host report components (Resources, SystemInfo) add to StandardCollector: the hosts of
+''' a call and the rows they write into the report database (DBFileName, an Access file). A server list holds hosts as given ("\\HOST", one empty slot at the end), written with
 ''' DomainName " " and the host without "\\"; a domain list holds domain names, whose computers
 ''' are read from the directory and written with DomainName = the domain. A host that cannot be
 ''' read gets one row whose key column starts with "Error", which the report queries let through.
 ''' </summary>
 Public MustInherit Class HostCollector
-    Public Property WndHandle As Integer
-    Public Property ProductName As String
-    Public Property ProductCopyright As String
-    Public Property ErrorLogFileName As String
-    Public Property DBFileName As String
+    Inherits StandardCollector
 
     ''' <summary>Calls collect(host) for each host of the list and writes the rows it returns into table.</summary>
     Protected Sub CollectHosts(ByVal list As Object, ByVal isDomain As Boolean, ByVal table As String, ByVal keyColumn As String,
@@ -33,7 +24,7 @@ Public MustInherit Class HostCollector
                     Try
                         rows = collect(host).ToList()
                     Catch ex As Exception
-                        Log(host, ex.Message)
+                        Log(ex, host, "CollectHosts")
                         rows = New List(Of Dictionary(Of String, Object)) From {New Dictionary(Of String, Object) From {{keyColumn, "Error: " & ex.Message}}}
                     End Try
                     For Each row As Dictionary(Of String, Object) In rows
@@ -63,31 +54,14 @@ Public MustInherit Class HostCollector
         If own Then rs.Close()
     End Sub
 
-    ''' <summary>
-    ''' The computers of a domain (its DNS name), searched in its directory with the connection
-    ''' manager's account when one is set, else as the caller.
-    ''' </summary>
+    ''' <summary>The names of a domain's computers; a domain that cannot be read is logged and gives none.</summary>
     Private Function DomainComputers(ByVal domain As String) As IEnumerable(Of String)
-        Dim user As String = ARKWECommon.ADConnectionManager.ServerEnumUserName
-        Using root As New DirectoryEntry("LDAP://" & domain & "/DC=" & domain.Replace(".", ",DC="), If(user = "", Nothing, user),
-                                         If(user = "", Nothing, ARKWECommon.ADConnectionManager.ServerEnumPassword)),
-              searcher As New DirectorySearcher(root, "(objectCategory=computer)", {"name"})
-            Try
-                Return searcher.FindAll().Cast(Of SearchResult)().Select(Function(r) CStr(r.Properties("name")(0))).ToList()
-            Catch ex As Exception
-                Log(domain, ex.Message)
-                Return New String() {}
-            End Try
-        End Using
-    End Function
-
-    ''' <summary>The instances a WQL query returns from a host's root\cimv2.</summary>
-    Protected Shared Function Wmi(ByVal host As String, ByVal wql As String) As IEnumerable(Of ManagementBaseObject)
-        Dim scope As New ManagementScope("\\" & host & "\root\cimv2")
-        scope.Connect()
-        Using searcher As New ManagementObjectSearcher(scope, New ObjectQuery(wql))
-            Return searcher.Get().Cast(Of ManagementBaseObject)().ToList()
-        End Using
+        Try
+            Return Computers(domain).Select(Function(r) CStr(Value(r, "name"))).ToList()
+        Catch ex As Exception
+            Log(ex, domain, "CollectHosts")
+            Return New String() {}
+        End Try
     End Function
 
     ''' <summary>A WMI datetime ("yyyyMMddHHmmss...") or date ("yyyyMMdd") as a date, or Nothing.</summary>
@@ -96,11 +70,4 @@ Public MustInherit Class HostCollector
         If text.Length < 8 OrElse Not IsNumeric(text.Substring(0, 8)) Then Return Nothing
         Return DateSerial(CInt(text.Substring(0, 4)), CInt(text.Substring(4, 2)), CInt(text.Substring(6, 2)))
     End Function
-
-    Protected Sub Log(ByVal source As String, ByVal message As String)
-        Try
-            File.AppendAllText(ErrorLogFileName, Format(Now, "MM-dd-yyyy HH:mm:ss") & "   " & [GetType]().Name & "-" & source & vbTab & message & vbCrLf)
-        Catch ex As Exception
-        End Try
-    End Sub
 End Class

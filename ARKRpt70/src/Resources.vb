@@ -14,8 +14,6 @@ Public Class Resources
     Public Property ReportStatusWndHandle As Integer
     Public Property FolderNameWndHandle As Integer
     Public Property ReportCancelStatus As Integer
-    ''' <summary>True on the Access back end; False on SQL Server, where rows go to rsShareProp and rsShareSecurity.</summary>
-    Public Property IsMDB As Boolean = True
     Public Property rsShareProp As Object
     Public Property rsShareSecurity As Object
 
@@ -97,7 +95,7 @@ Public Class Resources
                 Try
                     Walk(cn, table, host, share, share, If(depth > 0, depth, If(CBool(If(subFolders(i), False)), Integer.MaxValue, 1)), withFiles, systemObjects)
                 Catch ex As Exception
-                    Log(share, ex.Message)
+                    Log(ex, share, "CollectFolders")
                 End Try
             Next
         Finally

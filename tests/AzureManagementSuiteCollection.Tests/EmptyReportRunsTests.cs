@@ -11,57 +11,16 @@ using Azure_Management_Suite_Common;
 using Microsoft.IdentityModel.Clients.ActiveDirectory;
 using Xunit;
 
-// Product paths, the tenant and the back end are process-wide: the test classes of this assembly
-// run one after the other.
-[assembly: CollectionBehavior(DisableTestParallelization = true)]
-
 namespace AzureManagementSuiteCollection.Tests
 {
     // Report runs that stored nothing against the Azure stand-in (stubs/azure/start.sh): each runs
     // as the report window runs it (the category's tables, the analyzer, its query read back).
-    public class EmptyReportRunsTests : IDisposable
+    public partial class CollectionTests
     {
-        const string Tenant = "contoso.onmicrosoft.com";
-        const string ClientId = "d4000000-0000-4000-8000-000000000001";
-        const string Production = "3c8f6a1e-9d2b-4c7e-a5f3-1b2c3d4e5f60";
         const string Development = "7a2b9c4d-1e3f-4a5b-8c6d-2e4f6a8b0c1d";
-        static readonly Uri Redirect = new Uri("urn:ietf:wg:oauth:2.0:oob");
-        readonly string root = Path.Combine(Path.GetTempPath(), "amsrun" + Guid.NewGuid().ToString("N"));
-        readonly string azure;
-
-        public EmptyReportRunsTests()
-        {
-            azure = Path.Combine(root, "Azure");
-            Directory.CreateDirectory(Path.Combine(azure, "Settings"));
-            Directory.CreateDirectory(Path.Combine(azure, "Token"));
-            Product.CommonApplicationDataFolder = root;
-            Azure_Management_Suite_Common.ProductConfiguration.ConfigurationManager.ProductConfig = new Configuration { CommonAppDataPath = root };
-            Azure_Management_Suite_Common.ProductConfiguration.ConfigurationManager.Serialize();
-            Common.BackEndDatabase = Common.DatabaseOption.SQLite;
-            Common.TenantName = Tenant;
-            Common.TenantUserName = "admin";
-            DisplayStatus.IsCanceled = false;
-            AuthenticationContext context = new AuthenticationContext(AzureSdkStandIn.Endpoints.Authority(Tenant), false, new FileCache(Product.CurrentPath("Token", true) + "\\" + Tenant + ".dat"));
-            context.AcquireTokenAsync("https://management.core.windows.net/", ClientId, new UserPasswordCredential("admin@" + Tenant, "Stand-in#1")).GetAwaiter().GetResult();
-        }
-
-        public void Dispose()
-        {
-            SQLiteConnection.ClearAllPools();
-            Directory.Delete(root, true);
-        }
-
-        string Log => File.Exists(Path.Combine(azure, "ARKWEAzureErrorLog.Log")) ? File.ReadAllText(Path.Combine(azure, "ARKWEAzureErrorLog.Log")) : "";
-
-        static string Database(string category)
-        {
-            DataHandler handler = new DataHandler { Gstr_Resource = category, Gstr_Path = Product.CurrentPath("", true) };
-            Assert.True(handler.CheckSQLiteDB(category));
-            return Product.CurrentPath(DataHandler.GetSQliteDBName(category), true);
-        }
 
         // The report window's DisplayValues: the query filled into a DataSet.
-        static DataRow[] Read(string db, string query)
+        static DataRow[] Rows(string db, string query)
         {
             SQLiteConnection connection;
             Assert.True(Common.OpenSQLiteConnection(db, "DisplayValues", out connection));
@@ -76,7 +35,7 @@ namespace AzureManagementSuiteCollection.Tests
             string db = Database("GroupVM");
             VirtualMachineReports analyzer = new VirtualMachineReports { ClientId = ClientId, ClientSecret = "stand-in-secret", redirectClientUri = Redirect, strTenantName = Tenant, ReportName = report, TabName = tab, ReportCategory = "GroupVM", DatabaseName = db };
             await analyzer.CollectReport();
-            return Read(db, analyzer.Query);
+            return Rows(db, analyzer.Query);
         }
 
         // The deployments of a VM no longer listed, read page by page; the collection signs in
@@ -84,6 +43,7 @@ namespace AzureManagementSuiteCollection.Tests
         [Fact]
         public async Task RemovedVMIsFoundFromItsDeployment()
         {
+            SignIn();
             DataRow[] rows = await VirtualMachines("Removed VMs");
             Assert.Equal("app03", Assert.Single(rows)["VM Name"]);
             Assert.DoesNotContain("Login", Log);
@@ -92,6 +52,7 @@ namespace AzureManagementSuiteCollection.Tests
         [Fact]
         public async Task PasswordResetOfAVMIsReported()
         {
+            SignIn();
             DataRow row = Assert.Single(await VirtualMachines("Password Change Report"));
             Assert.Equal(new object[] { "web01", "contosoadmin", "admin@contoso.onmicrosoft.com" }, new[] { row["VM Name"], row["Target Account Name"], row["Change made by"] });
         }
@@ -101,6 +62,7 @@ namespace AzureManagementSuiteCollection.Tests
         [Fact]
         public async Task LogonOfAVMIsReported()
         {
+            SignIn();
             DataRow row = Assert.Single(await VirtualMachines("User Log on/off History"));
             Assert.Equal(new object[] { "web01", "contosoadmin", "0:8:30:0" }, new[] { row["VM Name"], row["Account Name"], row["Duration"] });
         }
@@ -109,6 +71,7 @@ namespace AzureManagementSuiteCollection.Tests
         [Fact]
         public async Task HardwareOfEveryVMIsCollected()
         {
+            SignIn();
             DataRow[] rows = await VirtualMachines("VMs Configuration Report", "Hardware");
             Assert.Equal(new[] { "rg-data/sql01/14336", "rg-web/web01/7168", "rg-web/web02/3584" }, rows.Select(r => r["Resource Group Name"] + "/" + r["VM Name"] + "/" + r["Memory (MB)"]).OrderBy(s => s));
         }
@@ -118,12 +81,13 @@ namespace AzureManagementSuiteCollection.Tests
         [InlineData(1)]
         public async Task CostOfAMonthIsCollected(int monthsBack)
         {
+            SignIn();
             DateTime first = new DateTime(DateTime.Today.Year, DateTime.Today.Month, 1).AddMonths(-monthsBack);
             CostAnalysisInput range = new CostAnalysisInput { DateRange = monthsBack == 0 ? "This Month" : "Last Month", StartDate = first, EndDate = monthsBack == 0 ? DateTime.Today : first.AddMonths(1).AddSeconds(-1) };
             string db = Database("CostAnalysisReport");
             AnalyzerCommon analyzer = new AnalyzerCommon { ClientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, ReportName = "Cost Analysis Report", ReportCategory = "CostAnalysisReport", DatabaseName = db, SelectedDateRange = range };
             await analyzer.CollectReport();
-            DataRow web01 = Read(db, analyzer.Query).Single(r => (string)r["Resource Name"] == "web01");
+            DataRow web01 = Rows(db, analyzer.Query).Single(r => (string)r["Resource Name"] == "web01");
             Assert.True(Convert.ToDouble(web01["Bill Usage"]) > 0, Log);
         }
 
@@ -133,10 +97,11 @@ namespace AzureManagementSuiteCollection.Tests
         [InlineData("Access Control Lists", "Owner")]
         public async Task ReportsOfAClassicSqlServerAreCollected(string report, string expected)
         {
+            SignIn();
             string db = Database("SQLReports");
             SQLAnalyzer analyzer = new SQLAnalyzer { ClientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, ReportName = report, DatabaseName = db };
             await analyzer.CollectReport();
-            Assert.Contains(Read(db, analyzer.Query), r => r.ItemArray.Contains(expected));
+            Assert.Contains(Rows(db, analyzer.Query), r => r.ItemArray.Contains(expected));
         }
 
         // A regional format whose own date text does not parse back.
@@ -146,6 +111,7 @@ namespace AzureManagementSuiteCollection.Tests
         [InlineData("SQLReports", "Deleted Databases", "olddb")]
         public async Task DatesAreReadBackWhateverTheRegionalFormat(string category, string report, string expected)
         {
+            SignIn();
             CultureInfo culture = Thread.CurrentThread.CurrentCulture;
             Thread.CurrentThread.CurrentCulture = CultureInfo.DefaultThreadCurrentCulture = new CultureInfo("et-EE");
             try
@@ -157,7 +123,7 @@ namespace AzureManagementSuiteCollection.Tests
                     case "StorageAccounts": { var a = new Storage { ClientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, ReportName = report, DatabaseName = db }; await a.CollectReport(); query = a.Query; break; }
                     default: { var a = new SQLAnalyzer { ClientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, ReportName = report, DatabaseName = db }; await a.CollectReport(); query = a.Query; break; }
                 }
-                Assert.Contains(Read(db, query), r => r.ItemArray.Contains(expected));
+                Assert.Contains(Rows(db, query), r => r.ItemArray.Contains(expected));
             }
             finally
             {
@@ -167,24 +133,26 @@ namespace AzureManagementSuiteCollection.Tests
         }
 
         [Theory]
-        [InlineData(Production, "Contoso Production", "Microsoft.Compute/virtualMachines/start/action")]
+        [InlineData(Subscription, "Contoso Subscription", "Microsoft.Compute/virtualMachines/start/action")]
         [InlineData(Development, "Contoso Development", "Microsoft.Resources/subscriptions/resourceGroups/write")]
         public async Task ActivityOfLastMonthIsCollected(string subscription, string name, string operation)
         {
+            SignIn();
             string db = Database("ActivityLogs");
             ActivityLogsAnalyzer analyzer = new ActivityLogsAnalyzer { ClientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, ReportName = "Activity Logs", DatabaseName = db };
             analyzer.Subscription = Tuple.Create(subscription, name, "Last month", DateTime.Now, DateTime.Now);
             await analyzer.CollectReport();
-            Assert.Contains(Read(db, analyzer.Query), r => (string)r["Operation Name"] == operation);
+            Assert.Contains(Rows(db, analyzer.Query), r => (string)r["Operation Name"] == operation);
         }
 
         [Fact]
         public async Task SecondSubscriptionHasItsCreationAndQuotas()
         {
+            SignIn();
             string db = Database("Subscriptions");
             SubscriptionReports analyzer = new SubscriptionReports { ClientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, ReportName = "Subscriptions", DatabaseName = db };
             await analyzer.CollectReport();
-            DataRow row = Read(db, analyzer.Query).Single(r => r.ItemArray.Contains(Development));
+            DataRow row = Rows(db, analyzer.Query).Single(r => r.ItemArray.Contains(Development));
             Assert.Equal(DateTime.UtcNow.AddDays(-400).ToShortDateString(), row["Created Time"]);
             Assert.Equal(new object[] { "0/20", "0/100", "0/20" }, new[] { row["Core Count(Min/Max)"], row["Storage Accounts Count (Min/Max)"], row["Hosted Services Count (Min/Max)"] });
         }
