@@ -328,7 +328,7 @@ Partial Public Class Reportswindow
                 End If
                 ' Connection details go to Settings\ConnectionDetails.xml first; the in-memory
                 ' connection table is updated only if that file write succeeds. secPort is 0 here.
-                If CheckandCreateConnectionSettings(System.IO.Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strDomainName, secPort, uncredssp, ConnectionUser, ConnectionState, DbStatus) Then
+                If CheckandCreateConnectionSettings(System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strDomainName, secPort, uncredssp, ConnectionUser, ConnectionState, DbStatus) Then
                     ADConnectionManager.SaveInConnectionTable(Nothing, strDomainName, sid, secPort, uncredssp, ConnectionUser, ConnectionState, DbStatus, ConnectionPassword, False, AddDomain)
                 End If
             End If

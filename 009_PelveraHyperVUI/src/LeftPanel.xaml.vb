@@ -353,7 +353,7 @@ Partial Public Class VMSettingsReport
         ' selectors inside the tabs. Only events raised by the tab control itself pass this name
         ' check.
         If String.Equals(e.OriginalSource.Name.ToString, "ReportTabControl", StringComparison.InvariantCultureIgnoreCase) = True Then
-            Dim svalue As String = ReportTabControl.SelectedIndex.ToString()
+            ValidateToolBarControls()
         End If
     End Sub
 

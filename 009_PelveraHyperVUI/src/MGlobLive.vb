@@ -71,7 +71,7 @@ Public Module mGloblive
 
                 ' The connection entry is saved with port 0 and no SSL, since those values are
                 ' never changed in this function.
-                If CheckandCreateConnectionSettings(Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strDomainName, intPortNumber, blnUseSSl, strUserName, True, strConStatus) Then
+                If CheckandCreateConnectionSettings(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strDomainName, intPortNumber, blnUseSSl, strUserName, True, strConStatus) Then
                     ADConnectionManager.SaveInConnectionTable(Nothing, strDomainName, strServer, intPortNumber, blnUseSSl, strUserName, True, strConStatus, strPassword, True, False)
                 End If
             End If
@@ -947,7 +947,7 @@ ErrHandler:
             objRs = CreateObject("ADODB.Recordset")
             ' For Access the domains are read from the HyperVMain.lst database in the application
             ' path rather than from a caller-supplied database.
-            blnConn = OpenConnection(objConnection, ARKWECommon.mGlob.CurrentPath("HyperVMain.lst", True))
+            blnConn = OpenConnection(objConnection, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))
         ElseIf (ADConnectionManager.BackEndDatabase = gITEnumBackEndDatabase.MSSQL) Then
             blnConn = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(objConnection, ADConnectionManager.GetSQLDBName())
         End If

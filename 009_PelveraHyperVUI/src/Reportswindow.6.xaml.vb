@@ -473,7 +473,7 @@ Partial Public Class Reportswindow
             Utilities.GetHostMachineInfo(hostName, userName, FQDN, hostMachineName)
             ' The host is added to the connection table only when the settings file exists or
             ' could be created. It is added to bzh only after the connection table save succeeds.
-            If CheckandCreateConnectionSettings(Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), hostName, 0, determineUsage, userName, usePremiseCheck, status) Then
+            If CheckandCreateConnectionSettings(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), hostName, 0, determineUsage, userName, usePremiseCheck, status) Then
                 If SaveInConnectionTable(Nothing, hostName, hostMachineName, 0, determineUsage, userName, usePremiseCheck, status, pwd, True, True) Then
                     Dim tempConnTable = ConnectionTable
                     SaveConnectionIntoDB(tempConnTable)

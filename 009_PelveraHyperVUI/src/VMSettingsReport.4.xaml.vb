@@ -390,7 +390,7 @@ Partial Public Class VMSettingsReport
 
                 ' The connection-table entry is saved only if the configuration file was
                 ' written.
-                If CheckandCreateConnectionSettings(Path.Combine(ARKWECommon.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strServerName, intConnectionProtocol, blnIsCurrentUser, strUserName, blnIsProfileUser, strDisplayServerName) Then
+                If CheckandCreateConnectionSettings(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), strServerName, intConnectionProtocol, blnIsCurrentUser, strUserName, blnIsProfileUser, strDisplayServerName) Then
                     ADConnectionManager.SaveInConnectionTable(Nothing, strServerName, processID, intConnectionProtocol, blnIsCurrentUser, strUserName, blnIsProfileUser, strDisplayServerName, strPassword, False, isAlreadyMonitored)
                 End If
             End If

@@ -28,9 +28,9 @@ Partial Friend Class LTegk
         
         ' Deletes every .ldb, .ark and .mdb file in the current path, not just the test file. When
         ' nothing matches, Kill raises an error, which is swallowed and cleared below.
-        Kill(ARKWECommon.mGlob.CurrentPath("*.ldb", True))
-        Kill(ARKWECommon.mGlob.CurrentPath("*.ark", True))
-        Kill(ARKWECommon.mGlob.CurrentPath("*.mdb", True))
+        Kill(Hyper_V_Suite_Common.mGlob.CurrentPath("*.ldb", True))
+        Kill(Hyper_V_Suite_Common.mGlob.CurrentPath("*.ark", True))
+        Kill(Hyper_V_Suite_Common.mGlob.CurrentPath("*.mdb", True))
         Err.Clear()
         UpdateProcess("Checking data access components...")
         ' A late-bound ADOX.Catalog fails here when the data access components are not registered.
@@ -44,8 +44,8 @@ Partial Friend Class LTegk
         Err.Clear()
 
         'UPGRADE_WARNING: Couldn't resolve default property of object objCat. Click for more: 'ms-help://MS.VSCC.2003/commoner/redir/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-        If Not System.IO.File.Exists(ARKWECommon.mGlob.CurrentPath("Test.mdb", True)) Then _
-                        objCat.Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source =" & ARKWECommon.mGlob.CurrentPath("Test.mdb", True))
+        If Not System.IO.File.Exists(Hyper_V_Suite_Common.mGlob.CurrentPath("Test.mdb", True)) Then _
+                        objCat.Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source =" & Hyper_V_Suite_Common.mGlob.CurrentPath("Test.mdb", True))
 
 
         ' This check also covers Create being skipped. If Test.mdb already exists, Err stays zero
@@ -53,7 +53,7 @@ Partial Friend Class LTegk
         If Err.Number <> 0 Then
             MsgBox("Unable to create test database." & vbCrLf & vbCrLf & Err.Description, MsgBoxStyle.Critical)
 
-            Kill(ARKWECommon.mGlob.CurrentPath("test.mdb", True))
+            Kill(Hyper_V_Suite_Common.mGlob.CurrentPath("test.mdb", True))
             objCat = Nothing
             End
         End If
@@ -73,10 +73,10 @@ Partial Friend Class LTegk
 
         ' Success is judged by the return value. Err.Description in the message may be blank if
         ' OpenConnection handled its own error.
-        If Not Pelvera.Hyper_V.UI.mGloblive.OpenConnection(objMdacs, ARKWECommon.mGlob.CurrentPath("Test.mdb", True)) Then
+        If Not Pelvera.Hyper_V.UI.mGloblive.OpenConnection(objMdacs, Hyper_V_Suite_Common.mGlob.CurrentPath("Test.mdb", True)) Then
             MsgBox("Unable to open the test database." & vbCrLf & vbCrLf & Err.Description, MsgBoxStyle.Critical)
             ARKWECommon.mGlob.CloseConnection(objMdacs)
-            Kill(ARKWECommon.mGlob.CurrentPath("test.mdb", True))
+            Kill(Hyper_V_Suite_Common.mGlob.CurrentPath("test.mdb", True))
             End
         End If
 
@@ -88,7 +88,7 @@ Partial Friend Class LTegk
 
         ' This connection is separate from objMdacs. Using closes it before the Execute calls
         ' below.
-        Using mdbConnection As New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source =" & ARKWECommon.mGlob.CurrentPath("Test.mdb", True))
+        Using mdbConnection As New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source =" & Hyper_V_Suite_Common.mGlob.CurrentPath("Test.mdb", True))
             mdbConnection.Open()
             Dim dtTable As DataTable = mdbConnection.GetSchema("Tables")
 
@@ -112,7 +112,7 @@ Partial Friend Class LTegk
         If Err.Number <> 0 Then
             MsgBox("Unable to create table." & vbCrLf & vbCrLf & Err.Description, MsgBoxStyle.Critical)
             ARKWECommon.mGlob.CloseConnection(objMdacs)
-            Kill(ARKWECommon.mGlob.CurrentPath("test.mdb", True))
+            Kill(Hyper_V_Suite_Common.mGlob.CurrentPath("test.mdb", True))
             End
         End If
 
@@ -123,7 +123,7 @@ Partial Friend Class LTegk
         If Err.Number <> 0 Then
             MsgBox("Unable to insert data.", MsgBoxStyle.Critical)
             ARKWECommon.mGlob.CloseConnection(objMdacs)
-            Kill(ARKWECommon.mGlob.CurrentPath("test.mdb", True))
+            Kill(Hyper_V_Suite_Common.mGlob.CurrentPath("test.mdb", True))
             End
         End If
 
@@ -131,7 +131,7 @@ Partial Friend Class LTegk
 
         ' The test database is removed only after every step succeeded. The failure paths delete
         ' it themselves before ending.
-        Kill(ARKWECommon.mGlob.CurrentPath("test.mdb", True))
+        Kill(Hyper_V_Suite_Common.mGlob.CurrentPath("test.mdb", True))
         Err.Clear()
 
         UpdateProcess("Checking default databases....")
@@ -145,7 +145,7 @@ Partial Friend Class LTegk
             End
         End If
         ' GStr_Path must be set before CheckDb, which works relative to it.
-        objDatahandler.GStr_Path = ARKWECommon.mGlob.CurrentPath("", True)
+        objDatahandler.GStr_Path = Hyper_V_Suite_Common.mGlob.CurrentPath("", True)
 
         objDatahandler.CheckDb("DomainList")
         objDatahandler.CheckDb("Filter")
@@ -171,8 +171,8 @@ Partial Friend Class LTegk
         ' remaining steps still run.
         On Error Resume Next
 
-        If Not IO.Directory.Exists(ARKWECommon.mGlob.CurrentPath("Export", True)) Then MkDir(ARKWECommon.mGlob.CurrentPath("Export", True))
-        If Not IO.Directory.Exists(ARKWECommon.mGlob.CurrentPath("Settings", True)) Then MkDir(ARKWECommon.mGlob.CurrentPath("Settings", True))
+        If Not IO.Directory.Exists(Hyper_V_Suite_Common.mGlob.CurrentPath("Export", True)) Then MkDir(Hyper_V_Suite_Common.mGlob.CurrentPath("Export", True))
+        If Not IO.Directory.Exists(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True)) Then MkDir(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True))
 
         gobjConnectionMGR = New ConnectionManager()
 
@@ -185,11 +185,11 @@ Partial Friend Class LTegk
 
         ' Empties the cached domain, server and host tables in HyperVMain.lst so the domain list
         ' below is reloaded from scratch.
-        Call Hyper_V_Suite_Common.mGlob.Zap("tblDomains", ARKWECommon.mGlob.CurrentPath("HyperVMain.lst", True), "")
-        Call Hyper_V_Suite_Common.mGlob.Zap("tblServers", ARKWECommon.mGlob.CurrentPath("HyperVMain.lst", True), "")
-        Call Hyper_V_Suite_Common.mGlob.Zap("tblADDomains", ARKWECommon.mGlob.CurrentPath("HyperVMain.lst", True), "")
-        Call Hyper_V_Suite_Common.mGlob.Zap("tblADServers", ARKWECommon.mGlob.CurrentPath("HyperVMain.lst", True), "")
-        Call Hyper_V_Suite_Common.mGlob.Zap("tblHosts", ARKWECommon.mGlob.CurrentPath("HyperVMain.lst", True), "")
+        Call Hyper_V_Suite_Common.mGlob.Zap("tblDomains", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "")
+        Call Hyper_V_Suite_Common.mGlob.Zap("tblServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "")
+        Call Hyper_V_Suite_Common.mGlob.Zap("tblADDomains", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "")
+        Call Hyper_V_Suite_Common.mGlob.Zap("tblADServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "")
+        Call Hyper_V_Suite_Common.mGlob.Zap("tblHosts", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "")
 
 
         If ADConnectionManager.BackEndDatabase = PublicVariables.DataBaseType.SQLSERVER2008 Then
@@ -213,10 +213,10 @@ Partial Friend Class LTegk
 
         Hyper_V_Suite_Common.mGlob.TreeLastRefreshed = Now
         ObjARKInfo = CreateObject("HyperVSuiteSupport.ARKInfo")
-        ObjARKInfo.ErrorLogFileName = ARKWECommon.mGlob.CurrentPath("SELLETOHyperVErrorLog.Log", True)
+        ObjARKInfo.ErrorLogFileName = Hyper_V_Suite_Common.mGlob.CurrentPath("SELLETOHyperVErrorLog.Log", True)
         If ADConnectionManager.BackEndDatabase = PublicVariables.DataBaseType.MDB Then
             ObjARKInfo.IsMDB = True
-            ObjARKInfo.GetDomainList(ARKWECommon.mGlob.CurrentPath("HyperVMain.lst", True))
+            ObjARKInfo.GetDomainList(Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))
         ElseIf ADConnectionManager.BackEndDatabase = PublicVariables.DataBaseType.SQLSERVER2008 Then
             If Pelvera.Hyper_V.UI.mGlob.IsValidDBInputs(ADConnectionManager.SQLServerName, IIf(ADConnectionManager.CurrentAuthMode = PublicVariables.AuthMode.SQLSERVER, True, False), ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword) Then
                 ObjARKInfo.IsMDB = False
@@ -229,7 +229,7 @@ Partial Friend Class LTegk
                     Exit Sub
                 End If
                 ObjARKInfo.rsSQLConnct = rsSQLConnct
-                ObjARKInfo.GetDomainList(ARKWECommon.mGlob.CurrentPath("HyperVMain.lst", True))
+                ObjARKInfo.GetDomainList(Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True))
             End If
         End If
         If ADConnectionManager.BackEndDatabase = PublicVariables.DataBaseType.MDB Then Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rsSQLConnct) : Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objSQLConnection)
