@@ -245,7 +245,7 @@ Partial Public Class MainForm
                 If blnCreateReports = True Then
                     OpenNewTab("Schedule")
                 End If
-            ElseIf source.Tag = "vmCollector" OrElse source.Tag = "vmPerformanceReports" OrElse source.Tag = "vmLivePerformanceData" Then
+            ElseIf source.Tag = "vmCollector" OrElse source.Tag = "vmPerformanceReports" OrElse source.Tag = "vmLivePerformanceData" OrElse source.Tag = "vmLiveMonitor" Then
                 ' The monitor tabs are named as their Tags without "vm".
                 Dim strTab As String = CStr(source.Tag).Substring(2)
                 Dim blnCreateReports As Boolean = True
@@ -342,6 +342,18 @@ Partial Public Class MainForm
                         ' contentTab is untyped, so this member is set through late binding on the
                         ' LiveReport.
                         contentTab.blnFormExist = False
+                    Case "LiveMonitor"
+                        ' A fresh LiveWindow (blnAdd not set) loads the hosts of the "VM Performance
+                        ' Monitor" module; unless it is cancelled, its choices start the monitor as
+                        ' btnAddCounter_Click (Report.xaml.vb) applies them to an open one.
+                        Dim objLive As New LiveWindow With {.Owner = Application.Current.MainWindow, .blnDialogCancelled = True}
+                        objLive.ShowDialog()
+                        If objLive.blnDialogCancelled Then Exit Sub
+                        mGloblive.home = Me
+                        contentTab = New MointorReport With {.SelectedHost = objLive.SelectedHost, .DCounterList = objLive.lstCounterName, .Password = objLive.Password,
+                            .UserName = objLive.UserName, .lstCounter = objLive.lstCounter, .lstSelectedVM = objLive.lstSelectedVM, .SampleInterVal = objLive.Intervals,
+                            .SampleUnit = objLive.Units, .lstVM = objLive.hostVMlist, .objInstance = objLive.objInstance, .IsLocalCredential = objLive.ISLocalCredential,
+                            .CounterTable = objLive.CounterTable, .lstVMSummary = objLive.lstVMSummary, .blnExist = True}
                     Case Else
                         contentTab = New Reportswindow(toolName)
                 End Select
@@ -403,6 +415,8 @@ Partial Public Class MainForm
                 stTitle = "PerformanceReports"
             Case "LivePerformanceData"
                 stTitle = "Live Performance Data"
+            Case "LiveMonitor"
+                stTitle = "Live Monitor"
         End Select
         Return stTitle
     End Function

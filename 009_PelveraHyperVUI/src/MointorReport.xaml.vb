@@ -125,6 +125,12 @@ Partial Public Class MointorReport
 
             tabNew = New TabItem
             objPanel = New JobPanelLiveMonitor
+            ' The first panel made keeps the cards of every host and VM tab (mGloblive.vmHome).
+            If IsNothing(vmHome) Then
+                vmHome = objPanel
+                vmHome.VMList = New System.Collections.ObjectModel.ObservableCollection(Of CounterReport)
+                vmHome.TempVMList = New System.Collections.ObjectModel.ObservableCollection(Of CounterReport)
+            End If
             With tabNew
                 .Name = strTabClickItem.Replace(" ", "")
                 .Visibility = System.Windows.Visibility.Visible

@@ -493,6 +493,7 @@ Partial Public Class MointorReport
                 Me.UserName = LiveWindowobj.UserName
                 Me.lstCounter = LiveWindowobj.lstCounter
                 Me.lstSelectedVM = LiveWindowobj.lstSelectedVM
+                Me.lstVMSummary = LiveWindowobj.lstVMSummary
                 Me.SampleInterVal = LiveWindowobj.Intervals
                 Me.SampleUnit = LiveWindowobj.Units
                 Me.lstVM = LiveWindowobj.hostVMlist
