@@ -283,11 +283,11 @@ Partial Public Class LiveWindow
             lstCounter = New List(Of String)
             ' With no counters chosen, a message is shown and the window stays open with
             ' blnDialogCancelled unchanged.
-            If Me.lstPerformanceCounters.Items.Count > 0 Then
+            If Me.lstView.Items.Count > 0 Then
                 Dim c As CounterClass
                 ' Every item must be a CounterClass; an invalid cast is logged and the window
                 ' stays open with partly filled lists.
-                For Each c In Me.lstPerformanceCounters.Items
+                For Each c In Me.lstView.Items
 
                     ' The match is exact, trailing space included. Such rows add only their
                     ' CounterVariable to lstVMSummary and produce no counter path.

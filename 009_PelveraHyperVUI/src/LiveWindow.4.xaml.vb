@@ -382,23 +382,23 @@ Partial Public Class LiveWindow
     Private Sub SelectionChangedHandler(sender As Object, e As SelectionChangedEventArgs)
         ' Each unit sets its own range and default. Index 0 allows 30 to 60 starting at 30, index
         ' 1 allows 1 to 60 starting at 5, and index 2 allows 1 to 24 starting at 1.
-        Select Case cboConfigurationDetails.SelectedIndex
+        Select Case cboInterval.SelectedIndex
             Case 0
-                txtfreqValue.Minimum = 30
-                txtfreqValue.Maximum = 60
-                txtfreqValue.Value = 30
+                dtpNumericValue.Minimum = 30
+                dtpNumericValue.Maximum = 60
+                dtpNumericValue.Value = 30
             Case 1
-                txtfreqValue.Minimum = 1
-                txtfreqValue.Maximum = 60
-                txtfreqValue.Value = 5
+                dtpNumericValue.Minimum = 1
+                dtpNumericValue.Maximum = 60
+                dtpNumericValue.Value = 5
             Case 2
-                txtfreqValue.Minimum = 1
-                txtfreqValue.Maximum = 24
-                txtfreqValue.Value = 1
+                dtpNumericValue.Minimum = 1
+                dtpNumericValue.Maximum = 24
+                dtpNumericValue.Value = 1
         End Select
         ' Units takes the selected item's Content, so the items must be ComboBoxItem with text
         ' content.
-        Dim cbi As ComboBoxItem = cboConfigurationDetails.SelectedValue
+        Dim cbi As ComboBoxItem = cboInterval.SelectedValue
         Units = cbi.Content
     End Sub
 

@@ -24,11 +24,11 @@ Partial Public Class LiveWindow
         Dim vmNode, dummyNode As TreeViewItem
         Dim summaryNode As TreeViewItem = Nothing
         dummyNode = Nothing
-        vmNode = CType(CounterTreeView.Items(2), TreeViewItem)
+        vmNode = CType(tvCounterNew.Items(2), TreeViewItem)
         summaryNode = New TreeViewItem()
         ' ExpandedEvent is routed, so this one handler on the tree receives the expansion of every
         ' nested item, with that item in e.OriginalSource.
-        CounterTreeView.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
+        tvCounterNew.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
         Dim header As New TextBlock()
         header.Text = "VM Summary"
         summaryNode = New TreeViewItem()
@@ -42,7 +42,7 @@ Partial Public Class LiveWindow
         ' expanded and the real counters are loaded.
         summaryNode.Items.Add(dummyNode)
         summaryNode.Margin = New Thickness(4)
-        CounterTreeView.Items.Add(summaryNode)
+        tvCounterNew.Items.Add(summaryNode)
     End Sub
 
     Private Sub ParentNode_Expanded(ByVal sender As Object, ByVal e As RoutedEventArgs)

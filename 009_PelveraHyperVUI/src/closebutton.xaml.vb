@@ -32,6 +32,8 @@ Partial Public Class CloseButton
     End Sub
     Public Sub btnClose_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Try
+            ' A closed live monitor tab stops its timer and workers as it unloads.
+            If TypeOf tbItem.Content Is MointorReport Then DirectCast(tbItem.Content, MointorReport).blntabClose = True
             ' Any error from Remove is swallowed, so the tab simply stays open.
             tempTabControl.Items.Remove(tbItem)
         Catch ex As Exception
