@@ -389,6 +389,10 @@ Partial Public Class LiveReport
         End Try
     End Sub
 
+    Private Sub objtmrBackGroundWorker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles objtmrBackGroundWorker.DoWork
+        CallCollect(True)
+    End Sub
+
     ''' <summary>
     ''' Shows each list view when it has items; otherwise it collapses the list and shows its status
     ''' text instead.

@@ -115,10 +115,10 @@ Partial Public Class PerformanceReport
                 If alHardDisk.Count > 0 Then
                     For Each strHardDiskName As String In alHardDisk
                         ' index counts the rows this disk has added. A later counter whose
-                        ' recno is below index writes into an existing row instead of adding
+                        ' recno is at most index writes into an existing row instead of adding
                         ' one. For example, if the first counter gives 3 values, index becomes
-                        ' 3. The next counter's values 1 and 2 then fill rows 0 and 1, and its
-                        ' third value adds a new row.
+                        ' 3. The next counter's values 1 to 3 then fill rows 0 to 2, and a
+                        ' fourth value adds a new row.
                         index = 0
                         FirstTime = False
                         For Each sCounter As String In Counters.Keys
@@ -174,7 +174,7 @@ Partial Public Class PerformanceReport
                                         Dim dbvaltstamp As String = CStr(drow.Item(1))
                                         Dim vtstamp As String = valtstampNewFrom.ToShortDateString & "(" & dbvaltstamp & ")"
 
-                                        If recno < index Then
+                                        If recno <= index Then
                                             perfDt.Rows(recno - 1)(sCounterformatted) = CDbl(dbval)
                                         Else
                                             If IsFromVM Then
@@ -230,7 +230,7 @@ Partial Public Class PerformanceReport
                                     Dim dbvaltstamp As String = CStr(drow.Item(1))
                                     Dim vtstamp As String = valtstampNewFrom.ToShortDateString & "(" & dbvaltstamp & ")"
 
-                                    If recno < index Then
+                                    If recno <= index Then
                                         perfDt.Rows(recno - 1)(sCounterformatted) = CDbl(dbval)
                                     Else
                                         If IsFromVM Then

@@ -62,7 +62,7 @@ Public Class HostRemovalTaskDeleteLiveViewTests
                              Now.AddSeconds(-secondsAgo).ToString("yyyy-MM-dd HH:mm:ss") & "#," & secondsAgo & ")")
             Next
 
-            ' Where the view opens (objBackGroundWorker_DoWork): FindScheduleInterval, joined to CollectVMSummary's period.
+            ' Where the view opens (objBackGroundWorker_DoWork): FindScheduleInterval, joined to CollectVMSummary's period, which each timed refresh (objtmrBackGroundWorker_DoWork) collects again.
             Dim where As String = " FROM[tblScheduleInterval] WHERE [TaskName] = 'Live'"
             Dim recTimeInterval As Integer = CInt(data.Column(schedule, "Select [Interval]" & where).Single())
             Dim recTimeUnit As String = data.Column(schedule, "Select [Unit]" & where).Single()
