@@ -26,6 +26,7 @@ Partial Public Class PerformanceReport
 
         Dim dtCounterData As New DataTable
         Dim index As Integer = 0
+        Dim firstRow As Integer = 0
         Dim recCount As Integer
 
         Dim valtstampNewFrom As DateTime = dtStartDate
@@ -117,9 +118,10 @@ Partial Public Class PerformanceReport
                         ' index counts the rows this disk has added. A later counter whose
                         ' recno is at most index writes into an existing row instead of adding
                         ' one. For example, if the first counter gives 3 values, index becomes
-                        ' 3. The next counter's values 1 to 3 then fill rows 0 to 2, and a
+                        ' 3. The next counter's values 1 to 3 then fill this disk's rows 0 to 2, and a
                         ' fourth value adds a new row.
                         index = 0
+                        firstRow = perfDt.Rows.Count
                         FirstTime = False
                         For Each sCounter As String In Counters.Keys
                             Dim sCounterformatted As String = sCounter
@@ -175,7 +177,7 @@ Partial Public Class PerformanceReport
                                         Dim vtstamp As String = valtstampNewFrom.ToShortDateString & "(" & dbvaltstamp & ")"
 
                                         If recno <= index Then
-                                            perfDt.Rows(recno - 1)(sCounterformatted) = CDbl(dbval)
+                                            perfDt.Rows(firstRow + recno - 1)(sCounterformatted) = CDbl(dbval)
                                         Else
                                             If IsFromVM Then
                                                 perfDt.Rows.Add(sourceHost, sourceVM, strHardDiskName, dbvaltstamp, CDbl(dbval))
@@ -193,6 +195,8 @@ Partial Public Class PerformanceReport
                     ' When no disk names were found in the range, each counter is read without
                     ' a disk filter or Distinct. Rows are stored with an empty disk name, and
                     ' duplicate readings are kept.
+                    index = 0
+                    firstRow = perfDt.Rows.Count
                     For Each sCounter As String In Counters.Keys
                         Dim sCounterformatted As String = sCounter
 
@@ -231,7 +235,7 @@ Partial Public Class PerformanceReport
                                     Dim vtstamp As String = valtstampNewFrom.ToShortDateString & "(" & dbvaltstamp & ")"
 
                                     If recno <= index Then
-                                        perfDt.Rows(recno - 1)(sCounterformatted) = CDbl(dbval)
+                                        perfDt.Rows(firstRow + recno - 1)(sCounterformatted) = CDbl(dbval)
                                     Else
                                         If IsFromVM Then
                                             perfDt.Rows.Add(sourceHost, sourceVM, "", dbvaltstamp, CDbl(dbval))

@@ -74,21 +74,24 @@ Public Class ReportTests
         Using data As New DataFolder
             Dim collector As String = data.Database("DataCollector", "Nightly")
             data.Execute(collector, "Create Table [tblVMSummaryMonitor] ([Domain Name] Text(255),[Host Name] Text(255),[VM Name] Text(255),[Hard Disk Name] Text(255),[CPU Usage %] Double,[Maximum Memory (MB)] Double,[Time Stamped Recorded] DateTime)")
-            For i As Integer = 1 To 4
-                data.Execute(collector, "insert into tblVMSummaryMonitor ([Domain Name],[Host Name],[VM Name],[CPU Usage %],[Maximum Memory (MB)],[Time Stamped Recorded]) values ('WORKGROUP','HV01','WEB01'," & i & "," & (1000 * i) & ",#2026-12-03 09:0" & i & ":00#)")
+            For Each vm As String In {"WEB01", "SQL01"}
+                For i As Integer = 1 To 4
+                    data.Execute(collector, "insert into tblVMSummaryMonitor ([Domain Name],[Host Name],[VM Name],[CPU Usage %],[Maximum Memory (MB)],[Time Stamped Recorded]) values ('WORKGROUP','HV01','" & vm & "'," & i & "," & (1000 * i + If(vm = "WEB01", 0, 500)) & ",#2026-12-03 09:0" & i & ":00#)")
+                Next
             Next
             Dim file As String = data.Database("PerformanceReports")
-            ' CollectReportData of the report window, for the VM Summary of WEB01.
+            ' CollectReportData of the report window, for the VM Summary of WEB01 and SQL01.
             Dim perf As New PerformanceReport With {.HostName = "HV01", .VMName = "WEB01", .TaskName = "Nightly", .ISFromVM = True, .SelectedCounterCategory = "VM Summary",
                 .Counters = New Dictionary(Of String, String) From {{"CPU Usage %", "VM Summary"}, {"Maximum Memory (MB)", "VM Summary"}},
                 .lstHost = New List(Of PerformanceCollection), .lstReport = New Dictionary(Of String, String) From {{"VM Summary", "VM Summary"}},
-                .lstVM = New List(Of PerformanceCollection) From {New PerformanceCollection With {.HostName = "HV01", .VMName = "WEB01", .TaskName = "Nightly"}}}
+                .lstVM = New List(Of PerformanceCollection) From {New PerformanceCollection With {.HostName = "HV01", .VMName = "WEB01", .TaskName = "Nightly"}, New PerformanceCollection With {.HostName = "HV01", .VMName = "SQL01", .TaskName = "Nightly"}}}
             perf.GObj_DataHandler = data.Handler
             ActivateDialogWhenShown()
             perf.Collect("VM Summary", "", "", "Do Not Summarize", #12/1/2026#, #12/6/2026#)
 
-            Dim rows = data.Rows(file, "select * from [tblVMSummarySummarize] where [VM Name] = 'WEB01'")
-            Assert.Equal({"1|1000", "2|2000", "3|3000", "4|4000"}, rows.Select(Function(r) r("CPU Usage %") & "|" & r("Maximum Memory (MB)")).OrderBy(Function(v) v))
+            Dim rows = data.Rows(file, "select * from [tblVMSummarySummarize]")
+            Assert.Equal({"SQL01|1|1500", "SQL01|2|2500", "SQL01|3|3500", "SQL01|4|4500", "WEB01|1|1000", "WEB01|2|2000", "WEB01|3|3000", "WEB01|4|4000"},
+                         rows.Select(Function(r) r("VM Name") & "|" & r("CPU Usage %") & "|" & r("Maximum Memory (MB)")).OrderBy(Function(v) v))
         End Using
     End Sub
 
