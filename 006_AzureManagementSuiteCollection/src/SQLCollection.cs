@@ -391,7 +391,7 @@ namespace Azure_Management_Suite_Collection
                         dtTemp.Rows[counter]["Resource Group Name"] = objSQLDetails.ResourceGroupName;
                         dtTemp.Rows[counter]["Resource Group ID"] = objSQLDetails.ResourceId;
                         dtTemp.Rows[counter]["Collation Name"] = strDBColName;
-                        dtTemp.Rows[counter]["Creation Date"] = strCreationDate;
+                        dtTemp.Rows[counter]["Creation Date"] = strCreationDate.ToString("yyyy-MM-dd HH:mm:ss");
                         dtTemp.Rows[counter]["Edition"] = strEdition;
                         dtTemp.Rows[counter]["Database size"] = strMaximumDatabaseSize;
                         foreach (SQLDatabaseDetails dbDetail in mainResult.value)

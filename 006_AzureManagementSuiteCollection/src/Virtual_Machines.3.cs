@@ -145,10 +145,9 @@ namespace Azure_Management_Suite_Collection
                 // works on whatever ra held before.
                 ra = new DataTable();
 
-                // vmList1 holds only the last page fetched, not the combined vmList2, so a machine
-                // listed on an earlier page is not matched and can be recorded as removed. If the
-                // listing failed, vmList1 may be null.
-                GetListofRemovedVM(subscriptionId, accessToken, objDeployExtendedInfo, vmList1, lstRole);
+                // vmList2 holds the machines of every page fetched. If the first listing failed,
+                // vmList2 is null.
+                GetListofRemovedVM(subscriptionId, accessToken, objDeployExtendedInfo, vmList2, lstRole);
             }
             catch (Exception ex)
             {
@@ -163,7 +162,7 @@ namespace Azure_Management_Suite_Collection
             return lstRole;
         }
 
-        private void GetListofRemovedVM(KeyValuePair<String, String> subscriptionId, string accessToken, List<Microsoft.Azure.Management.Resources.Models.DeploymentExtended> objDeployExtendedInfo, Microsoft.Rest.Azure.IPage<Microsoft.Azure.Management.Compute.Models.VirtualMachine> vmList1, List<Role> lstRole)
+        private void GetListofRemovedVM(KeyValuePair<String, String> subscriptionId, string accessToken, List<Microsoft.Azure.Management.Resources.Models.DeploymentExtended> objDeployExtendedInfo, IEnumerable<Microsoft.Azure.Management.Compute.Models.VirtualMachine> vmList1, List<Role> lstRole)
         {
             dynamic objConnection = null;
             StringBuilder strQuery = new StringBuilder();

@@ -151,7 +151,7 @@ Public Class ScheduleExporter
                 ' Directory "C:\Reports", report "Audit" and format "XLS" give
                 ' "C:\Reports\Audit.XLSX".
                 .InputFileName = IO.Path.Combine(Me.ApplicationDirectoryPath, ReportName & "." & strReportFormat)
-                .IsEval = Me.IsEval
+                .IsEval = Me.IsEval AndAlso MaxiEvalRecordCount <> -1
                 ' This stays after the assignments so they are all in place when processing
                 ' starts.
                 .StartReportProcessing()

@@ -1,6 +1,7 @@
 using System;
 using System.Data;
 using System.Data.SQLite;
+using System.Diagnostics;
 using System.Globalization;
 using System.IO;
 using System.Linq;
@@ -47,6 +48,30 @@ namespace AzureManagementSuiteCollection.Tests
             DataRow[] rows = await VirtualMachines("Removed VMs");
             Assert.Equal("app03", Assert.Single(rows)["VM Name"]);
             Assert.DoesNotContain("Login", Log);
+        }
+
+        // A copy of the stand-in paging its lists by 2, on ports of its own with the running
+        // stand-in's certificate: a VM listed on an earlier page is not taken as removed.
+        [Fact]
+        public async Task VMOfAnEarlierPageIsNotRecordedAsRemoved()
+        {
+            ProcessStartInfo start = new ProcessStartInfo("python3", Source("stubs/azure/server.py") + " --port 44331 --storage-port 44332 --state " + Path.Combine(Path.GetTempPath(), "azure-standin")) { UseShellExecute = false, RedirectStandardOutput = true };
+            start.EnvironmentVariables["AZURE_STANDIN_PAGESIZE"] = "2";
+            using (Process standIn = Process.Start(start))
+            {
+                standIn.StandardOutput.ReadLine();
+                Environment.SetEnvironmentVariable(AzureSdkStandIn.Endpoints.Setting, "https://localhost:44331/");
+                try
+                {
+                    SignIn();
+                    Assert.DoesNotContain(await VirtualMachines("Removed VMs"), r => (string)r["VM Name"] == "web01");
+                }
+                finally
+                {
+                    Environment.SetEnvironmentVariable(AzureSdkStandIn.Endpoints.Setting, null);
+                    standIn.Kill();
+                }
+            }
         }
 
         [Fact]
@@ -109,6 +134,7 @@ namespace AzureManagementSuiteCollection.Tests
         [InlineData("GroupVM", "Usage Timeline History", "web01")]
         [InlineData("StorageAccounts", "Queues Storage Summary", "rebuild-index")]
         [InlineData("SQLReports", "Deleted Databases", "olddb")]
+        [InlineData("SQLReports", "SQL Databases", "inventory")]
         public async Task DatesAreReadBackWhateverTheRegionalFormat(string category, string report, string expected)
         {
             SignIn();

@@ -1,4 +1,5 @@
 using System.IO;
+using System.IO.Compression;
 using System.Linq;
 using System.Text.RegularExpressions;
 using System.Windows.Forms;
@@ -33,13 +34,17 @@ namespace AzureManagementSuiteCommon.Tests
             }
         }
 
-        string[] ScheduledExport(string limit, int rows)
+        // The rows of the export in the format: the VM names in the CSV, the page or the workbook's parts.
+        int ScheduledExport(string limit, int rows, string format)
         {
             string file = Database(rows);
             CommonProject.Valuestore.AzureEvalLimit = limit;
             ExportSettingsInfo settings = new ExportSettingsInfo { ReportName = "Virtual Machines", ReportGenerateDate = "today", ApplicationDirectoryPath = azure };
-            new Deliveryoptions().ExportReportinScheduleUsingReportServices(settings, "SELECT Name, State FROM VMs", file, "CSV");
-            return File.ReadAllLines(Path.Combine(azure, "Virtual Machines.CSV")).Where(l => l.StartsWith("\"vm")).ToArray();
+            new Deliveryoptions().ExportReportinScheduleUsingReportServices(settings, "SELECT Name, State FROM VMs", file, format);
+            string path = Path.Combine(azure, "Virtual Machines." + format);
+            if (format != "XLSX") return Regex.Matches(File.ReadAllText(path), "\\bvm\\d+\\b").Count;
+            using (ZipArchive workbook = ZipFile.OpenRead(path))
+                return workbook.Entries.Sum(e => Regex.Matches(new StreamReader(e.Open()).ReadToEnd(), "\\bvm\\d+\\b").Count);
         }
 
         [Fact]
@@ -54,16 +59,22 @@ namespace AzureManagementSuiteCommon.Tests
             Assert.Equal(10, Regex.Matches(page, ">vm\\d+<").Count);
         }
 
-        [Fact]
-        public void ScheduledExportOfAnEvaluationCopyHasAtMostTenRows()
+        [Theory]
+        [InlineData("CSV")]
+        [InlineData("HTML")]
+        [InlineData("XLSX")]
+        public void ScheduledExportOfAnEvaluationCopyHasAtMostTenRows(string format)
         {
-            Assert.Equal(10, ScheduledExport("", 15).Length);
+            Assert.Equal(10, ScheduledExport("", 15, format));
         }
 
-        [Fact]
-        public void UnlimitedScheduledExportHasEveryRow()
+        [Theory]
+        [InlineData("CSV")]
+        [InlineData("HTML")]
+        [InlineData("XLSX")]
+        public void UnlimitedScheduledExportHasEveryRow(string format)
         {
-            Assert.Equal(15, ScheduledExport("Unlimited", 15).Length);
+            Assert.Equal(15, ScheduledExport("Unlimited", 15, format));
         }
     }
 }
