@@ -1,5 +1,8 @@
 using System;
 using System.Collections.Generic;
+using System.Data.Common;
+using System.Data.SqlClient;
+using System.Data.SQLite;
 using System.Globalization;
 using System.Linq;
 using System.Threading.Tasks;
@@ -48,18 +51,17 @@ namespace Azure_Management_Suite_Collection
                     List<CostAnalysisFields> usages = await GetUsageDetails(subscription, accessToken);
                     foreach (CostAnalysisFields usage in usages)
                     {
-                        ExecuteQuery("Insert Into " + MainTableName + "([Resource Name],[Resource Type],[Resource URI],[Resource Group Name],[Meter Name],[Meter Id],[Meter Rates],[Quantity],[Bill Usage],[Bill Date],[Unit],[Subscription Name],[Subscription Id]) Values ("
-                            + ReplaceQuoteSqlite(usage.strResourceName) + "," + ReplaceQuoteSqlite(usage.strResourceType) + "," + ReplaceQuoteSqlite(usage.strResourceURI) + "," + ReplaceQuoteSqlite(usage.strResourceGroup) + ","
-                            + ReplaceQuoteSqlite(usage.MeterName) + "," + ReplaceQuoteSqlite(usage.strMeterId) + "," + usage.MeterRates.ToString(CultureInfo.InvariantCulture) + "," + usage.UsageQuantiy.ToString(CultureInfo.InvariantCulture) + ","
-                            + usage.UsageValue.ToString(CultureInfo.InvariantCulture) + "," + ReplaceQuoteSqlite(usage.dtTime) + "," + ReplaceQuoteSqlite(usage.Units) + "," + ReplaceQuoteSqlite(usage.strSubscriptionName) + "," + ReplaceQuoteSqlite(usage.strSubscriptionId) + ")", connection, "CostAnalysisReport");
+                        Insert(MainTableName, "[Resource Name],[Resource Type],[Resource URI],[Resource Group Name],[Meter Name],[Meter Id],[Meter Rates],[Quantity],[Bill Usage],[Bill Date],[Unit],[Subscription Name],[Subscription Id]", connection,
+                            usage.strResourceName, usage.strResourceType, usage.strResourceURI, usage.strResourceGroup, usage.MeterName, usage.strMeterId, usage.MeterRates, usage.UsageQuantiy,
+                            usage.UsageValue, usage.dtTime, usage.Units, usage.strSubscriptionName, usage.strSubscriptionId);
                     }
                     foreach (IGrouping<string, CostAnalysisFields> resource in usages.GroupBy(u => u.strResourceURI))
                     {
                         CostAnalysisFields first = resource.First();
-                        ExecuteQuery("Insert Into " + TableName + "([Resource Name],[Resource Type],[Resource URI],[Resource Group Name],[Meter Name's],[Meter Id's],[Bill Usage],[Bill Date Range],[Subscription Name],[Subscription Id]) Values ("
-                            + ReplaceQuoteSqlite(first.strResourceName) + "," + ReplaceQuoteSqlite(first.strResourceType) + "," + ReplaceQuoteSqlite(first.strResourceURI) + "," + ReplaceQuoteSqlite(first.strResourceGroup) + ","
-                            + ReplaceQuoteSqlite(string.Join(",", resource.Select(u => u.MeterName).Distinct())) + "," + ReplaceQuoteSqlite(string.Join(",", resource.Select(u => u.strMeterId).Distinct())) + ","
-                            + Math.Round(resource.Sum(u => u.UsageValue), 2).ToString(CultureInfo.InvariantCulture) + "," + ReplaceQuoteSqlite(dateRange) + "," + ReplaceQuoteSqlite(first.strSubscriptionName) + "," + ReplaceQuoteSqlite(first.strSubscriptionId) + ")", connection, "CostAnalysisReport");
+                        Insert(TableName, "[Resource Name],[Resource Type],[Resource URI],[Resource Group Name],[Meter Name's],[Meter Id's],[Bill Usage],[Bill Date Range],[Subscription Name],[Subscription Id]", connection,
+                            first.strResourceName, first.strResourceType, first.strResourceURI, first.strResourceGroup,
+                            string.Join(",", resource.Select(u => u.MeterName).Distinct()), string.Join(",", resource.Select(u => u.strMeterId).Distinct()),
+                            Math.Round(resource.Sum(u => u.UsageValue), 2), dateRange, first.strSubscriptionName, first.strSubscriptionId);
                     }
                 }
             }
@@ -70,6 +72,32 @@ namespace Azure_Management_Suite_Collection
             finally
             {
                 ExecuteDisposeQuery(connection, "CostAnalysisReport");
+            }
+        }
+
+        /// <summary>Stores one row in the table, its values as parameters (null as empty text); a failure is logged.</summary>
+        private void Insert(string table, string columns, object connection, params object[] values)
+        {
+            try
+            {
+                string query = "Insert Into " + table + "(" + columns + ") Values (" + string.Join(",", values.Select((v, i) => "@p" + i)) + ")";
+                using (DbCommand command = Common.BackEndDatabase == Common.DatabaseOption.SQLite
+                    ? (DbCommand)new SQLiteCommand(query, (SQLiteConnection)connection)
+                    : new SqlCommand(query, (SqlConnection)connection))
+                {
+                    for (int i = 0; i < values.Length; i++)
+                    {
+                        DbParameter parameter = command.CreateParameter();
+                        parameter.ParameterName = "@p" + i;
+                        parameter.Value = values[i] ?? "";
+                        command.Parameters.Add(parameter);
+                    }
+                    command.ExecuteNonQuery();
+                }
+            }
+            catch (Exception ex)
+            {
+                LogService.WriteToLog(MODULE_NAME, "Insert", ex.Message);
             }
         }
 

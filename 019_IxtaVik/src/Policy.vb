@@ -10,7 +10,6 @@ Imports System.Windows.Forms
 Imports Microsoft.Win32
 Imports System.Globalization
 Imports ARKWECommon
-Imports ARKWECommon.Utilities
 
 ''' <summary>
 ''' Reads one policy area from the host named in mstrHostName and writes each setting as a row in

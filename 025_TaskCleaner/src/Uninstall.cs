@@ -135,6 +135,8 @@ namespace TaskCleaner
 			string prodcutDBKeyWord;
 			string text = string.Empty;
 			string text2 = string.Empty;
+			string text5 = string.Empty;
+			string text6 = string.Empty;
 			// The two radio buttons are exclusive. This option removes only the shared ProgramData
 			// folder before uninstalling. Settings, databases and data folders are kept.
 			if (UninstallVmmsOption.Checked)
@@ -207,14 +209,14 @@ namespace TaskCleaner
 				{
 					try
 					{
-						string text5 = string.Format("{0}\\{1}\\{2}\\{3}", new object[]
+						text5 = string.Format("{0}\\{1}\\{2}\\{3}", new object[]
 						{
 							Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData),
 							"Pelvera",
 							"ARKWE",
 							"9x"
 						});
-						string text6 = string.Format("{0}\\\\ARKWEConfiguration.xml", text5);
+						text6 = string.Format("{0}\\\\ARKWEConfiguration.xml", text5);
 						text2 = string.Format("{0}\\{1}", Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments), CommonProject.Product.appDataFolderName);
 						// With no configuration file, dataPath falls back to the same Documents
 						// folder as text2.
@@ -237,14 +239,6 @@ namespace TaskCleaner
 								{
 								}
 							}
-						}
-						if (File.Exists(text6))
-						{
-							File.Delete(text6);
-						}
-						if (Directory.Exists(text5))
-						{
-							Directory.Delete(text5, true);
 						}
 					}
 					catch (Exception generalException2)
@@ -292,9 +286,28 @@ namespace TaskCleaner
 							generalException3.Message
 						});
 					}
-					// Scheduled tasks, stored profiles and task entries go before the data
-					// folders, since the task settings live under the product path.
+					// Scheduled tasks, stored profiles and task entries go after the databases (whose
+					// settings and passwords they remove) and before the configuration file that
+					// names the product path, since the task settings live under that path.
 					DoCleanUP();
+					try
+					{
+						if (File.Exists(text6))
+						{
+							File.Delete(text6);
+						}
+						if (Directory.Exists(text5))
+						{
+							Directory.Delete(text5, true);
+						}
+					}
+					catch (Exception generalException4)
+					{
+						LogService.WriteToLog("Uninstall Application", "FinishButton_Click - AppdataFolder", new string[]
+						{
+							generalException4.Message
+						});
+					}
 					// Data folders are deleted only after the databases, since the SQL settings
 					// files live under the product path.
 					if (Directory.Exists(dataPath))

@@ -26,7 +26,7 @@ Public Class CollectorTests
 
     <Fact>
     Public Sub SummaryOfAHostHasARowForEachVMAndItsStatus()
-        Using db As New ReportDatabase(Schema.SummaryInfo)
+        Using db As New ReportDatabase("Summary")
             Collect(New VMSummaryInfo(), db, "Summary")
             Dim rows = db.Rows("select * from tblSummaryInfo order by [VM Name]")
             Assert.Equal({"SQL01", "WEB01"}, rows.Select(Function(r) r("VM Name")).ToArray())
@@ -39,7 +39,7 @@ Public Class CollectorTests
 
     <Fact>
     Public Sub ManagementActionsOfOneVM()
-        Using db As New ReportDatabase(Schema.ManagementInfo)
+        Using db As New ReportDatabase("Summary")
             Collect(New VMSummaryInfo(), db, "Management", vm:="WEB01")
             Dim rows = db.Rows("select * from tblManagementInfo")
             Assert.Single(rows)
@@ -50,7 +50,7 @@ Public Class CollectorTests
 
     <Fact>
     Public Sub CurrentStatusOfAHost()
-        Using db As New ReportDatabase(Schema.CurrentStatus)
+        Using db As New ReportDatabase("CurrentStatus")
             Collect(New VMCurrentStatusInfo(), db, "Summary")
             Dim rows = db.Rows("select * from tblCurrentStatus where [VM Name] = 'WEB01'")
             Assert.NotEqual("", rows.Single()("Up Time"))
@@ -59,7 +59,7 @@ Public Class CollectorTests
 
     <Fact>
     Public Sub ReplicationOfAHost()
-        Using db As New ReportDatabase(Schema.ReplicationInfo)
+        Using db As New ReportDatabase("Replication")
             Collect(New VMReplicationStatusInfo(), db, "Summary")
             Assert.Equal({"SQL01", "WEB01"}, VMs(db, "tblReplicationInfo"))
         End Using
@@ -67,7 +67,7 @@ Public Class CollectorTests
 
     <Fact>
     Public Sub MemoryOfAHost()
-        Using db As New ReportDatabase(Schema.MemoryStatus)
+        Using db As New ReportDatabase("Memory")
             Collect(New VMMemoryStatusInfo(), db, "Summary")
             Assert.Equal({"SQL01", "WEB01"}, VMs(db, "tblMemoryStatus"))
         End Using
@@ -75,7 +75,7 @@ Public Class CollectorTests
 
     <Fact>
     Public Sub NetworkingOfAHost()
-        Using db As New ReportDatabase(Schema.NetworkingStatus)
+        Using db As New ReportDatabase("Networking")
             Collect(New VMNetworkingStatusInfo(), db, "Summary")
             Assert.Contains("WEB01", VMs(db, "tblVMNetworkingStatus"))
         End Using
@@ -83,7 +83,7 @@ Public Class CollectorTests
 
     <Fact>
     Public Sub ProcessorOfAHost()
-        Using db As New ReportDatabase(Schema.ProcessorInfo)
+        Using db As New ReportDatabase("Processor")
             Collect(New VMProcessorInfo(), db, "Summary")
             Assert.Contains("WEB01", VMs(db, "tblProcessorInfo"))
         End Using
@@ -91,7 +91,7 @@ Public Class CollectorTests
 
     <Fact>
     Public Sub HardDisksOfAHost()
-        Using db As New ReportDatabase(Schema.HardDiskInfo)
+        Using db As New ReportDatabase("HardDisk")
             Collect(New VMHardDiskInfo(), db, "Summary")
             Assert.Contains("WEB01", VMs(db, "tblHardDiskInfo"))
         End Using
@@ -99,7 +99,7 @@ Public Class CollectorTests
 
     <Fact>
     Public Sub IntegrationServicesOfAHost()
-        Using db As New ReportDatabase(Schema.IntegrationServices)
+        Using db As New ReportDatabase("IntegrationServices")
             Collect(New VMIntegerationServicesInfo(), db, "Summary")
             Assert.Contains("WEB01", VMs(db, "tblIntegerationServices"))
         End Using
@@ -107,7 +107,7 @@ Public Class CollectorTests
 
     <Fact>
     Public Sub DVDDrivesOfAHost()
-        Using db As New ReportDatabase(Schema.DVDDriveInfo)
+        Using db As New ReportDatabase("DVDDrive")
             Collect(New VMDVDDriveInfo(), db, "Summary")
             Assert.Contains("WEB01", VMs(db, "tblVMDVDDriveInfo"))
         End Using
@@ -115,16 +115,16 @@ Public Class CollectorTests
 
     ''' <summary>Every tab of the snapshots report, for a whole host.</summary>
     <Theory>
-    <InlineData("Summary", "tblSnapshotsInfo", Schema.SnapshotsInfo)>
-    <InlineData("Memory", "tblSnapshotMemoryInfo", Schema.SnapshotMemoryInfo)>
-    <InlineData("Network", "tblSnapshotNetworkInfo", Schema.SnapshotNetworkInfo)>
-    <InlineData("Processor", "tblSnapshotProcessorInfo", Schema.SnapshotProcessorInfo)>
-    <InlineData("Replication", "tblSnapshotReplicationInfo", Schema.SnapshotReplicationInfo)>
-    <InlineData("Integration Services", "tblSnapshotIntegrationInfo", Schema.SnapshotIntegrationInfo)>
-    <InlineData("Management Actions", "tblSnapshotManagementInfo", Schema.SnapshotManagementInfo)>
-    <InlineData("Show All", "tblSnapshotAllInfo", Schema.SnapshotAllInfo)>
-    Public Sub SnapshotsOfAHost(ByVal tab As String, ByVal table As String, ByVal createTable As String)
-        Using db As New ReportDatabase(createTable)
+    <InlineData("Summary", "tblSnapshotsInfo")>
+    <InlineData("Memory", "tblSnapshotMemoryInfo")>
+    <InlineData("Network", "tblSnapshotNetworkInfo")>
+    <InlineData("Processor", "tblSnapshotProcessorInfo")>
+    <InlineData("Replication", "tblSnapshotReplicationInfo")>
+    <InlineData("Integration Services", "tblSnapshotIntegrationInfo")>
+    <InlineData("Management Actions", "tblSnapshotManagementInfo")>
+    <InlineData("Show All", "tblSnapshotAllInfo")>
+    Public Sub SnapshotsOfAHost(ByVal tab As String, ByVal table As String)
+        Using db As New ReportDatabase("Snapshots")
             Collect(New VMSnapshotsInfo(), db, tab)
             Assert.Contains("WEB01", VMs(db, table))
         End Using
@@ -132,7 +132,7 @@ Public Class CollectorTests
 
     <Fact>
     Public Sub VMSettingsOfAHostMakeAColumnForEachVM()
-        Using db As New ReportDatabase()
+        Using db As New ReportDatabase("VMSettings")
             Collect(New VMSettingsInfo(), db, "VMSettings")
             Dim rows = db.Rows("select * from [" & ThisHost & "-tblAllSettingInfo]")
             Assert.True(rows.Count > 0)
@@ -142,7 +142,7 @@ Public Class CollectorTests
 
     <Fact>
     Public Sub AnUnknownHostIsRecordedAsAnError()
-        Using db As New ReportDatabase(Schema.SummaryInfo)
+        Using db As New ReportDatabase("Summary")
             Collect(New VMSummaryInfo(), db, "Summary", host:="NOSUCHHOST")
             Assert.Empty(db.Rows("select * from tblSummaryInfo"))
             Assert.Equal("NOSUCHHOST", db.Rows("select Src from tblError")(0)("Src"))
@@ -151,7 +151,7 @@ Public Class CollectorTests
 
     <Fact>
     Public Sub ADomainSummaryCollectsItsChosenHosts()
-        Using db As New ReportDatabase(Schema.CurrentStatus, Schema.DomainSummaryHostsList)
+        Using db As New ReportDatabase("CurrentStatus")
             db.Execute("insert into tblDomainSummaryHostsList (DomainName, [Host Name]) values ('WORKGROUP', '" & ThisHost & "')")
             Collect(New VMCurrentStatusInfo(), db, "Summary", scanOption:=1)
             Assert.Equal({"SQL01", "WEB01"}, VMs(db, "tblCurrentStatus"))

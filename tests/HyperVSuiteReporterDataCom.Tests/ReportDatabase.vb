@@ -1,27 +1,23 @@
 ''' <summary>
-''' A report database as 015's DataHandler lays it out for one category (an Access file, here the
-''' ADODB stand-in's SQLite file) in a fresh folder, with the tables the collectors write.
+''' A report database of one category as 015's DataHandler lays it out (CheckDb; an Access file,
+''' here the ADODB stand-in's SQLite file) in a fresh folder, the file the collectors write.
 ''' </summary>
 Public Class ReportDatabase
     Implements IDisposable
 
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "HyperVDataComTests-" & Guid.NewGuid().ToString("N"))
-    Public ReadOnly File As String = Path.Combine(Folder, "Report.mdb")
+    Public ReadOnly File As String
 
-    Public Sub New(ByVal ParamArray createTables() As String)
+    Public Sub New(ByVal category As String)
         Directory.CreateDirectory(Path.Combine(Folder, "Hyper-V"))
         ' The product's data folder (logs) is this folder too.
         Hyper_V_Suite_Common.mGlob.CommonAppDataPath = Folder
         ARKWECommon.mGlob.CommonAppDataPath = Folder
         IO.File.WriteAllText(Path.Combine(Folder, "ARKWEConfiguration.xml"), "<?xml version=""1.0""?><Configuration><CommonAppDataPath>" & Folder & "</CommonAppDataPath></Configuration>")
-        CreateObject("ADOX.Catalog").Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & File)
-        Dim cn As Object = Open()
-        cn.Execute("Create Table [tblError]  (Src Text(255), ReportName Text(255), ErrorNumber Long, ErrorItemName Text(255), ErrorMessage Memo)", , 128)
-        cn.Execute("Create Table [tblStatus] (Src Text(255), ReportName Text(255), ReportStatus Text(2),[ReportDate] Text(100))", , 128)
-        For Each sql As String In createTables
-            cn.Execute(sql, , 128)
-        Next
-        cn.Close()
+        Dim handler As New Hyper_V_Suite_Reporter_Analyzer.DataHandler()
+        handler.GStr_Path = Folder & "\"
+        handler.CheckDb(category)
+        File = handler.DbName(category)
     End Sub
 
     Private Function Open() As Object

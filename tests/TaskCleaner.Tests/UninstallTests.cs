@@ -46,6 +46,7 @@ namespace TaskCleaner.Tests
         /// <summary>Opens the wizard as its start does and goes through its pages to Finish with the given option.</summary>
         static Uninstall RunWizard(string option, Action<Uninstall> before = null)
         {
+            CommonProject.Product.RefreshConfigurationData();
             Uninstall wizard = new Uninstall();
             before?.Invoke(wizard);
             Ui.WhenShown("Uninstall", f =>
@@ -90,13 +91,13 @@ namespace TaskCleaner.Tests
         }
 
         /// <summary>
-        /// Option (b) also removes the data folder named in the configuration and the stored profiles
-        /// (DoCleanUP), tries the report databases on the configured SQL Server, starts the
-        /// uninstaller (here a program that writes its arguments) and then removes the error log and
-        /// the desktop shortcut.
+        /// Option (b) also removes the product's scheduled tasks, the data folder named in the
+        /// configuration and the stored profiles (DoCleanUP), tries the report databases on the
+        /// configured SQL Server, starts the uninstaller (here a program that writes its arguments)
+        /// and then removes the error log and the desktop shortcut.
         /// </summary>
         [Fact]
-        public void UninstallAndCleanup_RemovesDataProfilesErrorLogAndShortcut_AndStartsTheUninstaller()
+        public void UninstallAndCleanup_RemovesTasksDataProfilesErrorLogAndShortcut_AndStartsTheUninstaller()
         {
             string bin = Path.Combine(root, "bin"), args = Path.Combine(root, "msiexec.args");
             Directory.CreateDirectory(bin);
@@ -111,6 +112,7 @@ namespace TaskCleaner.Tests
             Directory.CreateDirectory(desktop);
             File.WriteAllText(log, "");
             File.WriteAllText(shortcut, "");
+            AddTask("Nightly AD");
             try
             {
                 // The local SQL Server's named pipe: Mono refuses it at once, as a machine without
@@ -119,6 +121,7 @@ namespace TaskCleaner.Tests
 
                 Assert.True(wizard.IsDisposed);
                 Assert.False(Directory.Exists(nine));
+                Assert.False(TaskExists("Nightly AD"));
                 Assert.False(Directory.Exists(data));
                 Assert.False(ARKWECommon.ProfileManagment.IsProfileExists("sqladmin"));
                 for (int i = 0; i < 50 && !File.Exists(args); i++) Thread.Sleep(100);
