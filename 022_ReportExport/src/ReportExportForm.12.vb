@@ -151,7 +151,7 @@ CleanUp:
 
         connection = CreateObject("ADODB.Connection", "")
         recordset = CreateObject("ADODB.Recordset", "")
-        connection.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & My.Application.Info.DirectoryPath & "\ARKMain.lst")
+        connection.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & mGlob.CurrentPath("ARKMain.lst", True))
         If connection.State Then
             ' Single quotes are doubled to keep the domain name inside the SQL literal.
             recordset.Open("Select * from tblServers where DomainName='" & Replace(domainName, "'", "''") & "' and [Server Type] = 'DC'", connection, 0, 1)

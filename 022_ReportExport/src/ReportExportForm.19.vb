@@ -547,7 +547,7 @@ CleanUp:
 
                             txtStatus.Text = "Exporting report..."
                             Me.Refresh()
-                            objScheduleExporter.ScheduleReportExportSQL(ObjScheduleExporterDBFullPath, queryString, reportDesc, ADConnectionManager.SQLServerName, ADConnectionManager.CurrentAuthMode, ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword, _
+                            objScheduleExporter.ScheduleReportExportSQL(ObjScheduleExporterDBFullPath, queryString, reportDesc, ADConnectionManager.SQLServerName, IIf(ADConnectionManager.CurrentAuthMode = ServerAuthenticationMode.SQLAuthentication, Pelvera.ReportServices.AuthenticationMode.SQLAuthentication, Pelvera.ReportServices.AuthenticationMode.WindowsAuthentication), ADConnectionManager.SQLServerUserName, ADConnectionManager.SQLServerUserPassword, _
                                                                          False, Nothing, "", Nothing, Nothing, Nothing, False, Nothing, "", False)
                             _lastDbName = ReportType
                             _lastQuery = queryString

@@ -170,6 +170,7 @@ Partial Class ReportExportForm
                         arrUsers1(_hasSummaryOption - 1) = rsSchedule("Src Name").value
 
                         sUser = rsSchedule("Src Name").value
+                        If RptName = "Report18" Then list1.Add(New With {.DomainName = sUser, .ServerName = "", .UserName = "", .Password = ""})
                         ADODBConn.Execute("Insert into " & IIf(BackEndDatabase = 1, "[" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & _dataHandler.Gstr_TableTimeStamp & "tblReportConfig]", "tblReportConfig") & " (TaskName,ReportID,Detail1) " & _
                         "values(" & Quotes(_taskName) & "," & Quotes(_recordset("Report Name").value) & "," & Quotes(sUser) & ")")
 

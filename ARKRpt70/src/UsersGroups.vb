@@ -115,18 +115,11 @@ Public Class UsersGroups
     Public Sub GetGroupMembers(ByVal sources As Object, ByVal groups As Object, ByVal scopes As Object, ByVal isDomain As Boolean)
         For Each group As String In StandardCollector.Sources(groups)
             ForEachSource(sources, isDomain, "GetGroupMembers", "UserName", Nothing,
-                Sub(domain, dc)
-                    Dim members As New List(Of KeyValuePair(Of String, String))
-                    Dim found As SearchResult = Search(domain, "(&(objectCategory=group)(sAMAccountName=" & group & "))", "primaryGroupToken").First()
-                    For Each entry In Search(domain, "(memberOf=" & found.Path.Substring(found.Path.IndexOf("/"c, 7) + 1) & ")", "sAMAccountName", "objectCategory")
-                        members.Add(New KeyValuePair(Of String, String)(CStr(Value(entry, "sAMAccountName")), If(CStr(Value(entry, "objectCategory")) = "group", "Group", "User")))
-                    Next
-                    For Each user In Search(domain, "(primaryGroupID=" & CStr(Value(found, "primaryGroupToken")) & ")", "sAMAccountName", "objectCategory")
-                        members.Add(New KeyValuePair(Of String, String)(CStr(Value(user, "sAMAccountName")), If(CStr(Value(user, "objectCategory")) = "computer", "Computer", "User")))
-                    Next
-                    WriteMembers(domain, dc, group, members)
-                End Sub,
+                Sub(domain, dc) WriteMembers(domain, dc, group, DirectoryMembers(domain, group)),
                 Sub(host)
+                    ' A domain controller (DomainRole 4, 5) has no local accounts database: its groups are its domain's.
+                    Dim computer As ManagementObject = Wmi(host, "Select Domain, DomainRole From Win32_ComputerSystem").First()
+                    If CInt(If(computer("DomainRole"), 0)) >= 4 Then WriteMembers(" ", host, group, DirectoryMembers(CStr(computer("Domain")), group)) : Exit Sub
                     Dim members As New List(Of KeyValuePair(Of String, String))
                     For Each member As ManagementBaseObject In Wmi(host, "Select Name From Win32_Group Where LocalAccount = True And Name = '" & Replace(group, "'", "\'") & "'").First().GetRelated(Nothing, "Win32_GroupUser", Nothing, Nothing, Nothing, "GroupComponent", False, Nothing)
                         members.Add(New KeyValuePair(Of String, String)(member("Domain") & "\" & member("Name"), If(CStr(member("__CLASS")) = "Win32_Group", "Group", "User")))
@@ -135,6 +128,19 @@ Public Class UsersGroups
                 End Sub, group)
         Next
     End Sub
+
+    ''' <summary>The members of a group of the domain: those whose memberOf names it, and those whose primary group it is.</summary>
+    Private Shared Function DirectoryMembers(ByVal domain As String, ByVal group As String) As List(Of KeyValuePair(Of String, String))
+        Dim members As New List(Of KeyValuePair(Of String, String))
+        Dim found As SearchResult = Search(domain, "(&(objectCategory=group)(sAMAccountName=" & group & "))", "primaryGroupToken").First()
+        For Each entry In Search(domain, "(memberOf=" & found.Path.Substring(found.Path.IndexOf("/"c, 7) + 1) & ")", "sAMAccountName", "objectCategory")
+            members.Add(New KeyValuePair(Of String, String)(CStr(Value(entry, "sAMAccountName")), If(CStr(Value(entry, "objectCategory")) = "group", "Group", "User")))
+        Next
+        For Each user In Search(domain, "(primaryGroupID=" & CStr(Value(found, "primaryGroupToken")) & ")", "sAMAccountName", "objectCategory")
+            members.Add(New KeyValuePair(Of String, String)(CStr(Value(user, "sAMAccountName")), If(CStr(Value(user, "objectCategory")) = "computer", "Computer", "User")))
+        Next
+        Return members
+    End Function
 
     Private Sub WriteMembers(ByVal domain As String, ByVal server As String, ByVal group As String, ByVal members As List(Of KeyValuePair(Of String, String)))
         If members.Count = 0 Then members.Add(New KeyValuePair(Of String, String)("No members found", Nothing))

@@ -45,6 +45,29 @@ Public Class ChosenHostsAndSignInTests
     End Sub
 
     ''' <summary>
+    ''' A permission task's SQL Server stage hands the exporter the SQL Server sign-in too. No SQL Server
+    ''' here: the task collects on Access, and the back end turns to SQL Server as the export begins.
+    ''' </summary>
+    <Fact>
+    Public Sub PermissionTaskHandsTheExporterTheSqlServerSignIn()
+        Using s As New Scenario()
+            s.AddTask("SQL perms", "Built-in", "Report211")
+            s.Execute("Insert Into tblSharedFoldersList ([TaskName], [ReportID], [Server Name], [Folder Path], [Folder Level], [Include subFolders], DomainName) Values ('SQL perms', 'Report211', 'HV01', " & Scenario.Q(s.Root) & ", 0, False, 'arkwe.test')",
+                      "Insert Into tblFolderPermReportLevelOptions ([TaskName], [ReportID], [Hide Identical Permissions], [Include Membership], [Include SID]) Values ('SQL perms', 'Report211', 'N', 'N', 'N')")
+            ScheduleModule.SQLServerName = "127.0.0.1,1"
+            ScheduleModule.CurrentAuthMode = ARKWECommon.mGlob.AuthenticationMode.SQLAuthentication
+            Dim form As New ReportExportForm()
+            AddHandler form.txtStatus.TextChanged, Sub() If form.txtStatus.Text = "Exporting report..." Then ScheduleModule.BackEndDatabase = 1
+            Try
+                s.Run("SQL perms", form)
+            Finally
+                ScheduleModule.BackEndDatabase = 0
+            End Try
+            Assert.Equal(Pelvera.ReportServices.AuthenticationMode.SQLAuthentication, Pelvera.ReportServices.mGlob.CurrentAuthMode)
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' The runner's start reads the saved arkwe.test connection: the collectors' lookup for the domain
     ''' gives its account and stored password, and the directory takes them.
     ''' </summary>

@@ -59,8 +59,8 @@ Friend Class Scenario
     ''' the schedule rows), then
     ''' its Activated handler, which runs the task and closes the form.
     ''' </summary>
-    Public Function Run(ByVal task As String) As ReportExportForm
-        Dim form As New ReportExportForm()
+    Public Function Run(ByVal task As String, Optional ByVal form As ReportExportForm = Nothing) As ReportExportForm
+        If form Is Nothing Then form = New ReportExportForm()
         Dim isSingleDB As Boolean
         [Set](form, "_taskName", task)
         [Set](form, "_initializationOk", True)

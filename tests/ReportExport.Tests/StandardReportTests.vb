@@ -81,6 +81,34 @@ Public Class StandardReportTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A group task on a domain ("DGarkwe.test\Sales") runs on the controller that the domain list
+    ''' names (ARKMain.lst, as the domain enumeration fills it on Windows): its groups are the domain's.
+    ''' </summary>
+    <Fact>
+    Public Sub GroupTaskOnTheDomainControllerGivesTheMembers()
+        Using s As New Scenario()
+            Dim main As New WelraTor.DataHandler With {.GStr_Path = s.UserData & Path.DirectorySeparatorChar}
+            main.CheckDb("DomainList")
+            Dim cn As Object = CreateObject("ADODB.Connection")
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & main.DbName("DomainList"))
+            cn.Execute("Insert Into tblServers Values ('arkwe.test', 'DC01', 'DC')")
+            cn.Close()
+            Dim csv As String = Export(s, "Report114", "Members of Local Administrators group", {"arkwe.test"}, {"User"}, {"DGarkwe.test\Sales"})
+            Assert.Contains("""DC01"",""Sales"",""jsmith"",""User""", csv)
+            Assert.Contains("""DC01"",""Sales"",""mjones"",""User""", csv)
+        End Using
+    End Sub
+
+    ''' <summary>A group-membership task on a domain hands the domain to the group collection, which stops at the Windows domain locator (README).</summary>
+    <Fact>
+    Public Sub GroupMembershipTaskHandsTheDomainToTheCollection()
+        Using s As New Scenario()
+            Assert.Contains("No data is available", Export(s, "Report18", "Group membership with nested groups", {"arkwe.test"}, {}))
+            Assert.Contains("ARKWECommon.Utilities-GetPDCName", s.Log)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub LoggedOnUsersOfTwoHosts()
         Using s As New Scenario()
