@@ -144,6 +144,11 @@ Partial Public Class Reports
             Dim strCriteria() As String = Nothing
 
             Select Case Replace(_dataHandler.GStr_Tab, "Reports-", "")
+                Case "Report4"
+                    ReDim strCriteria(1)
+                    strCriteria(0) = "Primary Domain Controller"
+                    strCriteria(1) = "Backup Domain Controller"
+
                 Case "Report5"
                     ReDim strCriteria(2)
                     strCriteria(0) = "IIS Server"

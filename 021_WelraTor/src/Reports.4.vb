@@ -390,7 +390,7 @@ Partial Public Class Reports
 
         ' This lists the reports that need no second criteria. Any other ID, including one not
         ' known anywhere in this class, returns True.
-        IsCriteria2Required = Not (strReportID = "Report1" Or strReportID = "Report2" Or strReportID = "Report3" Or strReportID = "Report4" Or strReportID = "Report8" Or strReportID = "Report9" Or strReportID = "Report10" Or strReportID = "Report16" Or strReportID = "Report17" Or strReportID = "Report301" Or strReportID = "Report302" Or strReportID = "Report303" Or strReportID = "Report304" Or strReportID = "Report305" Or strReportID = "Report318" Or strReportID = "Report222" Or strReportID = "Report211" Or strReportID = "Report223" Or strReportID = "Report212" Or strReportID = "Report214" Or strReportID = "Report215" Or strReportID = "Report224" Or strReportID = "Report225" Or strReportID = "Report18")
+        IsCriteria2Required = Not (strReportID = "Report1" Or strReportID = "Report2" Or strReportID = "Report3" Or strReportID = "Report8" Or strReportID = "Report9" Or strReportID = "Report10" Or strReportID = "Report16" Or strReportID = "Report17" Or strReportID = "Report301" Or strReportID = "Report302" Or strReportID = "Report303" Or strReportID = "Report304" Or strReportID = "Report305" Or strReportID = "Report318" Or strReportID = "Report222" Or strReportID = "Report211" Or strReportID = "Report223" Or strReportID = "Report212" Or strReportID = "Report214" Or strReportID = "Report215" Or strReportID = "Report224" Or strReportID = "Report225" Or strReportID = "Report18")
 
     End Function
 

@@ -121,10 +121,14 @@ namespace TaskSchedulerStandIn
             return new TaskFolder(string.Join("\\", parts));
         }
 
+        // Task names are case-insensitive, as in Task Scheduler: the task file is found whatever the case given.
         public RegisteredTask GetTask(string path)
         {
             string[] parts = Store.Split(folder, path);
-            if (parts.Length == 0 || !File.Exists(Store.FileOf(parts))) throw Errors.NotFound();
+            string dir = Store.DirOf(parts.Take(parts.Length - 1).ToArray());
+            string file = parts.Length == 0 || !Directory.Exists(dir) ? null : Directory.GetFiles(dir, "*.xml").FirstOrDefault(f => string.Equals(f, Store.FileOf(parts), StringComparison.OrdinalIgnoreCase));
+            if (file == null) throw Errors.NotFound();
+            parts[parts.Length - 1] = System.IO.Path.GetFileNameWithoutExtension(file);
             return new RegisteredTask(parts);
         }
 

@@ -27,8 +27,9 @@ Namespace Microsoft.VisualBasic.Compatibility.VB6
             Throw New ArgumentException("Not a list or combo box.", "ctl")
         End Function
 
-        ''' <summary>The text of item Index (VB6 List(Index)).</summary>
+        ''' <summary>The text of item Index (VB6 List(Index)); "" for -1, no item selected, as in VB6.</summary>
         Public Function GetItemString(ByVal ctl As Control, ByVal Index As Integer) As String
+            If Index = -1 Then Return ""
             Dim item As Object = ItemsOf(ctl)(Index)
             If TypeOf item Is ListBoxItem Then Return DirectCast(item, ListBoxItem).ItemString
             Return If(item Is Nothing, "", item.ToString())

@@ -21,10 +21,13 @@ Public Class StandardReportTests
         Return IO.File.ReadAllText(Path.Combine(s.RunFolder(report), file & ".CSV"))
     End Function
 
+    ''' <summary>The task's criteria as the Power Export wizard saves a report's defaults: the first of each of the engine's lists.</summary>
     <Fact>
     Public Sub DomainControllersComeFromTheDirectory()
         Using s As New Scenario()
-            Dim csv As String = Export(s, "Report4", "List of Domain Controllers", {"arkwe.test"}, {"Windows Server 2019"}, {"Primary Domain Controller"})
+            Dim engine As New WelraTor.Reports With {.GObj_DataHandler = New WelraTor.DataHandler With {.GStr_Tab = "Reports-Report4"}}
+            Assert.True(engine.IsCriteria2Required("Report4"))
+            Dim csv As String = Export(s, "Report4", "List of Domain Controllers", {"arkwe.test"}, {engine.GetCriteria1(0)}, {engine.GetCriteria2(0)})
             Assert.Contains("""arkwe.test"",""DC01"",""Primary Domain Controller"",""Windows Server 2019""", csv)
             Assert.DoesNotContain("HV01", csv)
         End Using

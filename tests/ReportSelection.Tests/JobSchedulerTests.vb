@@ -22,12 +22,17 @@ Public Class JobSchedulerTests
         End Using
     End Sub
 
-    ''' <summary>CheckTaskName refuses the name of a registered task, whatever its case, and accepts a new one.</summary>
+    ''' <summary>
+    ''' CheckTaskName and the wizard's name check (IsTaskNameValid, which says so in a message) refuse
+    ''' the name of a registered task, whatever its case, and CheckTaskName accepts a new one.
+    ''' </summary>
     <Fact>
     Public Sub CheckTaskNameComparesWithTheRegisteredTasks()
         Using data As New DataFolder()
             SaveDailyTask("Nightly Domains")
             Assert.False(DomainTreeBuilder.CheckTaskName("nightly domains"))
+            DataFolder.WhenOpen(Of Form)(Sub(m) m.Close())
+            Assert.False(DomainTreeBuilder.IsTaskNameValid("nightly domains"))
             Assert.True(DomainTreeBuilder.CheckTaskName("Weekly Users"))
         End Using
     End Sub

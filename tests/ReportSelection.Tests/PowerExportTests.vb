@@ -45,4 +45,29 @@ Public Class PowerExportTests
             Assert.False(New PelveraTaskScheduler.ScheduleTaskSettings().IsTaskExists("Nightly Domains"))
         End Using
     End Sub
+
+    ''' <summary>
+    ''' The export page of a domain task, as the wizard shows it, on a machine with no printer (the
+    ''' form's Load lists none here): Next saves the page and goes on to the schedule step.
+    ''' </summary>
+    <Fact>
+    Public Sub TheExportPagesNextGoesOnWithNoPrinter()
+        Using data As New DataFolder()
+            Dim settings As New ExportTaskSettings With {.Mode = "Create", .TaskType = DomainTreeBuilder.TaskType.TaskTypeBuiltin, .ScheduledReportCategory = PowerExportForm.ReportCategory.BuiltinReportCategory_DOMAIN_USER_RESOURCE_REPORTS}
+            DomainTreeBuilder.MoveDataForTaskEx("Temp", settings)
+            Using form As New PowerExportForm()
+                form.SelectedBuiltinReportName = "Domains"
+                form.gTaskSettings = settings
+                DataFolder.Invoke(form, "LoadInstalledPrinters")
+                Assert.Equal(-1, form.cboPrinters.SelectedIndex)
+                GetType(PowerExportForm).GetMethod("LoadReportCategories", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, {GetType(Short)}, Nothing).Invoke(form, {CShort(settings.ScheduledReportCategory)})
+                DataFolder.Set(form, "IsDomainMode", True)
+                DataFolder.Set(form, "_currentStep", 4S)
+                DataFolder.Set(form, "_totalSteps", 6S)
+                DataFolder.Invoke(form, "ShowCurrentStep")
+                DataFolder.Invoke(form, "OnNextClicked", form.cmdNext, EventArgs.Empty)
+                Assert.Equal(5S, DataFolder.Get(form, "_currentStep"))
+            End Using
+        End Using
+    End Sub
 End Class

@@ -133,6 +133,47 @@ Public Class ReportListTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Share Permissions collects the engine's share-permission report for the domain (the shares
+    ''' collector records the domain's status under the key; Mono has no NetShareEnum, so no share
+    ''' rows); Domains, which the engine has no report for, carries a key the engine names no report.
+    ''' </summary>
+    <Fact>
+    Public Sub ShareAndDomainsItemsOpenNoOtherReport()
+        Using data As New DataFolder()
+            Dim key As String = ItemKey("PermissionsListBox", "Share Permissions")
+            Dim reports As WelraTor.Reports = Engine(key)
+            Assert.Equal("List of Shares with permissions", reports.GetReportName(key))
+            Assert.True(MainModule.GObj_DataHandler.CheckDb("Reports"))
+            reports.CollectBuiltinReports(key, 0, True, New Object() {"arkwe.test", Nothing}, New Object() {"", Nothing}, New Object() {"", Nothing}, Nothing, Nothing, Nothing, Nothing)
+            Assert.Equal(key, TestScalar(MainModule.GObj_DataHandler.DbName("Reports"), "Select ReportName from tblStatus Where Src = 'arkwe.test'"))
+            Assert.Equal("", reports.GetReportName(ItemKey("DomainsListBox", "Domains")))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The Domain Controllers item's wizard, Next on the domains step (All Domains; the domain is
+    ''' added as the domain locator, which Mono lacks, would list it) and Finish on the criteria step:
+    ''' it closes with its selection, not cancelled, though Mono raises FormClosed inside Close.
+    ''' </summary>
+    <Fact>
+    Public Sub TheReportWizardsFinishKeepsItsSelection()
+        Using data As New DataFolder()
+            Dim info As New ARKWE.BuiltinReportSelectionInfo With {.ReportName = "Domain Controllers", .ReportKey = ItemKey("DomainsListBox", "Domain Controllers"), .ReportCategory = "Domains", .IsDialogCancelled = True}
+            Using wizard As New ReportWizardForm With {.BRSelectionInfoObject = info, .IsInputFromActionPane = True}
+                DataFolder.WhenOpen(Of ReportWizardForm)(Sub(f)
+                                                             f.tvwDomServers.Nodes.Add("arkwe.test", "arkwe.test")
+                                                             f.cmdCancel.PerformClick()
+                                                             f.cmdCancel.PerformClick()
+                                                             f.Close()
+                                                         End Sub)
+                wizard.ShowDialog()
+            End Using
+            Assert.False(info.IsDialogCancelled, data.Log)
+            Assert.Equal("arkwe.test", DirectCast(info.DomainList, Object())(0))
+        End Using
+    End Sub
+
     Private Shared Function TestScalar(ByVal database As String, ByVal sql As String) As Object
         Dim cn As Object = CreateObject("ADODB.Connection")
         cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & database)

@@ -72,6 +72,11 @@ Partial Friend Class ReportWizardForm
 
             ' Replace Report in ReportKey, convert it to short value and store it xrptnumber
             xrptnumber = CShort(Replace(_selectionInfo.ReportKey, "Report", ""))
+            ' Both cancel flags are cleared and the busy flag is set before the selection is read
+            ' and the form closed, as Mono raises FormClosed inside Close.
+            _isCancelled2 = False
+            _isCancelled = False
+            _isBusy = True
             ' Server-based reports (201 to 299) neither clear nor save report configuration here.
             If Not (xrptnumber > 200 And xrptnumber < 300) Then
                 xFolderpath = GetOption()
@@ -107,12 +112,6 @@ Partial Friend Class ReportWizardForm
             End If
             cmdOK.Enabled = True
             cmdClose.Enabled = True
-
-            ' Both cancel flags are cleared and the busy flag is set before returning, so none of
-            ' the step handling below runs after Finish.
-            _isCancelled2 = False
-            _isCancelled = False
-            _isBusy = True
             Return
         End If
 
