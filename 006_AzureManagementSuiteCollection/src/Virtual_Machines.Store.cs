@@ -188,11 +188,9 @@ namespace Azure_Management_Suite_Collection
             else
             {
                 JArray deployments = new JArray();
-                JObject groups = AzureRestApiCall(string.Format("https://management.azure.com/subscriptions/{0}/resourcegroups?api-version=2016-09-01", subscriptionId.Key), accessToken);
-                foreach (JToken group in (JArray)groups["value"])
+                foreach (JToken group in EveryPage(string.Format("https://management.azure.com/subscriptions/{0}/resourcegroups?api-version=2016-09-01", subscriptionId.Key), accessToken))
                 {
-                    JObject groupDeployments = AzureRestApiCall(string.Format("https://management.azure.com/subscriptions/{0}/resourcegroups/{1}/providers/Microsoft.Resources/deployments?api-version=2016-09-01", subscriptionId.Key, group["name"]), accessToken);
-                    foreach (JToken deployment in (JArray)groupDeployments["value"])
+                    foreach (JToken deployment in EveryPage(string.Format("https://management.azure.com/subscriptions/{0}/resourcegroups/{1}/providers/Microsoft.Resources/deployments?api-version=2016-09-01", subscriptionId.Key, group["name"]), accessToken))
                     {
                         deployments.Add(deployment);
                     }
@@ -200,6 +198,18 @@ namespace Azure_Management_Suite_Collection
                 page = new JObject(new JProperty("value", deployments));
             }
             return page.ToObject<JsonPage<Microsoft.Azure.Management.Resources.Models.DeploymentExtended>>();
+        }
+
+        /// <summary>The values of a list and of every page its next links name.</summary>
+        private IEnumerable<JToken> EveryPage(string url, string accessToken)
+        {
+            for (JObject page = AzureRestApiCall(url, accessToken); page != null; page = string.IsNullOrEmpty((string)page["nextLink"]) ? null : AzureRestApiCall((string)page["nextLink"], accessToken))
+            {
+                foreach (JToken value in (JArray)page["value"])
+                {
+                    yield return value;
+                }
+            }
         }
 
         /// <summary>The resource manager VMs of the subscription, or the page a next link names.</summary>

@@ -51,7 +51,8 @@ namespace AzureManagementSuiteCollection.Tests
         }
 
         // A copy of the stand-in paging its lists by 2, on ports of its own with the running
-        // stand-in's certificate: a VM listed on an earlier page is not taken as removed.
+        // stand-in's certificate: a VM listed on an earlier page is not taken as removed, and a
+        // removed VM's deployment on a later page is.
         [Fact]
         public async Task VMOfAnEarlierPageIsNotRecordedAsRemoved()
         {
@@ -64,7 +65,9 @@ namespace AzureManagementSuiteCollection.Tests
                 try
                 {
                     SignIn();
-                    Assert.DoesNotContain(await VirtualMachines("Removed VMs"), r => (string)r["VM Name"] == "web01");
+                    DataRow[] removed = await VirtualMachines("Removed VMs");
+                    Assert.DoesNotContain(removed, r => (string)r["VM Name"] == "web01");
+                    Assert.Contains(removed, r => (string)r["VM Name"] == "app03");
                 }
                 finally
                 {
