@@ -129,8 +129,8 @@ Partial Public Class LiveWindow
         Try
             ' Two or more selected items go through this loop. One or none falls to the Else
             ' branch.
-            If lvCounter.SelectedItems.Count > 1 Then
-                For Each item As CounterClass In lvCounter.SelectedItems
+            If lstView.SelectedItems.Count > 1 Then
+                For Each item As CounterClass In lstView.SelectedItems
                     objCounterClass = item
 
                     ' Rows match on HostName, CounterName and CounterVariable together, so the
@@ -160,10 +160,10 @@ Partial Public Class LiveWindow
             Else
                 ' With nothing selected the first item is taken. If the list is empty,
                 ' SelectedItem stays Nothing and the check below skips the removal.
-                If IsNothing(lvCounter.SelectedItem) Then
-                    lvCounter.SelectedIndex = 0
+                If IsNothing(lstView.SelectedItem) Then
+                    lstView.SelectedIndex = 0
                 End If
-                objCounterClass = lvCounter.SelectedItem
+                objCounterClass = lstView.SelectedItem
                 If Not IsNothing(objCounterClass) Then
                     strCounterFilter = "HostName ='" & objCounterClass.HostName & "' AND CounterName ='" & objCounterClass.CounterName & "' AND CounterVariable = '" & objCounterClass.CounterVariable & "'"
                     _Rows = CounterTable.Select(strCounterFilter)
@@ -183,8 +183,8 @@ Partial Public Class LiveWindow
             End If
             ' Reselects the first remaining item so the next click has a target without the
             ' user choosing one.
-            If lvCounter.Items.Count > 0 Then
-                lvCounter.SelectedIndex = 0
+            If lstView.Items.Count > 0 Then
+                lstView.SelectedIndex = 0
             End If
 
         Catch ex As Exception
