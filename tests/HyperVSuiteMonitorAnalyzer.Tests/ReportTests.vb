@@ -73,7 +73,11 @@ Public Class ReportTests
     Public Sub TheRawVMSummaryReportHasEveryIntervalWithEachCounter()
         Using data As New DataFolder
             Dim collector As String = data.Database("DataCollector", "Nightly")
-            data.Execute(collector, "Create Table [tblVMSummaryMonitor] ([Domain Name] Text(255),[Host Name] Text(255),[VM Name] Text(255),[Hard Disk Name] Text(255),[CPU Usage %] Double,[Maximum Memory (MB)] Double,[Time Stamped Recorded] DateTime)")
+            ' The runner's collection (014) makes the task's VM summary table; no VM is read here.
+            Dim monitor As New VMMonitor
+            monitor.GObj_DataHandler = data.Handler
+            monitor.CollectDataofPerformanceCounter("Nightly", "WORKGROUP", "HV01", "", "", New List(Of String), New List(Of String), New List(Of CounterInstance),
+                                                    New Dictionary(Of String, String), New List(Of String) From {"CPU Usage %", "Maximum Memory (MB)"})
             For Each vm As String In {"WEB01", "SQL01"}
                 For i As Integer = 1 To 4
                     data.Execute(collector, "insert into tblVMSummaryMonitor ([Domain Name],[Host Name],[VM Name],[CPU Usage %],[Maximum Memory (MB)],[Time Stamped Recorded]) values ('WORKGROUP','HV01','" & vm & "'," & i & "," & (1000 * i + If(vm = "WEB01", 0, 500)) & ",#2026-12-03 09:0" & i & ":00#)")

@@ -13,7 +13,7 @@ namespace TaskCleaner.Tests
     /// <summary>
     /// An installed product as the wizard finds it: ARKWEConfiguration.xml in ProgramData\Pelvera\ARKWE\9x
     /// naming a fresh data folder, a stored profile (in a fresh credential store) and the Task
-    /// Scheduler stand-in keeping its tasks in a fresh folder. The old configuration is put back afterwards.
+    /// Scheduler stand-in keeping its tasks in a fresh folder. The old configuration is put back afterwards (removed when there was none).
     /// </summary>
     [Collection("TaskCleaner")]
     public class UninstallTests : IDisposable
@@ -39,7 +39,7 @@ namespace TaskCleaner.Tests
         {
             Environment.SetEnvironmentVariable("PATH", path);
             Directory.CreateDirectory(nine);
-            if (saved != null) File.WriteAllText(Path.Combine(nine, "ARKWEConfiguration.xml"), saved);
+            if (saved != null) File.WriteAllText(Path.Combine(nine, "ARKWEConfiguration.xml"), saved); else File.Delete(Path.Combine(nine, "ARKWEConfiguration.xml"));
             Directory.Delete(root, true);
         }
 
