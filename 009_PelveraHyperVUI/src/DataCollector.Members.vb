@@ -123,7 +123,10 @@ Partial Public Class DataCollector
         End If
     End Sub
 
-    ''' <summary>Adds one row to the task's host/VM list of the monitor schedule database.</summary>
+    ''' <summary>
+    ''' Adds the rows of a host or VM of the task to the monitor schedule database, one per monitor
+    ''' report chosen for it ([Report Name], which the live view collects by).
+    ''' </summary>
     Private Sub AddTaskDetailsRow(ByVal strTask As String, ByVal strHost As String, ByVal strVM As String, ByVal blnScanProfile As Boolean)
         Dim ocn As Object = Nothing
         Dim ors As Object = Nothing
@@ -147,15 +150,19 @@ Partial Public Class DataCollector
             End If
             If bstatus Then
                 pgAdditionalHosts.HostDomains.TryGetValue(strHost, strDomain)
-                ors.AddNew()
-                ors("TaskName") = strTask
-                ors("Report Name") = "DataCollector"
-                ors("Domain Name") = strDomain
-                ors("Host Name") = strHost
-                ors("VM Name") = strVM
-                ors("IsHostResource") = IIf(String.IsNullOrEmpty(strVM), "Y", "N")
-                ors("IsScanProfile") = IIf(blnScanProfile, "Y", "N")
-                ors.Update()
+                Dim lstReports As New List(Of String)
+                If String.IsNullOrEmpty(strVM) Then GetSelectedReportForHost(lstReports, strHost, dtDatacollectorInfo) Else GetSelectedReportForVM(lstReports, strHost, strVM, dtDatacollectorInfo)
+                For Each strReport As String In lstReports
+                    ors.AddNew()
+                    ors("TaskName") = strTask
+                    ors("Report Name") = strReport
+                    ors("Domain Name") = strDomain
+                    ors("Host Name") = strHost
+                    ors("VM Name") = strVM
+                    ors("IsHostResource") = IIf(String.IsNullOrEmpty(strVM), "Y", "N")
+                    ors("IsScanProfile") = IIf(blnScanProfile, "Y", "N")
+                    ors.Update()
+                Next
                 If ADConnectionManager.BackEndDatabase = SCOMDatabase.OLDMDB Then CloseRecordset(ors, True) Else CloseRecordsetEx(ors)
             End If
         Catch ex As Exception

@@ -16,7 +16,7 @@ Partial Public Class LiveReport
     Private recTimeInterval As Integer
     Private recTimeUnit As String
 
-    Public Property TempReportItem() As List(Of GenReport)
+    Public Property TempReportItem() As New List(Of GenReport)
 
 
 

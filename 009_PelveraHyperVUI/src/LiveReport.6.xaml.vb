@@ -336,7 +336,8 @@ Partial Public Class LiveReport
             lstCounterList.Add("VM Processor")
             lstCounterList.Add("VM Network")
             lstCounterList.Add("VM Storage")
-            lstCounterList.Add("VM Summary")
+            ' The wizard and the runner keep the VM summary counters under "VM Summary " (with its space).
+            lstCounterList.Add("VM Summary ")
             For Each strCounterName In lstCounterList
                 lstCounters = New Dictionary(Of String, String)
                 ' strItemName is the host holding the VM (the DVM value) and goes in the host-name
@@ -350,7 +351,7 @@ Partial Public Class LiveReport
                     lstVMNetwork = lstCounters
                 ElseIf strCounterName = "VM Storage" Then
                     lstVMStorage = lstCounters
-                ElseIf strCounterName = "VM Summary" Then
+                ElseIf strCounterName = "VM Summary " Then
                     lstVMSummary = lstCounters
                 End If
             Next
@@ -389,8 +390,36 @@ Partial Public Class LiveReport
         End Try
     End Sub
 
-    Private Sub objtmrBackGroundWorker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles objtmrBackGroundWorker.DoWork
-        CallCollect(True)
+    Private Sub objtmrBackGroundWorker_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles objtmrBackGroundWorker.DoWork
+        ' DHost and DVM must be assigned before the worker runs; Count on Nothing throws.
+        If DHost.Count > 0 Then
+            For Each strHost In DHost.Keys
+                ' A new list per host keeps the reports selected for one host out of the next.
+                lstReport = New List(Of String)
+                LoadHostPerformanceCounters(strHost, TaskName)
+                mGloblive.GetSelectedReports(IIf(ADConnectionManager.BackEndDatabase = BackEnd.XML, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), TaskName, strHost, lstReport)
+                SelectedHost = strHost
+                CallCollect(True)
+            Next
+
+        End If
+        If DVM.Count > 0 Then
+            ' Each entry maps a virtual machine name to the host it runs on.
+            For Each strVM In DVM
+                lstReport = New List(Of String)
+                LoadVMPerformanceCounters(TaskName, strVM.Value)
+                SelectedVM = strVM.Key
+                SelectedHost = strVM.Value
+                mGloblive.GetSelectedReportsForVM(IIf(ADConnectionManager.BackEndDatabase = BackEnd.XML, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), TaskName, strVM.Value, strVM.Key, lstReport)
+                CallCollect(True)
+            Next
+        End If
+        ' DoWork runs off the UI thread, so the list views are only touched through the
+        ' Dispatcher. Setting the groupings again makes each list view show the lists' new values.
+        Me.Dispatcher.Invoke(New System.Action(Sub()
+                                                   FillGridIntoHost()
+                                                   FillGridIntoVM()
+                                               End Sub))
     End Sub
 
     ''' <summary>

@@ -60,7 +60,7 @@ Partial Public Class LiveReport
     End Sub
 
 
-    Public Property TempItem As List(Of GenReport)
+    Public Property TempItem As New List(Of GenReport)
 
 
     Private Sub GetVMStatus(ByVal strHost As String, ByVal strUser As String, ByVal VMName As String)

@@ -42,13 +42,12 @@ Public Class WizardTaskTests
         AddRow(db, "[tblScheduleMain]", "TaskName", task)
         AddRow(db, "tblHostsCredential", "TaskName", task, "Domain Name", "WORKGROUP", "Host Name", host, "User Name", "hvadmin", "Password", "Stand-in#1", "IsLocal", "N")
         For Each vm In VMs
-            AddRow(db, "tblScheduleTaskDetails", "TaskName", task, "Report Name", "DataCollector", "Domain Name", "WORKGROUP", "Host Name", host, "VM Name", vm, "IsHostResource", "N", "IsScanProfile", "N")
+            AddRow(db, "tblScheduleTaskDetails", "TaskName", task, "Report Name", "VM Summary", "Domain Name", "WORKGROUP", "Host Name", host, "VM Name", vm, "IsHostResource", "N", "IsScanProfile", "N")
             For Each counter In SummaryCounters
                 AddRow(db, "tblSelectedCounters", "Task Name", task, "Domain Name", "WORKGROUP", "Host Name", host, "VM Name", vm, "Counter Name", "VM Summary",
                        "Counter Variable", counter, "Counters", "VM Summary ", "Counter Path", "\\" & host & "\VM Summary(*)\" & counter)
             Next
         Next
-        AddRow(db, "tblScheduleTaskDetails", "TaskName", task, "Report Name", "DataCollector", "Domain Name", "WORKGROUP", "Host Name", host, "VM Name", "", "IsHostResource", "Y", "IsScanProfile", "N")
         AddRow(db, "tblScheduleInterval", "TaskName", task, "Unit", "Seconds", "Interval", 1, "IsSystemStartup", "N")
         mGlob.CheckandCreateTaskSettings(mGlob.CurrentPath("MonitorSchedules.XML", True), task, "MDB", False, 0)
         ScheduleTaskSettings.ScheduleTaskRunnerAbsolutePath = Application.StartupPath & "\HyperVMonitorSchedule.exe"
