@@ -415,11 +415,23 @@ Partial Public Class LiveReport
             Next
         End If
         ' DoWork runs off the UI thread, so the list views are only touched through the
-        ' Dispatcher. Setting the groupings again makes each list view show the lists' new values.
+        ' Dispatcher.
         Me.Dispatcher.Invoke(New System.Action(Sub()
                                                    FillGridIntoHost()
                                                    FillGridIntoVM()
                                                End Sub))
+        Me.Dispatcher.Invoke(New System.Action(Sub() RefreshHostDisplay()))
+        Me.Dispatcher.Invoke(New System.Action(Sub() RefreshVMDisplay()))
+    End Sub
+
+    ''' <summary>Shows the values the last collection added to the host list.</summary>
+    Private Sub RefreshHostDisplay()
+        lstDisplay.Items.Refresh()
+    End Sub
+
+    ''' <summary>Shows the values the last collection added to the VM list.</summary>
+    Private Sub RefreshVMDisplay()
+        lstReportView.Items.Refresh()
     End Sub
 
     ''' <summary>
