@@ -106,7 +106,16 @@ Partial Public Class MointorReport
     Private Sub GetVMSummary(ByVal lstVMs As List(Of String), ByVal strUser As String, ByVal strPassword As String, ByVal blnSaveasPDF As Boolean)
         Dim msc As ManagementScope = Nothing
         Try
-            If Not mGloblive.EstablishVirtualV2Connection(SelectedHost, strUser, strPassword, msc) Then Exit Sub
+            ' As GetVMSummaryInformation (Report.xaml.vb): hosts reporting 6.0 or 6.1 are read in
+            ' root\virtualization, the others in root\virtualization\v2, with the credentials only
+            ' for a host other than this machine.
+            Dim OSversion As String = Hyper_V_Suite_Common.mGlob.GetWindowsVersion(SelectedHost, strUser, strPassword)
+            msc = New ManagementScope("\\" & SelectedHost & If(OSversion.StartsWith("6.0") Or OSversion.StartsWith("6.1"), "\root\virtualization", "\root\virtualization\v2"))
+            If Not String.IsNullOrEmpty(strUser) And Not String.IsNullOrEmpty(strPassword) And Not SelectedHost.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
+                msc.Options.Username = strUser
+                msc.Options.Password = strPassword
+            End If
+            msc.Connect()
             For Each strVM As String In lstVMs
                 Dim strUpTime As String = "", strCreated As String = "", strHeartbeat As String = "", strMemoryUsage As String = "", strMemoryAvailable As String = "", strGuestOS As String = "", strNotes As String = ""
                 Dim intBuffer As Integer, intProcessors As UShort, intLoad As UShort

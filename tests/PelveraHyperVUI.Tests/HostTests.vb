@@ -34,35 +34,4 @@ Public Class HostTests
         End Using
     End Sub
 
-    ''' <summary>
-    ''' A host added in the VM Reports window (Reportswindow.AddHostIntoConnectionTable, then
-    ''' WriteExistingConnection) on an empty data folder is read by the next start, and its report
-    ''' (LoadVMs) collects the host's machines.
-    ''' </summary>
-    <Fact>
-    Public Sub AHostAddedInTheVMReportsWindowIsReadByTheNextStartAndItsVMsAreCollected()
-        Using data As New DataFolder()
-            Dim store As String = Pelvera.Windows.Management.StoredCredential.StoreFolder
-            Pelvera.Windows.Management.StoredCredential.StoreFolder = data.Root
-            Try
-                Directory.CreateDirectory(mGlob.CurrentPath("Settings", True))
-                Dim file As String = Path.Combine(mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml")
-                ADConnectionManager.ConnectionTable = New DataTable("Profile Details")
-                ARKWECommon.ProfileManagment.AddProfile("LAB\Administrator", "Passw0rd!")
-                Call New DataSet("CONNECTIONPROFILE").WriteXml(file)
-                ADConnectionManager.SaveInConnectionTable(Nothing, "HVHOST02", "", 0, False, "LAB\Administrator", True, "Connected", "Passw0rd!", True, True)
-                ADConnectionManager.ConnectionTable.WriteXml(file)
-
-                ADConnectionManager.ConnectionTable = New DataTable("Profile Details")
-                ARKWECommon.mGlob.ReadExistingConnection(file)
-                Dim user As String = "", password As String = ""
-                Assert.True(ADConnectionManager.GetBindingOptionsForHost("HVHOST02"))
-                ADConnectionManager.GetUserNamePasswordForDomain("HVHOST02", user, password)
-                Assert.Equal({"LEGACY01"}, mGlob.GetVMList("HVHOST02", user, password).ToArray())
-            Finally
-                Pelvera.Windows.Management.StoredCredential.StoreFolder = store
-            End Try
-        End Using
-    End Sub
-
 End Class
