@@ -134,20 +134,45 @@ Public Class ReportListTests
     End Sub
 
     ''' <summary>
-    ''' Share Permissions collects the engine's share-permission report for the domain (the shares
-    ''' collector records the domain's status under the key; Mono has no NetShareEnum, so no share
-    ''' rows); Domains, which the engine has no report for, carries a key the engine names no report.
+    ''' Share Permissions, as the Permissions list opens it: its key, not a permission report, in the
+    ''' report wizard, which offers the share types and, with arkwe.test connected in the connection
+    ''' manager, finishes with the domain and its account; the engine's collection of that selection
+    ''' (as BuiltinReportForm.CollectReport makes it for a domain) records the domain's status under
+    ''' the key (the share collector stops at netapi32, absent under Mono, so no share rows).
     ''' </summary>
     <Fact>
-    Public Sub ShareAndDomainsItemsOpenNoOtherReport()
+    Public Sub TheSharePermissionsItemsWizardFinishesAndCollectsItsReport()
         Using data As New DataFolder()
-            Dim key As String = ItemKey("PermissionsListBox", "Share Permissions")
-            Dim reports As WelraTor.Reports = Engine(key)
-            Assert.Equal("List of Shares with permissions", reports.GetReportName(key))
-            Assert.True(MainModule.GObj_DataHandler.CheckDb("Reports"))
-            reports.CollectBuiltinReports(key, 0, True, New Object() {"arkwe.test", Nothing}, New Object() {"", Nothing}, New Object() {"", Nothing}, Nothing, Nothing, Nothing, Nothing)
-            Assert.Equal(key, TestScalar(MainModule.GObj_DataHandler.DbName("Reports"), "Select ReportName from tblStatus Where Src = 'arkwe.test'"))
-            Assert.Equal("", reports.GetReportName(ItemKey("DomainsListBox", "Domains")))
+            ARKWECommon.ADConnectionManager.ConnectionTable = New DataTable()
+            ARKWECommon.ADConnectionManager.SaveInConnectionTable(Nothing, "arkwe.test", "arkwe.test", 0, False, "CN=Administrator,CN=Users,DC=arkwe,DC=test", False, "Connected", "Arkwe.Admin1")
+            Dim info As New ARKWE.BuiltinReportSelectionInfo With {.ReportName = "Share Permissions", .ReportKey = ItemKey("PermissionsListBox", "Share Permissions"), .ReportCategory = "PermissionsListBox", .IspermissionReport = False, .IsDialogCancelled = True}
+            Dim types As New List(Of String)
+            Using wizard As New ReportWizardForm With {.BRSelectionInfoObject = info, .IsInputFromActionPane = True}
+                DataFolder.WhenOpen(Of ReportWizardForm)(Sub(f)
+                                                             f.tvwDomServers.Nodes.Add("arkwe.test", "arkwe.test")
+                                                             f.cmdCancel.PerformClick()
+                                                             types.AddRange(From n As TreeNode In f.tvwCriteria1.Nodes Select n.Text)
+                                                             f.cmdCancel.PerformClick()
+                                                             f.Close()
+                                                         End Sub)
+                wizard.ShowDialog()
+            End Using
+            ARKWECommon.ADConnectionManager.ConnectionTable = New DataTable()
+            Assert.Equal({"Folder Share", "Admin Share"}, types)
+            Assert.False(info.IsDialogCancelled, data.Log)
+            Assert.Equal({1, 0}, {info.DomainCounter, info.ServerCounter})
+            Dim reports As WelraTor.Reports = Engine(info.ReportKey)
+            reports.CollectBuiltinReports(info.ReportKey, 0, True, info.DomainList, info.DomainUserNameList, info.DomainPasswordList, Nothing, Nothing, Nothing, Nothing)
+            Assert.Equal("Report17", TestScalar(MainModule.GObj_DataHandler.DbName("Reports"), "Select ReportName from tblStatus Where Src = 'arkwe.test'"))
+        End Using
+    End Sub
+
+    ''' <summary>Domains, which the engine has no report for, carries a key the engine names no report.</summary>
+    <Fact>
+    Public Sub TheDomainsItemOpensNoOtherReport()
+        Using data As New DataFolder()
+            Dim key As String = ItemKey("DomainsListBox", "Domains")
+            Assert.Equal("", Engine(key).GetReportName(key))
         End Using
     End Sub
 

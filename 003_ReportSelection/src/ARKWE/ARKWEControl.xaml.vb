@@ -168,12 +168,13 @@ Namespace ARKWE
 #Region "Expander List"
 
         ''' <summary>
-        ''' Opens a built-in permission report. PermissionWizardForm asks for options; on OK, a
+        ''' Opens a built-in permission report. PermissionWizardForm asks for options (for Share
+        ''' Permissions, Report17, ReportWizardForm, as for the shares reports); on OK, a
         ''' ReportWindowBR tab is added and the report is collected into it.
         ''' </summary>
         Private Sub permissions_SelectionChanged(s As Object, e As SelectionChangedEventArgs)
             Dim oBuiltinReportSelectedInfo As BuiltinReportSelectionInfo
-            Dim frmPermissionReportOptions As PermissionWizardForm = Nothing
+            Dim frmPermissionReportOptions As Object = Nothing
             Dim lstBoxtemp As New ListBoxItem
             Try
                 Dim usersGroups As BuiltinReportForm
@@ -205,11 +206,11 @@ Namespace ARKWE
                         ' changes the category string handed on.
                         oBuiltinReportSelectedInfo.ReportCategory = PermissionsListBox.Name
                         ARKWECommon.mGlob.WriteToLog(Err.Number, strModule, "Permissions", " Selected Report: " & oBuiltinReportSelectedInfo.ReportName)
-                        oBuiltinReportSelectedInfo.IspermissionReport = True
+                        oBuiltinReportSelectedInfo.IspermissionReport = (oBuiltinReportSelectedInfo.ReportKey <> "Report17")
                         ' Preset to cancelled, so closing the wizard counts as a cancel unless the
                         ' wizard clears the flag.
                         oBuiltinReportSelectedInfo.IsDialogCancelled = True
-                        frmPermissionReportOptions = New PermissionWizardForm
+                        frmPermissionReportOptions = If(oBuiltinReportSelectedInfo.IspermissionReport, CObj(New PermissionWizardForm), New ReportWizardForm)
                         frmPermissionReportOptions.BRSelectionInfoObject = oBuiltinReportSelectedInfo
                         frmPermissionReportOptions.IsInputFromActionPane = True
                         frmPermissionReportOptions.ShowDialog()
