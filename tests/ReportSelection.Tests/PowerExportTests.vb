@@ -7,11 +7,7 @@ Public Class PowerExportTests
     <Fact>
     Public Sub AFinishedTaskIsScheduledListedAndDeleted()
         Using data As New DataFolder()
-            Dim settings As New ExportTaskSettings With {.Mode = "Create", .TaskType = DomainTreeBuilder.TaskType.TaskTypeBuiltin, .ScheduledReportCategory = PowerExportForm.ReportCategory.BuiltinReportCategory_DOMAIN_USER_RESOURCE_REPORTS}
-            DomainTreeBuilder.MoveDataForTaskEx("Temp", settings)
-            Using form As New PowerExportForm()
-                form.SelectedBuiltinReportName = "Domains"
-                form.gTaskSettings = settings
+            Using form As PowerExportForm = NewDomainTaskForm()
                 ' The schedule page of a new task, as NavigateNext opens it, and Next turned Finish.
                 DataFolder.Set(form, "_scheduleSettings", New ScheduleSettings())
                 DataFolder.Invoke(form, "LoadDefaultSchedule", DataFolder.Get(form, "_scheduleSettings"))
@@ -53,14 +49,10 @@ Public Class PowerExportTests
     <Fact>
     Public Sub TheExportPagesNextGoesOnWithNoPrinter()
         Using data As New DataFolder()
-            Dim settings As New ExportTaskSettings With {.Mode = "Create", .TaskType = DomainTreeBuilder.TaskType.TaskTypeBuiltin, .ScheduledReportCategory = PowerExportForm.ReportCategory.BuiltinReportCategory_DOMAIN_USER_RESOURCE_REPORTS}
-            DomainTreeBuilder.MoveDataForTaskEx("Temp", settings)
-            Using form As New PowerExportForm()
-                form.SelectedBuiltinReportName = "Domains"
-                form.gTaskSettings = settings
+            Using form As PowerExportForm = NewDomainTaskForm()
                 DataFolder.Invoke(form, "LoadInstalledPrinters")
                 Assert.Equal(-1, form.cboPrinters.SelectedIndex)
-                GetType(PowerExportForm).GetMethod("LoadReportCategories", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, {GetType(Short)}, Nothing).Invoke(form, {CShort(settings.ScheduledReportCategory)})
+                GetType(PowerExportForm).GetMethod("LoadReportCategories", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, {GetType(Short)}, Nothing).Invoke(form, {CShort(form.gTaskSettings.ScheduledReportCategory)})
                 DataFolder.Set(form, "IsDomainMode", True)
                 DataFolder.Set(form, "_currentStep", 4S)
                 DataFolder.Set(form, "_totalSteps", 6S)
@@ -70,4 +62,12 @@ Public Class PowerExportTests
             End Using
         End Using
     End Sub
+
+    ''' <summary>The wizard of a new built-in domain task, its settings moved into the temporary task as the wizard starts them.</summary>
+    Private Shared Function NewDomainTaskForm() As PowerExportForm
+        Dim settings As New ExportTaskSettings With {.Mode = "Create", .TaskType = DomainTreeBuilder.TaskType.TaskTypeBuiltin, .ScheduledReportCategory = PowerExportForm.ReportCategory.BuiltinReportCategory_DOMAIN_USER_RESOURCE_REPORTS}
+        DomainTreeBuilder.MoveDataForTaskEx("Temp", settings)
+        Return New PowerExportForm() With {.SelectedBuiltinReportName = "Domains", .gTaskSettings = settings}
+    End Function
+
 End Class
