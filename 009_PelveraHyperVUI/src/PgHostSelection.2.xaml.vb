@@ -212,13 +212,13 @@ Partial Public Class PgHostSelection
 
                     akt.Remove(strToHost_Name)
 
-                    If ComboBoxRoles.Items.Count > 0 Then
-                        Dim civO As ComboBoxItem = CType(ComboBoxRoles.Items(2), ComboBoxItem)
-                        ' Item 2 of ComboBoxRoles is compared with the deleted host, ignoring
-                        ' case. The roles and VM lists are cleared only when that item names
+                    If cboHostVM.Items.Count > 0 Then
+                        Dim civO As ComboBoxItem = CType(cboHostVM.Items(2), ComboBoxItem)
+                        ' Item 2 of cboHostVM is compared with the deleted host, ignoring
+                        ' case. The host/VM combo and VM1 are cleared only when that item names
                         ' this host.
                         If (String.Equals(strToHost_Name, civO.Content, StringComparison.InvariantCultureIgnoreCase)) Then
-                            ComboBoxRoles.Items.Clear()
+                            cboHostVM.Items.Clear()
                             VM1.Items.Clear()
                         End If
                     End If
@@ -258,7 +258,7 @@ Partial Public Class PgHostSelection
             Username = ""
             Password = ""
             Mouse.OverrideCursor = Cursors.Wait
-            ComboBoxRoles.Items.Clear()
+            cboHostVM.Items.Clear()
 
             tempData = CType(sender.Content, String)
 
@@ -293,7 +293,7 @@ Partial Public Class PgHostSelection
             ' HostDomains was cleared above, so this Add cannot meet a duplicate key. The
             ' dictionary holds a single entry after each load.
             HostDomains.Add(SelectedHost, sender.Tag.ToString())
-            ComboBoxRoles.SelectedIndex = 2
+            cboHostVM.SelectedIndex = 2
             HostComboBox.Text = tempData
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "btnHost_Click_1")

@@ -65,7 +65,7 @@ Partial Public Class PgHostSelection
             ' The layout is a disabled header, a separator, then the host at index 2, followed by
             ' an optional VM header, separator and VM entries. Tag "Host" or "VM" tells the two
             ' kinds of selection apart.
-            Me.cboHostName.Items.Clear()
+            Me.cboHostVM.Items.Clear()
 
             Dim lstVM As New List(Of String)
             Dim cboitm0 As New ComboBoxItem
@@ -73,14 +73,14 @@ Partial Public Class PgHostSelection
             cboitm0.IsEnabled = False
             cboitm0.Foreground = Brushes.Black
             cboitm0.FontWeight = FontWeights.Bold
-            Me.cboHostName.Items.Add(cboitm0)
+            Me.cboHostVM.Items.Add(cboitm0)
 
             Dim sprt2 = New Controls.Separator
             sprt2.Background = System.Windows.Media.Brushes.Black
-            Me.cboHostName.Items.Add(sprt2)
+            Me.cboHostVM.Items.Add(sprt2)
 
 
-            With Me.cboHostName.Items
+            With Me.cboHostVM.Items
 
                 Dim cboitm As New ComboBoxItem
 
@@ -98,14 +98,14 @@ Partial Public Class PgHostSelection
                 cboitm1.Content = "List of VMs"
                 cboitm1.Foreground = Brushes.Black
                 cboitm1.FontWeight = FontWeights.Bold
-                Me.cboHostName.Items.Add(cboitm1)
+                Me.cboHostVM.Items.Add(cboitm1)
                 Dim sprt = New Controls.Separator
                 sprt.Background = System.Windows.Media.Brushes.Black
-                Me.cboHostName.Items.Add(sprt)
+                Me.cboHostVM.Items.Add(sprt)
 
 
                 For Each svr As String In lstServers
-                    With Me.cboHostName.Items
+                    With Me.cboHostVM.Items
                         Dim cboitmNew As New ComboBoxItem
                         cboitmNew.Tag = "VM"
                         cboitmNew.Content = svr

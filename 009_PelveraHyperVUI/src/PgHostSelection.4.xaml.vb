@@ -26,8 +26,8 @@ Partial Public Class PgHostSelection
         Dim i As Integer = 0
         Dim strRowfilter As String
         Try
-            If lvwSelectedCounter.SelectedItems.Count > 1 Then
-                For Each Selecteditem As CounterClass In lvwSelectedCounter.SelectedItems
+            If lstCounters.SelectedItems.Count > 1 Then
+                For Each Selecteditem As CounterClass In lstCounters.SelectedItems
                     objSelectedVariable = CType(Selecteditem, CounterClass)
                     strRowfilter = "HostName ='" & objSelectedVariable.HostName & "' AND CounterName ='" & objSelectedVariable.CounterName & "' AND CounterVariable = '" & objSelectedVariable.CounterVariable & "'"
                     dr = Me.CounterTable.Select(strRowfilter)
@@ -51,10 +51,10 @@ Partial Public Class PgHostSelection
                 ' With nothing selected, the first listed counter is taken, so a click without a
                 ' selection removes it. The Nothing check below covers the case where no item
                 ' could be selected.
-                If IsNothing(lvwSelectedCounter.SelectedItem) Then
-                    lvwSelectedCounter.SelectedIndex = 0
+                If IsNothing(lstCounters.SelectedItem) Then
+                    lstCounters.SelectedIndex = 0
                 End If
-                objSelectedVariable = CType(lvwSelectedCounter.SelectedItem, CounterClass)
+                objSelectedVariable = CType(lstCounters.SelectedItem, CounterClass)
                 If Not IsNothing(objSelectedVariable) Then
                     strRowfilter = "HostName ='" & objSelectedVariable.HostName & "' AND CounterName ='" & objSelectedVariable.CounterName & "' AND CounterVariable = '" & objSelectedVariable.CounterVariable & "'"
                     dr = CounterTable.Select(strRowfilter)
@@ -75,8 +75,8 @@ Partial Public Class PgHostSelection
 
 
             ' The first item is reselected so the next click still has a target.
-            If (lvwSelectedCounter.Items.Count > 0) Then
-                lvwSelectedCounter.SelectedIndex = 0
+            If (lstCounters.Items.Count > 0) Then
+                lstCounters.SelectedIndex = 0
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "btnRemoveCounter_Click")
@@ -233,7 +233,7 @@ Partial Public Class PgHostSelection
         Dim lstServerSpecifications As List(Of String) = New List(Of String)
         Try
             WarningData.Visibility = System.Windows.Visibility.Collapsed
-            selectedItem = CType(cboHost.SelectedItem, ComboBoxItem)
+            selectedItem = CType(cboHostVM.SelectedItem, ComboBoxItem)
             cboVM.Items.Clear()
             ' If the selection is cleared, selectedItem is Nothing and the exception is logged.
             ' cboVM has already been emptied by then.

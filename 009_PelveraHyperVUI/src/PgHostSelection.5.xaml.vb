@@ -166,7 +166,7 @@ Partial Public Class PgHostSelection
 
                 ' A new list replaces ItemsSource each time; the view refreshes by
                 ' replacement, not by change notification.
-                Me.lvCounter.ItemsSource = SelectedCounterList
+                Me.lstCounters.ItemsSource = SelectedCounterList
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "AddCounterToListViewFromDataRow")
@@ -207,11 +207,11 @@ Partial Public Class PgHostSelection
                 End If
 
             Next
-            Me.lvCounter.ItemsSource = SelectedCounterList
+            Me.lstCounters.ItemsSource = SelectedCounterList
             ' Items reflects the new ItemsSource at once, so data collection is enabled only
             ' when at least one counter is listed. If an exception is thrown earlier, the
             ' button keeps its previous state.
-            If Me.lvCounter.Items.Count > 0 Then
+            If Me.lstCounters.Items.Count > 0 Then
                 Me.btnCollectData.IsEnabled = True
             Else
                 Me.btnCollectData.IsEnabled = False
