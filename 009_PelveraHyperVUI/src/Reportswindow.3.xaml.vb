@@ -102,8 +102,7 @@ Partial Public Class Reportswindow
     End Sub
     ''' <summary>
     ''' Adds one "VM"-tagged node per name under aRoot. An empty list adds a single "NoVM"
-    ''' placeholder instead. Errors are swallowed, for example a null list or an unset
-    ''' TreeParentNode.
+    ''' placeholder instead. Errors are swallowed, for example a null list.
     ''' </summary>
     Private Sub InsertLanguageAttributes(ByVal aRoot As TreeViewItem, ByVal treeChildrens As List(Of String))
         Dim mNewTreeItem As New TreeViewItem

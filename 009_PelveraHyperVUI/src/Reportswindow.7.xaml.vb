@@ -156,6 +156,8 @@ Partial Public Class Reportswindow
                 ' Otherwise the failure handler deals with the node.
                 If ADConnectionManager.GetBindingOptionsForHost(SelectedHost, False, Nothing) Then
                     objStatusUpdater.StartProcess(Nothing, "LoadVMs", Nothing)
+                    TreeParentNode = bzk
+                    InsertLanguageAttributes(bzk, r9WAvZ)
                 Else
                     HandleHostBindingFailure(bzk, r9WAvZ)
                 End If

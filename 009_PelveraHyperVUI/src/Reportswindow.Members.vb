@@ -9,6 +9,39 @@ Partial Public Class Reportswindow
     ''' <summary>The node a drag of the module browser starts from; selecting it loads nothing.</summary>
     Private _dragStartAdditionNode As TreeViewItem
 
+    ' The window's one host tree and one report tab control, under the other names the code reads
+    ' them by (a JobPanel may set tvwConfiguredHost and ReportTabControl to the shown report's).
+    Private ReadOnly Property tvHost As TreeView
+        Get
+            Return tvwConfiguredHost
+        End Get
+    End Property
+    Private ReadOnly Property ReportTabs As TabControl
+        Get
+            Return ReportTabControl
+        End Get
+    End Property
+    Private ReadOnly Property tbcReports As TabControl
+        Get
+            Return ReportTabControl
+        End Get
+    End Property
+    Private ReadOnly Property tvResources As TabControl
+        Get
+            Return ReportTabControl
+        End Get
+    End Property
+    Private ReadOnly Property tvReports As TabControl
+        Get
+            Return ReportTabControl
+        End Get
+    End Property
+    Private ReadOnly Property cboSearchSelection As TabControl
+        Get
+            Return ReportTabControl
+        End Get
+    End Property
+
     Private Sub ShowProgress(ByVal strText As String)
         progresstext.Text = strText
         progress.IsIndeterminate = True
