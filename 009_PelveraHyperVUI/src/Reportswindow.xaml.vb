@@ -104,6 +104,7 @@ Partial Public Class Reportswindow
 
         ' Add any initialization after the InitializeComponent() call.
         bzh = dictHosts
+        lstHostConfig = dictHosts
         If String.IsNullOrEmpty(strReportName) = False Then
             mstr_ReportName = strReportName
             Me.ResourceCategoryName = strReportName
