@@ -12,7 +12,7 @@ Imports Hyper_V_Suite_Common
 Partial Public Class VMSettingsReport
     Inherits System.Windows.Controls.UserControl
 
-    Dim mobjListOfWorkstations As List(Of String)
+    Dim mobjListOfWorkstations As New List(Of String)
     Dim MachineDetailsClass As mGlob.GetDomainsData
     Private bStartTaskSchedulerOperationForHost As Boolean
     Dim dictHost As Dictionary(Of String, String)
@@ -182,10 +182,12 @@ Partial Public Class VMSettingsReport
                     SelectedDomain = SelectedHost
                 End If
                 ' If binding options for the host are accepted, VMs load in the background
-                ' LoadVMs process. Otherwise they load directly into the node from
-                ' mobjListOfWorkstations.
+                ' LoadVMs process (StartProcess returns when it has ended) and RList goes under
+                ' the node. Otherwise the node gets mobjListOfWorkstations, an empty list, which
+                ' FillHosts shows as "No VM found".
                 If ADConnectionManager.GetBindingOptionsForHost(SelectedHost, False, Nothing) Then
                     objStatusUpdater.StartProcess(Nothing, "LoadVMs", Nothing)
+                    FillHosts(chkDomain, RList)
                 Else
                     FillHosts(chkDomain, mobjListOfWorkstations)
                 End If

@@ -169,12 +169,15 @@ Partial Public Class pgDomainSelection
                     SelectedDomain = SelectedHost
                 End If
                 Dim IsBindHost As Boolean = False
-                ' With a host binding, VMs load through the status updater into htmlvms. Otherwise
-                ' FillVMNode gets whatever htmlvms already holds.
+                ' With a host binding, VMs load through the status updater into htmlvms
+                ' (StartProcess returns when the load has ended) and go under the node. Otherwise
+                ' the node gets an empty list, which FillVMTree shows as "No VM found".
                 IsBindHost = Hyper_V_Suite_Common.ADConnectionManager.GetBindingOptionsForHost(SelectedHost, False, Nothing)
                 If IsBindHost Then
                     objStatusUpdater.StartProcess(Nothing, "LoadVMs", Nothing)
+                    FillVMTree(ParentNode, htmlvms, IsHostChecked)
                 Else
+                    htmlvms = New List(Of String)
 
                     Mouse.OverrideCursor = Cursors.Wait
                     FillVMTree(ParentNode, htmlvms, IsHostChecked)
@@ -232,7 +235,8 @@ Partial Public Class pgDomainSelection
                     LoadServers()
 
                 Case "LoadVMs"
-                    ' This only stores the list; the tree node is not filled here.
+                    ' This only stores the list; ParentNode_Expanded fills the node once
+                    ' StartProcess has returned.
                     htmlvms = LoadVMs(SelectedHost)
 
                 Case "ConnectDomain"

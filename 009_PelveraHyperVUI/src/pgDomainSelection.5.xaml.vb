@@ -109,7 +109,7 @@ Partial Public Class pgDomainSelection
             nodeName = CStr(btn.Tag)
 
             ' Get the parent treeconde i.e., Domain name and iterate throuch the tree items for the match found
-            Dim node As TreeViewItem = CType(ReportTreeView.Items(0), TreeViewItem)
+            Dim node As TreeViewItem = CType(tvwConfiguredHost.Items(0), TreeViewItem)
 
             ' Items(0) is the single root node, and hosts are its direct children. Every matching
             ' host asks for confirmation; if several are confirmed, only the last one is deleted.
@@ -161,7 +161,7 @@ Partial Public Class pgDomainSelection
         Dim TVIDomain As TreeViewItem = Nothing
         Dim TVIHosts As TreeViewItem = Nothing
 
-        Dim node As TreeViewItem = CType(ReportTreeView.Items(0), TreeViewItem)
+        Dim node As TreeViewItem = CType(tvwConfiguredHost.Items(0), TreeViewItem)
 
         Dim stkpnlHosts As New StackPanel
         Dim blnNewDomain As Boolean = False
@@ -173,7 +173,7 @@ Partial Public Class pgDomainSelection
             node.Items.Clear()
 
             If v_Hostitems.Count > 0 Then
-                ReportTreeView.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
+                tvwConfiguredHost.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
 
                 For Each hostname As KeyValuePair(Of String, String) In v_Hostitems
 
@@ -288,7 +288,7 @@ Partial Public Class pgDomainSelection
             End If
 
             ' Published to mGlob only when the rebuild finishes without an exception.
-            mGlob.ReportTreeView = ReportTreeView
+            mGlob.ReportTreeView = tvwConfiguredHost
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "FillTreeviewNodes")
         End Try
