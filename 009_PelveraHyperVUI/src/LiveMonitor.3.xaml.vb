@@ -36,7 +36,7 @@ Partial Public Class LiveWindow
             Dim bFlag As Boolean = False
             ' The remove button's Tag holds the host name.
             Dim strHost As String = sender.Tag
-            For Each item As ComboBoxItem In cmbSelectedHost.Items
+            For Each item As ComboBoxItem In cboConfiguredHost.Items
                 Dim st = DirectCast(item.Content, StackPanel)
                 r = st.Children(0)
                 ' This comparison is case-sensitive. The cboHost check further down ignores
@@ -56,8 +56,8 @@ Partial Public Class LiveWindow
             ' Items would break the enumeration.
             If bFlag Then
                 If Not IsNothing(r1) Then
-                    cmbSelectedHost.Items.Remove(r1)
-                    cmbSelectedHost.Text = "      Select a Host       "
+                    cboConfiguredHost.Items.Remove(r1)
+                    cboConfiguredHost.Text = "      Select a Host       "
                     mGlob.DeleteHostEntry(strHost)
                     ConfiguredHostlist.Remove(strHost)
                     If cboHost.Items.Count > 0 Then
@@ -116,7 +116,7 @@ Partial Public Class LiveWindow
             objStatusUpdater.StartProcess(Nothing, "LoadVMs", Nothing)
             LoadHost(SelectedHost, "", hostVMlist)
             cboHost.SelectedIndex = 2
-            cmbSelectedHost.Text = hostName
+            cboConfiguredHost.Text = hostName
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "btnHost_Click_1")

@@ -102,7 +102,7 @@ Partial Public Class LiveWindow
             Dim objLoading As New Loading()
             pnltreeNodes.Children.Clear()
             pnltreeNodes.Children.Insert(0, objLoading)
-            treeHostview.Visibility = Visibility.Hidden
+            tvwEnterprise.Visibility = Visibility.Hidden
             pnltreeNodes.Visibility = Visibility.Visible
             ' bReadOnly is reset only for the directory option.
             If optAD.IsChecked = True Then
@@ -130,7 +130,7 @@ Partial Public Class LiveWindow
         Dim objChildTreeViewItem As TreeViewItem = Nothing
         ' This runs outside the Try, so a tree with no root item throws to the caller rather than
         ' being logged.
-        Dim objParentItem As TreeViewItem = CType(treeHostview.Items(0), TreeViewItem)
+        Dim objParentItem As TreeViewItem = CType(tvwEnterprise.Items(0), TreeViewItem)
 
         Try
             If ADConnectionManager.EnumerationMode = 0 Then
@@ -140,7 +140,7 @@ Partial Public Class LiveWindow
 
                     ' A handler is added on every non-empty fill, so several may fire for one
                     ' expand. AlreadyExpandedList lets only the first of them do any work.
-                    treeHostview.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentHost_Expanded))
+                    tvwEnterprise.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentHost_Expanded))
 
                     objParentItem.Items.Clear()
                     For Each strNode As String In List
@@ -176,7 +176,7 @@ Partial Public Class LiveWindow
 
             ElseIf ADConnectionManager.EnumerationMode = 1 Then
                 If NonList.Count <> 0 Then
-                    treeHostview.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentHost_Expanded))
+                    tvwEnterprise.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentHost_Expanded))
                     objParentItem.Items.Clear()
                     For Each objNode As KeyValuePair(Of String, Boolean) In NonList
                         Dim _isHost As Boolean = objNode.Value

@@ -85,7 +85,7 @@ Partial Public Class LiveWindow
             treepnl_ClearHosts.Visibility = Visibility.Hidden
             pnltreeNodes.Children.Clear()
             pnltreeNodes.Children.Insert(0, New Hyper_V_Suite_Controls.Loading())
-            treeHostview.Visibility = Visibility.Hidden
+            tvwEnterprise.Visibility = Visibility.Hidden
             pnltreeNodes.Visibility = Visibility.Visible
             Dim objtask As Task = Task.Factory.StartNew(AddressOf GetHostMachinefromBrowser)
             objtask.ContinueWith(AddressOf GetTreeViewNodes)
@@ -124,7 +124,7 @@ Partial Public Class LiveWindow
     Private Sub GetTreeViewNodes(ByVal objTask As Task)
         Me.Dispatcher.Invoke(Sub()
                                  FillTreeViewNodes(lstBrowseDomains, dicBrowseNodes)
-                                 treeHostview.Visibility = Visibility.Visible
+                                 tvwEnterprise.Visibility = Visibility.Visible
                                  pnltreeNodes.Visibility = Visibility.Collapsed
                              End Sub)
     End Sub

@@ -933,7 +933,8 @@ Partial Public Class PerformanceWindow
 
             StrBasecategory.Add("VM Storage")
 
-            StrBasecategory.Add("VM Summary")
+            ' The wizard and the runner keep the VM summary counters under "VM Summary " (with its space).
+            StrBasecategory.Add("VM Summary ")
 
             Dim memCategoryList As Dictionary(Of String, String)
 
@@ -1001,7 +1002,7 @@ Partial Public Class PerformanceWindow
                         End If
                     Next
 
-                ElseIf str = "VM Summary" Then
+                ElseIf str = "VM Summary " Then
 
                     For Each ce As KeyValuePair(Of String, String) In memCategoryList
 

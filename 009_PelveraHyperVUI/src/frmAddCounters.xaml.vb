@@ -181,11 +181,12 @@ Public Class frmAddCounters
                 TmpVMCounter = New Dictionary(Of String, String)
                 TaskID = VMperfInstance.TaskName
                 strHostName = VMperfInstance.HostName
+                ' The wizard and the runner keep the VM summary counters under "VM Summary " (with its space).
                 GetVMPerformanceCounterFromDB(IIf(ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access, _
                                                 CurrentPath("ScheduleMonitor.lst", True), _
                                                 GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), _
                                               TaskID, strHostName, VMperfInstance.VMName, _
-                                              strCollection, TmpVMCounter)
+                                              IIf(strCollection = "VM Summary", "VM Summary ", strCollection), TmpVMCounter)
                 If strCollection = "VM Memory" Then
                     For Each TmpKeyVal As KeyValuePair(Of String, String) In TmpVMCounter
                         If Not dicVMMem.ContainsKey(TmpKeyVal.Key) Then
