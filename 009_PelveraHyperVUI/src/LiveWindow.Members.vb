@@ -17,6 +17,13 @@ Partial Public Class LiveWindow
     Private lstBrowseDomains As New List(Of String)
     Private dicBrowseNodes As New Dictionary(Of String, Boolean)
 
+    ' The window's one host/VM combo, under the other name the code reads it by.
+    Private ReadOnly Property cboHost As ComboBox
+        Get
+            Return cboHostVM
+        End Get
+    End Property
+
 #Region "Add host"
     ''' <summary>
     ''' Runs on the UI thread before the worker validates a host: copies the add-host fields into
