@@ -14,6 +14,18 @@ Partial Public Class PgHostSelection
     Private Const KEY_DMAC_MEMORY As String = "Hyper-V Dynamic Memory VM"
     Private Const KEY_DMAC_PROCESSOR As String = "Hyper-V Hypervisor Virtual Processor"
 
+    ' The page's one configured-host combo, under the other names the code reads it by.
+    Private ReadOnly Property HostComboBox As ComboBox
+        Get
+            Return cboConfiguredHost
+        End Get
+    End Property
+    Private ReadOnly Property cmbHostName As ComboBox
+        Get
+            Return cboConfiguredHost
+        End Get
+    End Property
+
 #Region "Host check"
     ''' <summary>
     ''' Worker step of the Next button: the host and credentials it captured are checked and, for a
