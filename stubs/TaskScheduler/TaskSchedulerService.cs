@@ -340,7 +340,10 @@ namespace TaskSchedulerStandIn
         string ReadState(string key)
         {
             if (!System.IO.File.Exists(StateFile)) return null;
-            string line = System.IO.File.ReadAllLines(StateFile).FirstOrDefault(l => l.StartsWith(key + "="));
+            // Read and written sharing both read and write (Mono checks an open against the sharing of the handles already open), so that a poll of State and a write (Run, Stop, the end of a run) never refuse each other.
+            string line;
+            using (var reader = new StreamReader(new FileStream(StateFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)))
+                line = reader.ReadToEnd().Split(new[] { '\r', '\n' }, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault(l => l.StartsWith(key + "="));
             return line?.Substring(key.Length + 1);
         }
 
@@ -349,7 +352,8 @@ namespace TaskSchedulerStandIn
             string lastRun = pid.HasValue ? DateTime.Now.ToString("o", CultureInfo.InvariantCulture) : ReadState("LastRunTime") ?? DateTime.Now.ToString("o", CultureInfo.InvariantCulture);
             var lines = new List<string> { "LastRunTime=" + lastRun, "LastTaskResult=" + result };
             if (pid.HasValue) lines.Add("Pid=" + pid.Value.ToString(CultureInfo.InvariantCulture));
-            System.IO.File.WriteAllLines(StateFile, lines);
+            using (var writer = new StreamWriter(new FileStream(StateFile, FileMode.Create, FileAccess.Write, FileShare.ReadWrite)))
+                lines.ForEach(writer.WriteLine);
         }
     }
 

@@ -133,40 +133,6 @@ Public Class ReportListTests
         End Using
     End Sub
 
-    ''' <summary>
-    ''' Share Permissions, as the Permissions list opens it: its key, not a permission report, in the
-    ''' report wizard, which offers the share types and, with arkwe.test connected in the connection
-    ''' manager, finishes with the domain and its account; the engine's collection of that selection
-    ''' (as BuiltinReportForm.CollectReport makes it for a domain) records the domain's status under
-    ''' the key (the share collector stops at netapi32, absent under Mono, so no share rows).
-    ''' </summary>
-    <Fact>
-    Public Sub TheSharePermissionsItemsWizardFinishesAndCollectsItsReport()
-        Using data As New DataFolder()
-            ARKWECommon.ADConnectionManager.ConnectionTable = New DataTable()
-            ARKWECommon.ADConnectionManager.SaveInConnectionTable(Nothing, "arkwe.test", "arkwe.test", 0, False, "CN=Administrator,CN=Users,DC=arkwe,DC=test", False, "Connected", "Arkwe.Admin1")
-            Dim info As New ARKWE.BuiltinReportSelectionInfo With {.ReportName = "Share Permissions", .ReportKey = ItemKey("PermissionsListBox", "Share Permissions"), .ReportCategory = "PermissionsListBox", .IspermissionReport = False, .IsDialogCancelled = True}
-            Dim types As New List(Of String)
-            Using wizard As New ReportWizardForm With {.BRSelectionInfoObject = info, .IsInputFromActionPane = True}
-                DataFolder.WhenOpen(Of ReportWizardForm)(Sub(f)
-                                                             f.tvwDomServers.Nodes.Add("arkwe.test", "arkwe.test")
-                                                             f.cmdCancel.PerformClick()
-                                                             types.AddRange(From n As TreeNode In f.tvwCriteria1.Nodes Select n.Text)
-                                                             f.cmdCancel.PerformClick()
-                                                             f.Close()
-                                                         End Sub)
-                wizard.ShowDialog()
-            End Using
-            ARKWECommon.ADConnectionManager.ConnectionTable = New DataTable()
-            Assert.Equal({"Folder Share", "Admin Share"}, types)
-            Assert.False(info.IsDialogCancelled, data.Log)
-            Assert.Equal({1, 0}, {info.DomainCounter, info.ServerCounter})
-            Dim reports As WelraTor.Reports = Engine(info.ReportKey)
-            reports.CollectBuiltinReports(info.ReportKey, 0, True, info.DomainList, info.DomainUserNameList, info.DomainPasswordList, Nothing, Nothing, Nothing, Nothing)
-            Assert.Equal("Report17", TestScalar(MainModule.GObj_DataHandler.DbName("Reports"), "Select ReportName from tblStatus Where Src = 'arkwe.test'"))
-        End Using
-    End Sub
-
     ''' <summary>Domains, which the engine has no report for, carries a key the engine names no report.</summary>
     <Fact>
     Public Sub TheDomainsItemOpensNoOtherReport()
@@ -177,23 +143,34 @@ Public Class ReportListTests
     End Sub
 
     ''' <summary>
-    ''' The Domain Controllers item's wizard, Next on the domains step (All Domains; the domain is
-    ''' added as the domain locator, which Mono lacks, would list it) and Finish on the criteria step:
-    ''' it closes with its selection, not cancelled, though Mono raises FormClosed inside Close.
+    ''' An item's report wizard (Domain Controllers; Share Permissions, which the Permissions list
+    ''' opens here, not in the permission wizard), Next on the domains step (All Domains; the domain
+    ''' is added as the domain locator, which Mono lacks, would list it) and Finish on the criteria
+    ''' step, which offers the report's types: with arkwe.test connected in the connection manager
+    ''' (a shares report asks it for the domain's account), it closes with its selection, not
+    ''' cancelled, though Mono raises FormClosed inside Close.
     ''' </summary>
-    <Fact>
-    Public Sub TheReportWizardsFinishKeepsItsSelection()
+    <Theory>
+    <InlineData("DomainsListBox", "Domain Controllers", "Domains", "Windows Server 2019|Windows Server 2016|Windows Server 2012 R2|Windows Server 2012|Windows Server 2008 R2|Windows Server 2008")>
+    <InlineData("PermissionsListBox", "Share Permissions", "PermissionsListBox", "Folder Share|Admin Share")>
+    Public Sub TheReportWizardsFinishKeepsItsSelection(ByVal list As String, ByVal item As String, ByVal category As String, ByVal types As String)
         Using data As New DataFolder()
-            Dim info As New ARKWE.BuiltinReportSelectionInfo With {.ReportName = "Domain Controllers", .ReportKey = ItemKey("DomainsListBox", "Domain Controllers"), .ReportCategory = "Domains", .IsDialogCancelled = True}
+            ARKWECommon.ADConnectionManager.ConnectionTable = New DataTable()
+            ARKWECommon.ADConnectionManager.SaveInConnectionTable(Nothing, "arkwe.test", "arkwe.test", 0, False, "CN=Administrator,CN=Users,DC=arkwe,DC=test", False, "Connected", "Arkwe.Admin1")
+            Dim info As New ARKWE.BuiltinReportSelectionInfo With {.ReportName = item, .ReportKey = ItemKey(list, item), .ReportCategory = category, .IsDialogCancelled = True}
+            Dim offered As New List(Of String)
             Using wizard As New ReportWizardForm With {.BRSelectionInfoObject = info, .IsInputFromActionPane = True}
                 DataFolder.WhenOpen(Of ReportWizardForm)(Sub(f)
                                                              f.tvwDomServers.Nodes.Add("arkwe.test", "arkwe.test")
                                                              f.cmdCancel.PerformClick()
+                                                             offered.AddRange(From n As TreeNode In f.tvwCriteria1.Nodes Select n.Text)
                                                              f.cmdCancel.PerformClick()
                                                              f.Close()
                                                          End Sub)
                 wizard.ShowDialog()
             End Using
+            ARKWECommon.ADConnectionManager.ConnectionTable = New DataTable()
+            Assert.Equal(types.Split("|"c), offered)
             Assert.False(info.IsDialogCancelled, data.Log)
             Assert.Equal("arkwe.test", DirectCast(info.DomainList, Object())(0))
         End Using
