@@ -28,12 +28,16 @@ Public Class DataFolder
         End Get
     End Property
 
-    ''' <summary>Runs act on the open form of type T once it is loaded and active (a modal loop keeps ticking).</summary>
-    Public Shared Sub WhenOpen(Of T As Form)(ByVal act As Action(Of T))
+    ''' <summary>
+    ''' Runs act on the open form of type T once it is loaded and active (a modal loop keeps ticking)
+    ''' and, when given, ready says the step the test waits for has run: under Mono a form can be
+    ''' the active form before its Activated handler has run.
+    ''' </summary>
+    Public Shared Sub WhenOpen(Of T As Form)(ByVal act As Action(Of T), Optional ByVal ready As Func(Of Boolean) = Nothing)
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick, Sub()
                                    For Each form As Form In Application.OpenForms
-                                       If TypeOf form Is T AndAlso form Is Form.ActiveForm Then
+                                       If TypeOf form Is T AndAlso form Is Form.ActiveForm AndAlso (ready Is Nothing OrElse ready()) Then
                                            timer.Stop()
                                            act(DirectCast(form, T))
                                            Exit For

@@ -11,7 +11,10 @@ Public Class SharePickerTests
     Public Sub OpensAndCancelClosesIt()
         Using data As New DataFolder()
             Dim picker As New a.ISIwn With {.gobjReportInfo = PermissionSearch()}
-            DataFolder.WhenOpen(Of a.ISIwn)(Sub(f) f.cmdCancel.PerformClick())
+            ' Cancel once the form's own Activated handler (added first, so run first) has filled the tree.
+            Dim activated As Boolean
+            AddHandler picker.Activated, Sub() activated = True
+            DataFolder.WhenOpen(Of a.ISIwn)(Sub(f) f.cmdCancel.PerformClick(), Function() activated)
             Assert.Equal(DialogResult.Cancel, picker.ShowDialog())
             ' Load read no saved host option for the report: the network tree option is on.
             Assert.True(picker.optScanOption0.Checked)
