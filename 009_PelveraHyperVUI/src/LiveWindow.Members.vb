@@ -24,6 +24,29 @@ Partial Public Class LiveWindow
         End Get
     End Property
 
+    ' The Add Domain popup's one popup, domain field, password field and OK, under the other names
+    ' the code reads them by.
+    Private ReadOnly Property popADDomain As System.Windows.Controls.Primitives.Popup
+        Get
+            Return PopUpAddDomain
+        End Get
+    End Property
+    Private ReadOnly Property txtADDomain As TextBox
+        Get
+            Return txtAddDomainName
+        End Get
+    End Property
+    Private ReadOnly Property pwdDomainPassword As PasswordBox
+        Get
+            Return txtdomainPassword
+        End Get
+    End Property
+    Private ReadOnly Property btnADDomainOK As Button
+        Get
+            Return btnDomainOk
+        End Get
+    End Property
+
 #Region "Add host"
     ''' <summary>
     ''' Runs on the UI thread before the worker validates a host: copies the add-host fields into
