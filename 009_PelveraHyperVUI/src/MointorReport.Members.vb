@@ -205,6 +205,8 @@ Partial Public Class MointorReport
     ''' <summary>The cards show as the chart type chosen (column, bar, line, or the figures).</summary>
     Private Sub Perfmon()
         Dim strStyle As String = cboChartStyle.Text
+        ' The first style is selected as the tab's XAML loads, before the first tab has made any card.
+        If mGloblive.vmHome Is Nothing Then Exit Sub
         For Each objCard As CounterReport In mGloblive.vmHome.VMList
             objCard.ColumnVisibility = If(strStyle.Contains("Column"), "Visible", "Collapsed")
             objCard.BarVisibility = If(strStyle.Contains("Bar"), "Visible", "Collapsed")
