@@ -18,7 +18,7 @@ Partial Public Class Reportswindow
     Inherits System.Windows.Controls.UserControl
 
     Dim bzh As Dictionary(Of String, String)
-    Dim iFyOIZ As Dictionary(Of String, String())
+    Dim iFyOIZ As New Dictionary(Of String, String())
 
     ''' <summary>
     ''' Rebuilds the field list for the current category. When CustomFields is non-empty, only

@@ -42,6 +42,13 @@ Partial Public Class Reportswindow
         End Get
     End Property
 
+    ' The Select Hosts tab's one domain tree (root ParentHost), under the other name the code reads it by.
+    Private ReadOnly Property tvDomains As TreeView
+        Get
+            Return tvwEnterprise
+        End Get
+    End Property
+
     Private Sub ShowProgress(ByVal strText As String)
         progresstext.Text = strText
         progress.IsIndeterminate = True
