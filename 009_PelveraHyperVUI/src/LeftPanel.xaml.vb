@@ -149,6 +149,10 @@ Partial Public Class VMSettingsReport
     ''' </summary>
     Public Sub New(ByVal strReportName As String)
         InitializeComponent()
+        ' The window's one host dictionary, under the other names the code reads it by.
+        cha = DictAllHostNames
+        _DomainStore = DictAllHostNames
+        lstConfiguredHost = DictAllHostNames
         Me.m_ReportName = strReportName
         ResourceCategoryName = strReportName
     End Sub

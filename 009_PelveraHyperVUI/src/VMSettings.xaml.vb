@@ -14,7 +14,7 @@ Partial Public Class VMSettingsReport
     ''' UList holds the domain names from the browser service, and RList holds the VM names from the
     ''' last LoadVMs.
     ''' </summary>
-    Dim UList As List(Of String), RList As List(Of String)
+    Dim UList As New List(Of String), RList As List(Of String)
     Private mConnectionDetails As Dictionary(Of String, String)
     Private ReportViewerTbl As DataTable
     Dim IsSuccess As Boolean

@@ -33,6 +33,8 @@ Partial Public Class VMSettingsReport
         Try
             Mouse.OverrideCursor = System.Windows.Input.Cursors.Wait
             chkDomain = CType(e.OriginalSource, TreeViewItem)
+            ' The host-browsing steps fill, and FillHosts opens, the node being expanded.
+            ParentNodeHostBrowsing = chkDomain
             ' The Expanded event bubbles, and collapsing then re-expanding a node raises it
             ' again. Each node is loaded only on its first expansion, and later expansions
             ' keep the children already built.

@@ -104,7 +104,7 @@ Partial Public Class VMSettingsReport
                 strDomainUserName = txtDomainUserName.Text.Trim()
                 ' The password is trimmed as well, so leading or trailing spaces in it are
                 ' dropped before validation and connection.
-                strDomainPassword = txtDomainPassword.Password.Trim()
+                strDomainPassword = txtConnectAsPassword.Password.Trim()
                 Dim strDomainName As String = txtDomainName.Text
                 Dim tskHosts As Task
                 Dim strLogMessage As String = ""

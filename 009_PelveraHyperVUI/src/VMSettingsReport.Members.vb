@@ -13,8 +13,26 @@ Partial Public Class VMSettingsReport
     Private blnRemember As Boolean
     ''' <summary>Set while the sign-in popup of a domain is being answered again.</summary>
     Private IsRefreshingAuthDomain As Boolean
-    ''' <summary>The hosts the add-host window configures, host name to its details.</summary>
-    Private lstConfiguredHost As New Dictionary(Of String, String)
+    ''' <summary>The hosts the add-host window configures, host name to its details: DictAllHostNames (set in New).</summary>
+    Private lstConfiguredHost As Dictionary(Of String, String)
+
+    ' The popups' one domain name, password and user name boxes, under the other names the code
+    ' reads them by.
+    Private ReadOnly Property txtDomain As TextBox
+        Get
+            Return txtAddDomainName
+        End Get
+    End Property
+    Private ReadOnly Property txtDomainAdminPassword As PasswordBox
+        Get
+            Return txtdomainPassword
+        End Get
+    End Property
+    Private ReadOnly Property txtDomainUserName As TextBox
+        Get
+            Return txtUserName
+        End Get
+    End Property
 
     Private Sub StartHostEnumerationInBrowserService()
         HostEnumerationInBrowserService(_SelectedTreeViewItem, SelectedDomain)
