@@ -34,8 +34,7 @@ Partial Public Class VMSettingsReport
     Private Sub FillTreeviewNodes(ByVal lstDomain As List(Of String), ByVal lstHost As Dictionary(Of String, Boolean))
         Try
             Dim ParentNode As New TreeViewItem, ChildNode As New TreeViewItem
-            ' The root is the first item of tvDomains. If the tree has no items this throws, and
-            ' the exception is logged.
+            ' The root is the first item of tvDomains, ParentHost.
             ParentNode = tvDomains.Items.Item(0)
             Dim ShowSubNode As Boolean = False
             ' Only the list that matches the enumeration mode is read. In BrowserAPI mode
@@ -186,7 +185,7 @@ Partial Public Class VMSettingsReport
         End Try
     End Sub
 
-    Private Sub tvDomains_SelectedItemChanged(ByVal sender As System.Object, ByVal e As System.Windows.RoutedPropertyChangedEventArgs(Of System.Object)) Handles tvDomains.SelectedItemChanged
+    Private Sub tvDomains_SelectedItemChanged(ByVal sender As System.Object, ByVal e As System.Windows.RoutedPropertyChangedEventArgs(Of System.Object))
 
     End Sub
 

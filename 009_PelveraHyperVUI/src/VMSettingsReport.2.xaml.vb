@@ -217,20 +217,28 @@ Partial Public Class VMSettingsReport
             ' below clears the form straight away and the background process cannot read the
             ' controls.
             strHost = txtHost.Text.Trim
-            strUser_Name = txtUsername.Text.ToString.Trim
+            strUser_Name = cboUserName.Text.ToString.Trim
             strPassword = passPassword.Password.Trim
 
 
             ' chkbtnSendEmail holds the state of chkRunWithDiffCredentials.
             chkbtnSendEmail = CType(chkRunWithDiffCredentials.IsChecked, Boolean)
             chkbtnCopyToProfle = CType(chkbtnCopyProfile.IsChecked, Boolean)
+            ' The AddHost step reads the host, user name, password and use-current-credentials
+            ' under its own names.
+            strName = strHost
+            strAdder = strUser_Name
+            q4xABZ = strUser_Name
+            AOE6WZ = strPassword
+            blnLocalUse = chkbtnSendEmail
+            che = chkbtnSendEmail
             objStatusUpdater.StartProcess(Nothing, "AddHost", Nothing)
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "btnSav_Click")
         Finally
             txtHost.Clear()
-            txtUsername.Text = Environment.UserDomainName & "\" & Environment.UserName
+            cboUserName.Text = Environment.UserDomainName & "\" & Environment.UserName
             passPassword.Clear()
             chkbtnCopyProfile.IsChecked = True
             ' Setting this to True raises Checked when it was unchecked, which disables the
@@ -239,7 +247,7 @@ Partial Public Class VMSettingsReport
         End Try
     End Sub
 
-    Private Sub btnCrdentials_Click(sender As Object, e As RoutedEventArgs) Handles chkRunWithDiffCredentials.Unchecked, chkRunWithDiffCredentials.Checked
+    Private Sub btnCrdentials_Click(sender As Object, e As RoutedEventArgs)
         Try
             Dim bFlag As Boolean
             ' The credential fields are editable only while the box is unchecked. An
@@ -253,7 +261,7 @@ Partial Public Class VMSettingsReport
                 End If
 
             End If
-            txtUsername.IsEnabled = bFlag
+            cboUserName.IsEnabled = bFlag
             passPassword.IsEnabled = bFlag
             chkbtnCopyProfile.IsEnabled = bFlag
         Catch ex As Exception
@@ -488,17 +496,6 @@ Partial Public Class VMSettingsReport
     End Sub
 
     Private Sub btnAddHost_Click(sender As Object, e As RoutedEventArgs)
-    End Sub
-
-    ''' <summary>
-    ''' The Add Domain popup's connect-as box: checked, the domain is reached as the current user,
-    ''' so the user name, password and remember fields are disabled; unchecked, they are enabled.
-    ''' </summary>
-    Private Sub chkDomainConnectas_Checked(sender As Object, e As RoutedEventArgs) Handles chkDomainConnectas.Checked, chkDomainConnectas.Unchecked
-        Dim blnEnable As Boolean = (chkDomainConnectas.IsChecked = False)
-        cbodomainUserName.IsEnabled = blnEnable
-        txtdomainPassword.IsEnabled = blnEnable
-        chkdomainStoreApplet.IsEnabled = blnEnable
     End Sub
 
 

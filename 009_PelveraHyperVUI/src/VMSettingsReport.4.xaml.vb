@@ -460,7 +460,7 @@ Partial Public Class VMSettingsReport
     ''' IsChecked is Nothing, neither branch runs and IsEnb stays False, so those controls are
     ''' disabled too.
     ''' </summary>
-    Private Sub fAllDomain_Selection_Changed(sender As Object, e As RoutedEventArgs) Handles chkDefaultUser.Checked, chkDefaultUser.Unchecked
+    Private Sub fAllDomain_Selection_Changed(sender As Object, e As RoutedEventArgs)
         Try
 
             Dim IsEnb As Boolean

@@ -33,6 +33,51 @@ Partial Public Class VMSettingsReport
             Return txtUserName
         End Get
     End Property
+    ' The popups' one connect-as box, remember box and error label, under the other names the
+    ' code reads them by.
+    Private ReadOnly Property chkDefaultUser As CheckBox
+        Get
+            Return chkDomainConnectas
+        End Get
+    End Property
+    Private ReadOnly Property chkRememberUserName As CheckBox
+        Get
+            Return chkdomainStoreApplet
+        End Get
+    End Property
+    Private ReadOnly Property tvlidationErrormessage As Label
+        Get
+            Return lblError
+        End Get
+    End Property
+    ' The Select Hosts tab's one domain tree (root ParentHost), under the other name the code reads it by.
+    Private ReadOnly Property tvDomains As TreeView
+        Get
+            Return tvwEnterprise
+        End Get
+    End Property
+    ' The Add Host tab's one host name, password, connect-as and store boxes, under the other
+    ' names the code reads them by.
+    Private ReadOnly Property txtHost As TextBox
+        Get
+            Return txtHostName
+        End Get
+    End Property
+    Private ReadOnly Property passPassword As PasswordBox
+        Get
+            Return txtPassword
+        End Get
+    End Property
+    Private ReadOnly Property chkRunWithDiffCredentials As CheckBox
+        Get
+            Return chkConnectas
+        End Get
+    End Property
+    Private ReadOnly Property chkbtnCopyProfile As CheckBox
+        Get
+            Return chkStoreApplet
+        End Get
+    End Property
 
     Private Sub StartHostEnumerationInBrowserService()
         HostEnumerationInBrowserService(_SelectedTreeViewItem, SelectedDomain)

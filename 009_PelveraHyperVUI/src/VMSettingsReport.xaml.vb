@@ -430,9 +430,7 @@ Partial Public Class VMSettingsReport
             ' When che is True, the credential fields are not checked and the method returns
             ' True.
             If che = False Then
-                ' A user name that is only spaces counts as empty. If q4xABZ is Nothing, Trim
-                ' throws, the catch logs it, and the method returns False without showing a
-                ' message.
+                ' A user name that is only spaces counts as empty.
                 If String.IsNullOrEmpty(q4xABZ.Trim().ToString()) Then
                     MessageBox.Show("Enter a valid user name in domain\username format.", "SELLETO", MessageBoxButton.OK, MessageBoxImage.Error)
                     blnReturnVal = False
