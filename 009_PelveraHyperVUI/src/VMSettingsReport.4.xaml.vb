@@ -104,7 +104,7 @@ Partial Public Class VMSettingsReport
                 strDomainUserName = txtDomainUserName.Text.Trim()
                 ' The password is trimmed as well, so leading or trailing spaces in it are
                 ' dropped before validation and connection.
-                strDomainPassword = txtDomainPassword.Password.Trim()
+                strDomainPassword = txtConnectAsPassword.Password.Trim()
                 Dim strDomainName As String = txtDomainName.Text
                 Dim tskHosts As Task
                 Dim strLogMessage As String = ""
@@ -460,7 +460,7 @@ Partial Public Class VMSettingsReport
     ''' IsChecked is Nothing, neither branch runs and IsEnb stays False, so those controls are
     ''' disabled too.
     ''' </summary>
-    Private Sub fAllDomain_Selection_Changed(sender As Object, e As RoutedEventArgs) Handles chkDefaultUser.Checked, chkDefaultUser.Unchecked
+    Private Sub fAllDomain_Selection_Changed(sender As Object, e As RoutedEventArgs)
         Try
 
             Dim IsEnb As Boolean
