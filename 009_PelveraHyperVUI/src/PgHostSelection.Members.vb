@@ -26,6 +26,45 @@ Partial Public Class PgHostSelection
         End Get
     End Property
 
+    ' The Add Host tab's one password box, store-credentials and connect-as check boxes, error
+    ' label and its text, and validating panel and its text, under the other names the code reads
+    ' them by.
+    Private ReadOnly Property txtCredPwd As PasswordBox
+        Get
+            Return txtPassword
+        End Get
+    End Property
+    Private ReadOnly Property lChkSav As CheckBox
+        Get
+            Return chkStoreApplet
+        End Get
+    End Property
+    Private ReadOnly Property lrdoCurrentUser As CheckBox
+        Get
+            Return chkConnectas
+        End Get
+    End Property
+    Private ReadOnly Property DockPanel8 As Label
+        Get
+            Return lblAddHostError
+        End Get
+    End Property
+    Private ReadOnly Property lblError As AccessText
+        Get
+            Return lblAddHostText
+        End Get
+    End Property
+    Private ReadOnly Property ProgStatus As StackPanel
+        Get
+            Return panelLoading
+        End Get
+    End Property
+    Private ReadOnly Property txtDisplayStatusHost As TextBlock
+        Get
+            Return ProgressHostText
+        End Get
+    End Property
+
 #Region "Host check"
     ''' <summary>
     ''' Worker step of the Next button: the host and credentials it captured are checked and, for a
@@ -46,6 +85,7 @@ Partial Public Class PgHostSelection
         txtHostName.Clear()
         txtCredPwd.Clear()
         SelectedHost = _ServerName
+        ConfiguredHosts.Clear()
         mGlob.LoadHostFromDB(ConfiguredHosts, "VM Performance Analyzer", False)
         LoadComboData(ConfiguredHosts)
     End Sub

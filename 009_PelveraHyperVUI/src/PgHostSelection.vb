@@ -18,7 +18,7 @@ Partial Public Class PgHostSelection
     Private _IsNTLoginSelected As Boolean
     Private _IsLocalBinding As Boolean
 
-    Private dictSuccesHost As Dictionary(Of String, String)
+    Private dictSuccesHost As New Dictionary(Of String, String)
 
     '' <summary> 
     '' Function: AddNodesForAD 
