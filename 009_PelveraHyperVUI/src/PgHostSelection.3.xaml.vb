@@ -232,6 +232,39 @@ Partial Public Class PgHostSelection
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Connect with connection updater
+    ''' </summary>
+    ''' <param name="sender"></param>
+    ''' <param name="e"></param>
+    ''' <remarks></remarks>
+    Private Sub btnDomainOk_Click(sender As Object, e As RoutedEventArgs)
+
+        Try
+
+            Me.popupConnectWithUpdater.Visibility = System.Windows.Visibility.Collapsed
+            m_strSelectedADDomain = Me.txtDomain.Text.Trim
+            m_strUserName = Me.cbodomainUserName.Text.ToString().Trim
+            m_strPassword = Me.txtPwd.Password.Trim
+            ' Both dialogs write the same fields, so the last dialog submitted determines what the
+            ' background task uses.
+            m_blnIsCurrentUser = Me.rdoCurrentUser.IsChecked
+            OptConnectToServer = Me.ChkSav.IsChecked
+            Me.progressStatus.Visibility = System.Windows.Visibility.Visible
+            Me.txtDisplayStatus.Text = "Validating Domain '" & m_strSelectedADDomain & "'"
+            Me.btnSavecred.IsEnabled = False
+
+            ' ConnectToDomains runs on a thread-pool thread and reads only the fields captured
+            ' above, never the controls, because WPF controls belong to the UI thread. Any UI
+            ' change from that method must go through Me.Dispatcher.
+            Dim addDomainTask As Task = Task.Factory.StartNew(Sub() ConnectToDomains())
+
+        Catch ex As Exception
+
+        End Try
+
+    End Sub
+
 
     Private Sub btnClose_Click(sender As Object, e As RoutedEventArgs)
         Me.cboCredentials.IsEnabled = (True)

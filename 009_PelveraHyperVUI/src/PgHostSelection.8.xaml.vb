@@ -50,7 +50,7 @@ Imports Pelvera.Hyper_V.Monitor
 Partial Public Class PgHostSelection
     Inherits Page
 
-    Private lstDomainList As List(Of String)
+    Private lstDomainList As New List(Of String)
     Private blnStopEnumeration As Boolean
 
     Private Sub GetVMNetworkPerformanceCounters(ByVal strHost As String, ByVal strCounterCategory As String, ByVal tvParentLoad As TreeViewItem)
@@ -464,8 +464,6 @@ Partial Public Class PgHostSelection
     End Sub
 
     Public Sub RefreshDomain()
-        ' lstDomainList must already be created before this call, or Clear throws, since this
-        ' method has no Try.
         lstDomainList.Clear()
         Dim dictDomainList As New Dictionary(Of String, Boolean)
 

@@ -65,6 +65,32 @@ Partial Public Class PgHostSelection
         End Get
     End Property
 
+    ' The Select Hosts tab's one domain tree (its first item the root the domains go under), under
+    ' the other name the code reads it by.
+    Private ReadOnly Property tvHostSelection As TreeView
+        Get
+            Return tvwEnterprise
+        End Get
+    End Property
+
+    ' The Add Domain dialog's (popupOOO) store-credentials check box, status text and OK, under
+    ' the names its OK handler reads them by.
+    Private ReadOnly Property ChkSav As CheckBox
+        Get
+            Return chkdomainStoreApplet
+        End Get
+    End Property
+    Private ReadOnly Property txtDisplayStatus As TextBlock
+        Get
+            Return progresstext
+        End Get
+    End Property
+    Private ReadOnly Property btnSavecred As Button
+        Get
+            Return btnDomainOk
+        End Get
+    End Property
+
 #Region "Host check"
     ''' <summary>
     ''' Worker step of the Next button: the host and credentials it captured are checked and, for a
