@@ -206,8 +206,7 @@ Partial Public Class PgHostSelection
                     HostComboBox.Text = "      Select a Host       "
 
                     ' The row is removed from the combo box and the stored entry is deleted
-                    ' before akt is updated. Both of those steps are already done if the akt
-                    ' removal throws.
+                    ' before akt, the page's configured hosts, is updated.
                     mGlob.DeleteHostEntry(strToHost_Name)
 
                     akt.Remove(strToHost_Name)

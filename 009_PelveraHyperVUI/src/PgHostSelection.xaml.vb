@@ -132,6 +132,7 @@ Partial Public Class PgHostSelection
     Public Sub New(ByVal IsEdit As Boolean, Optional ByVal TaskName As String = "")
         ' This call is required by the designer.
         InitializeComponent()
+        akt = ConfiguredHosts
         If IsEdit Then
             Dim DomainList As New Dictionary(Of String, String)
             Dim HostNameList As New Dictionary(Of String, String)
