@@ -378,6 +378,14 @@ Partial Public Class pgDomainSelection
                 Passwords = ctrlHostPassword.Password.Trim()
                 UseCredential = CBool(chkMaincred.IsChecked)
                 blnValidateCredentials = CBool(chkValidateAddHostCred.IsChecked)
+                ' The "AddHost" step reads these values under its own names, and checks the
+                ' credentials as the context (ValidateContextDetails).
+                HostName = SystemName
+                HostPassword = Passwords
+                IsLocalCredentials = UseCredential
+                UseCurrentContext = UseCredential
+                strContextUser = HostUserName
+                strContextPassword = Passwords
 
                 ' If this throws, the error is logged and the Finally block still resets the form.
                 Me.objStatusUpdater.StartProcess(Nothing, "AddHost", Nothing)

@@ -21,7 +21,8 @@ Partial Public Class pgDomainSelection
     Private blnCboDomainUserNameOpen As Boolean
     ' Set once the VMs of a host were read (LoadVMs).
     Private ConnAreaStatus As Boolean
-    ' Connected domains/hosts (name to display name) and what their enumeration found.
+    ' Connected domains/hosts (name to display name) and what their enumeration found; an added
+    ' host goes into the page's host list NetBrowserHost (the constructor points it there).
     Private dictConnectedDomain As New Dictionary(Of String, String)
     Private lstConnectedDomain As New List(Of String)
     Private dictConnectedHyperVHost As New Dictionary(Of String, Boolean)
@@ -109,6 +110,7 @@ Partial Public Class pgDomainSelection
         btnSav.IsEnabled = True
         txtHostName.Clear()
         txtPassword.Clear()
+        FillTreeviewNodes(NetBrowserHost)
     End Sub
 
     Private Sub AddHostShowErrMsg()

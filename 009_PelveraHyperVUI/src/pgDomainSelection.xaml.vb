@@ -188,6 +188,7 @@ Partial Public Class pgDomainSelection
     ''' <remarks></remarks>
     Public Sub New(ByVal IsEdit As Boolean, Optional ByVal TaskName As String = "")
         InitializeComponent()
+        dictConnectedDomain = NetBrowserHost
         If ((IsEdit = False)) Then
             'Load the required elements to the treeview 
             NetBrowserHost.Clear()
