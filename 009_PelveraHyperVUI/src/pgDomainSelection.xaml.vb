@@ -45,7 +45,7 @@ Partial Public Class pgDomainSelection
     Private blnGotGrouped As Boolean
     Private blnDomainLoaded As Boolean
 
-    ' The elements the page's code reads (tvwConfiguredHost, the add-host and connect fields) stand in pgDomainSelection.xaml.
+    ' The elements the page's code reads (tvwConfiguredHost, the add-host, add-domain, domain refresh and connect fields) stand in pgDomainSelection.xaml.
     Friend WithEvents btnShowHost As Button
     Friend WithEvents txtLeadingG As TextBlock
     Friend WithEvents txtListReports As TextBlock
@@ -75,7 +75,6 @@ Partial Public Class pgDomainSelection
     Friend WithEvents ADButton As ToggleButton
     Friend WithEvents ADPopUp As Popup
     Friend WithEvents lblADDesc As Label
-    Friend WithEvents btnAddDoamin As Button
     Friend WithEvents PopUpAddDomain As Popup
     Friend WithEvents grdAddDomain As Grid
     Friend WithEvents lblDomainName As Label
@@ -92,12 +91,10 @@ Partial Public Class pgDomainSelection
     Friend WithEvents btnAddDomainC As Button
     Friend WithEvents tvwEnterprise As TreeView
     Friend WithEvents ParentHost As TreeViewItem
-    Friend WithEvents btnDomainRefresh As Button
     Friend WithEvents Image1 As Image
     Friend WithEvents ConnectPopup As Popup
     Friend WithEvents txtUserName As TextBox
     Friend WithEvents txtConnectAsPassword As PasswordBox
-    Friend WithEvents btnConnectDomain As Button
     Friend WithEvents btnDomainCancel As Button
     Friend WithEvents ProgressConnectDomain As ProgressBar
     Friend WithEvents btndomainClose As Button
