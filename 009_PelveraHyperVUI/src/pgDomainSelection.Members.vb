@@ -108,8 +108,6 @@ Partial Public Class pgDomainSelection
     Private Sub AddHostDisableStatusBar()
         LoadingPanel.Visibility = Visibility.Collapsed
         btnSav.IsEnabled = True
-        txtHostName.Clear()
-        txtPassword.Clear()
         FillTreeviewNodes(NetBrowserHost)
     End Sub
 
