@@ -24,7 +24,7 @@ Partial Public Class LiveWindow
         End Get
     End Property
 
-    ' The Add Domain popup's one popup, domain field, password field and OK, under the other names
+    ' The Add Domain popup's one popup, domain field and password field, under the other names
     ' the code reads them by.
     Private ReadOnly Property popADDomain As System.Windows.Controls.Primitives.Popup
         Get
@@ -41,9 +41,10 @@ Partial Public Class LiveWindow
             Return txtdomainPassword
         End Get
     End Property
+    ' The Add Domain button that opens the popup: off while the popup is open, on again when it closes.
     Private ReadOnly Property btnADDomainOK As Button
         Get
-            Return btnDomainOk
+            Return btnAddDoamin
         End Get
     End Property
 
@@ -206,7 +207,7 @@ Partial Public Class LiveWindow
     ''' <summary>The domain could not be bound: the message shows under the domain fields.</summary>
     Private Sub WarningProcess(ByVal objNode As TreeViewItem, ByVal strMessage As String)
         panelLoadin.Visibility = Visibility.Collapsed
-        btnADDomainOK.IsEnabled = True
+        btnDomainOk.IsEnabled = True
         lblDomainError.Content = strMessage
         lblDomainError.Visibility = Visibility.Visible
     End Sub
