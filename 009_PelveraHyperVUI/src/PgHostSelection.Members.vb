@@ -73,6 +73,19 @@ Partial Public Class PgHostSelection
         End Get
     End Property
 
+    ' The Add Domain dialog's (popupOOO) domain and password boxes, beside its OK, under the names
+    ' its handlers (Add Domain, OK, the user combo's selection) read them by.
+    Private ReadOnly Property txtDomain As TextBox
+        Get
+            Return txtAddDomainName
+        End Get
+    End Property
+    Private ReadOnly Property txtPwd As PasswordBox
+        Get
+            Return txtdomainPassword
+        End Get
+    End Property
+
     ' The Add Domain dialog's (popupOOO) store-credentials check box, status text and OK, under
     ' the names its OK handler reads them by.
     Private ReadOnly Property ChkSav As CheckBox
