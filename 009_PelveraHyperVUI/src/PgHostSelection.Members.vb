@@ -26,14 +26,8 @@ Partial Public Class PgHostSelection
         End Get
     End Property
 
-    ' The Add Host tab's one password box, store-credentials and connect-as check boxes, error
-    ' label and its text, and validating panel and its text, under the other names the code reads
-    ' them by.
-    Private ReadOnly Property txtCredPwd As PasswordBox
-        Get
-            Return txtPassword
-        End Get
-    End Property
+    ' The Add Host tab's store-credentials and connect-as check boxes, error label and its text,
+    ' and validating panel and its text, under the other names the code reads them by.
     Private ReadOnly Property lChkSav As CheckBox
         Get
             Return chkStoreApplet
