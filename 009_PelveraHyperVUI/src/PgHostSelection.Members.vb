@@ -26,14 +26,8 @@ Partial Public Class PgHostSelection
         End Get
     End Property
 
-    ' The Add Host tab's one password box, store-credentials and connect-as check boxes, error
-    ' label and its text, and validating panel and its text, under the other names the code reads
-    ' them by.
-    Private ReadOnly Property txtCredPwd As PasswordBox
-        Get
-            Return txtPassword
-        End Get
-    End Property
+    ' The Add Host tab's store-credentials and connect-as check boxes, error label and its text,
+    ' and validating panel and its text, under the other names the code reads them by.
     Private ReadOnly Property lChkSav As CheckBox
         Get
             Return chkStoreApplet
@@ -70,6 +64,19 @@ Partial Public Class PgHostSelection
     Private ReadOnly Property tvHostSelection As TreeView
         Get
             Return tvwEnterprise
+        End Get
+    End Property
+
+    ' The Add Domain dialog's (popupOOO) domain and password boxes, beside its OK, under the names
+    ' its handlers (Add Domain, OK, the user combo's selection) read them by.
+    Private ReadOnly Property txtDomain As TextBox
+        Get
+            Return txtAddDomainName
+        End Get
+    End Property
+    Private ReadOnly Property txtPwd As PasswordBox
+        Get
+            Return txtdomainPassword
         End Get
     End Property
 
