@@ -186,6 +186,7 @@ Partial Public Class pgDomainSelection
     Public Sub New(ByVal IsEdit As Boolean, Optional ByVal TaskName As String = "")
         InitializeComponent()
         dictConnectedDomain = NetBrowserHost
+        dic_HostList = NetBrowserHost
         If ((IsEdit = False)) Then
             'Load the required elements to the treeview 
             NetBrowserHost.Clear()
