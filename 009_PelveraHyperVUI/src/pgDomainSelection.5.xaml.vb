@@ -383,6 +383,7 @@ Partial Public Class pgDomainSelection
                 HostName = SystemName
                 HostPassword = Passwords
                 IsLocalCredentials = UseCredential
+                IsUseHostCred = blnValidateCredentials
                 UseCurrentContext = UseCredential
                 strContextUser = HostUserName
                 strContextPassword = Passwords
