@@ -202,6 +202,10 @@ Partial Public Class pgDomainSelection
             ' database name are looked up whatever the back end is.
             Me.GetHsotDomain(IIf(ADConnectionManager.BackEndDatabase = BackEndDatabase_Enum.eAccess, Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVInfo.src", True), mGlob.GObj_DataHandler.SingleSQLDbName("Schedule")), TaskName, EditHostDomainList, EditHostList)
             Me.FillTreeviewNodes(EditHostDomainList)
+            ' The task's hosts are the page's host list, which an added host joins.
+            For Each kvp As KeyValuePair(Of String, String()) In EditHostDomainList
+                NetBrowserHost(kvp.Key) = kvp.Value(0)
+            Next
         End If
     End Sub
 
