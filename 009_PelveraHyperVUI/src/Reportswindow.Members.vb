@@ -49,6 +49,13 @@ Partial Public Class Reportswindow
         End Get
     End Property
 
+    ' The Add Host tab's user box (the one its Save reads), under the name its SelectionChanged reads.
+    Private ReadOnly Property cboUserName As ComboBox
+        Get
+            Return addAuthenticateComboBox
+        End Get
+    End Property
+
     Private Sub ShowProgress(ByVal strText As String)
         progresstext.Text = strText
         progress.IsIndeterminate = True
