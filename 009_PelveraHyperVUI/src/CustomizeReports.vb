@@ -1,8 +1,11 @@
 Imports System.Text.RegularExpressions
 
+' The test project reads the field list of a report query (ReportInfo.QueryFields).
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("PelveraHyperVUI.Tests")>
+
 ''' <summary>
 ''' Customise a report: the columns of the report on show (resource and tab of the data handler)
-''' for the selected domain. The choice is kept as the field list (SFields) of tblCustomView, the
+''' for the selected domain and host. The choice is kept as the field list (SFields) of tblCustomView, the
 ''' row that the report classes read through GetCustom; with every column ticked the row is
 ''' removed and the report shows its default columns again.
 ''' </summary>
@@ -136,27 +139,33 @@ Friend Module ReportInfo
 
     ''' <summary>The columns of the tab's default query, as written in its field list.</summary>
     Public Function DefaultFields() As List(Of String)
-        Dim lstFields As New List(Of String)
         Try
             Dim objInfo As Object = CreateObjectForHyperVManager(GObj_DataHandler.GStr_Resource)
             objInfo.GObj_DataHandler = GObj_DataHandler
-            Dim m As Match = Regex.Match(CStr(objInfo.DefaultQuery), "^\s*Select\s+(.*?)\s+From\s", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            If m.Success Then
-                ' Commas inside brackets or parentheses belong to one field.
-                Dim intDepth As Integer = 0, intStart As Integer = 0, strList As String = m.Groups(1).Value
-                For i As Integer = 0 To strList.Length - 1
-                    Select Case strList(i)
-                        Case "["c, "("c : intDepth += 1
-                        Case "]"c, ")"c : intDepth -= 1
-                        Case ","c
-                            If intDepth = 0 Then lstFields.Add(strList.Substring(intStart, i - intStart).Trim()) : intStart = i + 1
-                    End Select
-                Next
-                lstFields.Add(strList.Substring(intStart).Trim())
-            End If
+            Return QueryFields(CStr(objInfo.DefaultQuery))
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "CustomizeReports", "DefaultFields")
         End Try
+        Return New List(Of String)
+    End Function
+
+    ''' <summary>The fields of a query's field list; the report queries write no space before From ("...]From tbl...").</summary>
+    Public Function QueryFields(ByVal strQuery As String) As List(Of String)
+        Dim lstFields As New List(Of String)
+        Dim m As Match = Regex.Match(strQuery, "^\s*Select\s+(.*?)\s*From\s", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        If m.Success Then
+            ' Commas inside brackets or parentheses belong to one field.
+            Dim intDepth As Integer = 0, intStart As Integer = 0, strList As String = m.Groups(1).Value
+            For i As Integer = 0 To strList.Length - 1
+                Select Case strList(i)
+                    Case "["c, "("c : intDepth += 1
+                    Case "]"c, ")"c : intDepth -= 1
+                    Case ","c
+                        If intDepth = 0 Then lstFields.Add(strList.Substring(intStart, i - intStart).Trim()) : intStart = i + 1
+                End Select
+            Next
+            lstFields.Add(strList.Substring(intStart).Trim())
+        End If
         Return lstFields
     End Function
 

@@ -391,6 +391,8 @@ Partial Public Class Reportswindow
     Private Sub CreateTaskOnFly(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim ofrm As New CustomizeReports
         ofrm.SelectedDom = SelectedDomain
+        ' The report reads its columns under its domain and host (GetCustom), as Filter keeps its conditions.
+        ofrm.SelectedHos = SelectedHost
         ' These are Windows Forms dialogs. The tab is refreshed only when the dialog returns
         ' OK.
         Dim dg As System.Windows.Forms.DialogResult = ofrm.ShowDialog
