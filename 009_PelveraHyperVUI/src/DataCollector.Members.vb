@@ -28,6 +28,13 @@ Partial Public Class DataCollector
         VpgCollectorSummary = pgMasterScheduleViewer
         m_objDataCollectorSettings = PgDataCollectorSettings
         m_objCollectorSummary = pgMasterScheduleViewer
+        PgDataCollectorSettingsinsta = PgDataCollectorSettings
+        uptExportSettings = PgDataCollectorSettings
+        gobjhostselect = pgAdditionalHosts
+        ' The schedule the settings page keeps (the months dialog may replace it), and the task an edit replaces.
+        m_DataCollectionInfo = PgDataCollectorSettings.objScheduleInfo
+        m_ScheduleInfo = PgDataCollectorSettings.objScheduleInfo
+        m_ScheduleName = gTaskSettings.TaskName
         VnuPage = intCurrentControl
     End Sub
 

@@ -6,6 +6,28 @@ Public Class PgDataCollectorSettings
     Private m_Units As String
     Private m_Interval As Integer
 
+    ' The page's one frequency combo and one start time, under the other names the wizard reads them by.
+    Friend ReadOnly Property cmbFrequency As ComboBox
+        Get
+            Return cboScheduleTask
+        End Get
+    End Property
+    Friend ReadOnly Property cmbTask As ComboBox
+        Get
+            Return cboScheduleTask
+        End Get
+    End Property
+    Friend ReadOnly Property cboRepeatSchedule As ComboBox
+        Get
+            Return cboScheduleTask
+        End Get
+    End Property
+    Friend ReadOnly Property txtStartTime As System.Windows.Forms.DateTimePicker
+        Get
+            Return dtpStartTime
+        End Get
+    End Property
+
     Public Property [userPassword]() As String
         Get
             userPassword = m_UserPassword

@@ -13,7 +13,7 @@ Partial Public Class VMSettingsReport
     Inherits System.Windows.Controls.UserControl
 
     Dim mobjListOfWorkstations As New List(Of String)
-    Dim MachineDetailsClass As mGlob.GetDomainsData
+    Dim MachineDetailsClass As New mGlob.GetDomainsData
     Private bStartTaskSchedulerOperationForHost As Boolean
     Dim dictHost As Dictionary(Of String, String)
     Dim dictHostDisplay As Dictionary(Of String, String())

@@ -82,6 +82,7 @@ Partial Friend Class PermissionWizardForm
         DomainTreeBuilder.IsInputAlreadyGiven = True
         ' The dialog reads these settings from gobjReportInfo, so they must all be set before
         ' ShowDialog.
+        SearchCriteria = New ARKWECommon.SearchInfo
         SearchCriteria.IsPermissionsReport = True
         SearchCriteria.ReportID = SelectedReport.ReportKey
         SearchCriteria.EnableApplyToOption = False
