@@ -99,10 +99,15 @@ Partial Public Class DataCollector
 #Region "Task name"
     ''' <summary>
     ''' A task name must be usable as a file name; a new task must not take the name of a task the
-    ''' scheduler already has.
+    ''' scheduler already has. An empty name is told as Finish tells it, since the step to the
+    ''' summary goes back without a message.
     ''' </summary>
     Private Function IsvalidTaskName(ByVal strName As String, ByVal strMode As String) As Boolean
-        If String.IsNullOrEmpty(strName) OrElse strName.IndexOfAny(Path.GetInvalidFileNameChars()) <> -1 Then Return False
+        If String.IsNullOrEmpty(strName) Then
+            MsgBox("Enter a Task Name", MsgBoxStyle.Information, "SELLETO")
+            Return False
+        End If
+        If strName.IndexOfAny(Path.GetInvalidFileNameChars()) <> -1 Then Return False
         If strMode <> "Edit" AndAlso mGlob.IsTaskExist(strName) Then Return False
         Return True
     End Function
