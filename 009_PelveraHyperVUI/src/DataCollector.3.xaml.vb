@@ -155,14 +155,15 @@ Partial Public Class DataCollector
                 VlobjSchedule = VpgDataCollectorSettings.objScheduleInfo
 
             ElseIf VnuPage = 3 Then
-                If IsvalidTaskName(Trim(VpgDataCollectorSettings.txtTaskName.Text), gTaskSettings.Mode) = False Then
-                    VnuPage = VnuPage - 1
-                    Exit Sub
-                End If
                 ' A name is rejected only when it holds a character invalid in a file name and
                 ' also has no period.
                 If (Not VpgDataCollectorSettings.txtTaskName.Text.Trim().IndexOfAny(Path.GetInvalidFileNameChars()) = -1) And VpgDataCollectorSettings.txtTaskName.Text.Trim().Contains(".") = False Then
                     MessageBox.Show("Task name contains some special characters. Remove them and click Next to save the task", "ARKWE", MessageBoxButton.OK, MessageBoxImage.Exclamation)
+                    VnuPage = VnuPage - 1
+                    Exit Sub
+                End If
+                If IsvalidTaskName(Trim(VpgDataCollectorSettings.txtTaskName.Text), gTaskSettings.Mode) = False Then
+                    If Trim(VpgDataCollectorSettings.txtTaskName.Text) <> "" Then MsgBox("Enter a valid Task Name", MsgBoxStyle.Information, "SELLETO")
                     VnuPage = VnuPage - 1
                     Exit Sub
                 End If

@@ -7,7 +7,7 @@ Partial Public Class PgHostSelection
     Inherits System.Windows.Controls.Page
 
     'Added for Host Enumeration'
-    Dim DomainList As Dictionary(Of String, String())
+    Dim DomainList As New Dictionary(Of String, String())
     Dim ConnectedDomainList As Dictionary(Of String, String())
     Dim tvwNewNodeToBeAdded As TreeViewItem
     Dim DomainUserName As String

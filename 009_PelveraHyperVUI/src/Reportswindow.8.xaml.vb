@@ -43,7 +43,7 @@ Partial Public Class Reportswindow
     '   Declaration start
 #Region "Class level  variables"
     Dim lstHostConfig As Dictionary(Of String, String)
-    Dim userList As Dictionary(Of String, String())
+    Dim userList As New Dictionary(Of String, String())
     Dim mActiveDirNode As TreeViewItem
 #End Region
     '   Declaration end   

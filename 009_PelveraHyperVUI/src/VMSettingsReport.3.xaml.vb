@@ -15,7 +15,7 @@ Partial Public Class VMSettingsReport
 #Region "Global Declaration"
 
     Private _DomainStore As Dictionary(Of String, String)
-    Private DomainsCredential As Dictionary(Of String, String())
+    Private DomainsCredential As New Dictionary(Of String, String())
     Private _SelectedTreeViewItem As TreeViewItem
     Private IsDomainSelectionInProgress As Boolean
 #End Region

@@ -29,7 +29,7 @@ Partial Public Class pgDomainSelection
 #Region "Localised Variables"
     Private lstDomainsInBrowseService As List(Of String)
     Dim dictDomainNameUsernamePassword As Dictionary(Of String, String)
-    Dim dictDomainNameUsernamePrivate As Dictionary(Of String, String())
+    Dim dictDomainNameUsernamePrivate As New Dictionary(Of String, String())
     Dim dictDomainNameUsernamePasswordSD As Dictionary(Of String, String())
     Private objHostNodeClick As TreeViewItem
 

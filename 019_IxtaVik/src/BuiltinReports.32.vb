@@ -633,10 +633,9 @@ Partial Public Class BuiltinReports
                 End If
             Next
 
-            ' m_BuiltinReportsConfig must be assigned before this runs. If it is Nothing, .Count
-            ' throws, and the Catch logs it instead of writing either report. An empty dictionary
+            ' en holds the accounts to search that SearchShareFileAuditPermissions read. An empty dictionary
             ' selects the plain report, not the compliance check.
-            If m_BuiltinReportsConfig.Count > 0 Then
+            If en.Count > 0 Then
                 ' Both report calls take the same nine dictionaries in the same order, so the two
                 ' argument lists must be changed together. TYPE_FILE tells the receiver that the
                 ' entries come from a file or folder.

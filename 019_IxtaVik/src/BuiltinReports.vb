@@ -574,7 +574,7 @@ ErrorHandler:
                 End If
                 ' The dictionary is rebuilt for every entry after the reset above, replacing the
                 ' previous one.
-                g_dicSharesPower = GetSelectedAccounts()
+                en = GetSelectedAccounts()
                 ' The four arrays are indexed in parallel and must hold at least as many entries
                 ' as the share list. A short array, or an element that CBool or CLng cannot
                 ' convert, throws here. The Catch then logs once and skips every remaining share.
@@ -601,7 +601,7 @@ ErrorHandler:
                     m_strConnectAsUserName = String.Empty
                     m_strConnectAsPassword = String.Empty
                 End If
-                g_dicSharesPower = GetSelectedAccounts()
+                en = GetSelectedAccounts()
                 FindSubFilePermissionsForAudit(strServerName, CStr(varShareFoldersList(intIndex)), CBool(varEnumShareFolderslevel(intIndex)), CLng(varSubFolderlevelList(intIndex)), blnHideIdenticalPermissons, CStr(varShareDomainList(intIndex)))
             Next
         Catch ex As Exception
