@@ -147,6 +147,13 @@ namespace Azure_Management_Suite
             catch (Exception objException)
             {
                 LogService.WriteToLog(ClassName, "Collect", objException.Message);
+                System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() =>
+                {
+                    if (objLoading != null)
+                        objLoading.Close();
+                    if (objWndMessage != null)
+                        objWndMessage.Close();
+                }));
             }
         }
         #endregion
@@ -253,8 +260,9 @@ namespace Azure_Management_Suite
                 if (strQueryACL != null)
                 {
                     objExportSettingsInfo.ReportName = ReportName;
-                    // The list is a field, so each Email click adds the current query to those
-                    // added on earlier clicks.
+                    // The list is a field, so each Email click starts it afresh with the current
+                    // query only.
+                    arrQueryListExpEmail = new List<string>();
                     arrQueryListExpEmail.Add(strQueryACL);
                     objExportSettingsInfo.SQLQueryListExpEmail = arrQueryListExpEmail;
                     objExportSettingsInfo.ApplicationDirectoryPath = Product.CurrentPath("", true);
