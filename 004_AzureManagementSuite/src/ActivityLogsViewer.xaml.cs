@@ -249,6 +249,7 @@ namespace Azure_Management_Suite
             catch (Exception Ex)
             {
                 LogService.WriteToLog(MODULE_NAME, "GenerateReport", Ex.Message);
+                Application.Current.Dispatcher.BeginInvoke(new Action(this.CloseWindow));
             }
         }
 
@@ -298,7 +299,7 @@ namespace Azure_Management_Suite
                         // The caption is both the header text and the binding path. Sort relies on
                         // this, because it uses the header string as the sort property.
                         gridviewcoloumn.Header = col.Caption;
-                        gridviewcoloumn.DisplayMemberBinding = new Binding(col.Caption);
+                        gridviewcoloumn.DisplayMemberBinding = new Binding("[" + col.Caption + "]");
                         gridViewQueryResult.Columns.Add(gridviewcoloumn);
 
                     }
@@ -718,8 +719,8 @@ namespace Azure_Management_Suite
 
         /// <summary>
         /// Joins the listed conditions with spaces into one WHERE fragment. With a session-bound
-        /// report, for example, the query becomes "... Where [Session Index] =3 AND [Status] =
-        /// 'Running' OR  ...".
+        /// report, for example, the query becomes "... Where [Session Index] =3 AND ([Status] =
+        /// 'Running' OR  ...)".
         /// </summary>
         private void btnOK_Click(object sender, RoutedEventArgs e)
         {
@@ -750,8 +751,8 @@ namespace Azure_Management_Suite
                 }
                 else
                 {
-                    selectColumnList = "SELECT " + strColumnList + " From " + TableName + " Where [Session Index] =" + sessionIndex + " AND " + Conditions;
-                    strWhereClause = " AND " + Conditions;
+                    selectColumnList = "SELECT " + strColumnList + " From " + TableName + " Where [Session Index] =" + sessionIndex + " AND (" + Conditions + ")";
+                    strWhereClause = " AND (" + Conditions + ")";
                 }
                 DisplayValues(selectColumnList, strDatabasePath);
                 btnClearfilter.IsEnabled = true;
@@ -851,7 +852,7 @@ namespace Azure_Management_Suite
                 cboOperators.Items.Add("<");
                 cboOperators.Items.Add(">");
                 cboOperators.Items.Add("<=");
-                cboOperators.Items.Add("=>");
+                cboOperators.Items.Add(">=");
                 cboOperators.Items.Add("Is Null");
                 cboOperators.Items.Add("Is Not Null");
             }
