@@ -68,7 +68,8 @@ namespace Azure_Management_Suite
             // A new Regex is built on every call, which costs little for a single check on button
             // press.
             System.Text.RegularExpressions.Regex _regex = new System.Text.RegularExpressions.Regex(pattern);
-            return _regex.IsMatch(url);
+            Uri parsedUri;
+            return _regex.IsMatch(url) && Uri.TryCreate(url.Trim(), UriKind.Absolute, out parsedUri);
         }
 
         // Method to get azure tenant details
@@ -125,6 +126,7 @@ namespace Azure_Management_Suite
             catch (Exception ex)
             {
                 LogService.WriteToLog("Add_Tenant", "Prepare", new String[] { ex.Message });
+                win.Close();
             }
         }
 
