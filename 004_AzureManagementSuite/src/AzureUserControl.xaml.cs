@@ -65,8 +65,9 @@ namespace Azure_Management_Suite
 		private void AddItemToModuleList()
 		{
 			// The ItemsSource is detached while lstCategory is filled and reattached at the end.
-			// lstCategory is never cleared, so a second Loaded event appends every entry again.
+			// lstCategory is cleared first, so a second Loaded event does not append every entry again.
 			this.ReportsItemsControl.ItemsSource = null;
+			this.lstCategory.Clear();
 			List<ReportLists> reportLists = new List<ReportLists>();
 			// Entries with ModuleVisibility Visible and FeatureVisibility Collapsed are section
 			// headers only. The template hides their button, so they have no ReportCategory.
