@@ -411,6 +411,10 @@ namespace Azure_Management_Suite
                     }
 
                     // The end date may fall anywhere from the chosen start date up to today.
+                    if (dtpEndDate.SelectedDate.HasValue && dtpEndDate.SelectedDate.Value < dtpStartDate.SelectedDate.Value)
+                    {
+                        dtpEndDate.SelectedDate = null;
+                    }
                     CalendarDateRange EndDaterange = new CalendarDateRange(DateTime.MinValue, dtpStartDate.SelectedDate.Value.AddDays(-1));
                     CalendarDateRange EndWeekly = new CalendarDateRange(DateTime.Today.AddDays(1), DateTime.MaxValue);
                     dtpEndDate.BlackoutDates.Add(EndDaterange);
