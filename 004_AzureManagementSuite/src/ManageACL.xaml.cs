@@ -155,6 +155,17 @@ namespace Azure_Management_Suite
          catch (Exception ex)
          {
             LogService.WriteToLog(strClassName, "Collect", new string[] { ex.Message });
+            Application.Current.Dispatcher.BeginInvoke(new Action(() =>
+            {
+               if (objProgressBar != null)
+               {
+                  objProgressBar.Close();
+               }
+               if (objProgressUI != null)
+               {
+                  objProgressUI.Close();
+               }
+            }));
          }
       }
 
