@@ -170,7 +170,7 @@ namespace Azure_Management_Suite
 
         /// <summary>
         /// Runs while the progress window is open. With no role chosen, the message box appears and
-        /// neither this dialog nor the progress window is closed.
+        /// the progress window is closed, but this dialog stays open.
         /// </summary>
         public async Task Prepare()
         {
@@ -231,12 +231,21 @@ namespace Azure_Management_Suite
                 else
                 {
                     MessageBox.Show("Select a Role for the user or group account", "SELLETO", MessageBoxButton.OK);
+                    if (objWindowUI != null)
+                    {
+                        objWindowUI.Close();
+                    }
                 }
             }
             catch (Exception _ex)
             {
-                 // Only the message is logged, and both windows stay open after a failure.
+                 // The message is logged and shown, and the progress window is closed; this dialog stays open.
                  LogService.WriteToLog(ClassName, "Prepare", new string[] { _ex.Message });
+                 MessageBox.Show("Unable to complete the operation. " + _ex.Message, "SELLETO", MessageBoxButton.OK, MessageBoxImage.Error);
+                 if (objWindowUI != null)
+                 {
+                     objWindowUI.Close();
+                 }
             }
         }
 
