@@ -75,6 +75,7 @@ namespace Azure_Management_Suite
             catch (Exception ex)
             {
                 LogService.WriteToLog(activityLogName, "Collect", ex.Message);
+                System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() => oProgress.Close()));
             }
         }
 
@@ -93,8 +94,8 @@ namespace Azure_Management_Suite
 
                 oProgress.DataCollectorObject = this;
 
-                // This blocks until CollectAfterProcess closes the dialog. The dialog is given
-                // this control as its data collector.
+                // This blocks until the dialog is closed, by CollectAfterProcess or after a failed
+                // collection. The dialog is given this control as its data collector.
                 oProgress.ShowDialog();
             }
             catch (Exception ex)
