@@ -210,7 +210,7 @@ namespace Azure_Management_Suite
                     objexportsettingsinfo.ReportName = ReportName + " - " + strTabName1;
                     foreach (Dictionary<string, string> objquery in lstQuery)
                     {
-                        if (objquery.TryGetValue(strTabName1, out strtemp))
+                        if (objquery.TryGetValue(strTabName1, out strtemp) && !lstExportQuery.Contains(strtemp))
                         {
                             lstExportQuery.Add(strtemp);
                         }
@@ -802,6 +802,8 @@ namespace Azure_Management_Suite
                     if (ReportName == dr.ItemArray[0].ToString())
                     {
                         var qer = "DELETE FROM tblFilter WHERE RName=" + Format(ReportName);
+                        if (strTabName != null)
+                            qer = qer + " AND STab=" + Format(strTabName);
                         Common.ExecuteSQLiteQuery(qer, objSQLiteConnection, "UpdateRecords");
                     }
                 }
@@ -844,8 +846,8 @@ namespace Azure_Management_Suite
                 }
                 else
                 {
-                    strquery = "SELECT " + strSelectedFields + " From " + TableName + " Where [Session Index] =" + sessionIndex + " AND " + s1;
-                    strWHERE = " AND " + s1;
+                    strquery = "SELECT " + strSelectedFields + " From " + TableName + " Where [Session Index] =" + sessionIndex + " AND (" + s1 + ")";
+                    strWHERE = " AND (" + s1 + ")";
                 }
                 DisplayValues(strquery, strDatabasePath);
                 btnClearFilter.IsEnabled = true;
@@ -1266,7 +1268,7 @@ namespace Azure_Management_Suite
                 string tempquery = GetFilterConditions();
                 if (!(tempquery == ""))
                 {
-                    strqUERY = strqUERY + " AND" + tempquery;
+                    strqUERY = strqUERY + " AND (" + tempquery + ")";
                 }
                 action = new Action(() => DisplayValues(strqUERY, strDatabaseName));
                 action1 = new Action(Final);
@@ -1276,6 +1278,7 @@ namespace Azure_Management_Suite
             catch (Exception ex)
             {
                 LogService.WriteToLog("ReportWindow", "TabSelected", ex.Message);
+                Application.Current.Dispatcher.BeginInvoke(new Action(Final));
             }
         }
 
@@ -1334,7 +1337,7 @@ namespace Azure_Management_Suite
                         {
                             DataColumn colColumn = dss.Tables["ResultTable"].Columns[nColumn];
                             GridViewColumn objcol = objgridView.Columns[nColumn];
-                            objcol.DisplayMemberBinding = new Binding(colColumn.Caption);
+                            objcol.DisplayMemberBinding = new Binding("[" + colColumn.Caption + "]");
                         }
                         objresultListView.ItemsSource = dss.Tables["ResultTable"].DefaultView;
                         SetCounter(objresultListView);
@@ -1345,7 +1348,7 @@ namespace Azure_Management_Suite
                         {
                             var gridviewcolumn = new GridViewColumn();
                             gridviewcolumn.Header = myCol.Caption;
-                            gridviewcolumn.DisplayMemberBinding = new Binding(myCol.Caption);
+                            gridviewcolumn.DisplayMemberBinding = new Binding("[" + myCol.Caption + "]");
                             objgridView.Columns.Add(gridviewcolumn);
                         }
                         objresultListView.ItemsSource = dss.Tables["ResultTable"].DefaultView;
@@ -1759,6 +1762,8 @@ namespace Azure_Management_Suite
                         if (ReportName == dr.ItemArray[0].ToString())
                         {
                             var qer = "DELETE FROM tblFilter WHERE RName=" + Format(ReportName);
+                            if (strTabName != null)
+                                qer = qer + " AND STab=" + Format(strTabName);
                             Common.ExecuteSQLiteQuery(qer, objSQLiteConnection, "UpdateRecords");
                         }
                     }
