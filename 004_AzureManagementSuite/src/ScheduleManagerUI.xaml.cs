@@ -31,11 +31,13 @@ namespace Azure_Management_Suite
         }
 
         /// <summary>
-        /// Assumes a row is selected; with none, the null access throws and is not caught here.
+        /// Does nothing when no row is selected.
         /// </summary>
         private void btnDelete_Click(object sender, RoutedEventArgs e)
         {
             ManagerTaskSettings selectedTask = lstScheduleTasks.SelectedItem as ManagerTaskSettings;
+            if (selectedTask == null)
+                return;
             MessageBoxResult Result = MessageBox.Show("Are you sure you want to delete the task '" + selectedTask.TaskName + "'?", "SELLETO",
                  MessageBoxButton.YesNo, MessageBoxImage.Asterisk);
             if (Result == MessageBoxResult.Yes)
