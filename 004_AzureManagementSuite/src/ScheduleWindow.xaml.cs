@@ -262,9 +262,9 @@ namespace Azure_Management_Suite
                 foreach( ReportCategoryList reportCatgList in ObservlstReport )
                 {
                     List<ReportLists> lstReports = reportCatgList.lstReports;
-                    // Matches on display name only. "Access Control Lists" exists under both
-                    // Virtual Machines and SQL Reports, so both entries can be marked as selected.
-                    ReportLists selectedReport = lstReports.FirstOrDefault( objR => objR.ReportName == objReportInfo.ReportName );
+                    // Matches on display name and category. "Access Control Lists" exists under
+                    // both Virtual Machines and SQL Reports, so the category picks the stored one.
+                    ReportLists selectedReport = lstReports.FirstOrDefault( objR => objR.ReportName == objReportInfo.ReportName && objR.ReportCategory == objReportInfo.ReportCategory );
 
                     if( selectedReport != null )
                     {
@@ -575,7 +575,7 @@ namespace Azure_Management_Suite
         /// on tabs 0,1,3,4,5, skipping the resource tab. ACL reports go from step 1 to 6 on tabs 0
         /// to 5.
         /// </summary>
-        void MoveNextTo()
+        async void MoveNextTo()
         {
             try
             {
@@ -624,12 +624,13 @@ namespace Azure_Management_Suite
                             { 
                             brdConfigureSettings.Visibility = Visibility.Visible;
                             grdTenant.Visibility = Visibility.Collapsed;
+                            IsEnabled = false;
 
-                            GetResources();
-                           
+                            await GetResources();
+
+                            IsEnabled = true;
                             brdConfigureSettings.Visibility = Visibility.Collapsed;
                             grdTenant.Visibility = Visibility.Visible;
-                            isInitalized = true;
                             }
 
                             tabControl.SelectedIndex = 2;
@@ -1645,6 +1646,7 @@ namespace Azure_Management_Suite
 
                     // The subscription tree is filled through the window dispatcher.
                     await this.Dispatcher.BeginInvoke( new Action( GetSubscriptions ) );
+                    isInitalized = true;
             }
             catch( Exception ex )
             {
@@ -2213,6 +2215,10 @@ namespace Azure_Management_Suite
                     }
                     // The end date is limited to the range from the chosen start date through
                     // today.
+                    if (dtpEndDate2.SelectedDate.HasValue && dtpEndDate2.SelectedDate.Value < dtpStartDate2.SelectedDate.Value)
+                    {
+                        dtpEndDate2.SelectedDate = null;
+                    }
                     System.Windows.Controls.CalendarDateRange d2 = new System.Windows.Controls.CalendarDateRange(System.DateTime.MinValue,dtpStartDate2.SelectedDate.Value.AddDays( -1 ) );
                     System.Windows.Controls.CalendarDateRange d1 = new System.Windows.Controls.CalendarDateRange(System.DateTime.Today.AddDays(1), System.DateTime.MaxValue);
                     dtpEndDate2.BlackoutDates.Add(d2);
