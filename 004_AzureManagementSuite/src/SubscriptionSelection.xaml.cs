@@ -101,13 +101,13 @@ namespace Azure_Management_Suite
                         string strStartDate = dtpStartDate.SelectedDate.Value.ToString();
                         string strEndDate = dtpEndDate.SelectedDate.Value.ToString();
 
-                        // These time strings are never used, so the chosen start and end times are
-                        // not applied to the result.
+                        // These time strings are added to the parsed dates, so the chosen start and
+                        // end times are applied to the result.
                         string strStartTime = tp.Value.ToString("HH:mm");
                         string strEndTime = tpEnd.Value.ToString("HH:mm");
 
-                        strFromDate = Convert.ToDateTime(strStartDate);
-                        strToDate = Convert.ToDateTime(strEndDate);
+                        strFromDate = Convert.ToDateTime(strStartDate).Add(TimeSpan.Parse(strStartTime));
+                        strToDate = Convert.ToDateTime(strEndDate).Add(TimeSpan.Parse(strEndTime));
 
                         // Tuple order is subscription key, subscription value, range label, from,
                         // to; callers read it by position.
@@ -234,6 +234,11 @@ namespace Azure_Management_Suite
                 //disable all the previous day dates from selected Date
                 CalendarDateRange blockDaysBeforeSelectedDate = new CalendarDateRange(DateTime.MinValue, (DateTime)dtpStartDate.SelectedDate.Value.AddDays(-1));
                 CalendarDateRange blockDaysAfterToday = new CalendarDateRange(DateTime.Today.AddDays(+1), DateTime.MaxValue);
+
+                if (dtpEndDate.SelectedDate < dtpStartDate.SelectedDate)
+                {
+                    dtpEndDate.SelectedDate = null;
+                }
 
                 dtpEndDate.BlackoutDates.Add(blockDaysBeforeSelectedDate);
                 dtpEndDate.BlackoutDates.Add(blockDaysAfterToday);
