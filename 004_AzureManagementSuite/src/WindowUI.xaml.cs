@@ -63,6 +63,7 @@ namespace Azure_Management_Suite
             }            
             catch (Exception ex)
             {
+                MessageBox.Show(this, ex.ToString(), "Error", MessageBoxButton.OK, MessageBoxImage.Error);
 
             } 
         }
