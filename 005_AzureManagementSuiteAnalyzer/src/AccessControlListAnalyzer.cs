@@ -117,9 +117,9 @@ namespace Azure_Management_Suite_Analyzer
 
         /// <summary>
         /// Copies the connection, database, table and schedule settings onto a new collector, runs
-        /// it, then reads its results back. An exception is only logged and not rethrown. In that
-        /// case the earlier collections and query stay as they were, and the caller cannot tell the
-        /// call failed.
+        /// it, then reads its results back. An exception is logged and then rethrown. In that
+        /// case the earlier collections and query stay as they were, and the caller sees the
+        /// exception.
         /// </summary>
         public async Task Collect()
         {
@@ -170,6 +170,7 @@ namespace Azure_Management_Suite_Analyzer
             catch (Exception e)
             {
                 LogService.WriteToLog(ModuleName, "Collect", new String[] { e.Message });
+                throw;
             }
         }
 
