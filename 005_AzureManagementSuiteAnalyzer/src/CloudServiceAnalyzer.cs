@@ -154,7 +154,7 @@ namespace Azure_Management_Suite_Analyzer
                         TableName = "[" + DataHandler.GetTableResName() + "tblCloudServiceCertificates]";
                         break;
 
-                    case "Configuration":
+                    case "Storage":
                         TableName = "[" + DataHandler.GetTableResName() + "tblClassicVMStorageInfo]";
                         break;
 
