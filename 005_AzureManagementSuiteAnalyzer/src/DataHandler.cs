@@ -981,14 +981,14 @@ namespace Azure_Management_Suite_Analyzer
                         case "VirtualMachineClassicUpTime":
                             if (!arrtblName.Contains(ResourceTableName + "tblAzureVMUptimeHistory"))
                             {
-                                // Location is declared as nvarchar without a length. In a CREATE
-                                // TABLE statement, SQL Server reads that as a length of 1.
-                                strQuery = "Create Table [" + SafeTableName + "tblAzureVMUptimeHistory] ([Subscription ID] nvarchar(max),[Subscription Name] nvarchar(max),[Resource Group Name] nvarchar(max),[VM Name] nvarchar(max),[Status] nvarchar(255),[Location] nvarchar,[Start Date Time] DateTime,[End Date Time] DateTime,[Duration] nvarchar(max),[Start Correlation ID] nvarchar(max),  [End Correlation ID] nvarchar(max),[Status Recorded as on] DateTime)";
+                                // Location is declared as nvarchar(max), so location values of any
+                                // length are stored.
+                                strQuery = "Create Table [" + SafeTableName + "tblAzureVMUptimeHistory] ([Subscription ID] nvarchar(max),[Subscription Name] nvarchar(max),[Resource Group Name] nvarchar(max),[VM Name] nvarchar(max),[Status] nvarchar(255),[Location] nvarchar(max),[Start Date Time] DateTime,[End Date Time] DateTime,[Duration] nvarchar(max),[Start Correlation ID] nvarchar(max),  [End Correlation ID] nvarchar(max),[Status Recorded as on] DateTime)";
                                 ExecuteSQLQuery(strQuery, sqlConnection, "CheckSQLDB");
                             }
                             if (!arrtblName.Contains(ResourceTableName + "tblClassicVMUptimeHistory"))
                             {
-                                strQuery = "Create Table [" + SafeTableName + "tblClassicVMUptimeHistory] ([Subscription ID] nvarchar(max),[Subscription Name] nvarchar(max),[Resource Group Name] nvarchar(max),[VM Name] nvarchar(max),[Status] nvarchar(255),[Location] nvarchar,[Start Date Time] DateTime,[End Date Time] DateTime,[Duration] nvarchar(max),[Start Correlation ID] nvarchar(max),  [End Correlation ID] nvarchar(max),[Status Recorded as on] DateTime)";
+                                strQuery = "Create Table [" + SafeTableName + "tblClassicVMUptimeHistory] ([Subscription ID] nvarchar(max),[Subscription Name] nvarchar(max),[Resource Group Name] nvarchar(max),[VM Name] nvarchar(max),[Status] nvarchar(255),[Location] nvarchar(max),[Start Date Time] DateTime,[End Date Time] DateTime,[Duration] nvarchar(max),[Start Correlation ID] nvarchar(max),  [End Correlation ID] nvarchar(max),[Status Recorded as on] DateTime)";
                                 ExecuteSQLQuery(strQuery, sqlConnection, "CheckSQLDB");
                             }
                             break;
@@ -1035,12 +1035,12 @@ namespace Azure_Management_Suite_Analyzer
                             }
                             if (!arrtblName.Contains(ResourceTableName + "tblAzureRMStorageProfileVM"))
                             {
-                                strQuery = "Create Table [" + SafeTableName + "tblAzureRMStorageProfileVM] ([Subscription Name] nvarchar(max), [Subscription Id] nvarchar(max),[Resource Group Name] nvarchar,[VM Name] nvarchar(255), [Status] nvarchar(255), [Publisher] nvarchar(max), [Offer] nvarchar(255), [sku] nvarchar(255), [Version] nvarchar(255), [OS Disk Name] nvarchar(255), [OS Creation Option] nvarchar(255),[Os Type] nvarchar(255), [OS Disk Size (GB)] nvarchar(255), [OS Caching] nvarchar(255), [OS Vhd URI] nvarchar(max), [Encryption Settings] nvarchar(max), [Disk Name] nvarchar(255) , [Creation Option] nvarchar(255) , [VHD Uri] nvarchar(max) ,[Caching] nvarchar(max), [Disk Size (GB)] nvarchar(255), [Session Index] int, [Status Recorded as on] DateTime)";
+                                strQuery = "Create Table [" + SafeTableName + "tblAzureRMStorageProfileVM] ([Subscription Name] nvarchar(max), [Subscription Id] nvarchar(max),[Resource Group Name] nvarchar(max),[VM Name] nvarchar(255), [Status] nvarchar(255), [Publisher] nvarchar(max), [Offer] nvarchar(255), [sku] nvarchar(255), [Version] nvarchar(255), [OS Disk Name] nvarchar(255), [OS Creation Option] nvarchar(255),[Os Type] nvarchar(255), [OS Disk Size (GB)] nvarchar(255), [OS Caching] nvarchar(255), [OS Vhd URI] nvarchar(max), [Encryption Settings] nvarchar(max), [Disk Name] nvarchar(255) , [Creation Option] nvarchar(255) , [VHD Uri] nvarchar(max) ,[Caching] nvarchar(max), [Disk Size (GB)] nvarchar(255), [Session Index] int, [Status Recorded as on] DateTime)";
                                 ExecuteSQLQuery(strQuery, sqlConnection, "CheckSQLDB");
                             }
                             if (!arrtblName.Contains(ResourceTableName + "tblAzureClassicVMDetails"))
                             {
-                                strQuery = "Create Table [" + SafeTableName + "tblAzureClassicVMDetails] ([Subscription Name] nvarchar(max) , [Subscription Id] nvarchar(max), [Resource Group Name] nvarchar,[VM Name] nvarchar(255),[VM Type] nvarchar(255),[Status] nvarchar(255),[DNS Name] nvarchar(255),[Location] nvarchar(255),[Session Index] int, [Status Recorded as on] DateTime)";
+                                strQuery = "Create Table [" + SafeTableName + "tblAzureClassicVMDetails] ([Subscription Name] nvarchar(max) , [Subscription Id] nvarchar(max), [Resource Group Name] nvarchar(max),[VM Name] nvarchar(255),[VM Type] nvarchar(255),[Status] nvarchar(255),[DNS Name] nvarchar(255),[Location] nvarchar(255),[Session Index] int, [Status Recorded as on] DateTime)";
                                 ExecuteSQLQuery(strQuery, sqlConnection, "CheckSQLDB");
                             }
                             if (!arrtblName.Contains(ResourceTableName + "tblClassicVMSizeInfo"))
@@ -1065,9 +1065,9 @@ namespace Azure_Management_Suite_Analyzer
                         case "Anamoly Reports":
                             strQuery = "Create Table [tblSignInsFromUnknownSources] ([Tenant Name] nvarchar(max), [User ID] nvarchar(255), [User Name] nvarchar(255), [User Display Name] nvarchar(255), [Number of Sign Ins] Integer,[IP Address] nvarchar(255) , [timeOfLastSuccessfulSignIn] DateTime)";
                             ExecuteSQLQuery(strQuery, sqlConnection, "CheckSQLDB");
-                            strQuery = "Create Table [tblSignInsAfterMultipleFailures] ([Tenant Name] nvarchar, [User ID] nvarchar(255), [User Name] nvarchar(255), [User Display Name] nvarchar(255), [Failed Attempts To SignIn] Integer,[First Successful SignIn] DateTime)";
+                            strQuery = "Create Table [tblSignInsAfterMultipleFailures] ([Tenant Name] nvarchar(max), [User ID] nvarchar(255), [User Name] nvarchar(255), [User Display Name] nvarchar(255), [Failed Attempts To SignIn] Integer,[First Successful SignIn] DateTime)";
                             ExecuteSQLQuery(strQuery, sqlConnection, "CheckSQLDB");
-                            strQuery = "Create Table [SignInsFromMultipleGeographies] ([Tenant Name] nvarchar, [User ID] nvarchar(255), [User Name] nvarchar(255), [User Display Name] nvarchar(255), [First Signin From] nvarchar(255),[Second Signin From] nvarchar(255),[TimeOf Second SignIn] Integer, [Time Between SignIns] nvarchar, [Estimated Travel Hours] Integer)";
+                            strQuery = "Create Table [SignInsFromMultipleGeographies] ([Tenant Name] nvarchar(max), [User ID] nvarchar(255), [User Name] nvarchar(255), [User Display Name] nvarchar(255), [First Signin From] nvarchar(255),[Second Signin From] nvarchar(255),[TimeOf Second SignIn] Integer, [Time Between SignIns] nvarchar(max), [Estimated Travel Hours] Integer)";
                             ExecuteSQLQuery(strQuery, sqlConnection, "CheckSQLDB");
                             break;
                         case "StorageAccounts":
