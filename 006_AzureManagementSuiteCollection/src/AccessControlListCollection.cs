@@ -414,10 +414,10 @@ namespace Azure_Management_Suite_Collection
                 string selectedResourceName = objSubCollection.ContentName; 
 
                 // The value list is the shared lstSupscriptionProps, which grows in name, id
-                // pairs. Index 1 is therefore the SubscriptionId of the first subscription added
-                // to it. If the list has fewer than two items, this throws and the catch below
-                // logs it.
-                await GetRoleDefinitions(lstSupscription[1], azureAccessToken, resourceGroupID);
+                // pairs, so the subscription ID is taken from the selected item's path,
+                // "/subscriptions/{id}/...". If the path is shorter than that, this throws and the
+                // catch below logs it.
+                await GetRoleDefinitions(resourceGroupID.Split('/')[2], azureAccessToken, resourceGroupID);
                 URI = string.Format("https://management.azure.com{0}/providers/Microsoft.Authorization/roleassignments?api-version=2015-07-01", resourceGroupID);
                 await GetRoleAssignment(URI, azureAccessToken, resourceGroupID, selectedResourceName);
 
