@@ -776,9 +776,8 @@ namespace Azure_Management_Suite_Collection
 
                             foreach (Tuple<string, string> objServiceName in lstHostedService)
                             {
-                                // The table is cleared inside GetVMRoleNetworkDetails for each
-                                // role, so the loop below inserts only the rows for the last role
-                                // of the service.
+                                // GetVMRoleNetworkDetails leaves the rows for every role of the
+                                // service in the table, and the loop below inserts them.
                                 HostedServiceGetDetailedResponse objDetailedResponse = GetDetailedHostedServices(Subscription, strAccessToken, objServiceName.Item1);                               
                                 string strResourceGroup = objServiceName.Item2;
                                 GetVMRoleNetworkDetails(objDetailedResponse, Subscription, strResourceGroup);
@@ -846,7 +845,7 @@ namespace Azure_Management_Suite_Collection
         /// <summary>
         /// Builds the Network tab rows for every role in every deployment of one hosted service.
         /// Rows are collected in objDataSource, and iRowCount carries the row position across the
-        /// Save calls for all roles of the service.
+        /// Save calls for one role.
         /// </summary>
         private void GetVMRoleNetworkDetails(HostedServiceGetDetailedResponse objDetailedResponse, KeyValuePair<string, string> subscriptionId, string strResourceGroup)
         {
@@ -859,6 +858,7 @@ namespace Azure_Management_Suite_Collection
             string strRoleStatus = "";
             string strVirtualNetwork = "";
             RoleInstance objRoleInstance = null;
+            DataTable objServiceRows = objDataSource.Clone();
             try
             {
                 foreach (HostedServiceGetDetailedResponse.Deployment ObjDeployment in objDetailedResponse.Deployments)
@@ -873,10 +873,11 @@ namespace Azure_Management_Suite_Collection
                         }
                         if (objRole.RoleType != null)
                         {
-                            // The table is cleared for each role, so after the loops it holds only
-                            // the last role's rows. Those rows are the only ones the caller
-                            // inserts. iRowCount is not reset here.
-                            objDataSource.Rows.Clear();                            
+                            // The table is cleared and iRowCount reset for each role, so the Save
+                            // calls see only this role's rows. Each role's rows are kept in
+                            // objServiceRows and returned in objDataSource after the loops.
+                            objDataSource.Rows.Clear();
+                            iRowCount = 0;
                             strRoleName = objRole.RoleName;
                             objRoleInstance = GetRoleInstance(ObjDeployment.RoleInstances, objRole.RoleName);
                             strRoleStatus = GetRoleInstanceStatus(ObjDeployment.RoleInstances, objRole.RoleName);
@@ -911,8 +912,17 @@ namespace Azure_Management_Suite_Collection
                                 lstVMInput = GetInputEndPoints(objConfig.InputEndpoints);
                                 SaveVMInputEndpointsInfoIntoDataSource(lstVMInput, objVMDetails, ref iRowCount);
                             }
+                            foreach (DataRow objRoleRow in objDataSource.Rows)
+                            {
+                                objServiceRows.ImportRow(objRoleRow);
+                            }
                         }
                     }
+                }
+                objDataSource.Rows.Clear();
+                foreach (DataRow objRoleRow in objServiceRows.Rows)
+                {
+                    objDataSource.ImportRow(objRoleRow);
                 }
             }
             catch (Exception ex)
@@ -1161,9 +1171,9 @@ namespace Azure_Management_Suite_Collection
         }
 
         /// <summary>
-        /// The first data disk goes into row 0 of the table when iCount is 0. Otherwise it is
-        /// written over the existing row 0, 1 and so on, since iRow restarts at 0 on every call
-        /// while iCount keeps growing.
+        /// iRow starts at the role's OS disk row, the last row counted by iCount, so the first
+        /// data disk shares that row and later disks add rows after it. When iCount is 0 the
+        /// first data disk goes into a new row 0.
         /// </summary>
         private void GetVirtualDataDisk(IList<DataVirtualHardDisk> lstVirtualDataDisk, VMClassicDetails objVMDetails, ref int iCount)
         {
@@ -1173,7 +1183,7 @@ namespace Azure_Management_Suite_Collection
             string strStorageAccName = "";
             string strLogicalUnit = "";
             string strDiskSizeInGB = "";
-            int iRow = 0;
+            int iRow = Math.Max(iCount - 1, 0);
             try
             {
                 foreach (DataVirtualHardDisk objData in lstVirtualDataDisk)
@@ -1492,8 +1502,28 @@ namespace Azure_Management_Suite_Collection
                     strOperationId = objEventData.CorrelationId;
                 }
 
-                // Only closed groups reach the pairing step. The last pending start group and the
-                // last pending stop group at the end of the stream are never moved into the lists.
+                // The last pending start group and the last pending stop group at the end of the
+                // stream are closed here so that they also reach the pairing step.
+                if (objResponse.Count > 0)
+                {
+                    DateTime lastStartTime = objResponse.Min(x => x.eventTimeStamp);
+                    objE = objResponse.Find(user => user.eventTimeStamp == lastStartTime);
+                    strStartDtc = Tuple.Create(lastStartTime, objE.correlationId);
+                    if (!lstStartEvents.Contains(strStartDtc))
+                    {
+                        lstStartEvents.Add(strStartDtc);
+                    }
+                }
+                if (lstStopEvents.Count > 0)
+                {
+                    DateTime lastStopTime = lstStopEvents.Max(x => x.eventTimeStamp);
+                    objE = lstStopEvents.Find(user => user.eventTimeStamp == lastStopTime);
+                    strStartDtc = Tuple.Create(lastStopTime, objE.correlationId);
+                    if (!lstStopEventsTime.Contains(strStartDtc))
+                    {
+                        lstStopEventsTime.Add(strStartDtc);
+                    }
+                }
                 GetLatestStartEndTime(lstStartEvents, lstStopEventsTime);
             }
             catch (Exception ex)
@@ -1517,10 +1547,13 @@ namespace Azure_Management_Suite_Collection
                 foreach (Tuple<DateTime, string> objStartTime in lstStartEvents)
                 {
                     // Find returns the first later stop in list order, which need not be the
-                    // earliest later stop in time. If no stop is later, the result is null, and
-                    // the exception that follows is caught below, which ends the pairing for this
-                    // machine.
+                    // earliest later stop in time. If no stop is later, as for a machine that is
+                    // still running, the start is skipped.
                     objSTopEvents = lstStopEvents.Find(x => x.Item1 > objStartTime.Item1);
+                    if (objSTopEvents == null)
+                    {
+                        continue;
+                    }
                     TimeSpan objTimespan = objSTopEvents.Item1 - objStartTime.Item1;
 
                     // The parts are not zero padded. A gap of 1 day, 2 hours, 3 minutes and 4
