@@ -506,6 +506,11 @@ namespace Azure_Management_Suite_Collection
             {
                 LogService.WriteToLog("CommonClass", "IsExist", ex.Message);
             }
+            finally
+            {
+                if (objSQliteReader != null) { objSQliteReader.Dispose(); }
+                if (objSQLReader != null) { objSQLReader.Dispose(); }
+            }
             return bIsExist;
         }
 
