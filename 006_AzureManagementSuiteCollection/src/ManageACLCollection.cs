@@ -38,9 +38,8 @@ namespace Azure_Management_Suite_Collection
         public ObservableCollection<SubscriptionsCollection> observableSubCollection { get { return this.observableSubscriptionsCollection; } }
 
         /// <summary>
-        /// This one list is shared by every tree node built below. Readers take index 0 as the
-        /// access token and index 1 as a subscription ID. Each subscription appends two more
-        /// entries, but indexes 0 and 1 stay those of the first subscription listed.
+        /// Each subscription gets its own list, shared by that subscription's tree nodes. Readers
+        /// take index 0 as the access token and index 1 as the subscription ID.
         /// </summary>
         public List<String> lstSupscriptionProps = new List<string>();
 
@@ -62,6 +61,7 @@ namespace Azure_Management_Suite_Collection
         }
 
         List<RoleDefinition> lstRoleDefinition = null;
+        private RoleAssignment removedRoleAssignment = null;
         DataTable dt = new DataTable();
 
         #endregion
@@ -118,12 +118,21 @@ namespace Azure_Management_Suite_Collection
                         break;
                     // A change is done as a delete followed by a create. The old assignment is
                     // removed first because the new one reuses the principal ID as its assignment
-                    // name. If the delete fails, it is only logged and the create still runs.
+                    // name. If the delete fails, the create does not run; if the create fails, the
+                    // old assignment is put back.
                     case "ModifyEntry":
 
                         await DeleteRoleAssignments1();
 
-                        await AddRoleAssignments1();
+                        try
+                        {
+                            await AddRoleAssignments1();
+                        }
+                        catch (Exception)
+                        {
+                            await RestoreRoleAssignment();
+                            throw;
+                        }
                         break;
                     case "Subscriptions":
                         await GetSubscriptionReportDetails();
@@ -188,6 +197,8 @@ namespace Azure_Management_Suite_Collection
                     }
 
                     SubscriptionsCollection objSubCollection = new SubscriptionsCollection();
+
+                    lstSupscriptionProps = new List<string>();
 
                     lstSupscriptionProps.Add(accessToken.ToString());
 
@@ -779,6 +790,7 @@ namespace Azure_Management_Suite_Collection
             catch (Exception ex)
             {
                 LogService.WriteToLog(ns, "AddRoleAssignments1", ex.Message);
+                throw;
             }
 
         }
@@ -815,7 +827,32 @@ namespace Azure_Management_Suite_Collection
             catch (Exception ex)
             {
                 LogService.WriteToLog(ns, "AddRoleAssignmentsFunction1", ex.Message);
+                throw;
             }
+        }
+
+        private async Task RestoreRoleAssignment()
+        {
+            if (removedRoleAssignment == null || removedRoleAssignment.Properties == null)
+            {
+                return;
+            }
+
+            List<string> lstProps = objTreeViewItemCollection.ContentCategory.Value;
+
+            var creds = new Microsoft.Rest.TokenCredentials(lstProps[0]);
+
+            var _authorizationManagementClient = new AuthorizationManagementClient(creds, new System.Net.Http.DelegatingHandler[0]);
+
+            _authorizationManagementClient.SubscriptionId = lstProps[1];
+
+            RoleAssignmentProperties objRoleAssignmentProperties = new RoleAssignmentProperties();
+
+            objRoleAssignmentProperties.PrincipalId = removedRoleAssignment.Properties.PrincipalId;
+
+            objRoleAssignmentProperties.RoleDefinitionId = removedRoleAssignment.Properties.RoleDefinitionId;
+
+            await _authorizationManagementClient.RoleAssignments.CreateByIdAsync(removedRoleAssignment.Id, objRoleAssignmentProperties);
         }
 
         #endregion
@@ -842,6 +879,7 @@ namespace Azure_Management_Suite_Collection
             catch (Exception ex)
             {
                 LogService.WriteToLog(ns, "DeleteRoleAssignments", ex.Message);
+                throw;
             }
 
         }
@@ -860,11 +898,12 @@ namespace Azure_Management_Suite_Collection
 
                 _authorizationManagementClient.SubscriptionId = subscriptionId;
 
-                await _authorizationManagementClient.RoleAssignments.DeleteByIdAsync(objModifyRulesPropertiesCollection.AccountID);
+                removedRoleAssignment = await _authorizationManagementClient.RoleAssignments.DeleteByIdAsync(objModifyRulesPropertiesCollection.AccountID);
             }
             catch (Exception ex)
             {
                 LogService.WriteToLog(ns, "DeleteRoleAssignmentsFunction", ex.Message);
+                throw;
             }
         }
         #endregion
