@@ -197,6 +197,7 @@ namespace Azure_Management_Suite_Collection
                 // before the poll starts; a second command issued while one is running switches
                 // polling to the newer machine.
                 objVMPropertiesFromCommand = objVMProperties;
+                blnVMClick = true;
                 //If Selected Model Name is Resource Group Model
                 if (objVMProperties.DeploymentModel == "Resource Group Model")
                 {
@@ -304,8 +305,8 @@ namespace Azure_Management_Suite_Collection
         /// </summary>
         private async void StartDispatcher()
         {
-            // do/while runs at least one poll even if blnVMClick is already false, and after the
-            // first command blnVMClick stays false, so later commands get exactly one poll.
+            // do/while runs at least one poll even if blnVMClick is already false; CommandActions
+            // sets blnVMClick back to true before each command.
             do
             {
                 Virtual_Machines objVirtualMachines = null;
@@ -410,9 +411,11 @@ namespace Azure_Management_Suite_Collection
             try
             {
                 Microsoft.Azure.TokenCloudCredentials tokenCloudCredentials = new Microsoft.Azure.TokenCloudCredentials(subscriptionId, accessToken);
-                var compute = new Microsoft.WindowsAzure.Management.Compute.ComputeManagementClient(tokenCloudCredentials);
-                Microsoft.WindowsAzure.Management.Compute.Models.DeploymentGetResponse objDeal = await compute.Deployments.GetByNameAsync(cloudServiceName, deploymentName);
-                return objDeal.Status.ToString();
+                using (var compute = new Microsoft.WindowsAzure.Management.Compute.ComputeManagementClient(tokenCloudCredentials))
+                {
+                    Microsoft.WindowsAzure.Management.Compute.Models.DeploymentGetResponse objDeal = await compute.Deployments.GetByNameAsync(cloudServiceName, deploymentName);
+                    return objDeal.Status.ToString();
+                }
             }
             catch (Exception ex)
             {
