@@ -506,10 +506,7 @@ namespace Azure_Management_Suite_Collection
                             {
                                 addRange = item.AddressPrefix;
                             }
-                            if (item.NetworkSecurityGroup != null)
-                            {
-                                netGroup = item.NetworkSecurityGroup.Name;
-                            }
+                            netGroup = item.NetworkSecurityGroup != null ? item.NetworkSecurityGroup.Name : "";
 
                             if (j == i)
                             {
@@ -622,7 +619,8 @@ namespace Azure_Management_Suite_Collection
                             {
                                 privateIPAllocationMethod = item.PrivateIPAllocationMethod;
                             }
-                            if (item.PublicIPAddress.Id != null)
+                            networkInterfacePublicIPId = "";
+                            if (item.PublicIPAddress != null && item.PublicIPAddress.Id != null)
                             {
                                 networkInterfacePublicIPId = GetDetailsFromID("publicIPAddresses", item.PublicIPAddress.Id);
                             }
@@ -783,6 +781,7 @@ namespace Azure_Management_Suite_Collection
             try
             {
                 int i;
+                collectedData.Rows.Clear();
 
                 foreach (ResourceGroupExtended resGroup in resResponse.ResourceGroups)
                 {
@@ -854,22 +853,22 @@ namespace Azure_Management_Suite_Collection
                                 priority = item.Priority.ToString();
                                 // A "*" address prefix is shown as "Any". Every other value is
                                 // stored as it comes.
-                                if (item.SourceAddressPrefix.ToString() == "*")
+                                if (item.SourceAddressPrefix == "*")
                                 {
                                     sourceAddressPrefix = "Any";
                                 }
                                 else
                                 {
-                                    sourceAddressPrefix = item.SourceAddressPrefix.ToString();
+                                    sourceAddressPrefix = item.SourceAddressPrefix ?? "";
                                 }
                                 sourcePortRange = item.SourcePortRange.ToString();
-                                if (item.DestinationAddressPrefix.ToString() == "*")
+                                if (item.DestinationAddressPrefix == "*")
                                 {
                                     destinationAddressPrefix = "Any";
                                 }
                                 else
                                 {
-                                    destinationAddressPrefix = item.DestinationAddressPrefix.ToString();
+                                    destinationAddressPrefix = item.DestinationAddressPrefix ?? "";
                                 }
                                 destinationPortRange = item.DestinationPortRange.ToString();
                                 protocol = item.Protocol.ToString();
@@ -926,22 +925,22 @@ namespace Azure_Management_Suite_Collection
                             {
                                 rulename = item.Name;
                                 priority = item.Priority.ToString();
-                                if (item.SourceAddressPrefix.ToString() == "*")
+                                if (item.SourceAddressPrefix == "*")
                                 {
                                     sourceAddressPrefix = "Any";
                                 }
                                 else
                                 {
-                                    sourceAddressPrefix = item.SourceAddressPrefix.ToString();
+                                    sourceAddressPrefix = item.SourceAddressPrefix ?? "";
                                 }
                                 sourcePortRange = item.SourcePortRange.ToString();
-                                if (item.DestinationAddressPrefix.ToString() == "*")
+                                if (item.DestinationAddressPrefix == "*")
                                 {
                                     destinationAddressPrefix = "Any";
                                 }
                                 else
                                 {
-                                    destinationAddressPrefix = item.DestinationAddressPrefix.ToString();
+                                    destinationAddressPrefix = item.DestinationAddressPrefix ?? "";
                                 }
                                 destinationPortRange = item.DestinationPortRange.ToString();
                                 protocol = item.Protocol.ToString();
