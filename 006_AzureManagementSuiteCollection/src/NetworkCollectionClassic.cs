@@ -354,6 +354,8 @@ namespace Azure_Management_Suite_Collection
                                 strAddressRange = subnet.AddressPrefix;
                             if (subnet.NetworkSecurityGroup != null)
                                 strNetworkGroup = subnet.NetworkSecurityGroup.ToString();
+                            else
+                                strNetworkGroup = "";
 
                             // Same row sharing as the DNS servers: subnets start again at row 0
                             // and add rows only past the current row count.
