@@ -357,7 +357,7 @@ namespace Azure_Management_Suite_Collection
                        // An assignment applies when its scope is a prefix-like part of the
                        // resource id. For this reason, assignments made at subscription or
                        // resource group scope match every resource beneath them.
-                       lstRoleAssignment = batRD.FindAll(p => objResources.Id.Contains(p.Properties.Scope));
+                       lstRoleAssignment = batRD.FindAll(p => objResources.Id.Equals(p.Properties.Scope, StringComparison.OrdinalIgnoreCase) || objResources.Id.StartsWith(p.Properties.Scope.TrimEnd('/') + "/", StringComparison.OrdinalIgnoreCase));
 
                        foreach (var objRA in lstRoleAssignment)
                        {
@@ -444,10 +444,16 @@ namespace Azure_Management_Suite_Collection
         {
             try
             {
-                // This is a synchronous call inside an async method. It returns only the first
-                // page of resource groups in the list result.
+                // This is a synchronous call inside an async method. Later pages of resource
+                // groups are followed through NextLink.
                 ResourceGroupListResult objResourceGroupListRes = objResourceManageClient.ResourceGroups.List(null);
-                foreach (var objResourceGroup in objResourceGroupListRes.ResourceGroups)
+                var lstResourceGroups = objResourceGroupListRes.ResourceGroups.ToList();
+                while (!string.IsNullOrEmpty(objResourceGroupListRes.NextLink))
+                {
+                    objResourceGroupListRes = await objResourceManageClient.ResourceGroups.ListNextAsync(objResourceGroupListRes.NextLink);
+                    lstResourceGroups.AddRange(objResourceGroupListRes.ResourceGroups);
+                }
+                foreach (var objResourceGroup in lstResourceGroups)
                 {
                     // Cancellation is checked per resource group. Rows already gathered for this
                     // subscription are still inserted by the caller.
