@@ -171,6 +171,7 @@ namespace Azure_Management_Suite_Collection
                     Microsoft.WindowsAzure.Management.Sql.Models.ServerListResponse SQLServerListResponse = await objSQLManagementClient.Servers.ListAsync();
                     lstResourcesName = await objResourceMangClient.Resources.ListAsync(null);
                     dtTemp.Rows.Clear();
+                    dtMain.Rows.Clear();
                     foreach (var server in SQLServerListResponse)
                     {
                         if (DisplayStatus.IsCanceled == true)
@@ -212,6 +213,7 @@ namespace Azure_Management_Suite_Collection
                             else if (ReportName == "Deleted Databases")
                             {
                                 dtMain.Rows.Clear();
+                                dtTemp.Rows.Clear();
                                 await GetDeletedDatabaseDetails(AccessToken, eachSubscription);
                                 dtMain.Merge(dtTemp);
                             }
@@ -297,8 +299,8 @@ namespace Azure_Management_Suite_Collection
                     dtTemp.Rows.Add(objSQLDetails.SQLServerName, ServerDetails.FullyQualifiedDomainName, objSQLDetails.SQLServerLocation,
                      objSQLDetails.subscriptionName, objSQLDetails.subscriptionId, objSQLDetails.ResourceGroupName,
                     objSQLDetails.ResourceId, ServerDetails.AdministratorUserName);
-                    dtTemp.Rows[outerCount]["Quota Name"] = Name;
-                    dtTemp.Rows[outerCount]["Quota Value"] = Value;
+                    dtTemp.Rows[dtTemp.Rows.Count - 1]["Quota Name"] = Name;
+                    dtTemp.Rows[dtTemp.Rows.Count - 1]["Quota Value"] = Value;
                     outerCount = outerCount + 1;
                 }
             }
@@ -312,6 +314,7 @@ namespace Azure_Management_Suite_Collection
             string strURI = "";
             string strResult = "";
             int innerCounter = 0;
+            int firstRow = dtTemp.Rows.Count - outerCount;
             string strLogin = "";
             string strSid = "";
             try
@@ -330,16 +333,16 @@ namespace Azure_Management_Suite_Collection
                                               objSQLDetails.subscriptionName, objSQLDetails.subscriptionId,
                                               objSQLDetails.ResourceGroupName,
                                               objSQLDetails.ResourceId, ServerDetails.AdministratorUserName);
-                        innerCounter = innerCounter + 1;
                         outerCount = outerCount + 1;
-                        dtTemp.Rows[innerCounter]["Active Directory admin name"] = strLogin;
-                        dtTemp.Rows[innerCounter]["Active Directory admin ID"] = strSid;
+                        dtTemp.Rows[firstRow + innerCounter]["Active Directory admin name"] = strLogin;
+                        dtTemp.Rows[firstRow + innerCounter]["Active Directory admin ID"] = strSid;
+                        innerCounter = innerCounter + 1;
 
                     }
                     else
                     {
-                        dtTemp.Rows[innerCounter]["Active Directory admin name"] = strLogin;
-                        dtTemp.Rows[innerCounter]["Active Directory admin ID"] = strSid;
+                        dtTemp.Rows[firstRow + innerCounter]["Active Directory admin name"] = strLogin;
+                        dtTemp.Rows[firstRow + innerCounter]["Active Directory admin ID"] = strSid;
                         innerCounter = innerCounter + 1;
                     }
 
@@ -412,7 +415,7 @@ namespace Azure_Management_Suite_Collection
         }
         public async Task GetDeletedDatabaseDetails(string accessToken, KeyValuePair<string, string> kvpSubscriptionId)
         {
-            int innerCounter = 0;
+            int innerCounter = dtTemp.Rows.Count;
             string strServerName = "";
             string strDBName = "";
             string strState = "";
