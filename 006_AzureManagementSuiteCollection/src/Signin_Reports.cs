@@ -75,7 +75,7 @@ namespace Azure_Management_Suite_Collection
                     request.Method = "GET";
                     // A non-success status makes GetResponse throw a WebException, which is logged
                     // under "GetSigninReports".
-                    HttpWebResponse response = (HttpWebResponse)request.GetResponse();
+                    using (HttpWebResponse response = (HttpWebResponse)request.GetResponse()) { }
                 }
                 catch (Exception exp)
                 {
