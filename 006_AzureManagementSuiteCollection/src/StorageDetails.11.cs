@@ -69,14 +69,14 @@ namespace Azure_Management_Suite_Collection
                             string strAppend = string.Empty;
                             // Session index and timestamp become the last two values, matching the
                             // two column names appended after Fields. SQL Server gets the
-                            // timestamp re-parsed and printed in the current culture, while other
+                            // timestamp re-parsed and printed as invariant ISO 8601 text, while other
                             // back ends get fixed "yyyy-MM-dd HH:mm:ss" text.
                             if ((Common.DatabaseOption)Common.BackEndDatabase == Common.DatabaseOption.SQL)
                             {
                                 string generatedon = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
                                 DateTime dtGeneratedDt = Convert.ToDateTime(generatedon, System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat);
 
-                                strAppend = "," + SessionIndex + ",'" + dtGeneratedDt + "'";
+                                strAppend = "," + SessionIndex + ",'" + dtGeneratedDt.ToString("yyyy-MM-dd'T'HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'";
                             }
                             else
                             {
