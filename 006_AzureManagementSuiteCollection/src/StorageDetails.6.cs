@@ -77,7 +77,7 @@ namespace Azure_Management_Suite_Collection
                     {
                         string GeneratedDatetime = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
                         DateTime dt = Convert.ToDateTime(GeneratedDatetime, System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat);
-                        SessionDateTimeFormat = "," + SessionIndex + ",'" + dt + "'";
+                        SessionDateTimeFormat = "," + SessionIndex + ",'" + dt.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     else
                         SessionDateTimeFormat = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
