@@ -76,14 +76,14 @@ namespace Azure_Management_Suite_Collection
 
                         string strDtblData1 = string.Empty;
                         // SQL Server gets the timestamp reparsed with the current culture and
-                        // quoted inline, while other back ends get the fixed "yyyy-MM-dd HH:mm:ss"
+                        // quoted inline in ISO 8601 form, while other back ends get the fixed "yyyy-MM-dd HH:mm:ss"
                         // text passed through AddText. The suffix is built once per account
                         // because it does not depend on the queue.
                         if (BackEndDatabase == DatabaseOption.SQL)
                         {
                             String strDate = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
                             DateTime dt = Convert.ToDateTime(strDate, CultureInfo.CurrentCulture.DateTimeFormat);
-                            strDtblData1 = "," + SessionIndex.ToString() + @",'" + dt + @"'";
+                            strDtblData1 = "," + SessionIndex.ToString() + @",'" + dt.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture) + @"'";
                         }
                         else
                             strDtblData1 = "," + SessionIndex.ToString() + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
