@@ -249,7 +249,6 @@ namespace Azure_Management_Suite_Collection
                     }
                     foreach (var fileService in fileClient.ListShares())
                     {
-                        if (storageClient.StorageAccounts.CheckNameAvailability(fileService.Name).NameAvailable == false)
                         {
                             createdDate = Convert.ToDateTime(fileService.Properties.LastModified.Value.DateTime.ToLocalTime());
                             sbInsert.Clear();
