@@ -148,9 +148,8 @@ namespace Azure_Management_Suite_Collection
             objWCON.SubscriptionName = kvpSubscriptionId.Value;
             objWCON.SubscriptionID = kvpSubscriptionId.Key;
 
-            // The page, block and append reports each walk every container and hand every item to
-            // GetBlobDetails. That method dispatches on the actual blob type, so the three reports
-            // collect the same set of rows.
+            // The page, block and append reports each walk every container and hand only items of
+            // their own blob type to GetBlobDetails, so each blob is collected by one report.
             await GenerateCloudPageBlobReport(accessToken, kvpSubscriptionId);
 
             await GenerateCloudBlockBlobReport(accessToken, kvpSubscriptionId);
@@ -254,7 +253,10 @@ namespace Azure_Management_Suite_Collection
                                 // blobs inside them are not listed here.
                                 foreach (IListBlobItem item in blobContainer.ListBlobs(null, false, BlobListingDetails.None, null, null))
                                 {
-                                    GetBlobDetails(item, ref BlobPageSB);
+                                    if (item.GetType() == typeof(CloudPageBlob))
+                                    {
+                                        GetBlobDetails(item, ref BlobPageSB);
+                                    }
                                 }
                             }
                         }
@@ -340,7 +342,10 @@ namespace Azure_Management_Suite_Collection
                                 // Top-level listing only; see the page blob report.
                                 foreach (IListBlobItem item in blobContainer.ListBlobs(null, false, BlobListingDetails.None, null, null))
                                 {
-                                    GetBlobDetails(item, ref BlobBlockSB);
+                                    if (item.GetType() == typeof(CloudBlockBlob))
+                                    {
+                                        GetBlobDetails(item, ref BlobBlockSB);
+                                    }
                                 }
                             }
                         }
@@ -418,7 +423,10 @@ namespace Azure_Management_Suite_Collection
                                 // Top-level listing only; see the page blob report.
                                 foreach (IListBlobItem item in blobContainer.ListBlobs(null, false, BlobListingDetails.None, null, null))
                                 {
-                                    GetBlobDetails(item, ref BlobAppendSB);
+                                    if (item.GetType() == typeof(CloudAppendBlob))
+                                    {
+                                        GetBlobDetails(item, ref BlobAppendSB);
+                                    }
 
                                 }
                             }
@@ -691,10 +699,10 @@ namespace Azure_Management_Suite_Collection
                                 sbCloudQueues.Append(ReplaceQuoteSqlite(MessageCount.ToString()) + ",");
 
                                 // The date is rebuilt in UTC as "MM-dd-yyyy" followed by the long
-                                // time string. The day goes through ToLongDateString and back
-                                // through an invariant-culture parse so it can be re-emitted in
-                                // that fixed order.
-                                var metadataDay = queueCreatedDate.Value.UtcDateTime.ToLongDateString();
+                                // time string. The day goes through an invariant long date string
+                                // and back through an invariant-culture parse so it can be
+                                // re-emitted in that fixed order.
+                                var metadataDay = queueCreatedDate.Value.UtcDateTime.ToString("D", CultureInfo.InvariantCulture);
                                 var metadataCreateDay = DateTime.Parse(metadataDay, CultureInfo.InvariantCulture);
                                 var metadataCreatedTime = queueCreatedDate.Value.UtcDateTime.ToLongTimeString();
                                 var createdQueueDate = metadataCreateDay.ToString("MM-dd-yyyy") + " " + metadataCreatedTime;
@@ -791,7 +799,7 @@ namespace Azure_Management_Suite_Collection
 
                                 // The same UTC "MM-dd-yyyy" plus long time rebuild is used for
                                 // queues.
-                                var metadataCreatedDay = createddate.Value.UtcDateTime.ToLongDateString();
+                                var metadataCreatedDay = createddate.Value.UtcDateTime.ToString("D", CultureInfo.InvariantCulture);
                                 var cdat = metadataCreatedDay.ToString();
                                 var metadataCreateDay = DateTime.Parse(metadataCreatedDay, CultureInfo.InvariantCulture);
                                 var metadataCreatedTime = createddate.Value.UtcDateTime.ToLongTimeString();
