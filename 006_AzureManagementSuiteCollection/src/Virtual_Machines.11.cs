@@ -73,8 +73,8 @@ namespace Azure_Management_Suite_Collection
 
 				nextLink = dlResult.NextLink;
 
-				// A page that fails is logged and its link is kept, so the same page is asked for
-				// again; the loop ends only when a page comes back with an empty next link.
+				// A page that fails is logged and its link is cleared, so paging stops; the loop
+				// ends when a page comes back with an empty next link or a page fails.
 				while (!string.IsNullOrEmpty(nextLink))
 				{
 					try
@@ -84,7 +84,7 @@ namespace Azure_Management_Suite_Collection
 
 						nextLink = dlResult.NextLink;
 					}
-					catch (Exception ex) { LogService.WriteToLog(MODULE_NAME, "GetSubscriptionDeployments-nextlink", ex.Message); }
+					catch (Exception ex) { LogService.WriteToLog(MODULE_NAME, "GetSubscriptionDeployments-nextlink", ex.Message); nextLink = null; }
 				}
 
 				// Deployments with no parameters are dropped before the extension name is searched
