@@ -49,7 +49,9 @@ namespace Azure_Management_Suite_Collection
                     var credentials = new TokenCloudCredentials(strSubscriptionId.Key, accessToken);
                     var storageClient = new Microsoft.Azure.Management.Storage.StorageManagementClient(credentials);
                     var storageAccount = await storageClient.StorageAccounts.ListAsync(cancellationToken);
-                    var ObjStorage = storageAccount.First(p => strorageName.Contains(p.Name));
+                    var ObjStorage = storageAccount.FirstOrDefault(p => strorageName != null && strorageName.Contains(p.Name));
+                    if (ObjStorage == null)
+                        continue;
                     var keyResponse = await storageClient.StorageAccounts.ListKeysAsync(GetDetailsFromID("resourceGroups", ObjStorage.Id), ObjStorage.Name, cancellationToken);
                     var key = keyResponse.StorageAccountKeys.Key1;
                     List<DynamicTableEntity> rows = await EventsReports.GetEventsReport(ObjStorage.Name, key, oVirtualMachine.Name);
