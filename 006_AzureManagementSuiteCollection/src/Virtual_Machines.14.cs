@@ -285,6 +285,7 @@ namespace Azure_Management_Suite_Collection
                                 if (string.IsNullOrEmpty(strVMCollectionResult) == false)
                                 {
 
+                                    sbQueryBuilder.Clear();
                                     sbQueryBuilder.Append("Insert Into "+ TableName + "("+ Fields+ " ,[Session Index],[Status Recorded as on]) Values (");
 
                                     // Values are joined with commas, so a value that contains a
