@@ -156,12 +156,9 @@ namespace Azure_Management_Suite_Collection
                         {
                             eventTimeStamp = properties.FirstOrDefault<KeyValuePair<string, EntityProperty>>(s => s.Key == "TIMESTAMP");
                             // Duplicate check: a logon is skipped when the same account already
-                            // has an entry at the same second. The candidate time is converted to
-                            // local time before comparing, but the stored dtTime is local only in
-                            // GetStartAndEndLogonForEvents. In this method an event whose stored
-                            // UTC time equals another's local time can therefore be treated as a
-                            // duplicate.
-                            bool blnExists = lstLogonEvents.Exists(s => s.Accountname == strAccountName && DateTime.Parse(s.dtTime) == DateTime.Parse(eventTimeStamp.Value.DateTime.Value.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss")));
+                            // has an entry at the same second. The candidate time is compared in
+                            // the same form as the stored dtTime, without local-time conversion.
+                            bool blnExists = lstLogonEvents.Exists(s => s.Accountname == strAccountName && DateTime.Parse(s.dtTime) == DateTime.Parse(eventTimeStamp.Value.DateTime.Value.ToString("yyyy-MM-dd HH:mm:ss")));
                             if (!blnExists)
                             {
                                 if (BackEndDatabase == DatabaseOption.SQLite)
