@@ -93,9 +93,15 @@ namespace Azure_Management_Suite_Collection
                         client.SubscriptionId = SubscriptionDetail.Key;
 
                         IPage<Microsoft.Azure.Management.Compute.Models.VirtualMachine> virtualMachines = client.VirtualMachines.ListAll();
+                        List<Microsoft.Azure.Management.Compute.Models.VirtualMachine> allVirtualMachines = new List<Microsoft.Azure.Management.Compute.Models.VirtualMachine>(virtualMachines);
+                        while (!string.IsNullOrEmpty(virtualMachines.NextPageLink))
+                        {
+                            virtualMachines = client.VirtualMachines.ListAllNext(virtualMachines.NextPageLink);
+                            allVirtualMachines.AddRange(virtualMachines);
+                        }
 
                         sbLog = new StringBuilder();
-                        foreach (var VM in virtualMachines)
+                        foreach (var VM in allVirtualMachines)
                         {
                             if (DisplayStatus.IsCanceled) return;
 
