@@ -164,7 +164,7 @@ namespace Azure_Management_Suite_Collection
                     var recorded = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
                     var date     = Convert.ToDateTime(recorded, CultureInfo.CurrentCulture.DateTimeFormat);
 
-                    sessionIndex = "," + SessionIndex + ",'" + date + "'";
+                    sessionIndex = "," + SessionIndex + ",'" + date.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                 }
                 else
                 {
