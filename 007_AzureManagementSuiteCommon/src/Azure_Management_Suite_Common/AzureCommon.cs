@@ -52,9 +52,9 @@ namespace Azure_Management_Suite_Common
             set
             {
                 _ischecked = value;
-                // Raises "IsChecked", not "IsCheckedResource", so a binding on IsCheckedResource
-                // is not told of this change.
-                OnPropertyChanged("IsChecked");
+                // Raises "IsCheckedResource", so a binding on IsCheckedResource
+                // is told of this change.
+                OnPropertyChanged("IsCheckedResource");
             }
         }
 
@@ -136,9 +136,9 @@ namespace Azure_Management_Suite_Common
             set
             {
                 _ischecked = value;
-                // The name raised is "_ischeckedAccount", which matches no public property here,
-                // so bindings on IsCheckedAccount are not refreshed by it.
-                OnPropertyChanged("_ischeckedAccount");
+                // The name raised is "IsCheckedAccount", which matches the public property here,
+                // so bindings on IsCheckedAccount are refreshed by it.
+                OnPropertyChanged("IsCheckedAccount");
             }
         }
 
@@ -163,9 +163,9 @@ namespace Azure_Management_Suite_Common
             set
             {
                 _ischecked = value;
-                // Raises the same "_ischeckedAccount" name as ListOfUsersandGroups, so bindings on
-                // IsCheckedSelectedAccount are not refreshed by it.
-                OnPropertyChanged("_ischeckedAccount");
+                // Raises "IsCheckedSelectedAccount", so bindings on
+                // IsCheckedSelectedAccount are refreshed by it.
+                OnPropertyChanged("IsCheckedSelectedAccount");
             }
         }
     }
