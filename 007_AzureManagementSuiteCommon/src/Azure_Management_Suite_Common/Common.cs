@@ -249,9 +249,11 @@ namespace Azure_Management_Suite_Common
                 else if (CurrentAuthMode == Common.AuthenticationMode.SQLAuthentication)
                 {
                     // The password goes into the connection string in plain text.
-                    connection = new SqlConnection("Data Source=" + SQLServerName +
-                        ";Initial catalog=" + databaseName + ";MultipleActiveResultSets= TRUE;uid=" + 
-                        SQLServerUserName + ";pwd=" + SQLServerUserPassword);
+                    SqlConnectionStringBuilder objBuilder = new SqlConnectionStringBuilder("Data Source=" + SQLServerName +
+                        ";Initial catalog=" + databaseName + ";MultipleActiveResultSets= TRUE");
+                    objBuilder.UserID = SQLServerUserName ?? string.Empty;
+                    objBuilder.Password = SQLServerUserPassword ?? string.Empty;
+                    connection = new SqlConnection(objBuilder.ConnectionString);
                     connection.Open();
                     blnOpened = true;
                 }
@@ -559,7 +561,10 @@ namespace Azure_Management_Suite_Common
 
                 else if (iAuthMode == Common.AuthenticationMode.SQLAuthentication)
                 {
-                    objDBConn = new SqlConnection("Data Source=" + strServerName + ";Initial catalog=Master;MultipleActiveResultSets= TRUE;uid=" + strUserName + ";pwd=" + strPassword);
+                    SqlConnectionStringBuilder objBuilder = new SqlConnectionStringBuilder("Data Source=" + strServerName + ";Initial catalog=Master;MultipleActiveResultSets= TRUE");
+                    objBuilder.UserID = strUserName ?? string.Empty;
+                    objBuilder.Password = strPassword ?? string.Empty;
+                    objDBConn = new SqlConnection(objBuilder.ConnectionString);
                     objDBConn.Open();
                     returnval = true;
                 }
