@@ -15,6 +15,8 @@ namespace Pelvera.Enterprise.Services.Logging
 
         public static ILogWriter _logWriter = null;
 
+        private static readonly object _writeLock = new object();
+
         public static ILogWriter ActiveLogWriter
         {
             get { return _logWriter; }
@@ -63,14 +65,17 @@ namespace Pelvera.Enterprise.Services.Logging
             IDictionary<string, string> logHeaders = null;
             // When a writer is already open, WriteToLog writes nothing, so messages are dropped
             // while a writer created by CreateLogWriter is active.
-            if (_logWriter == null)
+            lock (_writeLock)
             {
-                // This check and creation are not locked, so concurrent calls can race on the
-                // static writer.
-                _logWriter = new Logger(errorLogFolderPath, logFileName, logHeaders);
-                (_logWriter as ILogWriter).WriteLine(moduleName, methodName, messages);
-                // Closing here also closes the writer, so the next call opens the file again.
-                CloseLogWriter();
+                if (_logWriter == null)
+                {
+                    // This check and creation run under a lock, so concurrent calls do not race
+                    // on the static writer.
+                    _logWriter = new Logger(errorLogFolderPath, logFileName, logHeaders);
+                    (_logWriter as ILogWriter).WriteLine(moduleName, methodName, messages);
+                    // Closing here also closes the writer, so the next call opens the file again.
+                    CloseLogWriter();
+                }
             }
         }
 
