@@ -108,6 +108,7 @@ namespace AzureSchedule
             catch (Exception ex)
             {
                 LogService.WriteToLog(strModuleName, "LoadTaskSettings", new string[] { ex.Message });
+                Dispatcher.Invoke(() => Close());
             }
         }               
         /// <summary>
@@ -227,10 +228,14 @@ namespace AzureSchedule
                     }
                     else
                     {
-                        // A trigger matching neither the VM's start nor its end time sets "Start".
-                        // Each trigger overwrites result, so the last matching trigger in the list
-                        // decides. With no triggers the result stays "".
-                        result = "Start";
+                        // A trigger matching neither the VM's start nor its end time sets "Start"
+                        // only when no result has been set yet. Start and stop triggers overwrite
+                        // result, so the last of them in the list decides. With no triggers the
+                        // result stays "".
+                        if (result == "")
+                        {
+                            result = "Start";
+                        }
                     }
                 }
             }
