@@ -1561,15 +1561,19 @@ namespace HyperVCommonUtilities
 
             ManagementObject snapShotObject = WmiUtilities.GetSnapShot(SnapShotName, scope);
             string GUID = (string)snapShotObject["SystemName"];
-            // This lookup throws when no switch has this InstanceID, so the method fails before
-            // reading any ports. The switch name it reads is not used afterwards.
-            ManagementObject snapNetworkfeature = GetSnapNetwork(GUID, scope);
-            string ivsName = (string)snapNetworkfeature["ElementName"];
+            // When no switch has this InstanceID, this lookup yields nothing and the ports are
+            // still read. The switch name it reads is not used afterwards.
+            ManagementObject snapNetworkfeature = null;
+            try
+            { snapNetworkfeature = GetSnapNetwork(GUID, scope); }
+            catch (ManagementException)
+            { }
+            string ivsName = snapNetworkfeature == null ? string.Empty : (string)snapNetworkfeature["ElementName"];
 
             ManagementObjectCollection vswitchPorts = snapShotObject.GetRelated("Msvm_SwitchPort");
             foreach (ManagementObject vswitchPort in vswitchPorts)
             {
-                ManagementObjectCollection vswitchFeatures = vswitchPort.GetRelationships("Msvm_SwitchPort");
+                ManagementObjectCollection vswitchFeatures = vswitchPort.GetRelated("Msvm_EthernetSwitchPortSecuritySettingData");
                 foreach (ManagementObject virtualswitchFeature in vswitchFeatures)
                 {
                     String elementname = (string)virtualswitchFeature["ElementName"];
