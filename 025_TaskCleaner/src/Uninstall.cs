@@ -31,9 +31,9 @@ namespace TaskCleaner
 				where proName.SessionId == Process.GetCurrentProcess().SessionId
 				select proName;
 				Process[] array = source.ToArray<Process>();
-				// Up to one matching process is tolerated; with two or more the wizard refuses and
+				// No matching process is tolerated; with one or more the wizard refuses and
 				// the form is never initialised.
-				if (array.Count<Process>() <= 1)
+				if (array.Count<Process>() == 0)
 				{
 					InitializeComponent();
 				}
