@@ -184,6 +184,8 @@ namespace Azure_Management_Suite
         private void btnDelete_Click(object sender, RoutedEventArgs e)
         {
             TaskSettings selectedTask = lstScheduleTasks.SelectedItem as TaskSettings;
+            if (selectedTask == null)
+                return;
             MessageBoxResult Result = MessageBox.Show("Are you sure you want to delete the task '" + selectedTask.TaskName + "'?", "SELLETO",
                  MessageBoxButton.YesNo, MessageBoxImage.Asterisk);
             if (Result == MessageBoxResult.Yes)
