@@ -53,7 +53,7 @@ Partial Public Module mGlob
                 For Each objCol As DataColumn In objDs.Tables("ResultTable").Columns
                     gridCol = New GridViewColumn
                     gridCol.Header = objCol.Caption
-                    gridCol.DisplayMemberBinding = New System.Windows.Data.Binding(objCol.Caption)
+                    gridCol.DisplayMemberBinding = New System.Windows.Data.Binding("[" & objCol.Caption & "]")
                     ' Only the VM settings form fixes columns at 100 units; otherwise the GridView
                     ' sizes them automatically.
                     If frmVmSetting = True Then

@@ -46,9 +46,9 @@ Partial Public Module mGlob
 					If FrmVmSetting Then
 						objDataGridTextBoxColumn.Width = 100
 					End If
-					' The binding path is the column caption. DataColumn.Caption defaults to the
-					' column name, which is the property each DataRowView exposes.
-					objDataGridTextBoxColumn.DisplayMemberBinding = New System.Windows.Data.Binding(objdataColumn.Caption)
+					' The binding path indexes the row by the column caption. DataColumn.Caption
+					' defaults to the column name, which the DataRowView indexer takes.
+					objDataGridTextBoxColumn.DisplayMemberBinding = New System.Windows.Data.Binding("[" & objdataColumn.Caption & "]")
 					objGrd.Columns.Add(objDataGridTextBoxColumn)
 
 				Next

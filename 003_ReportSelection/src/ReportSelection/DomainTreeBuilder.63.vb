@@ -198,7 +198,7 @@ Partial Module DomainTreeBuilder
                         End Select
 
                         ' column binding value
-                        col.DisplayMemberBinding = New System.Windows.Data.Binding(objColumn.Caption)
+                        col.DisplayMemberBinding = New System.Windows.Data.Binding("[" & objColumn.Caption & "]")
                         ' The VM settings form needs fixed 100-unit columns; elsewhere WPF sizes
                         ' the columns automatically.
                         If frmVmSetting Then
@@ -284,7 +284,7 @@ Partial Module DomainTreeBuilder
                         ' column Header Text 
                         col.Header = objColumn.Caption
                         ' column binding value
-                        col.DisplayMemberBinding = New System.Windows.Data.Binding(objColumn.Caption)
+                        col.DisplayMemberBinding = New System.Windows.Data.Binding("[" & objColumn.Caption & "]")
                         If frmVmSetting Then
                             col.Width = 100
                         End If
