@@ -435,7 +435,10 @@ Public Class SQLExportInfo
 
             If ADConnectionManager.BackEndDatabase = 1 Then
                 If ADConnectionManager.CurrentAuthMode = 1 Then
-                    SQLConnString = "Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & ADConnectionManager.GetSQLDBName() & ";User ID=" & ADConnectionManager.SQLServerUserName & ";Password=" & ADConnectionManager.SQLServerUserPassword
+                    Dim objBuilder As New SqlConnectionStringBuilder("Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & ADConnectionManager.GetSQLDBName())
+                    objBuilder.UserID = If(ADConnectionManager.SQLServerUserName, "")
+                    objBuilder.Password = If(ADConnectionManager.SQLServerUserPassword, "")
+                    SQLConnString = objBuilder.ConnectionString
                 ElseIf ADConnectionManager.CurrentAuthMode = 0 Then
                     SQLConnString = "Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & ADConnectionManager.GetSQLDBName() & ";Integrated Security=SSPI"
                 End If

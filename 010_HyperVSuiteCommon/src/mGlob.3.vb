@@ -547,7 +547,11 @@ ErrorTrap:
             ' Mode 1 uses a SQL login and mode 0 uses Windows integrated security. Any other value
             ' leaves the connection string empty, so the open fails and False is returned.
             If iAuthMode = 1 Then
-                objSQLConnection.ConnectionString = "Provider=sqloledb;Data Source=" & strServerName & ";Initial Catalog=Master;User ID=" & strUserName & ";Password=" & strPassword
+                Dim objBuilder As New System.Data.Common.DbConnectionStringBuilder()
+                objBuilder.ConnectionString = "Provider=sqloledb;Data Source=" & strServerName & ";Initial Catalog=Master"
+                objBuilder("User ID") = strUserName
+                objBuilder("Password") = strPassword
+                objSQLConnection.ConnectionString = objBuilder.ConnectionString
             ElseIf iAuthMode = 0 Then
                 ' The connection goes to Master, so the test depends only on whether the server
                 ' can be reached and the login is accepted, not on any application database.

@@ -44,10 +44,11 @@ Partial Public Module mGlob
                 If ADConnectionManager.CurrentAuthMode = ServerAuthMode.SQL Then
 
                     'Set a SQL Server user name and password
-                    strConnectionString = "Data Source=" + ADConnectionManager.SQLServerName + ";" + _
-                                                "Initial Catalog=" + strDatabaseName + ";" + _
-                                                "User ID=" + ADConnectionManager.SQLServerUserName + ";" + _
-                                                "Password=" + ADConnectionManager.SQLServerUserPassword
+                    Dim objBuilder As New SqlConnectionStringBuilder("Data Source=" + ADConnectionManager.SQLServerName + ";" + _
+                                                "Initial Catalog=" + strDatabaseName)
+                    objBuilder.UserID = If(ADConnectionManager.SQLServerUserName, "")
+                    objBuilder.Password = If(ADConnectionManager.SQLServerUserPassword, "")
+                    strConnectionString = objBuilder.ConnectionString
                 ElseIf ADConnectionManager.CurrentAuthMode = ServerAuthMode.WindowsAuth Then
 
                     'Set a Windows NT Integrated Security login
@@ -168,11 +169,13 @@ Partial Public Module mGlob
                 If ADConnectionManager.CurrentAuthMode = ServerAuthMode.SQL Then
 
                     'Set a SQL Server user name and password in the connection string
-                    objCnSrc.ConnectionString = "Provider=sqloledb;" + _
+                    Dim objBuilder As New System.Data.Common.DbConnectionStringBuilder()
+                    objBuilder.ConnectionString = "Provider=sqloledb;" + _
                                                 "Data Source=" + ADConnectionManager.SQLServerName + ";" + _
-                                                "Initial Catalog=" + strDestDBId + ";" + _
-                                                "User ID=" + ADConnectionManager.SQLServerUserName + ";" + _
-                                                "Password=" + ADConnectionManager.SQLServerUserPassword
+                                                "Initial Catalog=" + strDestDBId
+                    objBuilder("User ID") = ADConnectionManager.SQLServerUserName
+                    objBuilder("Password") = ADConnectionManager.SQLServerUserPassword
+                    objCnSrc.ConnectionString = objBuilder.ConnectionString
                 ElseIf ADConnectionManager.CurrentAuthMode = ServerAuthMode.WindowsAuth Then
 
                     'Set a Windows NT Integrated Security login in the connection string

@@ -201,7 +201,11 @@ ErrHandler:
 
                 objCnSrc = CreateObject("ADODB.Connection")
                 If CurrentAuthMode = AuthenticationMode.SQLAuthentication Then
-                    objCnSrc.ConnectionString = "Provider=sqloledb;Data Source=" & SQLServerName & ";Initial Catalog=" & strDestDBId & ";User ID=" & SQLServerUserName & ";Password=" & SQLServerUserPassword
+                    Dim objBuilder As New System.Data.Common.DbConnectionStringBuilder()
+                    objBuilder.ConnectionString = "Provider=sqloledb;Data Source=" & SQLServerName & ";Initial Catalog=" & strDestDBId
+                    objBuilder("User ID") = SQLServerUserName
+                    objBuilder("Password") = SQLServerUserPassword
+                    objCnSrc.ConnectionString = objBuilder.ConnectionString
                 ElseIf CurrentAuthMode = AuthenticationMode.WindowsAuthentication Then
                     objCnSrc.ConnectionString = "Provider=sqloledb;Data Source=" & SQLServerName & ";Initial Catalog=" & strDestDBId & ";Integrated Security=SSPI"
                 End If

@@ -777,7 +777,10 @@ Public Class SQLExportInfo
                 ' security. Any other mode leaves the string empty, so Open fails and the error is
                 ' logged.
                 If ADConnectionManager.CurrentAuthMode = 1 Then
-                    strConnection = "Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & ADConnectionManager.GetSQLDBName() & ";User ID=" & ADConnectionManager.SQLServerUserName & ";Password=" & ADConnectionManager.SQLServerUserPassword
+                    Dim objBuilder As New System.Data.SqlClient.SqlConnectionStringBuilder("Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & ADConnectionManager.GetSQLDBName())
+                    objBuilder.UserID = If(ADConnectionManager.SQLServerUserName, "")
+                    objBuilder.Password = If(ADConnectionManager.SQLServerUserPassword, "")
+                    strConnection = objBuilder.ConnectionString
                 ElseIf ADConnectionManager.CurrentAuthMode = 0 Then
                     strConnection = "Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & ADConnectionManager.GetSQLDBName() & ";Integrated Security=SSPI"
                 End If

@@ -1496,9 +1496,11 @@ L0:
             'Establishing the connection
             SQL_Command = CreateObject("ADODB.Connection")
             If iAuthMode = AuthenticationMode.SQLAuthentication Then
-                ' Values are inserted unquoted, so the user name and password must not contain
-                ' ";".
-                SQL_Command.ConnectionString = "Provider=sqloledb;Data Source=" & strServerName & ";Initial Catalog=Master;User ID=" & strUserName & ";Password=" & strPassword
+                Dim objBuilder As New System.Data.Common.DbConnectionStringBuilder()
+                objBuilder.ConnectionString = "Provider=sqloledb;Data Source=" & strServerName & ";Initial Catalog=Master"
+                objBuilder("User ID") = strUserName
+                objBuilder("Password") = strPassword
+                SQL_Command.ConnectionString = objBuilder.ConnectionString
             ElseIf iAuthMode = AuthenticationMode.WindowsAuthentication Then
                 SQL_Command.ConnectionString = "Provider=sqloledb;Data Source=" & strServerName & ";Initial Catalog=Master;Integrated Security=SSPI"
             End If
@@ -1528,7 +1530,10 @@ L0:
             If ADConnectionManager.BackEndDatabase = 1 Then
                 'SQL Database
                 If ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthMode.Sql Then
-                    strSQLConnectionString = "Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & strDatabaseName & ";User ID=" & ADConnectionManager.SQLServerUserName & ";Password=" & ADConnectionManager.SQLServerUserPassword
+                    Dim objBuilder As New SqlClient.SqlConnectionStringBuilder("Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & strDatabaseName)
+                    objBuilder.UserID = If(ADConnectionManager.SQLServerUserName, "")
+                    objBuilder.Password = If(ADConnectionManager.SQLServerUserPassword, "")
+                    strSQLConnectionString = objBuilder.ConnectionString
                 ElseIf ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthMode.Windows Then
                     strSQLConnectionString = "Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & strDatabaseName & ";Integrated Security=SSPI"
                 End If
@@ -1619,7 +1624,11 @@ L0:
             If ADConnectionManager.BackEndDatabase = 1 Then
                 objCnSrc = CreateObject("ADODB.Connection")
                 If ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthMode.Sql Then
-                    objCnSrc.ConnectionString = "Provider=sqloledb;Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & strDestDBId & ";User ID=" & ADConnectionManager.SQLServerUserName & ";Password=" & ADConnectionManager.SQLServerUserPassword
+                    Dim objBuilder As New System.Data.Common.DbConnectionStringBuilder()
+                    objBuilder.ConnectionString = "Provider=sqloledb;Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & strDestDBId
+                    objBuilder("User ID") = ADConnectionManager.SQLServerUserName
+                    objBuilder("Password") = ADConnectionManager.SQLServerUserPassword
+                    objCnSrc.ConnectionString = objBuilder.ConnectionString
                 ElseIf ADConnectionManager.CurrentAuthMode = ADConnectionManager.AuthMode.Windows Then
                     'windows authentication
                     objCnSrc.ConnectionString = "Provider=sqloledb;Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & strDestDBId & ";Integrated Security=SSPI"

@@ -199,10 +199,11 @@ Partial Module mFunctions
             ' throws, and the failure is logged and returns False.
             If (ADConnectionManager.CurrentAuthMode = mGlob.AuthenticationMode.SQLAuthentication) Then
                 'DB Authentication
-                strConnString = "Data Source=" & ADConnectionManager.SQLServerName & _
-                                ";Initial Catalog=" & strDatabaseName & _
-                                ";User ID=" & ADConnectionManager.SQLServerUserName & _
-                                ";Password=" & ADConnectionManager.SQLServerUserPassword
+                Dim objBuilder As New SqlConnectionStringBuilder("Data Source=" & ADConnectionManager.SQLServerName & _
+                                ";Initial Catalog=" & strDatabaseName)
+                objBuilder.UserID = If(ADConnectionManager.SQLServerUserName, "")
+                objBuilder.Password = If(ADConnectionManager.SQLServerUserPassword, "")
+                strConnString = objBuilder.ConnectionString
 
             ElseIf (ADConnectionManager.CurrentAuthMode = mGlob.AuthenticationMode.WindowsAuthentication) Then
                 'Windows Authentication

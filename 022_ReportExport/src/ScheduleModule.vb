@@ -1747,7 +1747,11 @@ L0:
                 ' An auth mode other than the two listed leaves the connection string unset, so
                 ' the open fails and is logged.
                 If CurrentAuthMode = AuthenticationMode2.SQLAuthentication Then
-                    objCnSrc.ConnectionString = "Provider=sqloledb;" & "Data Source=" & SQLServerName & ";" & "Initial Catalog=" & strDestDBId & ";" & "User ID=" & SQLServerUserName & ";" & "Password=" & SQLServerUserPassword
+                    Dim objBuilder As New System.Data.Common.DbConnectionStringBuilder()
+                    objBuilder.ConnectionString = "Provider=sqloledb;" & "Data Source=" & SQLServerName & ";" & "Initial Catalog=" & strDestDBId
+                    objBuilder("User ID") = SQLServerUserName
+                    objBuilder("Password") = SQLServerUserPassword
+                    objCnSrc.ConnectionString = objBuilder.ConnectionString
                 ElseIf (CurrentAuthMode = AuthenticationMode2.WindowsAuthentication) Then
                     objCnSrc.ConnectionString = "Provider=sqloledb;" & "Data Source=" & SQLServerName & ";" & "Initial Catalog=" & strDestDBId & ";" & "Integrated Security=SSPI"
                 End If

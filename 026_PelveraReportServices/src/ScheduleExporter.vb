@@ -230,7 +230,10 @@ L0:
             ' Only SQLAuthentication sends UserName and Password. Any other value, including an
             ' unset 0, uses Windows integrated security.
             If CurrentAuthMode = AuthenticationMode.SQLAuthentication Then
-                SQLConnectionstring = "Data Source=" & strSQLServerName & ";Initial Catalog=" & DatabaseName & ";User ID=" & strSQLServerUserName & ";Password=" & strSQLServerUserPassword
+                Dim objBuilder As New SqlConnectionStringBuilder("Data Source=" & strSQLServerName & ";Initial Catalog=" & DatabaseName)
+                objBuilder.UserID = If(strSQLServerUserName, "")
+                objBuilder.Password = If(strSQLServerUserPassword, "")
+                SQLConnectionstring = objBuilder.ConnectionString
             Else
                 SQLConnectionstring = "Data Source=" & strSQLServerName & ";Initial Catalog=" & DatabaseName & ";Integrated Security=SSPI"
             End If

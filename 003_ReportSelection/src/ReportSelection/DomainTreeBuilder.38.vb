@@ -198,7 +198,10 @@ Partial Module DomainTreeBuilder
 
         Try
             If iAuthMode = 1 Then
-                sqlConnectionString = "Data Source=" & strServerName & ";Initial Catalog=Master" & ";User ID=" & strUserName & ";Password=" & strPassword
+                Dim objBuilder As New SqlConnectionStringBuilder("Data Source=" & strServerName & ";Initial Catalog=Master")
+                objBuilder.UserID = If(strUserName, "")
+                objBuilder.Password = If(strPassword, "")
+                sqlConnectionString = objBuilder.ConnectionString
             ElseIf iAuthMode = 0 Then
                 sqlConnectionString = "Data Source=" & strServerName & ";Initial Catalog=Master" & ";Integrated Security=SSPI"
             End If
@@ -265,8 +268,10 @@ Partial Module DomainTreeBuilder
                 ' the error is logged with False returned.
                 If ADConnectionManager.CurrentAuthMode = 1 Then
 
-                    strConnection = "Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & strDatabaseName & _
-                                        ";User ID=" & ADConnectionManager.SQLServerUserName & ";Password=" & ADConnectionManager.SQLServerUserPassword
+                    Dim objBuilder As New SqlConnectionStringBuilder("Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & strDatabaseName)
+                    objBuilder.UserID = If(ADConnectionManager.SQLServerUserName, "")
+                    objBuilder.Password = If(ADConnectionManager.SQLServerUserPassword, "")
+                    strConnection = objBuilder.ConnectionString
                 ElseIf ADConnectionManager.CurrentAuthMode = 0 Then
                     strConnection = "Data Source=" & ADConnectionManager.SQLServerName & ";Initial Catalog=" & strDatabaseName & _
                                         ";Integrated Security=SSPI"
