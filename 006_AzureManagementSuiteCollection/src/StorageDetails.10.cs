@@ -80,7 +80,7 @@ namespace Azure_Management_Suite_Collection
 							DateTime dt = Convert.ToDateTime(dtvalue, System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat);
 							// Produces a fragment such as ",12,'<time>'". It is appended after the
 							// subscription id in place of the closing parenthesis.
-							strGeneratedsedon = "," + SessionIndex + ",'" + dt + "'";
+							strGeneratedsedon = "," + SessionIndex + ",'" + dt.ToString("yyyy-MM-dd'T'HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'";
 						}
 						else
 						{

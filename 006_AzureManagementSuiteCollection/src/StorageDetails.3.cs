@@ -87,7 +87,7 @@ namespace Azure_Management_Suite_Collection
                         {
                             string statusRecordedonDate = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
                             DateTime statusRecordedDate = Convert.ToDateTime(statusRecordedonDate, System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat);
-                            additionalFields = "," + SessionIndex + ",'" + statusRecordedDate + "'";
+                            additionalFields = "," + SessionIndex + ",'" + statusRecordedDate.ToString("yyyy-MM-dd'T'HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "'";
                         }
                         else
                         {

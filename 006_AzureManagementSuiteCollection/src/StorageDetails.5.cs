@@ -65,7 +65,7 @@ namespace Azure_Management_Suite_Collection
 								text3 = string.Concat(new object[]
 								{
 									",", SessionIndex, ",'",
-									dateTime, "'"
+									dateTime.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture), "'"
 								});
 							}
 							else
@@ -167,7 +167,7 @@ namespace Azure_Management_Suite_Collection
 									text2 = string.Concat(new object[]
 									{
 										",", SessionIndex, ",'",
-										dateTime, "'"
+										dateTime.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture), "'"
 									});
 								}
 								else

@@ -57,7 +57,7 @@ namespace Azure_Management_Suite_Collection
                     {
                         string generatedOn = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
                         DateTime generatedDate = Convert.ToDateTime(generatedOn, CultureInfo.CurrentCulture.DateTimeFormat);
-                        includeParam = "," + SessionIndex + ",'" + generatedDate + "'";
+                        includeParam = "," + SessionIndex + ",'" + generatedDate.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     else
                     {
@@ -152,7 +152,7 @@ namespace Azure_Management_Suite_Collection
                     string includeParam = String.Empty;
                     if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                     {
-                        includeParam = "," + SessionIndex + ",'" + Generatedon + "'";
+                        includeParam = "," + SessionIndex + ",'" + Generatedon.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     else
                     {
@@ -241,7 +241,7 @@ namespace Azure_Management_Suite_Collection
                     string includeParam = String.Empty;
                     if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                     {
-                        includeParam = "," + SessionIndex + ",'" + Generatedon + "'";
+                        includeParam = "," + SessionIndex + ",'" + Generatedon.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     else
                     {

@@ -85,7 +85,7 @@ namespace Azure_Management_Suite_Collection
                         // DateTime's default ToString, so the stored text follows the machine's
                         // regional format rather than yyyy-MM-dd.
                         _Statuson = Convert.ToDateTime(dateString, System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat);
-                        strGeneratedon = "," + SessionIndex + ",'" + _Statuson + "'";
+                        strGeneratedon = "," + SessionIndex + ",'" + _Statuson.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                     }
                     else
                     {
@@ -217,7 +217,7 @@ namespace Azure_Management_Suite_Collection
 
                             string dateString = _dtDateTime.ToString("yyyy-MM-dd HH:mm:ss");
                             DateTime _Statuson = Convert.ToDateTime(dateString, System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat);
-                            strGeneratedon = "," + SessionIndex + ",'" + _Statuson + "'";
+                            strGeneratedon = "," + SessionIndex + ",'" + _Statuson.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                         }
                         else
                         {

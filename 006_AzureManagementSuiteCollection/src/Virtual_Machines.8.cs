@@ -51,7 +51,7 @@ namespace Azure_Management_Suite_Collection
                 {
                     var zz = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
                     var TT = Convert.ToDateTime(zz, CultureInfo.CurrentCulture.DateTimeFormat);
-                    strgeneratedOn = ",'" + TT + "'";
+                    strgeneratedOn = ",'" + TT.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture) + "'";
                 }
                 else
                     strgeneratedOn = "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
