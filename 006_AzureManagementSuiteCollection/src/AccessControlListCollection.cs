@@ -209,7 +209,13 @@ namespace Azure_Management_Suite_Collection
                 tokenCloudCredential = new Microsoft.Azure.TokenCloudCredentials(objSubscription.SubscriptionId, accessToken);
                 objResourceManageClient = new Microsoft.Azure.Management.Resources.ResourceManagementClient(tokenCloudCredential);
                 listResults = await objResourceManageClient.ResourceGroups.ListAsync(null, cancellationToken);
-                foreach (var objResourceGroupExtended in listResults.ResourceGroups)
+                var lstResourceGroups = listResults.ResourceGroups.ToList();
+                while (!string.IsNullOrEmpty(listResults.NextLink))
+                {
+                    listResults = await objResourceManageClient.ResourceGroups.ListNextAsync(listResults.NextLink, cancellationToken);
+                    lstResourceGroups.AddRange(listResults.ResourceGroups);
+                }
+                foreach (var objResourceGroupExtended in lstResourceGroups)
                 {
 
                     SubscriptionsCollection objResourceGroupCollection = new SubscriptionsCollection();

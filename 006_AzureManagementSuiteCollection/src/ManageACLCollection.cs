@@ -263,11 +263,16 @@ namespace Azure_Management_Suite_Collection
                 
                 managementClient = new ResourceManagementClient(objCloudCredentials);
 
-                // This call is not paged: only the groups returned by this first response are
-                // shown.
+                // Later pages of resource groups are followed through NextLink.
                 ResourceGroupListResult objResourceGroupListResult = await managementClient.ResourceGroups.ListAsync(null, CancellationToken.None);
+                var lstResourceGroups = objResourceGroupListResult.ResourceGroups.ToList();
+                while (!string.IsNullOrEmpty(objResourceGroupListResult.NextLink))
+                {
+                    objResourceGroupListResult = await managementClient.ResourceGroups.ListNextAsync(objResourceGroupListResult.NextLink, CancellationToken.None);
+                    lstResourceGroups.AddRange(objResourceGroupListResult.ResourceGroups);
+                }
 
-                foreach (ResourceGroupExtended objResourceGroupExtended in objResourceGroupListResult.ResourceGroups)
+                foreach (ResourceGroupExtended objResourceGroupExtended in lstResourceGroups)
                 {
                     SubscriptionsCollection objResourceGroupCollection = new SubscriptionsCollection();
 

@@ -189,6 +189,13 @@ namespace Azure_Management_Suite_Collection
 
                     resourceManagementClient = new ResourceManagementClient(tokCloudCrden);
                     ResourceGroupListResult resResponse = resourceManagementClient.ResourceGroups.List(null);
+                    var lstResourceGroups = resResponse.ResourceGroups.ToList();
+                    while (!string.IsNullOrEmpty(resResponse.NextLink))
+                    {
+                        resResponse = await resourceManagementClient.ResourceGroups.ListNextAsync(resResponse.NextLink);
+                        lstResourceGroups.AddRange(resResponse.ResourceGroups);
+                    }
+                    resResponse.ResourceGroups = lstResourceGroups;
 
                     NetworkDetails lssser = null;
                     lssser = new NetworkDetails();

@@ -48,6 +48,14 @@ namespace Azure_Management_Suite_Collection
                 computeManagementClient.SubscriptionId = subscriptionId;
 
                 Vms = await computeManagementClient.VirtualMachines.ListAllAsync();
+                JsonPage<Microsoft.Azure.Management.Compute.Models.VirtualMachine> allVms = new JsonPage<Microsoft.Azure.Management.Compute.Models.VirtualMachine>();
+                allVms.Items.AddRange(Vms);
+                while (!string.IsNullOrEmpty(Vms.NextPageLink))
+                {
+                    Vms = await computeManagementClient.VirtualMachines.ListAllNextAsync(Vms.NextPageLink);
+                    allVms.Items.AddRange(Vms);
+                }
+                Vms = allVms;
             }
             catch (Exception ex) { LogService.WriteToLog(MODULE_NAME, "GetVMs", ex.Message); }
 

@@ -142,8 +142,14 @@ namespace Azure_Management_Suite_Collection
                 var credentials = new TokenCloudCredentials(kvpSubscriptionId.Key, accessToken);
                 resourceClient = new ResourceManagementClient(credentials);
                 var listResult = resourceClient.ResourceGroups.List(null);
+                var lstResourceGroups = listResult.ResourceGroups.ToList();
+                while (!string.IsNullOrEmpty(listResult.NextLink))
+                {
+                    listResult = await resourceClient.ResourceGroups.ListNextAsync(listResult.NextLink);
+                    lstResourceGroups.AddRange(listResult.ResourceGroups);
+                }
                 List<DeploymentExtended> lstDeployments;
-                foreach (var resourceGroup in listResult.ResourceGroups)
+                foreach (var resourceGroup in lstResourceGroups)
                 {
 
                     lstDeployments = await GetSubscriptionDeployments(accessToken, kvpSubscriptionId.Key, resourceGroup.Name, "virtualMachineName");
@@ -172,8 +178,15 @@ namespace Azure_Management_Suite_Collection
             var credentials = new Microsoft.Rest.TokenCredentials(accessToken);
             Microsoft.Azure.Management.Compute.ComputeManagementClient _ComputeManagementClient = new Microsoft.Azure.Management.Compute.ComputeManagementClient(credentials) { SubscriptionId = subscriptionId };
             var vmlistResponse = await _ComputeManagementClient.VirtualMachines.ListAllAsync(new CancellationToken());
+            JsonPage<Microsoft.Azure.Management.Compute.Models.VirtualMachine> allVms = new JsonPage<Microsoft.Azure.Management.Compute.Models.VirtualMachine>();
+            allVms.Items.AddRange(vmlistResponse);
+            while (!string.IsNullOrEmpty(vmlistResponse.NextPageLink))
+            {
+                vmlistResponse = await _ComputeManagementClient.VirtualMachines.ListAllNextAsync(vmlistResponse.NextPageLink, new CancellationToken());
+                allVms.Items.AddRange(vmlistResponse);
+            }
 
-            return vmlistResponse;
+            return allVms;
 
         }
         private async Task<List<Role>> GetClassicRoles(KeyValuePair<string, string> kvpSubscriptionId, String accessToken)

@@ -78,6 +78,12 @@ namespace Azure_Management_Suite_Collection
                     ComputeManagementClient comp_client = new ComputeManagementClient(providerUcp); //Compute MGMT PORTAL
                     comp_client.SubscriptionId = Subscription.Key;
                     var vms = comp_client.VirtualMachines.ListAll();
+                    List<VirtualMachine> allVms = new List<VirtualMachine>(vms);
+                    while (!string.IsNullOrEmpty(vms.NextPageLink))
+                    {
+                        vms = comp_client.VirtualMachines.ListAllNext(vms.NextPageLink);
+                        allVms.AddRange(vms);
+                    }
 
 
                     string finalResult;
@@ -99,7 +105,7 @@ namespace Azure_Management_Suite_Collection
                     // Built once per subscription. It starts with a comma because the value list
                     // before it never ends with one.
                     finalResult = "," + SessionIndex + "," + ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
-                    foreach (VirtualMachine m in vms)
+                    foreach (VirtualMachine m in allVms)
                     {
                         // Returning here leaves the rows already inserted in place. The finally
                         // block still closes the connection.
@@ -295,6 +301,12 @@ namespace Azure_Management_Suite_Collection
                     ComputeManagementClient comp_client = new ComputeManagementClient(providerUcp); //Compute MGMT PORTAL
                     comp_client.SubscriptionId = Subscription.Key;
                     var vms = comp_client.VirtualMachines.ListAll();
+                    List<VirtualMachine> allVms = new List<VirtualMachine>(vms);
+                    while (!string.IsNullOrEmpty(vms.NextPageLink))
+                    {
+                        vms = comp_client.VirtualMachines.ListAllNext(vms.NextPageLink);
+                        allVms.AddRange(vms);
+                    }
 
                     string Id = "";
                     string location = "";
@@ -304,7 +316,7 @@ namespace Azure_Management_Suite_Collection
                     string finalResult;
                     StringBuilder sbQuery = new StringBuilder();
 
-                    foreach (VirtualMachine m in vms)
+                    foreach (VirtualMachine m in allVms)
                     {
 
                         if (DisplayStatus.IsCanceled)
