@@ -249,31 +249,29 @@ namespace Azure_Management_Suite_Collection
                     }
                     foreach (var fileService in fileClient.ListShares())
                     {
-                        {
-                            createdDate = Convert.ToDateTime(fileService.Properties.LastModified.Value.DateTime.ToLocalTime());
-                            sbInsert.Clear();
-                            sbInsert.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
-                            sbInsert.Append(ReplaceQuoteSqlite(fileService.Name) + ",");
-                            sbInsert.Append(ReplaceQuoteSqlite("") + ",");
-                            if (fileService.Properties.Quota == null)
-                                pershare = "0";
-                            else
-                                pershare = fileService.Properties.Quota.ToString();
-                            sbInsert.Append(ReplaceQuoteSqlite(pershare) + ",");
-                            sbInsert.Append(ReplaceQuoteSqlite("") + ",");
-                            sbInsert.Append(ReplaceQuoteSqlite(createdDate.ToString()) + ",");
-                            sbInsert.Append(ReplaceQuoteSqlite("") + ",");
-                            sbInsert.Append(ReplaceQuoteSqlite("") + ",");
-                            sbInsert.Append(ReplaceQuoteSqlite("") + ",");
-                            sbInsert.Append(ReplaceQuoteSqlite(savename) + ",");
-                            sbInsert.Append(ReplaceQuoteSqlite(storageAccountName) + ",");
-                            sbInsert.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
-                            sbInsert.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Key));
-                            string query = sbInsert.ToString();
-                            query = query.TrimEnd(')');
-                            query = query + includeParam + ")";
-                            ExecuteQuery(query, dwobj, "GetARMStorageFileDetails");
-                        }
+                        createdDate = Convert.ToDateTime(fileService.Properties.LastModified.Value.DateTime.ToLocalTime());
+                        sbInsert.Clear();
+                        sbInsert.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
+                        sbInsert.Append(ReplaceQuoteSqlite(fileService.Name) + ",");
+                        sbInsert.Append(ReplaceQuoteSqlite("") + ",");
+                        if (fileService.Properties.Quota == null)
+                            pershare = "0";
+                        else
+                            pershare = fileService.Properties.Quota.ToString();
+                        sbInsert.Append(ReplaceQuoteSqlite(pershare) + ",");
+                        sbInsert.Append(ReplaceQuoteSqlite("") + ",");
+                        sbInsert.Append(ReplaceQuoteSqlite(createdDate.ToString()) + ",");
+                        sbInsert.Append(ReplaceQuoteSqlite("") + ",");
+                        sbInsert.Append(ReplaceQuoteSqlite("") + ",");
+                        sbInsert.Append(ReplaceQuoteSqlite("") + ",");
+                        sbInsert.Append(ReplaceQuoteSqlite(savename) + ",");
+                        sbInsert.Append(ReplaceQuoteSqlite(storageAccountName) + ",");
+                        sbInsert.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
+                        sbInsert.Append(ReplaceQuoteSqlite(kvpSubscriptionId.Key));
+                        string query = sbInsert.ToString();
+                        query = query.TrimEnd(')');
+                        query = query + includeParam + ")";
+                        ExecuteQuery(query, dwobj, "GetARMStorageFileDetails");
                     }
                 }
                 ExecuteDisposeQuery(dwobj, "GetARMStorageFileDetails");
