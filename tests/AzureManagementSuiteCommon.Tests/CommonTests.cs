@@ -163,5 +163,23 @@ namespace AzureManagementSuiteCommon.Tests
             AzureConnectionManager.clientsecret = "stand-in-secret";
             Assert.True(await AzureConnectionManager.ConnectToClientAzureTenant());
         }
+
+        // Collectors log from several threads at once into a run's folder, as the schedule runner
+        // sets it; each line is written.
+        [Fact]
+        public void LinesLoggedFromSeveralThreadsAreAllWritten()
+        {
+            string tag = Guid.NewGuid().ToString("N");
+            LogService.ErrorLogFolderPath = azure;
+            try
+            {
+                System.Threading.Tasks.Parallel.For(0, 200, new System.Threading.Tasks.ParallelOptions { MaxDegreeOfParallelism = 4 }, i => LogService.WriteToLog("Test", tag, "line " + i));
+            }
+            finally
+            {
+                LogService.ErrorLogFolderPath = "";
+            }
+            Assert.Equal(200, File.ReadAllLines(Path.Combine(azure, "ARKWEAzureErrorLog.Log")).Count(l => l.Contains(tag)));
+        }
     }
 }

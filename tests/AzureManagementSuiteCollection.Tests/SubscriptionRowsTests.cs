@@ -1,0 +1,76 @@
+using System;
+using System.Data;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Threading.Tasks;
+using Azure_Management_Suite_Analyzer;
+using Azure_Management_Suite_Collection;
+using Azure_Management_Suite_Common;
+using Xunit;
+
+namespace AzureManagementSuiteCollection.Tests
+{
+    // Rows of a subscription, resource group or IP configuration against the Azure stand-in: the
+    // tenant has Contoso Production, then Contoso Development.
+    public partial class CollectionTests
+    {
+        async Task<DataRow[]> Network(string report, string tab)
+        {
+            string db = Database("Networking");
+            NetworkAnalyzer analyzer = new NetworkAnalyzer { ClientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, ReportName = report, TabName = tab, DatabaseName = db };
+            await analyzer.CollectReport();
+            return Rows(db, analyzer.Query);
+        }
+
+        // nic-web02's IP configuration has no public address; Subnet-2 of the classic network has
+        // no security group, while Subnet-1 before it has one.
+        [Fact]
+        public async Task AddressesAndGroupsMissingFromARowAreLeftEmpty()
+        {
+            SignIn();
+            Assert.Contains(await Network("Resource Groups Network Details", "Network Interfaces"), r => (string)r["Network Interface Name"] == "nic-web02" && (string)r["Private IP Address"] == "10.0.1.5");
+            Assert.Equal("", (await Network("Classic Network Details", "Virtual Networks")).Single(r => (string)r["Subnet Name"] == "Subnet-2")["Network Group"]);
+        }
+
+        [Fact]
+        public async Task RolesOfANodeComeFromItsOwnSubscription()
+        {
+            SignIn();
+            ManageACLCollection tree = new ManageACLCollection { clientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, strACLCollectionReportName = "Subscriptions" };
+            await tree.CollectReport();
+            SubscriptionsCollection dev = tree.observableSubCollection.SelectMany(t => t.lstCategory).SelectMany(s => s.lstCategory).Single(g => g.ContentName == "rg-dev");
+            ManageACLCollection roles = new ManageACLCollection { clientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, strACLCollectionReportName = "RolesforModifyOption", objTreeViewItemCollection = dev };
+            await roles.CollectReport();
+            Assert.Contains(roles.lstRoles, r => r.RoleID.Value == "/subscriptions/" + Development + "/providers/Microsoft.Authorization/roleDefinitions/acdd72a7-3385-48ef-bd42-f606fba81ae7");
+        }
+
+        // The stand-in paging its lists by 2, as in VMOfAnEarlierPageIsNotRecordedAsRemoved:
+        // contoso-classic is the third resource group, sql01 the third VM.
+        [Fact]
+        public async Task LaterPagesOfResourceGroupsAndVMsAreRead()
+        {
+            ProcessStartInfo start = new ProcessStartInfo("python3", Source("stubs/azure/server.py") + " --port 44331 --storage-port 44332 --state " + Path.Combine(Path.GetTempPath(), "azure-standin")) { UseShellExecute = false, RedirectStandardOutput = true };
+            start.EnvironmentVariables["AZURE_STANDIN_PAGESIZE"] = "2";
+            using (Process standIn = Process.Start(start))
+            {
+                standIn.StandardOutput.ReadLine();
+                Environment.SetEnvironmentVariable(AzureSdkStandIn.Endpoints.Setting, "https://localhost:44331/");
+                try
+                {
+                    SignIn();
+                    string db = Database("ResourceGroups");
+                    ResourceGroupAnalyzer resources = new ResourceGroupAnalyzer { ClientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, ReportName = "Resources List", DatabaseName = db };
+                    await resources.CollectReport();
+                    Assert.Contains(Rows(db, resources.Query), r => r.ItemArray.Contains("classicvm01"));
+                    Assert.Contains(await VirtualMachines("VMs Configuration Report", "Storage"), r => r.ItemArray.Contains("sql01_OsDisk"));
+                }
+                finally
+                {
+                    Environment.SetEnvironmentVariable(AzureSdkStandIn.Endpoints.Setting, null);
+                    standIn.Kill();
+                }
+            }
+        }
+    }
+}
