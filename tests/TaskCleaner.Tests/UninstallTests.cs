@@ -178,14 +178,14 @@ namespace TaskCleaner.Tests
             Assert.Equal("1 SQL01 sqladmin Sql#Pass1", auth + " " + server + " " + user + " " + password);
         }
 
-        /// <summary>With ARKWE running (two instances in this session) the wizard refuses and never opens.</summary>
+        /// <summary>With ARKWE running (one instance in this session) the wizard refuses and never opens.</summary>
         [Fact]
         public void WhileArkweRuns_TheWizardRefuses()
         {
             string arkwe = Path.Combine(root, "ARKWE");
             File.Copy("/bin/sleep", arkwe);
             Process.Start("chmod", "+x \"" + arkwe + "\"").WaitForExit();
-            Process first = Process.Start(arkwe, "60"), second = Process.Start(arkwe, "60");
+            Process first = Process.Start(arkwe, "60");
             try
             {
                 string caption = null;
@@ -199,7 +199,6 @@ namespace TaskCleaner.Tests
             finally
             {
                 first.Kill();
-                second.Kill();
             }
         }
     }
