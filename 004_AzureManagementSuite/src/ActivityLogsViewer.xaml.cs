@@ -39,7 +39,7 @@ namespace Azure_Management_Suite
         private bool createcolumncustomize;
         private string ViewForlist;
         private ObservableCollection<ColumnCustomize> ColumnLibraryCollection = new ObservableCollection<ColumnCustomize>();
-        private ProgressBar porgressBar;
+        private ProgressBar progressBar;
         private string strColumnList = "";
         private string strWhereClause = "";
         private System.Windows.Controls.AccessText txtCollectingReport = new System.Windows.Controls.AccessText();
@@ -145,16 +145,15 @@ namespace Azure_Management_Suite
         {
             try
             {
-                porgressBar = new ProgressBar();
-                var win = Window.GetWindow(this);
-                porgressBar.Owner = (Window)win;
+                progressBar = new ProgressBar();
+                progressBar.Owner = Window.GetWindow(this);
                 // The two status fields are swapped for the dialog's own text elements.
                 // ShowCollectingStatus and DisplayStatus then write into the visible dialog, not
                 // into the placeholders created with the control.
-                txtCollectingReport = porgressBar.txtCollectingReport;
-                txtProgressReport = porgressBar.txtProgressReport;
-                porgressBar.DataCollectorObject = this;
-                porgressBar.ShowDialog();
+                txtCollectingReport = progressBar.txtCollectingReport;
+                txtProgressReport = progressBar.txtProgressReport;
+                progressBar.DataCollectorObject = this;
+                progressBar.ShowDialog();
             }
             catch (Exception ex)
             {
@@ -204,7 +203,7 @@ namespace Azure_Management_Suite
         /// </summary>
         private async Task GenerateReport(string ReportCategory, string reportname, string tabName)
         {
-            string strqUERY = "";
+            string query = "";
             string strDatabaseName = "";
             if (Azure_Management_Suite_Common.Common.BackEndDatabase == Azure_Management_Suite_Common.Common.DatabaseOption.SQLite)
             {
@@ -229,7 +228,7 @@ namespace Azure_Management_Suite
                 reportanalyzer.ReportName = reportname;
                 reportanalyzer.DatabaseName = strDatabaseName;
                 await reportanalyzer.CollectReport();
-                strqUERY = reportanalyzer.Query;
+                query = reportanalyzer.Query;
                 Fields = reportanalyzer.Fields;
                 TableName = reportanalyzer.TableName;
                 sessionIndex = reportanalyzer.sessionIndex;
@@ -241,7 +240,7 @@ namespace Azure_Management_Suite
                 this.sessionIndex = sessionIndex;
                 // The grid is filled before the progress dialog is closed, so the user never sees
                 // an empty grid behind a closed dialog.
-                await Application.Current.Dispatcher.BeginInvoke(new Action(() => DisplayValues(strqUERY, strDatabaseName)));
+                await Application.Current.Dispatcher.BeginInvoke(new Action(() => DisplayValues(query, strDatabaseName)));
                 // Closing the dialog ends the modal ShowDialog call in ReportWindowUIProgress and
                 // returns control to this screen.
                 await Application.Current.Dispatcher.BeginInvoke(new Action(this.CloseWindow));
@@ -254,10 +253,10 @@ namespace Azure_Management_Suite
         }
 
         /// <summary>
-        /// Replaces the grid with the result of strqUERY. The columns are rebuilt on every call,
+        /// Replaces the grid with the result of query. The columns are rebuilt on every call,
         /// because customize and filter change which columns come back.
         /// </summary>
-        private void DisplayValues(string strqUERY, string strDatabaseName)
+        private void DisplayValues(string query, string strDatabaseName)
         {
             SqlConnection cn = null;
             SQLiteDataAdapter SQLitecmd = null;
@@ -273,7 +272,7 @@ namespace Azure_Management_Suite
                 if (Azure_Management_Suite_Common.Common.BackEndDatabase == Azure_Management_Suite_Common.Common.DatabaseOption.SQLite)
                 {
                     Azure_Management_Suite_Common.Common.OpenSQLiteConnection(strDatabaseName, "DisplayValues", out SQLiteCn);
-                    SQLitecmd = new SQLiteDataAdapter(strqUERY, SQLiteCn);
+                    SQLitecmd = new SQLiteDataAdapter(query, SQLiteCn);
                     ds = new DataSet();
                     SQLitecmd.Fill(ds, "ResultTable");
 
@@ -281,7 +280,7 @@ namespace Azure_Management_Suite
                 else if (Azure_Management_Suite_Common.Common.BackEndDatabase == Azure_Management_Suite_Common.Common.DatabaseOption.SQL)
                 {
                     Azure_Management_Suite_Common.Common.OpenSQLConnection(strDatabaseName, out cn, "DisplayValues");
-                    cmd = new SqlDataAdapter(strqUERY, cn);
+                    cmd = new SqlDataAdapter(query, cn);
                     ds = new DataSet();
                     cmd.Fill(ds, "ResultTable");
                 }
@@ -315,13 +314,13 @@ namespace Azure_Management_Suite
                 // Every successful display, filtered or not, becomes the query that export and
                 // email use. Export and email therefore reflect the current column choice and
                 // filter.
-                strCommonQuery = strqUERY;
+                strCommonQuery = query;
                 this.strDatabasePath = strDatabaseName;
                 // Stamped with the time of display, using a 12-hour clock and an AM/PM suffix.
                 // Exports and emails carry this time, not the collection time.
                 ReportDate = DateTime.Now.ToString("dd MMM, yyyy hh:mm:ss tt");
                 lstExportQuery = new List<string>();
-                lstExportQuery.Add(strqUERY);
+                lstExportQuery.Add(query);
             }
             catch (Exception Ex)
             {
@@ -546,7 +545,7 @@ namespace Azure_Management_Suite
         {
             string columnfinalnamestr = "";
             string selectColumnList = "";
-            bool hasColumnChecked = false;
+            bool hasUncheckedColumn = false;
             try
             {
                 if (strColumnList == "")
@@ -555,8 +554,7 @@ namespace Azure_Management_Suite
                 }
                 foreach (ColumnCustomize condition in ColumnLibraryCollection)
                 {
-                    bool cCheck = condition.IsChecked;
-                    if (cCheck == true)
+                    if (condition.IsChecked == true)
                     {
                         if (columnfinalnamestr == "")
                         {
@@ -610,10 +608,10 @@ namespace Azure_Management_Suite
                 {
                     if (condition.IsChecked == false)
                     {
-                        hasColumnChecked = true;
+                        hasUncheckedColumn = true;
                     }
                 }
-                if (hasColumnChecked == true)
+                if (hasUncheckedColumn == true)
                 {
                     ListCustomize.Background = System.Windows.Media.Brushes.Red;
                 }
@@ -1239,7 +1237,7 @@ namespace Azure_Management_Suite
 
         private void CloseWindow()
         {
-            porgressBar.Close();
+            progressBar.Close();
         }
 
         #endregion Async agent

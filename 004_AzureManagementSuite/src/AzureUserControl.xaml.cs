@@ -901,8 +901,7 @@ namespace Azure_Management_Suite
 		{
 			try
 			{
-				List<ListBoxItem> list = lstItemCollection;
-				foreach (ListBoxItem item in list)
+				foreach (ListBoxItem item in lstItemCollection)
 				{
 					item.IsSelected = false;
 				}

@@ -413,7 +413,6 @@ namespace Azure_Management_Suite
             try
             {
                 Add_Tenant objuserconfig = new Add_Tenant();
-                var parentWindow = this.Parent;
                 // The owner is the application's main window, not this dialog. The edit path uses
                 // this dialog as owner instead.
                 objuserconfig.Owner = System.Windows.Application.Current.MainWindow;
@@ -475,8 +474,7 @@ namespace Azure_Management_Suite
                 {
                     var SelectedListBoxItem = lstConnections.SelectedItem as ListSettingsItem;
                     Add_Tenant UserConFig = new Add_Tenant();
-                    var parentWindow = this.Parent;
-                    UserConFig.Owner = (Window)this;
+                    UserConFig.Owner = this;
                     // The tenant name is locked in the editor, so an edit can change the client ID
                     // and the redirect URI.
                     UserConFig.txtTenantName.IsEnabled = false;

@@ -38,7 +38,7 @@ namespace Azure_Management_Suite
       public string PrincipalID = string.Empty;
       public ModifyRulesProperties objModifyRulesProperties = new ModifyRulesProperties();
       
-      AccessText ProgressText1 = new AccessText();
+      AccessText progressText = new AccessText();
 
       public string AccountNameforLog = string.Empty;
       public string RoleNameforLog = string.Empty;
@@ -206,8 +206,8 @@ namespace Azure_Management_Suite
             objProgressUI.lblInfo.Text = "Collecting Access Control List...";
             // DisplayStatus.txtProgress is pointed at this window's label so progress text written
             // elsewhere shows in the open dialog.
-            ProgressText1 = objProgressUI.lblInfo;
-            DisplayStatus.txtProgress = ProgressText1;
+            progressText = objProgressUI.lblInfo;
+            DisplayStatus.txtProgress = progressText;
             objProgressUI.CallBackMethodName = "Prepare";
             // ShowDialog blocks until the window closes, and Collect closes it through
             // objProgressUI once the entries are shown.
@@ -231,15 +231,14 @@ namespace Azure_Management_Suite
             objProgressUI.DataCollectorObject = this;
             objProgressUI.lblInfo.Text = "Collecting Users, Groups, registered applications from Azure Active Directroy...";
             objProgressUI.DataCollectorObject = this;
-            ProgressText1 = objProgressUI.lblInfo;
-            DisplayStatus.txtProgress = ProgressText1;
+            progressText = objProgressUI.lblInfo;
+            DisplayStatus.txtProgress = progressText;
             objProgressUI.CallBackMethodName = "Prepare";
             // Roles, users, groups and applications must be loaded before the picker opens,
             // because lstRoles and lstUsersandGroups are handed to it right after this returns.
             objProgressUI.ShowDialog();
             ManageACLUsersList objManageACLUsersList = new ManageACLUsersList();
-            Window dlgOwner = Window.GetWindow(this);
-            objManageACLUsersList.Owner = dlgOwner;
+            objManageACLUsersList.Owner = Window.GetWindow(this);
             objManageACLUsersList.lstOfRoles = lstRoles;
             objManageACLUsersList.lstOfUsersandGroups = lstUsersandGroups;
             objManageACLUsersList.CollectionTreeViewItem = TreeViewItemCollection;
@@ -281,8 +280,8 @@ namespace Azure_Management_Suite
                objProgressUI.DataCollectorObject = this;
                objProgressUI.lblInfo.Text = "Removing '" + selectedItem.AccountName + "' Entry...";
                objProgressUI.DataCollectorObject = this;
-               ProgressText1 = objProgressUI.lblInfo;
-               DisplayStatus.txtProgress = ProgressText1;
+               progressText = objProgressUI.lblInfo;
+               DisplayStatus.txtProgress = progressText;
                // The progress window calls RemoveEntry by name, and RemoveEntry runs Collect under
                // the "RemoveEntry" report name set above.
                objProgressUI.CallBackMethodName = "RemoveEntry";
@@ -370,13 +369,12 @@ namespace Azure_Management_Suite
             strACLCollectionReportName = "RolesforModifyOption";                 
             objProgressUI.DataCollectorObject = this;
             objProgressUI.lblInfo.Text = "Collecting roles...";
-            ProgressText1 = objProgressUI.lblInfo;
-            DisplayStatus.txtProgress = ProgressText1;
+            progressText = objProgressUI.lblInfo;
+            DisplayStatus.txtProgress = progressText;
             objProgressUI.CallBackMethodName = "Prepare";
             objProgressUI.ShowDialog();
             ManageACLUsersList objManageACLUsersList = new ManageACLUsersList();
-            Window dlgOwner = Window.GetWindow(this);
-            objManageACLUsersList.Owner = dlgOwner;
+            objManageACLUsersList.Owner = Window.GetWindow(this);
             objManageACLUsersList.lstOfRoles = lstRoles;
             objManageACLUsersList.CollectionTreeViewItem = TreeViewItemCollection;
             // With nothing selected, the picker still opens with whatever objModifyRulesProperties

@@ -26,7 +26,6 @@ namespace Azure_Management_Suite
         /// Apply appends entries again; a repeated click can add the same account twice.
         /// </summary>
         private ObservableCollection<ListSelectedUsersandGroups> strSelectedUsersandGroups = new ObservableCollection<ListSelectedUsersandGroups>();
-        private ObservableCollection<ListOfRoles> strlistOfRoles = new ObservableCollection<ListOfRoles>();
         public ManageACLUsersList() => this.InitializeComponent();
         public string AccountId = "";
         public AccessText strProgressText = new AccessText();

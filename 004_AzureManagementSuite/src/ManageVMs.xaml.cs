@@ -85,10 +85,9 @@ namespace Azure_Management_Suite
             {
                 oProgress = new ProgressBar();
 
-                object parentWindow = System.Windows.Window.GetWindow(this);
-                // GetWindow returns null when the control is not yet in a window, and the cast
-                // then sets no owner.
-                oProgress.Owner = (System.Windows.Window)parentWindow;
+                // GetWindow returns null when the control is not yet in a window, and then no owner
+                // is set.
+                oProgress.Owner = System.Windows.Window.GetWindow(this);
 
                 oProgress.txtCollectingReport.Text = "Loading Virtual Machines...";
 

@@ -32,7 +32,7 @@ namespace Azure_Management_Suite
         public string ReportCategory;
         public string ReportName;
         public CostAnalysisInput SelectedDateRange;
-        private bool IsLoadedu;
+        private bool hasLoaded;
         public string strCommonQuery { get; set; }
         public List<string> lstExportQuery { get; set; }
         public string strDatabasePath { get; set; }
@@ -160,13 +160,13 @@ namespace Azure_Management_Suite
                 {
                     if (strTabName1 != null)
                     {
-                        string strtemp = "";
+                        string tabQuery = "";
                         objexportsettingsinfo.ReportName = ReportName + " - " + strTabName1;
                         foreach (Dictionary<string, string> objquery in lstQuery)
                         {
-                            if (objquery.TryGetValue(strTabName1, out strtemp))
+                            if (objquery.TryGetValue(strTabName1, out tabQuery))
                             {
-                                strCommonQuery = strtemp;
+                                strCommonQuery = tabQuery;
                             }
                         }
                     }
@@ -206,13 +206,13 @@ namespace Azure_Management_Suite
             {
                 if (strTabName1 != null)
                 {
-                    string strtemp = "";
+                    string tabQuery = "";
                     objexportsettingsinfo.ReportName = ReportName + " - " + strTabName1;
                     foreach (Dictionary<string, string> objquery in lstQuery)
                     {
-                        if (objquery.TryGetValue(strTabName1, out strtemp) && !lstExportQuery.Contains(strtemp))
+                        if (objquery.TryGetValue(strTabName1, out tabQuery) && !lstExportQuery.Contains(tabQuery))
                         {
-                            lstExportQuery.Add(strtemp);
+                            lstExportQuery.Add(tabQuery);
                         }
                     }
 
@@ -246,7 +246,7 @@ namespace Azure_Management_Suite
         /// <param name="e">Routed Event Arguments</param>
         private void btnCustomize_Click(object sender, RoutedEventArgs e)
         {
-            string f1 = string.Empty;
+            string columnName = string.Empty;
             try
             {
                 if (!IsCustomize && strTabName1 != null)
@@ -258,8 +258,8 @@ namespace Azure_Management_Suite
                 {
                     foreach (string strField in Fields.Split(','))
                     {
-                        f1 = strField.Trim().Trim('[', ']');
-                        objcolumcustomize.Add(new ColumnCustomize() { IsChecked = true, ColumnName = f1 });
+                        columnName = strField.Trim().Trim('[', ']');
+                        objcolumcustomize.Add(new ColumnCustomize() { IsChecked = true, ColumnName = columnName });
                         IsCustomize = true;
                     }
                 }
@@ -298,11 +298,11 @@ namespace Azure_Management_Suite
         /// <param name="e">Routed Event Arguments</param>
         private void UserControl_Loaded(object sender, RoutedEventArgs e)
         {
-            if (!IsLoadedu)
+            if (!hasLoaded)
             {
                 this.Cursor = Cursors.Wait;
                 CheckTablesForDB();
-                IsLoadedu = true;
+                hasLoaded = true;
                 if (ReportCategory == "GroupVM" || ReportCategory == "CostAnalysisReport" || ReportCategory == "StorageAccounts" || ReportCategory == "ResourceGroups" || ReportCategory == "SQLReports" || ReportName == "Subscriptions")
                 {
                     CollectReport();
@@ -410,7 +410,7 @@ namespace Azure_Management_Suite
         private void btnApply_Click(object sender, RoutedEventArgs e)
         {
             string s1 = "";
-            bool val = false;
+            bool hasUncheckedColumn = false;
             try
             {
                 if (strWHERE == "")
@@ -419,8 +419,7 @@ namespace Azure_Management_Suite
                 }
                 foreach (ColumnCustomize column in objcolumcustomize)
                 {
-                    bool b = column.IsChecked;
-                    if (b == true)
+                    if (column.IsChecked == true)
                     {
                         if (s1 == "")
                         {
@@ -475,10 +474,10 @@ namespace Azure_Management_Suite
                 foreach (ColumnCustomize i in lstbox_Columns.ItemsSource)
                 {
                     if (i.IsChecked == false)
-                        val = true;
+                        hasUncheckedColumn = true;
 
                 }
-                if (val == true)
+                if (hasUncheckedColumn == true)
                     btnCustomize.Background = System.Windows.Media.Brushes.LightBlue;
                 else
                     btnCustomize.Background = System.Windows.Media.Brushes.Transparent;
@@ -801,10 +800,10 @@ namespace Azure_Management_Suite
                 {
                     if (ReportName == dr.ItemArray[0].ToString())
                     {
-                        var qer = "DELETE FROM tblFilter WHERE RName=" + Format(ReportName);
+                        var deleteQuery = "DELETE FROM tblFilter WHERE RName=" + Format(ReportName);
                         if (strTabName != null)
-                            qer = qer + " AND STab=" + Format(strTabName);
-                        Common.ExecuteSQLiteQuery(qer, objSQLiteConnection, "UpdateRecords");
+                            deleteQuery = deleteQuery + " AND STab=" + Format(strTabName);
+                        Common.ExecuteSQLiteQuery(deleteQuery, objSQLiteConnection, "UpdateRecords");
                     }
                 }
                 Common.CloseSQLiteConnection(objSQLiteConnection);
@@ -1087,8 +1086,7 @@ namespace Azure_Management_Suite
             try
             {
                 objProgressBar = new ProgressBar();
-                object owner = Window.GetWindow(this);
-                objProgressBar.Owner = (Window)owner;
+                objProgressBar.Owner = Window.GetWindow(this);
                 objProgressBar.txtCollectingReport.Text = "Collecting Report for " + ReportName + " resources";
                 this.txtCollectingReport = objProgressBar.txtCollectingReport;
                 this.txtProgressReport = objProgressBar.txtProgressReport;
@@ -1110,13 +1108,11 @@ namespace Azure_Management_Suite
         /// <returns>Task</returns>
         private async Task TabSelected(string resourcename, string reportname, string tabName)
         {
-            string strqUERY = "";
+            string query = "";
             string strDatabaseName = "";
             string strFields = "";
             string strTableName = "";
-            int ntabIndex = 0;
-            Action action = null;
-            Action action1 = null;
+            int newSessionIndex = 0;
             try
             {
 
@@ -1140,10 +1136,10 @@ namespace Azure_Management_Suite
                         sqlreport.ReportName = reportname;
                         sqlreport.DatabaseName = strDatabaseName;
                         await sqlreport.CollectReport();
-                        strqUERY = sqlreport.Query;
+                        query = sqlreport.Query;
                         strFields = sqlreport.Fields;
                         strTableName = sqlreport.TableName;
-                        ntabIndex = sqlreport.sessionIndex;
+                        newSessionIndex = sqlreport.sessionIndex;
                         break;
                     case "CostAnalysisReport":
                         AnalyzerCommon objcostanalysis = new AnalyzerCommon();
@@ -1157,10 +1153,10 @@ namespace Azure_Management_Suite
                         objcostanalysis.DatabaseName = strDatabaseName;
                         objcostanalysis.SelectedDateRange = SelectedDateRange;
                         await objcostanalysis.CollectReport();
-                        strqUERY = objcostanalysis.Query;
+                        query = objcostanalysis.Query;
                         strFields = objcostanalysis.Fields;
                         strTableName = objcostanalysis.TableName;
-                        ntabIndex = objcostanalysis.sessionIndex;
+                        newSessionIndex = objcostanalysis.sessionIndex;
                         break;
                     case "Subscriptions":
                         SubscriptionReports objSubscrition = new SubscriptionReports();
@@ -1172,10 +1168,10 @@ namespace Azure_Management_Suite
                         objSubscrition.ReportName = reportname;
                         objSubscrition.DatabaseName = strDatabaseName;
                         await objSubscrition.CollectReport();
-                        strqUERY = objSubscrition.Query;
+                        query = objSubscrition.Query;
                         strFields = objSubscrition.Fields;
                         strTableName = objSubscrition.TableName;
-                        ntabIndex = objSubscrition.sessionIndex;
+                        newSessionIndex = objSubscrition.sessionIndex;
                         break;
                     case "StorageAccounts":
                     case "StorageAccountsClassic":
@@ -1188,10 +1184,10 @@ namespace Azure_Management_Suite
                         objStorage.ReportName = reportname;
                         objStorage.DatabaseName = strDatabaseName;
                         await objStorage.CollectReport();
-                        strqUERY = objStorage.Query;
+                        query = objStorage.Query;
                         strFields = objStorage.SelectFields;
                         strTableName = objStorage.TableName;
-                        ntabIndex = objStorage.sessionIndex;
+                        newSessionIndex = objStorage.sessionIndex;
                         break;
                     case "Networking":
                         NetworkAnalyzer objnetwork = new NetworkAnalyzer();
@@ -1203,10 +1199,10 @@ namespace Azure_Management_Suite
                         objnetwork.ReportName = reportname;
                         objnetwork.DatabaseName = strDatabaseName;
                         await objnetwork.CollectReport();
-                        strqUERY = objnetwork.Query;
+                        query = objnetwork.Query;
                         strFields = objnetwork.Fields;
                         strTableName = objnetwork.TableName;
-                        ntabIndex = objnetwork.sessionIndex;
+                        newSessionIndex = objnetwork.sessionIndex;
                         break;
                     case "ResourceGroups":
                         ResourceGroupAnalyzer objregourcegroups = new ResourceGroupAnalyzer();
@@ -1218,10 +1214,10 @@ namespace Azure_Management_Suite
                         objregourcegroups.ReportName = reportname;
                         objregourcegroups.DatabaseName = strDatabaseName;
                         await objregourcegroups.CollectReport();
-                        strqUERY = objregourcegroups.Query;
+                        query = objregourcegroups.Query;
                         strFields = objregourcegroups.Fields;
                         strTableName = objregourcegroups.TableName;
-                        ntabIndex = objregourcegroups.sessionIndex;
+                        newSessionIndex = objregourcegroups.sessionIndex;
                         break;
                     case "CloudServices":
                         CloudServiceAnalyzer objcloudservice = new CloudServiceAnalyzer();
@@ -1233,10 +1229,10 @@ namespace Azure_Management_Suite
                         objcloudservice.ReportName = reportname;
                         objcloudservice.DatabaseName = strDatabaseName;
                         await objcloudservice.CollectReport();
-                        strqUERY = objcloudservice.Query;
+                        query = objcloudservice.Query;
                         strFields = objcloudservice.Fields;
                         strTableName = objcloudservice.TableName;
-                        ntabIndex = objcloudservice.sessionIndex;
+                        newSessionIndex = objcloudservice.sessionIndex;
                         break;
                     case "GroupVM":
                         VirtualMachineReports objVMReport = new VirtualMachineReports();
@@ -1249,15 +1245,15 @@ namespace Azure_Management_Suite
                         objVMReport.ReportCategory = resourcename;
                         objVMReport.DatabaseName = strDatabaseName;
                         await objVMReport.CollectReport();
-                        strqUERY = objVMReport.Query;
+                        query = objVMReport.Query;
                         strFields = objVMReport.Fields;
                         strTableName = objVMReport.TableName;
-                        ntabIndex = objVMReport.sessionIndex;
+                        newSessionIndex = objVMReport.sessionIndex;
                         break;
                 }
                 Fields = strFields;
                 TableName = strTableName;
-                this.sessionIndex = ntabIndex;
+                this.sessionIndex = newSessionIndex;
                 if (tabName != "")
                 {
                     strTabName = tabName;
@@ -1265,15 +1261,13 @@ namespace Azure_Management_Suite
                 strDatabasePath = strDatabaseName;
 
                 //get filter conditions
-                string tempquery = GetFilterConditions();
-                if (!(tempquery == ""))
+                string filterConditions = GetFilterConditions();
+                if (!(filterConditions == ""))
                 {
-                    strqUERY = strqUERY + " AND (" + tempquery + ")";
+                    query = query + " AND (" + filterConditions + ")";
                 }
-                action = new Action(() => DisplayValues(strqUERY, strDatabaseName));
-                action1 = new Action(Final);
-                await Application.Current.Dispatcher.BeginInvoke(action);
-                await Application.Current.Dispatcher.BeginInvoke(action1);
+                await Application.Current.Dispatcher.BeginInvoke(new Action(() => DisplayValues(query, strDatabaseName)));
+                await Application.Current.Dispatcher.BeginInvoke(new Action(Final));
             }
             catch (Exception ex)
             {
@@ -1761,10 +1755,10 @@ namespace Azure_Management_Suite
                     {
                         if (ReportName == dr.ItemArray[0].ToString())
                         {
-                            var qer = "DELETE FROM tblFilter WHERE RName=" + Format(ReportName);
+                            var deleteQuery = "DELETE FROM tblFilter WHERE RName=" + Format(ReportName);
                             if (strTabName != null)
-                                qer = qer + " AND STab=" + Format(strTabName);
-                            Common.ExecuteSQLiteQuery(qer, objSQLiteConnection, "UpdateRecords");
+                                deleteQuery = deleteQuery + " AND STab=" + Format(strTabName);
+                            Common.ExecuteSQLiteQuery(deleteQuery, objSQLiteConnection, "UpdateRecords");
                         }
                     }
                     foreach (string s in lstConditions.Items)

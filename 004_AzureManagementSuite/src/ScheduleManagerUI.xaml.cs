@@ -176,16 +176,15 @@ namespace Azure_Management_Suite
                         objSettings.Runas = objschedule.UserName;
                         objSettings.ScheduleDesc = _AzureTaskSettings.TaskDescription;
                         objSettings.TenantName = _AzureTaskSettings.TenantDetails.TenantName;
-                        var list = new List<VMProperties>();
-                        list = _AzureTaskSettings.VMDetails.ToList();
+                        var list = _AzureTaskSettings.VMDetails.ToList();
                         // Joins VM names as "a ,b ,"; the trim drops only the last comma, so "a ,b
                         // " keeps a trailing space.
-                        string VMNmaes = "";
+                        string vmNames = "";
                         foreach (VMProperties vm in list)
                         {
-                            VMNmaes += vm.VMName + " ,";
+                            vmNames += vm.VMName + " ,";
                         }
-                        objSettings.VMName = VMNmaes.TrimEnd(new Char[] { ',' });
+                        objSettings.VMName = vmNames.TrimEnd(new Char[] { ',' });
                         // Start and end times shown are those of the first VM only; a task with no
                         // VMs throws here and is not listed.
                         objSettings.StartTime = list[0].StartTime;

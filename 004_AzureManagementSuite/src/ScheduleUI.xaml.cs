@@ -38,8 +38,7 @@ namespace Azure_Management_Suite
         private void btnAdd_click(object sender, RoutedEventArgs e)
         {
             ScheduleWindow objwindow = new ScheduleWindow();
-            Window win = Window.GetWindow(this);
-            objwindow.Owner = win;
+            objwindow.Owner = Window.GetWindow(this);
             objwindow.ShowDialog();
             if ((bool)objwindow.DialogResult == true)
             {
@@ -165,8 +164,7 @@ namespace Azure_Management_Suite
         {                
             TaskSettings _TaskSettings = lstScheduleTasks.SelectedItem as TaskSettings;
             ScheduleWindow objwindow = new ScheduleWindow(_TaskSettings.TaskName);
-            Window win = Window.GetWindow(this);
-            objwindow.Owner = win;
+            objwindow.Owner = Window.GetWindow(this);
             // The task name is appended to the window title so the user can see which task is
             // being edited.
             objwindow.Title = objwindow.Title + " (" + _TaskSettings.TaskName + ")";

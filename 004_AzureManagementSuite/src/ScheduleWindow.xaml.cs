@@ -280,7 +280,7 @@ namespace Azure_Management_Suite
             string strEditTenantName = "";
             if( null != objTenantSettings )
             {
-                strEditTenantName = objTenantSettings.TenantName.ToString( ).Trim( );
+                strEditTenantName = objTenantSettings.TenantName.Trim( );
                 // Matches the trimmed stored name exactly. With no match the tenant stays
                 // unselected; with duplicate names the last match stays selected.
                 var selectedItemValue = ListTenants.Where( x => x.TenantName == strEditTenantName );
@@ -1506,7 +1506,6 @@ namespace Azure_Management_Suite
                     case "Monthly":
                         // With no months picked, all twelve names are joined as
                         // "January|...|December|" before the trailing '|' is trimmed.
-                        lstCollection = new List<string>( );
                         lstCollection = GetDefaultMonths( );
                         if( null == strMonthsValue )
                         {
@@ -2323,12 +2322,10 @@ namespace Azure_Management_Suite
         private void TreeView_UnChecked( object sender, RoutedEventArgs e )
         {
             KeyValuePair<string, List<string>> TagvalRemove;
-            List<string> lstItem = new List<string>();
             try
             {
                 CheckBox _selectedItem = sender as CheckBox;
                 TagvalRemove = (KeyValuePair<string, List<string>>)_selectedItem.Tag;
-                lstItem = TagvalRemove.Value;
 
                     // Single requires exactly one entry with this resource ID. Otherwise it
                     // throws, the exception is logged, and the list is left unchanged.

@@ -232,7 +232,7 @@ namespace Azure_Management_Suite
                 }
 
                 //disable all the previous day dates from selected Date
-                CalendarDateRange blockDaysBeforeSelectedDate = new CalendarDateRange(DateTime.MinValue, (DateTime)dtpStartDate.SelectedDate.Value.AddDays(-1));
+                CalendarDateRange blockDaysBeforeSelectedDate = new CalendarDateRange(DateTime.MinValue, dtpStartDate.SelectedDate.Value.AddDays(-1));
                 CalendarDateRange blockDaysAfterToday = new CalendarDateRange(DateTime.Today.AddDays(+1), DateTime.MaxValue);
 
                 if (dtpEndDate.SelectedDate < dtpStartDate.SelectedDate)
