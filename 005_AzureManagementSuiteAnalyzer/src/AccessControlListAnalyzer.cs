@@ -73,8 +73,7 @@ namespace Azure_Management_Suite_Analyzer
         {
             get
             {
-                string Query = "SELECT DISTINCT " + Fields + " From " + TableName;
-                return Query;
+                return "SELECT DISTINCT " + Fields + " From " + TableName;
             }
         }
 
@@ -86,9 +85,7 @@ namespace Azure_Management_Suite_Analyzer
         {
             get
             {
-                string Fields = "";
-                Fields = "[Resource Name], [Resource ID], [Account Name], [Account Type], [Role Assignment Name], [Actions], [Created by], [Created on], [Scope]";
-                return Fields;
+                return "[Resource Name], [Resource ID], [Account Name], [Account Type], [Role Assignment Name], [Actions], [Created by], [Created on], [Scope]";
             }
         }
 
@@ -100,9 +97,7 @@ namespace Azure_Management_Suite_Analyzer
         {
             get
             {
-                string TableName = "";
-                TableName = "[" + DataHandler.GetTableResName() + "tblAccessControlListResources]";
-                return TableName;
+                return "[" + DataHandler.GetTableResName() + "tblAccessControlListResources]";
             }
         }
 

@@ -93,8 +93,7 @@ namespace Azure_Management_Suite_Analyzer
             {
                 // Adds a filter on the session index so only the last run's rows are returned. For
                 // example, after session 7 the query ends with "Where [Session Index] =7".
-                string Query = "SELECT DISTINCT " + Fields + " From " + TableName + SessionFilter;
-                return Query;
+                return "SELECT DISTINCT " + Fields + " From " + TableName + SessionFilter;
             }
         }
 
@@ -104,8 +103,7 @@ namespace Azure_Management_Suite_Analyzer
             {
                 // The index is an int, so joining it into the SQL text cannot add anything other
                 // than digits and a sign.
-                string filter = " Where [Session Index] =" + sessionIndex;
-                return filter;
+                return " Where [Session Index] =" + sessionIndex;
             }
         }
 
@@ -113,9 +111,7 @@ namespace Azure_Management_Suite_Analyzer
         {
             get
             {
-                string Fields = "";
-                Fields = "[Subscription Name],[Subscription Id],[Resource Group Name],[Operation Name],[Status],[User Id],[Event Name],[Event Level],[Event TimeStamp],[Resources Name],[Resources Provider Name]";
-                return Fields;
+                return "[Subscription Name],[Subscription Id],[Resource Group Name],[Operation Name],[Status],[User Id],[Event Name],[Event Level],[Event TimeStamp],[Resources Name],[Resources Provider Name]";
             }
         }
 
@@ -124,9 +120,7 @@ namespace Azure_Management_Suite_Analyzer
         {
             get
             {
-                string TableName = "";
-                TableName = "[" + DataHandler.GetTableResName() + "tblAzureActivityLogs]";
-                return TableName;
+                return "[" + DataHandler.GetTableResName() + "tblAzureActivityLogs]";
             }
         }
 

@@ -121,8 +121,7 @@ namespace Azure_Management_Suite_Analyzer
             {
                 // There is no session filter, so every stored output row is returned. For an
                 // unmatched ReportName, both Fields and TableName are empty.
-                string Query = "SELECT DISTINCT " + Fields + " From " + TableName;
-                return Query;
+                return "SELECT DISTINCT " + Fields + " From " + TableName;
             }
         }
 

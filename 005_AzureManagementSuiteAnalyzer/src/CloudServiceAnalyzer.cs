@@ -84,8 +84,7 @@ namespace Azure_Management_Suite_Analyzer
             {
                 // For example, the "Certificates" tab after session 3 reads from
                 // tblCloudServiceCertificates "Where [Session Index] =3".
-                string Query = "SELECT DISTINCT " + Fields + " From " + TableName + SessionFilter;
-                return Query;
+                return "SELECT DISTINCT " + Fields + " From " + TableName + SessionFilter;
             }
         }
 
@@ -93,8 +92,7 @@ namespace Azure_Management_Suite_Analyzer
         {
             get
             {
-                string filter = " Where [Session Index] =" + sessionIndex;
-                return filter;
+                return " Where [Session Index] =" + sessionIndex;
             }
         }
 

@@ -1405,9 +1405,7 @@ namespace Azure_Management_Suite_Analyzer
         /// </summary>
         public static string GetSQliteDBName()
         {
-            string Gstr_Path = string.Empty;
-            Gstr_Path = Product.CurrentPath("", true);
-            return Gstr_Path + Common.TenantName + Common.TenantUserName + ".sqlite";
+            return Product.CurrentPath("", true) + Common.TenantName + Common.TenantUserName + ".sqlite";
         }
 
         #endregion SQlite DataBase

@@ -189,7 +189,7 @@ namespace Azure_Management_Suite_Analyzer
         {
             get
             {
-                string strsqlQuery = "";
+                string strFilter = "";
                 // These history reports get no session filter, so their query reads rows from every
                 // collection session in the table, not only the latest one. The up-time tables have
                 // no [Session Index] column.
@@ -198,9 +198,9 @@ namespace Azure_Management_Suite_Analyzer
                     // The value is sessionIndex as it stands when Query is read. It stays 0 until
                     // CollectReport has finished, so read Query after the collection. For session
                     // 7 this adds " Where [Session Index] =7".
-                    strsqlQuery = " Where [Session Index] =" + sessionIndex;
+                    strFilter = " Where [Session Index] =" + sessionIndex;
                 }
-                return strsqlQuery;
+                return strFilter;
             }
         }
 
@@ -213,38 +213,38 @@ namespace Azure_Management_Suite_Analyzer
         {
             get
             {
-                string strsqlQuery = "";
+                string strFields = "";
                 switch (ReportName)
                 {
                     case "Password Change Report":
-                        strsqlQuery = "[VM Name],[Status],[Deployment Model],[Target Account Name],[Password Changed Status],[Change made by],[Change made on],[Resource Group Name],[Subscription Name],[Subscription Id]";
+                        strFields = "[VM Name],[Status],[Deployment Model],[Target Account Name],[Password Changed Status],[Change made by],[Change made on],[Resource Group Name],[Subscription Name],[Subscription Id]";
                         break;
                     case "Access Control Lists":
-                        strsqlQuery = "[VM Name],[Status],[Location],[Deployment Model],[Account Name],[Account Type],[Role Assignment Name],[Created by],[Created on],[Resource Group Name] , [Subscription Name], [Subscription Id]";
+                        strFields = "[VM Name],[Status],[Location],[Deployment Model],[Account Name],[Account Type],[Role Assignment Name],[Created by],[Created on],[Resource Group Name] , [Subscription Name], [Subscription Id]";
                         break;
                     case "Usage Timeline History":
                         // This column list is the same one used by both UP Time History reports.
-                        strsqlQuery = "[Subscription ID],[Subscription Name],[Resource Group Name],[VM Name] ,[Status],[Location],[Start Date Time],[End Date Time],[Duration]";
+                        strFields = "[Subscription ID],[Subscription Name],[Resource Group Name],[VM Name] ,[Status],[Location],[Start Date Time],[End Date Time],[Duration]";
                         break;
                     case "User Log on/off History":
-                        strsqlQuery = "[VM Name],[Status],[Location],[Account Name],[Account Type],[Log on Time],[Log off Time],[Duration],[Resource Group Name],[Subscription Name],[Subscription Id]";
+                        strFields = "[VM Name],[Status],[Location],[Account Name],[Account Type],[Log on Time],[Log off Time],[Duration],[Resource Group Name],[Subscription Name],[Subscription Id]";
                         break;
                     case "List of VMs":
-                        strsqlQuery = "[VM Name], [Status], [Location], [Created Date], [Deployment Model], [Admin User Name], [Resource Group Name], [Subscription Name], [Subscription Id]";
+                        strFields = "[VM Name], [Status], [Location], [Created Date], [Deployment Model], [Admin User Name], [Resource Group Name], [Subscription Name], [Subscription Id]";
                         break;
                     case "List Categories of VM":
-                        strsqlQuery = "[VM Name], [Status], [Location], [Publisher Name], [Publisher Offer], [Publisher sku],[Resource Group Name],[Subscription Name],[Subscription Id]";
+                        strFields = "[VM Name], [Status], [Location], [Publisher Name], [Publisher Offer], [Publisher sku],[Resource Group Name],[Subscription Name],[Subscription Id]";
                         break;
                     // This is the same column list as UP Time History and Usage Timeline History,
                     // although each report reads a different table.
                     case "UP Time History (Classic)":
-                        strsqlQuery = "[Subscription ID],[Subscription Name],[Resource Group Name],[VM Name] ,[Status],[Location],[Start Date Time],[End Date Time],[Duration]";
+                        strFields = "[Subscription ID],[Subscription Name],[Resource Group Name],[VM Name] ,[Status],[Location],[Start Date Time],[End Date Time],[Duration]";
                         break;
                     case "Removed VMs":
-                        strsqlQuery = "[VM Name],[Resource Group Name],[Subscription Name],[Subscription Id]";
+                        strFields = "[VM Name],[Resource Group Name],[Subscription Name],[Subscription Id]";
                         break;
                     case "UP Time History":
-                        strsqlQuery = "[Subscription ID],[Subscription Name],[Resource Group Name],[VM Name] ,[Status],[Location],[Start Date Time],[End Date Time],[Duration]";
+                        strFields = "[Subscription ID],[Subscription Name],[Resource Group Name],[VM Name] ,[Status],[Location],[Start Date Time],[End Date Time],[Duration]";
                         break;
                     case "Classic VMs Configuration Report":
                         // Only these four tabs have columns for the classic report. Any other tab,
@@ -252,16 +252,16 @@ namespace Azure_Management_Suite_Analyzer
                         switch (TabName)
                         {
                             case "Summary":
-                                strsqlQuery = "[Subscription Name],[Subscription Id],[Resource Group Name],[VM Name],[VM Type],[Status],[DNS Name],[Location]";
+                                strFields = "[Subscription Name],[Subscription Id],[Resource Group Name],[VM Name],[VM Type],[Status],[DNS Name],[Location]";
                                 break;
                             case "Hardware":
-                                strsqlQuery = "[Subscription Name],[Subscription Id],[Resource Group Name],[VM Name],[Status],[Size Name],[Memory (MB)],[CPU Cores],[OS Size (MB)],[Resources Size (MB)],[Data Disk Count]";
+                                strFields = "[Subscription Name],[Subscription Id],[Resource Group Name],[VM Name],[Status],[Size Name],[Memory (MB)],[CPU Cores],[OS Size (MB)],[Resources Size (MB)],[Data Disk Count]";
                                 break;
                             case "Network":
-                                strsqlQuery = "[Subscription Name] , [Subscription Id] , [Resource Group Name] ,[VM Name] ,[Status] , [Virtual Network Name] , [Virtual IP Address] , [Virtual IP Name] , [IP Address] , [Subnet Name] , [Network Security Group]  , [EndPoint Name] , [Port] , [Protocol]";
+                                strFields = "[Subscription Name] , [Subscription Id] , [Resource Group Name] ,[VM Name] ,[Status] , [Virtual Network Name] , [Virtual IP Address] , [Virtual IP Name] , [IP Address] , [Subnet Name] , [Network Security Group]  , [EndPoint Name] , [Port] , [Protocol]";
                                 break;
                             case "Storage":
-                                strsqlQuery = "[Subscription Name],[Subscription Id],[Resource Group Name] ,[VM Name] , [Status] ,[OS Name] ,[OS Host Caching],[OS IO Type],[Operating System],[Source Image Name] ,[Resized Size GB] , [OS Storage Name],[Data Disk Name] ,[Data Host Caching] ,[Data IO Type] ,[LogicalDiskSizeInGB] ,[LogicalUnitNumber] ,[Data Disk Storage]";
+                                strFields = "[Subscription Name],[Subscription Id],[Resource Group Name] ,[VM Name] , [Status] ,[OS Name] ,[OS Host Caching],[OS IO Type],[Operating System],[Source Image Name] ,[Resized Size GB] , [OS Storage Name],[Data Disk Name] ,[Data Host Caching] ,[Data IO Type] ,[LogicalDiskSizeInGB] ,[LogicalUnitNumber] ,[Data Disk Storage]";
                                 break;
 
                         }
@@ -270,21 +270,21 @@ namespace Azure_Management_Suite_Analyzer
                         switch (TabName)
                         {
                             case "Summary":
-                                strsqlQuery = "[Subscription Name],[Subscription Id],[Resource Group Name],[VM Name], [Status], [Location], [VM Type]";
+                                strFields = "[Subscription Name],[Subscription Id],[Resource Group Name],[VM Name], [Status], [Location], [VM Type]";
                                 break;
                             case "Hardware":
-                                strsqlQuery = "[Subscription Name],[Subscription Id],[Resource Group Name],[VM Name],[Status],[Size Name],[Memory (MB)],[CPU Cores],[OS Size (MB)],[Resources Size (MB)],[Data Disk Count]";
+                                strFields = "[Subscription Name],[Subscription Id],[Resource Group Name],[VM Name],[Status],[Size Name],[Memory (MB)],[CPU Cores],[OS Size (MB)],[Resources Size (MB)],[Data Disk Count]";
                                 break;
                             // The OS tab explicitly gives an empty column list, and TableName
                             // gives an empty table for it as well.
                             case "OS":
-                                strsqlQuery = "";
+                                strFields = "";
                                 break;
                             case "Network":
-                                strsqlQuery = "[Subscription Name] ,[Subscription Id] ,[Resource Group Name] ,[VM Name] , [Status],[Network Interface Name] ,[Private IP Address], [Public IP Address],[Network Security Group],[Subnet Name],[IP Forwarding],[Mac Address]";
+                                strFields = "[Subscription Name] ,[Subscription Id] ,[Resource Group Name] ,[VM Name] , [Status],[Network Interface Name] ,[Private IP Address], [Public IP Address],[Network Security Group],[Subnet Name],[IP Forwarding],[Mac Address]";
                                 break;
                             case "Storage":
-                                strsqlQuery = "[Subscription Name],[Subscription Id],[Resource Group Name] ,[VM Name] ,[Status],[Publisher] ,[Offer] , [sku] ,[Version] ,[OS Disk Name] ,[OS Creation Option] ,[Os Type] , [OS Disk Size (GB)] ,[OS Caching], [OS Vhd URI] ,[Encryption Settings] , [Disk Name],[Creation Option] ,[VHD Uri],[Caching],[Disk Size (GB)]";
+                                strFields = "[Subscription Name],[Subscription Id],[Resource Group Name] ,[VM Name] ,[Status],[Publisher] ,[Offer] , [sku] ,[Version] ,[OS Disk Name] ,[OS Creation Option] ,[Os Type] , [OS Disk Size (GB)] ,[OS Caching], [OS Vhd URI] ,[Encryption Settings] , [Disk Name],[Creation Option] ,[VHD Uri],[Caching],[Disk Size (GB)]";
                                 break;
                         }
                         break;
@@ -292,7 +292,7 @@ namespace Azure_Management_Suite_Analyzer
                         break;
                 }
 
-                return strsqlQuery;
+                return strFields;
             }
         }
 
@@ -305,38 +305,38 @@ namespace Azure_Management_Suite_Analyzer
         {
             get
             {
-                string strsqlQuery = "";
+                string strTableName = "";
                 switch (ReportName)
                 {
                     case "Password Change Report":
                         // Each case names the table its collector writes to. This name must match
                         // the table the collector uses, because CollectReport passes this same
                         // property to the collector.
-                        strsqlQuery = "[" + DataHandler.GetTableResName() + "tblVMPasswordChange]";
+                        strTableName = "[" + DataHandler.GetTableResName() + "tblVMPasswordChange]";
                         break;
                     case "Access Control Lists":
-                        strsqlQuery = "[" + DataHandler.GetTableResName() + "tblVMACLlist]";
+                        strTableName = "[" + DataHandler.GetTableResName() + "tblVMACLlist]";
                         break;
                     case "Usage Timeline History":
-                        strsqlQuery = "[" + DataHandler.GetTableResName() + "tblUsagetimeHistory]";
+                        strTableName = "[" + DataHandler.GetTableResName() + "tblUsagetimeHistory]";
                         break;
                     case "List of VMs":
-                        strsqlQuery = "[" + DataHandler.GetTableResName() + "tblVMlist]";
+                        strTableName = "[" + DataHandler.GetTableResName() + "tblVMlist]";
                         break;
                     case "List Categories of VM":
-                        strsqlQuery = "[" + DataHandler.GetTableResName() + "tblCategoryVMInfo]";
+                        strTableName = "[" + DataHandler.GetTableResName() + "tblCategoryVMInfo]";
                         break;
                     case "User Log on/off History":
-                        strsqlQuery = "[" + DataHandler.GetTableResName() + "tblAccountLogInfo]";
+                        strTableName = "[" + DataHandler.GetTableResName() + "tblAccountLogInfo]";
                         break;
                     case "UP Time History (Classic)":
-                        strsqlQuery = "[" + DataHandler.GetTableResName() + "tblClassicVMUptimeHistory]";
+                        strTableName = "[" + DataHandler.GetTableResName() + "tblClassicVMUptimeHistory]";
                         break;
                     case "Removed VMs":
-                        strsqlQuery = "[" + DataHandler.GetTableResName() + "tblRemovedVMs]";
+                        strTableName = "[" + DataHandler.GetTableResName() + "tblRemovedVMs]";
                         break;
                     case "UP Time History":
-                        strsqlQuery = "[" + DataHandler.GetTableResName() + "tblAzureVMUptimeHistory]";
+                        strTableName = "[" + DataHandler.GetTableResName() + "tblAzureVMUptimeHistory]";
                         break;
                     case "Classic VMs Configuration Report":
                         // The tab selects one of several tables for the classic configuration
@@ -345,20 +345,20 @@ namespace Azure_Management_Suite_Analyzer
                         switch (TabName)
                         {
                             case "Summary":
-                                strsqlQuery = "[" + DataHandler.GetTableResName() + "tblAzureClassicVMDetails]";
+                                strTableName = "[" + DataHandler.GetTableResName() + "tblAzureClassicVMDetails]";
                                 break;
                             case "Hardware":
-                                strsqlQuery = "[" + DataHandler.GetTableResName() + "tblClassicVMSizeInfo]";
+                                strTableName = "[" + DataHandler.GetTableResName() + "tblClassicVMSizeInfo]";
                                 break;
                             // The OS tab has no table of its own, so the name stays empty.
                             case "OS":
-                                strsqlQuery = "";
+                                strTableName = "";
                                 break;
                             case "Storage":
-                                strsqlQuery = "[" + DataHandler.GetTableResName() + "tblClassicVMStorageInfo]";
+                                strTableName = "[" + DataHandler.GetTableResName() + "tblClassicVMStorageInfo]";
                                 break;
                             case "Network":
-                                strsqlQuery = "[" + DataHandler.GetTableResName() + "tblClassicVMNetworkInfo]";
+                                strTableName = "[" + DataHandler.GetTableResName() + "tblClassicVMNetworkInfo]";
                                 break;
 
                         }
@@ -370,26 +370,26 @@ namespace Azure_Management_Suite_Analyzer
                         switch (TabName)
                         {
                             case "Summary":
-                                strsqlQuery = "[" + DataHandler.GetTableResName() + "tblAzureRMVirtualMachines]";
+                                strTableName = "[" + DataHandler.GetTableResName() + "tblAzureRMVirtualMachines]";
                                 break;
                             case "Hardware":
-                                strsqlQuery = "[" + DataHandler.GetTableResName() + "tblAzureRMHardWareProfileVM]";
+                                strTableName = "[" + DataHandler.GetTableResName() + "tblAzureRMHardWareProfileVM]";
                                 break;
                             case "OS":
-                                strsqlQuery = "";
+                                strTableName = "";
                                 break;
                             case "Storage":
-                                strsqlQuery = "[" + DataHandler.GetTableResName() + "tblAzureRMStorageProfileVM]";
+                                strTableName = "[" + DataHandler.GetTableResName() + "tblAzureRMStorageProfileVM]";
                                 break;
                             case "Network":
-                                strsqlQuery = "[" + DataHandler.GetTableResName() + "tblAzureRMNetworkProfileVM]";
+                                strTableName = "[" + DataHandler.GetTableResName() + "tblAzureRMNetworkProfileVM]";
                                 break;
                         }
                         break;
                     default:
                         break;
                 }
-                return strsqlQuery;
+                return strTableName;
             }
         }
     }

@@ -72,8 +72,8 @@ namespace AzureSchedule
                 // The 12-hour clock with AM/PM is used, and colons are swapped for dots because
                 // ':' is not allowed in folder names. A time of "03:15:07 PM" becomes "03.15.07
                 // PM".
-                string DateTime = System.DateTime.Now.ToString("yyyy-MM-dd hh:mm:ss tt");
-                DateTime = DateTime.Replace(":", ".");               
+                string strTimeStamp = System.DateTime.Now.ToString("yyyy-MM-dd hh:mm:ss tt");
+                strTimeStamp = strTimeStamp.Replace(":", ".");               
                 string strTaskSettingsPath = Product.CurrentPath("Task Settings", true);
                 string strPath = Path.Combine(strTaskSettingsPath, this.strArguments);
                 AzureTaskSettings objTaskSettings = ReadXMLSettings(strPath);
@@ -84,7 +84,7 @@ namespace AzureSchedule
                 {
                     // Each run gets its own folder: export path, then task name, then timestamp.
                     // Runs in different seconds never share a folder.
-                    this.folderName = Path.Combine(objTaskSettings.ExportDetails.ExportPath, this.strArguments, DateTime);
+                    this.folderName = Path.Combine(objTaskSettings.ExportDetails.ExportPath, this.strArguments, strTimeStamp);
                     if (!Directory.Exists(folderName))
                     {
                         Directory.CreateDirectory(folderName);
@@ -191,9 +191,9 @@ namespace AzureSchedule
         /// <summary>
         /// To read the command for the VM from the schedule triggers
         /// </summary>
-        /// <param name="objAddtional"></param>
+        /// <param name="objVMProperties"></param>
         /// <param name="strTaskName"></param>
-        private string GetCommandDetails(VMProperties objAddtional, string strTaskName)
+        private string GetCommandDetails(VMProperties objVMProperties, string strTaskName)
         {
             string result = "";
 
@@ -209,7 +209,7 @@ namespace AzureSchedule
                     // strings in the current culture. The saved times must therefore be in the
                     // same text form as ToShortTimeString, for example "9:30 PM" against "9:30
                     // PM".
-                    if (string.Equals(objTrigger.StartDateTime.ToShortTimeString(), objAddtional.StartTime, StringComparison.InvariantCultureIgnoreCase))
+                    if (string.Equals(objTrigger.StartDateTime.ToShortTimeString(), objVMProperties.StartTime, StringComparison.InvariantCultureIgnoreCase))
                     {
                         // A start is issued only when the current minute equals the trigger's
                         // minute. If the job fires late and the minute has moved on, this trigger
@@ -219,7 +219,7 @@ namespace AzureSchedule
                             result = "Start";
                         }
                     }
-                    else if (string.Equals(objTrigger.StartDateTime.ToShortTimeString(), objAddtional.EndTime, StringComparison.InvariantCultureIgnoreCase))
+                    else if (string.Equals(objTrigger.StartDateTime.ToShortTimeString(), objVMProperties.EndTime, StringComparison.InvariantCultureIgnoreCase))
                     {
                         if (string.Equals(System.DateTime.Now.ToShortTimeString(), objTrigger.StartDateTime.ToShortTimeString(), StringComparison.InvariantCultureIgnoreCase))
                         {

@@ -114,7 +114,6 @@ namespace Azure_Management_Suite_Common
             try
             {
                 string filepath = Product.CurrentPath("Token", true) + "\\" + Tenantname + ".dat";
-                var authClient = new HttpClient();
                 // The cache file is keyed only by tenant name.
                 string authority = AzureSdkStandIn.Endpoints.Authority(Tenantname);
                 var authContext = new AuthenticationContext(authority, false, new FileCache(filepath));
@@ -137,7 +136,6 @@ namespace Azure_Management_Suite_Common
         {
             string authority;
             AuthenticationContext context = null;
-            var client = new HttpClient();
             ClientCredential credential = null;
             try
             {

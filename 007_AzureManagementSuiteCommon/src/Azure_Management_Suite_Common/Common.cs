@@ -596,7 +596,7 @@ namespace Azure_Management_Suite_Common
         /// <returns></returns>
         public static bool ExecuteSQLiteQuery(string strquery, SQLiteConnection objSQliteConnection, string CallingFunction = "")
         {
-            bool iResult = false;
+            bool blnResult = false;
             SQLiteCommand objCommand = null;
             try
             {
@@ -612,7 +612,7 @@ namespace Azure_Management_Suite_Common
                     // The number of affected rows is discarded; true means only that no exception
                     // was raised, even if zero rows changed.
                     objCommand.ExecuteNonQuery();
-                    iResult = true;
+                    blnResult = true;
                 }
                 else
                 {
@@ -621,10 +621,10 @@ namespace Azure_Management_Suite_Common
             }
             catch (Exception objException)
             {
-                iResult = false;
+                blnResult = false;
                 LogService.WriteToLog(ERROR_LOG_COMPONENTNAME, "ExecuteSQLiteQuery -" + CallingFunction, objException.Message);
             }
-            return iResult;
+            return blnResult;
         }
 
         /// <summary>
@@ -636,7 +636,7 @@ namespace Azure_Management_Suite_Common
         /// <returns></returns>
         public static bool ExecuteMDBQuery(string strquery, OleDbConnection objoledbConnection, string CallingFunction = "")
         {
-            bool iResult = false;
+            bool blnResult = false;
             OleDbCommand objCommand = null;
             try
             {
@@ -648,7 +648,7 @@ namespace Azure_Management_Suite_Common
                     objCommand.CommandTimeout = 0;
                     objCommand.Connection = objoledbConnection;
                     objCommand.ExecuteNonQuery();
-                    iResult = true;
+                    blnResult = true;
                 }
                 else
                 {
@@ -657,10 +657,10 @@ namespace Azure_Management_Suite_Common
             }
             catch (Exception objException)
             {
-                iResult = false;
+                blnResult = false;
                 LogService.WriteToLog(ERROR_LOG_COMPONENTNAME, "ExecuteMDBQuery -" + CallingFunction, objException.Message);
             }
-            return iResult;
+            return blnResult;
         }
 
 
@@ -674,7 +674,7 @@ namespace Azure_Management_Suite_Common
         /// <returns></returns>
         public static bool ExecuteSQLQuery(string strquery, SqlConnection objSqlConnection, string CallingFunction = "")
         {
-            bool iResult = false;
+            bool blnResult = false;
             SqlCommand objCommand = null;
             try
             {
@@ -687,7 +687,7 @@ namespace Azure_Management_Suite_Common
                     objCommand.CommandTimeout = 0;
                     objCommand.Connection = objSqlConnection;
                     objCommand.ExecuteNonQuery();
-                    iResult = true;
+                    blnResult = true;
                 }
                 else
                 {
@@ -696,10 +696,10 @@ namespace Azure_Management_Suite_Common
             }
             catch (Exception objException)
             {
-                iResult = false;
+                blnResult = false;
                 LogService.WriteToLog(ERROR_LOG_COMPONENTNAME, "ExecuteSQLQuery -" + CallingFunction, objException.Message);
             }
-            return iResult;
+            return blnResult;
         }
         #endregion
 

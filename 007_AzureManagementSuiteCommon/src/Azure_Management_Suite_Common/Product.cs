@@ -133,7 +133,6 @@ namespace Azure_Management_Suite_Common
         public static string RetrieveDataFromConfiguration()
         {
             string azureFilePath = string.Empty;
-            string logFileName = string.Empty;
             try
             {
                 // The configuration file sits under CommonApplicationDataFolder, which itself
@@ -289,9 +288,8 @@ namespace Azure_Management_Suite_Common
                             string message = string.Format("The INSTALLSTATE file '{0}' does not contain '{1}' information.", statePath, propertyName);
                         }
                     }
-                    catch (Exception ex)
+                    catch (Exception)
                     {
-                        var msg = ex.Message;
                         propertyValue = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Pelvera", ProductLongName);
                     }
                     finally
@@ -312,9 +310,8 @@ namespace Azure_Management_Suite_Common
                     }
                 }
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                var msg = ex.Message;
                 propertyValue = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Pelvera", ProductLongName);
             }
             return propertyValue;

@@ -34,7 +34,7 @@ namespace Azure_Management_Suite_Common
 
         public static async Task<Dictionary<string, string>> GetSubscriptionId()
         {
-            Dictionary<string, string> strSubscriptionId = new Dictionary<string, string>();
+            Dictionary<string, string> dctSubscriptions = new Dictionary<string, string>();
             try
             {
                 string strAccessToken = await AzureConnectionManager.GetAccessToken(SubscriptionDetails.strClientId, SubscriptionDetails.strReDirectURI, SubscriptionDetails.strTenantName);
@@ -49,9 +49,9 @@ namespace Azure_Management_Suite_Common
                     {
                         // Ids that appear more than once keep the first display name, which avoids
                         // the exception Add would throw on a duplicate key.
-                        if (!strSubscriptionId.ContainsKey(sub.SubscriptionId))
+                        if (!dctSubscriptions.ContainsKey(sub.SubscriptionId))
                         {
-                            strSubscriptionId.Add(sub.SubscriptionId, sub.DisplayName);
+                            dctSubscriptions.Add(sub.SubscriptionId, sub.DisplayName);
                         }
                     }
                 }
@@ -60,7 +60,7 @@ namespace Azure_Management_Suite_Common
             {
                 LogService.WriteToLog("SubscriptionSelection", "GetSubscriptionID", ex.Message);
             }
-            return strSubscriptionId;
+            return dctSubscriptions;
         }
 
         #endregion RetrieveSubscriptionDetails

@@ -72,7 +72,7 @@ namespace Pelvera.Enterprise.Services.Logging
                     // This check and creation run under a lock, so concurrent calls do not race
                     // on the static writer.
                     _logWriter = new Logger(errorLogFolderPath, logFileName, logHeaders);
-                    (_logWriter as ILogWriter).WriteLine(moduleName, methodName, messages);
+                    _logWriter.WriteLine(moduleName, methodName, messages);
                     // Closing here also closes the writer, so the next call opens the file again.
                     CloseLogWriter();
                 }
