@@ -34,7 +34,7 @@ namespace Azure_Management_Suite_Collection
         /// <summary>
         /// Source name written with every log entry from this class.
         /// </summary>
-        private const string km = "AccessControlListCollection";
+        private const string MODULE_NAME = "AccessControlListCollection";
         public string clientId = null;
         public Uri redirectClientUri = null;
         public string strTenantName = null;
@@ -111,7 +111,7 @@ namespace Azure_Management_Suite_Collection
             {
                 // Errors are logged, not rethrown, so callers cannot tell a failed collection from
                 // an empty one.
-                LogService.WriteToLog(km, "CollectReport", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "CollectReport", ex.Message);
             }
         }
 
@@ -170,7 +170,7 @@ namespace Azure_Management_Suite_Collection
                     }
                     catch (Exception ex)
                     {
-                        LogService.WriteToLog(km, "IsEditScheduleCollection - Subscription", ex.Message);
+                        LogService.WriteToLog(MODULE_NAME, "IsEditScheduleCollection - Subscription", ex.Message);
                     }
                     await GetResourceGroupList(azureAccessToken, objSubscription, objSubCollection2);
                     objSubscriptionsCollection.lstCategory.Add(objSubCollection2);
@@ -181,7 +181,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(km, "GetSubscriptionReportDetails", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetSubscriptionReportDetails", ex.Message);
             }
             finally
             {
@@ -244,7 +244,7 @@ namespace Azure_Management_Suite_Collection
                     }
                     catch (Exception ex)
                     {
-                        LogService.WriteToLog(km, "IsEditScheduleCollection - ResourceGroup", ex.Message);
+                        LogService.WriteToLog(MODULE_NAME, "IsEditScheduleCollection - ResourceGroup", ex.Message);
                     }
                     // Resources are loaded for each group before the group is attached, so the
                     // tree is filled depth first: subscription, then group, then resources.
@@ -254,7 +254,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(km, "GetResourceGroupList", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetResourceGroupList", ex.Message);
             }
         }
 
@@ -312,7 +312,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(km, "GetResourcesDetails", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetResourcesDetails", ex.Message);
             }
         }
 
@@ -378,7 +378,7 @@ namespace Azure_Management_Suite_Collection
                         }
                         catch (Exception ex)
                         {
-                            LogService.WriteToLog(km, "IsEditScheduleCollection - Resource", ex.Message);
+                            LogService.WriteToLog(MODULE_NAME, "IsEditScheduleCollection - Resource", ex.Message);
                         }
                         objResourceCollection.lstCategory.Add(objResourceSubCollection);
 
@@ -387,7 +387,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(km, "GetResourcesDetails", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetResourcesDetails", ex.Message);
             }
         }
 
@@ -436,7 +436,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(km, "GetResourceACL", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetResourceACL", ex.Message);
             }
         }
 
@@ -466,7 +466,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(km, "GetRoleDefinitions", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetRoleDefinitions", ex.Message);
             }
         }
 
@@ -523,7 +523,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(km, "GetResourceACL", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetResourceACL", ex.Message);
             }
         }
 
@@ -594,7 +594,7 @@ namespace Azure_Management_Suite_Collection
                 foreach (var objRoleAssignment in filterRoleAssignment)
                 {
                     string Role;
-                    string strRoleAssignmentID;
+                    string strCreatedOn;
                     var objProperties = objRoleAssignment["properties"];
                     DataRow drRoleAssignment = dtTable.NewRow();
                     StringBuilder sbActionValue = new StringBuilder();
@@ -648,11 +648,11 @@ namespace Azure_Management_Suite_Collection
                         drRoleAssignment[6] = accountDisplayName.Item1;
 
                     }
-                    strRoleAssignmentID = Convert.ToString(objProperties["createdOn"]);
+                    strCreatedOn = Convert.ToString(objProperties["createdOn"]);
                     // "Created on" is typed DateTime, so the DataRow converts this string when it
                     // is assigned. A value that cannot be converted throws, and the outer catch
                     // then ends processing of the remaining assignments for this item.
-                    drRoleAssignment[7] = strRoleAssignmentID;
+                    drRoleAssignment[7] = strCreatedOn;
                     var strScope = Convert.ToString(objProperties["scope"]);
                     // This is an exact, case-sensitive string comparison. "Assigned" means the
                     // role was granted on the item itself. Any other scope, such as a parent
@@ -754,7 +754,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(km, "GetRoleAssignment", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetRoleAssignment", ex.Message);
 
             }
             finally
@@ -792,7 +792,7 @@ namespace Azure_Management_Suite_Collection
                 foreach (var objRoleAssignment in filterRoleAssignment)
                 {
                     string Role;
-                    string strRoleAssignmentID;
+                    string strCreatedOn;
                     dtTable.Rows.Add();
                     rowscount++;
                     var objPrincipalid = objRoleAssignment["properties"];
@@ -850,8 +850,8 @@ namespace Azure_Management_Suite_Collection
                     {
                         dtTable.Rows[rows]["Created by"] = roleAssignmentName.Item1;
                     }
-                    strRoleAssignmentID = Convert.ToString(objPrincipalid["createdOn"]);
-                    dtTable.Rows[rows]["Created on"] = strRoleAssignmentID;
+                    strCreatedOn = Convert.ToString(objPrincipalid["createdOn"]);
+                    dtTable.Rows[rows]["Created on"] = strCreatedOn;
                     strScope = Convert.ToString(objPrincipalid["scope"]);
 
                     if (RID == strScope)
@@ -869,7 +869,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(km, "GetRole", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetRole", ex.Message);
             }
             finally
             {
@@ -1077,7 +1077,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(km, "GetRoleAssignment1", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetRoleAssignment1", ex.Message);
             }
             finally
             {
@@ -1132,7 +1132,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(km, "GetResourceACL", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetResourceACL", ex.Message);
             }
         }
 
@@ -1161,7 +1161,7 @@ namespace Azure_Management_Suite_Collection
                 }
                 catch (Exception ex)
                 {
-                    LogService.WriteToLog(km, "AzureRestApiCall-HttpWebResponse", "Error from : " + requestUri + ": " + ex.Message);
+                    LogService.WriteToLog(MODULE_NAME, "AzureRestApiCall-HttpWebResponse", "Error from : " + requestUri + ": " + ex.Message);
                 }
                 using (StreamReader reader = new StreamReader(response.GetResponseStream()))
                 {
@@ -1171,7 +1171,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(km, "AzureRestApiCall", "Error from : " + strURI + ": " + ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "AzureRestApiCall", "Error from : " + strURI + ": " + ex.Message);
             }
             return objResult;
         }

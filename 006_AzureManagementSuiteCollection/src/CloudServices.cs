@@ -192,7 +192,7 @@ namespace Azure_Management_Suite_Collection
             // The next session index is one more than the largest stored. For example, a maximum
             // of 4 gives 5. All rows written by this run share the index and one Generatedon
             // timestamp, which lets a run be selected as a group.
-            SessionIndex = Convert.ToInt32(GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
+            SessionIndex = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
             SessionIndex = SessionIndex + 1;
             try
             {
@@ -344,7 +344,7 @@ namespace Azure_Management_Suite_Collection
             SQLiteConnection objConnection1 = null;
             Generatedon = DateTime.Now;
             string strGeneratedon = "";
-            SessionIndex = Convert.ToInt32(GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
+            SessionIndex = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
             SessionIndex = SessionIndex + 1;
             try
             {
@@ -505,7 +505,7 @@ namespace Azure_Management_Suite_Collection
             SQLiteConnection objConnection1 = null;
             string strGeneratedon = "";
             Generatedon = DateTime.Now;
-            SessionIndex = Convert.ToInt32(GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
+            SessionIndex = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
             SessionIndex = SessionIndex + 1;
             try
             {
@@ -740,7 +740,7 @@ namespace Azure_Management_Suite_Collection
             string strGeneratedon = "";
             Generatedon = DateTime.Now;
  
-            SessionIndex = Convert.ToInt32(GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
+            SessionIndex = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
             SessionIndex = SessionIndex + 1; 
             try
             {

@@ -139,7 +139,6 @@ namespace Azure_Management_Suite_Collection
         //To collect summary details
         async private Task GetSummaryDetails()
         {
-            StringBuilder strjson = new StringBuilder();
             bool bolconn = false;
             SQLiteConnection cnn = null;
             SqlConnection scnn = null;
@@ -347,7 +346,7 @@ namespace Azure_Management_Suite_Collection
         /// </summary>
         private void GetSummaryDetails(HostedServiceGetDetailedResponse objDetailedResponse, Tuple<string, string, string, string, DateTime> strServiceName, KeyValuePair<string, string> dctKeyvalue)
         {
-            string status, siteurl, resgroupname;
+            string status, siteurl, deploymentName;
             string ipAddress = "";
             try
             {
@@ -360,10 +359,10 @@ namespace Azure_Management_Suite_Collection
                     // into the next row.
                     ipAddress = "";
                     status = deployment.Status.ToString();
-                    resgroupname = deployment.Label;
+                    deploymentName = deployment.Label;
                     // The deployment column shows the label with its slot in brackets, for example
                     // a label "web" in the production slot becomes "web(Production)".
-                    resgroupname = resgroupname + "(" + deployment.DeploymentSlot.ToString() + ")";
+                    deploymentName = deploymentName + "(" + deployment.DeploymentSlot.ToString() + ")";
                     siteurl = deployment.Uri.AbsoluteUri;
                     foreach (VirtualIPAddress ip in deployment.VirtualIPAddresses)
                     {
@@ -373,7 +372,7 @@ namespace Azure_Management_Suite_Collection
                     // subscription name, subscription id, resource group, deployment label with
                     // slot, service name, location, status, IP list, site URL, reverse DNS and
                     // creation date.
-                    dt.Rows.Add(dctKeyvalue.Value, dctKeyvalue.Key, strServiceName.Item3, resgroupname, strServiceName.Item1, strServiceName.Item2, status, ipAddress, siteurl, strServiceName.Item4, strServiceName.Item5);
+                    dt.Rows.Add(dctKeyvalue.Value, dctKeyvalue.Key, strServiceName.Item3, deploymentName, strServiceName.Item1, strServiceName.Item2, status, ipAddress, siteurl, strServiceName.Item4, strServiceName.Item5);
                 }
             }
             catch (Exception ex)
@@ -434,7 +433,6 @@ namespace Azure_Management_Suite_Collection
         //Certificates - to get the management certificates
         private async Task GetCloudServiceCertificates()
         {
-            StringBuilder strjson = new StringBuilder();
             bool bolconn = false;
             SQLiteConnection cnn = null;
             SqlConnection scnn = null;
@@ -536,7 +534,6 @@ namespace Azure_Management_Suite_Collection
         // Cloud Service Configuration: To collect the certificates of the cloud services without session history
         private async Task GetCloudServiceConfiguration()
         {
-            StringBuilder strjson = new StringBuilder();
             bool bolconn = false;
             SqlConnection scnn = null;
             OleDbConnection dbcnn = null;

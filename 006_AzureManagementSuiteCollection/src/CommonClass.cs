@@ -309,17 +309,17 @@ namespace Azure_Management_Suite_Collection
             List<KeyValuePair<string, string>> sps = new List<KeyValuePair<string, string>>();
             try
             {
-                // Despite the variable and method names, this pages through directory applications
-                // and returns their object ids and display names.
-                IPagedCollection<IApplication> pagedGroups = await activeDirectoryClient.Applications.ExecuteAsync();
+                // Despite the method name, this pages through directory applications and returns
+                // their object ids and display names.
+                IPagedCollection<IApplication> pagedApplications = await activeDirectoryClient.Applications.ExecuteAsync();
 
                 bool morePages;
                 do
                 {
-                    foreach (IApplication group in pagedGroups.CurrentPage)
-                    { sps.Add(new KeyValuePair<string, string>(group.ObjectId, group.DisplayName)); }
-                    morePages = pagedGroups.MorePagesAvailable;
-                    if (morePages) { pagedGroups = await pagedGroups.GetNextPageAsync(); }
+                    foreach (IApplication application in pagedApplications.CurrentPage)
+                    { sps.Add(new KeyValuePair<string, string>(application.ObjectId, application.DisplayName)); }
+                    morePages = pagedApplications.MorePagesAvailable;
+                    if (morePages) { pagedApplications = await pagedApplications.GetNextPageAsync(); }
                 }
                 while (morePages);
             }

@@ -14,7 +14,7 @@ namespace Azure_Management_Suite_Collection
 {
     public class CommonCollection
     {
-        private const string ml = "Data Collection Common";
+        private const string MODULE_NAME = "Data Collection Common";
 
         /// <summary>
         /// Returns null when no size in the region has exactly this name, or when sign-in or the
@@ -49,7 +49,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(ml, "GetVMRoleSizeDetails", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetVMRoleSizeDetails", ex.Message);
             }
             return virtualMachineSize;
         }
@@ -75,7 +75,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(ml, "GetAccessToken", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetAccessToken", ex.Message);
             }
             return accessToken;
         }

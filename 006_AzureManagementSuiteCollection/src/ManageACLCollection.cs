@@ -30,7 +30,7 @@ namespace Azure_Management_Suite_Collection
     /// </summary>
     public class ManageACLCollection : CommonClass
     {
-        private const string ns = "ManageACLCollection";
+        private const string MODULE_NAME = "ManageACLCollection";
 
         #region MEMBERS DECLARATION
 
@@ -142,7 +142,7 @@ namespace Azure_Management_Suite_Collection
 
             catch (Exception e)
             {
-                LogService.WriteToLog(ns, "CollectReport", e.Message);
+                LogService.WriteToLog(MODULE_NAME, "CollectReport", e.Message);
             }
         }
 
@@ -157,7 +157,7 @@ namespace Azure_Management_Suite_Collection
 
             List<string> lstSubscription = new List<string>();
 
-            String subscriptionID = "";
+            String strToken = "";
 
             SubscriptionClient objSubscriptionClient = null;
 
@@ -167,11 +167,9 @@ namespace Azure_Management_Suite_Collection
 
             try
             {
-                // The returned value is the access token, even though it is stored in a variable
-                // named for a subscription ID.
-                subscriptionID = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
+                strToken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
 
-                accessToken = new StringBuilder(subscriptionID);
+                accessToken = new StringBuilder(strToken);
 
                 // This credential is built without a subscription ID because listing subscriptions
                 // is not scoped to one.
@@ -224,7 +222,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(ns, "GetSubscriptionReportDetails", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetSubscriptionReportDetails", ex.Message);
             }
             finally
             {
@@ -291,7 +289,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception e)
             {
-                LogService.WriteToLog(ns, "GetResourceGroupList", e.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetResourceGroupList", e.Message);
             }
         }
 
@@ -346,7 +344,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception e)
             {
-                LogService.WriteToLog(ns, "GetResourcesDetails", e.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetResourcesDetails", e.Message);
             }
         }
 
@@ -387,7 +385,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(ns, "GetResourceACL", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetResourceACL", ex.Message);
             }
         }
 
@@ -547,7 +545,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(ns, "GetRoleAssignment", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetRoleAssignment", ex.Message);
             }
 
             finally
@@ -602,7 +600,7 @@ namespace Azure_Management_Suite_Collection
 
             catch (Exception ex)
             {
-                LogService.WriteToLog(ns, "GetRoles", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetRoles", ex.Message);
             }
         }
 
@@ -644,7 +642,7 @@ namespace Azure_Management_Suite_Collection
 
             catch (Exception ex)
             {
-                LogService.WriteToLog(ns, "GetUsersAndGroups", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetUsersAndGroups", ex.Message);
             }
         }
 
@@ -670,7 +668,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(ns, "AddRoleAssignments", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "AddRoleAssignments", ex.Message);
             }
 
         }
@@ -718,7 +716,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(ns, "AddRoleAssignmentsFunction", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "AddRoleAssignmentsFunction", ex.Message);
             }
         }
 
@@ -745,7 +743,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(ns, "DeleteRoleAssignments", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "DeleteRoleAssignments", ex.Message);
             }
 
         }
@@ -768,7 +766,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(ns, "DeleteRoleAssignmentsFunction", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "DeleteRoleAssignmentsFunction", ex.Message);
             }
         }
 
@@ -794,7 +792,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(ns, "AddRoleAssignments1", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "AddRoleAssignments1", ex.Message);
                 throw;
             }
 
@@ -831,7 +829,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(ns, "AddRoleAssignmentsFunction1", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "AddRoleAssignmentsFunction1", ex.Message);
                 throw;
             }
         }
@@ -883,7 +881,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(ns, "DeleteRoleAssignments", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "DeleteRoleAssignments", ex.Message);
                 throw;
             }
 
@@ -907,7 +905,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(ns, "DeleteRoleAssignmentsFunction", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "DeleteRoleAssignmentsFunction", ex.Message);
                 throw;
             }
         }
@@ -947,7 +945,7 @@ namespace Azure_Management_Suite_Collection
 
             catch (Exception ex)
             {
-                LogService.WriteToLog(ns, "GetRoleDefinitions", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "GetRoleDefinitions", ex.Message);
             }
         }
 
@@ -982,7 +980,7 @@ namespace Azure_Management_Suite_Collection
                 }
                 catch (Exception ex)
                 {
-                    LogService.WriteToLog(ns, "AzureRestApiCall-HttpWebResponse", "Error from : " + targetUri + ": " + ex.Message);
+                    LogService.WriteToLog(MODULE_NAME, "AzureRestApiCall-HttpWebResponse", "Error from : " + targetUri + ": " + ex.Message);
                 }
 
                 using (var streamReader = new StreamReader(response.GetResponseStream()))
@@ -994,7 +992,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception exWeb)
             {
-                LogService.WriteToLog(ns, "AzureRestApiCall", "Error from : " + strURI + ": " + exWeb.Message);
+                LogService.WriteToLog(MODULE_NAME, "AzureRestApiCall", "Error from : " + strURI + ": " + exWeb.Message);
             }
 
             return objResponse;
@@ -1039,7 +1037,7 @@ namespace Azure_Management_Suite_Collection
             }
             catch (Exception ex)
             {
-                LogService.WriteToLog(ns, "BuildURIforRestAPI", ex.Message);
+                LogService.WriteToLog(MODULE_NAME, "BuildURIforRestAPI", ex.Message);
             }
 
             return strURI;

@@ -235,7 +235,7 @@ namespace Azure_Management_Suite_Collection
                     case "Start":
                         await compute.VirtualMachines.StartAsync(objVMProperties.ResourceGroup, objVMProperties.VMName);
                         objVMProperties.IsChecked = true;
-                        ((Additional)objVMProperties).IsVisibile = "Collapsed";
+                        objVMProperties.IsVisibile = "Collapsed";
                         objVMProperties.Status = "Running";
                         break;
                     case "Begin Start":
@@ -244,7 +244,7 @@ namespace Azure_Management_Suite_Collection
                         // until the poll updates Remarks.
                         await compute.VirtualMachines.BeginStartAsync(objVMProperties.ResourceGroup, objVMProperties.VMName);
                         objVMProperties.IsChecked = true;
-                        ((Additional)objVMProperties).IsVisibile = "Collapsed";
+                        objVMProperties.IsVisibile = "Collapsed";
                         objVMProperties.Status = "Running";
                         break;
                     case "Stop":
@@ -252,13 +252,13 @@ namespace Azure_Management_Suite_Collection
                         // classic path's StoppedDeallocated shutdown action.
                         await compute.VirtualMachines.DeallocateAsync(objVMProperties.ResourceGroup, objVMProperties.VMName);
                         objVMProperties.IsChecked = true;
-                        ((Additional)objVMProperties).IsVisibile = "Collapsed";
+                        objVMProperties.IsVisibile = "Collapsed";
                         objVMProperties.Status = "Stopped";
                         break;
                     case "Begin Stop":
                         await compute.VirtualMachines.BeginDeallocateAsync(objVMProperties.ResourceGroup, objVMProperties.VMName);
                         objVMProperties.IsChecked = true;
-                        ((Additional)objVMProperties).IsVisibile = "Collapsed";
+                        objVMProperties.IsVisibile = "Collapsed";
                         objVMProperties.Status = "Stopped";
                         break;
                     // Restart and Delete leave Status unchanged, so a deleted machine keeps its
@@ -266,12 +266,12 @@ namespace Azure_Management_Suite_Collection
                     case "Restart":
                         await compute.VirtualMachines.RestartAsync(objVMProperties.ResourceGroup, objVMProperties.VMName);
                         objVMProperties.IsChecked = true;
-                        ((Additional)objVMProperties).IsVisibile = "Collapsed";
+                        objVMProperties.IsVisibile = "Collapsed";
                         break;
                     case "Delete":
                         await compute.VirtualMachines.DeleteAsync(objVMProperties.ResourceGroup, objVMProperties.VMName);
                         objVMProperties.IsChecked = true;
-                        ((Additional)objVMProperties).IsVisibile = "Collapsed";
+                        objVMProperties.IsVisibile = "Collapsed";
                         break;
 
 
@@ -288,7 +288,7 @@ namespace Azure_Management_Suite_Collection
                 // differs.
                 blnVMClick = false;
                 objVMProperties.IsChecked = true;
-                ((Additional)objVMProperties).IsVisibile = "Collapsed";
+                objVMProperties.IsVisibile = "Collapsed";
             }
         }
 
@@ -355,13 +355,13 @@ namespace Azure_Management_Suite_Collection
                     case "Start":
                         await compute.VirtualMachines.StartAsync(objVMProperties.CloudService, objVMProperties.DeploymentName, objVMProperties.VMName);
                         objVMProperties.IsChecked = true;
-                        ((Additional)objVMProperties).IsVisibile = "Collapsed";
+                        objVMProperties.IsVisibile = "Collapsed";
                         objVMProperties.Status = "Running";
                         break;
                     case "Begin Start":
                         await compute.VirtualMachines.BeginStartingAsync(objVMProperties.CloudService, objVMProperties.DeploymentName, objVMProperties.VMName);
                         objVMProperties.IsChecked = true;
-                        ((Additional)objVMProperties).IsVisibile = "Collapsed";
+                        objVMProperties.IsVisibile = "Collapsed";
                         objVMProperties.Status = "Running";
                         break;
                     case "Stop":
@@ -371,7 +371,7 @@ namespace Azure_Management_Suite_Collection
                         objStaticParams.PostShutdownAction = PostShutdownAction.StoppedDeallocated;
                         await compute.VirtualMachines.ShutdownAsync(objVMProperties.CloudService, objVMProperties.DeploymentName, objVMProperties.VMName, objStaticParams);
                         objVMProperties.IsChecked = true;
-                        ((Additional)objVMProperties).IsVisibile = "Collapsed";
+                        objVMProperties.IsVisibile = "Collapsed";
                         objVMProperties.Status = "Stopped";
                         break;
                     case "Begin Stop":
@@ -379,20 +379,20 @@ namespace Azure_Management_Suite_Collection
                         objBeginStaticParams.PostShutdownAction = PostShutdownAction.StoppedDeallocated;
                         await compute.VirtualMachines.BeginShutdownAsync(objVMProperties.CloudService, objVMProperties.DeploymentName, objVMProperties.VMName, objBeginStaticParams);
                         objVMProperties.IsChecked = true;
-                        ((Additional)objVMProperties).IsVisibile = "Collapsed";
+                        objVMProperties.IsVisibile = "Collapsed";
                         objVMProperties.Status = "Stopped";
                         break;
                     case "Restart":
                         await compute.VirtualMachines.RestartAsync(objVMProperties.CloudService, objVMProperties.DeploymentName, objVMProperties.VMName);
                         objVMProperties.IsChecked = true;
-                        ((Additional)objVMProperties).IsVisibile = "Collapsed";
+                        objVMProperties.IsVisibile = "Collapsed";
                         break;
                     case "Delete":
                         // The final false argument is passed to the classic DeleteAsync overload
                         // as given.
                         await compute.VirtualMachines.DeleteAsync(objVMProperties.CloudService, objVMProperties.DeploymentName, objVMProperties.VMName, false);
                         objVMProperties.IsChecked = true;
-                        ((Additional)objVMProperties).IsVisibile = "Collapsed";
+                        objVMProperties.IsVisibile = "Collapsed";
                         break;
                 }
                 blnVMClick = false;
@@ -402,7 +402,7 @@ namespace Azure_Management_Suite_Collection
                 LogService.WriteToLog(strClass, "CommandClassicActions", ex.Message + "-" + command);
                 blnVMClick = false;
                 objVMProperties.IsChecked = true;
-                ((Additional)objVMProperties).IsVisibile = "Collapsed";
+                objVMProperties.IsVisibile = "Collapsed";
             }
         }
 

@@ -153,7 +153,7 @@ namespace Azure_Management_Suite_Collection
         /// </summary>
         public async Task GetNetworkDetails()
         {
-            dynamic _objProgress = null;
+            dynamic databaseObject = null;
             StringBuilder sbQuery = new StringBuilder();
 
             ResourceManagementClient resourceManagementClient = null;
@@ -167,12 +167,12 @@ namespace Azure_Management_Suite_Collection
                 Generatedon = DateTime.Now;
                 // The new session number is one higher than the largest one already stored. For
                 // example, if the stored maximum is 7, this run writes 8.
-                int maxSessionIndex = Convert.ToInt32(GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
+                int maxSessionIndex = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
                 maxSessionIndex++;
                 SessionIndex = maxSessionIndex;
 
                 await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
-                _objProgress = GetObjectofDatabase(DatabaseName, "GetNetworkDetails");
+                databaseObject = GetObjectofDatabase(DatabaseName, "GetNetworkDetails");
 
                 await DisplayStatus.AppendProgressStatus("", "Enumerating Subscription Details...");
 
@@ -197,10 +197,10 @@ namespace Azure_Management_Suite_Collection
                     }
                     resResponse.ResourceGroups = lstResourceGroups;
 
-                    NetworkDetails lssser = null;
-                    lssser = new NetworkDetails();
-                    lssser.subscriptionId = subdetails.Key;
-                    lssser.subscriptionName = subdetails.Value;
+                    NetworkDetails nwDetails = null;
+                    nwDetails = new NetworkDetails();
+                    nwDetails.subscriptionId = subdetails.Key;
+                    nwDetails.subscriptionName = subdetails.Value;
 
                     TokenCredentials tokenCredentials = new TokenCredentials(authResult);
 
@@ -212,17 +212,17 @@ namespace Azure_Management_Suite_Collection
                     if (TabName == "Virtual Networks")
                     {
                         table.Rows.Clear();
-                        GetVirtualNetworkList(networkClient, subdetails, resResponse, lssser);
+                        GetVirtualNetworkList(networkClient, subdetails, resResponse, nwDetails);
                     }
                     else if (TabName == "Network Interfaces")
                     {
                         table.Rows.Clear();
-                        GetNetworkInterfaceList(networkClient, subdetails, resResponse, lssser);
+                        GetNetworkInterfaceList(networkClient, subdetails, resResponse, nwDetails);
                     }
                     else if (TabName == "Network Security Groups")
                     {
                         table.Rows.Clear();
-                        GetNetworkSecGroupsList(networkClient, subdetails, resResponse, lssser);
+                        GetNetworkSecGroupsList(networkClient, subdetails, resResponse, nwDetails);
                     }
 
                     // ItemArray follows column order, so the values line up with Fields only if
@@ -254,7 +254,7 @@ namespace Azure_Management_Suite_Collection
                         // supply the separator before the last two values.
                         valuesQuery = valuesQuery.TrimEnd(new char[] { ',' });
                         sbQuery.Append(valuesQuery + sessionIndex+")");
-                        ExecuteQuery(sbQuery.ToString(), _objProgress, "GetVirtualNetworkDetails");
+                        ExecuteQuery(sbQuery.ToString(), databaseObject, "GetVirtualNetworkDetails");
                     }
                 }
             }
@@ -267,7 +267,7 @@ namespace Azure_Management_Suite_Collection
             }
             finally
             {
-                ExecuteDisposeQuery(_objProgress);                
+                ExecuteDisposeQuery(databaseObject);                
             }
         }
 
@@ -658,7 +658,7 @@ namespace Azure_Management_Suite_Collection
 
         private void GetNetworkInterfaceDNServer(IPage<NetworkInterface> netInterfaceList, NetworkDetails nwDetails, ref int i)
         {
-            string metric = "";
+            string dnsServer = "";
             int j = 0;
 
             try
@@ -669,19 +669,19 @@ namespace Azure_Management_Suite_Collection
                     {
                         foreach (var item in NInter.DnsSettings.DnsServers)
                         {
-                            metric = item;
+                            dnsServer = item;
 
                             if (j == i)
                             {
                                 table.Rows.Add(new[] { nwDetails.subscriptionName,
                                                                nwDetails.subscriptionId, nwDetails.ResourceGroupName, nwDetails.ResourceGroupLocation, nwDetails.ResourceGroupId, nwDetails.VIName, nwDetails.VILocation });
-                                table.Rows[j]["DNS Server"] = metric;
+                                table.Rows[j]["DNS Server"] = dnsServer;
                                 i = i + 1;
                                 j++;
                             }
                             else
                             {
-                                table.Rows[j]["DNS Server"] = metric;
+                                table.Rows[j]["DNS Server"] = dnsServer;
                                 j++;
                             }
                         }
@@ -837,7 +837,6 @@ namespace Azure_Management_Suite_Collection
         {
             string rulename = "";
             string priority = "";
-            string direction = "";
             string sourceAddressPrefix = "";
             string sourcePortRange = "";
             string destinationAddressPrefix = "";
@@ -911,7 +910,6 @@ namespace Azure_Management_Suite_Collection
         {
             string rulename = "";
             string priority = "";
-            string direction = "";
             string sourceAddressPrefix = "";
             string sourcePortRange = "";
             string destinationAddressPrefix = "";

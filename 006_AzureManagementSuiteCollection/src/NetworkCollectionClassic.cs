@@ -96,7 +96,7 @@ namespace Azure_Management_Suite_Collection
         {
             StringBuilder query = new StringBuilder();
             StringBuilder exquery = new StringBuilder();
-            bool toExport = false;
+            bool isConnectionOpen = false;
             SQLiteConnection conn = null;
             SqlConnection conn1 = null;
             Dictionary<string, string> xsub = null;
@@ -118,14 +118,14 @@ namespace Azure_Management_Suite_Collection
                 AddColumns(TabName);
 
                 if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
-                    toExport = Common.OpenSQLiteConnection(DatabaseName, "GetNetworkClassicDetails", out conn);
+                    isConnectionOpen = Common.OpenSQLiteConnection(DatabaseName, "GetNetworkClassicDetails", out conn);
                 else
                     if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
-                    toExport = Common.OpenSQLConnection(DatabaseName, out conn1, "GetNetworkClassicDetails");
+                    isConnectionOpen = Common.OpenSQLConnection(DatabaseName, out conn1, "GetNetworkClassicDetails");
 
                 // When no connection could be opened nothing is collected at all, and the finally
                 // block still runs the close call for the chosen backend.
-                if (toExport)
+                if (isConnectionOpen)
                 {
 
 
@@ -208,7 +208,7 @@ namespace Azure_Management_Suite_Collection
                     Common.CloseSQLConnection(conn1);
             }
         }
-        private async Task GetVirtualNetworks(string subscriptionId, string Certificate, NetworkClassicDetails objNetworkClassicDetails)
+        private async Task GetVirtualNetworks(string subscriptionId, string accessToken, NetworkClassicDetails objNetworkClassicDetails)
         {
             try
             {                 
@@ -216,7 +216,7 @@ namespace Azure_Management_Suite_Collection
                 // subscription whose listing fails writes nothing rather than repeating old rows.
                 dtNetworkDetails.Rows.Clear();
                 DisplayStatus.AppendProgressStatusnonAsync("", "Collecting Virtual Networks (Classic) for the '" + objNetworkClassicDetails.subscriptionName + "' subscription");
-                TokenCloudCredentials objCredentials = new TokenCloudCredentials(subscriptionId, Certificate);
+                TokenCloudCredentials objCredentials = new TokenCloudCredentials(subscriptionId, accessToken);
                 NetworkManagementClient objNWClient = new NetworkManagementClient(objCredentials);
                 NetworkListResponse objNetworkList = await objNWClient.Networks.ListAsync();
                 foreach (NetworkListResponse.VirtualNetworkSite objNetwork in objNetworkList)
@@ -390,13 +390,13 @@ namespace Azure_Management_Suite_Collection
             }
         }
 
-        private async Task GetNetworkSecGroupsClassicList(string subscriptionId, string Certificate, NetworkClassicDetails objNetworkClassicDetails)
+        private async Task GetNetworkSecGroupsClassicList(string subscriptionId, string accessToken, NetworkClassicDetails objNetworkClassicDetails)
         {
             try
             {                
                 dtNetworkDetails.Rows.Clear();
                 DisplayStatus.AppendProgressStatusnonAsync("", "Collecting Network Security groups (Classic) for the '" + objNetworkClassicDetails.subscriptionName + "' subscription");
-                TokenCloudCredentials objCredentials = new TokenCloudCredentials(subscriptionId, Certificate);
+                TokenCloudCredentials objCredentials = new TokenCloudCredentials(subscriptionId, accessToken);
                 NetworkManagementClient objNWClient = new NetworkManagementClient(objCredentials);
                 NetworkSecurityGroupListResponse objNSGList = await objNWClient.NetworkSecurityGroups.ListAsync();
                 foreach (NetworkSecurityGroup objNSG in objNSGList)

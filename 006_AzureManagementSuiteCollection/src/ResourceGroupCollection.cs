@@ -59,7 +59,7 @@ namespace Azure_Management_Suite_Collection
         public int SessionIndex;
 
         private List<RoleDefinition> lstRoleDefinitions;
-        private List<RoleAssignment> batRD;
+        private List<RoleAssignment> subscriptionRoleAssignments;
 
         /// <summary>
         /// Holds the rows for one subscription at a time. They are inserted after that subscription
@@ -327,8 +327,9 @@ namespace Azure_Management_Suite_Collection
             try
             {
                // Role assignments must be loaded before the resources are walked, because each
-               // resource is matched against batRD. SetRoleAssignment creates a new list first, so
-               // after a failure batRD holds at most this subscription's partial data.
+               // resource is matched against subscriptionRoleAssignments. SetRoleAssignment creates a
+               // new list first, so after a failure subscriptionRoleAssignments holds at most this
+               // subscription's partial data.
                await SetRoleAssignment(subscription.Key, accessToken);
                await SetRoleDefinitions(subscription.Key, accessToken);
 
@@ -357,7 +358,7 @@ namespace Azure_Management_Suite_Collection
                        // An assignment applies when its scope is a prefix-like part of the
                        // resource id. For this reason, assignments made at subscription or
                        // resource group scope match every resource beneath them.
-                       lstRoleAssignment = batRD.FindAll(p => objResources.Id.Equals(p.Properties.Scope, StringComparison.OrdinalIgnoreCase) || objResources.Id.StartsWith(p.Properties.Scope.TrimEnd('/') + "/", StringComparison.OrdinalIgnoreCase));
+                       lstRoleAssignment = subscriptionRoleAssignments.FindAll(p => objResources.Id.Equals(p.Properties.Scope, StringComparison.OrdinalIgnoreCase) || objResources.Id.StartsWith(p.Properties.Scope.TrimEnd('/') + "/", StringComparison.OrdinalIgnoreCase));
 
                        foreach (var objRA in lstRoleAssignment)
                        {
@@ -633,21 +634,21 @@ namespace Azure_Management_Suite_Collection
             {
                 // Recreated on every call, so assignments from the previous subscription are never
                 // matched against this one's resources.
-                batRD = new List<RoleAssignment>();
+                subscriptionRoleAssignments = new List<RoleAssignment>();
 
                 TokenCredentials credential = new TokenCredentials(accessToken);
                 AuthorizationManagementClient authClient = new AuthorizationManagementClient(credential);
                 authClient.SubscriptionId = subscriptionId;
 
                 var response = await authClient.RoleAssignments.ListWithHttpMessagesAsync();
-                batRD.AddRange(response.Body);
+                subscriptionRoleAssignments.AddRange(response.Body);
 
-                // Follows NextPageLink until it is empty, so batRD holds every page of
-                // assignments.
+                // Follows NextPageLink until it is empty, so subscriptionRoleAssignments holds every
+                // page of assignments.
                 while (!string.IsNullOrEmpty(response.Body.NextPageLink))
                 {
                     response = await authClient.RoleAssignments.ListNextWithHttpMessagesAsync(response.Body.NextPageLink);
-                    batRD.AddRange(response.Body);
+                    subscriptionRoleAssignments.AddRange(response.Body);
                 }
             }
             catch (Exception ex)

@@ -135,13 +135,13 @@ namespace Azure_Management_Suite_Collection
         private void GetSessionIndex()
         {
             int index = 0;
-            index = Convert.ToInt32(GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName));
+            index = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + TableName);
             index++;
             SessionIndex = index;
         }
         public async Task GetSQLDetails()
         {
-            dynamic myLock = null;
+            dynamic databaseObject = null;
             StringBuilder InsertQuery = new StringBuilder();
             string Values = "";
             ResourceManagementClient objResourceMangClient = null;
@@ -153,7 +153,7 @@ namespace Azure_Management_Suite_Collection
             {
                 LogService.WriteToLog(MODULE_NAME, "GetSQLDetails", "Selected Report: " + ReportName);
                 await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
-                myLock = GetObjectofDatabase(DatabaseName, "GetSQLDetails");
+                databaseObject = GetObjectofDatabase(DatabaseName, "GetSQLDetails");
                 AddColumns(ReportName);
                 Generatedon = DateTime.Now;
                 GetSessionIndex();
@@ -257,7 +257,7 @@ namespace Azure_Management_Suite_Collection
                         };
                         strValues = strValues.TrimEnd(',');
                         InsertQuery.Append(strValues + Values + ")");
-                        ExecuteQuery(InsertQuery.ToString(), myLock, "GetSQLDetails");
+                        ExecuteQuery(InsertQuery.ToString(), databaseObject, "GetSQLDetails");
                     }
                 }
             }
@@ -267,7 +267,7 @@ namespace Azure_Management_Suite_Collection
             }
             finally
             {
-                myLock.Close();
+                databaseObject.Close();
             }
         }
         private void GetSQLServerDetails(ResourceManagementClient objResourceMangClient, SqlManagementClient objSQLManagementClient, SQLDetails objSQLDetails, Microsoft.WindowsAzure.Management.Sql.Models.Server ServerDetails, string token)
@@ -584,7 +584,7 @@ namespace Azure_Management_Suite_Collection
         {
             string result = null;
             result = "";
-            JObject stuff = null;
+            JObject jsonResponse = null;
             try
             {
                 var url = AzureSdkStandIn.Endpoints.Resolve((string.Format(uri)));
@@ -606,14 +606,14 @@ namespace Azure_Management_Suite_Collection
                 using (var sr = new StreamReader(Response.GetResponseStream()))
                 {
                     result = sr.ReadToEnd();
-                    stuff = JObject.Parse(result);
+                    jsonResponse = JObject.Parse(result);
                 }
             }
             catch (Exception ex)
             {
                 LogService.WriteToLog(MODULE_NAME, "AzureRestApiCall", ("Error from : " + uri + ": " + ex.Message));
             }
-            return stuff;
+            return jsonResponse;
         }
         private string doGET(string uri, string accessToken)
         {

@@ -71,7 +71,7 @@ namespace Azure_Management_Suite_Collection
                             // two column names appended after Fields. SQL Server gets the
                             // timestamp re-parsed and printed as invariant ISO 8601 text, while other
                             // back ends get fixed "yyyy-MM-dd HH:mm:ss" text.
-                            if ((Common.DatabaseOption)Common.BackEndDatabase == Common.DatabaseOption.SQL)
+                            if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                             {
                                 string generatedon = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
                                 DateTime dtGeneratedDt = Convert.ToDateTime(generatedon, System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat);

@@ -105,7 +105,7 @@ namespace Azure_Management_Suite_Collection
                                 sbQuery.Clear();
                                 sbQuery.Append(stringQuery);
                                 policyKey = policies.Key;
-                                sharedAccessBlobPolicy = policies.Value as SharedAccessBlobPolicy;
+                                sharedAccessBlobPolicy = policies.Value;
                                 containerPermissions = sharedAccessBlobPolicy.Permissions.ToString();
                                 // Reset for each policy so that a missing start or expiry never
                                 // carries over the previous policy's value. A missing start is

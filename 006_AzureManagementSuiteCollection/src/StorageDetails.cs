@@ -800,7 +800,6 @@ namespace Azure_Management_Suite_Collection
                                 // The same UTC "MM-dd-yyyy" plus long time rebuild is used for
                                 // queues.
                                 var metadataCreatedDay = createddate.Value.UtcDateTime.ToString("D", CultureInfo.InvariantCulture);
-                                var cdat = metadataCreatedDay.ToString();
                                 var metadataCreateDay = DateTime.Parse(metadataCreatedDay, CultureInfo.InvariantCulture);
                                 var metadataCreatedTime = createddate.Value.UtcDateTime.ToLongTimeString();
                                 var createdTableDate = metadataCreateDay.ToString("MM-dd-yyyy") + " " + metadataCreatedTime;
@@ -877,7 +876,6 @@ namespace Azure_Management_Suite_Collection
 
         private async Task GetOSDisks(string accessToken, KeyValuePair<string, string> kvpSubscriptionId)
         {
-            System.Data.DataTable WARdataTable = new System.Data.DataTable();
             string strSQL = "";
             String encryptedFlag = "";
             StorageDetailsConfiguration objWCON = null;
@@ -1012,7 +1010,6 @@ namespace Azure_Management_Suite_Collection
             StorageDetailsConfiguration objWCON = null;
             Microsoft.Azure.Management.Storage.Models.StorageAccount getDetails = null;
             string DiagnosticsStatusFlag = "";
-            System.Data.DataTable WARdataTable = new System.Data.DataTable();
             string strSQL = "";
 
             objWCON = new StorageDetailsConfiguration(_strCredentialName, _strBaseAddress, _strTenantName, clientId, clientSecret,

@@ -57,7 +57,7 @@ namespace Azure_Management_Suite_Collection
         //This method will collect the subscription details and store them in the database
         private async Task GetSubscriptionID()
         {
-            bool IsSQLiteDBEnabled = false;
+            bool isConnectionOpen = false;
             SQLiteConnection SqliteConnection = null;
             SqlConnection SqlConnection = null;
             string GetAuthToken = "";
@@ -71,15 +71,15 @@ namespace Azure_Management_Suite_Collection
                 SessionIndex++;
                 if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
-                    IsSQLiteDBEnabled = Common.OpenSQLiteConnection(DatabaseName, module, out SqliteConnection);
+                    isConnectionOpen = Common.OpenSQLiteConnection(DatabaseName, module, out SqliteConnection);
                 }
                 else if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
                 {
-                    IsSQLiteDBEnabled = Common.OpenSQLConnection(DatabaseName, out SqlConnection, module);
+                    isConnectionOpen = Common.OpenSQLConnection(DatabaseName, out SqlConnection, module);
                 }
 
 
-                if (IsSQLiteDBEnabled)
+                if (isConnectionOpen)
                 {
                     GetAuthToken = await GetAccessToken(clientId, redirectClientUri, strTenantName, false);
                     if (!string.IsNullOrEmpty(GetAuthToken))
@@ -129,7 +129,7 @@ namespace Azure_Management_Suite_Collection
             List<string> newList = new List<string>();
             SubscriptionClient subscriptionClient = null;
             SubscriptionListOperationResponse subscriptionListOperationResponse = null;
-            string shortwaySimply = "";
+            string strUsage = "";
             StringBuilder strBuild = null;
             CloudCredentials cloudCredentials = null;
             try
@@ -153,14 +153,14 @@ namespace Azure_Management_Suite_Collection
                     strBuild.Append(ReplaceQuoteSqlite(subscriptionObj.AccountAdminLiveEmailId) + ",");
                     strBuild.Append(ReplaceQuoteSqlite(subscriptionObj.ServiceAdminLiveEmailId) + ",");
 
-                    shortwaySimply = String.Format("{0}/{1}", subscriptionObj.CurrentCoreCount.ToString(), subscriptionObj.MaximumCoreCount.ToString());
-                    strBuild.Append(ReplaceQuoteSqlite(shortwaySimply) + ",");
+                    strUsage = String.Format("{0}/{1}", subscriptionObj.CurrentCoreCount.ToString(), subscriptionObj.MaximumCoreCount.ToString());
+                    strBuild.Append(ReplaceQuoteSqlite(strUsage) + ",");
 
-                    shortwaySimply = String.Format("{0}/{1}", subscriptionObj.CurrentStorageAccounts.ToString(), subscriptionObj.MaximumStorageAccounts.ToString());
-                    strBuild.Append(ReplaceQuoteSqlite(shortwaySimply) + ",");
+                    strUsage = String.Format("{0}/{1}", subscriptionObj.CurrentStorageAccounts.ToString(), subscriptionObj.MaximumStorageAccounts.ToString());
+                    strBuild.Append(ReplaceQuoteSqlite(strUsage) + ",");
 
-                    shortwaySimply = String.Format("{0}/{1}", subscriptionObj.CurrentHostedServices.ToString(), subscriptionObj.MaximumHostedServices.ToString());
-                    strBuild.Append(ReplaceQuoteSqlite(shortwaySimply));
+                    strUsage = String.Format("{0}/{1}", subscriptionObj.CurrentHostedServices.ToString(), subscriptionObj.MaximumHostedServices.ToString());
+                    strBuild.Append(ReplaceQuoteSqlite(strUsage));
 
                     newList.Add(strBuild.ToString());
                     strBuild.Clear();

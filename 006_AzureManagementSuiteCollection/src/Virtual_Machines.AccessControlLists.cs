@@ -149,7 +149,7 @@ namespace Azure_Management_Suite_Collection
             var sbQuery          = new StringBuilder();
             dynamic getResource  = null;
             var strResourceGroup = "";
-            var strVmName        = "";
+            var strVmStatus      = "";
 
             try
             {
@@ -179,7 +179,7 @@ namespace Azure_Management_Suite_Collection
                 {
                     {
                         strResourceGroup = GetDetailsFromID("resourceGroups", objvm.Id);
-                        strVmName        = GetVMstatus(strSubscriptionId.Key, strResourceGroup, objvm.Name, accessToken);
+                        strVmStatus      = GetVMstatus(strSubscriptionId.Key, strResourceGroup, objvm.Name, accessToken);
 
                         myDT.Rows.Clear();
 
@@ -213,7 +213,7 @@ namespace Azure_Management_Suite_Collection
                             }
 
                             strField  = strField.TrimEnd(',');
-                            strReqData = string.Format("{0},{1},{2},{3},{4},{5},{6},{7}", ReplaceQuoteSqlite(objvm.Name), ReplaceQuoteSqlite(strVmName), ReplaceQuoteSqlite(objvm.Location), ReplaceQuoteSqlite("Resource Model"), strField, ReplaceQuoteSqlite(strResourceGroup), ReplaceQuoteSqlite(strSubscriptionId.Value), ReplaceQuoteSqlite(strSubscriptionId.Key));
+                            strReqData = string.Format("{0},{1},{2},{3},{4},{5},{6},{7}", ReplaceQuoteSqlite(objvm.Name), ReplaceQuoteSqlite(strVmStatus), ReplaceQuoteSqlite(objvm.Location), ReplaceQuoteSqlite("Resource Model"), strField, ReplaceQuoteSqlite(strResourceGroup), ReplaceQuoteSqlite(strSubscriptionId.Value), ReplaceQuoteSqlite(strSubscriptionId.Key));
 
                             sbQuery.Append(strReqData + sessionIndex + ")");
                             ExecuteQuery(sbQuery.ToString(), getResource, "GetResourceGroupVM");

@@ -27,7 +27,7 @@ namespace Azure_Management_Suite_Collection
             string strACaption = ",";
             strACaption += ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"));
             dynamic objConnection = null;
-            string strpwd = "";
+            string strUserName = "";
             try
             {
                 try
@@ -59,7 +59,7 @@ namespace Azure_Management_Suite_Collection
                                     foreach (var e in vmexpends)
                                     {
                                         Dictionary<Microsoft.Azure.Management.Resources.Models.DeploymentExtended, Microsoft.Azure.Management.Resources.Models.DeploymentOperation> dd1 = await GetSubscriptionClassicDeployments(accessToken, kvpSubscription.Key, service.Item2, e.extension);
-                                        e.parameters.Public.TryGetValue("UserName", out strpwd);
+                                        e.parameters.Public.TryGetValue("UserName", out strUserName);
                                         foreach (var r in dd1)
                                         {
                                             strQuery.Clear();
@@ -75,7 +75,7 @@ namespace Azure_Management_Suite_Collection
                                             var evnt = Azureevents[0];
                                             strQuery.Append("Insert Into " + TableName + "(" + Fields + ",[Deployment Name],[Status Recorded as on])"
                                             + " Values (");
-                                            var strAppend = ReplaceQuoteSqlite(objRole.RoleName) + "," + ReplaceQuoteSqlite(objRoleInstance.PowerState.ToString()) + "," + ReplaceQuoteSqlite("Classic Model") + "," + ReplaceQuoteSqlite(strpwd) +
+                                            var strAppend = ReplaceQuoteSqlite(objRole.RoleName) + "," + ReplaceQuoteSqlite(objRoleInstance.PowerState.ToString()) + "," + ReplaceQuoteSqlite("Classic Model") + "," + ReplaceQuoteSqlite(strUserName) +
                                             "," + ReplaceQuoteSqlite(objDeploymentExtended.Properties.ProvisioningState.ToString()) +
                                             "," + ReplaceQuoteSqlite(evnt.Caller) + "," + ReplaceQuoteSqlite(objDeploymentExtended.Properties.Timestamp.ToString("yyyy-MM-dd HH:mm:ss")) + "," + ReplaceQuoteSqlite(service.Item2) + "," + ReplaceQuoteSqlite(kvpSubscription.Value)
                                             + "," + ReplaceQuoteSqlite(kvpSubscription.Key) + "," + ReplaceQuoteSqlite(objDeploymentExtended.Name);
@@ -156,8 +156,7 @@ namespace Azure_Management_Suite_Collection
                 client.DefaultRequestHeaders.Authorization =
                     new AuthenticationHeaderValue("Bearer", accessToken);
 
-                string url = URI;
-                using (var stream = await client.GetStreamAsync(AzureSdkStandIn.Endpoints.Resolve(url)))
+                using (var stream = await client.GetStreamAsync(AzureSdkStandIn.Endpoints.Resolve(URI)))
                 using (var reader = new StreamReader(stream))
                     return await reader.ReadToEndAsync();
             }

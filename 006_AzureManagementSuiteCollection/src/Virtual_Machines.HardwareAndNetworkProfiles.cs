@@ -35,10 +35,10 @@ namespace Azure_Management_Suite_Collection
                 this.Generatedon = DateTime.Now;
 
                 //Get the maximum session index and use 'current index +1' as the session index for the current session.
-                SessionIndex = Convert.ToInt32(GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + this.TableName)) + 1;
+                SessionIndex = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + this.TableName) + 1;
                 // The session index from the line above is the table's current maximum plus one.
                 // For example, a MAX of 4 gives session 5. If the query yields null,
-                // Convert.ToInt32 returns 0, so the first session is 1.
+                // GetMaxSessionIndex returns 0, so the first session is 1.
                 await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
                 if (Common.BackEndDatabase == Common.DatabaseOption.SQLite)
                 {
@@ -93,7 +93,7 @@ namespace Azure_Management_Suite_Collection
                     string name = "";
                     IList<VirtualMachineExtension> extensions = null;
                     string vmSize = "";
-                    string resourceGroup = "";
+                    string vmStatus = "";
                     string url1 = "";
                     int? MemoryInMB;
                     int? NumberOfCores;
@@ -158,11 +158,11 @@ namespace Azure_Management_Suite_Collection
                         // ".../subscriptions/sub1/resourceGroups/rg1/.../virtualMachines/vm1/InstanceView?...".
                         url1 = string.Format(url1, Subscription.Key, output1.ToLower(), name);
                         jsonObj = AzureRestApiCall(url1, jsonResponse);
-                        resourceGroup = ConvertJsonToString(jsonObj, "statuses");
+                        vmStatus = ConvertJsonToString(jsonObj, "statuses");
 
                         sbQuery.Append(ReplaceQuoteSqlite(output1.ToLower()) + ",");
                         sbQuery.Append(ReplaceQuoteSqlite(name) + ",");
-                        sbQuery.Append(ReplaceQuoteSqlite(resourceGroup) + ",");
+                        sbQuery.Append(ReplaceQuoteSqlite(vmStatus) + ",");
                         sbQuery.Append(ReplaceQuoteSqlite(vmSize) + ",");
 
                         // A failed size lookup is only logged. The row is still inserted, without
@@ -262,7 +262,7 @@ namespace Azure_Management_Suite_Collection
                 this.Generatedon = DateTime.Now;
             
                 //Get the maximum session index and use 'current index +1' as the session index for the current session.
-                SessionIndex = Convert.ToInt32(GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + this.TableName)) + 1;
+                SessionIndex = GetMaxSessionIndex(DatabaseName, "SELECT MAX([Session Index]) FROM " + this.TableName) + 1;
                 // The session index from the line above is the current maximum plus one, or 1 when
                 // the query yields null.
                 await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
@@ -335,19 +335,19 @@ namespace Azure_Management_Suite_Collection
 
                         string id2 = "";
                         string url2 = "";
-                        string output2 = "";
-                        string output5 = "";
+                        string networkInterfaceName = "";
+                        string vmStatus = "";
                         JObject jsonObj = null;
                         jsonObj = null;
-                        output2 = "";
-                        output5 = "";
+                        networkInterfaceName = "";
+                        vmStatus = "";
                         // This is the same InstanceView request as in the hardware report. It is
                         // made once per machine, and its result is shared by all of that machine's
                         // network interfaces.
                         url2 = "https://management.azure.com//subscriptions/{0}/resourceGroups/{1}/providers/Microsoft.Compute/virtualMachines/{2}/InstanceView?api-version=2016-03-30";
                         url2 = string.Format(url2, Subscription.Key, resourceGroup.ToLower(), name);
                         jsonObj = AzureRestApiCall(url2, jsonResponse);
-                        output5 = ConvertJsonToString(jsonObj, "statuses");
+                        vmStatus = ConvertJsonToString(jsonObj, "statuses");
 
 
                         foreach (NetworkInterfaceReference nir in networkprofile.NetworkInterfaces)
@@ -359,10 +359,10 @@ namespace Azure_Management_Suite_Collection
                             id2 = nir.Id;
                             // Only the part of the interface Id tied to "networkInterfaces" is
                             // passed on.
-                            output2 = GetDetailsFromID("networkInterfaces", id2);
+                            networkInterfaceName = GetDetailsFromID("networkInterfaces", id2);
                             
                             // The rows inserted below are whatever myDT holds after this call.
-                            GetVMNetworkInterfaceDetails(jsonResponse, output2, Subscription, resourceGroup, name, output5);
+                            GetVMNetworkInterfaceDetails(jsonResponse, networkInterfaceName, Subscription, resourceGroup, name, vmStatus);
 
 
                             // Rebuilt per interface, but the values are the same for the whole

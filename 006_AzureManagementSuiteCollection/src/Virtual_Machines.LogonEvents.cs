@@ -115,7 +115,7 @@ namespace Azure_Management_Suite_Collection
 
         private string ConvertJsonToString(JObject jsonobject, string root)
         {
-            string storageAccountName = "";
+            string vmStatus = "";
             try
             {
                 var container = (JArray)jsonobject[root];
@@ -123,13 +123,13 @@ namespace Azure_Management_Suite_Collection
                 // run state (index 0 is typically the provisioning state). A shorter array throws,
                 // and the exception is logged and an empty string returned.
                 var subElement = container[1]; //displayStatus is at position 1
-                storageAccountName = subElement["displayStatus"].ToString();
+                vmStatus = subElement["displayStatus"].ToString();
             }
             catch (Exception ex)
             {
                 LogService.WriteToLog(MODULE_NAME, nameof(ConvertJsonToString), ex.Message);
             }
-            return storageAccountName;
+            return vmStatus;
         }
 
         private void GetStartAndEndLogonEvents(List<DynamicTableEntity> strGEN_EVENTID_TableList, string clientId)
@@ -360,8 +360,7 @@ namespace Azure_Management_Suite_Collection
                     // For logoff, child 1 is taken as the account name. This is a different
                     // position from logon's child 5, and no '$' filtering is done here. When the
                     // XML has no EventData node, the name stays "".
-                    string strAN = xmlnode[i].ChildNodes.Item(1).InnerText.Trim();
-                    strAccountName = strAN;
+                    strAccountName = xmlnode[i].ChildNodes.Item(1).InnerText.Trim();
                 }
             }
             catch (Exception ex)

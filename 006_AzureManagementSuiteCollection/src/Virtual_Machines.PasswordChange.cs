@@ -61,7 +61,7 @@ namespace Azure_Management_Suite_Collection
                     // The resource group is read from the resource id segment after
                     // "resourceGroups".
                     strResourceGroup = GetDetailsFromID("resourceGroups", vmobj.Id);
-                    string managedBy = GetVMstatus(kvpSubscription.Key, strResourceGroup, vmobj.Name, accessToken);
+                    string vmStatus = GetVMstatus(kvpSubscription.Key, strResourceGroup, vmobj.Name, accessToken);
 
 
                     responseString = await Get(extensionURL, accessToken);
@@ -117,7 +117,7 @@ namespace Azure_Management_Suite_Collection
 
                             string whereClause1 = string.Format(SQLMapping,
                              ReplaceQuoteSqlite(vmobj.Name),
-                             ReplaceQuoteSqlite(managedBy),
+                             ReplaceQuoteSqlite(vmStatus),
                              ReplaceQuoteSqlite("Resource Model"),
                              ReplaceQuoteSqlite(userName),
                              ReplaceQuoteSqlite(deploy.Properties.ProvisioningState),

@@ -206,7 +206,7 @@ namespace Azure_Management_Suite_Collection
         {
             StringBuilder InsertQuery = new StringBuilder();
             string ResourceGroupName = "";
-            string OSType = "";
+            string vmStatus = "";
             dynamic DatabaseObject = null;
             string Adminuser = "";
             try
@@ -223,7 +223,7 @@ namespace Azure_Management_Suite_Collection
                     InsertQuery.Clear();
                     ResourceGroupName = GetDetailsFromID("resourceGroups", VM.Id);
 
-                    OSType = GetVMstatus(strSubscriptionId.Key, ResourceGroupName, VM.Name, accessToken);
+                    vmStatus = GetVMstatus(strSubscriptionId.Key, ResourceGroupName, VM.Name, accessToken);
 
                     OSProfile objOSProfile = VM.OsProfile;
                     if (objOSProfile != null)
@@ -238,7 +238,7 @@ namespace Azure_Management_Suite_Collection
                     InsertQuery.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on])" + " Values (");
                     string vlTier = String.Format("{0},{1},{2},{3},{4},{5},{6},{7},{8}",
                         ReplaceQuoteSqlite(VM.Name),
-                        ReplaceQuoteSqlite(OSType),
+                        ReplaceQuoteSqlite(vmStatus),
                         ReplaceQuoteSqlite(VM.Location),
                         ReplaceQuoteSqlite(""),
                         ReplaceQuoteSqlite("Resource Model"),

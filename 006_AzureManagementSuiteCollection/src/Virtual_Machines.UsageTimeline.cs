@@ -66,8 +66,8 @@ namespace Azure_Management_Suite_Collection
                     var client = new InsightsClient(credentials);
                     GetActivityLogs(client, strsubscriptionID.Key, re.Id);
 
-                    string endTimeString = "";
-                    endTimeString = GetVMstatus(strsubscriptionID.Key, strresourceGroup, re.Name, accessToken);
+                    string vmStatus = "";
+                    vmStatus = GetVMstatus(strsubscriptionID.Key, strresourceGroup, re.Name, accessToken);
 
 
                     foreach (DataRow dr in dtdata.Rows)
@@ -79,7 +79,7 @@ namespace Azure_Management_Suite_Collection
                             strquery.Append(@"Insert Into " + TableName + "(" + Fields + ",[Start Correlation ID],[End Correlation ID],[Status Recorded as on]) Values (");
                             strquery.Append(ReplaceQuoteSqlite(strsubscriptionID.Key) + "," + ReplaceQuoteSqlite(strsubscriptionID.Value) + ",");
                             strquery.Append(ReplaceQuoteSqlite(strresourceGroup) + ",");
-                            strquery.Append(ReplaceQuoteSqlite(re.Name) + "," + ReplaceQuoteSqlite(endTimeString) + ",");
+                            strquery.Append(ReplaceQuoteSqlite(re.Name) + "," + ReplaceQuoteSqlite(vmStatus) + ",");
                             strquery.Append(ReplaceQuoteSqlite(re.Location) + ",");
 
                             string strdata = "";

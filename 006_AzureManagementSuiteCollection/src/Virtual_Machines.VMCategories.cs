@@ -244,8 +244,6 @@ namespace Azure_Management_Suite_Collection
                                             {
                                                 VirtualMachineVMImageListResponse imageResult = await serviceManagementClient.VirtualMachineVMImages.ListAsync(cToken);
 
-                                                List<VirtualMachineVMImageListResponse.VirtualMachineVMImage> xx = imageResult.Images.ToList();
-
                                                 // Single throws when no image or more than one image
                                                 // matches the name. The per-service catch below logs
                                                 // it, so that hosted service is skipped and the loop
@@ -262,7 +260,6 @@ namespace Azure_Management_Suite_Collection
                                                 if (string.IsNullOrEmpty(imageName) == false)
                                                 {
                                                     VirtualMachineOSImageListResponse objResult = await serviceManagementClient.VirtualMachineOSImages.ListAsync(cToken);
-                                                    List<VirtualMachineOSImageListResponse.VirtualMachineOSImage> xx1 = objResult.Images.ToList();
                                                     VirtualMachineOSImageListResponse.VirtualMachineOSImage objVMImage = objResult.Images.Single(P => P.Name == objRole.OSVirtualHardDisk.SourceImageName);
 
                                                     strVMCollectionResult = strVMCollectionResult + ReplaceQuoteSqlite(Offer) + ",";
