@@ -543,8 +543,7 @@ namespace HyperVCommonUtilities
             using (ManagementObjectCollection settingsDataCollection = virtualMachine.GetRelated(
                 "Msvm_VirtualSystemGlobalSettingData"))
             {
-                ManagementObject globalSettingsData = WmiUtilities.GetFirstObjectFromCollection(settingsDataCollection);
-                return globalSettingsData;
+                return WmiUtilities.GetFirstObjectFromCollection(settingsDataCollection);
             }
         }
 
@@ -825,9 +824,9 @@ namespace HyperVCommonUtilities
                 ManagementClass mclass = new ManagementClass("Msvm_VirtualEthernetSwitch");
                 mclass.Scope = scope;
 
-                foreach (ManagementObject virtualMachine in mclass.GetInstances())
+                foreach (ManagementObject virtualSwitch in mclass.GetInstances())
                 {
-                    ElementName = (string)virtualMachine["ElementName"];
+                    ElementName = (string)virtualSwitch["ElementName"];
                     // available and connecttype are overwritten on every switch. They are copied
                     // into the outputs only when available is true, so earlier switches cannot
                     // leak a connection type.
@@ -836,7 +835,7 @@ namespace HyperVCommonUtilities
                     {
                         SwitchName = ElementName;
                         ConnectionType = connecttype;
-                        Status = (string)virtualMachine["Status"];
+                        Status = (string)virtualSwitch["Status"];
                         break;
                     }
                 }
@@ -868,9 +867,9 @@ namespace HyperVCommonUtilities
                 mclass.Scope = scope;
 
 
-                foreach (ManagementObject virtualMachine in mclass.GetInstances())
+                foreach (ManagementObject virtualSwitch in mclass.GetInstances())
                 {
-                    ElementName = (string)virtualMachine["ElementName"];
+                    ElementName = (string)virtualSwitch["ElementName"];
                     // The machine is looked up again for each switch, and its adapter chain is
                     // walked again each time.
                     ManagementObject vm = WmiUtilities.GetVirtualMachine(vmName, scope);
@@ -911,7 +910,7 @@ namespace HyperVCommonUtilities
                         }
                     }
 
-                    stats = virtualMachine["StatusDescriptions"] as string[];
+                    stats = virtualSwitch["StatusDescriptions"] as string[];
 
                     // If StatusDescriptions is null, the as cast yields null and this foreach
                     // throws. The exception is logged and Status keeps what was joined so far.
@@ -952,9 +951,9 @@ namespace HyperVCommonUtilities
                 ManagementClass mclass = new ManagementClass("Msvm_VirtualEthernetSwitch");
                 mclass.Scope = scope;
 
-                foreach (ManagementObject virtualMachine in mclass.GetInstances())
+                foreach (ManagementObject virtualSwitch in mclass.GetInstances())
                 {
-                    Status = (string)virtualMachine["Status"];
+                    Status = (string)virtualSwitch["Status"];
 
                 }
             }
@@ -1047,7 +1046,7 @@ namespace HyperVCommonUtilities
 
                         // A disk without HostResource adds an empty string. The caller receives
                         // one entry per disk even when its path is unknown.
-                        string Target = Resources == null ? "" : Resources[0] as string;
+                        string Target = Resources == null ? "" : Resources[0];
                         virtualHardDiskPath.Add(Target);
 
                     }
@@ -1107,11 +1106,11 @@ namespace HyperVCommonUtilities
                                  "Microsoft Virtual Hard Disk")
                     {
 
-                        String[] elementname = resourceSetting["Connection"] as string[];
-                        string allocationUnits = (string)resourceSetting["ElementName"];
+                        String[] connection = resourceSetting["Connection"] as string[];
+                        string elementName = (string)resourceSetting["ElementName"];
                         // An empty Connection array throws IndexOutOfRangeException. Only a null
                         // array maps to an empty string.
-                        string VirtualHardDiskPath = elementname == null ? "" : elementname[0] as string;
+                        string VirtualHardDiskPath = connection == null ? "" : connection[0];
                         virtualHardDiskPath.Add(VirtualHardDiskPath);
                     }
                 }
@@ -1200,20 +1199,18 @@ namespace HyperVCommonUtilities
 
                 string info = (string)getHardDiskinfoOutput["Info"];
 
-                XmlDocument Bankxmlfile = new XmlDocument();
+                XmlDocument infoXml = new XmlDocument();
                 // External entity resolution is switched off before loading, so the returned XML
                 // cannot pull in outside content.
-                Bankxmlfile.XmlResolver = null;
-                Bankxmlfile.LoadXml(info);
+                infoXml.XmlResolver = null;
+                infoXml.LoadXml(info);
                 String[] list = VirtualHardDiskPath.Split('\\');
                 // The name is the last backslash-separated segment of the path. For example,
                 // C:\VMs\disk.vhd gives disk.vhd, and a path with no backslash is returned whole.
                 strHardDiskName = list[list.Length - 1];
-                VirtualHardDiskType vhdType = VirtualHardDiskType.Unknown;
                 // NumberStyles.None accepts only plain digits, with no sign or whitespace.
                 // Anything else throws FormatException.
-                int vhdTypeInt32 = int.Parse(GetProperty("Type", Bankxmlfile), NumberStyles.None, CultureInfo.InvariantCulture);
-                vhdType = (VirtualHardDiskType)vhdTypeInt32;
+                VirtualHardDiskType vhdType = (VirtualHardDiskType)int.Parse(GetProperty("Type", infoXml), NumberStyles.None, CultureInfo.InvariantCulture);
 
                 // Only the three listed disk types are accepted. Any other value, including
                 // Unknown, throws.
@@ -1229,11 +1226,11 @@ namespace HyperVCommonUtilities
                 Format = "Vhd";
                 Location = VirtualHardDiskPath;
 
-                Size = GetProperty("MaxInternalSize", Bankxmlfile);
+                Size = GetProperty("MaxInternalSize", infoXml);
 
-                CurrentFileSize = GetProperty("FileSize", Bankxmlfile);
+                CurrentFileSize = GetProperty("FileSize", infoXml);
 
-                ParentPath = GetProperty("ParentPath", Bankxmlfile);
+                ParentPath = GetProperty("ParentPath", infoXml);
 
 
 
@@ -1361,7 +1358,7 @@ namespace HyperVCommonUtilities
                         location = "Drive: " + arr[3];
                         string caption = (string)resourceSetting["Caption"];
                         string description = (string)resourceSetting["Description"];
-                        string Target = Resources == null ? "" : Resources[0] as string;
+                        string Target = Resources == null ? "" : Resources[0];
                         MountedMedia = Target;
 
                     }
@@ -1415,7 +1412,7 @@ namespace HyperVCommonUtilities
                 foreach (ManagementObject resourceSetting in resourceSettings)
                 {
                     string resourceSubType = (string)resourceSetting["ResourceSubType"];
-                    if ((string)resourceSetting["ResourceSubType"] ==
+                    if (resourceSubType ==
                                      "Microsoft Virtual CD/DVD Disk")
                     {
 
@@ -1424,7 +1421,7 @@ namespace HyperVCommonUtilities
                         string ElementName1 = (string)resourceSetting["ElementName"];
                         string OtherResourceType = (string)resourceSetting["OtherResourceType"];
                         var HostResource = resourceSetting["HostResource"];
-                        string Target = Resources == null ? "" : Resources[0] as string;
+                        string Target = Resources == null ? "" : Resources[0];
                         string Instance = (string)resourceSetting["InstanceID"];
                         // The same InstanceID layout rule applies: at least four
                         // backslash-separated segments are needed.
@@ -1542,8 +1539,7 @@ namespace HyperVCommonUtilities
                         string.Format(CultureInfo.CurrentCulture, "No {0} could be found with name \"{1}\"",
                                       "Msvm_ComputerSystem", GUID));
                 }
-                ManagementObject virtualSwitch = WmiUtilities.GetFirstObjectFromCollection(result);
-                return virtualSwitch;
+                return WmiUtilities.GetFirstObjectFromCollection(result);
             }
         }
 
@@ -1905,10 +1901,7 @@ namespace HyperVCommonUtilities
         /// </summary>
         public static ManagementObject GetSnapShotSetting(string SnapName, ManagementScope scope)
         {
-            ManagementObject snapShot = WmiUtilities.GetSnapShot(SnapName, scope);
-
-
-            return snapShot;
+            return WmiUtilities.GetSnapShot(SnapName, scope);
 
         }
 
@@ -2051,8 +2044,7 @@ namespace HyperVCommonUtilities
                         string.Format(CultureInfo.CurrentCulture, "No {0} could be found with name \"{1}\"",
                                       "Msvm_VirtualSystemGlobalSettingData", GUID));
                 }
-                ManagementObject virtualSwitch = WmiUtilities.GetFirstObjectFromCollection(result);
-                return virtualSwitch;
+                return WmiUtilities.GetFirstObjectFromCollection(result);
             }
 
         }
@@ -2340,15 +2332,15 @@ namespace HyperVCommonUtilities
             // This enumeration result is discarded. The loop below queries again.
             mclass.GetInstances();
 
-            foreach (ManagementObject virtualMachine in mclass.GetInstances())
+            foreach (ManagementObject switchPort in mclass.GetInstances())
             {
-                string InstanceID = (string)virtualMachine["SystemName"];
-                string test = (string)virtualMachine["ElementName"];
+                string InstanceID = (string)switchPort["SystemName"];
+                string test = (string)switchPort["ElementName"];
                 // If no port matches, including when switchPath stays empty, all outputs stay
                 // empty.
-                if (switchPath == virtualMachine.Path.ToString())
+                if (switchPath == switchPort.Path.ToString())
                 {
-                    if ((Boolean)virtualMachine["AllowMacSpoofing"])
+                    if ((Boolean)switchPort["AllowMacSpoofing"])
                          {
                              MACSpoofing = "Enabled";
                              }
@@ -2380,9 +2372,9 @@ namespace HyperVCommonUtilities
                 ManagementClass mclass = new ManagementClass("Msvm_VirtualSwitch");
                 mclass.Scope = scope;
 
-                foreach (ManagementObject virtualMachine in mclass.GetInstances())
+                foreach (ManagementObject virtualSwitch in mclass.GetInstances())
                 {
-                    ElementName = (string)virtualMachine["ElementName"];
+                    ElementName = (string)virtualSwitch["ElementName"];
                     ManagementObject vm = WmiUtilities.GetVirtualMachine(vmName, scope);
                     ManagementObjectCollection msvmSynthethicentherNetPort = vm.GetRelated("Msvm_SyntheticEthernetPort");
                     foreach (ManagementObject synthethicEntherPort in msvmSynthethicentherNetPort)
