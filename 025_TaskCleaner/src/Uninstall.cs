@@ -24,7 +24,6 @@ namespace TaskCleaner
 		{
 			try
 			{
-				int sessionId = Process.GetCurrentProcess().SessionId;
 				// Only processes in this user's session are counted, so instances in other
 				// sessions do not block the wizard.
 				IEnumerable<Process> source = from proName in Process.GetProcessesByName("ARKWE").Cast<Process>()
@@ -65,7 +64,7 @@ namespace TaskCleaner
 		{
 			try
 			{
-				bool flag = false;
+				bool advance = false;
 				BackButton.Enabled = false;
 				NextButton.Enabled = false;
 				FinishButton.Enabled = false;
@@ -75,19 +74,17 @@ namespace TaskCleaner
 				{
 					NextButton.Enabled = true;
 					BackButton.Enabled = true;
-					flag = true;
+					advance = true;
 				}
 				else if (tabControl1.SelectedIndex == 1)
 				{
 					BackButton.Enabled = true;
 					FinishButton.Enabled = true;
-					flag = true;
+					advance = true;
 				}
-				if (flag)
+				if (advance)
 				{
-					TabControl tabControl = tabControl1;
-					int selectedIndex = tabControl.SelectedIndex;
-					tabControl.SelectedIndex = selectedIndex + 1;
+					tabControl1.SelectedIndex++;
 				}
 			}
 			catch (Exception)
@@ -119,9 +116,7 @@ namespace TaskCleaner
 					NextButton.Enabled = true;
 					BackButton.Enabled = true;
 				}
-				TabControl tabControl = tabControl1;
-				int selectedIndex = tabControl.SelectedIndex;
-				tabControl.SelectedIndex = selectedIndex - 1;
+				tabControl1.SelectedIndex--;
 			}
 			catch (Exception)
 			{
@@ -132,18 +127,18 @@ namespace TaskCleaner
 		private void FinishButton_Click(object sender, EventArgs e)
 		{
 			string dataPath = string.Empty;
-			string prodcutDBKeyWord;
-			string text = string.Empty;
+			string productFolder;
+			string machineDatabase = string.Empty;
 			string text2 = string.Empty;
-			string text5 = string.Empty;
-			string text6 = string.Empty;
+			string configFolder = string.Empty;
+			string configFile = string.Empty;
 			// The two radio buttons are exclusive. This option removes only the shared ProgramData
 			// folder before uninstalling. Settings, databases and data folders are kept.
 			if (UninstallVmmsOption.Checked)
 			{
 				try
 				{
-					string text3 = string.Format("{0}\\{1}\\{2}\\{3}", new object[]
+					string programDataFolder = string.Format("{0}\\{1}\\{2}\\{3}", new object[]
 					{
 						Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData),
 						"Pelvera",
@@ -152,9 +147,9 @@ namespace TaskCleaner
 					});
 					try
 					{
-						if (Directory.Exists(text3))
+						if (Directory.Exists(programDataFolder))
 						{
-							Directory.Delete(text3, true);
+							Directory.Delete(programDataFolder, true);
 						}
 						string text4 = string.Format("{0}\\{1}\\{2}\\{3}", new object[]
 						{
@@ -168,11 +163,11 @@ namespace TaskCleaner
 							Directory.Delete(text4, true);
 						}
 					}
-					catch (Exception generalException)
+					catch (Exception ex)
 					{
 						LogService.WriteToLog("Uninstall Application", "CleanScheduleTask-Finish_button", new string[]
 						{
-							generalException.Message
+							ex.Message
 						});
 					}
 					// Process.Start does not wait, so msiexec runs alongside the file deletions
@@ -209,24 +204,24 @@ namespace TaskCleaner
 				{
 					try
 					{
-						text5 = string.Format("{0}\\{1}\\{2}\\{3}", new object[]
+						configFolder = string.Format("{0}\\{1}\\{2}\\{3}", new object[]
 						{
 							Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData),
 							"Pelvera",
 							"ARKWE",
 							"9x"
 						});
-						text6 = string.Format("{0}\\\\ARKWEConfiguration.xml", text5);
+						configFile = string.Format("{0}\\\\ARKWEConfiguration.xml", configFolder);
 						text2 = string.Format("{0}\\{1}", Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments), CommonProject.Product.appDataFolderName);
 						// With no configuration file, dataPath falls back to the same Documents
 						// folder as text2.
-						if (!File.Exists(text6))
+						if (!File.Exists(configFile))
 						{
 							dataPath = string.Format("{0}\\{1}", Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments), CommonProject.Product.appDataFolderName);
 						}
 						else
 						{
-							XDocument xdocument = XDocument.Load(text6);
+							XDocument xdocument = XDocument.Load(configFile);
 							IEnumerable<XElement> source = xdocument.Descendants("CommonAppDataPath");
 							// If several CommonAppDataPath elements exist, the last one wins.
 							foreach (XElement xelement in source)
@@ -241,11 +236,11 @@ namespace TaskCleaner
 							}
 						}
 					}
-					catch (Exception generalException2)
+					catch (Exception ex)
 					{
 						LogService.WriteToLog("Uninstall Application", "FinishButton_Click - AppdataFolder", new string[]
 						{
-							generalException2.Message
+							ex.Message
 						});
 					}
 					try
@@ -255,35 +250,35 @@ namespace TaskCleaner
 						this.getDatabase = GetReportDataBaseName();
 						if (this.getDatabase.Count > 0)
 						{
-							foreach (string text7 in this.getDatabase)
+							foreach (string database in this.getDatabase)
 							{
 								// "ARKWE" maps to an empty folder name, so its settings come from
 								// the root Settings folder.
-								prodcutDBKeyWord = GetProdcutFolderName(text7);
+								productFolder = GetProdcutFolderName(database);
 								// The server settings are instance fields passed by ref. If a
 								// product's settings file is missing, the values from the previous
 								// product are reused.
-								GetSqlServerSettingsFromXML(prodcutDBKeyWord, ref this.SQlAuth, ref this.SQlServerName, ref this.SQlUserName, ref this.SQlPassword);
-								if (DoesDatabaseExist(text7, this.SQlServerName, this.SQlUserName, this.SQlPassword, this.SQlAuth, ref this.Error))
+								GetSqlServerSettingsFromXML(productFolder, ref this.SQlAuth, ref this.SQlServerName, ref this.SQlUserName, ref this.SQlPassword);
+								if (DoesDatabaseExist(database, this.SQlServerName, this.SQlUserName, this.SQlPassword, this.SQlAuth, ref this.Error))
 								{
-									DeleteDataBase(text7, this.SQlServerName, this.SQlUserName, this.SQlPassword, this.SQlAuth);
+									DeleteDataBase(database, this.SQlServerName, this.SQlUserName, this.SQlPassword, this.SQlAuth);
 								}
 								if (this.getDatabase != null)
 								{
-									text = text7 + "-" + Environment.MachineName;
-									if (DoesDatabaseExist(text, this.SQlServerName, this.SQlUserName, this.SQlPassword, this.SQlAuth, ref this.Error))
+									machineDatabase = database + "-" + Environment.MachineName;
+									if (DoesDatabaseExist(machineDatabase, this.SQlServerName, this.SQlUserName, this.SQlPassword, this.SQlAuth, ref this.Error))
 									{
-										DeleteDataBase(text, this.SQlServerName, this.SQlUserName, this.SQlPassword, this.SQlAuth);
+										DeleteDataBase(machineDatabase, this.SQlServerName, this.SQlUserName, this.SQlPassword, this.SQlAuth);
 									}
 								}
 							}
 						}
 					}
-					catch (Exception generalException3)
+					catch (Exception ex)
 					{
 						LogService.WriteToLog("Uninstall Application", "FinishButton_Click - DB Deletion Process", new string[]
 						{
-							generalException3.Message
+							ex.Message
 						});
 					}
 					// Scheduled tasks, stored profiles and task entries go after the databases (whose
@@ -292,20 +287,20 @@ namespace TaskCleaner
 					DoCleanUP();
 					try
 					{
-						if (File.Exists(text6))
+						if (File.Exists(configFile))
 						{
-							File.Delete(text6);
+							File.Delete(configFile);
 						}
-						if (Directory.Exists(text5))
+						if (Directory.Exists(configFolder))
 						{
-							Directory.Delete(text5, true);
+							Directory.Delete(configFolder, true);
 						}
 					}
-					catch (Exception generalException4)
+					catch (Exception ex)
 					{
 						LogService.WriteToLog("Uninstall Application", "FinishButton_Click - AppdataFolder", new string[]
 						{
-							generalException4.Message
+							ex.Message
 						});
 					}
 					// Data folders are deleted only after the databases, since the SQL settings
@@ -331,9 +326,9 @@ namespace TaskCleaner
 						File.Delete(Environment.GetFolderPath(Environment.SpecialFolder.Desktop) + "\\Admin Report Kit for Windows Enterprise v9.0.lnk");
 					}
 				}
-				catch (Exception ex3)
+				catch (Exception ex)
 				{
-					MessageBox.Show("Pelvera ARKWE Uninstall Wizard is unable to invoke Windows Installer program to remove ARKWE application." + Environment.NewLine + Environment.NewLine + ex3.Message + "Please uninstall ARKWE application manually through Control Panel.", "ARKWE Uninstall Wizard", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+					MessageBox.Show("Pelvera ARKWE Uninstall Wizard is unable to invoke Windows Installer program to remove ARKWE application." + Environment.NewLine + Environment.NewLine + ex.Message + "Please uninstall ARKWE application manually through Control Panel.", "ARKWE Uninstall Wizard", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
 					try
 					{
 						Process.Start("control.exe", "appwiz.cpl");
@@ -382,7 +377,7 @@ namespace TaskCleaner
 				if (Uninstall.OpenSQLConnection(SqlServerName, SqlUserName, SqlPassword, SqlAuthentication, "master", out sqlConnection) && sqlConnection != null && sqlConnection.State == ConnectionState.Open)
 				{
 					SqlCommand sqlCommand = new SqlCommand("SELECT name from SYS.DATABASES WHERE name=@name", sqlConnection);
-					sqlCommand.Parameters.AddWithValue("@name", (object)databaseName ?? string.Empty);
+					sqlCommand.Parameters.AddWithValue("@name", databaseName ?? string.Empty);
 					object obj = sqlCommand.ExecuteScalar();
 					sqlCommand.Dispose();
 					// A case-insensitive match follows SQL Server's usual name collation.
@@ -616,21 +611,21 @@ namespace TaskCleaner
 				}
 				else
 				{
-					bool text2 = false;
-					string text3 = "";
-					string text4 = "";
-					// The out flags mean: text2 true selects Windows authentication, while text3
-					// and text4 hold the server and user for a SQL login.
-					Common.FindDatabase(text, ref text2, ref text3, ref text4);
-					if (text2)
+					bool windowsAuth = false;
+					string serverName = "";
+					string userName = "";
+					// The out flags mean: windowsAuth true selects Windows authentication, while
+					// serverName and userName hold the server and user for a SQL login.
+					Common.FindDatabase(text, ref windowsAuth, ref serverName, ref userName);
+					if (windowsAuth)
 					{
 						Common.CurrentAuthMode = Common.AuthenticationMode.WindowsAuthentication;
 					}
 					else
 					{
 						Common.CurrentAuthMode = Common.AuthenticationMode.SQLAuthentication;
-						Common.SQLServerName = text3;
-						Common.SQLServerUserName = text4;
+						Common.SQLServerName = serverName;
+						Common.SQLServerUserName = userName;
 						// The password is looked up only for a SQL login. Windows authentication
 						// needs none.
 						Common.SQLServerUserPassword = ARKWECommon.ProfileManagment.GetPasswordForProfile(Common.SQLServerUserName);
@@ -650,28 +645,28 @@ namespace TaskCleaner
 
 		private void CleanSQLRelatedDetails()
 		{
-			string text = "";
+			string error = "";
 			try
 			{
-				string text2 = "ARKWEAzure";
-				short num;
+				string azureDatabase = "ARKWEAzure";
+				short authMode;
 				if (Common.CurrentAuthMode == Common.AuthenticationMode.WindowsAuthentication)
 				{
-					num = 0;
+					authMode = 0;
 				}
 				else
 				{
-					num = 1;
+					authMode = 1;
 				}
 				// The per-machine database is removed before the shared "ARKWEAzure" one. The
 				// Common auth mode is mapped to 0 or 1 to match OpenSQLConnection.
-				if (Uninstall.DoesDatabaseExist(text2 + "-" + Environment.MachineName, Common.SQLServerName, Common.SQLServerUserName, Common.SQLServerUserPassword, num, ref text))
+				if (Uninstall.DoesDatabaseExist(azureDatabase + "-" + Environment.MachineName, Common.SQLServerName, Common.SQLServerUserName, Common.SQLServerUserPassword, authMode, ref error))
 				{
-					Uninstall.DeleteDataBase("ARKWEAzure-" + Environment.MachineName, Common.SQLServerName, Common.SQLServerUserName, Common.SQLServerUserPassword, num);
+					Uninstall.DeleteDataBase("ARKWEAzure-" + Environment.MachineName, Common.SQLServerName, Common.SQLServerUserName, Common.SQLServerUserPassword, authMode);
 				}
-				if (Uninstall.DoesDatabaseExist(text2, Common.SQLServerName, Common.SQLServerUserName, Common.SQLServerUserPassword, num, ref text))
+				if (Uninstall.DoesDatabaseExist(azureDatabase, Common.SQLServerName, Common.SQLServerUserName, Common.SQLServerUserPassword, authMode, ref error))
 				{
-					Uninstall.DeleteDataBase("ARKWEAzure", Common.SQLServerName, Common.SQLServerUserName, Common.SQLServerUserPassword, num);
+					Uninstall.DeleteDataBase("ARKWEAzure", Common.SQLServerName, Common.SQLServerUserName, Common.SQLServerUserPassword, authMode);
 				}
 			}
 			catch (Exception ex)
@@ -693,10 +688,9 @@ namespace TaskCleaner
 				if (Directory.Exists(path))
 				{
 					// Each subfolder name under "Task Settings" is used as a scheduled task name.
-					foreach (string path2 in Directory.GetDirectories(path))
+					foreach (string taskFolder in Directory.GetDirectories(path))
 					{
-						string filename = Path.GetFileName(path2);
-						scheduleTaskSettings.DeleteTask(filename);
+						scheduleTaskSettings.DeleteTask(Path.GetFileName(taskFolder));
 					}
 				}
 			}
@@ -714,22 +708,22 @@ namespace TaskCleaner
 			try
 			{
 				// ToList takes a snapshot, so deleting credentials cannot disturb the enumeration.
-				foreach (string text in ARKWECommon.ProfileManagment.GetProfiles().ToList<string>())
+				foreach (string profile in ARKWECommon.ProfileManagment.GetProfiles().ToList<string>())
 				{
 					// A failure on one profile is logged with its name, and the loop moves on to
 					// the next profile.
 					try
 					{
-						if (StoredCredential.Exists(text, StoredCredentialType.Generic))
+						if (StoredCredential.Exists(profile, StoredCredentialType.Generic))
 						{
-							StoredCredential.Delete(text, StoredCredentialType.Generic);
+							StoredCredential.Delete(profile, StoredCredentialType.Generic);
 						}
 					}
 					catch (Exception ex)
 					{
 						LogService.WriteToLog("TaskCleaner.Startup", "CleanStoredUserProfiles", new string[]
 						{
-							text,
+							profile,
 							ex.Message
 						});
 					}
@@ -765,14 +759,13 @@ namespace TaskCleaner
 			string result = string.Empty;
 			try
 			{
-				string text = strName;
-				if (text != null)
+				if (strName != null)
 				{
-					if (text == "ARKWEAzure")
+					if (strName == "ARKWEAzure")
 					{
 						result = "Azure";
 					}
-					else if (text == "ARKWEHyperV")
+					else if (strName == "ARKWEHyperV")
 					{
 						result = "Hyper-V";
 					}
