@@ -173,11 +173,11 @@ namespace ARKWEScheduleMgr
 
         public int ScheduleType { get => (int)trigger.ScheduleRunType; set => trigger.ScheduleRunType = (ScheduleTaskRunType)value; }
 
-        public void SetDaysInterval(int days) { ScheduleType = 0; trigger.DaysInterval = days; }
+        public void SetDaysInterval(int days) { trigger.ScheduleRunType = ScheduleTaskRunType.Daily; trigger.DaysInterval = days; }
         public void GetDaysInterval(ref object days) => days = trigger.DaysInterval;
 
         /// <summary>Days as names separated by "|", e.g. "MONDAY | THURSDAY"; given back in capitals.</summary>
-        public void SetWeekInfo(int weeks, string days) { ScheduleType = 1; trigger.WeeksInterval = weeks; trigger.SelectedWeekDays = days; }
+        public void SetWeekInfo(int weeks, string days) { trigger.ScheduleRunType = ScheduleTaskRunType.Weekly; trigger.WeeksInterval = weeks; trigger.SelectedWeekDays = days; }
         public void GetWeekInfo(ref object weeks, ref object days)
         {
             weeks = trigger.WeeksInterval;
@@ -185,7 +185,7 @@ namespace ARKWEScheduleMgr
         }
 
         /// <summary>Day of the month and the months' names separated by "|".</summary>
-        public void SetMonthlyDateInfo(int day, string months) { ScheduleType = 2; trigger.DaysOfMonth = day.ToString(CultureInfo.InvariantCulture); trigger.SelectedMonths = months; }
+        public void SetMonthlyDateInfo(int day, string months) { trigger.ScheduleRunType = ScheduleTaskRunType.Monthly; trigger.DaysOfMonth = day.ToString(CultureInfo.InvariantCulture); trigger.SelectedMonths = months; }
         public void GetMonthlyDateInfo(ref object day, ref object months)
         {
             day = int.Parse(trigger.DaysOfMonth.Split(',')[0], CultureInfo.InvariantCulture);
@@ -195,7 +195,7 @@ namespace ARKWEScheduleMgr
         /// <summary>The week of the month (0 first .. 4 last), the day (0 Monday .. 6 Sunday) and the months.</summary>
         public void SetMonthlyDOWInfo(int week, int day, string months)
         {
-            ScheduleType = 3;
+            trigger.ScheduleRunType = ScheduleTaskRunType.MonthlyDOW;
             trigger.SelectedWeekParts = weekParts[week];
             trigger.SelectedWeekDays = weekDays[day];
             trigger.SelectedMonths = months;
