@@ -210,9 +210,7 @@ namespace AzureManagementSuiteCollection.Tests
         public async Task RoleAssignmentIsAddedAndRemoved()
         {
             SignIn();
-            ManageACLCollection tree = new ManageACLCollection { clientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, strACLCollectionReportName = "Subscriptions" };
-            await tree.CollectReport();
-            SubscriptionsCollection group = tree.observableSubCollection.SelectMany(t => t.lstCategory).SelectMany(s => s.lstCategory).Single(g => g.ContentName == "rg-data");
+            SubscriptionsCollection group = await ResourceGroupNode("rg-data");
             ManageACLCollection add = new ManageACLCollection { clientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, strACLCollectionReportName = "AddAccessEntry", objTreeViewItemCollection = group };
             add.objListOfRoles = new ListOfRoles { strRoles = "Reader", RoleID = new KeyValuePair<string, string>("Reader", "/subscriptions/" + Subscription + "/providers/Microsoft.Authorization/roleDefinitions/acdd72a7-3385-48ef-bd42-f606fba81ae7") };
             add.strSelectedUsersandGroups.Add(new ListSelectedUsersandGroups { SelectedAccountID = "a1000000-0000-4000-8000-000000000002" });
@@ -222,6 +220,15 @@ namespace AzureManagementSuiteCollection.Tests
             ManageACLCollection remove = new ManageACLCollection { clientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, strACLCollectionReportName = "RemoveEntry", objTreeViewItemCollection = group, AccountID = entry.ID };
             await remove.CollectReport();
             Assert.Null(await Entries(group, "Reader"));
+        }
+
+        // A resource group's node in the tenant's subscription tree, as the access control window
+        // shows it.
+        async Task<SubscriptionsCollection> ResourceGroupNode(string name)
+        {
+            ManageACLCollection tree = new ManageACLCollection { clientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, strACLCollectionReportName = "Subscriptions" };
+            await tree.CollectReport();
+            return tree.observableSubCollection.SelectMany(t => t.lstCategory).SelectMany(s => s.lstCategory).Single(g => g.ContentName == name);
         }
 
         async Task<ListEntries> Entries(SubscriptionsCollection node, string role)

@@ -51,10 +51,8 @@ namespace AzureManagementSuiteCollection.Tests
         }
 
         // A copy of the stand-in paging its lists by 2, on ports of its own with the running
-        // stand-in's certificate: a VM listed on an earlier page is not taken as removed, and a
-        // removed VM's deployment on a later page is.
-        [Fact]
-        public async Task VMOfAnEarlierPageIsNotRecordedAsRemoved()
+        // stand-in's certificate, for the duration of the steps given.
+        async Task WithPagedStandIn(Func<Task> steps)
         {
             ProcessStartInfo start = new ProcessStartInfo("python3", Source("stubs/azure/server.py") + " --port 44331 --storage-port 44332 --state " + Path.Combine(Path.GetTempPath(), "azure-standin")) { UseShellExecute = false, RedirectStandardOutput = true };
             start.EnvironmentVariables["AZURE_STANDIN_PAGESIZE"] = "2";
@@ -65,9 +63,7 @@ namespace AzureManagementSuiteCollection.Tests
                 try
                 {
                     SignIn();
-                    DataRow[] removed = await VirtualMachines("Removed VMs");
-                    Assert.DoesNotContain(removed, r => (string)r["VM Name"] == "web01");
-                    Assert.Contains(removed, r => (string)r["VM Name"] == "app03");
+                    await steps();
                 }
                 finally
                 {
@@ -75,6 +71,19 @@ namespace AzureManagementSuiteCollection.Tests
                     standIn.Kill();
                 }
             }
+        }
+
+        // A VM listed on an earlier page is not taken as removed, and a removed VM's deployment on
+        // a later page is.
+        [Fact]
+        public Task VMOfAnEarlierPageIsNotRecordedAsRemoved()
+        {
+            return WithPagedStandIn(async () =>
+            {
+                DataRow[] removed = await VirtualMachines("Removed VMs");
+                Assert.DoesNotContain(removed, r => (string)r["VM Name"] == "web01");
+                Assert.Contains(removed, r => (string)r["VM Name"] == "app03");
+            });
         }
 
         [Fact]

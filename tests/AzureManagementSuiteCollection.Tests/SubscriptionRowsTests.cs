@@ -1,7 +1,5 @@
 using System;
 using System.Data;
-using System.Diagnostics;
-using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
 using Azure_Management_Suite_Analyzer;
@@ -37,40 +35,25 @@ namespace AzureManagementSuiteCollection.Tests
         public async Task RolesOfANodeComeFromItsOwnSubscription()
         {
             SignIn();
-            ManageACLCollection tree = new ManageACLCollection { clientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, strACLCollectionReportName = "Subscriptions" };
-            await tree.CollectReport();
-            SubscriptionsCollection dev = tree.observableSubCollection.SelectMany(t => t.lstCategory).SelectMany(s => s.lstCategory).Single(g => g.ContentName == "rg-dev");
+            SubscriptionsCollection dev = await ResourceGroupNode("rg-dev");
             ManageACLCollection roles = new ManageACLCollection { clientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, strACLCollectionReportName = "RolesforModifyOption", objTreeViewItemCollection = dev };
             await roles.CollectReport();
             Assert.Contains(roles.lstRoles, r => r.RoleID.Value == "/subscriptions/" + Development + "/providers/Microsoft.Authorization/roleDefinitions/acdd72a7-3385-48ef-bd42-f606fba81ae7");
         }
 
-        // The stand-in paging its lists by 2, as in VMOfAnEarlierPageIsNotRecordedAsRemoved:
-        // contoso-classic is the third resource group, sql01 the third VM.
+        // The stand-in paging its lists by 2: contoso-classic is the third resource group, sql01
+        // the third VM.
         [Fact]
-        public async Task LaterPagesOfResourceGroupsAndVMsAreRead()
+        public Task LaterPagesOfResourceGroupsAndVMsAreRead()
         {
-            ProcessStartInfo start = new ProcessStartInfo("python3", Source("stubs/azure/server.py") + " --port 44331 --storage-port 44332 --state " + Path.Combine(Path.GetTempPath(), "azure-standin")) { UseShellExecute = false, RedirectStandardOutput = true };
-            start.EnvironmentVariables["AZURE_STANDIN_PAGESIZE"] = "2";
-            using (Process standIn = Process.Start(start))
+            return WithPagedStandIn(async () =>
             {
-                standIn.StandardOutput.ReadLine();
-                Environment.SetEnvironmentVariable(AzureSdkStandIn.Endpoints.Setting, "https://localhost:44331/");
-                try
-                {
-                    SignIn();
-                    string db = Database("ResourceGroups");
-                    ResourceGroupAnalyzer resources = new ResourceGroupAnalyzer { ClientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, ReportName = "Resources List", DatabaseName = db };
-                    await resources.CollectReport();
-                    Assert.Contains(Rows(db, resources.Query), r => r.ItemArray.Contains("classicvm01"));
-                    Assert.Contains(await VirtualMachines("VMs Configuration Report", "Storage"), r => r.ItemArray.Contains("sql01_OsDisk"));
-                }
-                finally
-                {
-                    Environment.SetEnvironmentVariable(AzureSdkStandIn.Endpoints.Setting, null);
-                    standIn.Kill();
-                }
-            }
+                string db = Database("ResourceGroups");
+                ResourceGroupAnalyzer resources = new ResourceGroupAnalyzer { ClientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, ReportName = "Resources List", DatabaseName = db };
+                await resources.CollectReport();
+                Assert.Contains(Rows(db, resources.Query), r => r.ItemArray.Contains("classicvm01"));
+                Assert.Contains(await VirtualMachines("VMs Configuration Report", "Storage"), r => r.ItemArray.Contains("sql01_OsDisk"));
+            });
         }
     }
 }
