@@ -74,6 +74,8 @@ Public Class DirectoryLookup
 
                             objFont.Dispose()
 
+                        Else
+                            nCounter = eText.Text.IndexOf(sAddressArr(i), nCounter) + sAddressArr(i).Length
                         End If
 
                     End If
@@ -88,6 +90,7 @@ Public Class DirectoryLookup
                 For i = 0 To sAddressArr.Length - 1
 
                     sAllAddresses = String.Empty
+                    bCurrentAddressCorrectName = False
 
                     ' Only entries that are not well-formed go to the directory. Well-formed
                     ' ones are kept as typed and count as resolved.
@@ -103,7 +106,7 @@ Public Class DirectoryLookup
                     ' is deleted from the box rather than replaced here.
                     If bCurrentAddressCorrectName Then
 
-                        eText.Select(eText.Text.IndexOf(sAddressArr(i)), sAddressArr(i).Length)
+                        eText.Select(eText.Text.IndexOf(sAddressArr(i), nCounter), sAddressArr(i).Length)
                         nCounter = eText.SelectionStart
                         eText.SelectedText = String.Empty
 
@@ -122,7 +125,7 @@ Public Class DirectoryLookup
 
                         ' Selects the inserted address so it can be restyled as normal window
                         ' text with underline, replacing the red marking from the first pass.
-                        eText.SelectionStart = eText.Text.IndexOf(sAllAddresses)
+                        eText.SelectionStart = nCounter - sAllAddresses.Length
                         eText.SelectionLength = sAllAddresses.Length
                         eText.SelectionColor = Windows.Forms.SystemColors.WindowText
                         eText.SelectionFont = objFont
@@ -142,6 +145,7 @@ Public Class DirectoryLookup
                         ' Because this is the last assignment for that entry, it sets the
                         ' result if it is the final entry.
                         bAllAddressChecked = False
+                        nCounter = eText.Text.IndexOf(sAddressArr(i), nCounter) + sAddressArr(i).Length
                     End If
 
                 Next
@@ -171,7 +175,8 @@ Public Class DirectoryLookup
     ''' <returns>True, if the selection dialog was shown, or False - in other case.</returns>
     ''' <remarks></remarks>
     Public Function ResolveName(ByVal sAddress As String, ByRef sCorrect As String, ByRef bCorrectNewAddress As Boolean) As Boolean
-        Dim objNameForm As SearchResultsForm
+        Dim objNameForm As SearchResultsForm = Nothing
+        Dim objSearchResultCollection As SearchResultCollection = Nothing
 
         ' Returns True only when the selection dialog was shown. A single match or a failed
         ' search returns False.
@@ -185,7 +190,6 @@ Public Class DirectoryLookup
             If String.IsNullOrEmpty(sAddress) Then Exit Function
 
             Dim objSearchResult As SearchResult
-            Dim objSearchResultCollection As SearchResultCollection = Nothing
 
             If FindAddress(objSearchResultCollection, sAddress) Then
 
@@ -247,7 +251,9 @@ Public Class DirectoryLookup
 
         Finally
 
+            If objNameForm IsNot Nothing Then objNameForm.Dispose()
             objNameForm = Nothing
+            If objSearchResultCollection IsNot Nothing Then objSearchResultCollection.Dispose()
 
         End Try
 
@@ -267,18 +273,19 @@ Public Class DirectoryLookup
 
             ' This overload passes only the five fields and nValue. The other overload also
             ' carries the three ByRef values and two optional extras.
-            Dim objForm As New EntryEditorForm(sField1, sField2, sField3, sField4, sField5, nValue)
-            objForm.Entries = colEntries
-            objForm.ShowDialog()
+            Using objForm As New EntryEditorForm(sField1, sField2, sField3, sField4, sField5, nValue)
+                objForm.Entries = colEntries
+                objForm.ShowDialog()
 
-            ' colEntries is reassigned only on OK. On Cancel or an exception, the caller keeps
-            ' the reference it passed in.
-            If objForm.DialogResult = Windows.Forms.DialogResult.OK Then
-                colEntries = objForm.Entries
-                Return True
-            End If
+                ' colEntries is reassigned only on OK. On Cancel or an exception, the caller keeps
+                ' the reference it passed in.
+                If objForm.DialogResult = Windows.Forms.DialogResult.OK Then
+                    colEntries = objForm.Entries
+                    Return True
+                End If
 
-            Return False
+                Return False
+            End Using
 
         Catch ex As Exception
 
@@ -307,16 +314,17 @@ Public Class DirectoryLookup
 
         Try
 
-            Dim objForm As New EntryEditorForm(sField1, sField2, sField3, sField4, sField5, sValue1, sValue2, sValue3, nValue, sExtra1, sExtra2)
-            objForm.Entries = colEntries
-            objForm.ShowDialog()
+            Using objForm As New EntryEditorForm(sField1, sField2, sField3, sField4, sField5, sValue1, sValue2, sValue3, nValue, sExtra1, sExtra2)
+                objForm.Entries = colEntries
+                objForm.ShowDialog()
 
-            If objForm.DialogResult = Windows.Forms.DialogResult.OK Then
-                colEntries = objForm.Entries
-                Return True
-            End If
+                If objForm.DialogResult = Windows.Forms.DialogResult.OK Then
+                    colEntries = objForm.Entries
+                    Return True
+                End If
 
-            Return False
+                Return False
+            End Using
 
         Catch ex As Exception
 
@@ -355,6 +363,7 @@ Public Class DirectoryLookup
             If TryFindAccount(sAddresses, sResults) Then
                 sAddress = sAddresses(0)
                 sCorrect = sResults(0)
+                bResult = True
             End If
 
         Catch ex As Exception
@@ -367,6 +376,8 @@ Public Class DirectoryLookup
 
             bResult = False
         End Try
+
+        Return bResult
 
     End Function
 
@@ -467,6 +478,9 @@ Public Class DirectoryLookup
             TryFindAccount = False
         Finally
             ' Releases the references whether or not the search succeeded.
+            If objSearchResultCollection IsNot Nothing Then objSearchResultCollection.Dispose()
+            If objDirectorySearcher IsNot Nothing Then objDirectorySearcher.Dispose()
+            If objDirectoryEntry IsNot Nothing Then objDirectoryEntry.Dispose()
             objDirectorySearcher = Nothing
             objDirectoryEntry = Nothing
             objSearchResultCollection = Nothing
@@ -484,7 +498,7 @@ Public Class DirectoryLookup
         Dim objDirectoryEntry As DirectoryEntry = Nothing
         Dim objDirectorySearcher As DirectorySearcher = Nothing
         Dim objSearchResult As SearchResult = Nothing
-        Dim objSearchResultCollection As SearchResultCollection
+        Dim objSearchResultCollection As SearchResultCollection = Nothing
 
         Dim sCorrectAddress As String = String.Empty
         Dim sCorrectName As String = String.Empty
@@ -548,6 +562,9 @@ Public Class DirectoryLookup
 
             bFound = False
         Finally
+            If objSearchResultCollection IsNot Nothing Then objSearchResultCollection.Dispose()
+            If objDirectorySearcher IsNot Nothing Then objDirectorySearcher.Dispose()
+            If objDirectoryEntry IsNot Nothing Then objDirectoryEntry.Dispose()
             objDirectorySearcher = Nothing
             objDirectoryEntry = Nothing
             objSearchResultCollection = Nothing
@@ -612,6 +629,7 @@ Public Class DirectoryLookup
                 oForm.ShowDialog()
             End If
 
+            oForm.Dispose()
             oForm = Nothing
 
         Catch ex As Exception
@@ -685,6 +703,8 @@ Public Class DirectoryLookup
                             MessageBoxIcon.Information)
             FindAddress = False
         Finally
+            If objDirectorySearcher IsNot Nothing Then objDirectorySearcher.Dispose()
+            If objDirectoryEntry IsNot Nothing Then objDirectoryEntry.Dispose()
             objDirectorySearcher = Nothing
             objDirectoryEntry = Nothing
         End Try
