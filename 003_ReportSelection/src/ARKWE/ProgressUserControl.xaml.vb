@@ -26,9 +26,9 @@ Partial Public Class ProgressUserControl
 
 #Region "UI Controls"
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        Dim objWindow = New progressingDialogwpf
         Try
-            objWindow.Close()
+            RaiseEvent onReportCollectionCanceled()
+            CloseDialog()
         Catch ex As Exception
 
         End Try
