@@ -566,6 +566,7 @@ Partial Public Class ReportWindowBR
         Dim objreportMain As Reports
         Dim intRptCounter As Integer
         Dim sqlBuilder As String
+        Dim addedStatements As New System.Collections.Generic.HashSet(Of String)(StringComparer.InvariantCultureIgnoreCase)
         Dim strTableName As String = String.Empty
         Dim toAdd As String = String.Empty
 
@@ -600,11 +601,9 @@ Partial Public Class ReportWindowBR
                 If Not (mGlob.ISEmpty(Trim(mobjBRSelectonInfo.SharedFolderList(intRptCounter)))) Then
                     objreportMain.PutUNCFolderPathName(mobjBRSelectonInfo.SharedFolderList(intRptCounter))
 
-                    ' A statement is skipped only when it equals, ignoring case, everything built
-                    ' so far. So this drops repeats of the first statement only while it stands
-                    ' alone. Folders A, A, B give "qA UNION ALL qB"; folders A, B, A give "qA
-                    ' UNION ALL qB UNION ALL qA".
-                    If Not String.Equals(sqlBuilder, objreportMain.QueryWithoutOrder, StringComparison.InvariantCultureIgnoreCase) Then
+                    ' A statement is skipped when it equals, ignoring case, any statement already
+                    ' added. Folders A, A, B and folders A, B, A both give "qA UNION ALL qB".
+                    If addedStatements.Add(objreportMain.QueryWithoutOrder) Then
                         ' sqlBuilder starts as Nothing, so no UNION ALL is placed before the first
                         ' statement.
                         If Not (String.IsNullOrWhiteSpace(sqlBuilder)) Then
