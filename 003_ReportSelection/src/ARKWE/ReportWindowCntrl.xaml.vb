@@ -259,6 +259,7 @@ Public Class ReportWindowCntrl
         Dim frm As New FilterForm
         Try
             frm.ShowDialog()
+            frm.Dispose()
             frm = Nothing
             If BuiltinReportForm.CollectedRecordCount > 0 Then
                 ReportViews.lstView = DisplayListView
@@ -433,6 +434,7 @@ Public Class ReportWindowCntrl
         Dim ComputerList As New List(Of String)
         Try
             If lstDomains.Count = 0 Then Return
+            EnterpriseTree.RemoveHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf GetComputers))
             EnterpriseTree.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf GetComputers))
             parent.Items.Clear()
 
@@ -475,6 +477,17 @@ Public Class ReportWindowCntrl
     ''' </summary>
     Private Shared Function SqlText(ByVal value As String) As String
         Return Replace(value, "'", "''")
+    End Function
+
+    ''' <summary>
+    ''' Returns the text of the last TextBlock in a node's StackPanel header.
+    ''' </summary>
+    Private Shared Function HeaderText(ByVal node As TreeViewItem) As String
+        Dim text As String = String.Empty
+        For Each child In CType(node.Header, StackPanel).Children
+            If TypeOf child Is TextBlock Then text = CType(child, TextBlock).Text
+        Next
+        Return text
     End Function
 
     ''' <summary>
@@ -528,14 +541,15 @@ Public Class ReportWindowCntrl
                     For Each item In stackpanel1.Children
                         If item.GetType().ToString() = "System.Windows.Controls.TextBlock" Then
                             displayName = CType(item, TextBlock)
-                            HostName = displayName.Text
-                            Selected_Host = HostName
+                            Domainname = displayName.Text
+                            Selected_Domain = Domainname
                             If Domainname = "Domains" Then
                                 Exit Sub
                             End If
                         End If
                     Next
                 ElseIf tempTreeItem.Tag = "Domain" Then
+                    Selected_Host = String.Empty
                     stackpanel = CType(tempTreeItem.Header, StackPanel)
                     For Each item In stackpanel.Children
                         If item.GetType().ToString() = "System.Windows.Controls.TextBlock" Then
@@ -779,9 +793,10 @@ Public Class ReportWindowCntrl
                     strHostName = ""
                 ElseIf AStr_Resource = "Policies" Then
                     strDomainName = ""
-                    strHostName = .SelectedItem.Text
+                    strHostName = HeaderText(CType(.SelectedItem, TreeViewItem))
                 Else
-                    strHostName = IIf(InStr(.SelectedItem.Text, "\") = 0, .SelectedItem.Text, Mid(.SelectedItem.Text, InStr(.SelectedItem.Text, "\") + 1))
+                    Dim sNodeText As String = HeaderText(CType(.SelectedItem, TreeViewItem))
+                    strHostName = IIf(InStr(sNodeText, "\") = 0, sNodeText, Mid(sNodeText, InStr(sNodeText, "\") + 1))
                     strDomainName = ""
                 End If
             End With
@@ -1014,6 +1029,8 @@ ErrHandler:
                 End If
                 ' The toolbar is only enabled here; an empty refresh leaves it as it was.
                 If DisplayListView.Items.Count > 0 Then
+                    DisplayListView.Visibility = Visibility.Visible
+                    BackPanel.Visibility = Visibility.Collapsed
                     ToolbarVisibility()
                 End If
             Catch ex As Exception
