@@ -198,7 +198,7 @@ Public Class frmChooseComputers
         Do
             ' InStr returns a position, and any nonzero value counts as a match.
             If InStr(nod1.Name, he1.Text & "\") Then
-                tvwEnterprise.Nodes.Item(nod1.Name).ImageKey = "checkednew"
+                tvwEnterprise.Nodes.Find(nod1.Name, True)(0).ImageKey = "checkednew"
             End If
             nod1 = nod1.NextNode
         Loop While Not (nod1 Is Nothing)
