@@ -36,6 +36,13 @@ Partial Public Class frmEnterpriseWithShares
                 End If
             End If
 
+            If _hostInputOption = HostInputOption2.HostInputOptionFromScanProfile Then
+                If Me.cboScanProfiles.SelectedIndex < 0 OrElse VB6.GetItemData(cboScanProfiles, cboScanProfiles.SelectedIndex) = -1 Then
+                    MsgBox("Select a scan profile", vbExclamation, "ARKWE")
+                    Exit Sub
+                End If
+            End If
+
             If mGlob.GB_FullVersion = False And gobjReportInfo.IsPermissionsReport = False Then
                 If _hostInputOption = HostInputOption2.HostInputOptionFromNetwork Then
                 ElseIf _hostInputOption = HostInputOption2.HostInputOptionFromScanProfile Then
@@ -214,17 +221,15 @@ Partial Public Class frmEnterpriseWithShares
                                     ' when IsPermissionsReport is True.
                                     If gobjReportInfo.IsPermissionsReport = True Then
                                         Dim reportname As String = String.Empty
-                                        ' The loop leaves reportname holding the Name of the last
-                                        ' node, so with several target reports only the last one
-                                        ' gets the input option.
+                                        ' Every target report node gets the input option.
                                         For i = 0 To tvwApplyToReports.Nodes.Count - 1
                                             reportname = tvwApplyToReports.Nodes.Item(i).Name
-                                        Next
 
-                                        ' True and Nothing are passed together with the profile
-                                        ' name and type, so the report records scan-profile input
-                                        ' rather than a node list.
-                                        DomainTreeBuilder.SaveReportHostInputOption(reportname, Nothing, True, _hostInputOption, strScanProfileName, scanprofiletype)
+                                            ' True and Nothing are passed together with the profile
+                                            ' name and type, so the report records scan-profile input
+                                            ' rather than a node list.
+                                            DomainTreeBuilder.SaveReportHostInputOption(reportname, Nothing, True, _hostInputOption, strScanProfileName, scanprofiletype)
+                                        Next
                                     End If
 
                                 End If
