@@ -214,7 +214,7 @@ Form_Activate_Error:
             If Nod.Checked = True AndAlso (Nod.Checked = True Or Nod.Checked = False) Then
                 _isRightButtonDown = False
 
-                Nod.Checked = IIf(Nod.Checked = True, False, True)
+                Nod.Checked = True
                 ProcessNodeClick(tvwEnterprise, New System.Windows.Forms.TreeNodeMouseClickEventArgs(Nod, Windows.Forms.MouseButtons.None, 0, 0, 0))
 
             End If
@@ -300,13 +300,13 @@ Form_Activate_Error:
         ' Only "server" nodes, or "scanserver" nodes that have just become checked, enumerate
         ' their shares.
         If Nod.Tag = "server" Or (Nod.Tag = "scanserver" And (Nod.ImageKey = "checked1")) Then
-            If Nod.Tag = "server" And Nod.FirstNode.Tag = "#SHARE#" Then
+            If Nod.FirstNode IsNot Nothing AndAlso Nod.Tag = "server" And Nod.FirstNode.Tag = "#SHARE#" Then
                 If Nod.Nodes.ContainsKey("#SHARE#") Then Nod.Nodes("#SHARE#").Remove()
                 If Nod.Nodes.ContainsKey("#USER_NAME#") Then Nod.Nodes("#USER_NAME#").Remove()
                 ProcessManualUserServerInput(Nod.Parent.Parent.Text & "\" & Nod.Text, True, Nod, False)
                 Application.DoEvents()
             End If
-            If Nod.Tag = "scanserver" And Nod.FirstNode.Tag = "#USER_NAME#" Then
+            If Nod.FirstNode IsNot Nothing AndAlso Nod.Tag = "scanserver" And Nod.FirstNode.Tag = "#USER_NAME#" Then
 
                 If Nod.Nodes.ContainsKey("#SHARE#") Then Nod.Nodes("#SHARE#").Remove()
                 If Nod.Nodes.ContainsKey("#USER_NAME#") Then Nod.Nodes("#USER_NAME#").Remove()
