@@ -78,6 +78,7 @@ Partial Public Class frmEnterpriseWithShares
                                         ' Host nodes are keyed "D" + domain + "\" + host, so
                                         ' domain CORP with host PC1 gives "DCORP\PC1".
                                         strHostPath = "D" & objHostRS("DomainName").value & "\" & objHostRS("Host Name").value
+                                        objNode = Nothing
                                         objNode = objTree.Nodes.Find(strHostPath, True)(0)
                                         If objNode IsNot Nothing Then
                                             objNode.Checked = False
