@@ -77,6 +77,7 @@ Errhand:
         Dim blnResult As Boolean
 
         blnResult = True
+        ValidateScanProfileTargets = blnResult
 
         'Check if the report to be checked for Domains Trust
         If pbolCheckDomainsTrust = False Then Exit Function
