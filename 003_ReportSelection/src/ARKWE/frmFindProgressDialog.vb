@@ -60,7 +60,7 @@ Public Class frmFindProgressDialog
 
         ' Centres the button: a client width of 219 and a button width of 75 give a left of 72.
         Me.cmdCancel.Left = CInt((Me.ClientRectangle.Width - Me.cmdCancel.Width) / 2)
-        Me.cmdCancel.Top = Me.ClientRectangle.Height - Me.cmdCancel.Height - 30
+        Me.cmdCancel.Top = Me.ClientRectangle.Height - Me.cmdCancel.Height - 4
 
         ' Shrink the width of the labels as necessary.
         Me.lblOverallProcessDescription.Width = Me.ClientRectangle.Width - 60
