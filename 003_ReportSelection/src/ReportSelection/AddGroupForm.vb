@@ -35,7 +35,7 @@ Friend Class AddGroupForm
             End If
 
             If optAcctType1.Checked = True Then
-                vTag = vTag & Strings.Left(optAcctType1.Text, 1)
+                vTag = vTag & Strings.Left(Replace(optAcctType1.Text, "&", ""), 1)
             End If
 
             ' The node key is the lowercased full entry, so lookups ignore case. The tag is the
@@ -127,13 +127,19 @@ Friend Class AddGroupForm
             Exit Function
         End If
 
-        ''check if the item selected is already present (only account name is considered)
+        ''check if the item selected is already present (the account name, then the full entry, is considered)
         vAcctName = Mid(Trim(Me.txtAcctName.Text), InStr(Trim(Me.txtAcctName.Text), "\") + 1)
         On Error Resume Next
         Err.Clear()
         ' A missing key makes .Text fail and leaves Err.Number nonzero. That is the only way
         ' validation can pass.
         vAcctName = gAcctNamesTree.Nodes(Trim(LCase(vAcctName))).Text
+        If Err.Number = 0 Then
+            MsgBox("The specified account name already exists in the list", MsgBoxStyle.Information, "ARKWE")
+            Exit Function
+        End If
+        Err.Clear()
+        vAcctName = gAcctNamesTree.Nodes(LCase(Trim(Me.txtAcctName.Text))).Text
         If Err.Number = 0 Then
             MsgBox("The specified account name already exists in the list", MsgBoxStyle.Information, "ARKWE")
             Exit Function
