@@ -58,10 +58,10 @@ Friend Class AdvancedScheduleForm
 
 		On Error Resume Next
 
-		' Both sides are in minutes, and the check runs even when Repeat task is unchecked. With
+		' Both sides are in minutes, and the check runs only when Repeat task is checked. With
 		' an interval of 2 Hours (120) and a duration of 2 h 0 min (120), the equal values are
 		' rejected.
-		If UpDownHour.Value * 60 + UpDownMinute.Value <= UpDownEvery.Value * IIf(cboEvery.SelectedIndex = 1, 60, 1) Then
+		If ChkRepeatTask.CheckState = System.Windows.Forms.CheckState.Checked AndAlso UpDownHour.Value * 60 + UpDownMinute.Value <= UpDownEvery.Value * IIf(cboEvery.SelectedIndex = 1, 60, 1) Then
 			MsgBox("The duration must be greater than the repetition interval.", MsgBoxStyle.Exclamation, "ARKWE")
 			Exit Sub
 		End If
