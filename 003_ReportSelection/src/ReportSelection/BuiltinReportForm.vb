@@ -829,7 +829,7 @@ Partial Friend Class BuiltinReportForm
             ToolbarInvalidate(False)
         End If
 
-        If strReportCollectionStatus = "C" Then
+        If Not objSelectionInfo Is Nothing Then
             If (Not objSelectionInfo Is Nothing And objSelectionInfo.IspermissionReport) Then
                 Dim objFolder As Object
                 Dim blnIsFolderPermissionsGranted As Boolean
@@ -837,7 +837,7 @@ Partial Friend Class BuiltinReportForm
                 Dim blnFolderPermFullAccess As Boolean
                 Dim strFolderKey As String
                 For Each objFolder In objSelectionInfo.SharedFolderList
-                    If (Not ISEmpty(Trim(objSelectionInfo.SharedFolderList(0)))) Then
+                    If (Not ISEmpty(Trim(CStr(objFolder)))) Then
                         blnIsFolderPermissionsGranted = False
                         intTotalFolders = 0
                         blnFolderPermFullAccess = False
@@ -845,7 +845,7 @@ Partial Friend Class BuiltinReportForm
                         strFolderKey = String.Empty
                         GetFolderPermReportLevelOptions(IIf(ADConnectionManager.BackEndDatabase = 0, GObj_DataHandler.DbName("Reports"), GObj_DataHandler.SingleSQLDbName("Reports")), objSelectionInfo.ReportKey, blnFolderPermFullAccess, GObj_DataHandler.GetTableResName("Reports"))
                         GetFolderOptionsForSharedFolder(objFolder, IIf(ADConnectionManager.BackEndDatabase = 0, GObj_DataHandler.DbName("Reports"), GObj_DataHandler.SingleSQLDbName("Reports")), objSelectionInfo.ReportKey, blnIsFolderPermissionsGranted, intTotalFolders, GObj_DataHandler.GetTableResName("Reports"))
-                        strFolderKey = objSelectionInfo.SharedFolderList(0) & "|" & blnIsFolderPermissionsGranted & "|" & intTotalFolders & "|" & blnFolderPermFullAccess
+                        strFolderKey = CStr(objFolder) & "|" & blnIsFolderPermissionsGranted & "|" & intTotalFolders & "|" & blnFolderPermFullAccess
                         GetBuiltinReportStatus(strFolderKey, objSelectionInfo.ReportKey, IIf(ADConnectionManager.BackEndDatabase = 0, GObj_DataHandler.DbName("Reports"), GObj_DataHandler.SingleSQLDbName("Reports")), strReportCollectionStatus, GObj_DataHandler.GetTableResName("Reports"), strReportDate)
                     End If
                 Next
@@ -978,6 +978,7 @@ Partial Friend Class BuiltinReportForm
             objReports = Nothing
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "frmBuiltinReport", "CollectGroupReport")
+            LockWindowUpdate(0)
         End Try
 
     End Sub
@@ -1306,6 +1307,7 @@ err_handler:
             If (ADConnectionManager.BackEndDatabase = 1) Then
                 InputExportSettings.SQLQueryList.Add(objReports.Query)
             End If
+            LockWindowUpdate(0)
         End If
     End Sub
 
@@ -1369,6 +1371,7 @@ err_handler:
         Dim intFolderCtr As Integer
         Dim objReports As Reports
         Dim pnFinalQuery As String
+        Dim addedStatements As New System.Collections.Generic.HashSet(Of String)(StringComparer.InvariantCultureIgnoreCase)
         objReports = New Reports()
 
         If (ADConnectionManager.BackEndDatabase = 1) Then
@@ -1400,10 +1403,9 @@ err_handler:
                 blnIsFirstIteration = (intFolderCtr = 0)
                 If (Not ISEmpty(Trim(objSelectionInfo.SharedFolderList(intFolderCtr)))) Then
                     objReports.PutUNCFolderPathName(objSelectionInfo.SharedFolderList(intFolderCtr))
-                    ' This compares against the whole accumulated text, not each earlier piece. So
-                    ' a query is skipped only when it equals everything built so far, as when the
-                    ' second folder yields exactly the first folder's query.
-                    If Not String.Equals(pnFinalQuery, objReports.QueryWithoutOrder, StringComparison.InvariantCultureIgnoreCase) Then
+                    ' A query is skipped when it equals, ignoring case, any query already added,
+                    ' so a folder that appears again after a different folder is not unioned twice.
+                    If addedStatements.Add(objReports.QueryWithoutOrder) Then
                         If Not String.IsNullOrWhiteSpace(pnFinalQuery) Then
                             pnFinalQuery = pnFinalQuery & Space(1) & "UNION ALL" & Space(1)
                         End If
