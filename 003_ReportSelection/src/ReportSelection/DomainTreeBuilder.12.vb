@@ -387,7 +387,7 @@ ErrHandler:
             If ArrNode.Checked() <> IIf(blnCheck, True, False) Then
                 iNodeCount = iNodeCount + 1
             End If
-            ArrNode.Checked() = True
+            ArrNode.Checked() = IIf(blnCheck, True, False)
             ArrNode = ArrNode.NextNode
         Loop
 
