@@ -228,7 +228,7 @@ IsValidServerName_Exit:
                 LStr_Value = .Nodes(LInt_Var).Text
                 If LStr_Value = strReportName Then
                     .Nodes.Remove(LInt_Var)
-                    LInt_Var = 1
+                    LInt_Var = 0
                 Else
                     LInt_Var = LInt_Var + 1
                 End If
