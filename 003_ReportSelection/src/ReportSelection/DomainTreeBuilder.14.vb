@@ -172,9 +172,9 @@ Partial Module DomainTreeBuilder
 
           'to set the start date and time
           strStartDate = CDate(ATaskInfo.m_strStartDate).ToString("yyyy-MM-dd")
-          ' The start time is parsed with the current culture and rewritten in 12-hour form, for
-          ' example "02:30:00 PM".
-          strStartTime = Convert.ToDateTime(ATaskInfo.m_strStartTime).ToString("hh:mm:ss tt")
+          ' The start time is parsed with the current culture and rewritten in 24-hour form, for
+          ' example "14:30:00".
+          strStartTime = Convert.ToDateTime(ATaskInfo.m_strStartTime).ToString("HH:mm:ss")
           strStartDateTime = ""
           strStartDateTime = strStartDate & " " & strStartTime
 
