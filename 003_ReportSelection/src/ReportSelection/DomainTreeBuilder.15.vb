@@ -133,9 +133,9 @@ Partial Module DomainTreeBuilder
                 End If
             End If
         Catch myErr As Exception
-            ' Any failure is logged and not rethrown. The caller gets the trigger with only the
-            ' fields set before the failure.
+            ' Any failure is logged and rethrown, so the caller never gets a partly set trigger.
             mGlob.WriteToLog(Err.Number, myErr.Message, "ARKWE-Main-mGlob", "CreateTrigger")
+            Throw
         End Try
         Return tempTrigger
     End Function
