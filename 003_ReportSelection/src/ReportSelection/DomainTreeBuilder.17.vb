@@ -9,9 +9,9 @@ Namespace ReportSelection
         ''' </summary>
         Private Sub SaveTaskSettings(ByRef targetType As String, ByRef sourceConnectionString As String, ByRef targetConnectionString As String, ByRef includeDomainScan As Boolean, Optional ByRef taskName As String = "", Optional ByRef copyHostInput As Boolean = False, Optional ByRef copyProfiles As Boolean = False)
 
-            ' Any failing statement is skipped and the method carries on. A failed delete still
-            ' leads to inserts, and a failed insert drops that row without any report.
-            On Error Resume Next
+            ' Any failing statement stops the copy. The error is logged and the recordset and
+            ' connections are closed.
+            On Error GoTo SaveFailed
             Dim targetConnection As Object
             Dim list As Object = Nothing
             Dim sourceConnection As Object = CreateObject("ADODB.Connection")
@@ -129,6 +129,7 @@ Namespace ReportSelection
                                 targetConnection.Execute("INSERT INTO " & hostInputTarget & "([TaskName], [Report Name], [Host Input Option], [Profile Name], [Profile Type]) VALUES(" & Quotes(taskName) & "," & Quotes(list("Report Name").Value) & "," & Quotes(list("Host Input Option").Value) & "," & Quotes(list("Profile Name").Value) & "," & Quotes(list("Profile Type").Value) & ")")
                                 list.MoveNext()
                             Loop
+                            list.Close()
                         End If
                     End If
                     ' The target is closed only if it was opened, and always before the source
@@ -138,9 +139,17 @@ Namespace ReportSelection
                 mGlob.CloseConnection(sourceConnection)
             End If
             ' Releasing the COM references lets the ADO objects be freed.
+CleanUp:
             list = Nothing
             sourceConnection = Nothing
             targetConnection = Nothing
+            Exit Sub
+SaveFailed:
+            mGlob.WriteToLog(Err.Number, Err.Description, "mGlob", "SaveTaskSettings")
+            mGlob.CloseRecordset(list, True)
+            mGlob.CloseConnection(targetConnection)
+            mGlob.CloseConnection(sourceConnection)
+            Resume CleanUp
         End Sub
     End Module
 End Namespace
