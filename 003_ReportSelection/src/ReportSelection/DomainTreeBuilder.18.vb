@@ -58,8 +58,8 @@ Partial Module DomainTreeBuilder
                     strOptionsSql = "SELECT * FROM " & starReportTable & ""
                     ' The named task's rows are deleted before the inserts, so copying the same
                     ' task twice does not double its rows.
-                    cnTarget.Execute("Delete from " & starSearchTable1 & " Where [TaskName] =" & Quotes(strTaskName), , 128S)
-                    cnTarget.Execute("Delete from " & starSearchTable & " Where [TaskName] =" & Quotes(strTaskName), , 128S)
+                    If blnCopyAccounts Then cnTarget.Execute("Delete from " & starSearchTable1 & " Where [TaskName] =" & Quotes(strTaskName), , 128S)
+                    If blnCopyFolders Then cnTarget.Execute("Delete from " & starSearchTable & " Where [TaskName] =" & Quotes(strTaskName), , 128S)
                     cnTarget.Execute("Delete from " & starGroupMembersTable & " Where [TaskName] =" & Quotes(strTaskName), , 128S)
                     cnTarget.Execute("DELETE FROM " & starReportTable & " WHERE [TaskName] = " & Quotes(strTaskName) & "", , 128S)
                 End If
