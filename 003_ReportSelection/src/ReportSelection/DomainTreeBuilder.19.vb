@@ -247,6 +247,8 @@ Handle_Err:
                         ' Closed so ADORecordset can be reopened on tblCriteria2.
                         ADORecordset.Close()
                     End If
+                ElseIf bresult1 = True Then
+                    ADORecordset.Close()
                 End If
 
                 ' The tblCriteria2 query runs even when "2" is excluded. bresult1 is reused here
@@ -285,9 +287,15 @@ Handle_Err:
 
             End If
         Catch exp As Exception
-            ' Failures are only logged. The output arrays may be partly filled, and the connection
-            ' is not closed on this path.
+            ' Failures are only logged. The output arrays may be partly filled.
             WriteToLog(Err.Number, Err.Description, "ARKWE-Main-mGlob", "GetCriteriaSettings")
+            If BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+                If ADORecordset Is Nothing = False Then CloseRecordset(ADORecordset, True)
+                If ADOConnection Is Nothing = False Then CloseConnection(ADOConnection)
+            Else
+                If ADORecordset Is Nothing = False Then CloseRecordsetEx(ADORecordset)
+                If ADOConnection Is Nothing = False Then CloseDBConnectionEx(ADOConnection)
+            End If
         End Try
     End Sub
 
