@@ -200,8 +200,16 @@ Partial Module DomainTreeBuilder
                 CloseDBConnectionEx(objCn)
             End If
         Catch ex As Exception
-            ' An exception drops both references without closing them and is not rethrown. The
-            ' tree may then be left partly filled.
+            ' An exception is logged and the recordset and connection are closed. The tree may
+            ' then be left partly filled.
+            WriteToLog(Err.Number, ex.Message, "ARKWE-Main-mGlob", "AddNodes1")
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+                CloseRecordset(objRs, True)
+                CloseConnection(objCn)
+            Else
+                CloseRecordsetEx(objRs)
+                CloseDBConnectionEx(objCn)
+            End If
             If Not objCn Is Nothing Then objCn = Nothing
             If Not objRs Is Nothing Then objRs = Nothing
         Finally
