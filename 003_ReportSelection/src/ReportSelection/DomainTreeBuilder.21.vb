@@ -52,9 +52,8 @@ Partial Module DomainTreeBuilder
             If BackEndDatabase = 0 Then
                 ' Existing rows for this ReportID are deleted before the new row is added, so each
                 ' save replaces the report's options rather than adding to them. The delete runs
-                ' before the connection is opened and does not depend on the later steps
-                ' succeeding.
-                Call Zap("[tblFolderPermReportLevelOptions]", strDBFullPath, "[ReportID] = " & Quotes(strReportID))
+                ' only once the connection and the recordset are open, so a failed open keeps the
+                ' old row.
 
                 objConn = CreateObject("ADODB.Connection")
 
@@ -65,7 +64,6 @@ Partial Module DomainTreeBuilder
                 ' The SQL Server table name is the GetSQLTablesName() prefix plus strResName. It
                 ' must match the name used when opening the recordset below, or the delete and the
                 ' insert hit different tables.
-                Call ZapSQLTable("[" & GetSQLTablesName() & strResName & "tblFolderPermReportLevelOptions]", strDBFullPath, "[ReportID] = " & Quotes(strReportID))
 
                 'open database connection
                 ret = OpenDBConnectionEx(objConn, strDBFullPath)
@@ -97,6 +95,11 @@ Partial Module DomainTreeBuilder
                     strIncludeMembership = CStr(IIf(blnIncludeMemberShip, "Y", "N"))
                     strSID = CStr(IIf(blnIncludeSID, "Y", "N"))
 
+                    If BackEndDatabase = 0 Then
+                        objConn.Execute("DELETE FROM [tblFolderPermReportLevelOptions] WHERE [ReportID] = " & Quotes(strReportID), , 128)
+                    Else
+                        objConn.Execute("DELETE FROM [" & GetSQLTablesName() & strResName & "tblFolderPermReportLevelOptions] WHERE [ReportID] = " & Quotes(strReportID), , 128)
+                    End If
 
                     objRs.AddNew()
                     'Assign the updated values 
