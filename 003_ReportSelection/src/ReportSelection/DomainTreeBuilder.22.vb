@@ -56,13 +56,16 @@ ErrorHandler:
                 Dim strHeader As String, strRest As String
                 strHeader = Mid(strTabName, 1, nFirstHyphen - 1)
                 strRest = Mid(strTabName, nFirstHyphen + 1)
-                ' Only "System Info" and "Registry" are mapped back here. "Users and Groups-x" and
-                ' "Shares and Resources-x" come back unchanged.
+                ' Each known display header is mapped back to its internal header.
                 Select Case strHeader
                     Case "System Info"
                         GetInternalTabNameFromDisplayTabName = "SystemInfos-" & strRest
                     Case "Registry"
                         GetInternalTabNameFromDisplayTabName = "Registrys-" & strRest
+                    Case "Users and Groups"
+                        GetInternalTabNameFromDisplayTabName = "Users-" & strRest
+                    Case "Shares and Resources"
+                        GetInternalTabNameFromDisplayTabName = "Resources-" & strRest
                     Case Else
                         GetInternalTabNameFromDisplayTabName = strTabName
                 End Select
