@@ -17,7 +17,7 @@ Partial Module DomainTreeBuilder
             If UCase(strInternalResourceName) = UCase("SystemInfos") Then
                 RootNodeReference = objTreeview.Nodes.Add("", "Enterprise - " & UCase("SystemInfo"), strNodeImage, strNodeImage)
             ElseIf UCase(strInternalResourceName) = UCase("NetworkConfigurations") Then
-                RootNodeReference = objTreeview.Nodes.Add("", "Enterprise - " & UCase("Network Configuration"), strNodeImage)
+                RootNodeReference = objTreeview.Nodes.Add("", "Enterprise - " & UCase("Network Configuration"), strNodeImage, strNodeImage)
             ElseIf UCase(strInternalResourceName) = UCase("OSInfos") Then
                 RootNodeReference = objTreeview.Nodes.Add("", "Enterprise - " & UCase("Operating System & Hot Fixes"), strNodeImage, strNodeImage)
             ElseIf UCase(strInternalResourceName) = UCase("PrinterInfos") Then
@@ -182,6 +182,7 @@ MyError:
         Processing = True
         blnFunctionReturn = LoadProfileComputers(strProfileName, objTreeview, DomainNode, blnSetSelectedNodeImage, strNodeImage)
 30:
+        LoadComputersForProfile = blnFunctionReturn
         Processing = False
         LockWindowUpdate(False)
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
@@ -221,6 +222,7 @@ MyError:
                         objMachineNode.SelectedImageKey = "greencomputersel"
                     End If
                 Next
+                blnFunctionReturn = True
             Else
                 ' With no computers, the placeholder child is reused as the message. The domain
                 ' node must therefore already have a first child, which it lacks when its domains
