@@ -220,7 +220,8 @@ ErrorHandler:
 
     ''' <summary>
     ''' Replaces the settings of a report: deletes the matching rows, then inserts one row. With an
-    ''' empty task name the delete covers every task of the report.
+    ''' empty task name the delete covers every task of the report when blnFromSchedule is set, and
+    ''' otherwise only the rows with no task name.
     ''' </summary>
     Public Sub SetReportHostInputOption(ByVal strReportName As String, ByVal strTaskName As String, ByVal blnFromSchedule As Boolean, ByVal HostInputOption As AppConstants.HostInputOption2, _
     ByVal strProfileName As String, ByVal ProfileType As AppConstants.ScanProfileType2)
@@ -255,6 +256,8 @@ ErrorHandler:
         strSQLDelete = "Delete from " + tempTableName + " WHERE [Report Name] = " & Quotes(strReportName)
         If (Not ISEmpty(strTaskName)) Then
             strSQLDelete = strSQLDelete & " And [TaskName] = " & Quotes(strTaskName)
+        ElseIf (Not blnFromSchedule) Then
+            strSQLDelete = strSQLDelete & " And [TaskName] IS NULL"
         End If
 
         If (ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB) Then
@@ -277,12 +280,12 @@ ErrorHandler:
         End If
 
         If (blnRetValue) Then
-            ' Runs even when opening the insert recordset failed, so a failed open leaves this
-            ' report with no settings row. The delete must come before AddNew or it would remove
+            ' Runs only when the insert recordset opened, so existing rows are kept otherwise.
+            ' The delete must come before AddNew or it would remove
             ' the new row as well. 128 is ADO's adExecuteNoRecords, so no recordset is built for
             ' the DELETE.
-            cn.Execute(strSQLDelete, , 128)
             If (blnSuccess) Then
+                cn.Execute(strSQLDelete, , 128)
                 rsSettings.AddNew
                 rsSettings("Report Name") = strReportName
                 rsSettings("Host Input Option") = HostInputOption
@@ -540,7 +543,7 @@ ErrorHandler:
         End If
         If (ReportHostInputOption = AppConstants.HostInputOption2.HostInputOptionFromScanProfile) Then
             ' SetReportHostInputOption deletes again with its own filter, which for an empty task
-            ' name covers every task of the report. Options other than
+            ' name matches the filter used here. Options other than
             ' HostInputOptionFromScanProfile only clear the row, and GetReportHostInputOption then
             ' returns 0.
             Call SetReportHostInputOption(strReportName, strTaskName, blnFromSchedule, ReportHostInputOption, strProfileName, ScanProfileType)
