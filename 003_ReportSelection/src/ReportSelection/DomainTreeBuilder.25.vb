@@ -197,8 +197,8 @@ ErrHandler:
 
             End If
 
-            ' Delete all the Favorites from Db file. 
-            Zap("tblFavorites", strDBFile, "")
+            ' Delete all the Favorites from Db file once the profile has been created.
+            If blnSuccess Then Zap("tblFavorites", strDBFile, "")
         End If
 
 lblExit:
@@ -832,6 +832,8 @@ lblExit:
 ErrHandler:
 
         Call WriteToLog(Err.Number, Err.Description, "ARKWE-Main-mGlob", "GetDomainList")
+        If Not (objADORst Is Nothing) Then Call CloseRecordsetEx(objADORst)
+        If Not (objADOCon Is Nothing) Then Call CloseDBConnectionEx(objADOCon)
         Resume lblExit
     End Function
 
