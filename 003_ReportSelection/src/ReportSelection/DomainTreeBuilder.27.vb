@@ -30,7 +30,7 @@ Partial Module DomainTreeBuilder
                     If (e.Value IsNot Nothing) Then
                         ' The empty Then branch suppresses the text when the row above holds the
                         ' same value. For A, A, B, the text appears on the first A and on B only.
-                        If (e.RowIndex > 0) AndAlso (DataGridView.Rows(e.RowIndex - 1).Cells(ColumnIndex).Value.ToString = e.Value.ToString()) Then
+                        If (e.RowIndex > 0) AndAlso (Convert.ToString(DataGridView.Rows(e.RowIndex - 1).Cells(ColumnIndex).Value) = e.Value.ToString()) Then
                         Else
                             ' Add a bit of padding to the text so it does not
                             ' appear immediately next to the border.
@@ -250,7 +250,7 @@ Partial Module DomainTreeBuilder
                         '**************************************************************************************
                         ' Draw (only once) the value (if any) to the cell.
                         If e.Value IsNot Nothing Then
-                            If (e.RowIndex > 0 AndAlso (DGridView.Rows(e.RowIndex - 1).Cells(ColumnIndex).Value.ToString = e.Value.ToString)) Then
+                            If (e.RowIndex > 0 AndAlso (Convert.ToString(DGridView.Rows(e.RowIndex - 1).Cells(ColumnIndex).Value) = e.Value.ToString)) Then
                             Else
                                 ' Add a bit of padding to the text so it does not
                                 ' appear immediately next to the border.
@@ -258,9 +258,9 @@ Partial Module DomainTreeBuilder
 
                             End If
 
-                            If e.ColumnIndex > 0 AndAlso e.RowIndex <= DGridView.Rows.Count - 1 Then
+                            If e.ColumnIndex > 0 AndAlso e.RowIndex <= DGridView.Rows.Count - 1 AndAlso e.RowIndex > 0 AndAlso Convert.ToString(DGridView.Rows(e.RowIndex - 1).Cells(ColumnIndex).Value) = e.Value.ToString Then
                                 ' Equal left-hand columns are skipped with Continue For. The first
-                                ' one that differs from the row above redraws the text, so a
+                                ' one that differs from the row above draws the text, so a
                                 ' repeated value that starts a new parent group is still shown.
                                 For LeftColumn = ColumnIndex - 1 To 0 Step -1
                                     If (e.RowIndex > 0 AndAlso (DGridView.Rows(e.RowIndex - 1).Cells(LeftColumn).Value.ToString = DGridView.Rows(e.RowIndex).Cells(LeftColumn).Value.ToString)) Then
@@ -332,7 +332,7 @@ Partial Module DomainTreeBuilder
                     '**************************************************************************************
                     ' Draw (only once) the value (if any) to the cell.
                     If e.Value IsNot Nothing Then
-                        If (e.RowIndex > 0 AndAlso (DGridView.Rows(e.RowIndex - 1).Cells(ColumnIndex).Value.ToString = e.Value.ToString)) Then
+                        If (e.RowIndex > 0 AndAlso (Convert.ToString(DGridView.Rows(e.RowIndex - 1).Cells(ColumnIndex).Value) = e.Value.ToString)) Then
                         Else
                             ' Add a bit of padding to the text so it does not
                             ' appear immediately next to the border.
@@ -340,10 +340,10 @@ Partial Module DomainTreeBuilder
 
                         End If
 
-                        If e.ColumnIndex > 0 AndAlso e.RowIndex <= DGridView.Rows.Count - 1 Then
+                        If e.ColumnIndex > 0 AndAlso e.RowIndex <= DGridView.Rows.Count - 1 AndAlso e.RowIndex > 0 AndAlso Convert.ToString(DGridView.Rows(e.RowIndex - 1).Cells(ColumnIndex).Value) = e.Value.ToString Then
                             For LeftColumn = ColumnIndex - 1 To 0 Step -1
-                                ' Row 0 never passes this test, so the Else branch always draws
-                                ' its text.
+                                ' Only a value repeated from the row above reaches this test, and
+                                ' the Else branch draws it when a left column changes.
                                 If (e.RowIndex > 0 AndAlso (DGridView.Rows(e.RowIndex - 1).Cells(LeftColumn).Value.ToString = DGridView.Rows(e.RowIndex).Cells(LeftColumn).Value.ToString)) Then
                                     Continue For
                                 Else
