@@ -289,11 +289,16 @@ ErrorHandler:
             Cursor.Current = Cursors.Default
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "ARKWE-Main-mGlob", "FillTreeWithDomainsEX")
+        Finally
+            Processing = False
+            LockWindowUpdate(0)
+            Cursor.Current = Cursors.Default
         End Try
     End Sub
 
     Sub FillTreeWithComputersEX(ByRef ATTreeView As TreeView, ByRef ANodeDomain As TreeNode, Optional ByRef ABWithSelectedPicture As Boolean = True, Optional ByRef AStr_SelPict As String = "greencomputer", Optional ByRef AStr_DomainName As String = "", Optional ByRef ABWithRoot As Boolean = True)
         Cursor.Current = Cursors.WaitCursor
+        Try
         ATTreeView.Refresh()
         LockWindowUpdate(ATTreeView.FindForm.Handle.ToInt32)
         Processing = True
@@ -352,11 +357,13 @@ ErrorHandler:
                 ANodeDomain.FirstNode.SelectedImageKey = "computererror"
             End If
         End If
+        Finally
         ' The owning form is enabled again on every path through this method.
         ATTreeView.FindForm.Enabled = True
         Processing = False
         LockWindowUpdate(0)
         Cursor.Current = Cursors.Default
+        End Try
     End Sub
 End Module
 End Namespace
