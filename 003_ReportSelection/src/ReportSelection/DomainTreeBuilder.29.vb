@@ -11,8 +11,7 @@ Partial Module DomainTreeBuilder
                                  ) As Boolean
 
         ' Any runtime error is logged and execution resumes at PROC_EXIT, so the recordset and
-        ' connection are closed on every path. The function returns True even then, because
-        ' nothing sets it to False.
+        ' connection are closed on every path. The function returns False in that case.
         On Error GoTo PROC_ERR
 
         Dim objRS As Object, objADORS As Object, objDB As Object, objADODB As Object
@@ -86,17 +85,19 @@ Partial Module DomainTreeBuilder
                             ' With servers shown, domains go under the first root node, so that
                             ' node must already exist. The domain name is the key, so a repeated
                             ' row adds no second node.
-                            If Not tvwObj.Nodes(0).Nodes.ContainsKey(objADORS("DomainName").Value) Then
+                            If Not tvwObj.Nodes(0).Nodes.ContainsKey(objADORS("DomainName").Value) _
+                               AndAlso Not (tvwObj.FindForm().Name = "frmChooseComputers" _
+                               AndAlso tvwObj.Nodes(0).Nodes.ContainsKey("D" & objADORS("DomainName").Value)) Then
                                 objNode = tvwObj.Nodes(0).Nodes.Add(objADORS("DomainName").Value, objADORS("DomainName").Value, strFolderText, strFolderText)
                             End If
                         Else
                             If Not tvwObj.Nodes.ContainsKey(objADORS("DomainName").Value) Then
-                                objNode = tvwObj.Nodes.Add("", objADORS("DomainName").Value, strFolderText, strFolderText)
+                                objNode = tvwObj.Nodes.Add(objADORS("DomainName").Value, objADORS("DomainName").Value, strFolderText, strFolderText)
                             End If
                         End If
                     Else
                         If Not tvwObj.Nodes.ContainsKey(objADORS("DomainName").Value) Then
-                            objNode = tvwObj.Nodes.Add("", objADORS("DomainName").Value, strFolderText, strFolderText)
+                            objNode = tvwObj.Nodes.Add(objADORS("DomainName").Value, objADORS("DomainName").Value, strFolderText, strFolderText)
                         End If
                     End If
 
@@ -135,6 +136,7 @@ PROC_EXIT:
 
 PROC_ERR:
         mGlob.WriteToLog(Err.Number, Err.Description, "mGlob", "GetDomainEx")
+        LoadDomainTree = False
         Resume PROC_EXIT
 
     End Function
