@@ -150,7 +150,7 @@ Partial Module DomainTreeBuilder
                 ServerType = ptrTrustRecordSetADO("Server Type").value.ToString
                 If ServerType = DC_KEY Then
                     'this case means that it is inside the domain controllers folder
-                    If Not tvwMainNode Is Nothing Then
+                    If HasChild And Not tvwMainNode Is Nothing Then
                         If Not tvwMainNode.Nodes.ContainsKey(DC_KEY) Then
                             tvwDCTempNode = tvwMainNode.Nodes.Add(DC_KEY, DC_TEXT)
                             tvwDCTempNode.Tag = DC_KEY
@@ -166,7 +166,7 @@ Partial Module DomainTreeBuilder
                         tvwContainer.Nodes.Add("D" & strDomainName & "\" & ptrTrustRecordSetADO("Host Name").value, ptrTrustRecordSetADO("Host Name").value, nodeimagekey, nodeimagekey).Tag = "server"
                     End If
                 ElseIf ServerType = "Server" Then
-                    If Not tvwMainNode Is Nothing Then
+                    If HasChild And Not tvwMainNode Is Nothing Then
                         If Not tvwMainNode.Nodes.ContainsKey("Servers") Then
                             tvwDCTempNode = tvwMainNode.Nodes.Add("Servers", "Servers")
                             tvwDCTempNode.Tag = "Servers"
@@ -182,7 +182,7 @@ Partial Module DomainTreeBuilder
                         tvwContainer.Nodes.Add("D" & strDomainName & "\" & ptrTrustRecordSetADO("Host Name").value, ptrTrustRecordSetADO("Host Name").value, nodeimagekey, nodeimagekey).Tag = "server"
                     End If
                 Else
-                    If Not tvwMainNode Is Nothing Then
+                    If HasChild And Not tvwMainNode Is Nothing Then
                         If Not tvwMainNode.Nodes.ContainsKey(WK_KEY) Then
                             tvwWKTempNode = tvwMainNode.Nodes.Add(WK_KEY, WK_TEXT)
                             tvwWKTempNode.Tag = WK_KEY
