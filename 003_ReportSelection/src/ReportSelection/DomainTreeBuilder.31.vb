@@ -330,7 +330,7 @@ L0:
 L0:
         If ADConnectionManager.BackEndDatabase = 1 Then
             CloseRecordsetEx(rsResults)
-            CloseDBConnectionEx(sqlGenlOptions)
+            If Not sqlResults Is Nothing Then CloseDBConnectionEx(sqlResults)
             cmd = Nothing
 
         ElseIf ADConnectionManager.BackEndDatabase = 0 Then
