@@ -252,10 +252,11 @@ Partial Module DomainTreeBuilder
                 finalstring = finalstring & Space(1) & timecontainer
                 Itemchoosed = New ListViewItem(finalstring, finalstring)
                 Itemchoosed.Tag = dr.Item(3).ToString
+                Itemchoosed.Name = finalstring
                 ' The entry key is the formatted date and time, so two exports with the same date
                 ' and time text appear as one entry.
                 If Not Displayarea.Items.ContainsKey(finalstring) Then
-                    Displayarea.Items.Add(finalstring, finalstring, "")
+                    Displayarea.Items.Add(Itemchoosed)
                 End If
             Next
         Catch ex As Exception
@@ -445,8 +446,11 @@ Partial Module DomainTreeBuilder
                     Dds.Tables("Selecteddetails").Rows.Remove(dr)
                 Next
 
-                ' The rows removed above are only dropped in memory. With an empty subitems list
-                ' nothing is written, so the rows already in the file stay.
+                ' The rows removed above are dropped in memory first. With an empty subitems list
+                ' the file is rewritten here without them.
+                If subitems.Count = 0 Then
+                    Dds.WriteXml(System.IO.Path.Combine(My.Application.Info.DirectoryPath, "ReferenceSelecteddetails.xml"))
+                End If
                 If subitems.Count <> 0 Then
                     CheckCreateTempFileForReference()
 
@@ -585,7 +589,7 @@ Partial Module DomainTreeBuilder
         Try
             For Each item As String In items
                 For Each xyz As ListViewItem In displayarea.Items
-                    If String.Equals(item, xyz.Text) Then
+                    If String.Equals(item, xyz.Text) AndAlso xyz.Group Is groupname Then
                         xyz.Checked = True
                     End If
                 Next
@@ -712,6 +716,9 @@ Partial Module DomainTreeBuilder
 
                     Dds.Tables("SelectedReportdetails").Rows.Remove(dr)
                 Next
+                If subitems.Count = 0 Then
+                    Dds.WriteXml(System.IO.Path.Combine(My.Application.Info.DirectoryPath, "ReferenceSelecteddetails.xml"))
+                End If
 
 
                 If subitems.Count <> 0 Then
