@@ -105,8 +105,10 @@ Partial Module DomainTreeBuilder
                         xmlDS.Merge(xmlDt)
                     End If
 
-                    ' Rows removed above reach the file only through this write, and it runs only
-                    ' when subitems is not empty.
+                    ' Rows removed above reach the file through this write, or through the one
+                    ' below when subitems is empty.
+                    xmlDS.WriteXml(IO.Path.Combine(My.Application.Info.DirectoryPath, "ComparedSelecteddetails.xml"))
+                Else
                     xmlDS.WriteXml(IO.Path.Combine(My.Application.Info.DirectoryPath, "ComparedSelecteddetails.xml"))
                 End If
 
@@ -299,6 +301,15 @@ Partial Module DomainTreeBuilder
                 End If
             End If
         Catch ex As Exception
+        Finally
+            Try
+                rs.Close()
+            Catch
+            End Try
+            Try
+                conn.Close()
+            Catch
+            End Try
         End Try
     End Sub
     ''' <summary>
