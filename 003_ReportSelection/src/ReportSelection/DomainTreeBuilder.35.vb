@@ -165,13 +165,11 @@ Partial Module DomainTreeBuilder
                             rusGetregd("Server Name") = SmtpServerName.ToString()
                         End If
 
-                        rusGetregd("Email Address") = emailaddress.ToString()
+                        rusGetregd("Email Address") = If(emailaddress, String.Empty)
 
                         rusGetregd.update()
                     End If
-                    CloseRecordset(rusGetregd, True)
                 End If
-                CloseConnection(rusRegistered)
             Else
                 If OpenDBConnectionEx(rusRegistered, ADConnectionManager.GetSQLDBName) Then
                     ZapSQLTable("[" + ADConnectionManager.GetSQLTablesName() + "InfotblConfigSettings]", ADConnectionManager.GetSQLDBName, "")
@@ -184,16 +182,23 @@ Partial Module DomainTreeBuilder
                             rusGetregd("Server Name") = SmtpServerName.ToString()
                         End If
 
-                        rusGetregd("Email Address") = emailaddress.ToString()
+                        rusGetregd("Email Address") = If(emailaddress, String.Empty)
 
                         rusGetregd.update()
                     End If
-                    CloseRecordsetEx(rusGetregd)
                 End If
-                CloseDBConnectionEx(rusRegistered)
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "ARKWE-Main-mGlob", "StoreConfigSettings")
+        Finally
+            ' Closed here so that an error while adding or updating the row still closes both.
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                CloseRecordset(rusGetregd, True)
+                CloseConnection(rusRegistered)
+            Else
+                CloseRecordsetEx(rusGetregd)
+                CloseDBConnectionEx(rusRegistered)
+            End If
         End Try
     End Sub
 
