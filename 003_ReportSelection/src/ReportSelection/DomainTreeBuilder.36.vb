@@ -78,14 +78,14 @@ Optional ByVal ReportGeneratedDate As String = Nothing) As Boolean
 
             'Start - Date: 28 / Sept / 2015: Issue ID 4230 - Handle the Invalid input in report Name  
             If strReportName.Contains("/") Or strReportName.Contains("\") Or strReportName.Contains("|") Or _
-   strReportName.Contains("<>") Or strReportName.Contains("*") Or strReportName.Contains("?") Or _
+   strReportName.Contains("<") Or strReportName.Contains(">") Or strReportName.Contains("*") Or strReportName.Contains("?") Or _
    strReportName.Contains(":") Or strReportName.Contains("""") Then
                 strReportName = strReportName.Replace("/", "_")
                 strReportName = strReportName.Replace("\", "_")
                 strReportName = strReportName.Replace("|", "_")
-                ' Only the two-character sequence "<>" is replaced; a single "<" or ">" is left
-                ' unchanged.
-                strReportName = strReportName.Replace("<>", "_")
+                ' Each "<" and each ">" is replaced on its own.
+                strReportName = strReportName.Replace("<", "_")
+                strReportName = strReportName.Replace(">", "_")
                 strReportName = strReportName.Replace("*", "_")
                 strReportName = strReportName.Replace("?", "_")
                 strReportName = strReportName.Replace(":", "_")
@@ -123,9 +123,9 @@ Optional ByVal ReportGeneratedDate As String = Nothing) As Boolean
                 ' arguments keep it, no location header is added.
                 If Not String.IsNullOrEmpty(strDomainName) Or Not String.IsNullOrEmpty(strHostName) Then
                     If Not strDomainName = "Nothing" Or Not strHostName = "Nothing" Then
-                        ' A null or empty domain puts the host under a Server header instead,
+                        ' A null, empty or defaulted domain puts the host under a Server header instead,
                         ' because VB string equality treats Nothing as "".
-                        If Not strDomainName = "" Then
+                        If Not strDomainName = "" AndAlso Not strDomainName = "Nothing" Then
                             objMail.AddReportHeader("Domain ", strDomainName)
                         Else
                             objMail.AddReportHeader("Server ", strHostName)
@@ -143,6 +143,7 @@ Optional ByVal ReportGeneratedDate As String = Nothing) As Boolean
             WriteToLog(Err.Number, Err.Description, "ARKWE-Main-mGlob", "EmailReportViewerDataExForPermissionData")
             EmailReportViewerDataEXForPermissionData = False
         Finally
+            LockWindowUpdate(0)
             ''Changes done for Bug : 3365 , Thread : 101046 START
             objMail = Nothing
             ''Changes done for Bug : 3365 , Thread : 101046 END
