@@ -129,14 +129,13 @@ Err_GoTo:
         Dim objConn = Nothing
         Dim objRs = Nothing
 
-        'Delete all account list for the selected report before inserting again.
-        Zap("tblAccountsList", strDBName, "[ReportID] = " & Quotes(strReportID))
-
         objConn = CreateObject("ADODB.Connection")
         If mGlob.OpenConnection(objConn, strDBName) Then
             objRs = CreateObject("ADODB.Recordset")
             ' "where 1=2" opens an empty but updatable recordset used only to add rows.
             If mGlob.OpenRecordSet(objRs, "Select * from [tblAccountsList] where 1=2", objConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient) Then
+                'Delete all account list for the selected report before inserting again.
+                Zap("tblAccountsList", strDBName, "[ReportID] = " & Quotes(strReportID))
                 For i = 0 To objListView.Items.Count - 1
                     objRs.AddNew()
                     ' TaskName is written only when it is not blank after trimming. Otherwise the
@@ -172,10 +171,10 @@ Err_GoTo:
     ''' <param name="strResName"></param>
     ''' <remarks></remarks>
     Public Sub SaveAccountsListForScanProfilePowerExport(ByRef objListView As ListView, ByVal strTaskName As String, ByVal strReportID As String, ByVal strDBName As String, ByVal strResName As String)
+        Dim objConn = Nothing
+        Dim objRs = Nothing
         Try
             Dim i As Short
-            Dim objConn = Nothing
-            Dim objRs = Nothing
             Dim isopenflag As Boolean = False
 
             'Delete all account list for the selected report before inserting again.
@@ -234,6 +233,13 @@ Err_GoTo:
         Catch ex As Exception
             ' An exception stops the loop, and rows already updated stay in the table.
             mGlob.WriteToLog(Err().Number, Err().Description, "ARKWE-Main-mGlob", "SaveAccountsListForScanProfilePowerExport")
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+                mGlob.CloseRecordset(objRs, True)
+                mGlob.CloseConnection(objConn)
+            Else
+                CloseRecordsetEx(objRs)
+                CloseDBConnectionEx(objConn)
+            End If
         End Try
     End Sub
 #End Region
@@ -442,8 +448,13 @@ Err_GoTo:
         Catch ex As Exception
             mGlob.WriteToLog(Err().Number, Err().Description, "mGlob", "SetConfigPaneVisibleSetting")
         Finally
-            mGlob.CloseRecordset(objRs, True)
-            mGlob.CloseConnection(objConn)
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+                mGlob.CloseRecordset(objRs, True)
+                mGlob.CloseConnection(objConn)
+            Else
+                CloseRecordsetEx(objRs)
+                CloseDBConnectionEx(objConn)
+            End If
         End Try
     End Sub
 
