@@ -209,6 +209,7 @@ Partial Module DomainTreeBuilder
             ' message box and returns False.
             sqlcon = New SqlConnection(sqlConnectionString)
             sqlcon.Open()
+            sqlcon.Close()
             CheckSQLExistence = True
         Catch ex As Exception
             err_num = Err.Number
@@ -235,12 +236,13 @@ Partial Module DomainTreeBuilder
         Try
             adoConRef = CreateObject("ADODB.Connection")
             If iAuthMode = 1 Then
-                ' Only the SQL-login form names the sqloledb provider.
+                ' Both forms name the sqloledb provider.
                 adoConRef.ConnectionString = "Provider=sqloledb;Data Source=" & strServerName & ";Initial Catalog=Master" & ";User ID=" & strUserName & ";Password=" & strPassword
             ElseIf iAuthMode = 0 Then
-                adoConRef.ConnectionString = "Data Source=" & strServerName & ";Initial Catalog=Master "";Integrated Security=SSPI"
+                adoConRef.ConnectionString = "Provider=sqloledb;Data Source=" & strServerName & ";Initial Catalog=Master" & ";Integrated Security=SSPI"
             End If
             adoConRef.open()
+            adoConRef.Close()
             CheckSQLExistence_dfds = True
         Catch ex As Exception
             err_num = Err.Number
@@ -341,10 +343,11 @@ Partial Module DomainTreeBuilder
                 adoDevice.Execute("Delete from " & Astr_TableName & IIf(Len(astrCondition) > 0, " Where " & astrCondition, ""), , adExecuteNoRecords)
                 ZapSQLTable = True
             End If
-            CloseDBConnectionEx(adoDevice)
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "ARKWE-Main-mGlob", "ZapSQLTable")
+        Finally
+            CloseDBConnectionEx(adoDevice)
         End Try
     End Function
 
