@@ -69,6 +69,9 @@ Partial Module DomainTreeBuilder
                 End If
             End If
 
+        Catch ex As Exception
+            mGlob.WriteToLog(Err.Number, ex.Message, "ARKWE-Main-mGlob", "GetDomainsForBrowserService")
+        Finally
             If ADConnectionManager.BackEndDatabase = 0 Then
                 mGlob.CloseRecordset(LObj_rstADOVar, True)
                 mGlob.CloseConnection(LObj_conADOAccess)
@@ -76,9 +79,6 @@ Partial Module DomainTreeBuilder
                 CloseRecordsetEx(LObj_rstADOVar)
                 CloseDBConnectionEx(LObj_conADOAccess)
             End If
-
-        Catch ex As Exception
-            mGlob.WriteToLog(Err.Number, ex.Message, "ARKWE-Main-mGlob", "GetDomainsForBrowserService")
         End Try
 
     End Function
