@@ -12,13 +12,13 @@ Partial Module DomainTreeBuilder
         Dim cnSRC As Object = Nothing
         Dim rstargetcheck As Object = Nothing
         Dim servername As String
-        ' Existing rows for this ReportID are deleted first, so the saved list replaces the
-        ' previous one instead of adding to it.
-        ZapSQLTable("[" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & "BRtblAccountsList]", strDBName, "[ReportID] = " & Quotes(strReportID))
         If OpenDBConnectionEx(cnSRC, strDBName) Then
             ' The WHERE 1=2 filter returns no rows, so this opens an empty updatable recordset
             ' that is used only to insert new rows with AddNew.
             If (OpenRecordsetEx(cnSRC, rstargetcheck, "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & "BRtblAccountsList] " & "where 1=2")) Then
+                ' Existing rows for this ReportID are deleted first, so the saved list replaces the
+                ' previous one instead of adding to it.
+                ZapSQLTable("[" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & "BRtblAccountsList]", strDBName, "[ReportID] = " & Quotes(strReportID))
                 For i = 0 To objListView.Items.Count - 1
                     rstargetcheck.AddNew()
                     ' When the task name is blank, TaskName is not assigned and keeps the column's
@@ -60,9 +60,9 @@ Partial Module DomainTreeBuilder
         ' If the path or report ID is empty, the method returns without deleting or writing
         ' anything.
         If ISEmpty(strDBFullPath) Or ISEmpty(strReportID) Then GoTo ExitLine
-        ZapSQLTable("[" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & "BRtblFolderPermReportLevelOptions]", strDBFullPath, "[ReportID] = " & Quotes(strReportID))
         If OpenDBConnectionEx(cnSRC, strDBFullPath) Then
             If OpenRecordsetEx(cnSRC, rstargetcheck, "SELECT * FROM [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & "BRtblFolderPermReportLevelOptions] WHERE 1=2") Then
+                ZapSQLTable("[" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & "BRtblFolderPermReportLevelOptions]", strDBFullPath, "[ReportID] = " & Quotes(strReportID))
                 strHideIdenticalPermissions = CType(IIf(blnHideIdenticalPermissions, "Y", "N"), String)
                 strIncludeMemberShip = CType(IIf(blnIncludeMemberShip, "Y", "N"), String)
                 strIncludeSID = CType(IIf(blnIncludeSID, "Y", "N"), String)
