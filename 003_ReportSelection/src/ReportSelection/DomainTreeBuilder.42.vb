@@ -148,6 +148,7 @@ Partial Module DomainTreeBuilder
                                           Quotes(recordset("Report Name").Value) & "," & Quotes(recordset("Host Input Option").Value) & "," & Quotes(recordset("Profile Name").Value) & "," & Quotes(recordset("Profile Type").Value) & ")")
                             recordset.MoveNext()
                         End While
+                        recordset.Close()
                     End If
                 End If
 
