@@ -20,12 +20,15 @@ Partial Module DomainTreeBuilder
         Dim sourceConnection As Object = Nothing
         Dim recordset As Object = Nothing
         Dim targetConnection As Object = Nothing
+        Dim inTransaction As Boolean = False
 
         targetConnection = Nothing
         recordset = Nothing
 
         If OpenDBConnectionEx(sourceConnection, sourceDatabase) Then
             If OpenDBConnectionEx(targetConnection, targetDatabase) Then
+                targetConnection.BeginTrans()
+                inTransaction = True
                 Dim criteria1Query, criteria2Query, criteria1Table, tableName, criteria2Table As String
                 ' Any mode other than "Temp" takes the permanent-record path below.
                 If mode = "Temp" Then
@@ -36,7 +39,7 @@ Partial Module DomainTreeBuilder
                     criteria1Query = ("Select * from " & criteria1Table & " Where [TaskName] = " & Quotes(taskName))
                     criteria2Query = ("Select * from " & criteria2Table & " Where [TaskName] = " & Quotes(taskName))
                     ' Option 128 is ADO's adExecuteNoRecords. The target is cleared before any
-                    ' source row is read, so a failure later leaves it empty.
+                    ' source row is read, inside a transaction that a later failure rolls back.
                     targetConnection.Execute("Delete from " & criteria1Table, , 128)
                     targetConnection.Execute("Delete from " & tableName, , 128)
                 Else
@@ -75,6 +78,8 @@ Partial Module DomainTreeBuilder
                     End While
                     CloseRecordsetEx(recordset)
                 End If
+                targetConnection.CommitTrans()
+                inTransaction = False
                 CloseDBConnectionEx(targetConnection)
             End If
             CloseDBConnectionEx(sourceConnection)
@@ -82,6 +87,10 @@ Partial Module DomainTreeBuilder
 ' Reached both on success and, through Resume, after an error, so any handle still assigned is
 ' closed on either path.
 Exit_Handler:
+        If inTransaction Then
+            inTransaction = False
+            targetConnection.RollbackTrans()
+        End If
         If (Not recordset Is Nothing) Then
             CloseRecordsetEx(recordset)
         End If
@@ -106,12 +115,15 @@ Error_Handler:
     Private Sub MoveCustomDataForTaskSQL(ByRef mode As String, ByRef sourceDatabase As String, ByRef targetDatabase As String)
         On Error GoTo Error_Handler
         Dim targetConnection As Object, recordset As Object
+        Dim inTransaction As Boolean = False
         Dim sourceConnection As Object = Nothing
         targetConnection = Nothing
         recordset = Nothing
 
         If OpenDBConnectionEx(sourceConnection, sourceDatabase) Then
             If OpenDBConnectionEx(targetConnection, targetDatabase) Then
+                targetConnection.BeginTrans()
+                inTransaction = True
                 Dim targetTable, selectQuery, tableName As String
                 If mode = "Temp" Then
                     tableName = "[" & ADConnectionManager.GetSQLTablesName() & "InfotbltCustomList]"
@@ -133,11 +145,17 @@ Error_Handler:
                     End While
                     CloseRecordsetEx(recordset)
                 End If
+                targetConnection.CommitTrans()
+                inTransaction = False
                 CloseDBConnectionEx(targetConnection)
             End If
             CloseDBConnectionEx(sourceConnection)
         End If
 Exit_Handler:
+        If inTransaction Then
+            inTransaction = False
+            targetConnection.RollbackTrans()
+        End If
         If (Not recordset Is Nothing) Then
             CloseRecordsetEx(recordset)
         End If
