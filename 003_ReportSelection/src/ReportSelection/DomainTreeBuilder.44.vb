@@ -9,9 +9,10 @@ Partial Module DomainTreeBuilder
     ''' here.
     ''' </summary>
     Private Sub MovePermissionsReportTaskSettings(ByRef strTaskMode As String, ByRef strFromDBName As String, ByRef strToDBName As String, Optional ByVal strTaskName As String = "", Optional ByVal blnAccounts As Boolean = False, Optional ByVal blnShares As Boolean = False)
-        ' No transaction is opened. The target rows are deleted before any insert, so an error
-        ' partway through leaves the target cleared and only partly filled.
+        ' The target rows are deleted and refilled inside one transaction on the target
+        ' connection, so an error partway through rolls the target back to its previous rows.
         On Error GoTo Error_
+        Dim blnInTrans As Boolean = False
         Dim conn1 As Object, rs1_OnlyForSharedFoldersReport As Object, rs As Object
         Dim conn As Object = Nothing
         conn1 = Nothing
@@ -19,6 +20,8 @@ Partial Module DomainTreeBuilder
         rs1_OnlyForSharedFoldersReport = Nothing
         If OpenDBConnectionEx(conn, strFromDBName) Then
             If OpenDBConnectionEx(conn1, strToDBName) Then
+                conn1.BeginTrans()
+                blnInTrans = True
                 Dim strSQLTable As String = "[" & ADConnectionManager.GetSQLTablesName & "InfotblAccountsList]"
                 Dim strSQLTableSharedFolders As String = "[" & ADConnectionManager.GetSQLTablesName & "InfotblSharedFoldersList]"
                 Dim strSQLTableHostEnumInfo As String = "[" & ADConnectionManager.GetSQLTablesName & "InfotblHostsListForObjectEnum]"
@@ -160,6 +163,8 @@ Partial Module DomainTreeBuilder
                     Loop
                     CloseRecordsetEx(rs)
                 End If
+                conn1.CommitTrans()
+                blnInTrans = False
                 CloseDBConnectionEx(conn1)
             End If
             CloseDBConnectionEx(conn)
@@ -170,6 +175,7 @@ Finally_:
         If Not rs Is Nothing Then CloseRecordsetEx(rs)
         If Not rs1_OnlyForSharedFoldersReport Is Nothing Then CloseRecordsetEx(rs1_OnlyForSharedFoldersReport)
         If Not conn Is Nothing Then CloseDBConnectionEx(conn)
+        If blnInTrans Then blnInTrans = False : conn1.RollbackTrans()
         If Not conn1 Is Nothing Then CloseDBConnectionEx(conn1)
         Exit Sub
 ' The error is logged and the procedure returns normally after cleanup, so callers cannot tell
