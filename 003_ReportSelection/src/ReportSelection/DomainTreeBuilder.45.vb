@@ -119,6 +119,16 @@ ModErr:
 #End Region
 
 #Region "Power Search Database Functions"
+    Private Sub ClosePowerSearchObjects(ByRef varRs As Object, ByRef varConn As Object)
+        If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+            CloseRecordset(varRs, True)
+            CloseConnection(varConn)
+        Else
+            CloseRecordsetEx(varRs)
+            CloseDBConnectionEx(varConn)
+        End If
+    End Sub
+
     ''' <summary>
     ''' Reads every row of tblSearchReports into a list. The list is never Nothing. On an error it
     ''' holds the rows read before the failure, and the error is only logged.
@@ -182,6 +192,7 @@ ModErr:
             End If
         Catch ex As Exception
             Call WriteToLog(Err.Number, Err.Description, "SELLETO-Main-mGlob", "LoadSavedSearchReports")
+            ClosePowerSearchObjects(varRs, varConn)
         End Try
 
     End Function
@@ -220,7 +231,7 @@ ModErr:
                     If Err.Number = 0 Then
                         While Not varRs.Eof
                             strValue = varRs("Name").value.ToString
-                            If Not IsDBNull(strValue) Then
+                            If Not IsDBNull(varRs("Name").value) Then
                                 ' Contains compares strings by exact ordinal match, so values that
                                 ' differ only in letter case are both kept.
                                 If lstItems.Contains(strValue) = False Then
@@ -244,6 +255,7 @@ ModErr:
             End If
         Catch ex As Exception
             Call WriteToLog(Err.Number, Err.Description, "SELLETO-Main-mGlob", "GetSelectedAceList")
+            ClosePowerSearchObjects(varRs, varConn)
         End Try
 
     End Sub
@@ -301,6 +313,7 @@ ModErr:
             End If
         Catch ex As Exception
             Call WriteToLog(Err.Number, Err.Description, "SELLETO-Main-mGlob", "GetSelectedCommonPermissions")
+            ClosePowerSearchObjects(varRs, varConn)
         End Try
 
     End Sub
@@ -356,6 +369,7 @@ ModErr:
             End If
         Catch ex As Exception
             Call WriteToLog(Err.Number, Err.Description, "SELLETO-Main-mGlob", "GetSelectedBasicPermissions")
+            ClosePowerSearchObjects(varRs, varConn)
         End Try
 
     End Sub
@@ -412,6 +426,7 @@ ModErr:
             End If
         Catch ex As Exception
             Call WriteToLog(Err.Number, Err.Description, "SELLETO-Main-mGlob", "GetSelectedAdvancedPermissions")
+            ClosePowerSearchObjects(varRs, varConn)
         End Try
 
     End Sub
