@@ -12,7 +12,7 @@ Partial Module DomainTreeBuilder
                                 ByRef iInheritanceMode As Integer,
                                 ByRef UserProfileName As String,
                                 Optional ByRef Description As String = Nothing, Optional ByRef User As Boolean = True,
-                                Optional ByVal LocalGroup As Boolean = True, Optional ByRef GlobalGroup As Boolean = True,
+                                Optional ByRef LocalGroup As Boolean = True, Optional ByRef GlobalGroup As Boolean = True,
                                 Optional ByRef ReportType As String = "DACL", Optional ByRef IsBasic As String = Nothing)
         Dim objSearchDbConnection As Object = Nothing
         Dim objRecordSet As Object = Nothing
@@ -45,7 +45,7 @@ Partial Module DomainTreeBuilder
 
                 If blnStatus Then
                     Err.Clear()
-                    If Err.Number = 0 Then
+                    If Err.Number = 0 AndAlso Not objRecordSet.EOF Then
                         'Get the required details
                         Description = objRecordSet.Fields("Description").value.ToString
                         ReportGet = objRecordSet.Fields("Type").value.ToString
@@ -114,8 +114,8 @@ Partial Module DomainTreeBuilder
                         Count = 0
                         While Not objRecordSet.Eof
                             Count += 1
-                            ReDim Preserve lstItems(Count)
-                            If IsDBNull(objRecordSet.Fields("Folder Path").value.ToString) = False Then
+                            ReDim Preserve lstItems(Count - 1)
+                            If IsDBNull(objRecordSet.Fields("Folder Path").value) = False Then
                                 lstItems(Count - 1) = objRecordSet.Fields("Folder Path").value.ToString
                                 If strReportType = "SACL" Then
                                     shareFolderwrapperInstance = New ShareFolderWrapper
@@ -177,7 +177,7 @@ Partial Module DomainTreeBuilder
                     If Err.Number = 0 Then
 
                         While Not objRecordSet.Eof
-                            If IsDBNull(objRecordSet.Fields("Folder Path").value.ToString) = False Then
+                            If IsDBNull(objRecordSet.Fields("Folder Path").value) = False Then
                                 lstItems.Add(objRecordSet.Fields("Folder Path").value.ToString)
                             End If
                             objRecordSet.Movenext()
