@@ -109,6 +109,8 @@ Partial Module DomainTreeBuilder
             If ADConnectionManager.BackEndDatabase = 1 Then
                 CloseRecordsetEx(rsSQLConnct)
                 CloseDBConnectionEx(objSQLConnct)
+                rsSQLConnct = Nothing
+                objSQLConnct = Nothing
             End If
             objARKInfo = Nothing
         End If
@@ -186,6 +188,8 @@ ErrHandler:
         Else
             CloseRecordsetEx(objTempRS)
             CloseDBConnectionEx(objTempConn)
+            If rsSQLConnct IsNot Nothing Then CloseRecordsetEx(rsSQLConnct)
+            If objSQLConnct IsNot Nothing Then CloseDBConnectionEx(objSQLConnct)
         End If
         Exit Function
 
@@ -221,6 +225,7 @@ ErrorTrappedGetComputersInDomain_OnlyDC:
 
         'Prevent flickering
         LockWindowUpdate(ATTreeView.FindForm().Handle.ToInt32())
+        Try
 
         'Set the processing flag to know we are populating the tree
         Processing = True
@@ -274,9 +279,8 @@ ErrorTrappedGetComputersInDomain_OnlyDC:
 
                 AddNodes_OnlyDC(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
 
-                ' ANodeDomain is used here without a Nothing check, so this branch needs a node
-                ' even when ABWithRoot is False.
-                If ANodeDomain.ImageKey = "domainerror" Then
+                ' Without a node, AddNodes_OnlyDC has already shown the message at the top level.
+                If Not ANodeDomain Is Nothing AndAlso ANodeDomain.ImageKey = "domainerror" Then
                     ANodeDomain.FirstNode.Text = "No Servers/Workstations found"
                     ANodeDomain.ImageKey = "domainerror"
                     ANodeDomain.FirstNode.ImageKey = "computererror"
@@ -288,7 +292,7 @@ ErrorTrappedGetComputersInDomain_OnlyDC:
 
             AddNodes_OnlyDC(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
 
-            If ANodeDomain.ImageKey = "domainerror" Then
+            If Not ANodeDomain Is Nothing AndAlso ANodeDomain.ImageKey = "domainerror" Then
                 ANodeDomain.FirstNode.Text = "No Servers/Workstations found"
                 ANodeDomain.ImageKey = "domainerror"
                 ANodeDomain.FirstNode.ImageKey = "computererror"
@@ -296,6 +300,7 @@ ErrorTrappedGetComputersInDomain_OnlyDC:
             End If
         End If
 
+        Finally
         'Enable the form again
         ATTreeView.FindForm().Enabled = True
         ' Processing is reset only after the tree is filled, so code that checks it stays away
@@ -307,6 +312,7 @@ ErrorTrappedGetComputersInDomain_OnlyDC:
 
         'Reset the Cursor
         Cursor.Current = Cursors.Default
+        End Try
 
     End Sub
 
@@ -414,13 +420,16 @@ ErrorTrappedGetComputersInDomain_OnlyDC:
             End If
 
         Catch ex As Exception
-            ' Any exception ends the fill without a message, leaving the tree as far as it got.
-            ' The objects are only released here, not closed.
-            If objTempConn IsNot Nothing Then
-                objTempConn = Nothing
-            End If
+            ' Any exception ends the fill and is logged, leaving the tree as far as it got.
+            ' The objects are closed and released here.
+            WriteToLog(Err.Number, ex.Message, "mGlob", "AddNodes_OnlyDC")
             If objTempRS IsNot Nothing Then
+                If ADConnectionManager.BackEndDatabase = 0 Then CloseRecordset(objTempRS, True) Else CloseRecordsetEx(objTempRS)
                 objTempRS = Nothing
+            End If
+            If objTempConn IsNot Nothing Then
+                If ADConnectionManager.BackEndDatabase = 0 Then CloseConnection(objTempConn) Else CloseDBConnectionEx(objTempConn)
+                objTempConn = Nothing
             End If
         Finally
         End Try
