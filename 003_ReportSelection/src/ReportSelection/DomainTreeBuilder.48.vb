@@ -238,7 +238,7 @@ Err1:
                 AddNodes_OnlyWORKSTATIONS(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
                 ' AddNodes marks an empty domain with the domainerror image. This repeats the
                 ' error labels on its placeholder child.
-                If (ANodeDomain.ImageKey = "domainerror") Then
+                If (Not ANodeDomain Is Nothing) AndAlso (ANodeDomain.ImageKey = "domainerror") Then
                     ANodeDomain.FirstNode.Text = "No Servers/Workstations found"
                     ANodeDomain.ImageKey = "domainerror"
                     ANodeDomain.FirstNode.ImageKey = "computererror"
@@ -249,7 +249,7 @@ Err1:
         Else
 
             AddNodes_OnlyWORKSTATIONS(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
-            If (ANodeDomain.ImageKey = "domainerror") Then
+            If (Not ANodeDomain Is Nothing) AndAlso (ANodeDomain.ImageKey = "domainerror") Then
                 ANodeDomain.FirstNode.Text = "No Servers/Workstations found"
                 ANodeDomain.ImageKey = "domainerror"
                 ANodeDomain.FirstNode.ImageKey = "computererror"
@@ -270,8 +270,8 @@ Err1:
 #Region " AddNodes_OnlyWORKSTATIONS"
     ''' <summary>
     ''' Fills the tree from tblADServers member rows using the same rules as
-    ''' GetComputersInDomain_OnlyWORKSTATIONS. An exception here only drops the references without
-    ''' closing them. Nothing is logged or reported to the caller.
+    ''' GetComputersInDomain_OnlyWORKSTATIONS. An exception here closes the recordset and
+    ''' connection and is logged. It is not reported to the caller.
     ''' </summary>
     Public Sub AddNodes_OnlyWORKSTATIONS(ByRef ATree As TreeView, ByRef ANodeDomain As TreeNode, ByRef ABWithSelectedPicture As Boolean, ByRef AStr_SelPict As String, Optional ByRef AStr_DomainName As String = "", Optional ByRef ABWithRoot As Boolean = True)
         '---CPP Inclusion of computers in domain list
@@ -373,11 +373,22 @@ Err1:
             End If
 
         Catch ex As System.Exception
-            If Not mCn Is Nothing Then
-                mCn = Nothing
-            End If
+            Call mGlob.WriteToLog(Err.Number, Err.Description, "mGlob", "AddNodes_OnlyWORKSTATIONS")
             If Not mRS Is Nothing Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+                    mGlob.CloseRecordset(mRS, True)
+                Else
+                    CloseRecordsetEx(mRS)
+                End If
                 mRS = Nothing
+            End If
+            If Not mCn Is Nothing Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+                    mGlob.CloseConnection(mCn)
+                Else
+                    CloseDBConnectionEx(mCn)
+                End If
+                mCn = Nothing
             End If
         Finally
 
