@@ -81,6 +81,8 @@ Partial Module DomainTreeBuilder
                 ' through g_Rs_server until then.
                 CloseRecordsetEx(g_Rs_server)
                 CloseDBConnectionEx(g_ADOConn)
+                g_Rs_server = Nothing
+                g_ADOConn = Nothing
             End If
             my_ARKInfo = Nothing
 
@@ -136,6 +138,10 @@ EmptyRecord:
             Call CloseRecordset(my_Rs_server, True)
             Call CloseConnection(my_ADOConn)
         Else
+            If g_Rs_server IsNot Nothing Then CloseRecordsetEx(g_Rs_server)
+            If g_ADOConn IsNot Nothing Then CloseDBConnectionEx(g_ADOConn)
+            g_Rs_server = Nothing
+            g_ADOConn = Nothing
             CloseRecordsetEx(my_Rs_server)
             CloseDBConnectionEx(my_ADOConn)
         End If
@@ -295,6 +301,14 @@ Oops:
             End If
 
         Catch ex As Exception
+            WriteToLog(Err.Number, Err.Description, "mGlob", "AddNodesComboOnlyWorkStations")
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                If my_Rs_server IsNot Nothing Then Call CloseRecordset(my_Rs_server, True)
+                If my_ADOConn IsNot Nothing And IsConnectionEstablished Then Call CloseConnection(my_ADOConn)
+            Else
+                If my_Rs_server IsNot Nothing Then CloseRecordsetEx(my_Rs_server)
+                If my_ADOConn IsNot Nothing Then CloseDBConnectionEx(my_ADOConn)
+            End If
             If my_ADOConn IsNot Nothing Then
                 my_ADOConn = Nothing
             End If
@@ -357,6 +371,7 @@ Oops:
                     Else
                         CloseRecordsetEx(myRs_Log)
                     End If
+                    bRS = False
 
                 End If
 
@@ -371,6 +386,13 @@ Oops:
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "ARKWE-Main-mGlob", "SaveSelectedServerForAccountEnumeration")
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                If bRS Then Call CloseRecordset(myRs_Log, True)
+                If bConn Then Call CloseConnection(my_ADOConn)
+            Else
+                If bRS Then CloseRecordsetEx(myRs_Log)
+                If bConn Then CloseDBConnectionEx(my_ADOConn)
+            End If
         End Try
 
 
