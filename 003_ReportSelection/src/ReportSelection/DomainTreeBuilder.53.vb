@@ -41,6 +41,7 @@ Err_Handler:
         ' Painting of the whole form is frozen while nodes are rebuilt. The LockWindowUpdate(0)
         ' near the end must stay paired with this call, or the window stops redrawing.
         LockWindowUpdate(ATTreeView.FindForm.Handle.ToInt32)
+        Try
         blnProcessing = True
         Processing = True
         Dim blnOK As Boolean
@@ -90,7 +91,7 @@ Err_Handler:
                 AddNodesForShares(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
                 ' AddNodesForShares marks the domain node "domainerror" when the table holds no
                 ' rows for the domain. FirstNode is then the placeholder child it relabelled.
-                If ANodeDomain.ImageKey = "domainerror" Then
+                If Not ANodeDomain Is Nothing AndAlso ANodeDomain.ImageKey = "domainerror" Then
                     ANodeDomain.FirstNode.Text = "No Servers/Workstations found"
                     ANodeDomain.ImageKey = "domainerror"
                     ANodeDomain.FirstNode.ImageKey = "computererror"
@@ -100,19 +101,21 @@ Err_Handler:
         Else
 
             AddNodesForShares(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
-            If ANodeDomain.ImageKey = "domainerror" Then
+            If Not ANodeDomain Is Nothing AndAlso ANodeDomain.ImageKey = "domainerror" Then
                 ANodeDomain.FirstNode.Text = "No Servers/Workstations found"
                 ANodeDomain.ImageKey = "domainerror"
                 ANodeDomain.FirstNode.ImageKey = "computererror"
                 ANodeDomain.FirstNode.SelectedImageKey = "computererror"
             End If
         End If
+        Finally
         ' The form is enabled and Processing is cleared on every path through this method.
         ATTreeView.FindForm.Enabled = True
         Processing = False
         blnProcessing = False
         LockWindowUpdate(0)
         System.Windows.Forms.Cursor.Current = Cursors.Default
+        End Try
     End Sub
 
     ''' <summary>
@@ -251,7 +254,7 @@ Err_Handler:
                                 txt = rs("Server Type").value.ToString
                                 If txt = DC_KEY Then
                                     '////////////////////adding the domain controllers under the DC/
-                                    If Not ANodeDomain Is Nothing Then
+                                    If ABWithRoot And Not ANodeDomain Is Nothing Then
                                         If Not ANodeDomain.Nodes.ContainsKey(DC_KEY) Then
                                             ntmp = ANodeDomain.Nodes.Add(DC_KEY, DC_TEXT)
                                             ntmp.Tag = DC_KEY
@@ -268,15 +271,15 @@ Err_Handler:
                                             End If
                                         End If
                                     Else
-                                        ' With no domain node, computers are added flat at the
-                                        ' tree root without a share placeholder.
+                                        ' Without a root, computers are added flat at the tree
+                                        ' root without a share placeholder.
                                         ntmp = ATree.Nodes.Add("D" & strDomain & "\" & rs("Host Name").value, rs("Host Name").value, AStr_SelPict, AStr_SelPict)
                                         ntmp.Tag = "server"
                                     End If
                                 Else
                                     '/////////////////////////adding other than domain controllers under wks/
 
-                                    If Not ANodeDomain Is Nothing Then
+                                    If ABWithRoot And Not ANodeDomain Is Nothing Then
                                         If Not ANodeDomain.Nodes.ContainsKey(WK_KEY) Then
                                             ntmp = ANodeDomain.Nodes.Add(WK_KEY, WK_TEXT)
                                             ntmp.Tag = WK_KEY
@@ -316,8 +319,16 @@ Err_Handler:
                 CloseDBConnectionEx(cn)
             End If
         Catch ex As Exception
-            ' Any failure ends here without being rethrown. The caller gets no signal, and the
+            ' Any failure is logged here and not rethrown. The caller gets no signal, and the
             ' tree keeps whatever nodes were added before the failure.
+            ARKWECommon.mGlob.WriteToLog(Err.Number, ex.Message, "ARKWE-Main-mGlob", "AddNodesForShares")
+            If ARKWECommon.ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+                ARKWECommon.mGlob.CloseRecordset(rs, True)
+                ARKWECommon.mGlob.CloseConnection(cn)
+            Else
+                CloseRecordsetEx(rs)
+                CloseDBConnectionEx(cn)
+            End If
             If Not cn Is Nothing Then cn = Nothing
             If Not rs Is Nothing Then rs = Nothing
         Finally
