@@ -29,8 +29,8 @@ Partial Module DomainTreeBuilder
         ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = 1 Then
             baseQuery = "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]"
         End If
-        ' The result is set to True before any data access, so an error raised after this point
-        ' still returns True once it has been logged.
+        ' The result is set to True before any data access; an error raised after this point
+        ' sets it back to False once it has been logged.
         PopulateComputerNodes = True
 
         ' When the stored list has no rows for this domain, it is refreshed from the domain before
@@ -63,7 +63,9 @@ Partial Module DomainTreeBuilder
             Else
                 ' The placeholder is dropped before the groups are added, so it never sits beside
                 ' them.
-                parentNode.Nodes(0).Remove()
+                If parentNode.Nodes.Count > 0 AndAlso parentNode.Nodes(0).Name <> DC_KEY AndAlso parentNode.Nodes(0).Name <> WK_KEY Then
+                    parentNode.Nodes(0).Remove()
+                End If
                 Do While Not rs.EOF
                     serverType = rs("Server Type").value.ToString()
                     ' Only an exact "DC" server type goes to Domain Controllers. Any other value,
@@ -133,7 +135,7 @@ Partial Module DomainTreeBuilder
                 Do While Not rs.EOF
                     serverType = rs("Server Type").value.ToString()
                     If serverType = DC_KEY Then
-                        If parentNode IsNot Nothing Then
+                        If useNodeText And parentNode IsNot Nothing Then
                             If Not parentNode.Nodes.ContainsKey(DC_KEY) Then
                                 groupNode = parentNode.Nodes.Add(DC_KEY, DC_TEXT)
                                 groupNode.Tag = DC_KEY
@@ -153,7 +155,7 @@ Partial Module DomainTreeBuilder
                         Else
                             tree.Nodes.Add(CStr("D" & domainText & "\" & rs("Host Name").value), CStr(rs("Host Name").value), stateKey, stateKey).Tag = "server"
                         End If
-                    ElseIf parentNode IsNot Nothing Then
+                    ElseIf useNodeText And parentNode IsNot Nothing Then
                         If Not parentNode.Nodes.ContainsKey(WK_KEY) Then
                             groupNode = parentNode.Nodes.Add(WK_KEY, WK_TEXT)
                             groupNode.Tag = WK_KEY
@@ -192,6 +194,7 @@ L0:
 L1:
         ' The error is logged and not raised again, so callers see only the return value.
         ARKWECommon.mGlob.WriteToLog(Err.Number, Err.Description, "mGlob", "GetComputersInDomainexForShares")
+        PopulateComputerNodes = False
         Resume L0
     End Function
 
