@@ -73,7 +73,7 @@ Partial Module DomainTreeBuilder
                 AddNodesForUSERS(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
                 ' AddNodesForUSERS sets "domainerror" on the domain node when it finds no rows.
                 ' This block then gives its first child the error text and images.
-                If ANodeDomain.ImageKey = "domainerror" Then
+                If Not ANodeDomain Is Nothing AndAlso ANodeDomain.ImageKey = "domainerror" Then
                     ANodeDomain.FirstNode.Text = "No Servers/Workstations found"
                     ANodeDomain.ImageKey = "domainerror"
                     ANodeDomain.FirstNode.ImageKey = "computererror"
@@ -84,7 +84,7 @@ Partial Module DomainTreeBuilder
         Else
             AddNodesForUSERS(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
 
-            If ANodeDomain.ImageKey = "domainerror" Then
+            If Not ANodeDomain Is Nothing AndAlso ANodeDomain.ImageKey = "domainerror" Then
                 ANodeDomain.FirstNode.Text = "No Servers/Workstations found"
                 ANodeDomain.ImageKey = "domainerror"
                 ANodeDomain.FirstNode.ImageKey = "computererror"
@@ -247,7 +247,7 @@ Partial Module DomainTreeBuilder
                                 strOU = Recordset1("Server Type").value.ToString
 
                                 If (strOU = DC_KEY) Then
-                                    If (Not (ANodeDomain Is Nothing)) Then
+                                    If (ABWithRoot And (Not (ANodeDomain Is Nothing))) Then
                                         If (Not ANodeDomain.Nodes.ContainsKey(DC_KEY)) Then
                                             nodX = ANodeDomain.Nodes.Add(DC_KEY, DC_TEXT)
                                             nodX.Tag = DC_KEY
@@ -256,6 +256,7 @@ Partial Module DomainTreeBuilder
                                             nodX = ANodeDomain.Nodes(DC_KEY).Nodes.Add("D" & ANodeDomain.Text & "\" & Recordset1("Host Name").value, Recordset1("Host Name").value, AStr_SelPict, AStr_SelPict)
                                             nodX.Tag = "server"
                                             nodX.Nodes.Add(DomainTreeBuilder.USER_TAG, "Searching for shares").Tag = DomainTreeBuilder.USER_TAG
+                                            nodX.Nodes(DomainTreeBuilder.USER_TAG).ImageKey = DomainTreeBuilder.USER_TAG
                                             If (ABWithSelectedPicture) Then
                                                 nodX.SelectedImageKey = "greencomputersel"
                                             End If
@@ -264,7 +265,7 @@ Partial Module DomainTreeBuilder
                                         ATree.Nodes.Add("D" & strNODEName & "\" & Recordset1("Host Name").value, Recordset1("Host Name").value, AStr_SelPict, AStr_SelPict).Tag = "server"
                                     End If
                                 Else
-                                    If (Not (ANodeDomain Is Nothing)) Then
+                                    If (ABWithRoot And (Not (ANodeDomain Is Nothing))) Then
                                         If (Not ANodeDomain.Nodes.ContainsKey(WK_KEY)) Then
                                             nodX = ANodeDomain.Nodes.Add(WK_KEY, WK_TEXT)
                                             nodX.Tag = WK_KEY
@@ -300,6 +301,23 @@ Partial Module DomainTreeBuilder
                 CloseDBConnectionEx(objConn)
             End If
         Catch ex As Exception
+            WriteToLog(Err.Number, ex.Message, "mGlob", "AddNodesForUSERS")
+            If (bIsRS And Not (Recordset1 Is Nothing)) Then
+                If (ADConnectionManager.BackEndDatabase = 0) Then
+                    CloseRecordset(Recordset1, True)
+                Else
+                    CloseRecordsetEx(Recordset1)
+                End If
+            End If
+
+            If (bConnected And Not (objConn Is Nothing)) Then
+                If (ADConnectionManager.BackEndDatabase = 0) Then
+                    CloseConnection(objConn)
+                Else
+                    CloseDBConnectionEx(objConn)
+                End If
+            End If
+
             If (Not (objConn Is Nothing)) Then
                 objConn = Nothing
             End If
