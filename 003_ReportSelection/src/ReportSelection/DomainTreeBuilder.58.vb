@@ -44,7 +44,7 @@ Namespace ReportSelection
             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                 strQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]"
             End If
-            ' From here on the function returns True, including after a logged error.
+            ' From here on the function returns True unless an error is logged.
             LoadComputersIntoTree = True
 
             ' If the inventory has no rows for this domain, the domain is scanned first so that
@@ -69,6 +69,8 @@ Namespace ReportSelection
                 If ADConnectionManager.BackEndDatabase = 1 Then
                     CloseRecordsetEx(csvstart)
                     CloseDBConnectionEx(cd)
+                    csvstart = Nothing
+                    cd = Nothing
                 End If
                 objServerList = Nothing
             End If
@@ -207,12 +209,14 @@ Getout:
             Else
                 CloseRecordsetEx(rc)
                 CloseDBConnectionEx(database)
+                If csvstart IsNot Nothing Then CloseRecordsetEx(csvstart)
+                If cd IsNot Nothing Then CloseDBConnectionEx(cd)
             End If
             Exit Function
-' Errors are logged and then resumed at Getout, so the caller still gets the value already set
-' above.
+' Errors are logged, the result is set to False, and execution resumes at Getout.
 GetComputersindomainexErr:
             WriteToLog(Err.Number, Err.Description, "mGlob", "GetComputersInDomainexForUsers")
+            LoadComputersIntoTree = False
             Resume Getout
 
 
