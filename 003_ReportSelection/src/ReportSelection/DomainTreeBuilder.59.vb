@@ -197,7 +197,6 @@ Partial Module DomainTreeBuilder
                             Else
                                 lBSuccess = False
                                 MsgBox("Unable to determine the domain to which the computer belongs.", MsgBoxStyle.Exclamation, "ARKWE")
-                                Exit Sub
                             End If
                         Else
                             lBSuccess = False
@@ -209,7 +208,6 @@ Partial Module DomainTreeBuilder
                             End If
                             MsgBox("Unable to determine domain name to which the computer belongs." & vbNewLine & vbNewLine & "The following error occurred while connecting to " & Trim(ANodeDomain.Name) & ":" & _
                                 vbNewLine & lStrServerPingHostNameDetails, MsgBoxStyle.Exclamation, "ARKWE")
-                            Exit Sub
                         End If
 
                     Else
@@ -235,7 +233,7 @@ Partial Module DomainTreeBuilder
 
                 ' AddNodesForEnterprise sets "domainerror" when the domain has no stored servers.
                 ' The placeholder child then becomes the message.
-                If ANodeDomain.ImageKey = "domainerror" Then
+                If Not ANodeDomain Is Nothing AndAlso ANodeDomain.ImageKey = "domainerror" Then
                     ANodeDomain.FirstNode.Text = "No Servers/Workstations found"
                     ANodeDomain.ImageKey = "domainerror"
                     ANodeDomain.FirstNode.ImageKey = "computererror"
@@ -247,7 +245,7 @@ Partial Module DomainTreeBuilder
         Else
             AddNodesForEnterprise(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
 
-            If ANodeDomain.ImageKey = "domainerror" Then
+            If Not ANodeDomain Is Nothing AndAlso ANodeDomain.ImageKey = "domainerror" Then
                 ANodeDomain.FirstNode.Text = "No Servers/Workstations found"
                 ANodeDomain.ImageKey = "domainerror"
                 ANodeDomain.FirstNode.ImageKey = "computererror"
@@ -389,6 +387,22 @@ Partial Module DomainTreeBuilder
 
             ' Errors are not shown to the user. The tree keeps whatever nodes were added before
             ' the failure.
+            If lBRecordsetExist Then
+                If ADConnectionManager.BackEndDatabase = 0 Then
+                    CloseRecordset(lObjRs, True)
+                Else
+                    CloseRecordsetEx(lObjRs)
+                End If
+            End If
+
+            If lblnConnectionExist Then
+                If ADConnectionManager.BackEndDatabase = 0 Then
+                    CloseConnection(lObjConn)
+                Else
+                    CloseDBConnectionEx(lObjConn)
+                End If
+            End If
+
             If Not lObjConn Is Nothing Then
                 lObjConn = Nothing
             End If
