@@ -138,7 +138,7 @@ Partial Module DomainTreeBuilder
                                     lNodeDC.Margin = New Windows.Thickness(3, 3, 3, 3)
                                     lBol_dcKeyExists = True
                                 End If
-                                If ANodeDomain.Items.Contains(objDomRS.Fields("Host Name").value) = False Then    'To avoid duplicate entries
+                                If ContainsHost(lNodeDC.Items, objDomRS.Fields("Host Name").value.ToString) = False Then    'To avoid duplicate entries
                                     If Not ANodeDomain Is Nothing Then
                                         lnodeAddo = New Windows.Controls.TreeViewItem
                                         lstctStackPanel = New Windows.Controls.StackPanel
@@ -188,7 +188,7 @@ Partial Module DomainTreeBuilder
                                     lNodeMS.Margin = New Windows.Thickness(3, 3, 3, 3)
                                     lBol_msKeyExists = True
                                 End If
-                                If ANodeDomain.Items.Contains(objDomRS.Fields("Host Name").value) = False Then    'To avoid duplicate entries
+                                If ContainsHost(lNodeMS.Items, objDomRS.Fields("Host Name").value.ToString) = False Then    'To avoid duplicate entries
                                     If Not ANodeDomain Is Nothing Then
                                         lnodeRode = New Windows.Controls.TreeViewItem
                                         lstctStackPanel = New Windows.Controls.StackPanel
@@ -237,7 +237,7 @@ Partial Module DomainTreeBuilder
                                     lNodeWK.Margin = New Windows.Thickness(3, 3, 3, 3)
                                     lBol_wkKeyExists = True
                                 End If
-                                If ANodeDomain.Items.Contains(objDomRS.Fields("Host Name").value) = False Then    'To avoid duplicate entries
+                                If ContainsHost(lNodeWK.Items, objDomRS.Fields("Host Name").value.ToString) = False Then    'To avoid duplicate entries
                                     If Not ANodeDomain Is Nothing Then
                                         lNodeTx = New Windows.Controls.TreeViewItem
                                         lstctStackPanel = New Windows.Controls.StackPanel
@@ -342,6 +342,20 @@ L3:
     End Function
 
 #End Region
+
+    Private Function ContainsHost(ByVal AItems As System.Windows.Controls.ItemCollection, ByVal AHost As String) As Boolean
+        For Each lobjItem As Object In AItems
+            Dim lnode As Windows.Controls.TreeViewItem = TryCast(lobjItem, Windows.Controls.TreeViewItem)
+            If lnode IsNot Nothing Then
+                Dim lpanel As Windows.Controls.StackPanel = TryCast(lnode.Header, Windows.Controls.StackPanel)
+                If lpanel IsNot Nothing AndAlso lpanel.Children.Count > 1 Then
+                    Dim ltxb As Windows.Controls.TextBlock = TryCast(lpanel.Children(1), Windows.Controls.TextBlock)
+                    If ltxb IsNot Nothing AndAlso ltxb.Text = AHost Then Return True
+                End If
+            End If
+        Next
+        Return False
+    End Function
 
     ''' <summary>
     ''' With IncludeBackSlash, a backslash is added only when the startup path lacks one, e.g.
