@@ -45,8 +45,8 @@ Partial Module DomainTreeBuilder
             strDomainName = AStr_DomainName
         End If
 
-        ' The result is set to True before any database work, and no path sets it back to False.
-        ' Errors are logged and cleanup still runs, but the caller still sees True.
+        ' The result is set to True before any database work. Errors are logged, cleanup still
+        ' runs, and the caller then sees False.
         GetComputersInDomainForEnterPrise = True
         If ARKWECommon.ADConnectionManager.BackEndDatabase = 0 Then 'MDB
             strComputerQuery = ARKWE_MDB_COMPUTER_QUERY
@@ -148,7 +148,8 @@ L0:     If ARKWECommon.ADConnectionManager.BackEndDatabase = 0 Then 'MDB
 
 ' The error is logged and execution resumes at L0, so the recordset and connection are still
 ' closed after a failure.
-L1:     ARKWECommon.mGlob.WriteToLog(Err.Number, Err.Description, "mGlob", "GetComputersInDomainForEnterprise")
+L1:     GetComputersInDomainForEnterPrise = False
+        ARKWECommon.mGlob.WriteToLog(Err.Number, Err.Description, "mGlob", "GetComputersInDomainForEnterprise")
         Resume L0
 
     End Function
@@ -438,8 +439,8 @@ L1:     ARKWECommon.mGlob.WriteToLog(Err.Number, Err.Description, "mGlob", "GetC
                             objSlashNode.NodeFont = New Font("Tahoma", 8, FontStyle.Bold)
                             objSlashNode.Text = objSlashNode.Text & ""
                         End If
-                        If Not ATTreeView.Nodes("Slash").Nodes.ContainsKey(RS("DomainName").Value) Then
-                            objDomainNode = ATTreeView.Nodes("Slash").Nodes.Add("", RS("DomainName").Value, AStr_SelPict, AStr_SelPict)
+                        If Not (ATTreeView.Nodes("Slash").Nodes.ContainsKey(RS("DomainName").Value) OrElse (Not ABOnlyDomains AndAlso ATTreeView.FindForm.Name = "frmChooseComputers" AndAlso ATTreeView.Nodes("Slash").Nodes.ContainsKey("D" & RS("DomainName").Value))) Then
+                            objDomainNode = ATTreeView.Nodes("Slash").Nodes.Add(RS("DomainName").Value, RS("DomainName").Value, AStr_SelPict, AStr_SelPict)
                         End If
                     End If
                     ' Each domain gets a "Searching computers..." placeholder child, so the node
