@@ -147,9 +147,11 @@ Namespace ReportSelection
           objinteractiveExportProcess = Nothing
           LockWindowUpdate(0)
           MessageBox.Show("Report exported successfully.", "ARKWE", MessageBoxButtons.OK, MessageBoxIcon.Information)
+          bExecutionSuccess = True
         End If
 
       Catch ex As Exception
+        LockWindowUpdate(0)
         WriteToLog(Err.Number, Err.Description, "ARKWE-Main-mGlob", "ShowReportViewerForPermissionReports")
         bExecutionSuccess = False
       Finally
@@ -194,9 +196,9 @@ Namespace ReportSelection
             .Add("Generated on", objExportSettings.ReportGenerateDate)
           End If
 
-          ' Both names must be non-empty to add either entry. DomainName is then never "", so the
-          ' Domain entry is the one written.
-          If String.IsNullOrEmpty(objExportSettings.DomainName) = False And String.IsNullOrEmpty(objExportSettings.ServerName) = False Then
+          ' An entry is added when either name is non-empty. Domain is written when DomainName is
+          ' set, otherwise Server.
+          If String.IsNullOrEmpty(objExportSettings.DomainName) = False Or String.IsNullOrEmpty(objExportSettings.ServerName) = False Then
             If objExportSettings.DomainName <> "" Then
               .Add("Domain ", objExportSettings.DomainName)
             Else
@@ -328,15 +330,15 @@ Namespace ReportSelection
         Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
         Dim hwnd As Integer = ObjFrm.Handle.ToInt32()
         Call LockWindowUpdate(hwnd)
-        ' Only the pair "<>" is replaced, so a lone "<" or ">" stays in the name. The Replace
+        ' Each "<" and ">" is replaced, including a lone one. The Replace
         ' calls run only when at least one listed character is present.
         If strReportHeaderName.Contains("/") Or strReportHeaderName.Contains("\") Or _
-          strReportHeaderName.Contains("|") Or strReportHeaderName.Contains("<>") Or strReportHeaderName.Contains("*") Or _
+          strReportHeaderName.Contains("|") Or strReportHeaderName.Contains("<") Or strReportHeaderName.Contains(">") Or strReportHeaderName.Contains("*") Or _
           strReportHeaderName.Contains("?") Or strReportHeaderName.Contains(":") Or strReportHeaderName.Contains(ControlChars.Quote) Then
           strReportHeaderName = strReportHeaderName.Replace("/", "_")
           strReportHeaderName = strReportHeaderName.Replace("\", "_")
           strReportHeaderName = strReportHeaderName.Replace("|", "_")
-          strReportHeaderName = strReportHeaderName.Replace("<>", "_")
+          strReportHeaderName = strReportHeaderName.Replace("<", "_").Replace(">", "_")
           strReportHeaderName = strReportHeaderName.Replace("*", "_")
           strReportHeaderName = strReportHeaderName.Replace("?", "_")
           strReportHeaderName = strReportHeaderName.Replace(":", "_")
@@ -377,9 +379,9 @@ Namespace ReportSelection
           If (String.IsNullOrEmpty(strDomainName) = False Or String.IsNullOrEmpty(strHostName) = False) Then
             ' The optional defaults are the literal text "Nothing", not null. A header is added
             ' only when at least one of the two names differs from that text, and Domain is used
-            ' whenever it is not empty.
+            ' whenever it is neither empty nor that text.
             If strDomainName <> "Nothing" Or strHostName <> "Nothing" Then
-              If strDomainName <> "" Then
+              If strDomainName <> "" And strDomainName <> "Nothing" Then
                 objEmailReportVewer.AddReportHeader("Domain ", strDomainName)
               Else
                 objEmailReportVewer.AddReportHeader("Server ", strHostName)
@@ -404,10 +406,12 @@ Namespace ReportSelection
             StoreConfigSettings(objEmailReportVewer.SMTPServerName, objEmailReportVewer.FromAddress)
           End If
         End If
+        bExecutionSuccess = True
       Catch ex As Exception
         WriteToLog(Err.Number, Err.Description, "ARKWE-Main-mGlob", "EmailReportViewerDataExForPermissionDataUpdated")
         bExecutionSuccess = False
       Finally
+        Call LockWindowUpdate(0)
         objEmailReportVewer = Nothing
         EmailReportViewerDataEXForPermissionDataUpdated = CBool(bExecutionSuccess)
         dataset = Nothing
@@ -468,12 +472,12 @@ Namespace ReportSelection
         End If
 
         If strReportHeaderName.Contains("/") Or strReportHeaderName.Contains("\") Or _
-          strReportHeaderName.Contains("|") Or strReportHeaderName.Contains("<>") Or strReportHeaderName.Contains("*") Or _
+          strReportHeaderName.Contains("|") Or strReportHeaderName.Contains("<") Or strReportHeaderName.Contains(">") Or strReportHeaderName.Contains("*") Or _
           strReportHeaderName.Contains("?") Or strReportHeaderName.Contains(":") Or strReportHeaderName.Contains(ControlChars.Quote) Then
           strReportHeaderName = strReportHeaderName.Replace("/", "_")
           strReportHeaderName = strReportHeaderName.Replace("\", "_")
           strReportHeaderName = strReportHeaderName.Replace("|", "_")
-          strReportHeaderName = strReportHeaderName.Replace("<>", "_")
+          strReportHeaderName = strReportHeaderName.Replace("<", "_").Replace(">", "_")
           strReportHeaderName = strReportHeaderName.Replace("*", "_")
           strReportHeaderName = strReportHeaderName.Replace("?", "_")
           strReportHeaderName = strReportHeaderName.Replace(":", "_")
@@ -523,10 +527,12 @@ Namespace ReportSelection
             StoreConfigSettings(objEmailReportVewer.SMTPServerName, objEmailReportVewer.FromAddress)
           End If
         End If
+        bExecutionSuccess = True
       Catch ex As Exception
         WriteToLog(Err.Number, Err.Description, "ARKWE-Main-mGlob", "EmailReportViewerDataExUpdated")
         bExecutionSuccess = False
       Finally
+        Call LockWindowUpdate(0)
         objEmailReportVewer = Nothing
         EmailReportViewerDataEXUpdated = CBool(bExecutionSuccess)
         dataset = Nothing
