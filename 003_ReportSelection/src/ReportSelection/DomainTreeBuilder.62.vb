@@ -63,13 +63,13 @@ Partial Module DomainTreeBuilder
                 WriteToLog(0, "Report name is longer than 50 characters and has been truncated", "ARKWE-Main-mGlob", "cmdSend_Click")
                 strReportTitle = strReportTitle.Substring(0, 48)
             End If
-            ' These characters are replaced with "_" before the title reaches the mailer. "<>" is
-            ' matched only as a pair, so a lone "<" or ">" is left as it is.
-            If strReportTitle.Contains("/") = True Or strReportTitle.Contains("\") = True Or strReportTitle.Contains("|") = True Or strReportTitle.Contains("<>") = True Or strReportTitle.Contains("*") = True Or strReportTitle.Contains("?") = True Or strReportTitle.Contains(":") = True Or strReportTitle.Contains("""") = True Then
+            ' These characters are replaced with "_" before the title reaches the mailer, each "<"
+            ' and ">" on its own.
+            If strReportTitle.Contains("/") = True Or strReportTitle.Contains("\") = True Or strReportTitle.Contains("|") = True Or strReportTitle.Contains("<") = True Or strReportTitle.Contains(">") = True Or strReportTitle.Contains("*") = True Or strReportTitle.Contains("?") = True Or strReportTitle.Contains(":") = True Or strReportTitle.Contains("""") = True Then
                 strReportTitle = strReportTitle.Replace("/", "_")
                 strReportTitle = strReportTitle.Replace("\", "_")
                 strReportTitle = strReportTitle.Replace("|", "_")
-                strReportTitle = strReportTitle.Replace("<>", "_")
+                strReportTitle = strReportTitle.Replace("<", "_").Replace(">", "_")
                 strReportTitle = strReportTitle.Replace("*", "_")
                 strReportTitle = strReportTitle.Replace("?", "_")
                 strReportTitle = strReportTitle.Replace(":", "_")
@@ -319,13 +319,14 @@ ErrHand:
                         End If
                     End If
                     ' The connection is closed only on the path where it was opened. An exception
-                    ' skips this call.
+                    ' skips this call and the handler below closes it instead.
                     CloseSQLConnection(sqlconn, False)
                 End If
             End If
             Exit Function
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "ARKWE-Main-mGlob", "CopyComputerSavedProfileDetails")
+            If isTableExist = True Then CloseSQLConnection(sqlconn, False)
         Finally
             sqlconn = Nothing
             _currRow = Nothing
@@ -388,6 +389,7 @@ ErrHand:
             Exit Function
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "ARKWE-Main-mGlob", "CopyComputerSavedProfiles")
+            If isTableExist = True Then CloseSQLConnection(sqlconn, False)
         Finally
             sqlconn = Nothing
             _currRow = Nothing
@@ -464,6 +466,8 @@ ErrHand:
             ' Any failure in the count or the insert is logged, and the caller gets no indication
             ' of it.
             WriteToLog(Err.Number, Err.Description, "ARKWE-Main-mGlob", "CopyComputerSavedProfilestoMDB")
+            If ADORecordSet IsNot Nothing Then CloseRecordset(ADORecordSet)
+            CloseConnection(ADOConnAccess)
         Finally
             ADOConnAccess = Nothing
             AccessConnection = False
