@@ -76,6 +76,12 @@ Partial Module DomainTreeBuilder
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "ARKWE-Main-mGlob", "CopyComputerSavedProfileDetailstoMDB")
+            If AdoRs IsNot Nothing Then
+                mGlob.CloseRecordset(AdoRs, True)
+            End If
+            If pADOCn IsNot Nothing Then
+                mGlob.CloseConnection(pADOCn)
+            End If
         Finally
             pADOCn = Nothing
             bCnOpen = Nothing
