@@ -237,8 +237,10 @@ Namespace ReportSelection
                         ' Cancelling or closing the dialog ends the procedure before any
                         ' collection.
                         If (FolderEnumerationForm.mb_Iscancelled Or FolderEnumerationForm.blnFormClosed) Then
+                            objFolders.Dispose()
                             Exit Sub
                         End If
+                        objFolders.Dispose()
                         objFolders = Nothing
                         LockWindowUpdate(0)
                     End If
@@ -530,7 +532,7 @@ Namespace ReportSelection
                     If ((blnReturn = False)) Then
                         Dim TableName As String = String.Empty
                         If ADConnectionManager.BackEndDatabase = 1 Then
-                            TableName = ADConnectionManager.GetSQLTablesName() & "MainDB"
+                            TableName = "MainDB"
                         End If
                         If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                             ' On the file back end the computer list is looked up in ARKMain.lst;
@@ -591,7 +593,10 @@ Namespace ReportSelection
                                 End If
                                 If ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory Then
                                     'Save the computer list for other reports
-                                    If (HasData("Select * from [" & mGlob.GetSQLTablesPrefixName(GObj_DataHandler.GStr_Resource, "") & "tblADServers] where DomainName='" & Replace(sObjectDomainName, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = 1, mGlob.CurrentPath("ArkMain.lst", True), GObj_DataHandler.SingleSQLDbName("."))) = False) Then
+                                    ' A domain that already has server rows in the main list reuses them through a
+                                    ' table copy, as for the other reports. Otherwise computers are read from the
+                                    ' directory.
+                                    If (HasData("Select * from [" & ADConnectionManager.GetSQLTablesName() & strMainDbName & "tblADServers] where DomainName='" & Replace(sObjectDomainName, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = 0, mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName())) = True) Then
                                         blnStatus = ADConnectionManager.CopyDatafromTabletoAnotherTable(sObjectDomainName, IIf(ADConnectionManager.BackEndDatabase = 0, GObj_DataHandler.DbName(GObj_DataHandler.GStr_Resource), GObj_DataHandler.SingleSQLDbName(GObj_DataHandler.GStr_Resource)), sTempTableNames, blnDCCheck, blnServerCheck, blnWorkstationCheck)
                                     Else
                                         blnStatus = ADConnectionManager.CollectADComputersInDomain(sObjectDomainName, IIf(ADConnectionManager.BackEndDatabase = 0, GObj_DataHandler.DbName(GObj_DataHandler.GStr_Resource), GObj_DataHandler.SingleSQLDbName(GObj_DataHandler.GStr_Resource)), sTempTableNames, blnDCCheck, blnServerCheck, blnWorkstationCheck)
@@ -610,7 +615,7 @@ Namespace ReportSelection
                                             For Each DefaultTable In myTables
                                                 ZapSQLTable(DefaultTable, GObj_DataHandler.SingleSQLDbName("."), "DomainName=" & Quotes(GObj_DataHandler.GStr_Domain))
                                             Next
-                                            ZapSQLTable("tblStatus", GObj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(GObj_DataHandler.GStr_Domain) & " And ReportName=" & Quotes(GObj_DataHandler.CollectionKey()))
+                                            ZapSQLTable("[" & mGlob.GetSQLTablesPrefixName(GObj_DataHandler.GStr_Resource, "") & "tblStatus]", GObj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(GObj_DataHandler.GStr_Domain) & " And ReportName=" & Quotes(GObj_DataHandler.CollectionKey()))
                                         End If
 
                                     End If
