@@ -440,11 +440,13 @@ Friend Class DomainsForm
                 Dim fFilter As New FilterForm
                 fFilter.objFormFilter = Me
                 fFilter.ShowDialog(Me)
+                fFilter.Dispose()
                 fFilter = Nothing
             Case "customize", "MnuPopupCustomize"
                 Dim fReset As New CustomizeForm
                 fReset.objFormCustomize = Me
                 fReset.ShowDialog()
+                fReset.Dispose()
                 fReset = Nothing
             Case "email"
                 GetDomainHost(Me.tvwEnterprise, GObj_DataHandler.GStr_Resource, strDomain, strServer)
