@@ -85,7 +85,7 @@ ApplyScanProfileToSelectedReports_Err:
 		
 		bolAllowed = True 'assumed that user is allowed to apply scan profile
 		
-		If pOptOptionIsChecked = False Then Exit Function
+		If pOptOptionIsChecked = False Then Return bolAllowed
 		
 		' Every "Domains-Trust" report gets its own message, and any one of them makes the result
 		' False.
