@@ -221,13 +221,13 @@ Partial Friend Class EnterpriseForm
                                     If gobjReportInfo.IsPermissionsReport Then
                                         Dim strSelected As String
                                         strSelected = String.Empty
-                                        ' This leaves strSelected holding the Name of the last
-                                        ' node only. That key is set only for nodes added from a
-                                        ' piped report name.
+                                        ' The option is saved for every node, under its Name, or
+                                        ' under its text when the node has no key.
                                         For i As Integer = 0 To tvwApplyToReports.Nodes.Count - 1
                                             strSelected = tvwApplyToReports.Nodes(i).Name
+                                            If strSelected = String.Empty Then strSelected = tvwApplyToReports.Nodes(i).Text
+                                            DomainTreeBuilder.SaveReportHostInputOption(strSelected, Nothing, True, _hostInputOption, strCurProfile, xsProfileType)
                                         Next
-                                        DomainTreeBuilder.SaveReportHostInputOption(strSelected, Nothing, True, _hostInputOption, strCurProfile, xsProfileType)
                                     End If
                                     'KW:18068 Ends
                                 End If
