@@ -262,6 +262,7 @@ Partial Friend Class EnterpriseForm
         ' Purpose: Fill up the Report information tree with the complete domain list which will be subsequently used
         '          to populate Servers within a selected domain which will actually run the report queries on the network
         Dim strText As String
+        Dim blnBackEndRestored As Boolean = False
 
         On Error GoTo ErrSet
 
@@ -303,6 +304,7 @@ Partial Friend Class EnterpriseForm
             ' restored only while LoadSavedProfiles runs. The order must stay restore, load, then
             ' reset.
             If ARKWECommon.ADConnectionManager.BackEndDatabase = 0 And (SelectedBuiltinReportName = "Users and Groups" Or SelectedBuiltinReportName = "Domains") Then
+                blnBackEndRestored = True
                 ARKWECommon.ADConnectionManager.BackEndDatabase = ARKWECommon.ADConnectionManager.BackEndDatabaseBackUp
             End If
             DomainTreeBuilder.LoadSavedProfiles(cboScanProfiles)
@@ -343,6 +345,9 @@ ErrSet:
         ' Errors are logged and swallowed, so the form stays open with whatever had loaded before
         ' the failure.
         ARKWECommon.mGlob.WriteToLog(Err.Number, Err.Description, "ARKWE-Main-frmEnterprise", "Form_Activate")
+        If blnBackEndRestored Then
+            ARKWECommon.ADConnectionManager.BackEndDatabase = 0
+        End If
         Resume ExitSet
 
     End Sub
