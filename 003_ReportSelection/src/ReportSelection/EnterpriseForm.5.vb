@@ -114,6 +114,7 @@ Partial Friend Class EnterpriseForm
         ' state follows whichever option ends up selected.
         If (SELLETOCommon.ADConnectionManager.EnumerationMode = 1) And optScanOption0.Checked Then
             addstrip.Enabled = True
+            addstrip.Visible = True
         Else
             addstrip.Enabled = False
         End If
@@ -143,9 +144,9 @@ Partial Friend Class EnterpriseForm
             ' checked.
             If NodX.Checked AndAlso (NodX.Checked Or Not NodX.Checked) Then
                 ' The flag is cleared first, or the click handler would exit straight away; the
-                ' flipped state is then cascaded to the children just added.
+                ' checked state is then cascaded to the children just added.
                 _ignoreNodeSelection = False
-                NodX.Checked = IIf(NodX.Checked, False, True)
+                NodX.Checked = True
                 OnEnterpriseNodeClick(tvwEnterprise, New System.Windows.Forms.TreeNodeMouseClickEventArgs(NodX, _
                     System.Windows.Forms.MouseButtons.None, 0, 0, 0))
             End If
@@ -371,6 +372,7 @@ Partial Friend Class EnterpriseForm
                                         ' example, domain CORP and host SRV1 give the key
                                         ' "DCORP\SRV1".
                                         serverName = "D" & objDomainRS("DomainName").value & "\" & objDomainRS("Host Name").value
+                                        Nod = Nothing
                                         Nod = eventSender.Nodes.Find(serverName, True)(0)
                                         ' A node that is found is cleared first so the flip below
                                         ' always leaves it checked; otherwise the domain is
