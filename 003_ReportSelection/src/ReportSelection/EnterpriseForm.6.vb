@@ -169,9 +169,11 @@ Partial Friend Class EnterpriseForm
             Else
                 mGlob.CloseDBConnectionEx(objConnection)
             End If
-            ' After the loop, strReportName holds the last report's name, or is empty when
-            ' objReports has no nodes. Only that one name is passed on.
-            Call DomainTreeBuilder.SaveReportHostInputOption(strReportName, Nothing, True, AppConstants.HostInputOption2.HostInputOptionFromNetwork, Nothing, CType(vbNullString, AppConstants.ScanProfileType2))
+            ' Each report's name in objReports is passed on in turn.
+            For intReportIndex = 0 To objReports.Nodes.Count - 1
+                strReportName = objReports.Nodes(intReportIndex).name
+                Call DomainTreeBuilder.SaveReportHostInputOption(strReportName, Nothing, True, AppConstants.HostInputOption2.HostInputOptionFromNetwork, Nothing, CType(vbNullString, AppConstants.ScanProfileType2))
+            Next
         End If
     End Sub
 
