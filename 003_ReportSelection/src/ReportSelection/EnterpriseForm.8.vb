@@ -232,8 +232,8 @@ ErrorHandler:
         Dim objChildNode As TreeNode
         Dim collServerDomains As New Collection
         Dim objtempnodeAdvTag As TreeNode
-        ' Each pass starts at one child and runs through all of its later siblings, so with three
-        ' children the third is visited three times.
+        ' The single pass starts at the first child and runs through all of its later siblings, so
+        ' each child is visited once.
         For Each objtempnodeAdvTag In objParentNode.Nodes
             objChildNode = objtempnodeAdvTag
             blnDomainCollected = False
@@ -266,6 +266,7 @@ ErrorHandler:
                 End If
                 objChildNode = objChildNode.NextNode
             Loop
+            Exit For
         Next objtempnodeAdvTag
         ' The domain summary is saved only for standard domain reports that found at least one
         ' server domain, and it is keyed by the parent node's text.
@@ -291,13 +292,13 @@ ErrorHandler:
                 If gobjReportInfo.IsDomainReport And blnStandardReport = True Then
                     If DomainNodecollected = False Then
                         If PresentNode.Tag = "server" Then
-                            tvwSelected.Nodes.Add(PresentNode.Name, PresentNode.Text)
+                            If tvwSelected.Nodes.ContainsKey(PresentNode.Name) = False Then tvwSelected.Nodes.Add(PresentNode.Name, PresentNode.Text)
                             DomainNodecollected = True
                         End If
                     End If
                 Else
                     If PresentNode.Tag = "server" Then
-                        tvwSelected.Nodes.Add(PresentNode.Name, PresentNode.Text)
+                        If tvwSelected.Nodes.ContainsKey(PresentNode.Name) = False Then tvwSelected.Nodes.Add(PresentNode.Name, PresentNode.Text)
                     End If
                 End If
                 If PresentNode.Tag = "server" Then
@@ -312,7 +313,8 @@ ErrorHandler:
 
                 For Each childNode In PresentNode.Nodes
                     ' A checked child is handled here and handled again as PresentNode in the
-                    ' recursive call below; the Contains checks keep colServers free of repeats.
+                    ' recursive call below; the Contains checks keep colServers and tvwSelected
+                    ' free of repeats.
                     If childNode.Checked = True Then
                         _childNodeSelected = True
                         'Get a selected computer
