@@ -387,11 +387,13 @@ Partial Friend Class EventsForm
                 ' The filter dialog receives this form through objFormFilter and is shown modally
                 ' with this form as its owner.
                 frmsetup.ShowDialog(Me)
+                frmsetup.Dispose()
                 frmsetup = Nothing
             Case "customize", "MnuPopupCustomize"
                 Dim frmsetup As New CustomizeForm
                 frmsetup.objFormCustomize = Me
                 frmsetup.ShowDialog()
+                frmsetup.Dispose()
                 frmsetup = Nothing
             Case "email"
                 DomainTreeBuilder.GetDomainHost(Me.tvwEnterprise, MainModule.GObj_DataHandler.GStr_Resource, mstrDomainName, mstrServerName)
