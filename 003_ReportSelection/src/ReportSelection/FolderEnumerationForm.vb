@@ -7,6 +7,7 @@ Friend Class FolderEnumerationForm
     Const fc_strFormName = "frmFolder"
     Dim bNodeblnActivated As Boolean
     Dim bNodeSelected As Boolean
+    Private Declare Function DestroyIcon Lib "user32" (ByVal hIcon As IntPtr) As Boolean
     Public blnCanProcess As Boolean = False
     Dim mo_objectType As AppConstants.PermissionObjectType
     Dim m_domainName As String = String.Empty
@@ -52,7 +53,7 @@ Friend Class FolderEnumerationForm
         chkTraverse.Enabled = chkinclude.CheckState
         lblLevel.Enabled = chkinclude.CheckState
         SubFolderLevelUpDown.Enabled = chkTraverse.CheckState And chkTraverse.Enabled
-        SubFolderLevelUpDown.Enabled = chkTraverse.CheckState
+        SubFolderLevelUpDown.Enabled = chkTraverse.CheckState And chkTraverse.Enabled
         ' A grey Control back colour makes the disabled up-down look inactive, and a Window colour
         ' makes it look editable.
         SubFolderLevelUpDown.BackColor = System.Drawing.ColorTranslator.FromOle(IIf(SubFolderLevelUpDown.Enabled, System.Drawing.ColorTranslator.ToOle(System.Drawing.SystemColors.Window), System.Drawing.ColorTranslator.ToOle(System.Drawing.SystemColors.Control)))
@@ -204,12 +205,16 @@ Friend Class FolderEnumerationForm
             Me.Text = fc_strTitle
             chkHideIdenticalPermissions.Text = "&Do not display files that have the same permissions as the parent folder"
             Dim bmp As Bitmap = CType(frmImageList.iml16by16BMP.Images("files"), Bitmap)
-            Me.Icon = System.Drawing.Icon.FromHandle(bmp.GetHicon)
+            Dim hIcon As IntPtr = bmp.GetHicon
+            Me.Icon = CType(System.Drawing.Icon.FromHandle(hIcon).Clone(), System.Drawing.Icon)
+            DestroyIcon(hIcon)
         ElseIf objectType = AppConstants.PermissionObjectType.ObjectTypeFolders Then
             Me.Text = fc_strTitle1
             chkHideIdenticalPermissions.Text = "&Do not display folders that have the same permissions as the parent folder"
             Dim bmp As Bitmap = CType(frmImageList.iml16by16BMP.Images("folders"), Bitmap)
-            Me.Icon = System.Drawing.Icon.FromHandle(bmp.GetHicon)
+            Dim hIcon As IntPtr = bmp.GetHicon
+            Me.Icon = CType(System.Drawing.Icon.FromHandle(hIcon).Clone(), System.Drawing.Icon)
+            DestroyIcon(hIcon)
         End If
         ' By default, items with the same permissions as their parent are hidden. This avoids the
         ' memory warning in cmdOK_Click.
@@ -355,6 +360,8 @@ Friend Class FolderEnumerationForm
 
         Catch ex As Exception
             ARKWECommon.mGlob.WriteToLog(Err.Number, Err.Description, fc_strFormName, "FillTreeWithShares")
+            DomainTreeBuilder.LockWindowUpdate(0)
+            Me.Enabled = True
         End Try
 
     End Sub
@@ -394,6 +401,7 @@ Friend Class FolderEnumerationForm
         Dim Node As System.Windows.Forms.TreeNode
         Node = e.Node
         If bNodeSelected Then
+            bNodeSelected = False
             Exit Sub
 
         End If
