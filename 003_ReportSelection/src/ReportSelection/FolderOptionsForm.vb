@@ -12,11 +12,11 @@ Friend Class FolderOptionsForm
     Dim isLoading As Boolean
     Private Sub chkinclude_CheckStateChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles chkinclude.CheckStateChanged
         ' With Option Strict Off, CheckState converts to Boolean: Unchecked gives False, and
-        ' Checked or Indeterminate give True. UDLevel follows chkinclude here, which overrides
-        ' what chkTraverse set, and Load runs this handler last.
+        ' Checked or Indeterminate give True. UDLevel is enabled only when both chkinclude and
+        ' chkTraverse are set, and Load runs this handler last.
         chkTraverse.Enabled = chkinclude.CheckState
         lblLevel.Enabled = chkinclude.CheckState
-        UDLevel.Enabled = chkinclude.CheckState
+        UDLevel.Enabled = CBool(chkinclude.CheckState) AndAlso CBool(chkTraverse.CheckState)
         UDLevel.BackColor = System.Drawing.ColorTranslator.FromOle(IIf(UDLevel.Enabled, System.Drawing.ColorTranslator.ToOle(System.Drawing.SystemColors.Window), System.Drawing.ColorTranslator.ToOle(System.Drawing.SystemColors.Control)))
     End Sub
     Private Sub chkTraverse_CheckStateChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles chkTraverse.CheckStateChanged
