@@ -169,6 +169,7 @@ Namespace ReportSelection
             ' the assignment and the Nothing test detects it.
             oRetval = New WelraTor.DataHandler
             If oRetval Is Nothing Then
+                CheckRequiredDlls = False
                 sPath = sPath & "WelraTor.dll - " & Hex(Err.Number) & " - " & Err.Description & vbCrLf
             End If
             oRetval = Nothing
@@ -176,6 +177,7 @@ Namespace ReportSelection
 
             oRetval = New NorbeVo.ScanProfile()
             If oRetval Is Nothing Then
+                CheckRequiredDlls = False
                 sPath = sPath & "NorbeVo.dll - " & Hex(Err.Number) & " - " & Err.Description & vbCrLf
                 WriteToLog(Err.Number, Err.Description, "check domain scanner", "test")
             End If
@@ -183,6 +185,7 @@ Namespace ReportSelection
 
             oRetval = New ARKWECommon.ConnectionManager
             If oRetval Is Nothing Then
+                CheckRequiredDlls = False
                 sPath = sPath & "ARKWECommon.dll - " & Hex(Err.Number) & " - " & Err.Description & vbCrLf
             End If
             oRetval = Nothing
