@@ -232,7 +232,7 @@ Namespace ReportSelection
             If IsInputFromActionPane Then
                 fraReportSelection.Visible = False
                 frUserListServerSelection.Visible = False
-                frSelectAccounts.Text = False
+                frSelectAccounts.Visible = False
                 frShareListServerSelection.Visible = False
                 ' Reports 222 to 225 start on the account panel, and every other report starts on
                 ' the folder panel.
@@ -544,6 +544,8 @@ Namespace ReportSelection
             If CurrentStep >= 2 Then
                 If MsgBox("Are you sure you want to close the Built-in Reports Wizard?", CType(MsgBoxStyle.YesNo + MsgBoxStyle.Question + MsgBoxStyle.DefaultButton2, MsgBoxStyle), "ARKWE") = MsgBoxResult.Yes Then
                     Me.Close()
+                Else
+                    Exit Sub
                 End If
             Else
                 Me.Close()
@@ -553,8 +555,7 @@ Namespace ReportSelection
             'This is necessary to avoid the existing scan profile settings getting reused, when the wizard is
             'displayed next time
             If SelectedReport.IspermissionReport Then
-                ' This reset runs whether or not the form closed above, including when the user
-                ' answers No.
+                ' This reset runs after the close above, and not when the user answers No.
                 ResetPermissionreportScanprofileSettings(SelectedReport.ReportKey)
                 ResetPermissionreportServerSettings(SelectedReport.ReportKey)
             End If
