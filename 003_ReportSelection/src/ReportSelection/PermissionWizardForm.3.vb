@@ -22,6 +22,7 @@ Partial Class PermissionWizardForm
         my_UserFileName = ""
         Dim x As New List(Of String)
         Dim dict As New Dictionary(Of String, List(Of String))
+        Dim blnFinishing As Boolean = False
         Try
             Dim lngRetVal As Integer
             Dim lngReportNo As Int16
@@ -66,10 +67,11 @@ Partial Class PermissionWizardForm
                 ' Redraw is suppressed only while the buttons and panels change. The lock is
                 ' released with 0 before the saves start.
                 DomainTreeBuilder.LockWindowUpdate(Me.Handle.ToInt32())
+                blnFinishing = True
                 Me.cmdOK.Enabled = False
                 Me.cmdClose.Enabled = False
                 ' cmdCancel stays disabled after the save, since only cmdOK and cmdClose are
-                ' re-enabled below. Finish cannot run twice from this button.
+                ' re-enabled below. Finish cannot run twice from this button unless it fails.
                 Me.cmdCancel.Enabled = False
                 Me.frFolders.Visible = False
                 Me.frSelectAccounts.Visible = False
@@ -248,9 +250,16 @@ Partial Class PermissionWizardForm
                 cmdCancel.Text = "&Finish"
             End If
         Catch ex As Exception
-            ' Errors are logged and swallowed. Panels and buttons may be left partly updated, and
-            ' the wait cursor is not reset here.
+            ' Errors are logged; a failed Finish also restores the buttons and tells the user.
+            ' Panels may be left partly updated, and the wait cursor is not reset here.
             WriteToLog(Err.Number, Err.Description, "ARKWE-Main-frmBRWizardForPermission", "ToggleFrames")
+            If blnFinishing Then
+                DomainTreeBuilder.LockWindowUpdate(0)
+                Me.cmdOK.Enabled = True
+                Me.cmdClose.Enabled = True
+                Me.cmdCancel.Enabled = True
+                MsgBox(ex.Message, MsgBoxStyle.Critical, "ARKWE")
+            End If
         End Try
 
     End Sub
