@@ -305,7 +305,7 @@ Partial Friend Class PermissionWizardForm
             If SavedProfilesComboBox.Items.Count > 0 Then
                 ' The "--Select a Profile--" placeholder and empty text both count as no
                 ' selection.
-                If (SavedProfilesComboBox.SelectedItem.ToString() <> "--Select a Profile--" And SavedProfilesComboBox.SelectedItem.ToString() <> "") Then
+                If SavedProfilesComboBox.SelectedItem IsNot Nothing AndAlso (SavedProfilesComboBox.SelectedItem.ToString() <> "--Select a Profile--" And SavedProfilesComboBox.SelectedItem.ToString() <> "") Then
                     cmdCancel.Enabled = True
                 Else
                     cmdCancel.Enabled = False
