@@ -124,10 +124,11 @@ Partial Friend Class PermissionWizardForm
     Private Sub CreateProfileClick(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles ClearButton.Click
         Try
 
-            ' Exceptions from profile creation are ignored here without logging.
+            ' Exceptions from profile creation are logged here.
             DomainTreeBuilder.CreateAccountProfile(Me.ReportCombo)
 
         Catch ex As Exception
+            mGlob.WriteToLog(Err.Number, Err.Description, "ARKWE-Main-frmBRWizardForPermission", "cmdCreateAccountProf_Click")
         End Try
 
     End Sub
@@ -138,7 +139,7 @@ Partial Friend Class PermissionWizardForm
             ' only when a real profile is chosen in both combos, not the "--Select a Profile--"
             ' placeholder or an empty entry.
             If Me.ReportCombo.Items.Count > 0 Then
-                If ((Me.ReportCombo.SelectedItem.ToString <> "--Select a Profile--") And (Me.SavedProfilesComboBox.SelectedItem.ToString <> "")) Then
+                If (Me.ReportCombo.SelectedItem IsNot Nothing AndAlso Me.SavedProfilesComboBox.SelectedItem IsNot Nothing) AndAlso ((Me.ReportCombo.SelectedItem.ToString <> "--Select a Profile--") AndAlso (Me.SavedProfilesComboBox.SelectedItem.ToString <> "")) Then
                     Me.cmdCancel.Enabled = True
                 Else
                     Me.cmdCancel.Enabled = False
@@ -480,10 +481,13 @@ ErrorHandler:
             If dr = Windows.Forms.DialogResult.OK Then
                 CollectSelectedUsers(objLoadDialog.tvwUserListServers, False, False)
             End If
+            objLoadDialog.Dispose()
             objLoadDialog = Nothing
             UpdateRemoveButtonStates()
         Catch ex As Exception
             ARKWECommon.mGlob.WriteToLog(Err.Number, Err.Description, "ARKWE-Main-frmBRWizardForPermission", "cmdLoadDomainAccounts_Click")
+        Finally
+            If objLoadDialog IsNot Nothing Then objLoadDialog.Dispose()
         End Try
 
     End Sub
