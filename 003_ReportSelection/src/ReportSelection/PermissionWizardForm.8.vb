@@ -233,14 +233,14 @@ Partial Friend Class PermissionWizardForm
                     strTag = trvNode.Tag
                     ' Every occurrence of the marker is removed and the result is trimmed, so a
                     ' tag of "*$^&@Finance" gives "Finance".
-                    sharename = strTag.Replace("*$^&@", "").Trim
+                    sharename = If(strTag, String.Empty).Replace("*$^&@", "").Trim
 
                     If blnIsCanelled = False Then
                         If Not String.IsNullOrEmpty(strTag) Then
 
                             If strTag.StartsWith("*$^&@") Then
                                 ' The server or group column comes from the node's direct parent.
-                                AddUserToSelectedAccounts(lvwFolders, trvNode.Text, sharename, trvNode.Parent.Text)
+                                AddUserToSelectedAccounts(lvwFolders, trvNode.Text, sharename, If(trvNode.Parent Is Nothing, String.Empty, trvNode.Parent.Text))
 
                             End If
                         End If
@@ -280,13 +280,13 @@ Partial Friend Class PermissionWizardForm
             End If
             ' When PresentNode is not checked, strTag is still empty at this point, so sharename
             ' is empty and the add below is skipped.
-            sharename = strTag.Replace("*$^&@", "").Trim
+            sharename = If(strTag, String.Empty).Replace("*$^&@", "").Trim
 
             If blnIsCancelled = False Then
                 If Not String.IsNullOrEmpty(strTag) Then
 
                     If strTag.StartsWith("*$^&@") Then
-                        AddUserToSelectedAccounts(lvwFolders, PresentNode.Text, sharename, PresentNode.Parent.Text)
+                        AddUserToSelectedAccounts(lvwFolders, PresentNode.Text, sharename, If(PresentNode.Parent Is Nothing, String.Empty, PresentNode.Parent.Text))
 
                     End If
                 End If
@@ -302,7 +302,7 @@ Partial Friend Class PermissionWizardForm
                         strTag = String.Empty
                         If trvNode.ImageKey = "checked1" And Not (trvNode.Tag = "server" Or trvNode.Tag = "scanserver") Then
                             strTag = trvNode.Tag
-                            sharename = strTag.Replace("*$^&@", "").Trim
+                            sharename = If(strTag, String.Empty).Replace("*$^&@", "").Trim
                             If blnIsCancelled = False Then
                                 If Not String.IsNullOrEmpty(strTag) Then
                                     If strTag.StartsWith("*$^&@") Then
