@@ -505,6 +505,7 @@ Friend Class PoliciesForm
                 ' Filter and customize dialogs get this form through objFormFilter and
                 ' objFormCustomize. Only the filter dialog is given this form as owner.
                 filterDialog.ShowDialog(Me)
+                filterDialog.Dispose()
                 filterDialog = Nothing
 
             Case "customize", "MnuPopupCustomize"
@@ -513,6 +514,7 @@ Friend Class PoliciesForm
                 customizeDialog = New CustomizeForm
                 customizeDialog.objFormCustomize = Me
                 customizeDialog.ShowDialog()
+                customizeDialog.Dispose()
                 customizeDialog = Nothing
 
             Case "email"
