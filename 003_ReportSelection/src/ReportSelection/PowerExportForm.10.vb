@@ -61,11 +61,14 @@ Partial Friend Class PowerExportForm
                 Do While Not Rs.EOF
                     ' Find matches node keys (Name) at every level, so "Report Name" must equal a
                     ' key given when the categories were loaded; the first match is used.
+                    oNode = Nothing
                     oNode = tvwReports.Nodes.Find(Rs("Report Name").Value, True)(0)
-                    oNode.Checked = True
-                    ' A synthetic click with no mouse button runs the same per-report handling as
-                    ' a user click, so restored reports get the same state as ones ticked by hand.
-                    OnReportTreeNodeMouseClick(Me.tvwReports, New System.Windows.Forms.TreeNodeMouseClickEventArgs(oNode, System.Windows.Forms.MouseButtons.None, 0, 0, 0))
+                    If Not oNode Is Nothing Then
+                        oNode.Checked = True
+                        ' A synthetic click with no mouse button runs the same per-report handling as
+                        ' a user click, so restored reports get the same state as ones ticked by hand.
+                        OnReportTreeNodeMouseClick(Me.tvwReports, New System.Windows.Forms.TreeNodeMouseClickEventArgs(oNode, System.Windows.Forms.MouseButtons.None, 0, 0, 0))
+                    End If
                     Rs.MoveNext()
                 Loop
 
