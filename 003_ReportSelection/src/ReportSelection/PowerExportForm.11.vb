@@ -120,6 +120,7 @@ Namespace ReportSelection
             Dim Shift As Short = eventArgs.KeyData \ &H10000
 
             Dim clickedNode As System.Windows.Forms.TreeNode
+            Dim intCount As Short
 
             ' Cleared on every key so a stale value cannot suppress a later click.
             _domainsChanged = False
@@ -144,11 +145,17 @@ Namespace ReportSelection
 
             If clickedNode.GetNodeCount(False) = 0 Then
                 DomainTreeBuilder.SetParentNode(clickedNode)
+                intCount = 1
             Else
-                Call DomainTreeBuilder.SetChildNodes(clickedNode, clickedNode.Checked)
+                intCount = DomainTreeBuilder.SetChildNodes(clickedNode, clickedNode.Checked)
                 If Not (clickedNode.Parent Is Nothing) Then
                     DomainTreeBuilder.SetParentNode(clickedNode)
                 End If
+            End If
+            If clickedNode.Checked Then
+                _checkedReportCount = _checkedReportCount + intCount
+            Else
+                _checkedReportCount = _checkedReportCount - intCount
             End If
 
             clickedNode.Checked = IIf(clickedNode.Checked, False, True)
@@ -158,8 +165,10 @@ Namespace ReportSelection
         Private Sub OnReportTreeNodeMouseClick(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.TreeNodeMouseClickEventArgs) Handles tvwReports.NodeMouseClick
             Dim intCount As Short
             Dim clickedNode As System.Windows.Forms.TreeNode
+            Dim blnCheckHit As Boolean
 
             clickedNode = eventArgs.Node
+            blnCheckHit = (eventArgs.Button = System.Windows.Forms.MouseButtons.None) OrElse (tvwReports.HitTest(eventArgs.Location).Location = System.Windows.Forms.TreeViewHitTestLocations.StateImage)
 
             ' The flag is consumed here, so only one click is skipped.
             If _domainsChanged Then
@@ -175,7 +184,8 @@ Namespace ReportSelection
                 tvwReports.SelectedNode = clickedNode
             ElseIf clickedNode.GetNodeCount(False) = 0 Then
                 DomainTreeBuilder.SetParentNode(clickedNode)
-                If clickedNode.Checked Then
+                If Not blnCheckHit Then
+                ElseIf clickedNode.Checked Then
                     _checkedReportCount = _checkedReportCount + 1
                 Else
                     _checkedReportCount = _checkedReportCount - 1
@@ -185,7 +195,8 @@ Namespace ReportSelection
                 If Not (clickedNode.Parent Is Nothing) Then
                     DomainTreeBuilder.SetParentNode(clickedNode)
                 End If
-                If clickedNode.Checked Then
+                If Not blnCheckHit Then
+                ElseIf clickedNode.Checked Then
                     _checkedReportCount = _checkedReportCount + intCount
                 Else
                     _checkedReportCount = _checkedReportCount - intCount
