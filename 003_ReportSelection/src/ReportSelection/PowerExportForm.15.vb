@@ -356,7 +356,7 @@ Partial Friend Class PowerExportForm
                     ' current-culture short date.
                     scheduleInfo.m_strStartDate = System.Convert.ToDateTime(StrTrigger.StartDateTime).ToString(strdateFormat)
                     scheduleInfo.m_strEndDate = System.Convert.ToDateTime(StrTrigger.EndDateTime).ToString(strdateFormat & " " & strTimeFormat)
-                    scheduleInfo.m_strStartTime = Format(StrTrigger.StartDateTime, "hh:mm tt")
+                    scheduleInfo.m_strStartTime = Format(StrTrigger.StartDateTime, "HH:mm")
                     ' The end date and its flag are set only when an end date exists. Otherwise
                     ' they keep the values from LoadDefaultSchedule.
                     If StrTrigger.HasEndDate Then
@@ -366,9 +366,9 @@ Partial Friend Class PowerExportForm
                     repeatCount = Nothing
                     repeatDuration = Nothing
                     repeatFlag = Nothing
-                    ' Repeat values are copied only for repeated triggers. m_blnRepeat is not set
-                    ' here.
+                    ' Repeat values and m_blnRepeat are set only for repeated triggers.
                     If StrTrigger.IsRepeated Then
+                        scheduleInfo.m_blnRepeat = True
                         scheduleInfo.m_varRepeatCnt = StrTrigger.RepeatCount
                         scheduleInfo.m_varRepeatDur = StrTrigger.RepeatDuration
                         scheduleInfo.m_lRepeatFlag = StrTrigger.IsRepeated
@@ -383,6 +383,7 @@ Partial Friend Class PowerExportForm
 
         Catch E As Exception
             ARKWECommon.mGlob.WriteToLog(Err.Number, E.Message, "ARKWE-Main-frmPowerExport", "GetTaskDetails")
+            result = False
         End Try
 
         LoadTaskDetailsFromScheduler = result
