@@ -51,7 +51,10 @@ Partial Friend Class PowerExportForm
                     If separatorPos Then
                         hostName = Mid(hostName, separatorPos + 1)
                     End If
-                    targetControl.Text = hostName
+                    If Len(targetControl.Text) > 0 Then
+                        targetControl.Text = targetControl.Text & ","
+                    End If
+                    targetControl.Text = targetControl.Text & hostName
                     rs.MoveNext()
                 End While
                 ' The recordset is closed through the helper that matches the back end that opened
@@ -239,6 +242,7 @@ Partial Friend Class PowerExportForm
                         hostName = Mid(hostName, InStr(hostName, "\") + 1)
                     End If
                     hostNames(hostIndex) = hostName
+                    hostIndex = hostIndex + 1
                     rs.MoveNext()
                 End While
                 If ADConnectionManager.BackEndDatabase = 0 Then
