@@ -384,6 +384,7 @@ ErrorHandler:
         End If
 
         myGrid = Nothing
+        grfCurrentGraphic.Dispose()
 
     End Sub
 
