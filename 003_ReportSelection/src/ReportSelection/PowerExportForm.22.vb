@@ -335,6 +335,20 @@ Partial Friend Class PowerExportForm
             End If
         Catch ex As System.Exception
             WriteToLog(Err.Number, Err.Description, "ARKWE-Main-frmPowerExport", "AddAccountProfileToDBUserEnumeration")
+            If bOpenRecSet = True Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+                    CloseRecordset(oRs)
+                Else
+                    mGlob.CloseRecordsetEx(oRs)
+                End If
+            End If
+            If bOpenConn = True Then
+                If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+                    CloseConnection(objAdoDBConnection)
+                Else
+                    mGlob.CloseDBConnectionEx(objAdoDBConnection)
+                End If
+            End If
         End Try
     End Sub
 
@@ -518,11 +532,16 @@ exitError1:
                 ' Collecting Selected Users and updating the userlist treeview
                 CollectSelectedUsers(objfrmAccountLoad.tvwUserListServers, False, False)
             End If
+            objfrmAccountLoad.Dispose()
             objfrmAccountLoad = Nothing
             ' Runs whether the dialog was confirmed or cancelled.
             UpdateRemoveButtonState()
         Catch ex As System.Exception
             WriteToLog(Err.Number, Err.Description, "ARKWE-Main-frmPowerExport", "cmdBrowse_Click_Click")
+        Finally
+            If objfrmAccountLoad IsNot Nothing Then
+                objfrmAccountLoad.Dispose()
+            End If
         End Try
     End Sub
 End Class
