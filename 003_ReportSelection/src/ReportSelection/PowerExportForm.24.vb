@@ -345,6 +345,7 @@ Partial Friend Class PowerExportForm
         For Each ServerNode In trvServers.Nodes
             If ServerNode.Tag = "server" And ServerNode.Text = ServerName Then
                 ServerNode.Checked = True
+                Found = True
                 Exit For
             End If
             CheckServerNodeRecursive(ServerName, ServerNode, Found)
@@ -358,6 +359,7 @@ Partial Friend Class PowerExportForm
     Private Sub CheckServerNodeRecursive(ByVal ServerName As String, ByVal ParentNode As TreeNode, ByRef Found As Boolean)
         If ParentNode.Text = ServerName And ParentNode.Tag = "server" Then
             ParentNode.Checked = True
+            Found = True
             Exit Sub
         End If
         Dim ChildNode As TreeNode
@@ -478,7 +480,7 @@ Partial Friend Class PowerExportForm
                     If ChildNode IsNot Nothing Then
                         strTag = String.Empty
                         strTag = CStr(ChildNode.Tag)
-                        If blnCollect AndAlso Not String.IsNullOrEmpty(strTag) AndAlso strTag.StartsWith("*$^&@") Then
+                        If blnCollect AndAlso ChildNode.ImageKey = "checked1" AndAlso Not String.IsNullOrEmpty(strTag) AndAlso strTag.StartsWith("*$^&@") Then
                             objShareInfo = New ARKWECommon.SharedFolderInfo
                             objShareInfo.SharedFolderName = ChildNode.Text
                             blnIncludeSubFolders = objShareInfo.IncludeSubFolders
