@@ -127,7 +127,7 @@ Partial Friend Class PowerExportForm
                     If Not objSubNode Is Nothing Then
                         tempInfo = String.Empty
                         tempInfo = objSubNode.Tag
-                        If blnCollect = True And Not String.IsNullOrEmpty(tempInfo) AndAlso tempInfo.StartsWith("*$^&@") Then
+                        If blnCollect = True And objSubNode.ImageKey = "checked1" And Not String.IsNullOrEmpty(tempInfo) AndAlso tempInfo.StartsWith("*$^&@") Then
                             objShareInfo = New SharedFolderInfo()
                             objShareInfo.SharedFolderName = objSubNode.Text
                             blnFound = objShareInfo.IncludeSubFolders
@@ -250,7 +250,7 @@ Partial Friend Class PowerExportForm
                     If Not objSubNode Is Nothing Then
                         tempInfo = String.Empty
                         tempInfo = objSubNode.Tag
-                        If blnCollect = True And Not String.IsNullOrEmpty(tempInfo) AndAlso tempInfo.StartsWith("*$^&@") Then
+                        If blnCollect = True And objSubNode.ImageKey = "checked1" And Not String.IsNullOrEmpty(tempInfo) AndAlso tempInfo.StartsWith("*$^&@") Then
                             objShareInfo = New SharedFolderInfo()
                             objShareInfo.SharedFolderName = objSubNode.Text
                             blnFound = objShareInfo.IncludeSubFolders
@@ -401,9 +401,9 @@ Partial Friend Class PowerExportForm
                     ' The marker prefix is stripped and the rest trimmed, e.g. the marker followed
                     ' by " abc " gives "abc". The computer passed on is the parent's text, one
                     ' level up, not the grandparent as for shares.
-                    tvNode = tempInfo.Replace("*$^&@", "").Trim()
+                    tvNode = If(tempInfo, String.Empty).Replace("*$^&@", "").Trim()
                     If blnIsCanelled = False And Not String.IsNullOrEmpty(tempInfo) AndAlso tempInfo.StartsWith("*$^&@") Then
-                        AddAccountIfMissing(Me.lvwFolders, objTreeNode.Text, tvNode, objTreeNode.Parent.Text)
+                        AddAccountIfMissing(Me.lvwFolders, objTreeNode.Text, tvNode, If(objTreeNode.Parent Is Nothing, "", objTreeNode.Parent.Text))
                     End If
                 End If
                 Call SearchSharesSubNodesUsers(objTreeNode, blnIsCanelled, blnCollect)
