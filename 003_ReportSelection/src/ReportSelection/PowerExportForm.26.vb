@@ -35,7 +35,7 @@ Namespace ReportSelection
                 ' every node.
                 If Not blnIsCancelled And Not String.IsNullOrEmpty(strNodeTag) Then
                     If strNodeTag.StartsWith("*$^&@") Then
-                        AddAccountIfMissing(lvwFolders, PresentNode.Text, shadd, PresentNode.Parent.Text)
+                        AddAccountIfMissing(lvwFolders, PresentNode.Text, shadd, If(PresentNode.Parent Is Nothing, "", PresentNode.Parent.Text))
                     End If
                 End If
 
