@@ -237,10 +237,10 @@ Partial Friend Class PowerExportForm
 
             ' This requires a node selected in tvwReports. IIf evaluates both arguments, so DbName
             ' and SingleSQLDbName are both called whatever the backend.
-            If HasUnreportedHosts(tvwReports.SelectedNode.Name, "Reports-Enumeration-Shares", IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = 0, GObj_DataHandler.DbName("Enumerator"), GObj_DataHandler.SingleSQLDbName("Enumerator")), GObj_DataHandler.GetTableResName("Enumerator")) Then
+            If tvwReports.SelectedNode IsNot Nothing AndAlso HasUnreportedHosts(tvwReports.SelectedNode.Name, "Reports-Enumeration-Shares", IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = 0, GObj_DataHandler.DbName("Enumerator"), GObj_DataHandler.SingleSQLDbName("Enumerator")), GObj_DataHandler.GetTableResName("Enumerator")) Then
                 Call LoadComputerDomains(tvwReports.SelectedNode.Name)
             End If
-            Call PopulateSharedFolders(lvwFolders, tvwReports.SelectedNode.Name, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = 0, GObj_DataHandler.DbName("Enumerator"), GObj_DataHandler.SingleSQLDbName("Enumerator")), _collectedFolders, GObj_DataHandler.GetTableResName("Enumerator"))
+            If tvwReports.SelectedNode IsNot Nothing Then Call PopulateSharedFolders(lvwFolders, tvwReports.SelectedNode.Name, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = 0, GObj_DataHandler.DbName("Enumerator"), GObj_DataHandler.SingleSQLDbName("Enumerator")), _collectedFolders, GObj_DataHandler.GetTableResName("Enumerator"))
             Call UpdateFolderControlsState()
             ResetButton.Enabled = (lvwFolders.Items.Count > 0)
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
