@@ -354,7 +354,7 @@ Partial Friend Class PowerExportForm
                     End If
 
                 Case 4
-                    If _foldersMode Then
+                    If _foldersMode AndAlso Not AccountSelectionRequired Then
 
                         If cboScheduleTask.SelectedIndex = -1 Then
                             _scheduleSettings = New ScheduleSettings
@@ -399,7 +399,7 @@ Partial Friend Class PowerExportForm
                         _isInitializing = True
                         Me.TxtTaskName.Focus()
                     End If
-                    If _foldersMode Then
+                    If _foldersMode AndAlso Not AccountSelectionRequired Then
                         ' Folders and report-level options are written to TempScheduleInfo when
                         ' the summary is shown, not at Finish. Going back and forward again writes
                         ' them again.
