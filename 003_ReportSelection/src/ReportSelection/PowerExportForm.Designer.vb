@@ -339,7 +339,7 @@ Partial Class PowerExportForm
         Me.cboReportCategory.Location = New System.Drawing.Point(144, 6)
         Me.cboReportCategory.Name = "cboReportCategory"
         Me.cboReportCategory.RightToLeft = System.Windows.Forms.RightToLeft.No
-        Me.cboReportCategory.Size = New System.Drawing.Size(10, 21)
+        Me.cboReportCategory.Size = New System.Drawing.Size(464, 21)
         Me.cboReportCategory.TabIndex = 1
         '
         'Label18
