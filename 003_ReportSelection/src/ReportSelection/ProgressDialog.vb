@@ -49,7 +49,8 @@ Partial Friend Class ProgressDialog
             End If
 
         Catch ex As Exception
-
+            mGlob.WriteToLog(Err.Number, "Progress Dialog: data collector callback failed - " & ex.Message, "IxtaVik", "frmProgressDialog")
+            Close()
         End Try
 
     End Sub
