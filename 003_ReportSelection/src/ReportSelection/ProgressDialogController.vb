@@ -290,7 +290,7 @@ Friend Class ProgressDialogController
 #Region "Show marquee"
     Public Sub ShowMarquee(ByVal blnShow As Boolean)
         If objProgressDlg Is Nothing Then Exit Sub
-        If mblnDialogShown Then objProgressDlg.OverallProgressBar.Style = ProgressBarStyle.Marquee
+        If mblnDialogShown Then objProgressDlg.OverallProgressBar.Style = If(blnShow, ProgressBarStyle.Marquee, ProgressBarStyle.Blocks)
     End Sub
 #End Region
 
@@ -404,7 +404,7 @@ Friend Class ProgressDialogController
             ' Minimum and Maximum are set before Value because a Value outside the range throws
             ' ArgumentOutOfRangeException.
             objProgressDlg.OverallProgressBar.Minimum = 0
-            objProgressDlg.OverallProgressBar.Maximum = 100
+            objProgressDlg.OverallProgressBar.Maximum = lngValue
             objProgressDlg.OverallProgressBar.Value = 0
         End If
 ErrHandler:
