@@ -364,6 +364,7 @@ errorHandel:
             chkHideIdenticalPermissions.Visible = True
             lblHideIdenticalPerm.Visible = True
             cmdClose.Top = chkHideIdenticalPermissions.Top + chkHideIdenticalPermissions.Height + 200
+            Me.Height = cmdClose.Top + cmdClose.Height + gintScreenHight + 60
         ElseIf gCurrentAction = ARKWECommon.SearchInfo.PowerExportActionEnum.PowerExportActionUserAndGroupSelection Then
             Me.Text = "Selected user/group accounts"
         End If
@@ -535,6 +536,7 @@ errorHandel:
     Private Sub flxHosts_CellMouseclick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellMouseEventArgs) Handles flxHosts.CellMouseMove
         On Error Resume Next
         Dim graphicsObject As Graphics = flxHosts.CreateGraphics()
+        graphicsObject.Dispose()
         flxHosts.Cursor = Cursors.Default
         With flxHosts
 
