@@ -38,8 +38,8 @@ Partial Friend Class ReportWizardForm
         Me.Refresh()
         Cursor.Current = Cursors.WaitCursor
 
-        ' Stops the form redrawing while the trees are walked. The lock is released only just
-        ' before Me.Close() below.
+        ' Stops the form redrawing while the trees are walked. The lock is released just
+        ' before Me.Close() below, or when no account is checked.
         DomainTreeBuilder.LockWindowUpdate(Me.Handle.ToInt32)
 
         If optDomServers2.Checked Then
@@ -325,6 +325,10 @@ Partial Friend Class ReportWizardForm
                             _childCheckedCount = 1
                             ReDim varDomCol(0)
                             varDomCol(0) = "\\" & arrDomain(0)
+                            ReDim varDomSerConUN(0), varDomSerConPwd(0)
+                            strUserName = "" : strPassWord = ""
+                            ADConnectionManager.GetUserNamePasswordForDomain(Mid(tvwAccounts.Nodes.Item(intSelec).Text, 1, InStr(tvwAccounts.Nodes.Item(intSelec).Text, "\", CompareMethod.Binary) - 1), strUserName, strPassWord)
+                            varDomSerConUN(0) = strUserName : varDomSerConPwd(0) = strPassWord
                             SaveReportSelections(_selectionInfo.ReportKey, False, varDomCol)
                         Else
                             _domainCheckedCount = 1
@@ -333,12 +337,17 @@ Partial Friend Class ReportWizardForm
                             ' elsewhere.
                             ReDim GobjArrDomainNew(_domainCheckedCount)
                             GobjArrDomainNew(0) = Mid(tvwAccounts.Nodes.Item(intSelec).Text, 1, InStr(tvwAccounts.Nodes.Item(intSelec).Text, "\", CompareMethod.Binary) - 1)
+                            ReDim varHostConUN(_domainCheckedCount), varHostConPwd(_domainCheckedCount)
+                            strUserName = "" : strPassWord = ""
+                            ADConnectionManager.GetUserNamePasswordForDomain(CStr(GobjArrDomainNew(0)), strUserName, strPassWord)
+                            varHostConUN(0) = strUserName : varHostConPwd(0) = strPassWord
                             SaveReportSelections(_selectionInfo.ReportKey, False, GobjArrDomainNew)
                         End If
                     ElseIf Strings.Left(varSelectedText, CInt("1")) = "S" Then
                         _domainCheckedCount = 0 : _childCheckedCount = 1
                         ReDim varDomCol(0)
                         varDomCol(0) = "\\" & Mid(tvwAccounts.Nodes.Item(intSelec).Text, 1, InStr(tvwAccounts.Nodes.Item(intSelec).Text, "\", CompareMethod.Binary) - 1)
+                        ReDim varDomSerConUN(0), varDomSerConPwd(0)
                         SaveReportSelections(_selectionInfo.ReportKey, False, varDomCol)
                     End If
                     intCounter = intCounter + 1
@@ -354,6 +363,8 @@ Partial Friend Class ReportWizardForm
                 _selectionInfo.DomainUserNameList = varHostConUN : _selectionInfo.DomainPasswordList = varHostConPwd
                 _selectionInfo.ServerUserNameList = varDomSerConUN : _selectionInfo.ServerPasswordList = varDomSerConPwd
                 DomainTreeBuilder.LockWindowUpdate(0) : Me.Close()
+            Else
+                DomainTreeBuilder.LockWindowUpdate(0)
             End If
         Else
             _selectionInfo.DomainCounter = _domainCheckedCount
