@@ -33,7 +33,7 @@ Partial Friend Class ReportWizardForm
             If Index = 0 Then
                 ' An empty or "-1" Tag means there is no type to restore, so both of the first two
                 ' types are cleared.
-                If optDom0.Tag = "" Or optDom0.Tag = "-1" Then
+                If CStr(optDom0.Tag) = "" Or CStr(optDom0.Tag) = "-1" Then
                     optAcctType0.Checked = False
                     optAcctType1.Checked = False
                 Else
@@ -264,7 +264,7 @@ Found_OK1:
                     Exit For
                 End If
             Next
-            If Int_Sel > tvwAccounts.Nodes.Count Then
+            If Int_Sel >= tvwAccounts.Nodes.Count Then
                 Exit Function
             End If
         End If
