@@ -36,7 +36,7 @@ Partial Friend Class ReportWizardForm
         Dim resVal As Int16
         ' Painting first and then locking the window keeps the form drawn as it was while the
         ' selection is gathered. The lock is released by LockWindowUpdate(0) just before each
-        ' Me.Close.
+        ' Me.Close, or when no group is checked.
         Me.Refresh()
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
         Dim hwndedit As IntPtr
@@ -454,6 +454,8 @@ Partial Friend Class ReportWizardForm
                 LockWindowUpdate(0)
 
                 Me.Close()
+            Else
+                LockWindowUpdate(0)
             End If
         Else
             _selectionInfo.DomainCounter = CStr(_domainCheckedCount)
