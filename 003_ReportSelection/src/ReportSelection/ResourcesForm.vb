@@ -523,6 +523,7 @@ Friend Class ResourcesForm
 
         FrmFilter.objFormFilter = Me 'pass the column and form name
         FrmFilter.ShowDialog(Me)
+        FrmFilter.Dispose()
         FrmFilter = Nothing
       Case "customize", "MnuPopupCustomize"
         Frm_CustomizeAspect = New CustomizeForm
@@ -530,6 +531,7 @@ Friend Class ResourcesForm
         Frm_CustomizeAspect.objFormCustomize = Me
 
         Frm_CustomizeAspect.ShowDialog()
+        Frm_CustomizeAspect.Dispose()
         Frm_CustomizeAspect = Nothing
       Case "email"
 
