@@ -335,11 +335,13 @@ Friend Class ServicesForm
                 Dim frmfl As New FilterForm
                 frmfl.objFormFilter = Me
                 frmfl.ShowDialog(Me)
+                frmfl.Dispose()
                 frmfl = Nothing
             Case "customize", "MnuPopupCustomize"
                 Dim fcfr As New CustomizeForm
                 fcfr.objFormCustomize = Me
                 fcfr.ShowDialog()
+                fcfr.Dispose()
                 fcfr = Nothing
             Case "email"
                 Call GetDomainHost(tvwEnterprise, GObj_DataHandler.GStr_Resource, lstrDomainName, lstrServerName)
