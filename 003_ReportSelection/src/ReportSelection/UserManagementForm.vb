@@ -353,11 +353,13 @@ Friend Partial Class UserManagementForm
                 FilterDialog = New FilterForm
                 FilterDialog.objFormFilter = Me
                 FilterDialog.ShowDialog(Me)
+                FilterDialog.Dispose()
                 FilterDialog = Nothing
             Case "customize", "MnuPopupCustomize"
                 CustomizeDialog = New CustomizeForm
                 CustomizeDialog.objFormCustomize = Me
                 CustomizeDialog.ShowDialog()
+                CustomizeDialog.Dispose()
                 CustomizeDialog = Nothing
             Case "email"
                 GetDomainHost(tvwEnterprise, GObj_DataHandler.GStr_Resource, DomainName, ServerName)
