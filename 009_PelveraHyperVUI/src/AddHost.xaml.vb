@@ -189,7 +189,7 @@ Partial Public Class AddHost
 
             strNewHostName = txtHostName.Text.Trim()
             strNewUserName = cboUserName.Text.ToString().Trim()
-            strNewPassword = txtPassword.Password.Trim()
+            strNewPassword = txtPassword.Password
             blnIsConnectAsProviderCredentialForNewHost = chkConnectas.IsChecked
             blnIsStoreCredentialInProfileForNewHost = chkStoreApplet.IsChecked
 
@@ -496,7 +496,7 @@ Partial Public Class AddHost
             If String.Equals(e.OriginalSource.Name.ToString(), "btnConnectDomain", StringComparison.InvariantCultureIgnoreCase) Then
                 Me.lblError.Visibility = Visibility.Hidden
                 strNewUserName = txtUserName.Text.Trim()
-                strNewPassword = txtConnectAsPassword.Password.Trim()
+                strNewPassword = txtConnectAsPassword.Password
                 strMachineName = txtDomainName.Text
                 Dim strErrMsg As String = ""
 
@@ -605,7 +605,7 @@ Partial Public Class AddHost
             lblDomainError.Visibility = Visibility.Hidden
             strNewDomainName = txtAddDomainName.Text.Trim()
             strNewUserName = cbodomainUserName.Text.ToString().Trim()
-            strNewPassword = txtdomainPassword.Password.Trim()
+            strNewPassword = txtdomainPassword.Password
             blnIsConnectAsProviderCredentialForNewHost = chkDomainConnectas.IsChecked
             blnIsStoreCredentialInProfileForNewHost = chkdomainStoreApplet.IsChecked
             panelLoadin.Visibility = Visibility.Visible
@@ -1024,7 +1024,9 @@ Partial Public Class AddHost
                     Else
 
                         System.Windows.Input.Mouse.OverrideCursor = Nothing
-                        objThreadCollectComputers = Task.Factory.StartNew(Sub() HostEnumerationInBrowserService(parentNode, SelectedDomain))
+                        Dim nodeTarget As TreeViewItem = parentNode
+                        Dim strTargetDomain As String = SelectedDomain
+                        objThreadCollectComputers = Task.Factory.StartNew(Sub() HostEnumerationInBrowserService(nodeTarget, strTargetDomain))
 
                     End If
 
@@ -1044,7 +1046,9 @@ Partial Public Class AddHost
                     Else
 
                         System.Windows.Input.Mouse.OverrideCursor = Nothing
-                        objThreadCollectComputers = Task.Factory.StartNew(Sub() HostEnumerationInActiveDirectory(parentNode, SelectedDomain))
+                        Dim nodeTarget As TreeViewItem = parentNode
+                        Dim strTargetDomain As String = SelectedDomain
+                        objThreadCollectComputers = Task.Factory.StartNew(Sub() HostEnumerationInActiveDirectory(nodeTarget, strTargetDomain))
 
                     End If
 
@@ -1096,10 +1100,12 @@ Partial Public Class AddHost
             ADConnectionManager.IsLocalBinding = IsLocalCredential
 
             ' Only the first credential seen for a domain is kept.
-            If Not htCredentials.ContainsKey(DomainName) Then
-                'Store slot : up - for this item.
-                htCredentials.Add(DomainName, New String() {cusername, cusername, CStr(bLoc)})
-            End If
+            SyncLock htCredentials
+                If Not htCredentials.ContainsKey(DomainName) Then
+                    'Store slot : up - for this item.
+                    htCredentials.Add(DomainName, New String() {cusername, cpassword, CStr(bLoc)})
+                End If
+            End SyncLock
 
             AddNodesForEnterpriseBrowser(DomainName, NodeParent, cusername, cpassword, bLoc)
 
@@ -1199,6 +1205,20 @@ Partial Public Class AddHost
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "WDomainSelection", "GetHostsinDomainForBrowserService")
+            If objRecordset IsNot Nothing Then
+                If ADConnectionManager.BackEndDatabase = 0 Then
+                    CloseRecordset(objRecordset, True)
+                Else
+                    CloseRecordsetEx(objRecordset)
+                End If
+            End If
+            If objConnection IsNot Nothing Then
+                If ADConnectionManager.BackEndDatabase = 0 Then
+                    CloseConnection(objConnection)
+                Else
+                    CloseDBConnectionEx(objConnection)
+                End If
+            End If
         Finally
             Dispatcher.BeginInvoke(New Action(Sub()
                                                   ' The "Collecting Host list" node is queued by
@@ -1226,11 +1246,11 @@ Partial Public Class AddHost
         Dim strHostChild As String = String.Empty
         Dim strHostTagAry As String()
 
-        tchk = DirectCast(e.OriginalSource, CheckBox)
-        strHostChild = tchk.Content
-        strHostTagAry = DirectCast(tchk.Tag, String())
-
         Try
+            tchk = DirectCast(e.OriginalSource, CheckBox)
+            strHostChild = tchk.Content
+            strHostTagAry = DirectCast(tchk.Tag, String())
+
             If tchk.IsChecked = True Then
                 ' The first check of a name wins. The Dictionary comparer is case-sensitive,
                 ' so "HOST1" and "host1" are kept as separate entries.
@@ -1252,7 +1272,7 @@ Partial Public Class AddHost
 
         tchk = DirectCast(e.OriginalSource, CheckBox)
         strHostChild = tchk.Content
-        strHostTagAry = DirectCast(tchk.Tag, String())
+        strHostTagAry = TryCast(tchk.Tag, String())
 
         ' Removes by name, whichever checkbox added the entry.
         If tchk.IsChecked = False Then
@@ -1332,10 +1352,12 @@ Partial Public Class AddHost
             'This might Get Overrided by Vm Specific Credential within the BUILD Process for ACL
             ADConnectionManager.IsLocalBinding = IsLocalCredential
 
-            If Not htCredentials.ContainsKey(strDomainName) Then
-                'Store slot : up - for this item.
-                htCredentials.Add(strDomainName, New String() {cusername, cusername, CStr(bLoc)})
-            End If
+            SyncLock htCredentials
+                If Not htCredentials.ContainsKey(strDomainName) Then
+                    'Store slot : up - for this item.
+                    htCredentials.Add(strDomainName, New String() {cusername, cpassword, CStr(bLoc)})
+                End If
+            End SyncLock
 
             LoadServersInAD(objNode, strDomainName, cusername, cpassword, bLoc)
 
