@@ -14,11 +14,11 @@ Partial Public Class Reportswindow
     Private Sub btnConnectDomain_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Try
             ' OriginalSource is typed as Object, so Name is resolved at run time; a source without
-            ' a Name member throws, and the empty Catch below swallows it.
+            ' a Name member throws, and the Catch below logs it.
             If String.Equals(e.OriginalSource.Name.ToString(), "btnConnectDomain", StringComparison.InvariantCultureIgnoreCase) Then
                 autovalidationshow.Visibility = System.Windows.Visibility.Collapsed
                 DomainUserName = txtDomainUsername.Text.Trim
-                Password = txtDomainPassword.Password.Trim
+                Password = txtDomainPassword.Password
                 Dim ddomain As String = cboDomain.Text
                 Dim errorMessage As String = ""
                 Dim progressTask As System.Threading.Tasks.Task
@@ -36,9 +36,10 @@ Partial Public Class Reportswindow
                         ' The enumeration mode decides the listing source: an AD query, or
                         ' connecting and then listing computers in browser mode.
                         If ADConnectionManager.EnumerationMode = GetServerMode.FromAD Then
+                            Dim loginUser As Boolean? = Me.ChkDomLoginUser.IsChecked
                             progressTask = Task.Factory.StartNew(
                                 Sub()
-                                    Me.GetHostFromDomains(selected, DomainUserName, Password, Me.ChkDomLoginUser.IsChecked)
+                                    Me.GetHostFromDomains(selected, DomainUserName, Password, loginUser)
                                 End Sub)
                         ElseIf ADConnectionManager.EnumerationMode = GetServerMode.BrowserMode Then
                             progressTask = Task.Factory.StartNew(
@@ -58,7 +59,7 @@ Partial Public Class Reportswindow
                 End If
             End If
         Catch ex As Exception
-
+            WriteToLog(Err.Number, ex.Message, "Reportswindow", "btnConnectDomain_Click")
         End Try
     End Sub
 
@@ -174,7 +175,7 @@ Partial Public Class Reportswindow
             ' Trimmed, so a domain of only spaces becomes empty and CanConnectToDomain rejects it.
             enterdomain = GetDomTxt.Text.Trim
             DomainUserName = cbodomainUserName.Text.ToString.Trim
-            Password = txtDomPassword.Password.Trim
+            Password = txtDomPassword.Password
             validationbit = ChkCurrentUser.IsChecked
             SaveinToFile = ChkSaveCredentials.IsChecked
             Me.Validatedomalert.Visibility = System.Windows.Visibility.Visible
@@ -263,7 +264,7 @@ Partial Public Class Reportswindow
             End If
 
         Catch ex As Exception
-
+            WriteToLog(Err.Number, ex.Message, "Reportswindow", "GetServerFromDomain")
         End Try
     End Sub
 
