@@ -81,7 +81,11 @@ Partial Public Class DataCollector
 
             Dim written As Boolean = CredWrite(userCredential, 0)
             Dim lastError As Integer = Marshal.GetLastWin32Error()
+            Marshal.FreeCoTaskMem(userCredential.TargetName)
+            Marshal.ZeroFreeCoTaskMemUnicode(userCredential.CredentialBlob)
+            Marshal.FreeCoTaskMem(userCredential.UserName)
             If written Then Return
+            WriteToLog(lastError, New System.ComponentModel.Win32Exception(lastError).Message, "Hyper-V_Suite-Main-DataCollector", "AddCredentialsIntoWindowsCredentials")
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "Hyper-V_Suite-Main-DataCollector", "AddCredentialsIntoWindowsCredentials")
         End Try
@@ -125,6 +129,21 @@ Partial Public Class DataCollector
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "Hyper-V_Suite-Main-DataCollector", "SaveIntervalForScheduleInDB")
+        Finally
+            If ors IsNot Nothing Then
+                If ADConnectionManager.BackEndDatabase = SCOMDatabase.OLDMDB Then
+                    CloseRecordset(ors, True)
+                Else
+                    CloseRecordsetEx(ors)
+                End If
+            End If
+            If ocn IsNot Nothing Then
+                If ADConnectionManager.BackEndDatabase = SCOMDatabase.OLDMDB Then
+                    CloseConnection(ocn)
+                Else
+                    CloseDBConnectionEx(ocn)
+                End If
+            End If
         End Try
     End Sub
 
@@ -159,26 +178,37 @@ Partial Public Class DataCollector
                 ocn.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & StrRepName & _
                                      "tblHostsCredential] where [TaskName] = " & Quotes(taskname))
                 Dim domainName As String = String.Empty
-                For Each t As String In hostCredential.Keys
-                    hostTasks.TryGetValue(t, domain)
-                    hostName = String.Empty
-                    hostCredential.TryGetValue(t, hostName)
-                    values = hostName.Split(New Char() {"|"c})
-                    ors.AddNew()
-                    ors("TaskName") = taskname
-                    ors("Domain Name") = domain
-                    ors("Host Name") = t
-                    ors("User Name") = values(0)
-                    ors("Password") = values(1)
-                    Select Case values(2)
-                        Case "Y"
-                            ors("IsLocal") = "Y"
-                        Case "N"
-                            ors("IsLocal") = "N"
-                    End Select
+                Try
+                    For Each t As String In hostCredential.Keys
+                        hostTasks.TryGetValue(t, domain)
+                        hostName = String.Empty
+                        hostCredential.TryGetValue(t, hostName)
+                        values = hostName.Split(New Char() {"|"c})
+                        ors.AddNew()
+                        ors("TaskName") = taskname
+                        ors("Domain Name") = domain
+                        ors("Host Name") = t
+                        ors("User Name") = values(0)
+                        ors("Password") = values(1)
+                        Select Case values(2)
+                            Case "Y"
+                                ors("IsLocal") = "Y"
+                            Case "N"
+                                ors("IsLocal") = "N"
+                        End Select
 
-                    ors.Update()
-                Next
+                        ors.Update()
+                    Next
+                Catch
+                    If ADConnectionManager.BackEndDatabase = SCOMDatabase.OLDMDB Then
+                        CloseRecordset(ors, True)
+                        CloseConnection(ocn)
+                    Else
+                        CloseRecordsetEx(ors)
+                        CloseDBConnectionEx(ocn)
+                    End If
+                    Throw
+                End Try
                 GloBPropData.IsDirty = False
                 If ADConnectionManager.BackEndDatabase = SCOMDatabase.OLDMDB Then
                     CloseRecordset(ors, True)
@@ -267,6 +297,20 @@ Partial Public Class DataCollector
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "Hyper-V_Suite-Main-DataCollector", "SaveCounterToDB")
+            If ors IsNot Nothing Then
+                If ADConnectionManager.BackEndDatabase = SCOMDatabase.OLDMDB Then
+                    CloseRecordset(ors, True)
+                Else
+                    CloseRecordsetEx(ors)
+                End If
+            End If
+            If ocn IsNot Nothing Then
+                If ADConnectionManager.BackEndDatabase = SCOMDatabase.OLDMDB Then
+                    CloseConnection(ocn)
+                Else
+                    CloseDBConnectionEx(ocn)
+                End If
+            End If
         End Try
     End Sub
 
