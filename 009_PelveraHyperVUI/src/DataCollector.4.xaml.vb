@@ -47,7 +47,7 @@ Partial Public Class DataCollector
             End If
             If blnRecordsetOpenSuccess = True Then
                 Do While Not GObj_Recordset.EOF()
-                    lstReport.Add(GObj_Recordset("Report Name").Value)
+                    lstReports.Add(GObj_Recordset("Report Name").Value)
                     GObj_Recordset.MoveNext()
                 Loop
             End If
@@ -251,6 +251,7 @@ ErrorHandler:
         End If
 
         If blnReturn = True Then
+            Try
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
                 GObj_Recordset1 = CreateObject("ADODB.Recordset")
                 ' The condition 1=2 returns no rows, so the recordset only supplies the table's
@@ -317,6 +318,19 @@ ErrorHandler:
                 Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(GObj_Connection1)
 
             End If
+
+            Finally
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                    Hyper_V_Suite_Common.mGlob.CloseRecordset(GObj_Recordset1, True)
+                Else
+                    Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(GObj_Recordset1)
+                End If
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                    Hyper_V_Suite_Common.mGlob.CloseConnection(GObj_Connection1)
+                Else
+                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(GObj_Connection1)
+                End If
+            End Try
 
         End If
 
