@@ -187,6 +187,7 @@ Partial Public Class DataCollector
                         sTemp = sTemp.Replace(".", "")
                     End If
                     If Not vlst.Contains(sTemp) Then
+                        vlst.Add(sTemp)
                         sCreateCmd = sCreateCmd & "[" & sTemp & "] Double,"
                     End If
                 Next
@@ -227,7 +228,7 @@ Partial Public Class DataCollector
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "Hyper-V_Suite-Main-DataCollector", "FormTableCreateQueryForMDB")
         Finally
-            objDao.Close()
+            If objDao IsNot Nothing AndAlso objDao.State <> 0 Then objDao.Close()
         End Try
     End Sub
 
@@ -316,17 +317,34 @@ Partial Public Class DataCollector
                     Else
                         CloseRecordsetEx(rs)
                     End If
+                    rs = Nothing
                 End If
                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Msaccess Then
                     CloseConnection(objdatabase)
                 Else
                     CloseDBConnectionEx(objdatabase)
                 End If
+                objdatabase = Nothing
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "Hyper-V_Suite-Main-DataCollector", "InsertScheduleInfo")
 
         Finally
+            If rs IsNot Nothing AndAlso blnTblExists Then
+                If rs.EditMode <> 0 Then rs.CancelUpdate()
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Msaccess Then
+                    CloseRecordset(rs)
+                Else
+                    CloseRecordsetEx(rs)
+                End If
+            End If
+            If objdatabase IsNot Nothing AndAlso blnOpenDB Then
+                If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.Msaccess Then
+                    CloseConnection(objdatabase)
+                Else
+                    CloseDBConnectionEx(objdatabase)
+                End If
+            End If
             If rs IsNot Nothing Then rs = Nothing
             If objdatabase IsNot Nothing Then objdatabase = Nothing
         End Try
