@@ -241,6 +241,7 @@ Partial Class frmNewUserProfile
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(391, 276)
+        MyBase.CancelButton = Me.CancelButton
         Me.Controls.Add(Me.OkButton)
         Me.Controls.Add(Me.CancelButton)
         Me.Controls.Add(Me.MandatoryNoteLabel)
