@@ -353,6 +353,9 @@ Partial Module mGlob
                 ' This must be read straight after CredWrite, before any other call can overwrite
                 ' the thread's last Win32 error.
                 Dim lastError As Integer = Marshal.GetLastWin32Error()
+                Marshal.FreeCoTaskMem(credential.TargetName)
+                Marshal.ZeroFreeCoTaskMemUnicode(credential.CredentialBlob)
+                Marshal.FreeCoTaskMem(credential.UserName)
 
                 If written Then
                     Return 0
