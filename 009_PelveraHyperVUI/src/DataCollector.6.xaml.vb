@@ -70,6 +70,7 @@ Partial Public Class DataCollector
                         ' List.Contains compares exactly, including case, so a column that differs
                         ' from the counter only by case is added again.
                         If Not Acp_Temp.Contains(Astr_ColumnName) Then
+                            Acp_Temp.Add(Astr_ColumnName)
                             Astr_SQLColumnName = Astr_SQLColumnName & "[" & Astr_ColumnName & "] Float,"
                         End If
                     Next
