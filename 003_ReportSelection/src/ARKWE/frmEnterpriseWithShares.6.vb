@@ -90,9 +90,11 @@ Partial Public Class frmEnterpriseWithShares
                 Else
                     CloseDBConnectionEx(cnaddReports)
                 End If
-                ' strReportName holds the last node's name here, or String.Empty when trvComputers
-                ' has no nodes.
-                SaveReportHostInputOption(strReportName, Nothing, True, AppConstants.HostInputOption2.HostInputOptionFromNetwork, Nothing, CType(0, AppConstants.ScanProfileType2))
+                ' Each report's name in trvComputers is passed on in turn.
+                For intLoop = 0 To trvComputers.Nodes.Count - 1
+                    strReportName = trvComputers.Nodes(intLoop).name
+                    SaveReportHostInputOption(strReportName, Nothing, True, AppConstants.HostInputOption2.HostInputOptionFromNetwork, Nothing, CType(0, AppConstants.ScanProfileType2))
+                Next intLoop
             End If
         Catch
         End Try
