@@ -242,14 +242,14 @@ DoNotExit:
 
                                     If (gobjReportInfo.IsPermissionsReport) Then
                                         Dim strList1 As String = String.Empty
+                                        ' The profile name and its resolved type are saved
+                                        ' together with the input option, for every report. The
+                                        ' type must have been retrieved above, or this line is
+                                        ' never reached.
                                         For K As Integer = 0 To Me.tvwApplyToReports.Nodes.Count - 1
                                             strList1 = Me.tvwApplyToReports.Nodes(K).Name
+                                            Call SaveReportHostInputOption(strList1, Nothing, True, gc, strSelectedProfile, objProfileType)
                                         Next
-
-                                        ' The profile name and its resolved type are saved
-                                        ' together with the input option. The type must have been
-                                        ' retrieved above, or this line is never reached.
-                                        Call SaveReportHostInputOption(strList1, Nothing, True, gc, strSelectedProfile, objProfileType)
 
                                     End If
                                 End If

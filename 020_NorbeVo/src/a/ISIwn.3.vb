@@ -94,6 +94,7 @@ Partial Friend Class ISIwn
                                             sKey = "D" & rsADO1("Domain Name").value & "\" & rsADO1("Host Name").value
 
                                             'Here, we will loop through the treeview control and look for the treenode
+                                            sFindNode = Nothing
                                             sFindNode = o.Nodes.Find(sKey, True)(0)
                                             If sFindNode IsNot Nothing Then
                                                 sFindNode.Checked = False
