@@ -162,7 +162,7 @@ Partial Public Class LiveWindow
             ' runs on a task and cannot read the controls itself.
             strDomainToConnect = txtADDomain.Text.Trim()
             strUserNameADDomain = cboDomainUserName.Text.ToString().Trim()
-            strPasswordADDomain = pwdDomainPassword.Password.Trim()
+            strPasswordADDomain = pwdDomainPassword.Password
             bMainDomain = rbtnLocalUser.IsChecked
             bAllDomain = rbtnAllUser.IsChecked
             prgbrdomain.Visibility = Visibility.Visible
@@ -335,7 +335,7 @@ Partial Public Class LiveWindow
             If String.Equals(e.OriginalSource.Name.ToString(), "btnConnectDomain", StringComparison.InvariantCultureIgnoreCase) Then
                 lblADConnectorError.Visibility = Visibility.Collapsed
                 strUserNameADDomain = cboADConnector.Text.Trim()
-                strPasswordADDomain = pwdADConnector.Password.Trim()
+                strPasswordADDomain = pwdADConnector.Password
                 strDomain = txtADConnectorDomain.Text
                 Dim objTask As Task
                 Dim strErrorMessage As String = ""

@@ -37,7 +37,7 @@ Partial Public Class LiveWindow
 
             hostname = txthostName.Text.Trim()
             UserName = cmbUserName.Text.ToString().Trim()
-            strHostPassword = txtpassword.Password.Trim()
+            strHostPassword = txtpassword.Password
             bIsSaveCredencial = CBool(chkConnectas.IsChecked)
             bIsLocalCredential = CBool(chkLocalCredential.IsChecked)
 

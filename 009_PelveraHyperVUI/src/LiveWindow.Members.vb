@@ -56,7 +56,7 @@ Partial Public Class LiveWindow
     Private Sub HostValidationBeforeAddingInTree()
         hostName = txtHostName.Text.Trim()
         domainName = cboUserName.Text.Trim()
-        ADUserName = txtPassword.Password.Trim()
+        ADUserName = txtPassword.Password
         IsDomainHost = CBool(chkConnectas.IsChecked)
         IsUseSavedCredentials = CBool(chkStoreApplet.IsChecked)
         UserName = domainName

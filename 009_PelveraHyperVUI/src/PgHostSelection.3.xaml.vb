@@ -245,7 +245,7 @@ Partial Public Class PgHostSelection
             Me.popupConnectWithUpdater.Visibility = System.Windows.Visibility.Collapsed
             m_strSelectedADDomain = Me.txtDomain.Text.Trim
             m_strUserName = Me.cbodomainUserName.Text.ToString().Trim
-            m_strPassword = Me.txtPwd.Password.Trim
+            m_strPassword = Me.txtPwd.Password
             ' Both dialogs write the same fields, so the last dialog submitted determines what the
             ' background task uses.
             m_blnIsCurrentUser = Me.rdoCurrentUser.IsChecked
@@ -690,7 +690,7 @@ Partial Public Class PgHostSelection
             Else
                 m_strSelectedHost = Me.txtHostName.Text.Trim
                 m_strUserName = Me.cboUserName.Text.ToString().Trim
-                m_strPassword = Me.txtCredPwd.Password.Trim
+                m_strPassword = Me.txtCredPwd.Password
                 m_blnIsCurrentUser = Me.lrdoCurrentUser.IsChecked
                 OptConnectToServer = Me.lChkSav.IsChecked
                 Me.txtDisplayStatusHost.Text = "Validating Host '" & m_strSelectedHost & "'"

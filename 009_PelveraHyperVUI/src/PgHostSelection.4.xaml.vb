@@ -99,7 +99,7 @@ Partial Public Class PgHostSelection
 
                 pnlDomainStatus.Visibility = System.Windows.Visibility.Collapsed
                 DomainUserName = txtUserName.Text.Trim()
-                DomainPassword = txtPassword.Password.Trim()
+                DomainPassword = txtPassword.Password
                 strDomainName = txtDomain.Text
                 Dim tskHostEnumerationCred As Task
 

@@ -1027,8 +1027,8 @@ Partial Public Class ReportsNewWindow : Inherits UserControl
         If Not ValidateContextDetails() Then Exit Sub
 
         ' IIf maps an unset IsChecked to False.
-        If Hyper_V_Suite_Common.mGlob.IsHostingComputerSystem(txtHostName.Text.Trim, cboUserName.Text.Trim.ToString, txtPassword.Password.Trim, "", CType(IIf(chkConnectas.IsChecked, True, False), Boolean)) Then
-            AddHostIntoConnectionTable(txtHostName.Text.Trim, cboUserName.Text.Trim.ToString, txtPassword.Password.Trim, chkConnectas.IsChecked, chkStoreApplet.IsChecked)
+        If Hyper_V_Suite_Common.mGlob.IsHostingComputerSystem(txtHostName.Text.Trim, cboUserName.Text.Trim.ToString, txtPassword.Password, "", CType(IIf(chkConnectas.IsChecked, True, False), Boolean)) Then
+            AddHostIntoConnectionTable(txtHostName.Text.Trim, cboUserName.Text.Trim.ToString, txtPassword.Password, chkConnectas.IsChecked, chkStoreApplet.IsChecked)
             mGlob.WriteExistingConnection(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"))
             FillTreeviewNodes(HostCredentails)
         Else

@@ -183,7 +183,7 @@ Partial Public Class Reportswindow
             ' rejected above; trimming happens here.
             bzl = addHostTextBox.Text.Trim()
             q4xABZ = addAuthenticateComboBox.Text.ToString().Trim()
-            AOE6WZ = addAuthenticatePasswordBox.Password.Trim()
+            AOE6WZ = addAuthenticatePasswordBox.Password
             bzm = addNameUseCheckBox.IsChecked
 
             bzn = AuthUseCheckBox.IsChecked

@@ -218,7 +218,7 @@ Partial Public Class VMSettingsReport
             ' controls.
             strHost = txtHost.Text.Trim
             strUser_Name = cboUserName.Text.ToString.Trim
-            strPassword = passPassword.Password.Trim
+            strPassword = passPassword.Password
 
 
             ' chkbtnSendEmail holds the state of chkRunWithDiffCredentials.

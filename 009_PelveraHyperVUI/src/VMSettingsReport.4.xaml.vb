@@ -104,7 +104,7 @@ Partial Public Class VMSettingsReport
                 strDomainUserName = txtDomainUserName.Text.Trim()
                 ' The password is trimmed as well, so leading or trailing spaces in it are
                 ' dropped before validation and connection.
-                strDomainPassword = txtConnectAsPassword.Password.Trim()
+                strDomainPassword = txtConnectAsPassword.Password
                 Dim strDomainName As String = txtDomainName.Text
                 Dim tskHosts As Task
                 Dim strLogMessage As String = ""
@@ -241,7 +241,7 @@ Partial Public Class VMSettingsReport
             strTempDomain = txtDomain.Text.Trim()
             strDomainUserName = cboDomainUserName.Text.ToString.Trim()
             'Get the password
-            strDomainPassword = txtDomainAdminPassword.Password.Trim()
+            strDomainPassword = txtDomainAdminPassword.Password
             blnDefault = chkDefaultUser.IsChecked
             blnRemember = chkRememberUserName.IsChecked
 

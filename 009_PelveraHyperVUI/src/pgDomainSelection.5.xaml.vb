@@ -375,7 +375,7 @@ Partial Public Class pgDomainSelection
 
                 HostUserName = cmbHostsCred.Text.ToString().Trim()
                 ' Trim also drops leading and trailing spaces from the password.
-                Passwords = ctrlHostPassword.Password.Trim()
+                Passwords = ctrlHostPassword.Password
                 UseCredential = CBool(chkMaincred.IsChecked)
                 blnValidateCredentials = CBool(chkValidateAddHostCred.IsChecked)
                 ' The "AddHost" step reads these values under its own names, and checks the

@@ -273,7 +273,7 @@ Partial Public Class pgDomainSelection
             tbError.Visibility = System.Windows.Visibility.Collapsed
             StrDomain = txtDomain.Text.Trim
             strContextUser = txtContextUser.Text.ToString().Trim()
-            strContextPassword = txtContextPassword.Password.Trim()
+            strContextPassword = txtContextPassword.Password
             UseCurrentContext = CType(chkDomainContext.IsChecked, Boolean)
             UseNewContext = CType(chkContextpoup.IsChecked, Boolean)
             pnlCaption.Visibility = System.Windows.Visibility.Visible
@@ -514,7 +514,7 @@ Partial Public Class pgDomainSelection
             If String.Equals(e.OriginalSource.Name.ToString(), "btnConnectDomain", System.StringComparison.InvariantCultureIgnoreCase) Then
                 loading.Visibility = System.Windows.Visibility.Collapsed
                 strContextUser = txtDomainName.Text.Trim()
-                strContextPassword = txtDomainPassword.Password.Trim()
+                strContextPassword = txtDomainPassword.Password
                 strdomainip = txtIp.Text
                 Dim strValDomainMessage As String = ""
                 If Me.ValidateContextDetails(strValDomainMessage) Then
