@@ -69,13 +69,14 @@ Partial Public Module mGlob
 
 
             ' Replaces path and wildcard characters with underscores, so the name handed to the
-            ' mailer carries none of the characters Windows forbids in file names. "<>" is matched
-            ' only as a two-character pair.
-            If strReportName_Renamed.Contains("/") Or strReportName_Renamed.Contains("\") Or strReportName_Renamed.Contains("|") Or strReportName_Renamed.Contains("<>") Or strReportName_Renamed.Contains("*") Or strReportName_Renamed.Contains("?") Or strReportName_Renamed.Contains(":") Or strReportName_Renamed.Contains("""") Then
+            ' mailer carries none of the characters Windows forbids in file names. Each "<" and
+            ' each ">" is replaced on its own.
+            If strReportName_Renamed.Contains("/") Or strReportName_Renamed.Contains("\") Or strReportName_Renamed.Contains("|") Or strReportName_Renamed.Contains("<") Or strReportName_Renamed.Contains(">") Or strReportName_Renamed.Contains("*") Or strReportName_Renamed.Contains("?") Or strReportName_Renamed.Contains(":") Or strReportName_Renamed.Contains("""") Then
                 strReportName_Renamed = strReportName_Renamed.Replace("/", "_")
                 strReportName_Renamed = strReportName_Renamed.Replace("\", "_")
                 strReportName_Renamed = strReportName_Renamed.Replace("|", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace("<>", "_")
+                strReportName_Renamed = strReportName_Renamed.Replace("<", "_")
+                strReportName_Renamed = strReportName_Renamed.Replace(">", "_")
                 strReportName_Renamed = strReportName_Renamed.Replace("*", "_")
                 strReportName_Renamed = strReportName_Renamed.Replace("?", "_")
                 strReportName_Renamed = strReportName_Renamed.Replace(":", "_")
@@ -339,11 +340,12 @@ Partial Public Module mGlob
 
             ' Same character replacement as for reports, applied before the name is given to the
             ' mailer.
-            If strReportName_Renamed.Contains("/") Or strReportName_Renamed.Contains("\") Or strReportName_Renamed.Contains("|") Or strReportName_Renamed.Contains("<>") Or strReportName_Renamed.Contains("*") Or strReportName_Renamed.Contains("?") Or strReportName_Renamed.Contains(":") Or strReportName_Renamed.Contains("""") Then
+            If strReportName_Renamed.Contains("/") Or strReportName_Renamed.Contains("\") Or strReportName_Renamed.Contains("|") Or strReportName_Renamed.Contains("<") Or strReportName_Renamed.Contains(">") Or strReportName_Renamed.Contains("*") Or strReportName_Renamed.Contains("?") Or strReportName_Renamed.Contains(":") Or strReportName_Renamed.Contains("""") Then
                 strReportName_Renamed = strReportName_Renamed.Replace("/", "_")
                 strReportName_Renamed = strReportName_Renamed.Replace("\", "_")
                 strReportName_Renamed = strReportName_Renamed.Replace("|", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace("<>", "_")
+                strReportName_Renamed = strReportName_Renamed.Replace("<", "_")
+                strReportName_Renamed = strReportName_Renamed.Replace(">", "_")
                 strReportName_Renamed = strReportName_Renamed.Replace("*", "_")
                 strReportName_Renamed = strReportName_Renamed.Replace("?", "_")
                 strReportName_Renamed = strReportName_Renamed.Replace(":", "_")

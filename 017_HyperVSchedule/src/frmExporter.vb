@@ -657,14 +657,15 @@ Public Class frmExporter
                     strServerName = DomainOrServerName
                 End If
 
-                ' Characters not allowed in file names become "_". "<>" is replaced only as a
-                ' two-character pair.
-                If Reportname.Contains("/") Or Reportname.Contains("\") Or Reportname.Contains("|") Or Reportname.Contains("<>") Or Reportname.Contains("*") _
+                ' Characters not allowed in file names become "_", each "<" and each ">" on its
+                ' own.
+                If Reportname.Contains("/") Or Reportname.Contains("\") Or Reportname.Contains("|") Or Reportname.Contains("<") Or Reportname.Contains(">") Or Reportname.Contains("*") _
                         Or Reportname.Contains("?") Or Reportname.Contains(":") Or Reportname.Contains("""") Then
                     Reportname = Reportname.Replace("/", "_")
                     Reportname = Reportname.Replace("\", "_")
                     Reportname = Reportname.Replace("|", "_")
-                    Reportname = Reportname.Replace("<>", "_")
+                    Reportname = Reportname.Replace("<", "_")
+                    Reportname = Reportname.Replace(">", "_")
                     Reportname = Reportname.Replace("*", "_")
                     Reportname = Reportname.Replace("?", "_")
                     Reportname = Reportname.Replace(":", "_")

@@ -1169,11 +1169,12 @@ L0:
                 End If
                 ' Characters not allowed in file names are replaced with underscores. For example,
                 ' "a:b?" becomes "a_b_".
-                If Reportname.Contains("/") Or Reportname.Contains("\") Or Reportname.Contains("|") Or Reportname.Contains("<>") Or Reportname.Contains("*") Or Reportname.Contains("?") Or Reportname.Contains(":") Or Reportname.Contains("""") Then
+                If Reportname.Contains("/") Or Reportname.Contains("\") Or Reportname.Contains("|") Or Reportname.Contains("<") Or Reportname.Contains(">") Or Reportname.Contains("*") Or Reportname.Contains("?") Or Reportname.Contains(":") Or Reportname.Contains("""") Then
                     Reportname = Reportname.Replace("/", "_")
                     Reportname = Reportname.Replace("\", "_")
                     Reportname = Reportname.Replace("|", "_")
-                    Reportname = Reportname.Replace("<>", "_")
+                    Reportname = Reportname.Replace("<", "_")
+                    Reportname = Reportname.Replace(">", "_")
                     Reportname = Reportname.Replace("*", "_")
                     Reportname = Reportname.Replace("?", "_")
                     Reportname = Reportname.Replace(":", "_")
