@@ -1368,7 +1368,7 @@ namespace Azure_Management_Suite
                     // short time patterns, for example "M/d/yyyy h:mm tt" under en-US.
                     if( objScheduleTriggers.ScheduleRunType == PelveraTaskScheduler.ScheduleTaskRunType.IdleInterval )
                     {
-                        strStartDateTime = Convert.ToDateTime( objScheduleTriggers.StartDateTime ).ToString( "yyyy-MM-dd hh:mm:ss tt" );
+                        strStartDateTime = Convert.ToDateTime( objScheduleTriggers.StartDateTime ).ToString( "yyyy-MM-dd HH:mm:ss" );
 
                         strCurrentCultureStartTime = System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern.ToString();
 
