@@ -558,7 +558,7 @@ Partial Module DomainTreeBuilder
                                             ZapSQLTable(strSQLTableName, GObj_DataHandler.SingleSQLDbName("."), "DomainName=" & Quotes(GObj_DataHandler.GStr_Domain))
                                         Next
 
-                                        ZapSQLTable("tblStatus", GObj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(GObj_DataHandler.GStr_Domain) & " And ReportName=" & Quotes(GObj_DataHandler.CollectionKey()))
+                                        ZapSQLTable("[" & mGlob.GetSQLTablesPrefixName(GObj_DataHandler.GStr_Resource, "") & "tblStatus]", GObj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(GObj_DataHandler.GStr_Domain) & " And ReportName=" & Quotes(GObj_DataHandler.CollectionKey()))
                                     Else
                                         For Each tableName As String In arrTableNames
                                             Zap(tableName, GObj_DataHandler.DbName("."), "DomainName=" & Quotes(GObj_DataHandler.GStr_Domain))
@@ -601,7 +601,7 @@ Partial Module DomainTreeBuilder
                                 For Each strSQLTableName As String In arrTableNames
                                     ZapSQLTable(strSQLTableName, GObj_DataHandler.SingleSQLDbName("."), "DomainName=" & Quotes(GObj_DataHandler.GStr_Domain))
                                 Next
-                                ZapSQLTable("tblStatus", GObj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(GObj_DataHandler.GStr_Domain) & " And ReportName=" & Quotes(GObj_DataHandler.CollectionKey()))
+                                ZapSQLTable("[" & mGlob.GetSQLTablesPrefixName(GObj_DataHandler.GStr_Resource, "") & "tblStatus]", GObj_DataHandler.SingleSQLDbName("."), "Src=" & Quotes(GObj_DataHandler.GStr_Domain) & " And ReportName=" & Quotes(GObj_DataHandler.CollectionKey()))
                             End If
                         End If
                     End If
