@@ -102,4 +102,28 @@ Public Class DialogTests
             End Using
         End Using
     End Sub
+
+    ''' <summary>
+    ''' The Power Export wizard's advanced schedule keeps a schedule without repetition, whatever the
+    ''' greyed interval and duration hold (any message box that comes up is closed and counted).
+    ''' </summary>
+    <Fact>
+    Public Sub AScheduleWithoutRepetitionIsKept()
+        Dim info As New ScheduleSettings With {.m_strStartDate = "01/02/2025", .m_blnRepeat = True, .m_varRepeatCnt = 120, .m_varRepeatDur = 60}
+        Dim messages As Integer = 0
+        Using form As New AdvancedScheduleForm With {.TaskInfo = info}, closer As New Timer With {.Interval = 200}
+            AddHandler closer.Tick, Sub()
+                                        For Each open As Form In Application.OpenForms
+                                            If open IsNot form Then messages += 1 : open.Close() : Exit For
+                                        Next
+                                    End Sub
+            form.Show()
+            form.ChkRepeatTask.Checked = False
+            closer.Start()
+            form.cmdOk.PerformClick()
+            closer.Stop()
+        End Using
+        Assert.Equal(0, messages)
+        Assert.False(info.m_blnRepeat)
+    End Sub
 End Class

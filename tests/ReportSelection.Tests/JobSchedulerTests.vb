@@ -36,4 +36,20 @@ Public Class JobSchedulerTests
             Assert.True(DomainTreeBuilder.CheckTaskName("Weekly Users"))
         End Using
     End Sub
+
+    ''' <summary>The Power Export wizard reads a repeating task back as repeating, as it opens the task to edit it.</summary>
+    <Fact>
+    Public Sub ARepeatingTaskIsReadBackAsRepeating()
+        Using data As New DataFolder()
+            Dim info As New ScheduleSettings With {.m_strTaskName = "Hourly Shares", .m_strTaskParameters = "Hourly Shares", .m_strRunAs = "", .m_strPassword = "",
+                .m_lScheduleType = 0, .m_varvnInterval = "1", .m_strStartDate = "01/02/2025", .m_strStartTime = "08:00",
+                .m_blnRepeat = True, .m_varRepeatDur = 600, .m_varRepeatCnt = 60, .m_lRepeatFlag = 0}
+            Assert.True(DomainTreeBuilder.SaveTask1("Create", info))
+            Using form As New PowerExportForm()
+                Dim loaded As New ScheduleSettings()
+                Assert.True(CBool(DataFolder.Invoke(form, "LoadTaskDetailsFromScheduler", "Hourly Shares", loaded)))
+                Assert.True(loaded.m_blnRepeat)
+            End Using
+        End Using
+    End Sub
 End Class
