@@ -63,6 +63,25 @@ Public Class PowerExportTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The second criteria of a report are read back on their own (as the wizard reads them, with the
+    ''' first left out, before it saves the report's criteria again).
+    ''' </summary>
+    <Fact>
+    Public Sub TheSecondCriteriaAreReadWithTheFirstLeftOut()
+        Using data As New DataFolder()
+            Dim cn As Object = CreateObject("ADODB.Connection")
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
+            cn.Execute("Insert into tblCriteria1 ([TaskName],[ReportID],[Criteria1]) values ('', 'Report5', 'Sales')")
+            cn.Execute("Insert into tblCriteria2 ([TaskName],[ReportID],[Criteria2]) values ('', 'Report5', 'Enabled')")
+            cn.Execute("Insert into tblCriteria2 ([TaskName],[ReportID],[Criteria2]) values ('', 'Report5', 'Disabled')")
+            cn.Close()
+            Dim criteria2 As Object = Nothing
+            DomainTreeBuilder.GetCriteriaSettings("Report5", Nothing, criteria2, "1")
+            Assert.Equal(New Object() {"Enabled", "Disabled"}, criteria2)
+        End Using
+    End Sub
+
     ''' <summary>The wizard of a new built-in domain task, its settings moved into the temporary task as the wizard starts them.</summary>
     Private Shared Function NewDomainTaskForm() As PowerExportForm
         Dim settings As New ExportTaskSettings With {.Mode = "Create", .TaskType = DomainTreeBuilder.TaskType.TaskTypeBuiltin, .ScheduledReportCategory = PowerExportForm.ReportCategory.BuiltinReportCategory_DOMAIN_USER_RESOURCE_REPORTS}
