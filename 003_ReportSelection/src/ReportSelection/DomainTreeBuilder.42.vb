@@ -12,9 +12,9 @@ Partial Module DomainTreeBuilder
     ''' deleted, then every source row is inserted.
     ''' </summary>
     Private Sub SaveTaskSchedule(ByRef scheduleMode As String, ByRef sourceConnectionString As String, ByRef targetConnectionString As String, ByRef copyTaskOptions As Boolean, ByVal optionName As String, ByVal optionValue As String, Optional ByRef taskName As String = "", Optional ByRef includeHostInput As Boolean = False, Optional ByRef includeProfiles As Boolean = False)
-        ' Any failing statement is skipped and execution carries on. A failed delete or open does
-        ' not stop the inserts that follow, and the caller gets no error.
-        On Error Resume Next
+        ' Any failing statement stops the copy. The error is logged and the recordset and
+        ' connections are closed.
+        On Error GoTo SaveFailed
         Dim scheduleTable As String = ""
         Dim scheduleTargetTable As String = ""
         Dim selectQuery As String = ""
@@ -161,10 +161,17 @@ Partial Module DomainTreeBuilder
         End If
 
         ' The object references are released whether or not the connections opened.
+CleanUp:
         recordset = Nothing
         sourceConnection = Nothing
         targetConnection = Nothing
-
+        Exit Sub
+SaveFailed:
+        mGlob.WriteToLog(Err.Number, Err.Description, "mGlob", "SaveTaskSchedule")
+        CloseRecordsetEx(recordset)
+        CloseDBConnectionEx(targetConnection)
+        CloseDBConnectionEx(sourceConnection)
+        Resume CleanUp
     End Sub
 End Module
 End Namespace
