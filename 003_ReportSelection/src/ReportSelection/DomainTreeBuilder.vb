@@ -245,6 +245,7 @@ Namespace ReportSelection
             LockWindowUpdate(ATTreeView.FindForm.Handle.ToInt32)
 
             Processing = True
+            Try
 
             ' Without AB_Forced the existing nodes are kept. The same flag is also passed on to
             ' the domain enumerators.
@@ -288,10 +289,12 @@ Namespace ReportSelection
                 End If
             End If
 
+            Finally
             Processing = False
             LockWindowUpdate(0)
 
             Cursor.Current = Cursors.Default
+            End Try
 
         End Sub
 
@@ -308,6 +311,7 @@ Namespace ReportSelection
             LockWindowUpdate(ATTreeView.FindForm.Handle.ToInt32)
 
             Processing = True
+            Try
             GB_DelDomainADServers = False
 
             ' Modes other than 0 and 1 skip enumeration and only run AddNodes1 with its
@@ -390,6 +394,7 @@ Namespace ReportSelection
                     ANodeDomain.FirstNode.SelectedImageKey = "computererror"
                 End If
             End If
+            Finally
             ' The form is re-enabled on every path, whichever enumeration branch ran.
             ATTreeView.FindForm.Enabled = True
 
@@ -397,6 +402,7 @@ Namespace ReportSelection
             LockWindowUpdate(0)
 
             Cursor.Current = Cursors.Default
+            End Try
 
         End Sub
 
