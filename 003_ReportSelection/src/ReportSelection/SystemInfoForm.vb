@@ -458,12 +458,14 @@ Partial Friend Class SystemInfoForm
                 ' owner.
                 FilterWindow.objFormFilter = Me
                 FilterWindow.ShowDialog(Me)
+                FilterWindow.Dispose()
                 FilterWindow = Nothing
             Case "customize", "MnuPopupCustomize"
                 CustomizeWindow = New CustomizeForm
                 ' The customize dialog is given this form, and it is shown modally.
                 CustomizeWindow.objFormCustomize = Me
                 CustomizeWindow.ShowDialog()
+                CustomizeWindow.Dispose()
                 CustomizeWindow = Nothing
             Case "email"
                 GetDomainHost(tvwEnterprise, GObj_DataHandler.GStr_Resource, BLN_ActiveDirectorypath, BLN_hostDomain)
