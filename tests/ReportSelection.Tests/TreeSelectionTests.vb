@@ -4,8 +4,7 @@
 ''' </summary>
 Public Class TreeSelectionTests
     Private Shared Function Node(ByVal text As String, ByVal checked As Boolean, ByVal tag As Object, ByVal ParamArray children() As TreeNode) As TreeNode
-        Dim result As New TreeNode(text, children) With {.ImageKey = If(checked, "checked1", "unchecked1"), .Tag = tag}
-        Return result
+        Return New TreeNode(text, children) With {.ImageKey = If(checked, "checked1", "unchecked1"), .Tag = tag}
     End Function
 
     ''' <summary>An unticked share under a server is not collected for the export.</summary>
