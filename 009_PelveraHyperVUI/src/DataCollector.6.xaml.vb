@@ -67,9 +67,10 @@ Partial Public Class DataCollector
                         If Astr_ColumnName.Contains(".") Then
                             Astr_ColumnName = Astr_ColumnName.Replace(".", "")
                         End If
-                        ' List.Contains compares exactly, including case, so a column that differs
-                        ' from the counter only by case is added again.
-                        If Not Acp_Temp.Contains(Astr_ColumnName) Then
+                        ' Names are compared without regard to case, as SQL Server compares
+                        ' column names, so a column that differs from the counter only by case is
+                        ' not added again.
+                        If Not Acp_Temp.Contains(Astr_ColumnName, StringComparer.OrdinalIgnoreCase) Then
                             Acp_Temp.Add(Astr_ColumnName)
                             Astr_SQLColumnName = Astr_SQLColumnName & "[" & Astr_ColumnName & "] Float,"
                         End If
@@ -100,9 +101,9 @@ Partial Public Class DataCollector
                             Astr_ColumnName = Astr_ColumnName.Replace(".", "")
                         End If
                         ' Counters can repeat, and two names can become equal once the dots are
-                        ' removed ("a.b" and "ab"). Skipping names already in the list keeps
-                        ' CREATE TABLE free of duplicate columns.
-                        If Astr_SQLColumnName.Contains("[" & Astr_ColumnName & "] Float") Then
+                        ' removed ("a.b" and "ab"). Skipping names already in the list, whatever
+                        ' their case, keeps CREATE TABLE free of duplicate columns.
+                        If Astr_SQLColumnName.IndexOf("[" & Astr_ColumnName & "] Float", StringComparison.OrdinalIgnoreCase) >= 0 Then
                             Continue For
                         End If
                         Astr_SQLColumnName = Astr_SQLColumnName & "[" & Astr_ColumnName & "] Float,"
@@ -112,10 +113,13 @@ Partial Public Class DataCollector
                     Astr_SQLColumnName = Astr_SQLColumnName.TrimEnd(",")
                     Acon_HyereV.execute("Create Table [" & AstrTable_Name & "](" & Astr_SQLColumnName & ")", , CShort(128))
                 End If
-                CloseDBConnectionEx(Acon_HyereV)
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Hyper-V_Suite-Main-DataCollector", "FormTableCreateQueryForSQL")
+        Finally
+            If Acon_HyereV IsNot Nothing Then
+                CloseDBConnectionEx(Acon_HyereV)
+            End If
         End Try
     End Sub
 
@@ -201,7 +205,7 @@ Partial Public Class DataCollector
             For Each Astr_Report As String In Tlst_ReportList
                 Arows_SelectedChildItems = Nothing
                 Astr_ConditionSelect = ""
-                Astr_ConditionSelect = "HostName ='" & Astr_HostName & "' And VMName = '" & Astr_VMName & "' And Attributes = '" & Astr_Report & "'"
+                Astr_ConditionSelect = "HostName ='" & Astr_HostName & "' And VMName = '" & Astr_VMName.Replace("'", "''") & "' And Attributes = '" & Astr_Report & "'"
                 Arows_SelectedChildItems = ATable_EventTable.Select(Astr_ConditionSelect)
                 If Arows_SelectedChildItems.Length > 0 Then
                     Alst_Reports.Add(Astr_Report)
@@ -307,6 +311,7 @@ Partial Public Class DataCollector
         CloseConnection(Acon_Db)
         Return True
 L0:
+        If Acon_Db IsNot Nothing AndAlso Acon_Db.State <> 0 Then CloseConnection(Acon_Db)
         Return False
     End Function
 
@@ -322,9 +327,12 @@ L0:
                 Acon_Db.Execute("DROP TABLE " & Astr_TableName, , CShort(128))
                 Abln_Result = True
             End If
-            CloseDBConnectionEx(Acon_Db)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Hyper-V_Suite-Main-DataCollector", "ZapSQLTable")
+        Finally
+            If Acon_Db IsNot Nothing Then
+                CloseDBConnectionEx(Acon_Db)
+            End If
         End Try
         Return Abln_Result
     End Function
@@ -455,7 +463,6 @@ L0:
                 End While
                 Acmd_Command.Dispose()
             End If
-            CloseSQLConnection(Acon_SQL, False)
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "Hyper-V_Suite-Main-DataCollector", "GetAllColumnsNamesFromTableSQL")
         Finally
@@ -465,6 +472,9 @@ L0:
             End If
             If Acmd_Command IsNot Nothing Then
                 Acmd_Command.Dispose()
+            End If
+            If Acon_SQL IsNot Nothing Then
+                CloseSQLConnection(Acon_SQL, False)
             End If
         End Try
         Return Alst_Columns
