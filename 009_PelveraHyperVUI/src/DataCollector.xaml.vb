@@ -493,16 +493,17 @@ Partial Public Class DataCollector
                     Dim Idleint As Integer = Integer.Parse(PgDataCollectorSettings.UDMin.Text.ToString())
                     mGlob.CheckandCreateTaskSettingForIdle(Hyper_V_Suite_Common.mGlob.CurrentPath("TempMonitorSchedule.XML", True), Trim(PgDataCollectorSettings.txtTaskName.Text.Trim()), strTaskInterval, Idleint, strTaskMode)
             End Select
-            Dim objProcess As New Process
+            Using objProcess As New Process
 
-            objProcess.StartInfo = New ProcessStartInfo(System.Windows.Forms.Application.StartupPath & "\HyperVDataCollectorEvaluator.exe")
-            ' The "RunAs" verb requests elevation. If the user declines the prompt, Start throws,
-            ' and the Catch logs the exception.
-            objProcess.StartInfo.Verb = "RunAs"
-            objProcess.Start()
-            ' This blocks the UI thread until the evaluator exits. The caller relies on that
-            ' ordering to check TaskCreated.txt afterwards.
-            objProcess.WaitForExit()
+                objProcess.StartInfo = New ProcessStartInfo(System.Windows.Forms.Application.StartupPath & "\HyperVDataCollectorEvaluator.exe")
+                ' The "RunAs" verb requests elevation. If the user declines the prompt, Start throws,
+                ' and the Catch logs the exception.
+                objProcess.StartInfo.Verb = "RunAs"
+                objProcess.Start()
+                ' This blocks the UI thread until the evaluator exits. The caller relies on that
+                ' ordering to check TaskCreated.txt afterwards.
+                objProcess.WaitForExit()
+            End Using
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, tsVirtualizationHost, "SetScheduleAtStartUp")
         End Try
