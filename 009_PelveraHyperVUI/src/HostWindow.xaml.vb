@@ -60,7 +60,7 @@ Public Class HostWindow
             Dim sSettingsFolderPath As String
             strUserName = txtUserName.Text.Trim
             strPassword = txtPassword.Password
-            strHostName = cboHostName.Text.ToString
+            strHostName = cboHostName.Text.Trim.ToString
 
             ' Validation shows its own message, so nothing else runs when it returns False.
             If ValidateConnectionDetails() Then
@@ -107,8 +107,10 @@ Public Class HostWindow
             End If
 
         Catch ex As Exception
+            Mouse.OverrideCursor = Nothing
             'Write To Log
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "HostWindow", "btnOk_Click")
+            MessageBox.Show(ex.Message, Hyper_V_Suite_Common.mVariables.GStr_MsgCap, System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Stop)
         End Try
 
     End Sub
@@ -178,9 +180,12 @@ Public Class HostWindow
                     'Save Connection Rebindlist to DB
                     mGlob.SaveConnectionIntoDB(Hyper_V_Suite_Common.ADConnectionManager.ConnectionTable)
                 End If
+            Else
+                Throw New IOException("The connection settings file could not be created.")
             End If
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "AddHostIntoConnectionTable")
+            Throw
         End Try
 
     End Sub
