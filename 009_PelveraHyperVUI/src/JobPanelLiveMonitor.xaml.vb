@@ -15,8 +15,8 @@ Partial Public Class JobPanelLiveMonitor
     Private drgStartitem As ListBoxItem
     Private rightClick As ListBoxItem
 
-    Public Shared ReadOnly _tempVMList As DependencyProperty = DependencyProperty.Register("TempVMList", GetType(ObservableCollection(Of CounterReport)), GetType(CounterReport))
-    Public Shared ReadOnly _vmList As DependencyProperty = DependencyProperty.Register("VMList", GetType(ObservableCollection(Of CounterReport)), GetType(CounterReport))
+    Public Shared ReadOnly _tempVMList As DependencyProperty = DependencyProperty.Register("TempVMList", GetType(ObservableCollection(Of CounterReport)), GetType(JobPanelLiveMonitor))
+    Public Shared ReadOnly _vmList As DependencyProperty = DependencyProperty.Register("VMList", GetType(ObservableCollection(Of CounterReport)), GetType(JobPanelLiveMonitor))
 
     Public Property TempVMList() As ObservableCollection(Of CounterReport)
         Get
