@@ -487,17 +487,20 @@ Partial Public Class LiveWindow
                 rs.MoveNext()
             Loop
 
-            If ADConnectionManager.BackEndDatabase = 0 Then
-                CloseRecordset(rs, True)
-                CloseConnection(con)
-            Else
-                CloseRecordsetEx(rs)
-                CloseDBConnectionEx(con)
-            End If
-
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "GetHostsinDomainForBrowserService")
         Finally
+            Try
+                If ADConnectionManager.BackEndDatabase = 0 Then
+                    If rs IsNot Nothing Then CloseRecordset(rs, True)
+                    If con IsNot Nothing Then CloseConnection(con)
+                Else
+                    If rs IsNot Nothing Then CloseRecordsetEx(rs)
+                    If con IsNot Nothing Then CloseDBConnectionEx(con)
+                End If
+            Catch ex As Exception
+                WriteToLog(Err.Number, ex.Message, "VMSettingsReport", "GetHostsinDomainForBrowserService")
+            End Try
             ' This runs after success or an exception, so the tree always receives the final
             ' "Discovered All Servers" step.
             Me.Dispatcher.BeginInvoke(New Action(Sub() DomainLoadProcess(_TreeNode, _DomainName, "Discovered All Servers", Nothing)))
