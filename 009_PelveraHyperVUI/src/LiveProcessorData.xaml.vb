@@ -91,7 +91,7 @@ Partial Public Class LiveReport
                                     For Each countername As String In alCounter.Keys
                                         'Performance Counter Values contains '.' between the counter name and some value in the database contains '_' between counter name and nothing is replaced here
                                         If countername.Contains(".") Then
-                                            countername = countername.Replace(".", " ")
+                                            countername = countername.Replace(".", "")
                                         End If
                                         If Not IsDBNull(row(countername)) Then
                                             dValue = CDbl(row(countername))
@@ -116,7 +116,7 @@ Partial Public Class LiveReport
                                 For Each countername As String In alCounter.Keys
                                     'Performance Counter Values contains '.' between the counter name and some value in the database contains '_' between counter name and nothing is replaced here
                                     If countername.Contains(".") Then
-                                        countername = countername.Replace(".", " ")
+                                        countername = countername.Replace(".", "")
                                     End If
                                     If Not IsDBNull(row(countername)) Then
                                         dValue = CDbl(row(countername))
@@ -147,6 +147,12 @@ Partial Public Class LiveReport
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Performance Data-Window", "CollectVMMemory")
         Finally
+            If oMainServerConn IsNot Nothing AndAlso oMainServerConn.State <> ConnectionState.Closed Then
+                mGlob.CloseOLEDBConnection(oMainServerConn)
+            End If
+            If oSQLConn IsNot Nothing AndAlso oSQLConn.State <> ConnectionState.Closed Then
+                Hyper_V_Suite_Common.mGlob.CloseSQLConnection(oSQLConn, True)
+            End If
             If oAdapter IsNot Nothing Then
                 oAdapter.Dispose()
                 oAdapter = Nothing
@@ -299,6 +305,12 @@ Partial Public Class LiveReport
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Performance Data-Window", "CollectVMProcessor")
         Finally
+            If oMainServerConn IsNot Nothing AndAlso oMainServerConn.State <> ConnectionState.Closed Then
+                mGlob.CloseOLEDBConnection(oMainServerConn)
+            End If
+            If oSQLConn IsNot Nothing AndAlso oSQLConn.State <> ConnectionState.Closed Then
+                Hyper_V_Suite_Common.mGlob.CloseSQLConnection(oSQLConn, True)
+            End If
             If oAdapter IsNot Nothing Then
                 oAdapter.Dispose()
                 oAdapter = Nothing
