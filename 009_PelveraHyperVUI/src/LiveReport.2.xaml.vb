@@ -172,7 +172,13 @@ Partial Public Class LiveReport
                 tnParentNode.Margin = New Thickness(4)
                 NodeName.Items.Add(tnParentNode)
                 tnChildNode = DirectCast(NodeName.Items(i), TreeViewItem)
-                AddVmToTreeview(tnChildNode, VmDict, strTaskName, key)
+                Dim HostVmDict As New Dictionary(Of String, String)
+                For Each vmKey As String In VmDict.Keys
+                    If String.Equals(VmDict(vmKey), key, StringComparison.OrdinalIgnoreCase) Then
+                        HostVmDict.Add(vmKey, VmDict(vmKey))
+                    End If
+                Next
+                AddVmToTreeview(tnChildNode, HostVmDict, strTaskName, key)
                 i = i + 1
             Next
 
@@ -385,6 +391,10 @@ Partial Public Class LiveReport
             Mouse.OverrideCursor = Nothing
         End Try
     End Sub
+    Private Sub ReloadWhenWorkerDone(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
+        RemoveHandler objBackGroundWorker.RunWorkerCompleted, AddressOf ReloadWhenWorkerDone
+        NodeClicked(tvwEnterPrise)
+    End Sub
     Public Sub NodeClicked(ByVal Node As TreeView)
         Dim IsDone As Boolean = False
         Try
@@ -401,6 +411,10 @@ Partial Public Class LiveReport
                     TempItem.Clear()
                     If IsNothing(objBackGroundWorker) Then
                         objBackGroundWorker = New System.ComponentModel.BackgroundWorker
+                    ElseIf objBackGroundWorker.IsBusy Then
+                        RemoveHandler objBackGroundWorker.RunWorkerCompleted, AddressOf ReloadWhenWorkerDone
+                        AddHandler objBackGroundWorker.RunWorkerCompleted, AddressOf ReloadWhenWorkerDone
+                        Exit Sub
                     Else
                         objBackGroundWorker.Dispose()
                     End If
