@@ -153,6 +153,8 @@ Partial Public Class LiveReport
             WriteToLog(Err.Number, ex.Message, "Live Performance Data-Window", "CollectHostNetwork")
         Finally
             If Not oleAdpt Is Nothing Then oleAdpt.Dispose() : oleAdpt = Nothing
+            If Not oleConn Is Nothing Then oleConn.Dispose() : oleConn = Nothing
+            If Not Sqlconn Is Nothing Then Sqlconn.Dispose() : Sqlconn = Nothing
             If Not Dtset Is Nothing Then Dtset.Dispose() : Dtset = Nothing
             If Not Sqladpt Is Nothing Then Sqladpt.Dispose() : Sqladpt = Nothing
         End Try
@@ -292,6 +294,8 @@ Partial Public Class LiveReport
             WriteToLog(Err.Number, ex.Message, "Live Performance Data-Window", "CollectHostStorage")
         Finally
             If Not oleAdpt Is Nothing Then oleAdpt.Dispose() : oleAdpt = Nothing
+            If Not oleConn Is Nothing Then oleConn.Dispose() : oleConn = Nothing
+            If Not Sqlconn Is Nothing Then Sqlconn.Dispose() : Sqlconn = Nothing
             If Not Dtset Is Nothing Then Dtset.Dispose() : Dtset = Nothing
             If Not Sqladpt Is Nothing Then Sqladpt.Dispose() : Sqladpt = Nothing
         End Try
