@@ -134,6 +134,12 @@ Partial Public Class LiveReport
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Performance Data-Window", "CollectVMNetwork")
         Finally
+            If con IsNot Nothing AndAlso con.State <> ConnectionState.Closed Then
+                mGlob.CloseOLEDBConnection(con)
+            End If
+            If sManCon IsNot Nothing AndAlso sManCon.State <> ConnectionState.Closed Then
+                Hyper_V_Suite_Common.mGlob.CloseSQLConnection(sManCon, True)
+            End If
             If da IsNot Nothing Then
                 da.Dispose()
                 da = Nothing
@@ -284,6 +290,12 @@ Partial Public Class LiveReport
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Performance Data-Window", "CollectVMStorage")
         Finally
+            If con IsNot Nothing AndAlso con.State <> ConnectionState.Closed Then
+                mGlob.CloseOLEDBConnection(con)
+            End If
+            If sManCon IsNot Nothing AndAlso sManCon.State <> ConnectionState.Closed Then
+                Hyper_V_Suite_Common.mGlob.CloseSQLConnection(sManCon, True)
+            End If
             If da IsNot Nothing Then
                 da.Dispose()
                 da = Nothing
