@@ -197,8 +197,8 @@ Partial Public Class LiveReport
                     End If
                 End If
 
-                ' The connection is closed only on this path, after reading. The adapters and the
-                ' table are disposed in Finally on every path.
+                ' The connection is closed here after reading, or in Catch when reading fails. The
+                ' adapters and the table are disposed in Finally on every path.
                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.DBType.MSAccess Then
 
                     oOLEDBDataAdapter = Nothing
@@ -216,6 +216,12 @@ Partial Public Class LiveReport
 
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Live Performance Data-Window", "CollectVMSummary")
+            If Not oOLEDBConnection Is Nothing Then
+                mGlob.CloseOLEDBConnection(oOLEDBConnection)
+            End If
+            If Not sqlconn Is Nothing Then
+                Hyper_V_Suite_Common.mGlob.CloseSQLConnection(sqlconn, True)
+            End If
         Finally
             If Not oOLEDBDataAdapter Is Nothing Then
                 oOLEDBDataAdapter.Dispose()
