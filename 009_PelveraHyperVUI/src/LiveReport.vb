@@ -115,7 +115,7 @@ Partial Public Class LiveReport
                                     For Each CounterDetails As String In hMemCounters.Keys
                                         Dim CounterName As String = CounterDetails
                                         If CounterName.Contains(".") Then
-                                            CounterName = CounterName.Replace(".", " ")
+                                            CounterName = CounterName.Replace(".", "")
                                         End If
                                         ' Null counter cells are skipped, so a row can yield fewer
                                         ' entries than there are counters.
@@ -147,7 +147,7 @@ Partial Public Class LiveReport
                                 For Each CounterDetails As String In hMemCounters.Keys
                                     Dim CounterName As String = CounterDetails
                                     If CounterName.Contains(".") Then
-                                        CounterName = CounterName.Replace(".", " ")
+                                        CounterName = CounterName.Replace(".", "")
                                     End If
                                     If Not (IsDBNull(HostMemoryRow(CounterName))) Then
                                         Dim CounterValue As Double = HostMemoryRow(CounterName)
@@ -276,7 +276,7 @@ Partial Public Class LiveReport
                                     For Each CounterDetails As String In hProcessorCounters.Keys
                                         Dim CounterName As String = CounterDetails
                                         If CounterName.Contains(".") Then
-                                            CounterName = CounterName.Replace(".", " ")
+                                            CounterName = CounterName.Replace(".", "")
                                         End If
                                         ' Null counter cells are skipped, as in the memory
                                         ' collector.
@@ -305,7 +305,7 @@ Partial Public Class LiveReport
                                 For Each CounterDetails As String In hProcessorCounters.Keys
                                     Dim CounterName As String = CounterDetails
                                     If CounterName.Contains(".") Then
-                                        CounterName = CounterName.Replace(".", " ")
+                                        CounterName = CounterName.Replace(".", "")
                                     End If
                                     If Not (IsDBNull(HostProcessorRow(CounterName))) Then
                                         Dim CounterValue As Double = HostProcessorRow(CounterName)
@@ -348,6 +348,11 @@ Partial Public Class LiveReport
             If hProcessorSQLAdapter IsNot Nothing Then
                 hProcessorSQLAdapter.Dispose()
                 hProcessorSQLAdapter = Nothing
+            End If
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                mGlob.CloseOLEDBConnection(hProcessorconur)
+            ElseIf ADConnectionManager.BackEndDatabase = 1 Then
+                Hyper_V_Suite_Common.mGlob.CloseSQLConnection(hProcessorSQLConn, True)
             End If
         End Try
     End Sub
