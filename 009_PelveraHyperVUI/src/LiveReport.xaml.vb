@@ -320,9 +320,11 @@ Partial Public Class LiveReport
         If blnRes Then
             If isSuccess Then
                 Do While Not objRs.EOF
-                    ' A task name already listed ends the whole loop, not just this row, so
-                    ' records after the first repeated name are not read.
-                    If lstTasks.Contains(objRs("TaskName").Value) Then Exit Do
+                    ' A task name already listed skips only this row; later records are still read.
+                    If lstTasks.Contains(objRs("TaskName").Value) Then
+                        objRs.MoveNext()
+                        Continue Do
+                    End If
                     Err.Clear()
                     ' Err was cleared just before, so a nonzero Err.Number below can only come
                     ' from this lookup, meaning the stored task is not in the scheduler's root
@@ -403,7 +405,7 @@ Partial Public Class LiveReport
                 func = "Queued"
             Case "4"
                 func = "Running"
-            Case "5"
+            Case "1"
                 func = "Disabled"
         End Select
         Return func
