@@ -217,7 +217,7 @@ Partial Public Class LiveWindow
                     AddHandler chkCounter.Unchecked, AddressOf Counter_Unchecked
                     chkCounter.Margin = New Thickness(4)
                     chkCounter.Content = cntr.Key
-                    chkCounter.Tag = ctrHyperVVirtualStorage & "|" & vm & "|" & "Host Storage" & "|" & cntr.Value
+                    chkCounter.Tag = ctrHyperVVirtualStorage & "|" & vm & "|" & "VM Storage" & "|" & cntr.Value
                     spLevel.Children.Add(chkCounter)
 
                     Dim lvitem3 As New TreeViewItem()
