@@ -112,7 +112,7 @@ Partial Public Class LiveWindow
                             ' If lstCounterCategory is Nothing, the exception is logged and the
                             ' box stays unchecked.
                             If lstCounterCategory.Count > 0 Then
-                                Dim result = lstCounterCategory.Where(Function(p) p.CounterName = networkCntr.Key And p.CounterCategory = "VM Network" And p.HostName = NicValue).ToList()
+                                Dim result = lstCounterCategory.Where(Function(p) p.CounterName = networkCntr.Key And p.CounterCategory = NicValue And p.HostName = hostvalue).ToList()
                                 If result.Count > 0 Then
                                     check1.IsChecked = True
                                 End If
@@ -226,7 +226,7 @@ Partial Public Class LiveWindow
                         Dim check1 As New CheckBox
                         Try
                             If lstCounterCategory.Count > 0 Then
-                                Dim result = lstCounterCategory.Where(Function(p) p.CounterName = storageCntr.Key And p.CounterCategory = "VM Storage" And p.HostName = StorageValue).ToList()
+                                Dim result = lstCounterCategory.Where(Function(p) p.CounterName = storageCntr.Key And p.CounterCategory = StorageValue And p.HostName = hostvalue).ToList()
                                 If result.Count > 0 Then
                                     check1.IsChecked = True
                                 End If
