@@ -83,9 +83,15 @@ Partial Public Class LiveWindow
                                   End Sub)
             End If
         Catch ex As Exception
-            ' An exception here is only logged. The progress panel and the disabled save button
-            ' are left as they are.
-            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "AddHostIntoComboBox")
+            ' An exception here is logged, the progress panel is hidden and the save button is
+            ' enabled again.
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "ValidateHostConnection")
+            Dispatcher.Invoke(Sub()
+                                  pnlOKCancel.Visibility = Visibility.Visible
+                                  txtError.Text = ex.Message
+                                  pnlProgress.Visibility = Visibility.Hidden
+                                  btnConfigSave.IsEnabled = True
+                              End Sub)
         End Try
     End Sub
 
@@ -271,7 +277,7 @@ Partial Public Class LiveWindow
         Dim strHostName As String = String.Empty
         objCheckBox = e.OriginalSource
         strHostName = objCheckBox.Content
-        Dim HostDetails As String() = objCheckBox.Tag
+        Dim HostDetails As String() = TryCast(objCheckBox.Tag, String())
         If objCheckBox.IsChecked = False Then
             If objSelectedHosts.ContainsKey(strHostName) Then
                 objSelectedHosts.Remove(strHostName)
@@ -332,6 +338,7 @@ Partial Public Class LiveWindow
 
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "AddHostIntoConnectionTable")
+            Throw
         End Try
 
     End Sub
@@ -414,8 +421,13 @@ Partial Public Class LiveWindow
                 ' Index 0 is not read. Indexes 1, 2 and 3 must hold the user name, the password,
                 ' and "True" or "False". Boolean.Parse throws on any other text, which ends the
                 ' loop, and hosts already added stay added. Hosts picked from the browse are
-                ' always saved as local credentials.
-                AddHostIntoConnectionTable(strHostName, strConnectionSettings(1).ToString(), strConnectionSettings(2).ToString(), Boolean.Parse(strConnectionSettings(3).ToString()), True)
+                ' always saved as local credentials. A host that fails to be added is logged there
+                ' and the other hosts are still added.
+                Dim blnSaveCredencial As Boolean = Boolean.Parse(strConnectionSettings(3).ToString())
+                Try
+                    AddHostIntoConnectionTable(strHostName, strConnectionSettings(1).ToString(), strConnectionSettings(2).ToString(), blnSaveCredencial, True)
+                Catch exHost As Exception
+                End Try
                 ' The connection file is rewritten after each host, so hosts added before a
                 ' failure are already on disk.
                 mGlob.WriteExistingConnection(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"))
@@ -525,7 +537,9 @@ Partial Public Class LiveWindow
                         Exit Sub
                     End If
                     Mouse.OverrideCursor = Nothing
-                    Dim objtask As Task = Task.Factory.StartNew(Sub() HostEnumerationInBrowserService(objSelectedNode, mGlob.SelectedDomain))
+                    Dim objNode As TreeViewItem = objSelectedNode
+                    Dim strDomain As String = mGlob.SelectedDomain
+                    Dim objtask As Task = Task.Factory.StartNew(Sub() HostEnumerationInBrowserService(objNode, strDomain))
                 ElseIf ADConnectionManager.EnumerationMode = 1 Then
                     Dim bIsDNSReachable As Boolean = False
                     If ADConnectionManager.GetBindingOptions(mGlob.SelectedDomain, bIsDNSReachable, Nothing) Then
@@ -537,7 +551,9 @@ Partial Public Class LiveWindow
                         Exit Sub
                     End If
                     Mouse.OverrideCursor = Nothing
-                    Dim objtask As Task = Task.Factory.StartNew(Sub() HostEnumerationInActiveDirectory(objSelectedNode, mGlob.SelectedDomain))
+                    Dim objNode As TreeViewItem = objSelectedNode
+                    Dim strDomain As String = mGlob.SelectedDomain
+                    Dim objtask As Task = Task.Factory.StartNew(Sub() HostEnumerationInActiveDirectory(objNode, strDomain))
                 End If
 
 
@@ -575,9 +591,11 @@ Partial Public Class LiveWindow
             ADConnectionManager.IsLocalBinding = ISLocalCredential
 
             ' Only the first lookup for a domain is cached. Later expands keep the earlier entry.
-            If Not _ADloginCredencial.ContainsKey(DomainName) Then
-                _ADloginCredencial.Add(DomainName, New String() {_LoginName, _LoginName, _AllowAllDomain})
-            End If
+            SyncLock _ADloginCredencial
+                If Not _ADloginCredencial.ContainsKey(DomainName) Then
+                    _ADloginCredencial.Add(DomainName, New String() {_LoginName, _LoginName, _AllowAllDomain})
+                End If
+            End SyncLock
 
             GetHostsinDomainForBrowserService(DomainName, objTreeNode, _LoginName, _Password, _AllowAllDomain)
 
@@ -602,9 +620,11 @@ Partial Public Class LiveWindow
 
             ADConnectionManager.IsLocalBinding = ISLocalCredential
 
-            If Not _ADloginCredencial.ContainsKey(DomainName) Then
-                _ADloginCredencial.Add(DomainName, New String() {_LoginName, _LoginName, _AllowAllDomain})
-            End If
+            SyncLock _ADloginCredencial
+                If Not _ADloginCredencial.ContainsKey(DomainName) Then
+                    _ADloginCredencial.Add(DomainName, New String() {_LoginName, _LoginName, _AllowAllDomain})
+                End If
+            End SyncLock
             LoadServersInAD(objTreeNode, DomainName, _LoginName, _Password, _AllowAllDomain)
 
         Catch ex As Exception
