@@ -19,7 +19,7 @@ Partial Public Class MainForm
     Private csrArrowCursor As Cursor
 
     Public Shared ReadOnly _tempList As DependencyProperty = DependencyProperty.Register _
-            ("TempList", GetType(ObservableCollection(Of CounterReport)), GetType(CounterReport))
+            ("TempList", GetType(ObservableCollection(Of CounterReport)), GetType(MainForm))
 
     Public Property TempList() As ObservableCollection(Of CounterReport)
         Get
@@ -83,7 +83,7 @@ Partial Public Class MainForm
             Me.MainTabControl.Visibility = Visibility.Visible
             ' This call is late bound and needs the button's Content to be a TextBlock. Any other
             ' content throws here, and the Catch below logs it, so no tab opens.
-            WriteToLog(Err.Number, "MainForm", "ToggleReport_Click", "Selected Report: " & e.Source.Content.Text.ToString)
+            WriteToLog(Err.Number, "Selected Report: " & e.Source.Content.Text.ToString, "MainForm", "ToggleReport_Click")
             ' Tag strings must match the XAML exactly, including the spelling "vmProcesssor".
             If source.Tag = "vmSummary" Then
                 Dim blnCreateReports As Boolean = True
