@@ -79,15 +79,25 @@ Public Class PerformanceJobPanel
                     New RenderTargetBitmap( _
                         CInt(ReportChart.ActualWidth), _
                         CInt(ReportChart.ActualHeight), _
-                        80, _
-                        80, _
+                        96, _
+                        96, _
                         System.Windows.Media.PixelFormats.Pbgra32)
 
                 renderBitmap.Render(ReportChart)
                 ' FileMode.Create replaces an existing file. The dialog's OverwritePrompt has
                 ' already asked the user about it.
                 Using stream As FileStream = New FileStream(saveFileDlg.FileName, FileMode.Create)
-                    Dim pngEncoder As PngBitmapEncoder = New PngBitmapEncoder()
+                    Dim pngEncoder As BitmapEncoder = New PngBitmapEncoder()
+                    Select Case Path.GetExtension(saveFileDlg.FileName).ToUpperInvariant()
+                        Case ".BMP"
+                            pngEncoder = New BmpBitmapEncoder()
+                        Case ".JPG", ".JPEG"
+                            pngEncoder = New JpegBitmapEncoder()
+                        Case ".GIF"
+                            pngEncoder = New GifBitmapEncoder()
+                        Case ".TIF", ".TIFF"
+                            pngEncoder = New TiffBitmapEncoder()
+                    End Select
                     pngEncoder.Frames.Add(BitmapFrame.Create(renderBitmap))
                     pngEncoder.Save(stream)
                 End Using
@@ -153,6 +163,7 @@ Public Class PerformanceJobPanel
             End If
             Mouse.OverrideCursor = Nothing
         Catch ex As Exception
+            Mouse.OverrideCursor = Nothing
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "", "Hyperlink_Click")
         End Try
 
@@ -399,6 +410,7 @@ Public Class PerformanceJobPanel
             CheckToolBarforGridCount(lstHost)
             Mouse.OverrideCursor = Nothing
         Catch ex As Exception
+            Mouse.OverrideCursor = Nothing
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "PerformanceJobPanel", "LoadReportView")
         End Try
     End Sub
