@@ -240,7 +240,7 @@ Partial Public Class PerformanceReports
             Else
                 Dim HostName As String = ""
                 For Each host As PerformanceCollection In lstHost
-                    If HostName.Contains(host.HostName) Then
+                    If Array.IndexOf(HostName.Split(","c), host.HostName) >= 0 Then
                         Continue For
                     Else
                         HostName = HostName & host.HostName & ","
@@ -413,7 +413,7 @@ Partial Public Class PerformanceReports
             Else
                 Dim HostName As String = ""
                 For Each host As PerformanceCollection In lstHost
-                    If HostName.Contains(host.HostName) Then
+                    If Array.IndexOf(HostName.Split(","c), host.HostName) >= 0 Then
                         Continue For
                     Else
                         HostName = HostName & host.HostName & ","
@@ -788,7 +788,7 @@ Partial Public Class PerformanceReports
             Else
                 Dim HostName As String = ""
                 For Each host As PerformanceCollection In lstHost
-                    If HostName.Contains(host.HostName) Then
+                    If Array.IndexOf(HostName.Split(","c), host.HostName) >= 0 Then
                         Continue For
                     Else
                         HostName = HostName & host.HostName & ","
@@ -917,7 +917,19 @@ Partial Public Class PerformanceReports
                 Dim bitmap As New RenderTargetBitmap(CInt(bounds.Width), CInt(bounds.Height), 96, 96, PixelFormats.Pbgra32)
                 bitmap.Render(ReportExportChart)
                 Using fs As New FileStream(dlg.FileName, FileMode.Create)
-                    Dim encoder As New PngBitmapEncoder
+                    Dim encoder As BitmapEncoder
+                    Select Case System.IO.Path.GetExtension(dlg.FileName).ToUpperInvariant()
+                        Case ".BMP"
+                            encoder = New BmpBitmapEncoder
+                        Case ".JPG", ".JPEG"
+                            encoder = New JpegBitmapEncoder
+                        Case ".GIF"
+                            encoder = New GifBitmapEncoder
+                        Case ".TIF", ".TIFF"
+                            encoder = New TiffBitmapEncoder
+                        Case Else
+                            encoder = New PngBitmapEncoder
+                    End Select
                     encoder.Frames.Add(BitmapFrame.Create(bitmap))
                     encoder.Save(fs)
                 End Using
@@ -1059,6 +1071,8 @@ Partial Public Class PerformanceReports
             Mouse.OverrideCursor = Nothing
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "PerformanceJobPanel", "LoadReportView")
+        Finally
+            Mouse.OverrideCursor = Nothing
         End Try
     End Sub
 #End Region
@@ -1348,7 +1362,7 @@ Partial Public Class PerformanceReports
             ' 0.
             If dt.Rows.Count > 0 Then
                 For Each objRow As DataRow In dt.Rows
-                    If Not IsNothing(objRow(0)) And Not IsNothing(objRow(1)) Then
+                    If Not IsNothing(objRow(0)) And Not IsDBNull(objRow(0)) And Not IsNothing(objRow(1)) Then
                         m_String = objRow(1).ToString
                         ' Values are converted to Double for the chart axis.
                         lstKeyValue.Add(New KeyValuePair(Of String, Double)(objRow(1).ToString, CDbl(objRow(0))))
@@ -1364,7 +1378,7 @@ Partial Public Class PerformanceReports
                         lstKeyValue.Add(New KeyValuePair(Of String, Double)(objRow(1).ToString, 0))
                         Dim obj As New PerformanceCharts
                         obj.strDatetime = objRow(1).ToString
-                        obj.CounterValue = CDbl(objRow(0))
+                        obj.CounterValue = 0
                         obj.Color = color
                         m_objDict.Add(obj)
                     End If
@@ -1642,6 +1656,9 @@ Partial Public Class PerformanceReports
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "FillChart")
         Finally
             ' The references are dropped at the end of every fill.
+            If Not IsNothing(sqlConn) AndAlso sqlConn.State <> ConnectionState.Closed Then
+                Hyper_V_Suite_Common.mGlob.CloseSQLConnection(sqlConn, False)
+            End If
             sqlConn = Nothing
             command = Nothing
             blnCheckGroup = False
@@ -1767,7 +1784,7 @@ Partial Public Class PerformanceReports
                 Next
             Else
                 For Each item As PerformanceCollection In Me.lstHost
-                    If strHostName.Contains(item.HostName) = False Then
+                    If Array.IndexOf(strHostName.Split(","c), item.HostName) < 0 Then
                         strHostName = strHostName & item.HostName & ","
                     End If
                 Next
@@ -1795,7 +1812,7 @@ Partial Public Class PerformanceReports
                 Next
             Else
                 For Each item As PerformanceCollection In lstHost
-                    If strHostName.Contains(item.HostName) = False Then
+                    If Array.IndexOf(strHostName.Split(","c), item.HostName) < 0 Then
                         strHostName = strHostName & item.HostName & ","
                     End If
                 Next
@@ -1931,7 +1948,7 @@ Partial Public Class PerformanceReports
                 Else
                     Dim HostName As String = ""
                     For Each host As PerformanceCollection In Me.lstHost
-                        If HostName.Contains(host.HostName) Then
+                        If Array.IndexOf(HostName.Split(","c), host.HostName) >= 0 Then
                             Continue For
                         Else
                             HostName = HostName & host.HostName & ","
