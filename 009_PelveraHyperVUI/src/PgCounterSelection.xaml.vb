@@ -192,6 +192,7 @@ Class PgCounterSelection
             btnApplyTo.Visibility = System.Windows.Visibility.Collapsed
             cbSelectedValue = cboHost.SelectedItem
             tvwPerformanceCounters.Items.Clear()
+            AlreadyExpandedList.Clear()
             ' Only the selectable items carry a Tag of "Host" or "VM". Headers and separators are
             ' disabled and untagged, so neither branch runs for them.
             If cbSelectedValue.Tag = "Host" Then
@@ -204,9 +205,13 @@ Class PgCounterSelection
                 btnApplyTo.Visibility = System.Windows.Visibility.Visible
                 grpCounter.Header = "VM Counters"
 
-                ' SelectedHost is not changed here and keeps the last host picked. VM counters are
-                ' therefore read from that host.
+                ' SelectedHost is set to the VM's own host from HostList, so VM counters are read
+                ' from the host the VM runs on.
                 SelectedVM = cbSelectedValue.Content
+                Dim vmHost As String = Nothing
+                If HostList.TryGetValue(SelectedVM, vmHost) Then
+                    SelectedHost = vmHost
+                End If
                 flagVM = True
                 ' flagVM is not cleared when a host is picked, so every check tests flagHost first
                 ' to decide host mode.
@@ -240,9 +245,10 @@ Class PgCounterSelection
                 tStrUserNames = tStrCredentials.Split("|")
 
                 objStoreCred = New StoreCredentials
-                ' Every stored credential is written under the selected host's name, one
-                ' StoreCredentials call per entry in HostCredentials.
-                objStoreCred.WriteCredential(sSelectedItem, tStrUserNames(0), tStrUserNames(1), "")
+                ' Only the credential stored for the selected host is written under its name.
+                If String.Equals(item, sSelectedItem, StringComparison.InvariantCultureIgnoreCase) Then
+                    objStoreCred.WriteCredential(sSelectedItem, tStrUserNames(0), tStrUserNames(1), "")
+                End If
 
             Next
 
@@ -356,9 +362,9 @@ Class PgCounterSelection
         Dim SearchString As String = ""
         Try
 
-            ' With an empty selection nothing runs, so the stored rows for this host stay in the
-            ' table and the list view is not refreshed.
-            If lstCounters.Count <> 0 Then
+            ' An empty selection still clears the stored rows for this host when a table exists,
+            ' so unchecking every counter removes them.
+            If lstCounters.Count <> 0 OrElse Not IsNothing(CounterTable) Then
 
                 If IsNothing(CounterTable) Then
                     CounterTable = New DataTable()
@@ -438,7 +444,8 @@ Class PgCounterSelection
         Dim SearchString As String = ""
         Try
 
-            If lstCounters.Count <> 0 Then
+            ' As for a host, an empty selection still clears the VM's stored rows.
+            If lstCounters.Count <> 0 OrElse Not IsNothing(CounterTable) Then
 
                 If IsNothing(CounterTable) Then
                     CounterTable = New DataTable()
@@ -595,9 +602,9 @@ Class PgCounterSelection
 
             If lstCategory.Count <> 0 Then
 
-                ' Every tree build registers ParentNode_Expanded on the tree view once more, so
-                ' one expansion may call it several times. The AlreadyExpandedList check makes
-                ' every call after the first return early for the same item.
+                ' Any earlier registration of ParentNode_Expanded is removed first, so the tree
+                ' view keeps a single handler across rebuilds.
+                tvwPerformanceCounters.RemoveHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                 tvwPerformanceCounters.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                 tvwPerformanceCounters.Items.Clear()
 
@@ -703,6 +710,7 @@ Class PgCounterSelection
         Dim tvCounterHost As TreeViewItem = Nothing
 
         ExpanderHost = New TreeViewItem()
+        tvwPerformanceCounters.RemoveHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
         tvwPerformanceCounters.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
         Dim txtblk = New TextBlock()
         txtblk.Text = "Favorites"
@@ -727,6 +735,7 @@ Class PgCounterSelection
         ' Network, Storage, VM Summary, then Favorites.
         cbItem = tvwPerformanceCounters.Items(3)
         ExpanderVM = New TreeViewItem()
+        tvwPerformanceCounters.RemoveHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
         tvwPerformanceCounters.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
         Dim txtblk = New TextBlock()
         txtblk.Text = "Favorites"
@@ -754,6 +763,7 @@ Class PgCounterSelection
         ' been added by FillCountersForVM.
         cbItem = tvwPerformanceCounters.Items(2)
         ExpanderVM = New TreeViewItem()
+        tvwPerformanceCounters.RemoveHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
         tvwPerformanceCounters.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
         Dim txtVMSummary = New TextBlock()
         txtVMSummary.Text = "VM Summary"
@@ -777,6 +787,7 @@ Class PgCounterSelection
 
         Try
             If lstCategory.Count <> 0 Then
+                tvwPerformanceCounters.RemoveHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                 tvwPerformanceCounters.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                 tvwPerformanceCounters.Items.Clear()
                 For Each lstCategoryItem As String In lstCategory
@@ -1139,7 +1150,7 @@ Class PgCounterSelection
 
                     el.Content = c.Key
                     ' Field 2 becomes the stored Attributes value for this counter.
-                    el.Tag = "Hyper-V Virtual Storage Device" & "|" & HostName & "|" & "Host Storage" & "|" & c.Value
+                    el.Tag = "Hyper-V Virtual Storage Device" & "|" & HostName & "|" & "VM Storage" & "|" & c.Value
                     tvCountersVAC.Children.Add(el)
 
                     'Add the Counter to the Tree View
@@ -1422,6 +1433,13 @@ Class PgCounterSelection
                     tvCountersC.Orientation = Orientation.Horizontal
 
                     el = New CheckBox()
+                    Try
+                        Dim categories = lstCounterCategory.Where(Function(varCounter) varCounter.CounterName = c.Key And varCounter.CounterCategory = "Network Interface").ToList
+                        If categories.count > 0 Then
+                            el.IsChecked = True
+                        End If
+                    Catch ex As Exception
+                    End Try
                     AddHandler el.Checked, AddressOf CounterChecked
                     AddHandler el.Unchecked, AddressOf CounterUnchecked
                     el.Margin = New Thickness(4)
@@ -1623,6 +1641,7 @@ Class PgCounterSelection
                         End If
                     Next
                 Else
+                    tmpDict = New Dictionary(Of String, String)
                     lstInstances.AddRange(PerfCatVM.GetCounters())
 
                     For Each GetCounter As PerformanceCounter In lstInstances
@@ -1859,8 +1878,8 @@ Class PgCounterSelection
                 tvCounter.Orientation = Orientation.Horizontal
                 checkedCounter = New CheckBox()
                 Try
-                    ' The pre-check compares against the group name in the dictionary value.
-                    Dim counts = lstCounterCategory.Where(Function(varCounter) varCounter.CounterName = c.Key And varCounter.CounterCategory = c.Value).ToList
+                    ' The pre-check compares against the "VM Summary " category that CounterChecked stores.
+                    Dim counts = lstCounterCategory.Where(Function(varCounter) varCounter.CounterName = c.Key And varCounter.CounterCategory = "VM Summary ").ToList
                     If counts.count > 0 Then
                         checkedCounter.IsChecked = True
                     End If
@@ -2001,6 +2020,7 @@ Class PgCounterSelection
             If lstCounters.SelectedItems.Count > 1 Then
                 For Each oRemoveCounter In lstCounters.SelectedItems
                     objCounter = DirectCast(oRemoveCounter, CounterClass)
+                    RemoveFromSelection(objCounter)
                     SearchString = "HostName ='" & objCounter.HostName & "' AND CounterName ='" & objCounter.CounterName & "' AND CounterVariable = '" & objCounter.CounterVariable & "'"
                     CounterRow = CounterTable.Select(SearchString)
                     If CounterRow.Length > 0 Then
@@ -2027,6 +2047,7 @@ Class PgCounterSelection
             objCounter = DirectCast(lstCounters.SelectedItem, CounterClass)
 
             If Not IsNothing(objCounter) Then
+                RemoveFromSelection(objCounter)
                 SearchString = "HostName ='" & objCounter.HostName & "' AND CounterName ='" & objCounter.CounterName & "' AND CounterVariable = '" & objCounter.CounterVariable & "'"
                 CounterRow = CounterTable.Select(SearchString)
                 If CounterRow.Length > 0 Then
@@ -2047,6 +2068,11 @@ Class PgCounterSelection
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "btnRemoveCounter_Click")
         End Try
+    End Sub
+
+    Private Sub RemoveFromSelection(ByVal objCounter As CounterClass)
+        If objCounter.HostName <> If(flagHost, SelectedHost, SelectedVM) Then Return
+        lstCounterCategory.RemoveAll(Function(cc) cc.CounterName = objCounter.CounterVariable And cc.CounterCategory = objCounter.CounterName)
     End Sub
 
     Private Sub btnApplyTo_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
