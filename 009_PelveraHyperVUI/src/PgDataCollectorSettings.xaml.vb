@@ -131,6 +131,7 @@ Public Class PgDataCollectorSettings
         Next
         Me.UDMin.SelectedItem = Me.UDMin.Items.Item(0)
 
+        UDMonthDay.Items.Clear()
         For intMinCounter = 1 To 31
             UDMonthDay.Items.Add(intMinCounter.ToString())
         Next
