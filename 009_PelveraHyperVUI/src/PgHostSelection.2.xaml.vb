@@ -341,9 +341,9 @@ Partial Public Class PgHostSelection
         If (bDBConnGot) Then
             If ADConnectionManager.BackEndDatabase = BackendDataBase_e.Access Then
                 objrecSet = CType(CreateObject("ADODB.Recordset"), Object)
-                bFileGot = Hyper_V_Suite_Common.mGlob.OpenRecordSet(objrecSet, "SELECT DomainName, [Host Name] ,[VM Name] FROM " & strTableName & strCondition, connobj, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                bFileGot = Hyper_V_Suite_Common.mGlob.OpenRecordSet(objrecSet, "SELECT [Domain Name], [Host Name] ,[VM Name] FROM " & strTableName & strCondition, connobj, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
             Else
-                bFileGot = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(connobj, objrecSet, "SELECT DomainName, [Host Name] ,[VM Name] FROM " & strTableName & strCondition)
+                bFileGot = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(connobj, objrecSet, "SELECT [Domain Name], [Host Name] ,[VM Name] FROM " & strTableName & strCondition)
             End If
 
             If (bFileGot) Then
