@@ -191,7 +191,7 @@ Partial Public Class PgHostSelection
                 Dim oCounter As New CounterClass
                 ' Column 1 is VMName. An empty VMName marks a host row and shows column 0;
                 ' otherwise the VM name is shown in the HostName field of the list item.
-                If String.IsNullOrEmpty(drCurrentRow(1)) Then
+                If String.IsNullOrEmpty(drCurrentRow(1).ToString) Then
                     oCounter.HostName = drCurrentRow(0).ToString
                     oCounter.CounterName = drCurrentRow(2).ToString
                     oCounter.CounterVariable = drCurrentRow(3).ToString
