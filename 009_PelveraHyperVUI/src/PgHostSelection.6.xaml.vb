@@ -171,7 +171,7 @@ Partial Public Class PgHostSelection
                     cb.Content = perfCounter.Key
                     ' Same four-field layout, with the group label written exactly as given
                     ' here.
-                    cb.Tag = "Hyper-V Virtual Storage Device|" + strVM + "|Host Storage|" + perfCounter.Value
+                    cb.Tag = "Hyper-V Virtual Storage Device|" + strVM + "|VM Storage|" + perfCounter.Value
                     sp.Children.Add(cb)
                     Dim tvi As New TreeViewItem()
                     tvi.Header = sp
