@@ -255,10 +255,11 @@ Partial Public Class PgHostSelection
                 spCounters.Orientation = Orientation.Horizontal
                 Dim chkCounters As New CheckBox
                 Try
-                    ' Only the counter name is matched here, so a stored entry with the same
-                    ' name from any host or category ticks this box.
+                    ' Only the counter name and host are matched here, so a stored entry with
+                    ' the same name for this host from any category ticks this box.
                     Dim lstCC As Object = (From ccItem As CounterCategoryClass In lstCounterCategory _
-                        Where String.Equals(ccItem.CounterName, pair.Key)).ToList()
+                        Where String.Equals(ccItem.CounterName, pair.Key) _
+                        And String.Equals(ccItem.HostName, strHost)).ToList()
                     If lstCC.count > 0 Then
                         ' Set before AddHandler, for the same reason as in the network list: a
                         ' restored tick must not re-add the counter.
