@@ -358,7 +358,8 @@ Partial Public Class PgHostSelection
             End If
 
         Catch ex As Exception
-
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "CheckConnection")
+            Me.Dispatcher.Invoke(New Action(AddressOf OnFailedCredentials))
         End Try
 
     End Sub
@@ -394,9 +395,12 @@ Partial Public Class PgHostSelection
             HostDomains.TryGetValue(strDomainName, strDomainNameTemp)
             For Each strHostName In dictSelectedHosts.Keys
                 temp = String.Empty
-                HostsCredentials.TryGetValue(strHostName, temp)
-                'CR#698-for Passwords with '|' char
-                arruserNamePassword = temp.Split("|")
+                If Not HostsCredentials.TryGetValue(strHostName, temp) OrElse temp Is Nothing Then
+                    Continue For
+                End If
+                'CR#698-for Passwords with '|' char: the value is user|password|IsLocal, so the
+                ' last field is dropped before the user is split from the password.
+                arruserNamePassword = temp.Substring(0, temp.LastIndexOf("|"c)).Split(New Char() {"|"c}, 2)
                 _credentials = New mGlob.StoreCredentials
                 ' The credential is stored under the domain name, not the host name, so every
                 ' selected host in the same domain writes to the same target.
@@ -451,10 +455,8 @@ Partial Public Class PgHostSelection
             If Not IsNothing(CounterTable) Then
 
                 If CounterTable.Rows.Count > 0 Then
-                    ' strVMName is not escaped, so a VM name containing a single quote makes
-                    ' Select throw. The list is then left without VM counters and the error is
-                    ' only logged.
-                    strRowFilter = "HostName =" & Hyper_V_Suite_Common.mGlob.Quotes(strHost) & "AND  VMName ='" & strVMName & "'"
+                    ' Single quotes in strVMName are doubled so the name stays one filter literal.
+                    strRowFilter = "HostName =" & Hyper_V_Suite_Common.mGlob.Quotes(strHost) & "AND  VMName ='" & Replace(strVMName, "'", "''") & "'"
                     __TempDataRows = CounterTable.Select(strRowFilter)
                     If __TempDataRows.Length > 0 Then
                         For Each R In __TempDataRows
