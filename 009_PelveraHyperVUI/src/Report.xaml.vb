@@ -195,7 +195,7 @@ Partial Public Class MointorReport
                     ' that.
                     GetVMMemoryInformation(HyperVScope, lstVMSummary, SelectedVM, strCPUUsage, strAssignedMemory, strMemoryDemand, CollectDayTimeNow, ISLocalCredential)
 
-                    ' A failure in the summary figures is swallowed here so the disk sizes below
+                    ' A failure in the summary figures is logged here so the disk sizes below
                     ' are still collected for this VM.
                     Try
 
@@ -226,7 +226,7 @@ Partial Public Class MointorReport
                         End If
 
                     Catch ex As Exception
-
+                        WriteToLog(Err.Number, ex.Message, "Live Monitor-Report", "GetVMSummaryInformation")
                     End Try
 
                     If lstVMSummary.Contains("Maximum Disk Size (GB)") Or lstVMSummary.Contains("Current Disk Size (GB)") Then
@@ -633,6 +633,7 @@ Partial Public Class MointorReport
                 ' selected.
                 Me.Dispatcher.BeginInvoke(New Action(AddressOf LoadHostCounters))
             End If
+            strVMList = String.Empty
             If lstSelectedVM.Count > 0 Then
                 For Each VirtualMachine As String In lstSelectedVM
                     ' Each VM is appended before LoadVMCounters runs, and Invoke waits for it, so
