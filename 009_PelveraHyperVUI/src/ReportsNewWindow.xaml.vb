@@ -149,7 +149,7 @@ Partial Public Class ReportsNewWindow : Inherits UserControl
             End If
 
         Catch ex As Exception
-
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, strFormName, "Window_Loaded")
         End Try
     End Sub
 
@@ -283,7 +283,7 @@ Partial Public Class ReportsNewWindow : Inherits UserControl
                             Hyper_V_Suite_Common.ADConnectionManager.IsLocalBinding = Credential
 
                             If DomainCredentials.ContainsKey(SelectedDomain) = False Then
-                                DomainCredentials.Add(SelectedDomain, New String() {Username, Password, Credential})
+                                DomainCredentials.Add(SelectedDomain, New String() {Hyper_V_Suite_Common.ADConnectionManager.ServerEnumUserName, Hyper_V_Suite_Common.ADConnectionManager.ServerEnumPassword, Credential})
                             End If
                             objStatusUpdater.StartProcess(Nothing, "LoadServers", Nothing)
                         Else
@@ -291,7 +291,7 @@ Partial Public Class ReportsNewWindow : Inherits UserControl
                                 ' Access and SQL keep the AD server table under different
                                 ' names. The SQL name is GetSQLTablesName followed by
                                 ' "MainDBtblADServers".
-                                Hyper_V_Suite_Common.mGlob.Zap("tblADServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMonitorMain.lst", True), "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
+                                Hyper_V_Suite_Common.mGlob.Zap("tblADServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
                             Else
                                 Call Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLTablesName() & "MainDBtblADServers]", Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName(), "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
                             End If
@@ -323,6 +323,8 @@ Partial Public Class ReportsNewWindow : Inherits UserControl
 
         Catch ex As Exception
 
+        Finally
+            Mouse.OverrideCursor = Nothing
         End Try
     End Sub
 
@@ -788,15 +790,19 @@ Partial Public Class ReportsNewWindow : Inherits UserControl
             End If
             For Each keyvalue As KeyValuePair(Of String, String()) In SelectedHostList
                 domainToAdd = keyvalue.Key
-                Dim credentailsArray As String() = keyvalue.Value
-                ' Each value must hold at least four entries: index 1 is the user, 2 the
-                ' password, and 3 a Boolean text that Boolean.Parse accepts, such as "True" or
-                ' "false". Anything else throws, and the Catch ends the loop for the remaining
-                ' hosts without a message.
-                AddHostIntoConnectionTable(domainToAdd, credentailsArray(1).ToString(), credentailsArray(2).ToString(), Boolean.Parse(credentailsArray(3).ToString()), True)
-                ' The connection file is rewritten after each host, so hosts added before a
-                ' failure are already written.
-                mGlob.WriteExistingConnection(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"))
+                Try
+                    Dim credentailsArray As String() = keyvalue.Value
+                    ' Each value must hold at least four entries: index 1 is the user, 2 the
+                    ' password, and 3 a Boolean text that Boolean.Parse accepts, such as "True" or
+                    ' "false". Anything else throws, and that host's error is logged before the
+                    ' loop moves on to the remaining hosts.
+                    AddHostIntoConnectionTable(domainToAdd, credentailsArray(1).ToString(), credentailsArray(2).ToString(), Boolean.Parse(credentailsArray(3).ToString()), True)
+                    ' The connection file is rewritten after each host, so hosts added before a
+                    ' failure are already written.
+                    mGlob.WriteExistingConnection(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"))
+                Catch ex As Exception
+                    Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, strFormName, "btnAddHost_Click")
+                End Try
             Next
             ' Rebuilds the configured-host tree from HostCredentails, which
             ' AddHostIntoConnectionTable updates.
@@ -823,6 +829,7 @@ Partial Public Class ReportsNewWindow : Inherits UserControl
                 ' An empty list leaves the existing nodes in place; the tree is cleared only
                 ' when there is something to show.
                 If HostNames.Count <> 0 Then
+                    tvwEnterprise.RemoveHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf TreeViewItem_Expanded))
                     tvwEnterprise.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf TreeViewItem_Expanded))
                     mnode.Items.Clear()
                     For Each part As String In HostNames
@@ -859,6 +866,7 @@ Partial Public Class ReportsNewWindow : Inherits UserControl
                 End If
             ElseIf Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = EnumerationType.ServerPendingNames Then
                 If domainList.Count <> 0 Then
+                    tvwEnterprise.RemoveHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf TreeViewItem_Expanded))
                     tvwEnterprise.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf TreeViewItem_Expanded))
                     mnode.Items.Clear()
                     Dim bCredential As Boolean
@@ -928,7 +936,7 @@ Partial Public Class ReportsNewWindow : Inherits UserControl
         Dim hostCredentials As String()
         HostCheckBox = DirectCast(e.OriginalSource, System.Windows.Controls.CheckBox)
         hostname = HostCheckBox.Content
-        hostCredentials = DirectCast(HostCheckBox.Tag, String())
+        hostCredentials = GetHostCredentials(HostCheckBox.Tag)
         Try
             ' A duplicate name is ignored, so the first credentials recorded for it are kept.
             If HostCheckBox.IsChecked AndAlso Not SelectedHostList.ContainsKey(hostname) Then
@@ -944,12 +952,26 @@ Partial Public Class ReportsNewWindow : Inherits UserControl
         Dim hostCredentials As String()
         HostCheckBox = DirectCast(e.OriginalSource, System.Windows.Controls.CheckBox)
         hostname = HostCheckBox.Content
-        hostCredentials = DirectCast(HostCheckBox.Tag, String())
+        hostCredentials = GetHostCredentials(HostCheckBox.Tag)
         ' Removal uses the check box text, the same key that Host_Checked adds.
         If HostCheckBox.IsChecked = False AndAlso SelectedHostList.ContainsKey(hostname) Then
             SelectedHostList.Remove(hostname)
         End If
     End Sub
+    ''' <summary>
+    ''' Builds {domain, user, password, flag} from a check box Tag holding the domain name, using
+    ''' DomainCredentials. Returns Nothing when no credentials are known for the domain.
+    ''' </summary>
+    Private Function GetHostCredentials(ByVal tag As Object) As String()
+        Dim credentials As String() = TryCast(tag, String())
+        If credentials IsNot Nothing Then Return credentials
+        Dim domainName As String = TryCast(tag, String)
+        Dim domainCredentialArray As String() = Nothing
+        If domainName IsNot Nothing AndAlso DomainCredentials.TryGetValue(domainName, domainCredentialArray) Then
+            Return New String() {domainName, domainCredentialArray(0), domainCredentialArray(1), domainCredentialArray(2)}
+        End If
+        Return Nothing
+    End Function
     ''' <summary>
     ''' Saves one host in this order: the credential profile when asked, the host's version, the
     ''' settings file, the connection row, the connection table, and finally HostCredentails.
