@@ -31,13 +31,13 @@ Partial Public Class Reportswindow
             If trvResource.SelectedItem.Tag = "HOST" Then
                 Dim trvHostItem As TreeViewItem = trvResource.SelectedItem
                 stkPnl = trvHostItem.Header
-                ' Both loops read the same header and keep the last TextBlock found, so the
-                ' domain and host get the same text here. The checks below then apply to that
-                ' text.
+                ' Both loops read the same header and keep the last TextBlock found. The domain
+                ' is read from the TextBlock's Tag and the host from its Text. The checks below
+                ' then apply to the domain.
                 For Each child As Object In stkPnl.Children
                     If child.GetType().ToString() = "System.Windows.Controls.TextBlock" Then
                         txtBlk = child
-                        SelectedDomain = txtBlk.Text
+                        SelectedDomain = txtBlk.Tag
                     End If
                 Next
 
@@ -178,9 +178,9 @@ Partial Public Class Reportswindow
             End If
 
         Catch ex As Exception
-
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Reportswindow", "LoadSelectedResourceNode")
         Finally
-            ' Runs on every path, including the early Exit Sub calls and any dropped
+            ' Runs on every path, including the early Exit Sub calls and any caught
             ' exception, so the wait cursor is always cleared.
             Mouse.OverrideCursor = Nothing
         End Try
@@ -319,27 +319,29 @@ Partial Public Class Reportswindow
                 rs.MoveNext()
             Loop
 
-
-            ' The recordset is closed before its connection, using the close call that matches
-            ' the backend that opened it.
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
-                Hyper_V_Suite_Common.mGlob.CloseRecordset(rs, True)
-            Else
-                Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rs)
-            End If
-
-
-            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
-                Hyper_V_Suite_Common.mGlob.CloseConnection(conn)
-            Else
-                Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(conn)
-            End If
-
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "WDomainSelection", "GetHostsinDomainForBrowserService")
         Finally
             ' Queued on every path, so the progress panel stops even when the query fails.
             Me.Dispatcher.BeginInvoke(New Action(AddressOf StopProgress))
+
+            ' The recordset is closed before its connection, using the close call that matches
+            ' the backend that opened it.
+            If rs IsNot Nothing Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                    Hyper_V_Suite_Common.mGlob.CloseRecordset(rs, True)
+                Else
+                    Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(rs)
+                End If
+            End If
+
+            If conn IsNot Nothing Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
+                    Hyper_V_Suite_Common.mGlob.CloseConnection(conn)
+                Else
+                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(conn)
+                End If
+            End If
         End Try
 
     End Function
