@@ -145,10 +145,10 @@ Partial Public Class Reportswindow
         End If
 
         If objListview IsNot Nothing Then
+            ' Any list passed here becomes lstData, which Sort and ValidateToolBarControls
+            ' then use.
+            lstData = objListview
             If objListview.Items.Count > 0 Then
-                ' Only a list with rows becomes lstData, which Sort and ValidateToolBarControls
-                ' then use. An empty list leaves lstData as it was.
-                lstData = objListview
                 objGrid.Visibility = System.Windows.Visibility.Collapsed
                 objListview.Visibility = System.Windows.Visibility.Visible
             Else
@@ -485,6 +485,9 @@ Partial Public Class Reportswindow
         Catch Ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "frmVMInfo", "LoadHost")
         Finally
+            If TypeOf objConnection Is IDisposable Then
+                DirectCast(objConnection, IDisposable).Dispose()
+            End If
             objConnection = Nothing
             objRecordset = Nothing
             blnStaus = False
