@@ -179,12 +179,12 @@ Partial Public Class Reportswindow
             ' the selected field. Otherwise this throws, the error is logged, and the visible
             ' chart is left unchanged.
             Dim results = From row In dtResultTable
-                          Where Not row.Item("VM Name") Is Nothing
+                          Where Not row.Item("VM Name") Is Nothing AndAlso Not IsDBNull(row.Item("VM Name"))
                           Select VMName = row.Item("VM Name"),
                   CompareField = row.Item(selectedComparefield)
 
             For Each row In results
-                If Not IsNothing(row.CompareField) Then
+                If Not IsNothing(row.CompareField) AndAlso Not IsDBNull(row.CompareField) Then
                     ' The string from GetFieldValueForChart converts implicitly to Double. Text
                     ' that is not numeric after the units are removed throws, and the rest of the
                     ' chart update is skipped.
@@ -273,6 +273,7 @@ Partial Public Class Reportswindow
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "frmVMInfo", "FillChart")
         Finally
+            If TypeOf SqlCon Is SqlConnection Then CType(SqlCon, SqlConnection).Close()
             SqlCon = Nothing
             oledbCon = Nothing
             ogistic = False
