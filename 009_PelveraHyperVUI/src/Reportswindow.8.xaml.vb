@@ -431,6 +431,14 @@ Partial Public Class Reportswindow
             End If
         Catch ex As Exception
             Mouse.OverrideCursor = Nothing
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Reportswindow", "DomainNodeExpand")
+            If mActiveDirNode IsNot Nothing AndAlso mActiveDirNode Is e.OriginalSource Then
+                AlreadyExpandedList.Remove(mActiveDirNode)
+                If mActiveDirNode.Tag = "Domain" AndAlso mActiveDirNode.Items.Count = 0 Then
+                    mActiveDirNode.Items.Add(New TreeViewItem())
+                    mActiveDirNode.IsExpanded = False
+                End If
+            End If
         Finally
             ' Runs on every exit, including the early returns for the credential popup, so the
             ' wait cursor never stays on.
