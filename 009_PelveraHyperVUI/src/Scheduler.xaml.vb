@@ -77,13 +77,6 @@ Public Class Scheduler
         ' This text must match the caption that ToggleFrames sets on step 5, or Finish is
         ' never recognised.
         If CType(btnNext.Content, Object) = "_Finish" Then
-            Me.Cursor = Cursors.Wait
-            If gTaskSettings.Mode = "Edit" Then
-                ' In Edit mode the task's report and host rows are deleted first. The rows
-                ' written below then replace the old set instead of adding to it.
-                ZapTableForEditTask(pgScheduling.ejo.Text.Trim)
-            End If
-            Me.Cursor = Cursors.Arrow
             Dim blnSuccess As Boolean = False
             If gTaskSettings.Mode <> "Edit" Then
                 CreateSchedule(pgScheduling.ejo.Text.Trim, pgScheduling.ejp.Text.Trim, pgScheduling.userPassword, blnSuccess)
@@ -97,6 +90,12 @@ Public Class Scheduler
             Else
                 CreateSchedule(pgScheduling.ejo.Text.Trim, pgScheduling.ejp.Text.Trim, pgScheduling.userPassword, blnSuccess)
                 If blnSuccess Then
+                    Me.Cursor = Cursors.Wait
+                    ' In Edit mode the task's report and host rows are deleted once the schedule
+                    ' is saved. The rows written below then replace the old set instead of
+                    ' adding to it.
+                    ZapTableForEditTask(pgScheduling.ejo.Text.Trim)
+                    Me.Cursor = Cursors.Arrow
                     MsgBox(Quotes(Trim(gTaskSettings.TaskName)) & " has been updated.", MsgBoxStyle.Information, "ARKWE")
                     Me.Close()
                 End If
@@ -462,7 +461,7 @@ Public Class Scheduler
 
                     objSchedule.m_varRepeatDur = myTaskTrigger.RepeatDuration
                 End If
-                If varCurDate = 1 Then
+                If objTaskSettings.StopTaskIfStillRunning = Pelvera.Windows.Application.Schedule.ScheduleTaskStopType.StopTaskIfStillRunning Then
                     objSchedule.m_stoptaskifstillRunning = True
                 Else
                     objSchedule.m_stoptaskifstillRunning = False
@@ -659,7 +658,8 @@ Public Class Scheduler
     End Sub
     ''' <summary>
     ''' blnSuccess is set to True only when SaveSettings reports no errors. A parse failure in
-    ''' the schedule fields throws, is logged, and leaves blnSuccess as the caller passed it.
+    ''' the schedule fields throws, is logged and shown, and leaves blnSuccess as the caller
+    ''' passed it.
     ''' </summary>
     Private Function CreateSchedule(ByVal strTaskName As String, ByVal strRunAs As String, ByVal strPassword As String, ByRef blnSuccess As Boolean) As ScheduleTaskSettings
         Dim objTaskSettings As New PelveraTaskScheduler.ScheduleTaskSettings, newTrigger As PelveraTaskScheduler.ScheduleTrigger = Nothing, action As New PelveraTaskScheduler.ScheduleTaskAction()
@@ -672,12 +672,6 @@ Public Class Scheduler
             objTaskSettings.UserName = strRunAs
             objTaskSettings.Password = strPassword
             objTaskSettings.EnableSchedule = True
-
-            If gTaskSettings.Mode = "Edit" Then
-                ' In Edit mode the task is deleted and then saved again under the same name,
-                ' which cannot change because the task name box is read-only.
-                objTaskSettings.DeleteTask(objTaskSettings.ScheduleTaskName)
-            End If
 
             newTrigger.EnableSchedule = True
             Select Case pgScheduling.ejr.Text
@@ -785,6 +779,12 @@ Public Class Scheduler
             action.ScheduleTaskRunnerArguments = objTaskSettings.ScheduleTaskName
             objTaskSettings.Actions.Add(action)
 
+            If gTaskSettings.Mode = "Edit" Then
+                ' In Edit mode the task is deleted and then saved again under the same name,
+                ' which cannot change because the task name box is read-only.
+                objTaskSettings.DeleteTask(objTaskSettings.ScheduleTaskName)
+            End If
+
             ' SaveSettings reports problems through strAllErrors; an empty string means the
             ' task was saved.
             objTaskSettings.SaveSettings(strAllErrors)
@@ -797,6 +797,7 @@ Public Class Scheduler
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "ScheduleCreation", "CreateSchedule")
+            MsgBox("The specific error is:" & vbCrLf & ex.Message & vbCrLf, MsgBoxStyle.Exclamation, "ARKWE")
         End Try
         Return objTaskSettings
     End Function
