@@ -384,8 +384,8 @@ Public Class ToolsSettings
                     If ADConnectionManager.BackEndDatabase = BackendDatabases.SQLServer Then
                         ' ValidateSQLSettings sets BackEndDatabase to SQLServer whenever it
                         ' succeeds on the SQL path, so this test holds after it returns True.
-                        ' Creation runs at most once per control instance.
-                        If Not sqlDatabasesCreated Then CreatePreliminarySQLDatabases()
+                        ' Creation runs on every OK so the current choices are applied.
+                        CreatePreliminarySQLDatabases()
                     End If
                 Else
                     Exit Sub
@@ -444,11 +444,14 @@ Public Class ToolsSettings
         Dim ProfileList As New List(Of String)
         Dim i As Integer = 0
         Try
-            ' ItemsSource is cleared first so profiles from an earlier call do not remain.
+            ' ItemsSource and Items are cleared first so profiles from an earlier call do not remain.
             cboUserName.ItemsSource = Nothing
+            cboUserName.Items.Clear()
             ProfileList = ProfileManagment.GetProfiles()
             If ProfileList.Count <> 0 Then
-                cboUserName.ItemsSource = ProfileList.ToArray()
+                For Each strProfile As String In ProfileList
+                    cboUserName.Items.Add(strProfile)
+                Next
             End If
             If cboUserName.Items.Count > 0 Then
                 If Not cboUserName.Items.Contains(strUserNameToFind) Then
