@@ -624,7 +624,7 @@ Partial Public Class WCounterSelection
                     AddHandler chkItem.Unchecked, AddressOf chkHostCounter_UnChecked
                     chkItem.Margin = New System.Windows.Thickness(4)
                     chkItem.Content = key.Key
-                    chkItem.Tag = "Hyper-V Virtual Storage Device" & "|" & strServerName & "|Host Storage|" & key.Value
+                    chkItem.Tag = "Hyper-V Virtual Storage Device" & "|" & strServerName & "|VM Storage|" & key.Value
                     tmp11.Children.Add(chkItem)
 
                     tmp = New TreeViewItem
