@@ -621,9 +621,9 @@ Partial Public Class WCustomize
                 Dim nodesubvm As New TreeViewItem
                 nodesubvm.Header = stkpnlptr
                 nodesubvm.Margin = New System.Windows.Thickness(4)
-                ' Each box goes under nodevm, the group node created most recently. For example,
-                ' values A, A, B give group A with two boxes and group B with one.
-                nodevm.Items.Add(nodesubvm)
+                ' Each box goes under the group node for its value. For example,
+                ' values A, B, A give group A with two boxes and group B with one.
+                DirectCast(nodecounters.Items.Item(lstt.IndexOf(value)), TreeViewItem).Items.Add(nodesubvm)
             Next
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "LoadHostMemoryCounter")
@@ -694,7 +694,7 @@ Partial Public Class WCustomize
                 Dim nodesubvm As New TreeViewItem
                 nodesubvm.Header = stkpnlptr
                 nodesubvm.Margin = New System.Windows.Thickness(4)
-                nodevm.Items.Add(nodesubvm)
+                DirectCast(nodecounters.Items.Item(lstt.IndexOf(value)), TreeViewItem).Items.Add(nodesubvm)
             Next
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "LoadHostProcessorCounter")
@@ -765,7 +765,7 @@ Partial Public Class WCustomize
                 Dim nodesubvm As New TreeViewItem
                 nodesubvm.Header = stkpnlptr
                 nodesubvm.Margin = New System.Windows.Thickness(4)
-                nodevm.Items.Add(nodesubvm)
+                DirectCast(nodecounters.Items.Item(lstt.IndexOf(value)), TreeViewItem).Items.Add(nodesubvm)
             Next
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "LoadHostNetworkCounter")
@@ -840,7 +840,7 @@ Partial Public Class WCustomize
                 Dim nodesubvm As New TreeViewItem
                 nodesubvm.Header = stkpnlptr
                 nodesubvm.Margin = New System.Windows.Thickness(4)
-                nodevm.Items.Add(nodesubvm)
+                DirectCast(nodecounters.Items.Item(lstt.IndexOf(value)), TreeViewItem).Items.Add(nodesubvm)
             Next
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "LoadHostStorageCounter")
