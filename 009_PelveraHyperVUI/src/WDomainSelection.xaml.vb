@@ -329,7 +329,7 @@ Partial Public Class WdomainSelection
                             ' With no binding options, no lookup runs, and the node is filled
                             ' only from the rows the server table holds after this call.
                             If ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
-                                Hyper_V_Suite_Common.mGlob.Zap("tblADServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMonitorMain.lst", True), "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
+                                Hyper_V_Suite_Common.mGlob.Zap("tblADServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
                             Else
                                 Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "MainDBtblADServers]", ADConnectionManager.GetSQLDBName, "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
                             End If
@@ -340,7 +340,7 @@ Partial Public Class WdomainSelection
                     End If
                 End If
                 ' AddNodesForAD clears the node before filling it, which replaces this
-                ' placeholder. GetHostsinDomainForBrowserService only appends to the node.
+                ' placeholder. GetHostsinDomainForBrowserService removes it when it adds a host.
                 If (m_TreeNode.Items.Count() = 0) Then
                     SnpDomain = New StackPanel
                     SnpDomain.Orientation = Orientation.Horizontal
@@ -440,7 +440,7 @@ Partial Public Class WdomainSelection
                 txtServer = New TextBlock()
 
                 ' Records with a blank or whitespace host name are skipped.
-                If (Not trNode.Items.Contains(oRs("Host Name").value) And Not String.IsNullOrWhiteSpace(oRs("Host Name").value)) Then
+                If (Not NodeHasHost(trNode, oRs("Host Name").value) And Not String.IsNullOrWhiteSpace(oRs("Host Name").value)) Then
 
                     SnpDomain = New StackPanel
                     SnpDomain.Orientation = Orientation.Horizontal
@@ -458,6 +458,12 @@ Partial Public Class WdomainSelection
                     ' host's domain.
                     disabledChkBox.Tag = FilterDomain
                     SnpDomain.Children.Add(disabledChkBox)
+
+                    For i As Integer = trNode.Items.Count - 1 To 0 Step -1
+                        If TypeOf trNode.Items(i) Is TreeViewItem AndAlso "NoHost".Equals(DirectCast(trNode.Items(i), TreeViewItem).Tag) Then
+                            trNode.Items.RemoveAt(i)
+                        End If
+                    Next
 
                     TreeChildNode = New TreeViewItem
                     Dim dblClickTVI As New TreeViewItem
@@ -486,6 +492,19 @@ Partial Public Class WdomainSelection
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "WDomainSelection", "GetHostsinDomainForBrowserService")
         End Try
     End Function
+    Private Function NodeHasHost(ByVal trNode As TreeViewItem, ByVal strHost As String) As Boolean
+        For Each itm As Object In trNode.Items
+            Dim tvi As TreeViewItem = TryCast(itm, TreeViewItem)
+            If tvi IsNot Nothing AndAlso TypeOf tvi.Header Is StackPanel Then
+                For Each child As Object In DirectCast(tvi.Header, StackPanel).Children
+                    Dim chk As CheckBox = TryCast(child, CheckBox)
+                    If chk IsNot Nothing AndAlso String.Equals(CStr(chk.Content), strHost) Then Return True
+                Next
+            End If
+        Next
+        Return False
+    End Function
+
     Private Sub Host_Checked(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim chkHost As New CheckBox
         Dim strHostname As String = String.Empty
@@ -640,7 +659,7 @@ Partial Public Class WdomainSelection
                         SnpDomain = New StackPanel
                         SnpDomain.Orientation = Orientation.Horizontal
 
-                        If (Not trNode.Items.Contains(sqlRes("Host Name").value)) Then
+                        If (Not NodeHasHost(trNode, sqlRes("Host Name").value)) Then
 
                             SnpDomain = New StackPanel
                             SnpDomain.Orientation = Orientation.Horizontal
@@ -830,7 +849,8 @@ Partial Public Class WdomainSelection
         Dim tempdic As New Dictionary(Of String, Boolean)
         Try
 
-            With New Hyper_V_Suite_Common.frmConnectDomain()
+            Using dlgConnect As New Hyper_V_Suite_Common.frmConnectDomain()
+            With dlgConnect
 
                 .Text = "Add Domain"
                 .lblDomainName.Enabled = True
@@ -845,6 +865,7 @@ Partial Public Class WdomainSelection
                 End If
 
             End With
+            End Using
 
 
         Catch ex As Exception
