@@ -38,7 +38,7 @@ Partial Public Class Deletehost
                                 objToRemove = DirectCast(itm, TreeViewItem)
                             End If
                         End If
-                    ElseIf sblist.Children(1).ToString = "System.Windows.Controls.CheckBox" Then
+                    ElseIf TypeOf sblist.Children(1) Is CheckBox Then
                         Dim scbx As CheckBox = DirectCast(sblist.Children(1), CheckBox)
                         If String.Equals(ReportName, CStr(scbx.Content), StringComparison.InvariantCultureIgnoreCase) Then
                             If MessageBox.Show("Do you want to delete '" & ReportName & "' from the list?", mVariables.GStr_MsgCap, MessageBoxButton.YesNo, MessageBoxImage.Information) = MessageBoxResult.Yes Then
