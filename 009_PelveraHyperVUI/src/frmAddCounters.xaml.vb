@@ -455,6 +455,8 @@ Public Class frmAddCounters
                 End If
 
                 RootPos += 1
+                ' Task nodes are indexed from 0 under each category node.
+                Pos = 0
             Next
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "FillVMCountersIntoTreeview")
@@ -880,9 +882,9 @@ Public Class frmAddCounters
         Dim stacPan As StackPanel = Nothing
         Dim chkCounter As CheckBox = Nothing
         Try
-            ' Clears everything under the category node, including the placeholder created with
-            ' it.
-            tvwParent.Items.Clear()
+            ' Clears the placeholder created with the category node before its first task node is
+            ' added.
+            If Pos = 0 Then tvwParent.Items.Clear()
             TreeItem = New TextBlock
             TreeItem.Text = TaskID
 
@@ -951,7 +953,7 @@ Public Class frmAddCounters
         Dim stacPan As StackPanel = Nothing
         Dim chkCounter As CheckBox = Nothing
         Try
-            tvwParent.Items.Clear()
+            If Pos = 0 Then tvwParent.Items.Clear()
             TreeItem = New TextBlock
             TreeItem.Text = TaskID
 
@@ -1017,7 +1019,7 @@ Public Class frmAddCounters
         Dim stacPan As StackPanel = Nothing
         Dim chkCounter As CheckBox = Nothing
         Try
-            tvwParent.Items.Clear()
+            If Pos = 0 Then tvwParent.Items.Clear()
             TreeItem = New TextBlock
             TreeItem.Text = TaskID
 
@@ -1083,7 +1085,7 @@ Public Class frmAddCounters
         Dim stacPan As StackPanel = Nothing
         Dim chkCounter As CheckBox = Nothing
         Try
-            tvwParent.Items.Clear()
+            If Pos = 0 Then tvwParent.Items.Clear()
             TreeItem = New TextBlock
             TreeItem.Text = TaskID
 
