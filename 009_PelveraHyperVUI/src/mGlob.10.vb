@@ -125,9 +125,10 @@ Partial Public Module mGlob
                 ' Falls back to the host name when no domain is set.
                 strDomainName = IIf(Len(.GStr_Domain) = 0, .GStr_Host, .GStr_Domain)
                 strResourceName = .GStr_Resource
-                ' Clears the C, V and F flags so they reflect only this run; they are added back
+                ' Clears the C, D, V and F flags so they reflect only this run; they are added back
                 ' after collection.
                 .GFrm.Tag = Replace(.GFrm.Tag, "C", "")
+                .GFrm.Tag = Replace(.GFrm.Tag, "D", "")
                 .GFrm.Tag = Replace(.GFrm.Tag, "V", "")
                 .GFrm.Tag = Replace(.GFrm.Tag, "F", "")
 
@@ -207,6 +208,7 @@ Partial Public Module mGlob
                     If blnShowDlg Then
                         ' Collect sets the status string (for example "Done" or "Canceled") and
                         ' the report date.
+                        blnRes = False
                         blnRes = oProdInfo.Collect(GStr_RsType, ABForced, Ih, GNum_RsCount, GASVersion, ReportGenerated)
                     Else
 
@@ -248,6 +250,7 @@ Partial Public Module mGlob
 
                     blnRes = True
                     If blnShowDlg Then
+                        blnRes = False
                         blnRes = oProdInfo.Collect(GStr_RsType, ABForced, Ih, GNum_RsCount, GASVersion, ReportGenerated)
                     Else
                         GStr_RsType = ReportStatus
