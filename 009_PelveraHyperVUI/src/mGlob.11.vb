@@ -70,6 +70,7 @@ Partial Public Module mGlob
                 ADConnectionManager.GetUserNamePasswordForDomain(Host, obj.ConnectAsUserName, obj.ConnectAsUserPassword)
                 Action = True
                 If ValueGet Then
+                    Action = False
                     Action = obj.Collect(ObjDHInfo, ABForced, WinHWND, Cancel, objhost, ReportGenerated)
                 Else
                     ' Without a collection, the caller's ReportStatus is used as the result text.
@@ -108,6 +109,7 @@ Partial Public Module mGlob
                 ADConnectionManager.GetUserNamePasswordForDomain(Server1, obj.ConnectAsUserName, obj.ConnectAsUserPassword)
                 Action = True
                 If ValueGet Then
+                    Action = False
                     Action = obj.Collect(ObjDHInfo, ABForced, WinHWND, Cancel, objhost, ReportGenerated)
                 Else
                     ObjDHInfo = ReportStatus
