@@ -13,7 +13,7 @@ Partial Public Module mGlob
         ' Any failing statement is skipped and execution goes on. A failing Collect therefore
         ' leaves CollectStatus False, and the report window is not filled.
         On Error Resume Next
-        Dim IsScanStatus, CollectStatus As Boolean
+        Dim IsScanStatus, CollectStatus, CollectRan As Boolean
         Dim Var_ScanBeginTime, Var_CollectBeginTime As Integer
         Dim TStr_ErrorMessage As String = "", StrFiltered As String = ""
         Dim ThApCo As Boolean
@@ -32,6 +32,7 @@ Partial Public Module mGlob
             ' Collection runs only when binding options are found for the host. Otherwise
             ' CollectStatus stays False and only the unlock and restore steps run.
             If ADConnectionManager.GetBindingOptionsForHost(_domainName, _hasBindingOptions, Nothing) Then
+                CollectRan = True
                 If (.GStr_Resource = "NetworkConfigurations" Or .GStr_Resource = "DVDDrive" Or .GStr_Resource = "Memory" Or .GStr_Resource = "HardDisk" Or .GStr_Resource = "CurrentStatus" Or .GStr_Resource = "IntegrationServices" Or .GStr_Resource = "Snapshots" Or .GStr_Resource = "Summary" Or .GStr_Resource = "Processor" Or .GStr_Resource = "Networking" Or .GStr_Resource = "Replication") And ShowDialog Then
                     .GFrm.Refresh()
                     ThApCo = True
@@ -167,7 +168,7 @@ Partial Public Module mGlob
             var.GObj_DataHandler = Nothing
             var = Nothing
             .GFrm.Enabled = True
-            If .GStr_Resource = "Events" Then
+            If .GStr_Resource = "Events" AndAlso CollectRan Then
                 .GStr_Host = StrFiltered
             End If
             Cursor.Current = Cursors.Default
@@ -175,7 +176,9 @@ Partial Public Module mGlob
 ExitSub2:
         LockWindowUpdate(0)
         ' Reached on every path that gets past the window check. The host is set to StrFiltered
-        ' even when collection did not run.
-        GObj_DataHandler.GStr_Host = StrFiltered
+        ' only for Events when collection ran.
+        If GObj_DataHandler.GStr_Resource = "Events" AndAlso CollectRan Then
+            GObj_DataHandler.GStr_Host = StrFiltered
+        End If
     End Sub
 End Module
