@@ -297,6 +297,15 @@ Partial Public Module mGlob
                     dataRow(0) = TaskName
                     DsLoad.Tables(0).Rows.Add(dataRow)
                 End If
+                SetRowValue(dataRow, "ScheduleType", ScheduleType)
+                SetRowValue(dataRow, "DayInterval", DayInterval)
+                SetRowValue(dataRow, "StartDate", StartDate)
+                SetRowValue(dataRow, "EndDate", EndDate)
+                SetRowValue(dataRow, "StartTime", StartTime)
+                SetRowValue(dataRow, "RepeatExist", blnRepeat)
+                SetRowValue(dataRow, "RepeatDuration", IRepeatDuration)
+                SetRowValue(dataRow, "RepeatCount", RepeatCount)
+                SetRowValue(dataRow, "ScheduleMode", strMode)
                 dataRow = Nothing
 
             End If
@@ -398,6 +407,16 @@ Partial Public Module mGlob
                     dataRow(0) = TaskName
                     DsLoad.Tables(0).Rows.Add(dataRow)
                 End If
+                SetRowValue(dataRow, "ScheduleType", ScheduleType)
+                SetRowValue(dataRow, "WeekInterval", WeekInterval)
+                SetRowValue(dataRow, "WeekDays", strSelectedWeek)
+                SetRowValue(dataRow, "StartDate", StartDate)
+                SetRowValue(dataRow, "EndDate", EndDate)
+                SetRowValue(dataRow, "StartTime", StartTime)
+                SetRowValue(dataRow, "RepeatExist", blnRepeat)
+                SetRowValue(dataRow, "RepeatDuration", IRepeatDuration)
+                SetRowValue(dataRow, "RepeatCount", RepeatCount)
+                SetRowValue(dataRow, "ScheduleMode", strMode)
                 dataRow = Nothing
 
             End If
@@ -507,6 +526,19 @@ Partial Public Module mGlob
                     dataRow(0) = TaskName
                     DsLoad.Tables(0).Rows.Add(dataRow)
                 End If
+                SetRowValue(dataRow, "ScheduleType", ScheduleType)
+                SetRowValue(dataRow, "MonthType", blnMonthType)
+                SetRowValue(dataRow, "DayofMonth", IdayofMonth)
+                SetRowValue(dataRow, "WeekIndex", IweekIndex)
+                SetRowValue(dataRow, "WeekDay", IweekDay)
+                SetRowValue(dataRow, "SelectedMonth", strSelectedMonth)
+                SetRowValue(dataRow, "StartDate", StartDate)
+                SetRowValue(dataRow, "EndDate", EndDate)
+                SetRowValue(dataRow, "StartTime", StartTime)
+                SetRowValue(dataRow, "RepeatExist", blnRepeat)
+                SetRowValue(dataRow, "RepeatDuration", IRepeatDuration)
+                SetRowValue(dataRow, "RepeatCount", RepeatCount)
+                SetRowValue(dataRow, "ScheduleMode", strMode)
                 dataRow = Nothing
 
             End If
@@ -521,6 +553,16 @@ Partial Public Module mGlob
             Ds = Nothing
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Sets a named field on a row, adding the column first when the loaded table lacks it.
+    ''' </summary>
+    Private Sub SetRowValue(ByVal dataRow As DataRow, ByVal columnName As String, ByVal value As Object)
+        If Not dataRow.Table.Columns.Contains(columnName) Then
+            dataRow.Table.Columns.Add(columnName)
+        End If
+        dataRow(columnName) = value
     End Sub
 
 End Module
