@@ -39,7 +39,8 @@ Partial Public Module mGlob
             Dim objPK(0) As DataColumn
             ' Writing an empty DataSet leaves just the root element, so reading it back gives no
             ' tables and this branch defines the schema. The columns therefore come from whichever
-            ' of these methods first created the file. Later calls use Tables(0) as it is.
+            ' of these methods first created the file. Later calls use Tables(0) and add any column
+            ' they need that it lacks.
             If objNewDS.Tables.Count <= 0 Then
                 objDataTable = New DataTable("Database Details")
                 ' Columns added by name alone are String columns, so every value is stored as
@@ -81,19 +82,26 @@ Partial Public Module mGlob
                 objPK(0) = objNewDS.Tables(0).Columns("TaskName")
                 objNewDS.Tables(0).PrimaryKey = objPK
                 objDataRow = objNewDS.Tables(0).Rows.Find(TaskName)
-                ' When the task already exists, only column 0 is written, and with the same name.
-                ' Its other stored columns keep their old values and the new arguments are not
-                ' saved.
+                ' When the task already exists, its stored columns are updated below with the new
+                ' arguments.
                 If Not objDataRow Is Nothing Then
                     objDataRow(0) = TaskName
 
                 Else
-                    ' A task added to an existing file gets only its name. Its other columns stay
-                    ' null, and WriteXml leaves null columns out of the row's element.
+                    ' A task added to an existing file is added by name, and its other columns are
+                    ' set below.
                     objDataRow = objNewDS.Tables(0).NewRow
                     objDataRow(0) = TaskName
                     objNewDS.Tables(0).Rows.Add(objDataRow)
                 End If
+                SetRowValue(objDataRow, "ScheduleType", ScheduleType)
+                SetRowValue(objDataRow, "StartDate", StartDate)
+                SetRowValue(objDataRow, "EndDate", EndDate)
+                SetRowValue(objDataRow, "StartTime", StartTime)
+                SetRowValue(objDataRow, "RepeatExist", blnRepeat)
+                SetRowValue(objDataRow, "RepeatDuration", IRepeatDuration)
+                SetRowValue(objDataRow, "RepeatCount", RepeatCount)
+                SetRowValue(objDataRow, "ScheduleMode", strMode)
                 objDataRow = Nothing
 
             End If
@@ -156,6 +164,8 @@ Partial Public Module mGlob
                     objDataRow(0) = TaskName
                     objNewDS.Tables(0).Rows.Add(objDataRow)
                 End If
+                SetRowValue(objDataRow, "ScheduleType", ScheduleType)
+                SetRowValue(objDataRow, "ScheduleMode", strMode)
                 objDataRow = Nothing
 
             End If
@@ -221,6 +231,9 @@ Partial Public Module mGlob
                     objDataRow(0) = TaskName
                     objNewDS.Tables(0).Rows.Add(objDataRow)
                 End If
+                SetRowValue(objDataRow, "ScheduleType", ScheduleType)
+                SetRowValue(objDataRow, "IdleInterval", IdleInterval)
+                SetRowValue(objDataRow, "ScheduleMode", strMode)
                 objDataRow = Nothing
 
             End If
@@ -284,6 +297,9 @@ Partial Public Module mGlob
                     objDS.Tables(0).Rows.Add(objDataRow)
 
                 End If
+                SetRowValue(objDataRow, "StartDate", StartDate)
+                SetRowValue(objDataRow, "EndDate", EndDate)
+                SetRowValue(objDataRow, "StartTime", startTime)
                 objDataRow = Nothing
             End If
             objDS.AcceptChanges()
@@ -566,8 +582,7 @@ L1:
         ' The tree is cleared before loading, so it stays empty if the load fails.
         objTreeview.Items.Clear()
 
-        ' LoadProfileDomainList never assigns its own return value, so blnReturn is always False
-        ' here.
+        ' blnReturn is True when LoadProfileDomainList found the profile's domains.
         blnReturn = LoadProfileDomainList(strProfileName, objTreeview, blnLoadOnlyDomains, blnAddRootNode, strNodeImage)
 
 L0:
@@ -587,7 +602,7 @@ L1:
     End Function
 
     ''' <summary>
-    ''' Returns False on every path, because blnDataFound is not the return value.
+    ''' Returns True when the profile's domain list was found, otherwise False.
     ''' </summary>
     Private Function LoadProfileDomainList(ByVal strProfileName As String, ByRef objTreeview As TreeView, ByVal blnLoadOnlyDomains As Boolean, ByVal blnAddRootNode As Boolean, ByVal strNodeImage As String) As Boolean
 
@@ -625,6 +640,7 @@ L1:
             End If
         End With
 L0:
+        LoadProfileDomainList = blnDataFound
         If Not IsNothing(objDomains) Then
             objDomains = Nothing
         End If
