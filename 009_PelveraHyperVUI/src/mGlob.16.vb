@@ -73,6 +73,9 @@ Partial Public Module mGlob
 
                     rsteambers.MoveNext()
                 End While
+            Catch ex As Exception
+                WriteToLog(Err.Number, ex.Message, "SELLETOHyperV-mMain", "GetHostsinDomainForBrowserService")
+            Finally
                 ' The recordset is closed before its connection.
                 If ADConnectionManager.BackEndDatabase = comon.TypebackEndDatabase.MSAccess Then
                     CloseRecordset(rsteambers, True)
@@ -84,8 +87,6 @@ Partial Public Module mGlob
                 Else
                     CloseDBConnectionEx(conteambers)
                 End If
-            Catch ex As Exception
-                WriteToLog(Err.Number, ex.Message, "SELLETOHyperV-mMain", "GetHostsinDomainForBrowserService")
             End Try
         End Function
 
@@ -120,8 +121,8 @@ Partial Public Module mGlob
                     Else
                         ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & dbPrefix & "tblADServers]", ADConnectionManager.GetSQLDBName(), "DomainName=" & Quotes(ATName))
                     End If
-                    AddHostInList(lsthost, domainName, Astr_SelPict, AB_Forced)
                 End If
+                AddHostInList(lsthost, domainName, Astr_SelPict, AB_Forced)
             Catch ex As Exception
                 WriteToLog(Err.Number, ex.Message, "SELLETOHyperV-mMain", "GetHostinDOmainADForMonitor")
             End Try
@@ -175,7 +176,12 @@ Partial Public Module mGlob
                             rsteambers.MoveNext()
                         End While
                     End If
+                End If
 
+            Catch ex As Exception
+                WriteToLog(Err.Number, Err.Description, "mGlob", "AddNodesForAD")
+            Finally
+                If ABOpen Then
                     If ADConnectionManager.BackEndDatabase = comon.TypebackEndDatabase.MSAccess Then
                         CloseRecordset(rsteambers, True)
                     Else
@@ -187,9 +193,6 @@ Partial Public Module mGlob
                         CloseDBConnectionEx(conteambers)
                     End If
                 End If
-
-            Catch ex As Exception
-                WriteToLog(Err.Number, Err.Description, "mGlob", "AddNodesForAD")
             End Try
 
         End Function
