@@ -190,7 +190,7 @@ Partial Public Module mGlob
                     Dim tb As Controls.TextBlock = New Controls.TextBlock
 
 
-                    If Not ATreeview.Items.Contains(aRs("Host Name").value) Then
+                    If Not HostNodeExists(ATreeview.Items, aRs("Host Name").value) Then
 
                         sp = New Controls.StackPanel
                         sp.Orientation = Controls.Orientation.Horizontal
@@ -221,6 +221,9 @@ Partial Public Module mGlob
                     aRs.MoveNext()
                 End While
 
+            Catch ex As Exception
+                WriteToLog(Err.Number, ex.Message, "SELLETOHyperV-mMain", "GetHostsinDomainForBrowserService")
+            Finally
                 If ADConnectionManager.BackEndDatabase = DataStorage.Microsoft_Access Then
                     CloseRecordset(aRs, True)
                 Else
@@ -232,9 +235,6 @@ Partial Public Module mGlob
                 Else
                     CloseDBConnectionEx(aConn)
                 End If
-
-            Catch ex As Exception
-                WriteToLog(Err.Number, ex.Message, "SELLETOHyperV-mMain", "GetHostsinDomainForBrowserService")
             End Try
 
         End Function
@@ -277,6 +277,7 @@ Partial Public Module mGlob
                     ADConnectionManager.IsLocalBinding = bLocalBinding
 
                     Call GetADComputersInDomain(ADConnectionManager.ServerEnumUserName, ADConnectionManager.ServerEnumPassword, bLocalBinding, ATreeView, sNodeDomain, False, Astr_SelPict, domainName, True)
+                    AddNodesForAD(ATreeView, domainName, Astr_SelPict, AB_Forced)
 
                 Else
                     ' Rows for this domain in tblADServers are passed to Zap with a DomainName
@@ -340,7 +341,7 @@ Partial Public Module mGlob
 
                             Dim tb As Controls.TextBlock = New Controls.TextBlock
 
-                            If Not ATTree.Items.Contains(aRs("Host Name").value) Then
+                            If Not HostNodeExists(ATTree.Items, aRs("Host Name").value) Then
 
                                 sp = New Controls.StackPanel
                                 sp.Orientation = Controls.Orientation.Horizontal
@@ -374,22 +375,22 @@ Partial Public Module mGlob
                         End While
                     End If
 
-                    If (ADConnectionManager.BackEndDatabase = DataStorage.Microsoft_Access) Then
-                        CloseRecordset(aRs, True)
-                    Else
-                        CloseRecordsetEx(aRs)
-                    End If
-
-                    If (ADConnectionManager.BackEndDatabase = DataStorage.Microsoft_Access) Then
-                        CloseConnection(aConn)
-                    Else
-                        CloseDBConnectionEx(aConn)
-                    End If
-
                 End If
 
             Catch ex As Exception
                 WriteToLog(Err.Number, Err.Description, "mGlob", "AddNodesForAD")
+            Finally
+                If (ADConnectionManager.BackEndDatabase = DataStorage.Microsoft_Access) Then
+                    CloseRecordset(aRs, True)
+                Else
+                    CloseRecordsetEx(aRs)
+                End If
+
+                If (ADConnectionManager.BackEndDatabase = DataStorage.Microsoft_Access) Then
+                    CloseConnection(aConn)
+                Else
+                    CloseDBConnectionEx(aConn)
+                End If
             End Try
 
         End Function
@@ -447,6 +448,24 @@ Partial Public Module mGlob
                 WriteToLog(Err.Number, Err.Description, "mGlob", "GetADComputersInDomain")
             End Try
         End Sub
+
+        Private Function HostNodeExists(ByVal aItems As Controls.ItemCollection, ByVal sHost As String) As Boolean
+            For Each oItem As Object In aItems
+                Dim tviItem As Controls.TreeViewItem = TryCast(oItem, Controls.TreeViewItem)
+                If tviItem IsNot Nothing Then
+                    Dim pnl As Controls.StackPanel = TryCast(tviItem.Header, Controls.StackPanel)
+                    If pnl IsNot Nothing Then
+                        For Each oChild As Object In pnl.Children
+                            Dim tbx As Controls.TextBlock = TryCast(oChild, Controls.TextBlock)
+                            If tbx IsNot Nothing AndAlso String.Equals(tbx.Text, sHost) Then
+                                Return True
+                            End If
+                        Next
+                    End If
+                End If
+            Next
+            Return False
+        End Function
 
 
     End Class
