@@ -127,6 +127,16 @@ Partial Module mGlob
                 ' A failure part way through is logged, and rows already passed to Update stay
                 ' written.
                 WriteToLog(Err.Number, Err.Description, "SELLETOHyperV-mMain", "SaveADComputerListToDB")
+                Try
+                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
+                        If mrs IsNot Nothing Then CloseRecordset(mrs, True)
+                        If cn IsNot Nothing Then CloseConnection(cn)
+                    Else
+                        If mrs IsNot Nothing Then CloseRecordsetEx(mrs)
+                        If cn IsNot Nothing Then CloseDBConnectionEx(cn)
+                    End If
+                Catch
+                End Try
             Finally
                 If cn IsNot Nothing Then cn = Nothing
                 If mrs IsNot Nothing Then mrs = Nothing
@@ -199,16 +209,17 @@ Partial Module mGlob
                             ' It is nonzero, and the account is processed, only when bit 2 is
                             ' clear.
                             If Not calculateDC And 2 Then
-                                ' 4096 is tested first, so any value with that bit set is Member.
+                                ' 67112960 is tested first, so a value with both of its bits is DC;
+                                ' any other value with the 4096 bit set is Member.
                                 ' 532480 is 524288 + 8192, so that test needs both bits. A value
                                 ' matching none of the masks leaves type as an empty string.
-                                If calculateDC And 4096 Then
+                                If (calculateDC And 67112960) = 67112960 Then
+                                    type = "DC"
+                                ElseIf calculateDC And 4096 Then
                                     type = "Member"
                                 ElseIf (calculateDC And 532480) = 532480 Then
                                     type = "DC"
                                 ElseIf calculateDC And 8192 Then
-                                    type = "DC"
-                                ElseIf (calculateDC And 67112960) = 67112960 Then
                                     type = "DC"
                                 End If
                                 ' computerType actually holds the name attribute; with several
@@ -254,8 +265,11 @@ Partial Module mGlob
                 End Try
             Finally
                 domContext = Nothing
+                If results IsNot Nothing Then results.Dispose()
                 results = Nothing
                 objDomain = Nothing
+                If searcher IsNot Nothing Then searcher.Dispose()
+                If entry IsNot Nothing Then entry.Dispose()
                 entry = Nothing
                 searcher = Nothing
             End Try
@@ -361,9 +375,11 @@ Partial Module mGlob
                     Return 0
                 Else
                     WriteToLog(Err.Number, "CredWrite failed with the error code " & lastError, "MGlob-StoreCredentials", "WriteCredential")
+                    Return lastError
                 End If
             Catch ex As Exception
                 WriteToLog(Err.Number, ex.Message, "MGlob-StoreCredentials", "WriteCredential")
+                Return Marshal.GetHRForException(ex)
             End Try
         End Function
         <DllImport("Advapi32.dll",
