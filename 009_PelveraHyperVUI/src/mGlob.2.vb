@@ -438,15 +438,19 @@ ErrEsc:
                         If ABWithRoot = True Then
                             ' Children under the root get the domain name as key, so a domain
                             ' already present is not added again.
-                            If Not ATree.Nodes(0).Nodes.ContainsKey(ObjRs("Domain Name").Value) Then
+                            If Not ATree.Nodes(0).Nodes.ContainsKey(ObjRs("Domain Name").Value) AndAlso _
+                               Not (ABOnlyDomains = False AndAlso ATree.FindForm() IsNot Nothing AndAlso ATree.FindForm().Name = "frmChooseComputers" AndAlso _
+                                    ATree.Nodes(0).Nodes.ContainsKey("D" & ObjRs("Domain Name").Value)) Then
                                 NodValue = ATree.Nodes(0).Nodes.Add(ObjRs("Domain Name").Value, ObjRs("Domain Name").Value, AStr_SelPict, AStr_SelPict)
                             End If
                         Else
 
                             ' Top-level nodes are added with an empty key and get their key below.
-                            ' This test finds a repeat only where that later step set the key
-                            ' equal to the domain name.
-                            If Not ATree.Nodes.ContainsKey(ObjRs("Domain Name").Value) Then
+                            ' This test finds a repeat where that later step set the key to the
+                            ' domain name, or to its "D" form on frmChooseComputers.
+                            If Not ATree.Nodes.ContainsKey(ObjRs("Domain Name").Value) AndAlso _
+                               Not (ABOnlyDomains = False AndAlso ATree.FindForm() IsNot Nothing AndAlso ATree.FindForm().Name = "frmChooseComputers" AndAlso _
+                                    ATree.Nodes.ContainsKey("D" & ObjRs("Domain Name").Value)) Then
                                 NodValue = ATree.Nodes.Add("", ObjRs("Domain Name").Value, AStr_SelPict, AStr_SelPict)
                             End If
                         End If
