@@ -36,8 +36,7 @@ Partial Public Module mGlob
         Dim blnValue As Boolean
         MobjConnection = Nothing
         MobjRecordset = Nothing
-        ' This is the only assignment of the result, so the function returns True on every path,
-        ' including after an error is logged through MyErr.
+        ' The result starts as True and is set to False after an error is logged through MyErr.
         GetDomainsAD = True
         ' A forced reload empties the cached domain and server tables of the active backend before
         ' reading. For any backend value other than 0 or 1, nothing is cleared or loaded.
@@ -114,6 +113,7 @@ MyExit:
         Exit Function
 MyErr:
         Call WriteToLog(Err.Number, Err.Description, "Hyper-V Suite-mGlob", "GetDomainsAD")
+        GetDomainsAD = False
         Resume MyExit
     End Function
     ' Above function extracts all domain names from backend and adds into domain list
@@ -307,9 +307,8 @@ MyErr:
         lstComputerList = New List(Of String)
         ' A blank profile name changes nothing and returns False.
         If Not ISEmpty(Trim(strProfileName)) Then
-            ' Existing rows for the profile are deleted before the type and computer list are
-            ' fetched. If a later step fails, the profile is left with no rows at all.
-            Call Zap("tblProfileComputerList", strDatabaseName, "[Profile Name] = " & Quotes(strProfileName))
+            ' Existing rows for the profile are deleted only after the type and computer list are
+            ' fetched and the output recordset is open.
             If GetScanProfileType(strProfileName, ProfileType) Then
                 If GetComputerListForScanProfile(strProfileName, strDomainName, lstComputerList, lstListOfComputerAdded) Then
                     If Not IsNothing(lstComputerList) Then
@@ -319,6 +318,7 @@ MyErr:
                             ' "WHERE 1=2" opens an empty recordset that still has the table's
                             ' columns, so new rows can be added without reading the existing data.
                             If OpenRecordSet(rsOutput, "SELECT * FROM tblProfileComputerList WHERE 1=2", cnOutput, 0, 3, 3) Then
+                                Call Zap("tblProfileComputerList", strDatabaseName, "[Profile Name] = " & Quotes(strProfileName))
                                 ' Each host becomes one row carrying the same profile name, type
                                 ' and domain. An empty list writes no rows but still returns True.
                                 For Each strHostName In lstComputerList
