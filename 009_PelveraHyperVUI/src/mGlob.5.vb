@@ -22,8 +22,8 @@ Imports Hyper_V_Suite_Common
 Partial Public Module mGlob
     ''' <summary>
     ''' Fills ATree with the computers stored for one domain, collecting them first if the store has
-    ''' none for it. The result is set to True before any store access, and the error handler does
-    ''' not reset it, so failures appear only in the log.
+    ''' none for it. The result is set to True before any store access; the error handler logs the
+    ''' failure and resets it to False.
     ''' </summary>
     Public Function GetComputersInDomain(ByRef ATree As TreeView, ByRef ANodeDomain As TreeNode, ByRef ABWithSelectedPicture As Boolean, ByRef AStr_SelPict As String, Optional ByRef AStr_DomainName As String = "", Optional ByRef ABWithRoot As Boolean = True) As Boolean
         On Error GoTo L1
@@ -271,6 +271,7 @@ Outofmethod:
 L1:
         ' Errors are logged rather than raised; Resume then runs the cleanup.
         WriteToLog(Err.Number, Err.Description, "mGlob", "GetComputersInDomain")
+        GetComputersInDomain = False
         Resume Outofmethod
     End Function
 
