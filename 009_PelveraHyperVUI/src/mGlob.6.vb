@@ -67,11 +67,12 @@ Partial Public Module mGlob
         Catch ex As Exception
             Ierrnum = Err.Number
             SErrDesc = Err.Description
-            Hyper_V_Suite_Common.mGlob.WriteToLog(Ierrnum, SErrDesc, "modGlob", "GetReportStatusWithTableName")
-            If Ierrnum <> -2147467259 Then Hyper_V_Suite_Common.mGlob.WriteToLog(Ierrnum, SErrDesc, "modGlob", "GetReportStatusWithTableName")
+            If Ierrnum <> -2147467259 Then
+                Hyper_V_Suite_Common.mGlob.WriteToLog(Ierrnum, SErrDesc, "modGlob", "GetReportStatusWithTableName")
+            End If
             ReportStatus = "Error"
         Finally
-            System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
+            System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
             ' The recordset is closed before its connection. Each object is closed only if it is
             ' still open, so partly opened objects do not raise here.
             If Not rsReportCombo Is Nothing Then
@@ -382,6 +383,7 @@ ErrHandler:
             ' Runs once, after every query in the list has been exported, and only if no exception
             ' occurred first.
             ReportServicesLibrary.EndCustomExportprocess(objExcelApp, "")
+            blnRet = True
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "ARKWEHyperV-mMain", "ExportReportUsingReportServicesForReports")
             blnRet = False
