@@ -257,13 +257,13 @@ ErrHandler:
         End If
         If blnComputerListCreated = True Then
             objScanProfile = New Hyper_V_Suite_DomainScanner.ScanProfile
-            ' The favorites table is cleared whenever a host list was read, whether or not the
-            ' profile is created.
+            ' The favorites table is cleared only when a host list was read and the profile is
+            ' created.
             If objScanProfile.Initialize(CurrentPath(Nothing, True), CurrentPath("ARKWEHyperVErrorLog.Log", True), "2.0") Then
                 blnReturn = objScanProfile.CreateProfileFromComputerList("Favorites", ScanProfile.ScanProfileTypeEnum.HyperV, ScanProfile.ScanProfileCreationDispositionEnum.CreateAlways, arrComputers)
             End If
             'delete entries from the favorites table as favorites are restored as a scan profile
-            Zap("tblFavorites", strMainPath, "")
+            If blnReturn Then Zap("tblFavorites", strMainPath, "")
         End If
 ' Both the normal path and the error handler end here, so connection and recordset are always
 ' closed and the result is False unless the profile was created.
@@ -384,7 +384,7 @@ ErrorHandler:
         End If
 
         'End filling the CONNECTION  object
-        If ADConnectionManager.BackEndDatabase = ADConnection.Database.MDB Then
+        If ADConnectionManager.BackEndDatabase = ADConnection.Database.SQL Then
             CloseRecordsetEx(rsSQLConnct)
             CloseDBConnectionEx(strConn)
         End If
