@@ -40,12 +40,13 @@ Partial Public Module mGlob
             dsConnection.ReadXml(strFilePath)
             If dsConnection.Tables.Count <= 0 Then Exit Sub
             If dsConnection.Tables.Count > 0 Then
-                ' If the file has no "Profile Details" table, ConnectionTable becomes Nothing and
-                ' the next line throws into the handler.
-                ConnectionTable = dsConnection.Tables("Profile Details")
-                ' Duplicate domain names in the file make setting the key throw. By then
-                ' ConnectionTable has already been replaced.
-                If ConnectionTable.Columns.Contains("Domain Name") Then ConnectionTable.PrimaryKey = New DataColumn() {ConnectionTable.Columns("Domain Name")}
+                ' If the file has no "Profile Details" table, ConnectionTable is left as it was.
+                Dim dtProfile As DataTable = dsConnection.Tables("Profile Details")
+                If dtProfile Is Nothing Then Exit Sub
+                ' Duplicate domain names in the file make setting the key throw. ConnectionTable
+                ' is only replaced after the key has been set.
+                If dtProfile.Columns.Contains("Domain Name") Then dtProfile.PrimaryKey = New DataColumn() {dtProfile.Columns("Domain Name")}
+                ConnectionTable = dtProfile
                 For Each drConnectionRow In ConnectionTable.Rows
                     ' These cells are converted to Boolean. An empty cell throws and stops the
                     ' loop.
