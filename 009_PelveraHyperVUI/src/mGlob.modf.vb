@@ -185,12 +185,11 @@ PROC_ERR:
 			End If
 		End If
 		If blnConn Then
-			' The delete runs even when the recordset failed to open. In that case the old row is
-			' gone and no new one is written.
-			objConn.Execute(strSql, , 128)
+			' The delete runs only when the recordset opened, so the old row is kept otherwise.
 			If blnOpen Then
+				objConn.Execute(strSql, , 128)
 				objRec.AddNew()
-				objRec("Domain Name") = strDomainName
+				objRec("DomainName") = strDomainName
 				objRec("Scan Option") = iScanOption
 				' Report and task are written only when given, so those columns keep the table
 				' default otherwise.
@@ -306,12 +305,14 @@ ProcERR:
 			End If
 		End If
 		strDbName = "[" & ADConnectionManager.GetSQLTablesName() & strTable & "tblReportHostInputSettings]"
-		' With an empty strTaskName this removes every row for the report, including the ones for
-		' scheduled tasks.
+		' From a schedule with an empty strTaskName this removes every row for the report. Outside
+		' a schedule it removes only rows whose TaskName is NULL.
 		strSql = "Delete from " & strDbName & " WHERE [Report Name] = " & Quotes(strReportName)
 
 		If Not ISEmpty(strTaskName) Then
 			strSql = strSql & " And [TaskName] = " & Quotes(strTaskName)
+		ElseIf Not blnFromSchedule Then
+			strSql = strSql & " AND [TaskName] IS NULL"
 		End If
 		If ADConnectionManager.BackEndDatabase = 0 Then
 			objConn = CreateObject("ADODB.Connection")
@@ -466,7 +467,7 @@ ProcERR:
 				AddNodes(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
 				' A domain node marked "domainerror" must have a child node here, because its
 				' first child is relabelled.
-				If ANodeDomain.ImageKey = "domainerror" Then
+				If Not ANodeDomain Is Nothing AndAlso ANodeDomain.ImageKey = "domainerror" Then
 					ANodeDomain.FirstNode.Text = "No Servers/Workstations found"
 					ANodeDomain.ImageKey = "domainerror"
 					ANodeDomain.FirstNode.ImageKey = "computererror"
