@@ -22,7 +22,7 @@ Partial Public Module mGlob
     Declare Function ReleaseCapture Lib "user32" () As Integer
     Declare Function HideCaret Lib "user32" (ByVal hwnd As Integer) As Integer
     Declare Function ShowCaret Lib "user32" (ByVal hwnd As Integer) As Integer
-    Public Declare Function SetWindowLong Lib "user32.dll" Alias "SetWindowLongA" (ByVal hWnd As Long, ByVal nIndex As Long, ByVal dwNewLong As Long) As Long
+    Public Declare Function SetWindowLong Lib "user32.dll" Alias "SetWindowLongA" (ByVal hWnd As Integer, ByVal nIndex As Integer, ByVal dwNewLong As Integer) As Integer
 #End Region
 
 #Region "Members"
