@@ -437,9 +437,9 @@ Err_Exit:
         End If
         Exit Sub
 
-' Every error is swallowed here: Resume clears it and runs the cleanup, so the caller cannot tell
-' a failed read from a task with no rows.
+' Every error is logged here, then Resume clears it and runs the cleanup.
 Err_Handler:
+        WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetHsotDomain")
         Resume Err_Exit
 
     End Sub
