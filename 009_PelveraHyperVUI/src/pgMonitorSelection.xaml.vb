@@ -149,7 +149,6 @@ Public Class pgMonitorSelection
             If mVariables.IS_RESOURCE_HOST Then
                 AddCounterIntoListview(Me.HostCounter, Me.SelectedHost)
             ElseIf mVariables.IS_RESOURCE_VM Then
-                AddVMCounterIntoListView(Me.HostCounter, Me.SelectedHost, Me.SelectedVM)
                 ' The same chosen counters are also stored for every VM the dialog reports in
                 ' lstAppliedVM.
                 If lstAppliedVM.Count > 0 Then
@@ -157,6 +156,7 @@ Public Class pgMonitorSelection
                         AddVMCounterIntoListView(Me.HostCounter, Me.SelectedHost, counter)
                     Next
                 End If
+                AddVMCounterIntoListView(Me.HostCounter, Me.SelectedHost, Me.SelectedVM)
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "Data Collector", "btnCounters_Click")
@@ -346,9 +346,8 @@ Public Class pgMonitorSelection
                 ' skipped.
                 Dim arrCredentials() As String = CredentialValue.Split("|"c)
                 objStoreCredentials = New mGlob.StoreCredentials
-                ' Every stored credential entry is written under the selected HostName, not under
-                ' its own key.
-                objStoreCredentials.WriteCredential(HostName, arrCredentials(0), arrCredentials(1), "")
+                ' Each stored credential entry is written under its own host key.
+                objStoreCredentials.WriteCredential(vHost, arrCredentials(0), arrCredentials(1), "")
             Next
 
         Catch ex As Exception
