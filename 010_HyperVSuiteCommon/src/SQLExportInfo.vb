@@ -198,7 +198,7 @@ Public Class SQLExportInfo
                     SQLCmd = New SqlCommand("Create table [" & GetReportName(ReportID) & "] ([Source Name] nvarchar(255),[Task Run Time] nvarchar(35),[User Name] nvarchar(255),[Folder Path] nvarchar(max),[Sub-Folders] nvarchar(255),[Owner] nvarchar(255),[SID] nvarchar(255),[Account Type] nvarchar(255),[Member of] nvarchar(max),[Members] nvarchar(max),[Member Type] nvarchar(max),[Sub-Group Members] nvarchar(max),[Access Type] nvarchar(255),[Inherited] nvarchar(255),[Security] nvarchar(255),[Apply To] nvarchar(255))", DBConnection)
                     SQLCmd.ExecuteNonQuery()
                 Else
-                    SQLCmd = New SqlCommand("Alter table [" & GetReportName(ReportID) & "] " & " add [Folder Path] nvarchar(max)", DBConnection)
+                    SQLCmd = New SqlCommand("Alter table [" & GetReportName(ReportID) & "] " & " ALTER COLUMN [Folder Path] nvarchar(max)", DBConnection)
                     SQLCmd.ExecuteNonQuery()
                 End If
 
@@ -345,7 +345,7 @@ Public Class SQLExportInfo
             If (ReportID = "Report226") OrElse (ReportID = "Effective DAC permissions for specific users and groups on folders") Then
 
                 If Not (TableExistsScheduleSQL(DBConnection, GetReportName(ReportID))) Then
-                    SQLCmd = New SqlCommand("Create table [" & GetReportName(ReportID) & "] ([Source Name] nvarchar(255),[Task Run Time] nvarchar(35),[Folder Path] nvarchar(255),[Sub-Folders] nvarchar(255),[Owner] nvarchar(255),[Applied Policy] nvarchar(255),[User Name] nvarchar(255),[Account Type] nvarchar(255),[Access Limited by] nvarchar(255),[Security] nvarchar(255))", DBConnection)
+                    SQLCmd = New SqlCommand("Create table [" & GetReportName(ReportID) & "] ([Source Name] nvarchar(255),[Task Run Time] nvarchar(35),[Folder Path] nvarchar(max),[Sub-Folders] nvarchar(255),[Owner] nvarchar(255),[Applied Policy] nvarchar(255),[User Name] nvarchar(255),[Account Type] nvarchar(255),[Access Limited by] nvarchar(255),[Security] nvarchar(255))", DBConnection)
                     SQLCmd.ExecuteNonQuery()
                 Else
                     SQLCmd = New SqlCommand("Alter table [" & GetReportName(ReportID) & "] " & " ALTER COLUMN [Folder Path] nvarchar(max)", DBConnection)
@@ -364,7 +364,7 @@ Public Class SQLExportInfo
             If (ReportID = "Report216") OrElse (ReportID = "Effective DAC permissions for Accounts having permissions on specific folders") Then
 
                 If Not (TableExistsScheduleSQL(DBConnection, GetReportName(ReportID))) Then
-                    SQLCmd = New SqlCommand("Create table [" & GetReportName(ReportID) & "] ([Source Name] nvarchar(255),[Task Run Time] nvarchar(35),[Folder Path] nvarchar(255),[Sub-Folders] nvarchar(255),[Owner] nvarchar(255),[Applied Policy] nvarchar(255),[User Name] nvarchar(255),[Account Type] nvarchar(255),[Access Limited by] nvarchar(255),[Security] nvarchar(255))", DBConnection)
+                    SQLCmd = New SqlCommand("Create table [" & GetReportName(ReportID) & "] ([Source Name] nvarchar(255),[Task Run Time] nvarchar(35),[Folder Path] nvarchar(max),[Sub-Folders] nvarchar(255),[Owner] nvarchar(255),[Applied Policy] nvarchar(255),[User Name] nvarchar(255),[Account Type] nvarchar(255),[Access Limited by] nvarchar(255),[Security] nvarchar(255))", DBConnection)
                     SQLCmd.ExecuteNonQuery()
                 Else
                     SQLCmd = New SqlCommand("Alter table [" & GetReportName(ReportID) & "] " & " ALTER COLUMN [Folder Path] nvarchar(max)", DBConnection)
@@ -655,11 +655,11 @@ Public Class SQLExportInfo
                     bulkCopy.BatchSize = 1000
                     bulkCopy.WriteToServer(ResultTable)
                 End If
-                TerminateSQlConnection(Connection)
             Catch ex As Exception
                 WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ExportTOSQLUsingBULKCopy1")
             Finally
                 If bulkCopy IsNot Nothing Then bulkCopy.Close()
+                TerminateSQlConnection(Connection)
             End Try
 
         Catch ex As Exception
@@ -722,11 +722,11 @@ Public Class SQLExportInfo
                     SavePermissionDataInTableForReportViwer(ResultGridView, ResultTable, TimeStamp, My.Computer.Name & IIf(TaskName = String.Empty, "", "-" & TaskName.ToString()))
                     bulkCopy.WriteToServer(ResultTable)
                 End If
-                TerminateSQlConnection(Connection)
             Catch ex As Exception
                 WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ExportDataGridContentsToSQL")
             Finally
                 If bulkCopy IsNot Nothing Then bulkCopy.Close()
+                TerminateSQlConnection(Connection)
             End Try
 
         Catch ex As Exception
@@ -837,9 +837,9 @@ Public Class SQLExportInfo
 
         ReadTableName = String.Empty
         Dim table As New DataTable()
+        Dim SourceConnection As SqlConnection
         Try
 
-            Dim SourceConnection As SqlConnection
             SourceConnection = New SqlConnection
             ' The reader holds SourceConnection while SqlBulkCopy writes through
             ' TempSQLConnection, hence two connections. Each InitializeSQlConnection call runs
@@ -876,15 +876,16 @@ Public Class SQLExportInfo
                     WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ExportTOSQLInScheduleMode1")
                 Finally
                     ReportReader.Close()
-                    bulkCopy.Close()
+                    If bulkCopy IsNot Nothing Then bulkCopy.Close()
                 End Try
 
             End If
-            TerminateSQlConnection(SourceConnection)
-            TerminateSQlConnection(TempSQLConnection)
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ExportTOSQLInScheduleMode")
+        Finally
+            TerminateSQlConnection(SourceConnection)
+            TerminateSQlConnection(TempSQLConnection)
         End Try
     End Sub
 
@@ -899,9 +900,9 @@ Public Class SQLExportInfo
         Dim bulkCopy As SqlBulkCopy
         ReadTableName = String.Empty
         Dim table As New DataTable()
+        Dim SourceConnection As SqlConnection
         Try
 
-            Dim SourceConnection As SqlConnection
             SourceConnection = New SqlConnection
             SourceConnection = InitializeSQlConnection(ReportID, ResultDataGridview)
             TempSQLConnection = New SqlConnection
@@ -942,16 +943,17 @@ Public Class SQLExportInfo
                         WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ExportTOSQLinInteractiveMode1")
                     Finally
                         ReportReader.Close()
-                        bulkCopy.Close()
+                        If bulkCopy IsNot Nothing Then bulkCopy.Close()
                     End Try
 
                 Next
             End If
-            TerminateSQlConnection(SourceConnection)
-            TerminateSQlConnection(TempSQLConnection)
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ExportTOSQLinInteractiveMode")
+        Finally
+            TerminateSQlConnection(SourceConnection)
+            TerminateSQlConnection(TempSQLConnection)
         End Try
 
     End Sub
@@ -966,9 +968,9 @@ Public Class SQLExportInfo
         Dim bulkCopy As SqlBulkCopy
         ReadTableName = String.Empty
         Dim table As New DataTable()
+        Dim SourceConnection As SqlConnection
         Try
 
-            Dim SourceConnection As SqlConnection
             SourceConnection = New SqlConnection
             SourceConnection = InitializeSQlConnection(ReportID)
             TempSQLConnection = New SqlConnection
@@ -1006,16 +1008,17 @@ Public Class SQLExportInfo
                         WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ExportTOSQLinInteractiveMode1")
                     Finally
                         ReportReader.Close()
-                        bulkCopy.Close()
+                        If bulkCopy IsNot Nothing Then bulkCopy.Close()
                     End Try
 
                 Next
             End If
-            TerminateSQlConnection(SourceConnection)
-            TerminateSQlConnection(TempSQLConnection)
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ExportTOSQLinInteractiveMode")
+        Finally
+            TerminateSQlConnection(SourceConnection)
+            TerminateSQlConnection(TempSQLConnection)
         End Try
 
     End Sub
