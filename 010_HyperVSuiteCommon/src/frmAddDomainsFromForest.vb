@@ -414,10 +414,10 @@ Public Class frmAddDomainsFromForest
         Dim nCurr As Integer = 0
         Try
             nCurr = mHideGrid.Rows.Count
-            mHideGrid.Rows.Add()
-            mHideGrid.Rows(nCurr + 1).Cells(0).Value = DomainName
-            mHideGrid.Rows(nCurr + 1).Cells(1).Value = UserName
-            mHideGrid.Rows(nCurr + 1).Cells(2).Value = Password
+            nCurr = mHideGrid.Rows.Add()
+            mHideGrid.Rows(nCurr).Cells(0).Value = DomainName
+            mHideGrid.Rows(nCurr).Cells(1).Value = UserName
+            mHideGrid.Rows(nCurr).Cells(2).Value = Password
             mHideGrid.Update()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "AddNewRowToGrid")
@@ -557,8 +557,7 @@ Public Class frmAddDomainsFromForest
                 If objRsCommor Then
                     While Not objRs.EOF
                         Dim strHostName As String = CStr(objRs("Host Name").value)
-                        ' The two branches tag host nodes differently: DOM_ITEM when marshalled to
-                        ' the UI thread, the domain name otherwise. That tag decides whether
+                        ' Both branches tag host nodes with DOM_ITEM. That tag decides whether
                         ' AddSelecetedPermisisonstoList picks the host up on OK. BeginInvoke
                         ' returns at once, so nodes may appear after this loop and the Finally
                         ' have run. strHostName is declared inside the loop, so each queued
@@ -569,7 +568,7 @@ Public Class frmAddDomainsFromForest
                                                                          objTree.Nodes(strHostName).Checked = isChecked
                                                                      End Sub))
                         Else
-                            objTree.Nodes.Add(strHostName, strHostName).Tag = strDomain
+                            objTree.Nodes.Add(strHostName, strHostName).Tag = DOM_ITEM
                             objTree.Nodes(strHostName).Checked = isChecked
                         End If
                         ' Only ever set to True, so the caller must start it at False to learn
@@ -1106,8 +1105,7 @@ ErrorHandler:
             strValue = CurrentNode.Text
             ' Only nodes whose Tag starts with DOM_ITEM are collected. Domain nodes carry their
             ' own name as Tag and the placeholder carries "FirstNode", so they never match. Host
-            ' nodes match only when they were added through the BeginInvoke branch of
-            ' AddNodesForAD.
+            ' nodes added by AddNodesForAD match.
             If strChildren.StartsWith(DOM_ITEM) Then
                 ' The key is the host text and the value is the parent domain. The key comparison
                 ' is case-sensitive. A host name met again under a second domain is dropped, so

@@ -80,7 +80,7 @@ Public Class ConnectionTests
 
     ''' <summary>
     ''' The hosts listed for a domain in tblADServers (HyperVMain.lst) become the domain's nodes in
-    ''' the forest dialog, checked as the domain is.
+    ''' the forest dialog, checked as the domain is and tagged as hosts, which OK collects.
     ''' </summary>
     <Fact>
     Public Sub HostsOfADomainAreListedFromTblADServers()
@@ -97,7 +97,7 @@ Public Class ConnectionTests
                 dialog.AddNodesForAD(domain, "arkwe.test", found, True)
                 Assert.True(found)
                 Assert.Equal({"HV01", "HV02"}, domain.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text).ToArray())
-                Assert.True(domain.Nodes.Cast(Of TreeNode)().All(Function(n) n.Checked AndAlso n.Tag.Equals("arkwe.test")))
+                Assert.True(domain.Nodes.Cast(Of TreeNode)().All(Function(n) n.Checked AndAlso n.Tag.Equals(frmAddDomainsFromForest.DOM_ITEM)))
 
                 Dim other As New TreeNode("empty.test")
                 found = False
