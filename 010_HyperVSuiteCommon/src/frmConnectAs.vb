@@ -166,9 +166,9 @@ Public Class frmConnectAs
 
             strDomainName = lblDomainName.Text.Trim
             strUserName = txtUserName.Text.Trim
-            ' Trim removes leading and trailing spaces from the password before it is bound,
-            ' stored in the profile and saved. A password that really has them will change.
-            strPassword = txtPassword.Text.Trim
+            ' The password is used as typed, so leading and trailing spaces are kept when it is
+            ' bound, stored in the profile and saved.
+            strPassword = txtPassword.Text
             ' The save below runs only after a successful bind, so only "Connected" is ever saved.
             strOU = "Not Connected"
 
@@ -231,7 +231,7 @@ Public Class frmConnectAs
             ' Set to True here, so any nonempty password is added to the profile. An existing
             ' profile is not required.
             isSQL2005Connected = True
-            strPassword = txtPassword.Text.Trim
+            strPassword = txtPassword.Text
 
             Updater.OnProcessStatusUpdate("Connecting host:" & Space(1) & strDomainName)
             If MakeBinding(strDomainName, strUserName, strPassword, False, Updater.UpdaterUI, strDomainController, IsDomain) = True Then
