@@ -260,6 +260,7 @@ Public Class frmConnectDomain
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ConnectToServerWithUpdater")
+            MessageBox.Show("Unable to connect: " & ex.Message, mVariables.GStr_MsgCap, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
