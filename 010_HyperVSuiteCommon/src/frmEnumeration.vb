@@ -147,10 +147,10 @@ Public Class frmEnumeration
         On Error GoTo L1
         Dim key As String = String.Empty
         objProcessingDlg.SetReportDescription("Preparing...")
-        System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
+        System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
         Me.ConnectToServerWithUpdater()
         objProcessingDlg.CloseDialog()
-L0:     System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
+L0:     System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
         Exit Sub
 L1:     WriteToLog(Err.Number, Err.Description, MODULE_NAME, "PrepareReport")
         Resume L0
