@@ -247,6 +247,9 @@ ErrorTrap:
         End If
 
 ErrorHandler:   '/ exit point of the function 
+        On Error Resume Next
+        If blnSuccess = False AndAlso Not varRs Is Nothing Then CloseRecordsetEx(varRs)
+        If blnSuccess = False AndAlso Not varCn Is Nothing Then CloseDBConnectionEx(varCn)
         m_objDirInfo = Nothing
         GetDomainList = blnSuccess
         Exit Function
@@ -313,12 +316,12 @@ ErrorTrap:
         ElseIf (enmConversion = ConversionEnum.ToUnicode) Then
             objUnicodeEncoding = System.Text.Encoding.Unicode
             bytSource = objUnicodeEncoding.GetBytes(strText)
-            bytConverted = System.Text.Encoding.Convert(System.Text.Encoding.Default, System.Text.Encoding.Unicode, bytSource)
+            bytConverted = System.Text.Encoding.Convert(objUnicodeEncoding, System.Text.Encoding.Unicode, bytSource)
             Return System.Text.Encoding.Unicode.GetString(bytConverted)
         ElseIf (enmConversion = ConversionEnum.FromUniCode) Then
             objAnsiEncoding = System.Text.Encoding.GetEncoding(1252)
             bytConverted = objAnsiEncoding.GetBytes(strText)
-            Return System.Text.Encoding.Unicode.GetString(bytConverted)
+            Return objAnsiEncoding.GetString(bytConverted)
         Else
             ' An unrecognised conversion value returns Nothing, not the input text.
             Return Nothing
@@ -559,6 +562,7 @@ ErrorTrap:
             End If
             objSQLConnection.open()
             CheckSQLExistence = True
+            objSQLConnection.Close()
 
         Catch ex As Exception
             ERRNUMBER = Err.Number
