@@ -136,10 +136,11 @@ Partial Public Module mGlob
                 objConnection.Execute("Delete from " & Astr_TableName & IIf(Len(astrCondition) > 0, " Where " & astrCondition, ""), , CShort(128))
                 blnZapSQLTable = True
             End If
-            ' CloseDBConnectionEx accepts Nothing, so this is also reached when the open failed.
-            CloseDBConnectionEx(objConnection)
         Catch ex
             WriteToLog(Err.Number, Err.Description, "ARKWEHyper-V-Common-mGlob", "ZapSQLTable")
+        Finally
+            ' CloseDBConnectionEx accepts Nothing, so this is also reached when the open failed.
+            CloseDBConnectionEx(objConnection)
         End Try
 
         Return blnZapSQLTable
@@ -392,10 +393,10 @@ ODBC_Handler:
 
         Try
             If OpenDBConnectionEx(objCnSRC, strSQLDatabaseName) Then
-                ' The result of OpenRecordsetEx is not checked here, so True only means the
-                ' connection opened. The recordset may still be closed.
-                OpenRecordsetEx(objCnSRC, objSQLRS, strQuery)
-                blnGetSQLRecordSet = True
+                ' True is returned only when the recordset opened. If it did not, the
+                ' connection is closed again.
+                blnGetSQLRecordSet = OpenRecordsetEx(objCnSRC, objSQLRS, strQuery)
+                If Not blnGetSQLRecordSet Then CloseDBConnectionEx(objCnSRC)
             End If
 
         Catch ex
@@ -525,6 +526,8 @@ lblError:
             Call CloseConnection(objADOCn)
             Return blComplete
         End If
+        Call CloseRecordsetEx(objSQLRecordSet)
+        Call CloseDBConnectionEx(objSQLConnection)
         Call CloseRecordsetEx(objADORs)
         Call CloseDBConnectionEx(objADOCn)
         Return blComplete
