@@ -273,11 +273,11 @@ EH:
             Dim oNewDir As New IO.DirectoryInfo(CommonUserDataPath)
             Dim blnIsSubFolder As Boolean
             Dim oOldDir As New IO.DirectoryInfo(strOldPath)
-            blnIsSubFolder = oNewDir.FullName.StartsWith(oOldDir.FullName & "\")
+            blnIsSubFolder = oNewDir.FullName.StartsWith(oOldDir.FullName & "\", StringComparison.InvariantCultureIgnoreCase)
             ' Settings are offered for copy or move only when the resolved folder really differs
-            ' (ignoring case) and the old path ends in "\Hyper-V". Any other old folder is never
-            ' copied or emptied.
-            If String.Compare(oOldDir.FullName, oNewDir.FullName, StringComparison.InvariantCultureIgnoreCase) <> 0 AndAlso strOldPath.EndsWith("\Hyper-V", StringComparison.InvariantCultureIgnoreCase) Then
+            ' (ignoring case), does not lie inside the old folder, and the old path ends in
+            ' "\Hyper-V". Any other old folder is never copied or emptied.
+            If String.Compare(oOldDir.FullName, oNewDir.FullName, StringComparison.InvariantCultureIgnoreCase) <> 0 AndAlso Not blnIsSubFolder AndAlso strOldPath.EndsWith("\Hyper-V", StringComparison.InvariantCultureIgnoreCase) Then
                 Dim oDialog As New SettingsCopierConfirmationDialog()
                 Dim enmResult As DialogResult = Nothing
                 enmResult = oDialog.ShowDialog()
