@@ -112,16 +112,21 @@ Partial Public Module mGlob
             ' two Replace calls would give A\\B\\'C instead.
             Dim strSQL As New System.Management.ObjectQuery("SELECT * FROM Msvm_ComputerSystem Where ElementName='" & Replace(Replace(strComputerName, "\", "\\"), "'", "\'") & "'")
 
-            Dim objWMISearch As New System.Management.ManagementObjectSearcher(objWMIScope, strSQL)
-            Dim objWMIObjectColl As Management.ManagementObjectCollection = objWMISearch.Get()
+            Using objWMISearch As New System.Management.ManagementObjectSearcher(objWMIScope, strSQL)
+                Using objWMIObjectColl As Management.ManagementObjectCollection = objWMISearch.Get()
 
-            For Each objWMIObj As Management.ManagementObject In objWMIObjectColl
-                ' Msvm_ComputerSystem also returns virtual machines. Only the entry whose Caption
-                ' is "Hosting Computer System" counts, so a VM named like the host does not match.
-                If objWMIObj("Caption") = "Hosting Computer System" Then
-                    Return True
-                End If
-            Next
+                    For Each objWMIObj As Management.ManagementObject In objWMIObjectColl
+                        Using objWMIObj
+                            ' Msvm_ComputerSystem also returns virtual machines. Only the entry whose
+                            ' Caption is "Hosting Computer System" counts, so a VM named like the
+                            ' host does not match.
+                            If objWMIObj("Caption") = "Hosting Computer System" Then
+                                Return True
+                            End If
+                        End Using
+                    Next
+                End Using
+            End Using
             Return False
         Catch ex As Exception
             ' A connection or query failure also returns False, so an unreachable host looks the
@@ -182,6 +187,7 @@ Partial Public Module mGlob
             End If
 
         Catch ex As Exception
+            WriteToLog(Err.Number, Err.Description & " - " & strHostName, "ARKWEHyper-V-Common-mGlob", "GetWindowsVersion")
         Finally
             pWMIScope = Nothing
             objErr = Nothing
@@ -226,9 +232,9 @@ Partial Public Module mGlob
             End If
 
             If Not Err.Number = 0 Then
-                lngErrorNumber = Marshal.GetHRForLastWin32Error()
+                lngErrorNumber = Err.Number
                 strErrorDescription = Err.Description
-                ' Element 0 holds the HRESULT of the last Win32 error and element 1 holds the Err
+                ' Element 0 holds the Err number and element 1 holds the Err
                 ' description. GetWindowsVersion logs both.
                 varErrorInfo = New Object(1) {}
                 varErrorInfo(0) = lngErrorNumber
@@ -343,7 +349,9 @@ Partial Public Module mGlob
             objPDC = objFullDomain.PdcRoleOwner
             ' The full name is set through the ByRef argument and is also the return value.
             strDCFullname = objFullDomain.PdcRoleOwner.Name()
-            strPDCName = objPDC.GetDirectoryEntry().Properties("name").Value
+            Using objPDCEntry As DirectoryEntry = objPDC.GetDirectoryEntry()
+                strPDCName = objPDCEntry.Properties("name").Value
+            End Using
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "ARKWEHyper-V-Common-mGlob", "GetPDCName")
         Finally
