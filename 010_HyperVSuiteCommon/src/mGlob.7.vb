@@ -202,6 +202,17 @@ Partial Public Module mGlob
                 CloseDBConnectionEx(ICon_Domain)
             End If
         Catch Ex As Exception
+            WriteToLog(Err.Number, Err.Description, "ARKWEHyper-V-Common-mGlob", "AddNodes")
+            Try
+                If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                    If ICom_Recordset IsNot Nothing Then CloseRecordset(ICom_Recordset, True)
+                    If ICon_Domain IsNot Nothing Then CloseConnection(ICon_Domain)
+                Else
+                    If ICom_Recordset IsNot Nothing Then CloseRecordsetEx(ICom_Recordset)
+                    If ICon_Domain IsNot Nothing Then CloseDBConnectionEx(ICon_Domain)
+                End If
+            Catch
+            End Try
             If ICon_Domain IsNot Nothing Then
                 ICon_Domain = Nothing
             End If
@@ -282,6 +293,7 @@ Partial Public Module mGlob
             Else
                 username = domain_and_name
             End If
+            GetSidUsage(use_type, Type)
             'this lookup returns the type of sid the account is. It is in the one out variable.
             '1 = a user sid user sids typically belong to people
             '2 = a group sid, group sids are sids that represent multiple user accounts
