@@ -399,6 +399,10 @@ ErrorHandler:
         Exit Function
 ErrorHandler:
         ZapTable = False
+        Resume CloseOnError
+CloseOnError:
+        On Error Resume Next
+        CloseConnection(objConnection)
     End Function
 
     ''' <summary>
@@ -415,9 +419,10 @@ ErrorHandler:
                 objConnection.Execute("DROP TABLE [" & Replace(Astr_TableName, "]", "]]") & "]", , 128S)
                 IsDropped = True
             End If
-            CloseDBConnectionEx(objConnection)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "ARKWEHyper-V-Common-mGlob", "ZapSQLTable")
+        Finally
+            CloseDBConnectionEx(objConnection)
         End Try
         Return IsDropped
     End Function
@@ -458,8 +463,8 @@ ErrorHandler:
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "ARKWEHyper-V-Common-mGlob", "CheckSQLdbExistence")
-            CloseSQLConnection(sqlConn, False)
         Finally
+            CloseSQLConnection(sqlConn, False)
             sqlConn = Nothing
             objCommand = Nothing
         End Try
