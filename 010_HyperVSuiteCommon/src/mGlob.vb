@@ -668,7 +668,7 @@ Partial Public Module mGlob
 
     'Release resources
     <DllImport("Netapi32.dll")> _
-    Private Function NetApiBufferFree(ByRef Buffer As IntPtr) As Int32
+    Private Function NetApiBufferFree(ByVal Buffer As IntPtr) As Int32
     End Function
 
     'DN : LookupAccountSid()
