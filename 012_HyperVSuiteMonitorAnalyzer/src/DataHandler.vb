@@ -291,6 +291,8 @@ L_ErrorHandler:
                                 Exit Function
                             End If
                     End Select
+                    LObj_DB.Close()
+                    LObj_DB = Nothing
                 End If
         End Select
         CheckDb = False
@@ -303,6 +305,7 @@ L_ErrorHandler:
                 LObj_DB.execute("Create Table [tblCustomView]    ([RLevel] Text(255), [Domain Name] Text(255), [Host Name] Text(255), [STab] Text(255), [SFields] Memo )")
                 LObj_DB.execute("Create Table [tblFavorites]     ([Domain Name] Text(25), [Host Name] Text(25))")
                 LObj_DB.execute("Create Table [tblScheduleMast]  ([TaskName] Text(255), [Src Name] Text(255), [Export] Text(1), [Export Path] Text(255), [Export Format] Text(25), [Print] Text(1), [Printer] Text(255), [File Name] Text(255), [Report Title] Text(255),[Email] text(6),[Email Format] text(6),[To Address] memo,[From Address] memo,[Mail Subject] Text(255),[Mail Body] memo,[SMTP Server] text(50),[Is Zip] text(6),[Display Name] memo)")
+                LObj_DB.execute("Create Table [tblTipSetting] ([ShowTips] Text(1))")
                 LObj_DB.execute("Create Table [tblCustomPropertySettings]       ([Property Name] Text(50), [Property Value] Text(50))")
                 LObj_DB.execute("create table [tblUsefulKeys] ([Key Name] Text(255))")
                 LObj_DB.execute("Create table tblCriteria1 (TaskName Text(255), ReportID Text(50), [Criteria1] Text (255))")
@@ -518,13 +521,13 @@ L_ErrorHandler:
             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 If Not mGlob.OpenDBConnectionEx(LObj_Cn, strDBName) Then Exit Sub
                 If strResource = "DomainList" Then
-                    If Me.TableExistsSQL(strDBName, "tblADDomains") Then
-                        If Me.FieldExistsSQL(strDBName, "tblADDomains", "IsHost") = False Then
+                    If Me.TableExistsSQL(strDBName, ADConnectionManager.GetSQLTablesName & lStr_ResName & "tblADDomains") Then
+                        If Me.FieldExistsSQL(strDBName, "[" & ADConnectionManager.GetSQLTablesName & lStr_ResName & "tblADDomains]", "IsHost") = False Then
                             LObj_Cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & lStr_ResName & "tblADDomains] add [IsHost] nvarchar(5)")
                         End If
                     End If
-                    If Me.TableExistsSQL(strDBName, "tblADServers") Then
-                        If Me.FieldExistsSQL(strDBName, "tblADServers", "IsHost") = False Then
+                    If Me.TableExistsSQL(strDBName, ADConnectionManager.GetSQLTablesName & lStr_ResName & "tblADServers") Then
+                        If Me.FieldExistsSQL(strDBName, "[" & ADConnectionManager.GetSQLTablesName & lStr_ResName & "tblADServers]", "IsHost") = False Then
                             LObj_Cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & lStr_ResName & "tblADServers] add [IsHost] nvarchar(5)")
                         End If
                     End If
@@ -537,13 +540,13 @@ L_ErrorHandler:
                     Return
                 End If
                 If strResource = "ServerList" Then
-                    If Me.TableExistsSQL(strDBName, "tblADDomains") Then
-                        If Me.FieldExistsSQL(strDBName, "tblADDomains", "IsHost") = False Then
+                    If Me.TableExistsSQL(strDBName, ADConnectionManager.GetSQLTablesName & lStr_ResName & "tblADDomains") Then
+                        If Me.FieldExistsSQL(strDBName, "[" & ADConnectionManager.GetSQLTablesName & lStr_ResName & "tblADDomains]", "IsHost") = False Then
                             LObj_Cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & lStr_ResName & "tblADDomains] add [IsHost] nvarchar(5)")
                         End If
                     End If
-                    If Me.TableExistsSQL(strDBName, "tblADServers") Then
-                        If Me.FieldExistsSQL(strDBName, "tblADServers", "IsHost") = False Then
+                    If Me.TableExistsSQL(strDBName, ADConnectionManager.GetSQLTablesName & lStr_ResName & "tblADServers") Then
+                        If Me.FieldExistsSQL(strDBName, "[" & ADConnectionManager.GetSQLTablesName & lStr_ResName & "tblADServers]", "IsHost") = False Then
                             LObj_Cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & lStr_ResName & "tblADServers] add [IsHost] nvarchar(5)")
                         End If
                     End If
@@ -589,10 +592,10 @@ L_ErrorHandler:
             Next
             LObj_Catalog = Nothing
             LObj_Table = Nothing
-            LObj_Cn = Nothing
         End If
 L_Exit:
         CloseDBConnectionEx(LObj_Cn)
+        LObj_Cn = Nothing
         Return LBln_TableFound
     End Function
 
@@ -662,7 +665,7 @@ L_ErrorHandler:
                         ' Filter, DomainList and ServerList are upgraded whenever the database
                         ' exists. The other resources are upgraded only when an object whose name
                         ' starts with their prefix is already there.
-                        If AStr_Resource = "Filter" Or AStr_Resource = "DomainList" Or AStr_Resource = "ServerList" Or ResourceTableExistsSQL(LObj_ResSqlConn, Lstr_ResName) Then
+                        If AStr_Resource = "Filter" Or AStr_Resource = "DomainList" Or AStr_Resource = "ServerList" Or ResourceTableExistsSQL(LObj_ResSqlConn, ADConnectionManager.GetSQLTablesName & Lstr_ResName) Then
                             CheckNewTablesSQL(LStr_SingleSQLDbName, AStr_Resource)
                             Select Case AStr_Resource
                                 Case "Filter", "CustomView", "CustomReport", "Favorites"
@@ -678,7 +681,7 @@ L_ErrorHandler:
                         End If
                     End If
             End Select
-            ' The result is reset here, and no later step in this function sets it back to True.
+            ' The result is reset here and set back to True only once the tables are in place.
             CheckSQLDBTables = False
             If Not lBln_SINGLESQLDBExists Then
                 ' A missing database is created first, and if that fails the function ends with
@@ -705,9 +708,18 @@ L_ErrorHandler:
                             LObj_SingleSqlConn.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & Lstr_ResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, [Domain Name] nvarchar(255), [Host Name] nvarchar(255))")
                             LObj_SingleSqlConn.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & Lstr_ResName & "tblADServers] ([Domain Name] nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))")
                             LObj_SingleSqlConn.execute("Create table [" & ADConnectionManager.GetSQLTablesName & Lstr_ResName & "tblIntegerationServices] ([Domain Name] nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100), [Operating system shutdown] nvarchar(50), [Time synchronization] nvarchar(50), [Data Exchange] nvarchar(50),  [Heartbeat] nvarchar(50), [Backup (Volume snapshot)] nvarchar(50), [Status Recorded as on] DateTime)")
+                            ' The reporter's readers share these "Info" tables and ask for DomainName.
+                            LObj_SingleSqlConn.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & Lstr_ResName & "tblFilter]([RLevel] nvarchar(255), DomainName nvarchar(255), [Host Name] nvarchar(255), [STab] nvarchar(255), [Sno] Integer, [Conditions] nvarchar(max))")
+                            LObj_SingleSqlConn.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & Lstr_ResName & "tblCustomView] ([RLevel] nvarchar(255), DomainName nvarchar(255), [Host Name] nvarchar(255), [STab] nvarchar(255), [SFields] nvarchar(max) )")
+                            LObj_SingleSqlConn.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName & Lstr_ResName & "tblFavorites](DomainName nvarchar(25), [Host Name] nvarchar(25))")
+                            LObj_SingleSqlConn.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName & Lstr_ResName & "tblTipSetting] ([ShowTips] nvarchar(1))")
+                            LObj_SingleSqlConn.Execute("create table [" & ADConnectionManager.GetSQLTablesName & Lstr_ResName & "tblUsefulKeys] ([Key Name] nvarchar(255))")
+                            LObj_SingleSqlConn.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName & Lstr_ResName & "tblCustomPropertySettings]       ([Property Name] nvarchar(50), [Property Value] nvarchar(50))")
+                            InsertDefaultRowsWithRes(LObj_SingleSqlConn, Lstr_ResName)
                         End If
                     Case "MonitorSchedule"
-                        If ResourceTableExistsSQL(LObj_SingleSqlConn, ADConnectionManager.GetSQLTablesName & Lstr_ResName) = False Then
+                        Dim lBln_ResTablesExist As Boolean = ResourceTableExistsSQL(LObj_SingleSqlConn, ADConnectionManager.GetSQLTablesName & Lstr_ResName)
+                        If lBln_ResTablesExist = False Then
                             LObj_SingleSqlConn.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & Lstr_ResName & "tblServers]([Domain Name] nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))")
                             LObj_SingleSqlConn.execute("Create table [" & ADConnectionManager.GetSQLTablesName & Lstr_ResName & "tblDomainSummaryHostsList] ([Domain Name] nvarchar(255), [Host Name] nvarchar(255))")
                             LObj_SingleSqlConn.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & Lstr_ResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, [Domain Name] nvarchar(255), [Host Name] nvarchar(255))")
@@ -795,7 +807,7 @@ L_ErrorHandler:
                         If TableExistsScheduleSQL(LObj_SingleSqlConn, ADConnectionManager.GetSQLTablesName & Lstr_ResName & "tblScheduleInterval") = False Then
                             LObj_SingleSqlConn.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & Lstr_ResName & "tblScheduleInterval] ([TaskName] nvarchar(255),[Interval] Integer ,[Unit] nvarchar(255),[IsSystemStartup] nvarchar(5))")
                         End If
-                        If ResourceTableExistsSQL(LObj_SingleSqlConn, ADConnectionManager.GetSQLTablesName & Lstr_ResName) = False Then
+                        If lBln_ResTablesExist = False Then
                             InsertDefaultRowsWithRes(LObj_SingleSqlConn, Lstr_ResName)
                         End If
                     Case "Domains"
@@ -819,12 +831,15 @@ L_ErrorHandler:
                             LObj_SingleSqlConn.execute("Create table [" & ADConnectionManager.GetSQLTablesName & "SCPRCOMPtblSavedProfileDetails] ([Profile Name] nvarchar(150), [Profile Type] Integer, [OS Type Mask] Integer, [Domain Name] nvarchar(255), [Host Name] nvarchar(255), [IP Address] nvarchar(100), [Data Source] nvarchar(255))")
                         End If
                 End Select
+                CheckSQLDBTables = True
             End If
 L_Exit:
             CloseDBConnectionEx(LObj_SingleSqlConn)
+            CloseDBConnectionEx(LObj_ResSqlConn)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CheckSQLDBTables")
             CloseDBConnectionEx(LObj_SingleSqlConn)
+            CloseDBConnectionEx(LObj_ResSqlConn)
         End Try
     End Function
 
@@ -916,6 +931,7 @@ L_Exit:
                     LBln_TableFound = True
                 End If
             End If
+            CloseRecordsetEx(LObj_Rec)
         Catch ex As Exception
             ' A failed query is logged and reported as not found, which sends callers down their
             ' table-creation path.
