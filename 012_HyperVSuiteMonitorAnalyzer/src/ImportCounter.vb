@@ -92,8 +92,8 @@ Public Class ImportCounter
         Dim strPerfDBName As String = ""
         Dim strCollectorDBName As String = ""
 
-        ' Any error from the handler setup, the name lookups or the import ends in the empty
-        ' Catch; nothing is rethrown or logged.
+        ' Any error from the handler setup, the name lookups or the import ends in the
+        ' Catch, which returns False; nothing is rethrown or logged.
         Try
             objCounter = New Hyper_V_Suite_Monitor_DataCom.ImportCounter
 
@@ -119,9 +119,10 @@ Public Class ImportCounter
 
             ' Import counter from a log file and export data to database
             objCounter.CollectData()
+            Return True
 
         Catch ex As Exception
-
+            Return False
         End Try
 
     End Function
