@@ -151,8 +151,9 @@ Imports Hyper_V_Suite_Common
             ' The caller's CounterInstance list is replaced with whatever the data layer left, so
             ' it may differ from the list passed in.
             CounterInstance = objDataCom.CounterInstance
+            Return True
         Catch ex As Exception
-
+            Return False
         End Try
     End Function
 End Class
