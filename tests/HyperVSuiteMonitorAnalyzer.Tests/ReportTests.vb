@@ -99,4 +99,14 @@ Public Class ReportTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ANewReportSettingsFileHoldsTheTipFlagAndTheDefaultProperties()
+        Using data As New DataFolder
+            Dim file As String = data.Database("Filter")
+            Assert.Equal({"Y"}, data.Rows(file, "select * from tblTipSetting").Select(Function(r) r("ShowTips")).ToArray())
+            Assert.Equal({"ActionPaneAlertMSG", "AutoHideMode", "ShowActionPane", "ShowConfigPane", "Startup"},
+                         data.Rows(file, "select * from tblCustomPropertySettings where [Property Value] = 'Y' order by [Property Name]").Select(Function(r) r("Property Name")).ToArray())
+        End Using
+    End Sub
+
 End Class
