@@ -110,9 +110,9 @@ Partial Public Class PgHostSelection
                         cboitmNew.Tag = "VM"
                         cboitmNew.Content = svr
                         .Add(cboitmNew)
-                        ' Dictionary.Add throws on a duplicate VM name. The Catch then logs it,
-                        ' leaves the remaining VMs out of the list and skips setting LabelDomain.
-                        Hostlist.Add(svr, SelectedHost)
+                        ' A duplicate VM name overwrites its existing entry instead of throwing,
+                        ' so the remaining VMs are still listed and LabelDomain is still set.
+                        Hostlist(svr) = SelectedHost
                     End With
 
                 Next
@@ -303,7 +303,14 @@ Partial Public Class PgHostSelection
                                      End Sub)
             End If
         Catch ex As Exception
-
+            hyper_v_suite_common.WriteToLog(Err.Number(), ex.Message(), MODULE_NAME, "ConnectToDomains")
+            Dim strExMessage As String = ex.Message
+            Me.Dispatcher.Invoke(Sub()
+                                     Me.progressStatus.Visibility = System.Windows.Visibility.Collapsed
+                                     Me.lblDomainError.Content = strExMessage
+                                     Me.lblDomainError.Visibility = System.Windows.Visibility.Visible
+                                     Me.btnSavecred.IsEnabled = True
+                                 End Sub)
         End Try
 
     End Sub
@@ -481,7 +488,7 @@ Partial Public Class PgHostSelection
 
                         If Not m_blnIsCurrentUser Then
 
-                            ' The password was trimmed when captured, so one made only of spaces
+                            ' The password is trimmed for this check, so one made only of spaces
                             ' is rejected here.
                             If (String.IsNullOrEmpty(m_strPassword.Trim.ToString())) Then
 
@@ -681,9 +688,9 @@ Partial Public Class PgHostSelection
         Try
 
             Me.DockPanel8.Visibility = System.Windows.Visibility.Collapsed
-            ' The emptiness check uses the untrimmed text, so a name made only of spaces passes
-            ' and is stored trimmed as empty.
-            If (String.IsNullOrEmpty(Me.txtHostName.Text)) Then
+            ' The emptiness check treats a name made only of spaces as empty, so it is
+            ' rejected like an empty name.
+            If (String.IsNullOrWhiteSpace(Me.txtHostName.Text)) Then
 
                 Me.DockPanel8.Visibility = System.Windows.Visibility.Visible
                 Me.lblError.Text = ("Enter a Host Name.")
