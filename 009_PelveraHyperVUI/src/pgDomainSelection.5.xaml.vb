@@ -136,8 +136,10 @@ Partial Public Class pgDomainSelection
                 node.Items.Remove(nodeToDelete)
                 DeleteHostEntry(nodeName)
 
-                ' Hostlist, HostsDomain and HostsCredentials are not touched here, so entries made
-                ' by Host_Checked for this host remain.
+                ' Entries made by Host_Checked for this host are dropped as well.
+                Hostlist.Remove(nodeName)
+                HostsDomain.Remove(nodeName)
+                HostsCredentials.Remove(nodeName)
                 dic_HostList.Remove(nodeName)
                 ' Once the last host node is gone, the tree is rebuilt from dic_HostList. When
                 ' that is empty too, the root shows the Add Host link.
@@ -374,7 +376,7 @@ Partial Public Class pgDomainSelection
                 SystemName = ctrlServerName.Text.Trim()
 
                 HostUserName = cmbHostsCred.Text.ToString().Trim()
-                ' Trim also drops leading and trailing spaces from the password.
+                ' The password is kept exactly as typed.
                 Passwords = ctrlHostPassword.Password
                 UseCredential = CBool(chkMaincred.IsChecked)
                 blnValidateCredentials = CBool(chkValidateAddHostCred.IsChecked)
@@ -652,6 +654,8 @@ Partial Public Class pgDomainSelection
 
 
         Catch ex As Exception
+            Mouse.OverrideCursor = Nothing
+            WriteToLog(Err.Number, ex.Message, MODULE_NAME, "Host_Checked")
 
         End Try
 
