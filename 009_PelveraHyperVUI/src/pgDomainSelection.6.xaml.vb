@@ -265,8 +265,8 @@ Partial Public Class pgDomainSelection
 
     ''' <summary>
     ''' Control values are copied into fields on the UI thread, because ValidateDomain reads them
-    ''' from a worker thread. Both user name and password are trimmed. The page stays disabled while
-    ''' validation runs.
+    ''' from a worker thread. The user name is trimmed and the password is kept as entered. The page
+    ''' stays disabled while validation runs.
     ''' </summary>
     Private Sub btnAdvancedPreviewDomain_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         Try
@@ -331,7 +331,7 @@ Partial Public Class pgDomainSelection
 
     ''' <summary>
     ''' Runs on a worker thread. All UI feedback is marshalled with Dispatcher.Invoke, which blocks
-    ''' until the UI thread has applied it. If an exception is thrown, no status is reported.
+    ''' until the UI thread has applied it. If an exception is thrown, a failed status is reported.
     ''' </summary>
     Private Sub ValidateDomain()
         Dim strError As String = ""
@@ -359,6 +359,11 @@ Partial Public Class pgDomainSelection
                                      End Sub)
             End If
         Catch ex As Exception
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "ValidateDomain")
+            Dim strExMessage As String = ex.Message
+            Me.Dispatcher.Invoke(Sub()
+                                     UpdateValidateStatus(False, strExMessage)
+                                 End Sub)
         End Try
     End Sub
 
