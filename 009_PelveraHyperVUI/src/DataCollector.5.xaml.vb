@@ -186,7 +186,7 @@ Partial Public Class DataCollector
                     If sTemp.Contains(".") Then
                         sTemp = sTemp.Replace(".", "")
                     End If
-                    If Not vlst.Contains(sTemp) Then
+                    If Not vlst.Contains(sTemp, StringComparer.OrdinalIgnoreCase) Then
                         vlst.Add(sTemp)
                         sCreateCmd = sCreateCmd & "[" & sTemp & "] Double,"
                     End If
@@ -217,7 +217,7 @@ Partial Public Class DataCollector
                     End If
                     ' Counter names that repeat after the dots are removed would give duplicate
                     ' columns, which Jet rejects.
-                    If sCreateCmd.Contains("[" & sTemp & "] Double") Then
+                    If sCreateCmd.IndexOf("[" & sTemp & "] Double", StringComparison.OrdinalIgnoreCase) >= 0 Then
                         Continue For
                     End If
                     sCreateCmd = sCreateCmd & "[" & sTemp & "] Double,"
