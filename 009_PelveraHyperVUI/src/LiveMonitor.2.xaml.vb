@@ -278,7 +278,7 @@ Partial Public Class LiveWindow
         Dim strFilter As String = ""
         Try
             If Not IsNothing(CounterTable) AndAlso CounterTable.Rows.Count > 0 Then
-                strFilter = "HostName =" & Hyper_V_Suite_Common.mGlob.Quotes(hostname) & "AND  VMName ='" & vmname & "'"
+                strFilter = "HostName =" & Hyper_V_Suite_Common.mGlob.Quotes(hostname) & "AND  VMName ='" & vmname.Replace("'", "''") & "'"
                 rowfound = CounterTable.Select(strFilter)
                 If rowfound.Length > 0 Then
                     For Each row As DataRow In rowfound

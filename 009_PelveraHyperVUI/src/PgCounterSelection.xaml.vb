@@ -301,7 +301,7 @@ Class PgCounterSelection
                 If CounterTable.Rows.Count > 0 Then
 
                     ' The filter matches only rows stored for this VM under this host.
-                    SearchString = "HostName =" & Quotes(HostName) & "AND  VMName ='" & VMName & "'"
+                    SearchString = "HostName =" & Quotes(HostName) & "AND  VMName ='" & VMName.Replace("'", "''") & "'"
                     Rows = CounterTable.Select(SearchString)
                     If Rows.Length > 0 Then
                         For Each Row As DataRow In Rows
@@ -488,7 +488,7 @@ Class PgCounterSelection
 
                 ' The delete filter uses SelectedHost rather than the HostName argument, so rows
                 ' are matched by the host last picked in the combo box.
-                SearchString = "HostName ='" & SelectedHost & "' AND VMName ='" & VMName & "'"
+                SearchString = "HostName ='" & SelectedHost & "' AND VMName ='" & VMName.Replace("'", "''") & "'"
                 CounterRow = CounterTable.Select(SearchString)
 
                 If CounterRow.Length > 0 Then
@@ -557,7 +557,7 @@ Class PgCounterSelection
                 ' Column 1 is VMName. VM rows show the VM name in the "Host / VM" column and host
                 ' rows show the host name, so removal has to match the displayed name against
                 ' either column.
-                If String.IsNullOrEmpty(Row(1)) = True Then
+                If String.IsNullOrEmpty(Row(1).ToString) = True Then
                     c.HostName = Row(0).ToString
                     c.CounterName = Row(2).ToString
                     c.CounterVariable = Row(3).ToString

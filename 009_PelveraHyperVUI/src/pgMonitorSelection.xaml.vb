@@ -199,7 +199,7 @@ Public Class pgMonitorSelection
         Dim strfilter As String = ""
         Try
             If Not IsNothing(CounterTable) AndAlso CounterTable.Rows.Count > 0 Then
-                strfilter = "HostName =" & Quotes(Host) & "AND  VMName ='" & VM & "'"
+                strfilter = "HostName =" & Quotes(Host) & "AND  VMName ='" & VM.Replace("'", "''") & "'"
                 dtrCounter = CounterTable.Select(strfilter)
                 If dtrCounter.Length > 0 Then
                     For Each drrCounter As DataRow In dtrCounter
@@ -481,7 +481,7 @@ Public Class pgMonitorSelection
                 End If
                 ' Rows are matched on Me.SelectedHost together with the VM argument, so each
                 ' applied VM gets its own set of rows under the selected host.
-                strfilter = "HostName ='" & Me.SelectedHost & "' AND VMName ='" & VM & "'"
+                strfilter = "HostName ='" & Me.SelectedHost & "' AND VMName ='" & VM.Replace("'", "''") & "'"
                 dtrCounter = CounterTable.Select(strfilter)
                 If dtrCounter.Length > 0 Then
                     For Each drrCounter As DataRow In dtrCounter
@@ -499,7 +499,7 @@ Public Class pgMonitorSelection
                     ' value.
                     CounterTable.Rows.Add(strCounterCaption(1), VM, strCounterCaption(0), CounterID, strCounterCaption(2))
                 Next
-                strfilter = "HostName ='" & Me.SelectedHost & "' AND VMName ='" & VM & "'"
+                strfilter = "HostName ='" & Me.SelectedHost & "' AND VMName ='" & VM.Replace("'", "''") & "'"
                 dtrPerfCounter = CounterTable.Select(strfilter)
                 If dtrPerfCounter.Length > 0 Then
                     AddCounterToListViewFromDataRow(dtrPerfCounter, True)
@@ -577,7 +577,7 @@ Public Class pgMonitorSelection
                 If Not IsNothing(CounterTable) Then
                     If CounterTable.Rows.Count > 0 Then
                         Dim drrCounter() As DataRow = Nothing
-                        Dim strfilter As String = "HostName ='" & Me.SelectedHost & "' AND VMName = '" & Me.SelectedVM & "'"
+                        Dim strfilter As String = "HostName ='" & Me.SelectedHost & "' AND VMName = '" & Me.SelectedVM.Replace("'", "''") & "'"
                         drrCounter = CounterTable.Select(strfilter)
                         If drrCounter.Length > 0 Then
                             AddCounterToListViewFromDataRow(drrCounter, True)
