@@ -81,7 +81,7 @@ Partial Public Class Reportswindow
                                 ' depending on the back-end type, and the nodes are then
                                 ' rebuilt through AddNodesForAD.
                                 If (ADConnectionManager.BackEndDatabase = DatabaseTypes.MDBDatabase) Then
-                                    Call Hyper_V_Suite_Common.mGlob.Zap("tblADServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMonitorMain.lst", True), "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
+                                    Call Hyper_V_Suite_Common.mGlob.Zap("tblADServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
                                 Else
                                     Call Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblADServers]", ADConnectionManager.GetSQLDBName(), "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
                                 End If

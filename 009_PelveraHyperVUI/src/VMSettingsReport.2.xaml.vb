@@ -94,11 +94,11 @@ Partial Public Class VMSettingsReport
                                 objStatusUpdater.StartProcess(Nothing, "LoadServers", Nothing)
                             Else
                                 ' When the binding options are declined, BackEndDatabase 0
-                                ' uses the HyperVMonitorMain.lst file and any other value uses
+                                ' uses the HyperVMain.lst file and any other value uses
                                 ' the SQL table. Both are given the same DomainName condition.
                                 ' Nodes are then added from the Computers container.
                                 If ADConnectionManager.BackEndDatabase = 0 Then
-                                    Hyper_V_Suite_Common.mGlob.Zap("tblADServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMonitorMain.lst", True), "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
+                                    Hyper_V_Suite_Common.mGlob.Zap("tblADServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
                                 Else
                                     Dim strWhereCondition = "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain)
                                     Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "MainDBtblADServers]", ADConnectionManager.GetSQLDBName, strWhereCondition)

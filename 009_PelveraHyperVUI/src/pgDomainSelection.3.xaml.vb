@@ -118,7 +118,7 @@ Partial Public Class pgDomainSelection
                             ' through Zap or ZapSQLTable before the tree is rebuilt. On SQL the
                             ' table name carries the GetSQLTablesName prefix plus MainDB.
                             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = BackEndDatabaseKind.Access Then
-                                Hyper_V_Suite_Common.mGlob.Zap("tblADServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMonitorMain.lst", True), "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
+                                Hyper_V_Suite_Common.mGlob.Zap("tblADServers", Hyper_V_Suite_Common.mGlob.CurrentPath("HyperVMain.lst", True), "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
                             Else
 
                                 Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblADServers" & "]", ADConnectionManager.GetSQLDBName, "DomainName" & "=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
