@@ -207,7 +207,7 @@ ErrorHandler:
 
                 ' Column 1 is the host name unless it is empty, in which case column 0 is used.
                 ' Columns 2 and 3 always hold the counter name and counter variable.
-                If String.IsNullOrEmpty(row(1)) Then
+                If String.IsNullOrEmpty(row(1).ToString) Then
                     CollectorItem.HostName = row(0).ToString
                     CollectorItem.CounterName = row(2).ToString
                     CollectorItem.CounterVariable = row(3).ToString

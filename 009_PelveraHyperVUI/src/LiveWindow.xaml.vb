@@ -371,7 +371,7 @@ Partial Public Class LiveWindow
 
                 ' Rows with a VM name are shown under that name in the HostName field, while
                 ' host-level rows show the host.
-                If String.IsNullOrEmpty(row(1)) Then
+                If String.IsNullOrEmpty(row(1).ToString) Then
                     counterClass.HostName = row(0).ToString
                     counterClass.CounterName = row(2).ToString
                     counterClass.CounterVariable = row(3).ToString
