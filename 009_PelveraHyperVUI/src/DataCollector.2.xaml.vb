@@ -183,14 +183,14 @@ Partial Public Class DataCollector
                         hostTasks.TryGetValue(t, domain)
                         hostName = String.Empty
                         hostCredential.TryGetValue(t, hostName)
-                        values = hostName.Split(New Char() {"|"c})
+                        values = hostName.Substring(0, hostName.LastIndexOf("|"c)).Split(New Char() {"|"c}, 2)
                         ors.AddNew()
                         ors("TaskName") = taskname
                         ors("Domain Name") = domain
                         ors("Host Name") = t
                         ors("User Name") = values(0)
                         ors("Password") = values(1)
-                        Select Case values(2)
+                        Select Case hostName.Substring(hostName.LastIndexOf("|"c) + 1)
                             Case "Y"
                                 ors("IsLocal") = "Y"
                             Case "N"

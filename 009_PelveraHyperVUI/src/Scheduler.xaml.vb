@@ -1068,13 +1068,13 @@ L1:
                 For Each key As String In pgHosts.HostsCredentials.Keys
                     Dim Value As String = String.Empty
                     pgHosts.HostsCredentials.TryGetValue(key, Value)
-                    Dim tempvalues As String() = Value.Split("|")
+                    Dim tempvalues As String() = Value.Substring(0, Value.LastIndexOf("|"c)).Split(New Char() {"|"c}, 2)
                     objRecordSet.AddNew()
                     objRecordSet("TaskName") = strTaskName
                     objRecordSet("DomainName") = key
                     objRecordSet("User Name") = tempvalues(0)
                     objRecordSet("Password") = tempvalues(1)
-                    objRecordSet("IsLocal") = IIf(tempvalues(2), "Y", "N")
+                    objRecordSet("IsLocal") = IIf(Value.Substring(Value.LastIndexOf("|"c) + 1), "Y", "N")
                     objRecordSet.Update()
                 Next
                 mDeliverySettings.IsDirty = False
