@@ -53,9 +53,10 @@ Partial Public Module mGlob
             If close_res = True Then GoTo closing
             GridHost = CStr(IIf(Len(.GStr_Domain) = 0, .GStr_Host, .GStr_Domain))
             Res = .GStr_Resource
-            ' Clearing the C, V and F flags first makes the tag reflect only this run; they are
+            ' Clearing the C, D, V and F flags first makes the tag reflect only this run; they are
             ' appended again after collection if they still apply.
             .GFrm.Tag = Replace$(.GFrm.Tag, "C", "")
+            .GFrm.Tag = Replace$(.GFrm.Tag, "D", "")
             .GFrm.Tag = Replace$(.GFrm.Tag, "V", "")
             .GFrm.Tag = Replace$(.GFrm.Tag, "F", "")
             obj = CreateObjectForHyperVManager(Res)

@@ -52,9 +52,10 @@ Partial Public Module mGlob
                 ' Falls back to the host when no domain is set.
                 VarDb_Domain = IIf(Len(.GStr_Domain) = 0, .GStr_Host, .GStr_Domain)
                 VarDb_Resource = .GStr_Resource
-                ' Removes every C, V and F from the tag so that only this run's results set them
+                ' Removes every C, D, V and F from the tag so that only this run's results set them
                 ' again below.
                 .GFrm.Tag = Replace(CStr(.GFrm.Tag), "C", "")
+                .GFrm.Tag = Replace(CStr(.GFrm.Tag), "D", "")
                 .GFrm.Tag = Replace(CStr(.GFrm.Tag), "V", "")
                 .GFrm.Tag = Replace(CStr(.GFrm.Tag), "F", "")
                 ' var is late-bound, so its members are resolved at run time.
