@@ -245,7 +245,7 @@ Public Class frmAddDomainsFromForest
                 If ConnectusingCurrent Then
                     Pwd = Net.CredentialCache.DefaultNetworkCredentials.Password
                 Else
-                    Pwd = txtPassword.Text.Trim
+                    Pwd = txtPassword.Text
                 End If
                 Dim dc As DirectoryContext
                 If ConnectusingCurrent Then
@@ -343,8 +343,7 @@ Public Class frmAddDomainsFromForest
                 Else
                     If IsValidAccountName(cboUserName.Text.Trim.ToString) Then
                         retVal = True
-                        ' A password of only spaces fails here. The connect paths also trim the
-                        ' password before use, so leading and trailing spaces are never sent.
+                        ' A password of only spaces fails here.
                         If String.IsNullOrEmpty(txtPassword.Text.Trim.ToString) Then
                             Call ShowTip(StatusTip, "Password field cannot be empty.", txtPassword, ProductMsgCaption, ToolTipIcon.Info)
                             retVal = False
@@ -454,7 +453,7 @@ Public Class frmAddDomainsFromForest
                 If ConnectusingCurrent Then
                     Pwd = Net.CredentialCache.DefaultNetworkCredentials.Password
                 Else
-                    Pwd = txtPassword.Text.Trim
+                    Pwd = txtPassword.Text
                 End If
                 Dim dc As DirectoryContext
                 If ConnectusingCurrent Then
@@ -509,7 +508,7 @@ Public Class frmAddDomainsFromForest
             If ConnectusingKnown Then
                 Pwd = Net.CredentialCache.DefaultNetworkCredentials.Password
             Else
-                Pwd = txtPassword.Text.Trim
+                Pwd = txtPassword.Text
             End If
             Updater.OnProcessStatusUpdate("Collecting host list for '" + currDomain + "' Domain...")
             ' GetADComputersInDomain must run first, because AddNodesForAD reads the hosts back
@@ -631,7 +630,7 @@ Public Class frmAddDomainsFromForest
             If ConnectusingCurrent Then
                 Pwd = Net.CredentialCache.DefaultNetworkCredentials.Password
             Else
-                Pwd = txtPassword.Text.Trim
+                Pwd = txtPassword.Text
             End If
             currDC = txtDomainName.Text
             Updater.OnProcessStatusUpdate("Contacting global catalog server:" & Space(1) & currDC)
@@ -751,7 +750,7 @@ Public Class frmAddDomainsFromForest
                     ' credentials then runs under the current security context.
                     Pwd = Net.CredentialCache.DefaultNetworkCredentials.Password
                 Else
-                    Pwd = txtPassword.Text.Trim
+                    Pwd = txtPassword.Text
                 End If
                 Dim dc As DirectoryContext
                 If ConnectusingCurrent Then
@@ -1149,7 +1148,7 @@ ErrorHandler:
                 If ConnectusingCurrent Then
                     Pwd = Net.CredentialCache.DefaultNetworkCredentials.Password
                 Else
-                    Pwd = txtPassword.Text.Trim
+                    Pwd = txtPassword.Text
                 End If
                 Dim dc As DirectoryContext
                 If ConnectusingCurrent Then

@@ -112,8 +112,7 @@ Public Class frmConnectDomain
                 Else
                     If IsValidAccountName(Me.cboUserName.Text.Trim.ToString) = True Then
                         bRet = True
-                        ' A password of only spaces is rejected, which matches the trimmed
-                        ' password sent when connecting.
+                        ' A password of only spaces is rejected.
                         If String.IsNullOrEmpty(Me.txtPassword.Text.Trim.ToString) Then
                             ShowTip(Me.StatusTip, "Password field cannot be empty.", Me.txtPassword, mVariables.GStr_MsgCap, ToolTipIcon.Info)
                             Return False
@@ -225,7 +224,7 @@ Public Class frmConnectDomain
                 ' are skipped for current-user connections.
                 passWord = System.Net.CredentialCache.DefaultNetworkCredentials.Password
             Else
-                passWord = Me.txtPassword.Text.Trim
+                passWord = Me.txtPassword.Text
             End If
             Updater.OnProcessStatusUpdate("Contacting domain:" + Space(1) + lastUserName)
             If ADConnectionManager.MakeBinding(lastUserName, ConnectAsUserName, passWord, useCurrentCredentials, Updater.UpdaterUI, lastPath, enableUAC) Then

@@ -385,8 +385,8 @@ L1:     WriteToLog(Err.Number, Err.Description, MODULE_NAME, "PrepareReport")
                 ' connections skip the profile-saving branch below.
                 ctxPassword = System.Net.CredentialCache.DefaultNetworkCredentials.Password
             Else
-                ' The password is trimmed, so leading and trailing spaces are never sent.
-                ctxPassword = Me.txtPassword.Text.Trim
+                ' The password is used as typed, so leading and trailing spaces are kept.
+                ctxPassword = Me.txtPassword.Text
             End If
             Updater.OnProcessStatusUpdate("Contacting host:" & Space(1) & strDomain)
 

@@ -388,7 +388,7 @@ Partial Public Class ADConnectionManager
                             objfrmPasswordConnect.IsForestEnum = True
                             If objfrmPasswordConnect.ShowDialog(processupdater.UpdaterUI) = Windows.Forms.DialogResult.OK Then
                                 ForestEnumUserName = strUserName
-                                ForestEnumPassword = objfrmPasswordConnect.txtPassword.Text.Trim
+                                ForestEnumPassword = objfrmPasswordConnect.txtPassword.Text
                             End If
                         End If
                         If (Not blnIsLocal) Then

@@ -238,9 +238,7 @@ Partial Public Class ADConnectionManager
                                     ' The grid's user name is restored here, replacing any user
                                     ' name read from TempProfileTable.
                                     ServerEnumUserName = strTempUsername
-                                    ' Trim also drops leading and trailing spaces that are part of
-                                    ' the typed password.
-                                    ServerEnumPassword = frmPasswordConnet.txtPassword.Text.Trim
+                                    ServerEnumPassword = frmPasswordConnet.txtPassword.Text
                                 End If
                             End If
                         End If

@@ -171,7 +171,7 @@ Public Class frmAddDomainsFromForest
                     ' DirectoryContext below uses the process's own logon instead.
                     strPassword = CredentialCache.DefaultNetworkCredentials.Password
                 Else
-                    strPassword = txtPassword.Text.Trim
+                    strPassword = txtPassword.Text
                 End If
 
                 'Get forest using directory context
@@ -627,8 +627,7 @@ Exit_Point:
                 If blnConnectas = True Then
                     strPassword = CredentialCache.DefaultNetworkCredentials.Password
                 Else
-                    ' Because of the trim, leading or trailing spaces in a password are not sent.
-                    strPassword = txtPassword.Text.Trim
+                    strPassword = txtPassword.Text
                 End If
                 ' These diagnostics only write to the log and catch their own errors, so they do
                 ' not stop the connection attempt. The one exception is creating the WMI locator
@@ -746,7 +745,7 @@ Exit_Point:
             If blnConnectas = True Then
                 strPassword = CredentialCache.DefaultNetworkCredentials.Password
             Else
-                strPassword = txtPassword.Text.Trim
+                strPassword = txtPassword.Text
             End If
             strDC = txtDomainName.Text
 
@@ -1156,7 +1155,7 @@ Exit_Point:
                 If blnConnectas = True Then
                     strPassword = CredentialCache.DefaultNetworkCredentials.Password
                 Else
-                    strPassword = txtPassword.Text.Trim
+                    strPassword = txtPassword.Text
                 End If
 
                 Dim dCtx As DirectoryContext

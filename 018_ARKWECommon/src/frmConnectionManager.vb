@@ -161,9 +161,7 @@ Public Class frmConnectionManager
                                     statusupdater.UpdaterUI.Invoke(New MethodInvoker(Sub()
                                                                                          If pConnect.ShowDialog(ctrlSource.UpdaterUI) = Windows.Forms.DialogResult.OK Then
                                                                                              ADConnectionManager.ServerEnumUserName = strUserName
-                                                                                             ' The typed password is trimmed, so leading or
-                                                                                             ' trailing spaces are never sent.
-                                                                                             ADConnectionManager.ServerEnumPassword = pConnect.txtPassword.Text.Trim
+                                                                                             ADConnectionManager.ServerEnumPassword = pConnect.txtPassword.Text
                                                                                          End If
                                                                                      End Sub))
 
@@ -171,7 +169,7 @@ Public Class frmConnectionManager
                                     Dim diagrslt As Boolean = pConnect.ShowDialog(statusupdater.UpdaterUI) = Windows.Forms.DialogResult.OK
                                     If diagrslt Then
                                         ADConnectionManager.ServerEnumUserName = strUserName
-                                        ADConnectionManager.ServerEnumPassword = pConnect.txtPassword.Text.Trim
+                                        ADConnectionManager.ServerEnumPassword = pConnect.txtPassword.Text
                                     End If
                                 End If
                             End If
@@ -528,7 +526,7 @@ Public Class frmConnectionManager
                                 Dim pConnect As New frmPasswordConnect(selDomainToConnect, strUserName)
                                 If pConnect.ShowDialog(statusupdater.UpdaterUI) = Windows.Forms.DialogResult.OK Then
                                     ADConnectionManager.ServerEnumUserName = strUserName
-                                    ADConnectionManager.ServerEnumPassword = pConnect.txtPassword.Text.Trim
+                                    ADConnectionManager.ServerEnumPassword = pConnect.txtPassword.Text
                                 End If
                             End If
                         End If
@@ -631,7 +629,7 @@ Public Class frmConnectionManager
                                 Dim pConnect As New frmPasswordConnect(selDomainToConnect, strUserName)
                                 If pConnect.ShowDialog(statusupdater.UpdaterUI) = Windows.Forms.DialogResult.OK Then
                                     ADConnectionManager.ServerEnumUserName = strUserName
-                                    ADConnectionManager.ServerEnumPassword = pConnect.txtPassword.Text.Trim
+                                    ADConnectionManager.ServerEnumPassword = pConnect.txtPassword.Text
                                 End If
                             End If
                         End If

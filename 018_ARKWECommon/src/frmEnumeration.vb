@@ -229,8 +229,7 @@ Public Class frmEnumeration
                     Return False
                 ElseIf IsValidAccountName(Me.cboUserName.Text.Trim.ToString) Then
                     IsContextValid = True
-                    ' A whitespace-only password is rejected. The connection step also trims the
-                    ' password it sends.
+                    ' A whitespace-only password is rejected.
                     If String.IsNullOrEmpty(Me.txtPassword.Text.Trim.ToString) Then
                         ShowTip(StatusTip, "Password field cannot be empty.", Me.txtPassword, "ARKWE", ToolTipIcon.Info)
                         ShowTip(StatusTip, "Password field cannot be empty.", Me.txtPassword, "ARKWE", ToolTipIcon.Info)
@@ -411,7 +410,7 @@ Public Class frmEnumeration
                 ' this is normally empty and no profile is stored below.
                 strPassword = System.Net.CredentialCache.DefaultNetworkCredentials.Password
             Else
-                strPassword = Me.txtPassword.Text.Trim
+                strPassword = Me.txtPassword.Text
             End If
 
             Me.Updater.OnProcessStatusUpdate("Contacting domain:" + Space(1) + strDomainName)

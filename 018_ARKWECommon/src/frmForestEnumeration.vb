@@ -182,7 +182,7 @@ Public Class frmForestEnumeration
             If bIsCurrentUser = True Then
                 sPassword = CredentialCache.DefaultNetworkCredentials.Password
             Else
-                sPassword = Me.txtPassword.Text.Trim()
+                sPassword = Me.txtPassword.Text
             End If
             Dim oDirectoryContext As System.DirectoryServices.ActiveDirectory.DirectoryContext
             ' When logging on as the current user, no user name and password are passed;
@@ -415,7 +415,7 @@ Public Class frmForestEnumeration
                 ' it.
                 sPassword = CredentialCache.DefaultNetworkCredentials.Password
             Else
-                sPassword = Me.txtPassword.Text.Trim()
+                sPassword = Me.txtPassword.Text
             End If
             sGCName = txtDomainName.Text
             Updater.OnProcessStatusUpdate("Contacting global catalog server:" & Space(1) & sGCName)

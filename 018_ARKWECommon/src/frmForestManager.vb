@@ -108,9 +108,7 @@ Public Class frmForestManager
                             ' while connecting.
                             If newfrm.ShowDialog(statusupdater.UpdaterUI) = Windows.Forms.DialogResult.OK Then
                                 ARKWECommon.ADConnectionManager.ForestEnumUserName = Username
-                                ' The entered password is trimmed, so leading and trailing spaces
-                                ' are dropped.
-                                ARKWECommon.ADConnectionManager.ForestEnumPassword = newfrm.txtPassword.Text.Trim()
+                                ARKWECommon.ADConnectionManager.ForestEnumPassword = newfrm.txtPassword.Text
                             End If
                         End If
                         'If the profile is already connected or profile is not connected but password is available, then connect with the profile.
@@ -339,7 +337,7 @@ Public Class frmForestManager
                             Dim newfrm As New frmPasswordConnect(strDCName, Username)
                             If newfrm.ShowDialog(statusupdater.UpdaterUI) = Windows.Forms.DialogResult.OK Then
                                 ARKWECommon.ADConnectionManager.ForestEnumUserName = Username
-                                ARKWECommon.ADConnectionManager.ForestEnumPassword = newfrm.txtPassword.Text.Trim()
+                                ARKWECommon.ADConnectionManager.ForestEnumPassword = newfrm.txtPassword.Text
                             End If
                         End If
                         'If the profile is already connected or profile is not connected but password is available, then connect with the profile.

@@ -1221,7 +1221,7 @@ Friend Class ConfigurationSettingsForm
 
                     strSQLServerName = SqlServerNameBox.Text.Trim()
                     strUserName = SqlUserNameComboBox.Text.Trim()
-                    strPassword = SqlPasswordBox.Text.Trim()
+                    strPassword = SqlPasswordBox.Text
                     If MultipleDatabaseOption.Checked Then
                         blnIsSingleDBMode = True
                     Else
@@ -1296,7 +1296,7 @@ Friend Class ConfigurationSettingsForm
                     ' Store XML information
                     strSQLServerName = SqlServerNameBox.Text.Trim()
                     strUserName = SqlUserNameComboBox.Text.Trim()
-                    strPassword = SqlPasswordBox.Text.Trim()
+                    strPassword = SqlPasswordBox.Text
                     If MultipleDatabaseOption.Checked Then
                         blnIsSingleDBMode = True
                     Else
@@ -1555,7 +1555,7 @@ Friend Class ConfigurationSettingsForm
                 IsWindows = False
                 strSQLServerName = SqlServerNameBox.Text.Trim()
                 strUserName = SqlUserNameComboBox.Text.Trim()
-                strPassword = SqlPasswordBox.Text.Trim()
+                strPassword = SqlPasswordBox.Text
             End If
             CheckandCreateDatabaseSettings(Path.Combine(mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), strDBType, IsWindows, strSQLServerName, strUserName, ADConnectionManager.EnumerationMode, CBool(ADConnectionManager.SQLDatabaseCreation))
         Catch ex As Exception
