@@ -836,11 +836,11 @@ Public Class frmAddDomainsFromForest
         On Error GoTo ErrorHandler
         Dim strPriviligeName As String = String.Empty
         objProcessingDlg.SetReportDescription("Preparing...")
-        Cursor.Current = Cursors.Default
+        Cursor.Current = Cursors.WaitCursor
         ConnectToDCWithProcess()
         objProcessingDlg.CloseDialog()
 ExitPoint:
-        Cursor.Current = Cursors.WaitCursor
+        Cursor.Current = Cursors.Default
         Exit Sub
 ErrorHandler:
         WriteToLog(Err.Number, Err.Description, MODULE_NAME, "PrepareReport")
