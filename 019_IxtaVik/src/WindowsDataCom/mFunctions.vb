@@ -50,7 +50,7 @@ Partial Module mFunctions
                 objBindedObjectReference = objLocator.ConnectServer(, strWMINameSpace, "", "")
             End If
             If Err.Number Then
-                lngError = Marshal.GetHRForLastWin32Error
+                lngError = Err.Number
                 strErrorDescription = Err.Description
                 ' Error info is a two-element array: code at index 0, description at index 1, the
                 ' same shape IsHostAvailable fills.

@@ -1448,11 +1448,10 @@ Cleanup:
                     objBindedObjectReference = objSWBEMLocator.ConnectServer(, strWMINameSpace, "", "")
                 End If
 
-                ' varErrorInfo is built only on failure. Element 0 is the HRESULT from
-                ' GetHRForLastWin32Error, and element 1 is the Err description. GetWindowsVersion
-                ' reads both.
+                ' varErrorInfo is built only on failure. Element 0 is the Err number, and
+                ' element 1 is the Err description. GetWindowsVersion reads both.
                 If Err.Number Then
-                    lngHResult = Runtime.InteropServices.Marshal.GetHRForLastWin32Error()
+                    lngHResult = Err.Number
                     strErrorDescription = Err.Description
 
                     varErrorInfo = New Object(1) {}
