@@ -49,7 +49,7 @@ Public Class Network
 
 #Region "API Function"
     Private Declare Auto Function NetShareEnum Lib "netapi32.dll" (ByVal servername As String, ByVal level As Integer, ByRef bufptr As IntPtr, ByVal prefmaxlen As Integer, ByRef entriesread As Integer, ByRef totalentries As Integer, ByRef resume_handle As Integer) As Int32
-    Private Declare Auto Function NetApiBufferFree Lib "netapi32.dll" (ByRef buf As IntPtr) As Int64
+    Private Declare Auto Function NetApiBufferFree Lib "netapi32.dll" (ByVal buf As IntPtr) As Int64
     Private Declare Auto Function NetApiBufferFree Lib "Netapi32.dll" (ByVal [ptr] As Integer) As Int32
     Private Declare Auto Function lstrcpyA Lib "kernel32" (ByVal lpString1 As String, ByVal lpString2 As Integer) As Int32
     Private Declare Unicode Function NetServerEnum Lib "netapi32" (ByVal servername As IntPtr, ByVal level As Integer, ByRef bufptr As IntPtr, ByVal prefmaxlen As Integer, ByRef entriesread As Integer, ByRef totalentries As Integer, ByVal servertype As Integer, ByVal domain As IntPtr, ByVal [Resume] As IntPtr) As Integer

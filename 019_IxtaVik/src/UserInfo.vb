@@ -531,7 +531,7 @@ SetLastError:=True, CallingConvention:=CallingConvention.StdCall)>
 
   <DllImport("netapi32.dll", CharSet:=CharSet.Unicode,
              SetLastError:=True, ExactSpelling:=True)>
-  Public Shared Function NetApiBufferFree(ByRef buffer As IntPtr) As Long
+  Public Shared Function NetApiBufferFree(ByVal buffer As IntPtr) As Long
 
   End Function   ' NetApiBufferFree
 
