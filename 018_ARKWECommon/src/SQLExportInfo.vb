@@ -1017,11 +1017,11 @@ Public Class SQLExportInfo
                     BulkDataCopy.BatchSize = 1000
                     BulkDataCopy.WriteToServer(ResultTable)
                 End If
-                TerminateSQlConnection(SQlConnection)
             Catch ex As Exception
                 WriteToLog(Err.Number, Err.Description, Me.MODULE_NAME, "ExportTOSQLUsingBULKCopy1")
             Finally
-                BulkDataCopy.Close()
+                If BulkDataCopy IsNot Nothing Then BulkDataCopy.Close()
+                TerminateSQlConnection(SQlConnection)
             End Try
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, Me.MODULE_NAME, "ExportDataTableTOSQL")
@@ -1044,10 +1044,10 @@ Public Class SQLExportInfo
         Dim DestinationTableName As String = String.Empty
         Dim ExecuteQuery As SqlClient.SqlCommand
         Dim ResultDataTable As New DataTable
+        Dim SQlConnection As New SqlClient.SqlConnection
+        Dim SQlDestinationConnection As New SqlClient.SqlConnection
         Try
-            Dim SQlConnection As New SqlClient.SqlConnection
             SQlConnection = InitializeSQlConnection(ReportID)
-            Dim SQlDestinationConnection As New SqlClient.SqlConnection
             SQlDestinationConnection = InitializeSQlConnection(ReportID)
             Dim ExecuteReaders As SqlClient.SqlDataReader
             ' Only the reading connection gates the query; the writing connection is checked
@@ -1081,13 +1081,14 @@ Public Class SQLExportInfo
                     WriteToLog(Err.Number, Err.Description, Me.MODULE_NAME, "ExportTOSQLInScheduleMode1")
                 Finally
                     ExecuteReaders.Close()
-                    BulkDataCopy.Close()
+                    If BulkDataCopy IsNot Nothing Then BulkDataCopy.Close()
                 End Try
             End If
-            TerminateSQlConnection(SQlConnection)
-            TerminateSQlConnection(SQlDestinationConnection)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, Me.MODULE_NAME, "ExportTOSQLInScheduleMode")
+        Finally
+            TerminateSQlConnection(SQlConnection)
+            TerminateSQlConnection(SQlDestinationConnection)
         End Try
     End Sub
 
@@ -1150,7 +1151,6 @@ Public Class SQLExportInfo
                     Me.SavePermissionDataInTableForReportViwer(ResultGridView, ResultTable, TimeStamp, My.Computer.Name & IIf(TaskName = String.Empty, "", "-" & TaskName.ToString()))
                     BulkDataCopy.WriteToServer(ResultTable)
                 End If
-                TerminateSQlConnection(SQlConnection)
             Catch ex As Exception
                 WriteToLog(Err.Number, Err.Description, Me.MODULE_NAME, "ExportDataGridContentsToSQL")
             Finally
@@ -1158,7 +1158,8 @@ Public Class SQLExportInfo
                     ResultTable.Dispose()
                     ResultTable = Nothing
                 End If
-                BulkDataCopy.Close()
+                If BulkDataCopy IsNot Nothing Then BulkDataCopy.Close()
+                TerminateSQlConnection(SQlConnection)
             End Try
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, Me.MODULE_NAME, "ExportDataTableTOSQL")
@@ -1262,10 +1263,10 @@ Public Class SQLExportInfo
         Dim DestinationTableName As String = String.Empty
         Dim ExecuteQuery As SqlClient.SqlCommand
         Dim ResultDataTable As New DataTable
+        Dim SQlConnection As New SqlClient.SqlConnection
+        Dim SQlDestinationConnection As New SqlClient.SqlConnection
         Try
-            Dim SQlConnection As New SqlClient.SqlConnection
             SQlConnection = InitializeSQlConnection(ReportID)
-            Dim SQlDestinationConnection As New SqlClient.SqlConnection
             SQlDestinationConnection = InitializeSQlConnection(ReportID)
             Dim ExecuteReaders As SqlClient.SqlDataReader
             If SQlConnection.State = ConnectionState.Open Then
@@ -1304,14 +1305,15 @@ Public Class SQLExportInfo
                         WriteToLog(Err.Number, Err.Description, Me.MODULE_NAME, "ExportTOSQLinInteractiveMode1")
                     Finally
                         ExecuteReaders.Close()
-                        BulkDataCopy.Close()
+                        If BulkDataCopy IsNot Nothing Then BulkDataCopy.Close()
                     End Try
                 Next
             End If
-            TerminateSQlConnection(SQlConnection)
-            TerminateSQlConnection(SQlDestinationConnection)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, Me.MODULE_NAME, "ExportTOSQLinInteractiveMode")
+        Finally
+            TerminateSQlConnection(SQlConnection)
+            TerminateSQlConnection(SQlDestinationConnection)
         End Try
     End Sub
 
