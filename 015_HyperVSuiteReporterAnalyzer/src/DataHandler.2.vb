@@ -232,13 +232,13 @@ Partial Public Class DataHandler
             End If
 
             If ATableName = "ServerList" Then
-                If IsTableExistSQL(AStr_DBName, "tblADDomains") Then
-                    If Not IsColumnExistSQL(AStr_DBName, "tblADDomains", "IsHost") Then
+                If IsTableExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblADDomains") Then
+                    If Not IsColumnExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblADDomains", "IsHost") Then
                         cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblADDomains" & "] add [IsHost] nvarchar(5)", , CShort(128))
                     End If
                 End If
-                If IsTableExistSQL(AStr_DBName, "tblADServers") Then
-                    If Not IsColumnExistSQL(AStr_DBName, "tblADServers", "IsHost") Then
+                If IsTableExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblADServers") Then
+                    If Not IsColumnExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblADServers", "IsHost") Then
                         cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblADServers" & "] add [IsHost] nvarchar(5)", , CShort(128))
                     End If
                 End If

@@ -70,7 +70,7 @@ Partial Public Class DataHandler
                         If Not OpenDBConnectionEx(ADCon, lStrDsnName) Then Exit Function
 
                         'SavedProfiles table is created during Login process with a prefix "SCPRCOMPtblSavedProfiles". Have to be handled like that.
-                        If AStr_Resource = "Filter" Or AStr_Resource = "DomainList" Or AStr_Resource = "Schedule" Or AStr_Resource = "HardDisk" Or AStr_Resource = "Summary" Or AStr_Resource = "ServerList" Or TblExists(ADCon, lStrResName) Then
+                        If AStr_Resource = "Filter" Or AStr_Resource = "DomainList" Or AStr_Resource = "Schedule" Or AStr_Resource = "HardDisk" Or AStr_Resource = "Summary" Or AStr_Resource = "ServerList" Or TblExists(ADCon, ADConnectionManager.GetSQLTablesName + lStrResName) Then
                             ' This means that a set of tables required are present.
 
                             CheckResourceTables(lStrDsnName, AStr_Resource)

@@ -125,6 +125,7 @@ Partial Public Class DataHandler
                     boolReturn = True
                 End If
             End If
+            mGlob.CloseRecordsetEx(objRs)
         Catch ex
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ResourceTableExistsSQL")
         End Try

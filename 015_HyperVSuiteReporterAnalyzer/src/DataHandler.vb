@@ -110,6 +110,7 @@ Partial Public Class DataHandler
                                  "     (DomainName Text(25), [Host Name] Text(25))", , 128S)
                 LDhDbCon.execute("Create Table [tblScheduleMast]" & _
                                  "  ([TaskName] Text(255), [Src Name] Text(255), [Export] Text(1), [Export Path] Text(255), [Export Format] Text(25), [Print] Text(1), [Printer] Text(255), [File Name] Text(255), [Report Title] Text(255),[Email] text(6),[Email Format] text(6),[To Address] memo,[From Address] memo,[Mail Subject] Text(255),[Mail Body] memo,[SMTP Server] text(50),[Is Zip] text(6),[Display Name] memo)", , 128S)
+                LDhDbCon.execute("Create Table [tblTipSetting] ([ShowTips] Text(1))", , 128S)
                 LDhDbCon.execute("Create Table [tblCustomPropertySettings]" & _
                                  "       ([Property Name] Text(50), [Property Value] Text(50))", , 128S)
                 LDhDbCon.execute("create table [tblUsefulKeys]" & _
