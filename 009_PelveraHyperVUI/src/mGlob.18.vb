@@ -127,16 +127,13 @@ Partial Module mGlob
                 ' A failure part way through is logged, and rows already passed to Update stay
                 ' written.
                 WriteToLog(Err.Number, Err.Description, "SELLETOHyperV-mMain", "SaveADComputerListToDB")
-                Try
-                    If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
-                        If mrs IsNot Nothing Then CloseRecordset(mrs, True)
-                        If cn IsNot Nothing Then CloseConnection(cn)
-                    Else
-                        If mrs IsNot Nothing Then CloseRecordsetEx(mrs)
-                        If cn IsNot Nothing Then CloseDBConnectionEx(cn)
-                    End If
-                Catch
-                End Try
+                If ADConnectionManager.BackEndDatabase = DatabaseOption.MDB Then
+                    CloseRecordset(mrs, True)
+                    CloseConnection(cn)
+                Else
+                    CloseRecordsetEx(mrs)
+                    CloseDBConnectionEx(cn)
+                End If
             Finally
                 If cn IsNot Nothing Then cn = Nothing
                 If mrs IsNot Nothing Then mrs = Nothing

@@ -203,16 +203,13 @@ Partial Public Module mGlob
             End If
         Catch Ex As Exception
             WriteToLog(Err.Number, Err.Description, "ARKWEHyper-V-Common-mGlob", "AddNodes")
-            Try
-                If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
-                    If ICom_Recordset IsNot Nothing Then CloseRecordset(ICom_Recordset, True)
-                    If ICon_Domain IsNot Nothing Then CloseConnection(ICon_Domain)
-                Else
-                    If ICom_Recordset IsNot Nothing Then CloseRecordsetEx(ICom_Recordset)
-                    If ICon_Domain IsNot Nothing Then CloseDBConnectionEx(ICon_Domain)
-                End If
-            Catch
-            End Try
+            If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
+                CloseRecordset(ICom_Recordset, True)
+                CloseConnection(ICon_Domain)
+            Else
+                CloseRecordsetEx(ICom_Recordset)
+                CloseDBConnectionEx(ICon_Domain)
+            End If
             If ICon_Domain IsNot Nothing Then
                 ICon_Domain = Nothing
             End If
