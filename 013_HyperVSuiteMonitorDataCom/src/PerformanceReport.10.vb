@@ -186,10 +186,11 @@ Partial Public Class PerformanceReport
                                                 dtTable.Rows(CInt(DBTopRows) - 1)(ce) = avgVal     ' assigning the average value
                                             Else
                                                 If IsFromVM Then
-                                                    dtTable.Rows.Add(strHostName, strVmname, strInstanceName, strdate, avgVal)
+                                                    dtTable.Rows.Add(strHostName, strVmname, strInstanceName, strdate)
                                                 Else
-                                                    dtTable.Rows.Add(strHostName, strInstanceName, strdate, avgVal)
+                                                    dtTable.Rows.Add(strHostName, strInstanceName, strdate)
                                                 End If
+                                                dtTable.Rows(dtTable.Rows.Count - 1)(ce) = avgVal     ' assigning the average value
                                                 DBTopRows += 1
                                             End If
                                         End If
@@ -251,11 +252,11 @@ Partial Public Class PerformanceReport
                                             dtTable.Rows(CInt(DBTopRows) - 1)(ce) = avgVaL     ' assigning the average value
                                         Else
                                             If IsFromVM Then
-                                                dtTable.Rows.Add(strHostName, strVmname, String.Empty, strStartDt, avgVaL)
+                                                dtTable.Rows.Add(strHostName, strVmname, String.Empty, strStartDt)
                                             Else
-                                                dtTable.Rows.Add(strHostName, String.Empty, strStartDt,
-                                                                              avgVaL)
+                                                dtTable.Rows.Add(strHostName, String.Empty, strStartDt)
                                             End If
+                                            dtTable.Rows(dtTable.Rows.Count - 1)(ce) = avgVaL     ' assigning the average value
 
                                             DBTopRows += 1
                                         End If
