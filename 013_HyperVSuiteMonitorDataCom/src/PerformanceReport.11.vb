@@ -234,12 +234,13 @@ Partial Public Class PerformanceReport
                                                 dtReport.Rows(jcnt - 1)(CounterName) = value
                                             Else
                                                 If IsFromVM Then
-                                                    dtReport.Rows.Add(strHostName, strVMName, itemI, strdatefromdb, value)
+                                                    dtReport.Rows.Add(strHostName, strVMName, itemI, strdatefromdb)
                                                 Else
-                                                    dtReport.Rows.Add(strHostName, itemI, strdatefromdb, value)
+                                                    dtReport.Rows.Add(strHostName, itemI, strdatefromdb)
                                                 End If
 
                                                 jcnt = jcnt + 1
+                                                dtReport.Rows(jcnt - 1)(CounterName) = value
                                             End If
                                         End If
                                     Next
@@ -317,17 +318,19 @@ Partial Public Class PerformanceReport
                                         strhourlydatetime = strStarttime & "-" & strEndtime
 
                                         strdatefromdb = dtinner.ToShortDateString & "(" & strhourlydatetime & ")"
+                                        Valuelist.Add(New KeyValuePair(Of String, Double)(strdatefromdb, value))
 
                                         If lngInstanceCount <= jcnt Then
                                             dtReport.Rows(jcnt - 1)(CounterName) = value
                                         Else
                                             If IsFromVM Then
-                                                dtReport.Rows.Add(strHostName, strVMName, "", strdatefromdb, value)
+                                                dtReport.Rows.Add(strHostName, strVMName, "", strdatefromdb)
                                             Else
-                                                dtReport.Rows.Add(strHostName, "", strdatefromdb, value)
+                                                dtReport.Rows.Add(strHostName, "", strdatefromdb)
                                             End If
 
                                             jcnt = jcnt + 1
+                                            dtReport.Rows(jcnt - 1)(CounterName) = value
                                         End If
                                     End If
 
