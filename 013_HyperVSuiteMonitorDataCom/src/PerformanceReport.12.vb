@@ -37,8 +37,7 @@ Partial Public Class PerformanceReport
         Dim InstanceNameList As New List(Of String)
         Try
             ' Column order matters. Rows.Add below fills by position (host, optional VM, instance,
-            ' time stamp, value), so the first counter value only lands in the first counter
-            ' column if these columns are added first and in this order.
+            ' time stamp), so these columns must be added first and in this order.
             If Not datT.Columns.Contains("Host Name") Then
                 datT.Columns.Add("Host Name", GetType(System.String))
             End If
@@ -113,6 +112,7 @@ Partial Public Class PerformanceReport
                         ' Count is the number of rows this instance has added so far. It is reset
                         ' for each instance so later counters can fill those rows.
                         Count = 0
+                        CurrRow = datT.Rows.Count
                         istableexist = False
 
                         For Each vObject As String In Counters.Keys
@@ -171,14 +171,14 @@ Partial Public Class PerformanceReport
                                         ' If an earlier counter already created a row at this
                                         ' position, only this counter's column is set there.
                                         ' Otherwise a new row is added carrying the time stamp,
-                                        ' with this value in the first counter column.
-                                        If COFFset < Count Then
-                                            datT.Rows(COFFset - 1).Item(sNewCounter) = syv
+                                        ' with this value in this counter's column.
+                                        If COFFset <= Count Then
+                                            datT.Rows(CurrRow + COFFset - 1).Item(sNewCounter) = syv
                                         Else
                                             If IsFromVM Then
-                                                datT.Rows.Add(HostName, VMName, sIntance, sTimeStrip, syv)
+                                                datT.Rows.Add(HostName, VMName, sIntance, sTimeStrip).Item(sNewCounter) = syv
                                             Else
-                                                datT.Rows.Add(HostName, sIntance, sTimeStrip, syv)
+                                                datT.Rows.Add(HostName, sIntance, sTimeStrip).Item(sNewCounter) = syv
                                             End If
                                             Count = Count + 1
                                         End If
@@ -190,6 +190,8 @@ Partial Public Class PerformanceReport
                 Else
                     ' With no instances found, samples stored under an empty Instance Name are
                     ' read instead. Those rows are written with an empty instance.
+                    Count = 0
+                    CurrRow = datT.Rows.Count
                     For Each vObject As String In Counters.Keys
                         Dim sCounter As String = vObject
                         Dim sNewCounter As String = sCounter
@@ -237,13 +239,13 @@ Partial Public Class PerformanceReport
                                     Dim syv As Double = CType(rRow.Item(0), Double)
                                     Dim sTimeStrip As String = CType(rRow.Item(1), String)
                                     Dim datestring As String = curdate.ToShortDateString & "(" & sTimeStrip & ")"
-                                    If COFFset < Count Then
-                                        datT.Rows(COFFset - 1).Item(sNewCounter) = syv
+                                    If COFFset <= Count Then
+                                        datT.Rows(CurrRow + COFFset - 1).Item(sNewCounter) = syv
                                     Else
                                         If IsFromVM Then
-                                            datT.Rows.Add(HostName, VMName, "", sTimeStrip, syv)
+                                            datT.Rows.Add(HostName, VMName, "", sTimeStrip).Item(sNewCounter) = syv
                                         Else
-                                            datT.Rows.Add(HostName, "", sTimeStrip, syv)
+                                            datT.Rows.Add(HostName, "", sTimeStrip).Item(sNewCounter) = syv
                                         End If
                                         Count = Count + 1
                                     End If
