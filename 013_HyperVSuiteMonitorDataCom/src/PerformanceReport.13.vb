@@ -133,8 +133,11 @@ Partial Public Class PerformanceReport
                                         Dim cmdSQL As SqlClient.SqlCommand = New SqlClient.SqlCommand(Q, conPerfomance)
                                         AddMonthParameters(cmdSQL, IsFromVM, CurrentHostName, CurrentVMName, InstanceItem.InstanceName, strMonth)
                                         Dim daSQL As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(cmdSQL)
-                                        daSQL.Fill(InfoTable)
-                                        mGlob.CloseSQLConnection(conPerfomance, False)
+                                        Try
+                                            daSQL.Fill(InfoTable)
+                                        Finally
+                                            mGlob.CloseSQLConnection(conPerfomance, False)
+                                        End Try
                                     End If
                                     ' An AVG with no GROUP BY returns exactly one row, and that
                                     ' row holds NULL when nothing matches. So every counter
@@ -230,8 +233,11 @@ Partial Public Class PerformanceReport
                                 Dim cmdSQL As SqlClient.SqlCommand = New SqlClient.SqlCommand(Q, conPerfomance)
                                 AddMonthParameters(cmdSQL, IsFromVM, CurrentHostName, CurrentVMName, "", strMonth)
                                 Dim daSQL As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(cmdSQL)
-                                daSQL.Fill(InfoTable)
-                                mGlob.CloseSQLConnection(conPerfomance, False)
+                                Try
+                                    daSQL.Fill(InfoTable)
+                                Finally
+                                    mGlob.CloseSQLConnection(conPerfomance, False)
+                                End Try
                             End If
                             If InfoTable.Rows.Count > 0 Then
 
