@@ -89,9 +89,9 @@ Partial Public Class PerformanceReport
                         '1867: Print week data displayed incorrect when select VM
                         '1629 Weekly/summarising data are not collected for host perfromance report
                         For Each objCounter In Instancelst
-                            ' An instance is taken when either its host name or its VM name
-                            ' matches the current entry.
-                            If objCounter.HostName = HostName Or objCounter.VMName = VMName Then
+                            ' An instance is taken when its host name matches the current entry
+                            ' or, for VM data, its VM name matches.
+                            If objCounter.HostName = HostName Or (IsFromVM And objCounter.VMName = VMName) Then
                                 ' Reset for each instance so each instance in a week gets its own
                                 ' row. The first counter claims it and later counters fill columns
                                 ' of that same row.
@@ -137,11 +137,14 @@ Partial Public Class PerformanceReport
                                         ' The SQL Server connection is opened and closed once per
                                         ' counter per week.
                                         OpenSQLConnection(cnstring, ADConnectionManager.GetSQLDBName)
-                                        Dim cmd As New SqlCommand(Query, cnstring)
-                                        AddWeekQueryParameters(cmd, IsFromVM, HostName, VMName, objCounter.InstanceName, wkno)
-                                        Dim DAPerformance As New SqlDataAdapter(cmd)
-                                        DAPerformance.Fill(DTValues)
-                                        CloseSQLConnection(cnstring, False)
+                                        Try
+                                            Dim cmd As New SqlCommand(Query, cnstring)
+                                            AddWeekQueryParameters(cmd, IsFromVM, HostName, VMName, objCounter.InstanceName, wkno)
+                                            Dim DAPerformance As New SqlDataAdapter(cmd)
+                                            DAPerformance.Fill(DTValues)
+                                        Finally
+                                            CloseSQLConnection(cnstring, False)
+                                        End Try
                                     End If
                                     If DTValues.Rows.Count > 0 Then
                                         For Each DRLst As DataRow In DTValues.Rows
@@ -219,12 +222,12 @@ Partial Public Class PerformanceReport
                             DTValues = New DataTable
                             '1643: when select VM based weekly data modified
                             If IsFromVM = True Then
-                                ' This query uses the counter key as it stands, while the summary
-                                ' column uses the cleaned name.
-                                Query = "Select AVG([" & DCounter & "]) AS TEST From  [" & weekTable & "]  " & _
+                                ' This query uses the cleaned counter name, the same as the summary
+                                ' column.
+                                Query = "Select AVG([" & countername & "]) AS TEST From  [" & weekTable & "]  " & _
                                       "Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Instance Name] = @InstanceName AND [Week] = @Week"
                             Else
-                                Query = "Select AVG([" & DCounter & "]) AS TEST From  [" & weekTable & "]  " & _
+                                Query = "Select AVG([" & countername & "]) AS TEST From  [" & weekTable & "]  " & _
                                         "Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND [Week] = @Week"
                             End If
 
@@ -239,11 +242,14 @@ Partial Public Class PerformanceReport
                                 objDAPerformance.Fill(DTValues)
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 OpenSQLConnection(cnstring, ADConnectionManager.GetSQLDBName)
-                                Dim cmd As New SqlCommand(Query, cnstring)
-                                AddWeekQueryParameters(cmd, IsFromVM, HostName, VMName, " ", wkno)
-                                Dim DAPerformance As New SqlDataAdapter(cmd)
-                                DAPerformance.Fill(DTValues)
-                                CloseSQLConnection(cnstring, False)
+                                Try
+                                    Dim cmd As New SqlCommand(Query, cnstring)
+                                    AddWeekQueryParameters(cmd, IsFromVM, HostName, VMName, " ", wkno)
+                                    Dim DAPerformance As New SqlDataAdapter(cmd)
+                                    DAPerformance.Fill(DTValues)
+                                Finally
+                                    CloseSQLConnection(cnstring, False)
+                                End Try
                             End If
                             If DTValues.Rows.Count > 0 Then
                                 For Each DRLst As DataRow In DTValues.Rows
