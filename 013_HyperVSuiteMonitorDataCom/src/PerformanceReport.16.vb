@@ -36,7 +36,7 @@ Partial Public Class PerformanceReport
             PrevMinutes = dtStartDate.Minute
             dtStartDate = dtStartDate.AddMinutes(-(PrevMinutes))
             PrevMinutes = dtEndDate.Minute
-            PrevMinutes = 15 - PrevMinutes
+            PrevMinutes = (60 - PrevMinutes) Mod 60
             dtEndDate = dtEndDate.AddMinutes(PrevMinutes)
             Param = DateDiff(DateInterval.Hour, dtStartDate, dtEndDate)
             startDate = dtStartDate
@@ -115,9 +115,9 @@ Partial Public Class PerformanceReport
                                 End If
                                 dtReport = New DataTable
                                 If ADConnectionManager.BackEndDatabase = 0 Then
-                                    selectCommand = "Select AVG([" & VMHD & "]) AS TEST From  " & strInstanceTableName & " " & "Where [Host Name] =" & Quotes(NicName) & " AND [VM Name]= " & Quotes(VMHDName) & " AND [Hard Disk Name] =" & Quotes(counterHD) & " AND [Time Stamped Recorded] >= #" & startDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & endDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    selectCommand = "Select AVG([" & VMHD & "]) AS TEST From  " & strInstanceTableName & " " & "Where [Host Name] =" & Quotes(NicName) & " AND [VM Name]= " & Quotes(VMHDName) & " AND [Hard Disk Name] =" & Quotes(counterHD) & " AND [Time Stamped Recorded] >= #" & startDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & endDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                    selectCommand = "Select AVG([" & VMHD & "]) AS TEST From  " & strInstanceTableName & " " & "Where [Host Name] =" & Quotes(NicName) & " AND [VM Name]= " & Quotes(VMHDName) & " AND [Hard Disk Name] =" & Quotes(counterHD) & " AND [Time Stamped Recorded] >= " & Quotes(startDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(endDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    selectCommand = "Select AVG([" & VMHD & "]) AS TEST From  " & strInstanceTableName & " " & "Where [Host Name] =" & Quotes(NicName) & " AND [VM Name]= " & Quotes(VMHDName) & " AND [Hard Disk Name] =" & Quotes(counterHD) & " AND [Time Stamped Recorded] >= " & Quotes(startDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(endDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                                 ValueText = endDate.ToShortTimeString()
                                 FillChartDataFromDB(dtReport, selectCommand, HostName)
@@ -149,9 +149,9 @@ Partial Public Class PerformanceReport
 
                             dtReport = New DataTable
                             If ADConnectionManager.BackEndDatabase = 0 Then
-                                selectCommand = "Select AVG([" & VMHD & "]) AS TEST From  " & strInstanceTableName & " " & "Where [Host Name] =" & Quotes(NicName) & " AND [VM Name]= " & Quotes(VMHDName) & " AND [Time Stamped Recorded] >= #" & startDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & endDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                selectCommand = "Select AVG([" & VMHD & "]) AS TEST From  " & strInstanceTableName & " " & "Where [Host Name] =" & Quotes(NicName) & " AND [VM Name]= " & Quotes(VMHDName) & " AND [Time Stamped Recorded] >= #" & startDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & endDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                selectCommand = "Select AVG([" & VMHD & "]) AS TEST From  " & strInstanceTableName & " " & "Where [Host Name] =" & Quotes(NicName) & " AND [VM Name]= " & Quotes(VMHDName) & " AND [Time Stamped Recorded] >= " & Quotes(startDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(endDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                selectCommand = "Select AVG([" & VMHD & "]) AS TEST From  " & strInstanceTableName & " " & "Where [Host Name] =" & Quotes(NicName) & " AND [VM Name]= " & Quotes(VMHDName) & " AND [Time Stamped Recorded] >= " & Quotes(startDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(endDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                             ValueText = endDate.ToShortTimeString()
                             FillChartDataFromDB(dtReport, selectCommand, HostName)
