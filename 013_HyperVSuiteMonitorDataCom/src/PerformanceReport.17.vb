@@ -48,14 +48,18 @@ Partial Public Class PerformanceReport
             dtStartDate = dtStartDate.AddMinutes(-icntMins)
 
             icntMins = dtEndDate.Minute
-            icntMins = 30 - icntMins
+            If icntMins > 30 Then
+                icntMins = 60 - icntMins
+            ElseIf icntMins > 0 Then
+                icntMins = 30 - icntMins
+            End If
             dtEndDate = dtEndDate.AddMinutes(icntMins)
 
             icntHours = DateDiff(DateInterval.Hour, dtStartDate, dtEndDate, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
 
 
             Dim tmpStartDate As DateTime = dtStartDate
-            Dim icntValue As Integer = icntHours * 2
+            Dim icntValue As Integer = CInt(Math.Ceiling(DateDiff(DateInterval.Minute, dtStartDate, dtEndDate) / 30))
 
             For Each key As String In Counters.Keys
                 If key.Contains("\") = True Or key.Contains(".") = True Or key.Contains("/") = True Then
@@ -121,7 +125,7 @@ Partial Public Class PerformanceReport
                     End If
                 Next
 
-                For icntr = 1 To (icntHours * 2)
+                For icntr = 1 To icntValue
 
                     If mblnReportCollectionCanceled Then
                         Exit For
@@ -151,9 +155,9 @@ Partial Public Class PerformanceReport
                                 DataTempcol = New DataTable()
 
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) & " AND [Hard Disk Name] =" & mGlob.Quotes(strHardDiskNames) & " AND [Time Stamped Recorded] >= #" & tmpStartDate & "# AND [Time Stamped Recorded] <= #" & tmpEndDate & "#"
+                                    strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) & " AND [Hard Disk Name] =" & mGlob.Quotes(strHardDiskNames) & " AND [Time Stamped Recorded] >= #" & tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) & " AND [Hard Disk Name] =" & mGlob.Quotes(strHardDiskNames) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) & " AND [Hard Disk Name] =" & mGlob.Quotes(strHardDiskNames) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
 
                                 strEndTimeStampped = tmpEndDate.ToShortTimeString()
@@ -190,9 +194,9 @@ Partial Public Class PerformanceReport
                             DataTempcol = New DataTable()
 
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) & " AND [Time Stamped Recorded] >= #" & tmpStartDate & "# AND [Time Stamped Recorded] <= #" & tmpEndDate & "#"
+                                strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) & " AND [Time Stamped Recorded] >= #" & tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
 
                             strEndTimeStampped = tmpEndDate.ToShortTimeString()
