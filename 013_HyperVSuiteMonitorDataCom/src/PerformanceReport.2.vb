@@ -38,7 +38,7 @@ Partial Public Class PerformanceReport
             dtStartDate = dtStartDate.AddMinutes(-MinutesRoundOff)
 
             MinutesRoundOff = dtEndDate.Minute
-            MinutesRoundOff = 15 - MinutesRoundOff
+            MinutesRoundOff = (60 - MinutesRoundOff) Mod 60
 
             dtEndDate = dtEndDate.AddMinutes(MinutesRoundOff)
 
@@ -187,14 +187,14 @@ Partial Public Class PerformanceReport
                                         "  Where [Host Name] =" & Quotes(HostNameCollection) & " AND [VM Name]= " & _
                                         mGlob.Quotes(VMName) & " AND [Instance Name] =" & _
                                         Quotes(iInstancekey) & " AND [Time Stamped Recorded] >= #" & _
-                                        tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _
+                                        tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & _
                                         TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From  " & TableName & _
                                         "  Where [Host Name] =" & Quotes(HostNameCollection) & " AND [VM Name]= " & _
                                         mGlob.Quotes(VMName) & " AND [Instance Name] =" & _
                                         Quotes(iInstancekey) & " AND [Time Stamped Recorded] >= " & _
-                                        Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & _
+                                        Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & _
                                         Quotes(TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
 
@@ -203,13 +203,13 @@ Partial Public Class PerformanceReport
                                         strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
                                     "  Where [Host Name] =" & Quotes(HostNameCollection) & " AND [Instance Name] =" & _
                                     Quotes(iInstancekey) & " AND [Time Stamped Recorded] >= #" & _
-                                    tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _
+                                    tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & _
                                     TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
                                     "  Where [Host Name] =" & Quotes(HostNameCollection) & " AND [Instance Name] =" & _
                                     Quotes(iInstancekey) & " AND [Time Stamped Recorded] >= " & _
-                                    Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & _
+                                    Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & _
                                     Quotes(TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
@@ -258,14 +258,14 @@ Partial Public Class PerformanceReport
                                " Where [Host Name] =" & Quotes(HostNameCollection) & " AND [VM Name]= " & _
                                mGlob.Quotes(VMName) & " AND [Instance Name] =" & _
                                Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & _
-                               tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _
+                               tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & _
                                TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
                                " Where [Host Name] =" & Quotes(HostNameCollection) & " AND [VM Name]= " & _
                                mGlob.Quotes(VMName) & " AND [Instance Name] =" & _
                                Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & _
-                               Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & _
+                               Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & _
                                Quotes(TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                         Else
@@ -273,13 +273,13 @@ Partial Public Class PerformanceReport
                                 strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
                                       " Where [Host Name] =" & Quotes(HostNameCollection) & " AND [Instance Name] =" & _
                                       Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & _
-                                      tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _
+                                      tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & _
                                       TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
                                       " Where [Host Name] =" & Quotes(HostNameCollection) & " AND [Instance Name] =" & _
                                       Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & _
-                                      Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & _
+                                      Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & _
                                       Quotes(TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                         End If
