@@ -113,8 +113,11 @@ Partial Public Class PerformanceReport
                                         sqlCmd.Parameters.AddWithValue("@HardDiskName", If(cntrInstance.InstanceName, ""))
                                         sqlCmd.Parameters.AddWithValue("@HourDay", If(HourDayObj, ""))
                                         Dim sqlAdapter As New SqlClient.SqlDataAdapter(sqlCmd)
-                                        sqlAdapter.Fill(dtAvgCountervalues)
-                                        CloseSQLConnection(objConnection, False) ' Close the SQL connection.
+                                        Try
+                                            sqlAdapter.Fill(dtAvgCountervalues)
+                                        Finally
+                                            CloseSQLConnection(objConnection, False) ' Close the SQL connection.
+                                        End Try
                                     End If
                                     If dtAvgCountervalues.Rows.Count > 0 Then
                                         For Each row As DataRow In dtAvgCountervalues.Rows
@@ -135,17 +138,15 @@ Partial Public Class PerformanceReport
                                                 If temp <= rowIndex Then
                                                     dtFinalavgSummarize.Rows(rowIndex - 1)(colName) = Averageval
                                                 Else
-                                                    ' Rows.Add fills columns by position. With IsFromVM
-                                                    ' the five values go to host, VM, disk, hour and the
-                                                    ' first counter column. Without it the four values
-                                                    ' fill the first four columns in order, so the
-                                                    ' instance lands in "VM Name" and the average in the
-                                                    ' summary text column.
+                                                    ' Rows.Add fills the four text columns by position,
+                                                    ' and the average is then stored in its own counter
+                                                    ' column by name.
                                                     If IsFromVM Then
-                                                        dtFinalavgSummarize.Rows.Add(strHostName, selectedVMName, cntrInstance.InstanceName, HourDayObj, Averageval)
+                                                        dtFinalavgSummarize.Rows.Add(strHostName, selectedVMName, cntrInstance.InstanceName, HourDayObj)
                                                     Else
-                                                        dtFinalavgSummarize.Rows.Add(strHostName, cntrInstance.InstanceName, HourDayObj, Averageval)
+                                                        dtFinalavgSummarize.Rows.Add(strHostName, "", cntrInstance.InstanceName, HourDayObj)
                                                     End If
+                                                    dtFinalavgSummarize.Rows(rowIndex)(colName) = Averageval
                                                     rowIndex += 1
                                                 End If
                                             End If
@@ -187,8 +188,11 @@ Partial Public Class PerformanceReport
                                 sqlCmd.Parameters.AddWithValue("@VMName", If(selectedVMName, ""))
                                 sqlCmd.Parameters.AddWithValue("@HourDay", If(HourDayObj, ""))
                                 Dim sqlAdapter As New SqlClient.SqlDataAdapter(sqlCmd)
-                                sqlAdapter.Fill(dtAvgCountervalues)
-                                CloseSQLConnection(objConnection, False) ' Close the SQL connection.
+                                Try
+                                    sqlAdapter.Fill(dtAvgCountervalues)
+                                Finally
+                                    CloseSQLConnection(objConnection, False) ' Close the SQL connection.
+                                End Try
                             End If
                             If dtAvgCountervalues.Rows.Count > 0 Then
                                 For Each row As DataRow In dtAvgCountervalues.Rows
@@ -203,10 +207,11 @@ Partial Public Class PerformanceReport
                                             dtFinalavgSummarize.Rows(rowIndex - 1)(colName) = Averageval
                                         Else
                                             If IsFromVM Then
-                                                dtFinalavgSummarize.Rows.Add(strHostName, selectedVMName, "", HourDayObj, Averageval)
+                                                dtFinalavgSummarize.Rows.Add(strHostName, selectedVMName, "", HourDayObj)
                                             Else
-                                                dtFinalavgSummarize.Rows.Add(strHostName, "", HourDayObj, Averageval)
+                                                dtFinalavgSummarize.Rows.Add(strHostName, "", "", HourDayObj)
                                             End If
+                                            dtFinalavgSummarize.Rows(rowIndex)(colName) = Averageval
                                             rowIndex += 1
                                         End If
                                     End If
