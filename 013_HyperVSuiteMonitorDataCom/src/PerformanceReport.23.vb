@@ -133,12 +133,12 @@ Partial Public Class PerformanceReport
                                 CounterCollection = New DataTable
                                 If ADConnectionManager.BackEndDatabase = 0 Then
 
-                                    ' The hour window is inclusive at both ends. A sample stamped
-                                    ' exactly on the hour is averaged into both adjacent buckets.
-                                    strSQL = "Select AVG([" & dckey & "]) AS TEST From " & strTable & " Where [Host Name] =" & mGlob.Quotes((strHostname)) & " AND [VM Name]= " & mGlob.Quotes((strVMName)) & " AND [Hard Disk Name] =" & Quotes(ctemp) & " AND [Time Stamped Recorded] >= #" & DTstart.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & DCurrentdate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    ' The hour window includes its start and excludes its end. A
+                                    ' sample stamped exactly on the hour falls into one bucket.
+                                    strSQL = "Select AVG([" & dckey & "]) AS TEST From " & strTable & " Where [Host Name] =" & mGlob.Quotes((strHostname)) & " AND [VM Name]= " & mGlob.Quotes((strVMName)) & " AND [Hard Disk Name] =" & Quotes(ctemp) & " AND [Time Stamped Recorded] >= #" & DTstart.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & DCurrentdate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
 
                                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                    strSQL = "Select AVG([" & dckey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes((strHostname)) & " AND [VM Name]= " & mGlob.Quotes((strVMName)) & " AND [Hard Disk Name] =" & Quotes(ctemp) & " AND [Time Stamped Recorded] >= " & Quotes(DTstart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(DCurrentdate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strSQL = "Select AVG([" & dckey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes((strHostname)) & " AND [VM Name]= " & mGlob.Quotes((strVMName)) & " AND [Hard Disk Name] =" & Quotes(ctemp) & " AND [Time Stamped Recorded] >= " & Quotes(DTstart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(DCurrentdate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                                 strDateTime = DCurrentdate.ToShortTimeString
                                 FillChartDataFromDB(CounterCollection, strSQL, HostName)
@@ -160,17 +160,18 @@ Partial Public Class PerformanceReport
                                             Valuelist.Add(New KeyValuePair(Of String, Double)(strDateTimenew, dblValuetoAdd))
                                             ' iRow has already been counted for this disk and
                                             ' hour, so this counter's value goes into the row
-                                            ' added last. Otherwise a new row is added, with the
-                                            ' value placed positionally right after "Summarize(By
-                                            ' Hourly)", which is the first counter column.
+                                            ' added last. Otherwise a new row is added with its
+                                            ' text columns, and the value is set in this
+                                            ' counter's own column.
                                             If iRow <= iRowCount Then
                                                 dtReport.Rows(iRowCount - 1)(chartKey) = dblValuetoAdd
                                             Else
                                                 If IsFromVM Then
-                                                    dtReport.Rows.Add(strHostname, strVMName, ctemp, strDateTimenew, dblValuetoAdd)
+                                                    dtReport.Rows.Add(strHostname, strVMName, ctemp, strDateTimenew)
                                                 Else
-                                                    dtReport.Rows.Add(strHostname, ctemp, strDateTimenew, dblValuetoAdd)
+                                                    dtReport.Rows.Add(strHostname, ctemp, strDateTimenew)
                                                 End If
+                                                dtReport.Rows(iRowCount)(chartKey) = dblValuetoAdd
 
                                                 iRowCount = iRowCount + 1
                                             End If
@@ -203,9 +204,9 @@ Partial Public Class PerformanceReport
                             End If
                             CounterCollection = New DataTable
                             If ADConnectionManager.BackEndDatabase = 0 Then
-                                strSQL = "Select AVG([" & dckey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes((strHostname)) & " AND [VM Name]= " & mGlob.Quotes((strVMName)) & " AND [Time Stamped Recorded] >= #" & DTstart.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & DCurrentdate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                strSQL = "Select AVG([" & dckey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes((strHostname)) & " AND [VM Name]= " & mGlob.Quotes((strVMName)) & " AND [Time Stamped Recorded] >= #" & DTstart.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & DCurrentdate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                strSQL = "Select AVG([" & dckey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes((strHostname)) & " AND [VM Name]= " & mGlob.Quotes((strVMName)) & " AND [Time Stamped Recorded] >= " & Quotes(DTstart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(DCurrentdate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                strSQL = "Select AVG([" & dckey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes((strHostname)) & " AND [VM Name]= " & mGlob.Quotes((strVMName)) & " AND [Time Stamped Recorded] >= " & Quotes(DTstart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(DCurrentdate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                             strDateTime = DCurrentdate.ToShortTimeString
                             FillChartDataFromDB(CounterCollection, strSQL, HostName)
@@ -225,10 +226,11 @@ Partial Public Class PerformanceReport
                                             dtReport.Rows(iRowCount - 1)(chartKey) = dblValuetoAdd
                                         Else
                                             If IsFromVM Then
-                                                dtReport.Rows.Add(strHostname, strVMName, "", strDateTimenew, dblValuetoAdd)
+                                                dtReport.Rows.Add(strHostname, strVMName, "", strDateTimenew)
                                             Else
-                                                dtReport.Rows.Add(strHostname, "", strDateTimenew, dblValuetoAdd)
+                                                dtReport.Rows.Add(strHostname, "", strDateTimenew)
                                             End If
+                                            dtReport.Rows(iRowCount)(chartKey) = dblValuetoAdd
 
                                             iRowCount = iRowCount + 1
                                         End If
@@ -239,7 +241,7 @@ Partial Public Class PerformanceReport
                     End If
 
                     ' Moves to the next bucket. DCurrentdate becomes the start of the next hour,
-                    ' which is why both windows share the boundary instant.
+                    ' so the boundary instant belongs to the later window only.
                     DTstart = DCurrentdate
                     iTmp = iTmp + 1
                 Next i
