@@ -108,8 +108,11 @@ Partial Public Class PerformanceReport
                                         SqlCmd.Parameters.AddWithValue("@HardDiskName", If(ls.InstanceName, String.Empty))
                                         SqlCmd.Parameters.AddWithValue("@Month", If(curmonth, String.Empty))
                                         Dim da As New SqlDataAdapter(SqlCmd)
-                                        da.Fill(data_table)
-                                        CloseSQLConnection(HyperVhostConnection, False)
+                                        Try
+                                            da.Fill(data_table)
+                                        Finally
+                                            CloseSQLConnection(HyperVhostConnection, False)
+                                        End Try
                                     End If
                                     If data_table.Rows.Count > 0 Then
                                         For Each row As DataRow In data_table.Rows
@@ -134,7 +137,7 @@ Partial Public Class PerformanceReport
                                                     If IsFromVM Then
                                                         valuetable.Rows.Add(hostn, vmn, ls.InstanceName, curmonth, result)
                                                     Else
-                                                        valuetable.Rows.Add(hostn, ls.InstanceName, curmonth, result)
+                                                        valuetable.Rows.Add(hostn, "", ls.InstanceName, curmonth, result)
                                                     End If
                                                     instcnt += 1
                                                 End If
@@ -149,7 +152,7 @@ Partial Public Class PerformanceReport
                                                     If IsFromVM Then
                                                         valuetable.Rows.Add(hostn, vmn, ls.InstanceName, curmonth, 0.0)
                                                     Else
-                                                        valuetable.Rows.Add(hostn, ls.InstanceName, curmonth, 0.0)
+                                                        valuetable.Rows.Add(hostn, "", ls.InstanceName, curmonth, 0.0)
                                                     End If
                                                     instcnt += 1
                                                 End If
@@ -191,8 +194,11 @@ Partial Public Class PerformanceReport
                                 SqlCmd.Parameters.AddWithValue("@VMName", If(vmn, String.Empty))
                                 SqlCmd.Parameters.AddWithValue("@Month", If(curmonth, String.Empty))
                                 Dim da As New SqlDataAdapter(SqlCmd)
-                                da.Fill(data_table)
-                                CloseSQLConnection(HyperVhostConnection, False)
+                                Try
+                                    da.Fill(data_table)
+                                Finally
+                                    CloseSQLConnection(HyperVhostConnection, False)
+                                End Try
                             End If
                             If data_table.Rows.Count > 0 Then
                                 For Each row As DataRow In data_table.Rows
@@ -208,7 +214,7 @@ Partial Public Class PerformanceReport
                                             If IsFromVM Then
                                                 valuetable.Rows.Add(hostn, vmn, "", curmonth, result)
                                             Else
-                                                valuetable.Rows.Add(hostn, "", curmonth, result)
+                                                valuetable.Rows.Add(hostn, "", "", curmonth, result)
                                             End If
                                             instcnt += 1
                                         End If
@@ -223,7 +229,7 @@ Partial Public Class PerformanceReport
                                             If IsFromVM Then
                                                 valuetable.Rows.Add(hostn, vmn, "", curmonth, 0.0)
                                             Else
-                                                valuetable.Rows.Add(hostn, "", curmonth, 0.0)
+                                                valuetable.Rows.Add(hostn, "", "", curmonth, 0.0)
                                             End If
                                             instcnt += 1
                                         End If
