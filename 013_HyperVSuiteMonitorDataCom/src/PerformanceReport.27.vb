@@ -121,11 +121,14 @@ Partial Public Class PerformanceReport
                                         ' The SQL connection is opened and closed once per
                                         ' counter, week and instance.
                                         mGlob.OpenSQLConnection(con, ADConnectionManager.GetSQLDBName)
-                                        Dim sqlc As SqlCommand = New SqlCommand(query, con)
-                                        AddQueryParameters(sqlc, HostName, VMName, Cinstance.InstanceName, Week)
-                                        Dim sqld As New SqlDataAdapter(sqlc)
-                                        sqld.Fill(dt)
-                                        mGlob.CloseSQLConnection(con, False)
+                                        Try
+                                            Dim sqlc As SqlCommand = New SqlCommand(query, con)
+                                            AddQueryParameters(sqlc, HostName, VMName, Cinstance.InstanceName, Week)
+                                            Dim sqld As New SqlDataAdapter(sqlc)
+                                            sqld.Fill(dt)
+                                        Finally
+                                            mGlob.CloseSQLConnection(con, False)
+                                        End Try
                                     End If
 
                                     If dt.Rows.Count > 0 Then
@@ -158,7 +161,7 @@ Partial Public Class PerformanceReport
                                                         ' each value is stored.
                                                         DtSummary.Rows.Add(HostName, VMName, Cinstance.InstanceName, Week, HDCounterValue)
                                                     Else
-                                                        DtSummary.Rows.Add(HostName, Cinstance.InstanceName, Week, HDCounterValue)
+                                                        DtSummary.Rows.Add(HostName, "", Cinstance.InstanceName, Week, HDCounterValue)
                                                     End If
 
                                                     ColCount += 1
@@ -174,7 +177,7 @@ Partial Public Class PerformanceReport
                                                     If IsFromVM = True Then
                                                         DtSummary.Rows.Add(HostName, VMName, Cinstance.InstanceName, Week, 0.0)
                                                     Else
-                                                        DtSummary.Rows.Add(HostName, Cinstance.InstanceName, Week, 0.0)
+                                                        DtSummary.Rows.Add(HostName, "", Cinstance.InstanceName, Week, 0.0)
                                                     End If
                                                     ColCount += 1
                                                 End If
@@ -197,9 +200,9 @@ Partial Public Class PerformanceReport
                                 DtSummary.Columns.Add(CounterName, GetType(Double))
                             End If
                             dt = New DataTable
-                            ' This query uses the unaltered key, while the value is written to the
+                            ' This query uses the replaced name, and the value is written to the
                             ' column with the replaced name.
-                            query = "Select AVG(" & "[" & CounterName1 & "]" & ") AS TEST From  " & "[" & weekTable & "]" & " " & " Where [Host Name]" & " = @P0" & " AND [VM Name]" & " = "
+                            query = "Select AVG(" & "[" & CounterName & "]" & ") AS TEST From  " & "[" & weekTable & "]" & " " & " Where [Host Name]" & " = @P0" & " AND [VM Name]" & " = "
                             query &= "@P1" & " AND [Week]" & " =" & "@P2"
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 Dim ResultsDB As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
@@ -212,8 +215,11 @@ Partial Public Class PerformanceReport
                                 Dim sqlc As SqlCommand = New SqlCommand(query, con)
                                 AddQueryParameters(sqlc, HostName, VMName, Week)
                                 Dim sqld As New SqlDataAdapter(sqlc)
-                                sqld.Fill(dt)
-                                mGlob.CloseSQLConnection(con, False)
+                                Try
+                                    sqld.Fill(dt)
+                                Finally
+                                    mGlob.CloseSQLConnection(con, False)
+                                End Try
                             End If
                             If dt.Rows.Count > 0 Then
 
@@ -230,7 +236,7 @@ Partial Public Class PerformanceReport
                                             If IsFromVM = True Then
                                                 DtSummary.Rows.Add(HostName, VMName, "", Week, PerformanceValue)
                                             Else
-                                                DtSummary.Rows.Add(HostName, "", Week, PerformanceValue)
+                                                DtSummary.Rows.Add(HostName, "", "", Week, PerformanceValue)
                                             End If
                                             ColCount += 1
                                         End If
@@ -245,7 +251,7 @@ Partial Public Class PerformanceReport
                                             If IsFromVM = True Then
                                                 DtSummary.Rows.Add(HostName, VMName, "", Week, 0.0)
                                             Else
-                                                DtSummary.Rows.Add(HostName, "", Week, 0.0)
+                                                DtSummary.Rows.Add(HostName, "", "", Week, 0.0)
                                             End If
                                             ColCount += 1
                                         End If
