@@ -185,23 +185,26 @@ Partial Public Class PerformanceReport
 
                                         ' Open the connection
                                         mGlob.OpenSQLConnection(ObjDBConnection, ADConnectionManager.GetSQLDBName())
+                                        Try
 
-                                        'SQL DB Command Object
-                                        Dim oDataCommand As New SqlClient.SqlCommand(strSQL, ObjDBConnection)
-                                        ' The connection is opened and closed around every
-                                        ' single query, once per counter, weekday and
-                                        ' instance.
-                                        oDataCommand.Parameters.AddWithValue("@HostName", If(strHostName, String.Empty))
-                                        oDataCommand.Parameters.AddWithValue("@VMName", If(VMName, String.Empty))
-                                        oDataCommand.Parameters.AddWithValue("@InstanceName", If(instance.InstanceName, String.Empty))
-                                        oDataCommand.Parameters.AddWithValue("@Weekday", weekday)
-                                        Dim oDataAdapter As New SqlClient.SqlDataAdapter(oDataCommand)
+                                            'SQL DB Command Object
+                                            Dim oDataCommand As New SqlClient.SqlCommand(strSQL, ObjDBConnection)
+                                            ' The connection is opened and closed around every
+                                            ' single query, once per counter, weekday and
+                                            ' instance.
+                                            oDataCommand.Parameters.AddWithValue("@HostName", If(strHostName, String.Empty))
+                                            oDataCommand.Parameters.AddWithValue("@VMName", If(VMName, String.Empty))
+                                            oDataCommand.Parameters.AddWithValue("@InstanceName", If(instance.InstanceName, String.Empty))
+                                            oDataCommand.Parameters.AddWithValue("@Weekday", weekday)
+                                            Dim oDataAdapter As New SqlClient.SqlDataAdapter(oDataCommand)
 
-                                        'Getting Datatable
-                                        oDataAdapter.Fill(VMPerformanceDataTable)
+                                            'Getting Datatable
+                                            oDataAdapter.Fill(VMPerformanceDataTable)
 
-                                        ' Close the connection
-                                        mGlob.CloseSQLConnection(ObjDBConnection, False)
+                                        Finally
+                                            ' Close the connection
+                                            mGlob.CloseSQLConnection(ObjDBConnection, False)
+                                        End Try
                                     End If
 
                                     ' AVG without GROUP BY always returns exactly one row, so
@@ -245,7 +248,7 @@ Partial Public Class PerformanceReport
                                                         DBDataTable.Rows.Add(strHostName, VMName, instance.InstanceName, weekday, CounterValue)
                                                     Else
                                                         'For summarizing Selected VM(s) alone.
-                                                        DBDataTable.Rows.Add(strHostName, instance.InstanceName, weekday, CounterValue)
+                                                        DBDataTable.Rows.Add(strHostName, "", instance.InstanceName, weekday, CounterValue)
                                                     End If
                                                     'increment row value by 1 if new row is created.
                                                     RowValue = RowValue + 1
@@ -272,7 +275,7 @@ Partial Public Class PerformanceReport
                                                         ' row, since AVG always returns a row.
                                                         DBDataTable.Rows.Add(strHostName, VMName, instance.InstanceName, weekday, 0.0)
                                                     Else
-                                                        DBDataTable.Rows.Add(strHostName, instance.InstanceName, weekday, 0.0)
+                                                        DBDataTable.Rows.Add(strHostName, "", instance.InstanceName, weekday, 0.0)
                                                     End If
                                                     RowValue = RowValue + 1
                                                 End If
@@ -341,10 +344,12 @@ Partial Public Class PerformanceReport
                                 Dim oDataAdapter As New SqlClient.SqlDataAdapter(oDataCommand)
 
                                 'Getting Datatable
-                                oDataAdapter.Fill(VMPerformanceDataTable)
-
-                                ' Close the connection
-                                mGlob.CloseSQLConnection(ObjDBConnection, False)
+                                Try
+                                    oDataAdapter.Fill(VMPerformanceDataTable)
+                                Finally
+                                    ' Close the connection
+                                    mGlob.CloseSQLConnection(ObjDBConnection, False)
+                                End Try
                             End If
 
                             If VMPerformanceDataTable.Rows.Count > 0 Then
@@ -380,7 +385,7 @@ Partial Public Class PerformanceReport
                                                 DBDataTable.Rows.Add(strHostName, VMName, "", weekday, CounterValue)
                                             Else
                                                 'For summarizing Selected VM(s) alone.
-                                                DBDataTable.Rows.Add(strHostName, "", weekday, CounterValue)
+                                                DBDataTable.Rows.Add(strHostName, "", "", weekday, CounterValue)
                                             End If
 
                                             'increment row value by 1 if new row is created.
@@ -410,7 +415,7 @@ Partial Public Class PerformanceReport
                                                 DBDataTable.Rows.Add(strHostName, VMName, "", weekday, CounterValue)
                                             Else
                                                 'For summarizing Selected VM(s) alone.
-                                                DBDataTable.Rows.Add(strHostName, "", weekday, CounterValue)
+                                                DBDataTable.Rows.Add(strHostName, "", "", weekday, CounterValue)
                                             End If
                                             'increment row value by 1 if new row is created.
                                             RowValue = RowValue + 1
@@ -525,6 +530,8 @@ Partial Public Class PerformanceReport
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "StoreFifteenMinutesofDayPropertiesIntoDB")
+            If objAdoRs IsNot Nothing Then mGlob.CloseRecordset(objAdoRs, True)
+            If objAdoConn IsNot Nothing Then mGlob.CloseConnection(objAdoConn)
         End Try
 
     End Sub
@@ -602,6 +609,8 @@ Partial Public Class PerformanceReport
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "StoreHalfanHourPropertiesIntoDB")
+            If objAdoRs IsNot Nothing Then mGlob.CloseRecordset(objAdoRs, True)
+            If objAdoConn IsNot Nothing Then mGlob.CloseConnection(objAdoConn)
         End Try
 
     End Sub
@@ -686,6 +695,8 @@ Partial Public Class PerformanceReport
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "StoreDayofWeekPropertiesIntoDB")
+            If objAdoRs IsNot Nothing Then mGlob.CloseRecordset(objAdoRs, True)
+            If objAdoConn IsNot Nothing Then mGlob.CloseConnection(objAdoConn)
         End Try
 
     End Sub
