@@ -69,13 +69,14 @@ Partial Public Class PerformanceReport
                 End If
 
                 blnStoreDataAsync = True
-                ' The connection is closed only on this path, after a successful insert.
+                ' The connection is closed here after a successful insert, and in the Catch after a failure.
                 mGlob.CloseSQLConnection(sqlConWrite, True)
 
             End If
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "StoreMontlyPropertiesIntoSQLDB")
+            sqlConWrite.Close()
         End Try
     End Sub
 
@@ -136,6 +137,7 @@ Partial Public Class PerformanceReport
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "StoreDayofHourPropertiesIntoSQLDB")
+            sqlConWrite.Close()
         End Try
     End Sub
 
@@ -196,6 +198,7 @@ Partial Public Class PerformanceReport
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "StoreWeeklyPropertiesIntoSQLDB")
+            sqlConWrite.Close()
         End Try
     End Sub
 
