@@ -37,22 +37,22 @@ Partial Public Class PerformanceReport
         Try
 
 
-            ' Start is moved back to the top of its hour. End is moved to half past its own hour,
-            ' forward if earlier and back if later: 14:10 gets +20 and 14:45 gets -15, both giving
-            ' 14:30. Seconds are left unchanged in both values.
+            ' Start is moved back to the top of its hour. End is moved forward to the next half
+            ' past: 14:10 gets +20 giving 14:30, and 14:45 gets +45 giving 15:30. Seconds are left
+            ' unchanged in both values.
             Dim intMinVal As Integer = dtStartDate.Minute
             dtStartDate = dtStartDate.AddMinutes(-intMinVal)
             intMinVal = dtEndDate.Minute
-            intMinVal = (30 - intMinVal)
+            intMinVal = (90 - intMinVal) Mod 60
             dtEndDate = dtEndDate.AddMinutes(intMinVal)
-            ' Worked example: start 09:17 becomes 09:00 and end 14:45 becomes 14:30. DateDiff
-            ' counts hour boundaries crossed, which gives 5, so there are 10 half-hour slots
-            ' running from 09:00 to 14:00.
+            ' Worked example: start 09:17 becomes 09:00 and end 14:10 becomes 14:30. DateDiff
+            ' counts hour boundaries crossed, which gives 5, so there are 11 half-hour slots
+            ' running from 09:00 to 14:30.
             intRecCount = DateDiff(DateInterval.Hour, dtStartDate, dtEndDate)
             Dim dtTempStartTime As Date = dtStartDate
             ' One progress step per half-hour slot. This maximum, like RecInsertedCnt, is reset
             ' for each host, so the bar restarts for every host or VM.
-            Dim intMaxPrgCount As Integer = (intRecCount * 2)
+            Dim intMaxPrgCount As Integer = (intRecCount * 2) + 1
             For Each strCounter As String In Counters.Keys
                 ' Backslashes, dots and slashes become spaces so each counter key can be used as a
                 ' column name. Every column definition ends with a comma, and the fixed columns
@@ -165,7 +165,7 @@ Partial Public Class PerformanceReport
                     End If
                 Next
 
-                For j As Integer = 1 To (intRecCount * 2)
+                For j As Integer = 1 To intMaxPrgCount
 
                     If mblnReportCollectionCanceled = True Then
                         Exit For
@@ -201,18 +201,18 @@ Partial Public Class PerformanceReport
 
                                 If IsFromVM = True Then
                                     If ADConnectionManager.BackEndDatabase = 0 Then
-                                        ' Both time bounds are inclusive, so a sample stamped
-                                        ' exactly on a boundary such as 09:30:00 is averaged into
-                                        ' both the 09:00-09:30 slot and the 09:30-10:00 slot.
-                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & Strsql1 & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        ' The start bound is inclusive and the end bound is
+                                        ' exclusive, so a sample stamped exactly on a boundary such
+                                        ' as 09:30:00 is averaged into the 09:30-10:00 slot only.
+                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & Strsql1 & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & Strsql1 & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & Strsql1 & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
                                     If ADConnectionManager.BackEndDatabase = 0 Then
-                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & Strsql1 & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & Strsql1 & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & Strsql1 & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & Strsql1 & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
 
@@ -254,15 +254,15 @@ Partial Public Class PerformanceReport
                             dt = New DataTable
                             If IsFromVM = True Then
                                 If ADConnectionManager.BackEndDatabase = 0 Then
-                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & Strsql1 & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & Strsql1 & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & Strsql1 & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & Strsql1 & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
                                 If ADConnectionManager.BackEndDatabase = 0 Then
-                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & Strsql1 & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & Strsql1 & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & Strsql1 & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & Strsql1 & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             End If
 
