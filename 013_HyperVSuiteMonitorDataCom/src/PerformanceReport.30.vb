@@ -16,11 +16,11 @@ Partial Public Class PerformanceReport
     ''' exception is swallowed, so a failure leaves the list with whatever was added before it.
     ''' </summary>
     Private Sub GetHardDiskNameFromDB(ByVal strDatabaseName As String, ByVal strQuery As String, ByRef lstInstance As List(Of String))
+        Dim conTmp As Object = Nothing
+        Dim rs As Object = Nothing
         Try
             Dim blnReturn As Boolean
-            Dim conTmp As Object = Nothing
             blnReturn = False
-            Dim rs As Object = Nothing
             Dim rtn As Boolean = False
             ' Access needs an ADODB connection object created here; the other back end opens
             ' into the empty reference through OpenDBConnectionEx. Each later open and close
@@ -64,7 +64,13 @@ Partial Public Class PerformanceReport
             End If
 
         Catch ex As Exception
-
+            If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
+                mGlob.CloseRecordset(rs, True)
+                mGlob.CloseConnection(conTmp)
+            Else
+                mGlob.CloseRecordsetEx(rs)
+                mGlob.CloseDBConnectionEx(conTmp)
+            End If
         End Try
 
     End Sub
@@ -125,6 +131,8 @@ Partial Public Class PerformanceReport
             End If
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "fillVMSummaryDataTableinDB")
+            mGlob.CloseRecordset(rs, True)
+            mGlob.CloseConnection(conTmp)
         End Try
     End Sub
 
@@ -173,6 +181,7 @@ Partial Public Class PerformanceReport
             End If
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "FillDataTableinSQLDB")
+            mGlob.CloseSQLConnection(conTmp, True)
         End Try
     End Sub
 
