@@ -42,7 +42,7 @@ Partial Public Class PerformanceReport
             Dim Minuteint = dtStartDate.Minute
             dtStartDate = dtStartDate.AddMinutes(-Minuteint)
             Minuteint = dtEndDate.Minute
-            Minuteint = 60 - Minuteint
+            Minuteint = (60 - Minuteint) Mod 60
             dtEndDate = dtEndDate.AddMinutes(Minuteint)
             countValue = DateDiff(DateInterval.Hour, dtStartDate, dtEndDate, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
 
@@ -192,15 +192,15 @@ Partial Public Class PerformanceReport
 
                                 If IsFromVM Then
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                        strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Instance Name] =" + Quotes(instance) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Instance Name] =" + Quotes(instance) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                        strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Instance Name] =" + Quotes(instance) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Instance Name] =" + Quotes(instance) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                        strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [Instance Name] =" + Quotes(instance) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [Instance Name] =" + Quotes(instance) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                        strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [Instance Name] =" + Quotes(instance) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [Instance Name] =" + Quotes(instance) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
 
@@ -251,15 +251,15 @@ Partial Public Class PerformanceReport
 
                             If IsFromVM Then
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strCommand = "Select AVG([" + item + "]) AS TEST From " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strCommand = "Select AVG([" + item + "]) AS TEST From " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss"))
+                                    strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss"))
                                 End If
                             End If
 
