@@ -120,11 +120,14 @@ Partial Public Class PerformanceReport
                                         Dim Sqlcom As SqlClient.SqlCommand
                                         Dim Sqladpt As SqlClient.SqlDataAdapter
                                         OpenSQLConnection(sqlcon, ADConnectionManager.GetSQLDBName())
-                                        Sqlcom = New SqlClient.SqlCommand(strSQL, sqlcon)
-                                        AddFifteenMinutesQueryParameters(Sqlcom, IsFromVM, strHOST, strVM, ci.InstanceName, strfifteenMinutes)
-                                        Sqladpt = New SqlClient.SqlDataAdapter(Sqlcom)
-                                        Sqladpt.Fill(ds)
-                                        CloseSQLConnection(sqlcon, False)
+                                        Try
+                                            Sqlcom = New SqlClient.SqlCommand(strSQL, sqlcon)
+                                            AddFifteenMinutesQueryParameters(Sqlcom, IsFromVM, strHOST, strVM, ci.InstanceName, strfifteenMinutes)
+                                            Sqladpt = New SqlClient.SqlDataAdapter(Sqlcom)
+                                            Sqladpt.Fill(ds)
+                                        Finally
+                                            CloseSQLConnection(sqlcon, False)
+                                        End Try
                                     End If
 
                                     ' AVG without GROUP BY returns a single row, so this loop runs
@@ -150,10 +153,11 @@ Partial Public Class PerformanceReport
                                                     summarizeTable.Rows.Item(nindex - 1).Item(strColumnname) = avgvalue
                                                 Else
                                                     If IsFromVM Then
-                                                        summarizeTable.Rows.Add(strHOST, strVM, ci.InstanceName, strfifteenMinutes, avgvalue)
+                                                        summarizeTable.Rows.Add(strHOST, strVM, ci.InstanceName, strfifteenMinutes)
                                                     Else
-                                                        summarizeTable.Rows.Add(strHOST, ci.InstanceName, strfifteenMinutes, avgvalue)
+                                                        summarizeTable.Rows.Add(strHOST, ci.InstanceName, strfifteenMinutes)
                                                     End If
+                                                    summarizeTable.Rows.Item(nindex).Item(strColumnname) = avgvalue
                                                     nindex += 1
                                                 End If
                                             End If
@@ -195,11 +199,14 @@ Partial Public Class PerformanceReport
                                 Dim Sqlcom As SqlClient.SqlCommand
                                 Dim Sqladpt As SqlClient.SqlDataAdapter
                                 OpenSQLConnection(sqlcon, ADConnectionManager.GetSQLDBName())
-                                Sqlcom = New SqlClient.SqlCommand(strSQL, sqlcon)
-                                AddFifteenMinutesQueryParameters(Sqlcom, IsFromVM, strHOST, strVM, String.Empty, strfifteenMinutes)
-                                Sqladpt = New SqlClient.SqlDataAdapter(Sqlcom)
-                                Sqladpt.Fill(ds)
-                                CloseSQLConnection(sqlcon, False)
+                                Try
+                                    Sqlcom = New SqlClient.SqlCommand(strSQL, sqlcon)
+                                    AddFifteenMinutesQueryParameters(Sqlcom, IsFromVM, strHOST, strVM, String.Empty, strfifteenMinutes)
+                                    Sqladpt = New SqlClient.SqlDataAdapter(Sqlcom)
+                                    Sqladpt.Fill(ds)
+                                Finally
+                                    CloseSQLConnection(sqlcon, False)
+                                End Try
                             End If
 
                             If ds.Rows.Count > 0 Then
@@ -217,10 +224,11 @@ Partial Public Class PerformanceReport
                                             summarizeTable.Rows.Item(nindex - 1).Item(strColumnname) = avgvalue
                                         Else
                                             If IsFromVM Then
-                                                summarizeTable.Rows.Add(strHOST, strVM, "", strfifteenMinutes, avgvalue)
+                                                summarizeTable.Rows.Add(strHOST, strVM, "", strfifteenMinutes)
                                             Else
-                                                summarizeTable.Rows.Add(strHOST, "", strfifteenMinutes, avgvalue)
+                                                summarizeTable.Rows.Add(strHOST, "", strfifteenMinutes)
                                             End If
+                                            summarizeTable.Rows.Item(nindex).Item(strColumnname) = avgvalue
                                             nindex += 1
                                         End If
                                     End If
