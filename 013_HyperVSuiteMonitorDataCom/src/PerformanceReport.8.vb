@@ -124,14 +124,19 @@ Partial Public Class PerformanceReport
                                         ' A connection is opened and closed for each counter
                                         ' query.
                                         Call OpenSQLConnection(SqlConn, ADConnectionManager.GetSQLDBName())
-                                        Dim command1 As New SqlClient.SqlCommand(query, SqlConn)
-                                        command1.Parameters.AddWithValue("@HostName", If(HostName, String.Empty))
-                                        If IsFromVM Then command1.Parameters.AddWithValue("@VMName", If(VMName, String.Empty))
-                                        command1.Parameters.AddWithValue("@InstanceName", If(objInstLst.InstanceName, String.Empty))
-                                        command1.Parameters.AddWithValue("@HourDay", If(hour, String.Empty))
-                                        Dim da As New SqlClient.SqlDataAdapter(command1)
-                                        da.Fill(dt)
-                                        Call CloseSQLConnection(SqlConn, False)
+                                        Try
+                                            Using command1 As New SqlClient.SqlCommand(query, SqlConn)
+                                                command1.Parameters.AddWithValue("@HostName", If(HostName, String.Empty))
+                                                If IsFromVM Then command1.Parameters.AddWithValue("@VMName", If(VMName, String.Empty))
+                                                command1.Parameters.AddWithValue("@InstanceName", If(objInstLst.InstanceName, String.Empty))
+                                                command1.Parameters.AddWithValue("@HourDay", If(hour, String.Empty))
+                                                Using da As New SqlClient.SqlDataAdapter(command1)
+                                                    da.Fill(dt)
+                                                End Using
+                                            End Using
+                                        Finally
+                                            Call CloseSQLConnection(SqlConn, False)
+                                        End Try
                                     End If
                                     ' AVG returns a single row, and its value is NULL when no
                                     ' samples match, so that counter is skipped for this hour.
@@ -159,12 +164,13 @@ Partial Public Class PerformanceReport
                                                     dtmain.Rows(RowsProcessed - 1)(counterModifiedName) = avgvalue
                                                 Else
                                                     If IsFromVM Then
-                                                        ' The average lands in the first column after the
-                                                        ' fixed ones.
-                                                        dtmain.Rows.Add(HostName, VMName, objInstLst.InstanceName, hour, avgvalue)
+                                                        ' The average is then written into its own
+                                                        ' counter column.
+                                                        dtmain.Rows.Add(HostName, VMName, objInstLst.InstanceName, hour)
                                                     Else
-                                                        dtmain.Rows.Add(HostName, objInstLst.InstanceName, hour, avgvalue)
+                                                        dtmain.Rows.Add(HostName, objInstLst.InstanceName, hour)
                                                     End If
+                                                    dtmain.Rows(RowsProcessed)(counterModifiedName) = avgvalue
                                                     RowsProcessed = RowsProcessed + 1
                                                 End If
                                             End If
@@ -211,14 +217,17 @@ Partial Public Class PerformanceReport
                                 adapte.Fill(dt)
                             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                                 Call OpenSQLConnection(SqlConn, ADConnectionManager.GetSQLDBName())
-                                Dim command1 As New SqlClient.SqlCommand(query, SqlConn)
-                                command1.Parameters.AddWithValue("@HostName", If(HostName, String.Empty))
-                                If IsFromVM Then command1.Parameters.AddWithValue("@VMName", If(VMName, String.Empty))
-                                command1.Parameters.AddWithValue("@InstanceName", String.Empty)
-                                command1.Parameters.AddWithValue("@HourDay", If(hour, String.Empty))
-                                Dim da As New SqlClient.SqlDataAdapter(command1)
-                                da.Fill(dt)
-                                Call CloseSQLConnection(SqlConn, False)
+                                Try
+                                    Dim command1 As New SqlClient.SqlCommand(query, SqlConn)
+                                    command1.Parameters.AddWithValue("@HostName", If(HostName, String.Empty))
+                                    If IsFromVM Then command1.Parameters.AddWithValue("@VMName", If(VMName, String.Empty))
+                                    command1.Parameters.AddWithValue("@InstanceName", String.Empty)
+                                    command1.Parameters.AddWithValue("@HourDay", If(hour, String.Empty))
+                                    Dim da As New SqlClient.SqlDataAdapter(command1)
+                                    da.Fill(dt)
+                                Finally
+                                    Call CloseSQLConnection(SqlConn, False)
+                                End Try
                             End If
                             If dt.Rows.Count > 0 Then
                                 For Each dr As DataRow In dt.Rows
@@ -236,10 +245,11 @@ Partial Public Class PerformanceReport
                                             dtmain.Rows(RowsProcessed - 1)(counterModifiedName) = avgvalue
                                         Else
                                             If IsFromVM Then
-                                                dtmain.Rows.Add(HostName, VMName, "", hour, avgvalue)
+                                                dtmain.Rows.Add(HostName, VMName, "", hour)
                                             Else
-                                                dtmain.Rows.Add(HostName, "", hour, avgvalue)
+                                                dtmain.Rows.Add(HostName, "", hour)
                                             End If
+                                            dtmain.Rows(RowsProcessed)(counterModifiedName) = avgvalue
 
                                             RowsProcessed = RowsProcessed + 1
 
