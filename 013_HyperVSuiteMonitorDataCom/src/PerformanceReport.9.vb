@@ -193,10 +193,11 @@ Partial Public Class PerformanceReport
                                                 dt.Rows(CounterReference - 1).Item(strInsName) = ValueSummarizeByHourly
                                             Else
                                                 If (IsFromVM) Then
-                                                    dt.Rows.Add(New Object() {strHostName, strVMName, strInstanceName, timeRange, ValueSummarizeByHourly})
+                                                    dt.Rows.Add(New Object() {strHostName, strVMName, strInstanceName, timeRange})
                                                 Else
-                                                    dt.Rows.Add(New Object() {strHostName, strInstanceName, timeRange, ValueSummarizeByHourly})
+                                                    dt.Rows.Add(New Object() {strHostName, strInstanceName, timeRange})
                                                 End If
+                                                dt.Rows(dt.Rows.Count - 1).Item(strInsName) = ValueSummarizeByHourly
                                                 CounterReference = CounterReference + 1
                                             End If
                                         End If
@@ -270,10 +271,11 @@ Partial Public Class PerformanceReport
                                             dt.Rows(CounterReference - 1).Item(strInsName) = ValueSummarizeByHourly
                                         Else
                                             If (IsFromVM) Then
-                                                dt.Rows.Add(New Object() {strHostName, strVMName, String.Empty, timeRange, ValueSummarizeByHourly})
+                                                dt.Rows.Add(New Object() {strHostName, strVMName, String.Empty, timeRange})
                                             Else
-                                                dt.Rows.Add(New Object() {strHostName, String.Empty, timeRange, ValueSummarizeByHourly})
+                                                dt.Rows.Add(New Object() {strHostName, String.Empty, timeRange})
                                             End If
+                                            dt.Rows(dt.Rows.Count - 1).Item(strInsName) = ValueSummarizeByHourly
                                             CounterReference = CounterReference + 1
                                         End If
                                     End If
