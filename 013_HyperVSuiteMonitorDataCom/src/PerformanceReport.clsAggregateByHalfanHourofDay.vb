@@ -119,14 +119,17 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
                                         ' A connection is opened and closed for every single
                                         ' counter query.
                                         OpenSQLConnection(con, ADConnectionManager.GetSQLDBName())
-                                        cmdTemp = New SqlCommand(strSQLQuery, con)
-                                        cmdTemp.Parameters.AddWithValue("@HostName", If(strHostName, String.Empty))
-                                        If IsFromVM Then cmdTemp.Parameters.AddWithValue("@VMName", If(strVMName, String.Empty))
-                                        cmdTemp.Parameters.AddWithValue("@InstanceName", If(objInstance.InstanceName, String.Empty))
-                                        cmdTemp.Parameters.AddWithValue("@HalfanHour", If(halhourVal, String.Empty))
-                                        da = New SqlDataAdapter(cmdTemp)
-                                        da.Fill(dtVMHore)
-                                        CloseSQLConnection(con, False)
+                                        Try
+                                            cmdTemp = New SqlCommand(strSQLQuery, con)
+                                            cmdTemp.Parameters.AddWithValue("@HostName", If(strHostName, String.Empty))
+                                            If IsFromVM Then cmdTemp.Parameters.AddWithValue("@VMName", If(strVMName, String.Empty))
+                                            cmdTemp.Parameters.AddWithValue("@InstanceName", If(objInstance.InstanceName, String.Empty))
+                                            cmdTemp.Parameters.AddWithValue("@HalfanHour", If(halhourVal, String.Empty))
+                                            da = New SqlDataAdapter(cmdTemp)
+                                            da.Fill(dtVMHore)
+                                        Finally
+                                            CloseSQLConnection(con, False)
+                                        End Try
                                     End If
                                     ' AVG always returns one row. It holds DBNull when no rows
                                     ' matched, and that case is skipped, so a half-hour with no
@@ -158,13 +161,14 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
                                                     If IsFromVM = True Then
                                                         ' Rows.Add fills columns by position, so this
                                                         ' argument order must match the column order set up
-                                                        ' above. ValCount lands in the first column after
-                                                        ' the summarize column.
-                                                        Dt.Rows.Add(strHostName, strVMName, objInstance.InstanceName, halhourVal, ValCount)
+                                                        ' above. ValCount is then set in its own counter
+                                                        ' column.
+                                                        Dt.Rows.Add(strHostName, strVMName, objInstance.InstanceName, halhourVal)
                                                     Else
-                                                        Dt.Rows.Add(strHostName, objInstance.InstanceName, halhourVal, ValCount)
+                                                        Dt.Rows.Add(strHostName, objInstance.InstanceName, halhourVal)
                                                     End If
                                                     VMValueRowIndex = VMValueRowIndex + 1
+                                                    Dt.Rows(VMValueRowIndex - 1)(ColumnName) = ValCount
                                                 End If
                                             End If
                                         Next
@@ -212,8 +216,11 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
                                 cmdTemp.Parameters.AddWithValue("@InstanceName", String.Empty)
                                 cmdTemp.Parameters.AddWithValue("@HalfanHour", If(halhourVal, String.Empty))
                                 da = New SqlDataAdapter(cmdTemp)
-                                da.Fill(dtVMHore)
-                                CloseSQLConnection(con, False)
+                                Try
+                                    da.Fill(dtVMHore)
+                                Finally
+                                    CloseSQLConnection(con, False)
+                                End Try
                             End If
                             If dtVMHore.Rows.Count > 0 Then
                                 For Each dr As DataRow In dtVMHore.Rows
@@ -228,11 +235,12 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
                                             Dt.Rows(VMValueRowIndex - 1)(ColumnName) = ValCount
                                         Else
                                             If IsFromVM = True Then
-                                                Dt.Rows.Add(strHostName, strVMName, "", halhourVal, ValCount)
+                                                Dt.Rows.Add(strHostName, strVMName, "", halhourVal)
                                             Else
-                                                Dt.Rows.Add(strHostName, "", halhourVal, ValCount)
+                                                Dt.Rows.Add(strHostName, "", halhourVal)
                                             End If
                                             VMValueRowIndex = VMValueRowIndex + 1
+                                            Dt.Rows(VMValueRowIndex - 1)(ColumnName) = ValCount
                                         End If
                                     End If
                                 Next
