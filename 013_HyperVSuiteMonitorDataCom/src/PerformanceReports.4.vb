@@ -108,6 +108,8 @@ Partial Public Class PerformanceReport
             ' Swallowing the exception keeps a failed reading from stopping the caller's loop over
             ' other readings.
             mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "StoreMontlyPropertiesIntoDB")
+            If objRs IsNot Nothing Then mGlob.CloseRecordset(objRs, True)
+            If objCnDB IsNot Nothing Then mGlob.CloseConnection(objCnDB)
         End Try
     End Sub
 
@@ -175,6 +177,8 @@ Partial Public Class PerformanceReport
             
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "StoreDayofWeekPropertiesIntoDB")
+            If objRs IsNot Nothing Then mGlob.CloseRecordset(objRs, True)
+            If objCnDB IsNot Nothing Then mGlob.CloseConnection(objCnDB)
         End Try
     End Sub
 
@@ -243,6 +247,8 @@ Partial Public Class PerformanceReport
             
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "StoreWeeklyPropertiesIntoDB")
+            If objRs IsNot Nothing Then mGlob.CloseRecordset(objRs, True)
+            If objCnDB IsNot Nothing Then mGlob.CloseConnection(objCnDB)
         End Try
     End Sub
 
@@ -313,6 +319,7 @@ Partial Public Class PerformanceReport
             End If
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "StoreFifteenMinutesofDayPropertiesIntoSQLDB")
+            objCnDB.Close()
         End Try
     End Sub
 
@@ -375,6 +382,7 @@ Partial Public Class PerformanceReport
             End If
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "StoreDayofHourPropertiesIntoSQLDB")
+            objCnDB.Close()
         End Try
     End Sub
 
@@ -438,6 +446,7 @@ Partial Public Class PerformanceReport
         Catch ex As Exception
             ' Exceptions are logged and not rethrown, so a failed insert does not stop the caller.
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "StoreDayofWeekPropertiesIntoSQLDB")
+            objCnDB.Close()
         End Try
     End Sub
 #End Region
