@@ -91,6 +91,8 @@ Partial Public Class PerformanceReport
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "FillChartDataFromDB")
+        Finally
+            If sqlcon IsNot Nothing AndAlso sqlcon.State <> ConnectionState.Closed Then mGlob.CloseSQLConnection(sqlcon, False)
         End Try
     End Sub
 
@@ -120,7 +122,7 @@ Partial Public Class PerformanceReport
     ''' <param name="strValue" ></param>
     ''' <remarks></remarks>
     Private Sub CreateTableForMDB(ByVal DBFullPath As String, ByVal strTableName As String, ByVal strValue As String)
-        Dim con As Object
+        Dim con As Object = Nothing
         Try
             ' The existence check opens its own connection and closes it before this sub opens
             ' one for the Create Table.
@@ -136,6 +138,8 @@ Partial Public Class PerformanceReport
             con.execute("Create Table [" & strTableName & "] (" & strValue & ")", , 128S)
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "CreateTableForMDB")
+        Finally
+            If con IsNot Nothing AndAlso con.State <> 0 Then con.Close()
         End Try
     End Sub
 
@@ -160,6 +164,8 @@ Partial Public Class PerformanceReport
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "CreateTableForSql")
+        Finally
+            If Lobj_Cn IsNot Nothing AndAlso Lobj_Cn.State <> 0 Then Call mGlob.CloseDBConnectionEx(Lobj_Cn)
         End Try
     End Sub
 
@@ -318,6 +324,7 @@ Partial Public Class PerformanceReport
                         Dim dr As DataRow
                         For Each dr In objdata.Rows
                             Lobj_RsetMain.AddNew()
+                            Try
                             Dim idx As Integer = 0
                             Dim strval As String
                             For idx = 0 To objdata.Columns.Count - 1 Step 1
@@ -340,6 +347,11 @@ Partial Public Class PerformanceReport
                             End If
                             Lobj_RsetMain.Update()
                             blnUpdated = True
+                            Catch exRow As Exception
+                                blnUpdated = False
+                                Lobj_RsetMain.CancelUpdate()
+                                WriteToLog(Err.Number, exRow.Message, MODULE_NAME, "FillDataTableinDB")
+                            End Try
                         Next
                     End If
                     Call mGlob.CloseRecordset(Lobj_RsetMain, True)
@@ -397,6 +409,7 @@ Partial Public Class PerformanceReport
                     ' One INSERT is sent per row into the dbo schema of the database named by
                     ' GetSQLDBName. A large table means one round trip per row.
                     Insertstmt = "Insert into " & "[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName() & "].dbo.[" & MainTable & "](" & strfield & ") Values" & " (" & strValu & ")"
+                    Try
                     sqlcmd = New SqlCommand(Insertstmt, sqlconnection)
                     sqlcmd.ExecuteNonQuery()
                     If Err.Number <> 0 Then
@@ -405,6 +418,10 @@ Partial Public Class PerformanceReport
                         WriteToLog(Err.Number, Err.Description, MODULE_NAME, "FillDataTableinSQLDB")
                     End If
                     blnUpdated = True
+                    Catch exRow As Exception
+                        blnUpdated = False
+                        WriteToLog(Err.Number, exRow.Message, MODULE_NAME, "FillDataTableinSQLDB")
+                    End Try
                 Next
                 Hyper_V_Suite_Common.mGlob.CloseSQLConnection(sqlconnection, True)
             End If
@@ -447,7 +464,7 @@ Partial Public Class PerformanceReport
                         ' The caller's list is appended to, not cleared, and must already
                         ' exist. Contains keeps each instance once, in first-seen order. The
                         ' query must return a column named "Instance Name". Any failure ends
-                        ' the read silently, and the list keeps the instances added so far.
+                        ' the read and is logged, and the list keeps the instances added so far.
                         If Not lstInstance.Contains(CStr(Lobj_RSet("Instance Name").Value)) Then
                             lstInstance.Add(CStr(Lobj_RSet("Instance Name").Value))
                         End If
@@ -466,7 +483,9 @@ Partial Public Class PerformanceReport
                 End If
             End If
         Catch ex As Exception
-
+            WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetCounterInstanceFromDB")
+            If Lobj_RSet IsNot Nothing AndAlso Lobj_RSet.State <> 0 Then Lobj_RSet.Close()
+            If Lobj_Cn IsNot Nothing AndAlso Lobj_Cn.State <> 0 Then Lobj_Cn.Close()
         End Try
     End Sub
 
