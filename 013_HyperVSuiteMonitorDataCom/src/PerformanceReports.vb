@@ -128,7 +128,7 @@ Partial Public Class PerformanceReport
                         Exit For
                     End If
                     intWeekCount = defaultCal.GetWeekOfYear(StartDate, objDTFI.CalendarWeekRule, System.DayOfWeek.Sunday)
-                    objProcessingDlg.SetProgress(i, WeekCounters)
+                    objProcessingDlg.SetProgress(iCounter, WeekCounters)
                     strStartDate = StartDate.ToShortDateString & " " & "00:00:00"
                     strEndDate = StartDate.ToShortDateString & " " & "23:59:59"
                     Dim withoutconvertStDate As Date = Convert.ToDateTime(strStartDate)
