@@ -23,11 +23,11 @@ Partial Public Class VMMonitor
         ' Writes one row per logical disk instance of the host, with one column per configured
         ' counter. Any exception, from the ping to the database write, is caught at the end and
         ' logged under the method name, and the remaining instances are not read.
+        Dim objMonDataColl As Object = Nothing
+
+        Dim objLoggerInfo As Object = Nothing
         Try
             Dim rsAvailable As Boolean = False
-            Dim objMonDataColl As Object = Nothing
-
-            Dim objLoggerInfo As Object = Nothing
 
             Dim lngPingStatus As Long = 0
             ' Hosts that do not answer a ping are skipped without opening anything or writing to
@@ -104,8 +104,10 @@ Partial Public Class VMMonitor
                                         ' truly 0 is read twice and stays 0.
                                         ValueFloat = pcNetwork_Per.NextValue
                                         If (ValueFloat = 0) Then
+                                            System.Threading.Thread.Sleep(50)
                                             ValueFloat = pcNetwork_Per.NextValue
                                         End If
+                                        pcNetwork_Per.Dispose()
 
                                         Dim monCounterValue As Double
 
@@ -152,6 +154,7 @@ Partial Public Class VMMonitor
             End If
         Catch ex As Exception
             mGlob.WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, MODULE_NAME, "MonitorHostStorage", "")
+            CloseMonitorStore(objLoggerInfo, objMonDataColl)
         End Try
 
 
@@ -166,13 +169,13 @@ Partial Public Class VMMonitor
                          ByVal blnHostResource As Boolean, ByVal lstVMs As List(Of String))
         ' Writes one row per VM in lstVMs, per configured category and per matching instance of
         ' that category.
+        Dim objMonDataColl As Object = Nothing
+        Dim objMonDataCollVM As Object = Nothing
         Try
             Dim pcQueue As System.Diagnostics.PerformanceCounterCategory
             Dim arrName() As String
             Dim arlNWList As New ArrayList
             Dim result As String
-            Dim objMonDataColl As Object = Nothing
-            Dim objMonDataCollVM As Object = Nothing
             Dim success As Boolean = False
             Dim blnAvailable As Boolean = False
             Dim lngPingStatus As Long = 0
@@ -273,8 +276,10 @@ Partial Public Class VMMonitor
                                                     ' earlier sample.
                                                     ValueFloat = pcNetwork_Per.NextValue
                                                     If (ValueFloat = 0) Then
+                                                        System.Threading.Thread.Sleep(50)
                                                         ValueFloat = pcNetwork_Per.NextValue
                                                     End If
+                                                    pcNetwork_Per.Dispose()
 
                                                     Dim monCounterValue As Double
                                                     monCounterValue = ValueFloat
@@ -310,6 +315,7 @@ Partial Public Class VMMonitor
             End If
         Catch ex As Exception
             mGlob.WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, MODULE_NAME, "MonitorVMMemory", "")
+            CloseMonitorStore(objMonDataCollVM, objMonDataColl)
         End Try
 
     End Sub
@@ -321,12 +327,12 @@ Partial Public Class VMMonitor
 
         'To monitor the Virtual machine Processor usage using the performance monitor
 
+        Dim objMonDataColl As Object = Nothing
+        Dim objMonDataCollVM As Object = Nothing
         Try
 
             ' Writes one row per VM in lstVMs, taken from the first instance of "Hyper-V
             ' Hypervisor Virtual Processor" whose name contains the VM name.
-            Dim objMonDataColl As Object = Nothing
-            Dim objMonDataCollVM As Object = Nothing
             Dim success As Boolean = False
             Dim blnAvailable As Boolean = False
             Dim lngPingStatus As Long = 0
@@ -405,8 +411,10 @@ Partial Public Class VMMonitor
                                                 ' earlier sample.
                                                 ValueFloat = pcNetwork_Per.NextValue
                                                 If (ValueFloat = 0) Then
+                                                    System.Threading.Thread.Sleep(50)
                                                     ValueFloat = pcNetwork_Per.NextValue
                                                 End If
+                                                pcNetwork_Per.Dispose()
 
                                                 Dim monCounterValue As Double
                                                 monCounterValue = ValueFloat
@@ -447,6 +455,7 @@ Partial Public Class VMMonitor
             End If
         Catch ex As Exception
             mGlob.WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, MODULE_NAME, "MonitorVMProcessor", "")
+            CloseMonitorStore(objMonDataCollVM, objMonDataColl)
         End Try
     End Sub
 
@@ -454,6 +463,8 @@ Partial Public Class VMMonitor
     ''' To monitor the available Virtual machines on the server using the performance monitor.
     ''' </summary>
     Private Sub MonitorVMNetwork(ByVal strDatabaseName As String, ByVal strHostName As String, ByVal strDomainName As String, ByVal strScheduleDBName As String, ByVal blnHostResource As Boolean, ByVal lstVMs As List(Of String))
+        Dim objMonDataColl As Object = Nothing
+        Dim objMonDataCollVM As Object = Nothing
         'Monitoring the Virtual Machine properties using the performance counters
         Try
 
@@ -463,8 +474,6 @@ Partial Public Class VMMonitor
             Dim intiCount As Integer = 0
             Dim intICnt As Integer
             Dim result As String
-            Dim objMonDataColl As Object = Nothing
-            Dim objMonDataCollVM As Object = Nothing
             Dim success As Boolean = False
             Dim blnAvailable As Boolean = False
             Dim lngPingStatus As Long = 0
@@ -543,8 +552,10 @@ Partial Public Class VMMonitor
                                                 ' earlier sample.
                                                 ValueFloat = pcNetwork_Per.NextValue
                                                 If (ValueFloat = 0) Then
+                                                    System.Threading.Thread.Sleep(50)
                                                     ValueFloat = pcNetwork_Per.NextValue
                                                 End If
+                                                pcNetwork_Per.Dispose()
 
                                                 Dim monCounterValue As Double
                                                 monCounterValue = ValueFloat
@@ -588,9 +599,22 @@ Partial Public Class VMMonitor
             ' Any exception ends the pass for all remaining VMs and is logged under the method
             ' name.
             mGlob.WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, MODULE_NAME, "MonitorVMNetwork", "")
+            CloseMonitorStore(objMonDataCollVM, objMonDataColl)
         End Try
 
     End Sub
 
+    ''' <summary>
+    ''' Closes the recordset and connection of a monitor pass that ended with an exception.
+    ''' </summary>
+    Private Sub CloseMonitorStore(ByRef objRecordset As Object, ByRef objConnection As Object)
+        If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
+            mGlob.CloseRecordset(objRecordset, True)
+            mGlob.CloseConnection(objConnection)
+        Else
+            mGlob.CloseRecordsetEx(objRecordset)
+            mGlob.CloseDBConnectionEx(objConnection)
+        End If
+    End Sub
 
 End Class
