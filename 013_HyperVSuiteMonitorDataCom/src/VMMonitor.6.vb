@@ -365,11 +365,11 @@ Partial Public Class VMMonitor
                 ' parameter.
                 strDatabaseName = GetDBName(HostName, "DataCollector", CurrentPath("", True))
                 bConnection = OpenConnection(cnHyperV, strDatabaseName)
-                bRecordset = OpenRecordSet(rsHyperV, "select * from tblVMMonitorNetwork" & " where 1=2", cnHyperV, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                bRecordset = OpenRecordSet(rsHyperV, "select * from tblVMMonitorStorage" & " where 1=2", cnHyperV, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
             Else
                 bConnection = OpenDBConnectionEx(cnHyperV, strDatabaseName)
-                bRecordset = OpenRecordsetEx(cnHyperV, rsHyperV, "select * from [" & GetSQLTablePrefixNameForMonitor("DataCollector") & TaskName & "_tblVMMonitorNetwork] where 1=2")
+                bRecordset = OpenRecordsetEx(cnHyperV, rsHyperV, "select * from [" & GetSQLTablePrefixNameForMonitor("DataCollector") & TaskName & "_tblVMMonitorStorage] where 1=2")
             End If
 
 
