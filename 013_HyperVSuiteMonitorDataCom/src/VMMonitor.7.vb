@@ -111,7 +111,7 @@ Partial Public Class VMMonitor
                             'Get the CPU Usage %
                             Try
 
-                                ' Any failure in this block is swallowed, so CPU and memory
+                                ' Any failure in this block is logged, and CPU and memory
                                 ' figures may stay at their reset values.
                                 VMSummaryInformation.GetSummaryInformation(GuestDetails, scope, "", "", "", strMemoryOverCommit, AssignedMemory, MemoryPressure, intCPUUsage, CPUUsageInMhz, CPUUsage, "")
 
@@ -119,9 +119,6 @@ Partial Public Class VMMonitor
                                 ' out of the row.
                                 If Not (lstVMSummaryCounter.Contains("CPU Usage %")) Then
                                     CPUUsage = 0
-                                End If
-                                If Not (lstVMSummaryCounter.Contains("Assigned Memory (MB)")) Then
-                                    strMemoryOverCommit = ""
                                 End If
 
                                 If Not (lstVMSummaryCounter.Contains("Memory Demand (MB)")) Then
@@ -132,14 +129,18 @@ Partial Public Class VMMonitor
                                 Else
                                     ' Demand depends on the assigned value kept above. For
                                     ' example, "2048" and "25" give 2048 * 75 / 100 = 1536. If
-                                    ' Assigned Memory was not selected, the empty string makes
-                                    ' CDbl throw, and demand stays 0.
+                                    ' the assigned value is empty, CDbl throws, and demand stays
+                                    ' 0.
                                     DemandMemory = Math.Round((CDbl(strMemoryOverCommit) * (100 - (CDbl(AssignedMemory))) / 100), 0)
                                 End If
 
                             Catch ex As Exception
-
+                                WriteToLogFile(ErrorLogFilePath, Err().Number, ex.Message, MODULE_NAME, "GetVMSummaryInformation", "")
                             End Try
+
+                            If Not (lstVMSummaryCounter.Contains("Assigned Memory (MB)")) Then
+                                strMemoryOverCommit = ""
+                            End If
 
                             'Get VM HardDiskInfo
                             If ((lstVMSummaryCounter.Contains("Maximum Disk Size (GB)")) Or (lstVMSummaryCounter.Contains("Current Disk Size (GB)"))) Then
