@@ -123,6 +123,7 @@ Partial Public Class VMMonitor
         GetSelectedCounters(strScheduleDBName, strHostName, lstCounterInstance, New List(Of String), "")
         CreateCollectorTables(strDatabaseName, lstCounterInstance, New List(Of String))
         GetPerformanceCounters(strDatabaseName, strHostName, strDomainName, strReportName, blnFormClosed, strUserName, strPassword, strScheduleDBName, blnHostResource, lstVms)
+        Exit Sub
 
 ErrorHandler:
         WriteToLogFile(ErrorLogFilePath, Err.Number, Err.Description, MODULE_NAME, "CollectData", "")
@@ -259,14 +260,16 @@ ErrorHandler:
                                 DictHostMemory.TryGetValue(key, str)
                                 PC = New PerformanceCounter(str, key, "", strHostName)
                                 ' Calculated counters need two samples, so the first NextValue
-                                ' often returns 0. A zero triggers one immediate second read. A
+                                ' often returns 0. A zero triggers a second read 50 ms later. A
                                 ' true zero reading also gets that retry, and the second value is
                                 ' stored either way.
                                 fechedValue = PC.NextValue()
                                 'If value is 0 then again trying to fetch a new value because counter is returing 0 at first go
                                 If (fechedValue = 0.0) Then
+                                    System.Threading.Thread.Sleep(50)
                                     fechedValue = PC.NextValue()
                                 End If
+                                PC.Dispose()
                                 ' Dots are stripped so the counter name matches its column. For
                                 ' example, a counter "A.B" is written to column "AB".
                                 If (key.Contains(".")) Then
@@ -299,6 +302,7 @@ ErrorHandler:
             End If
         Catch ex As Exception
             WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, MODULE_NAME, "MonitorHostMemory", "")
+            CloseMonitorStore(objWbemObjectSet, objWbemServices)
         End Try
     End Sub
 
@@ -375,6 +379,7 @@ ErrorHandler:
                                                 System.Threading.Thread.Sleep(50)
                                                 gettingValue = pca.NextValue()
                                             End If
+                                            pca.Dispose()
                                             FieldName = pcstring(0).ToString().Replace(".", "")
                                             If (FieldName.Contains(".")) Then
                                                 FieldName = FieldName.Replace(".", "")
@@ -406,6 +411,7 @@ ErrorHandler:
             End If
         Catch ex As Exception
             WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, MODULE_NAME, "MonitorHostProcessor", "")
+            CloseMonitorStore(objWbemObjectSet, objWbemServices)
         End Try
     End Sub
 
@@ -472,8 +478,10 @@ ErrorHandler:
                                         fechedValue = PC.NextValue
                                         'If value is 0 then again trying to fetch a new value because counter is returing 0 at first go
                                         If (fechedValue = 0.0) Then
+                                            System.Threading.Thread.Sleep(50)
                                             fechedValue = PC.NextValue()
                                         End If
+                                        PC.Dispose()
                                         If (key.Contains(".")) Then
                                             key = key.Replace(".", "")
                                         End If
@@ -500,6 +508,7 @@ ErrorHandler:
             End If
         Catch ex As Exception
             WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, MODULE_NAME, "MonitorHostNetwork", "")
+            CloseMonitorStore(objWbemObjectSet, objWbemServices)
         End Try
     End Sub
 #End Region
