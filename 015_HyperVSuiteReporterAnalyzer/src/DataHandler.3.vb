@@ -22,9 +22,9 @@ Partial Public Class DataHandler
             Next
             cat = Nothing
             Tbl = Nothing
-            objConn = Nothing
         End If
         CloseDBConnectionEx(objConn)
+        objConn = Nothing
         Return FieldFound
     End Function
 
@@ -51,9 +51,8 @@ Partial Public Class DataHandler
         objRec = Nothing
         Return bReturn
 Found_Error:
-        ' Only this error code clears the result; otherwise bReturn keeps its value from when the
-        ' error was raised.
-        If Err.Number = -2147217904 Then
+        ' Any error raised during the check clears the result.
+        If Err.Number <> 0 Then
             bReturn = False
         End If
         If IsNothing(objRec) = False Then
