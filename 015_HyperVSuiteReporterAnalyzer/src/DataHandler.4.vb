@@ -88,6 +88,7 @@ Partial Public Class DataHandler
                                         ' the only connection to release before leaving.
                                         ADCon.Close()
                                         ADCon = Nothing
+                                        CheckSQLDBTables = True
                                         Exit Function
                                     End If
                             End Select
@@ -540,11 +541,13 @@ Partial Public Class DataHandler
                         End If
 
                 End Select
+                CheckSQLDBTables = True
 
             End If
             ' The second connection is closed on the normal path. It runs even when
             ' OpenDBConnectionEx above failed.
             CloseDBConnectionEx(ADSCon)
+            CloseDBConnectionEx(ADCon)
 
             Exit Function
 
@@ -555,6 +558,7 @@ Partial Public Class DataHandler
             ' After a failed statement the second connection is closed here, so the next call to
             ' this function opens a fresh one.
             CloseDBConnectionEx(ADSCon)
+            CloseDBConnectionEx(ADCon)
         End Try
         Exit Function
 
