@@ -71,6 +71,8 @@ Partial Public Class DataHandler
                                 Exit Function
                             End If
                     End Select
+                    LDhDbCon.Close()
+                    LDhDbCon = Nothing
 
                 End If
         End Select
