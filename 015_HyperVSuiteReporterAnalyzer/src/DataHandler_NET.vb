@@ -134,11 +134,12 @@ Imports Hyper_V_Suite_Common
                     If Not DoesTableExist(sDBPath, "tblHosts") Then
                         cat.execute("Create Table [tblHosts] ([Host Name] Text(255),DomainName Text(255))", , 128S)
                     End If
-                    If sTable = "Summary" Then
-                        If DoesTableExist(sDBPath, "tblSummaryInfo") Then
-                            If DoesColumnExist(sDBPath, "tblSummaryInfo", "[Notes]") Then
-                                cat.execute("alter Table [tblSummaryInfo] ALTER COLUMN [Notes] Text(255)", , 128S)
-                            End If
+                    cat.Close()
+                    cat = Nothing
+                ElseIf sTable = "Summary" Then
+                    If DoesTableExist(sDBPath, "tblSummaryInfo") Then
+                        If DoesColumnExist(sDBPath, "tblSummaryInfo", "[Notes]") Then
+                            cat.execute("alter Table [tblSummaryInfo] ALTER COLUMN [Notes] Text(255)", , 128S)
                         End If
                     End If
                     cat.Close()
@@ -149,6 +150,12 @@ Imports Hyper_V_Suite_Common
             ' Failures are only logged. The caller gets no signal and the schema may be partly
             ' updated.
             Call WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CheckNewTables")
+            If cat IsNot Nothing Then
+                If cat.State <> 0 Then
+                    cat.Close()
+                End If
+                cat = Nothing
+            End If
         End Try
 
     End Sub
