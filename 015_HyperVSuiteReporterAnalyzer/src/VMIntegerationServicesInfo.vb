@@ -292,6 +292,7 @@ errHandler:
         Dim blnIsCancelled As Boolean
         Dim IsModal As Boolean
         Dim blnClearData As Boolean
+        Dim blnInCleanUp As Boolean
 
 
         Dim strCollectionSrc As String
@@ -440,6 +441,7 @@ errHandler:
 ' Reached after a normal run and also through Resume after an error, so the status is always read
 ' again before returning.
 CleanUp:
+        blnInCleanUp = True
         GobjVMIntegerationServicesInfoDC = Nothing
 
         If IS_RESOURCE_DOMAIN Then
@@ -461,6 +463,7 @@ CleanUp:
         Exit Function
 errHandler:
         WriteToLog(Err.Number, Err.Description, cstrModName, "Collect")
+        If blnInCleanUp Then Exit Function
         Resume CleanUp
     End Function
 
