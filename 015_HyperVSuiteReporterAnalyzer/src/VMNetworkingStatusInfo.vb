@@ -292,6 +292,7 @@ Err_Handler:
 
         Dim blnSchRunNow As Boolean
         Dim iCnt As Short
+        Dim blnFinalRead As Boolean = False
 
         ' A positive window handle means the call came from the scheduler. This flag is passed on
         ' to every GetReportStatus call.
@@ -425,8 +426,9 @@ Loop4:
         vmObj.CollectData(ReportKey, strResourceName, ReportKey, localDBName, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
         objDataHandler = Nothing
 Loop1:
-        ' The error handler resumes here. After any error the final status is still read, and
+        ' The error handler resumes here. After an error before this point the final status is still read, and
         ' Collect keeps the value it held when the error occurred.
+        blnFinalRead = True
         vmObj = Nothing
 
         ' Unlike the earlier check, this read also covers domain scope, so strStatus reflects this
@@ -441,6 +443,7 @@ Loop1:
         Exit Function
 Err_Handler:
         WriteToLog(Err.Number, Err.Description, strClassName, "Collect")
+        If blnFinalRead Then Exit Function
         Resume Loop1
     End Function
 
