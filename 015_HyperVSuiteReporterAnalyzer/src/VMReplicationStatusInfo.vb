@@ -457,6 +457,7 @@ StartCollect:
 ' Runs after collection and after any error, so the final status is always read back for domain,
 ' host and VM alike.
 CleanUp:
+        On Error Resume Next
         objRepDataCom = Nothing
         If IS_RESOURCE_DOMAIN = True Then
             strStatus = GetReportStatus(mDataHandler.GStr_Domain, strReportShortName, strReportLongName, res, mDataHandler.GetTableResName(strResName), _
