@@ -217,7 +217,7 @@ ErrorHandler:
                 strFields = Fields
             End If
             strFilter = GetFilter_Renamed
-            If Len(strFilter) Then strFilter = " And " & strFilter
+            If Len(strFilter) Then strFilter = " Where " & strFilter
             ' VMField holds the column list taken from the collector's Field after Collect, not
             ' the Fields value.
             Query = "Select  " & VMField & From_Renamed & strFilter & "ORDER BY [S No]"
@@ -237,9 +237,9 @@ ErrorHandler:
             If IS_RESOURCE_DOMAIN Then
                 QueryWithoutFilter = "Select  " & strFields & From_Renamed & strFilter
             ElseIf IS_RESOURCE_HOST Then
-                QueryWithoutFilter = "Select  " & strFields & From_Renamed & strFilter & "And [Host Name]=" & Quotes(mDataHandler.GStrHost)
+                QueryWithoutFilter = "Select  " & strFields & From_Renamed & strFilter & " Where [Host Name]=" & Quotes(mDataHandler.GStrHost)
             ElseIf IS_RESOURCE_VM Then
-                QueryWithoutFilter = "Select  " & strFields & From_Renamed & strFilter & "And [VM Name]=" & Quotes(mDataHandler.GstrVM)
+                QueryWithoutFilter = "Select  " & strFields & From_Renamed & strFilter & " Where [VM Name]=" & Quotes(mDataHandler.GstrVM)
             Else
                 QueryWithoutFilter = "Select  " & strFields & From_Renamed & strFilter
             End If
@@ -411,6 +411,7 @@ StartCollection:
 ' Both the normal path and the error handler arrive here, so the status is always read again after
 ' a collection attempt.
 PostProcessing:
+        On Error Resume Next
         obj = Nothing
         If IS_RESOURCE_DOMAIN Then
             strStatus = GetReportStatus(CType(mDataHandler.GStr_Domain, String), strCollectionKey, strDbName, blnSourceisSQLDb, mDataHandler.GetTableResName(strMachineName), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
