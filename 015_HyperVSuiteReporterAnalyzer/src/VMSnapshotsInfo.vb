@@ -480,6 +480,7 @@ Start:
 ' Reached both after collection and through Resume from the error handler, so the status is
 ' re-read even after a failure.
 CleanUp:
+        On Error Resume Next
         VmCurrSt = Nothing
         ' A domain's status is read only here, after collection.
         If IS_RESOURCE_DOMAIN Then
