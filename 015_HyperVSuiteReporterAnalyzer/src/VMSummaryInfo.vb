@@ -264,6 +264,7 @@ ErrHandler:
         Dim strDB As String
         Dim DataCollectionVmSummaryInfo As Hyper_V_Suite_Reporter_DataCom.VMSummaryInfo
         Dim lblnThreadRunning As Boolean
+        Dim lblnReReadStarted As Boolean
 
         ' A positive window handle means collection runs on a thread with a window. Only then is
         ' the user asked about a cancelled run.
@@ -373,6 +374,7 @@ Proceed_Data_Collection:
 ' The error handler also resumes here, so the status is re-read after every run, including a
 ' failed one.
 FatelError:
+        lblnReReadStarted = True
         DataCollectionVmSummaryInfo = Nothing
         If IS_RESOURCE_DOMAIN Then
             strStatus = GetReportStatus(p_objDataHandler.GStr_Domain, strCollectionKeys, strDB, lblnThreadRunning, p_objDataHandler.GetTableResName(strResource), GeneratedDate, p_objDataHandler.Gstr_TableTimeStamp)
@@ -386,6 +388,7 @@ FatelError:
         Exit Function
 ErrHandler:
         WriteToLog(Err.Number, Err.Description, CLASS_NAME, "Collect")
+        If lblnReReadStarted Then Exit Function
         Resume FatelError
     End Function
 
