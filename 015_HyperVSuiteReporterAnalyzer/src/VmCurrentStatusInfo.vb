@@ -242,6 +242,7 @@ ErrorHandler:
         ' about a cancelled run.
         If lngWndHandle > 0 Then blnSingleDbCollection = True Else blnSingleDbCollection = False
         Dim Ret As Boolean
+        Dim blnReadingStatus As Boolean
         Dim i As Short
         Dim mObj_VMCurrentStatusInfo As Hyper_V_Suite_Reporter_DataCom.VMCurrentStatusInfo
         Dim strCollectionKey, strReportName, strDbName As String
@@ -349,6 +350,7 @@ ContinueCollection:
 ' Reached on normal completion and, through Resume, after a logged error, so the caller always
 ' gets the current stored status.
 ExitHere:
+        blnReadingStatus = True
         mObj_VMCurrentStatusInfo = Nothing
         If (IS_RESOURCE_DOMAIN) Then
             strStatus = GetReportStatus((mObj_DataHandler.GStr_Domain), strCollectionKey, strDbName, blnSingleDbCollection, mObj_DataHandler.GetTableResName(strReportName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
@@ -362,6 +364,7 @@ ExitHere:
         Return Ret
 ErrorHandler:
         Call Glb.WriteToLog(Err.Number, Err.Description, mClassString, "Collect")
+        If blnReadingStatus Then Return Ret
         Resume ExitHere
     End Function
 
