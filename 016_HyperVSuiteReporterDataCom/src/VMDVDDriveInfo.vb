@@ -468,6 +468,12 @@ SKIP_VM:
                     Else
                         mGlob.CloseRecordsetEx(rsDBInfo)
                     End If
+                ElseIf blnDBInfoOpen Then
+                    If ADConnectionManager.BackEndDatabase = 0 Then
+                        mGlob.CloseConnection(cnDBInfo)
+                    Else
+                        mGlob.CloseDBConnectionEx(cnDBInfo)
+                    End If
                 End If
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     mGlob.CloseConnection(rsTemp)
@@ -570,9 +576,9 @@ SKIP_VM:
                     ' The whole VM loop shares one Try. A failure on any VM ends the loop for this
                     ' host, but the recordset and connection below are still closed.
                     Try
-                        ' Pending input is processed once, before the loop, not once per VM.
-                        If ModuleGeneral.GetInputState Then System.Windows.Forms.Application.DoEvents()
+                        ' Pending input is processed once per VM, so a cancel can take effect.
                         For Each aKeyVal As Generic.KeyValuePair(Of String, String) In vmstateDetailslectColl
+                            If ModuleGeneral.GetInputState Then System.Windows.Forms.Application.DoEvents()
                             ' After a cancel, the remaining entries are passed over with no rows
                             ' and no progress.
                             If Not mblnReportCollectionCanceled Then
