@@ -479,6 +479,21 @@ nxtprocess:
                         Else
                             mGlob.CloseRecordsetEx(objRS)
                         End If
+                    Else
+                        If blnRSADComputersOpend Then
+                            If ADConnectionManager.BackEndDatabase = eBackEndDB.Access Then
+                                mGlob.CloseRecordset(rsADComputers, True)
+                            Else
+                                mGlob.CloseRecordsetEx(rsADComputers)
+                            End If
+                        End If
+                        If blnConnectionExists1 Then
+                            If ADConnectionManager.BackEndDatabase = eBackEndDB.Access Then
+                                mGlob.CloseConnection(objConnection1)
+                            Else
+                                mGlob.CloseDBConnectionEx(objConnection1)
+                            End If
+                        End If
                     End If
                     If ADConnectionManager.BackEndDatabase = eBackEndDB.Access Then
                         mGlob.CloseConnection(objConnection)
@@ -587,6 +602,7 @@ nxtprocess:
                             If GetInputState() <> 0 Then System.Windows.Forms.Application.DoEvents()
 
                             For Each x As KeyValuePair(Of String, String) In H
+                                If GetInputState() <> 0 Then System.Windows.Forms.Application.DoEvents()
                                 ' After cancellation the loop still runs to the end but writes
                                 ' nothing and stops advancing the progress bar.
                                 If Not mblnReportCollectionCanceled Then
@@ -712,7 +728,7 @@ nxtprocess:
 
                             ' Reached when the scope reports not connected without throwing. The
                             ' VM is then logged as an error for the host.
-                            mWMIFunctions.SetErrorInfo(strdatabase, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetIntegerationServicesReportforVM", "IntegrationServices", TimeStamp)
+                            mWMIFunctions.SetErrorInfo(strdatabase, mstrHostName, mstrTabName, mstrTabName, Err.Number, "Unable to connect to the WMI namespace", mstrModuleName, "GetIntegerationServicesReportforVM", "IntegrationServices", TimeStamp)
                             Exit Sub
                         End If
                     End If
