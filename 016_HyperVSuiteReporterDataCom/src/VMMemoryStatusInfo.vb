@@ -595,6 +595,12 @@ NextRecord:
                     Else
                         CloseRecordsetEx(lRecordset)
                     End If
+                ElseIf blnInfoConncOpen Then
+                    If ADConnectionManager.BackEndDatabase = 0 Then
+                        CloseConnection(lngDBHandleInfo)
+                    Else
+                        CloseDBConnectionEx(lngDBHandleInfo)
+                    End If
                 End If
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     CloseConnection(lngDBHandle)
@@ -718,6 +724,7 @@ NextRecord:
                         If GetInputState() Then System.Windows.Forms.Application.DoEvents()
 
                         For Each eleVM As KeyValuePair(Of String, String) In dictVMList
+                            If GetInputState() Then System.Windows.Forms.Application.DoEvents()
                             ' After a cancel the loop keeps iterating but skips every
                             ' remaining VM, so progress stops advancing.
                             If Not mblnReportCollectionCanceled Then
@@ -885,7 +892,7 @@ NextRecord:
                             Exit Sub
                         End If
                     Else
-                        SetErrorInfo(sDatabase, sHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, SIT_SUB, "GetCurrentStatusReport", "Memory", TimeStamp)
+                        SetErrorInfo(sDatabase, sHostName, mstrTabName, mstrTabName, Err.Number, "Unable to connect to the WMI namespace", SIT_SUB, "GetCurrentStatusReport", "Memory", TimeStamp)
                         Exit Sub
                     End If
                 End If
