@@ -527,12 +527,11 @@ ErrHandler:
                                                                     Else
                                                                         VMSummaryInformation.GetAdapterInformation(vmName1, scopeNS, vmAdapter)
                                                                         ' On the v1 namespace the switch helper returns no
-                                                                        ' switch type. This domain-wide loop makes no
-                                                                        ' separate type lookup, so vmSwitchType stays empty
-                                                                        ' for these hosts, while the single-host and
-                                                                        ' single-VM paths call GetVirtualSwitchType.
+                                                                        ' switch type, so it is looked up separately using
+                                                                        ' the switch name just found.
                                                                         VMSummaryInformation.GetVirtualSwitchForV(vmName1, scopeNS, vmVirtualswitch, vmStates1)
                                                                         vmIPAddress = mDataCollection.GetVMIPAddress(vmName1, HostName, mstrUserName, mstrPassword)
+                                                                        vmSwitchType = mDataCollection.GetVirtualSwitchType(vmName1, HostName, mstrUserName, mstrPassword, vmVirtualswitch)
                                                                     End If
                                                                 Catch ex As Exception
                                                                     ' A helper failure is recorded against the VM name,
@@ -622,6 +621,9 @@ ErrHandler:
                     Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(nRetval)
                 End If
 
+            End If
+            If Not (bDestDBHasData And bDestRSHasData) Then
+                CloseServerList(recServerList, nRetval1, bServerDBHasData, bServerRSHasData)
             End If
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, css, "GetNetworkingStatusReport")
@@ -786,12 +788,12 @@ ErrHandler:
 
                     Try
 
-                        ' Messages are pumped once, before the VM loop starts.
                         If mGeneral.GetInputState() <> 0 Then
                             System.Windows.Forms.Application.DoEvents()
                         End If
 
                         For Each oKVP As KeyValuePair(Of String, String) In vmStates
+                            If mGeneral.GetInputState() <> 0 Then System.Windows.Forms.Application.DoEvents()
                             ' After cancellation, the remaining entries are passed over without
                             ' being queried, but progress still advances for each one.
                             If Not mblnReportCollectionCanceled Then
@@ -1012,7 +1014,7 @@ ErrHandler:
                     Else
                         ' A scope that did not connect is recorded against the host and ends the
                         ' call before the database is opened.
-                        mDataCollection.SetErrorInfo(strDBName, HostName, mstrTabName, mstrTabName, Err.Number, Err.Description, css, "GetSummaryReportforVM", "Networking", TimeStamp)
+                        mDataCollection.SetErrorInfo(strDBName, HostName, mstrTabName, mstrTabName, Err.Number, "Unable to connect to the WMI namespace", css, "GetSummaryReportforVM", "Networking", TimeStamp)
                         Exit Sub
                     End If
                 End If
@@ -1308,6 +1310,11 @@ ErrHandler:
                                                         If Not String.Equals(vmName1, HostName, StringComparison.InvariantCultureIgnoreCase) Then
                                                             records.AddNew()
                                                             records("DomainName") = domain
+                                                            macSpoof = ""
+                                                            dhcpguard = ""
+                                                            routerguard = ""
+                                                            mirrorMode = ""
+                                                            nicteam = ""
                                                             ' A failure reading the settings is recorded against
                                                             ' the VM, and the row is still written with the
                                                             ' current values of the setting variables.
@@ -1387,6 +1394,9 @@ ErrHandler:
 
                 End If
 
+            End If
+            If Not (bDestDBHasData And bDestRSHasData) Then
+                CloseServerList(recServerList, nRetval1, bServerDBHasData, bServerRSHasData)
             End If
 
         Catch ex As Exception
@@ -1547,11 +1557,17 @@ ErrHandler:
                         ' Cancellation skips the remaining VMs, but progress still advances for
                         ' each one.
                         For Each oKVP As KeyValuePair(Of String, String) In vmStates
+                            If mGeneral.GetInputState() <> 0 Then System.Windows.Forms.Application.DoEvents()
                             If Not mblnReportCollectionCanceled Then
                                 vmName1 = oKVP.Key
                                 If Not String.Equals(vmName1, HostName, StringComparison.InvariantCultureIgnoreCase) Then
                                     records.AddNew()
                                     records("DomainName") = domain
+                                    macSpoof = ""
+                                    dhcpguard = ""
+                                    routerguard = ""
+                                    mirrorMode = ""
+                                    nicteam = ""
                                     Try
 
                                         If (isR2CIMVersion = True) Then
@@ -1728,10 +1744,12 @@ ErrHandler:
                             Exit Sub
                         End If
                     Else
-                        mDataCollection.SetErrorInfo(strDBName, HostName, mstrTabName, mstrTabName, Err.Number, Err.Description, css, "GetManagementReportforVM", "Networking", TimeStamp)
+                        mDataCollection.SetErrorInfo(strDBName, HostName, mstrTabName, mstrTabName, Err.Number, "Unable to connect to the WMI namespace", css, "GetManagementReportforVM", "Networking", TimeStamp)
                         Exit Sub
                     End If
 
+                Else
+                    Exit Sub
                 End If
             Else
                 mDataCollection.SetErrorInfo(strDBName, HostName, mstrTabName, mstrTabName, remoteIPCheckTimeOut, "Unable to Bind to computer", css, "GetManagementReportforVM", "Networking", TimeStamp)
@@ -1823,6 +1841,27 @@ ErrHandler:
             mGlob.WriteToLog(Err.Number, ex.Message, css, "GetNetworkAdapterAdvancedFeaturesForVM")
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Closes the server list recordset and connection when their opens succeeded.
+    ''' </summary>
+    Private Sub CloseServerList(ByRef recServerList As Object, ByRef nRetval1 As Object, ByVal bServerDBHasData As Boolean, ByVal bServerRSHasData As Boolean)
+        Dim retval2 As Boolean = True
+        If bServerDBHasData Then
+            If bServerRSHasData Then
+                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
+                    Hyper_V_Suite_Common.mGlob.CloseRecordset(recServerList, retval2)
+                Else
+                    Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(recServerList)
+                End If
+            End If
+            If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
+                Hyper_V_Suite_Common.mGlob.CloseConnection(nRetval1)
+            Else
+                Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(nRetval1)
+            End If
+        End If
     End Sub
 
 End Class
