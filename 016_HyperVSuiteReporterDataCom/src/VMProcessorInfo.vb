@@ -659,6 +659,14 @@ PROC_NEXT:
                 End If
             End If
 
+            If blnConnectionOpen = True And Not (blnConnectionOpened = True And blnRecordsetOpened = True) Then
+                If ADConnectionManager.BackEndDatabase = 0 Then
+                    CloseConnection(ADODBconn2)
+                Else
+                    CloseDBConnectionEx(ADODBconn2)
+                End If
+            End If
+
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, THIS_CLASS_NAME, "GetProcessorReport")
         End Try
@@ -782,10 +790,10 @@ PROC_NEXT:
                         If GetInputState() <> 0 Then
                             System.Windows.Forms.Application.DoEvents()
                         End If
-                        ' The message pump runs once, before the VM loop. Inside the loop,
-                        ' cancellation is seen only through the flag, which is checked for each
-                        ' VM.
+                        ' Messages are also pumped for each VM, so a cancel sets the flag that is
+                        ' checked for each VM.
                         For Each objKeyVMState In dcVM_VMState
+                            If GetInputState() <> 0 Then System.Windows.Forms.Application.DoEvents()
                             ' After a cancel, the remaining VMs are skipped but still counted, so
                             ' the progress bar still reaches iEndCount.
                             If mblnReportCollectionCanceled = False Then
@@ -967,7 +975,7 @@ PROC_NEXT:
                         Exit Sub
                     End If
                 Else
-                    SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, Err.Number, Err.Description, THIS_CLASS_NAME, "GetProcessorReportForVM", "Processor", TimeStamp)
+                    SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, Err.Number, "Unable to connect to the WMI namespace", THIS_CLASS_NAME, "GetProcessorReportForVM", "Processor", TimeStamp)
                     Exit Sub
 
                 End If
@@ -1417,6 +1425,7 @@ PROC_NEXT:
                         ' As in the other host-wide methods, one exception here ends the loop for
                         ' the rest of this host's VMs.
                         For Each objKeyVMState In dcVM_VMState
+                            If GetInputState() <> 0 Then System.Windows.Forms.Application.DoEvents()
                             If mblnReportCollectionCanceled = False Then
                                 strVMName = objKeyVMState.Key
                                 If String.Equals(strVMName, strHostName1, StringComparison.InvariantCultureIgnoreCase) = False Then
@@ -1558,7 +1567,7 @@ PROC_NEXT:
                         Exit Sub
                     End If
                 Else
-                    SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, Err.Number, Err.Description, THIS_CLASS_NAME, "GetNUMATopologyForVM", "Processor", TimeStamp)
+                    SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, Err.Number, "Unable to connect to the WMI namespace", THIS_CLASS_NAME, "GetNUMATopologyForVM", "Processor", TimeStamp)
                     Exit Sub
 
                 End If
@@ -1825,6 +1834,7 @@ PROC_NEXT:
                                                         ivmLimit = 0
                                                         iRelativeWeight = 0
                                                         iNumberOfSockets = 0
+                                                        blnInterruptRemapping = False
 
                                                         ' Failures in these two WMI reads are discarded, so
                                                         ' the row is still written with the reset values. If
@@ -2024,6 +2034,7 @@ PROC_NEXT:
                             System.Windows.Forms.Application.DoEvents()
                         End If
                         For Each objKeyVMState In dcVM_VMState
+                            If GetInputState() <> 0 Then System.Windows.Forms.Application.DoEvents()
                             If mblnReportCollectionCanceled = False Then
                                 strVMName = objKeyVMState.Key
 
@@ -2047,6 +2058,7 @@ PROC_NEXT:
                                     ivmLimit = 0
                                     iRelativeWeight = 0
                                     iNumberOfSockets = 0
+                                    blnInterruptRemapping = False
 
                                     Try
                                         VMSummaryInformation.GetProcessorInformation(strGuestOSArray(0), IScanComputerSystemProperties, ivmReserve, ivmLimit, iRelativeWeight, iNumberOfSockets, blnInterruptRemapping)
@@ -2194,7 +2206,7 @@ PROC_NEXT:
                         Exit Sub
                     End If
                 Else
-                    SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, Err.Number, Err.Description, THIS_CLASS_NAME, "GetProcessorConfigurationForVM", "Processor", TimeStamp)
+                    SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, Err.Number, "Unable to connect to the WMI namespace", THIS_CLASS_NAME, "GetProcessorConfigurationForVM", "Processor", TimeStamp)
                     Exit Sub
 
                 End If
