@@ -350,7 +350,7 @@ L1:
                     For Each objDictionaryEntry As KeyValuePair(Of String, String) In mDicVMState
                         ' The host's own entry in the state dictionary is skipped here. Columns,
                         ' AllSettingTable rows and mDicSnapshot therefore cover only VMs.
-                        If Not String.Equals(objDictionaryEntry.Key, strHostName) Then
+                        If Not String.Equals(objDictionaryEntry.Key, strHostName, StringComparison.InvariantCultureIgnoreCase) Then
                             strColumnNames &= "[" + objDictionaryEntry.Key + "],"
                             AllSettingTable.Rows.Add(objDictionaryEntry.Key)
 
@@ -463,7 +463,7 @@ L1:
     End Sub
     Private Sub CreateTableForMDB(ByVal strBookSQL As String, ByVal strSQLColumnNames As String)
 
-
+        Dim objADOConnection As Object = Nothing
         Try
 
             MainTable = mstrHostName & "-tblAllSettingInfo"
@@ -474,12 +474,14 @@ L1:
                 ZapTable(MainTable, strBookSQL)
             End If
             ' CreateTable in Microsoft Access Reports
-            Dim objADOConnection = CreateObject("ADODB.Connection")
+            objADOConnection = CreateObject("ADODB.Connection")
             objADOConnection.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & strBookSQL)
             ' Creates Attributes, S No and then one 255-character text column per VM.
-            objADOConnection.execute("Create Table [" & MainTable & "] ([Attributes] Text(255),[S No] Integer," & strSQLColumnNames & ")", , adExecuteNoRecords)
+            objADOConnection.execute("Create Table [" & MainTable & "] ([Attributes] Text(255),[S No] Integer" & If(strSQLColumnNames = "", "", "," & strSQLColumnNames) & ")", , adExecuteNoRecords)
+            mGlob.CloseConnection(objADOConnection)
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "CreateTableForMDB")
+            If objADOConnection IsNot Nothing AndAlso objADOConnection.State <> 0 Then mGlob.CloseConnection(objADOConnection)
         End Try
     End Sub
 
@@ -498,12 +500,13 @@ L1:
                     ZapTableSQL(MainTable, strBookSQL)
                 End If
                 'Create Table in Sql Server
-                objDBConnection.Execute("Create Table [" & MainTable & "]([Attributes] nvarchar(255)," & strSQLColumnNames & ",[S No] int)", , adExecuteNoRecords)
+                objDBConnection.Execute("Create Table [" & MainTable & "]([Attributes] nvarchar(255)," & If(strSQLColumnNames = "", "", strSQLColumnNames & ",") & "[S No] int)", , adExecuteNoRecords)
 
                 CloseDBConnectionEx(objDBConnection)
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "CreateTableForSql")
+            If objDBConnection IsNot Nothing AndAlso objDBConnection.State <> 0 Then CloseDBConnectionEx(objDBConnection)
         End Try
     End Sub
     ''' <summary>
@@ -1523,6 +1526,15 @@ L1:
                                             Else
                                                 VMSummaryInformation.GetVirtualHardDiskPathforV(strComputer, objConnectionScope, strArraydriver)
                                                 For Each virtualdrive As String In strArraydriver
+                                                    If strArraydriver.Count > 1 AndAlso intcurrentrow1 >= mDTReportData.Rows.Count Then
+                                                        mDTReportData.Rows.Add("Hard Disk Name")
+                                                        mDTReportData.Rows.Add("Format")
+                                                        mDTReportData.Rows.Add("Type")
+                                                        mDTReportData.Rows.Add("Location")
+                                                        mDTReportData.Rows.Add("Parent Path")
+                                                        mDTReportData.Rows.Add("Maximum Disk Size (GB)")
+                                                        mDTReportData.Rows.Add("Current File Size (GB)")
+                                                    End If
                                                     VMSummaryInformation.GetVirtualHardDiskInfoForV(strComputer, objConnectionScope, virtualdrive, strDiskName, strDiskFormat, strDiskType, strDiskLocation, lngMaximumDisk, strDiskParent, lngCurrentFilesize)
 
                                                     strHardDiskName &= strDiskName & ","
@@ -2145,6 +2157,11 @@ L1:
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "fillDataTableinDB")
+            If objADORecordset IsNot Nothing AndAlso objADORecordset.State <> 0 Then
+                objADORecordset.CancelUpdate()
+                mGlob.CloseRecordset(objADORecordset, True)
+            End If
+            If objADOConnectionBackup IsNot Nothing AndAlso objADOConnectionBackup.State <> 0 Then mGlob.CloseConnection(objADOConnectionBackup)
         End Try
     End Sub
 
@@ -2155,7 +2172,7 @@ L1:
     ''' </summary>
     Private Sub FillDataTableinSQLDB(ByVal dt As DataTable, ByVal strBookSQL As String)
         Dim sqlConnBackup As New SqlClient.SqlConnection
-        Dim sqlCommBackup As SqlClient.SqlCommand
+        Dim sqlCommBackup As SqlClient.SqlCommand = Nothing
         Dim blnDataInserted As Boolean = False
         Dim strSQLColumns As String = String.Empty
         Dim strSQLValues As String = String.Empty
@@ -2197,12 +2214,15 @@ L1:
                         WriteToLog(Err.Number, Err.Description, CLASS_NAME, "FillDataTableinSQLDB")
                     End If
                     blnDataInserted = True
+                    sqlCommBackup.Dispose()
                 Next
                 mGlob.CloseSQLConnection(sqlConnBackup, True)
             End If
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "FillDataTableinSQLDB")
+            If sqlCommBackup IsNot Nothing Then sqlCommBackup.Dispose()
+            If sqlConnBackup IsNot Nothing AndAlso sqlConnBackup.State <> ConnectionState.Closed Then mGlob.CloseSQLConnection(sqlConnBackup, True)
         End Try
     End Sub
 
