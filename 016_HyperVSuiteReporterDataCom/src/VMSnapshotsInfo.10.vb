@@ -293,6 +293,7 @@ Partial Public Class VMSnapshotsInfo
                                                                         strMemoryWeight = 0
                                                                         strMemoryBuffer = 0
                                                                         strSnapshotType = ""
+                                                                        dtSnapshotsTable.Rows.Clear()
                                                                         lngIdx = 0
 
                                                                         strSnapshotName = objHostVMI("ElementName")
@@ -312,12 +313,12 @@ Partial Public Class VMSnapshotsInfo
                                                                         End Try
 
                                                                         Try
-                                                                            ' This second scope always uses root\virtualization,
-                                                                            ' whatever namespace was chosen for scope, and it is
-                                                                            ' created and connected once per snapshot. Any
+                                                                            ' This second scope uses the namespace chosen for
+                                                                            ' scope, and it is created and connected once per
+                                                                            ' snapshot. Any
                                                                             ' failure here is swallowed, and the action values
                                                                             ' stay as reset above.
-                                                                            scope2 = New Management.ManagementScope("\\" & strHostList & "\root\virtualization")
+                                                                            scope2 = New Management.ManagementScope(scope.Path.Path)
                                                                             ' Here credentials are set for every remote host,
                                                                             ' without the non-empty test used for the first
                                                                             ' scope. The local machine is excluded in both
@@ -329,7 +330,11 @@ Partial Public Class VMSnapshotsInfo
                                                                             scope2.Connect()
 
                                                                             If scope2.IsConnected() = True Then
-                                                                                VMSummaryInformation.GetSnapshotManagementActionsForV(strSnapshotName, scope2, strAutomaticStartupAction, udtAutomaticStartupDelay, strAutomaticRecoveryAction, strSmartPagingFileLocation, strAutomaticShutdownAction, strSuspendDataLocation)
+                                                                                If strOSVersionInfo.StartsWith("6.0") Or strOSVersionInfo.StartsWith("6.1") Then
+                                                                                    VMSummaryInformation.GetSnapshotManagementActionsForV(strSnapshotName, scope2, strAutomaticStartupAction, udtAutomaticStartupDelay, strAutomaticRecoveryAction, strSmartPagingFileLocation, strAutomaticShutdownAction, strSuspendDataLocation)
+                                                                                Else
+                                                                                    VMSummaryInformation.GetSnapshotManagementActions(strSnapshotName, scope2, strAutomaticStartupAction, udtAutomaticStartupDelay, strAutomaticRecoveryAction, strSmartPagingFileLocation, strAutomaticShutdownAction, strSuspendDataLocation)
+                                                                                End If
                                                                             End If
 
                                                                         Catch ex As Exception
@@ -520,15 +525,15 @@ Partial Public Class VMSnapshotsInfo
                                                                         End If
 
                                                                         If lngIdx < dtSnapshotsTable.Rows.Count Then
-                                                                            ' Seconds is only the seconds component of the
-                                                                            ' TimeSpan (0 to 59), not the total. A delay of 2
-                                                                            ' minutes 5 seconds is written as "5 Seconds".
-                                                                            dtSnapshotsTable.Rows(lngIdx).Item("Management Actions") = "Automatic Start Delay =" & udtAutomaticStartupDelay.Seconds.ToString & " Seconds"
+                                                                            ' TotalSeconds is the whole delay in seconds. A
+                                                                            ' delay of 2 minutes 5 seconds is written as
+                                                                            ' "125 Seconds".
+                                                                            dtSnapshotsTable.Rows(lngIdx).Item("Management Actions") = "Automatic Start Delay =" & CLng(udtAutomaticStartupDelay.TotalSeconds).ToString & " Seconds"
                                                                             lngIdx = lngIdx + 1
 
                                                                         Else
                                                                             dtSnapshotsTable.Rows.Add()
-                                                                            dtSnapshotsTable.Rows(lngIdx).Item("Management Actions") = "Automatic Start Delay =" & udtAutomaticStartupDelay.Seconds.ToString & " Seconds"
+                                                                            dtSnapshotsTable.Rows(lngIdx).Item("Management Actions") = "Automatic Start Delay =" & CLng(udtAutomaticStartupDelay.TotalSeconds).ToString & " Seconds"
                                                                             lngIdx = lngIdx + 1
                                                                         End If
 
@@ -643,6 +648,7 @@ Partial Public Class VMSnapshotsInfo
                             Else
                                 CloseRecordsetEx(rsSnapshots)
                             End If
+                            blnRsFlag2 = False
 
                         End If
 
@@ -651,6 +657,7 @@ Partial Public Class VMSnapshotsInfo
                         Else
                             CloseDBConnectionEx(cnHostList)
                         End If
+                        blnCnFlag2 = False
 
                     End If
                     If ADConnectionManager.BackEndDatabase = 0 Then
@@ -658,6 +665,7 @@ Partial Public Class VMSnapshotsInfo
                     Else
                         CloseRecordsetEx(rsAllData)
                     End If
+                    blnRsFlag = False
 
                 End If
 
@@ -666,6 +674,7 @@ Partial Public Class VMSnapshotsInfo
                 Else
                     CloseDBConnectionEx(cnDB)
                 End If
+                blnCnFlag = False
 
             End If
 
@@ -673,6 +682,35 @@ Partial Public Class VMSnapshotsInfo
             ' Errors outside the per-host block end the run and are only logged. They are not
             ' recorded against any host.
             WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsAllInfo")
+        Finally
+            If blnRsFlag2 = True Then
+                If ADConnectionManager.BackEndDatabase = 0 Then
+                    CloseRecordset(rsSnapshots, True)
+                Else
+                    CloseRecordsetEx(rsSnapshots)
+                End If
+            End If
+            If blnCnFlag2 = True Then
+                If ADConnectionManager.BackEndDatabase = 0 Then
+                    CloseConnection(cnHostList)
+                Else
+                    CloseDBConnectionEx(cnHostList)
+                End If
+            End If
+            If blnRsFlag = True Then
+                If ADConnectionManager.BackEndDatabase = 0 Then
+                    CloseRecordset(rsAllData, True)
+                Else
+                    CloseRecordsetEx(rsAllData)
+                End If
+            End If
+            If blnCnFlag = True Then
+                If ADConnectionManager.BackEndDatabase = 0 Then
+                    CloseConnection(cnDB)
+                Else
+                    CloseDBConnectionEx(cnDB)
+                End If
+            End If
         End Try
     End Sub
 
