@@ -51,6 +51,7 @@ Partial Public Class VMSnapshotsInfo
                         objMgmtScope = New ManagementScope("\\" & HostName & "\root\virtualization")
                     Else
                         objMgmtScope = New ManagementScope("\\" & HostName & "\root\virtualization\v2")
+                        WithinClusterOrDomain = True
                     End If
                     ' Credentials are set only for a remote host and only when both user name and
                     ' password are given, because WMI rejects explicit credentials on a local
@@ -93,14 +94,14 @@ Partial Public Class VMSnapshotsInfo
             If blnConnSuccess Then
                 If blnRs2FromOpen Then
                     Try
-                        ' Pending input is pumped once before the loop so the progress dialog can
-                        ' repaint.
-                        If NativeMethods.GetInputState() <> 0 Then
-                            Application.DoEvents()
-                        End If
                         SnapshotDic = Nothing
                         objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbCrLf, HostName))
                         For Each VM As KeyValuePair(Of String, String) In VMsDic
+                            ' Pending input is pumped once per machine so the progress dialog can
+                            ' repaint.
+                            If NativeMethods.GetInputState() <> 0 Then
+                                Application.DoEvents()
+                            End If
                             VMName = VM.Key
                             ' An entry named like the host itself is not reported, but it still
                             ' advances the progress counter below.
