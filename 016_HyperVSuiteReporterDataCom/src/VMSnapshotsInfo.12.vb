@@ -120,17 +120,16 @@ Partial Public Class VMSnapshotsInfo
                 If blnOpenRecordSet Then
                     Try
 
-                        ' DoEvents runs only when input is pending, keeping the dialog
-                        ' responsive. This happens once, before the loop.
-                        If NativeMethods.GetInputState() <> 0 Then
-                            Application.DoEvents()
-                        End If
                         objVMList = Nothing
 
-                        objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrHostName), vbNewLine, strChildVMKey))
-
                         For Each objVMState In objVMStateList
+                            ' DoEvents runs only when input is pending, keeping the dialog
+                            ' responsive. This happens once per VM.
+                            If NativeMethods.GetInputState() <> 0 Then
+                                Application.DoEvents()
+                            End If
                             strChildVMKey = objVMState.Key
+                            objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrHostName), vbNewLine, strChildVMKey))
 
                             ' The state list can hold the host's own name. That entry writes
                             ' no row but still advances the progress.
@@ -178,6 +177,7 @@ Partial Public Class VMSnapshotsInfo
                                             ' replaced, not only the drive one.
                                             strPath = "\\" & strHostName & "\" & strPath.Replace(":", "$")
 
+                                            Try
                                             objFSO = New System.IO.DirectoryInfo(strPath)
                                             objACL = objFSO.GetAccessControl()
                                             ' Returns both explicit and inherited rules, keyed
@@ -206,6 +206,9 @@ Partial Public Class VMSnapshotsInfo
                                                 objValue.Update()
 
                                             Next
+                                            Catch expAcl As Exception
+                                                mGlob.WriteToLog(Err.Number, "" & expAcl.Message & " Collecting data for " & strChildVMKey, "DataCollection-VMSnapshotsInfo", "GetSnapshotsACLReportForHost")
+                                            End Try
                                         End If
                                     Next
                                 Else
