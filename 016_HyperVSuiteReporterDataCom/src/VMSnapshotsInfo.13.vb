@@ -116,14 +116,14 @@ Partial Public Class VMSnapshotsInfo
             If blnConnectionOpen Then
                 If blnRecordsetOpen Then
                     Try
-                        ' GetInputState is nonzero only when mouse or keyboard input is waiting,
-                        ' so DoEvents runs only then. This check happens once, before the loop.
-                        If GetInputState() <> 0 Then
-                            Application.DoEvents()
-                        End If
                         '-----------------------------------------------------
                         'Get Collection
                         For Each VMList As KeyValuePair(Of String, String) In dicVMList
+                            ' GetInputState is nonzero only when mouse or keyboard input is waiting,
+                            ' so DoEvents runs only then. This check happens once per VM.
+                            If GetInputState() <> 0 Then
+                                Application.DoEvents()
+                            End If
                             mstrVMName = VMList.Key
                             ' An entry whose name equals the host name, ignoring case, gets no
                             ' row, but it still advances the progress count below.
@@ -151,15 +151,21 @@ Partial Public Class VMSnapshotsInfo
                                     For Each objSnap As System.Management.ManagementBaseObject In arrSnapshots
 
                                         mstrVMStartupMemory = ""
+                                        ' The snapshot's ElementName is the key passed to the
+                                        ' memory lookup. A snapshot whose lookup fails is logged
+                                        ' and gets no row.
+                                        mstrVMStartupMemory = CStr(objSnap("ElementName"))
+                                        Try
+                                            Call VMSummaryInformation.GetSnapshotMemoryInformation(mstrVMStartupMemory, objMgmtScope, lngVMMaxMemory, lngVMMinMemory, lngVMStartupMemory, blnMemoryDynamic, intVMMemoryBuffer, intVMMemoryWeight, strMemoryUnits)
+                                        Catch exMem As System.Exception
+                                            WriteToLog(Err.Number, exMem.Message & " Collecting data for " & mstrVMName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReportForHost")
+                                            Continue For
+                                        End Try
                                         objRecordSet.AddNew()
                                         objRecordSet("DomainName") = strDomainName
                                         objRecordSet("Host Name") = strMachineName
                                         objRecordSet("VM Name") = mstrVMName
                                         objRecordSet("Snapshot Name") = objSnap("ElementName")
-                                        ' The snapshot's ElementName is the key passed to the
-                                        ' memory lookup.
-                                        mstrVMStartupMemory = CStr(objSnap("ElementName"))
-                                        Call VMSummaryInformation.GetSnapshotMemoryInformation(mstrVMStartupMemory, objMgmtScope, lngVMMaxMemory, lngVMMinMemory, lngVMStartupMemory, blnMemoryDynamic, intVMMemoryBuffer, intVMMemoryWeight, strMemoryUnits)
 
                                         ' "byte * 2^20" is the WMI allocation unit for megabytes
                                         ' (1 unit = 1,048,576 bytes), so 4096 units are stored as
@@ -172,7 +178,7 @@ Partial Public Class VMSnapshotsInfo
                                         objRecordSet("Dynamic Memory Enabled") = blnMemoryDynamic.ToString
                                         objRecordSet("Minimum Memory") = lngVMMinMemory.ToString & " " & strMemoryUnits
                                         objRecordSet("Maximum Memory") = lngVMMaxMemory.ToString & " " & strMemoryUnits
-                                        objRecordSet("Memory Buffer") = intVMMemoryBuffer.ToString & " " & strMemoryUnits
+                                        objRecordSet("Memory Buffer") = intVMMemoryBuffer.ToString
                                         ' Weight is a relative priority, so no unit is appended.
                                         objRecordSet("Memory Weight") = intVMMemoryWeight.ToString
                                         ' Each row gets its own timestamp, so rows for one host
