@@ -127,16 +127,16 @@ Partial Public Class VMSnapshotsInfo
 
                     Try
 
-                        ' Messages are pumped only when input is waiting, which keeps the progress
-                        ' dialog responsive without calling DoEvents on every pass.
-                        If NativeMethods.GetInputState() <> 0 Then
-                            System.Windows.Forms.Application.DoEvents()
-                        End If
-
                         Dim objTmpVM As ManagementBaseObject = Nothing
                         hshLoggedOnUsers = Nothing
 
                         For Each lNode In hshVMDetails
+                            ' Messages are pumped only when input is waiting, which keeps the progress
+                            ' dialog responsive without calling DoEvents on every pass.
+                            If NativeMethods.GetInputState() <> 0 Then
+                                System.Windows.Forms.Application.DoEvents()
+                            End If
+
                             strVMName = lNode.Key
                             ' The entry keyed by the host's own name gets no row but still
                             ' advances the progress count below.
