@@ -106,10 +106,10 @@ Partial Public Class VMSnapshotsInfo
             If blnRCode Then
                 If blnCloseRecordSet Then
                     Try
-                        ' Pending window messages are pumped only when input is waiting, so the
-                        ' dialog stays responsive.
-                        If NativeMethods.GetInputState() <> 0 Then System.Windows.Forms.Application.DoEvents()
                         For Each objVMInfo In objVMInfoDict
+                            ' Pending window messages are pumped only when input is waiting, so the
+                            ' dialog stays responsive.
+                            If NativeMethods.GetInputState() <> 0 Then System.Windows.Forms.Application.DoEvents()
                             strVMName = objVMInfo.Key
 
                             '***If JH is one of the VM then skip reporting for the VM
@@ -175,12 +175,12 @@ Partial Public Class VMSnapshotsInfo
                                     objRs("Host Name") = strNewHostName
                                     objRs("VM Name") = strVMName
                                     objRs("Snapshot Name") = ""
-                                    objRs("Operating system shutdown") = strShutDown
+                                    objRs("Operating system shutdown") = ""
                                     '***My Code
-                                    objRs("Time synchronization") = strTimeSync
-                                    objRs("Data Exchange") = strKVP
-                                    objRs("Heartbeat") = strHeartBeat
-                                    objRs("Backup (Volume snapshot)") = strVSS
+                                    objRs("Time synchronization") = ""
+                                    objRs("Data Exchange") = ""
+                                    objRs("Heartbeat") = ""
+                                    objRs("Backup (Volume snapshot)") = ""
                                     objRs("Status Recorded as on") = Date.Now()
                                     objRs.Update()
                                 End If
