@@ -134,12 +134,11 @@ Partial Public Class VMSnapshotsInfo
                 If blnRecordSetStatus Then
 
                     Try
-                        ' Events are pumped only when input is pending, so the progress dialog
-                        ' stays responsive without handling messages on every pass.
-                        If GetInputState() <> 0 Then Application.DoEvents()
-
                         Dim dictVMDetails As Dictionary(Of String, LoggedOnUsersDetails) = Nothing
                         For Each objCurrentVM As KeyValuePair(Of String, String) In dictVM
+                            ' Events are pumped only when input is pending, so the progress dialog
+                            ' stays responsive without handling messages on every pass.
+                            If GetInputState() <> 0 Then Application.DoEvents()
 
                             strVMName = objCurrentVM.Key
 
@@ -189,8 +188,13 @@ Partial Public Class VMSnapshotsInfo
                                         ' snapshot's start, stop and paging settings.
                                         strPreviousSnapshot = CStr(objCurrentHostVMSnapshot("ElementName"))
 
-                                        VMSummaryInformation.GetSnapshotManagementActionsForV(strPreviousSnapshot, objscope, strAutomaticStartAction, numAutomaticStartDelay, _
-                                                                            strAutomaticStopAction, strSnapshotUniqueID, strSmartPagingFileLocation, strSnapshotParentID)
+                                        If strHostVersion.StartsWith("6.0") Or strHostVersion.StartsWith("6.1") Then
+                                            VMSummaryInformation.GetSnapshotManagementActionsForV(strPreviousSnapshot, objscope, strAutomaticStartAction, numAutomaticStartDelay, _
+                                                                                strAutomaticStopAction, strSnapshotUniqueID, strSmartPagingFileLocation, strSnapshotParentID)
+                                        Else
+                                            VMSummaryInformation.GetSnapshotManagementActions(strPreviousSnapshot, objscope, strAutomaticStartAction, numAutomaticStartDelay, _
+                                                                                strAutomaticStopAction, strSnapshotUniqueID, strSmartPagingFileLocation, strSnapshotParentID)
+                                        End If
 
                                         objRecordSet("Automatic Start Action") = strAutomaticStartAction
                                         ' The delay is stored as whole seconds in text, for
