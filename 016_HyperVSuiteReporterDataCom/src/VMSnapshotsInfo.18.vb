@@ -55,6 +55,7 @@ Partial Public Class VMSnapshotsInfo
                     ' root\virtualization\v2.
                     If (strWindowsVersion.StartsWith("6.0") Or strWindowsVersion.StartsWith("6.1")) Then
                         objScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
+                        blnIsWindows2008 = True
                     Else
                         objScope = New ManagementScope("\\" & strHostName & "\root\virtualization\v2")
                     End If
@@ -81,6 +82,9 @@ Partial Public Class VMSnapshotsInfo
                             Exit Try
                         End If
                     End If
+                Else
+                    WriteToLog(Err.Number, "Not a hosting computer system -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReportForVM")
+                    Exit Try
                 End If
             Else
                 'unable to connect to the particular server
@@ -156,7 +160,7 @@ Partial Public Class VMSnapshotsInfo
                                             rsRepColl("Creation Time") = WMIHelper.WMIDateToString(objManagementBase("CreationTime"))
                                         End If
                                         'get the snapshotpath
-                                        If blnIsWindows2008 Then
+                                        If Not blnIsWindows2008 Then
                                             ' The snapshot root is read once per snapshot row, so
                                             ' every row of this VM gets the same path. It is reset
                                             ' to empty before the loop.
