@@ -80,7 +80,13 @@ Partial Public Class VMSnapshotsInfo
                             mGlob.WriteToLog(VB.Err.Number, "Unable to get VM for -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsACLReportForVM")
                             Return
                         End If
+                    Else
+                        mGlob.WriteToLog(VB.Err.Number, "Unable to connect to virtualization namespace on -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsACLReportForVM")
+                        Return
                     End If
+                Else
+                    mGlob.WriteToLog(VB.Err.Number, "Not a virtualization host -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsACLReportForVM")
+                    Return
                 End If
             Else
                 mGlob.WriteToLog(VB.Err.Number, "Unable to Bind to computer -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsACLReportForVM")
@@ -105,9 +111,8 @@ Partial Public Class VMSnapshotsInfo
                             System.Windows.Forms.Application.DoEvents()
                         End If
                         Dim dicVMNameTypes As Dictionary(Of String, LoggedOnUsersDetails) = Nothing
-                        objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, mGlob.Quotes(mstrHostName), vbCr & vbLf, strProcessedVM))
-
                         strProcessedVM = mstrVMName
+                        objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, mGlob.Quotes(mstrHostName), vbCr & vbLf, strProcessedVM))
                         ' A name equal to the host name is the host itself and gets no rows. A
                         ' cancelled collection also writes nothing.
                         If Not String.Equals(strProcessedVM, strHostName, StringComparison.InvariantCultureIgnoreCase) And Not mblnReportCollectionCanceled Then
