@@ -203,7 +203,7 @@ Partial Public Class VMSnapshotsInfo
                                                                     ' 1/1/1601 is the zero point of Windows file times
                                                                     ' and means no time was set. Such values, like blank
                                                                     ' ones, are stored as an empty string.
-                                                                    If String.IsNullOrWhiteSpace(CStr(objReceived.Item("CreationTime"))) = True Or CDate(WMIDateToString(objReceived.Item("CreationTime"))) = CDate("#1/1/1601#") Then
+                                                                    If String.IsNullOrWhiteSpace(CStr(objReceived.Item("CreationTime"))) = True OrElse CDate(WMIDateToString(objReceived.Item("CreationTime"))) = CDate("#1/1/1601#") Then
                                                                         orsHostSnapshotsInfo("Creation Time") = ""
                                                                     Else
                                                                         orsHostSnapshotsInfo("Creation Time") = CDate(WMIDateToString(objReceived.Item("CreationTime")))
