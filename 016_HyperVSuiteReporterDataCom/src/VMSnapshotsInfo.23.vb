@@ -81,7 +81,13 @@ Partial Public Class VMSnapshotsInfo
                             WriteToLog(Err.Number, "Unable to get VM for -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReportForVM")
                             Exit Sub
                         End If
+                    Else
+                        WriteToLog(Err.Number, "Unable to connect to computer -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReportForVM")
+                        Exit Sub
                     End If
+                Else
+                    WriteToLog(Err.Number, "Unable to find hosting computer system on -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReportForVM")
+                    Exit Sub
                 End If
             Else
                 WriteToLog(Err.Number, "Unable to Bind to computer -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReplicationReportForVM")
