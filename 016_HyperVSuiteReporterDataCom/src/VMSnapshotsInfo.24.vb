@@ -74,7 +74,7 @@ Partial Public Class VMSnapshotsInfo
               m_managementScopevirtualization.Options.Password = mstrPassword
             End If
             m_managementScopevirtualization.Connect()
-            ' When the host is not a hosting system or the scope does not connect, nothing is
+            ' When the scope does not connect, nothing is
             ' logged here. Execution continues with a node count of 0 and an empty dictVMState.
             If m_managementScopevirtualization.IsConnected Then
 
@@ -89,6 +89,9 @@ Partial Public Class VMSnapshotsInfo
               End If
 
             End If
+          Else
+            WriteToLog(Err.Number, "Not a hosting computer system -" & strCurrentHost, "DataCollection-VMSnapshotsInfo", "GetSnapshotsIntegrationReportForVM")
+            Exit Sub
           End If
         Else
           WriteToLog(Err.Number, "Unable to Bind to computer -" & strCurrentHost, "DataCollection-VMSnapshotsInfo", "GetSnapshotsIntegrationReportForVM")
@@ -316,15 +319,17 @@ Partial Public Class VMSnapshotsInfo
               dictVMState = GetVMState(strCurrentHost, mstrUserName, mstrPassword, strWindowsVersion, "", Nothing)
 
               If dictVMState IsNot Nothing AndAlso dictVMState.Count > 0 Then
-                ' The maximum is the number of VMs on the host, while only one step is counted
-                ' below. With 5 VMs, the bar ends at 1 of 5.
-                iOweningNodeCount = dictVMState.Count
+                ' Only one VM is processed, so progress runs from 0 to 1.
+                iOweningNodeCount = 1
               Else
                 WriteToLog(Err.Number, "Unable to get VM for -" & strCurrentHost, "DataCollection-VMSnapshotsInfo", "GetSnapshotsManagementReportForVM")
                 Exit Sub
               End If
 
             End If
+          Else
+            WriteToLog(Err.Number, "Not a hosting computer system -" & strCurrentHost, "DataCollection-VMSnapshotsInfo", "GetSnapshotsManagementReportForVM")
+            Exit Sub
           End If
         Else
           WriteToLog(Err.Number, "Unable to Bind to computer -" & strCurrentHost, "DataCollection-VMSnapshotsInfo", "GetSnapshotsManagementReportForVM")
@@ -387,7 +392,11 @@ Partial Public Class VMSnapshotsInfo
 
                     ' The snapshot is looked up by its ElementName. strActionExtraSetting and
                     ' strNotes are filled by this call but not written to the recordset.
-                    VMSummaryInformation.GetSnapshotManagementActionsForV(strSnapShotName, m_managementScopevirtualization, strActionAutomaticStartAction, tspActionAutomaticStartDelay, strActionAutomaticStopAction, strActionExtraSetting, strActionSmartPaginFileLocation, strNotes)
+                    If strWindowsVersion.StartsWith("6.0") Or strWindowsVersion.StartsWith("6.1") Then
+                      VMSummaryInformation.GetSnapshotManagementActionsForV(strSnapShotName, m_managementScopevirtualization, strActionAutomaticStartAction, tspActionAutomaticStartDelay, strActionAutomaticStopAction, strActionExtraSetting, strActionSmartPaginFileLocation, strNotes)
+                    Else
+                      VMSummaryInformation.GetSnapshotManagementActions(strSnapShotName, m_managementScopevirtualization, strActionAutomaticStartAction, tspActionAutomaticStartDelay, strActionAutomaticStopAction, strActionExtraSetting, strActionSmartPaginFileLocation, strNotes)
+                    End If
 
                     objRecordset("Automatic Start Action") = strActionAutomaticStartAction
                     ' CLng rounds half to even. For example, 90.5 seconds is stored as "90
