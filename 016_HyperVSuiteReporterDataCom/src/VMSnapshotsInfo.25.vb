@@ -123,6 +123,9 @@ Partial Public Class VMSnapshotsInfo : Inherits DataCollectionBase
 
                     End If
 
+                Else
+                    WriteToLog(Err.Number, "Not a hosting computer system -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsAllInfoForVM")
+                    Exit Sub
                 End If
 
             End If
@@ -229,26 +232,32 @@ Partial Public Class VMSnapshotsInfo : Inherits DataCollectionBase
                                     dtOutputTable.Rows.Add(strDomainname, strHostName, RemoteHostName, nrSnapshotname)
 
                                     Try
-                                        ' Failures are swallowed. The memory values then stay at
+                                        ' Failures are logged. The memory values then stay at
                                         ' the zero and False reset above and are still written.
                                         VMSummaryInformation.GetSnapshotMemoryInformation(nrSnapshotname, objCimConnection, ulMaxMem, ulMinMem, ulMemoryBuffer, bDynamicMemoryEnabled, uiMemoryBuffer, suProcWeight, strGuid)
                                     Catch ex As Exception
-
+                                        WriteToLog(Err.Number, ex.Message & " Collecting memory data for " & nrSnapshotname, "DataCollection-VMSnapshotsInfo", "GetSnapshotsAllInfoForVM")
                                     End Try
 
                                     Try
-                                        ' Management actions are always read through
-                                        ' root\virtualization with credentials set, whatever
-                                        ' namespace the host connection uses.
-                                        vmscope = New ManagementScope("\\" & strHostName & "\root\virtualization")
-                                        vmscope.Options.Username = mstrUserName
-                                        vmscope.Options.Password = mstrPassword
+                                        ' Management actions are read through the same
+                                        ' namespace as the host connection, with credentials
+                                        ' set only for a remote host.
+                                        vmscope = New ManagementScope(objCimConnection.Path.Path)
+                                        If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And (Not strHostName.Equals(Environment.MachineName, StringComparison.CurrentCultureIgnoreCase)) Then
+                                            vmscope.Options.Username = mstrUserName
+                                            vmscope.Options.Password = mstrPassword
+                                        End If
                                         vmscope.Connect()
                                         If vmscope.IsConnected Then
-                                            VMSummaryInformation.GetSnapshotManagementActionsForV(nrSnapshotname, vmscope, nrstartaction, stzperror, nrstopaction, smanagementpath, strNotificationVMAuto, strErrmsg)
+                                            If strWinVersion.StartsWith("6.0") Or strWinVersion.StartsWith("6.1") Then
+                                                VMSummaryInformation.GetSnapshotManagementActionsForV(nrSnapshotname, vmscope, nrstartaction, stzperror, nrstopaction, smanagementpath, strNotificationVMAuto, strErrmsg)
+                                            Else
+                                                VMSummaryInformation.GetSnapshotManagementActions(nrSnapshotname, vmscope, nrstartaction, stzperror, nrstopaction, smanagementpath, strNotificationVMAuto, strErrmsg)
+                                            End If
                                         End If
                                     Catch ex As Exception
-
+                                        WriteToLog(Err.Number, ex.Message & " Collecting management actions for " & nrSnapshotname, "DataCollection-VMSnapshotsInfo", "GetSnapshotsAllInfoForVM")
                                     End Try
 
                                     If ulMemoryBuffer.ToString IsNot Nothing Then
@@ -391,11 +400,11 @@ Partial Public Class VMSnapshotsInfo : Inherits DataCollectionBase
                                     End If
 
                                     If count < dtOutputTable.Rows.Count Then
-                                        dtOutputTable.Rows(count).Item("Management Actions") = "Automatic Start Delay =" + stzperror.Seconds.ToString + " Seconds"
+                                        dtOutputTable.Rows(count).Item("Management Actions") = "Automatic Start Delay =" + Math.Truncate(stzperror.TotalSeconds).ToString + " Seconds"
                                         count += 1
                                     Else
                                         dtOutputTable.Rows.Add()
-                                        dtOutputTable.Rows(count).Item("Management Actions") = "Automatic Start Delay =" + stzperror.Seconds.ToString + " Seconds"
+                                        dtOutputTable.Rows(count).Item("Management Actions") = "Automatic Start Delay =" + Math.Truncate(stzperror.TotalSeconds).ToString + " Seconds"
                                         count += 1
                                     End If
 
