@@ -221,8 +221,9 @@ Partial Public Class VMSnapshotsInfo
                                                             ' \\HV01\D$\Snapshots.
                                                             strPath = "\\" & strVMHost & "\" & strPath.Replace(":", "$")
                                                             Dim objDirInfo As New DirectoryInfo(strPath)
-                                                            ' If this throws, the per-host Catch handles it. The
-                                                            ' remaining VMs on that host are then skipped.
+                                                            ' A folder that cannot be read is logged, and the next
+                                                            ' snapshots and VMs of the host are still processed.
+                                                            Try
                                                             Dim objDirSecurity As DirectorySecurity = objDirInfo.GetAccessControl()
                                                             Dim acl As AuthorizationRuleCollection
                                                             ' Both explicit and inherited rules are read.
@@ -249,6 +250,9 @@ Partial Public Class VMSnapshotsInfo
                                                                 objRs("Status Recorded as on") = Date.Now
                                                                 objRs.Update()
                                                             Next
+                                                            Catch exAcl As Exception
+                                                                mGlob.WriteToLog(Err.Number, exAcl.Message & " Collecting data for " & strVMName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsACLReport")
+                                                            End Try
                                                         Next
                                                     Else
                                                         objRs.AddNew()
@@ -300,6 +304,7 @@ NextHost:
                         Else
                             CloseDBConnectionEx(objConnectionACL)
                         End If
+                        blnMoreDataACL = False
                     End If
                     If ADConnectionManager.BackEndDatabase = 0 Then
                         CloseRecordset(objRs, True)
@@ -318,6 +323,14 @@ NextHost:
             ' Failures outside the host loop, such as opening the database, are only written to
             ' the log.
             mGlob.WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsACLReport")
+        Finally
+            If blnMoreDataACL Then
+                If ADConnectionManager.BackEndDatabase = 0 Then
+                    CloseConnection(objConnectionACL)
+                Else
+                    CloseDBConnectionEx(objConnectionACL)
+                End If
+            End If
         End Try
     End Sub
 #End Region
