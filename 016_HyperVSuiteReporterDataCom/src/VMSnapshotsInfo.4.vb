@@ -82,18 +82,18 @@ Partial Public Class VMSnapshotsInfo
                 ' The "where 1=2" condition opens an empty recordset that carries only the table
                 ' layout. It is used just for AddNew and Update, so no existing rows are read.
                 blnResultRSOpened = OpenRecordSet(objResultRS, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotMemoryInfo where 1=2", objResultConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
-                blnSourceConnOpened = OpenConnection(objSourceConnection, strDatabaseName)
+                If blnResultConnOpened AndAlso blnResultRSOpened Then blnSourceConnOpened = OpenConnection(objSourceConnection, strDatabaseName)
                 ' The source is only read forward once, so a forward-only, read-only cursor is
                 ' enough. The result recordset above uses optimistic locking so that AddNew and
                 ' Update can write.
-                blnSourceRSOpened = OpenRecordSet(objSourceRS, strSelectQuery, objSourceConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                If blnSourceConnOpened Then blnSourceRSOpened = OpenRecordSet(objSourceRS, strSelectQuery, objSourceConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
                 blnResultConnOpened = OpenDBConnectionEx(objResultConnection, strDatabaseName)
                 ' The "where 1=2" condition gives an empty recordset with the result table layout,
                 ' used only to append rows.
                 blnResultRSOpened = OpenRecordsetEx(objResultConnection, objResultRS, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotMemoryInfo where 1=2")
-                blnSourceConnOpened = OpenDBConnectionEx(objSourceConnection, strDatabaseName)
-                blnSourceRSOpened = OpenRecordsetEx(objSourceConnection, objSourceRS, strSelectQuery)
+                If blnResultConnOpened AndAlso blnResultRSOpened Then blnSourceConnOpened = OpenDBConnectionEx(objSourceConnection, strDatabaseName)
+                If blnSourceConnOpened Then blnSourceRSOpened = OpenRecordsetEx(objSourceConnection, objSourceRS, strSelectQuery)
             End If
 
             If blnResultConnOpened Then  'connection opened
@@ -178,14 +178,19 @@ Partial Public Class VMSnapshotsInfo
                                                                 strMemoryUnit = ""
                                                                 For Each objSnapshot As ManagementBaseObject In arrSnapshots
                                                                     strSnapshotName = ""
-                                                                    ' One result row is added per snapshot.
+                                                                    strSnapshotName = objSnapshot("ElementName")
+                                                                    Try
+                                                                        VMSummaryInformation.GetSnapshotMemoryInformation(strSnapshotName, objScope, ulngMaximumMemory, ulngMinimumMemory, ulngStartupMemory, blnDynamicMemoryEnabled, uintMemoryBuffer, uintMemoryWeight, strMemoryUnit)
+                                                                    Catch ex As Exception
+                                                                        WriteToLog(Err.Number, ex.Message + " Collecting data for " + strVMName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReport")
+                                                                        Continue For
+                                                                    End Try
+                                                                    ' One result row is added per snapshot whose memory settings are read.
                                                                     objResultRS.AddNew()
                                                                     objResultRS("DomainName") = strDomain
                                                                     objResultRS("Host Name") = strHostName
                                                                     objResultRS("VM Name") = strVMName
                                                                     objResultRS("Snapshot Name") = objSnapshot("ElementName")
-                                                                    strSnapshotName = objSnapshot("ElementName")
-                                                                    VMSummaryInformation.GetSnapshotMemoryInformation(strSnapshotName, objScope, ulngMaximumMemory, ulngMinimumMemory, ulngStartupMemory, blnDynamicMemoryEnabled, uintMemoryBuffer, uintMemoryWeight, strMemoryUnit)
                                                                     ' WMI reports this unit as mebibytes, so it is shown
                                                                     ' as MB. Any other unit string is stored as
                                                                     ' received. For example, 2048 with "byte * 2^20" is
@@ -197,7 +202,7 @@ Partial Public Class VMSnapshotsInfo
                                                                     objResultRS("Dynamic Memory Enabled") = blnDynamicMemoryEnabled.ToString
                                                                     objResultRS("Minimum Memory") = ulngMinimumMemory.ToString & " " & strMemoryUnit
                                                                     objResultRS("Maximum Memory") = ulngMaximumMemory.ToString & " " & strMemoryUnit
-                                                                    objResultRS("Memory Buffer") = uintMemoryBuffer.ToString & " " & strMemoryUnit
+                                                                    objResultRS("Memory Buffer") = uintMemoryBuffer.ToString
                                                                     ' Weight is stored as a bare number, with no unit
                                                                     ' appended.
                                                                     objResultRS("Memory Weight") = uintMemoryWeight.ToString
