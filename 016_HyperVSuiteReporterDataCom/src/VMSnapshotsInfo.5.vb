@@ -238,8 +238,6 @@ Partial Public Class VMSnapshotsInfo
                                                                             objWMIManagementScope_5.Options.Impersonation = Management.ImpersonationLevel.Impersonate
                                                                         End If
 
-                                                                        objWMIManagementScope_5.Connect()
-
                                                                         ' These are cleared for every snapshot. A query that
                                                                         ' fails or returns nothing then leaves blanks
                                                                         ' instead of the previous snapshot's values.
@@ -259,6 +257,7 @@ Partial Public Class VMSnapshotsInfo
                                                                         If CDKey.Value = "Running" Then
 
                                                                             Try
+                                                                                objWMIManagementScope_5.Connect()
                                                                                 If blnIsWindows2012OrAbove Then
                                                                                     VMSummaryInformation.GetSnapshotNetworkAdapter(strSnapshotName, objWMIManagementScope_5, strAdapter)
                                                                                     VMSummaryInformation.GetSnapShotNetworkAdvancedFeatures(strSnapshotName, objWMIManagementScope_5, strMACAddressSPoofing, strDHCPGuard, strRouterGuard, strPortMirroring, strNICTeaming)
@@ -274,10 +273,10 @@ Partial Public Class VMSnapshotsInfo
                                                                                     VMSummaryInformation.GetVirtualSwitchForV(strSnapshotName, objWMIManagementScope_5, strConnection, strVirtualSwitch)
                                                                                 End If
                                                                             Catch ex As Exception
-                                                                                ' Any failure in the three lookups is logged against
+                                                                                ' Any failure in the connection or the three lookups is logged against
                                                                                 ' the VM. Values filled before the failure are kept,
                                                                                 ' and the row is still written.
-                                                                                SetErrorInfo(strConnectionString, strVirtualMachineName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetNetworkingStatusReport", "Networking", TimeStamp)
+                                                                                SetErrorInfo(strConnectionString, strVirtualMachineName, mstrTabName, mstrTabName, Err.Number, Err.Description, "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReport", "Snapshots", TimeStamp)
                                                                             End Try
 
                                                                         End If
@@ -362,6 +361,21 @@ Partial Public Class VMSnapshotsInfo
                         CloseRecordsetEx(objRecordSet)
                     End If
 
+                Else
+                    If blnOpenRecordSet_2 Then
+                        If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
+                            CloseRecordset(objRecordSet_3, True)
+                        Else
+                            CloseRecordsetEx(objRecordSet_3)
+                        End If
+                    End If
+                    If blnOpenDBConnection_1 Then
+                        If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
+                            CloseConnection(objActiveConnection_1)
+                        Else
+                            CloseDBConnectionEx(objActiveConnection_1)
+                        End If
+                    End If
                 End If
                 If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
                     CloseConnection(objActiveConnection)
