@@ -269,6 +269,7 @@ Partial Public Class VMSnapshotsInfo
                                                                     ' The timestamp is local time, taken when each row
                                                                     ' is built.
                                                                     rsSnapshotAvailableRecordSet("Status Recorded as on") = DateTime.Now
+                                                                    rsSnapshotAvailableRecordSet.Update()
                                                                 Next
                                                             Else
                                                                 ' A VM with no snapshots, or whose lookup failed,
@@ -322,18 +323,21 @@ Partial Public Class VMSnapshotsInfo
                             Else
                                 CloseRecordsetEx(rsSnapshotAvailableInfo)
                             End If
+                            blnAvailablSnapshotRecordSet = False
                         End If
                         If ADConnectionManager.BackEndDatabase = 0 Then
                             CloseConnection(snapshotAvailableRecordSet)
                         Else
                             CloseDBConnectionEx(snapshotAvailableRecordSet)
                         End If
+                        blnSnapshotInfo = False
                     End If
                     If ADConnectionManager.BackEndDatabase = 0 Then
                         CloseRecordset(rsSnapshotAvailableRecordSet, True)
                     Else
                         CloseRecordsetEx(rsSnapshotAvailableRecordSet)
                     End If
+                    blnAvailableSnapshotConnection = False
 
                 End If
                 If ADConnectionManager.BackEndDatabase = 0 Then
@@ -341,12 +345,25 @@ Partial Public Class VMSnapshotsInfo
                 Else
                     CloseDBConnectionEx(cnSnapshotInfo)
                 End If
+                blnConnection = False
             End If
 
         Catch ex As Exception
             ' Errors outside the per-host loop, such as building the filter or opening
             ' connections, are only logged here.
             WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReport")
+        Finally
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                If blnAvailablSnapshotRecordSet Then CloseRecordset(rsSnapshotAvailableInfo, True)
+                If blnSnapshotInfo Then CloseConnection(snapshotAvailableRecordSet)
+                If blnAvailableSnapshotConnection Then CloseRecordset(rsSnapshotAvailableRecordSet, True)
+                If blnConnection Then CloseConnection(cnSnapshotInfo)
+            Else
+                If blnAvailablSnapshotRecordSet Then CloseRecordsetEx(rsSnapshotAvailableInfo)
+                If blnSnapshotInfo Then CloseDBConnectionEx(snapshotAvailableRecordSet)
+                If blnAvailableSnapshotConnection Then CloseRecordsetEx(rsSnapshotAvailableRecordSet)
+                If blnConnection Then CloseDBConnectionEx(cnSnapshotInfo)
+            End If
         End Try
     End Sub
 
