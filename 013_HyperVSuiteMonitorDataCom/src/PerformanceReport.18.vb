@@ -36,7 +36,7 @@ Partial Public Class PerformanceReport
             iMinCtr1 = dtStartDate.Minute
             dtStartDate = dtStartDate.AddMinutes(-iMinCtr1)
             iMinCtr1 = dtEndDate.Minute
-            iMinCtr1 = 60 - iMinCtr1
+            iMinCtr1 = (60 - iMinCtr1) Mod 60
             dtEndDate = dtEndDate.AddMinutes(iMinCtr1)
             iDim = DateDiff(DateInterval.Hour, dtStartDate, dtEndDate)
             dtTmpDate = dtStartDate
@@ -118,9 +118,9 @@ Partial Public Class PerformanceReport
                                 End If
                                 dtt = New System.Data.DataTable
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strQuery = "Select AVG([" & VCounter & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Hard Disk Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= #" & dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & strEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strQuery = "Select AVG([" & VCounter & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Hard Disk Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= #" & dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & strEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strQuery = "Select AVG([" & VCounter & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Hard Disk Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(strEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strQuery = "Select AVG([" & VCounter & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Hard Disk Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Hyper_V_Suite_Common.mGlob.Quotes(strEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                                 stime = strEndDate.ToShortTimeString
                                 FillChartDataFromDB(dtt, strQuery, HostName)
@@ -151,9 +151,9 @@ Partial Public Class PerformanceReport
                             End If
                             dtt = New System.Data.DataTable
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                strQuery = "Select AVG([" & VCounter & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & strEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                strQuery = "Select AVG([" & VCounter & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & strEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                strQuery = "Select AVG([" & VCounter & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(strEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                strQuery = "Select AVG([" & VCounter & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Hyper_V_Suite_Common.mGlob.Quotes(strEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                             stime = strEndDate.ToShortTimeString
                             FillChartDataFromDB(dtt, strQuery, HostName)
