@@ -187,10 +187,11 @@ Partial Public Class PerformanceReport
                                                 tbHVsum.Rows(RowCount - 1)(Remvdots) = PerformanceValue
                                             Else
                                                 If IsFromVM Then
-                                                    tbHVsum.Rows.Add(HostName, GuestName, HardDiskname, Recorddate, PerformanceValue)
+                                                    tbHVsum.Rows.Add(HostName, GuestName, HardDiskname, Recorddate)
                                                 Else
-                                                    tbHVsum.Rows.Add(HostName, HardDiskname, Recorddate, PerformanceValue)
+                                                    tbHVsum.Rows.Add(HostName, HardDiskname, Recorddate)
                                                 End If
+                                                tbHVsum.Rows(RowCount)(Remvdots) = PerformanceValue
 
                                                 RowCount = RowCount + 1
                                             End If
@@ -248,10 +249,11 @@ Partial Public Class PerformanceReport
                                             tbHVsum.Rows(RowCount - 1)(Remvdots) = PerformanceValue
                                         Else
                                             If IsFromVM Then
-                                                tbHVsum.Rows.Add(HostName, GuestName, "", Recorddate, PerformanceValue)
+                                                tbHVsum.Rows.Add(HostName, GuestName, "", Recorddate)
                                             Else
-                                                tbHVsum.Rows.Add(HostName, "", Recorddate, PerformanceValue)
+                                                tbHVsum.Rows.Add(HostName, "", Recorddate)
                                             End If
+                                            tbHVsum.Rows(RowCount)(Remvdots) = PerformanceValue
                                             RowCount = RowCount + 1
 
                                         End If
