@@ -124,11 +124,13 @@ Partial Public Class VMMonitor
                                                     nextValue = objProcessorPerf.NextValue()
                                                     ' A rate or average counter reads 0 on its first
                                                     ' sample because it needs two samples to compare.
-                                                    ' One more read is taken, so a counter that really
-                                                    ' is zero still records zero.
+                                                    ' One more read is taken 50 ms later, so a counter
+                                                    ' that really is zero still records zero.
                                                     If nextValue = 0 Then
+                                                        System.Threading.Thread.Sleep(50)
                                                         nextValue = objProcessorPerf.NextValue()
                                                     End If
+                                                    objProcessorPerf.Dispose()
                                                     dblValue = nextValue
                                                     ' The dot is stripped so the counter name matches
                                                     ' its column name. For example, "Avg. Disk sec/Read"
@@ -165,6 +167,7 @@ Partial Public Class VMMonitor
             End If
         Catch ex As Exception
             WriteToLogFile(ErrorLogFilePath, Err.Number, ex.Message, MODULE_NAME, "MonitorVMStorage", "")
+            CloseMonitorStore(objDB_RecordSet, objDB_Connection)
         End Try
     End Sub
 
