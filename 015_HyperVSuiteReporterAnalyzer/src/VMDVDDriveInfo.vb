@@ -457,6 +457,7 @@ JMP_Bypass_Delete:
 ' The error handler also resumes here. The status is then read again for every scope, including
 ' domain, so the caller sees the result even after a failure.
 Exit_SuccessExit:
+        On Error Resume Next
         objColHostInfo = Nothing
         If IS_RESOURCE_DOMAIN Then
             strStatus = GetReportStatus((mobjConnection.GStr_Domain), strKey, strDbName, blnFlag, mobjConnection.GetTableResName(strResource), GeneratedDate, mobjConnection.Gstr_TableTimeStamp)

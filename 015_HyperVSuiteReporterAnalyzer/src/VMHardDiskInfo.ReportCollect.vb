@@ -376,6 +376,7 @@ Cont_Collect:
 		varTemp = Nothing
 ' The error handler also resumes here, so the status is re-read even after a failure.
 Out_Collect:
+		On Error Resume Next
 		ObjHardDiskInfo = Nothing
 
 		If mVariables.IS_RESOURCE_DOMAIN Then

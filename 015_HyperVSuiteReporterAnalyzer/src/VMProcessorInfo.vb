@@ -393,6 +393,7 @@ ErrLabel:
 ' Both the normal path and the error handler end here, so the status is always read again for the
 ' current scope before returning.
 ErrLabel1:
+        On Error Resume Next
         objDataCollection = Nothing
         If mVariables.IS_RESOURCE_DOMAIN Then
             ' The parentheses make VB pass a copy, so GetReportStatus cannot change the stored

@@ -383,6 +383,7 @@ StartCollection:
         End With
 
 Exit_Collect:
+        On Error Resume Next
         ' The error handler also resumes here. The status is therefore re-read after a failed
         ' collection as well as after a successful one.
         obj = Nothing
