@@ -619,6 +619,12 @@ EndSection:
                     Else
                         CloseRecordsetEx(objDBRecordset)
                     End If
+                ElseIf blnNewDBConOpen Then
+                    If ADConnectionManager.BackEndDatabase = 0 Then
+                        CloseConnection(dbComanndNew)
+                    Else
+                        CloseDBConnectionEx(dbComanndNew)
+                    End If
                 End If
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     CloseConnection(objDBCommand)
@@ -756,12 +762,12 @@ startGetHardDiskReportForHost:
                     ' the remaining VMs and is recorded once against the host.
                     Try
 
-                        ' Input is pumped only here, once before the VM loop.
                         If GetInputState() <> 0 Then
                             Call System.Windows.Forms.Application.DoEvents()
                         End If
 
                         For Each kvpVMState As KeyValuePair(Of String, String) In dicVMState
+                            If GetInputState() <> 0 Then Call System.Windows.Forms.Application.DoEvents()
 
                             ' After a cancel the remaining VMs are passed over and progress stops
                             ' advancing.
@@ -974,7 +980,7 @@ OuterLoop:
 
             ' A failed connection here is recorded with SetErrorInfo before the routine ends.
             If objManagementScope.IsConnected = False Then
-                HypervManagementInfoWrapper.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetHardDiskReportforVM", "HardDisk", TimeStamp)
+                HypervManagementInfoWrapper.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, "Unable to connect to the WMI namespace", mstrModuleName, "GetHardDiskReportforVM", "HardDisk", TimeStamp)
                 GoTo outHostDetails
             End If
 
@@ -1483,6 +1489,12 @@ EndSection:
                     Else
                         CloseRecordsetEx(objDBRecordset)
                     End If
+                ElseIf blnNewDBConOpen Then
+                    If ADConnectionManager.BackEndDatabase = 0 Then
+                        CloseConnection(dbComanndNew)
+                    Else
+                        CloseDBConnectionEx(dbComanndNew)
+                    End If
                 End If
 
                 If ADConnectionManager.BackEndDatabase = 0 Then
@@ -1618,6 +1630,7 @@ startGetHardDiskACLForHost:
                         End If
 
                         For Each kvpVMState As KeyValuePair(Of String, String) In dicVMState
+                            If GetInputState() <> 0 Then Call System.Windows.Forms.Application.DoEvents()
 
                             If mblnReportCollectionCanceled = False Then
                                 ' A failure here is only logged, and progress below still advances
@@ -1857,7 +1870,7 @@ endGetHardDiskACLForHost:
             objManagementScope.Connect()
 
             If objManagementScope.IsConnected = False Then
-                HypervManagementInfoWrapper.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, mstrModuleName, "GetHardDiskACLforVM", "HardDisk", TimeStamp)
+                HypervManagementInfoWrapper.SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, "Unable to connect to the WMI namespace", mstrModuleName, "GetHardDiskACLforVM", "HardDisk", TimeStamp)
                 GoTo outHostDetails
             End If
 
