@@ -142,12 +142,12 @@ Partial Public Class VMSnapshotsInfo
       If blnError Then
         If blnReportOpen Then
           Try
-            ' Pending input is processed once before the loop so the progress dialog stays
-            ' responsive.
-            If User32.GetInputState <> 0 Then
-              System.Windows.Forms.Application.DoEvents()
-            End If
             For Each VMInfo In colVMInfo
+              ' Pending input is processed once per VM so the progress dialog stays
+              ' responsive.
+              If User32.GetInputState <> 0 Then
+                System.Windows.Forms.Application.DoEvents()
+              End If
               strVMName = VMInfo.Key
               ' An entry keyed by the host's own name is skipped. It is still counted in the
               ' progress below.
