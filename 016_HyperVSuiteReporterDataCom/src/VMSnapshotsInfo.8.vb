@@ -224,11 +224,11 @@ Partial Public Class VMSnapshotsInfo
                                                                     TargetDB_RS("Host Name") = strHostName
                                                                     TargetDB_RS("VM Name") = strVMName
                                                                     TargetDB_RS("Snapshot Name") = ""
-                                                                    TargetDB_RS("Operating system shutdown") = strOSshutdown
-                                                                    TargetDB_RS("Time synchronization") = strTimeSync
-                                                                    TargetDB_RS("Data Exchange") = strData
-                                                                    TargetDB_RS("Heartbeat") = strHeartBeat
-                                                                    TargetDB_RS("Backup (Volume snapshot)") = strBackup
+                                                                    TargetDB_RS("Operating system shutdown") = ""
+                                                                    TargetDB_RS("Time synchronization") = ""
+                                                                    TargetDB_RS("Data Exchange") = ""
+                                                                    TargetDB_RS("Heartbeat") = ""
+                                                                    TargetDB_RS("Backup (Volume snapshot)") = ""
                                                                     TargetDB_RS("Status Recorded as on") = DateTime.Now
                                                                     TargetDB_RS.Update()
                                                                 End If
