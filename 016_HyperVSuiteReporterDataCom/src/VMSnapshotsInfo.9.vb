@@ -277,7 +277,7 @@ Partial Public Class VMSnapshotsInfo
                                                 objWMIService = New ManagementScope("\\" & strHostName & "\root\virtualization")
                                                 bIsHyperV = False
                                             Else
-                                                objWMIService = New ManagementScope("\\" & strHostName & "\root\virtualization")
+                                                objWMIService = New ManagementScope("\\" & strHostName & "\root\virtualization\v2")
                                                 bIsHyperV = True
 
                                             End If
@@ -341,9 +341,15 @@ Partial Public Class VMSnapshotsInfo
                                                                         ' Settings are looked up by the snapshot's
                                                                         ' ElementName and returned through the ByRef
                                                                         ' arguments that follow.
-                                                                        Call HyperVCommonUtilities.VMSummaryInformation.GetSnapshotManagementActionsForV(strSnapShotName, objWMIService, _
-                                                                                                               strSnapShotAutomaticStartAction, tsDelayForAutomaticStart, strSnapShotAutomaticStopAction, _
-                                                                                                               strSnapshotFolderLocation_2012, strSmartPagingFileLocation_2012, strRecoveryFileLocation_2012)
+                                                                        If strHostVersion.StartsWith("6.0") Or strHostVersion.StartsWith("6.1") Then
+                                                                            Call HyperVCommonUtilities.VMSummaryInformation.GetSnapshotManagementActionsForV(strSnapShotName, objWMIService, _
+                                                                                                                   strSnapShotAutomaticStartAction, tsDelayForAutomaticStart, strSnapShotAutomaticStopAction, _
+                                                                                                                   strSnapshotFolderLocation_2012, strSmartPagingFileLocation_2012, strRecoveryFileLocation_2012)
+                                                                        Else
+                                                                            Call HyperVCommonUtilities.VMSummaryInformation.GetSnapshotManagementActions(strSnapShotName, objWMIService, _
+                                                                                                                   strSnapShotAutomaticStartAction, tsDelayForAutomaticStart, strSnapShotAutomaticStopAction, _
+                                                                                                                   strSnapshotFolderLocation_2012, strSmartPagingFileLocation_2012, strRecoveryFileLocation_2012)
+                                                                        End If
                                                                         ioVMSnapshotsInfoRS("Automatic Start Action") = strSnapShotAutomaticStartAction
                                                                         ' The delay is stored as whole seconds with a unit
                                                                         ' suffix. For example, a delay of 00:01:30 is stored
