@@ -96,6 +96,9 @@ Partial Public Class VMSnapshotsInfo
                             Exit Sub
                         End If
                     End If
+                Else
+                    WriteToLog(Err.Number, "Not a hosting computer system -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReportForVM")
+                    Exit Sub
                 End If
             Else
                 WriteToLog(Err.Number, "Unable to Bind to computer -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReportForVM")
@@ -103,7 +106,7 @@ Partial Public Class VMSnapshotsInfo
                 Exit Sub
             End If
 
-            ' The maximum is 0 when the host check or connection failed without leaving the
+            ' The maximum is 0 when the connection failed without leaving the
             ' method.
             objProcessingDlg.SetMaxProgressBarValue(intProcessing)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrVMName) & "...")
@@ -159,16 +162,22 @@ Partial Public Class VMSnapshotsInfo
                                 strUnitAllocationWeight = ""
                                 For Each objSS In objSnapshotCollection
                                     strSnapshotName = ""
+                                    ' The ElementName is the key used to look up this snapshot's
+                                    ' memory settings. A snapshot whose lookup fails is logged and
+                                    ' gets no row.
+                                    strSnapshotName = CType(objSS("ElementName"), String)
+                                    Try
+                                        HyperVCommonUtilities.VMSummaryInformation.GetSnapshotMemoryInformation(strSnapshotName, scopeVirtualization, ulngMaximum, ulngReservation, ulngMemory, blnDynaMicMemory, ulngBufferMemory, uintPriority, strUnitAllocationWeight)
+                                    Catch exMem As Exception
+                                        WriteToLog(Err.Number, exMem.Message & " Collecting data for " & strVMName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsMemoryReportForVM")
+                                        Continue For
+                                    End Try
                                     'AddNew must occur before setting values!
                                     objRecordset.AddNew()
                                     objRecordset("DomainName") = strDomainName
                                     objRecordset("Host Name") = strHostName
                                     objRecordset("VM Name") = strVMName
-                                    ' The same ElementName is the key used below to look up this
-                                    ' snapshot's memory settings.
                                     objRecordset("Snapshot Name") = objSS("ElementName")
-                                    strSnapshotName = CType(objSS("ElementName"), String)
-                                    HyperVCommonUtilities.VMSummaryInformation.GetSnapshotMemoryInformation(strSnapshotName, scopeVirtualization, ulngMaximum, ulngReservation, ulngMemory, blnDynaMicMemory, ulngBufferMemory, uintPriority, strUnitAllocationWeight)
                                     ' WMI gives the allocation unit as "byte * 2^20", so 2048 in
                                     ' that unit is stored as "2048 MB". Any other unit string is
                                     ' stored as received.
@@ -180,7 +189,7 @@ Partial Public Class VMSnapshotsInfo
                                     objRecordset("Dynamic Memory Enabled") = blnDynaMicMemory.ToString
                                     objRecordset("Minimum Memory") = ulngReservation.ToString & " " & strUnitAllocationWeight
                                     objRecordset("Maximum Memory") = ulngMaximum.ToString & " " & strUnitAllocationWeight
-                                    objRecordset("Memory Buffer") = ulngBufferMemory.ToString & " " & strUnitAllocationWeight
+                                    objRecordset("Memory Buffer") = ulngBufferMemory.ToString
                                     ' The weight is stored with no unit appended.
                                     objRecordset("Memory Weight") = uintPriority.ToString
                                     ' Local time, not UTC.
