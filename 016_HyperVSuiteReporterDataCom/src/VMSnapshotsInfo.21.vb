@@ -98,7 +98,7 @@ Partial Public Class VMSnapshotsInfo
 
                     End If
                     objScope1.Connect()
-                    ' If the host is not a hosting system or the scope does not connect, there is
+                    ' If the scope does not connect, there is
                     ' no early return. The steps below still run, with a total of 0.
                     If objScope1.IsConnected Then
                         objVMLastKnownInfo = clsWMIHelper.GetVMState(strHostName, mstrUserName, mstrPassword, strWinVerForVM, "", Nothing)
@@ -112,6 +112,9 @@ Partial Public Class VMSnapshotsInfo
                             Return
                         End If
                     End If
+                Else
+                    mGlob.WriteToLog(Err.Number, "Not a hosting computer system -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReportForVM")
+                    Return
                 End If
 
             Else

@@ -97,7 +97,7 @@ Partial Public Class VMSnapshotsInfo
                         colVMState = WMIHelper.GetVMState(strCurrHostComputer, mstrUserName, mstrPassword, strWindowsVersion, "", Nothing)
                         If colVMState IsNot Nothing AndAlso colVMState.Count > 0 Then
                             ' Only one VM is reported, so the progress bar needs a single step. If
-                            ' the scope fails to connect or the host is not a hosting system, this
+                            ' the scope fails to connect, this
                             ' value stays 0 and collection still continues.
                             intMaxProgressBarValue = 1
                         Else
@@ -106,6 +106,9 @@ Partial Public Class VMSnapshotsInfo
                             Exit Sub
                         End If
                     End If
+                Else
+                    mGlob.WriteToLog(Err.Number, "Not a hosting computer system -" & strCurrHostComputer, "DataCollection-VMSnapshotsInfo", "GetSnapshotsProcessorReportForVM")
+                    Exit Sub
                 End If
             End If
             objProcessingDlg.SetMaxProgressBarValue(intMaxProgressBarValue)
