@@ -58,6 +58,7 @@ Public Class ReportTests
     <InlineData("Week", "tblHostMemoryWeekly", "Summarize(By Week)", "49", 2750.0, 7.5)>
     <InlineData("Month", "tblHostMemoryMontly", "Summarize(By Month)", "December", 2333.33, 6.67)>
     <InlineData("Do Not Summarize", "tblHostMemorySummarize", "Summarize(Raw Data)", "12/03/2026 09:05:00", 1000.0, 4.0)>
+    <InlineData("Do Not Summarize", "tblHostMemorySummarize", "Summarize(Raw Data)", "12/04/2026 15:40:00", 4000.0, 10.0)>
     Public Sub ReadingsAreSummarizedIntoTheReportTable(ByVal type As String, ByVal table As String, ByVal column As String, ByVal period As String, ByVal mbytes As Double, ByVal pages As Double)
         Using data As New DataFolder
             Collected(data)
@@ -66,6 +67,45 @@ Public Class ReportTests
             Assert.Equal(mbytes, Math.Round(CDbl(row("Available MBytes")), 2))
             ' "/" in a counter name is a space in the report's column.
             Assert.Equal(pages, Math.Round(CDbl(row("Pages sec")), 2))
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData("Every 15 minutes of the day", "tblHostMemoryFifteenMinutesofday", "Summarize(By Every 15 minutes of the day)", "10:00-10:15")>
+    <InlineData("Every Half hour of the day", "tblHostMemoryHalfHourofday", "Summarize(By Every Half hour of the day)", "10:00-10:30")>
+    <InlineData("Every Hour of the day", "tblHostMemoryHourofday", "Summarize(By Every Hour of the day)", "10:00-11:00")>
+    <InlineData("Day", "tblHostMemoryDaily", "Summarize(By Day)", "12/05/2026")>
+    Public Sub AReadingOfOnlyTheSecondCounterIsSummarizedUnderThatCounter(ByVal type As String, ByVal table As String, ByVal column As String, ByVal period As String)
+        Using data As New DataFolder
+            Collected(data)
+            ' A reading without Available MBytes (the first counter), as imported logs can have.
+            data.Execute(data.Database("DataCollector", "Nightly"),
+                         "insert into tblHostMonitorMemory values ('WORKGROUP','HV01','','Memory',#2026-12-05 10:05:00#,NULL,8)")
+            Dim file As String = Report(data, type)
+            Dim row = data.Rows(file, "select * from [" & table & "] where [" & column & "] = '" & period & "'").Single()
+            Assert.Equal(8.0, CDbl(row("Pages sec")))
+            ' An empty counter cell is stored as 0 (FillDataTableinDB).
+            Assert.Equal(0.0, CDbl(row("Available MBytes")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AWeeklyHostReportHasOneRowAWeekForEachHost()
+        Using data As New DataFolder
+            Collected(data)
+            data.Execute(data.Database("DataCollector", "Nightly"),
+                         "insert into tblHostMonitorMemory values ('WORKGROUP','HV02','','Memory',#2026-12-03 10:05:00#,500,1)")
+            Dim file As String = data.Database("PerformanceReports")
+            Dim perf As New PerformanceReport With {.HostName = "HV01", .TaskName = "Nightly", .ISFromVM = False, .SelectedCounterCategory = "Memory",
+                .Counters = New Dictionary(Of String, String) From {{"Available MBytes", "Host Memory"}, {"Pages/sec", "Host Memory"}},
+                .CounterInstance = New List(Of CounterInstance),
+                .lstHost = New List(Of PerformanceCollection) From {New PerformanceCollection With {.HostName = "HV01", .TaskName = "Nightly"}, New PerformanceCollection With {.HostName = "HV02", .TaskName = "Nightly"}},
+                .lstReport = New Dictionary(Of String, String) From {{"Host Memory", "Host Memory"}}}
+            perf.GObj_DataHandler = data.Handler
+            ActivateDialogWhenShown()
+            perf.Collect("Host Memory", "", "", "Week", #12/1/2026#, #12/6/2026#)
+            Dim rows = data.Rows(file, "select * from [tblHostMemoryWeekly] where [Summarize(By Week)] = '49'")
+            Assert.Equal({"HV01|2750", "HV02|500"}, rows.Select(Function(r) r("Host Name") & "|" & Math.Round(CDbl(r("Available MBytes")), 2)).OrderBy(Function(v) v))
         End Using
     End Sub
 

@@ -122,4 +122,45 @@ Public Class CollectTests
             Assert.Empty(f.Rows(f.Handler.DbName("Summary"), "select * from tblStatus"))
         End Using
     End Sub
+
+    ''' <summary>Each report manager returns when its final status read fails too.</summary>
+    <Theory>
+    <InlineData("Summary", "Summary")>
+    <InlineData("CurrentStatus", "Summary")>
+    <InlineData("Memory", "Summary")>
+    <InlineData("Networking", "Summary")>
+    <InlineData("Processor", "Summary")>
+    <InlineData("HardDisk", "Summary")>
+    <InlineData("IntegrationServices", "Summary")>
+    <InlineData("DVDDrive", "Summary")>
+    <InlineData("Replication", "Summary")>
+    <InlineData("Snapshots", "Summary")>
+    <InlineData("VMSettings", "VMSettings")>
+    Public Sub CollectWithoutADataHandlerReturns(ByVal resource As String, ByVal tab As String)
+        Using f As New ReportFolder()
+            Dim report As Object = f.Report(resource, tab, host:=ThisHost)
+            report.GObj_DataHandler = Nothing
+            Dim run = System.Threading.Tasks.Task.Run(Sub()
+                                                          Dim status As String = "", generated As String = ""
+                                                          report.Collect(status, True, 0, , , generated)
+                                                      End Sub)
+            Assert.True(run.Wait(TimeSpan.FromSeconds(30)), resource & ": Collect did not return")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub VMSettingsShowsOnlyTheRowsOfTheSavedFilter()
+        Using f As New ReportFolder()
+            f.Handler.CheckDb("Filter")
+            f.Execute(f.Handler.DbName("Filter"),
+                      "insert into tblFilter (RLevel, DomainName, [Host Name], STab, Sno, Conditions) values ('VMSettings', 'WORKGROUP', '" & ThisHost & "', 'VMSettings', 1, '[Attributes]=''Startup Memory (MB)''')")
+            Dim report As Object = f.Report("VMSettings", "VMSettings", host:=ThisHost)
+            Assert.Equal("Done", Collect(f, report))
+
+            Dim rows = f.Rows(f.Handler.DbName("VMSettings"), report.Query)
+
+            Assert.NotEmpty(rows)
+            Assert.All(rows, Sub(r) Assert.Equal("Startup Memory (MB)", r("Attributes")))
+        End Using
+    End Sub
 End Class

@@ -158,4 +158,43 @@ Public Class CollectorTests
             Assert.Equal("WORKGROUP", db.Rows("select Src from tblStatus")(0)("Src"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub AdvancedFeaturesOfAVMOnAHostThatIsNotHyperVWriteNoRow()
+        Using db As New ReportDatabase("Networking")
+            Collect(New VMNetworkingStatusInfo(), db, "Advanced Features", vm:="WEB01", host:="FILESRV01")
+            Assert.Empty(db.Rows("select * from tblAdvancedFeatures"))
+        End Using
+    End Sub
+
+    ''' <summary>Show All of one VM and the host's Management Actions read the snapshot's actions on a v2 host.</summary>
+    <Fact>
+    Public Sub ShowAllOfOneVMHasTheSnapshotsStopAction()
+        Using db As New ReportDatabase("Snapshots")
+            Collect(New VMSnapshotsInfo(), db, "Show All", vm:="WEB01")
+            Dim actions = db.Rows("select [Management Actions] from tblSnapshotAllInfo where [VM Name] = 'WEB01'").Select(Function(r) r("Management Actions")).ToArray()
+            Assert.Contains("Automatic Start Action =Nothing", actions)
+            Assert.Contains("Automatic Stop Action =Shutdown", actions)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SnapshotManagementActionsOfAV2Host()
+        Using db As New ReportDatabase("Snapshots")
+            Collect(New VMSnapshotsInfo(), db, "Management Actions")
+            Dim row = db.Rows("select * from tblSnapshotManagementInfo where [Snapshot Name] = 'WEB01 - Before update'").Single()
+            Assert.Equal("Nothing", row("Automatic Start Action"))
+            Assert.Equal("Shutdown", row("Automatic Stop Action"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SnapshotMemoryBufferOfAHostIsAPercentage()
+        Using db As New ReportDatabase("Snapshots")
+            Collect(New VMSnapshotsInfo(), db, "Memory")
+            Dim row = db.Rows("select * from tblSnapshotMemoryInfo where [Snapshot Name] = 'WEB01 - Before update'").Single()
+            Assert.Equal("2048 MB", row("Startup Memory"))
+            Assert.Equal("20", row("Memory Buffer"))
+        End Using
+    End Sub
 End Class
