@@ -275,9 +275,7 @@ Partial Public Class PerformanceReport
             FillDataTableinDB(objDataTable, PerformanceDB, MainTableName)
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "AggregateByDayOfWeek")
-            If SQLconn IsNot Nothing AndAlso SQLconn.State <> ConnectionState.Closed Then
-                mGlob.CloseSQLConnection(SQLconn, False)
-            End If
+            mGlob.CloseSQLConnection(SQLconn, False)
 
         End Try
         Return Valuelist

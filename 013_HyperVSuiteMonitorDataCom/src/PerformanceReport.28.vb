@@ -530,8 +530,8 @@ Partial Public Class PerformanceReport
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "StoreFifteenMinutesofDayPropertiesIntoDB")
-            If objAdoRs IsNot Nothing Then mGlob.CloseRecordset(objAdoRs, True)
-            If objAdoConn IsNot Nothing Then mGlob.CloseConnection(objAdoConn)
+            mGlob.CloseRecordset(objAdoRs, True)
+            mGlob.CloseConnection(objAdoConn)
         End Try
 
     End Sub
@@ -609,8 +609,8 @@ Partial Public Class PerformanceReport
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "StoreHalfanHourPropertiesIntoDB")
-            If objAdoRs IsNot Nothing Then mGlob.CloseRecordset(objAdoRs, True)
-            If objAdoConn IsNot Nothing Then mGlob.CloseConnection(objAdoConn)
+            mGlob.CloseRecordset(objAdoRs, True)
+            mGlob.CloseConnection(objAdoConn)
         End Try
 
     End Sub
@@ -695,8 +695,8 @@ Partial Public Class PerformanceReport
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "StoreDayofWeekPropertiesIntoDB")
-            If objAdoRs IsNot Nothing Then mGlob.CloseRecordset(objAdoRs, True)
-            If objAdoConn IsNot Nothing Then mGlob.CloseConnection(objAdoConn)
+            mGlob.CloseRecordset(objAdoRs, True)
+            mGlob.CloseConnection(objAdoConn)
         End Try
 
     End Sub

@@ -108,8 +108,8 @@ Partial Public Class PerformanceReport
             ' Swallowing the exception keeps a failed reading from stopping the caller's loop over
             ' other readings.
             mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "StoreMontlyPropertiesIntoDB")
-            If objRs IsNot Nothing Then mGlob.CloseRecordset(objRs, True)
-            If objCnDB IsNot Nothing Then mGlob.CloseConnection(objCnDB)
+            mGlob.CloseRecordset(objRs, True)
+            mGlob.CloseConnection(objCnDB)
         End Try
     End Sub
 
@@ -177,8 +177,8 @@ Partial Public Class PerformanceReport
             
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "StoreDayofWeekPropertiesIntoDB")
-            If objRs IsNot Nothing Then mGlob.CloseRecordset(objRs, True)
-            If objCnDB IsNot Nothing Then mGlob.CloseConnection(objCnDB)
+            mGlob.CloseRecordset(objRs, True)
+            mGlob.CloseConnection(objCnDB)
         End Try
     End Sub
 
@@ -247,8 +247,8 @@ Partial Public Class PerformanceReport
             
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "StoreWeeklyPropertiesIntoDB")
-            If objRs IsNot Nothing Then mGlob.CloseRecordset(objRs, True)
-            If objCnDB IsNot Nothing Then mGlob.CloseConnection(objCnDB)
+            mGlob.CloseRecordset(objRs, True)
+            mGlob.CloseConnection(objCnDB)
         End Try
     End Sub
 

@@ -92,7 +92,7 @@ Partial Public Class PerformanceReport
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "FillChartDataFromDB")
         Finally
-            If sqlcon IsNot Nothing AndAlso sqlcon.State <> ConnectionState.Closed Then mGlob.CloseSQLConnection(sqlcon, False)
+            mGlob.CloseSQLConnection(sqlcon, False)
         End Try
     End Sub
 
@@ -165,7 +165,7 @@ Partial Public Class PerformanceReport
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "CreateTableForSql")
         Finally
-            If Lobj_Cn IsNot Nothing AndAlso Lobj_Cn.State <> 0 Then Call mGlob.CloseDBConnectionEx(Lobj_Cn)
+            Call mGlob.CloseDBConnectionEx(Lobj_Cn)
         End Try
     End Sub
 

@@ -481,7 +481,7 @@ L1:
             mGlob.CloseConnection(objADOConnection)
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "CreateTableForMDB")
-            If objADOConnection IsNot Nothing AndAlso objADOConnection.State <> 0 Then mGlob.CloseConnection(objADOConnection)
+            mGlob.CloseConnection(objADOConnection)
         End Try
     End Sub
 
@@ -506,7 +506,7 @@ L1:
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "CreateTableForSql")
-            If objDBConnection IsNot Nothing AndAlso objDBConnection.State <> 0 Then CloseDBConnectionEx(objDBConnection)
+            CloseDBConnectionEx(objDBConnection)
         End Try
     End Sub
     ''' <summary>
@@ -2161,7 +2161,7 @@ L1:
                 objADORecordset.CancelUpdate()
                 mGlob.CloseRecordset(objADORecordset, True)
             End If
-            If objADOConnectionBackup IsNot Nothing AndAlso objADOConnectionBackup.State <> 0 Then mGlob.CloseConnection(objADOConnectionBackup)
+            mGlob.CloseConnection(objADOConnectionBackup)
         End Try
     End Sub
 
@@ -2222,7 +2222,7 @@ L1:
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "FillDataTableinSQLDB")
             If sqlCommBackup IsNot Nothing Then sqlCommBackup.Dispose()
-            If sqlConnBackup IsNot Nothing AndAlso sqlConnBackup.State <> ConnectionState.Closed Then mGlob.CloseSQLConnection(sqlConnBackup, True)
+            mGlob.CloseSQLConnection(sqlConnBackup, True)
         End Try
     End Sub
 
