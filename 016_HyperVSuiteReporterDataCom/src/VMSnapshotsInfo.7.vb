@@ -206,15 +206,15 @@ Partial Public Class VMSnapshotsInfo
                                                                 ' The replication fields are cleared once per VM,
                                                                 ' not per snapshot. Every snapshot row of a VM
                                                                 ' therefore starts from the same values.
+                                                                lstrReplicationHealth = String.Empty
+                                                                lstrReplicationState = String.Empty
+                                                                lstrOSFullName = String.Empty
+                                                                ldtLastSynchronized = String.Empty
+                                                                lstrLastSynchronized = String.Empty
+                                                                instanceRPasEnum = String.Empty
+                                                                lstrPrimaryServer = String.Empty
+                                                                lstrReplicaServer = String.Empty
                                                                 If Not IsNothing(snapshots) Then
-                                                                    lstrReplicationHealth = String.Empty
-                                                                    lstrReplicationState = String.Empty
-                                                                    lstrOSFullName = String.Empty
-                                                                    ldtLastSynchronized = String.Empty
-                                                                    lstrLastSynchronized = String.Empty
-                                                                    instanceRPasEnum = String.Empty
-                                                                    lstrPrimaryServer = String.Empty
-                                                                    lstrReplicaServer = String.Empty
 
                                                                     For Each snapshot In snapshots
                                                                         AppsRecordSet.AddNew()
@@ -345,6 +345,22 @@ Partial Public Class VMSnapshotsInfo
                     mGlob.CloseConnection(AppsConnection)
                 Else
                     mGlob.CloseDBConnectionEx(AppsConnection)
+                End If
+            End If
+            If Not (bAppsConnectionOpen And bAppsRecordsetOpen) Then
+                If bComputerNameRecordsetOpen Then
+                    If ADConnectionManager.BackEndDatabase = 0 Then
+                        mGlob.CloseRecordset(ComputerNameRecordSet, True)
+                    Else
+                        mGlob.CloseRecordsetEx(ComputerNameRecordSet)
+                    End If
+                End If
+                If bComputerNameConnectionOpen Then
+                    If ADConnectionManager.BackEndDatabase = 0 Then
+                        mGlob.CloseConnection(mobjADOConnectionTemp)
+                    Else
+                        mGlob.CloseDBConnectionEx(mobjADOConnectionTemp)
+                    End If
                 End If
             End If
 
