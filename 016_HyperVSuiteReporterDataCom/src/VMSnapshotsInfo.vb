@@ -137,6 +137,7 @@ Partial Public Class VMSnapshotsInfo
         objProcessingDlg.CancelButtonEnabled = True
         ' Blocks until the dialog closes.
         objProcessingDlg.ShowDialog()
+        objDialog.Dispose()
 
         Exit Sub
 FatalError:
