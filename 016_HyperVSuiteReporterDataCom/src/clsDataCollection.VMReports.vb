@@ -143,18 +143,18 @@ Partial Public Class VMSnapshotsInfo
                                Dim AllVMInfo As String = ""
                                MetaVMInfo = 0
 
+                               Rep_Health = String.Empty
+                               Rep_State = String.Empty
+                               Replication_Relationship = String.Empty
+                               s = String.Empty
+                               Rep_TimeOfLastSync = String.Empty
+                               Rep_Replica = String.Empty
+                               Rep_Primary = String.Empty
+                               Replication_Mode = String.Empty
+
                                ' An empty array, as opposed to Nothing, writes no row at all for
                                ' this VM.
                                If Not IsNothing(ArrSnapshots) Then
-
-                                   Rep_Health = String.Empty
-                                   Rep_State = String.Empty
-                                   Replication_Relationship = String.Empty
-                                   s = String.Empty
-                                   Rep_TimeOfLastSync = String.Empty
-                                   Rep_Replica = String.Empty
-                                   Rep_Primary = String.Empty
-                                   Replication_Mode = String.Empty
 
                                    For Each oSnapshot In ArrSnapshots
 
