@@ -110,6 +110,7 @@ Partial Public Class ADConnectionManager
                     End If
                     rsDomainsAD.MoveNext()
                 Loop
+                GetDomainsADForScanProfile = True
             End If
         End If
 ' This cleanup runs on both the normal path and, through Resume L0, after any error, so the
@@ -195,13 +196,17 @@ L1:
             ' Whatever the error code, the function ends by logging and returning False.
             WriteToLog(Err().Number, Err().Description, MODULE_NAME, "MakeBindingInvisibleMode for domain=" & strDomainName)
             MakeBindingInvisibleMode = False
+        Finally
+            If objrootdse IsNot Nothing Then
+                objrootdse.Dispose()
+            End If
         End Try
 
     End Function
 
     Public Shared Function MakeForestBindingInvisibleMode(ByVal strDCName As String, ByVal Username As String, ByVal Password As String, Optional ByVal IsLocal As Boolean = False, Optional ByVal ParentWindow As System.Windows.Forms.IWin32Window = Nothing) As Boolean
         MakeForestBindingInvisibleMode = False
-        Dim objrootdse As DirectoryEntry
+        Dim objrootdse As DirectoryEntry = Nothing
         Try
             If Not IsLocal Then
                 If Not String.IsNullOrEmpty(strDCName) Then
@@ -209,7 +214,7 @@ L1:
                         ' ServerBind is passed because the path names a specific server.
                         ' Credentials are used only when both user name and password are
                         ' non-empty; otherwise the bind runs as the current Windows user.
-                        objrootdse = New DirectoryEntry("LDAP://" & strDCName & "/RootDSE", Username, Password, AuthenticationTypes.ServerBind)
+                        objrootdse = New DirectoryEntry("LDAP://" & strDCName & "/RootDSE", Username, Password, AuthenticationTypes.Secure Or AuthenticationTypes.ServerBind)
                     Else
                         objrootdse = New DirectoryEntry("LDAP://" & strDCName & "/RootDSE")
                     End If
@@ -233,6 +238,10 @@ L1:
         Catch ex As Exception
             WriteToLog(Err().Number, Err().Description, MODULE_NAME, "MakeForestBindingInvisibleMode for DC=" & strDCName)
             MakeForestBindingInvisibleMode = False
+        Finally
+            If objrootdse IsNot Nothing Then
+                objrootdse.Dispose()
+            End If
         End Try
 
     End Function
@@ -324,8 +333,8 @@ L1:
                     Next
                     Call GetConnectedForestEntries()
                 End If
-                ' The recordset and connection are closed inside the Try. The Finally block below
-                ' only drops the references.
+                ' The recordset and connection are closed here or, after an error, in the Catch.
+                ' The Finally block below only drops the references.
                 If BackEndDatabase = 0 Then
                     CloseRecordset(oRec, True)
                 Else
@@ -339,6 +348,13 @@ L1:
             End If
         Catch oErr As Exception
             WriteToLog(Err().Number, Err().Description, MODULE_NAME, "LoadADDomainListWithUpdater")
+            If BackEndDatabase = 0 Then
+                CloseRecordset(oRec, True)
+                CloseConnection(oConnect)
+            Else
+                CloseRecordsetEx(oRec)
+                CloseDBConnectionEx(oConnect)
+            End If
         Finally
             If oConnect IsNot Nothing Then
                 oConnect = Nothing
@@ -441,6 +457,7 @@ L1:
                     End If
                     rsDomainsAD.MoveNext()
                 Loop
+                GetDomainsandForestComboAD = True
             End If
         End If
 L0:
@@ -512,6 +529,7 @@ L1:
                     End If
                     rsDomainsAD.MoveNext()
                 Loop
+                GetDomainsForSelectedForestComboAD = True
             End If
         End If
 L0:
