@@ -214,6 +214,13 @@ Partial Public Class ADConnectionManager
             mGlob.CloseDBConnectionEx(objConn)
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetADDomainListUsingContextFromForest")
+            If BackEndDatabase = 0 Then
+                mGlob.CloseRecordset(objRs, True)
+                mGlob.CloseConnection(objConn)
+            Else
+                mGlob.CloseRecordsetEx(objRs)
+                mGlob.CloseDBConnectionEx(objConn)
+            End If
             Exit Sub
         Finally
             If objConn IsNot Nothing Then
@@ -455,6 +462,10 @@ Partial Public Class ADConnectionManager
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeBindingWithoutDCName for domain=" & strDomainName)
             ' Every path through the Catch returns False.
             blnResult = False
+        Finally
+            If objEntry IsNot Nothing Then
+                objEntry.Dispose()
+            End If
         End Try
         Return blnResult
     End Function
