@@ -58,6 +58,8 @@ Partial Public Class ADConnectionManager
                     ' The "Domains" group node, keyed "Slash", is made on the first row only, so
                     ' an empty table adds no group. With ABWithRoot it goes under the first root
                     ' node, which must already exist.
+                    Dim strKey As String = CStr(Rst("DomainName").Value)
+                    If (Not ABOnlyDomains) AndAlso (ATree.FindForm.Name = "frmChooseComputers") Then strKey = "D" & strKey
                     If (ABWithRoot) Then
                         If (Not ATree.Nodes(0).Nodes.ContainsKey("Slash")) Then
                             TN3 = ATree.Nodes(0).Nodes.Add("Slash", "Domains", AStr_SelPict, AStr_SelPict)
@@ -68,9 +70,12 @@ Partial Public Class ADConnectionManager
                             ' the label again, so the bold text is not clipped.
                             With TN3: .Text = .Text + "": End With
                         End If
-                        ' Domain names are node keys, so a repeated name adds no second node.
-                        If (Not ATree.Nodes(0).Nodes("Slash").Nodes.ContainsKey(Rst("DomainName").Value)) Then
+                        ' Domain names are node keys (with the "D" prefix on the chooser form), so a
+                        ' repeated name adds no second node and its node is reused.
+                        If (Not ATree.Nodes(0).Nodes("Slash").Nodes.ContainsKey(strKey)) Then
                             TN2 = ATree.Nodes(0).Nodes("Slash").Nodes.Add(Rst("DomainName").Value, Rst("DomainName").Value, AStr_SelPict, AStr_SelPict)
+                        Else
+                            TN2 = ATree.Nodes(0).Nodes("Slash").Nodes(strKey)
                         End If
                     Else
                         If (Not ATree.Nodes.ContainsKey("Slash")) Then
@@ -80,8 +85,10 @@ Partial Public Class ADConnectionManager
                             TN3.NodeFont = New Font("Tahoma", 8, FontStyle.Bold)
                             With TN3: .Text = .Text + "": End With
                         End If
-                        If (Not ATree.Nodes("Slash").Nodes.ContainsKey(Rst("DomainName").Value)) Then
+                        If (Not ATree.Nodes("Slash").Nodes.ContainsKey(strKey)) Then
                             TN2 = ATree.Nodes("Slash").Nodes.Add(Rst("DomainName").Value, Rst("DomainName").Value, AStr_SelPict, AStr_SelPict)
+                        Else
+                            TN2 = ATree.Nodes("Slash").Nodes(strKey)
                         End If
                     End If
                     If (Not ABOnlyDomains) Then
@@ -285,17 +292,16 @@ L1:
 
     Public Shared Function FindObjectsFromAD(ByVal strHostName As String, ByVal strUserName As String, ByVal strPassowrd As String, ByVal strLDAPFilter As String) As String()
 
+        Dim objNamingContextDE As DirectoryEntry = Nothing
+        Dim objSearcher As DirectorySearcher = Nothing
+        Dim objSearchResultCollection As SearchResultCollection = Nothing
         Try
-
-            Dim objNamingContextDE As DirectoryEntry = Nothing
-            Dim objSearcher As DirectorySearcher = Nothing
 
 
             Dim arrADsPath As String
             ' Starts with no elements, so a failed step before the search returns an empty array.
             ' Only an exception returns Nothing.
             Dim arrDomainControllers(-1) As String
-            Dim objSearchResultCollection As SearchResultCollection
             Dim objSearchResult As SearchResult
             Dim lngCount As Integer
 
@@ -339,6 +345,10 @@ L1:
         Catch ex As Exception
             ARKWECommon.mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "FindAllDomainControllers")
             Return Nothing
+        Finally
+            If (Not objSearchResultCollection Is Nothing) Then objSearchResultCollection.Dispose()
+            If (Not objSearcher Is Nothing) Then objSearcher.Dispose()
+            If (Not objNamingContextDE Is Nothing) Then objNamingContextDE.Dispose()
         End Try
     End Function
 
