@@ -112,7 +112,7 @@ Partial Public Class ADConnectionManager
                                             If processupdater.UpdaterUI.InvokeRequired Then
                                                 updaterui = New Pelvera.Windows.Application.UI.ProcessStatusUpdater(False)
                                                 updaterui = ADConnectionManager.processupdater
-                                                ADConnectionManager.processupdater.UpdaterUI.Invoke(New MethodInvoker(Sub()
+                                                ADConnectionManager.processupdater.UpdaterUI.BeginInvoke(New MethodInvoker(Sub()
                                                                                                                           updaterui.OnProcessStatusUpdate("Enumerating servers....")
                                                                                                                           updaterui.OnProcessStatusUpdate("Enumerating servers in domain" & Space(1) & strDomainName)
                                                                                                                       End Sub))
@@ -128,12 +128,14 @@ Partial Public Class ADConnectionManager
                                         ' Dictionary.Add throws on a name that is already present.
                                         ' The catch below then logs it as unavailable and skips
                                         ' it, so the first category recorded for a name is kept.
-                                        result.Add(strDC, "DC")
+                                        SyncLock result
+                                            result.Add(strDC, "DC")
+                                        End SyncLock
                                         If Not IsNothing(processupdater.UpdaterUI) Then
                                             If processupdater.UpdaterUI.InvokeRequired Then
                                                 updaterui = New Pelvera.Windows.Application.UI.ProcessStatusUpdater(False)
                                                 updaterui = ADConnectionManager.processupdater
-                                                ADConnectionManager.processupdater.UpdaterUI.Invoke(New MethodInvoker(Sub()
+                                                ADConnectionManager.processupdater.UpdaterUI.BeginInvoke(New MethodInvoker(Sub()
                                                                                                                           updaterui.OnProcessStatusUpdate("Loading computers...")
                                                                                                                       End Sub))
                                             Else
@@ -149,7 +151,7 @@ Partial Public Class ADConnectionManager
                                             If processupdater.UpdaterUI.InvokeRequired Then
                                                 updaterui = New Pelvera.Windows.Application.UI.ProcessStatusUpdater(False)
                                                 updaterui = ADConnectionManager.processupdater
-                                                ADConnectionManager.processupdater.UpdaterUI.Invoke(New MethodInvoker(Sub()
+                                                ADConnectionManager.processupdater.UpdaterUI.BeginInvoke(New MethodInvoker(Sub()
                                                                                                                           updaterui.OnProcessStatusUpdate("Loading computers...")
                                                                                                                       End Sub))
                                             Else
@@ -173,7 +175,7 @@ Partial Public Class ADConnectionManager
                                             If processupdater.UpdaterUI.InvokeRequired Then
                                                 updaterui = New Pelvera.Windows.Application.UI.ProcessStatusUpdater(False)
                                                 updaterui = ADConnectionManager.processupdater
-                                                ADConnectionManager.processupdater.UpdaterUI.Invoke(New MethodInvoker(Sub()
+                                                ADConnectionManager.processupdater.UpdaterUI.BeginInvoke(New MethodInvoker(Sub()
                                                                                                                           updaterui.OnProcessStatusUpdate("Enumerating servers....")
                                                                                                                           updaterui.OnProcessStatusUpdate("Enumerating servers in domain" & Space(1) & strDomainName)
                                                                                                                       End Sub))
@@ -186,12 +188,14 @@ Partial Public Class ADConnectionManager
                                             ADConnectionManager.processupdater.OnProcessStatusUpdate("Enumerating servers in domain" & Space(1) & strDomainName)
                                         End If
 
-                                        result.Add(strWorkstation, "WorkStation")
+                                        SyncLock result
+                                            result.Add(strWorkstation, "WorkStation")
+                                        End SyncLock
                                         If Not IsNothing(processupdater.UpdaterUI) Then
                                             If processupdater.UpdaterUI.InvokeRequired Then
                                                 updaterui = New Pelvera.Windows.Application.UI.ProcessStatusUpdater(False)
                                                 updaterui = ADConnectionManager.processupdater
-                                                ADConnectionManager.processupdater.UpdaterUI.Invoke(New MethodInvoker(Sub()
+                                                ADConnectionManager.processupdater.UpdaterUI.BeginInvoke(New MethodInvoker(Sub()
                                                                                                                           updaterui.OnProcessStatusUpdate("Loading computers...")
                                                                                                                       End Sub))
                                             Else
@@ -207,7 +211,7 @@ Partial Public Class ADConnectionManager
                                             If processupdater.UpdaterUI.InvokeRequired Then
                                                 updaterui = New Pelvera.Windows.Application.UI.ProcessStatusUpdater(False)
                                                 updaterui = ADConnectionManager.processupdater
-                                                ADConnectionManager.processupdater.UpdaterUI.Invoke(New MethodInvoker(Sub()
+                                                ADConnectionManager.processupdater.UpdaterUI.BeginInvoke(New MethodInvoker(Sub()
                                                                                                                           updaterui.OnProcessStatusUpdate("Loading computers...")
                                                                                                                       End Sub))
                                             Else
@@ -232,7 +236,7 @@ Partial Public Class ADConnectionManager
                                             If processupdater.UpdaterUI.InvokeRequired Then
                                                 updaterui = New Pelvera.Windows.Application.UI.ProcessStatusUpdater(False)
                                                 updaterui = ADConnectionManager.processupdater
-                                                ADConnectionManager.processupdater.UpdaterUI.Invoke(New MethodInvoker(Sub()
+                                                ADConnectionManager.processupdater.UpdaterUI.BeginInvoke(New MethodInvoker(Sub()
                                                                                                                           updaterui.OnProcessStatusUpdate("Enumerating servers....")
                                                                                                                           updaterui.OnProcessStatusUpdate("Enumerating servers in domain" & Space(1) & strDomainName)
                                                                                                                       End Sub))
@@ -250,13 +254,15 @@ Partial Public Class ADConnectionManager
                                         ' check. If the ping fails or throws, for example because
                                         ' the name cannot be resolved, the server is left out.
                                         If My.Computer.Network.Ping(strserver) = True Then
-                                            result.Add(strserver, "Server")
+                                            SyncLock result
+                                                result.Add(strserver, "Server")
+                                            End SyncLock
                                             replystatus += 1
                                             If Not IsNothing(processupdater.UpdaterUI) Then
                                                 If processupdater.UpdaterUI.InvokeRequired Then
                                                     updaterui = New Pelvera.Windows.Application.UI.ProcessStatusUpdater(False)
                                                     updaterui = ADConnectionManager.processupdater
-                                                    ADConnectionManager.processupdater.UpdaterUI.Invoke(New MethodInvoker(Sub()
+                                                    ADConnectionManager.processupdater.UpdaterUI.BeginInvoke(New MethodInvoker(Sub()
                                                                                                                               updaterui.OnProcessStatusUpdate("Loading computers...")
                                                                                                                           End Sub))
                                                 Else
@@ -272,7 +278,7 @@ Partial Public Class ADConnectionManager
                                                 If processupdater.UpdaterUI.InvokeRequired Then
                                                     updaterui = New Pelvera.Windows.Application.UI.ProcessStatusUpdater(False)
                                                     updaterui = ADConnectionManager.processupdater
-                                                    ADConnectionManager.processupdater.UpdaterUI.Invoke(New MethodInvoker(Sub()
+                                                    ADConnectionManager.processupdater.UpdaterUI.BeginInvoke(New MethodInvoker(Sub()
                                                                                                                               updaterui.OnProcessStatusUpdate("Loading computers...")
                                                                                                                           End Sub))
                                                 Else
@@ -290,7 +296,7 @@ Partial Public Class ADConnectionManager
                                             If processupdater.UpdaterUI.InvokeRequired Then
                                                 updaterui = New Pelvera.Windows.Application.UI.ProcessStatusUpdater(False)
                                                 updaterui = ADConnectionManager.processupdater
-                                                ADConnectionManager.processupdater.UpdaterUI.Invoke(New MethodInvoker(Sub()
+                                                ADConnectionManager.processupdater.UpdaterUI.BeginInvoke(New MethodInvoker(Sub()
                                                                                                                           updaterui.OnProcessStatusUpdate("Loading computers...")
                                                                                                                       End Sub))
                                             Else
@@ -354,25 +360,27 @@ Partial Public Class ADConnectionManager
 
             Dim query As New System.Management.ObjectQuery("SELECT * FROM Win32_ComputerSystem")
 
-            Dim ser As New System.Management.ManagementObjectSearcher(scope, query)
+            Using ser As New System.Management.ManagementObjectSearcher(scope, query)
 
-            Dim rs As System.Management.ManagementObjectCollection = ser.Get()
+                Using rs As System.Management.ManagementObjectCollection = ser.Get()
 
-            ' Only the first Win32_ComputerSystem instance is examined. An empty result leaves the
-            ' return value False.
-            For Each mo As System.Management.ManagementObject In rs
-                ' DomainRole 0 or 1 counts as workgroup. Only in that case is strForestName
-                ' overwritten, with the Workgroup property. In every other case, including
-                ' failure, it keeps the caller's value.
-                If mo("DomainRole") = 0 Or mo("DomainRole") = 1 Then
-                    strForestName = mo("Workgroup")
-                    blnIsWorkGroupMachine = True
-                Else
-                    blnIsWorkGroupMachine = False
-                End If
-                Exit For
+                    ' Only the first Win32_ComputerSystem instance is examined. An empty result leaves the
+                    ' return value False.
+                    For Each mo As System.Management.ManagementObject In rs
+                        ' DomainRole 0 or 1 counts as workgroup. Only in that case is strForestName
+                        ' overwritten, with the Workgroup property. In every other case, including
+                        ' failure, it keeps the caller's value.
+                        If mo("DomainRole") = 0 Or mo("DomainRole") = 1 Then
+                            strForestName = mo("Workgroup")
+                            blnIsWorkGroupMachine = True
+                        Else
+                            blnIsWorkGroupMachine = False
+                        End If
+                        Exit For
 
-            Next
+                    Next
+                End Using
+            End Using
 
         Catch ex As Exception
             ' A connection or query failure is reported as "not a workgroup machine", the same as
@@ -416,6 +424,7 @@ Partial Public Class ADConnectionManager
         Catch ex As Exception
             WriteToLog(Err.Number, strHostName & Space(3) & Err.Description, MODULE_NAME, "IsHostPinging")
         Finally
+            pingClass.Dispose()
             pingClass = Nothing
             options = Nothing
         End Try
