@@ -61,15 +61,21 @@ Partial Public Class ADConnectionManager
                 While Not rsX.EOF
                     ' With ABWithRoot the tree must already hold a root node at index 0, and
                     ' domains are added under it.
+                    Dim strKey As String = CStr(rsX("DomainName").Value)
+                    If Not ABOnlyDomains AndAlso ATree.FindForm.Name = "frmChooseComputers" Then strKey = "D" & strKey
                     If ABWithRoot Then
-                        ' Node keys are the domain names, so a domain already in the tree is not
-                        ' added twice.
-                        If Not ATree.Nodes(0).Nodes.ContainsKey(CStr(rsX("DomainName").Value)) Then
+                        ' Node keys are the domain names (with the "D" prefix on the chooser form),
+                        ' so a domain already in the tree is reused instead of added twice.
+                        If Not ATree.Nodes(0).Nodes.ContainsKey(strKey) Then
                             ANode = ATree.Nodes(0).Nodes.Add(CStr(rsX("DomainName").Value), CStr(rsX("DomainName").Value), AStr_SelPict, AStr_SelPict)
+                        Else
+                            ANode = ATree.Nodes(0).Nodes(strKey)
                         End If
                     Else
-                        If Not ATree.Nodes.ContainsKey(rsX("DomainName").Value) Then
+                        If Not ATree.Nodes.ContainsKey(strKey) Then
                             ANode = ATree.Nodes.Add(CStr(rsX("DomainName").Value), CStr(rsX("DomainName").Value), AStr_SelPict, AStr_SelPict)
+                        Else
+                            ANode = ATree.Nodes(strKey)
                         End If
                     End If
                     If Not ABOnlyDomains Then
@@ -445,7 +451,7 @@ L1:
                 ' server, workstation. Where a name appears in more than one list, the earlier
                 ' list's label applies.
                 Parallel.ForEach(lstDC, options, Sub(strHostName)
-                                                     If Not lstScaninfo.ContainsKey(strHostName) Then
+                                                     If Not ContainsKeyLocked(lstScaninfo, strHostName) Then
                                                          Try
                                                              processupdater.OnProcessStatusUpdate("Pinging domain controller " & strHostName & " in the domain " & strDomainName)
 
@@ -465,7 +471,7 @@ L1:
                                                  End Sub)
 
                 Parallel.ForEach(lstSV, options, Sub(strHostName)
-                                                     If Not lstScaninfo.ContainsKey(strHostName) Then
+                                                     If Not ContainsKeyLocked(lstScaninfo, strHostName) Then
                                                          Try
                                                              processupdater.OnProcessStatusUpdate("Pinging server " & strHostName & " in the domain " & strDomainName)
                                                              If My.Computer.Network.Ping(strHostName) Then
@@ -481,7 +487,7 @@ L1:
                                                  End Sub)
 
                 Parallel.ForEach(lstWS, options, Sub(strHostName)
-                                                     If Not lstScaninfo.ContainsKey(strHostName) Then
+                                                     If Not ContainsKeyLocked(lstScaninfo, strHostName) Then
                                                          Try
                                                              processupdater.OnProcessStatusUpdate("Pinging workstation " & strHostName & " in the domain " & strDomainName)
                                                              If My.Computer.Network.Ping(strHostName) Then
@@ -507,6 +513,12 @@ L1:
         End Try
 
         Return lstScaninfo
+    End Function
+
+    Private Shared Function ContainsKeyLocked(ByVal dict As Dictionary(Of String, String), ByVal key As String) As Boolean
+        SyncLock dict
+            Return dict.ContainsKey(key)
+        End SyncLock
     End Function
 
 #End Region
