@@ -91,6 +91,13 @@ Partial Public Class ADConnectionManager
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "SaveADComputerListToDB")
+            If (BackEndDatabase = 0) Then
+                CloseRecordset(objRs, True)
+                CloseConnection(objConn)
+            Else
+                CloseRecordsetEx(objRs)
+                CloseDBConnectionEx(objConn)
+            End If
         Finally
             If Not objConn Is Nothing Then objConn = Nothing
             If Not objRs Is Nothing Then objRs = Nothing
@@ -389,6 +396,7 @@ Partial Public Class ADConnectionManager
                         Dim strTempDomainName As String = String.Empty
                         ' The forest name goes back to the caller through the ByRef parameter.
                         strCuurentForestName = currentForest.Name()
+                        currentForest.Dispose()
                         MakeBinding = True
                     End If
                 End If
@@ -433,6 +441,8 @@ Partial Public Class ADConnectionManager
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeBinding for domain=" & strDomainName)
             ' Every exception ends in False, after the message and the log entry.
             MakeBinding = False
+        Finally
+            If directoryConnection IsNot Nothing Then directoryConnection.Dispose()
         End Try
     End Function
     Public Shared Function OpenLDAPBinding(ByVal DomainName As String, _
@@ -529,6 +539,7 @@ Partial Public Class ADConnectionManager
                         For Each sampRow In ConnectionTable.Rows
                             If sampRow("Forest Name").ToString = strDomainName Then
                                 Dim i As Integer = ConnectionTable.Rows.IndexOf(sampRow)
+                                ServerEnumPassword = String.Empty
                                 ServerEnumUserName = sampRow(3).ToString
                                 strStatusForDomains = sampRow(5).ToString
                                 blnLogonContext = CType(sampRow(2).ToString, Boolean)
@@ -633,6 +644,8 @@ Partial Public Class ADConnectionManager
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, "Domain=" & strDomainName & Space(1) & Err.Description, MODULE_NAME, "GetBindingOptions")
+        Finally
+            objForm.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -661,6 +674,8 @@ Partial Public Class ADConnectionManager
                         If (blnLogonContext = False) Then
                             FindCredentailsOfConnectionManager(strDomainName, ServerEnumUserName, ServerEnumPassword)
                         End If
+                        blnIsLocal = blnLogonContext
+                        GetCredentailsForADInSchedule = blnLogonContext OrElse (Not String.IsNullOrEmpty(ServerEnumUserName) AndAlso Not String.IsNullOrEmpty(ServerEnumPassword))
                     End If
                 End If
             End If
