@@ -183,7 +183,7 @@ Partial Public Class ADConnectionManager
                             End If
 
                             dgConnectEntries.SelectedRows(0).Cells("ConnectionStatus").Value = "Connected"
-                            dgConnectEntries.SelectedRows(0).Cells("ConnectionStatus").Style.BackColor = Color.Green
+                            dgConnectEntries.SelectedRows(0).Cells("ConnectionStatus").Style.ForeColor = Color.Green
                             ' The profile credentials are kept in the shared fields, where the
                             ' later computer enumeration reads them.
                             ServerEnumUserName = strTempUsername
@@ -240,6 +240,7 @@ Partial Public Class ADConnectionManager
                                     ServerEnumUserName = strTempUsername
                                     ServerEnumPassword = frmPasswordConnet.txtPassword.Text
                                 End If
+                                frmPasswordConnet.Dispose()
                             End If
                         End If
 
