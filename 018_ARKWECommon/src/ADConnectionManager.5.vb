@@ -52,7 +52,7 @@ Partial Public Class ADConnectionManager
                             ' The condition 1=2 matches no row, so this opens an empty recordset.
                             ' Its only effect here is that the copy runs only if the open
                             ' succeeds.
-                            bADServiceRecordset = OpenRecordSet(mySQLRS, "Select * from [tblADServers] where 1=2", cnMain, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
+                            bADServiceRecordset = OpenRecordSet(mySQLRS, "Select * from [tblADServers] where 1=2", mySQLConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                         ElseIf BackEndDatabase = 1 Then
                             bADServiceRecordset = OpenRecordsetEx(mySQLConnection, mySQLRS, "Select * from [" & strSqlResName & "tblADServers] where 1=2")
                         End If
@@ -120,6 +120,17 @@ Partial Public Class ADConnectionManager
         Catch ex As Exception
             ' The error is logged and not rethrown, so callers see only the Boolean result.
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "CopyDatafromTabletoAnotherTable")
+            If BackEndDatabase = 0 Then
+                CloseRecordset(mySQLRS, True)
+                CloseConnection(mySQLConnection)
+                CloseRecordset(cnMainRS, True)
+                CloseConnection(cnMain)
+            Else
+                CloseRecordsetEx(mySQLRS)
+                CloseDBConnectionEx(mySQLConnection)
+                CloseRecordsetEx(cnMainRS)
+                CloseDBConnectionEx(cnMain)
+            End If
         End Try
     End Function
 
@@ -168,18 +179,22 @@ Partial Public Class ADConnectionManager
                     ' DomainName spellings.
                     While Not cnMainRS.EOF
                         If DC And cnMainRS("Server Type").Value = "DC" Then
-                            ' Dictionary.Add throws on a duplicate host name. The Catch below logs
-                            ' it, and the entries added before that point are still returned.
-                            tempDictionary.Add(cnMainRS("Host Name").Value, cnMainRS("Server Type").Value)
+                            ' A repeated host name is kept once, with the type of the last row read.
+                            tempDictionary(cnMainRS("Host Name").Value) = cnMainRS("Server Type").Value
                         End If
                         If Server And cnMainRS("Server Type").Value = "Server" Then
-                            tempDictionary.Add(cnMainRS("Host Name").Value, cnMainRS("Server Type").Value)
+                            tempDictionary(cnMainRS("Host Name").Value) = cnMainRS("Server Type").Value
                         End If
                         If Computers And cnMainRS("Server Type").Value = "WorkStation" Then
-                            tempDictionary.Add(cnMainRS("Host Name").Value, cnMainRS("Server Type").Value)
+                            tempDictionary(cnMainRS("Host Name").Value) = cnMainRS("Server Type").Value
                         End If
                         cnMainRS.MoveNext
                     End While
+                    If BackEndDatabase = 0 Then
+                        CloseConnection(cnMainservice)
+                    Else
+                        CloseDBConnectionEx(cnMainservice)
+                    End If
                 End If
                 If BackEndDatabase = 0 Then
                     CloseRecordset(cnMainRS, True)
@@ -196,6 +211,15 @@ Partial Public Class ADConnectionManager
             ' The exception is logged and swallowed, so the caller cannot tell a failed read from
             ' a domain with no matching hosts.
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "CollectDataFromMainDB")
+            If BackEndDatabase = 0 Then
+                CloseRecordset(cnMainRS, True)
+                CloseConnection(cnMainservice)
+                CloseConnection(cnMain)
+            Else
+                CloseRecordsetEx(cnMainRS)
+                CloseDBConnectionEx(cnMainservice)
+                CloseDBConnectionEx(cnMain)
+            End If
         End Try
         ' Always returns a non-null dictionary, including after an error.
         Return tempDictionary
