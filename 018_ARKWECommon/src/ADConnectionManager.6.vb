@@ -76,8 +76,16 @@ Partial Public Class ADConnectionManager
             ' The error is logged and not rethrown, so the caller cannot tell a failed save from a
             ' successful one.
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "SaveADComputersInDomainToDB")
+            If BackEndDatabase = 0 Then
+                CloseRecordset(objADORs)
+                CloseConnection(objADOConn)
+            Else
+                CloseRecordsetEx(objADORs)
+                CloseDBConnectionEx(objADOConn)
+            End If
         Finally
-            ' This only drops the references. Closing happens on the normal path inside the Try.
+            ' This only drops the references. Closing happens inside the Try, or in the Catch after
+            ' an error.
             If Not objADOConn Is Nothing Then
                 objADOConn = Nothing
             End If
@@ -137,6 +145,13 @@ Partial Public Class ADConnectionManager
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "SaveADComputersInDomainToDB")
+            If BackEndDatabase = 0 Then
+                CloseRecordset(objADORs)
+                CloseConnection(objADOConn)
+            Else
+                CloseRecordsetEx(objADORs)
+                CloseDBConnectionEx(objADOConn)
+            End If
         Finally
             If Not objADOConn Is Nothing Then
                 objADOConn = Nothing
@@ -195,6 +210,13 @@ Partial Public Class ADConnectionManager
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "SaveADComputersInDomainToDB")
+            If BackEndDatabase = 0 Then
+                CloseRecordset(objADORs)
+                CloseConnection(objADOConn)
+            Else
+                CloseRecordsetEx(objADORs)
+                CloseDBConnectionEx(objADOConn)
+            End If
         Finally
             If Not objADOConn Is Nothing Then
                 objADOConn = Nothing
@@ -299,11 +321,10 @@ Partial Public Class ADConnectionManager
                                 Else
                                     processupdater.OnProcessStatusUpdate("Enumerating servers for:" & Space(1) & strDomainName)
                                 End If
-                                ' For reloaded rows the value stored is the domain name, not the
-                                ' Server Type column. A duplicate Host Name raises an error here.
-                                ' The Catch then logs it, and dctServerItems keeps the caller's
-                                ' value.
-                                dctEnumComputerItems.Add(CType(objADORs("Host Name").value, String), strDomainName)
+                                ' For reloaded rows the value stored is the domain name, which
+                                ' callers read as the host's domain. A repeated Host Name is kept
+                                ' once.
+                                dctEnumComputerItems(CType(objADORs("Host Name").value, String)) = strDomainName
                                 objADORs.MoveNext
                             Loop
                         End If
@@ -332,6 +353,13 @@ Partial Public Class ADConnectionManager
             dctServerItems = dctEnumComputerItems
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "EnumerateADComputersForDomain")
+            If BackEndDatabase = 0 Then
+                CloseRecordset(objADORs)
+                CloseConnection(objADOConn)
+            Else
+                CloseRecordsetEx(objADORs)
+                CloseDBConnectionEx(objADOConn)
+            End If
         End Try
     End Sub
     ''' <summary>
@@ -433,6 +461,13 @@ Partial Public Class ADConnectionManager
             dctServerItems = dctEnumComputerItems
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "EnumerateADSelectedComputersForDomain")
+            If BackEndDatabase = 0 Then
+                CloseRecordset(objADORs)
+                CloseConnection(objADOConn)
+            Else
+                CloseRecordsetEx(objADORs)
+                CloseDBConnectionEx(objADOConn)
+            End If
         End Try
     End Sub
     ''' <summary>
