@@ -196,10 +196,8 @@ Partial Public Class ADConnectionManager
                         If blnIsEx Then
                             Do While Not objRs.EOF
                                 processupdater.OnProcessStatusUpdate("Enumerating servers for:" & Space(1) & strDomainName)
-                                ' Dictionary.Add throws on a duplicate host name. The outer Catch
-                                ' then logs it, and dctServerItems is left as the caller passed
-                                ' it, because the assignment below is skipped.
-                                computersInDomain.Add(objRs("Host Name").value, strDomainName)
+                                ' A repeated host name is kept once.
+                                computersInDomain(objRs("Host Name").value) = strDomainName
                                 objRs.MoveNext()
                             Loop
                         End If
@@ -230,8 +228,16 @@ Partial Public Class ADConnectionManager
             dctServerItems = computersInDomain
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "StoredADComputersForDomain")
+            If BackEndDatabase = 0 Then
+                mGlob.CloseRecordset(objRs)
+                mGlob.CloseConnection(objCn)
+            Else
+                mGlob.CloseRecordsetEx(objRs)
+                mGlob.CloseDBConnectionEx(objCn)
+            End If
         Finally
-            ' Only the references are dropped here. Closing happens above on the normal path.
+            ' Only the references are dropped here. Closing happens above on the normal path and in
+            ' Catch on failure.
             If Not objCn Is Nothing Then
                 objCn = Nothing
             End If
@@ -347,7 +353,7 @@ Partial Public Class ADConnectionManager
             strWhere = strWhere & " And TaskName is null"
             Zap(strDomainSummaryHostsListTable, mGlob.CurrentPath("ARKInfo.src"), strWhere)
         ElseIf BackEndDatabase = 1 Then
-            strDomainSummaryHostsListTable = "[" & GetSQLTablesName() & strResName & "tblDomainSummaryHostsList]"
+            strDomainSummaryHostsListTable = "[" & GetSQLTablesName() & "StandardDomtblDomainSummaryHostsList]"
             strWhere = "LOWER(DomainName) = " & LCase(Quotes(strDomainName))
             mGlob.ZapSQLTable(strDomainSummaryHostsListTable, GetSQLDBName, strWhere)
             strWhere = strWhere & " And TaskName is null"
