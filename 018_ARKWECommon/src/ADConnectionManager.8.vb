@@ -97,6 +97,9 @@ Partial Public Class ADConnectionManager
                                 Exit For
                             End If
                         Next
+                        If IsFound Then
+                            Exit For
+                        End If
                     Next
                     ' If the domain is not found, the first row holding an empty cell is selected
                     ' instead.
@@ -112,6 +115,9 @@ Partial Public Class ADConnectionManager
                                     Exit For
                                 End If
                             Next
+                            If IsFound Then
+                                Exit For
+                            End If
                         Next
                     End If
                 End If
@@ -261,7 +267,7 @@ Partial Public Class ADConnectionManager
                     Isthere = TempProfileTable.Rows.Contains(DomainName)
                     If Isthere Then
                         objdr = Nothing
-                        objdr = TempProfileTable.Select("DomainName=" & Quotes(DomainName))
+                        objdr = TempProfileTable.Select("[Domain Name]=" & Quotes(DomainName))
                         For Each row As DataRow In objdr
                             TempProfileTable.Rows.Remove(row)
                         Next
@@ -323,9 +329,9 @@ Partial Public Class ADConnectionManager
 
         ESDB = String.Empty
         If BackEndDatabase = 1 Then
-            ' Here the SQL Server table name is "MainDBtblADDomains" with no GetSQLTablesName()
+            ' Here the SQL Server table name is "MainDBtblADDomains" with the GetSQLTablesName()
             ' prefix. The host, user and password parameters are not used in the query.
-            ESDB = "MainDB"
+            ESDB = GetSQLTablesName() & "MainDB"
         End If
         Try
             BlnResult = False
@@ -360,8 +366,8 @@ Partial Public Class ADConnectionManager
         Dim blnstatus As Boolean = False
         Dim esdb As String = String.Empty
 
-        ' The result is never set to False afterwards, so callers get True even when loading
-        ' fails. Failures show only in the log.
+        ' Set to True up front and changed to False when the database could not be opened or
+        ' an error was logged.
         GetDomainsComboAD = True
 
         ' A forced reload clears both the domain cache and the server cache. The computer lists
@@ -392,6 +398,7 @@ Partial Public Class ADConnectionManager
         ElseIf BackEndDatabase = 1 Then
             blnstatus = OpenDBConnectionEx(cn, GetSQLDBName)
         End If
+        GetDomainsComboAD = blnstatus
 
         If blnstatus Then
             If BackEndDatabase = 0 Then
@@ -425,6 +432,7 @@ L0:
 
 L1:
         WriteToLog(Err.Number, Err.Description, "ARKWE-mGlob", "GetDomainsComboAD")
+        GetDomainsComboAD = False
         Resume L0
     End Function
 
@@ -615,8 +623,16 @@ L1:
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, METHOD_NAME)
+            If BackEndDatabase = 0 Then
+                CloseRecordset(rs, True)
+                CloseConnection(cn)
+            Else
+                CloseRecordsetEx(rs)
+                CloseDBConnectionEx(cn)
+            End If
         Finally
-            ' Only the references are released here; closing happens on the success path above.
+            ' Only the references are released here; closing happens on the success path above and
+            ' in the Catch.
             If cn IsNot Nothing Then cn = Nothing
             If rs IsNot Nothing Then rs = Nothing
         End Try
