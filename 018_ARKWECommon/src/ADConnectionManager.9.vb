@@ -83,6 +83,13 @@ Partial Public Class ADConnectionManager
         Catch ex As Exception
             ' Err.Number and Err.Description are filled by VB from the caught exception.
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "LoadADDomainList")
+            If BackEndDatabase = OperatingMode.ACCESS Then
+                CloseRecordset(objRecordSet, True)
+                CloseConnection(objConnection)
+            Else
+                CloseRecordsetEx(objRecordSet)
+                CloseDBConnectionEx(objConnection)
+            End If
         Finally
             ' These only drop references; closing was done by the helpers above.
             If (Not objConnection Is Nothing) Then
@@ -182,6 +189,13 @@ Partial Public Class ADConnectionManager
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetADDomainListUsingContext")
+            If BackEndDatabase = OperatingMode.ACCESS Then
+                CloseRecordset(objRecordSet, True)
+                CloseConnection(objConnection)
+            Else
+                CloseRecordsetEx(objRecordSet)
+                CloseDBConnectionEx(objConnection)
+            End If
         Finally
             If (Not objConnection Is Nothing) Then
                 objConnection = Nothing
@@ -198,9 +212,9 @@ Partial Public Class ADConnectionManager
     ''' </summary>
     Public Shared Function GetNetBiosDomainName(ByVal dnsDomainName As String, ByVal strForestName As String, ByVal UserName As String, ByVal Password As String, Optional ByVal ParentWindow As System.Windows.Forms.IWin32Window = Nothing) As String
         Dim res As String = String.Empty
-        Dim ds As DirectorySearcher
-        Dim dirEntry As DirectoryEntry
-        Dim adDomain As DirectoryEntry
+        Dim ds As DirectorySearcher = Nothing
+        Dim dirEntry As DirectoryEntry = Nothing
+        Dim adDomain As DirectoryEntry = Nothing
         Dim configurationNamingContextPath As String = String.Empty
         Dim PDCName As String = String.Empty
         Try
@@ -219,7 +233,7 @@ Partial Public Class ADConnectionManager
                 If Not String.IsNullOrEmpty(UserName) AndAlso Not String.IsNullOrEmpty(Password) Then
                     ' Only this RootDSE bind passes ServerBind; the Partitions bind below uses the
                     ' default authentication type.
-                    adDomain = New DirectoryEntry("LDAP://" & PDCName & "/RootDSE", UserName, Password, AuthenticationTypes.ServerBind)
+                    adDomain = New DirectoryEntry("LDAP://" & PDCName & "/RootDSE", UserName, Password, AuthenticationTypes.ServerBind Or AuthenticationTypes.Secure)
                 Else
                     adDomain = New DirectoryEntry("LDAP://" & PDCName & "/RootDSE")
                 End If
@@ -262,6 +276,16 @@ Partial Public Class ADConnectionManager
                 MessageBox.Show(ex.Message, "ARKWE", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetNetbiosDomainName")
+        Finally
+            If Not ds Is Nothing Then
+                ds.Dispose()
+            End If
+            If Not dirEntry Is Nothing Then
+                dirEntry.Dispose()
+            End If
+            If Not adDomain Is Nothing Then
+                adDomain.Dispose()
+            End If
         End Try
         Return res
     End Function
@@ -338,13 +362,13 @@ Partial Public Class ADConnectionManager
     ''' </summary>
     Public Shared Function MakeForestBinding(ByVal strDCName As String, ByVal Username As String, ByVal Password As String, Optional ByVal IsLocal As Boolean = False, Optional ByVal ParentWindow As System.Windows.Forms.IWin32Window = Nothing) As Boolean
 
-        Dim ent As DirectoryEntry
+        Dim ent As DirectoryEntry = Nothing
         MakeForestBinding = False
         Try
             If Not IsLocal Then
                 If Not String.IsNullOrEmpty(strDCName) Then
                     If Not String.IsNullOrEmpty(Username) AndAlso Not String.IsNullOrEmpty(Password) Then
-                        ent = New DirectoryEntry("LDAP://" & strDCName & "/RootDSE", Username, Password, AuthenticationTypes.ServerBind)
+                        ent = New DirectoryEntry("LDAP://" & strDCName & "/RootDSE", Username, Password, AuthenticationTypes.ServerBind Or AuthenticationTypes.Secure)
                     Else
                         ent = New DirectoryEntry("LDAP://" & strDCName & "/RootDSE")
                     End If
@@ -390,6 +414,10 @@ Partial Public Class ADConnectionManager
             End If
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeForestBinding for DC=" & strDCName)
             MakeForestBinding = False
+        Finally
+            If Not ent Is Nothing Then
+                ent.Dispose()
+            End If
         End Try
     End Function
 
