@@ -621,8 +621,8 @@ Partial Public Class ADConnectionManager
         Dim blnDB As Boolean = False
         Dim blnRS As Boolean = False
         Dim strDBType As String = String.Empty
-        ' Set to True up front and never changed afterwards, so callers get True even when the
-        ' database could not be opened or an error was logged.
+        ' Set to True up front and changed to False when the database could not be opened or
+        ' an error was logged.
         GetDomainsAD = True
         '---- delete DBs if selected
         If ABForced Then
@@ -658,6 +658,7 @@ Partial Public Class ADConnectionManager
         ElseIf BackEndDatabase = 1 Then
             blnDB = OpenDBConnectionEx(cnADO, GetSQLDBName())
         End If
+        GetDomainsAD = blnDB
         If blnDB Then
             If BackEndDatabase = 0 Then
                 blnRS = OpenRecordSet(rsADO, "Select distinct * from tblADDomains", cnADO, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
@@ -667,15 +668,21 @@ Partial Public Class ADConnectionManager
             If blnRS Then
                 Do While Not rsADO.EOF
                     '---- set node
+                    Dim strKey As String = CStr(rsADO.Fields("DomainName").Value)
+                    If Not ABOnlyDomains AndAlso ATree.FindForm.Name = "frmChooseComputers" Then strKey = "D" & strKey
                     If ABWithRoot Then
-                        ' The node key is the domain name, so a name already in the tree is
-                        ' not added a second time.
-                        If Not ATree.Nodes(0).Nodes.ContainsKey(rsADO.Fields("DomainName").Value) Then
+                        ' The node key is the domain name (with the "D" prefix on the chooser
+                        ' form), so a name already in the tree is reused, not added a second time.
+                        If Not ATree.Nodes(0).Nodes.ContainsKey(strKey) Then
                             nodDomain = ATree.Nodes(0).Nodes.Add(rsADO.Fields("DomainName").Value, rsADO.Fields("DomainName").Value, AStr_SelPict, AStr_SelPict)
+                        Else
+                            nodDomain = ATree.Nodes(0).Nodes(strKey)
                         End If
                     Else
-                        If Not ATree.Nodes.ContainsKey(rsADO.Fields("DomainName").Value) Then
+                        If Not ATree.Nodes.ContainsKey(strKey) Then
                             nodDomain = ATree.Nodes.Add(rsADO.Fields("DomainName").Value, rsADO.Fields("DomainName").Value, AStr_SelPict, AStr_SelPict)
+                        Else
+                            nodDomain = ATree.Nodes(strKey)
                         End If
                     End If
 
@@ -692,10 +699,6 @@ Partial Public Class ADConnectionManager
                             nodDomain.Name = "D" & nodDomain.Text
                         End If
                     Else
-                        ' After this rename the node's key equals its text, and on
-                        ' frmChooseComputers it becomes "D" plus the text, e.g. "CORP" gives
-                        ' "DCORP". ContainsKey with the plain domain name then no longer
-                        ' matches that node.
                         nodDomain.Name = nodDomain.Text
                     End If
 
@@ -723,6 +726,7 @@ ExitProc:
 '---- handle errors
 ErrProc:
         Call WriteToLog(Err.Number, Err.Description, "ARKWE-mGlob", "GetDomainsAD")
+        GetDomainsAD = False
         Resume ExitProc
     End Function
 
@@ -769,6 +773,7 @@ ErrProc:
                                 rsConfig.Update()
                             End If
                         End If
+                        objDomains.Dispose()
                     Next
                 End If
                 ' The recordset is closed only when the connection opened, while the
@@ -787,7 +792,15 @@ ErrProc:
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "LoadADDomainList_temp")
+            If BackEndDatabase = 0 Then
+                Call CloseRecordset(rsConfig, True)
+                Call CloseConnection(cnnADO)
+            Else
+                Call CloseRecordsetEx(rsConfig)
+                Call CloseDBConnectionEx(cnnADO)
+            End If
         Finally
+            cnt.Dispose()
             ' Setting these to Nothing only drops the local references.
             If Not cnnADO Is Nothing Then
                 cnnADO = Nothing
