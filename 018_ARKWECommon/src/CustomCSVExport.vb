@@ -29,9 +29,9 @@ Public Class CustomCSVExport
     Private Property EvalLimiter As Boolean = False
     Public Function AddReportHeader(HeaderName As String, HeaderValue As String) As Boolean
         Try
-            ' Keys are stored already quoted, so Dictionary.Add throws on a repeated header name.
+            ' Keys are stored as given, so Dictionary.Add throws on a repeated header name.
             ' The exception is logged and the first value is kept.
-            ReportHeaders.Add(DblQuotes(HeaderName), DblQuotes(HeaderValue))
+            ReportHeaders.Add(HeaderName, HeaderValue)
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, dn, "AddReportHeader")
@@ -42,7 +42,7 @@ Public Class CustomCSVExport
         Return "'" & Replace(data.ToString, "'", "''") & "'"
     End Function
     Public Function DblQuotes(data As Object) As String
-        Return """" & data.ToString & """"
+        Return """" & Replace(data.ToString, """", """""") & """"
     End Function
 
     Public Function AppendRecordSet(ByRef objRecordset As ADOR.Recordset) As Boolean
@@ -128,6 +128,7 @@ Public Class CustomCSVExport
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, dn, "AppendRecordSet")
+            If csvWriter IsNot Nothing Then csvWriter.Close()
         End Try
     End Function
 
@@ -215,7 +216,7 @@ Public Class CustomCSVExport
                         For srvColumnCount As Integer = 0 To grd.Columns.Count - 1
                             If grd.Columns.Count >= 1 Then
 
-                                If objRow.Cells(srvColumnCount).Value.ToString.Contains(vbCrLf) Then
+                                If Convert.ToString(objRow.Cells(srvColumnCount).Value).Contains(vbCrLf) Then
                                     Dim sData As String
 
                                     sData = String.Empty
@@ -223,7 +224,7 @@ Public Class CustomCSVExport
 
                                     SBuilder.Append(DblQuotes(sData) & ",")
                                 Else
-                                    SBuilder.Append(DblQuotes(objRow.Cells(srvColumnCount).Value.ToString) & ",")
+                                    SBuilder.Append(DblQuotes(Convert.ToString(objRow.Cells(srvColumnCount).Value)) & ",")
 
                                 End If
                             End If
@@ -252,6 +253,7 @@ Public Class CustomCSVExport
             csvWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, dn, "AppendDataFromGridView")
+            If csvWriter IsNot Nothing Then csvWriter.Close()
 
         End Try
     End Function
@@ -330,7 +332,8 @@ Public Class CustomCSVExport
             csvWriter.Flush()
             csvWriter.Close()
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, dn, "AppendDataFromGridView")
+            WriteToLog(Err.Number, Err.Description, dn, "AppendDataFromDatatable")
+            If csvWriter IsNot Nothing Then csvWriter.Close()
 
         End Try
     End Function
