@@ -153,6 +153,7 @@ Public Class CustomExcelExport
             Me.ExcelReportwriter = OpenXmlWriter.Create(Me.worksheetPartItem)
             Me.ExcelReportwriter.WriteStartElement(New Worksheet())
             Me.ExcelReportwriter.WriteStartElement(New SheetData())
+            Return True
 
         Catch ex As Exception
             ' Errors are logged and not rethrown, so callers see no exception from a failed start.
@@ -329,6 +330,7 @@ Public Class CustomExcelExport
                         ' worksheetPartItem has to be taken from the new list afterwards.
                         Me.InsertNewSheetAndUpdateSheetsIndex()
                         Me.worksheetPartItem = Me.Items(StartIndex)
+                        Me.ExcelReportwriter.Close()
 
                         Me.ExcelReportwriter = OpenXmlWriter.Create(Me.worksheetPartItem)
                         Me.ExcelReportwriter.WriteStartElement(New Worksheet())
@@ -486,6 +488,24 @@ Public Class CustomExcelExport
         End Try
     End Sub
 
+    Private Shared Function SplitCsvLine(ByVal line As String) As List(Of String)
+        Dim fields As New List(Of String)
+        Dim field As New System.Text.StringBuilder
+        Dim inQuotes As Boolean = False
+        For Each ch As Char In line
+            If ch = """"c Then
+                inQuotes = Not inQuotes
+            ElseIf ch = ","c AndAlso Not inQuotes Then
+                fields.Add(field.ToString())
+                field.Length = 0
+            Else
+                field.Append(ch)
+            End If
+        Next
+        fields.Add(field.ToString())
+        Return fields
+    End Function
+
     ' Method for maxrows
     Public Sub ExportContentsToExcelUsingCSV()
         Dim currentCount As Long = 0
@@ -526,7 +546,7 @@ Public Class CustomExcelExport
                         ' To split the each line
                         ' of input file and load
                         ' into an array
-                        splitteditems = sr.ReadLine().Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(splitteditem) splitteditem.Replace("""", ""))
+                        splitteditems = SplitCsvLine(sr.ReadLine())
                         Dim zz As String
                         For Each zz In splitteditems
                             currCell = New Cell()
@@ -558,6 +578,10 @@ Public Class CustomExcelExport
                                 Writer.WriteStartElement(New Row())
                             Else
                                 WriteToLog(Err.Number, Err.Description, MODULE_NAME, "Exiting since there are no more sheets to fill data")
+                                Writer.WriteEndElement() ' end row
+                                Writer.WriteEndElement() ' end sheetdata
+                                Writer.WriteEndElement() ' end worksheet
+                                Writer.Close()
                                 Exit Sub
                             End If
                         End If
@@ -690,7 +714,7 @@ Public Class CustomExcelExport
                         currCell = New Cell()
                         currCell.DataType = CellValues.String
                         lastCell = New CellValue()
-                        If IsDBNull(gridRow.Cells(cellVal).Value.ToString()) Then
+                        If gridRow.Cells(cellVal).Value Is Nothing OrElse IsDBNull(gridRow.Cells(cellVal).Value) Then
                             Str.Length = 0
                             Str.Append("")
                         Else
@@ -716,6 +740,7 @@ Public Class CustomExcelExport
                             Me.ExcelReportwriter.Close()
                             Me.InsertNewSheetAndUpdateSheetsIndex()
                             Me.worksheetPartItem = Me.Items(StartIndex)
+                            Me.ExcelReportwriter.Close()
 
                             Me.ExcelReportwriter = OpenXmlWriter.Create(Me.worksheetPartItem)
                             Me.ExcelReportwriter.WriteStartElement(New Worksheet())
@@ -889,6 +914,7 @@ Public Class CustomExcelExport
                             Me.ExcelReportwriter.Close()
                             Me.InsertNewSheetAndUpdateSheetsIndex()
                             Me.worksheetPartItem = Me.Items(StartIndex)
+                            Me.ExcelReportwriter.Close()
 
                             Me.ExcelReportwriter = OpenXmlWriter.Create(Me.worksheetPartItem)
                             Me.ExcelReportwriter.WriteStartElement(New Worksheet())
@@ -932,7 +958,7 @@ Public Class CustomExcelExport
                 End If ' Stop Limiter
             Next
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "AppendDataFromGridView")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "AppendDataFromDataTable")
         End Try
     End Function
 
@@ -1052,8 +1078,6 @@ Public Class CustomExcelExport
             For retVal = 1 To 1
                 InsertNewWorksheets(InputFileName)
             Next
-
-            Me.Items = (From it In Me.reportWorkbookPart.WorksheetParts Select it).ToList
 
             'Start the Report Creation part
             Me.myDoc = SpreadsheetDocument.Open(InputFileName, True)
