@@ -221,6 +221,7 @@ Public Class CustomHTMLExport
             Me.HTMLWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, Me.ex, "AppendRecordSet")
+            If Me.HTMLWriter IsNot Nothing Then Me.HTMLWriter.Close()
         End Try
     End Function
 
@@ -405,6 +406,7 @@ Public Class CustomHTMLExport
             Me.HTMLWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, Me.ex, "AppendDataFromGridView")
+            If Me.HTMLWriter IsNot Nothing Then Me.HTMLWriter.Close()
         End Try
     End Function
 
@@ -479,7 +481,8 @@ Public Class CustomHTMLExport
             Me.HTMLWriter.Flush()
             Me.HTMLWriter.Close()
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, Me.ex, "AppendDataFromGridView")
+            WriteToLog(Err.Number, Err.Description, Me.ex, "AppendDataFromDataTable")
+            If Me.HTMLWriter IsNot Nothing Then Me.HTMLWriter.Close()
         End Try
     End Function
 
