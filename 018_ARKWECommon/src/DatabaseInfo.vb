@@ -38,6 +38,7 @@ Public Class DatabaseInfo
     Public Function CloseDB() As Boolean
         Try
             Call CloseDatabaseConnectionForInsert(Recordset, rsDbInfo)
+            CloseDB = True
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CloseDB")
         End Try
