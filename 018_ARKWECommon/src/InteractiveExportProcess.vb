@@ -125,6 +125,7 @@ Public Class InteractiveExportProcess
                     If GB_FullVersion Then
                         For Each sQuery As String In objExportSettingsInfo.SQLQueryList
                             objSQLExportInfo.ExportTOSQLInInteractiveMode(objExportSettingsInfo.ReportName, objExportSettingsInfo.SQLQueryList, Date.Now.ToString, "", Nothing)
+                            Exit For
                         Next
                     Else
                         objSQLExportInfo.ExportDataGridContentsToSQL(objExportSettingsInfo.Grd, objExportSettingsInfo.ReportName, Date.Now.ToString, "", Nothing)
