@@ -83,7 +83,7 @@ Public Class Utilities
     Public Const Administrator_RID As String = "500"
     Public Const Guest_RID As String = "501"
 
-    Public Declare Ansi Function LookupAccountSid Lib "advapi32.dll" Alias "LookupAccountSidA" (ByVal systemName As String, ByVal psid() As Byte, ByVal accountName As String, ByRef cbAccount As Integer, ByVal domainName As String, ByRef cbDomainName As Integer, ByRef use As Integer) As Boolean
+    Public Declare Unicode Function LookupAccountSid Lib "advapi32.dll" Alias "LookupAccountSidW" (ByVal systemName As String, ByVal psid() As Byte, ByVal accountName As String, ByRef cbAccount As Integer, ByVal domainName As String, ByRef cbDomainName As Integer, ByRef use As Integer) As Boolean
 
     ''' <summary>
     ''' Catalogue caches. Each is filled on the first read of its property and reused afterwards.
@@ -1651,7 +1651,7 @@ ByVal ResumeHandle As IntPtr) As Integer
         Dim totalentries As Integer
         Dim n As Integer = 0  'counter
         Dim sizeE As Integer 'size of type stucture
-        Dim offE As Integer  'pointer to current type in NetShareEnum array
+        Dim offE As Long  'pointer to current type in NetShareEnum array
         Dim resumeHandle As Integer = 0  'handle
         Dim lMemPtr As IntPtr = IntPtr.Zero 'pointer to memory  allocated by OS for NetShareenum
         Try
@@ -1675,7 +1675,7 @@ ByVal ResumeHandle As IntPtr) As Integer
                 'Set Type for info array of type byref bType
                 sizeE = Marshal.SizeOf(bType)
                 n = 0
-                offE = lMemPtr.ToInt32()
+                offE = lMemPtr.ToInt64()
                 'loop through all items and fill byref array
                 Do While n < count
                     'Get current location in memory for byref
@@ -1737,7 +1737,7 @@ ByVal ResumeHandle As IntPtr) As Integer
         Dim totalentries As Integer
         Dim n As Integer = 0  'counter
         Dim sizeE As Integer 'size of type stucture
-        Dim offE As Integer  'pointer to current type in NetShareEnum array
+        Dim offE As Long  'pointer to current type in NetShareEnum array
         Dim resumeHandle As Integer = 0  'handle
         Dim lMemPtr As IntPtr = IntPtr.Zero 'pointer to memory  allocated by OS for NetShareenum
         Try
@@ -1758,7 +1758,7 @@ ByVal ResumeHandle As IntPtr) As Integer
                 'Set Type for info array of type byref bType
                 sizeE = Marshal.SizeOf(bType)
                 n = 0
-                offE = lMemPtr.ToInt32()
+                offE = lMemPtr.ToInt64()
                 'loop through all items and fill byref array
                 Do While n < count
                     'Get current location in memory for byref
@@ -1871,7 +1871,7 @@ ByVal ResumeHandle As IntPtr) As Integer
 
                             End If
 
-                            sname = CType(CType(sname, Integer) + Marshal.SizeOf(iName), IntPtr)
+                            sname = New IntPtr(sname.ToInt64() + Marshal.SizeOf(iName))
                         Next
 
                         If ADConnectionManager.BackEndDatabase = clsConnectionPooling.Access Then
@@ -1890,6 +1890,13 @@ ByVal ResumeHandle As IntPtr) As Integer
                     Catch ex As Exception
                         lLast_Error = Err.Number
                         WriteToLog(Err.Number, Err.Description, pc, "GetDomainList1")
+                        If ADConnectionManager.BackEndDatabase = clsConnectionPooling.Access Then
+                            CloseRecordset(objRS, True)
+                            CloseConnection(objConnection)
+                        Else
+                            CloseRecordsetEx(objRS)
+                            CloseDBConnectionEx(objConnection)
+                        End If
                     End Try
                 Case Else
                     lLast_Error = res
@@ -1945,7 +1952,7 @@ ByVal ResumeHandle As IntPtr) As Integer
                             If Not lstDomaainList.Contains(iName.sv100_name) Then
                                 lstDomaainList.Add(iName.sv100_name)
                             End If
-                            sname = CType(CType(sname, Integer) + Marshal.SizeOf(iName), IntPtr)
+                            sname = New IntPtr(sname.ToInt64() + Marshal.SizeOf(iName))
                         Next
                     Catch ex As Exception
                         lLast_Error = Err.Number
@@ -2005,7 +2012,9 @@ ByVal ResumeHandle As IntPtr) As Integer
 
             ' SV_TYPE_SERVER (&H2) limits the list to computers running the server service in
             ' DomainName. Level 101 adds the version and type bits for each entry.
-            res = NetServerEnum(Nothing, Level, pName, ServerTypeSearch, entriesread, EntriesRemaining, SV_TYPE_SERVER, Marshal.StringToHGlobalAuto(DomainName), IntPtr.Zero)
+            Dim pDomain As IntPtr = Marshal.StringToHGlobalAuto(DomainName)
+            res = NetServerEnum(Nothing, Level, pName, ServerTypeSearch, entriesread, EntriesRemaining, SV_TYPE_SERVER, pDomain, IntPtr.Zero)
+            Marshal.FreeHGlobal(pDomain)
             Select Case res
                 Case 0, ERROR_MORE_DATA
                     Try
@@ -2027,7 +2036,7 @@ ByVal ResumeHandle As IntPtr) As Integer
                         For i = 0 To entriesread - 1
                             iName = Marshal.PtrToStructure(sname, GetType(SERVER_INFO_101))
 
-                            If Not (iName.sv101_Type And &H800) Then
+                            If (iName.sv101_Type And &H800) = 0 Then
 
                                 lOSType = GetOSType(iName.sv101_version_major, iName.sv101_version_minor, iName.sv101_Type)
 
@@ -2066,7 +2075,7 @@ ByVal ResumeHandle As IntPtr) As Integer
 
                             End If
 
-                            sname = CType(CType(sname, Integer) + Marshal.SizeOf(iName), IntPtr)
+                            sname = New IntPtr(sname.ToInt64() + Marshal.SizeOf(iName))
                         Next
 
                     Catch ex As Exception
@@ -2141,7 +2150,9 @@ ByVal ResumeHandle As IntPtr) As Integer
 
         Try
 
-            res = NetServerEnum(Nothing, Level, pName, ServerTypeSearch, entriesread, EntriesRemaining, SV_TYPE_SERVER, Marshal.StringToHGlobalAuto(DomainName), IntPtr.Zero)
+            Dim pDomain As IntPtr = Marshal.StringToHGlobalAuto(DomainName)
+            res = NetServerEnum(Nothing, Level, pName, ServerTypeSearch, entriesread, EntriesRemaining, SV_TYPE_SERVER, pDomain, IntPtr.Zero)
+            Marshal.FreeHGlobal(pDomain)
             Select Case res
                 Case 0, ERROR_MORE_DATA
                     Try
@@ -2165,7 +2176,7 @@ ByVal ResumeHandle As IntPtr) As Integer
                         For i = 0 To entriesread - 1
                             iName = Marshal.PtrToStructure(sname, GetType(SERVER_INFO_101))
 
-                            If Not (iName.sv101_Type And &H800) Then
+                            If (iName.sv101_Type And &H800) = 0 Then
 
                                 lOSType = GetOSType(iName.sv101_version_major, iName.sv101_version_minor, iName.sv101_Type)
 
@@ -2198,7 +2209,7 @@ ByVal ResumeHandle As IntPtr) As Integer
 
                             End If
 
-                            sname = CType(CType(sname, Integer) + Marshal.SizeOf(iName), IntPtr)
+                            sname = New IntPtr(sname.ToInt64() + Marshal.SizeOf(iName))
                         Next
 
                     Catch ex As Exception
@@ -2268,7 +2279,9 @@ ByVal ResumeHandle As IntPtr) As Integer
 
         Try
 
-            res = NetServerEnum(Nothing, Level, pName, ServerTypeSearch, entriesread, EntriesRemaining, SV_TYPE_SERVER, Marshal.StringToHGlobalAuto(DomainName), IntPtr.Zero)
+            Dim pDomain As IntPtr = Marshal.StringToHGlobalAuto(DomainName)
+            res = NetServerEnum(Nothing, Level, pName, ServerTypeSearch, entriesread, EntriesRemaining, SV_TYPE_SERVER, pDomain, IntPtr.Zero)
+            Marshal.FreeHGlobal(pDomain)
             Select Case res
                 Case 0, ERROR_MORE_DATA
                     Try
@@ -2289,7 +2302,7 @@ ByVal ResumeHandle As IntPtr) As Integer
                         For i = 0 To entriesread - 1
                             iName = Marshal.PtrToStructure(sname, GetType(SERVER_INFO_101))
 
-                            If Not (iName.sv101_Type And &H800) Then
+                            If (iName.sv101_Type And &H800) = 0 Then
 
                                 lOSType = GetOSType(iName.sv101_version_major, iName.sv101_version_minor, iName.sv101_Type)
 
@@ -2360,7 +2373,7 @@ ByVal ResumeHandle As IntPtr) As Integer
 
                             End If
 
-                            sname = CType(CType(sname, Integer) + Marshal.SizeOf(iName), IntPtr)
+                            sname = New IntPtr(sname.ToInt64() + Marshal.SizeOf(iName))
                         Next
 
                     Catch ex As Exception
@@ -2431,14 +2444,16 @@ ByVal ResumeHandle As IntPtr) As Integer
             ' OSType 0 (OS_TYPE_ALL) turns off OS filtering. Any other value is a bit mask of
             ' OS_TYPE_* values.
             OSType = lngOSType
-            res = NetServerEnum(Nothing, Level, pName, ServerTypeSearch, entriesread, EntriesRemaining, SV_TYPE_SERVER, Marshal.StringToHGlobalAuto(DomainName), IntPtr.Zero)
+            Dim pDomain As IntPtr = Marshal.StringToHGlobalAuto(DomainName)
+            res = NetServerEnum(Nothing, Level, pName, ServerTypeSearch, entriesread, EntriesRemaining, SV_TYPE_SERVER, pDomain, IntPtr.Zero)
+            Marshal.FreeHGlobal(pDomain)
             Select Case res
                 Case 0, ERROR_MORE_DATA
                     Try
                         sname = pName
                         For i = 0 To entriesread - 1
                             iName = Marshal.PtrToStructure(sname, GetType(SERVER_INFO_101))
-                            If Not (iName.sv101_Type And &H800) Then
+                            If (iName.sv101_Type And &H800) = 0 Then
                                 If Not OSType = 0 Then
                                     lOSType = GetOSType(iName.sv101_version_major, iName.sv101_version_minor, iName.sv101_Type)
                                     ' A computer is kept when its OS_TYPE_* bit is in the mask.
@@ -2456,7 +2471,7 @@ ByVal ResumeHandle As IntPtr) As Integer
                                     End If
                                 End If
                             End If
-                            sname = CType(CType(sname, Integer) + Marshal.SizeOf(iName), IntPtr)
+                            sname = New IntPtr(sname.ToInt64() + Marshal.SizeOf(iName))
                         Next
                     Catch ex As Exception
                         lLast_Error = Err.Number
@@ -2551,7 +2566,11 @@ ByVal ResumeHandle As IntPtr) As Integer
                 ' The 64-bit value counts 100-nanosecond ticks since 1 January 1601 UTC, and
                 ' FromFileTime turns it into local time. Example: 4294967296 ticks are about 429.5
                 ' seconds after that start.
-                ConvertComObjectToDate = DateTime.FromFileTime(BitConverter.ToInt64(ByteOut, 0))
+                If BitConverter.ToInt64(ByteOut, 0) = 0 Then
+                    ConvertComObjectToDate = refFileTime1601
+                Else
+                    ConvertComObjectToDate = DateTime.FromFileTime(BitConverter.ToInt64(ByteOut, 0))
+                End If
 
             End If
 
@@ -2646,7 +2665,7 @@ ByVal ResumeHandle As IntPtr) As Integer
                                 OSTypeMatch = OS_TYPE_WINDOWS_2008_SERVER_R2
                             Else
 
-                                If CBool(CStr(ostype) + CStr(SV_TYPE_SERVER)) Then
+                                If intServer > 0 Then
                                     OSTypeMatch = OS_TYPE_WINDOWS_7
 
                                 End If
@@ -2666,7 +2685,7 @@ ByVal ResumeHandle As IntPtr) As Integer
 
                             Else
 
-                                If CBool(CStr(ostype) + CStr(SV_TYPE_SERVER)) Then
+                                If intServer > 0 Then
                                     OSTypeMatch = OS_TYPE_WINDOWS_8
 
                                 End If
@@ -2686,7 +2705,7 @@ ByVal ResumeHandle As IntPtr) As Integer
 
                             Else
 
-                                If CBool(CStr(ostype) + CStr(SV_TYPE_SERVER)) Then
+                                If intServer > 0 Then
                                     OSTypeMatch = OS_TYPE_WINDOWS_8
 
                                 End If
@@ -2824,6 +2843,8 @@ ByVal ResumeHandle As IntPtr) As Integer
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, pc, "PingIPAddress")
+        Finally
+            ping.Dispose()
 
         End Try
         Return lblnIsSuccessful
@@ -2958,6 +2979,8 @@ ByVal ResumeHandle As IntPtr) As Integer
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, pc, "BindDC")
             isBoundToDC = False
+        Finally
+            If principalContext IsNot Nothing Then principalContext.Dispose()
         End Try
         Return isBoundToDC
     End Function
@@ -2997,6 +3020,9 @@ ByVal ResumeHandle As IntPtr) As Integer
                 ' A controller that cannot be reached or does not hold the account is logged and
                 ' skipped. The other controllers still count.
                 WriteToLog(Err.Number, Err.Description, pc, "GetUpdatedLastLogonValue")
+            Finally
+                If principalContext IsNot Nothing Then principalContext.Dispose()
+                principalContext = Nothing
             End Try
         Next
 
@@ -3182,10 +3208,10 @@ ByVal ResumeHandle As IntPtr) As Integer
                     Dim sizeE As Integer = System.Runtime.InteropServices.Marshal.SizeOf(bType)
                     'loop through all items and fill byref array
                     Dim n As Integer = 0  'counter
-                    Dim offE As Integer = nim.ToInt32 'pointer to current type in NetShareEnum array
+                    Dim offE As Long = nim.ToInt64 'pointer to current type in NetShareEnum array
                     Do While n < count
                         'Get current location in memory for byref
-                        Dim pType As New IntPtr(CInt(offE))
+                        Dim pType As New IntPtr(offE)
                         ' Convert the pointer into a usable structure.
                         'Current ptr location stored in info array
                         Dim Info As Utilities.SHARE_INFO_502
@@ -3224,6 +3250,7 @@ ByVal ResumeHandle As IntPtr) As Integer
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, pc, "GetSharesInComputer")
+            objDatabaseInfo.CloseDB()
 
         Finally
 
