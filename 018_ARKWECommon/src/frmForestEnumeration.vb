@@ -114,6 +114,7 @@ Public Class frmForestEnumeration
                 If Not String.IsNullOrEmpty(domain.Name.ToString) Then
                     objCombo.Items.Add(domain.Name)
                 End If
+                domain.Dispose()
             Next
             If objCombo.Items.Count > 0 Then
                 objCombo.SelectedIndex = 0
@@ -121,6 +122,7 @@ Public Class frmForestEnumeration
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "LoadDomains")
         Finally
+            If domainTree IsNot Nothing Then domainTree.Dispose()
             domainTree = Nothing
         End Try
     End Sub
@@ -425,13 +427,14 @@ Public Class frmForestEnumeration
                 ' rewritten when a profile for this user already exists, so a changed password
                 ' replaces the stored one. In both cases the temporary entry for this DC is
                 ' dropped. Otherwise that entry remains, and edit mode later reads the password
-                ' back from it.
+                ' back from it. The current user's profile keeps its stored password, as the
+                ' password here is empty.
                 If bStoreApplet = True Then
-                    ProfileManagment.AddProfile(sUserName, sPassword)
+                    If Not bIsCurrentUser Then ProfileManagment.AddProfile(sUserName, sPassword)
                     ADConnectionManager.RemoveEntryFromForestTempTable(sGCName)
                 Else
                     If ProfileManagment.IsProfileExists(sUserName) Then
-                        ProfileManagment.AddProfile(sUserName, sPassword)
+                        If Not bIsCurrentUser Then ProfileManagment.AddProfile(sUserName, sPassword)
                         ADConnectionManager.RemoveEntryFromForestTempTable(sGCName)
                     End If
                 End If
