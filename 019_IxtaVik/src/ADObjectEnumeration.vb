@@ -114,9 +114,9 @@ Public Class ADObjectEnumeration
         SidTypeComputer = 9
     End Enum
     ''' <summary>
-    ''' The ANSI entry point is bound here, so names pass through the system ANSI code page.
+    ''' The Unicode entry point is bound here, so names keep every character.
     ''' </summary>
-    Public Declare Function LookupAccountSid Lib "advapi32.dll" Alias "LookupAccountSidA" (<MarshalAs(UnmanagedType.VBByRefStr)> ByRef systemName As String, ByVal psid() As Byte, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef accountName As String, ByRef cbAccount As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef domainName As String, ByRef cbDomainName As Integer, ByRef use As Integer) As Boolean
+    Public Declare Unicode Function LookupAccountSid Lib "advapi32.dll" Alias "LookupAccountSidW" (<MarshalAs(UnmanagedType.VBByRefStr)> ByRef systemName As String, ByVal psid() As Byte, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef accountName As String, ByRef cbAccount As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef domainName As String, ByRef cbDomainName As Integer, ByRef use As Integer) As Boolean
 
     Private Declare Auto Function LookupAccountName Lib "advapi32.dll" (<MarshalAs(UnmanagedType.VBByRefStr)> ByRef p0 As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef p1 As String, p2 As IntPtr, ByRef p3 As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef p4 As String, ByRef p5 As Integer, ByRef p6 As Integer) As Boolean
 
@@ -257,11 +257,11 @@ errHandler:
             objProcessingDlg.SetReportDescription("Preparing to collect data...")
             Cursor.Current = Cursors.Default
 
-            ' The handlers are attached to the shared worker on every call, so calling this twice
-            ' on one worker runs the enumeration twice.
+            ' A new worker is created for each run, so the handlers of an earlier run, of this or
+            ' another collector, are not attached to it.
+            ProcessingDialog.mBackGroundWorker = New System.ComponentModel.BackgroundWorker
             AddHandler ProcessingDialog.mBackGroundWorker.DoWork, AddressOf BackGroundWorker_DoWork
             AddHandler ProcessingDialog.mBackGroundWorker.RunWorkerCompleted, AddressOf BackGroundWorker_RunWorkerCompleted
-            ' RunWorkerAsync throws if the worker is already busy; the exception is logged below.
             ProcessingDialog.mBackGroundWorker.RunWorkerAsync()
 
             Dim o As New Window_Processing
@@ -342,16 +342,21 @@ errHandler:
                 ' In non-interactive runs only the rights check is recorded; no credentials are
                 ' looked up.
                 pblnHasRights = Me.HasRights(strServerName)
+                blnCanMakeConnection = True
             End If
 
 
-            ' Both enumerations run whatever blnCanMakeConnection holds. The target is the Access
+            ' Both enumerations run only when blnCanMakeConnection is set. The target is the Access
             ' file Enumeration.ark or the SQL Server database, and RunWorkerCompleted uses the
             ' same expression; keep the two in step.
-            Me.EnumerateGroups(strServerName, IIf(BackEndDatabase = ConnectionDatabases.ConnDatabaseAccess, CurrentPath("Enumeration.ark", True), GetSQLDBName()), strDomainName)
-            ' Groups are written first, then users, both into the same table and told apart by
-            ' "Account Type".
-            Me.EnumerateUsers(strServerName, IIf(BackEndDatabase = ConnectionDatabases.ConnDatabaseAccess, CurrentPath("Enumeration.ark", True), GetSQLDBName()), strDomainName)
+            If blnCanMakeConnection Then
+                Me.EnumerateGroups(strServerName, IIf(BackEndDatabase = ConnectionDatabases.ConnDatabaseAccess, CurrentPath("Enumeration.ark", True), GetSQLDBName()), strDomainName)
+                ' Groups are written first, then users, both into the same table and told apart by
+                ' "Account Type".
+                Me.EnumerateUsers(strServerName, IIf(BackEndDatabase = ConnectionDatabases.ConnDatabaseAccess, CurrentPath("Enumeration.ark", True), GetSQLDBName()), strDomainName)
+            Else
+                mBlnCollectionCanceled = True
+            End If
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, TPL_CLASS_NAME, "EnumerateObjects")
@@ -431,7 +436,8 @@ errHandler:
 
         ' Each search result opens and closes its own connection and recordset. Cancellation is
         ' checked before every result and again for every property.
-        For Each SearchResult In SearchADObjects.FindAll
+        Dim colGroupResults As SearchResultCollection = SearchADObjects.FindAll
+        For Each SearchResult In colGroupResults
 
             ' The cancel state is read from the dialog's mblnCollectionCanceled field, not from
             ' the worker's CancellationPending.
@@ -525,6 +531,9 @@ errHandler:
 
         If adoDatabase IsNot Nothing Then adoDatabase = Nothing
         If adoRecordSet IsNot Nothing Then adoRecordSet = Nothing
+        colGroupResults.Dispose()
+        SearchADObjects.Dispose()
+        SourceDirectory.Dispose()
         SourceDirectory = Nothing
         SearchADObjects = Nothing
         strSql = Nothing
@@ -600,7 +609,8 @@ errHandler:
 
         objProcessingDlg.EnableCancelButton(True)
 
-        For Each SearchResult In SearchADObjects.FindAll
+        Dim colUserResults As SearchResultCollection = SearchADObjects.FindAll
+        For Each SearchResult In colUserResults
             mBlnCollectionCanceled = objProcessingDlg.mblnCollectionCanceled
             If mBlnCollectionCanceled = False Then
                 If BackEndDatabase = ConnectionDatabases.ConnDatabaseAccess Then
@@ -677,6 +687,9 @@ errHandler:
 
         If adoDatabase IsNot Nothing Then adoDatabase = Nothing
         If adoRecordSet IsNot Nothing Then adoRecordSet = Nothing
+        colUserResults.Dispose()
+        SearchADObjects.Dispose()
+        SourceDirectory.Dispose()
         SourceDirectory = Nothing
         SearchADObjects = Nothing
         strSql = Nothing
@@ -708,6 +721,7 @@ errHandler:
             blnConnected = False
             Me.pblnHasRights = False
         Finally
+            If de IsNot Nothing Then de.Dispose()
             de = Nothing
         End Try
         Return blnConnected
