@@ -128,9 +128,10 @@ Partial Public Class BuiltinReports
 
         Dim strFilter As String
         Dim ldapPath As String = String.Empty
-        Dim dseObj As DirectoryEntry
-        Dim srch As DirectorySearcher
+        Dim dseObj As DirectoryEntry = Nothing
+        Dim srch As DirectorySearcher = Nothing
         Dim resultObj As SearchResult
+        Dim results As SearchResultCollection = Nothing
         Dim strProperties() As String
         Dim blnCanceled As Boolean = False
 
@@ -174,7 +175,8 @@ Partial Public Class BuiltinReports
                 ' Tombstone = True also returns deleted objects that still match the filter.
                 srch.Tombstone = True
 
-                For Each resultObj In srch.FindAll
+                results = srch.FindAll
+                For Each resultObj In results
                     'Add the users data to database
                     StoreBasicFolderSecurityForNestedGroups(g_strFolderSecurityTable, strServerName, ShareName, ShareFolderName, _
                                            ShareFolderPath, resultObj.Properties("name")(0), Permissions, Inherited, _
@@ -192,6 +194,9 @@ Partial Public Class BuiltinReports
             'Log any error occured to the text file
             mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "EnumerateEntireDirectoryForCriticalGroups")
         Finally
+            If results IsNot Nothing Then results.Dispose()
+            If srch IsNot Nothing Then srch.Dispose()
+            If dseObj IsNot Nothing Then dseObj.Dispose()
             srch = Nothing
             dseObj = Nothing
             ldapPath = Nothing
@@ -295,9 +300,14 @@ Partial Public Class BuiltinReports
                             'Enumerate the servers 
                             If ADConnectionManager.EnumerationMode = 0 Then
 
+                                If IntPtr.Zero <> ptrInfo Then
+                                    NetApiBufferFree(ptrInfo)
+                                End If
                                 ptrInfo = Nothing
 
-                                lngServerType = Utilities.NetServerEnum(prmThreadNumber, lnglevel, ptrInfo, lngPrefmaxlen, lngReadEntries, lngTotalEntries, 2, Marshal.StringToHGlobalAuto(strCurrComputer), IntPtr.Zero)
+                                Dim ptrDomain As IntPtr = Marshal.StringToHGlobalAuto(strCurrComputer)
+                                lngServerType = Utilities.NetServerEnum(prmThreadNumber, lnglevel, ptrInfo, lngPrefmaxlen, lngReadEntries, lngTotalEntries, 2, ptrDomain, IntPtr.Zero)
+                                Marshal.FreeHGlobal(ptrDomain)
 
                                 'Get the Server Details
                                 If lngServerType = 0 OrElse lngServerType = 234 Then
@@ -393,7 +403,7 @@ Partial Public Class BuiltinReports
         Dim ptrInfo As IntPtr = IntPtr.Zero
         Dim TotalEntries As Integer
         Dim iCount As Integer
-        Dim lngItems As Integer
+        Dim lngItems As Long
         Dim returnEntries As Integer
         Dim resumeHandle As Integer
         Dim rc As Integer
@@ -444,7 +454,7 @@ Partial Public Class BuiltinReports
                     ncsObj = IIf(2 = PBufferLevel, GetType(Utilities.SHARE_INFO_2), GetType(Utilities.SHARE_INFO_502))
                     sizeOfObject = SizeOf(ncsObj)
                     iCount = 0
-                    lngItems = ptrInfo.ToInt32()
+                    lngItems = ptrInfo.ToInt64()
 
                     ' Rows are written only when the insert connection opens. If it does not, this
                     ' computer's shares are skipped without a log entry.
@@ -525,8 +535,6 @@ Partial Public Class BuiltinReports
                     'Remove the established session
                     SELLETOCommon.Utilities.RemoveSession(ServerName, lngSession)
 
-                    mGlob.CloseDatabaseConnectionForInsert(objRecordSet, DBCon)
-
                 ElseIf lngResult <> 0 Then
 
                     ' Win32Exception turns the NetShareEnum code into its system message text for
@@ -545,6 +553,10 @@ Partial Public Class BuiltinReports
         Catch Ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "EnumerateSharesInCompuer")
         Finally
+            If DBCon IsNot Nothing Then
+                mGlob.CloseDatabaseConnectionForInsert(objRecordSet, DBCon)
+            End If
+
             ' The NetShareEnum buffer is freed here on every path, including exits for
             ' cancellation and errors.
             If IntPtr.Zero <> ptrInfo Then
@@ -601,7 +613,7 @@ Partial Public Class BuiltinReports
 
                         'Write items to DB
                         rsObject.AddNew()
-                        rsObject("Domain Name") = DomainName
+                        rsObject("DomainName") = DomainName
                         rsObject("Server Name") = ServerName
                         rsObject("SecShareName") = ShareInfo.shi502_netname
                         rsObject("Security") = "Not Available"
@@ -610,7 +622,7 @@ Partial Public Class BuiltinReports
                     ElseIf pACL = IntPtr.Zero Then
                         'Write items to DB
                         rsObject.AddNew()
-                        rsObject("Domain Name") = DomainName
+                        rsObject("DomainName") = DomainName
                         rsObject("Server Name") = ServerName
                         rsObject("SecShareName") = ShareInfo.shi502_netname
                         rsObject("UserName") = "Everyone"
@@ -658,7 +670,7 @@ Partial Public Class BuiltinReports
 
                                     ' The SID starts 8 bytes into an allowed or denied ACE: a
                                     ' 4-byte ACE header followed by the 4-byte access mask.
-                                    sidPtr = New IntPtr(aceHeader.ToInt32() + 8)
+                                    sidPtr = New IntPtr(aceHeader.ToInt64() + 8)
                                     SidInBinary = String.Empty
                                     sid = New SecurityIdentifier(sidPtr)
                                     DomainName1 = String.Empty
@@ -698,11 +710,14 @@ Partial Public Class BuiltinReports
                     rsObject.UpDate()
                 End If
 
-                mGlob.CloseDatabaseConnectionForInsert(rsObject, DBCon)
             End If
 
         Catch Ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "GetSecurity")
+        Finally
+            If DBCon IsNot Nothing Then
+                mGlob.CloseDatabaseConnectionForInsert(rsObject, DBCon)
+            End If
         End Try
 
     End Sub
