@@ -258,7 +258,9 @@ Public Class BuiltinGroup
                     If ADConnectionManager.EnumerationMode = ADConnectionManager.enumBy.API Then
                         'Search the domain controllers of the domain
                         ptrBuffer = Nothing
-                        intReturnVal = Utilities.NetServerEnum(ptrServerName, intLevel, ptrBuffer, intPrefMaxLen, dwEntriesRead, dwTotalEntries, 2, System.Runtime.InteropServices.Marshal.StringToHGlobalAuto(mstrSrcDomainName), IntPtr.Zero)
+                        Dim ptrDomainName As IntPtr = System.Runtime.InteropServices.Marshal.StringToHGlobalAuto(mstrSrcDomainName)
+                        intReturnVal = Utilities.NetServerEnum(ptrServerName, intLevel, ptrBuffer, intPrefMaxLen, dwEntriesRead, dwTotalEntries, 2, ptrDomainName, IntPtr.Zero)
+                        System.Runtime.InteropServices.Marshal.FreeHGlobal(ptrDomainName)
 
                         ' For both accepted return codes, the entries already in the buffer are
                         ' processed. dwEntriesRead gives their count.
@@ -295,7 +297,7 @@ Public Class BuiltinGroup
 
                                 ' Entries are SERVER_INFO_101 structures laid end to end, so the
                                 ' pointer moves by one structure size per entry.
-                                p_ptrInfo = CType(CType(p_ptrInfo, Integer) + System.Runtime.InteropServices.Marshal.SizeOf(pInfo), IntPtr)
+                                p_ptrInfo = CType(CType(p_ptrInfo, Long) + System.Runtime.InteropServices.Marshal.SizeOf(pInfo), IntPtr)
 
                                 mstrSrcServerName = ""
                             Next
@@ -754,6 +756,9 @@ enumerateMembers:
 
                         If objSearchResultCollection IsNot Nothing AndAlso objSearchResultCollection.Count > 0 Then
                             blnRetVal = True
+                        ElseIf objSearchResultCollection IsNot Nothing Then
+                            objSearchResultCollection.Dispose()
+                            objSearchResultCollection = Nothing
                         End If
 
                     End Using
@@ -1118,6 +1123,8 @@ closeDatabaseConn:
             tmpDomainPassword = mstrPassword
             tmpRootDC = rootDC
             tmpGroupSID = strGroupSID
+            tmpObjectEntry = objTopGroup
+            Dim tmpParentEntry As DirectoryEntry = objDirectoryEntry
 
             Dim objGroupSID As System.Security.Principal.SecurityIdentifier = New System.Security.Principal.SecurityIdentifier(CType(objTopGroup.Properties("ObjectSid").Value, Byte()), 0)
 
@@ -1281,8 +1288,13 @@ closeDatabaseConn:
                                 strGroupName = tmpGroupName
                                 strGroupSID = tmpGroupSID
                                 rootDC = tmpRootDC
-                                objDirectoryEntry = tmpRootDC
-                                objTopGroup = tmpRootDC
+                                objDirectoryEntry = tmpParentEntry
+                                objTopGroup = tmpObjectEntry
+
+                                If Not String.Equals(mstrPDCName, tmpMasterPDCName, StringComparison.InvariantCultureIgnoreCase) Then
+                                    Utilities.RemoveSession(strNetBiosName, intReturnVal)
+                                    Utilities.RemoveSession(mstrPDCName, intReturnVal)
+                                End If
 
                                 mstrPDCName = tmpMasterPDCName
                                 mstrUserName = tmpDomainUserName
@@ -1736,6 +1748,7 @@ closeDatabaseConn:
             WriteToLog(Err.Number, Err.Description, mstrModuleName, "SetBuiltinReportStatus")
         Finally
             If ADConnectionManager.BackEndDatabase = ADConnectionManager.enumBackEndDatabase.MSACCESS Then
+                If objStatusDBCon IsNot Nothing AndAlso objStatusDBCon.State <> 0 Then objStatusDBCon.Close()
                 objStatusDBCon = Nothing
             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.enumBackEndDatabase.MSSQL Then
                 CloseDBConnectionEx(objStatusDBCon)
