@@ -103,7 +103,7 @@ Partial Public Class BuiltinReports
         End If
 
         ourGroupMembers = ourGroup.Invoke("members", Nothing)
-        If ourGroupMembers Is Nothing Then Exit Function
+        If ourGroupMembers Is Nothing Then ourGroup.Dispose() : Exit Function
         For Each member In ourGroupMembers
             MemberObj = New DirectoryEntry(member)
             If MemberObj.SchemaClassName = "Group" Then
@@ -139,15 +139,20 @@ Partial Public Class BuiltinReports
 
                     ourGroupMemberOf = ourGroupMemberOf.Replace("/", "\")
                     strMember = strMember.Replace("/", "\")
-                    ' Unlike the branches above, this result replaces blnIsMember without leaving
-                    ' the loop, so a later member group can still change the answer.
-                    blnIsMember = GetUserMembershipFromDCgroups(ourGroupMemberOf, strMember, strMemberOfPath)
+                    ' As in the branches above, a match ends the search over member groups.
+                    If GetUserMembershipFromDCgroups(ourGroupMemberOf, strMember, strMemberOfPath) Then
+                        blnIsMember = True
+                        Exit For
+                    End If
 
                 End If
             End If
 outsideLoop:
+            MemberObj.Dispose()
         Next
 
+        If MemberObj IsNot Nothing Then MemberObj.Dispose()
+        ourGroup.Dispose()
         Return blnIsMember
         ourGroup = Nothing
         ourFormattedGroupName = Nothing
@@ -423,6 +428,7 @@ outsideLoop:
         Dim Recstatus As Boolean
         Dim ourEntry As DirectoryEntry
         Dim EntryCol As DirectorySearcher
+        Dim results As SearchResultCollection = Nothing
         Dim strADsPathGroupname As String = String.Empty
         Dim ourFormattedGroupName As String = String.Empty
 
@@ -455,7 +461,8 @@ outsideLoop:
                 EntryCol.SizeLimit = 0
                 EntryCol.AttributeScopeQuery = "member"
 
-                For Each r As SearchResult In EntryCol.FindAll
+                results = EntryCol.FindAll
+                For Each r As SearchResult In results
 
 
                     strADsPathGroupname = ""
@@ -479,7 +486,9 @@ outsideLoop:
                         ' Takes back the "->name" segment added above when neither the direct test
                         ' nor the descent found the account, so the reported path lists only the
                         ' chain that led to a match.
-                        strMemberOfPath = strMemberOfPath.Replace("->" & strADsPathGroupname, "")
+                        If strADsPathGroupname <> "" Then
+                            strMemberOfPath = strMemberOfPath.Remove(strMemberOfPath.LastIndexOf("->" & strADsPathGroupname, StringComparison.Ordinal))
+                        End If
                     End If
                 Next
             End If
@@ -488,6 +497,9 @@ outsideLoop:
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "FilterOnlyGroupsFromGivenGroup")
         Finally
+            If results IsNot Nothing Then results.Dispose()
+            If EntryCol IsNot Nothing Then EntryCol.Dispose()
+            If ourEntry IsNot Nothing Then ourEntry.Dispose()
         End Try
 
         Return Recstatus
@@ -633,12 +645,7 @@ outsideLoop:
                             rsList.movenext
                         Loop
                     End If
-
-                    'close rs
-                    CloseRecordset(rsList, True)
                 End If
-                ' Called whether or not the connection opened.
-                CloseConnection(rsAccountList)
             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
 
                 If ReportId = "Report255" Then
@@ -663,14 +670,20 @@ outsideLoop:
                             rsList.movenext
                         Loop
                     End If
-                    'close rs
-                    CloseRecordsetEx(rsList)
                 End If
-
-                CloseDBConnectionEx(rsAccountList)
             End If
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "GetSelectedAccounts")
+        Finally
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                'close rs
+                CloseRecordset(rsList, True)
+                CloseConnection(rsAccountList)
+            ElseIf ADConnectionManager.BackEndDatabase = 1 Then
+                'close rs
+                CloseRecordsetEx(rsList)
+                CloseDBConnectionEx(rsAccountList)
+            End If
         End Try
 
         Return dc_getSelectedAccounts
