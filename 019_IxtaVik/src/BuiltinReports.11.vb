@@ -116,8 +116,8 @@ Partial Public Class BuiltinReports
             TranslateAccountSid(sidString, AssignedServerName, objGroupAccount, GrantedGroup)
             ' An account resolved as "User" that IsMemberOfAdminstrator reports also gets Read
             ' Permissions and Change Permissions. Both names end in "#" so the string keeps its
-            ' "#"-terminated format. The RemoveDuplication that follows drops them again if they
-            ' were already granted.
+            ' "#"-terminated format. The RemoveRepeatedPermissionsFromString that follows drops
+            ' them again if they were already granted.
             If GrantedGroup = "User" AndAlso IsMemberOfAdminstrator(objGroupAccount) = True Then
                 strTotalMemberPermission = strTotalMemberPermission & "Read Permissions#Change Permissions#"
             End If
@@ -331,6 +331,7 @@ Partial Public Class BuiltinReports
             If GrantedGroup = "User" AndAlso IsMemberOfAdminstrator(objGroupAccount) = True Then
                 strTotalMemberPermission = strTotalMemberPermission & "Read Permissions#Change Permissions#"
             End If
+            strTotalMemberPermission = RemoveRepeatedPermissionsFromString(strTotalMemberPermission)
             AllowDeny = Split(strTotalMemberPermission, "#")
             ArrangePermissions(AllowDeny)
             If IsFullControl(AllowDeny) Then
@@ -450,7 +451,7 @@ Partial Public Class BuiltinReports
         Try
             ' This is a text match on the end of the SID. 501 and 514 are the well-known relative
             ' IDs of Guest and Domain Guests. A Nothing SID throws, is logged, and returns False.
-            If usersid.EndsWith("501") Or usersid.EndsWith("514") Then
+            If usersid.EndsWith("-501") Or usersid.EndsWith("-514") Then
                 guestaccount = True
             Else
                 guestaccount = False
