@@ -53,7 +53,7 @@ Partial Public Class BuiltinReports
                     receivebuf = NetGroupGetUsers(ServerName, GroupName, 0, bufPtr, -1, entriesread, totalentries, resumehandle)
                     If receivebuf = 0 Then
                         For iter2 = 0 To entriesread - 1
-                            pReturn = New System.IntPtr(bufPtr.ToInt32() + StructSize1)
+                            pReturn = New System.IntPtr(bufPtr.ToInt64() + StructSize1)
                             lmStruct = CType(System.Runtime.InteropServices.Marshal.PtrToStructure(pReturn, GetType(LOCALGROUP_MEMBERS_INFO_3)), LOCALGROUP_MEMBERS_INFO_3)
                             StructSize1 += Marshal.SizeOf(GetType(LOCALGROUP_MEMBERS_INFO_3))
                             If String.Equals(lmStruct.strname, UserName) Then
@@ -67,10 +67,12 @@ Partial Public Class BuiltinReports
             Else
                 Dim StructSize As Integer = 0
                 Dim iter1 As Integer
+                NetApiBufferFree(bufPtr)
+                bufPtr = IntPtr.Zero
                 receivebuf = NetGroupGetUsers(ServerName, GroupName, 0, bufPtr, -1, entriesread, totalentries, resumehandle)
                 If receivebuf = 0 Then
                     For iter1 = 0 To entriesread - 1
-                        pReturn = New System.IntPtr(bufPtr.ToInt32() + StructSize)
+                        pReturn = New System.IntPtr(bufPtr.ToInt64() + StructSize)
                         lmStruct = CType(System.Runtime.InteropServices.Marshal.PtrToStructure(pReturn, GetType(LOCALGROUP_MEMBERS_INFO_3)), LOCALGROUP_MEMBERS_INFO_3)
                         StructSize += Marshal.SizeOf(GetType(LOCALGROUP_MEMBERS_INFO_3))
                         If String.Equals(lmStruct.strname, UserName) Then
@@ -121,10 +123,11 @@ Partial Public Class BuiltinReports
                     If retval = 0 Then
                         If tempgroupname = "Users" Then
                             found = True
+                            NetApiBufferFree(bufptr)
                             Return found
                         End If
                         For iter = 0 To nEntries - 1
-                            Dim someptr As New IntPtr(bufptr.ToInt32() + StructSize)
+                            Dim someptr As New IntPtr(bufptr.ToInt64() + StructSize)
                             structure_Renamed = CType(Marshal.PtrToStructure(someptr, GetType(LOCALGROUP_USERS_INFO_0)), LOCALGROUP_USERS_INFO_0)
                             StructSize += Marshal.SizeOf(GetType(LOCALGROUP_USERS_INFO_0))
                             If tempgroupname = "Users" Then
@@ -142,14 +145,17 @@ Partial Public Class BuiltinReports
                     Exit Function
                 End If
             Else
+                NetApiBufferFree(bufptr)
+                bufptr = IntPtr.Zero
                 retval = NetUserGetLocalGroups(Servername, username, 0, 1, bufptr, 1024, nEntries, total)
                 If retval = 0 Then
                     If tempgroupname = "Users" Then
                         found = True
+                        NetApiBufferFree(bufptr)
                         Return found
                     End If
                     For iter = 0 To nEntries - 1
-                        Dim someptr As New IntPtr(bufptr.ToInt32() + StructSize)
+                        Dim someptr As New IntPtr(bufptr.ToInt64() + StructSize)
                         structure_Renamed = CType(Marshal.PtrToStructure(someptr, GetType(LOCALGROUP_USERS_INFO_0)), LOCALGROUP_USERS_INFO_0)
                         StructSize += Marshal.SizeOf(GetType(LOCALGROUP_USERS_INFO_0))
 
@@ -244,6 +250,7 @@ Partial Public Class BuiltinReports
             temgroupto = Nothing
             BistrAdminGroupSID = Nothing
             BistrAdminSID = Nothing
+            If groupent IsNot Nothing Then groupent.Dispose()
             groupent = Nothing
         End Try
 
@@ -326,6 +333,7 @@ Partial Public Class BuiltinReports
                                              Quotes(owner) + ")"
 
                 SqlComref = New SqlCommand(sQuery, connectionstring)
+                Err.Clear()
                 SqlComref.ExecuteNonQuery()
 
                 If Err.Number <> 0 Then
@@ -333,14 +341,16 @@ Partial Public Class BuiltinReports
                     SqlComref.Cancel()
                     StoreFolderPropertiesInSQL = False
                     WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFolderPropertiesInSQL")
+                Else
+                    StoreFolderPropertiesInSQL = True
                 End If
-                StoreFolderPropertiesInSQL = True
             End If
             CloseSQLConnection(connectionstring, True)
             Exit Function
         Catch ex As Exception
             StoreFolderPropertiesInSQL = False
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFolderPropertiesInSQL")
+            CloseSQLConnection(connectionstring, True)
         Finally
             connectionstring = Nothing
             SqlComref = Nothing
@@ -388,18 +398,21 @@ Partial Public Class BuiltinReports
                                             Quotes(fileperm) + "," + _
                                             Quotes(PermissionSource) + " )"
                 SqlComref = New SqlCommand(sQuery, connectionstring)
+                Err.Clear()
                 SqlComref.ExecuteNonQuery()
                 If Err.Number <> 0 Then
                     Bstorefs = False
                     SqlComref.Cancel()
                     WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFolderSecuritySQL")
+                Else
+                    Bstorefs = True
                 End If
-                Bstorefs = True
             End If
             'close the sql connection
             CloseSQLConnection(connectionstring, True)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFolderSecuritySQL")
+            CloseSQLConnection(connectionstring, True)
         Finally
             connectionstring = Nothing
             SqlComref = Nothing
@@ -447,14 +460,16 @@ Partial Public Class BuiltinReports
                                                           Quotes(owner) & " )"
 
                 SqlComref = New SqlCommand(sQuery, connectionstring)
+                Err.Clear()
                 SqlComref.ExecuteNonQuery()
                 ''if error, then cancel the sql command and log the error.
                 If Err.Number <> 0 Then
                     SqlComref.Cancel()
                     StoreFilePropertiesSQL = False
                     WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFilePropertiesSQL-recorsetstore")
+                Else
+                    StoreFilePropertiesSQL = True
                 End If
-                StoreFilePropertiesSQL = True
 
             End If
             ''Close the sql connection.
@@ -462,6 +477,7 @@ Partial Public Class BuiltinReports
         Catch ex As Exception
             StoreFilePropertiesSQL = False
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFilePropertiesSQL")
+            CloseSQLConnection(connectionstring, True)
         Finally
             ''Reset connection and command values tested from SAST.
             connectionstring = Nothing
@@ -512,19 +528,22 @@ Partial Public Class BuiltinReports
                                             Quotes(PermissionSource) + " )"
 
                 SqlComref = New SqlCommand(sQuery, connectionstring)
+                Err.Clear()
                 SqlComref.ExecuteNonQuery()
                 If Err.Number <> 0 Then
                     StoreReportData = False
                     SqlComref.Cancel()
                     WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFileSecuirtySQl(Storedata)")
+                Else
+                    StoreReportData = True
                 End If
-                StoreReportData = True
 
             End If
             'close the sql connection
             CloseSQLConnection(connectionstring, True)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFileSecuirtySQl")
+            CloseSQLConnection(connectionstring, True)
         Finally
             'Reset connection and command values tested from SAST.
             connectionstring = Nothing
@@ -601,6 +620,7 @@ Partial Public Class BuiltinReports
             'check sql connection is open or not , if open return true else false 
             If OpenSQLConnection(connectionstring, SELLETOCommon.ADConnectionManager.GetSQLDBName()) = True Then
                 SqlComref = New SqlCommand(InsertStatements, connectionstring)
+                Err.Clear()
                 SqlComref.ExecuteNonQuery()
 
                 If Err.Number <> 0 Then
@@ -608,14 +628,16 @@ Partial Public Class BuiltinReports
                     StoreReportData = False
                     SqlComref.Cancel()
                     WriteToLog(Err.Number, Err.Description, "Built-in Reports", "InsertBulkFolderSecuritySQL")
+                Else
+                    StoreReportData = True
                 End If
-                StoreReportData = True
 
             End If
             'close the sql connection
             CloseSQLConnection(connectionstring, True)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "InsertBulkFolderSecuritySQL")
+            CloseSQLConnection(connectionstring, True)
         Finally
             'Reset connection and command values tested from SAST.
             connectionstring = Nothing
