@@ -70,6 +70,7 @@ Partial Public Class BuiltinReports
                 End If
 
                 If blnSearchrecordsetOpen = True Then
+                    Err.Clear()
                     searchrst.AddNew()
                     ' The field names, spaces and slashes included, must match the columns of the
                     ' folder security table exactly.
@@ -97,9 +98,10 @@ Partial Public Class BuiltinReports
                         blnval = False
                         searchrst.CancelUpdate()
                         Call WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreSearchbasicpermissions-Storedata")
+                    Else
+                        searchrst.Update()
+                        blnval = True
                     End If
-                    searchrst.Update()
-                    blnval = True
                 End If
 
                 ' The recordset is closed only when the connection opened; the connection close
@@ -120,6 +122,13 @@ Partial Public Class BuiltinReports
 
         Catch ex As Exception
             Call WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreSearchBasicPermission")
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                Call CloseRecordset(searchrst)
+                Call CloseConnection(BIE)
+            Else
+                Call CloseRecordsetEx(searchrst)
+                Call CloseDBConnectionEx(BIE)
+            End If
         End Try
 
     End Sub
