@@ -451,6 +451,7 @@ Partial Public Class BuiltinReports
                     strQuery = "SELECT * FROM " & TableName & " Where 1=2"
 
                     If OpenRecordSet(AccessRst, strQuery, AccessCon, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient) Then
+                        Err.Clear()
                         AccessRst.AddNew()
                         ' TaskName comes from the ReportName member, not from a parameter, so it
                         ' must be set before this runs.
@@ -464,11 +465,12 @@ Partial Public Class BuiltinReports
                             AccessRst.CancelUpdate()
                             StoreSearchProperties = False
                             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreSearchProperties-RecordSetStore")
+                        Else
+                            AccessRst.Update()
+                            ' If OpenConnection or OpenRecordSet fails, this line is not reached and
+                            ' the function returns the Boolean default, False.
+                            StoreSearchProperties = True
                         End If
-                        AccessRst.Update()
-                        ' If OpenConnection or OpenRecordSet fails, this line is not reached and
-                        ' the function returns the Boolean default, False.
-                        StoreSearchProperties = True
 
 
                     End If
@@ -482,6 +484,8 @@ Partial Public Class BuiltinReports
         Catch ex As Exception
             StoreSearchProperties = False
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreSearchProperties")
+            If AccessRst IsNot Nothing Then CloseRecordset(AccessRst, True)
+            If AccessCon IsNot Nothing Then CloseConnection(AccessCon)
         Finally
             AccessCon = Nothing
             AccessRst = Nothing
@@ -515,20 +519,23 @@ Partial Public Class BuiltinReports
                 objCommand.Parameters.AddWithValue("@FolderName", If(CObj(FolderName), DBNull.Value))
                 objCommand.Parameters.AddWithValue("@FolderPath", If(CObj(FullFilePath), DBNull.Value))
                 objCommand.Parameters.AddWithValue("@Owner", If(CObj(Owner), DBNull.Value))
+                Err.Clear()
                 objCommand.ExecuteNonQuery()
                 If Err.Number <> 0 Then
                     objCommand.Cancel()
                     StoreSearchPropertiesInSQL = False
                     WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreSearchPropertiesInSQL")
+                Else
+                    ' Reaching this line means ExecuteNonQuery returned without throwing. A failed
+                    ' open returns the default, False.
+                    StoreSearchPropertiesInSQL = True
                 End If
-                ' Reaching this line means ExecuteNonQuery returned without throwing. A failed
-                ' open returns the default, False.
-                StoreSearchPropertiesInSQL = True
             End If
             CloseSQLConnection(objCon, True)
         Catch ex As Exception
             StoreSearchPropertiesInSQL = False
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreSearchPropertiesInSQL")
+            CloseSQLConnection(objCon, True)
 
         Finally
             objCon = Nothing
