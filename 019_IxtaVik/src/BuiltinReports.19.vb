@@ -68,11 +68,7 @@ Partial Public Class BuiltinReports
                         End While
 
                     End If
-                    'Close record Set
-                    CloseRecordset(rsUsers, True)
                 End If
-                'Close Connection
-                CloseConnection(cn)
 
             ElseIf ADConnectionManager.BackEndDatabase = BackEnddatabaseType.SQLServerDatabase Then
                 failurepath = ADConnectionManager.GetSQLDBName()
@@ -97,15 +93,23 @@ Partial Public Class BuiltinReports
                         End While
 
                     End If
-                    'Close record Set
-                    CloseRecordsetEx(rsUsers)
                 End If
-                'Close Connection
-                CloseDBConnectionEx(cn)
 
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "GetAccountsToSearch")
+        Finally
+            If ADConnectionManager.BackEndDatabase = BackEnddatabaseType.MSAccess Then
+                'Close record Set
+                CloseRecordset(rsUsers, True)
+                'Close Connection
+                CloseConnection(cn)
+            ElseIf ADConnectionManager.BackEndDatabase = BackEnddatabaseType.SQLServerDatabase Then
+                'Close record Set
+                CloseRecordsetEx(rsUsers)
+                'Close Connection
+                CloseDBConnectionEx(cn)
+            End If
         End Try
         Return accountList
     End Function
@@ -178,6 +182,7 @@ Partial Public Class BuiltinReports
 
                         If blnRecordSetStoreSecurity Then
 
+                            Err.Clear()
                             rsAdvancedModule.AddNew()
                             rsAdvancedModule("TaskName") = ReportName
                             rsAdvancedModule("Host Name") = strHostName
@@ -200,10 +205,10 @@ Partial Public Class BuiltinReports
                                 blnResultFlag = False
                                 rsAdvancedModule.CancelUpdate()
                                 WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreSearchAdvancedPermissions-Storedata")
+                            Else
+                                rsAdvancedModule.Update()
+                                blnResultFlag = True
                             End If
-
-                            rsAdvancedModule.Update()
-                            blnResultFlag = True
                         End If
 
                         CloseRecordset(rsAdvancedModule, True)
@@ -222,6 +227,10 @@ Partial Public Class BuiltinReports
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreSearchAdvancedPermissions")
+            If ADConnectionManager.BackEndDatabase = BackEnddatabaseType.MSAccess Then
+                CloseRecordset(rsAdvancedModule, True)
+                CloseConnection(cn)
+            End If
         End Try
     End Sub
 
@@ -281,6 +290,7 @@ Partial Public Class BuiltinReports
             If OpenSQLConnection(sqlCon, ADConnectionManager.GetSQLDBName()) Then
                 sqlCom = New SqlCommand(strSearchInsertSql, sqlCon)
 
+                Err.Clear()
                 sqlCom.ExecuteNonQuery()
 
                 'Check Does record has been added successfully.
@@ -288,16 +298,17 @@ Partial Public Class BuiltinReports
                     blnResultFlag = False
                     sqlCom.Cancel()
                     WriteToLog(Err.Number, Err.Description, "Built-in Reports", "InsertSearchBulkFolderSecuritySQL")
+                Else
+                    blnResultFlag = True
                 End If
-                blnResultFlag = True
             End If
-            CloseSQLConnection(sqlCon, True)
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "InsertSearchBulkFolderSecuritySQL")
 
         Finally
 
+            CloseSQLConnection(sqlCon, True)
             'dispose all ado objects after using it.
             sqlCon = Nothing
             sqlCom = Nothing
