@@ -79,7 +79,8 @@ Partial Public Class BuiltinReports
                                 Exit Sub
                             End If
 
-                            Dim fides() As String = System.IO.Directory.GetFiles(Drectoryname)
+                            Dim fides() As String = Nothing
+                            fides = System.IO.Directory.GetFiles(Drectoryname)
                             Dim strddr As String
                             If fides IsNot Nothing Then
                                 For Each strddr In fides
