@@ -219,6 +219,8 @@ Partial Public Class BuiltinReports
 
                             SearchForEqualityPermissions(AdvancedPermissions, strCurrentSID, ADVPermsToBeSeparatelyCollected, lstextandnotinherit, lstextandinherit)
 
+                            StoreSearchAdvancedPermissions(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstextandnotinherit, _
+                                            lstextandinherit, strCurrentSID, ALLOW_ONLY, YES, ObjectType)
                         End If
                     End If
 
@@ -235,6 +237,8 @@ Partial Public Class BuiltinReports
 
                             SearchForEqualityPermissions(AdvancedPermissions, strCurrentSID, ADVPermsToBeSeparatelyCollected, lstextandnotinherit, lstextandinherit)
 
+                            StoreSearchAdvancedPermissions(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstextandnotinherit, _
+                                            lstextandinherit, strCurrentSID, ALLOW_ONLY, NO, ObjectType)
                         End If
                     End If
 
@@ -251,6 +255,8 @@ Partial Public Class BuiltinReports
 
                             SearchForEqualityPermissions(AdvancedPermissions, strCurrentSID, ADVPermsToBeSeparatelyCollected, lstextandnotinherit, lstextandinherit)
 
+                            StoreSearchAdvancedPermissions(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstextandnotinherit, _
+                                            lstextandinherit, strCurrentSID, DENY_ONLY, YES, ObjectType)
                         End If
                     End If
 
@@ -266,7 +272,7 @@ Partial Public Class BuiltinReports
 
                             SearchForEqualityPermissions(AdvancedPermissions, strCurrentSID, ADVPermsToBeSeparatelyCollected, lstextandnotinherit, lstextandinherit)
 
-                            ' Both lists go to FillResultsArray in one call, so no
+                            ' Both lists go to StoreSearchAdvancedPermissions in one call, so no
                             ' ExactPermissions check is made here.
                             StoreSearchAdvancedPermissions(Username, strShareName, strShareFolderName, strFolderPath, strServerName, lstextandnotinherit, _
                                             lstextandinherit, strCurrentSID, DENY_ONLY, NO, ObjectType)
@@ -761,6 +767,7 @@ Partial Public Class BuiltinReports
 
                 If Err.Number <> 0 Then
                     WriteToLog(Err.Number, Err.Description, "Built-in Reports", "TraverseDirectory")
+                    Err.Clear()
 
                 End If
             Next
