@@ -169,11 +169,16 @@ Partial Public Class BuiltinReports
                     'Wellknown user
                 ElseIf strAccountType = "Well Known Sid" Then
                     strSubAccountType = "Well Known Sid"
+                Else
+                    strSubAccountType = strAccountType
                 End If
+
+                'Reset the member text so that it is not carried over from the previous rule
+                sbMemberName.Length = 0
 
                 'if membership is checked and the account name is not unknown account and name then 
                 'get the group membership iformation
-                If IncludeMembership And strAccountName <> UNKNOWN_ACCOUNT Then
+                If IncludeMembership And strAccountName <> UNKNOWN_ACCOUNT And (strSubAccountType = "Group" Or strSubAccountType = "User") Then
 
                     'clear the list and string
                     lstUsers.Clear()
@@ -372,11 +377,7 @@ Partial Public Class BuiltinReports
                         StoreBasicFolderProperties = True
                     End If
 
-                    CloseRecordset(objRecordSet, True)
-
                 End If
-                ' The connection is closed even when the recordset could not be opened.
-                CloseConnection(objConnection)
             Else
                 'Call SQL server to insert all the folder level properties
                 StoreBasicFolderProperties = StoreBasicFolderPropertiesInSQL(strTable, strServerName, strShareName, strSubFolderName,
@@ -388,6 +389,9 @@ Partial Public Class BuiltinReports
             StoreBasicFolderProperties = False
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFolderProperties")
         Finally
+            ' The connection is closed even when the recordset could not be opened or the update threw.
+            CloseRecordset(objRecordSet, True)
+            CloseConnection(objConnection)
             objConnection = Nothing
             objRecordSet = Nothing
             strTempPath = Nothing
@@ -468,14 +472,13 @@ Partial Public Class BuiltinReports
 
             End If
 
-            ' This runs whether or not OpenSQLConnection succeeded.
-            CloseSQLConnection(objSqlConnection, True)
-
         Catch ex As Exception
             ' A thrown exception, such as a failed ExecuteNonQuery, lands here and returns False.
             StoreBasicFolderPropertiesInSQL = False
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFolderPropertiesInSQL")
         Finally
+            ' This runs whether or not OpenSQLConnection succeeded.
+            CloseSQLConnection(objSqlConnection, True)
             objSqlConnection = Nothing
             objSqlCommand = Nothing
             strTempPath = Nothing
@@ -561,9 +564,7 @@ Partial Public Class BuiltinReports
                         StoreFolderSecurityProperties = True
                     End If
 
-                    CloseRecordset(objRecordSet, True)
                 End If
-                CloseConnection(objConnection)
             Else
                 'Call SQL server to insert all the folder level properties
                 StoreFolderSecurityProperties = StoreFolderSecurityPropertiesInSQL(strTable, strServerName, strShareName, strSubFolderName,
@@ -577,6 +578,8 @@ Partial Public Class BuiltinReports
             ' Boolean default.
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFolderSecurity")
         Finally
+            If objRecordSet IsNot Nothing Then CloseRecordset(objRecordSet, True)
+            If objConnection IsNot Nothing Then CloseConnection(objConnection)
             objConnection = Nothing
             objRecordSet = Nothing
             strTempPath = Nothing
@@ -662,11 +665,10 @@ Partial Public Class BuiltinReports
                 StoreFolderSecurityPropertiesInSQL = True
             End If
 
-            CloseSQLConnection(objSqlConnection, True)
-
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFolderSecuritySQL")
         Finally
+            CloseSQLConnection(objSqlConnection, True)
             objSqlConnection = Nothing
             objSqlCommand = Nothing
             strTempPath = Nothing
