@@ -373,6 +373,10 @@ Partial Public Class BuiltinReports
                 ' The All block reads "$ALL" and "$ALLNI" and passes ALL. It runs independently of
                 ' IsSuccess and IsFailure, so a single call can write rows for all three kinds.
                 If IsAll Then
+                    PresentBaseAuditFailureInheritedPermissions.Clear()
+                    PresentBaseAuditFailureNotInheritedPermissions.Clear()
+                    PresentBaseAuditFailureExtraInheritedPermissions.Clear()
+                    PresentBaseAuditFailureExtraNotInheritedPermissions.Clear()
                     ' This part of the code is to perform the audit permission checks for the All type of entry
                     If (ExistingBasicPermDict.ContainsKey(SearchObjectSID & "$ALL") = True) Then
                         ' We are searching in a dictionary with SID + SpecialFolder + $ALL
