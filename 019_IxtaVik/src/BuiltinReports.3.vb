@@ -573,6 +573,7 @@ Partial Public Class BuiltinReports
                     strSQL = "SELECT * FROM " & TableName & " Where 1=2"
                     If OpenRecordSet(rs, strSQL, cn, CursorTypeEnum.adOpenForwardOnly, _
                                      LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient) Then
+                        Err.Clear()
                         rs.AddNew()
                         rs("Host Name") = HostName
                         rs("SecShareName") = ShareName
@@ -585,9 +586,10 @@ Partial Public Class BuiltinReports
                             bSuccess = False
                             rs.CancelUpdate()
                             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFolderSecuirty-Storedata")
+                        Else
+                            rs.Update()
+                            bSuccess = True
                         End If
-                        rs.Update()
-                        bSuccess = True
                     End If
                     Call CloseRecordset(rs, True)
                 End If
@@ -598,6 +600,8 @@ Partial Public Class BuiltinReports
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFolderSecuirty")
+            If rs IsNot Nothing Then Call CloseRecordset(rs, True)
+            If cn IsNot Nothing Then CloseConnection(cn)
         Finally
             cn = Nothing
             rs = Nothing
@@ -636,6 +640,7 @@ Partial Public Class BuiltinReports
                     strSQL = "SELECT * FROM " & TableName & " Where 1=2"
                     If OpenRecordSet(rs, strSQL, cn, CursorTypeEnum.adOpenForwardOnly, _
                                      LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient) Then
+                        Err.Clear()
                         rs.AddNew()
                         rs("Host Name") = HostName
                         rs("Share Name") = ShareName
@@ -646,9 +651,10 @@ Partial Public Class BuiltinReports
                             rs.CancelUpdate()
                             bSuccess = False
                             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFolderProperties-RecordSetStore")
+                        Else
+                            rs.Update()
+                            bSuccess = True
                         End If
-                        rs.Update()
-                        bSuccess = True
                     End If
                     Call CloseRecordset(rs, True)
                 End If
@@ -661,6 +667,8 @@ Partial Public Class BuiltinReports
             ' Any exception, including one raised by Update, reports False to the caller.
             bSuccess = False
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFolderProperties")
+            If rs IsNot Nothing Then Call CloseRecordset(rs, True)
+            If cn IsNot Nothing Then CloseConnection(cn)
         Finally
             cn = Nothing
             rs = Nothing
