@@ -138,10 +138,14 @@ Partial Public Class BuiltinReports
                     End If
                     SearchForAuditAdvancedAllPermissions(lstFailureInherited, lstFailureNotInherited, ExistingAdvancedPermsDict, strUserName, strFolderpath, SearchObjectSID, FAILURE, strFoldername, strShareFolderName, strServerName, ItemObjectType, lstFailureInheritedExtra, lstFailureNotInheritedExtra)
                 End If
-                ' The combined entries are gathered into the same lists as the failure block,
-                ' and these lists are not cleared beforehand. When both IsFailure and IsAll
-                ' are set, the combined rows also carry the failure permissions.
+                ' The combined entries are gathered into the same list variables as the failure
+                ' block. Each gets a fresh list first, so the combined rows carry only the
+                ' combined permissions.
                 If IsAll Then
+                    lstFailureInherited = New List(Of String)
+                    lstFailureNotInherited = New List(Of String)
+                    lstFailureInheritedExtra = New List(Of String)
+                    lstFailureNotInheritedExtra = New List(Of String)
                     If ExistingBasicPermDict.ContainsKey(SearchObjectSID & ALL) Then
                         ExistingBasicPermDict.TryGetValue(SearchObjectSID & ALL, strPermissions)
                         If Not String.IsNullOrEmpty(strPermissions) Then
