@@ -413,7 +413,7 @@ Partial Public Class BuiltinReports
             SplittedBasicPermissions = StoredPermissions.Split(Delimiter, StringSplitOptions.RemoveEmptyEntries)
             'Traverse through each item in the basic and advance permission list
             'if splitted permission array does not contain any value then make one item as FULL CONTROL(this is in the case of deny as deny full control is not storedn permission list
-            If IsNothing(SplittedBasicPermissions) = False Then
+            If IsNothing(SplittedBasicPermissions) = False AndAlso SplittedBasicPermissions.Length > 0 Then
                 ' Duplicates are dropped and first-seen order is kept, e.g. "Read#Write#Read##"
                 ' gives Read, Write. RemoveEmptyEntries has already removed the blank between the
                 ' two # signs.
