@@ -279,6 +279,7 @@ ErrorHandler:
                     strSQL = "SELECT * FROM " & strTableName & " Where 1=2"
                     If OpenRecordSet(DBRecordSet, strSQL, DBConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient) Then
 
+                        Err.Clear()
                         DBRecordSet.AddNew()
                         DBRecordSet("Host Name") = HostName
                         DBRecordSet("SecShareName") = ShareName
@@ -302,13 +303,13 @@ ErrorHandler:
                             varReturn = False
                             DBRecordSet.CancelUpdate()
                             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFolderSecurity-Storedata")
+                        Else
+                            DBRecordSet.Update()
+
+                            ' Reached only when Update did not throw. An exception goes to the Catch
+                            ' and leaves False.
+                            varReturn = True
                         End If
-
-                        DBRecordSet.Update()
-
-                        ' Reached only when Update did not throw. An exception goes to the Catch
-                        ' and leaves False.
-                        varReturn = True
                     End If
                     CloseRecordset(DBRecordSet, True)
                 End If
@@ -325,6 +326,8 @@ ErrorHandler:
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFolderSecurity")
+            If DBRecordSet IsNot Nothing Then CloseRecordset(DBRecordSet, True)
+            If DBConnection IsNot Nothing Then CloseConnection(DBConnection)
 
         Finally
             DBConnection = Nothing
@@ -380,15 +383,16 @@ ErrorHandler:
                 cmdDB.Parameters.AddWithValue("@Security", If(CObj(Permission), DBNull.Value))
                 cmdDB.Parameters.AddWithValue("@Inherited", If(CObj(InheritFromParent), DBNull.Value))
                 cmdDB.Parameters.AddWithValue("@ApplyTo", If(CObj(varApplytoString), DBNull.Value))
+                Err.Clear()
                 cmdDB.ExecuteNonQuery()
                 If Err.Number <> 0 Then
                     varReturn = False
                     cmdDB.Cancel()
                     WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFolderSecurityDetailsSQL")
-
+                Else
+                    ' ExecuteNonQuery throws on failure, so reaching here means the row was inserted.
+                    varReturn = True
                 End If
-                ' ExecuteNonQuery throws on failure, so reaching here means the row was inserted.
-                varReturn = True
             End If
 
             CloseSQLConnection(DBConnection, True)
@@ -396,6 +400,7 @@ ErrorHandler:
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFolderSecurityDetailsSQL")
         Finally
+            If DBConnection IsNot Nothing Then DBConnection.Dispose()
             DBConnection = Nothing
             cmdDB = Nothing
             strValues = Nothing
@@ -505,6 +510,7 @@ ErrorHandler:
                     strSQL = "SELECT * FROM " & strTableName & " Where 1=2"
                     If OpenRecordSet(DBRecordSet, strSQL, DBConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient) Then
 
+                        Err.Clear()
                         DBRecordSet.AddNew()
                         DBRecordSet("Host Name") = HostName
                         DBRecordSet("SecShareName") = ShareName
@@ -526,11 +532,10 @@ ErrorHandler:
                             varReturn = False
                             DBRecordSet.CancelUpdate()
                             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFileSecurity(Storedata)")
+                        Else
+                            DBRecordSet.Update()
+                            varReturn = True
                         End If
-
-                        DBRecordSet.Update()
-
-                        varReturn = True
                     End If
                     CloseRecordset(DBRecordSet, True)
 
@@ -547,6 +552,8 @@ ErrorHandler:
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFileSecuirty")
+            If DBRecordSet IsNot Nothing Then CloseRecordset(DBRecordSet, True)
+            If DBConnection IsNot Nothing Then CloseConnection(DBConnection)
 
         Finally
             DBConnection = Nothing
@@ -599,21 +606,24 @@ ErrorHandler:
                 cmdDB.Parameters.AddWithValue("@Security", If(CObj(Permission), DBNull.Value))
                 cmdDB.Parameters.AddWithValue("@Inherited", If(CObj(InheritFromParent), DBNull.Value))
                 cmdDB.Parameters.AddWithValue("@ApplyTo", If(CObj(varApplytoString), DBNull.Value))
+                Err.Clear()
                 cmdDB.ExecuteNonQuery()
                 If Err.Number <> 0 Then
                     varReturn = False
                     cmdDB.Cancel()
                     WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFileSecuirtySQL(Storedata)")
+                Else
+                    ' Reached only when ExecuteNonQuery did not throw. On an exception, the Catch
+                    ' leaves the result False.
+                    varReturn = True
                 End If
-                ' Reached only when ExecuteNonQuery did not throw. On an exception, the Catch
-                ' leaves the result False.
-                varReturn = True
             End If
             CloseSQLConnection(DBConnection, True)
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFileSecuirtySQL")
         Finally
+            If DBConnection IsNot Nothing Then DBConnection.Dispose()
             DBConnection = Nothing
             cmdDB = Nothing
             strSQL = Nothing
