@@ -93,7 +93,8 @@ Partial Public Class BuiltinReports
     ''' <summary>
     ''' Describes where an entry applies, based on its ContainerInherit and ObjectInherit flags. For
     ''' example, both flags give "This folder, subfolders and files", ContainerInherit alone gives
-    ''' "This folder, subfolders", and no flags give "This folder only".
+    ''' "This folder, subfolders", and no flags give "This folder only". An inherit-only entry
+    ''' leaves out "This folder": both flags then give "subfolders and files only".
     ''' </summary>
     Public Sub GetObjectNameToWhichACLApplies(ByVal objAce As System.Security.AccessControl.FileSystemAccessRule, ByRef strAppliesTo As String)
         Dim blnThisFolderOnly As Boolean = False
@@ -111,7 +112,7 @@ Partial Public Class BuiltinReports
             ' filesystem ACL user interface enforces those bounds. However, other
             ' possible combinations also make little in the way of logical sense.
 
-            If ((objAce.InheritanceFlags And InheritanceFlags.None) <> 0) Then
+            If ((objAce.PropagationFlags And PropagationFlags.InheritOnly) <> 0) Then
                 blnThisFolderOnly = True
             End If
             ' check for the "subfolders" flag
@@ -170,6 +171,8 @@ Partial Public Class BuiltinReports
                     End If
                 End If
             End If
+            ' An inherit-only entry has no "This folder" text before it, so the leading space goes.
+            strAppliesTo = strAppliesTo.TrimStart()
 
         Catch ex As Exception
             Call WriteToLog(Err.Number, Err.Description, "Built-in Reports", "GetObjectNameToWhichACLApplies")
@@ -338,6 +341,7 @@ Partial Public Class BuiltinReports
             ' LSID holds the account type the lookup wrote. SidType is changed only when execution
             ' gets this far; after an earlier exception it keeps the caller's value.
             Call GetSidUsage(LSID, SidType)
+            TranslateAccountSid = True
 
 
         Catch ex As Exception
