@@ -66,6 +66,7 @@ Partial Public Class BuiltinReports
 
                 If Err.Number <> 0 Then
                     WriteToLog(Err.Number, Err.Description, "Built-in Reports", "TraverseDirectoryForNestedGroups")
+                    Err.Clear()
                 End If
             Next
 
@@ -110,8 +111,8 @@ Partial Public Class BuiltinReports
                         ' Every row gets the same server value, "\\" followed by mstrServerName, e.g. mstrServerName "SRV"
                         ' gives "\\SRV".
                         objRS("Server Name") = "\\" & mstrServerName
-                        objRS("Share Name") = objNewDFSNamespace.Path
-                        objRS("Share Path") = objNewDFSNamespace.Name
+                        objRS("Share Name") = objNewDFSNamespace.Name
+                        objRS("Share Path") = objNewDFSNamespace.Path
                         objRS.Update()
                     Next
                 End If
@@ -189,6 +190,7 @@ Partial Public Class BuiltinReports
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "SetBuiltinReportStatus")
         Finally
             If BackEndDatabase = dBase.Access Then
+                If Not objDBConn Is Nothing AndAlso objDBConn.State <> 0 Then objDBConn.Close()
                 objDBConn = Nothing
             ElseIf BackEndDatabase = dBase.SQL Then
                 CloseDBConnectionEx(objDBConn)
