@@ -55,6 +55,7 @@ Partial Public Class BuiltinReports
 
             If Not (oMembers Is Nothing) Then
                 For Each obj In oMembers
+                    If oMember IsNot Nothing Then oMember.Dispose()
                     oMember = New System.DirectoryServices.DirectoryEntry(obj)
 
                     If oMember.SchemaClassName = "Group" Then
@@ -109,11 +110,13 @@ Partial Public Class BuiltinReports
                             ' Take the domain group back out of the path when it did not lead to
                             ' the user. The path then holds only the chain that found the
                             ' membership.
-                            strMemberPath = strMemberPath.Replace("->" & strLocGroup, "")
+                            strMemberPath = strMemberPath.Remove(strMemberPath.LastIndexOf("->" & strLocGroup, StringComparison.Ordinal))
                         End If
                     End If
                 Next
+                If oMember IsNot Nothing Then oMember.Dispose()
             End If
+            If de IsNot Nothing Then de.Dispose()
 
         End If
 
@@ -498,14 +501,18 @@ Partial Public Class BuiltinReports
             ds = New System.DirectoryServices.DirectorySearcher(de, "( & (objectclass=group)(samaccountname=" + strFinalGroupName.Replace("\", "\5c").Replace("*", "\2a").Replace("(", "\28").Replace(")", "\29") + "))")
             ' If several entries match, the last one wins. With none, strGroupPath is left
             ' unchanged.
-            For Each searchResult In ds.FindAll()
+            Using results As System.DirectoryServices.SearchResultCollection = ds.FindAll()
+                For Each searchResult In results
 
-                strGroupPath = searchResult.Path
+                    strGroupPath = searchResult.Path
 
-            Next
+                Next
+            End Using
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "GetGroupPathInDomainController")
         Finally
+            If ds IsNot Nothing Then ds.Dispose()
+            If de IsNot Nothing Then de.Dispose()
         End Try
     End Sub
 #End Region
@@ -551,14 +558,18 @@ Partial Public Class BuiltinReports
 
             ' If several entries match, the last one wins. With none, strUserPath is left
             ' unchanged.
-            For Each searchResult In ds.FindAll()
+            Using results As System.DirectoryServices.SearchResultCollection = ds.FindAll()
+                For Each searchResult In results
 
-                strUserPath = searchResult.Path
+                    strUserPath = searchResult.Path
 
-            Next
+                Next
+            End Using
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "GetUserPathInDomainController")
         Finally
+            If ds IsNot Nothing Then ds.Dispose()
+            If de IsNot Nothing Then de.Dispose()
             strServerName = Nothing
             strFinalUserName = Nothing
         End Try
@@ -623,7 +634,7 @@ Partial Public Class BuiltinReports
                 Exit Function
             End If
 
-            If lngError = -2147024896 Then
+            If lngError = 5 Then
                 strErrString = "Access is denied"
                 Exit Function
             End If
