@@ -575,6 +575,7 @@ Partial Public Class BuiltinReports
                     ' columns, so AddNew can build a new row without loading existing data.
                     sqlQuery = "SELECT * FROM " & tbname & " Where 1=2"
                     If OpenRecordSet(RsnObj, sqlQuery, FsConnObj) Then
+                        Err.Clear()
                         RsnObj.AddNew()
                         ' lvhitem0 goes to "Host Name" and lvhitem1 to "SecShareName". Callers
                         ' pass the share name and the folder name in that order.
@@ -591,9 +592,10 @@ Partial Public Class BuiltinReports
                             StoreFileSecuirty = False
                             RsnObj.CancelUpdate
                             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFileSecuirty(Storedata)")
+                        Else
+                            RsnObj.Update()
+                            StoreFileSecuirty = True
                         End If
-                        RsnObj.Update()
-                        StoreFileSecuirty = True
                         CloseRecordset(RsnObj)
                     End If
                     CloseConnection(FsConnObj)
@@ -603,6 +605,8 @@ Partial Public Class BuiltinReports
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFileSecuirty")
+            If RsnObj IsNot Nothing Then CloseRecordset(RsnObj)
+            If FsConnObj IsNot Nothing Then CloseConnection(FsConnObj)
         Finally
             FsConnObj = Nothing
             RsnObj = Nothing
