@@ -21,6 +21,7 @@ Partial Public Class BuiltinReports
                     ' table's columns, ready for AddNew.
                     query = "SELECT * FROM " & tableName & " Where 1=2"
                     If (SELLETOCommon.mGlob.OpenRecordSet(recordset, query, connection, SELLETOCommon.mGlob.CursorTypeEnum.adOpenForwardOnly, SELLETOCommon.mGlob.LockTypeEnum.adLockOptimistic, SELLETOCommon.mGlob.CursorLocationEnum.adUseClient)) Then
+                        Err.Clear()
                         recordset.AddNew()
                         recordset("Host Name") = hostName
                         recordset("Share Name") = shareName
@@ -33,9 +34,10 @@ Partial Public Class BuiltinReports
                             recordset.CancelUpdate()
                             StoreFileProperties = False
                             SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFileProperties-RecorStore")
+                        Else
+                            recordset.Update()
+                            StoreFileProperties = True
                         End If
-                        recordset.Update()
-                        StoreFileProperties = True
                     End If
                     SELLETOCommon.mGlob.CloseRecordset(recordset, True)
                 End If
@@ -48,6 +50,8 @@ Partial Public Class BuiltinReports
             ' False, since the result is never set on those paths.
             StoreFileProperties = False
             SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFileProperties")
+            If recordset IsNot Nothing Then SELLETOCommon.mGlob.CloseRecordset(recordset, True)
+            If connection IsNot Nothing Then SELLETOCommon.mGlob.CloseConnection(connection)
         Finally
             connection = Nothing
             recordset = Nothing
