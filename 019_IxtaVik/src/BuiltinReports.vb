@@ -120,11 +120,11 @@ Partial Public Class BuiltinReports
 
 #Region "Win32 API"
     ''' <summary>
-    ''' ANSI entry point. The caller must pre-size accountName and domainName and pass those sizes
+    ''' Unicode entry point, so names keep every character. The caller must pre-size accountName and domainName and pass those sizes
     ''' in cbAccount and cbDomainName. If a buffer is too small the call returns False and writes
     ''' the required sizes back.
     ''' </summary>
-    Public Declare Function LookupAccountSid Lib "advapi32.dll" Alias "LookupAccountSidA" (ByVal systemName As String, ByVal psid As Byte(), ByVal accountName As String, ByRef cbAccount As Integer, ByVal domainName As String, ByRef cbDomainName As Integer, ByRef use As Integer) As Boolean
+    Public Declare Unicode Function LookupAccountSid Lib "advapi32.dll" Alias "LookupAccountSidW" (ByVal systemName As String, ByVal psid As Byte(), ByVal accountName As String, ByRef cbAccount As Integer, ByVal domainName As String, ByRef cbDomainName As Integer, ByRef use As Integer) As Boolean
 
     ''' <summary>
     ''' Sid must point to a buffer of cbSid bytes. If it is too small the call fails and reports the
@@ -663,6 +663,7 @@ ErrorHandler:
                 ' walk. It is logged here and the loop moves on to the next sibling.
                 If Err.Number <> 0 Then
                     mGlob.WriteToLog(Err.Number, Err.Description, ModuleName, "ProcessDirectory")
+                    Err.Clear()
                 End If
             Next
         End If
@@ -693,6 +694,7 @@ ErrorHandler:
                 End If
                 If Err.Number <> 0 Then
                     mGlob.WriteToLog(Err.Number, Err.Description, ModuleName, "ProcessDirectoryForAudit")
+                    Err.Clear()
                 End If
             Next
         End If
@@ -755,6 +757,7 @@ ErrorHandler:
                                 ' g_blnCancel stays set for the callers.
                                 Exit Sub
                             End If
+                            subFileEntries = Nothing
                             subFileEntries = Directory.GetFiles(subdirectory)
                             If subFileEntries IsNot Nothing Then
                                 For Each subFileName In subFileEntries
