@@ -385,6 +385,7 @@ Partial Public Class BuiltinReports
                     gSQL = "SELECT * FROM " & strTablename & " Where 1=2"
                     If OpenRecordSet(gRec, gSQL, gConadoDB, SELLETOCommon.mGlob.CursorTypeEnum.adOpenKeyset, SELLETOCommon.mGlob.LockTypeEnum.adLockOptimistic, SELLETOCommon.mGlob.CursorLocationEnum.adUseClient) Then
 
+                        Err.Clear()
                         gRec.AddNew()
                         gRec("Host Name") = strServer
                         gRec("Share Name") = strfileGroup
@@ -396,9 +397,10 @@ Partial Public Class BuiltinReports
                             gRec.CancelUpdate()
                             bCheck = False
                             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFileProperties-recorsetstore")
+                        Else
+                            gRec.Update()
+                            bCheck = True
                         End If
-                        gRec.Update()
-                        bCheck = True
 
                     End If
 
@@ -415,6 +417,8 @@ Partial Public Class BuiltinReports
         Catch ex As Exception
             bCheck = False
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFileProperties")
+            If Not gRec Is Nothing Then CloseRecordset(gRec, True)
+            If Not gConadoDB Is Nothing Then CloseConnection(gConadoDB)
 
         Finally
             gConadoDB = Nothing
@@ -452,21 +456,22 @@ Partial Public Class BuiltinReports
                 prmSQLQuery = "Insert into [" & SELLETOCommon.ADConnectionManager.GetSQLDBName() & "]." + "dbo." + strTablename & "([Host Name],[Share Name],[Folder or File Name],[Folder or File Type],[Folder or File Path],[Owner] ) values (" & ConniQMGR.Quotes(strServer) & "," & ConniQMGR.Quotes(strfileGroup) & "," & ConniQMGR.Quotes(strObjectName) & "," & ConniQMGR.Quotes(strObjectType) & "," & ConniQMGR.Quotes(strFilePath) & "," & ConniQMGR.Quotes(strOwner) & " )"
 
                 prmSQLCommand = New SqlClient.SqlCommand(prmSQLQuery, a_SQLDBConnObj)
+                Err.Clear()
                 prmSQLCommand.ExecuteNonQuery()
                 If Err.Number <> 0 Then
                     prmSQLCommand.Cancel()
                     bCheck = False
                     WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFilePropertiesSQL-recorsetstore")
+                Else
+                    bCheck = True
                 End If
-
-
-                bCheck = True
 
             End If
             ConniQMGR.CloseSQLConnection(a_SQLDBConnObj, True)
         Catch ex As Exception
             bCheck = False
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFilePropertiesSQL")
+            ConniQMGR.CloseSQLConnection(a_SQLDBConnObj, True)
         Finally
             a_SQLDBConnObj = Nothing
             prmSQLCommand = Nothing
@@ -503,6 +508,7 @@ Partial Public Class BuiltinReports
 
                     If OpenRecordSet(gADOCurHyperlink, gSQL, gADOConnectionString, SELLETOCommon.mGlob.CursorTypeEnum.adOpenKeyset, SELLETOCommon.mGlob.LockTypeEnum.adLockOptimistic, SELLETOCommon.mGlob.CursorLocationEnum.adUseClient) Then
 
+                        Err.Clear()
                         gADOCurHyperlink.AddNew()
                         gADOCurHyperlink("Host Name") = strServer
                         gADOCurHyperlink("SecShareName") = strfileGroup
@@ -520,10 +526,10 @@ Partial Public Class BuiltinReports
                             bCheck = False
                             gADOCurHyperlink.CancelUpdate()
                             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFileSecurity(Storedata)")
-
+                        Else
+                            gADOCurHyperlink.Update()
+                            bCheck = True
                         End If
-                        gADOCurHyperlink.Update()
-                        bCheck = True
 
 
                     End If
@@ -538,6 +544,8 @@ Partial Public Class BuiltinReports
         Catch ex As Exception
 
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreFileSecurity")
+            If Not gADOCurHyperlink Is Nothing Then CloseRecordset(gADOCurHyperlink, True)
+            If Not gADOConnectionString Is Nothing Then CloseConnection(gADOConnectionString)
 
         Finally
             gADOConnectionString = Nothing
@@ -576,15 +584,15 @@ Partial Public Class BuiltinReports
                 prmSQLQuery = "Insert into [" & SELLETOCommon.ADConnectionManager.GetSQLDBName() & "]." + "dbo." + strTablename & "([Host Name],[SecShareName],[SecFolder/FileName],[SecFolder/FilePath],[User Name],[Security] ,[Inherited],[Apply To],[Access Type],[SID],[Account Type],[Member of]) values (" & ConniQMGR.Quotes(strServer) & "," & ConniQMGR.Quotes(strfileGroup) & "," & ConniQMGR.Quotes(strObjectName) & "," & ConniQMGR.Quotes(strFilePath) & "," & ConniQMGR.Quotes(strUser) & "," & ConniQMGR.Quotes(strSecurity) & "," & ConniQMGR.Quotes(strInherited) & "," & ConniQMGR.Quotes(strApplyTo) & "," & ConniQMGR.Quotes(strAccessType) & "," & ConniQMGR.Quotes(strSID) & "," & ConniQMGR.Quotes(strAccountType) & "," & ConniQMGR.Quotes(strMemberOf) & " )"
 
                 prmSQLCommand = New SqlClient.SqlCommand(prmSQLQuery, a_SQLDBConnObj)
+                Err.Clear()
                 prmSQLCommand.ExecuteNonQuery()
                 If Err.Number <> 0 Then
                     bCheck = False
                     prmSQLCommand.Cancel()
                     WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFileSecuirtySQL(Storedata)")
-
+                Else
+                    bCheck = True
                 End If
-
-                bCheck = True
 
 
             End If
@@ -593,6 +601,7 @@ Partial Public Class BuiltinReports
         Catch ex As Exception
 
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFileSecuirtySQL")
+            ConniQMGR.CloseSQLConnection(a_SQLDBConnObj, True)
 
         Finally
             a_SQLDBConnObj = Nothing
