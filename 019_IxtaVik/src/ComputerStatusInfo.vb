@@ -272,9 +272,9 @@ HandleError:
         Dim rcdCount As Integer
         Dim strDomainName As String
         Dim strComputersTableName As String
-        ' These per-host readings are declared outside the host loop and are not reset for
-        ' each host. A property a query leaves unset keeps the value read from the previous
-        ' host.
+        ' These per-host readings are declared outside the host loop. The operating-system
+        ' readings are reset for each host; any other property a query leaves unset keeps
+        ' the value read from the previous host.
         Dim dtLastBootTime As Date
         Dim dtCurLocalTime As Date
         Dim ulFreeMemory As ULong
@@ -432,7 +432,13 @@ HandleError:
                                         If objManagementScope.IsConnected Then
 
                                             ' Retrieve LastBootUpTime and LocalDateTime properties
+                                            dtLastBootTime = Nothing
+                                            dtCurLocalTime = Nothing
+                                            ulFreeMemory = 0
                                             GetOSDetails(objManagementScope, dtLastBootTime, dtCurLocalTime, ulFreeMemory)
+                                            If dtCurLocalTime = Nothing Then
+                                                Throw New Exception("Unable to read operating system details")
+                                            End If
 
                                             ' Retrieve Total Physical Memory
                                             GetSystemInfo(objManagementScope, ulTotalMemory, strConUserName)
@@ -648,6 +654,9 @@ HandleError:
             Next
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, CLASS_NAME, MODULE_NAME)
+        Finally
+            If objMgmtObjColl IsNot Nothing Then objMgmtObjColl.Dispose()
+            If objMgmtObjSearch IsNot Nothing Then objMgmtObjSearch.Dispose()
         End Try
 
     End Sub
@@ -684,6 +693,9 @@ HandleError:
             Next
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, CLASS_NAME, MODULE_NAME)
+        Finally
+            If objMgmtObjColl IsNot Nothing Then objMgmtObjColl.Dispose()
+            If objMgmtObjSearch IsNot Nothing Then objMgmtObjSearch.Dispose()
         End Try
 
     End Sub
@@ -712,6 +724,9 @@ HandleError:
             Next
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, CLASS_NAME, MODULE_NAME)
+        Finally
+            If objMgmtObjColl IsNot Nothing Then objMgmtObjColl.Dispose()
+            If objMgmtObjSearch IsNot Nothing Then objMgmtObjSearch.Dispose()
         End Try
     End Sub
 
@@ -780,6 +795,9 @@ HandleError:
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, CLASS_NAME, MODULE_NAME)
+        Finally
+            If objMgmtObjCollection IsNot Nothing Then objMgmtObjCollection.Dispose()
+            If objMgmtObjSearch IsNot Nothing Then objMgmtObjSearch.Dispose()
         End Try
 
         Return loggedOnUsersStatus
