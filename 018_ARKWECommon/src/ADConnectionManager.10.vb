@@ -85,6 +85,13 @@ Partial Public Class ADConnectionManager
             End If
         Catch ex As System.Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "LoadADDomainListFromConnectedEntries")
+            If BackEndDatabase = 0 Then
+                CloseRecordset(objRecordset)
+                CloseConnection(objConnection)
+            Else
+                CloseRecordsetEx(objRecordset)
+                CloseDBConnectionEx(objConnection)
+            End If
         Finally
             If objConnection IsNot Nothing Then
                 objConnection = Nothing
@@ -236,6 +243,13 @@ Partial Public Class ADConnectionManager
             End If
         Catch ex As System.Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetADDomainListForConnectedEntries")
+            If BackEndDatabase = 0 Then
+                CloseRecordset(objRecordset)
+                CloseConnection(objConnection)
+            Else
+                CloseRecordsetEx(objRecordset)
+                CloseDBConnectionEx(objConnection)
+            End If
         Finally
             If objConnection IsNot Nothing Then
                 objConnection = Nothing
@@ -278,6 +292,7 @@ Partial Public Class ADConnectionManager
             ' Runs after the dialog closes so that forests connected inside it are picked up; the
             ' result is True even if the dialog was cancelled, and False only on an exception.
             GetConnectedForestEntries()
+            objfrmForestManager.Dispose()
             objfrmForestManager = Nothing
             blnStatus = True
         Catch ex As System.Exception
@@ -294,6 +309,7 @@ Partial Public Class ADConnectionManager
             If objfrmAddDomainsFromForest.ShowDialog() = DialogResult.OK Then
                 blnStatus = True
             End If
+            objfrmAddDomainsFromForest.Dispose()
             objfrmAddDomainsFromForest = Nothing
         Catch ex As System.Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "EnumerateDomainsInForest")
@@ -348,7 +364,7 @@ Partial Public Class ADConnectionManager
                         If MakeForestBinding(strDCName, strUserName, strPassword, False, processupdater.UpdaterUI) Then
                             processupdater.OnProcessStatusUpdate("Binding to domain controller:" & Space(1) & strDCName)
                             dgConnectEntries.SelectedRows(0).Cells("forestConnectionStatus").Value = "Connected"
-                            dgConnectEntries.SelectedRows(0).Cells("forestConnectionStatus").Style.BackColor = Color.Green
+                            dgConnectEntries.SelectedRows(0).Cells("forestConnectionStatus").Style.ForeColor = Color.Green
                             ForestEnumUserName = strUserName
                             ForestEnumPassword = strPassword
                             processupdater.OnProcessStatusUpdate("Updating connection information....")
@@ -390,6 +406,7 @@ Partial Public Class ADConnectionManager
                                 ForestEnumUserName = strUserName
                                 ForestEnumPassword = objfrmPasswordConnect.txtPassword.Text
                             End If
+                            objfrmPasswordConnect.Dispose()
                         End If
                         If (Not blnIsLocal) Then
                             If (Not String.IsNullOrEmpty(ForestEnumUserName)) AndAlso (Not String.IsNullOrEmpty(ForestEnumPassword)) Then
@@ -406,6 +423,7 @@ Partial Public Class ADConnectionManager
         Catch ex As System.Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "EstablishLDAPForestConnection")
         End Try
+        Return blnStatus
     End Function
     Public Shared Sub DeleteForestConnectionEntry(ByVal DCName As String, dgGrid As System.Windows.Forms.DataGridView)
         Dim objDataRow As DataRow
@@ -462,6 +480,7 @@ Partial Public Class ADConnectionManager
                     ConnectInfo.UserName = objdatarow(3).ToString
                     objFrmForestEnum.ConnectInfo = ConnectInfo
                     objFrmForestEnum.ShowDialog()
+                    objFrmForestEnum.Dispose()
                     objFrmForestEnum = Nothing
                     ' Only the first matching row is edited, even if several rows share the DC
                     ' name.
