@@ -205,8 +205,12 @@ Public Class SQLExportInfo
             Dim result As String = Nothing
             result = GetAppropriateTableNameForInteractiveSQLExport(ReportID)
             ' ReportID is ByRef, so the caller gets back the mapped table name, which later
-            ' becomes the bulk-copy destination.
+            ' becomes the bulk-copy destination. A permission report's short ID comes back as the
+            ' full caption that names its table.
             ReportID = result
+            If GetReportName(result) <> String.Empty Then
+                ReportID = GetReportName(result)
+            End If
             If result = "Domains - Shares" Then
                 If Me.TableExistsScheduleSQL(CType(DBConnection, System.Data.SqlClient.SqlConnection), "Domains - Shares") = False Then
                     ' The Domains shares table keeps the spaced name, unlike the other Domains
