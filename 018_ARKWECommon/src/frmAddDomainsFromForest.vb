@@ -346,6 +346,7 @@ Public Class frmAddDomainsFromForest
                 If Not String.IsNullOrEmpty(objDomain.Name.ToString) Then
                     objCombo.Items.Add(objDomain.Name)
                 End If
+                objDomain.Dispose()
             Next
             If objCombo.Items.Count > 0 Then
                 objCombo.SelectedIndex = 0
@@ -353,6 +354,7 @@ Public Class frmAddDomainsFromForest
         Catch ex As Exception
             Call WriteToLog(Err.Number, Err.Description, MODULE_NAME, "LoadDomains")
         Finally
+            If objDomains IsNot Nothing Then objDomains.Dispose()
             objDomains = Nothing
         End Try
     End Sub
@@ -657,7 +659,8 @@ Exit_Point:
                 ' The Forest object is not used further. The call matters because it throws when
                 ' the forest cannot be reached or the credentials are rejected, which skips the
                 ' domain listing and profile saving below.
-                Dim fstCurrForest As Forest = Forest.GetForest(dCtx)
+                Using fstCurrForest As Forest = Forest.GetForest(dCtx)
+                End Using
 
                 Call WriteToLog(0, "Getting DC Name.. " & strDomController, MODULE_NAME, "ConnectToDcWithUpdater")
                 strDomController = GetPDCName(strDC, Nothing, Nothing, Nothing)
@@ -676,12 +679,12 @@ Exit_Point:
 
 
                 ' chkStoreApplet is ticked on load and only disabled, not cleared, by 'Log on
-                ' using current user', so this branch also runs for the current user.
-                If blnStoreApplet Then
+                ' using current user', so the current user is excluded here explicitly.
+                If blnStoreApplet AndAlso Not blnConnectas Then
                     ProfileManagment.AddProfile(strUserName, strPassword)
                 Else
 
-                    If ProfileManagment.IsProfileExists(strUserName) Then
+                    If Not blnConnectas AndAlso ProfileManagment.IsProfileExists(strUserName) Then
                         ProfileManagment.AddProfile(strUserName, strPassword)
                     End If
 
