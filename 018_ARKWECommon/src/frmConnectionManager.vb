@@ -105,7 +105,7 @@ Public Class frmConnectionManager
                         strPassword = ProfileManagment.GetPasswordForProfile(strUserName)
                         If ADConnectionManager.MakeBinding(selDomainToConnect, strUserName, strPassword, False, statusupdater.UpdaterUI, errMsg, False) Then
                             Me.dgConnectEntries.SelectedRows(0).Cells("ConnectionStatus").Value = "Connected"
-                            Me.dgConnectEntries.SelectedRows(0).Cells("ConnectionStatus").Style.BackColor = System.Drawing.Color.Green
+                            Me.dgConnectEntries.SelectedRows(0).Cells("ConnectionStatus").Style.ForeColor = System.Drawing.Color.Green
                             ADConnectionManager.ServerEnumUserName = strUserName
                             ADConnectionManager.ServerEnumPassword = strPassword
                             ADConnectionManager.UpdateConnectionTable(selDomainToConnect, "Connected")
@@ -163,6 +163,7 @@ Public Class frmConnectionManager
                                                                                              ADConnectionManager.ServerEnumUserName = strUserName
                                                                                              ADConnectionManager.ServerEnumPassword = pConnect.txtPassword.Text
                                                                                          End If
+                                                                                         pConnect.Dispose()
                                                                                      End Sub))
 
                                 Else
@@ -171,6 +172,7 @@ Public Class frmConnectionManager
                                         ADConnectionManager.ServerEnumUserName = strUserName
                                         ADConnectionManager.ServerEnumPassword = pConnect.txtPassword.Text
                                     End If
+                                    pConnect.Dispose()
                                 End If
                             End If
                         End If
@@ -465,6 +467,7 @@ Public Class frmConnectionManager
                                 Exit For
                             End If
                         Next
+                        If blnFound Then Exit For
                     Next
                 End If
                 dgConnectEntries.Rows(rowindex).Selected = True
@@ -494,7 +497,7 @@ Public Class frmConnectionManager
                         strPassword = ProfileManagment.GetPasswordForProfile(strUserName)
                         If ADConnectionManager.MakeBinding(selDomainToConnect, strUserName, strPassword, False, statusupdater.UpdaterUI, Nothing, False) Then
                             Me.dgConnectEntries.SelectedRows(0).Cells("ConnectionStatus").Value = "Connected"
-                            Me.dgConnectEntries.SelectedRows(0).Cells("ConnectionStatus").Style.BackColor = System.Drawing.Color.Green
+                            Me.dgConnectEntries.SelectedRows(0).Cells("ConnectionStatus").Style.ForeColor = System.Drawing.Color.Green
                             ADConnectionManager.ServerEnumUserName = strUserName
                             ADConnectionManager.ServerEnumPassword = strPassword
                             ADConnectionManager.UpdateConnectionTable(selDomainToConnect, "Connected")
@@ -528,6 +531,7 @@ Public Class frmConnectionManager
                                     ADConnectionManager.ServerEnumUserName = strUserName
                                     ADConnectionManager.ServerEnumPassword = pConnect.txtPassword.Text
                                 End If
+                                pConnect.Dispose()
                             End If
                         End If
                         If Not IsLoggedIn Then
@@ -599,7 +603,7 @@ Public Class frmConnectionManager
                         strPassword = ProfileManagment.GetPasswordForProfile(strUserName)
                         If ADConnectionManager.MakeBinding(selDomainToConnect, strUserName, strPassword, IsLoggedIn, statusupdater.UpdaterUI, Nothing, False) Then
                             Me.dgConnectEntries.SelectedRows(0).Cells("ConnectionStatus").Value = "Connected"
-                            Me.dgConnectEntries.SelectedRows(0).Cells("ConnectionStatus").Style.BackColor = System.Drawing.Color.Green
+                            Me.dgConnectEntries.SelectedRows(0).Cells("ConnectionStatus").Style.ForeColor = System.Drawing.Color.Green
                             ADConnectionManager.ServerEnumUserName = strUserName
                             ADConnectionManager.ServerEnumPassword = strPassword
                             ADConnectionManager.UpdateConnectionTable(selDomainToConnect, "Connected")
@@ -631,6 +635,7 @@ Public Class frmConnectionManager
                                     ADConnectionManager.ServerEnumUserName = strUserName
                                     ADConnectionManager.ServerEnumPassword = pConnect.txtPassword.Text
                                 End If
+                                pConnect.Dispose()
                             End If
                         End If
                         If Not IsLoggedIn Then
