@@ -110,6 +110,7 @@ Public Class frmForestManager
                                 ARKWECommon.ADConnectionManager.ForestEnumUserName = Username
                                 ARKWECommon.ADConnectionManager.ForestEnumPassword = newfrm.txtPassword.Text
                             End If
+                            newfrm.Dispose()
                         End If
                         'If the profile is already connected or profile is not connected but password is available, then connect with the profile.
                         If Not IsProfileConnected Then
@@ -278,6 +279,7 @@ Public Class frmForestManager
                                 Exit For
                             End If
                         Next
+                        If IsFound Then Exit For
                     Next
                 End If
                 dgConnectEntries.Rows.Item(RowIndex).Selected = True
@@ -307,7 +309,7 @@ Public Class frmForestManager
                         Password = ARKWECommon.ProfileManagment.GetPasswordForProfile(Username)
                         If MakeForestBinding(strDCName, Username, Password, False, statusupdater.UpdaterUI) Then
                             dgConnectEntries.SelectedRows(0).Cells("forestConnectionStatus").Value = "Connected"
-                            dgConnectEntries.SelectedRows(0).Cells("forestConnectionStatus").Style.BackColor = Color.Green
+                            dgConnectEntries.SelectedRows(0).Cells("forestConnectionStatus").Style.ForeColor = Color.Green
                             ARKWECommon.ADConnectionManager.ForestEnumUserName = Username
                             ARKWECommon.ADConnectionManager.ForestEnumPassword = Password
                             UpdateForestConnectionTable(strDCName, "Connected")
@@ -335,10 +337,12 @@ Public Class frmForestManager
                         'Check availability of password, if not available ask the user to enter it.
                         If Not IsProfileConnected AndAlso String.IsNullOrEmpty(ARKWECommon.ADConnectionManager.ForestEnumPassword) Then
                             Dim newfrm As New frmPasswordConnect(strDCName, Username)
+                            newfrm.IsForestEnum = True
                             If newfrm.ShowDialog(statusupdater.UpdaterUI) = Windows.Forms.DialogResult.OK Then
                                 ARKWECommon.ADConnectionManager.ForestEnumUserName = Username
                                 ARKWECommon.ADConnectionManager.ForestEnumPassword = newfrm.txtPassword.Text
                             End If
+                            newfrm.Dispose()
                         End If
                         'If the profile is already connected or profile is not connected but password is available, then connect with the profile.
                         If Not IsProfileConnected Then
