@@ -178,6 +178,7 @@ Public Class frmAddDomainsFromForest
                 If Not String.IsNullOrEmpty(objChild.Name.ToString()) Then
                     objCombo.Items.Add(objChild.Name)
                 End If
+                objChild.Dispose()
             Next
             If objCombo.Items.Count > 0 Then
                 objCombo.SelectedIndex = 0
@@ -185,6 +186,7 @@ Public Class frmAddDomainsFromForest
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "LoadDomains")
         Finally
+            If objDomain IsNot Nothing Then objDomain.Dispose()
             objDomain = Nothing
         End Try
     End Sub
@@ -737,8 +739,8 @@ Public Class frmAddDomainsFromForest
                     UserName = cboUserName.Text.Trim.ToString
                 End If
                 ' chkStoreApplet keeps its value while disabled, and Load sets it to True. So in
-                ' current-user mode StoreCreds is normally True, and the current user's profile is
-                ' written with that empty password.
+                ' current-user mode StoreCreds is normally True; the current user is excluded
+                ' below, so no profile is written with that empty password.
                 If chkStoreApplet.Checked Then
                     StoreCreds = True
                 Else
@@ -761,7 +763,8 @@ Public Class frmAddDomainsFromForest
                 ' The Forest object is not used further. GetForest throws when the forest name
                 ' cannot be resolved or the credentials are rejected, so this path ends in the
                 ' Catch before any enumeration runs or any profile is saved.
-                Dim frst As Forest = Forest.GetForest(dc)
+                Using frst As Forest = Forest.GetForest(dc)
+                End Using
                 retVal = GetPDCName(currDC, Nothing, Nothing, Nothing)
                 ' Strips the backslash pairs from the name GetPDCName returns, e.g. "\\DC01"
                 ' becomes "DC01".
@@ -770,10 +773,10 @@ Public Class frmAddDomainsFromForest
                 ' A profile is written when the store box is checked. Otherwise an existing
                 ' profile for the same user is overwritten with the password just used, but no new
                 ' profile is created.
-                If StoreCreds Then
+                If StoreCreds AndAlso Not ConnectusingCurrent Then
                     Call ProfileManagment.AddProfile(UserName, Pwd)
                 Else
-                    If ProfileManagment.IsProfileExists(UserName) Then
+                    If Not ConnectusingCurrent AndAlso ProfileManagment.IsProfileExists(UserName) Then
                         Call ProfileManagment.AddProfile(UserName, Pwd)
                     End If
                 End If
