@@ -60,7 +60,7 @@ Partial Public Class BuiltinReports
                             ' Entries lie back to back in the buffer, so entry i starts i
                             ' structure sizes past pmem. With a 12-byte structure, the third entry
                             ' (i = 2) would start at offset 24. er is used as the entry count.
-                            Dim member_ptr As IntPtr = New IntPtr(pmem.ToInt32 + PmemSzOffset)
+                            Dim member_ptr As IntPtr = New IntPtr(pmem.ToInt64 + PmemSzOffset)
                             Dim lgi1 As IxtaVik.BuiltinReports.LOCALGROUP_MEMBERS_INFO_3 = CType(Marshal.PtrToStructure(member_ptr, GetType(IxtaVik.BuiltinReports.LOCALGROUP_MEMBERS_INFO_3)), IxtaVik.BuiltinReports.LOCALGROUP_MEMBERS_INFO_3)
                             PmemSzOffset = PmemSzOffset + Marshal.SizeOf(GetType(IxtaVik.BuiltinReports.LOCALGROUP_MEMBERS_INFO_3))
                             ' A name already in the list is not added again, so the result keeps
@@ -86,7 +86,7 @@ Partial Public Class BuiltinReports
                     For i As Integer = 0 To er - 1
                         ' Same layout as the other path: each step moves ncopies_measure forward
                         ' by one structure size.
-                        fqp_Ptr = New IntPtr(pmem.ToInt32 + ncopies_measure)
+                        fqp_Ptr = New IntPtr(pmem.ToInt64 + ncopies_measure)
                         fqp = CType(Marshal.PtrToStructure(fqp_Ptr, GetType(IxtaVik.BuiltinReports.LOCALGROUP_MEMBERS_INFO_3)), IxtaVik.BuiltinReports.LOCALGROUP_MEMBERS_INFO_3)
                         ncopies_measure = ncopies_measure + Marshal.SizeOf(GetType(IxtaVik.BuiltinReports.LOCALGROUP_MEMBERS_INFO_3))
                         If localgroup_members.Contains(fqp.strname) Then

@@ -784,7 +784,7 @@ ErrHandler:
                 m_ShareInfoStruct As Type, _
                 m_structSize As Integer, _
                  m_IntPtr As IntPtr, _
-                m_PtrToInt As Int32
+                m_PtrToInt As Int64
 
         Try
             ProcessingDialog.mBackGroundWorker.WorkerReportsProgress = True
@@ -832,7 +832,7 @@ ErrHandler:
                             'set size and offset
                             m_structSize = Marshal.SizeOf(m_ShareInfoStruct)
                             m_intLoop = 0
-                            m_PtrToInt = m_PtrtoSIArray.ToInt32()
+                            m_PtrToInt = m_PtrtoSIArray.ToInt64()
                             Do While m_intLoop < m_intEntriesRead
                                 mblnReportCollectionCanceled = objProcessingDlg.mblnCollectionCanceled
                                 If mblnReportCollectionCanceled = True Then
