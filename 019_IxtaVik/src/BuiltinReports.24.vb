@@ -87,6 +87,9 @@ Partial Public Class BuiltinReports
                     ObjType = mGlob.ObjectType.User
                 ElseIf strPrincipalType = "Well Known Sid" Then
                     strPrincipalName = "Well Known Sid"
+                    ObjType = mGlob.ObjectType.WellKnownSid
+                Else
+                    ObjType = Nothing
                 End If
 
                 ' Membership is looked up only when requested and when the account resolved; an
@@ -110,12 +113,12 @@ Partial Public Class BuiltinReports
                     Next
                 End If
 
+                ' This is cleared per rule so one principal's memberships do not carry into
+                ' the next rule's rows. Each name ends with vbCrLf, the last one included.
+                strlstUsersDCgrp1.Length = 0
                 If IncludeMembership = True And strResourceOwner <> UNKNOWN_ACCOUNT Then
 
                     lst_Users.Clear()
-                    ' This is cleared per rule so one principal's memberships do not carry into
-                    ' the next rule's rows. Each name ends with vbCrLf, the last one included.
-                    strlstUsersDCgrp1.Length = 0
                     lst_Users = GetMemberShipInformation(ObjType, strResourceOwner, AssignedServerName)
                     For Each sbgroupname As String In lst_Users
 

@@ -230,6 +230,8 @@ Partial Public Class BuiltinReports
                 ElseIf strEntryType = "Well Known Sid" Then
                     strObjectType = "Well Known Sid"
                     objObjectType = SELLETOCommon.mGlob.ObjectType.WellKnownSid
+                Else
+                    objObjectType = Nothing
                 End If
                 ' Any non-blank text in the cancel box stops the report. The check runs once per
                 ' rule, before that rule is written. Rows already inserted for earlier rules are
