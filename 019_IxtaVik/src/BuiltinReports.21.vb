@@ -164,11 +164,7 @@ Partial Public Class BuiltinReports
                             objRecordset.Update()
                             IsStored = True
                         End If
-                        ' The recordset is closed whenever the connection opened, whether or not
-                        ' it was valid. The connection itself is closed even if opening failed.
-                        mGlob.CloseRecordset(objRecordset, True)
                     End If
-                    mGlob.CloseConnection(objConnection)
                 ElseIf (ADConnectionManager.BackEndDatabase = BackEndDatabases.SqlServer) Then
                     Dim AccessList As New List(Of String)
                     Dim perms As String = String.Empty
@@ -197,6 +193,10 @@ Partial Public Class BuiltinReports
             ' Failures are logged under this name and swallowed, so the caller cannot tell whether
             ' the row was written.
             mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreSearchCompactedPermissions")
+        Finally
+            ' The recordset and the connection are closed on every path, a failed Update included.
+            mGlob.CloseRecordset(objRecordset, True)
+            mGlob.CloseConnection(objConnection)
         End Try
     End Sub
 
