@@ -274,6 +274,13 @@ Partial Public Class VMSnapshotsInfo
                     mGlob.CloseDBConnectionEx(TargetDatabaseADOConn)
                 End If
             End If
+            If blnADOConnection1 And Not (blnADOConnection And blnRecordSet) Then
+                If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.ACCESS Then
+                    mGlob.CloseConnection(TargetDatabaseADOConn1)
+                Else
+                    mGlob.CloseDBConnectionEx(TargetDatabaseADOConn1)
+                End If
+            End If
         Catch exc As Exception
             ' An error outside the per-host Try ends the whole collection after it is logged.
             mGlob.WriteToLog(Err.Number, exc.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsIntegrationReport")
