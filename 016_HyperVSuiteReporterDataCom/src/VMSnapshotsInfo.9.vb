@@ -374,10 +374,10 @@ Partial Public Class VMSnapshotsInfo
                                                                     ioVMSnapshotsInfoRS("Host Name") = strHostName
                                                                     ioVMSnapshotsInfoRS("VM Name") = VMName
                                                                     ioVMSnapshotsInfoRS("Snapshot Name") = ""
-                                                                    ioVMSnapshotsInfoRS("Automatic Start Action") = strSnapShotAutomaticStartAction
-                                                                    ioVMSnapshotsInfoRS("Automatic Start Delay") = CLng(tsDelayForAutomaticStart.TotalSeconds).ToString & " Seconds"
-                                                                    ioVMSnapshotsInfoRS("Automatic Stop Action") = strSnapShotAutomaticStopAction
-                                                                    ioVMSnapshotsInfoRS("Smart Paging File Location") = strSmartPagingFileLocation_2012
+                                                                    ioVMSnapshotsInfoRS("Automatic Start Action") = ""
+                                                                    ioVMSnapshotsInfoRS("Automatic Start Delay") = "0 Seconds"
+                                                                    ioVMSnapshotsInfoRS("Automatic Stop Action") = ""
+                                                                    ioVMSnapshotsInfoRS("Smart Paging File Location") = ""
                                                                     ioVMSnapshotsInfoRS("Status Recorded as on") = Date.Now()
                                                                     ioVMSnapshotsInfoRS.Update()
                                                                 End If
@@ -462,6 +462,13 @@ Partial Public Class VMSnapshotsInfo
                     CloseConnection(ioConnection)
                 Else
                     CloseDBConnectionEx(ioConnection)
+                End If
+            End If
+            If blnOpenConnection1 And Not (blnOpenConnection And isOpenRecordset) Then
+                If ADConnectionManager.BackEndDatabase = 0 Then
+                    CloseConnection(ioConnection1)
+                Else
+                    CloseDBConnectionEx(ioConnection1)
                 End If
             End If
 
