@@ -301,6 +301,13 @@ Partial Public Class VMSnapshotsInfo
                     mGlob.CloseDBConnectionEx(oHostList)
                 End If
             End If
+            If blnAppndHostListTableExists And Not (blnTableExists And blnHostListSnapshotsRecordSetOpen) Then
+                If ADConnectionManager.BackEndDatabase = enumBackEndDB.mdb Then
+                    mGlob.CloseConnection(oAppendHostSnapshotsInfo)
+                Else
+                    mGlob.CloseDBConnectionEx(oAppendHostSnapshotsInfo)
+                End If
+            End If
 
         Catch ex As Exception
             'Writing error info to log

@@ -384,6 +384,13 @@ Partial Public Class VMSnapshotsInfo
                 End If
 
             End If
+            If blnOpenDBConnection_1 And Not blnOpenDBConnection Then
+                If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
+                    CloseConnection(objActiveConnection_1)
+                Else
+                    CloseDBConnectionEx(objActiveConnection_1)
+                End If
+            End If
 
         Catch ex As Exception
             ' Errors outside the per-host handler are only logged, so this method never raises
