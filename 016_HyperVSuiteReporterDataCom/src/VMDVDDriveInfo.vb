@@ -137,6 +137,7 @@ Imports Hyper_V_Suite_Common
         ' DataCollectorObject. Errors while building or showing the dialog are logged and not
         ' rethrown.
         objProcessingDlg.ShowDialog()
+        objFrm.Dispose()
         Exit Sub
 CollectData_Error:
         WriteToLog(Err.Number, Err.Description, mstrModuleName, "CollectData")

@@ -148,6 +148,7 @@ Public Class VMHardDiskInfo : Inherits DataCollectionBase
         ' ShowDialog is modal and returns only after the dialog closes, so CollectData does not
         ' return while collection is running.
         objProcessingDlg.ShowDialog()
+        objProgDlg.Dispose()
 
         Exit Sub
 ErrHand:

@@ -143,6 +143,7 @@ Imports Hyper_V_Suite_Common
             objProcessingDlg.CancelButtonEnabled = True
             ' Modal call: CollectData returns only after the dialog is closed.
             objProcessingDlg.ShowDialog()
+            objDataCollector.Dispose()
             Exit Sub
 ErrorHandler:
             ' Errors while setting up the dialog are logged and CollectData returns normally.

@@ -190,6 +190,7 @@ Public Class VMMemoryStatusInfo
         ' ShowDialog blocks, so CollectData returns only after the dialog is closed.
         ' PrepareReport closes it through CloseDialog.
         objProcessingDlg.ShowDialog()
+        objBuffer.Dispose()
 
         Exit Sub
 CollectData_Error:

@@ -143,6 +143,7 @@ Imports HyperVCommonUtilities
 
         'Show the progress dialog
         objProcessingDlg.ShowDialog()
+        fProcessingDlg.Dispose()
         ' Exit Sub keeps the normal path from falling into the error handler.
         Exit Sub
 ErrHandler:

@@ -181,6 +181,7 @@ Imports HyperVCommonUtilities
         objProcessingDlg.CancelButtonEnabled = True
 
         objProcessingDlg.ShowDialog()
+        frmProcessingDialog.Dispose()
 
 
         Exit Sub

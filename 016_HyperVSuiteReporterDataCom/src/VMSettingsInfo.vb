@@ -204,6 +204,7 @@ Public Class VMSettingsInfo
         objProcessingDlg.ShowCancelButton(True)
         objProcessingDlg.CancelButtonEnabled = True
         objProcessingDlg.ShowDialog()
+        objFrmShowInfo.Dispose()
         Exit Sub
 L0:
         WriteToLog(Err.Number, Err.Description, CLASS_NAME, "CollectData")

@@ -108,6 +108,7 @@ Public MustInherit Class VMStatusCollector
         objProcessingDlg.CancelButtonEnabled = True
         ' Returns when PrepareReport has run.
         objProcessingDlg.ShowDialog()
+        objProcessingDlg.ProgressDialog.Dispose()
         Exit Sub
 ErrHand:
         WriteToLog(Err.Number, Err.Description, ModuleName, "CollectData")
