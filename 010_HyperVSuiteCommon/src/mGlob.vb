@@ -674,7 +674,7 @@ Partial Public Module mGlob
     'DN : LookupAccountSid()
     'gets the account name and the 
     'domain name for the given SID information saved in the byte array psid
-    Public Declare Function LookupAccountSid Lib "advapi32.dll" Alias "LookupAccountSidA" (ByVal systemName As String, ByVal psid() As Byte, ByVal accountName As String, ByRef cbAccount As Integer, ByVal domainName As String, ByRef cbDomainName As Integer, ByRef use As Integer) As Boolean
+    Public Declare Unicode Function LookupAccountSid Lib "advapi32.dll" Alias "LookupAccountSidW" (ByVal systemName As String, ByVal psid() As Byte, ByVal accountName As String, ByRef cbAccount As Integer, ByVal domainName As String, ByRef cbDomainName As Integer, ByRef use As Integer) As Boolean
 
     'DN : LookupAccountName()
     'gets the account sid (Byval Sid As IntPtr) and the 

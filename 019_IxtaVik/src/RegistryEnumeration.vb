@@ -1404,6 +1404,7 @@ L1:
 
             ' bytesused holds the SID_NAME_USE returned by the lookup, not a byte count.
             Call GetSidUsage(bytesused, strUsageType)
+            TranslateAccountSid = True
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "TranslateAccountSid")
@@ -1546,11 +1547,11 @@ L1:
         Return GetRegistryKey
     End Function
     ''' <summary>
-    ''' This is the ANSI variant. The ByVal String buffers are filled in place, and use receives the
-    ''' SID_NAME_USE value.
+    ''' This is the Unicode variant, so names keep every character. The ByVal String buffers are
+    ''' filled in place, and use receives the SID_NAME_USE value.
     ''' </summary>
-    Public Declare Function LookupAccountSid Lib "advapi32.dll" _
-      Alias "LookupAccountSidA" _
+    Public Declare Unicode Function LookupAccountSid Lib "advapi32.dll" _
+      Alias "LookupAccountSidW" _
       (ByVal systemName As String, ByVal psid() As Byte, _
       ByVal accountName As String, ByRef cbAccount As Integer, _
       ByVal DomainName As String, ByRef cbDomainName As Integer, _

@@ -402,6 +402,7 @@ CallingConvention:=CallingConvention.StdCall)>
 
             ' Values with no matching label leave Type as "".
             GetSidUsage(cchName, [Type])
+            TranslateAccountSid = True
 
 
         Catch ex As Exception
@@ -466,10 +467,10 @@ CallingConvention:=CallingConvention.StdCall)>
     End Sub
 
     ''' <summary>
-    ''' ANSI entry point. The string buffers must already be allocated to the sizes passed in
-    ''' cbAccount and cbDomainName.
+    ''' Unicode entry point, so names keep every character. The string buffers must already be
+    ''' allocated to the sizes passed in cbAccount and cbDomainName.
     ''' </summary>
-    Public Declare Function LookupAccountSid Lib "advapi32.dll" Alias "LookupAccountSidA" _
+    Public Declare Unicode Function LookupAccountSid Lib "advapi32.dll" Alias "LookupAccountSidW" _
           (ByVal systemName As String, ByVal psid() As Byte, ByVal accountName As String, _
            ByRef cbAccount As Int32, ByVal DomainName As String, ByRef cbDomainName As Int32, ByRef use As Int32) As Boolean
 

@@ -84,9 +84,9 @@ Partial Module mFunctions
 
 #Region "Declarations for getting ADSI object SID"
     ''' <summary>
-    ''' This binds the ANSI entry point, so account and domain names pass as single-byte text.
+    ''' This binds the Unicode entry point, so account and domain names keep every character.
     ''' </summary>
-    Public Declare Function LookupAccountSid Lib "advapi32.dll" Alias "LookupAccountSidA" (ByVal systemName As String, ByVal psid() As Byte, ByVal accountName As String, ByRef cbAccount As Int32, ByVal domainName As String, ByRef cbDomainName As Int32, ByRef use As Int32) As Boolean
+    Public Declare Unicode Function LookupAccountSid Lib "advapi32.dll" Alias "LookupAccountSidW" (ByVal systemName As String, ByVal psid() As Byte, ByVal accountName As String, ByRef cbAccount As Int32, ByVal domainName As String, ByRef cbDomainName As Int32, ByRef use As Int32) As Boolean
     ''' <summary>
     ''' cbSid and cchReferencedDomainName are in/out sizes. On input they give the buffer sizes; on
     ''' return they hold the size written or the size required.

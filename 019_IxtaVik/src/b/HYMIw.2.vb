@@ -339,6 +339,7 @@ ErrorHandler:
             End If
             ' The type code returned through the last lookup argument is mapped to a label here.
             GetSidUsage(nError, Type)
+            TranslateAccountSid = True
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "DataCom-mFunctions", "TranslateAccountSid")
             sAccountName = ""
