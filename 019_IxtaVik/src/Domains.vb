@@ -1767,7 +1767,9 @@ L1:
         Try
             Try
                 bufPtr = IntPtr.Zero
-                enumRetVal = NetServerEnum(serverName, level, bufPtr, maxCriteria, entriesread, entriesleft, 2, Marshal.StringToHGlobalAuto(mstrDomainName), IntPtr.Zero)
+                Dim ptrDomain As IntPtr = Marshal.StringToHGlobalAuto(mstrDomainName)
+                enumRetVal = NetServerEnum(serverName, level, bufPtr, maxCriteria, entriesread, entriesleft, 2, ptrDomain, IntPtr.Zero)
+                Marshal.FreeHGlobal(ptrDomain)
                 If enumRetVal = ERROR_NONE OrElse enumRetVal = 234 Then
 
                     Try
@@ -1890,7 +1892,11 @@ L1:
             fileTimeComTypes.dwLowDateTime = fileTime.dwLowDateTime
 
             longFileTime = MakeLong(fileTime.dwLowDateTime, fileTime.dwHighDateTime)
-            dteTime = DateTime.FromFileTime(longFileTime).ToShortDateString
+            If longFileTime = 0 Then
+                dteTime = New Date(1601, 1, 1)
+            Else
+                dteTime = DateTime.FromFileTime(longFileTime).ToShortDateString
+            End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Domains", "FileTimeToDate")
         End Try

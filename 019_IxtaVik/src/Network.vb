@@ -140,7 +140,9 @@ Public Class Network
         Dim res As Int32 = 0
         Try
             bufPtr = Nothing
-            iret = NetServerEnum(Nothing, sizeOf, bufPtr, maxLen, entriesRead, totalEntries, mask, Runtime.InteropServices.Marshal.StringToHGlobalAuto(domain), IntPtr.Zero)
+            Dim ptrDomain As IntPtr = Runtime.InteropServices.Marshal.StringToHGlobalAuto(domain)
+            iret = NetServerEnum(Nothing, sizeOf, bufPtr, maxLen, entriesRead, totalEntries, mask, ptrDomain, IntPtr.Zero)
+            Runtime.InteropServices.Marshal.FreeHGlobal(ptrDomain)
             If iret = 0 OrElse iret = ERROR_MORE_DATA Then
                 Try
                     Array.Resize(ServerNames, entriesRead)

@@ -790,9 +790,11 @@ ErrorHandler:
         Try
 
             pBuf = IntPtr.Zero
+            Dim ptrDomain As IntPtr = Marshal.StringToHGlobalAuto(gstrDomainName)
             result = SELLETOCommon.Utilities.NetServerEnum(Nothing, csLevel, pBuf, csMAX_PREFERRED_LENGTH, csCount, resumeHandle, _
                                                             2, _
-                                                            Marshal.StringToHGlobalAuto(gstrDomainName), IntPtr.Zero)
+                                                            ptrDomain, IntPtr.Zero)
+            Marshal.FreeHGlobal(ptrDomain)
 
             ' Besides 0, a result of 234 is also treated as usable, and the csCount entries in the
             ' buffer are walked. Any other code is logged and the function returns 0.
@@ -1012,7 +1014,7 @@ ErrorHandler:
                 If eNRS = 0 AndAlso csCount > 0 Then
                     Dim DestBufType As Type
                     Dim structSize As Integer
-                    Dim strBuf As Integer
+                    Dim strBuf As Long
 
                     ' csLevel is fixed at 502, so DestBufType is always SHARE_INFO_502 and the
                     ' step size matches the structure read below.
@@ -1021,7 +1023,7 @@ ErrorHandler:
 
                     i = 0
 
-                    strBuf = csBufPtr.ToInt32
+                    strBuf = csBufPtr.ToInt64
 
                     ' And, not AndAlso, so both connections are attempted even when the first
                     ' fails. Rows are written only when both opened.
@@ -1205,7 +1207,7 @@ ErrorHandler:
             If eNRS = 0 AndAlso csCount > 0 Then
                 Dim DestBufType As Type
                 Dim structSize As Integer
-                Dim strBuf As Integer
+                Dim strBuf As Long
 
                 qty = csCount
 
@@ -1216,7 +1218,7 @@ ErrorHandler:
 
                 i = 0
 
-                strBuf = csBufPtr.ToInt32
+                strBuf = csBufPtr.ToInt64
 
                 objProcessingDlg.SetReportDescription("Collecting " & gstrCollectionKey & " Information for " & mDataComUtil.Quotes(Comp_Name) & "...")
                 objProcessingDlg.SetProgress(objprgvalue, qty)
@@ -1379,8 +1381,8 @@ ErrorHandler:
 
                         rsRecordSet.AddNew()
                         rsRecordSet("Server Name") = "\\" & Comp_Name
-                        rsRecordSet("Share Name") = ShareName.Path
-                        rsRecordSet("Share Path") = ShareName.Name
+                        rsRecordSet("Share Name") = ShareName.Name
+                        rsRecordSet("Share Path") = ShareName.Path
                         rsRecordSet.Update()
 
                     Next
@@ -1506,7 +1508,7 @@ ErrorHandler:
                             ' header and the 4-byte access mask. The SID has a variable length, so
                             ' it is read from this address, not from the single SID field of
                             ' ACCESS_ACE.
-                            pSid = New IntPtr(AceResult.ToInt32 + 8)
+                            pSid = New IntPtr(AceResult.ToInt64 + 8)
                             Dim strDomName As String = String.Empty
                             mDataComUtil.TranslateAccountSid(New SecurityIdentifier(pSid), ServerName, strUserName, String.Empty)
 
@@ -1605,7 +1607,7 @@ ErrorHandler:
                             access_ace = DirectCast(Marshal.PtrToStructure(AceResult, GetType(ACCESS_ACE)), ACCESS_ACE)
                             ' Same offset as in GetSecurity: a 4-byte header plus a 4-byte mask
                             ' put the SID at the ACE address plus 8.
-                            pSid = New IntPtr(AceResult.ToInt32 + 8)
+                            pSid = New IntPtr(AceResult.ToInt64 + 8)
                             Dim strDomName As String = String.Empty
                             mDataComUtil.TranslateAccountSid(New SecurityIdentifier(pSid), ServerName, strUserName, String.Empty)
 
@@ -1687,7 +1689,7 @@ ErrorHandler:
 
                                 ' The SID follows the 4-byte header and the 4-byte mask of the
                                 ' ACE.
-                                Dim pSid As New IntPtr(AceResult.ToInt32 + 8)
+                                Dim pSid As New IntPtr(AceResult.ToInt64 + 8)
 
                                 Dim strDomName As String = String.Empty
                                 ' The first call with zero sizes fails and reports the lengths
@@ -1823,7 +1825,7 @@ ErrorHandler:
 
                 ' The SID of an allow or deny ACE begins after the 4-byte header and the 4-byte
                 ' mask.
-                Dim pSidData As New IntPtr(pSid.ToInt32 + 8)
+                Dim pSidData As New IntPtr(pSid.ToInt64 + 8)
 
 
                 If Not LookupAccountSid(sServerName, pSidData, sUser, dwSize, sDomain, dwBytesData, iPermission) Then
