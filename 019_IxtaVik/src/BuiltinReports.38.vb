@@ -260,10 +260,9 @@ Partial Public Class BuiltinReports
 
                             If blnstatus = True Then
                                 Exit For
-                            Else
-                                ' Replace removes every occurrence of "->name", not only the one
-                                ' just added.
-                                CurrentTraversalOrder = CurrentTraversalOrder.Replace("->" & strGroupMemberOf, "")
+                            ElseIf strGroupMemberOf <> "" Then
+                                ' Only the "->name" just added is taken back.
+                                CurrentTraversalOrder = CurrentTraversalOrder.Remove(CurrentTraversalOrder.LastIndexOf("->" & strGroupMemberOf, StringComparison.Ordinal))
                             End If
 
                         End If
@@ -363,7 +362,7 @@ Partial Public Class BuiltinReports
                     For j As Integer = 0 To entriesread - 1
                         ' Entries are laid out back to back in the buffer, so each record sits at
                         ' the previous offset plus the structure size.
-                        ptr = New IntPtr((GroupPtr.ToInt32 + iPtr))
+                        ptr = New IntPtr((GroupPtr.ToInt64 + iPtr))
                         struct = CType(Marshal.PtrToStructure(ptr, GetType(LOCALGROUP_MEMBERS_INFO_2)), LOCALGROUP_MEMBERS_INFO_2)
                         iPtr += Marshal.SizeOf(GetType(LOCALGROUP_MEMBERS_INFO_2))
                         GroupHolder = Marshal.PtrToStringUni(struct.DomainAndName)
@@ -406,7 +405,7 @@ Partial Public Class BuiltinReports
                         If Status = 0 Then
                             For x As Integer = 0 To entriesread - 1
 
-                                ptr = New IntPtr(GroupPtr.ToInt32 + iPtr_loc)
+                                ptr = New IntPtr(GroupPtr.ToInt64 + iPtr_loc)
                                 struct = CType(Marshal.PtrToStructure(ptr, GetType(LOCALGROUP_MEMBERS_INFO_2)), LOCALGROUP_MEMBERS_INFO_2)
                                 iPtr_loc += Marshal.SizeOf(GetType(LOCALGROUP_MEMBERS_INFO_2))
                                 GroupHolder = Marshal.PtrToStringUni(struct.DomainAndName)
@@ -467,6 +466,7 @@ Partial Public Class BuiltinReports
                     ' AddNew needs to build the new record.
                     Sql = "SELECT * FROM " & tableName & " Where 1=2"
                     If mGlob.OpenRecordSet(Rs, Sql, Cn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient) Then
+                        Err.Clear()
                         Rs.AddNew()
                         Rs("Host Name") = ServerName
                         Rs("SecShareName") = ShareName
@@ -481,13 +481,12 @@ Partial Public Class BuiltinReports
                             Rv = False
                             Rs.CancelUpdate()
                             mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFolderSecurity-Storedata")
+                        Else
+                            Rs.Update()
+                            Rv = True
                         End If
-                        Rs.Update()
-                        Rv = True
                     End If
-                    mGlob.CloseRecordset(Rs, True)
                 End If
-                mGlob.CloseConnection(Cn)
             Else
                 ' The argument order here is deliberate: Type goes into the FTAdvancedType slot,
                 ' and the SQL insert binds @Type from FTAdvancedType, so the traversal path still
@@ -497,6 +496,8 @@ Partial Public Class BuiltinReports
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFolderSecurity")
         Finally
+            mGlob.CloseRecordset(Rs, True)
+            mGlob.CloseConnection(Cn)
             Cn = Nothing
             Rs = Nothing
             FolderName = Nothing
@@ -536,23 +537,23 @@ Partial Public Class BuiltinReports
                 Rs.Parameters.AddWithValue("@Inherited", If(Inherited, String.Empty))
                 Rs.Parameters.AddWithValue("@ApplyTo", If(ApplyTo, String.Empty))
                 Rs.Parameters.AddWithValue("@Type", If(FTAdvancedType, String.Empty))
+                Err.Clear()
                 Rs.ExecuteNonQuery()
 
                 If Err.Number Then
                     Rv = False
                     Rs.Cancel()
                     mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFolderSecuritySQLForNestedGroups")
+                Else
+                    Rv = True
                 End If
 
-                Rv = True
-
             End If
-
-            mFunctions.CloseSQLConnection(Cn, True)
 
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "Built-in Reports", "StoreBasicFolderSecuritySQLForNestedGroups")
         Finally
+            mFunctions.CloseSQLConnection(Cn, True)
             Cn = Nothing
             Rs = Nothing
             FolderName = Nothing
