@@ -442,6 +442,8 @@ ErrEsc:
                                Not (ABOnlyDomains = False AndAlso ATree.FindForm() IsNot Nothing AndAlso ATree.FindForm().Name = "frmChooseComputers" AndAlso _
                                     ATree.Nodes(0).Nodes.ContainsKey("D" & ObjRs("Domain Name").Value)) Then
                                 NodValue = ATree.Nodes(0).Nodes.Add(ObjRs("Domain Name").Value, ObjRs("Domain Name").Value, AStr_SelPict, AStr_SelPict)
+                            Else
+                                NodValue = ATree.Nodes(0).Nodes(CStr(ObjRs("Domain Name").Value))
                             End If
                         Else
 
@@ -452,6 +454,8 @@ ErrEsc:
                                Not (ABOnlyDomains = False AndAlso ATree.FindForm() IsNot Nothing AndAlso ATree.FindForm().Name = "frmChooseComputers" AndAlso _
                                     ATree.Nodes.ContainsKey("D" & ObjRs("Domain Name").Value)) Then
                                 NodValue = ATree.Nodes.Add("", ObjRs("Domain Name").Value, AStr_SelPict, AStr_SelPict)
+                            Else
+                                NodValue = ATree.Nodes(CStr(ObjRs("Domain Name").Value))
                             End If
                         End If
                         If ABOnlyDomains = False Then

@@ -80,15 +80,17 @@ Partial Module DomainTreeBuilder
         If blnOpenConnection Then
             If blnOpenRecordSet Then
                 Do While Not objADORS.EOF
+                    Dim strKey As String = CStr(objADORS("DomainName").Value)
+                    If Not blnLazyLoad AndAlso tvwObj.FindForm().Name = "frmChooseComputers" Then strKey = "D" & strKey
                     If boolShowServers Then
                         If boolShowServers Then
                             ' With servers shown, domains go under the first root node, so that
-                            ' node must already exist. The domain name is the key, so a repeated
-                            ' row adds no second node.
-                            If Not tvwObj.Nodes(0).Nodes.ContainsKey(objADORS("DomainName").Value) _
-                               AndAlso Not (tvwObj.FindForm().Name = "frmChooseComputers" _
-                               AndAlso tvwObj.Nodes(0).Nodes.ContainsKey("D" & objADORS("DomainName").Value)) Then
+                            ' node must already exist. The domain name is the key (with the "D"
+                            ' prefix on the chooser form), so a repeated row reuses its node.
+                            If Not tvwObj.Nodes(0).Nodes.ContainsKey(strKey) Then
                                 objNode = tvwObj.Nodes(0).Nodes.Add(objADORS("DomainName").Value, objADORS("DomainName").Value, strFolderText, strFolderText)
+                            Else
+                                objNode = tvwObj.Nodes(0).Nodes(strKey)
                             End If
                         Else
                             If Not tvwObj.Nodes.ContainsKey(objADORS("DomainName").Value) Then
@@ -96,8 +98,10 @@ Partial Module DomainTreeBuilder
                             End If
                         End If
                     Else
-                        If Not tvwObj.Nodes.ContainsKey(objADORS("DomainName").Value) Then
+                        If Not tvwObj.Nodes.ContainsKey(strKey) Then
                             objNode = tvwObj.Nodes.Add(objADORS("DomainName").Value, objADORS("DomainName").Value, strFolderText, strFolderText)
+                        Else
+                            objNode = tvwObj.Nodes(strKey)
                         End If
                     End If
 

@@ -416,19 +416,25 @@ lblExit:
         If bol_RetVal Then
             If blnRetVal Then
                 While Not rsDomain.EOF
+                    Dim strKey As String = CStr(rsDomain("DomainName").Value)
+                    If Not ABOnlyDomains AndAlso ATree.FindForm().Name = "frmChooseComputers" Then strKey = "D" & strKey
                     If ABWithRoot Then
                         ' With a root, domains go under the first top-level node, so the tree must
                         ' already have one. Otherwise the error is logged and cleanup runs. The
-                        ' key is the domain name, which makes the ContainsKey check skip domains
-                        ' already listed.
-                        If Not ATree.Nodes(0).Nodes.ContainsKey(rsDomain("DomainName").Value) Then
+                        ' key is the domain name (with the "D" prefix on the chooser form), so a
+                        ' domain already listed is reused instead of added again.
+                        If Not ATree.Nodes(0).Nodes.ContainsKey(strKey) Then
                             tvNodeDomain = ATree.Nodes(0).Nodes.Add(rsDomain("DomainName").Value, rsDomain("DomainName").Value, AStr_SelPict, AStr_SelPict)
+                        Else
+                            tvNodeDomain = ATree.Nodes(0).Nodes(strKey)
                         End If
                     Else
-                        If Not ATree.Nodes.ContainsKey(rsDomain("DomainName").Value) Then
+                        If Not ATree.Nodes.ContainsKey(strKey) Then
                             ' Without a root, the node is added with an empty key. It becomes
                             ' findable by ContainsKey only after Name is set below.
                             tvNodeDomain = ATree.Nodes.Add("", rsDomain("DomainName").Value, AStr_SelPict, AStr_SelPict)
+                        Else
+                            tvNodeDomain = ATree.Nodes(strKey)
                         End If
                     End If
                     If Not ABOnlyDomains Then
@@ -440,8 +446,7 @@ lblExit:
                         End If
                         ' FindForm returns Nothing when the tree is not on a form, which raises an
                         ' error here that is logged. On frmChooseComputers the key becomes "D"
-                        ' plus the domain, e.g. corp.local becomes Dcorp.local, so lookups by the
-                        ' bare domain name no longer match.
+                        ' plus the domain, e.g. corp.local becomes Dcorp.local.
                         If ATree.FindForm().Name = "frmChooseComputers" Then
                             tvNodeDomain.Name = "D" & tvNodeDomain.Text
                         End If

@@ -407,6 +407,8 @@ L1:     GetComputersInDomainForEnterPrise = False
                     ' With a root node, domains are added directly under the root and keyed by
                     ' domain name, and the "Domains" header is a sibling of them. Without a root,
                     ' domains go under the "Slash" header node.
+                    Dim strKey As String = CStr(RS("DomainName").Value)
+                    If Not ABOnlyDomains AndAlso ATTreeView.FindForm.Name = "frmChooseComputers" Then strKey = "D" & strKey
                     If ABWithRoot Then
                         If ABWithRoot Then
                             If Not ATTreeView.Nodes(0).Nodes.ContainsKey("Slash") Then
@@ -416,8 +418,10 @@ L1:     GetComputersInDomainForEnterPrise = False
                                 objSlashNode.NodeFont = New Font("Tahoma", 8, FontStyle.Bold)
                                 objSlashNode.Text = objSlashNode.Text & ""
                             End If
-                            If Not ATTreeView.Nodes(0).Nodes.ContainsKey(RS("DomainName").Value) Then
+                            If Not ATTreeView.Nodes(0).Nodes.ContainsKey(strKey) Then
                                 objDomainNode = ATTreeView.Nodes(0).Nodes.Add(RS("DomainName").Value, RS("DomainName").Value, AStr_SelPict, AStr_SelPict)
+                            Else
+                                objDomainNode = ATTreeView.Nodes(0).Nodes(strKey)
                             End If
                         Else
                             If Not ATTreeView.Nodes.ContainsKey("Slash") Then
@@ -439,8 +443,10 @@ L1:     GetComputersInDomainForEnterPrise = False
                             objSlashNode.NodeFont = New Font("Tahoma", 8, FontStyle.Bold)
                             objSlashNode.Text = objSlashNode.Text & ""
                         End If
-                        If Not (ATTreeView.Nodes("Slash").Nodes.ContainsKey(RS("DomainName").Value) OrElse (Not ABOnlyDomains AndAlso ATTreeView.FindForm.Name = "frmChooseComputers" AndAlso ATTreeView.Nodes("Slash").Nodes.ContainsKey("D" & RS("DomainName").Value))) Then
+                        If Not ATTreeView.Nodes("Slash").Nodes.ContainsKey(strKey) Then
                             objDomainNode = ATTreeView.Nodes("Slash").Nodes.Add(RS("DomainName").Value, RS("DomainName").Value, AStr_SelPict, AStr_SelPict)
+                        Else
+                            objDomainNode = ATTreeView.Nodes("Slash").Nodes(strKey)
                         End If
                     End If
                     ' Each domain gets a "Searching computers..." placeholder child, so the node

@@ -270,6 +270,8 @@ Partial Public Class frmAccLoadDlg
                         End If
                         If Not ATTreeView.Nodes(0).Nodes.ContainsKey(objRs("DomainName").Value) Then
                             DomainNode = ATTreeView.Nodes(0).Nodes.Add(objRs("DomainName").Value, objRs("DomainName").Value, AStr_SelPict, AStr_SelPict)
+                        Else
+                            DomainNode = ATTreeView.Nodes(0).Nodes(CStr(objRs("DomainName").Value))
                         End If
                     Else
                         If Not ATTreeView.Nodes.ContainsKey("Slash") Then
@@ -281,6 +283,8 @@ Partial Public Class frmAccLoadDlg
                         End If
                         If Not ATTreeView.Nodes("Slash").Nodes.ContainsKey(objRs("DomainName").Value) Then
                             DomainNode = ATTreeView.Nodes("Slash").Nodes.Add("", objRs("DomainName").Value, AStr_SelPict, AStr_SelPict)
+                        Else
+                            DomainNode = ATTreeView.Nodes("Slash").Nodes(CStr(objRs("DomainName").Value))
                         End If
                     End If
 

@@ -232,6 +232,8 @@ Partial Class ISIwn
                             If Not TTreeView.Nodes(0).Nodes.ContainsKey(ado_Rs("Domain Name").Value) Then
                                 subF_Dom = TTreeView.Nodes(0).Nodes.Add(ado_Rs("Domain Name").Value, ado_Rs("Domain Name").Value, AStr_SelPict, AStr_SelPict)
 
+                            Else
+                                subF_Dom = TTreeView.Nodes(0).Nodes(CStr(ado_Rs("Domain Name").Value))
                             End If
                         Else
 
@@ -242,6 +244,8 @@ Partial Class ISIwn
                     Else
                         If Not TTreeView.Nodes.ContainsKey(ado_Rs("Domain Name").Value) Then
                             subF_Dom = TTreeView.Nodes.Add("", ado_Rs("Domain Name").Value, AStr_SelPict, AStr_SelPict)
+                        Else
+                            subF_Dom = TTreeView.Nodes(CStr(ado_Rs("Domain Name").Value))
                         End If
                     End If
 
