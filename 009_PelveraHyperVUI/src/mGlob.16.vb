@@ -223,6 +223,7 @@ Partial Public Module mGlob
 
 
             objProcessingDlg.ShowDialog()
+            objfrmProgressDialog.Dispose()
             ' Clearing the field after the dialog closes stops a later PrepareReport call from
             ' reaching this tree item.
             tv = Nothing

@@ -193,6 +193,7 @@ Partial Public Class PerformanceReport : Inherits DataCollectionBase
         objProcessingDlg.CancelButtonEnabled = True
         ' Shown last, after all report settings and the collector link are in place.
         objProcessingDlg.ShowDialog()
+        objForm.Dispose()
     End Sub
 
     Public Sub PrepareReport()

@@ -242,6 +242,7 @@ Public Class ADObjectEnumeration
         ' ShowDialog is modal and returns only after the dialog closes, which RunWorkerCompleted
         ' triggers through CloseDialog.
         objProcessingDlg.ShowDialog()
+        oDia.Dispose()
 
         Exit Sub
 

@@ -123,6 +123,7 @@ Public Class BuiltinGroup
             objProcessingDlg.ShowCancelButton(False)
 
             objProcessingDlg.ShowDialog()
+            objProgressDlg.Dispose()
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, mstrModuleName, "CollectData")

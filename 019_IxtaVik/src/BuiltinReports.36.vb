@@ -60,6 +60,7 @@ Partial Public Class BuiltinReports
         ' ShowDialog is modal, so this method returns only after the dialog closes. The dialog
         ' gets this object as its data collector.
         objProcessingDlg.ShowDialog()
+        ProcessDlg.Dispose()
 
         Exit Sub
 ErrorHandler:
@@ -98,6 +99,7 @@ ErrorHandler:
         objProcessingDlg.IsScheduleMode = IIf(IsInteractive = "N", True, False)
         objProcessingDlg.ShowCancelButton(False)
         objProcessingDlg.ShowDialog()
+        ProcessDlg.Dispose()
 
         Exit Sub
 ErrorHandler:

@@ -538,6 +538,7 @@ Partial Public Class BuiltinReports
         ' fields above are assigned first because the dialog is handed this instance as its data
         ' collector.
         objProcessingDlg.ShowDialog()
+        frmProgress.Dispose()
         Exit Sub
 ErrorHandler:
         ' Every error, including one raised while the dialog is open, is logged and swallowed;

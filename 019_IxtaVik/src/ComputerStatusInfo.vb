@@ -155,6 +155,7 @@ Imports System.Management
 
         ' show the processing dialog
         objProcessingDlg.ShowDialog()
+        oProgressDialog.Dispose()
 
         Exit Sub
 HandleError:

@@ -161,6 +161,7 @@ Public Class DisplayConfiguration
         ' before the host loop.
         objProcessingDlg.CancelButtonEnabled = False
         objProcessingDlg.ShowDialog()
+        objProgress.Dispose()
 
         Exit Sub
 ErrHandle:

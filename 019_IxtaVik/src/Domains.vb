@@ -310,6 +310,7 @@ Public Class Domains
             ' The cancel button is visible but stays disabled until a collection loop enables it.
             objProcessingDlg.CancelButtonEnabled = False
             objProcessingDlg.ShowDialog()
+            objProgDlg.Dispose()
 
         Catch ex As Exception
             ' Inside a Catch, the VB runtime fills Err.Number and Err.Description from the caught

@@ -70,6 +70,7 @@ Public Class Enumerator
         objProcessingDlg.ShowCancelButton(False)
         objProcessingDlg.CancelButtonEnabled = False
         objProcessingDlg.ShowDialog()
+        objProgressDlg.Dispose()
         Exit Sub
 ErrHandler:
         SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, mstrModuleName, "CollectData")

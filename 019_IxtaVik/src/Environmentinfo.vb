@@ -175,6 +175,7 @@ Inherits DataCollectionBase
         ' Cancel starts disabled and is enabled only once hosts are being read.
         objProcessingDlg.CancelButtonEnabled = False
         objProcessingDlg.ShowDialog()
+        oProgressDlg.Dispose()
         Exit Sub
 GetenvironMentInfoErrHandler:
         SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, strClassName, "CollectData")

@@ -140,6 +140,7 @@ Public Class Events
         ' Cancel stays disabled until a recordset is open and entries are about to be written.
         objProcessingDlg.CancelButtonEnabled = False
         objProcessingDlg.ShowDialog()
+        objProgress.Dispose()
         Return
 ErrHandler:
         WriteToLog(Err.Number, Err.Description, strLogFile, "CollectData")

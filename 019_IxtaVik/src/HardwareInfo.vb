@@ -209,6 +209,7 @@ Imports IxtaVik.Helpers.mFunctions
         ' Modal, so this call returns only after CloseDialog runs, either from PrepareReport
         ' in schedule mode or from mBackGroundWorker_RunWorkerCompleted.
         objProcessingDlg.ShowDialog()
+        progressDlg.Dispose()
         Exit Sub
 
 ErrorHandler:

@@ -131,6 +131,7 @@ Public Class IEConfiguration
         ' progress range.
         objProcessingDlg.CancelButtonEnabled = False
         objProcessingDlg.ShowDialog()
+        objProgressDialog.Dispose()
 
         Exit Sub
 

@@ -111,6 +111,7 @@ Partial Public Class InventoryReports
         ' ShowDialog is modal and returns only after the dialog closes; PrepareReport closes it
         ' once collection ends.
         objProcessingDlg.ShowDialog()
+        oProgress.Dispose()
 
         Exit Sub
 

@@ -126,6 +126,7 @@ Imports ARKWECommon
 
         'Displaying Processing Dialog
         objProcessingDlg.ShowDialog()
+        oProgressForm.Dispose()
 
         Exit Sub
 

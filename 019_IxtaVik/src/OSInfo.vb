@@ -127,6 +127,7 @@ Public Class OSInfo
             ' The Cancel button is visible from the start but enabled only once collection begins.
             objProcessingDlg.CancelButtonEnabled = False
             objProcessingDlg.ShowDialog()
+            objProgressDialog.Dispose()
 
         Exit Sub
 errHandler:

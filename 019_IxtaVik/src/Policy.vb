@@ -126,6 +126,7 @@ Public Class Policy
         objProcessingDlg.CancelButtonEnabled = False
         ' ShowDialog is modal, so this call returns only after the dialog closes.
         objProcessingDlg.ShowDialog()
+        objProgressDlg.Dispose()
         Exit Sub
 
 ErrHandler:

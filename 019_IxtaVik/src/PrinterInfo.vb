@@ -159,6 +159,7 @@ Public Class PrinterInfo
         ' ShowDialog blocks until the dialog closes. CloseDialog is called when collection ends on
         ' either path.
         objProcessingDlg.ShowDialog()
+        objProgress.Dispose()
         Exit Sub
 ErrorHandler:
         ' Errors are logged and not rethrown, so the caller sees no failure.

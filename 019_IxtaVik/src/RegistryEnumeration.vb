@@ -136,6 +136,7 @@ L:
         objProcessingDlg.ShowCancelButton(True)
         objProcessingDlg.CancelButtonEnabled = True
         objProcessingDlg.ShowDialog_WithParent(Me.CollectionFormOwner)
+        objProgressForm.Dispose()
         Exit Sub
 L:
         WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CollectRegistryKeys")
@@ -161,6 +162,7 @@ L:
         objProcessingDlg.ShowCancelButton(True)
         objProcessingDlg.CancelButtonEnabled = True
         objProcessingDlg.ShowDialog_WithParent(Me.CollectionFormOwner)
+        objProgressForm.Dispose()
         Exit Sub
 L:
         WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CollectRegistryKeyValues")
@@ -183,6 +185,7 @@ L:
         objProcessingDlg.ShowCancelButton(False)
         objProcessingDlg.CancelButtonEnabled = False
         objProcessingDlg.ShowDialog()
+        objProgressForm.Dispose()
         Exit Sub
 L:
         WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CollectDCGroups")

@@ -110,6 +110,7 @@ Public Class Service
         ' The cancel button is shown but stays disabled until the collection loop enables it.
         Me.objProcessingDlg.CancelButtonEnabled = False
         Me.objProcessingDlg.ShowDialog()
+        objFrmProgressDlg.Dispose()
         Exit Sub
 Handler:
         SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, sc, "CollectData")

@@ -430,6 +430,7 @@ Public Class SupportInfo
 
         objProcessingDlg.ShowCancelButton(False)
         objProcessingDlg.ShowDialog()
+        objProgress.Dispose()
         Exit Sub
 
 ErrorHandler:
@@ -465,6 +466,7 @@ ErrorHandler:
         objProcessingDlg.DataCollectorObject = Me
         objProcessingDlg.ShowCancelButton(False)
         objProcessingDlg.ShowDialog()
+        objProgress.Dispose()
 
         Exit Sub
 ErrorHandler:

@@ -117,6 +117,7 @@ Public Class User
         ' ShowDialog blocks until the dialog closes. The dialog calls back into PrepareReport, and
         ' CloseDialog is called either from the scheduled branch or from RunWorkerCompleted.
         objProcessingDlg.ShowDialog()
+        MyProgressDlg.Dispose()
         Exit Sub
 L0:
         SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, Const_module, "CollectData")

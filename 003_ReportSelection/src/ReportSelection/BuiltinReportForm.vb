@@ -318,6 +318,7 @@ Partial Friend Class BuiltinReportForm
         ' The cancel button starts disabled. Prepare shows it again before collecting.
         objProcessingDlg.CancelButtonEnabled = False
         objProcessingDlg.ShowDialog()
+        objProgressDialog.Dispose()
     End Sub
 
     ''' <summary>

@@ -793,6 +793,7 @@ ByVal AStr_Search As String) As Int16
             mobjProcessingDialog.ProgressDialog = dlgProgressDialog
 
             mobjProcessingDialog.ShowDialog()
+            dlgProgressDialog.Dispose()
 
         End If
         'update the UI
