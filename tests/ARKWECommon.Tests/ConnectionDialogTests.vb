@@ -98,4 +98,13 @@ Public Class ConnectionDialogTests
             Assert.Equal(DialogResult.OK, result)
         End Using
     End Sub
+    ''' <summary>A domain removed from the session's credentials loses them; the other domains keep theirs.</summary>
+    <Fact>
+    Public Sub RemovedDomain_LosesItsTemporaryCredentials_OthersStay()
+        ADConnectionManager.TempProfileTable = New DataTable("ProfileTable")
+        ADConnectionManager.SaveInTempTable("arkwe.test", "ARKWE\Administrator", "Arkwe.Admin1", False)
+        ADConnectionManager.SaveInTempTable("other.test", "OTHER\Administrator", "Other.Admin1", False)
+        ADConnectionManager.RemoveEntryFromTempTable("arkwe.test")
+        Assert.Equal({"other.test"}, ADConnectionManager.TempProfileTable.Rows.Cast(Of DataRow)().Select(Function(r) r("Domain Name").ToString()).ToArray())
+    End Sub
 End Class

@@ -44,4 +44,27 @@ Public Class EnumerationTests
             Assert.Equal(adsiBinds, log.Count(Function(l) l.Contains("ADsOpenObjectEx")))
         End Using
     End Sub
+    ''' <summary>
+    ''' The computer chooser's domain tree, filled again from the stored domain list (tblADDomains of
+    ''' ARKMain.lst), lists each domain once: there its nodes are keyed "D" plus the domain name.
+    ''' </summary>
+    <Fact>
+    Public Sub ChooserDomainTree_FilledAgain_ListsEachDomainOnce()
+        Using data As New DataFolder()
+            Dim db As String = Path.Combine(data.UserData, "ARKMain.lst")
+            CreateObject("ADOX.Catalog").Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & db)
+            Dim cn As Object = CreateObject("ADODB.Connection")
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & db)
+            cn.Execute("Create Table [tblADDomains] (DomainName Text(50), [Forest Name] Text(255))")
+            cn.Execute("Insert into [tblADDomains] values ('ARKWE', 'arkwe.test')")
+            cn.Close()
+            Using chooser As New Form With {.Name = "frmChooseComputers"}
+                Dim tree As New TreeView()
+                chooser.Controls.Add(tree)
+                ADConnectionManager.GetADDomainsEX(tree, False, False, "domain", False)
+                ADConnectionManager.GetADDomainsEX(tree, False, False, "domain", False)
+                Assert.Equal({"DARKWE"}, tree.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Name).ToArray())
+            End Using
+        End Using
+    End Sub
 End Class

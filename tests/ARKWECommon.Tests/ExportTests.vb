@@ -82,6 +82,35 @@ Public Class ExportTests
         End Using
     End Sub
 
+    ''' <summary>An empty cell in the grid is exported as empty text, and the rows after it are written too.</summary>
+    <Fact>
+    Public Sub CsvAndExcelExport_OfAGridWithAnEmptyCell_WriteEveryRow()
+        Using data As New DataFolder()
+            Dim grd As DataGridView = Grid(3)
+            grd.Rows.Add("account-4;", Nothing)
+            grd.Rows.Add("account-5;", "User")
+            Dim csv As New CustomCSVExport With {.InputFileName = Path.Combine(data.Root, "Empty.CSV"), .IsEval = False}
+            csv.StartReportProcessing()
+            csv.AppendDataFromGridView(grd)
+            csv.EndReportProcessing()
+            Assert.Equal(5, Rows(File.ReadAllText(csv.InputFileName)))
+
+            Dim xls As New CustomExcelExport With {.InputFileName = Path.Combine(data.Root, "Empty.XLSX"), .IsEval = False, .XLSVersion = "Excel 2007 and above"}
+            xls.StartReportProcessing()
+            xls.AppendDataFromGridView(grd)
+            xls.EndReportProcessing()
+            Dim text As New Text.StringBuilder()
+            Using doc As SpreadsheetDocument = SpreadsheetDocument.Open(xls.InputFileName, False)
+                For Each sheet As WorksheetPart In doc.WorkbookPart.WorksheetParts
+                    Using reader As New StreamReader(sheet.GetStream())
+                        text.Append(reader.ReadToEnd())
+                    End Using
+                Next
+            End Using
+            Assert.Equal(5, Rows(text.ToString()))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub SqlExport_GoesToSqlServer_AndLogsWhenItCannotBeReached()
         Using data As New DataFolder()

@@ -62,6 +62,21 @@ Public Class DirectoryTests
         End Using
     End Sub
 
+    ''' <summary>A second account enumeration collects once, not again with the first run's handlers.</summary>
+    <Fact>
+    Public Sub ASecondAccountEnumerationCollectsOnce()
+        Using data As New DataFolder()
+            data.NewDatabase(Path.Combine("ARKWE 9.x", "Enumeration.ark"),
+                "Create Table [tblDCAllAccounts] (DomainName Text(255),[Server Name] Text(255), [Account Name] memo, [Account Type] Text(25),[Account SID] Text(255))")
+            For run As Integer = 1 To 2
+                Dim enumeration As New ADObjectEnumeration With {.IsInteractive = "Y", .AppPath = data.Root}
+                ActivateDialogWhenShown()
+                enumeration.CollectObjects("DC01", "ARKWE", Admin, Password)
+            Next
+            Assert.Equal(38, data.LogLines.Count(Function(l) l.Contains("ADObjectEnumeration-TranslateAccountSidwithouttype")))
+        End Using
+    End Sub
+
     Private Shared Sub CollectDomain(ByVal data As DataFolder, ByVal db As String, ByVal key As String)
         Dim collector As New Domains With {.AppPath = data.Root, .DomainName = "ARKWE", .HostName = "DC01", .ConnectAsUser = Admin,
                                            .ConnectAsPassword = Password, .IsInteractive = True}

@@ -71,4 +71,25 @@ Public Class PermissionReportTests
             Assert.Equal(3, Attempts(data, " GetFileObjectEffectivePermission"))
         End Using
     End Sub
+    ''' <summary>Only the relative IDs 501 and 514 (Guest, Domain Guests) make an account a guest, not an ID such as 1501.</summary>
+    <Fact>
+    Public Sub AnAccountWhoseIdEndsIn501IsNoGuest()
+        Using data As New DataFolder()
+            Dim rpt As BuiltinReports = Report(data)
+            Assert.False(rpt.IsGuestAccount("S-1-5-21-1004336348-1177238915-682003330-1501"))
+            Assert.True(rpt.IsGuestAccount("S-1-5-21-1004336348-1177238915-682003330-501"))
+        End Using
+    End Sub
+
+    ''' <summary>An audit entry stored with no permission names (deny Full Control is stored so) reads as Full Control.</summary>
+    <Fact>
+    Public Sub EmptyStoredAuditPermissionsReadAsFullControl()
+        Using data As New DataFolder()
+            Dim rpt As BuiltinReports = Report(data)
+            rpt.IsAuditReport = True
+            Dim present As New List(Of String)
+            rpt.SearchForAllEqualityPermissions(New List(Of String), "S-1-1-0", "", present, New List(Of String))
+            Assert.Equal({"Full Control"}, present)
+        End Using
+    End Sub
 End Class
