@@ -108,6 +108,7 @@ Public Class Connectivity
         Dim lpNetResource As New NETRESOURCE()
         Dim ShowConnectionSuccess As Boolean = False
         Dim myserver As String = String.Empty
+        Dim connectionAdded As Boolean = False
 
         Try
             ' This is the UNC name of the server itself, not a share. For example, "SRV01" becomes
@@ -122,16 +123,17 @@ Public Class Connectivity
                 ' for them. 8 + 1 = 9, and + works like Or here only because the bits are
                 ' distinct.
                 Connectionstatus = WNetAddConnection3(handle, lpNetResource, vbNullString, vbNullString, CONNECT_INTERACTIVE + CONNECT_UPDATE_PROFILE)
-                ' A nonzero result is raised so that the Catch block below cancels the connection.
+                connectionAdded = (Connectionstatus = NO_ERROR)
+                ' A nonzero result is raised so that the Catch block below returns False.
                 ThrowException(Connectionstatus)
                 ShowConnectionSuccess = True
             Else
                 ShowConnectionSuccess = True
             End If
         Catch ex As Exception
-            ' This runs for any exception, even when no connection was made. Its return value is
-            ' not checked.
-            Connectionstatus = WNetCancelConnection2(myserver, 0, True)
+            ' This runs for any exception, but only cancels a connection that this code made. Its
+            ' return value is not checked.
+            If connectionAdded Then Connectionstatus = WNetCancelConnection2(myserver, 0, True)
             ShowConnectionSuccess = False
         End Try
         Return ShowConnectionSuccess
@@ -151,7 +153,10 @@ Public Class Connectivity
         Dim MyRegistryaccess As Boolean = False
         Try
             Dim rKey As RegistryKey
-            rKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, strHostName).OpenSubKey(Registrypath, False)
+            Using baseKey As RegistryKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, strHostName)
+                rKey = baseKey.OpenSubKey(Registrypath, False)
+                If rKey IsNot Nothing Then rKey.Close()
+            End Using
             MyRegistryaccess = True
             Return MyRegistryaccess
         Catch ex As Exception
@@ -159,7 +164,7 @@ Public Class Connectivity
             ' call.
             Dim Errnum As Long = Err.Number
             Dim ErrDes As String = Err.Description
-            If Err.Number = ERROR_ACCESS_DENIED Then
+            If TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is System.Security.SecurityException Then
                 ErrDes = "Access is Denied for" & Space(1) & strHostName
             Else
                 ErrDes = ErrDes & strHostName
