@@ -166,8 +166,8 @@ Public Class CredUI
             End If
 
         Catch ex As Exception
-            ' Runs on any exception, even when no connection was made.
-            Connectionstatus = WNetCancelConnection2(myserver, 0, True)
+            ' No connection was made when this runs, so none is cancelled: a failed or cancelled
+            ' add must not drop a connection the user already had to the server.
             ShowConnectionSuccess = False
         End Try
         Return ShowConnectionSuccess
@@ -186,8 +186,11 @@ Public Class CredUI
     Public Function IsRegistryAccessAllowed(ByVal strHostName As String, ByVal Registrypath As String) As Boolean
         Dim MyRegistryaccess As Boolean = False
         Try
-            Dim rKey As RegistryKey
-            rKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, strHostName).OpenSubKey(Registrypath, False)
+            Using baseKey As RegistryKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, strHostName)
+                Dim rKey As RegistryKey
+                rKey = baseKey.OpenSubKey(Registrypath, False)
+                If rKey IsNot Nothing Then rKey.Close()
+            End Using
             MyRegistryaccess = True
             Return MyRegistryaccess
         Catch ex As Exception
