@@ -425,6 +425,7 @@ GetenvironMentInfoErrHandler:
             End If
         Catch Excep As Exception
             WriteToLog(Err.Number, Err.Description, strClassName, "GetEnvironmentinfo")
+            mblnReportCollectionCanceled = True
         Finally
             If Not vntConnection Is Nothing Then
                 If ADConnectionManager.BackEndDatabase = DatabaseType.SQLServer Then
@@ -460,6 +461,7 @@ GetenvironMentInfoErrHandler:
         Dim registryHKCU As Microsoft.Win32.RegistryKey = Nothing
         Dim registry As Microsoft.Win32.RegistryKey = Nothing
         Dim registryAppPaths As Microsoft.Win32.RegistryKey = Nothing
+        Dim registryBase As Microsoft.Win32.RegistryKey = Nothing
         Dim OSInfo As String = Nothing
         Dim PathExt As String = Nothing
         Dim Path As String = Nothing
@@ -524,13 +526,14 @@ GetenvironMentInfoErrHandler:
                     ' Nothing for a missing key, which the checks below turn into logged errors. A
                     ' failed OpenRemoteBaseKey throws instead, so the Catch block drops the whole
                     ' row for this host.
-                    registry = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, strComputerName).OpenSubKey(strSessionManagerKey, False)
-                    registryAppPaths = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, strComputerName).OpenSubKey(strWindowsKey, False)
-                    registryHKCU = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, strComputerName).OpenSubKey(strCurrentVersionKey, False)
-                    registryHKCR = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, strComputerName).OpenSubKey(strCurrentNTVersionKey, False)
-                    registryHKCC = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, strComputerName).OpenSubKey(strProfileDirectory, False)
-                    registryHKU = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, strComputerName).OpenSubKey(strShellFolders, False)
-                    ComputerName = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, strComputerName).OpenSubKey(strActiveComputerName, False)
+                    registryBase = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, strComputerName)
+                    registry = registryBase.OpenSubKey(strSessionManagerKey, False)
+                    registryAppPaths = registryBase.OpenSubKey(strWindowsKey, False)
+                    registryHKCU = registryBase.OpenSubKey(strCurrentVersionKey, False)
+                    registryHKCR = registryBase.OpenSubKey(strCurrentNTVersionKey, False)
+                    registryHKCC = registryBase.OpenSubKey(strProfileDirectory, False)
+                    registryHKU = registryBase.OpenSubKey(strShellFolders, False)
+                    ComputerName = registryBase.OpenSubKey(strActiveComputerName, False)
 
                     ' One new row per host. Fields whose key or value was not found stay unset.
                     rsEnviron.AddNew
@@ -609,7 +612,7 @@ GetenvironMentInfoErrHandler:
                             vntErrorInfo = Nothing
                         End If
                     Else
-                        SetErrorInfo(strTimeStampValue, strComputerName, mstrTabName, "Environment info -Session Manager Key Returned Error", vntErrorInfo(0), vntErrorInfo(1), strClassName, "Store Environment Info", "EnvironmentInfos", TimeStamp)
+                        SetErrorInfo(strTimeStampValue, strComputerName, mstrTabName, "Environment info -Session Manager Key Returned Error", -1, "Registry key not found", strClassName, "Store Environment Info", "EnvironmentInfos", TimeStamp)
                         vntErrorInfo = Nothing
                     End If
                     If Not registryAppPaths Is Nothing Then
@@ -625,7 +628,7 @@ GetenvironMentInfoErrHandler:
                         End If
 
                     Else
-                        SetErrorInfo(strTimeStampValue, strComputerName, mstrTabName, "Environment info -DOMAIN KEY  Returned Error", vntErrorInfo(0), vntErrorInfo(1), strClassName, "Store Environment Info", "EnvironmentInfos", TimeStamp)
+                        SetErrorInfo(strTimeStampValue, strComputerName, mstrTabName, "Environment info -DOMAIN KEY  Returned Error", -1, "Registry key not found", strClassName, "Store Environment Info", "EnvironmentInfos", TimeStamp)
                         vntErrorInfo = Nothing
                     End If
                     ' OSVer must be filled here before the ProfileList branch below reads it.
@@ -674,7 +677,7 @@ GetenvironMentInfoErrHandler:
                             vntErrorInfo = Nothing
                         End If
                     Else
-                        SetErrorInfo(strTimeStampValue, strComputerName, mstrTabName, "Environment info -PRORGRAM FILE PATH KEY KEY  Returned Error", vntErrorInfo(0), vntErrorInfo(1), strClassName, "Store Environment Info", "EnvironmentInfos", TimeStamp)
+                        SetErrorInfo(strTimeStampValue, strComputerName, mstrTabName, "Environment info -PRORGRAM FILE PATH KEY KEY  Returned Error", -1, "Registry key not found", strClassName, "Store Environment Info", "EnvironmentInfos", TimeStamp)
                         vntErrorInfo = Nothing
                     End If
                     If Not GetSystemDriveInfo(strComputerName, UserName, Password, vntErrorInfo, SystemDrive) Then
@@ -707,7 +710,7 @@ GetenvironMentInfoErrHandler:
                             vntErrorInfo = Nothing
                         End If
                     Else
-                        SetErrorInfo(strTimeStampValue, strComputerName, mstrTabName, "Environment info -root key path PATH KEY KEY  Returned Error", vntErrorInfo(0), vntErrorInfo(1), strClassName, "Store Environment Info", "EnvironmentInfos", TimeStamp)
+                        SetErrorInfo(strTimeStampValue, strComputerName, mstrTabName, "Environment info -root key path PATH KEY KEY  Returned Error", -1, "Registry key not found", strClassName, "Store Environment Info", "EnvironmentInfos", TimeStamp)
                         vntErrorInfo = Nothing
                     End If
                     If Not registryHKCC Is Nothing Then
@@ -736,7 +739,7 @@ GetenvironMentInfoErrHandler:
 
 
                     Else
-                        SetErrorInfo(strTimeStampValue, strComputerName, mstrTabName, "Environment info -ALL USER PROFILE DIRECTORY KEY path  Returned Error", vntErrorInfo(0), vntErrorInfo(1), strClassName, "Store Environment Info", "EnvironmentInfos", TimeStamp)
+                        SetErrorInfo(strTimeStampValue, strComputerName, mstrTabName, "Environment info -ALL USER PROFILE DIRECTORY KEY path  Returned Error", -1, "Registry key not found", strClassName, "Store Environment Info", "EnvironmentInfos", TimeStamp)
                         vntErrorInfo = Nothing
                     End If
                     If Not registryHKU Is Nothing Then
@@ -750,7 +753,7 @@ GetenvironMentInfoErrHandler:
                             vntErrorInfo = Nothing
                         End If
                     Else
-                        SetErrorInfo(strTimeStampValue, strComputerName, mstrTabName, "Environment info -ALL APP DATA KEY path  Returned Error", vntErrorInfo(0), vntErrorInfo(1), strClassName, "Store Environment Info", "EnvironmentInfos", TimeStamp)
+                        SetErrorInfo(strTimeStampValue, strComputerName, mstrTabName, "Environment info -ALL APP DATA KEY path  Returned Error", -1, "Registry key not found", strClassName, "Store Environment Info", "EnvironmentInfos", TimeStamp)
                         vntErrorInfo = Nothing
                     End If
                     If Not ComputerName Is Nothing Then
@@ -764,7 +767,7 @@ GetenvironMentInfoErrHandler:
                             vntErrorInfo = Nothing
                         End If
                     Else
-                        SetErrorInfo(strTimeStampValue, strComputerName, mstrTabName, "Environment info -COMPUTER NAME KEY path  Returned Error", vntErrorInfo(0), vntErrorInfo(1), strClassName, "Store Environment Info", "EnvironmentInfos", TimeStamp)
+                        SetErrorInfo(strTimeStampValue, strComputerName, mstrTabName, "Environment info -COMPUTER NAME KEY path  Returned Error", -1, "Registry key not found", strClassName, "Store Environment Info", "EnvironmentInfos", TimeStamp)
                         vntErrorInfo = Nothing
                     End If
 
@@ -805,6 +808,14 @@ GetenvironMentInfoErrHandler:
                     CloseRecordsetEx(rsEnviron)
                 End If
             End If
+            If Not registry Is Nothing Then registry.Close()
+            If Not registryAppPaths Is Nothing Then registryAppPaths.Close()
+            If Not registryHKCU Is Nothing Then registryHKCU.Close()
+            If Not registryHKCR Is Nothing Then registryHKCR.Close()
+            If Not registryHKCC Is Nothing Then registryHKCC.Close()
+            If Not registryHKU Is Nothing Then registryHKU.Close()
+            If Not ComputerName Is Nothing Then ComputerName.Close()
+            If Not registryBase Is Nothing Then registryBase.Close()
         End Try
     End Sub
 
