@@ -306,6 +306,16 @@ ErrHandler:
             DataComUtilities.SetErrorInfo(mstrReportDBName, mstrHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, "EventsDataCom", "GetEventDetails", "Events", TimeStamp)
         Finally
             Utilities.RemoveSession(mstrHostName, lngSessionNumber)
+            If Not logEvents Is Nothing Then logEvents.Dispose()
+            ' The helpers take Nothing and already-closed objects, so this only closes what an
+            ' exception left open.
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                mGlob.CloseRecordset(recordSet, True)
+                mGlob.CloseConnection(connection)
+            Else
+                mGlob.CloseRecordsetEx(recordSet)
+                mGlob.CloseDBConnectionEx(connection)
+            End If
             If Not recordSet Is Nothing Then recordSet = Nothing
             If Not connection Is Nothing Then connection = Nothing
         End Try
@@ -374,6 +384,7 @@ ErrHandler:
                             Exit Sub
                         End If
                     End While
+                    pEventRecords.Dispose()
                     nCount1 = nCount
                     objProcessingDlg.SetMaxProgressBarValue(nCount1)
                     ' A second reader starts again from the first record, because the counting
@@ -416,6 +427,7 @@ ErrHandler:
                             objProcessingDlg.SetProgress(i, nCount1)
                         End If
                     End While
+                    pEventRecords1.Dispose()
                 End If
             End If
             Utilities.RemoveSession(mstrHostName, lngSessionNumber)
@@ -424,6 +436,8 @@ ErrHandler:
             Else
                 mGlob.CloseRecordsetEx(recordSet)
             End If
+        Else
+            Utilities.RemoveSession(mstrHostName, lngSessionNumber)
         End If
         If ADConnectionManager.BackEndDatabase = 0 Then
             mGlob.CloseConnection(connection)
