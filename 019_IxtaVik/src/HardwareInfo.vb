@@ -793,7 +793,7 @@ ErrorHandler:
                                                         Case 4
                                                             strType = "Cache DRAM"
                                                         Case 5
-                                                            strType = "5 EDO"
+                                                            strType = "EDO"
                                                         Case 6
                                                             strType = "EDRAM"
                                                         Case 7
@@ -1418,12 +1418,12 @@ ErrorHandler:
 
                                                 dblDriveSpaceUsed = CDbl(-1)
                                                 strDriveSpaceUsed = Nothing
-                                                ' Used space is computed only when capacity and free
-                                                ' space are both positive and capacity is larger
+                                                ' Used space is computed only when capacity is
+                                                ' positive, free space is known and capacity is larger
                                                 ' than free space. The drive above gives "400
-                                                ' (80%)". A drive with no free space, or with Size
-                                                ' or FreeSpace missing, gets no Space Used value.
-                                                If dblCapacity > 0 And dblDriveSpaceFree > 0 Then
+                                                ' (80%)". A drive with Size
+                                                ' or FreeSpace missing gets no Space Used value.
+                                                If dblCapacity > 0 And dblDriveSpaceFree >= 0 Then
                                                     If dblCapacity > dblDriveSpaceFree Then
                                                         dblCapacityUsed = dblCapacity - dblDriveSpaceFree
                                                         strDriveSpaceUsed = Math.Round(dblCapacityUsed, 2)
