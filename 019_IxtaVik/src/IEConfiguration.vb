@@ -1138,6 +1138,15 @@ CollectData_Error:
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, mstrMODULENAME, "GetIESummaryFromRegistry")
         Finally
+            ' The helpers take Nothing and already-closed objects and never raise. A row that a
+            ' failure left pending is never updated, so closing the connection drops it.
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                CloseRecordset(objRecordSet, True)
+                CloseConnection(objConnection)
+            Else
+                CloseRecordsetEx(objRecordSet)
+                CloseDBConnectionEx(objConnection)
+            End If
             If Not objConnection Is Nothing Then
                 objConnection = Nothing
             End If
@@ -1348,8 +1357,8 @@ CollectData_Error:
     ''' </summary>
     Public Function GetRegistryKeyValue(ByVal servername As String, ByVal keypath As String, ByVal keyname As String) As String
 
-        Dim RegMachine As RegistryKey
-        Dim retKey As RegistryKey
+        Dim RegMachine As RegistryKey = Nothing
+        Dim retKey As RegistryKey = Nothing
         Dim retValue As String = String.Empty
 
         Try
@@ -1363,6 +1372,13 @@ CollectData_Error:
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "IEConfiguration", "GetRegistryKeyValue")
+        Finally
+            If Not IsNothing(retKey) Then
+                retKey.Close()
+            End If
+            If Not IsNothing(RegMachine) Then
+                RegMachine.Close()
+            End If
         End Try
 
         Return retValue
