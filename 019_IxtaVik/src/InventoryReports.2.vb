@@ -63,8 +63,13 @@ Partial Public Class InventoryReports
                         For Each strIEInfo In objIEApps
                             ' The nth IE entry fills the IE column of the nth existing row, so IE
                             ' values line up with the OS rows in order. With two OS rows and two
-                            ' IE entries, row 0 gets entry 0 and row 1 gets entry 1.
-                            objSoftwareApplicationsTable.Rows(intDCStatus).Item(2) = strIEInfo
+                            ' IE entries, row 0 gets entry 0 and row 1 gets entry 1. An entry
+                            ' beyond the last row starts a new row with an empty OS column.
+                            If intDCStatus < objSoftwareApplicationsTable.Rows.Count Then
+                                objSoftwareApplicationsTable.Rows(intDCStatus).Item(2) = strIEInfo
+                            Else
+                                objSoftwareApplicationsTable.Rows.Add(strHostName, "", strIEInfo)
+                            End If
                             intDCStatus = intDCStatus + 1
                         Next
                     End If
@@ -84,8 +89,13 @@ Partial Public Class InventoryReports
                 Else
                     For Each strMSOfficeInfo In objMsOfficeApps
                         ' Office entries use their own index from zero, so the nth entry fills
-                        ' column 3 of the nth row whatever the IE pass did.
-                        objSoftwareApplicationsTable.Rows(intMSOfficeIndex).Item(3) = strMSOfficeInfo
+                        ' column 3 of the nth row whatever the IE pass did. An entry beyond the
+                        ' last row starts a new row.
+                        If intMSOfficeIndex < objSoftwareApplicationsTable.Rows.Count Then
+                            objSoftwareApplicationsTable.Rows(intMSOfficeIndex).Item(3) = strMSOfficeInfo
+                        Else
+                            objSoftwareApplicationsTable.Rows.Add(strHostName, "", "", strMSOfficeInfo)
+                        End If
                         intMSOfficeIndex = intMSOfficeIndex + 1
                     Next
                 End If
