@@ -261,17 +261,18 @@ Partial Public Class InventoryReports
         Dim RetVal As String = String.Empty
         Try
 
-            Dim rk As RegistryKey
-            rk = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, servername)
-            ' The subkey is opened read-only.
-            Dim asubkey As RegistryKey = rk.OpenSubKey(keypath, False)
-            If Not IsNothing(asubkey) Then
+            Using rk As RegistryKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, servername)
+                ' The subkey is opened read-only.
+                Using asubkey As RegistryKey = rk.OpenSubKey(keypath, False)
+                    If Not IsNothing(asubkey) Then
 
-                ' If the value name does not exist, GetValue returns Nothing, so the caller can
-                ' receive Nothing instead of an empty string.
-                RetVal = asubkey.GetValue(keyname)
+                        ' If the value name does not exist, GetValue returns Nothing, so the caller
+                        ' can receive Nothing instead of an empty string.
+                        RetVal = asubkey.GetValue(keyname)
 
-            End If
+                    End If
+                End Using
+            End Using
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "InventoryReports", "GetRegistryKeyValue")
