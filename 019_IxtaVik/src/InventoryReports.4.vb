@@ -116,10 +116,14 @@ Partial Public Class InventoryReports
                             dtInvSysSoft.Rows.Add(strHostName, "", strIEVersion)
                         Next
                     Else
-                        ' This walks existing rows by index, so it assumes there are at least as
-                        ' many rows as IE entries.
+                        ' This walks existing rows by index. An entry beyond the last row starts a
+                        ' new row with an empty OS column.
                         For Each strIEVersion In lstIEVersion
-                            dtInvSysSoft.Rows(strIndex).Item(2) = strIEVersion
+                            If strIndex < dtInvSysSoft.Rows.Count Then
+                                dtInvSysSoft.Rows(strIndex).Item(2) = strIEVersion
+                            Else
+                                dtInvSysSoft.Rows.Add(strHostName, "", strIEVersion)
+                            End If
                             strIndex = strIndex + 1
                         Next
                     End If
@@ -140,9 +144,13 @@ Partial Public Class InventoryReports
                     Next
                 Else
                     ' Office entries also go into existing rows by index. An entry beyond the last
-                    ' row throws here, and the outer Catch then ends the host before any insert.
+                    ' row starts a new row with empty OS and IE columns.
                     For Each strMSOfcVersion In lstMSOfcInfo
-                        dtInvSysSoft.Rows(intIndex).Item(3) = strMSOfcVersion
+                        If intIndex < dtInvSysSoft.Rows.Count Then
+                            dtInvSysSoft.Rows(intIndex).Item(3) = strMSOfcVersion
+                        Else
+                            dtInvSysSoft.Rows.Add(strHostName, "", "", strMSOfcVersion)
+                        End If
                         intIndex = intIndex + 1
                     Next
 
@@ -189,6 +197,12 @@ Partial Public Class InventoryReports
             End If
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, "InventoryReports", "GetSystemSoftwareSummaryInfoParallel")
+        Finally
+            If SELLETOCommon.ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
+                DataComHelper.CloseOLEDBConnection(cn)
+            ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
+                DataComHelper.CloseSQLConnection(sqlcn)
+            End If
         End Try
     End Sub
 
@@ -383,7 +397,9 @@ Partial Public Class InventoryReports
 
                 ' Opens HKEY_LOCAL_MACHINE on the remote host. This needs remote registry access,
                 ' which the check above confirms first.
-                objInstalledWindowsProgramsAL = InstalledProgram.InternalGetInstalledPrograms(False, RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, strHostName))
+                Using regLocalMachine As RegistryKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, strHostName)
+                    objInstalledWindowsProgramsAL = InstalledProgram.InternalGetInstalledPrograms(False, regLocalMachine)
+                End Using
 
                 For Each oInstalledProgram As InstalledProgram In objInstalledWindowsProgramsAL
                     ' A case-sensitive substring match, so every product whose display name
