@@ -293,7 +293,7 @@ Partial Public Class InventoryReports
             ' Each subkey sits in its own Try, so one unreadable entry does not stop the scan.
             For Each strSubKeyName As String In regUninstallKey.GetSubKeyNames()
                 Try
-                    Dim regSubKey As RegistryKey = regUninstallKey.OpenSubKey(strSubKeyName)
+                    Using regSubKey As RegistryKey = regUninstallKey.OpenSubKey(strSubKeyName)
                     Dim intSystemComponent As Integer = 0
                     Try
                         ' Guarded separately so a value that cannot convert counts as 0, not a
@@ -357,10 +357,11 @@ Partial Public Class InventoryReports
                                 Dim strProductKey As String = GetInstallerProductKey(strSubKeyName)
                                 ' A missing product key, or a Nothing regProductsKey, leaves the
                                 ' name empty, so the entry is skipped.
-                                Dim regProductKey As RegistryKey = regProductsKey.OpenSubKey(strProductKey)
-                                If regProductKey IsNot Nothing Then
-                                    strProductName = CStr(regProductKey.GetValue("ProductName", String.Empty))
-                                End If
+                                Using regProductKey As RegistryKey = regProductsKey.OpenSubKey(strProductKey)
+                                    If regProductKey IsNot Nothing Then
+                                        strProductName = CStr(regProductKey.GetValue("ProductName", String.Empty))
+                                    End If
+                                End Using
                             Catch ex As Exception
                             End Try
 
@@ -374,6 +375,7 @@ Partial Public Class InventoryReports
                             End If
                         End If
                     End If
+                    End Using
                 Catch ex As Exception
                 End Try
             Next
