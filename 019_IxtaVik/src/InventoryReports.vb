@@ -444,12 +444,6 @@ ErrHandler:
                     End While
                     For Each eachHost In lstSelectedHost
                         lstHostName.Add(eachHost)
-                        lstHostName.Add(eachHost)
-                        lstHostName.Add(eachHost)
-                        lstHostName.Add(eachHost)
-                        lstHostName.Add(eachHost)
-                        lstHostName.Add(eachHost)
-                        lstHostName.Add(eachHost)
                     Next
 
                     Dim options As ParallelOptions = New ParallelOptions()
