@@ -379,6 +379,14 @@ errHandler:
                                                     ' instead of the previous host's value. The
                                                     ' clear/read/test sequence logs a failure under its
                                                     ' own label and carries on with the next field.
+                                                    strCurrentBuildNumber = Nothing
+                                                    Err.Clear()
+                                                    If Not IsDBNull(objOperatingObject.BuildNumber) Then
+                                                        strCurrentBuildNumber = objOperatingObject.BuildNumber
+                                                    End If
+                                                    If Err.Number <> 0 Then
+                                                        WriteToLog(Err.Number, Err.Description, "OSInfo", "GetOSInfo-Build Number")
+                                                    End If
                                                     strBuildNumber = Nothing
                                                     Err.Clear()
                                                     If Not IsDBNull(objOperatingObject.BuildType) Then
@@ -816,6 +824,7 @@ errHandler:
                                                             WriteToLog(Err.Number, Err.Description, "OSInfo", "GetHotFixes-Installed By")
 
                                                         End If
+                                                        strHotFixName = Nothing
                                                         Err.Clear()
                                                         If Not IsDBNull(objHotFix.Name) Then
                                                             strHotFixName = objHotFix.Name
@@ -835,6 +844,7 @@ errHandler:
                                                         End If
 
 
+                                                        strFixComments = Nothing
                                                         If Not IsDBNull(objHotFix.FixComments) Then
                                                             strFixComments = objHotFix.FixComments
                                                         End If
@@ -842,6 +852,7 @@ errHandler:
                                                             WriteToLog(Err.Number, Err.Description, "OSInfo", "GetHotFixes-Description")
 
                                                         End If
+                                                        strServicePack = Nothing
                                                         dtInstalledDate = #1/1/1601#
                                                         Err.Clear()
                                                         If Not IsDBNull(objHotFix.InstallDate) Then
@@ -1110,7 +1121,7 @@ errHandler:
 
     ''' <summary>
     ''' Collects environment details for each host into tblEnvironmentInfo. It uses only the
-    ''' Database backend helpers and reads "Domain Name" (with a space) from the host list.
+    ''' Database backend helpers and reads "DomainName" from the host list.
     ''' </summary>
     Private Function GetEnvironmentInfo(ByVal iScanOption As Integer, ByVal strDBName As String) As Boolean
         Dim blnConnectionResultsYN As Boolean
@@ -1172,7 +1183,7 @@ errHandler:
                     Do While Not mblnReportCollectionCanceled And Not rsVariablesResults.EOF
                         If GetInputState() <> 0 Then Application.DoEvents()
                         strHostName = rsVariablesResults("Host Name").value
-                        strDomainName = rsVariablesResults("Domain Name").value
+                        strDomainName = rsVariablesResults("DomainName").value
                         blnConnectionResultsYN = ConnectToComputer(objConnectionMGR, strDomainName, strHostName, "root\default", mstrUserName, mstrPassword, objWMIService, blnConnectionYN, mClientWndHandle, lngConnectionStatus, blnLateBinding, objResults)
                         ' With late binding, the credentials stored in the connection manager for
                         ' this domain replace mstrUserName and mstrPassword. The replacement holds
@@ -1232,6 +1243,7 @@ errHandler:
         Dim SoftwareApp As Microsoft.Win32.RegistryKey
         Dim WinNTApp As Microsoft.Win32.RegistryKey
         Dim ProfileListApp As Microsoft.Win32.RegistryKey
+        Dim objBaseKey As Microsoft.Win32.RegistryKey = Nothing
         Dim strAllUserProfile As String
         Dim CommonProgramFilesDir As String
         Dim strUserDNSDomain As String
@@ -1285,12 +1297,13 @@ errHandler:
                     RegistryKey6 = "SOFTWARE\Microsoft\Windows NT\currentversion\ProfileList"
                     ' OpenSubKey returns Nothing for a missing key, so each key is tested before
                     ' use below.
-                    EnvironmentApp = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, strHostname).OpenSubKey(RegistryKey1, False)
-                    WinLogonApp = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, strHostname).OpenSubKey(RegistryKey2, False)
-                    DomainCacheApp = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, strHostname).OpenSubKey(RegistryKey3, False)
-                    SoftwareApp = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, strHostname).OpenSubKey(RegistryKey4, False)
-                    WinNTApp = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, strHostname).OpenSubKey(RegistryKey5, False)
-                    ProfileListApp = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, strHostname).OpenSubKey(RegistryKey6, False)
+                    objBaseKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, strHostname)
+                    EnvironmentApp = objBaseKey.OpenSubKey(RegistryKey1, False)
+                    WinLogonApp = objBaseKey.OpenSubKey(RegistryKey2, False)
+                    DomainCacheApp = objBaseKey.OpenSubKey(RegistryKey3, False)
+                    SoftwareApp = objBaseKey.OpenSubKey(RegistryKey4, False)
+                    WinNTApp = objBaseKey.OpenSubKey(RegistryKey5, False)
+                    ProfileListApp = objBaseKey.OpenSubKey(RegistryKey6, False)
                     ' A row is written only when both the Environment and Winlogon keys exist. Any
                     ' of the other keys being missing just leaves its columns empty.
                     If Not (EnvironmentApp Is Nothing) And Not (WinLogonApp Is Nothing) Then
@@ -1321,7 +1334,7 @@ errHandler:
                         rsEnvironInfo("User Name") = strTempLogin
                         If DomainCacheApp Is Nothing Then
                             strUserDNSDomain = Nothing
-                            SetErrorInfo(strDatabaseName, strHostname, "EnvironmentInfo", "No Domain Info Available", Err.Number, "OSInfo", "Storeenvironment Info", "Store Domain Details", "OSInfos", TimeStamp)
+                            SetErrorInfo(strDatabaseName, strHostname, "EnvironmentInfo", "Store Domain Details", Err.Number, "No Domain Info Available", "OSInfo", "Storeenvironment Info", "OSInfos", TimeStamp)
                         Else
                             ' The DNS domain is looked up in DomainCache under a value named after
                             ' the default domain name read above.
@@ -1339,9 +1352,9 @@ errHandler:
                         End If
                         If Not WinNTApp Is Nothing Then
                             strSystemRoot = CStr(WinNTApp.GetValue("SystemRoot"))
-                            strSystemDrive = CStr(WinNTApp.GetValue("SystemRoot"))
+                            strSystemDrive = Left(strSystemRoot, 2)
                             rsEnvironInfo("System Root") = strSystemRoot
-                            rsEnvironInfo("System Drive") = "C:"
+                            rsEnvironInfo("System Drive") = strSystemDrive
                         Else
                             rsEnvironInfo("System Root") = Nothing
                             rsEnvironInfo("System Drive") = Nothing
@@ -1374,6 +1387,13 @@ errHandler:
             If rsEnvironInfo IsNot Nothing Then
                 CloseRecordset(rsEnvironInfo, True)
             End If
+            If EnvironmentApp IsNot Nothing Then EnvironmentApp.Close()
+            If WinLogonApp IsNot Nothing Then WinLogonApp.Close()
+            If DomainCacheApp IsNot Nothing Then DomainCacheApp.Close()
+            If SoftwareApp IsNot Nothing Then SoftwareApp.Close()
+            If WinNTApp IsNot Nothing Then WinNTApp.Close()
+            If ProfileListApp IsNot Nothing Then ProfileListApp.Close()
+            If objBaseKey IsNot Nothing Then objBaseKey.Close()
         End Try
     End Sub
 
