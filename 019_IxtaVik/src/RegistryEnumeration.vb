@@ -109,7 +109,12 @@ Public Class RegistryEnumeration
         mDatabaseName = strDatabasename
         mOutputTableName = "RegistryKeys"
         RegPathToEnumerate = Currentkey
+        objProcessingDlg = New ProcessingDialog
+        Dim objProgressForm As New frmProgress
+        objProgressForm.Text = "Working"
+        objProcessingDlg.ProgressDialog = objProgressForm
         GetRegistryKeys_WMI()
+        objProgressForm.Dispose()
         Exit Sub
 L:
         WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CollectDCGroups")
@@ -475,6 +480,7 @@ L1:
         regkeypath1 = String.Empty
         Dim RegistryRootKey As String = String.Empty
         Dim Registrykey As RegistryKey
+        Dim baseKey As RegistryKey = Nothing
         Dim Subkeypath As String
         Dim keycount As Integer
         Try
@@ -487,7 +493,8 @@ L1:
                 ' ".DEFAULT\Software". A missing subkey makes OpenSubKey return Nothing, and the
                 ' block below is skipped.
                 Subkeypath = regkeypath1.Replace(RegistryRootKey + "\", "")
-                Registrykey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(RegistryHiveKey, ServerName).OpenSubKey(Subkeypath, False)
+                baseKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(RegistryHiveKey, ServerName)
+                Registrykey = baseKey.OpenSubKey(Subkeypath, False)
             Else
                 Registrykey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(RegistryHiveKey, ServerName)
 
@@ -510,7 +517,12 @@ L1:
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "EnumerateSubkeys")
             Exit Sub
         Finally
-
+            If Registrykey IsNot Nothing Then
+                Registrykey.Close()
+            End If
+            If baseKey IsNot Nothing Then
+                baseKey.Close()
+            End If
         End Try
 
 
@@ -665,6 +677,8 @@ L1:
             Exit Sub
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "StoreKeyValues")
+            Call CloseRecordset(objRecordset, True)
+            Call CloseConnection(objConnection)
             Exit Sub
         Finally
             If Not objRecordset Is Nothing Then
@@ -1069,6 +1083,8 @@ L1:
             Exit Sub
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "StoreRegistryKeyValues")
+            Call CloseRecordset(objRecordset, True)
+            Call CloseConnection(objConnection)
             Exit Sub
         Finally
             If Not objRecordset Is Nothing Then
@@ -1120,6 +1136,8 @@ L1:
             Exit Sub
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "StoreKeySecurity")
+            Call CloseRecordset(objRecordset, True)
+            Call CloseConnection(objConnection)
             Exit Sub
         Finally
             If Not objRecordset Is Nothing Then
@@ -1211,6 +1229,7 @@ L1:
         Dim rk As Microsoft.Win32.RegistryKey
         Dim Reghive As Microsoft.Win32.RegistryHive
         Dim subkeypath As String = String.Empty
+        Dim baseKey As Microsoft.Win32.RegistryKey = Nothing
         registrypath1 = String.Empty
         Try
             registrypath1 = registrypath
@@ -1227,7 +1246,8 @@ L1:
                 ' "SOFTWARE\Vendor". OpenSubKey returns Nothing for a missing key; GetRegkeyValues
                 ' then fails on it and logs the error.
                 subkeypath = registrypath1.Replace(rootkey + "\", "")
-                rk = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Reghive, ServerName).OpenSubKey(subkeypath, False)
+                baseKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Reghive, ServerName)
+                rk = baseKey.OpenSubKey(subkeypath, False)
             Else
                 rk = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Reghive, ServerName)
             End If
@@ -1236,6 +1256,13 @@ L1:
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetKeyValues")
+        Finally
+            If rk IsNot Nothing Then
+                rk.Close()
+            End If
+            If baseKey IsNot Nothing Then
+                baseKey.Close()
+            End If
         End Try
 
     End Sub
@@ -1245,6 +1272,7 @@ L1:
         Dim rk As Microsoft.Win32.RegistryKey
         Dim Reghive As Microsoft.Win32.RegistryHive
         Dim subkeypath As String = String.Empty
+        Dim baseKey As Microsoft.Win32.RegistryKey = Nothing
 
         registrypath1 = String.Empty
         Try
@@ -1261,7 +1289,8 @@ L1:
                 subkeypath = registrypath1.Replace(rootkey + "\", "")
                 ' Leading and trailing spaces are cut from the subkey path before it is opened.
                 subkeypath = Trim(subkeypath)
-                rk = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Reghive, ServerName).OpenSubKey(subkeypath, False)
+                baseKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Reghive, ServerName)
+                rk = baseKey.OpenSubKey(subkeypath, False)
             Else
                 rk = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Reghive, ServerName)
             End If
@@ -1270,6 +1299,13 @@ L1:
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetKeyPermission")
+        Finally
+            If rk IsNot Nothing Then
+                rk.Close()
+            End If
+            If baseKey IsNot Nothing Then
+                baseKey.Close()
+            End If
         End Try
 
     End Sub
