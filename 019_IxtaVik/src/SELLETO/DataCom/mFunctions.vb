@@ -303,10 +303,13 @@ ERROR_TRAP:
                 pi100 = CType(Marshal.PtrToStructure(pTmpBuf, GetType(SERVER_INFO_101)), SERVER_INFO_101)
                 tmpStr = String.Empty
                 serverOSMajorVersion = pi100.sv101_version_major
+                GetServerInfo = True
             End If
         Catch ex As Exception
             Call WriteToLog(Err.Number, Err.Description, "DataCom-mFunctions", "GetServerInfo")
 
+        Finally
+            If IntPtr.Zero <> pTmpBuf Then Utilities.NetApiBufferFree(pTmpBuf)
         End Try
 
 
