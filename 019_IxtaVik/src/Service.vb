@@ -211,7 +211,7 @@ Handler:
 
         Cursor.Current = Cursors.Default
 
-        GetServiceDetails()
+        GetServiceDetailsThread()
         If ((Not mblnReportCollectionCanceled)) Then
             strIsCompleted = "D"
             AsOf = Format(Date.Now, "dd MMM, yyyy, hh:mm:ss tt")
@@ -437,6 +437,16 @@ Handler:
 
 
         Finally
+            ' The helpers skip Nothing and closed objects, so this acts only after an exception.
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                CloseRecordset(objrsDependencies, True)
+                CloseRecordset(objrsServices, True)
+                CloseConnection(sqlConn)
+            Else
+                CloseRecordsetEx(objrsDependencies)
+                CloseRecordsetEx(objrsServices)
+                CloseDBConnectionEx(sqlConn)
+            End If
         End Try
 
     End Sub
@@ -612,6 +622,16 @@ Handler:
 
 
         Finally
+            ' The helpers skip Nothing and closed objects, so this acts only after an exception.
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                CloseRecordset(objrsDependencies, True)
+                CloseRecordset(objrsServices, True)
+                CloseConnection(sqlConn)
+            Else
+                CloseRecordsetEx(objrsDependencies)
+                CloseRecordsetEx(objrsServices)
+                CloseDBConnectionEx(sqlConn)
+            End If
         End Try
 
     End Sub
@@ -805,6 +825,7 @@ Handler:
                         Marshal.GetLastWin32Error()
                     SELLETOCommon.mGlob.WriteToLog(Err.Number, str, sc, "ServiceDetails6")
                     ServiceBaseInfo.CloseServiceHandle(hService)
+                    Return qscTemp
                 End If
             End If
             'Using the size determined above to allocate the buffer and calling 
@@ -819,12 +840,14 @@ Handler:
                 Marshal.FreeHGlobal(pServiceConfig)
                 pServiceConfig = Nothing
                 ServiceBaseInfo.CloseServiceHandle(hService)
+                Return qscTemp
             End If
             ' Marshal the memory area at pServiceConfig to the structure
             ' QUERY_SERVICE_CONFIG which is returned by 
             ' QueryServiceConfig().
             Dim objQeryConfig As Object = Marshal.PtrToStructure(pServiceConfig, GetType(ServiceBaseInfo.QUERY_SERVICE_CONFIG))
             qscTemp = CType(objQeryConfig, ServiceBaseInfo.QUERY_SERVICE_CONFIG)
+            Marshal.FreeHGlobal(pServiceConfig)
             ' Close the service's handle
             ServiceBaseInfo.CloseServiceHandle(hService)
         Catch ex As Exception
