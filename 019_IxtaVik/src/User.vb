@@ -571,6 +571,13 @@ Cont:
             Call ReportHelper.SetErrorInfo(mstrReportDBName, mstrHostName, mstrTabName, "Connection failed",
                                     Err.Number, ex.Message, Const_module, "GetUserGeneralDetailsDir",
                                     "Users", TimeStamp)
+            If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackEndDatabaseType.Access Then
+                SELLETOCommon.mGlob.CloseRecordset(objRS, True)
+                SELLETOCommon.mGlob.CloseConnection(ObjDBConn)
+            Else
+                SELLETOCommon.mGlob.CloseRecordsetEx(objRS)
+                SELLETOCommon.mGlob.CloseDBConnectionEx(ObjDBConn)
+            End If
         Finally
             If Not objRS Is Nothing Then
                 objRS = Nothing
@@ -614,6 +621,7 @@ Cont:
                 userGroupRecdSet.AddNew()
                 userGroupRecdSet("Host Name") = "\\" & mstrHostName
                 userGroupRecdSet("Display Name") = userEntry.Name
+                userGroupRecdSet.UpDate()
             End If
             Exit Sub
         Catch ex As Exception
@@ -742,12 +750,10 @@ Cont:
                             objRS("Account Disabled") = "No"
                         End If
 
-                        If psUsi.usri3_workstations <> String.Empty Then
-                            If psUsi.usri3_workstations = String.Empty Then
-                                objRS("Logon Machines") = "Any Workstation"
-                            Else
-                                objRS("Logon Machines") = psUsi.usri3_workstations
-                            End If
+                        If psUsi.usri3_workstations = String.Empty Then
+                            objRS("Logon Machines") = "Any Workstation"
+                        Else
+                            objRS("Logon Machines") = psUsi.usri3_workstations
                         End If
 
                         ' A zero last logon or last logoff time leaves the column empty instead of
@@ -778,14 +784,14 @@ Cont:
                         objRS.UpDate()
                     End If
 
-                    If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackEndDatabaseType.SQLServer Then
+                    If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackEndDatabaseType.Access Then
                         SELLETOCommon.mGlob.CloseRecordset(objRS, True)
                     Else
                         SELLETOCommon.mGlob.CloseRecordsetEx(objRS)
                     End If
                 End If
 
-                If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackEndDatabaseType.SQLServer Then
+                If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackEndDatabaseType.Access Then
                     SELLETOCommon.mGlob.CloseConnection(ObjDBConn)
                 Else
                     SELLETOCommon.mGlob.CloseDBConnectionEx(ObjDBConn)
@@ -1003,6 +1009,13 @@ Cont:
             Call ReportHelper.SetErrorInfo(mstrReportDBName, mstrHostName, mstrTabName, mstrTabName,
                 Err.Number, ex.Message, Const_module, "GetUserDetailsFromDC",
                 "Users", TimeStamp)
+            If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackEndDatabaseType.Access Then
+                SELLETOCommon.mGlob.CloseRecordset(objRS, True)
+                SELLETOCommon.mGlob.CloseConnection(ObjDBConn)
+            Else
+                SELLETOCommon.mGlob.CloseRecordsetEx(objRS)
+                SELLETOCommon.mGlob.CloseDBConnectionEx(ObjDBConn)
+            End If
         Finally
             If Not objRS Is Nothing Then
                 objRS = Nothing
@@ -1151,14 +1164,14 @@ Cont:
                         Next
                     End If
 
-                    If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackEndDatabaseType.SQLServer Then
+                    If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackEndDatabaseType.Access Then
                         SELLETOCommon.mGlob.CloseRecordset(objRS, True)
                     Else
                         SELLETOCommon.mGlob.CloseRecordsetEx(objRS)
                     End If
                 End If
 
-                If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackEndDatabaseType.SQLServer Then
+                If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackEndDatabaseType.Access Then
                     SELLETOCommon.mGlob.CloseConnection(ObjDBConn)
                 Else
                     SELLETOCommon.mGlob.CloseDBConnectionEx(ObjDBConn)
@@ -1274,6 +1287,15 @@ Cont:
             Call ReportHelper.SetErrorInfo(mstrReportDBName, mstrHostName, mstrTabName, mstrTabName,
             Err.Number, ex.Message, Const_module, "GetLocalUsersDir",
             "Users", TimeStamp)
+            If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackEndDatabaseType.Access Then
+                SELLETOCommon.mGlob.CloseRecordset(objRS, True)
+                SELLETOCommon.mGlob.CloseRecordset(objRecdSet, True)
+                SELLETOCommon.mGlob.CloseConnection(ObjDBConn)
+            Else
+                SELLETOCommon.mGlob.CloseRecordsetEx(objRS)
+                SELLETOCommon.mGlob.CloseRecordsetEx(objRecdSet)
+                SELLETOCommon.mGlob.CloseDBConnectionEx(ObjDBConn)
+            End If
         Finally
             If Not objRS Is Nothing Then
                 objRS = Nothing
@@ -1685,6 +1707,7 @@ Cont:
                         If mblnReportCollectionCanceled Then
                             Exit For
                         End If
+                        strDescription = String.Empty
                         For Each strPropName In searchResult.Properties.PropertyNames
                             mblnReportCollectionCanceled = objProcessingDlg.mblnCollectionCanceled
                             If mblnReportCollectionCanceled Then
@@ -1779,7 +1802,7 @@ Cont:
                 GetGroupToken(groupEntry, lngGroupToken)
                 If lngGroupToken = 517 Or lngGroupToken = 515 Or lngGroupToken = 516 Or lngGroupToken = 514 Or lngGroupToken = 513 Or lngGroupToken = 518 Then
                     EnumerateEntireDirectory(objRecdSet, lngGroupToken, GroupName, GroupDescription)
-                    For Each groupMember As Object In groupEntry.Properties("member")
+                    For Each groupMember As Object In GetMemberValues(groupEntry)
                         If objProcessingDlg.mblnCollectionCanceled Then
                             Exit For
                         End If
@@ -1787,7 +1810,7 @@ Cont:
                     Next
                 Else
                     EnumerateEntireDirectory(objRecdSet, lngGroupToken, GroupName, GroupDescription)
-                    For Each groupMember As Object In groupEntry.Properties("member")
+                    For Each groupMember As Object In GetMemberValues(groupEntry)
                         If objProcessingDlg.mblnCollectionCanceled Then
                             Exit For
                         End If
@@ -1800,6 +1823,39 @@ Cont:
         Finally
             groupEntry = Nothing
         End Try
+    End Function
+
+    Private Function GetMemberValues(ByVal entry As DirectoryEntry) As List(Of String)
+        Dim lstMembers As New List(Of String)
+        Dim intStart As Integer = 0
+        Dim blnDone As Boolean = False
+        Do While Not blnDone
+            blnDone = True
+            Dim rangeSearcher As New DirectorySearcher(entry, "(objectClass=*)", New String() {"member;range=" & intStart & "-*"}, SearchScope.Base)
+            Dim rangeResult As SearchResult = rangeSearcher.FindOne()
+            rangeSearcher.Dispose()
+            If rangeResult IsNot Nothing Then
+                For Each strRangeName As String In rangeResult.Properties.PropertyNames
+                    If strRangeName.StartsWith("member;range=", StringComparison.OrdinalIgnoreCase) Then
+                        For Each objMember As Object In rangeResult.Properties(strRangeName)
+                            lstMembers.Add(objMember.ToString())
+                        Next
+                        If Not strRangeName.EndsWith("-*") AndAlso rangeResult.Properties(strRangeName).Count > 0 Then
+                            intStart = intStart + rangeResult.Properties(strRangeName).Count
+                            blnDone = False
+                        End If
+                    End If
+                Next
+            End If
+        Loop
+        ' A directory that does not answer ranged reads returns no ranged value; the member
+        ' attribute is then read as a whole.
+        If lstMembers.Count = 0 Then
+            For Each objMember As Object In entry.Properties("member")
+                lstMembers.Add(objMember.ToString())
+            Next
+        End If
+        Return lstMembers
     End Function
 
     Public Sub GetGroupToken(ByVal BindedGroupEntry As DirectoryEntry, ByRef lngGroupToken As Integer)
@@ -1829,6 +1885,7 @@ Cont:
         Dim rootEntry As DirectoryEntry
         Dim searcher As DirectorySearcher
         Dim searchResult As SearchResult
+        Dim searchResults As SearchResultCollection = Nothing
         Dim strLDAPPath As String = String.Empty
         Dim strFilter As String = String.Empty
         Try
@@ -1852,10 +1909,11 @@ Cont:
                 searcher.Filter = strFilter
                 searcher.PageSize = 999
                 searcher.CacheResults = False
-                ' Tombstone makes the search include deleted objects that still carry a matching
-                ' primarygroupid, so such entries can also produce member rows.
-                searcher.Tombstone = True
-                For Each searchResult In searcher.FindAll()
+                ' Tombstone is off, so deleted objects that still carry a matching primarygroupid
+                ' are left out of the member rows.
+                searcher.Tombstone = False
+                searchResults = searcher.FindAll()
+                For Each searchResult In searchResults
                     If objProcessingDlg.mblnCollectionCanceled Then
                         Exit For
                     End If
@@ -1867,6 +1925,9 @@ Cont:
         Catch ex As Exception
             SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, Const_module, "EnumerateEntireDirectory")
         Finally
+            If searchResults IsNot Nothing Then
+                searchResults.Dispose()
+            End If
             searcher = Nothing
             rootEntry = Nothing
             strLDAPPath = Nothing
@@ -1891,7 +1952,7 @@ Cont:
         userSid = Nothing
         strAccountName = String.Empty
         Try
-            strPath = String.Concat("LDAP://" & mstrHostName & "/" & UserAdspath)
+            strPath = String.Concat("LDAP://" & mstrHostName & "/" & UserAdspath.Replace("/", "\/"))
             userEntry = New DirectoryEntry(strPath)
             If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) Then
                 userEntry.Username = mstrUserName
@@ -2102,7 +2163,7 @@ Cont:
             Else
                 objLsaError = New System.ComponentModel.Win32Exception(SELLETOCommon.Utilities.LsaNtStatusToWinError(intResult))
                 ReportHelper.SetErrorInfo(mstrReportDBName, mstrHostName, mstrTabName, mstrTabName, objLsaError.ErrorCode, objLsaError.Message,
-                                          Const_module, "CollectPrivileges", "Policies", TimeStamp)
+                                          Const_module, "CollectPrivileges", "Users", TimeStamp)
                 objLsaError = Nothing
             End If
         Catch ex As Exception
@@ -2265,6 +2326,15 @@ Cont:
             Call ReportHelper.SetErrorInfo(mstrReportDBName, mstrHostName, mstrTabName, mstrTabName,
                 Err.Number, ex.Message, Const_module, "GetUsersFromDC",
                 "Users", TimeStamp)
+            If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackEndDatabaseType.Access Then
+                SELLETOCommon.mGlob.CloseRecordset(objRS, True)
+                SELLETOCommon.mGlob.CloseRecordset(objRecdSet, True)
+                SELLETOCommon.mGlob.CloseConnection(ObjDBConn)
+            Else
+                SELLETOCommon.mGlob.CloseRecordsetEx(objRS)
+                SELLETOCommon.mGlob.CloseRecordsetEx(objRecdSet)
+                SELLETOCommon.mGlob.CloseDBConnectionEx(ObjDBConn)
+            End If
         Finally
             If Not objRS Is Nothing Then
                 objRS = Nothing
@@ -2322,7 +2392,7 @@ Cont:
                     ' Each group DN has its own Try, so a DN that cannot be bound is logged with
                     ' its value and the remaining groups of the user are still written.
                     Try
-                        groupEntry = New DirectoryEntry("LDAP://" & mstrHostName & "/" & strGroupDN)
+                        groupEntry = New DirectoryEntry("LDAP://" & mstrHostName & "/" & strGroupDN.Replace("/", "\/"))
                         If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) Then
                             groupEntry.Username = mstrUserName
                             groupEntry.Password = mstrPassword
