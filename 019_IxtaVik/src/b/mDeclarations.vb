@@ -38,7 +38,7 @@ Imports IxtaVik
         Public Const wbemFlagReturnWhenComplete As Short = 0
         Public Const wbemQueryFlagPrototype As Short = 2
         Public Const wbemFlagUseAmendedQualifiers As Integer = 131072
-        Public Const ERROR_ACCESS_DENIED As Integer = -2147024896
+        Public Const ERROR_ACCESS_DENIED As Integer = 5
         Public Const ERROR_ACCESS_IS_DENIED As Integer = -2147217405
         ''' <summary>
         ''' Windows error 1223; DESC_ERROR_CANCELLED holds its text.
