@@ -88,8 +88,8 @@ Partial Module mFunctions
         ', so BE CAREFUL WHILE POPULATING  LISTS USING THIS FUNCTION
 
 
-        Dim objReg As Microsoft.Win32.RegistryKey
-        Dim objSubKey As Microsoft.Win32.RegistryKey
+        Dim objReg As Microsoft.Win32.RegistryKey = Nothing
+        Dim objSubKey As Microsoft.Win32.RegistryKey = Nothing
         Dim ErrNum As Long
         Dim strErrDesc As String
 
@@ -98,10 +98,9 @@ Partial Module mFunctions
         'ACCESS REMOTE REGISTRY
         Try
             objReg = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, strHostName)
-            ' OpenSubKey returns Nothing rather than throwing for a missing path, so reaching this
-            ' line means the remote hive opened, whatever the subkey result.
+            ' OpenSubKey returns Nothing rather than throwing for a missing path, which gives False.
             objSubKey = objReg.OpenSubKey(Registrypath, False)
-            IsRegistryAccessAllowed = True
+            IsRegistryAccessAllowed = Not objSubKey Is Nothing
 
             Exit Function
 
@@ -121,6 +120,9 @@ Partial Module mFunctions
             End If
             IsRegistryAccessAllowed = False
             mGlob.WriteToLog(ErrNum, strErrDesc, "DataCom-mFunctions", "IsRegistryAccessAllowed")
+        Finally
+            If Not objSubKey Is Nothing Then objSubKey.Close()
+            If Not objReg Is Nothing Then objReg.Close()
         End Try
     End Function
 
@@ -296,6 +298,8 @@ Partial Module mFunctions
         Catch Exep As Exception
 
             mGlob.WriteToLog(Err.Number, Err.Description, "DataCom-mFunctions", "ZapSQLTable")
+            mGlob.CloseDBConnectionEx(DbObject)
+            mGlob.CloseConnection(DbObject)
         End Try
     End Function
 
@@ -383,6 +387,7 @@ Partial Module mFunctions
                         ' when True the loop ends at once and the function still returns True with
                         ' the outputs untouched.
                         If blnCancelbtnClicked = False Then
+                            On Error Resume Next
 
                             ' Each property is read only when the caller passes a value other than
                             ' its default marker, so omitting an argument skips that property.
@@ -477,6 +482,7 @@ Partial Module mFunctions
                                 End If
 
                             End If
+                            On Error GoTo ErrHandler
 
 
                         Else
