@@ -286,7 +286,7 @@ Error_Handler:
                 'No information available or WMI returned an error
                 'Return an object to the calling procedure which contains error information
                 blnResult = False
-                varErrorInfo = New Object(0) {}
+                varErrorInfo = New Object(1) {}
                 varErrorInfo(0) = -1 ' Error occured
                 varErrorInfo(1) = "No Operating System Information available or WMI returned an error."
             End If
@@ -344,7 +344,7 @@ Error_Handler:
                 'No information available or WMI returned an error
                 'Return an object to the calling procedure which contains error information
                 blnResult = False
-                varErrorInfo = New Object(0) {}
+                varErrorInfo = New Object(1) {}
                 varErrorInfo(0) = -1 ' Error occured
                 varErrorInfo(1) = "No Computer System Information available or WMI returned an error."
             End If
@@ -405,7 +405,7 @@ Error_Handler:
                 'No information available or WMI returned an error
                 'Return an object to the calling procedure which contains error information
                 blnResult = False
-                varErrorInfo = New Object(0) {}
+                varErrorInfo = New Object(1) {}
                 varErrorInfo(0) = -1 ' Error occured
                 varErrorInfo(1) = "No Operating System Information available or WMI returned an error."
             End If
