@@ -97,7 +97,7 @@ Partial Module mFunctions
     ''' LocalFree.
     ''' </summary>
     Public Declare Auto Function ConvertSidToStringSid Lib "advapi32.dll" (pSID As IntPtr, ByRef ptrSid As IntPtr) As Boolean
-    Public Declare Unicode Function RegOpenKeyEx Lib "advapi32.dll" Alias "RegOpenKeyExW" (ByVal hkey As IntPtr, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef subkey As String, ByVal options As UInt32, ByVal sam As Int32, ByRef phkResult As IntPtr) As Int64
+    Public Declare Unicode Function RegOpenKeyEx Lib "advapi32.dll" Alias "RegOpenKeyExW" (ByVal hkey As IntPtr, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef subkey As String, ByVal options As UInt32, ByVal sam As Int32, ByRef phkResult As IntPtr) As Int32
     ''' <summary>
     ''' Combined with KEY_READ, this opens the 64-bit registry view even from a 32-bit process.
     ''' </summary>
