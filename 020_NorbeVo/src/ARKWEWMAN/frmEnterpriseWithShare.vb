@@ -97,7 +97,7 @@ Partial Friend Class ISIwn
             End If
 
             ''Make sure the first node is visible.
-            If tvwEnterprise.Nodes.Count > 1 Then tvwEnterprise.Nodes(0).EnsureVisible()
+            If tvwEnterprise.Nodes.Count > 0 Then tvwEnterprise.Nodes(0).EnsureVisible()
         End If
 ExitHnd:
         ' Reached on success and after an error, so window updates are unlocked and the cursor is
