@@ -72,7 +72,7 @@ Partial Public Class frmAccLoadDlg
                 End If
 
 
-                For shtProfileInd = 0 To UBound(vntProfiles)
+                For shtProfileInd = 0 To If(vntProfiles Is Nothing, -1, UBound(vntProfiles))
 
                     ' Reset per profile so values from the previous profile are not reused when a
                     ' lookup returns nothing.

@@ -121,6 +121,9 @@ Partial Public Class frmAccLoadDlg
             ' in the tree.
             FillTreeWithScanProfileComputersWithDomains(tvwUserListServers, False, False, "computers", True, True)
             FillTreeWithDomainsEXWithSeperator(tvwUserListServers, False, False, "computers", False)
+            ' The fills expand the Scan Profiles root in code, and no expander click follows it, so
+            ' the user's first click still toggles.
+            cu = False
             ' OK starts enabled only if the freshly filled tree already passes the same check that
             ' cmdOK_Click repeats.
             cmdOK.Enabled = IsAnyServerNodeChecked()
