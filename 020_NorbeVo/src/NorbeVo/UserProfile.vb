@@ -113,6 +113,7 @@ Public Class UserProfile
             ' dialog first appears.
             frm.ReLoadProfiles()
             frm.ShowDialog()
+            frm.Dispose()
         Catch ex As Exception
             Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "InvokeUserProfileDialog", Nothing)
         End Try
@@ -125,6 +126,8 @@ Public Class UserProfile
             ' Show Profile Dialog
             Dim frm As New frmAccountProfile()
             frm.ShowDialog()
+            frm.Dispose()
+            InvokeUserProfileManager = True
         Catch ex As Exception
             Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "InvokeUserProfileManager", Nothing)
         End Try
@@ -670,7 +673,7 @@ ErrHandler:
             End If
             Dim frm As New frmUserProfiles(objUserProfileInfo)
             frm.CreateNewAccountProfile(strNewProfileName)
-            frm = Nothing
+            frm.Dispose()
         Catch ex As Exception
             Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "CreateNewAccountProfile", Nothing)
         End Try
@@ -700,6 +703,7 @@ ErrHandler:
             If objfrm.EditProfile(ProfileName) Then
                 result = True
             End If
+            objfrm.Dispose()
         Catch ex As Exception
             Helpers.CommonFunctions.WriteToLogFile(mstrErrorLogFileName, Err.Number, Err.Description, MODULE_NAME, "InvokeUserProfileDialog", Nothing)
         End Try
