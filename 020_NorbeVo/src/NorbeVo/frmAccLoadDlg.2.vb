@@ -233,7 +233,7 @@ Partial Public Class frmAccLoadDlg
             TraverseEachServerNodeAndEnumerateUsers(Node)
         End If
 
-        If Node.Tag = "server" And Node.FirstNode.Tag = SHARE_TAG Then
+        If Node.Tag = "server" AndAlso Node.FirstNode IsNot Nothing AndAlso Node.FirstNode.Tag = SHARE_TAG Then
             If Node.Nodes.ContainsKey(SHARE_TAG) Then
                 Node.Nodes(SHARE_TAG).Remove()
             End If
@@ -377,6 +377,7 @@ Partial Public Class frmAccLoadDlg
             SetParentNodeChkImage(Node)
         End If
 
+        NodeCount = Node.GetNodeCount(False)
         If Node.Checked Then
             ct = ct + NodeCount
         Else
