@@ -93,9 +93,11 @@ Partial Public Class frmAccLoadDlg
                             AddAllWksAccountsListToListView(subnode, subnode.Text, IIf(ADConnectionManager.BackEndDatabase = 0, CurrentPath(ENUMERATION, True), ADConnectionManager.GetSQLDBName), True)
                         End If
                     End If
-                    ' Every child is passed on, whether or not it is a scan server, so servers
-                    ' nested deeper in the tree are still reached.
-                    TraverseSubNodeAndEnumerateUsers(subnode)
+                    ' The children of every child are passed on, whether or not it is a scan server,
+                    ' so servers nested deeper in the tree are still reached.
+                    For Each childnode As TreeNode In subnode.Nodes
+                        TraverseSubNodeAndEnumerateUsers(childnode)
+                    Next
                 Next
             End If
         Catch ex As Exception
@@ -282,7 +284,7 @@ Partial Public Class frmAccLoadDlg
                             SlashNode.Text &= ""
                         End If
                         If Not ATTreeView.Nodes("Slash").Nodes.ContainsKey(objRs("DomainName").Value) Then
-                            DomainNode = ATTreeView.Nodes("Slash").Nodes.Add("", objRs("DomainName").Value, AStr_SelPict, AStr_SelPict)
+                            DomainNode = ATTreeView.Nodes("Slash").Nodes.Add(objRs("DomainName").Value, objRs("DomainName").Value, AStr_SelPict, AStr_SelPict)
                         Else
                             DomainNode = ATTreeView.Nodes("Slash").Nodes(CStr(objRs("DomainName").Value))
                         End If
