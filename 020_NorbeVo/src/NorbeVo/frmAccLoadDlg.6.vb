@@ -192,7 +192,14 @@ Partial Public Class frmAccLoadDlg
             End If
         Catch ex As Exception
             ' Any error ends the method quietly: nodes added before the failure stay in the tree
-            ' and the caller gets no signal.
+            ' and the caller gets no signal. The recordset and connection are still closed.
+            If ADConnectionManager.BackEndDatabase = 0 Then
+                CloseRecordset(oRS, True)
+                CloseConnection(oConn)
+            Else
+                CloseRecordsetEx(oRS)
+                CloseDBConnectionEx(oConn)
+            End If
             If oConn IsNot Nothing Then oConn = Nothing
             If oRS IsNot Nothing Then oRS = Nothing
         Finally
