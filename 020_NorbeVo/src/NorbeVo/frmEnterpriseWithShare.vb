@@ -87,9 +87,11 @@ Partial Friend Class ISIwn
                 SELLETOCommon.mGlob.CloseDBConnectionEx(objConn)
             End If
             ' This runs only when the connection opened, and only after it is closed.
-            ' strReportName then holds the name of the last node processed, or an empty string
-            ' when objTreeIn has no nodes.
-            SaveReportHostInputOption(strReportName, vbNullString, True, ReportHostInputOptionEnum.DomainNetBios, vbNullString, CInt(vbNullString))
+            ' The input option is saved once for each report node, and not at all when
+            ' objTreeIn has no nodes.
+            For intCtr1 = intStart To CShort(objTreeIn.Nodes.Count - 1)
+                SaveReportHostInputOption(objTreeIn.Nodes(intCtr1).name, vbNullString, True, ReportHostInputOptionEnum.DomainNetBios, vbNullString, CInt(vbNullString))
+            Next intCtr1
 
         End If
 
