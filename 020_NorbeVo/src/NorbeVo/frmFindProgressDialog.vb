@@ -57,7 +57,7 @@ Public Class frmFindProgressDialog
         On Error Resume Next
         ' With client width 222 and button width 75, Left becomes 73.5, which converts to 74.
         cmdCancel.Left = (Me.ClientRectangle.Width - cmdCancel.Width) / 2
-        cmdCancel.Top = Me.ClientRectangle.Height - cmdCancel.Height - 100
+        cmdCancel.Top = Me.ClientRectangle.Height - cmdCancel.Height - 100 / 15
         lblOverallProcessDescription.Width = Me.ClientRectangle.Width - 60
         lblCurrentProcessDescription.Width = Me.ClientRectangle.Width - 60
         OldValue = gProcessingInfo.CurrentProgressLabelVisible
