@@ -170,7 +170,7 @@ Namespace a
                                     SetChildNodes(otvtmp, otvtmp.Checked)
                                 End If
                             End If
-                            FillDomainReports(otvtmp, IsDomainMode)
+                            If otvtmp.GetNodeCount(False) > 0 Then FillDomainReports(otvtmp, IsDomainMode)
                         Else
                             If otvtmp.GetNodeCount(False) > 0 Then
                                 If otvtmp.FirstNode.ImageKey <> "torch" Then
@@ -274,6 +274,7 @@ Namespace a
             End If
             'If database connection succeeds
             If (bOpenConnection = True) Then
+                Try
                 Dim cmdDelete As Object = CreateObject("ADODB.Command")
                 cmdDelete.ActiveConnection = dbconn
                 ' Rows already stored for this domain are removed first, so running the dialog
@@ -291,11 +292,14 @@ Namespace a
                     ' empty afterwards. Collection indexes start at 1.
                     While HostNamesCol.Count() <> 0
                         rs.AddNew()
-                        rs("Domain Name") = sDname
+                        rs("DomainName") = sDname
                         rs("Host Name") = HostNamesCol(1)
                         rs.Update()
                         HostNamesCol.Remove(1)
                     End While
+                End If
+                Finally
+                If (check = True) Then
                     ' Each back end is closed with its own helper, matching the one used to open
                     ' it.
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
@@ -310,6 +314,7 @@ Namespace a
                 Else
                     CloseDBConnectionEx(dbconn)
                 End If
+                End Try
             End If
         End Sub
 
