@@ -35,6 +35,7 @@ Partial Friend Class ISIwn
 		' neither branch.
 		If Not success Then Exit Sub
 
+		Try
 		For cnt = 0 To tvw.Nodes.Count - 1
 			strReportName = tvw.Nodes(cnt).Name
 			inICON = True
@@ -103,11 +104,18 @@ Partial Friend Class ISIwn
 			End If
 		Next
 
+		Finally
+		If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.mVariables.ADODBConnDB.ACCESS Then
+			SELLETOCommon.mGlob.CloseRecordset(rs, True)
+		Else
+			SELLETOCommon.mGlob.CloseRecordsetEx(rs)
+		End If
 		If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.mVariables.ADODBConnDB.ACCESS Then
 			SELLETOCommon.mGlob.CloseConnection(cn)
 		Else
 			SELLETOCommon.mGlob.CloseDBConnectionEx(cn)
 		End If
+		End Try
 	End Sub
 
     Private Function IsEnterpriseNodeSelected() As Boolean
@@ -183,6 +191,7 @@ Partial Friend Class ISIwn
         End If
         If Not success Then Exit Sub
 
+        Try
         For cnt = 0 To tvw.Nodes.Count - 1
             strReportName = tvw.Nodes(cnt).Name
             cn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName & reportTable & "tblSchedules] where [STab] = " & HYMIw.Quotes(strReportName), , CShort(128))
@@ -225,11 +234,18 @@ Partial Friend Class ISIwn
                 End If
             End If
         Next
+        Finally
+        If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.mVariables.ADODBConnDB.ACCESS Then
+            SELLETOCommon.mGlob.CloseRecordset(rs, True)
+        Else
+            SELLETOCommon.mGlob.CloseRecordsetEx(rs)
+        End If
         If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.mVariables.ADODBConnDB.ACCESS Then
             SELLETOCommon.mGlob.CloseConnection(cn)
         Else
             SELLETOCommon.mGlob.CloseDBConnectionEx(cn)
         End If
+        End Try
     End Sub
 
 End Class
