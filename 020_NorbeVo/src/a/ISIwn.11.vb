@@ -38,6 +38,7 @@ Partial Friend Class ISIwn
 		' Stops the form from repainting while nodes are added. It must be paired with
 		' LockWindowUpdate(0) at the end, or the window stays frozen.
 		LockWindowUpdate(ATTreeView.FindForm.Handle.ToInt32)
+		Try
 
 		' Clear the former contents
 		lArr_ScanProfiles = Nothing
@@ -50,7 +51,7 @@ Partial Friend Class ISIwn
 		' The "dots" key and AStr_SelPict name images in img16by16.
 		ATTreeView.ImageList = img16by16
 
-		If ShowLine = True Then
+		If ShowLine = True OrElse ATTreeView.Nodes.ContainsKey("SCANROOTSlash") = False Then
 			If ATTreeView.Nodes.ContainsKey("SCANROOTSlash") = False Then
 				ATTreeView.Nodes.Add("SCANROOTSlash", "Scan Profiles (Computers)")
 				ATTreeView.Nodes("SCANROOTSlash").ImageKey = "dots"
@@ -141,10 +142,12 @@ Partial Friend Class ISIwn
 			' Opens the root so the profile nodes are visible straight away.
 			If ATTreeView.Nodes.ContainsKey("SCANROOTSlash") = True Then ATTreeView.Nodes("SCANROOTSlash").Expand()
 		End If
+		Finally
 		mGlob.Processing = False
 
 		LockWindowUpdate(0)
 		System.Windows.Forms.Cursor.Current = Cursors.Default
+		End Try
 	End Sub
 
 	Public Sub FillTreeWithDomainsEXWithSeperator(ByRef ATTreeView As TreeView,
