@@ -91,7 +91,7 @@ Partial Friend Class ISIwn
                             ' If a domain already has a node, DomainNode still refers to the
                             ' previous row's node, or the unattached initial node, and the steps
                             ' below act on that node.
-                            If TheTreeview.Nodes(0).Nodes.ContainsKey(oRs("DomainName").Value) = False Then
+                            If TheTreeview.Nodes(0).Nodes.ContainsKey(If(Not ReturnNode AndAlso TheTreeview.FindForm().Name = "frmChooseComputers", "D", "") & oRs("DomainName").Value) = False Then
                                 DomainNode = TheTreeview.Nodes(0).Nodes.Add(oRs("DomainName").Value, oRs("DomainName").Value, DomainNameField, DomainNameField)
                             End If
                         Else
@@ -115,8 +115,8 @@ Partial Friend Class ISIwn
                             GroupNode.NodeFont = New System.Drawing.Font("Tahoma", 8, FontStyle.Bold)
                             GroupNode.Text &= ""
                         End If
-                        If TheTreeview.Nodes("Slash").Nodes.ContainsKey(oRs("DomainName").Value) = False Then
-                            DomainNode = TheTreeview.Nodes("Slash").Nodes.Add("", oRs("DomainName").Value, DomainNameField, DomainNameField)
+                        If TheTreeview.Nodes("Slash").Nodes.ContainsKey(If(Not ReturnNode AndAlso TheTreeview.FindForm().Name = "frmChooseComputers", "D", "") & oRs("DomainName").Value) = False Then
+                            DomainNode = TheTreeview.Nodes("Slash").Nodes.Add(oRs("DomainName").Value, oRs("DomainName").Value, DomainNameField, DomainNameField)
                         End If
                     End If
 
