@@ -397,8 +397,8 @@ ErrHandler:
                     NtfsChildNode = CurrentNode.FirstNode
 
                     ' Children of a node whose first child has the "torch" image are not examined.
-                    ' A node with no children fails here, ending the walk through ErrHandler.
-                    If Not NtfsChildNode.ImageKey = "torch" Then
+                    ' A node with no children has no children to examine.
+                    If NtfsChildNode IsNot Nothing AndAlso Not NtfsChildNode.ImageKey = "torch" Then
 
                         Do Until NtfsChildNode Is Nothing
 
