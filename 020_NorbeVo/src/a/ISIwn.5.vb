@@ -84,7 +84,7 @@ Partial Friend Class ISIwn
             objConnection.Execute(strSQL, , 128S)
             If bRecordsetOpened Then
                 objRecordset.AddNew()
-                objRecordset("Domain Name") = strDomainName
+                objRecordset("DomainName") = strDomainName
                 objRecordset("Scan Option") = iScanOption
                 ' Report Name and TaskName are written only when given, the same rule as the
                 ' delete filter above.
