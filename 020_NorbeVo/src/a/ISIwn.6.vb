@@ -205,7 +205,15 @@ Partial Friend Class ISIwn
             End If
         Catch ex As Exception
             ' Any error ends the load without a message, and nodes added before the error stay in
-            ' the tree. The connection and recordset references are only dropped here.
+            ' the tree. The recordset and connection are closed here before the references are
+            ' dropped.
+            If BackEndDatabase = DBTYPE.ACCESS Then
+                CloseRecordset(lrs, True)
+                CloseConnection(lcon)
+            Else
+                CloseRecordsetEx(lrs)
+                CloseDBConnectionEx(lcon)
+            End If
             If Not lcon Is Nothing Then
                 lcon = Nothing
             End If
