@@ -407,19 +407,17 @@ Partial Friend Class ISIwn
         'Split the report file name
         For i = 0 To oTreeview.Nodes.Count - 1
 
-            'Delete the existing record from the schedules table
             strSiriFileName = oTreeview.Nodes(i).Name
-
-            'Delete the selected reports information from tblSchedules
-            oCon.Execute("Delete from tblSchedules where [STab] = " & Quotes(strSiriFileName), , 128S)
-
 
             'Set the HostInputOption for the Delected reports
             SetReportHostInputOption(strSiriFileName, Nothing, True, HostInputOption, SchTabValue, ScanProfileType)
 
             ' The 1=2 filter opens an empty recordset only to get the table's columns for AddNew,
-            ' so no existing rows are read.
+            ' so no existing rows are read. It is opened before the old row is deleted, so a report
+            ' whose recordset does not open keeps its row.
             If OpenRecordSet(oRS, "SELECT * FROM tblSchedules WHERE 1=2", oCon) Then
+                'Delete the selected reports information from tblSchedules
+                oCon.Execute("Delete from tblSchedules where [STab] = " & Quotes(strSiriFileName), , 128S)
                 oRS.AddNew()
                 oRS("Src Name") = SchTabValue
                 If strSiriFileName.Contains("-") Then
