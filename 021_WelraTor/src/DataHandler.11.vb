@@ -17,6 +17,7 @@ Partial Public Class DataHandler
             objCon = CreateObject("ADODB.Connection")
             ' The Jet 4.0 provider is 32-bit only, so this open fails in a 64-bit process.
             objCon.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & psLine)
+            Try
 
             ' The report type must match these strings exactly. Each branch closes its own
             ' connection before leaving.
@@ -152,8 +153,10 @@ Partial Public Class DataHandler
                     RebuildSchedules(psLine)
                     ' Stored criteria text is switched from the "ex:" wording to "e.g.". Rows
                     ' already using the new wording match no rows and are left alone.
+                    If TableExists(psLine, "tblCriteria1") Then
                     objCon.execute("Update tblcriteria1 set criteria1 = " & Utilities.DatabaseHelpers.Quotes("OS type (e.g. Windows 2000 Server)") & " where criteria1 = " & Utilities.DatabaseHelpers.Quotes("OS type (ex: Windows 2000 Server)"), , 128S)
                     objCon.execute("update tblcriteria1 set criteria1 = " & Utilities.DatabaseHelpers.Quotes("Server type (e.g. Domain Controller, Member Server)") & " where criteria1 = " & Utilities.DatabaseHelpers.Quotes("Server type (ex: Domain Controller, Member Server)"), , 128S)
+                    End If
                 Else
                     ' On a file that already had the new tables, only the text columns are
                     ' widened, and no data is moved again.
@@ -201,6 +204,9 @@ Partial Public Class DataHandler
                 objCon.Close()
                 objCon = Nothing
             End If
+            Finally
+                Utilities.DatabaseHelpers.CloseConnection(objCon)
+            End Try
         End If
     End Sub
 End Class
