@@ -154,7 +154,8 @@ Partial Public Class DataHandler
             End If
 
             ' This is called even when OpenConnection returned False. When any step above throws,
-            ' control goes straight to the Catch, and neither this call nor CloseRecordset runs.
+            ' control goes straight to the Catch, and neither this call nor CloseRecordset runs
+            ' here; the Finally closes both instead.
             CloseConnection(cnn)
 
         Catch ex As Exception
@@ -164,9 +165,9 @@ Partial Public Class DataHandler
             ' transaction in this method, so rows written before a failing insert remain.
             WriteToLog(Err.Number, Err.Description, "DataHandler", "UpdateNewPrimaryKeys")
         Finally
-            ' Only the local references are cleared here; no Close call is made.
-            If Not cnn Is Nothing Then cnn = Nothing
-            If Not rst Is Nothing Then rst = Nothing
+            ' Both helpers accept Nothing and already-closed objects, and clear the references.
+            CloseRecordset(rst, True)
+            CloseConnection(cnn)
         End Try
 
     End Sub
