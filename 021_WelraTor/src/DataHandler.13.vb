@@ -106,12 +106,12 @@ Partial Public Class DataHandler
                         )
                     End If
                 End If
-                ' This branch creates tblADServers with narrow widths of 25, 65 and 15. Inventory
-                ' Summary creates the same table with 255 throughout. Whichever type runs first
-                ' decides the widths, and no step in this method widens tblADServers afterwards.
+                ' This branch creates tblADServers with 255 throughout, the same widths that
+                ' Inventory Summary uses, so the widths do not depend on which type runs first. No
+                ' step in this method widens an existing tblADServers afterwards.
                 If ObjectExists(mADODB, ADConnectionManager.GetSQLTablesName & ResTable & "tblADServers") = False Then
-                    mADODB.Execute("Create Table   [" & ADConnectionManager.GetSQLTablesName & ResTable & "tblADServers] (DomainName nvarchar(25), " _
-                                   & "[Host Name] nvarchar(65), [Server Type] nvarchar(15))")
+                    mADODB.Execute("Create Table   [" & ADConnectionManager.GetSQLTablesName & ResTable & "tblADServers] (DomainName nvarchar(255), " _
+                                   & "[Host Name] nvarchar(255), [Server Type] nvarchar(255))")
                 End If
                 mADODB.Close()
                 mADODB = Nothing
@@ -440,8 +440,10 @@ Partial Public Class DataHandler
             End If
 
             ' tblSchedules gains Host Input Option when its layout predates that column.
-            If Not CanReadColumn(DBPath, "[" & ADConnectionManager.GetSQLTablesName & ResTable & "tblSchedules]", "[Host Input Option]") Then
-                mADODB.Execute("ALTER TABLE [" & ADConnectionManager.GetSQLTablesName & ResTable & "tblSchedules] ADD [Host Input Option] Integer")
+            If ObjectExists(mADODB, ADConnectionManager.GetSQLTablesName & ResTable & "tblSchedules") = True Then
+                If Not CanReadColumn(DBPath, "[" & ADConnectionManager.GetSQLTablesName & ResTable & "tblSchedules]", "[Host Input Option]") Then
+                    mADODB.Execute("ALTER TABLE [" & ADConnectionManager.GetSQLTablesName & ResTable & "tblSchedules] ADD [Host Input Option] Integer")
+                End If
             End If
 
             ' Host Name is widened to 255 on every call. This matches the width used when the
