@@ -51,6 +51,7 @@ Partial Public Class DataHandler
     ''' </summary>
     Private Sub SeedPrimaryKeyList2(ByRef cmd As Object)
         Dim aRS As Object = CreateObject("ADODB.Recordset")
+        Try
         With aRS
             ' The recordset is opened only to test for emptiness, so a forward-only cursor is
             ' enough.
@@ -73,25 +74,34 @@ Partial Public Class DataHandler
                 cmd.execute("insert into tblPrimaryKeyList values ('List of permissions for files','Built-in','Folder or File Path','','','','','','','','','')", , 128)
                 cmd.execute("insert into tblPrimaryKeyList values ('List of effective permissions for users and groups on folders','Built-in','Folder Path','Sub-Folders','Owner','User/Group Name','Type (Inherited & Explicit)','Effective Permissions','','','','')", , 128)
                 cmd.execute("insert into tblPrimaryKeyList values ('List of effective permissions for users and groups on files','Built-in','Folder or File Path','','','','','','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('List of effective permissions for specific users and groups on folders','Built-in','Folder Path','Sub-Folders','Owner','User/Group Name','Type (Inherited & Explicit)','Effective Permissions','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('List of effective permissions for specific users and groups on files','Built-in','Folder or File Path','Folder or File Name','Folder or File Type','Owner','User/Group Name','Type (Inherited & Explicit)','Effective Permissions')", , 128)
+                cmd.execute("insert into tblPrimaryKeyList values ('List of effective permissions for specific users and groups on folders','Built-in','Folder Path','Sub-Folders','Owner','User/Group Name','Type (Inherited & Explicit)','Effective Permissions','','','','')", , 128)
+                cmd.execute("insert into tblPrimaryKeyList values ('List of effective permissions for specific users and groups on files','Built-in','Folder or File Path','Folder or File Name','Folder or File Type','Owner','User/Group Name','Type (Inherited & Explicit)','Effective Permissions','','','')", , 128)
                 cmd.execute("insert into tblPrimaryKeyList values ('List of Shares','Built-in','Domain or Server','Share Name','','','','','','','','')", , 128)
                 cmd.execute("insert into tblPrimaryKeyList values ('List of Shares with permissions','Built-in','Domain or Server','Share Name','','','','','','','','')", , 128)
                 cmd.execute("insert into tblPrimaryKeyList values ('List of printers','Built-in','Domain or Server','Printer Name','c','d','','','','','','')", , 128)
             End If
         End With
-        aRS.Close()
-        aRS = Nothing
+        Finally
+            Utilities.DatabaseHelpers.CloseRecordset(aRS)
+        End Try
     End Sub
 
     ''' <summary>
-    ''' All three creates share one Try, so the first failure ends the run. Errors are logged, not
+    ''' Each create has its own Try, so a failure does not stop the others. Errors are logged, not
     ''' raised to the caller.
     ''' </summary>
     Public Sub MakeDefaultSQLTables(ByRef ObjSqlConnection As Object, ByVal stDBName As String)
         Try
             ObjSqlConnection.Execute("Create Table [tblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber bigint, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , 128)
+        Catch ex As Exception
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTables")
+        End Try
+        Try
             ObjSqlConnection.Execute("Create Table [tblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , 128)
+        Catch ex As Exception
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTables")
+        End Try
+        Try
             ObjSqlConnection.Execute("Create Table [tblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , 128)
 
         Catch ex As Exception
@@ -124,10 +134,10 @@ Partial Public Class DataHandler
                 End With
                 objCatalog = Nothing
                 objTable = Nothing
-                aCon = Nothing
             End If
 
             CloseDBConnectionEx(aCon)
+            aCon = Nothing
         End If
     End Function
 
