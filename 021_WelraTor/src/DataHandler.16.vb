@@ -52,7 +52,7 @@ Partial Public Class DataHandler
 
                             ' Keeps the first printer seen, which becomes the printer for every
                             ' default row added below.
-                            If DatabaseHelpers.ISEmpty(sPrinter) Then
+                            If DatabaseHelpers.ISEmpty(sPrinter) AndAlso Not IsDBNull(RS("Printer").value) Then
                                 sPrinter = RS("Printer").value
                             End If
 
@@ -68,7 +68,7 @@ Partial Public Class DataHandler
 
                 If RS.State Then
                     'Open temp table
-                    RSTab.Open("Select * from " & TableName & " where 1=2", FCon, 0, 2)
+                    OpenRecordsetEx(FCon, RSTab, "Select * from " & TableName & " where 1=2")
                     If RSTab.State Then
 
                         While Not RS.EOF
@@ -96,9 +96,9 @@ Partial Public Class DataHandler
             ' finished or stopped partway.
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MoveScheduledReportsToNewTableSQL")
         Finally
-            RS = Nothing
-            RSTab = Nothing
-            FCon = Nothing
+            CloseRecordsetEx(RS)
+            CloseRecordsetEx(RSTab)
+            CloseDBConnectionEx(FCon)
         End Try
     End Sub
 End Class
