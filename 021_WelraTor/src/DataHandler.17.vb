@@ -33,6 +33,7 @@ Partial Public Class DataHandler
             End If
 
             If OpenDBConnectionEx(domConnection, SingleSQLDbName("DomainList")) = False Then
+                objConn.Close()
                 Exit Sub
             End If
 
@@ -84,9 +85,9 @@ Partial Public Class DataHandler
                     Loop
 
                     rstResult.Close()
-                    domConnection.Close()
 
                 End If
+                domConnection.Close()
 
                 'Now Expand
                 OpenRecordsetExWithLocation(objConn, rstResult, "Select * from [" & GetSQLTablesname() & strAppID & "tblSchedules] where [Option] <> " & Quotes("All"), CursorLocationEnum.adUseClient)
@@ -129,11 +130,13 @@ Partial Public Class DataHandler
                                 End If
 
                                 If OpenDBConnectionEx(srvConnection, SingleSQLDbName("ServerList")) = False Then
+                                    rstResult.Close()
+                                    objConn.Close()
                                     Exit Sub
                                 End If
 
                                 If srvConnection.State Then
-                                    OpenRecordsetEx(srvConnection, rstServ, "Select * from [" & strAppID & "tblServers] where DomainName= " & Quotes(strDominValue))
+                                    OpenRecordsetEx(srvConnection, rstServ, "Select * from [" & GetSQLTablesname() & strAppID & "tblServers] where DomainName= " & Quotes(strDominValue))
 
                                     If rstServ.State Then
                                         Do While Not rstServ.EOF
@@ -169,6 +172,12 @@ Partial Public Class DataHandler
             End If
 
         Catch ex As Exception
+
+            CloseRecordsetEx(rstResult)
+            CloseRecordsetEx(rstServ)
+            CloseDBConnectionEx(srvConnection)
+            CloseDBConnectionEx(domConnection)
+            CloseDBConnectionEx(objConn)
 
             rstResult = Nothing
             rstServ = Nothing
