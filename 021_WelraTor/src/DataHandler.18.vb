@@ -71,6 +71,8 @@ Partial Public Class DataHandler
                             Case Else
 
                         End Select
+                        mGlob.CloseDBConnectionEx(rectemp1)
+                        rectemp1 = Nothing
                     End If
                 Case Else
 
@@ -507,6 +509,7 @@ Partial Public Class DataHandler
             ' Err holds the number and text of the caught exception. The function returns whatever
             ' was last assigned to its name before the failure.
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CheckScheduleSQLDB")
+            mGlob.CloseDBConnectionEx(rectemp1)
             mGlob.CloseDBConnectionEx(recSchSQL)
         End Try
 
