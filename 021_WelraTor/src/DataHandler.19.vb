@@ -66,7 +66,10 @@ Partial Public Class DataHandler
                     End If
                 End If
                 If TableExists2(sRVBDBPath, "tblADServers") = False Then
-                    oCon.execute("Create Table tblADServers (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , 128S)
+                    oCon.execute("Create Table tblADServers (DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , 128S)
+                Else
+                    oCon.execute("ALTER TABLE [tblADServers] ALTER COLUMN DomainName nvarchar(255)")
+                    oCon.execute("ALTER TABLE [tblADServers] ALTER COLUMN [Host Name] nvarchar(255)")
                 End If
 
                 oCon.Close()
@@ -144,11 +147,13 @@ Partial Public Class DataHandler
                 Call MoveDomainScanHostsListToNewTableSQL(sRVBDBPath, "tblDomSummaryHostsList", "tblDomainSummaryHostsList", "")
                 Call MoveScheduledReportsToNewTable(sRVBDBPath, "tblScheduleMast", "tblScheduledReports", "")
                 Call RebuildSchedules(sRVBDBPath, "")
-                ' Rewrites the old "ex:" criteria text to the "e.g." wording. tblCriteria1 must
-                ' already exist here, because it is only created further down. A failure jumps to
-                ' the Catch and skips every later step.
-                oCon.execute("Update tblcriteria1 set criteria1 = " & DatabaseHelpers.Quotes("OS type (e.g. Windows 2000 Server)") & " where criteria1 = " & DatabaseHelpers.Quotes("OS type (ex: Windows 2000 Server)"), , 128S)
-                oCon.execute("update tblcriteria1 set criteria1 = " & DatabaseHelpers.Quotes("Server type (e.g. Domain Controller, Member Server)") & " where criteria1 = " & DatabaseHelpers.Quotes("Server type (ex: Domain Controller, Member Server)"), , 128S)
+                ' Rewrites the old "ex:" criteria text to the "e.g." wording. The update is
+                ' skipped when tblCriteria1 does not exist yet, because it is only created further
+                ' down.
+                If TableExists2(sRVBDBPath, "tblCriteria1") Then
+                    oCon.execute("Update tblcriteria1 set criteria1 = " & DatabaseHelpers.Quotes("OS type (e.g. Windows 2000 Server)") & " where criteria1 = " & DatabaseHelpers.Quotes("OS type (ex: Windows 2000 Server)"), , 128S)
+                    oCon.execute("update tblcriteria1 set criteria1 = " & DatabaseHelpers.Quotes("Server type (e.g. Domain Controller, Member Server)") & " where criteria1 = " & DatabaseHelpers.Quotes("Server type (ex: Domain Controller, Member Server)"), , 128S)
+                End If
             Else
                 ' When no table was created, the existing tables are widened instead.
                 If TableExists2(sRVBDBPath, "tblDomainSummaryHostsList") Then
@@ -188,8 +193,10 @@ Partial Public Class DataHandler
                 oCon.execute("Create table [tblReportHostInputSettings] (DomainName nvarchar(255), [TaskName] nvarchar(255), [Report Name] nvarchar(55), [Host Input Option] Integer, [Profile Name] nvarchar(150), [Profile Type] Integer)", , 128S)
             End If
 
-            If CanReadColumn(sRVBDBPath, "tblSchedules", "[Host Input Option]") = False Then
-                oCon.execute("ALTER TABLE tblSchedules ADD [Host Input Option] Integer", , 128S)
+            If TableExists2(sRVBDBPath, "tblSchedules") = True Then
+                If CanReadColumn(sRVBDBPath, "tblSchedules", "[Host Input Option]") = False Then
+                    oCon.execute("ALTER TABLE tblSchedules ADD [Host Input Option] Integer", , 128S)
+                End If
             End If
 
             If TableExists2(sRVBDBPath, "tblFilter") = True Then
