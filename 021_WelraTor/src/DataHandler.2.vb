@@ -19,6 +19,7 @@ Partial Public Class DataHandler
         Dim tPrinter As String = ""
 
         Conn = CreateObject("ADODB.Connection")
+        Try
         Conn.Open("Provider=Microsoft.Jet.OLEDB.4.0;" & "Data Source=" & databasePath)
         If Conn.State Then
             'obj Rs
@@ -54,7 +55,7 @@ Partial Public Class DataHandler
                         rs2.Update()
                         ' Keeps the first non-empty printer seen. It stays "" if no source row has
                         ' one, and the schedule tasks below then get an empty printer.
-                        If Utilities.DatabaseHelpers.ISEmpty(tPrinter) Then tPrinter = rs("Printer").value
+                        If Utilities.DatabaseHelpers.ISEmpty(tPrinter) AndAlso Not IsDBNull(rs("Printer").value) Then tPrinter = rs("Printer").value
                         rs.MoveNext()
                     End While
                     rs2.Close()
@@ -85,9 +86,11 @@ Partial Public Class DataHandler
             End If
             Conn.Close()
         End If
-        rs = Nothing
-        rs2 = Nothing
-        Conn = Nothing
+        Finally
+            Utilities.DatabaseHelpers.CloseRecordset(rs2)
+            Utilities.DatabaseHelpers.CloseRecordset(rs)
+            Utilities.DatabaseHelpers.CloseConnection(Conn)
+        End Try
     End Sub
 #End Region
 
