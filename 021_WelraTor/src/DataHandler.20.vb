@@ -47,6 +47,7 @@ Partial Public Class DataHandler
                         ' If the connection cannot be opened here, the function leaves at once
                         ' without creating or updating anything.
                         If mGlob.OpenDBConnectionEx(lObjConnection, lAStr_SqlDB) = False Then
+                            CheckSQLDBTables = False
                             Exit Function
                         End If
                         'Get if the resource table is there or not
@@ -71,6 +72,8 @@ Partial Public Class DataHandler
                             End Select
 
                         End If
+                        mGlob.CloseDBConnectionEx(lObjConnection)
+                        lObjConnection = Nothing
                     End If
             End Select
 
@@ -410,7 +413,7 @@ Partial Public Class DataHandler
 
                     Case "DisplayConfigurations"
                         If ResourceTableExists(lObjDbConnection, ADConnectionManager.GetSQLTablesName() & lAStr_ResName) = False Then
-                            lObjDbConnection.execute("Create table [" & ADConnectionManager.GetSQLTablesName() & lAStr_ResName & "tblMonitorInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [Monitor Name] nvarchar(255), [DPI Setting] nvarchar(15), [Screen Resolution] nvarchar(55), [Manufacturer] nvarchar(255), [Screen Refresh Rate] nvarchar(55) )", 128S)
+                            lObjDbConnection.execute("Create table [" & ADConnectionManager.GetSQLTablesName() & lAStr_ResName & "tblMonitorInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [Monitor Name] nvarchar(255), [DPI Setting] nvarchar(15), [Screen Resolution] nvarchar(55), [Manufacturer] nvarchar(255), [Screen Refresh Rate] nvarchar(55) )", , 128S)
                             lObjDbConnection.execute("Create table [" & ADConnectionManager.GetSQLTablesName() & lAStr_ResName & "tblVideoAdapterInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [Adapter Name] nvarchar(255), [Video Mode] nvarchar(255), [Color Quality] nvarchar(15), [DAC Type] nvarchar(255), [Driver Date] DateTime, [Driver Version] nvarchar(55), [Memory Size (MB)] nvarchar(10) )", , 128S)
                             lObjDbConnection.execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & lAStr_ResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , 128S)
                             lObjDbConnection.execute("Create table [" & ADConnectionManager.GetSQLTablesName() & lAStr_ResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128S)
@@ -421,7 +424,7 @@ Partial Public Class DataHandler
 
                     Case "ComputerStatusInfos"
                         If ResourceTableExists(lObjDbConnection, ADConnectionManager.GetSQLTablesName() & lAStr_ResName) = False Then
-                            lObjDbConnection.execute("Create table [" & ADConnectionManager.GetSQLTablesName() & lAStr_ResName & "tblCurrentStatus] (DomainName nvarchar(255), [Host Name] nvarchar(255), [Last Boot Up Time] DateTime, [System Uptime] nvarchar(55), [Currently Logged on User] nvarchar(255), [User Logged on Since] DateTime, [Time Elapsed Since Logon] nvarchar(55), [Current Local Time] DateTime, [Status Recorded as on] DateTime,  [Percentage of Memory Used] nvarchar(15), [CPU Busy (in percentage)] nvarchar(15),[Logon Server] nvarchar(200))", 128S)
+                            lObjDbConnection.execute("Create table [" & ADConnectionManager.GetSQLTablesName() & lAStr_ResName & "tblCurrentStatus] (DomainName nvarchar(255), [Host Name] nvarchar(255), [Last Boot Up Time] DateTime, [System Uptime] nvarchar(55), [Currently Logged on User] nvarchar(255), [User Logged on Since] DateTime, [Time Elapsed Since Logon] nvarchar(55), [Current Local Time] DateTime, [Status Recorded as on] DateTime,  [Percentage of Memory Used] nvarchar(15), [CPU Busy (in percentage)] nvarchar(15),[Logon Server] nvarchar(200))", , 128S)
                             lObjDbConnection.execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & lAStr_ResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , 128S)
                             lObjDbConnection.execute("Create table [" & ADConnectionManager.GetSQLTablesName() & lAStr_ResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128S)
                             lObjDbConnection.execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & lAStr_ResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128S)
@@ -514,6 +517,7 @@ Partial Public Class DataHandler
             ' these are its number and message. The exception is not rethrown, so the caller
             ' learns of the failure only through the return value and the log.
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CheckSQLDBTables")
+            mGlob.CloseDBConnectionEx(lObjConnection)
             mGlob.CloseDBConnectionEx(lObjDbConnection)
         End Try
     End Function
