@@ -75,6 +75,8 @@ Partial Public Class DataHandler
                                 Exit Function
                             End If
                     End Select
+                    conn.Close()
+                    conn = Nothing
                 End If
         End Select
 
