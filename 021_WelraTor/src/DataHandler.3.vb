@@ -79,7 +79,7 @@ Partial Public Class DataHandler
                     TabServerName1 = Nothing
                     SrcServerName1 = rDBRecordset("Src Name").Value
                     taskname1 = rDBRecordset("TaskName").Value
-                    Dim titValue As String
+                    Dim titValue As Object
                     titValue = rDBRecordset("STab").Value
                     TabServerName1 = DatabaseHelpers.Nvl(titValue, "")
 
@@ -137,6 +137,9 @@ Partial Public Class DataHandler
             eDBConnectn.Close()
         End If
 Exit_Err:
+        DatabaseHelpers.CloseConnection(eDBConnectn)
+        DatabaseHelpers.CloseConnection(dBConnectn)
+        DatabaseHelpers.CloseConnection(dBConnectn1)
         rDBRecordset = Nothing
         wDBRecordset1 = Nothing
         eDBConnectn = Nothing
@@ -169,11 +172,11 @@ Err_Handler:
             If Not mGlob.GetSQLRecordSet(cn, rs1, ADConnectionManager.GetSQLDBName(), "Select * from [MainDBtblServers] where 1=2") Then Exit Sub
             rs.rsSQLConnct = rs1
         End If
+        rs.GetComputersInDomain(DomainName, DbName("ServerList"))
         If (ADConnectionManager.BackEndDatabase = 1) Then
             mGlob.CloseRecordsetEx(rs1)
             mGlob.CloseDBConnectionEx(cn)
         End If
-        rs.GetComputersInDomain(DomainName, DbName("ServerList"))
         rs = Nothing
     End Sub
     ''' <summary>
@@ -198,7 +201,7 @@ Err_Handler:
             Else
                 ' The prefix applies only to the SQL table names. The Access tables stay
                 ' unprefixed.
-                SqlStr = "MAIN_DB"
+                SqlStr = "MainDB"
                 DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & SqlStr & "tblDomains]", SingleSQLDbName("DomainList"), "")
                 DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & SqlStr & "tblServers]", SingleSQLDbName("DomainList"), "")
             End If
