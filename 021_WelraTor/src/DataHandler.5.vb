@@ -70,6 +70,10 @@ Partial Public Class DataHandler
                             End If
 
                     End Select
+
+                    ''close the connection before a new one is opened below
+                    AcnDB.Close()
+                    AcnDB = Nothing
                 End If
 
         End Select
