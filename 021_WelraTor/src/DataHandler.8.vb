@@ -202,10 +202,7 @@ Private Function ExportToMdb() As Boolean
 L0:
     ' Both success and, through Resume L0, failure pass through here, so the connection is closed
     ' on both paths.
-    If Obj_MDBConnect.State Then
-        Obj_MDBConnect.Close()
-    End If
-    Obj_MDBConnect = Nothing
+    DatabaseHelpers.CloseConnection(Obj_MDBConnect)
     Exit Function
 L1:
     ExportToMdb = False
