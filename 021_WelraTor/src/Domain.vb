@@ -498,7 +498,12 @@ Imports Utilities
             Else
                 DCDone.IsInteractive = False
             End If
-            DCDone.Collectdata(mDataHandler.GStr_Domain, mDataHandler.CollectionKey, mDataHandler.DbName("."), AScanOption, strScanProfileName)
+            If BackEndDatabase <> BACKENDDB.SQLSERVER Then
+                mDataHandler.Gstr_TableTimeStamp = String.Empty
+            Else
+                DCDone.TimeStamp = mDataHandler.Gstr_TableTimeStamp
+            End If
+            DCDone.Collectdata(mDataHandler.GStr_Domain, mDataHandler.CollectionKey, IIf(BackEndDatabase = BACKENDDB.MSACCESS, mDataHandler.DbName("."), mDataHandler.SingleSQLDbName(".")), AScanOption, strScanProfileName)
             DCDone = Nothing
         End If
 
