@@ -208,7 +208,7 @@ Imports Utilities.DatabaseHelpers
                 System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
                 adCollect = Nothing
                 ' The report status is read only for the first server collected.
-                Call GetReportStatusWithTableName(lstrServerNames(0), .CollectionKey, _
+                Call GetReportStatusWithTableName("\\" & lstrServerNames(0), .CollectionKey, _
                                                   lStr_DBName, _
                                                   (mRTBObj.GStr_Interactive = "Y"), _
                                                   GetSQLTablesName() & "EnumerationtblError", _
@@ -308,6 +308,7 @@ Imports Utilities.DatabaseHelpers
                 If lBn_Status <> -1 Then
                     adCollect = New IxtaVik.Enumerator
                     For Each csub3 As SELLETOCommon.DomainUserNameandPasswordInfo In varServers
+                        If Array.IndexOf(lstrServerNames, csub3.ServerName) < 0 Then Continue For
                         '
                         Dim strServerName3 As String = csub3.ServerName
                         ' Credentials come from each list entry and are set again before every
