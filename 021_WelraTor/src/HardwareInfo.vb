@@ -465,6 +465,7 @@ Cleanup:
         '
         Lobj_DataCollection = Nothing
         '
+        On Error Resume Next
         ' Collection Status
 
         strStatus = GetReportStatus(MGobj_DataHandler.GStr_Domain, Lstr_ReportName, Lstr_ReportDB, Lbln_Published, MGobj_DataHandler.GetTableResName("HardwareInfos"), GeneratedDate, MGobj_DataHandler.Gstr_TableTimeStamp)
