@@ -479,6 +479,7 @@ stdCollect_Start:
 ' the caller sees the result of this run.
 stdCollect_Done:
 
+        On Error Resume Next
         objNetworkConfiguration = Nothing
 
         strStatus = Utilities.DatabaseHelpers.GetReportStatus((mobjDataHandler.GStr_Domain), _
