@@ -174,7 +174,7 @@ err_:
             Dim sql1 As String
             Dim sql2 As String
             sql1 = sqlCustom
-            If Len(sql1) = 0 Then sql1 = Fields
+            If Len(Trim(sql1)) = 0 Then sql1 = Fields
             sql2 = sqlFilter
             ' Any non-zero length counts as True. The filter is added as a further condition to
             ' the domain Where.
@@ -222,6 +222,7 @@ err_:
         Dim dbName As String
         Dim Key As String
         Dim tName As String
+        Dim blnFinalStatus As Boolean
         With mDataHandler
             tName = mDataHandler.GStr_Resource
             Key = mDataHandler.CollectionKey
@@ -300,6 +301,7 @@ CreateCollector:
         End With
 LoadDatafromDB:
         objManaged = Nothing
+        blnFinalStatus = True
         ' The status is read again after collecting or after an error, so strStatus shows the
         ' final state. The parentheses pass the domain as an expression, so a ByRef parameter
         ' cannot change it.
@@ -308,7 +310,11 @@ LoadDatafromDB:
         Exit Function
 err_:
         WriteToLog(Err.Number, Err.Description, SCKey, "Collect")
-        ' Every error ends at LoadDatafromDB, so the status is refreshed even after a failure.
+        ' An error before the final status read ends at LoadDatafromDB, so the status is refreshed even after a failure.
+        If blnFinalStatus Then
+            Cursor.Current = Cursors.Default
+            Exit Function
+        End If
         Resume LoadDatafromDB
     End Function
 End Class
