@@ -188,7 +188,7 @@ ErrHandler:
     , Optional ByRef iScanOption As Short = 0, Optional ByVal strScanProfileName As String = "" _
     , Optional ByRef GeneratedDate As String = "") As Boolean
         On Error GoTo ErrHandler
-        Dim blnShowMsg As Boolean
+        Dim blnShowMsg, blnClosing As Boolean
         Dim lngResponse As MsgBoxResult
         Dim i As Short
         Dim objPrinterInfo As Object
@@ -266,12 +266,14 @@ StartCollect:
             End With
         End With
 CloseModule:
+        blnClosing = True
         objPrinterInfo = Nothing
         strStatus = GetReportStatus((mobjDataHandler.GStr_Domain), pCollectionKey, pDBName, blnShowMsg, (mobjDataHandler.GetTableResName("PrinterInfos")), GeneratedDate, mobjDataHandler.Gstr_TableTimeStamp)
         Cursor.Current = Cursors.Default
         Exit Function
 ErrHandler:
         WriteToLog(Err.Number, Err.Description, gsCit, "Collect")
+        If blnClosing Then Resume Next
         Resume CloseModule
     End Function
 End Class
