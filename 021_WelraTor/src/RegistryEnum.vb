@@ -115,11 +115,6 @@ Imports Utilities
             If ABForced Then
             Else
 
-                ' These deletes run before the status is checked, so the stored rows are cleared
-                ' even when the function then exits on Done or Error.
-                DatabaseHelpers.Zap("tblStatus", .DbName("."), "[Src] like '\\%'")
-
-                DatabaseHelpers.Zap("tblRegistryEnum", .DbName("."), "")
                 ' Done and Error return True without collecting. Any other status goes to a
                 ' collection without the per-host deletes below.
                 Select Case AStr_Status
@@ -144,8 +139,13 @@ Imports Utilities
                             Exit Function
                         End If
                     Case Else
+                        ' These deletes run only on the paths that go on to collect.
+                        DatabaseHelpers.Zap("tblStatus", .DbName("."), "[Src] like '\\%'")
+                        DatabaseHelpers.Zap("tblRegistryEnum", .DbName("."), "")
                         GoTo StartCollection
                 End Select
+                DatabaseHelpers.Zap("tblStatus", .DbName("."), "[Src] like '\\%'")
+                DatabaseHelpers.Zap("tblRegistryEnum", .DbName("."), "")
             End If
 
             ' Deletes this host's rows from each collection table. Keys are stored with a leading
@@ -156,7 +156,7 @@ Imports Utilities
 
             Next AInt_Count
 
-            DatabaseHelpers.Zap("tblStatus", .DbName("."), "Src=" & DatabaseHelpers.Quotes(.GStr_Host) & " And ReportName=" & DatabaseHelpers.Quotes(.CollectionKey()))
+            DatabaseHelpers.Zap("tblStatus", .DbName("."), "Src=" & DatabaseHelpers.Quotes("\\" & .GStr_Host) & " And ReportName=" & DatabaseHelpers.Quotes(.CollectionKey()))
 
 StartCollection:
             AObj_Collect = CreateObject("ARKSupport70.ARKInfo")
@@ -189,9 +189,6 @@ StartCollection:
             If ABForced Then
             Else
 
-                DatabaseHelpers.Zap("tblStatus", .DbName("."), "[Src] like '\\%'")
-
-                DatabaseHelpers.Zap("tblRegistryEnum", .DbName("."), "")
                 Select Case AStr_Status
                     Case "Error", "Done"
                         Exit Function
@@ -210,8 +207,12 @@ StartCollection:
                             Exit Function
                         End If
                     Case Else
+                        DatabaseHelpers.Zap("tblStatus", .DbName("."), "[Src] like '\\%'")
+                        DatabaseHelpers.Zap("tblRegistryEnum", .DbName("."), "")
                         GoTo StartCollection
                 End Select
+                DatabaseHelpers.Zap("tblStatus", .DbName("."), "[Src] like '\\%'")
+                DatabaseHelpers.Zap("tblRegistryEnum", .DbName("."), "")
             End If
 
             For AInt_Count = 0 To UBound(CollectionTable)
@@ -220,7 +221,7 @@ StartCollection:
 
             Next AInt_Count
 
-            DatabaseHelpers.Zap("tblStatus", .DbName("."), "Src=" & DatabaseHelpers.Quotes(.GStr_Host) & " And ReportName=" & DatabaseHelpers.Quotes(.CollectionKey()))
+            DatabaseHelpers.Zap("tblStatus", .DbName("."), "Src=" & DatabaseHelpers.Quotes("\\" & .GStr_Host) & " And ReportName=" & DatabaseHelpers.Quotes(.CollectionKey()))
 
 StartCollection:
             AObj_Collect = New IxtaVik.RegistryEnumeration
