@@ -35,6 +35,9 @@ Partial Public Class Reports
             ' Errors are logged and not rethrown, so the caller cannot tell a failed lookup from a
             ' domain with no DC row. It only sees StrDC left as it was.
             WriteToLog(Err.Number, Err.Description, "reports", "CollectDomainList")
+        Finally
+            Utilities.DatabaseHelpers.CloseRecordset(l_ADORs)
+            Utilities.DatabaseHelpers.CloseConnection(l_ADOCn)
         End Try
     End Sub
 
@@ -133,6 +136,7 @@ Partial Public Class Reports
                             End If
                         End If
                     Next lint_FIRow
+                    l_ADOCn.Close()
                     Exit Sub
                 End If
             ElseIf BackEndDatabase = BackEnd.SQL Then
