@@ -34,11 +34,17 @@ Partial Public Class Reports
         ' callers get Nothing and not an empty string, so they must handle both.
         GetSelectedSharedFolders = Nothing
 
-        ' This always opens the Jet provider on the Reports database, whichever back end is
-        ' configured.
-        ADOCn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _dataHandler.DbName("Reports"))
+        ' The Access back end opens the Jet provider on the Reports database. SQL Server uses the
+        ' prefixed and timestamped table.
+        If BackEndDatabase = BackEnd.SQL_Server Then
+            OpenDBConnectionEx(ADOCn, GetSQLDBName())
 
-        ADORs.Open("Select [Folder Path] from tblSharedFoldersList where [ReportID] = " & Quotes(SearchFileReportID), ADOCn, RecordsetCursorType.adOpenForwardOnly, RecordsetLockType.adLockReadOnly)
+            ADORs.Open("Select [Folder Path] from [" & GetSQLTablesName() & _dataHandler.Gstr_TableTimeStamp & "tblSharedFoldersList] where [ReportID] = " & Quotes(SearchFileReportID), ADOCn, RecordsetCursorType.adOpenForwardOnly, RecordsetLockType.adLockReadOnly)
+        Else
+            ADOCn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _dataHandler.DbName("Reports"))
+
+            ADORs.Open("Select [Folder Path] from tblSharedFoldersList where [ReportID] = " & Quotes(SearchFileReportID), ADOCn, RecordsetCursorType.adOpenForwardOnly, RecordsetLockType.adLockReadOnly)
+        End If
 
         Do While Not ADORs.EOF
             ' Each folder row adds one clause, and clauses are joined with " or ". For rows
@@ -50,7 +56,7 @@ Partial Public Class Reports
             ADORs.MoveNext()
         Loop
 
-        If Not IsNothing(StrValPath) Then
+        If StrValPath <> "" Then
             GetSelectedSharedFolders = "(" & StrValPath & ")"
         End If
 
@@ -262,6 +268,9 @@ ErrorHandler:
 ' Execution falls through to this label on success as well as on error, so this cleanup always
 ' runs. The State checks skip objects that were already closed above.
 ErrorHandler:
+        If Err.Number <> 0 Then
+            WriteToLog(Err.Number, Err.Description, "Reports", "LoadFolderPermissionOptions")
+        End If
         If BackEndDatabase = BackEnd.Access_MDB Then
             If Not rsFoldersOptions Is Nothing Then
                 If rsFoldersOptions.State Then
