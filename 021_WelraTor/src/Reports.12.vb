@@ -34,6 +34,14 @@ Partial Public Class Reports
         LocalObjects = Nothing
 
         DBCon = _dataHandler
+        ' Status rows are looked up and cleared where WriteReportStatus puts them: tblStatus in
+        ' DbName for Access, the prefixed status table in SingleSQLDbName otherwise.
+        Dim StatusDb As String, StatusTable As String
+        If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
+            StatusDb = DBCon.DbName : StatusTable = "tblStatus"
+        Else
+            StatusDb = DBCon.SingleSQLDbName : StatusTable = "[" & ADConnectionManager.GetSQLTablesName() & DBCon.Gstr_TableTimeStamp & "tblstatus]"
+        End If
 
         If IsGlobal Then
             If Not IsNothing(ConsServer) And IsArray(ConsServer) Then
@@ -57,9 +65,8 @@ Partial Public Class Reports
                                     Zap(Tables(TblCnt), DBCon.DbName, str)
                                     ' tblStatus keeps the prefixed group name and the raw server
                                     ' string, matching the lookup and the write further down.
-                                    Zap("tblStatus", DBCon.DbName, "Src=" & _
-                                    Quotes(ConsServer(InnerCnt)) & _
-                                    " And ReportName = " & Quotes(REPORTID & "-" & ConsGrpNames(cnt)))
+                                    str = "Src=" & Quotes(ConsServer(InnerCnt)) & " And ReportName = " & Quotes(REPORTID & "-" & ConsGrpNames(cnt))
+                                    If ADConnectionManager.BackEndDatabase = BackEnd.Access Then Zap(StatusTable, StatusDb, str) Else ZapSQLTable(StatusTable, StatusDb, str)
                                 Next
                             End If
                         Next
@@ -80,9 +87,8 @@ Partial Public Class Reports
                                     " And GroupName = " & Quotes(Mid(ConsGrpNames(cnt), 3)) & _
                                     BuildReportIdFilter(REPORTID)
                                     Zap(Tables(TblCnt), DBCon.DbName, str)
-                                    Zap("tblStatus", DBCon.DbName, "Src=" & _
-                                    Quotes(ConsDomain(InnerCnt)) & _
-                                    " And ReportName = " & Quotes(REPORTID & "-" & ConsGrpNames(cnt)))
+                                    str = "Src=" & Quotes(ConsDomain(InnerCnt)) & " And ReportName = " & Quotes(REPORTID & "-" & ConsGrpNames(cnt))
+                                    If ADConnectionManager.BackEndDatabase = BackEnd.Access Then Zap(StatusTable, StatusDb, str) Else ZapSQLTable(StatusTable, StatusDb, str)
                                 Next
                             End If
                         Next
@@ -113,11 +119,11 @@ Partial Public Class Reports
                     tmBef = 0
                     For InnerCnt = 0 To UBound(ConsServer)
                         If Trim(ConsServer(InnerCnt)) <> "" Then
-                            ' A source is queued only if no status row matches REPORTID%group%, so
+                            ' A source is queued only if no status row matches REPORTID-group, so
                             ' a finished source is not queried again.
-                            If HasData("Select ReportStatus from tblStatus Where " & _
+                            If HasData("Select ReportStatus from " & StatusTable & " Where " & _
                             "Src=" & Quotes(ConsServer(InnerCnt)) & _
-                            "And ReportName Like " & Quotes(REPORTID & "%" & ConsGrpNames(cnt) & "%"), DBCon.DbName) = False Then
+                            "And ReportName = " & Quotes(REPORTID & "-" & ConsGrpNames(cnt)), StatusDb) = False Then
                                 tmBef = tmBef + 1
                                 ' The upper bound equals the count, so one empty slot always
                                 ' trails the filled ones. The Trim checks in the status loop skip
@@ -140,9 +146,9 @@ Partial Public Class Reports
                         ReportFor = REPORTID & "-" & ConsGrpNames(cnt)
                         For InnerCnt = 0 To UBound(GlobalObjects)
                             If Trim(GlobalObjects(InnerCnt)) <> "" Then
-                                ' Status goes to DbName for Access and to SingleSQLDbName
-                                ' otherwise. The HasData lookup above always reads DbName.
-                                WriteReportStatus(GlobalObjects(InnerCnt), ReportFor, IIf(ADConnectionManager.BackEndDatabase = BackEnd.Access, DBCon.DbName, DBCon.SingleSQLDbName), Nothing, Nothing)
+                                ' Status goes to StatusDb, where the lookup above and the
+                                ' clearing read.
+                                WriteReportStatus(GlobalObjects(InnerCnt), ReportFor, StatusDb, Nothing, Nothing)
                             End If
                         Next
                     End If
@@ -161,9 +167,9 @@ Partial Public Class Reports
                     tmNow = 0
                     For InnerCnt = 0 To UBound(ConsDomain)
                         If Trim(ConsDomain(InnerCnt)) <> "" Then
-                            If HasData("Select ReportStatus from tblStatus Where " & _
+                            If HasData("Select ReportStatus from " & StatusTable & " Where " & _
                             "Src=" & Quotes(ConsDomain(InnerCnt)) & _
-                            "And ReportName Like " & Quotes(REPORTID & "%" & ConsGrpNames(cnt) & "%"), DBCon.DbName) = False Then
+                            "And ReportName = " & Quotes(REPORTID & "-" & ConsGrpNames(cnt)), StatusDb) = False Then
                                 tmNow = tmNow + 1
                                 ReDim Preserve GroupsDisplayName(tmNow)
                                 GroupsDisplayName(tmNow - 1) = ConsDomain(InnerCnt)
@@ -179,7 +185,7 @@ Partial Public Class Reports
                         ReportFor = REPORTID & "-" & ConsGrpNames(cnt)
                         For InnerCnt = 0 To UBound(GroupsDisplayName)
                             If Trim(GroupsDisplayName(InnerCnt)) <> "" Then
-                                WriteReportStatus(GroupsDisplayName(InnerCnt), ReportFor, IIf(ADConnectionManager.BackEndDatabase = BackEnd.Access, DBCon.DbName, DBCon.SingleSQLDbName), Nothing, Nothing)
+                                WriteReportStatus(GroupsDisplayName(InnerCnt), ReportFor, StatusDb, Nothing, Nothing)
                             End If
                         Next
                     End If
