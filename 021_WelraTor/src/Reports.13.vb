@@ -62,7 +62,7 @@ Partial Public Class Reports
             mGlob.WriteToLog(Err.Number, Err.Description, "SELLETO-Manager-modglob", "SetStatus")
         Finally
             If ADConnectionManager.BackEndDatabase = BackEndType.Jet Then  'JET 
-                adoConnection = Nothing
+                DatabaseHelpers.CloseConnection(adoConnection)
             ElseIf ADConnectionManager.BackEndDatabase = BackEndType.SQL Then
                 mGlob.CloseDBConnectionEx(adoConnection1)
             End If
@@ -251,14 +251,12 @@ Partial Public Class Reports
                                 ' DomainName ' ' (a single space) marks rows collected by server
                                 ' rather than by domain. Backslashes are removed for this match,
                                 ' so "\\SRV01" matches "SRV01". The status delete below uses the
-                                ' raw value instead.
+                                ' raw value and the exact report name instead.
                                 strCrit = "[DomainName] = ' ' And [Server Name] = " & _
                                  DatabaseHelpers.Quotes(Replace(varServers(loCtr), "\", "")) & _
                                   BuildReportIdFilter(strReportID)
                                 DatabaseHelpers.ZapSQLTable(Tables(lTbl), ADConnectionManager.GetSQLDBName(), strCrit)
-                                ' The Like pattern matches by prefix, so "Report16" also clears
-                                ' status rows for "Report161".
-                                DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "BRtblStatus]", ADConnectionManager.GetSQLDBName(), "Src=" & DatabaseHelpers.Quotes(varServers(loCtr)) & " And ReportName Like " & DatabaseHelpers.Quotes(strReportID & "%"))
+                                DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "BRtblStatus]", ADConnectionManager.GetSQLDBName(), "Src=" & DatabaseHelpers.Quotes(varServers(loCtr)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                             Next
                         End If
                     Next
@@ -286,7 +284,7 @@ Partial Public Class Reports
                                 strCrit = "[DomainName] = " & _
                                   DatabaseHelpers.Quotes(Replace(varServers(loCtr), "\", "")) & BuildReportIdFilter(strReportID)
                                 DatabaseHelpers.ZapSQLTable(Tables(lTbl), ADConnectionManager.GetSQLDBName(), strCrit)
-                                DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "BRtblStatus]", ADConnectionManager.GetSQLDBName(), "Src=" & DatabaseHelpers.Quotes(varServers(loCtr)) & " And ReportName Like " & DatabaseHelpers.Quotes(strReportID & "%"))
+                                DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "BRtblStatus]", ADConnectionManager.GetSQLDBName(), "Src=" & DatabaseHelpers.Quotes(varServers(loCtr)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                             Next
                         End If
                     Next
