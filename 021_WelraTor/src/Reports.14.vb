@@ -40,6 +40,7 @@ Partial Public Class Reports
         Dim sFolderName As String = String.Empty
         Dim vFolderArray() As Object = Nothing
         Dim objADO_ConnectionShare As Object = Nothing
+        Dim objADO_ConnectionShareSecurity As Object = Nothing
         Dim objRecordsetShareProp As Object = Nothing
         Dim objRecordsetShareSecurity As Object = Nothing
 
@@ -101,12 +102,14 @@ Partial Public Class Reports
                         ' is written back at the end, or the status row will not match.
                         sId = vFolder(lCnt) & "|" & mSCL & "|" & mACL & "|" & bIncludeSystemObjects
                         Call DatabaseHelpers.GetBuiltinReportStatus(sId, sReportId, IIf(SELLETOCommon.ADConnectionManager.BackEndDatabase = 0, .DbName("."), .SingleSQLDbName(".")), sStatus, .GetTableResName("Power Search"))
-                        ' Status is only set when a folder's stored status is "C", and it keeps
-                        ' its value into later iterations. A folder that was not cancelled takes
-                        ' the else branch, which adds it the same way as Yes. Answering No leaves
-                        ' the method for every folder, so nothing is collected.
-                        If sStatus = "C" Then
+                        ' Status is only asked in an interactive run when a folder's stored
+                        ' status is "C", and is reset for every other folder. A folder that was
+                        ' not asked about takes the else branch, which adds it the same way as
+                        ' Yes. Answering No skips only that folder.
+                        If sStatus = "C" And WindowHandle <> 0 Then
                             Status = MessageBox.Show("The previous data collection was canceled." & vbCrLf & "Do you want to refresh data?", "SELLETO", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
+                        Else
+                            Status = System.Windows.Forms.DialogResult.None
                         End If
                         If Status = System.Windows.Forms.DialogResult.Yes Then
                             ' ReDim Preserve to NewIndex gives NewIndex + 1 slots, so the last
@@ -123,7 +126,7 @@ Partial Public Class Reports
                             ReDim Preserve vFolderArray(NewIndex)
                             vFolderArray(NewIndex - 1) = sFolderName
                         ElseIf Status = System.Windows.Forms.DialogResult.No Then
-                            Exit Sub
+                            ' This folder is not collected.
                         Else
                             NewIndex = NewIndex + 1
                             ReDim Preserve mvTmpFolder(NewIndex)
@@ -167,7 +170,12 @@ Partial Public Class Reports
                         If Not SELLETOCommon.mGlob.GetSQLRecordSet(objADO_ConnectionShare, objRecordsetShareProp, SELLETOCommon.ADConnectionManager.GetSQLDBName, "Select * from " & sTable(0) & " Where 1=2") Then
                             Exit Sub
                         End If
-                        If Not SELLETOCommon.mGlob.GetSQLRecordSet(objADO_ConnectionShare, objRecordsetShareSecurity, SELLETOCommon.ADConnectionManager.GetSQLDBName, "Select * from " & sTable(1) & " Where 1=2") Then
+                        ' GetSQLRecordSet opens a new connection each time, so the second
+                        ' recordset gets its own connection variable.
+                        If Not SELLETOCommon.mGlob.GetSQLRecordSet(objADO_ConnectionShareSecurity, objRecordsetShareSecurity, SELLETOCommon.ADConnectionManager.GetSQLDBName, "Select * from " & sTable(1) & " Where 1=2") Then
+                            SELLETOCommon.mGlob.CloseRecordsetEx(objRecordsetShareProp)
+                            SELLETOCommon.mGlob.CloseDBConnectionEx(objADO_ConnectionShare)
+                            SELLETOCommon.mGlob.CloseDBConnectionEx(objADO_ConnectionShareSecurity)
                             Exit Sub
                         End If
                         objReportStatus.rsShareProp = objRecordsetShareProp
@@ -220,6 +228,10 @@ Partial Public Class Reports
                         End If
                     Else
                         If IsSearchReport = True And IsAuditReport = True Then
+                            objRptBuiltin.AppPath = DatabaseHelpers.GStr_AppPath
+                            objRptBuiltin.ReportId = sReportId
+                            objRptBuiltin.ConnectionMGRObject = _connectionManager
+                            objRptBuiltin.ErrorLogFileName = _dataHandler.GStr_Path & "SELLETOErrorLog.Log"
                             ' handle interactive mode
                             If WindowHandle <> 0 Then
                                 objRptBuiltin.IsInteractive = "Y"
@@ -277,6 +289,7 @@ Partial Public Class Reports
                         SELLETOCommon.mGlob.CloseRecordsetEx(objRecordsetShareProp)
                         SELLETOCommon.mGlob.CloseRecordsetEx(objRecordsetShareSecurity)
                         SELLETOCommon.mGlob.CloseDBConnectionEx(objADO_ConnectionShare)
+                        SELLETOCommon.mGlob.CloseDBConnectionEx(objADO_ConnectionShareSecurity)
                     End If
                 End If
 
@@ -340,6 +353,12 @@ errOut:
         ElseIf mFOType = ObjectTypeEnum.ObjectTypeFiles Then
             SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, "Reports", "SearchSharedFolderPermissions - File")
         End If
+        ' The SQL recordsets and connections still open are released; the helpers skip what is
+        ' Nothing or already closed.
+        SELLETOCommon.mGlob.CloseRecordsetEx(objRecordsetShareProp)
+        SELLETOCommon.mGlob.CloseRecordsetEx(objRecordsetShareSecurity)
+        SELLETOCommon.mGlob.CloseDBConnectionEx(objADO_ConnectionShare)
+        SELLETOCommon.mGlob.CloseDBConnectionEx(objADO_ConnectionShareSecurity)
         ' Resume clears the error and continues at REntry.
         Resume REntry
     End Sub
