@@ -92,9 +92,10 @@ Partial Public Class Reports
                 bltCollectData = Nothing
             End With
         Catch ex As Exception
-            ' Any failure is only logged, not rethrown, so the caller gets no sign that the run
+            ' Any failure is logged and then rethrown, so the caller learns that the run
             ' failed.
             WriteToLog(Err.Number, Err.Description, "SELLETO-Manager-modglob", "CollectBuiltinGroupsReport")
+            Throw
         End Try
     End Sub
 End Class
