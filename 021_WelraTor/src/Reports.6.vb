@@ -11,7 +11,7 @@ Partial Public Class Reports
     ''' </summary>
     Public Sub CollectEX(ByVal strReportID As String, ByRef WndHandle As Integer, ByVal ABForced As Boolean, Optional ByRef varDomains As Object = Nothing, Optional ByRef varServers As Object = Nothing, Optional ByRef varGroups As Object = Nothing, Optional ByRef varSharedFolders As Object = Nothing, Optional ByRef collectionstatus As String = Nothing, Optional ByVal TaskName As String = Nothing, Optional ByVal IsPowerSearch As Boolean = False)
         ' Any failing statement is skipped and execution goes on with the next one, so a failed
-        ' step neither stops the method nor reports an error to the caller.
+        ' step reports no error to the caller. A failed collection step leaves status unwritten.
         On Error Resume Next
         Dim V As DataHandler
         ' Short counters and indexes limit the server and domain lists to 32,767 entries.
@@ -53,8 +53,7 @@ Partial Public Class Reports
         If Not strReportID = "Report114" Then
             If (ABForced) Then
                 ' Forced refresh deletes earlier rows so the status checks below find nothing and
-                ' every source is collected again. On the Access back end only servers are
-                ' cleared.
+                ' every source is collected again.
                 If ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADDBAccessKit Then
                     If Not IsNothing(varServers) And IsArray(varServers) Then
                         For j = 0 To UBound(varServers)
@@ -73,16 +72,23 @@ Partial Public Class Reports
                                     ZapString = "[DomainName] = ' ' And [Server Name] = " & DatabaseHelpers.Quotes(Replace(ServerName, "\", "")) & BuildReportIdFilter(strReportID)
                                     DatabaseHelpers.Zap(Tables(i), V.DbName("."), ZapString)
                                     ' Status rows are matched by the server value as given, with
-                                    ' any "\\" prefix, and by any report name beginning with
-                                    ' strReportID.
-                                    DatabaseHelpers.Zap("tblStatus", V.DbName("."), "Src=" & DatabaseHelpers.Quotes(varServers(j)) & " And ReportName Like " & DatabaseHelpers.Quotes(strReportID & "%"))
+                                    ' any "\\" prefix, and by this exact report name.
+                                    DatabaseHelpers.Zap("tblStatus", V.DbName("."), "Src=" & DatabaseHelpers.Quotes(varServers(j)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
+                                Next
+                            End If
+                        Next
+                    End If
+                    If Not IsNothing(varDomains) And IsArray(varDomains) Then
+                        For j = 0 To UBound(varDomains)
+                            If Trim(varDomains(j)) <> "" Then
+                                For i = 0 To UBound(Tables)
+                                    DatabaseHelpers.Zap(Tables(i), V.DbName("."), "[DomainName] = " & DatabaseHelpers.Quotes(varDomains(j)) & BuildReportIdFilter(strReportID))
+                                    DatabaseHelpers.Zap("tblStatus", V.DbName("."), "Src=" & DatabaseHelpers.Quotes(varDomains(j)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                                 Next
                             End If
                         Next
                     End If
                 ElseIf ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADSQLDatabase Then
-                    ' On the SQL back end domain results are cleared only when no server array was
-                    ' passed.
                     If (Not IsNothing(varServers) And IsArray(varServers)) Then
                         For j = 0 To UBound(varServers)
                             If Trim(varServers(j)) <> "" Then
@@ -96,11 +102,12 @@ Partial Public Class Reports
                                     DatabaseHelpers.ZapSQLTable(Tables(i), ADConnectionManager.GetSQLDBName(), ZapString)
                                     ' The SQL status table name is the configured table prefix
                                     ' followed by BRtblStatus.
-                                    DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "BRtblStatus]", ADConnectionManager.GetSQLDBName(), "Src=" & DatabaseHelpers.Quotes(varServers(j)) & " And ReportName Like " & DatabaseHelpers.Quotes(strReportID & "%"))
+                                    DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "BRtblStatus]", ADConnectionManager.GetSQLDBName(), "Src=" & DatabaseHelpers.Quotes(varServers(j)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                                 Next
                             End If
                         Next
-                    ElseIf Not IsNothing(varDomains) And IsArray(varDomains) Then
+                    End If
+                    If Not IsNothing(varDomains) And IsArray(varDomains) Then
                         DeleteDomainShareCollection(varDomains, strReportID)
                     End If
                 End If
@@ -190,6 +197,7 @@ Partial Public Class Reports
         ' Each report creates its collecting component by ProgID through late binding. It then
         ' passes the window handle, the error log path and the database file before collecting. In
         ' the calls, the Boolean argument is False for a server list and True for a domain list.
+        Err.Clear()
         Select Case strReportID
             ' Report1 and Report4 collect from domains only; any servers passed are ignored by the
             ' component call.
@@ -444,8 +452,9 @@ Partial Public Class Reports
                 End If
                 oSegObj = Nothing
         End Select
-        ' Status is written only for sources queued above. If that write fails, the next call
-        ' collects the source again.
+        ' Status is written only for sources queued above, and only when collection raised no
+        ' error. If that write fails, the next call collects the source again.
+        If Err.Number <> 0 Then Exit Sub
         If EnumMode <> 1 Then
             If Servers > 0 Then
                 If Not strReportID = "Report114" Then
@@ -468,19 +477,24 @@ Partial Public Class Reports
                 End If
             End If
         Else
-            ' For these AD reports in EnumMode 1, status is written only for the "\\"-prefixed
-            ' task names, and no domain status is written in this branch.
+            ' For these AD reports in EnumMode 1, server status is written for the "\\"-prefixed
+            ' task names, and domains get a status row by name.
             If strReportID = "Report2" Or strReportID = "Report3" Or strReportID = "Report5" Or _
                 strReportID = "Report6" Or strReportID = "Report7" Then
-                If Servers > 0 Then
+                If ADServerGroupPhDominCollectionCount > 0 Then
                     If Not strReportID = "Report114" Then
-                        For j = 0 To Servers - 1
+                        For j = 0 To ADServerGroupPhDominCollectionCount - 1
                             If Trim(ADServerGroupPhDominCollection(j)) <> "" Then
                                 WriteReportStatus(ADServerGroupPhDominCollection(j), strReportID, IIf(ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADDBAccessKit, V.DbName("."), V.SingleSQLDbName(".")), Nothing, Nothing)
                             End If
                         Next
                     End If
                 End If
+                For j = 0 To Domains - 1
+                    If Trim(Domain(j)) <> "" Then
+                        WriteReportStatus(Domain(j), strReportID, IIf(ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADDBAccessKit, V.DbName("."), V.SingleSQLDbName(".")), Nothing, Nothing)
+                    End If
+                Next
             Else
                 If Servers > 0 Then
                     If Not strReportID = "Report114" Then
