@@ -78,12 +78,20 @@ Partial Public Class Reports
                                         ' exactly as passed, backslashes included.
                                         strCriteria = "[DomainName] = ' ' And [Server Name] = " & DatabaseHelpers.Quotes(Replace(strServer, "\", "")) & BuildReportIdFilter(strReportID)
                                         DatabaseHelpers.Zap(Tables(Y), .DbName("."), strCriteria)
-                                        ' The Like pattern matches every report ID that starts
-                                        ' with this one. Clearing Report3 therefore also removes
-                                        ' status rows for Report301 through Report305. The status
-                                        ' table is cleared once for each entry in Tables, with the
-                                        ' same criteria each time.
-                                        DatabaseHelpers.Zap("tblStatus", .DbName("."), "Src=" & DatabaseHelpers.Quotes(varServers(I)) & " And ReportName Like " & DatabaseHelpers.Quotes(strReportID & "%"))
+                                        ' Only status rows for this exact report ID are removed.
+                                        ' The status table is cleared once for each entry in
+                                        ' Tables, with the same criteria each time.
+                                        DatabaseHelpers.Zap("tblStatus", .DbName("."), "Src=" & DatabaseHelpers.Quotes(varServers(I)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
+                                    Next
+                                End If
+                            Next
+                        End If
+                        If Not (IsNothing(varDomains)) And (IsArray(varDomains)) Then
+                            For I = 0 To UBound(varDomains)
+                                If Not (Trim(varDomains(I)) = "") Then
+                                    For Y = 0 To UBound(Tables)
+                                        DatabaseHelpers.Zap(Tables(Y), .DbName("."), "[DomainName] = " & DatabaseHelpers.Quotes(varDomains(I)) & BuildReportIdFilter(strReportID))
+                                        DatabaseHelpers.Zap("tblStatus", .DbName("."), "Src=" & DatabaseHelpers.Quotes(varDomains(I)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                                     Next
                                 End If
                             Next
@@ -100,11 +108,12 @@ Partial Public Class Reports
                                         End If
                                         strCriteria = "[DomainName] = ' ' And [Server Name] = " & DatabaseHelpers.Quotes(Replace(strSQLServer, "\", "")) & BuildReportIdFilter(strReportID)
                                         DatabaseHelpers.ZapSQLTable(Tables(Y), ARKWECommon.ADConnectionManager.GetSQLDBName(), strCriteria)
-                                        DatabaseHelpers.ZapSQLTable("[" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & "BRtblStatus]", ARKWECommon.ADConnectionManager.GetSQLDBName(), "Src=" & DatabaseHelpers.Quotes(varServers(I)) & " And ReportName Like " & DatabaseHelpers.Quotes(strReportID & "%"))
+                                        DatabaseHelpers.ZapSQLTable("[" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & "BRtblStatus]", ARKWECommon.ADConnectionManager.GetSQLDBName(), "Src=" & DatabaseHelpers.Quotes(varServers(I)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                                     Next
                                 End If
                             Next
-                        ElseIf Not (IsNothing(varDomains)) And (IsArray(varDomains)) Then
+                        End If
+                        If Not (IsNothing(varDomains)) And (IsArray(varDomains)) Then
                             DeleteDomainShareCollection(varDomains, strReportID)
                         End If
                     End If
@@ -511,17 +520,24 @@ Partial Public Class Reports
 
             Else
                 ' For these reports in EnumMode 1, status is keyed by the "\\HOST" form, which
-                ' matches the lookup made while building the list. Domains get no status row in
-                ' this branch. The loop bound is ServerCount, not X.
+                ' matches the lookup made while building the list. Domains get a status row by
+                ' name, as elsewhere. The loop bound is X, the size of the host list.
                 If strReportID = "Report2" Or strReportID = "Report3" Or strReportID = "Report5" Or strReportID = "Report6" Or strReportID = "Report7" Then
-                    If ServerCount > 0 Then
+                    If X > 0 Then
                         If strReportID <> "Report114" Then
-                            For I = 0 To ServerCount - 1
+                            For I = 0 To X - 1
                                 If Not (Trim(varRegisteredUsersName(I)) = "") Then
                                     WriteReportStatus(varRegisteredUsersName(I), strReportID, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = 0, .DbName("."), .SingleSQLDbName(".")), Nothing, Nothing)
                                 End If
                             Next
                         End If
+                    End If
+                    If DomainCount > 0 Then
+                        For I = 0 To DomainCount - 1
+                            If Not (Trim(varDomainNames(I)) = "") Then
+                                WriteReportStatus(varDomainNames(I), strReportID, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = 0, .DbName("."), .SingleSQLDbName(".")), Nothing, Nothing)
+                            End If
+                        Next
                     End If
                 Else
                     If ServerCount > 0 Then
