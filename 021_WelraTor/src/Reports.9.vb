@@ -17,6 +17,7 @@ Partial Public Class Reports
         Dim KCount As Short
         Dim ReportObject As Object
         Dim PermissionsConnection As Object
+        Dim InheritanceConnection As Object = Nothing
         Dim SharePermissionsRS As Object
         Dim ShareInheritanceRS As Object
         Dim AllInheritancePermissionsCSV As String
@@ -154,7 +155,12 @@ Partial Public Class Reports
                         ' A failed open exits without CleanUp, and nothing is collected.
                         Exit Sub
                     End If
-                    If Not SELLETOCommon.mGlob.GetSQLRecordSet(PermissionsConnection, ShareInheritanceRS, SELLETOCommon.ADConnectionManager.GetSQLDBName(), "Select * from " & mTables(1) & " Where 1=2") Then
+                    ' GetSQLRecordSet opens a new connection each time, so the second recordset
+                    ' gets its own connection variable.
+                    If Not SELLETOCommon.mGlob.GetSQLRecordSet(InheritanceConnection, ShareInheritanceRS, SELLETOCommon.ADConnectionManager.GetSQLDBName(), "Select * from " & mTables(1) & " Where 1=2") Then
+                        SELLETOCommon.mGlob.CloseRecordsetEx(SharePermissionsRS)
+                        SELLETOCommon.mGlob.CloseDBConnectionEx(PermissionsConnection)
+                        SELLETOCommon.mGlob.CloseDBConnectionEx(InheritanceConnection)
                         Exit Sub
                     End If
                     ReportObject.rsShareProp = SharePermissionsRS
@@ -247,13 +253,11 @@ Partial Public Class Reports
                 End Select
 
                 If SELLETOCommon.ADConnectionManager.BackEndDatabase = 1 Then
-                    ' Recordsets and the connection are closed only on the SQL backend, and not
-                    ' for 214, 224, 215 or 225.
-                    If Not (ReportID = "Report214" Or ReportID = "Report224" Or ReportID = "Report215" Or ReportID = "Report225") Then
-                        SELLETOCommon.mGlob.CloseRecordsetEx(SharePermissionsRS)
-                        SELLETOCommon.mGlob.CloseRecordsetEx(ShareInheritanceRS)
-                        SELLETOCommon.mGlob.CloseDBConnectionEx(PermissionsConnection)
-                    End If
+                    ' Recordsets and the connection are closed only on the SQL backend.
+                    SELLETOCommon.mGlob.CloseRecordsetEx(SharePermissionsRS)
+                    SELLETOCommon.mGlob.CloseRecordsetEx(ShareInheritanceRS)
+                    SELLETOCommon.mGlob.CloseDBConnectionEx(PermissionsConnection)
+                    SELLETOCommon.mGlob.CloseDBConnectionEx(InheritanceConnection)
                 End If
 
 
