@@ -83,13 +83,12 @@ Partial Public Class Reports
                                         ' of the same report are removed by the domain loop below.
                                         strFilter = "DomainName = ' ' And [Server Name] = " & DatabaseHelpers.Quotes(Replace((serverName), "\", "")) & BuildReportIdFilter(strReportID)
                                         DatabaseHelpers.Zap(Tables(tableIdx), objHandler.DbName("."), strFilter)
-                                        ' The status row is matched with Like and a trailing %, so
-                                        ' it is a prefix match. Clearing Report1 also removes
-                                        ' status rows whose name begins with Report1, such as
-                                        ' Report10 or Report13. Src is compared with the entry
+                                        ' The status row is matched on the exact report name, so
+                                        ' clearing Report1 leaves the status rows of Report10 or
+                                        ' Report13. Src is compared with the entry
                                         ' exactly as given, backslashes included, while the data
                                         ' filter above uses the stripped name.
-                                        DatabaseHelpers.Zap("tblStatus", objHandler.DbName("."), "Src=" & DatabaseHelpers.Quotes(varServers(i)) & " And ReportName Like " & DatabaseHelpers.Quotes(strReportID & "%"))
+                                        DatabaseHelpers.Zap("tblStatus", objHandler.DbName("."), "Src=" & DatabaseHelpers.Quotes(varServers(i)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                                     Next tableIdx
                                 End If
                             Next i
@@ -102,7 +101,7 @@ Partial Public Class Reports
                                         ' report, then the domain's status row.
                                         strFilter = "DomainName = " & DatabaseHelpers.Quotes(varDomains(i)) & BuildReportIdFilter(strReportID)
                                         DatabaseHelpers.Zap(Tables(tableIdx), objHandler.DbName("."), strFilter)
-                                        DatabaseHelpers.Zap("tblStatus", objHandler.DbName("."), "Src=" & DatabaseHelpers.Quotes(varDomains(i)) & " And ReportName Like " & DatabaseHelpers.Quotes(strReportID & "%"))
+                                        DatabaseHelpers.Zap("tblStatus", objHandler.DbName("."), "Src=" & DatabaseHelpers.Quotes(varDomains(i)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                                     Next tableIdx
                                 End If
                             Next i
@@ -130,7 +129,7 @@ Partial Public Class Reports
                                         ' the configured prefix followed by BRtblStatus. The
                                         ' brackets let the combined name go into the statement as
                                         ' one identifier.
-                                        DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "BRtblStatus]", ADConnectionManager.GetSQLDBName, "Src=" & DatabaseHelpers.Quotes(varServers(i)) & " And ReportName Like " & DatabaseHelpers.Quotes(strReportID & "%"))
+                                        DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "BRtblStatus]", ADConnectionManager.GetSQLDBName, "Src=" & DatabaseHelpers.Quotes(varServers(i)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                                     Next tableIdx
                                 End If
                             Next i
@@ -141,7 +140,7 @@ Partial Public Class Reports
                                     For tableIdx = 0 To UBound((Tables))
                                         strFilter = "DomainName = " & DatabaseHelpers.Quotes(varDomains(i)) & BuildReportIdFilter(strReportID)
                                         DatabaseHelpers.ZapSQLTable(Tables(tableIdx), ADConnectionManager.GetSQLDBName, strFilter)
-                                        DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "BRtblStatus]", ADConnectionManager.GetSQLDBName, "Src=" & DatabaseHelpers.Quotes(varDomains(i)) & " And ReportName Like " & DatabaseHelpers.Quotes(strReportID & "%"))
+                                        DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "BRtblStatus]", ADConnectionManager.GetSQLDBName, "Src=" & DatabaseHelpers.Quotes(varDomains(i)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                                     Next tableIdx
                                 End If
                             Next i
@@ -170,8 +169,8 @@ Partial Public Class Reports
             If Not IsNothing(varServers) And IsArray(varServers) Then
                 For i = 0 To UBound(varServers)
                     If Trim(varServers(i)) <> "" Then
-                        ' Here the report name must match exactly, unlike the prefix match used
-                        ' when clearing. A source with any status row for this report is treated
+                        ' Here the report name must match exactly, as it does when clearing. A
+                        ' source with any status row for this report is treated
                         ' as done and left out.
                         SqlStr = "Select ReportStatus from tblStatus Where Src=" & DatabaseHelpers.Quotes(varServers(i)) & "And ReportName=" & DatabaseHelpers.Quotes(strReportID)
                         If DatabaseHelpers.HasData(SqlStr, objHandler.DbName(".")) = False Then
@@ -188,13 +187,13 @@ Partial Public Class Reports
                 Next i
             End If
             If EnumMode = ServerEnumeration.BrowserService Then
-                If strReportID = "Report2" Or strReportID = "Report3" Or strReportID = "Report5" Or strReportID = "Report6" Or strReportID = "Report7" Then
+                If (strReportID = "Report2" Or strReportID = "Report3" Or strReportID = "Report5" Or strReportID = "Report6" Or strReportID = "Report7") And IsArray(varServers) Then
                     Dim DispName As String, Prefixstr As String, HstName As String, Snptstr As String
                     Dim k As Long
                     k = 0
 
-                    ' varServers must be an array on this path. Otherwise UBound throws, and the
-                    ' outer Catch logs it and ends the run before anything is collected.
+                    ' This block runs only when varServers is an array, so UBound is safe here.
+                    ' Otherwise no display names are listed.
                     For i = 0 To UBound(varServers)
                         DispName = String.Empty
                         Prefixstr = String.Empty
@@ -632,9 +631,9 @@ Partial Public Class Reports
                 ' In standard mode these five reports record servers under the "\\HOST" display
                 ' name from lupline, matching the lookup above.
                 If strReportID = "Report2" Or strReportID = "Report3" Or strReportID = "Report5" Or strReportID = "Report6" Or strReportID = "Report7" Then
-                    If serverCount > 0 Then
+                    If Not IsNothing(lupline) Then
                         If strReportID <> "Report114" Then
-                            For i = 0 To (serverCount - 1)
+                            For i = 0 To (UBound(lupline) - 1)
                                 If Trim(lupline(i)) <> "" Then
 
                                     Call WriteReportStatus(lupline(i), strReportID, IIf(ADConnectionManager.BackEndDatabase = EnumDBType.AccessDB, objHandler.DbName("."), objHandler.SingleSQLDbName(".")), Nothing, Nothing)
@@ -642,6 +641,12 @@ Partial Public Class Reports
                             Next i
                         End If
                     End If
+                    ' Domains are recorded by name, as in the other branches.
+                    For i = 0 To (domainCount - 1)
+                        If Trim(DomainName(i)) <> "" Then
+                            Call WriteReportStatus(DomainName(i), strReportID, IIf(ADConnectionManager.BackEndDatabase = EnumDBType.AccessDB, objHandler.DbName("."), objHandler.SingleSQLDbName(".")), Nothing, Nothing)
+                        End If
+                    Next i
                 Else
                     ' Other reports in standard mode record servers by their original entry and
                     ' domains by name.
