@@ -131,7 +131,11 @@ Public Class Resource
                 ' so "Resources-Files" and "Files" both pick the Files grouping.
                 Select Case Replace(.GStr_Tab, "Resources-", "")
                     Case "Folders"
-                        lL2_Order = " GROUP BY [Share Name], [Folder Path], [Sub-Folders], [Owner], [User Name], [Security], [Inherited], [Apply To]"
+                        If ListOption = "Contents" Then
+                            lL2_Order = " GROUP BY [Folder Name], [Folder Path]"
+                        Else
+                            lL2_Order = " GROUP BY [Share Name], [Folder Path], [Sub-Folders], [Owner], [User Name], [Security], [Inherited], [Apply To]"
+                        End If
                     Case "Files"
                         ' [SNo] is grouped though not selected so that OrderByClause can sort
                         ' on it, since a grouped query can only order by grouped or aggregated
@@ -292,20 +296,20 @@ Public Class Resource
                         End If
                     Case "Scheduled Tasks"
                         ReDim lStr_ResourcesTables(0)
-                        lStr_ResourcesTables(0) = "[" & ADConnectionManager.GetSQLTablesName & mObj_DataHandler.Gstr_TableTimeStamp & "tblScheduledTasks]"
+                        lStr_ResourcesTables(0) = "[" & If(ADConnectionManager.BackEndDatabase = 1, ADConnectionManager.GetSQLTablesName & mObj_DataHandler.Gstr_TableTimeStamp, "") & "tblScheduledTasks]"
                     Case "Current Sessions"
                         ReDim lStr_ResourcesTables(0)
-                        lStr_ResourcesTables(0) = "[" & ADConnectionManager.GetSQLTablesName & mObj_DataHandler.Gstr_TableTimeStamp & "tblCurrent]"
+                        lStr_ResourcesTables(0) = "[" & If(ADConnectionManager.BackEndDatabase = 1, ADConnectionManager.GetSQLTablesName & mObj_DataHandler.Gstr_TableTimeStamp, "") & "tblCurrent]"
 
                     Case "Replication"
                         ReDim lStr_ResourcesTables(0)
-                        lStr_ResourcesTables(0) = "[" & ADConnectionManager.GetSQLTablesName & mObj_DataHandler.Gstr_TableTimeStamp & "tblReplications]"
+                        lStr_ResourcesTables(0) = "[" & If(ADConnectionManager.BackEndDatabase = 1, ADConnectionManager.GetSQLTablesName & mObj_DataHandler.Gstr_TableTimeStamp, "") & "tblReplications]"
                     Case "Open Files"
                         ReDim lStr_ResourcesTables(0)
-                        lStr_ResourcesTables(0) = "[" & ADConnectionManager.GetSQLTablesName & mObj_DataHandler.Gstr_TableTimeStamp & "tblOpenFiles]"
+                        lStr_ResourcesTables(0) = "[" & If(ADConnectionManager.BackEndDatabase = 1, ADConnectionManager.GetSQLTablesName & mObj_DataHandler.Gstr_TableTimeStamp, "") & "tblOpenFiles]"
                     Case "Data Sources"
                         ReDim lStr_ResourcesTables(0)
-                        lStr_ResourcesTables(0) = "[" & ADConnectionManager.GetSQLTablesName & mObj_DataHandler.Gstr_TableTimeStamp & "tblDSN]"
+                        lStr_ResourcesTables(0) = "[" & If(ADConnectionManager.BackEndDatabase = 1, ADConnectionManager.GetSQLTablesName & mObj_DataHandler.Gstr_TableTimeStamp, "") & "tblDSN]"
 
                 End Select
             End With
@@ -552,15 +556,19 @@ Public Class Resource
                 ElseIf AStr_Status = "Done" Then
                     Exit Function
                 ElseIf AStr_Status = "Canceled" Then
-                    ' The style flags add up to 3, OkCancel being 1 and AbortRetryIgnore 2,
-                    ' which is the Yes/No/Cancel box, so the only answers are Yes, No and
-                    ' Cancel. Cancel returns False, No keeps the earlier data and returns
-                    ' True, and Yes goes on to clear and recollect.
-                    MsgL1 = MsgBox("The previous data collection was canceled." & vbCrLf & "Do you want to refresh data?", MsgBoxStyle.OkCancel + MsgBoxStyle.AbortRetryIgnore + MsgBoxStyle.Question, "SELLETO")
-                    If MsgL1 = MsgBoxResult.Cancel Then
-                        Collect = False
-                        Exit Function
-                    ElseIf MsgL1 = MsgBoxResult.No Then
+                    If mObj_DataHandler.GStr_Interactive = "Y" Then
+                        ' The style flags add up to 3, OkCancel being 1 and AbortRetryIgnore 2,
+                        ' which is the Yes/No/Cancel box, so the only answers are Yes, No and
+                        ' Cancel. Cancel returns False, No keeps the earlier data and returns
+                        ' True, and Yes goes on to clear and recollect.
+                        MsgL1 = MsgBox("The previous data collection was canceled." & vbCrLf & "Do you want to refresh data?", MsgBoxStyle.OkCancel + MsgBoxStyle.AbortRetryIgnore + MsgBoxStyle.Question, "SELLETO")
+                        If MsgL1 = MsgBoxResult.Cancel Then
+                            Collect = False
+                            Exit Function
+                        ElseIf MsgL1 = MsgBoxResult.No Then
+                            Exit Function
+                        End If
+                    Else
                         Exit Function
                     End If
                 End If
@@ -844,9 +852,8 @@ Public Class Resource
             lStr_SubFolderSecuritytablename = "[" & lstr_BEDBPrefix & "tblFileSecurity]"
         ElseIf ADConnectionManager.BackEndDatabase = 0 Then
             lstr_SubfolderTablename = "[tblFiles]"
-            ' On Access the file security table name carries Gstr_TableTimeStamp while
-            ' tblFiles does not.
-            lStr_SubFolderSecuritytablename = "[" & mObj_DataHandler.Gstr_TableTimeStamp & "tblFileSecurity]"
+            ' On Access both file tables keep their plain names.
+            lStr_SubFolderSecuritytablename = "[tblFileSecurity]"
         End If
         File_builtinreports.CollectObjects(mObj_DataHandler.GStr_Host, mObj_DataHandler.CollectionKey(), ListOfShares, Enumerate, SubFolderLevel, HideIdenticalPermissions, str_Builtinreportdb, lstr_SubfolderTablename, lStr_SubFolderSecuritytablename)
         File_builtinreports = Nothing
