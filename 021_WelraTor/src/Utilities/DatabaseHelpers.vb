@@ -453,7 +453,7 @@ Err_Get_Status:
                 End If
             End If
         Catch ex As Exception
-            WriteToLog(Lng_ErrCode, strErrorString, "modGlob", "GetReportStatusWithTableName")
+            WriteToLog(Err.Number, ex.Message, "modGlob", "GetReportStatusWithTableName")
             StrStatusInfo = "Error"
         Finally
             Cursor.Current = Cursors.WaitCursor
@@ -556,6 +556,7 @@ Err_Get_Status:
         Return True
 
 Error_Zap:
+        CloseConnection(Cn_SQL)
         Return False
 
     End Function
@@ -947,6 +948,7 @@ CLOSERECORDSET_ERR:
                             objRecordset.Update()
                             objRecordset.MoveNext()
                         Loop
+                        UpdateSharesWithDomainInfo = True
                     End If
                     CloseRecordset(objRecordset)
                 End If
@@ -962,11 +964,20 @@ CLOSERECORDSET_ERR:
                     objRecordset.Update()
                     objRecordset.MoveNext()
                 Loop
+                UpdateSharesWithDomainInfo = True
                 SELLETOCommon.mGlob.CloseRecordsetEx(objRecordset)
                 SELLETOCommon.mGlob.CloseDBConnectionEx(objConnection)
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "Mglob", "UpdateSharesWithDomainInfo")
+        Finally
+            If (ADConnectionManager.BackEndDatabase = BackEndDatabase.Database) Then
+                If Not objRecordset Is Nothing Then CloseRecordset(objRecordset)
+                If Not objConnection Is Nothing Then CloseConnection(objConnection)
+            Else
+                If Not objRecordset Is Nothing Then SELLETOCommon.mGlob.CloseRecordsetEx(objRecordset)
+                If Not objConnection Is Nothing Then SELLETOCommon.mGlob.CloseDBConnectionEx(objConnection)
+            End If
         End Try
     End Function
     ''' <summary>
@@ -1002,8 +1013,8 @@ CLOSERECORDSET_ERR:
             End If
         Catch ex As Exception
             SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CheckSQLExistence")
-            SELLETOCommon.mGlob.CloseSQLConnection(objSQLConnection, False)
         Finally
+            SELLETOCommon.mGlob.CloseSQLConnection(objSQLConnection, False)
             objSQLConnection = Nothing
             objSQLCommand = Nothing
         End Try
@@ -1064,11 +1075,12 @@ CLOSERECORDSET_ERR:
                 Cn_SQL.Execute("Delete from " & Astr_TableName & IIf(Len(astrCondition) > 0, " Where " & astrCondition, ""), _
                  , adExecuteNoRecords)
                 Deleted = True
-                SELLETOCommon.mGlob.CloseDBConnectionEx(Cn_SQL)
             End If
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ZapSQLTable")
+        Finally
+            SELLETOCommon.mGlob.CloseDBConnectionEx(Cn_SQL)
         End Try
         Return Deleted
     End Function
@@ -1097,7 +1109,7 @@ CLOSERECORDSET_ERR:
     Public Function GetServerList(ByVal strDataBaseName As String, ByVal strQuery As String, ByRef VarServerlist() As Object) As Boolean
         Dim objSQLConnection As New System.Data.SqlClient.SqlConnection
         Dim objSQLCommand As System.Data.SqlClient.SqlCommand
-        Dim objSQLReader As System.Data.SqlClient.SqlDataReader
+        Dim objSQLReader As System.Data.SqlClient.SqlDataReader = Nothing
         Dim index As Integer = 0
         Try
             SELLETOCommon.mGlob.OpenSQLConnection(objSQLConnection, String.Empty)
@@ -1116,8 +1128,12 @@ CLOSERECORDSET_ERR:
                     VarServerlist(index - 1) = objSQLReader("Host Name").ToString
                 End While
             End If
+            GetServerList = True
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "GetServerList")
+        Finally
+            If objSQLReader IsNot Nothing Then objSQLReader.Close()
+            SELLETOCommon.mGlob.CloseSQLConnection(objSQLConnection)
         End Try
     End Function
     ''' <summary>
