@@ -10,6 +10,8 @@ Friend Class ErrorStatusForm
     Inherits System.Windows.Forms.Form
     ' Flag to check if error screen is invoked from custom menu
     Dim bCallFromMenu As Boolean
+    ' Set once the error list has been loaded for this form
+    Dim bErrorsLoaded As Boolean
     ' Name of the database
     Public mstr_DbName As String
     ' Name of the tabe containing error details
@@ -31,6 +33,7 @@ Friend Class ErrorStatusForm
         Dim col As Short
         Dim row As Short
         Dim objTemp As Object
+        Dim sCell As String
 
         ' The file name is the current day_month_year_hour_minute_second in the application path.
         ' Two saves in the same second share a name.
@@ -57,7 +60,7 @@ Friend Class ErrorStatusForm
         PrintLine(fhFile, "Operating System : " & My.Computer.Info.OSFullName)
         PrintLine(fhFile, "-----------------------------------------------------------------------------------------------------------")
         PrintLine(fhFile, "Date             : " & Format(Today, "MM-dd-yyyy"))
-        PrintLine(fhFile, "Time             : " & Format(TimeOfDay, "hh:mm:ss"))
+        PrintLine(fhFile, "Time             : " & Format(TimeOfDay, "HH:mm:ss"))
         PrintLine(fhFile, "-----------------------------------------------------------------------------------------------------------")
 
         With Me.GrdErr
@@ -65,7 +68,10 @@ Friend Class ErrorStatusForm
                 For col = 0 To .ColumnCount - 1
                     ' Every value is followed by a comma, so each line ends with one. The raw cell
                     ' values are written, so merged repeats appear in full in the file.
-                    Print(fhFile, .Rows(row).Cells(col).Value & ",")
+                    ' A value holding a comma, quote or line break is quoted, with its quotes doubled.
+                    sCell = .Rows(row).Cells(col).Value & ""
+                    If sCell.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then sCell = """" & Replace(sCell, """", """""") & """"
+                    Print(fhFile, sCell & ",")
                 Next col
                 'end each row with line feed
                 PrintLine(fhFile, "")
@@ -90,9 +96,9 @@ cmdSave_Click_Err:
     End Sub
 
     Private Sub frmErrorMsg_Activated(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Activated
-        ' Activated fires on every activation, so the list is reloaded each time the form regains
-        ' focus.
-        If bCallFromMenu Then Exit Sub
+        ' Activated fires on every activation, but the list is loaded only on the first one.
+        If bCallFromMenu OrElse bErrorsLoaded Then Exit Sub
+        bErrorsLoaded = True
         Me.Refresh()
         LoadErrorInfo()
         lblDescription.Text = sHeaderString
@@ -159,13 +165,13 @@ cmdSave_Click_Err:
                         GrdErr.RowCount = GrdErr.RowCount + 1
 
                         GrdErr.Rows(GrdErr.RowCount - 1).Cells(0).Value = rsErrorInfo("src").Value
-                        lbltext.Text = rsErrorInfo("src").Value
+                        lbltext.Text = rsErrorInfo("src").Value & ""
 
                         GrdErr.Rows(GrdErr.RowCount - 1).Cells(1).Value = rsErrorInfo("ErrorItemName").Value
-                        lbltext.Text = rsErrorInfo("ErrorItemName").Value
+                        lbltext.Text = rsErrorInfo("ErrorItemName").Value & ""
 
                         GrdErr.Rows(GrdErr.RowCount - 1).Cells(2).Value = rsErrorInfo("ErrorMessage").Value
-                        lbltext.Text = rsErrorInfo("ErrorMessage").Value
+                        lbltext.Text = rsErrorInfo("ErrorMessage").Value & ""
                         rsErrorInfo.MoveNext()
                     Loop
                 End If
@@ -196,6 +202,7 @@ LoadErrorInfo_Err:
         GrdErr.Columns.Item(0).HeaderText = "Domain/Server"
         GrdErr.Columns.Item(1).HeaderText = "Information"
         GrdErr.Columns.Item(2).HeaderText = "Remarks"
+        gr.Dispose()
     End Sub
     ''' <summary>
     ''' Method to spann cell across columns with same value. Similar to AllowSpan property of Merge gird
@@ -236,9 +243,10 @@ LoadErrorInfo_Err:
             ' Check if the current cell value is same as the cell value of one row above
             If (e.Value IsNot Nothing) Then
                 ' Rows come sorted by src, so equal values in a column sit next to each other. A
-                ' cell that matches the row above stays blank, and a run of equal values reads as
-                ' one cell showing its text once.
-                If (e.RowIndex > 0 AndAlso DataGridView.Rows(e.RowIndex - 1).Cells(ColumnIndex).Value.ToString() = e.Value.ToString()) Then
+                ' cell that matches the row above (and, past column 0, has the same server) stays
+                ' blank, and a run of equal values reads as one cell showing its text once.
+                If (e.RowIndex > 0 AndAlso DataGridView.Rows(e.RowIndex - 1).Cells(ColumnIndex).Value.ToString() = e.Value.ToString() _
+                    AndAlso (ColumnIndex = 0 OrElse DataGridView.Rows(e.RowIndex - 1).Cells(0).Value.ToString() = DataGridView.Rows(e.RowIndex).Cells(0).Value.ToString())) Then
                     ' Same value as the row above: the cell is left blank
                 Else
                     e.Graphics.DrawString(CType(e.Value, String), _
