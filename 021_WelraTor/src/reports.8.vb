@@ -101,16 +101,15 @@ Partial Public Class Reports
 						' writes will not match this one.
 						strBook = arrObjects(intLoop) & "|" & bTrusteeFlag & "|" & intFolderOption & "|" & bScanValue
 						Call Utilities.DatabaseHelpers.GetBuiltinReportStatus(strBook, strAppName, (IIf(SELLETOCommon.ADConnectionManager.BackEndDatabase = 0, .DbName("."), .SingleSQLDbName("."))), strCollectStatus, _dataHandler.Gstr_TableTimeStamp)
-						' msgResult is only set when the stored status is "C" (cancelled) and is
-						' never reset. A later object that has no cancelled status takes the
-						' branch of the last answer given.
-						If strCollectStatus = "C" Then
+						' msgResult is only asked in an interactive run when the stored status is "C"
+						' (cancelled), and is reset for every other object.
+						If strCollectStatus = "C" And iArchiveSizeFlag > 0 Then
 							msgResult = System.Windows.Forms.MessageBox.Show("The previous data collection was canceled." & vbCrLf & "Do you want to refresh data?", "SELLETO", System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Question)
+						Else
+							msgResult = System.Windows.Forms.DialogResult.None
 						End If
-						' In an interactive run, Yes queues the object for a fresh collection. No
-						' leaves the method without collecting anything, including objects already
-						' queued. In an export run the answer is ignored and every object is
-						' queued.
+						' In an interactive run, Yes queues the object for a fresh collection and No
+						' skips only this object. An object not asked about is queued.
 						If msgResult = System.Windows.Forms.DialogResult.Yes And iArchiveSizeFlag > 0 Then
 							iCount = iCount + 1
 							' ReDim Preserve arr(iCount) keeps iCount + 1 slots, so each temp
@@ -130,7 +129,7 @@ Partial Public Class Reports
 							ReDim Preserve arrTempTabName(iCount)
 							arrTempTabName(iCount - 1) = strTabairlFolder
 						ElseIf msgResult = System.Windows.Forms.DialogResult.No And iArchiveSizeFlag > 0 Then
-							Exit Sub
+							' This object is not collected.
 						Else
 							iCount = iCount + 1
 							ReDim Preserve arrTempObjects(iCount)
