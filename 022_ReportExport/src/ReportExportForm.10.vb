@@ -10,7 +10,7 @@ Partial Friend Class ReportExportForm
 
 
     Private Sub OnFormActivated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Activated
-        On Error Resume Next
+        On Error GoTo ActivateError
 
         If Not _initializationOk Then
             End
@@ -43,13 +43,13 @@ Partial Friend Class ReportExportForm
             RunExport()
         ElseIf _maxPages = 1 Then
             If BackEndDatabase = Database.SQLServer Then
-                _dataHandler.Gstr_TableTimeStamp = Format(Today, "yyyyMMdd").Trim & Format(TimeOfDay, "hhmmss")
+                _dataHandler.Gstr_TableTimeStamp = Format(Today, "yyyyMMdd").Trim & Format(TimeOfDay, "HHmmss")
                 SQLExportTimeStamp = DateTime.Now.ToString()
             End If
             ExportReports()
         ElseIf _maxPages = 2 Then
             If BackEndDatabase = Database.SQLServer Then
-                _dataHandler.Gstr_TableTimeStamp = Format(Today, "yyyyMMdd").Trim & Format(TimeOfDay, "hhmmss")
+                _dataHandler.Gstr_TableTimeStamp = Format(Today, "yyyyMMdd").Trim & Format(TimeOfDay, "HHmmss")
                 SQLExportTimeStamp = DateTime.Now.ToString()
             End If
             RunExportTask()
@@ -58,6 +58,11 @@ Partial Friend Class ReportExportForm
         _dataHandler = Nothing
 
         WriteToLogFile(CurrentPath("ARKWEErrorLog.Log"), eTrace.Info, "Schedule End - " & _taskName, "Schedule", "Activate")
+        Me.Close()
+        Exit Sub
+ActivateError:
+        WriteToLogFile(CurrentPath("ARKWEErrorLog.Log"), Err.Number, "Schedule Failed - " & _taskName & " - " & Err.Description, "Schedule", "Activate")
+        _dataHandler = Nothing
         Me.Close()
     End Sub
 
@@ -262,7 +267,7 @@ Partial Friend Class ReportExportForm
                         .Columns(i).HeaderText = RSObject(i).Name
                     Next i
                 Else
-                    .RowCount = 1
+                    .RowCount = 0
                     strCols = AStr_GrdHeader.Split(vbTab)
                     For i = 1 To strCols.GetLength(0) - 1
                         .Columns(i - 1).HeaderText = strCols(i)
