@@ -47,7 +47,7 @@ Partial Friend Class ReportExportForm
 			End If
 			sourceConnection.Close()
 		End If
-		reportsConnection.Close()
+		CloseConnection(reportsConnection)
 		sourceConnection = Nothing
 		rs = Nothing
 		reportsConnection = Nothing
@@ -107,7 +107,7 @@ Partial Friend Class ReportExportForm
 			End If
 			sourceConnection.Close()
 		End If
-		reportsConnection.Close()
+		CloseConnection(reportsConnection)
 		sourceConnection = Nothing
 		rs = Nothing
 		reportsConnection = Nothing
