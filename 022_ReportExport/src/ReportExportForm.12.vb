@@ -33,7 +33,7 @@ Partial Friend Class ReportExportForm
                     If colWidths(colIndex) < textWidth Then colWidths(colIndex) = textWidth
                 Next colIndex
             Next rowIndex
-            baseRowHeight = .set_RowHeight(0)
+            baseRowHeight = .get_RowHeight(0)
             For colIndex = 1 To .Cols - 1
                 ' A column wider than half the grid is capped at half the grid width. Rows still
                 ' at the base height are then doubled so the text has room for a second line.
