@@ -91,6 +91,7 @@ ErrorHandler:
 		' This stays 0 when the connection is not open or no matching row exists, so 0 is the
 		' default scan option.
 		Dim sReportName As Short
+		Try
 		If (BackEndDatabase = 0) Then
 			adoDomainScanOptionDB = CreateObject("ADODB.Connection")
 			adoDomainScanOptionDB.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & ARKWECommon.mGlob.CurrentPath("ARKInfo.src", True))
@@ -100,9 +101,9 @@ ErrorHandler:
 		If (adoDomainScanOptionDB.State) Then
 			If (BackEndDatabase = 0) Then
 				adoScanOptionRecordset = CreateObject("ADODB.Recordset")
-				adoScanOptionRecordset.Open("Select * from tblDomainScanOption Where lcase(TaskName) = " & LCase(Quotes(_taskName)) & " and lcase(DomainName) = " & Quotes(LCase(DomainName)) & " and lcase([Report Name]) = " & Quotes(ReportName), adoDomainScanOptionDB, 0, 1)
+				adoScanOptionRecordset.Open("Select * from tblDomainScanOption Where lcase(TaskName) = " & LCase(Quotes(_taskName)) & " and lcase(DomainName) = " & Quotes(LCase(DomainName)) & " and lcase([Report Name]) = " & Quotes(LCase(ReportName)), adoDomainScanOptionDB, 0, 1)
 			Else
-				OpenRecordsetEx(adoDomainScanOptionDB, adoScanOptionRecordset, "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & "InfotblDomainScanOption] Where LOWER(TaskName) = " & LCase(Quotes(_taskName)) & " and LOWER(DomainName) = " & Quotes(LCase(DomainName)) & " and LOWER([Report Name]) = " & Quotes(ReportName))
+				OpenRecordsetEx(adoDomainScanOptionDB, adoScanOptionRecordset, "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & "InfotblDomainScanOption] Where LOWER(TaskName) = " & LCase(Quotes(_taskName)) & " and LOWER(DomainName) = " & Quotes(LCase(DomainName)) & " and LOWER([Report Name]) = " & Quotes(LCase(ReportName)))
 			End If
 			If (adoScanOptionRecordset.State) Then
 				If Not adoScanOptionRecordset.EOF Then
@@ -112,6 +113,10 @@ ErrorHandler:
 			End If
 			adoDomainScanOptionDB.Close()
 		End If
+		Finally
+			CloseRecordset(adoScanOptionRecordset, True)
+			CloseConnection(adoDomainScanOptionDB)
+		End Try
 		GetScanOption = sReportName
 		adoScanOptionRecordset = Nothing
 		adoDomainScanOptionDB = Nothing
