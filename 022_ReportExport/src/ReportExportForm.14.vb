@@ -48,6 +48,7 @@ Partial Friend Class ReportExportForm
 
             ' Each row is one report of the task, and all rows write into the same dated folder.
             While Not _recordset.EOF
+                reportInfo = New Reports
                 reportInfo.GObj_DataHandler = _dataHandler
                 ARKWECommon.ADConnectionManager.BackEndDatabase = ScheduleModule.BackEndDatabase
                 ARKWECommon.ADConnectionManager.SQLServerName = ScheduleModule.SQLServerName
@@ -159,7 +160,7 @@ Partial Friend Class ReportExportForm
             File.Delete(fileName)
 
 
-            If File.Exists(folderPath) Then
+            If File.Exists(fileName) Then
                 Kill(fileName)
             End If
         Next
@@ -293,6 +294,7 @@ Partial Friend Class ReportExportForm
         Dim reportsConnection As Object = Nothing
         Dim accountsRecordset As Object = Nothing
         Dim infoTablePrefix As String = String.Empty
+        Try
         infoConnection = CreateObject("ADODB.Connection")
         reportsConnection = CreateObject("ADODB.Connection")
         accountsRecordset = CreateObject("ADODB.Recordset")
@@ -327,14 +329,16 @@ Partial Friend Class ReportExportForm
                 End While
                 accountsRecordset.Close()
             End If
-            ' The info connection is closed only here, when both opened; the reports connection is
-            ' closed below regardless.
+            ' The info connection is closed here when both opened, and below otherwise; the reports
+            ' connection is closed below regardless.
             infoConnection.Close()
         End If
 
-        If reportsConnection.State Then
-            reportsConnection.Close()
-        End If
+        Finally
+            ScheduleModule.CloseRecordset(accountsRecordset, True)
+            ScheduleModule.CloseConnection(infoConnection)
+            ScheduleModule.CloseConnection(reportsConnection)
+        End Try
 
         infoConnection = Nothing
 
