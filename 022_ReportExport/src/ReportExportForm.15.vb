@@ -7,10 +7,10 @@ Partial Friend Class ReportExportForm
     ''' For Saving Folder Permission ReportLevel to Table[tblFolderPermReportLevelOptions]
     ''' </summary>
     Private Sub WriteReportLevelOptions()
-        ' With On Error Resume Next, a failing statement is skipped and the next one runs. A
-        ' failed open leaves its flag False, and a failed field assignment in the loop does
-        ' not stop Update or MoveNext for that row. No error reaches the caller.
-        On Error Resume Next
+        ' The first failing statement stops the copy and is logged. The cleanup below still
+        ' runs, and the error is then raised to the caller.
+        On Error GoTo CopyFailed
+        Dim objCopyError As Exception = Nothing
 
         Dim blnConnectionFlgCopyFromIn As Boolean
         Dim blnConnectionFlgCopyToIn As Boolean
@@ -153,6 +153,8 @@ Partial Friend Class ReportExportForm
             End If
         End If
 
+CopyCleanup:
+        On Error Resume Next
         ' This cleanup runs on every path, so objects opened before a later open failed are
         ' also closed. Objects already closed above pass through the close call a second time.
         If Not objRstCopyFromIn Is Nothing Then
@@ -187,6 +189,14 @@ Partial Friend Class ReportExportForm
             End If
         End If
 
+        On Error GoTo 0
+        If objCopyError IsNot Nothing Then Throw objCopyError
+        Exit Sub
+CopyFailed:
+        objCopyError = Err.GetException()
+        WriteToLogFile(CurrentPath("ARKWEErrorLog.Log", True), Err.Number, Err.Description, "Schedule", "WriteReportLevelOptions", "")
+        Resume CopyCleanup
+
     End Sub
 
 #Region "Shared Folder"
@@ -196,9 +206,10 @@ Partial Friend Class ReportExportForm
     ''' </summary>
     Private Sub WriteSharedFoldersList()
 
-        ' Errors are skipped as in WriteReportLevelOptions. Any failure only shows as fewer or
-        ' incomplete rows in the target.
-        On Error Resume Next
+        ' Errors are handled as in WriteReportLevelOptions. The first error is logged, cleanup
+        ' runs and the error is raised to the caller.
+        On Error GoTo CopyFailed
+        Dim objCopyError As Exception = Nothing
 
         Dim blnConnectionFlgCopyFromSharedFolders As Boolean
         Dim blnConnectionFlgCopyToSharedFolders As Boolean
@@ -287,7 +298,7 @@ Partial Friend Class ReportExportForm
                             ' Each source row becomes one new target row. Server, path, level,
                             ' subfolder flag and domain are carried over unchanged.
                             objRstCopyToSharedFolders("ReportID").Value = objRstCopyFromSharedFolders("ReportID").Value
-                            objRstCopyToSharedFolders("ServerName").Value = objRstCopyFromSharedFolders("ServerName").Value
+                            objRstCopyToSharedFolders("Server Name").Value = objRstCopyFromSharedFolders("Server Name").Value
                             objRstCopyToSharedFolders("Folder Path").Value = objRstCopyFromSharedFolders("Folder Path").Value
                             objRstCopyToSharedFolders("Folder Level").Value = objRstCopyFromSharedFolders("Folder Level").Value
                             objRstCopyToSharedFolders("Include subFolders").Value = objRstCopyFromSharedFolders("Include subFolders").Value
@@ -331,6 +342,8 @@ Partial Friend Class ReportExportForm
             End If
         End If
 
+CopyCleanup:
+        On Error Resume Next
         ' This block runs whatever the flags were, so it also closes objects left open when a
         ' later open failed.
         If Not objRstCopyFromSharedFolders Is Nothing Then
@@ -364,6 +377,14 @@ Partial Friend Class ReportExportForm
                 CloseDBConnectionEx(objConCopyToSharedFolders)
             End If
         End If
+
+        On Error GoTo 0
+        If objCopyError IsNot Nothing Then Throw objCopyError
+        Exit Sub
+CopyFailed:
+        objCopyError = Err.GetException()
+        WriteToLogFile(CurrentPath("ARKWEErrorLog.Log", True), Err.Number, Err.Description, "Schedule", "WriteSharedFoldersList", "")
+        Resume CopyCleanup
 
     End Sub
 
