@@ -63,6 +63,8 @@ Partial Friend Class ReportExportForm
         Catch exceptionObject As System.Exception
             WriteToLogFile(ReportExportFolderPath("ARKWEErrorLog.Log"), Err.Number, Err.Description, "Schedule", "PrepareSharedFoldersList", Nothing)
         Finally
+            CloseRecordset(recordset, True)
+            CloseConnection(connection)
             recordset = Nothing
             connection = Nothing
         End Try
@@ -177,6 +179,7 @@ L0:
 ' exit still run.
 L1:
         WriteToLogFile(ReportExportFolderPath("ARKWEErrorLog.Log"), Err.Number, Err.Description, "Schedule", "PrepareFolderPermissionsReport", Nothing)
+        If validateFolders = "Y" AndAlso ValidatorInfo IsNot Nothing AndAlso ValidatorInfo.OpenValidatorStream IsNot Nothing Then ValidatorInfo.OpenValidatorStream.Close()
         Resume L0
 
     End Sub
@@ -461,6 +464,7 @@ L0:
         ' An error jumps to L0 past this line, so the function returns its default value, False.
         Return True
 L0:
+        CloseConnection(mdbConDatabase)
     End Function
 
 End Class
