@@ -32,9 +32,10 @@ Partial Friend Class ReportExportForm
                 ' its default of False.
                 ZapSQLTable = True
             End If
-            CloseDBConnectionEx(objSourceDB)
         Catch ex As Exception
             WriteToLogFile(CurrentPath("ARKWEErrorLog.Log", True), Err.Number, Err.Description, "Schedule", "ZapSQLTable", "")
+        Finally
+            CloseDBConnectionEx(objSourceDB)
         End Try
 
     End Function
@@ -274,9 +275,9 @@ L1:
             drDetails = dtdetails.NewRow
             ' Values are set by position, so the order in which the columns were added above
             ' decides which column each value lands in.
-            drDetails(0) = _taskName.ToString
-            drDetails(1) = ArchiveName.ToString
-            drDetails(2) = servereportname.ToString
+            drDetails(0) = ArchiveName.ToString
+            drDetails(1) = servereportname.ToString
+            drDetails(2) = exportpath.ToString
             GetRootCategory_For_StandardReports(ArchiveName.ToString, reportname)
             drDetails(3) = reportname.ToString
             GetCategoryForReports(reportname.ToString, customfoldername)
@@ -389,6 +390,7 @@ L1:
                         ScheduleObjec.EndCustomExportprocess(CurrentExportFileObject, "")
                         ' The Access back end is finished here; the jump skips the SQL Server
                         ' export below.
+                        bReturn = True
                         GoTo ObjectDispose
                     End If
 
@@ -459,6 +461,7 @@ L1:
                     ScheduleObjec.EndCustomExportprocess(CurrentExportFileObject, "")
 
                 End If
+                bReturn = True
             End If
 ObjectDispose:
             CustomFilePath = Nothing
@@ -533,6 +536,7 @@ ObjectDispose:
             End Using
             Dim Filestream() As Integer = {CInt(bytFilename)}
             FileClose(Filestream)
+            ExportasCSVUsingdatatable = True
         Catch ex As Exception
             WriteToLogFile(CurrentPath("ARKWEErrorLog.Log", True), Err.Number, Err.Description, "Schedule", "ExportasCSVUsingdatatable", "")
         End Try
