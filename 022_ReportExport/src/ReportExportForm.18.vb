@@ -60,6 +60,9 @@ Partial Class ReportExportForm
             ' Any failure is logged under "MaintainHistoryInMDB" and swallowed, so the caller
             ' cannot tell that no row was added.
             WriteToLogFile(SELLETOCommon.mGlob.CurrentPath("SELLETOErrorLog.Log", True), Err.Number, Err.Description, "Schedule", "MaintainHistoryInMDB", "")
+        Finally
+            CloseRecordset(objRs, True)
+            CloseConnection(objConnection)
         End Try
     End Sub
 
@@ -209,6 +212,9 @@ Partial Class ReportExportForm
 
         Catch ex As Exception
             WriteToLogFile(SELLETOCommon.mGlob.CurrentPath("SELLETOErrorLog.Log", True), Err.Number, Err.Description, "Schedule", "DropSQLTables", "")
+        Finally
+            CloseRecordsetEx(objRs)
+            CloseDBConnectionEx(objConn)
         End Try
     End Function
 
@@ -238,6 +244,9 @@ Partial Class ReportExportForm
             ' Both drop routines log under the same "DropSQLTables" tag, so the log does not show
             ' which one failed.
             WriteToLogFile(SELLETOCommon.mGlob.CurrentPath("SELLETOErrorLog.Log", True), Err.Number, Err.Description, "Schedule", "DropSQLTables", "")
+        Finally
+            CloseRecordsetEx(objRs)
+            CloseDBConnectionEx(objConn)
         End Try
     End Function
 
