@@ -249,8 +249,9 @@ ErrHandler:
         Catch ex As Exception
             SELLETOCommon.mGlob.WriteToLog(Err.Number, mstrHostName & Space(3) & Err.Description, mstrModuleName, "EnumerateLocalUserAccounts")
         Finally
-            'xyz.release isn't valid for managed objects like Recordset and Connection
-            ' we should set them to nothing ..its GC which destroys them
+            ' The helper takes Nothing and already-closed objects, so this closes only what an
+            ' exception left open.
+            SELLETOCommon.mGlob.CloseDatabaseConnectionForInsert(m_adoRecordset, m_adoConnection)
             If Not (m_adoRecordset Is Nothing) Then
                 m_adoRecordset = Nothing
             End If
@@ -375,6 +376,13 @@ ErrHandler:
                                             Space(3) & Err.Description, mstrModuleName, _
                                             "EnumerateADUserAccounts")
         Finally
+            If Not (mySearchResultColl Is Nothing) Then mySearchResultColl.Dispose()
+            If Not (myPrincipalSearch Is Nothing) Then myPrincipalSearch.Dispose()
+            If Not (myUser Is Nothing) Then myUser.Dispose()
+            If Not (DomainCntxt Is Nothing) Then DomainCntxt.Dispose()
+            ' The helper takes Nothing and already-closed objects, so this closes only what an
+            ' exception left open.
+            SELLETOCommon.mGlob.CloseDatabaseConnectionForInsert(m_adoRecordset, m_adoConnection)
             If Not (m_adoRecordset Is Nothing) Then
                 m_adoRecordset = Nothing
             End If
@@ -500,6 +508,13 @@ ErrHandler:
             ' Runs on every exit, including when no credentials were given and no session was
             ' established; in that case lngSessionID is still 0.
             SELLETOCommon.Utilities.RemoveSession(mstrHostName, lngSessionID)
+            If Not (mySearchResultColl Is Nothing) Then mySearchResultColl.Dispose()
+            If Not (myPrincipalSearch Is Nothing) Then myPrincipalSearch.Dispose()
+            If Not (myUser Is Nothing) Then myUser.Dispose()
+            If Not (DomainCntxt Is Nothing) Then DomainCntxt.Dispose()
+            ' The helper takes Nothing and already-closed objects, so this closes only what an
+            ' exception left open.
+            SELLETOCommon.mGlob.CloseDatabaseConnectionForInsert(m_adoRecordset, m_adoConnection)
             If Not (m_adoRecordset Is Nothing) Then
                 m_adoRecordset = Nothing
             End If
@@ -615,8 +630,9 @@ ErrHandler:
         Catch ex As Exception
             SELLETOCommon.mGlob.WriteToLog(Err.Number, mstrHostName & Space(3) & Err.Description, mstrModuleName, "EnumerateLocalGroupAccounts")
         Finally
-            'xyz.release isn't valid for managed objects like Recordset and Connection
-            ' we should set them to nothing ..its GC which destroys them
+            ' The helper takes Nothing and already-closed objects, so this closes only what an
+            ' exception left open.
+            SELLETOCommon.mGlob.CloseDatabaseConnectionForInsert(m_adoRecordset, m_adoConnection)
             If Not (m_adoRecordset Is Nothing) Then
                 m_adoRecordset = Nothing
             End If
@@ -749,6 +765,13 @@ ErrHandler:
                                             Space(3) & Err.Description, mstrModuleName, _
                                             "EnumerateADGroupAccounts")
         Finally
+            If Not (mySearchResultColl Is Nothing) Then mySearchResultColl.Dispose()
+            If Not (myPrincipalSearch Is Nothing) Then myPrincipalSearch.Dispose()
+            If Not (myGroup Is Nothing) Then myGroup.Dispose()
+            If Not (DomainCntxt Is Nothing) Then DomainCntxt.Dispose()
+            ' The helper takes Nothing and already-closed objects, so this closes only what an
+            ' exception left open.
+            SELLETOCommon.mGlob.CloseDatabaseConnectionForInsert(m_adoRecordset, m_adoConnection)
             If Not (m_adoRecordset Is Nothing) Then
                 m_adoRecordset = Nothing
             End If
@@ -899,6 +922,8 @@ ErrHandler:
             End If
         Catch excep As Exception
             SELLETOCommon.mGlob.WriteToLog(Err.Number, mstrHostName & Space(3) & Err.Description, mstrModuleName, "EnumerateShares")
+            ' A failed walk must not be recorded as done ("D") by ReleaseResources.
+            mblnReportCollectionCanceled = True
         Finally
             'release memory held by m_PtrtoSIArray
             If IntPtr.Zero <> m_PtrtoSIArray Then
@@ -909,6 +934,9 @@ ErrHandler:
 
             'close session
             SELLETOCommon.Utilities.RemoveSession(mstrHostName, intResumeHandle)
+            ' The helper takes Nothing and already-closed objects, so this closes only what an
+            ' exception left open.
+            SELLETOCommon.mGlob.CloseDatabaseConnectionForInsert(m_adoRecordset, m_adoConnection)
             If Not (m_adoRecordset Is Nothing) Then
                 m_adoRecordset = Nothing
             End If
