@@ -91,7 +91,7 @@ Public Class Network
                         DomainNames(i) = servInfo.sv100_name
                         ' Entries lie back to back, so each step moves by one marshaled structure
                         ' size.
-                        psi = CType(CLng(CInt(psi) + Marshal.SizeOf(servInfo)), IntPtr)
+                        psi = New IntPtr(psi.ToInt64() + Marshal.SizeOf(servInfo))
                     Next i
                 Catch ex As Exception
                     res = Err.Number
@@ -150,7 +150,7 @@ Public Class Network
                     For i = 0 To entriesRead - 1
                         servInfo = DirectCast(Marshal.PtrToStructure(psi, GetType(SERVER_INFO_101)), SERVER_INFO_101)
                         ServerNames(i) = servInfo.sv101_name.ToString
-                        psi = CType(CLng(CInt(psi) + Marshal.SizeOf(servInfo)), System.IntPtr)
+                        psi = New IntPtr(psi.ToInt64() + Marshal.SizeOf(servInfo))
                     Next i
                 Catch ex As Exception
                     res = Err.Number
@@ -198,7 +198,7 @@ Public Class Network
                 Dim ShInfo As SHARE_INFO_502
                 Dim SrcSI As Type = GetType(SHARE_INFO_502)
                 Dim SIsize As Int32 = Marshal.SizeOf(SrcSI)
-                Dim POITER_TO_SI As Int32 = ptrBuffer.ToInt32
+                Dim POITER_TO_SI As Int64 = ptrBuffer.ToInt64
                 Dim listSH502 As New List(Of String)
 
                 ' With zero entries the buffer is never read.
