@@ -827,7 +827,7 @@ ErrorHandler:
                         ' Entries with bit &H800 set are passed over entirely. No shares are
                         ' collected for them and the progress counter does not advance, so the bar
                         ' can stop short of qty.
-                        If Not (ServerInfo.sv101_type And &H800) Then
+                        If (ServerInfo.sv101_type And &H800) = 0 Then
                             intOSType = mDataComUtil.GetOSType(ServerInfo.sv101_version_major, ServerInfo.sv101_version_minor, ServerInfo.sv101_type)
 
                             objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", gstrCollectionKey, mDataComUtil.Quotes(gstrDomainName), vbNewLine, ServerInfo.sv101_name))
@@ -1338,6 +1338,10 @@ ErrorHandler:
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, csModuleName, "IsSpecialShare")
+        Finally
+            If IntPtr.Zero <> csBufPtr Then
+                SELLETOCommon.Utilities.NetApiBufferFree(csBufPtr)
+            End If
         End Try
 
         Return bFlag
@@ -1788,6 +1792,7 @@ ErrorHandler:
             iRertunredError = Marshal.GetLastWin32Error()
 
             ret(0).ACE_Name = Left("Error: GetFileSecurity: " & iRertunredError.ToString, 255)
+            Marshal.FreeHGlobal(lpDevMode)
             Return ret
         End If
 
@@ -1797,6 +1802,7 @@ ErrorHandler:
 
             ret(0).ACE_Name = Left("Error: GetSecurityDescriptorDacl: " & iRertunredError.ToString, 255)
 
+            Marshal.FreeHGlobal(lpDevMode)
             Return ret
         End If
 
