@@ -296,8 +296,7 @@ CallingConvention:=CallingConvention.StdCall)>
     Public usri3_acct_expires As UInteger
     Public usri3_max_storage As UInteger
     Public usri3_units_per_week As UInteger
-    <MarshalAs(UnmanagedType.U1)>
-    Public usri3_logon_hours As Byte
+    Public usri3_logon_hours As IntPtr
     Public usri3_bad_pw_count As UInteger
     Public usri3_num_logons As UInteger
     <MarshalAs(UnmanagedType.LPWStr)>
