@@ -70,7 +70,7 @@ Partial Module mFunctions
                        strUserName As String, strPassword As String) As Boolean
         Dim Result As Boolean = False
         Try
-            Dim oDE As DirectoryEntry = _
+            Using oDE As DirectoryEntry = _
                             New DirectoryEntry("LDAP://" + strHostName, strUserName,
                             strPassword)
             If oDE IsNot Nothing Then
@@ -83,6 +83,7 @@ Partial Module mFunctions
                     End If
                 End If
             End If
+            End Using
         Catch ex As Exception
             ' Each branch shows a message box, so this function is only for interactive use.
             If Err.Number = &H80004005 Then
@@ -135,6 +136,7 @@ Partial Module mFunctions
 errHandler:
 
         WriteToLog(Err.Number, Err.Description, "DataCom-mFunctions", "Zap")
+        CloseConnection(oConnection)
 
         ' return failure
         Zap = False
@@ -218,6 +220,7 @@ errHandler:
             WriteToLog(Err.Number, strHostName & Space(3) & Err.Description,
                     "DataCom-mFunctions", "IsHostPinging")
         Finally
+            ping.Dispose()
             ping = Nothing
             options = Nothing
 
@@ -300,6 +303,7 @@ ExitHandler:
 
 ErrHandler:
         WriteToLog(Err.Number, Err.Description, "mfunctions", "GetComputersInDomain")
+        GetComputersInDomain = False
         Resume ExitHandler
 
     End Function
