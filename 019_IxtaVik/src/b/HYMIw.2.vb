@@ -350,7 +350,7 @@ ErrorHandler:
     End Function
 
     ''' <summary>
-    ''' Codes follow the Windows SID_NAME_USE values 1 to 8; any other code gives an empty string.
+    ''' Codes follow the Windows SID_NAME_USE values 1 to 9; any other code gives an empty string.
     ''' </summary>
     Public Sub GetSidUsage(iType As Long, ByRef SidType As String)
 
@@ -372,6 +372,8 @@ ErrorHandler:
                 Case 7
                     SidType = "Unknown"
                 Case 8
+                    SidType = "Unknown"
+                Case 9
                     SidType = "Computer"
                 Case Else
                     SidType = ""
@@ -390,8 +392,12 @@ ErrorHandler:
         Dim driveType As String = String.Empty
         Try
             If IsRegistryAccessAllowed(servername, "SYSTEM\CurrentControlSet\Control\Session Manager\Environment", 0) Then
-                REGKEYS = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, servername).OpenSubKey("SYSTEM\CurrentControlSet\Control\Session Manager\Environment", False)
-                driveType = REGKEYS.GetValue("PROCESSOR_ARCHITECTURE").ToString
+                Using baseKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, servername)
+                    REGKEYS = baseKey.OpenSubKey("SYSTEM\CurrentControlSet\Control\Session Manager\Environment", False)
+                    Using REGKEYS
+                        driveType = REGKEYS.GetValue("PROCESSOR_ARCHITECTURE").ToString
+                    End Using
+                End Using
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "DataCom-mFunctions", "GetOSInstallBit")
@@ -516,6 +522,7 @@ ExitThis:
 
 ErrorHandler:
         WriteToLog(Err.Number, Err.Description, "mfunctions", "GetComputersInDomain")
+        GetSelectedComputerinDomains = False
         Resume ExitThis
     End Function
 
