@@ -243,7 +243,7 @@ Partial Class ISIwn
                         End If
                     Else
                         If Not TTreeView.Nodes.ContainsKey(ado_Rs("Domain Name").Value) Then
-                            subF_Dom = TTreeView.Nodes.Add("", ado_Rs("Domain Name").Value, AStr_SelPict, AStr_SelPict)
+                            subF_Dom = TTreeView.Nodes.Add(ado_Rs("Domain Name").Value, ado_Rs("Domain Name").Value, AStr_SelPict, AStr_SelPict)
                         Else
                             subF_Dom = TTreeView.Nodes(CStr(ado_Rs("Domain Name").Value))
                         End If
