@@ -296,6 +296,7 @@ L1:     WriteToLog(Err.Number, Err.Description, "mGlob", "HasData")
         Zap = True
         Exit Function
 L0:     WriteToLog(Err.Number, Err.Description, "mGlob", "Zap")
+        CloseConnection(objCn)
     End Function
 
     Public Function Pad(ByVal aInfo As Object, ByVal aiResultWidth As Short, Optional ByVal astrAddCharacter As String = " ") As String

@@ -59,6 +59,7 @@ Module modGlob
         Return True
 ErrorHandler:
 
+        CloseConnection(lobj_conn)
         Return False
 
     End Function
@@ -453,7 +454,7 @@ ErrorHandler:
         Try
 
             If OpenDBConnectionEx(lobj_Conn, Astr_DbName) Then
-                ' The connection is closed here only when the delete succeeds.
+                ' The connection is closed here, or in the Catch when the delete fails.
                 lobj_Conn.Execute("Delete from " & Astr_TableName & IIf(Len(astrCondition) > 0, " Where " & astrCondition, ""), , adExecuteNoRecords)
                 ZapSQLTable = True
 
@@ -462,6 +463,7 @@ ErrorHandler:
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ZapSQLTable")
+            CloseDBConnectionEx(lobj_Conn)
         End Try
     End Function
 

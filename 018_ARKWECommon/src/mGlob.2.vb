@@ -682,6 +682,7 @@ L0:
         Exit Function
 L0:
         Zap = False
+        CloseConnection(OObjCon)
     End Function
 
     'Description : Padding spaces as per user choice.
@@ -1591,6 +1592,7 @@ L0:
             CloseDBConnectionEx(objCN)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "ARKWE-Common-mGlob", "ZapSQLTable")
+            CloseDBConnectionEx(objCN)
         End Try
     End Function
 

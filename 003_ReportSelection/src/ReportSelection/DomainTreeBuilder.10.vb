@@ -22,6 +22,7 @@ Partial Module DomainTreeBuilder
 Err_Zap:
         Zap = False
         WriteToLog(Err.Number, Err.Description, "mGlobalFunctionDef", "Zap")
+        CloseConnection(ado_Con)
     End Function
 
     Public Function Pad(ByVal aInfo As Object, ByVal aiResultWidth As Short, Optional ByVal astrAddCharacter As String = " ") As String
