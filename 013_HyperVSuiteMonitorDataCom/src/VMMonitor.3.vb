@@ -275,6 +275,7 @@ Partial Public Class VMMonitor
         Catch ex As Exception
             WriteToLogFile(ErrorLogFilePath, Err.Number, strHostName & Space(3) & Err.Description, MODULE_NAME, "IsHostPinging", "")
         Finally
+            ObjPing.Dispose()
             ObjPing = Nothing
             objPingOptn = Nothing
         End Try

@@ -362,6 +362,7 @@ ErrHandler1:
             Catch ex As Exception
                 Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, strHostName & Space(3) & Err.Description, CLS_NAME, NameOf(IsHostPinging))
             Finally
+                pingServer.Dispose()
                 pingServer = Nothing
                 pingOptns = Nothing
             End Try
