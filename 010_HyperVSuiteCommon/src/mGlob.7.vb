@@ -310,7 +310,7 @@ Partial Public Module mGlob
     End Function
 
     ''' <summary>
-    ''' Maps the lookup's account type numbers 1 to 8 to display labels. Any other value leaves
+    ''' Maps the lookup's account type numbers 1 to 9 to display labels. Any other value leaves
     ''' SidType empty.
     ''' </summary>
     Public Sub GetSidUsage(ByVal iType As Long, ByRef SidType As String)
@@ -333,6 +333,8 @@ Partial Public Module mGlob
                 Case 7
                     SidType = ("Unknown")
                 Case 8
+                    SidType = ("Unknown")
+                Case 9
                     SidType = ("Computer")
                 Case Else
                     SidType = ""
