@@ -172,8 +172,8 @@ Partial Public Class BuiltinReports
                 ' With caching off, the results are streamed once, so a large directory is not
                 ' held in memory.
                 srch.CacheResults = False
-                ' Tombstone = True also returns deleted objects that still match the filter.
-                srch.Tombstone = True
+                ' Tombstone is off, so deleted objects that still match the filter are left out.
+                srch.Tombstone = False
 
                 results = srch.FindAll
                 For Each resultObj In results
