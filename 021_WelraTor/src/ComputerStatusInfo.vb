@@ -336,6 +336,7 @@ StartCollect:
 
 ' The error handler resumes here, so strStatus is read again even when collection fails.
 CleanUp:
+        On Error Resume Next
         oDC = Nothing
 
         strStatus = GetReportStatus(mvarGObj_DataHand.GStr_Domain, CollKey, SQLDbName, AccountAlreadyLoggedIn, mvarGObj_DataHand.GetTableResName(ResName), GeneratedDate, mvarGObj_DataHand.Gstr_TableTimeStamp)

@@ -338,6 +338,7 @@ StartCollect:
             Connection.CollectData(sCollectKey, sResource, sCollectKey, sTmpFileName, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
         End With
 CleanUp:
+        On Error Resume Next
         Connection = Nothing
         strStatus = GetReportStatus((mDataHandler.GStr_Domain), sCollectKey, sTmpFileName, blnUseMSXML, mDataHandler.GetTableResName(sResource), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
         Exit Function

@@ -323,6 +323,7 @@ ExitFunction:
 ' Normal runs and errors both end here and read the status again. The early Exit Function paths
 ' skip this.
 ExitProcedure:
+        On Error Resume Next
         objEnv = Nothing
         strStatus = GetReportStatus(m_objDH.GStr_Domain, strTab, strDBEntities, bIsInteractive, m_objDH.GetTableResName(strResource), GeneratedDate, m_objDH.Gstr_TableTimeStamp)
         Cursor.Current = Cursors.Default

@@ -309,6 +309,7 @@ CollectData:
             Call oLogicObject.CollectData(strCollectionKey, CurrReportname, strCollectionKey, StrDBName, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
         End With
 Exit_Label:
+        On Error Resume Next
         oLogicObject = Nothing
         ' Re-reads the status after collection, and also after an error because the handler
         ' resumes here. The caller then sees the resulting state.

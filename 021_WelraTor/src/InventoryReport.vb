@@ -406,6 +406,7 @@ RefreshData:
 ' This label is reached both after a normal collection and through Resume from errhand1. Either
 ' way the status is re-read and the cursor is reset.
 errHand:
+        On Error Resume Next
         'Purpose : Set the object to Nothing
         objAPGen = Nothing
         'Purpose : Get the status of the collection and set it to strStatus
