@@ -154,6 +154,8 @@ Partial Module DomainTreeBuilder
             End If
 
         Catch ex As Exception
+            lngErr = Err.Number
+            strErrDesc = Err.Description
             mGlob.WriteToLog(lngErr, strErrDesc, "modGlob", "GetReportStatusWithTableName")
             If lngErr <> -2147467259 Then
                 mGlob.WriteToLog(lngErr, strErrDesc, "modGlob", "GetReportStatusWithTableName")
