@@ -176,10 +176,10 @@ Public Class frmExporter
 
     ''' <summary>
     ''' Activated can fire more than once. The IsAlreadyExecuted flag makes the schedule run only
-    ''' once. On Error Resume Next lets the end log line and Close run even after an error.
+    ''' once. An error stops the run, is logged as a failed schedule and the form still closes.
     ''' </summary>
     Private Sub Form_Activated(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Activated
-        On Error Resume Next
+        On Error GoTo ActivateError
 
         ' Load sets blnCanContinue to False on any setup failure. End then terminates the process
         ' without running the task.
@@ -224,6 +224,11 @@ Public Class frmExporter
 
         mGlob.WriteToLogFile(Hyper_V_Suite_Common.mGlob.CurrentPath("ARKWEHyperVErrorLog.Log", True), 0, "Schedule End - " & strTaskName, "Schedule", "Activate", Nothing)
 
+        Me.Close()
+        Exit Sub
+ActivateError:
+        mGlob.WriteToLogFile(Hyper_V_Suite_Common.mGlob.CurrentPath("ARKWEHyperVErrorLog.Log", True), Err.Number, "Schedule Failed - " & strTaskName & " - " & Err.Description, "Schedule", "Activate", Nothing)
+        gobj_DataHandler = Nothing
         Me.Close()
 
     End Sub
@@ -783,6 +788,9 @@ Public Class frmExporter
 
         Catch ex As Exception
             mGlob.WriteToLogFile(Hyper_V_Suite_Common.mGlob.CurrentPath("ARKWEHyperVErrorLog.Log", True), Err.Number, Err.Description, "Schedule", "DropSQLTables", "")
+        Finally
+            Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(objTempRS)
+            Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(objTempConn)
         End Try
 
     End Function

@@ -61,7 +61,7 @@ Partial Friend Class ReportExportForm
                 If BackEndDatabase = 1 Then
                     'UPGRADE_WARNING: Couldn't resolve default property of object _dataHandler.Gstr_TableTimeStamp. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
                     'UPGRADE_WARNING: Couldn't resolve default property of object SQLExportTimeStamp. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-                    _dataHandler.Gstr_TableTimeStamp = "Sch" & Format(Today, "yyyyMMdd").Trim & Format(TimeOfDay, "hhmmss")
+                    _dataHandler.Gstr_TableTimeStamp = "Sch" & Format(Today, "yyyyMMdd").Trim & Format(TimeOfDay, "HHmmss")
                     SQLExportTimeStamp = System.DateTime.Now.ToString()
                 End If
 
