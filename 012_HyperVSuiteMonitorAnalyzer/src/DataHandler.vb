@@ -881,13 +881,21 @@ L_Exit:
     End Function
 
     ''' <summary>
-    ''' All three statements share one Try, so the first failure, such as an existing tblError,
-    ''' stops the remaining ones and is only logged.
+    ''' Each statement has its own Try, so a failure, such as an existing tblError, is only logged
+    ''' and the remaining tables are still created.
     ''' </summary>
     Public Sub MakeDefaultSQLTablesWithRes(ByRef ObjSqlConnection As Object, ByVal stDBName As String, ByVal strResourceName As String)
         Try
             ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & strResourceName & "tblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber bigint, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , 128S)
+        Catch ex As Exception
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTablesWithRes")
+        End Try
+        Try
             ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & strResourceName & "tblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , 128S)
+        Catch ex As Exception
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTablesWithRes")
+        End Try
+        Try
             ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & strResourceName & "tblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , 128S)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTablesWithRes")

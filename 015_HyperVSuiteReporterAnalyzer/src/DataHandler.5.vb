@@ -65,12 +65,19 @@ Partial Public Class DataHandler
     Public Sub MakeDefaultSQLTablesWithRes(ByRef ObjSqlConnection As Object, ByVal stDBName As String, ByVal strResourceName As String)
         Dim exx As Exception
         Try
-            ' Create Table fails if the table already exists, and the Catch then skips the
-            ' remaining statements. For example, if tblError exists, tblStatus and tblComparison
-            ' are not attempted. 128 is ADO's adExecuteNoRecords option, since these statements
-            ' return no rows.
+            ' Create Table fails if the table already exists. Each statement has its own Catch,
+            ' so if tblError exists, tblStatus and tblComparison are still attempted. 128 is ADO's
+            ' adExecuteNoRecords option, since these statements return no rows.
             ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & strResourceName & "tblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber bigint, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , 128S)
+        Catch exx
+            mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTablesWithRes")
+        End Try
+        Try
             ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & strResourceName & "tblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , 128S)
+        Catch exx
+            mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTablesWithRes")
+        End Try
+        Try
             ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & strResourceName & "tblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , 128S)
 
         Catch exx

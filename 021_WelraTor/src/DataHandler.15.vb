@@ -172,9 +172,9 @@ errHandler:
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MoveDomainScanHostsListToNewTableSQL")
             Exit Sub
         Finally
-            ' Runs on both the normal exit and the error exit.
-            tmpRs = Nothing
-            tmpConn = Nothing
+            ' Runs on both the normal exit and the error exit; both helpers accept closed objects.
+            CloseRecordsetEx(tmpRs)
+            CloseDBConnectionEx(tmpConn)
         End Try
     End Sub
 
