@@ -119,7 +119,7 @@ Public Class ShareProfile
             Dim FolderProfile As New frmShareProfile(objNewShareProfile)
 
             FolderProfile.ShowDialog()
-
+            FolderProfile.Dispose()
         Catch objException As Exception
             Helpers.CommonFunctions.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, MODULE_NAME, "InvokeUserProfileDialog", Nothing)
         End Try
@@ -148,6 +148,8 @@ Public Class ShareProfile
 
             objShareProfileManager = New frmShareProfileManager(objNewShareProfile)
             objShareProfileManager.ShowDialog()
+            objShareProfileManager.Dispose()
+            InvokeShareProfileManager = True
         Catch objException As Exception
             Helpers.CommonFunctions.WriteToLogFile(mErrorLogFile, Err.Number, Err.Description, MODULE_NAME, "InvokeUserProfileManager", Nothing)
         End Try
