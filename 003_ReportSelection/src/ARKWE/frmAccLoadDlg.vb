@@ -986,7 +986,9 @@ Public Class frmAccLoadDlg
                             End If
                         End If
                     End If
-                    Call TraverseSubNodeAndEnumerateUsers(objChildNode)
+                    For Each objSubNode As TreeNode In objChildNode.Nodes
+                        Call TraverseSubNodeAndEnumerateUsers(objSubNode)
+                    Next
                 Next
             End If
         Catch ex As Exception

@@ -35,6 +35,7 @@ Namespace ReportSelection
             ' Suspends redraw of the whole form until the LockWindowUpdate(0) call at the end, so
             ' the tree is not repainted for each added node.
             LockWindowUpdate(ATTreeView.FindForm.Handle.ToInt32)
+            Try
             Processing = True
             If AB_Forced Then ATTreeView.Nodes.Clear()
 
@@ -79,7 +80,7 @@ Namespace ReportSelection
                     End If
                 End If
 
-                For IUnCont = 0 To UBound(arrProfileInfo)
+                For IUnCont = 0 To If(arrProfileInfo Is Nothing, -1, UBound(arrProfileInfo))
                     ' Resets the per-profile results so nothing from the previous profile carries
                     ' over.
                     colTempList = Nothing
@@ -163,9 +164,11 @@ Namespace ReportSelection
                 End If
             End If
 
+            Finally
             Processing = False
             LockWindowUpdate(0)
             Cursor.Current = Cursors.Default
+            End Try
         End Sub
 
         Public Sub LoadAccountsListForScanProfilePowerExport(ByRef objListView As ListView, ByVal strTaskName As String, ByVal strReportID As String, ByVal strDBName As String, ByVal strResName As String)

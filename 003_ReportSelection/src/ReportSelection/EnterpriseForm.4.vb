@@ -330,7 +330,7 @@ Partial Friend Class EnterpriseForm
             End If
 
             'Make sure something is selected
-            If tvwEnterprise.Nodes.Count > 1 Then
+            If tvwEnterprise.Nodes.Count > 0 Then
                 tvwEnterprise.Nodes(0).EnsureVisible()
             End If
 
