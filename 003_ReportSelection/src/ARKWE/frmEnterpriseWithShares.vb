@@ -29,14 +29,16 @@ Partial Public Class frmEnterpriseWithShares
             ' A Short counter overflows past 32767 nodes, and that error goes to the handler.
             For intScheduleNodeCounter = 0 To pobjNode.Nodes.Count - 1
                 strScheduleName = pobjNode.Nodes(intScheduleNodeCounter).Name
-                ' Deleting the old row first leaves exactly one tblSchedules row per report tab
-                ' after the insert below. Option 128 runs the statement without returning records.
-                rcnTempScheduleInfo.Execute("Delete from tblSchedules where [STab] = " & Quotes(strScheduleName), , 128)
 
                 SetReportHostInputOption(strScheduleName, Nothing, True, pintScanOption, pstrSourceName, pScanProfileDisposition)
 
                 'Update the TempScheduleInfo Table for entry of the scan status.
                 If ARKWECommon.mGlob.OpenRecordSet(rstTempSchedules, "SELECT * FROM tblSchedules WHERE 1=2", rcnTempScheduleInfo, ARKWECommon.mGlob.CursorTypeEnum.adOpenForwardOnly, ARKWECommon.mGlob.LockTypeEnum.adLockOptimistic, ARKWECommon.mGlob.CursorLocationEnum.adUseClient) = True Then
+                    ' Deleting the old row first leaves exactly one tblSchedules row per report tab
+                    ' after the insert below; it is deleted only once the recordset is open, so a tab
+                    ' whose recordset does not open keeps its row. Option 128 runs the statement
+                    ' without returning records.
+                    rcnTempScheduleInfo.Execute("Delete from tblSchedules where [STab] = " & Quotes(strScheduleName), , 128)
                     'Update the record
                     rstTempSchedules.AddNew()
                     ' The "1=2" query opens an empty recordset used only for AddNew. It is closed

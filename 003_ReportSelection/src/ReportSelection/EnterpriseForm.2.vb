@@ -33,16 +33,17 @@ Partial Friend Class EnterpriseForm
         If mGlob.OpenConnection(obj_com, MainModule.GObj_DataHandler.DbName("TempScheduleInfo")) Then
             For lngLoopCounter = 0 To pCurrentNode.Nodes.Count - 1
                 strSelectedReportTabName = pCurrentNode.Nodes(lngLoopCounter).Name 'gets the ReportTabName
-                ' Deleting first replaces any earlier schedule row for this report tab, so
-                ' applying a profile again leaves one row per tab. 128 is ADO's
-                ' adExecuteNoRecords, since the delete returns no rows.
-                obj_com.Execute("Delete from tblSchedules where [STab] = " & mGlob.Quotes(strSelectedReportTabName), , 128S)
                 DomainTreeBuilder.SetReportHostInputOption(strSelectedReportTabName, Nothing, True, pCheckedOption, pScanProfileName, pScanProfileUpdation)
 
                 ' "WHERE 1=2" opens an empty recordset that still carries the table's columns,
                 ' used only for AddNew. It is opened again for each report because it is closed at
                 ' the end of each pass.
                 If mGlob.OpenRecordSet(obj_rs, "SELECT * FROM tblSchedules WHERE 1=2", obj_com, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient) Then
+                    ' Deleting first replaces any earlier schedule row for this report tab, so
+                    ' applying a profile again leaves one row per tab; it runs only once the
+                    ' recordset is open, so a tab whose recordset does not open keeps its row. 128
+                    ' is ADO's adExecuteNoRecords, since the delete returns no rows.
+                    obj_com.Execute("Delete from tblSchedules where [STab] = " & mGlob.Quotes(strSelectedReportTabName), , 128S)
                     obj_rs.AddNew()
 
                     obj_rs("Src Name") = pScanProfileName
