@@ -51,4 +51,14 @@ Public Class HostTests
             Assert.Contains("ARKWEHyper-V-Common-mGlob-GetPDCName", data.Log)
         End Using
     End Sub
+
+    ''' <summary>Account types follow the SID use codes: 8 is unknown, 9 a computer.</summary>
+    <Fact>
+    Public Sub AccountTypesFollowTheSidNameUseCodes()
+        Dim label As String = Nothing
+        mGlob.GetSidUsage(8, label)
+        Assert.Equal("Unknown", label)
+        mGlob.GetSidUsage(9, label)
+        Assert.Equal("Computer", label)
+    End Sub
 End Class

@@ -61,4 +61,20 @@ Public Class ServiceTests
             Assert.Equal({"DC01|System|D"}, DataFolder.Rows(db, "Select Src, ReportName, ReportStatus from tblStatus"))
         End Using
     End Sub
+
+    ''' <summary>A share walk that fails (netapi32 is absent here) leaves its run marked cancelled, not done.</summary>
+    <Fact>
+    Public Sub AFailedShareEnumerationIsNotRecordedAsDone()
+        Using data As New DataFolder()
+            Dim db As String = data.NewDatabase("Enumeration.ark",
+                "Create Table [tblShares] ([Server Name] Text(255), [Share Name] Text(255), [Share Path] Text(255))")
+            Dim shares As New Enumerator()
+            ActivateDialogWhenShown()
+            shares.CollectData(Environment.MachineName, "Enumeration-Shares", db)
+            Assert.Empty(DataFolder.Rows(db, "Select * from tblShares"))
+            Assert.Contains(data.LogLines, Function(l) l.Contains("EnumerateShares"))
+            Assert.Equal({"\\" & Environment.MachineName & "|Enumeration-Shares|C"},
+                         DataFolder.Rows(db, "Select Src, ReportName, ReportStatus from tblStatus"))
+        End Using
+    End Sub
 End Class

@@ -44,4 +44,52 @@ Public Class SharePickerTests
             Assert.Contains("frmEnterpriseWithShare-CmdOkClick", data.Log)
         End Using
     End Sub
+
+    ''' <summary>A domain's scan option saved twice leaves one row, the second option.</summary>
+    <Fact>
+    Public Sub ADomainsScanOptionIsStoredOnceAndReplaced()
+        Using data As New DataFolder()
+            Using picker As New a.ISIwn With {.gobjReportInfo = PermissionSearch()}
+                picker.SetDomainScanOption("ARKWE", 0S, "Report277", "", True)
+                picker.SetDomainScanOption("ARKWE", 1S, "Report277", "", True)
+            End Using
+            Dim rows As New List(Of String)
+            Dim cn As Object = CreateObject("ADODB.Connection")
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & New WelraTor.DataHandler().DbName("TempScheduleInfo"))
+            Dim rs As Object = cn.Execute("Select [Report Name], [Scan Option] from [tblDomainScanOption] where DomainName = 'ARKWE'")
+            Do While Not rs.EOF
+                rows.Add(rs(0).Value & "|" & rs(1).Value)
+                rs.MoveNext()
+            Loop
+            cn.Close()
+            Assert.Equal({"Report277|1"}, rows)
+        End Using
+    End Sub
+
+    ''' <summary>A domain's checked hosts saved twice leave only the second set.</summary>
+    <Fact>
+    Public Sub ADomainsCheckedHostsReplaceItsStoredHostList()
+        Using data As New DataFolder()
+            Using picker As New a.ISIwn With {.gobjReportInfo = PermissionSearch()}
+                Dim save As Reflection.MethodInfo = GetType(a.ISIwn).GetMethod("FillTreeWithDomains", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                For Each hosts As String() In {New String() {"SRV01", "SRV02"}, New String() {"SRV03"}}
+                    Dim col As New Collection
+                    For Each host As String In hosts
+                        col.Add(host)
+                    Next
+                    save.Invoke(picker, New Object() {"ARKWE", col})
+                Next
+            End Using
+            Dim stored As New List(Of String)
+            Dim cn As Object = CreateObject("ADODB.Connection")
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & New WelraTor.DataHandler().DbName("TempScheduleInfo"))
+            Dim rs As Object = cn.Execute("Select [Host Name] from [tblDomainSummaryHostsList] where DomainName = 'ARKWE'")
+            Do While Not rs.EOF
+                stored.Add(rs(0).Value)
+                rs.MoveNext()
+            Loop
+            cn.Close()
+            Assert.Equal({"SRV03"}, stored)
+        End Using
+    End Sub
 End Class

@@ -141,4 +141,59 @@ Public Class RunTests
             Assert.False(Directory.Exists(Path.Combine(s.ExportRoot, "Weekly DCs")))
         End Using
     End Sub
+
+    ''' <summary>A grid filled under a custom header holds the data rows alone, with no empty first row.</summary>
+    <Fact>
+    Public Sub GridWithACustomHeaderHoldsOnlyTheDataRows()
+        Using s As New Scenario()
+            Dim database As String = Path.Combine(s.Root, "ARKBR.ark")
+            CreateObject("ADOX.Catalog").Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & database)
+            Dim cn As Object = CreateObject("ADODB.Connection")
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & database)
+            cn.Execute("Create Table tblUsers (UserName Text(50))")
+            cn.Execute("Insert Into tblUsers Values ('user1')")
+            cn.Execute("Insert Into tblUsers Values ('user2')")
+            cn.Close()
+            Dim form As New ReportExportForm()
+            ScheduleModule.BackEndDatabase = 0
+            form.FillDGrid(form.ResultGrid, "Select UserName From tblUsers Order By UserName", database, vbTab & "User Name", False, True)
+            Assert.Equal("User Name", form.ResultGrid.Columns(0).HeaderText)
+            Assert.Equal(2, form.ResultGrid.RowCount)
+            Assert.Equal("user1", CStr(form.ResultGrid.Rows(0).Cells(0).Value))
+            Assert.Equal("user2", CStr(form.ResultGrid.Rows(1).Cells(0).Value))
+        End Using
+    End Sub
+
+    ''' <summary>A task's shared folders reach the run's report database with their server.</summary>
+    <Fact>
+    Public Sub SharedFolderRowsReachTheRunDatabaseWithTheirServer()
+        Using s As New Scenario()
+            s.AddTask("Share perms", "Built-in", "Report211")
+            s.Execute("Insert Into tblSharedFoldersList ([TaskName], [ReportID], [Server Name], [Folder Path], [Folder Level], [Include subFolders], DomainName) Values ('Share perms', 'Report211', 'HV01', " & Scenario.Q(s.Root) & ", 0, True, 'arkwe.test')")
+            Dim handler As New WelraTor.DataHandler With {.GStr_Path = s.UserData & Path.DirectorySeparatorChar}
+            handler.CheckDb("Reports")
+            Dim form As New ReportExportForm()
+            ScheduleModule.BackEndDatabase = 0
+            Scenario.Set(form, "_taskName", "Share perms")
+            Scenario.Set(form, "_dataHandler", handler)
+            Dim cn As Object = CreateObject("ADODB.Connection")
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & s.Info)
+            Dim rs As Object = CreateObject("ADODB.Recordset")
+            rs.CursorLocation = 3
+            rs.Open("Select * From tblScheduledReports Where TaskName = 'Share perms'", cn, 0, 1)
+            Scenario.Set(form, "_recordset", rs)
+            Try
+                Scenario.Invoke(form, "WriteSharedFoldersList")
+            Finally
+                rs.Close()
+                cn.Close()
+            End Try
+            Dim target As Object = CreateObject("ADODB.Connection")
+            target.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & handler.DbName("Reports"))
+            Dim copied As Object = target.Execute("Select [Server Name], [Folder Path] From tblSharedFoldersList Where TaskName = 'Share perms'")
+            Dim server As String = If(copied.EOF, "(no row)", CStr(If(IsDBNull(copied("Server Name").Value), "(null)", copied("Server Name").Value)))
+            target.Close()
+            Assert.Equal("HV01", server)
+        End Using
+    End Sub
 End Class

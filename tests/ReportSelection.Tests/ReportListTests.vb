@@ -187,4 +187,24 @@ Public Class ReportListTests
             cn.Close()
         End Try
     End Function
+
+    ''' <summary>
+    ''' The Computers item (Report2) in standard mode, run for a domain alone as the report form and
+    ''' the scheduled export call it (no server array): the domain's computers are collected and the
+    ''' domain gets its status row.
+    ''' </summary>
+    <Fact>
+    Public Sub TheComputersItemCollectsADomainGivenWithoutServers()
+        Using data As New DataFolder()
+            Dim key As String = ItemKey("DomainsListBox", "Computers")
+            Dim reports As WelraTor.Reports = Engine(key)
+            reports.EnumMode = 0
+            Assert.True(MainModule.GObj_DataHandler.CheckDb("Reports"))
+
+            reports.CollectBuiltinReports(key, 0, True, New Object() {"arkwe.test", Nothing}, New Object() {"", Nothing}, New Object() {"", Nothing}, Nothing, Nothing, Nothing, Nothing)
+
+            Assert.NotNull(TestScalar(MainModule.GObj_DataHandler.DbName("Reports"), "Select ServerName from tblDomainMaster Where DomainName = 'arkwe.test'"))
+            Assert.Equal(key, TestScalar(MainModule.GObj_DataHandler.DbName("Reports"), "Select ReportName from tblStatus Where Src = 'arkwe.test'"))
+        End Using
+    End Sub
 End Class

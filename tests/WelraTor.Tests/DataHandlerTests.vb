@@ -70,4 +70,52 @@ Public Class DataHandlerTests
         Assert.Equal(0, CInt(TestFolder.Scalar(db, "Select Count([Host Input Option]) from tblSchedules")))
         Assert.Equal("Y", TestFolder.Scalar(db, "Select ShowTips from tblTipSetting"))
     End Sub
+
+    ''' <summary>Scheduled reports without a printer are all migrated, and the criteria text after them is rewritten.</summary>
+    <Fact>
+    Public Sub CheckDbMigratesScheduledReportsWithoutAPrinter()
+        Assert.True(mHandler.CheckDb("DomainList"))
+        Dim db As String = mHandler.DbName("Filter")
+        Dim catalog As Object = CreateObject("ADOX.Catalog")
+        catalog.Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & db)
+        TestFolder.Execute(db,
+            "Create Table [tblSchedules] ([TaskName] Text(255), [Src Name] Text(255), [RLevel] Text(25), [STab] Text(50))",
+            "Create Table [tblScheduleMast] ([TaskName] Text(255), [Src Name] Text(255), [Export] Text(1), [Export Path] Text(255), [Export Format] Text(25), [Print] Text(1), [Printer] Text(255), [File Name] Text(255), [Report Title] Text(255),[Email] text(6),[Email Format] text(6),[To Address] memo,[From Address] memo,[Mail Subject] Text(255),[Mail Body] memo,[SMTP Server] text(50),[Is Zip] text(6),[Display Name] memo)",
+            "Create Table [tblScheduleMain] ([TaskName] Text(255))",
+            "Create table tblDomScanOption ([TaskName] Text(255),DomainName Text(25), [Option Number] Integer)",
+            "Create table tblDomSummaryHostsList ([TaskName] Text(255),DomainName Text(25), [Host Name] Text(25))",
+            "Create table tblCriteria1 ([TaskName] Text(255), [ReportID] Text(50), [Criteria1] Text (255))",
+            "Insert into tblScheduleMast ([TaskName], [Src Name], [Export], [Export Format], [Print], [File Name], [Report Title]) Values ('Weekly', 'Users-General', 'Y', 'CSV', 'N', 'users', 'All users')",
+            "Insert into tblScheduleMast ([TaskName], [Src Name], [Export], [Export Format], [Print], [File Name], [Report Title]) Values ('Daily', 'Services-General', 'Y', 'CSV', 'N', 'services', 'All services')",
+            "Insert into tblCriteria1 Values ('Weekly', 'Report3', 'OS type (ex: Windows 2000 Server)')")
+
+        Assert.True(mHandler.CheckDb("Filter"))
+
+        Assert.Equal(2, CInt(TestFolder.Scalar(db, "Select Count(*) from tblScheduledReports")))
+        Assert.Equal("Services-General", TestFolder.Scalar(db, "Select [Report Name] from tblScheduledReports where [TaskName] = 'Daily'"))
+        Assert.Equal("OS type (e.g. Windows 2000 Server)", TestFolder.Scalar(db, "Select Criteria1 from tblCriteria1"))
+    End Sub
+
+    ''' <summary>An older settings file without tblCriteria1 still gets the later tables.</summary>
+    <Fact>
+    Public Sub CheckDbMigratesAnOlderSettingsDatabaseWithoutCriteria()
+        Assert.True(mHandler.CheckDb("DomainList"))
+        Dim db As String = mHandler.DbName("Filter")
+        Dim catalog As Object = CreateObject("ADOX.Catalog")
+        catalog.Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & db)
+        TestFolder.Execute(db,
+            "Create Table [tblSchedules] ([TaskName] Text(255), [Src Name] Text(255), [RLevel] Text(25), [STab] Text(50))",
+            "Create Table [tblScheduleMast] ([TaskName] Text(255), [Src Name] Text(255), [Export] Text(1), [Export Path] Text(255), [Export Format] Text(25), [Print] Text(1), [Printer] Text(255), [File Name] Text(255), [Report Title] Text(255),[Email] text(6),[Email Format] text(6),[To Address] memo,[From Address] memo,[Mail Subject] Text(255),[Mail Body] memo,[SMTP Server] text(50),[Is Zip] text(6),[Display Name] memo)",
+            "Create Table [tblScheduleMain] ([TaskName] Text(255))",
+            "Create table tblDomScanOption ([TaskName] Text(255),DomainName Text(25), [Option Number] Integer)",
+            "Create table tblDomSummaryHostsList ([TaskName] Text(255),DomainName Text(25), [Host Name] Text(25))",
+            "Insert into tblScheduleMast ([TaskName], [Src Name], [Export], [Export Format], [Print], [Printer], [File Name], [Report Title]) Values ('Weekly', 'Users-General', 'Y', 'CSV', 'N', '', 'users', 'All users')")
+
+        Assert.True(mHandler.CheckDb("Filter"))
+
+        Assert.Equal("Users-General", TestFolder.Scalar(db, "Select [Report Name] from tblScheduledReports where [TaskName] = 'Weekly'"))
+        Assert.Equal(0, CInt(TestFolder.Scalar(db, "Select Count(*) from tblCriteria1")))
+        Assert.Equal(0, CInt(TestFolder.Scalar(db, "Select Count(*) from tblReportHostInputSettings")))
+        Assert.Equal(0, CInt(TestFolder.Scalar(db, "Select Count([Host Input Option]) from tblSchedules")))
+    End Sub
 End Class
