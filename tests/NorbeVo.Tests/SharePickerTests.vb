@@ -7,6 +7,24 @@ Public Class SharePickerTests
             .HostSelectionDescriptionType = ARKWECommon.SearchInfo.PowerExportActionEnum.SelectServers, .IsSearchReport = True, .EnumObjectType = "1"}
     End Function
 
+    ''' <summary>The rows of a query on the TempScheduleInfo store, their fields joined by "|".</summary>
+    Private Shared Function TempScheduleRows(ByVal sql As String) As List(Of String)
+        Dim result As New List(Of String)
+        Dim cn As Object = CreateObject("ADODB.Connection")
+        cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & New WelraTor.DataHandler().DbName("TempScheduleInfo"))
+        Dim rs As Object = cn.Execute(sql)
+        Do While Not rs.EOF
+            Dim fields As New List(Of String)
+            For i As Integer = 0 To rs.Fields.Count - 1
+                fields.Add(rs(i).Value)
+            Next
+            result.Add(String.Join("|", fields))
+            rs.MoveNext()
+        Loop
+        cn.Close()
+        Return result
+    End Function
+
     <Fact>
     Public Sub OpensAndCancelClosesIt()
         Using data As New DataFolder()
@@ -53,16 +71,7 @@ Public Class SharePickerTests
                 picker.SetDomainScanOption("ARKWE", 0S, "Report277", "", True)
                 picker.SetDomainScanOption("ARKWE", 1S, "Report277", "", True)
             End Using
-            Dim rows As New List(Of String)
-            Dim cn As Object = CreateObject("ADODB.Connection")
-            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & New WelraTor.DataHandler().DbName("TempScheduleInfo"))
-            Dim rs As Object = cn.Execute("Select [Report Name], [Scan Option] from [tblDomainScanOption] where DomainName = 'ARKWE'")
-            Do While Not rs.EOF
-                rows.Add(rs(0).Value & "|" & rs(1).Value)
-                rs.MoveNext()
-            Loop
-            cn.Close()
-            Assert.Equal({"Report277|1"}, rows)
+            Assert.Equal({"Report277|1"}, TempScheduleRows("Select [Report Name], [Scan Option] from [tblDomainScanOption] where DomainName = 'ARKWE'"))
         End Using
     End Sub
 
@@ -80,16 +89,7 @@ Public Class SharePickerTests
                     save.Invoke(picker, New Object() {"ARKWE", col})
                 Next
             End Using
-            Dim stored As New List(Of String)
-            Dim cn As Object = CreateObject("ADODB.Connection")
-            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & New WelraTor.DataHandler().DbName("TempScheduleInfo"))
-            Dim rs As Object = cn.Execute("Select [Host Name] from [tblDomainSummaryHostsList] where DomainName = 'ARKWE'")
-            Do While Not rs.EOF
-                stored.Add(rs(0).Value)
-                rs.MoveNext()
-            Loop
-            cn.Close()
-            Assert.Equal({"SRV03"}, stored)
+            Assert.Equal({"SRV03"}, TempScheduleRows("Select [Host Name] from [tblDomainSummaryHostsList] where DomainName = 'ARKWE'"))
         End Using
     End Sub
 End Class

@@ -40,21 +40,29 @@ Public Class DataHandlerTests
         Assert.Equal(0, CInt(TestFolder.Scalar(db, "Select Count(*) from tblStatus")))
     End Sub
 
-    <Fact>
-    Public Sub CheckDbMigratesAnOlderSettingsDatabase()
+    ''' <summary>
+    ''' A settings file from before the scan and scheduled-report tables: its schedule tables, then
+    ''' the given statements.
+    ''' </summary>
+    Private Function OlderSettingsDatabase(ByVal ParamArray statements() As String) As String
         Assert.True(mHandler.CheckDb("DomainList"))
         Dim db As String = mHandler.DbName("Filter")
         Dim catalog As Object = CreateObject("ADOX.Catalog")
         catalog.Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & db)
-        ' The tables of a settings file from before the scan and scheduled-report tables.
-        TestFolder.Execute(db,
-            "Create Table [tblFilter] ([RLevel] Text(255), DomainName Text(25), [Host Name] Text(25), [STab] Text(255), [Sno] Integer, [Conditions] Memo)",
-            "Create Table [tblCustomView] ([RLevel] Text(255), DomainName Text(25), [Host Name] Text(25), [STab] Text(255), [SFields] Memo)",
+        TestFolder.Execute(db, {
             "Create Table [tblSchedules] ([TaskName] Text(255), [Src Name] Text(255), [RLevel] Text(25), [STab] Text(50))",
             "Create Table [tblScheduleMast] ([TaskName] Text(255), [Src Name] Text(255), [Export] Text(1), [Export Path] Text(255), [Export Format] Text(25), [Print] Text(1), [Printer] Text(255), [File Name] Text(255), [Report Title] Text(255),[Email] text(6),[Email Format] text(6),[To Address] memo,[From Address] memo,[Mail Subject] Text(255),[Mail Body] memo,[SMTP Server] text(50),[Is Zip] text(6),[Display Name] memo)",
             "Create Table [tblScheduleMain] ([TaskName] Text(255))",
             "Create table tblDomScanOption ([TaskName] Text(255),DomainName Text(25), [Option Number] Integer)",
-            "Create table tblDomSummaryHostsList ([TaskName] Text(255),DomainName Text(25), [Host Name] Text(25))",
+            "Create table tblDomSummaryHostsList ([TaskName] Text(255),DomainName Text(25), [Host Name] Text(25))"}.Concat(statements).ToArray())
+        Return db
+    End Function
+
+    <Fact>
+    Public Sub CheckDbMigratesAnOlderSettingsDatabase()
+        Dim db As String = OlderSettingsDatabase(
+            "Create Table [tblFilter] ([RLevel] Text(255), DomainName Text(25), [Host Name] Text(25), [STab] Text(255), [Sno] Integer, [Conditions] Memo)",
+            "Create Table [tblCustomView] ([RLevel] Text(255), DomainName Text(25), [Host Name] Text(25), [STab] Text(255), [SFields] Memo)",
             "Create table tblCriteria1 ([TaskName] Text(255), [ReportID] Text(50), [Criteria1] Text (255))",
             "Insert into tblScheduleMast ([TaskName], [Src Name], [Export], [Export Format], [Print], [Printer], [File Name], [Report Title]) Values ('Weekly', 'Users-General', 'Y', 'CSV', 'N', '', 'users', 'All users')",
             "Insert into tblDomScanOption Values ('summary', 'CORP', 0)",
@@ -74,16 +82,7 @@ Public Class DataHandlerTests
     ''' <summary>Scheduled reports without a printer are all migrated, and the criteria text after them is rewritten.</summary>
     <Fact>
     Public Sub CheckDbMigratesScheduledReportsWithoutAPrinter()
-        Assert.True(mHandler.CheckDb("DomainList"))
-        Dim db As String = mHandler.DbName("Filter")
-        Dim catalog As Object = CreateObject("ADOX.Catalog")
-        catalog.Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & db)
-        TestFolder.Execute(db,
-            "Create Table [tblSchedules] ([TaskName] Text(255), [Src Name] Text(255), [RLevel] Text(25), [STab] Text(50))",
-            "Create Table [tblScheduleMast] ([TaskName] Text(255), [Src Name] Text(255), [Export] Text(1), [Export Path] Text(255), [Export Format] Text(25), [Print] Text(1), [Printer] Text(255), [File Name] Text(255), [Report Title] Text(255),[Email] text(6),[Email Format] text(6),[To Address] memo,[From Address] memo,[Mail Subject] Text(255),[Mail Body] memo,[SMTP Server] text(50),[Is Zip] text(6),[Display Name] memo)",
-            "Create Table [tblScheduleMain] ([TaskName] Text(255))",
-            "Create table tblDomScanOption ([TaskName] Text(255),DomainName Text(25), [Option Number] Integer)",
-            "Create table tblDomSummaryHostsList ([TaskName] Text(255),DomainName Text(25), [Host Name] Text(25))",
+        Dim db As String = OlderSettingsDatabase(
             "Create table tblCriteria1 ([TaskName] Text(255), [ReportID] Text(50), [Criteria1] Text (255))",
             "Insert into tblScheduleMast ([TaskName], [Src Name], [Export], [Export Format], [Print], [File Name], [Report Title]) Values ('Weekly', 'Users-General', 'Y', 'CSV', 'N', 'users', 'All users')",
             "Insert into tblScheduleMast ([TaskName], [Src Name], [Export], [Export Format], [Print], [File Name], [Report Title]) Values ('Daily', 'Services-General', 'Y', 'CSV', 'N', 'services', 'All services')",
@@ -99,16 +98,7 @@ Public Class DataHandlerTests
     ''' <summary>An older settings file without tblCriteria1 still gets the later tables.</summary>
     <Fact>
     Public Sub CheckDbMigratesAnOlderSettingsDatabaseWithoutCriteria()
-        Assert.True(mHandler.CheckDb("DomainList"))
-        Dim db As String = mHandler.DbName("Filter")
-        Dim catalog As Object = CreateObject("ADOX.Catalog")
-        catalog.Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & db)
-        TestFolder.Execute(db,
-            "Create Table [tblSchedules] ([TaskName] Text(255), [Src Name] Text(255), [RLevel] Text(25), [STab] Text(50))",
-            "Create Table [tblScheduleMast] ([TaskName] Text(255), [Src Name] Text(255), [Export] Text(1), [Export Path] Text(255), [Export Format] Text(25), [Print] Text(1), [Printer] Text(255), [File Name] Text(255), [Report Title] Text(255),[Email] text(6),[Email Format] text(6),[To Address] memo,[From Address] memo,[Mail Subject] Text(255),[Mail Body] memo,[SMTP Server] text(50),[Is Zip] text(6),[Display Name] memo)",
-            "Create Table [tblScheduleMain] ([TaskName] Text(255))",
-            "Create table tblDomScanOption ([TaskName] Text(255),DomainName Text(25), [Option Number] Integer)",
-            "Create table tblDomSummaryHostsList ([TaskName] Text(255),DomainName Text(25), [Host Name] Text(25))",
+        Dim db As String = OlderSettingsDatabase(
             "Insert into tblScheduleMast ([TaskName], [Src Name], [Export], [Export Format], [Print], [Printer], [File Name], [Report Title]) Values ('Weekly', 'Users-General', 'Y', 'CSV', 'N', '', 'users', 'All users')")
 
         Assert.True(mHandler.CheckDb("Filter"))
