@@ -145,7 +145,7 @@ Partial Class ReportExportForm
 
 
                             w = rsSchedule("Src Name").value
-                            w.Trim()
+                            w = w.Trim()
                             ' The domain skips the first character and stops before the first
                             ' backslash. The server is everything after it, e.g. "XCORP\SRV01"
                             ' gives "CORP" and "SRV01".
