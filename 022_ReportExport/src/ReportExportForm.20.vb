@@ -8,7 +8,7 @@ Partial Friend Class ReportExportForm
     Public Sub AddDirectorySecurity(ByRef folderPath As String)
         Dim DInformation As New System.IO.DirectoryInfo(folderPath)
         Dim ds As System.Security.AccessControl.DirectorySecurity = DInformation.GetAccessControl()
-        Dim RuleProt As New Security.AccessControl.FileSystemAccessRule(New System.Security.Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType.WorldSid, Nothing), Security.AccessControl.FileSystemRights.FullControl, Security.AccessControl.InheritanceFlags.ContainerInherit Or Security.AccessControl.InheritanceFlags.ObjectInherit, Security.AccessControl.PropagationFlags.InheritOnly, System.Security.AccessControl.AccessControlType.Allow)
+        Dim RuleProt As New Security.AccessControl.FileSystemAccessRule(System.Security.Principal.WindowsIdentity.GetCurrent().User, Security.AccessControl.FileSystemRights.FullControl, Security.AccessControl.InheritanceFlags.ContainerInherit Or Security.AccessControl.InheritanceFlags.ObjectInherit, Security.AccessControl.PropagationFlags.InheritOnly, System.Security.AccessControl.AccessControlType.Allow)
         ds.AddAccessRule(RuleProt)
         DInformation.SetAccessControl(ds)
     End Sub
@@ -89,6 +89,7 @@ Partial Friend Class ReportExportForm
 
         End With
 Cleanup:
+        If Err.Number <> 0 Then WriteToLog(Err.Number, Err.Description, "Schedule", "FillGridViewForEvalSQlExport")
         On Error Resume Next
         With Grd
             ARst_Data.Close()
