@@ -184,7 +184,11 @@ Partial Friend Class ReportExportForm
                             End If
                             profileRecordset.MoveNext()
                         End While
+                        profileRecordset.Close()
+                        profileRecordset = Nothing
                     End If
+                    profileConnection.Close()
+                    profileConnection = Nothing
                 End If
             End If
 
