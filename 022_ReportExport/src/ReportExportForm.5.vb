@@ -150,7 +150,7 @@ Partial Friend Class ReportExportForm
                         Else
                             _hasSummaryOption = 1
                             _hasDetailedOption = 0
-                            ReDim Str_SourceName(_hasSummaryOption)
+                            ReDim Str_SourceName(_hasSummaryOption - 1)
                             Str_SourceName(0) = Mid(RsCriteria("Criteria2").value, 3, InStr(RsCriteria("Criteria2").value, "\") - 3)
                             Conn.Execute("Insert into tblReportConfig (TaskName,ReportID,Detail1) values(" & Quotes(_taskName) & "," & Quotes(_recordset("Report Name").value) & "," & Quotes(Str_SourceName(0)) & ")")
                         End If
