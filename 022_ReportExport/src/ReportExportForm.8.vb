@@ -137,8 +137,8 @@ ErrHandler:
                                          ByVal txtPortNo As String, _
                                          ByVal txtToEMailID As String, _
                                          ByVal AttachEnabled As String)
-        ' Any failing statement is skipped, not reported. A failed Collect leaves IsGridLoaded
-        ' False, and export and email below still run.
+        ' Any failing statement other than Collect is skipped, not reported. An error raised by
+        ' Collect is logged and ends the call before export and email.
         On Error Resume Next
         Dim IsGridLoaded, IsPrinterFound As Boolean
         Dim objYieldData, objPrinter As Object
@@ -194,6 +194,7 @@ ErrHandler:
         ARKWECommon.ADConnectionManager.SQLServerUserName = SQLServerUserName
         ARKWECommon.ADConnectionManager.SQLServerUserPassword = SQLServerUserPassword
         ARKWECommon.ADConnectionManager.CurrentAuthMode = CurrentAuthMode
+        Err.Clear()
         ' The Collect overload depends on the resource. Domains uses the profile-based form
         ' only for the summary, shares and applications tabs.
         If _dataHandler.GStr_Resource = "Domains" And (_dataHandler.GStr_Tab = "Domains-Summary" Or _dataHandler.GStr_Tab = "Domains-Shares" Or _dataHandler.GStr_Tab = "Domains-Applications") Then
@@ -209,6 +210,10 @@ ErrHandler:
             IsGridLoaded = objYieldData.Collect(tmpConnection, False, 0, intThreadCount, ProfileName)
         Else
             IsGridLoaded = objYieldData.Collect(tmpConnection, False)
+        End If
+        If Err.Number <> 0 Then
+            WriteToLogFile(CurrentPath("ARKWEErrorLog.Log", True), Err.Number, Err.Description, "Schedule", "CollectAndExportResource", Nothing)
+            Exit Sub
         End If
 
         LblStatus.Text = "Exporting..."
@@ -347,12 +352,17 @@ ErrHandler:
                         _dataHandler.GStr_Host = Path
                     End If
 
+                    Err.Clear()
                     ' Events uses the three-argument Collect.
                     If _dataHandler.GStr_Resource = "Events" Then
                         IsGridLoaded = objWelraTor.Collect(TmpData, False, "")
                     Else
                         IsGridLoaded = objWelraTor.Collect(TmpData, False)
                     End If
+                    If Err.Number <> 0 Then
+                        WriteToLogFile(CurrentPath("ARKWEErrorLog.Log", True), Err.Number, Err.Description, "Schedule", "CollectRecordsetReports", Nothing)
+                        Err.Clear()
+                    Else
                     LblStatus.Text = "Exporting..."
                     If IsGridLoaded Then
                         Call FillDGrid(ResultGrid, objWelraTor.DefaultQuery(), RecPath, "", False, True)
@@ -392,6 +402,7 @@ ErrHandler:
                             EMailAttached = False
                         End If
                         SendPowerMail(_dataHandler.Gstr_ExportPath, txtFromEMailID, txtPassword, txtToEMailID, txtExchangeServerName, txtPortNo, _dataHandler.Gstr_ExportFormat, EMailAttached, Path, Str_TmpSQLQuery, objWelraTor.DefaultQuery(), RecPath, False, "", False, Nothing)
+                    End If
                     End If
                     ' Reset before the next host's Collect.
                     TmpData = Nothing
