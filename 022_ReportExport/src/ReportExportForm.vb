@@ -45,6 +45,7 @@ Partial Class ReportExportForm
 
                 ValidatorInfo = New ARKWECommon.ValidatorStreamInfo()
 
+                Err.Clear()
                 .GStr_FileName = report.GetReportName(_recordset("Report Name").value)
                 ARKWECommon.mGlob.WriteToLog(Err.Number, "Schedule", "frmExporter-CollectBuiltinReport", "Selected Report: " & .GStr_FileName)
 
