@@ -196,11 +196,7 @@ Public Class CustomCSVExport
                                     ' embedded quote, the CSV escape inside a quoted field. For
                                     ' example, a"b becomes a""b and is written as "a""b".
                                     Dim arrc() As String = contents.Split(Chr(34))
-                                    contents = ""
-                                    For Each strr In arrc
-                                        If Not String.IsNullOrEmpty(contents) Then contents += Chr(34) & Chr(34)
-                                        contents += strr
-                                    Next
+                                    contents = String.Join(Chr(34) & Chr(34), arrc)
                                 End If
                                 ' Only the first cell of a matching row gets a marker. The scan
                                 ' loop above leaves IsHighlightedComments false, and it is set
@@ -289,6 +285,7 @@ Public Class CustomCSVExport
         Catch ex As Exception
             ' Errors are logged and not rethrown.
             WriteToLog(Err.Number, Err.Description, mProcName, "AppendDataReaderforSQL")
+            If CSVWriter IsNot Nothing Then CSVWriter.Close()
         End Try
     End Sub
     Public Sub AppendDatareaderforSQLite(ByVal dataReader As SQLiteDataReader, ByVal Headers As List(Of String), Optional ByVal IsHighlightNeeded As Boolean = False, Optional ByVal ItemstoHighlightwithColor As Dictionary(Of String, String) = Nothing, Optional Columnkey As String = "", Optional ByVal ItemstoHiglight As List(Of String) = Nothing, Optional ByVal PermissionstoHighlight As List(Of String) = Nothing, Optional ByVal AccounttoHighlight As List(Of String) = Nothing, Optional ByVal ItemstoHighlightwithBackColor As Dictionary(Of String, String) = Nothing)
@@ -1057,12 +1054,12 @@ Public Class CustomCSVExport
                         If Not DataAvailable Then DataAvailable = True
                         For i As Integer = 0 To grd.Columns.Count - 1
                             If grd.Columns.Count >= 1 Then
-                                If dr.Cells(i).Value.ToString.Contains(vbCrLf) Then
+                                If Convert.ToString(dr.Cells(i).Value).Contains(vbCrLf) Then
                                     Dim contents As String = String.Empty
-                                    contents = dr.Cells(i).Value.ToString.Replace(vbCrLf, " ")
+                                    contents = Convert.ToString(dr.Cells(i).Value).Replace(vbCrLf, " ")
                                     sBuilder.Append(DblQuotes(contents)).Append(",")
                                 Else
-                                    sBuilder.Append(DblQuotes(dr.Cells(i).Value.ToString)).Append(",")
+                                    sBuilder.Append(DblQuotes(Convert.ToString(dr.Cells(i).Value))).Append(",")
                                 End If
                             End If
                         Next
@@ -1127,10 +1124,10 @@ Public Class CustomCSVExport
                             If grd.Columns.Count >= 1 Then
                                 If dr.Item(i).ToString.Contains(vbCrLf) Then
                                     Dim contents As String = String.Empty
-                                    contents = dr.Item(i).ToString.Replace(vbCrLf, " ")
+                                    contents = dr.Item(i).ToString.Replace(vbCrLf, " ").Replace(Chr(34), Chr(34) & Chr(34))
                                     sBuilder.Append(DblQuotes(contents)).Append(",")
                                 Else
-                                    sBuilder.Append(DblQuotes(dr.Item(i).ToString)).Append(",")
+                                    sBuilder.Append(DblQuotes(dr.Item(i).ToString.Replace(Chr(34), Chr(34) & Chr(34)))).Append(",")
                                 End If
                             End If
                         Next
@@ -1229,10 +1226,10 @@ Public Class CustomCSVExport
                                     Continue For
                                 ElseIf dr.Item(k).ToString.Contains(vbCrLf) Then
                                     Dim contents As String = String.Empty
-                                    contents = dr.Item(k).ToString.Replace(vbCrLf, " ")
+                                    contents = dr.Item(k).ToString.Replace(vbCrLf, " ").Replace(Chr(34), Chr(34) & Chr(34))
                                     sBuilder.Append(DblQuotes(contents)).Append(",")
                                 Else
-                                    sBuilder.Append(DblQuotes(dr.Item(k).ToString)).Append(",")
+                                    sBuilder.Append(DblQuotes(dr.Item(k).ToString.Replace(Chr(34), Chr(34) & Chr(34)))).Append(",")
                                 End If
                             End If
                         Next
