@@ -238,6 +238,7 @@ L0:
                 SQLConnectionstring = "Data Source=" & strSQLServerName & ";Initial Catalog=" & DatabaseName & ";Integrated Security=SSPI"
             End If
             Conn = New SqlConnection(SQLConnectionstring)
+            Try
             Conn.Open()
             MyCommand = New SqlCommand()
             MyCommand.Connection = Conn
@@ -263,8 +264,10 @@ L0:
                     End If
                 End If
             End If
-            SQLDataReader.Close()
-            Conn.Close()
+            Finally
+                If SQLDataReader IsNot Nothing Then SQLDataReader.Close()
+                Conn.Close()
+            End Try
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
         Catch ex As Exception
             ' Failures are logged and swallowed, so the caller can carry on with further export
@@ -309,11 +312,13 @@ L0:
             ' Jet 4.0 is available only to 32-bit processes and reads .mdb files, not .accdb.
             ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & MDBFilename & ";"
             MyConnection.ConnectionString = ConnectionString
+            Dim MyReader As OleDbDataReader = Nothing
+            Try
             MyConnection.Open()
             MyCommand.Connection = MyConnection
             MyCommand.CommandText = StrQuery
             MyCommand.CommandType = CommandType.Text
-            Dim MyReader As OleDbDataReader = MyCommand.ExecuteReader()
+            MyReader = MyCommand.ExecuteReader()
             If MyReader IsNot Nothing Then
                 For i = 0 To MyReader.FieldCount - 1
                     Columnnames.Add(MyReader.GetName(i))
@@ -330,8 +335,10 @@ L0:
                     End If
                 End If
             End If
-            MyReader.Close()
-            MyConnection.Close()
+            Finally
+                If MyReader IsNot Nothing Then MyReader.Close()
+                MyConnection.Close()
+            End Try
         Catch ex As Exception
             Dim errornumber As Integer = Err.Number
             WriteToLog(errornumber.ToString(), ex.Message, strMethodName, "ScheduleReportExportMDB")
@@ -374,11 +381,13 @@ L0:
             ' the machine running the export, so it must match that culture's format.
             ConnectionString = String.Format("Data Source={0};Version=3;datetimeformat=CurrentCulture", ApplicationDBFilename)
             MyConnection.ConnectionString = ConnectionString
+            Dim MyReader As System.Data.SQLite.SQLiteDataReader = Nothing
+            Try
             MyConnection.Open()
             MyCommand.Connection = MyConnection
             MyCommand.CommandText = StrQuery
             MyCommand.CommandType = CommandType.Text
-            Dim MyReader As System.Data.SQLite.SQLiteDataReader = MyCommand.ExecuteReader()
+            MyReader = MyCommand.ExecuteReader()
             If MyReader IsNot Nothing Then
                 For i = 0 To MyReader.FieldCount - 1
                     Columnnames.Add(MyReader.GetName(i))
@@ -396,8 +405,10 @@ L0:
 
                 End If
             End If
-            MyReader.Close()
-            MyConnection.Close()
+            Finally
+                If MyReader IsNot Nothing Then MyReader.Close()
+                MyConnection.Close()
+            End Try
         Catch ex As Exception
             Dim errornumber As Integer = Err.Number
             WriteToLog(errornumber.ToString(), ex.Message, strMethodName, "ScheduleReportExportSQLite")
