@@ -58,6 +58,7 @@ Public Module mGlob
             sw.WriteLine("--------------------------------------------------------------------------------------")
             sw.Flush()
             sw.Close()
+            WriteToLog = True
         Catch
         End Try
     End Function
