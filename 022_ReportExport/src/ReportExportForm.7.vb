@@ -52,9 +52,12 @@ Partial Friend Class ReportExportForm
                 End If
 
                 ' Splits at the first hyphen, so "Users and Groups - Members" gives "Users and
-                ' Groups" and "Members". A name without a hyphen makes the length -1, which Mid
-                ' rejects, and the previous resourceName is kept.
-                resourceName = Mid(reportName, 1, InStr(reportName, "-") - 1).Trim
+                ' Groups" and "Members". A name without a hyphen is used whole as the resource.
+                If InStr(reportName, "-") > 0 Then
+                    resourceName = Mid(reportName, 1, InStr(reportName, "-") - 1).Trim
+                Else
+                    resourceName = reportName.Trim
+                End If
                 subReportName = Mid(reportName, InStr(reportName, "-") + 1).Trim
                 'Set SQL/Access db name for the export tab to write to when saving the report
 
