@@ -238,7 +238,7 @@ Partial Class ReportExportForm
                         Else
                             _hasSummaryOption = 1
                             _hasDetailedOption = 0
-                            ReDim arrUsers1(_hasSummaryOption)
+                            ReDim arrUsers1(_hasSummaryOption - 1)
                             arrUsers1(0) = Mid(rsCriteria("Criteria2").value, 3, InStr(rsCriteria("Criteria2").value, "\") - 3)
                             ADODBConn.Execute("Insert into " & IIf(BackEndDatabase = 1, "[" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & _dataHandler.Gstr_TableTimeStamp & "tblReportConfig]", "tblReportConfig") & " (TaskName,ReportID,Detail1) " & _
                             "values(" & Quotes(_taskName) & "," & Quotes(_recordset("Report Name").value) & "," & Quotes(arrUsers1(0)) & ")")

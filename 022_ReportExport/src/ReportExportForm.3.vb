@@ -239,7 +239,7 @@ Partial Friend Class ReportExportForm
                         Else
                             _hasSummaryOption = 1
                             _hasDetailedOption = 0
-                            ReDim domainList(_hasSummaryOption)
+                            ReDim domainList(_hasSummaryOption - 1)
                             domainList(0) = Mid(criteriaRecordset("Criteria2").value, 3, InStr(criteriaRecordset("Criteria2").value, "\") - 3)
                             reportConnection.Execute("Insert into[" & GetSQLTablesName() & _dataHandler.Gstr_TableTimeStamp & "tblReportConfig] (TaskName,ReportID,Detail1) values(" & Quotes(_taskName) & "," & Quotes(_recordset("Report Name").value) & "," & Quotes(domainList(0)) & ")")
                         End If
