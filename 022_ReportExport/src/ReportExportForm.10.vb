@@ -289,6 +289,7 @@ ActivateError:
         End With
 
 L0:
+        If Err.Number <> 0 Then WriteToLog(Err.Number, Err.Description, "Schedule", "FillDGrid")
         On Error Resume Next
         With Grd
             If _dataHandler.GStr_Resource = "Reports" Then
