@@ -219,11 +219,7 @@ Public Class CustomCSVExport
                                 contents = dataReader.Item(strHeader).ToString
                                 If contents.Contains(Chr(34)) Then
                                     Dim arrc() As String = contents.Split(Chr(34))
-                                    contents = ""
-                                    For Each strr In arrc
-                                        If Not String.IsNullOrEmpty(contents) Then contents += Chr(34) & Chr(34)
-                                        contents += strr
-                                    Next
+                                    contents = String.Join(Chr(34) & Chr(34), arrc)
                                 End If
                                 If IsHighlightedColumn Then
                                     If Not IsHighlightedComments Then
@@ -339,11 +335,7 @@ Public Class CustomCSVExport
                                 contents = dataReader.Item(strHeader).ToString.Replace(vbCrLf, " ")
                                 If contents.Contains(Chr(34)) Then
                                     Dim arrc() As String = contents.Split(Chr(34))
-                                    contents = ""
-                                    For Each strr In arrc
-                                        If Not String.IsNullOrEmpty(contents) Then contents += Chr(34) & Chr(34)
-                                        contents += strr
-                                    Next
+                                    contents = String.Join(Chr(34) & Chr(34), arrc)
                                 End If
                                 If IsHighlightedColumn Then
                                     If Not IsHighlightedComments Then
@@ -360,11 +352,7 @@ Public Class CustomCSVExport
                                 contents = dataReader.Item(strHeader).ToString
                                 If contents.Contains(Chr(34)) Then
                                     Dim arrc() As String = contents.Split(Chr(34))
-                                    contents = ""
-                                    For Each strr In arrc
-                                        If Not String.IsNullOrEmpty(contents) Then contents += Chr(34) & Chr(34)
-                                        contents += strr
-                                    Next
+                                    contents = String.Join(Chr(34) & Chr(34), arrc)
                                 End If
                                 If IsHighlightedColumn Then
                                     If Not IsHighlightedComments Then
@@ -412,6 +400,7 @@ Public Class CustomCSVExport
             CSVWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, mProcName, "AppendDataReaderforSQL")
+            If CSVWriter IsNot Nothing Then CSVWriter.Close()
         End Try
     End Sub
     ''' <summary>
@@ -469,11 +458,7 @@ Public Class CustomCSVExport
                                 contents = dataReader.Item(strHeader).ToString.Replace(vbCrLf, " ")
                                 If contents.Contains(Chr(34)) Then
                                     Dim arrc() As String = contents.Split(Chr(34))
-                                    contents = ""
-                                    For Each strr In arrc
-                                        If Not String.IsNullOrEmpty(contents) Then contents += Chr(34) & Chr(34)
-                                        contents += strr
-                                    Next
+                                    contents = String.Join(Chr(34) & Chr(34), arrc)
                                 End If
                                 If IsHighlightedColumn Then
                                     If Not IsHighlightedComments Then
@@ -490,11 +475,7 @@ Public Class CustomCSVExport
                                 contents = dataReader.Item(strHeader).ToString
                                 If contents.Contains(Chr(34)) Then
                                     Dim arrc() As String = contents.Split(Chr(34))
-                                    contents = ""
-                                    For Each strr In arrc
-                                        If Not String.IsNullOrEmpty(contents) Then contents += Chr(34) & Chr(34)
-                                        contents += strr
-                                    Next
+                                    contents = String.Join(Chr(34) & Chr(34), arrc)
                                 End If
                                 If IsHighlightedColumn Then
                                     If Not IsHighlightedComments Then
@@ -542,6 +523,7 @@ Public Class CustomCSVExport
             CSVWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, mProcName, "AppendDataReaderforMDB")
+            If CSVWriter IsNot Nothing Then CSVWriter.Close()
         End Try
     End Sub
 
@@ -655,11 +637,7 @@ Public Class CustomCSVExport
                                 contents = dataReader.Item(strHeader).ToString.Replace(vbCrLf, " ")
                                 If contents.Contains(Chr(34)) Then
                                     Dim arrc() As String = contents.Split(Chr(34))
-                                    contents = ""
-                                    For Each strr In arrc
-                                        If Not String.IsNullOrEmpty(contents) Then contents += Chr(34) & Chr(34)
-                                        contents += strr
-                                    Next
+                                    contents = String.Join(Chr(34) & Chr(34), arrc)
                                 End If
                                 If IsHighlightedColumn Then
                                     If Not IsHighlightedComments Then
@@ -684,11 +662,7 @@ Public Class CustomCSVExport
                                 contents = dataReader.Item(strHeader).ToString
                                 If contents.Contains(Chr(34)) Then
                                     Dim arrc() As String = contents.Split(Chr(34))
-                                    contents = ""
-                                    For Each strr In arrc
-                                        If Not String.IsNullOrEmpty(contents) Then contents += Chr(34) & Chr(34)
-                                        contents += strr
-                                    Next
+                                    contents = String.Join(Chr(34) & Chr(34), arrc)
                                 End If
                                 ' Only single-line cells are blanked. CompareHeader holds the
                                 ' previous row's Folder Path, so with rows C:\A then C:\A the
@@ -760,6 +734,7 @@ Public Class CustomCSVExport
             CSVWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, mProcName, "AppendDataReaderforSQL")
+            If CSVWriter IsNot Nothing Then CSVWriter.Close()
         End Try
     End Sub
 
@@ -861,11 +836,7 @@ Public Class CustomCSVExport
                                 contents = dataReader.Item(strHeader).ToString.Replace(vbCrLf, " ")
                                 If contents.Contains(Chr(34)) Then
                                     Dim arrc() As String = contents.Split(Chr(34))
-                                    contents = ""
-                                    For Each strr In arrc
-                                        If Not String.IsNullOrEmpty(contents) Then contents += Chr(34) & Chr(34)
-                                        contents += strr
-                                    Next
+                                    contents = String.Join(Chr(34) & Chr(34), arrc)
                                 End If
                                 If IsHighlightedColumn Then
                                     If Not IsHighlightedComments Then
@@ -888,11 +859,7 @@ Public Class CustomCSVExport
                                 contents = dataReader.Item(strHeader).ToString
                                 If contents.Contains(Chr(34)) Then
                                     Dim arrc() As String = contents.Split(Chr(34))
-                                    contents = ""
-                                    For Each strr In arrc
-                                        If Not String.IsNullOrEmpty(contents) Then contents += Chr(34) & Chr(34)
-                                        contents += strr
-                                    Next
+                                    contents = String.Join(Chr(34) & Chr(34), arrc)
                                 End If
                                 If String.Equals(strHeader, "Folder Path", StringComparison.InvariantCultureIgnoreCase) Or String.Equals(strHeader, "Sub-Folders", StringComparison.InvariantCultureIgnoreCase) Then
                                     If (String.Equals(CompareHeader, contents)) Then
@@ -955,6 +922,7 @@ Public Class CustomCSVExport
             CSVWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, mProcName, "AppendDataReaderforMDB")
+            If CSVWriter IsNot Nothing Then CSVWriter.Close()
         End Try
     End Sub
 
@@ -984,6 +952,7 @@ Public Class CustomCSVExport
             CSVWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, mProcName, "EndReportProcessing")
+            If CSVWriter IsNot Nothing Then CSVWriter.Close()
         End Try
     End Sub
 
@@ -1016,6 +985,7 @@ Public Class CustomCSVExport
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, mProcName, "StartReportProcessing")
+            If CSVWriter IsNot Nothing Then CSVWriter.Close()
         End Try
     End Sub
 
@@ -1056,10 +1026,10 @@ Public Class CustomCSVExport
                             If grd.Columns.Count >= 1 Then
                                 If Convert.ToString(dr.Cells(i).Value).Contains(vbCrLf) Then
                                     Dim contents As String = String.Empty
-                                    contents = Convert.ToString(dr.Cells(i).Value).Replace(vbCrLf, " ")
+                                    contents = Convert.ToString(dr.Cells(i).Value).Replace(vbCrLf, " ").Replace(Chr(34), Chr(34) & Chr(34))
                                     sBuilder.Append(DblQuotes(contents)).Append(",")
                                 Else
-                                    sBuilder.Append(DblQuotes(Convert.ToString(dr.Cells(i).Value))).Append(",")
+                                    sBuilder.Append(DblQuotes(Convert.ToString(dr.Cells(i).Value).Replace(Chr(34), Chr(34) & Chr(34)))).Append(",")
                                 End If
                             End If
                         Next
@@ -1092,6 +1062,7 @@ Public Class CustomCSVExport
             CSVWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, mProcName, "AppendDataFromGridView")
+            If CSVWriter IsNot Nothing Then CSVWriter.Close()
         End Try
     End Sub
     ''' <summary>
@@ -1160,6 +1131,7 @@ Public Class CustomCSVExport
             CSVWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, mProcName, "AppendDataFromGridView")
+            If CSVWriter IsNot Nothing Then CSVWriter.Close()
         End Try
     End Sub
     Public Sub AppendUserReportDataFromDatatable(ByRef grd As DataTable, ByRef UserReport As String)
@@ -1263,6 +1235,7 @@ Public Class CustomCSVExport
             CSVWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, mProcName, "AppendUserReportDataFromGridView")
+            If CSVWriter IsNot Nothing Then CSVWriter.Close()
         End Try
     End Sub
 End Class
