@@ -53,6 +53,12 @@ Public Class ScheduleExporterTests
     End Sub
 
     <Fact>
+    Public Sub CsvKeepsTheQuoteThatOpensACell()
+        Dim strLines() As String = File.ReadAllLines(Export("CSV", True, "SELECT Name, '""boss"" only' AS Mail FROM Users WHERE Name = 'user1'"))
+        Assert.Contains("""user1"",""""""boss"""" only""", strLines)
+    End Sub
+
+    <Fact>
     Public Sub CsvWritesEveryRowForLicensedCopyAndMarksHighlights()
         Dim strLines() As String = File.ReadAllLines(Export("CSV", False, "SELECT Name, Mail FROM Users", New List(Of String) From {"USER12"}))
         Assert.Equal(15, strLines.Count(Function(strLine) strLine.Contains("""user") OrElse strLine.Contains("***")))
