@@ -363,46 +363,46 @@ ErrHandler:
                         WriteToLogFile(CurrentPath("ARKWEErrorLog.Log", True), Err.Number, Err.Description, "Schedule", "CollectRecordsetReports", Nothing)
                         Err.Clear()
                     Else
-                    LblStatus.Text = "Exporting..."
-                    If IsGridLoaded Then
-                        Call FillDGrid(ResultGrid, objWelraTor.DefaultQuery(), RecPath, "", False, True)
-                    End If
-                    If ExportEnabled = "Y" Then
-                        If InStr(Path, "\") = 0 Then
-                            Str_TestName = Path
-                        Else
-                            Str_TestName = Mid(Path, InStr(Path, "\") + 1)
+                        LblStatus.Text = "Exporting..."
+                        If IsGridLoaded Then
+                            Call FillDGrid(ResultGrid, objWelraTor.DefaultQuery(), RecPath, "", False, True)
                         End If
-                        Str_TmpSQLQuery = ""
-                        ' The domain is added in brackets only when it was kept, that is for
-                        ' Users, for example "PC01(CORP)-Daily".
-                        If _dataHandler.GStr_Domain <> "" Then
-                            Str_TmpSQLQuery = Path & "(" & DomainName & ")" & "-" & ReportName
-                        Else
-                            Str_TmpSQLQuery = Path & "-" & ReportName
+                        If ExportEnabled = "Y" Then
+                            If InStr(Path, "\") = 0 Then
+                                Str_TestName = Path
+                            Else
+                                Str_TestName = Mid(Path, InStr(Path, "\") + 1)
+                            End If
+                            Str_TmpSQLQuery = ""
+                            ' The domain is added in brackets only when it was kept, that is for
+                            ' Users, for example "PC01(CORP)-Daily".
+                            If _dataHandler.GStr_Domain <> "" Then
+                                Str_TmpSQLQuery = Path & "(" & DomainName & ")" & "-" & ReportName
+                            Else
+                                Str_TmpSQLQuery = Path & "-" & ReportName
+                            End If
+                            ExportReportInSchedule(Str_TmpSQLQuery, objWelraTor.DefaultQuery(), RecPath, _dataHandler.Gstr_ExportPath, ExportType, Str_TestName, "")
                         End If
-                        ExportReportInSchedule(Str_TmpSQLQuery, objWelraTor.DefaultQuery(), RecPath, _dataHandler.Gstr_ExportPath, ExportType, Str_TestName, "")
-                    End If
-                    If EmailEnabled = "Y" Then
-                        LblStatus.Text = "Emailing.." & Space(1) & Str_TmpSQLQuery
-                        If InStr(Path, "\") = 0 Then
-                            Str_TestName = Path
-                        Else
-                            Str_TestName = Mid(Path, InStr(Path, "\") + 1)
+                        If EmailEnabled = "Y" Then
+                            LblStatus.Text = "Emailing.." & Space(1) & Str_TmpSQLQuery
+                            If InStr(Path, "\") = 0 Then
+                                Str_TestName = Path
+                            Else
+                                Str_TestName = Mid(Path, InStr(Path, "\") + 1)
+                            End If
+                            Str_TmpSQLQuery = ""
+                            If _dataHandler.GStr_Domain <> "" Then
+                                Str_TmpSQLQuery = Path & "(" & DomainName & ")" & "-" & ReportName
+                            Else
+                                Str_TmpSQLQuery = Path & "-" & ReportName
+                            End If
+                            If AttachEnabled = "Y" Then
+                                EMailAttached = True
+                            Else
+                                EMailAttached = False
+                            End If
+                            SendPowerMail(_dataHandler.Gstr_ExportPath, txtFromEMailID, txtPassword, txtToEMailID, txtExchangeServerName, txtPortNo, _dataHandler.Gstr_ExportFormat, EMailAttached, Path, Str_TmpSQLQuery, objWelraTor.DefaultQuery(), RecPath, False, "", False, Nothing)
                         End If
-                        Str_TmpSQLQuery = ""
-                        If _dataHandler.GStr_Domain <> "" Then
-                            Str_TmpSQLQuery = Path & "(" & DomainName & ")" & "-" & ReportName
-                        Else
-                            Str_TmpSQLQuery = Path & "-" & ReportName
-                        End If
-                        If AttachEnabled = "Y" Then
-                            EMailAttached = True
-                        Else
-                            EMailAttached = False
-                        End If
-                        SendPowerMail(_dataHandler.Gstr_ExportPath, txtFromEMailID, txtPassword, txtToEMailID, txtExchangeServerName, txtPortNo, _dataHandler.Gstr_ExportFormat, EMailAttached, Path, Str_TmpSQLQuery, objWelraTor.DefaultQuery(), RecPath, False, "", False, Nothing)
-                    End If
                     End If
                     ' Reset before the next host's Collect.
                     TmpData = Nothing

@@ -239,31 +239,31 @@ L0:
             End If
             Conn = New SqlConnection(SQLConnectionstring)
             Try
-            Conn.Open()
-            MyCommand = New SqlCommand()
-            MyCommand.Connection = Conn
-            MyCommand.CommandText = SQLQuery
-            ' The query text runs unchanged, and the reader is forward-only. The writer must read
-            ' all rows before the reader is closed below.
-            SQLDataReader = MyCommand.ExecuteReader()
-            If SQLDataReader IsNot Nothing Then
-                For i As Integer = 0 To SQLDataReader.FieldCount - 1
-                    Columnnames.Add(SQLDataReader.GetName(i))
-                Next
-                ' A statement that returns no result set has FieldCount 0, so nothing is written
-                ' for it.
-                If Columnnames.Count > 0 Then
-                    ' The ACL comparison path wins over the format check. It gets ColumnName but
-                    ' never IncludeGrouping.
-                    If IsCompareACLs Then
-                        CustomformatObject.AppendDatareaderforCompareACLUsingSQL(SQLDataReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
-                    ElseIf (ReportFormat = "XLSX") Then
-                        CustomformatObject.AppendDatareaderforSQL(SQLDataReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor, IncludeGrouping)
-                    Else
-                        CustomformatObject.AppendDatareaderforSQL(SQLDataReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor)
+                Conn.Open()
+                MyCommand = New SqlCommand()
+                MyCommand.Connection = Conn
+                MyCommand.CommandText = SQLQuery
+                ' The query text runs unchanged, and the reader is forward-only. The writer must read
+                ' all rows before the reader is closed below.
+                SQLDataReader = MyCommand.ExecuteReader()
+                If SQLDataReader IsNot Nothing Then
+                    For i As Integer = 0 To SQLDataReader.FieldCount - 1
+                        Columnnames.Add(SQLDataReader.GetName(i))
+                    Next
+                    ' A statement that returns no result set has FieldCount 0, so nothing is written
+                    ' for it.
+                    If Columnnames.Count > 0 Then
+                        ' The ACL comparison path wins over the format check. It gets ColumnName but
+                        ' never IncludeGrouping.
+                        If IsCompareACLs Then
+                            CustomformatObject.AppendDatareaderforCompareACLUsingSQL(SQLDataReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                        ElseIf (ReportFormat = "XLSX") Then
+                            CustomformatObject.AppendDatareaderforSQL(SQLDataReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor, IncludeGrouping)
+                        Else
+                            CustomformatObject.AppendDatareaderforSQL(SQLDataReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor)
+                        End If
                     End If
                 End If
-            End If
             Finally
                 If SQLDataReader IsNot Nothing Then SQLDataReader.Close()
                 Conn.Close()
@@ -314,27 +314,27 @@ L0:
             MyConnection.ConnectionString = ConnectionString
             Dim MyReader As OleDbDataReader = Nothing
             Try
-            MyConnection.Open()
-            MyCommand.Connection = MyConnection
-            MyCommand.CommandText = StrQuery
-            MyCommand.CommandType = CommandType.Text
-            MyReader = MyCommand.ExecuteReader()
-            If MyReader IsNot Nothing Then
-                For i = 0 To MyReader.FieldCount - 1
-                    Columnnames.Add(MyReader.GetName(i))
-                Next
-                If Columnnames.Count > 0 Then
-                    If IsCompareACLs Then
-                        ' The MDB path has its own ACL comparison method, unlike SQLite, which
-                        ' shares the SQL one.
-                        CustomformatObject.AppendDatareaderforCompareACLUsingMDB(MyReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
-                    ElseIf ReportFormat = "XLSX" Then
-                        CustomformatObject.AppendDatareaderforMDB(MyReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor, IncludeGrouping)
-                    Else
-                        CustomformatObject.AppendDatareaderforMDB(MyReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor)
+                MyConnection.Open()
+                MyCommand.Connection = MyConnection
+                MyCommand.CommandText = StrQuery
+                MyCommand.CommandType = CommandType.Text
+                MyReader = MyCommand.ExecuteReader()
+                If MyReader IsNot Nothing Then
+                    For i = 0 To MyReader.FieldCount - 1
+                        Columnnames.Add(MyReader.GetName(i))
+                    Next
+                    If Columnnames.Count > 0 Then
+                        If IsCompareACLs Then
+                            ' The MDB path has its own ACL comparison method, unlike SQLite, which
+                            ' shares the SQL one.
+                            CustomformatObject.AppendDatareaderforCompareACLUsingMDB(MyReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                        ElseIf ReportFormat = "XLSX" Then
+                            CustomformatObject.AppendDatareaderforMDB(MyReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor, IncludeGrouping)
+                        Else
+                            CustomformatObject.AppendDatareaderforMDB(MyReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor)
+                        End If
                     End If
                 End If
-            End If
             Finally
                 If MyReader IsNot Nothing Then MyReader.Close()
                 MyConnection.Close()
@@ -383,28 +383,28 @@ L0:
             MyConnection.ConnectionString = ConnectionString
             Dim MyReader As System.Data.SQLite.SQLiteDataReader = Nothing
             Try
-            MyConnection.Open()
-            MyCommand.Connection = MyConnection
-            MyCommand.CommandText = StrQuery
-            MyCommand.CommandType = CommandType.Text
-            MyReader = MyCommand.ExecuteReader()
-            If MyReader IsNot Nothing Then
-                For i = 0 To MyReader.FieldCount - 1
-                    Columnnames.Add(MyReader.GetName(i))
-                Next
-                If Columnnames.Count > 0 Then
-                    If IsCompareACLs Then
-                        ' This is a late-bound call to the SQL ACL method with a SQLiteDataReader.
-                        ' It works only if that method accepts this reader type.
-                        CustomformatObject.AppendDatareaderforCompareACLUsingSQL(MyReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
-                    ElseIf ReportFormat = "XLSX" Then
-                        CustomformatObject.AppendDatareaderforSQLite(MyReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor, IncludeGrouping)
-                    Else
-                        CustomformatObject.AppendDatareaderforSQLite(MyReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor)
-                    End If
+                MyConnection.Open()
+                MyCommand.Connection = MyConnection
+                MyCommand.CommandText = StrQuery
+                MyCommand.CommandType = CommandType.Text
+                MyReader = MyCommand.ExecuteReader()
+                If MyReader IsNot Nothing Then
+                    For i = 0 To MyReader.FieldCount - 1
+                        Columnnames.Add(MyReader.GetName(i))
+                    Next
+                    If Columnnames.Count > 0 Then
+                        If IsCompareACLs Then
+                            ' This is a late-bound call to the SQL ACL method with a SQLiteDataReader.
+                            ' It works only if that method accepts this reader type.
+                            CustomformatObject.AppendDatareaderforCompareACLUsingSQL(MyReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, IsCompareACLs, ItemstoHighlightwithBackColor, ColumnName)
+                        ElseIf ReportFormat = "XLSX" Then
+                            CustomformatObject.AppendDatareaderforSQLite(MyReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor, IncludeGrouping)
+                        Else
+                            CustomformatObject.AppendDatareaderforSQLite(MyReader, Columnnames, IsHighlightNeeded, ItemstoHighlightwithColor, Columnkey, ItemstoHiglight, PermissionstoHighlight, AccounttoHighlight, ItemstoHighlightwithBackColor)
+                        End If
 
+                    End If
                 End If
-            End If
             Finally
                 If MyReader IsNot Nothing Then MyReader.Close()
                 MyConnection.Close()
