@@ -400,10 +400,10 @@ namespace Azure_Management_Suite
 			{
 				// Help opens only if the help file is present. A missing file shows nothing and
 				// logs nothing.
-				string text = CommonProject.Product.ProgramFilePath("arkwe.chm", true);
-				if (System.IO.File.Exists(text))
+				string helpFile = CommonProject.Product.ProgramFilePath("arkwe.chm", true);
+				if (System.IO.File.Exists(helpFile))
 				{
-					Help.ShowHelp(null, text);
+					Help.ShowHelp(null, helpFile);
 				}
 			}
 			catch (Exception e1)
@@ -431,21 +431,20 @@ namespace Azure_Management_Suite
 
 		private static bool InitializeTokenFolder()
 		{
-			string text = "";
+			string settingsFolder = "";
 			try
 			{
-				string text2 = Azure_Management_Suite_Common.Product.CurrentPath("", true);
-				string text3 = System.IO.Path.Combine(text2, "Token");
-				if (!Directory.Exists(text3))
+				string tokenFolder = System.IO.Path.Combine(Azure_Management_Suite_Common.Product.CurrentPath("", true), "Token");
+				if (!Directory.Exists(tokenFolder))
 				{
-					Directory.CreateDirectory(text3);
+					Directory.CreateDirectory(tokenFolder);
 				}
 				// Both this method and InitializeTaskSettingsFolder create the Settings folder.
 				// Each ensures it exists on its own, whichever runs first.
-				text = System.IO.Path.Combine(Azure_Management_Suite_Common.Product.CurrentPath("", true), "Settings");
-				if (!Directory.Exists(text))
+				settingsFolder = System.IO.Path.Combine(Azure_Management_Suite_Common.Product.CurrentPath("", true), "Settings");
+				if (!Directory.Exists(settingsFolder))
 				{
-					Directory.CreateDirectory(text);
+					Directory.CreateDirectory(settingsFolder);
 				}
 			}
 			catch (Exception e)
@@ -461,10 +460,10 @@ namespace Azure_Management_Suite
 		/// </summary>
 		private static bool InitializeLogFile()
 		{
-			string text = CommonProject.Product.CurrentPath("", true);
-			if (!Directory.Exists(text))
+			string logFolder = CommonProject.Product.CurrentPath("", true);
+			if (!Directory.Exists(logFolder))
 			{
-				Directory.CreateDirectory(text);
+				Directory.CreateDirectory(logFolder);
 			}
 			return true;
 		}
@@ -476,39 +475,37 @@ namespace Azure_Management_Suite
 		/// </summary>
 		private static bool InitializeErrorLog()
 		{
-			string text = Azure_Management_Suite_Common.Product.CurrentPath("", true);
-			if (!Directory.Exists(text))
+			string errorLogFolder = Azure_Management_Suite_Common.Product.CurrentPath("", true);
+			if (!Directory.Exists(errorLogFolder))
 			{
-				Directory.CreateDirectory(text);
+				Directory.CreateDirectory(errorLogFolder);
 			}
-			string text2 = text;
-			if (!Directory.Exists(text2))
+			if (!Directory.Exists(errorLogFolder))
 			{
-				Directory.CreateDirectory(text2);
+				Directory.CreateDirectory(errorLogFolder);
 			}
-			Dictionary<string, string> dictionary = new Dictionary<string, string>();
-			dictionary.Add("Current Server    : ", Environment.MachineName);
-			dictionary.Add("Operating System  : ", Environment.OSVersion.ToString());
-			LogService.CreateLogWriter(text2, "ARKWEAzureErrorLog", dictionary);
+			Dictionary<string, string> logHeader = new Dictionary<string, string>();
+			logHeader.Add("Current Server    : ", Environment.MachineName);
+			logHeader.Add("Operating System  : ", Environment.OSVersion.ToString());
+			LogService.CreateLogWriter(errorLogFolder, "ARKWEAzureErrorLog", logHeader);
 			LogService.CloseLogWriter();
 			return true;
 		}
 
 		private static bool InitializeTaskSettingsFolder()
 		{
-			string text = "";
+			string settingsFolder = "";
 			try
 			{
-				string text2 = Azure_Management_Suite_Common.Product.CurrentPath("", true);
-				string text3 = System.IO.Path.Combine(text2, "Task Settings");
-				if (!Directory.Exists(text3))
+				string taskSettingsFolder = System.IO.Path.Combine(Azure_Management_Suite_Common.Product.CurrentPath("", true), "Task Settings");
+				if (!Directory.Exists(taskSettingsFolder))
 				{
-					Directory.CreateDirectory(text3);
+					Directory.CreateDirectory(taskSettingsFolder);
 				}
-				text = System.IO.Path.Combine(Azure_Management_Suite_Common.Product.CurrentPath("", true), "Settings");
-				if (!Directory.Exists(text))
+				settingsFolder = System.IO.Path.Combine(Azure_Management_Suite_Common.Product.CurrentPath("", true), "Settings");
+				if (!Directory.Exists(settingsFolder))
 				{
-					Directory.CreateDirectory(text);
+					Directory.CreateDirectory(settingsFolder);
 				}
 			}
 			catch (Exception e)

@@ -90,11 +90,11 @@ namespace Azure_Management_Suite_Collection
                         events.Properties.Values, (EntityProperty sss) =>
                         sss.Int32Value == 4624 || sss.Int32Value == 4634));
             }
-            catch (Exception value2)
+            catch (Exception ex)
             {
                 Pelvera.Enterprise.Services.Logging.LogService.WriteToLog("EventsReports", "GetLogonEvents - Main", new string[]
                 {
-                    value2.Message
+                    ex.Message
                 });
             }
         }

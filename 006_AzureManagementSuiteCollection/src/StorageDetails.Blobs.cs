@@ -23,8 +23,8 @@ namespace Azure_Management_Suite_Collection
 		{
 			dynamic obj = null;
 			StringBuilder stringBuilder = new StringBuilder();
-			string text = "";
-			string text2 = "";
+			string resourceGroupName = "";
+			string storageAccountName = "";
 			try
 			{
 				await DisplayStatus.AppendProgressStatus("", "Checking the database connection");
@@ -43,18 +43,18 @@ namespace Azure_Management_Suite_Collection
 					}
 					// The resource group is read from the account's resource id, and is written as
 					// the third column of each row.
-					text = base.GetDetailsFromID("resourceGroups", storageAccount.Id);
-					text2 = storageAccount.Name;
+					resourceGroupName = base.GetDetailsFromID("resourceGroups", storageAccount.Id);
+					storageAccountName = storageAccount.Name;
 					// Only Key1 is used to open the account; the key list is fetched per account,
 					// once per iteration.
-					string key = (await storageManagementClient.StorageAccounts.ListKeysAsync(text, text2, default(CancellationToken))).StorageAccountKeys.Key1;
-					foreach (CloudBlobContainer cloudBlobContainer in Microsoft.WindowsAzure.Storage.CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(text2, key)).CreateCloudBlobClient().ListContainers(null, ContainerListingDetails.None))
+					string key = (await storageManagementClient.StorageAccounts.ListKeysAsync(resourceGroupName, storageAccountName, default(CancellationToken))).StorageAccountKeys.Key1;
+					foreach (CloudBlobContainer cloudBlobContainer in Microsoft.WindowsAzure.Storage.CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(storageAccountName, key)).CreateCloudBlobClient().ListContainers(null, ContainerListingDetails.None))
 					{
 						List<IListBlobItem> list = new List<IListBlobItem>();
 						ProcessDirectoryBlobs(cloudBlobContainer, ref list);
 						foreach (IListBlobItem listBlobItem in list)
 						{
-							string text3 = string.Empty;
+							string sessionValues = string.Empty;
 							if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
 							{
 								// For SQL Server the generation time is reformatted and parsed
@@ -62,7 +62,7 @@ namespace Azure_Management_Suite_Collection
 								// culture's default DateTime text inside quotes.
 								string s = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
 								DateTime dateTime = Convert.ToDateTime(s, CultureInfo.CurrentCulture.DateTimeFormat);
-								text3 = string.Concat(new object[]
+								sessionValues = string.Concat(new object[]
 								{
 									",", SessionIndex, ",'",
 									dateTime.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture), "'"
@@ -72,7 +72,7 @@ namespace Azure_Management_Suite_Collection
 							{
 								// Other back ends take the formatted timestamp through CleanString
 								// rather than wrapping it in quotes here.
-								text3 = string.Concat(new object[]
+								sessionValues = string.Concat(new object[]
 								{
 									",", SessionIndex, ",",
 									base.ReplaceQuoteSqlite(Generatedon.ToString("yyyy-MM-dd HH:mm:ss"))
@@ -91,20 +91,20 @@ namespace Azure_Management_Suite_Collection
 								stringBuilder.Append("Insert Into " + TableName + "(" + Fields + ",[Session Index],[Status Recorded as on]) Values (");
 								stringBuilder.Append(base.ReplaceQuoteSqlite(kvpSubscriptionId.Value) + ",");
 								stringBuilder.Append(base.ReplaceQuoteSqlite(kvpSubscriptionId.Key) + ",");
-								stringBuilder.Append(base.ReplaceQuoteSqlite(text) + ",");
-								stringBuilder.Append(base.ReplaceQuoteSqlite(text2) + ",");
+								stringBuilder.Append(base.ReplaceQuoteSqlite(resourceGroupName) + ",");
+								stringBuilder.Append(base.ReplaceQuoteSqlite(storageAccountName) + ",");
 								stringBuilder.Append(base.ReplaceQuoteSqlite(storageAccount.Location) + ",");
 								stringBuilder.Append(base.ReplaceQuoteSqlite(cloudBlobContainer.Name) + ",");
 								stringBuilder.Append(base.ReplaceQuoteSqlite(cloudBlobContainer.Uri.AbsolutePath) + ",");
 								GetBlobDetails(listBlobItem, ref stringBuilder);
-								string text4 = stringBuilder.ToString();
+								string query = stringBuilder.ToString();
 								// FetchBlobProperties leaves the statement ending in ')'; the
 								// trailing parentheses are stripped so the session index and
 								// timestamp columns can be appended before the list is closed
 								// again.
-								text4 = text4.TrimEnd(new char[] { ')' });
-								text4 = string.Concat(text4, text3, ")");
-								ExecuteQuery(text4, obj, "GetAzureRmBlobStorage");
+								query = query.TrimEnd(new char[] { ')' });
+								query = string.Concat(query, sessionValues, ")");
+								ExecuteQuery(query, obj, "GetAzureRmBlobStorage");
 							}
 						}
 					}
@@ -149,9 +149,9 @@ namespace Azure_Management_Suite_Collection
 							return;
 						}
 						Microsoft.WindowsAzure.Management.Storage.Models.StorageAccountGetKeysResponse storageAccountGetKeysResponse = Microsoft.WindowsAzure.Management.Storage.StorageAccountOperationsExtensions.GetKeys(storageManagementClient.StorageAccounts, storageAccount.Name);
-						string text = storageAccount.Name;
+						string storageAccountName = storageAccount.Name;
 						string primaryKey = storageAccountGetKeysResponse.PrimaryKey;
-						CloudStorageAccount cloudStorageAccount = CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(text, primaryKey));
+						CloudStorageAccount cloudStorageAccount = CloudStorageAccount.Parse(AzureSdkStandIn.Endpoints.StorageConnectionString(storageAccountName, primaryKey));
 						Microsoft.WindowsAzure.Storage.Blob.CloudBlobClient cloudBlobClient = cloudStorageAccount.CreateCloudBlobClient();
 						foreach (CloudBlobContainer cloudBlobContainer in cloudBlobClient.ListContainers(null, ContainerListingDetails.None))
 						{
@@ -159,12 +159,12 @@ namespace Azure_Management_Suite_Collection
 							ProcessDirectoryBlobs(cloudBlobContainer, ref list);
 							foreach (IListBlobItem listBlobItem in list)
 							{
-								string text2 = string.Empty;
+								string sessionValues = string.Empty;
 								if (Common.BackEndDatabase == Common.DatabaseOption.SQL)
 								{
 									string s = Generatedon.ToString("yyyy-MM-dd HH:mm:ss");
 									DateTime dateTime = Convert.ToDateTime(s, CultureInfo.CurrentCulture.DateTimeFormat);
-									text2 = string.Concat(new object[]
+									sessionValues = string.Concat(new object[]
 									{
 										",", SessionIndex, ",'",
 										dateTime.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture), "'"
@@ -175,7 +175,7 @@ namespace Azure_Management_Suite_Collection
 									// Unlike the Resource Manager path, the non-SQL Server
 									// timestamp here is quoted directly instead of passing through
 									// CleanString.
-									text2 = string.Concat(new object[]
+									sessionValues = string.Concat(new object[]
 									{
 										",", SessionIndex, ",'",
 										Generatedon.ToString("yyyy-MM-dd HH:mm:ss"), "'"
@@ -190,18 +190,18 @@ namespace Azure_Management_Suite_Collection
 									// Classic accounts have no resource group, so a single space
 									// fills that column to keep the column order.
 									stringBuilder.Append(base.ReplaceQuoteSqlite(" ") + ",");
-									stringBuilder.Append(base.ReplaceQuoteSqlite(text) + ",");
+									stringBuilder.Append(base.ReplaceQuoteSqlite(storageAccountName) + ",");
 									stringBuilder.Append(base.ReplaceQuoteSqlite(storageAccount.Properties.Location) + ",");
 									stringBuilder.Append(base.ReplaceQuoteSqlite(cloudBlobContainer.Name) + ",");
 									stringBuilder.Append(base.ReplaceQuoteSqlite(cloudBlobContainer.Uri.AbsolutePath) + ",");
 									GetBlobDetails(listBlobItem, ref stringBuilder);
-									string text3 = stringBuilder.ToString();
+									string query = stringBuilder.ToString();
 									// Same trimming as the Resource Manager path: the closing
 									// parentheses from FetchBlobProperties are removed before the
 									// session and timestamp are added.
-									text3 = text3.TrimEnd(new char[] { ')' });
-									text3 = string.Concat(text3, text2, ")");
-									ExecuteQuery(text3, obj, "GetClassicBlobStorage");
+									query = query.TrimEnd(new char[] { ')' });
+									query = string.Concat(query, sessionValues, ")");
+									ExecuteQuery(query, obj, "GetClassicBlobStorage");
 								}
 							}
 						}

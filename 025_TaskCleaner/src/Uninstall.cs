@@ -129,7 +129,7 @@ namespace TaskCleaner
 			string dataPath = string.Empty;
 			string productFolder;
 			string machineDatabase = string.Empty;
-			string text2 = string.Empty;
+			string documentsDataFolder = string.Empty;
 			string configFolder = string.Empty;
 			string configFile = string.Empty;
 			// The two radio buttons are exclusive. This option removes only the shared ProgramData
@@ -212,9 +212,9 @@ namespace TaskCleaner
 							"9x"
 						});
 						configFile = string.Format("{0}\\\\ARKWEConfiguration.xml", configFolder);
-						text2 = string.Format("{0}\\{1}", Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments), CommonProject.Product.appDataFolderName);
+						documentsDataFolder = string.Format("{0}\\{1}", Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments), CommonProject.Product.appDataFolderName);
 						// With no configuration file, dataPath falls back to the same Documents
-						// folder as text2.
+						// folder as documentsDataFolder.
 						if (!File.Exists(configFile))
 						{
 							dataPath = string.Format("{0}\\{1}", Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments), CommonProject.Product.appDataFolderName);
@@ -309,9 +309,9 @@ namespace TaskCleaner
 					{
 						Directory.Delete(dataPath, true);
 					}
-					if (Directory.Exists(text2))
+					if (Directory.Exists(documentsDataFolder))
 					{
-						Directory.Delete(text2, true);
+						Directory.Delete(documentsDataFolder, true);
 					}
 					Process.Start("MsiExec.exe", "/uninstall {4093A481-EDF3-4996-9B76-13659088F3E5} /qb-");
 					// The first branch repeats this tail: the installer is started, then the error
