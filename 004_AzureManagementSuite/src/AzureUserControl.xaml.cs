@@ -590,7 +590,7 @@ namespace Azure_Management_Suite
 			}
 		}
 
-		private void ResoruceGroup_Click(string sender, string name)
+		private void ResoruceGroup_Click(string category, string name)
 		{
 			string reportCategory = "";
 			string reportName = name;
@@ -613,7 +613,7 @@ namespace Azure_Management_Suite
 				}
 				if (result)
 				{
-					reportCategory = sender;
+					reportCategory = category;
 					reportName = name;
 					AddNewTabItem(reportCategory, reportName);
 				}
@@ -624,11 +624,11 @@ namespace Azure_Management_Suite
 			}
 		}
 
-		private void AddNewTabItem(string sender, string name)
+		private void AddNewTabItem(string category, string name)
 		{
 			TabItem tabItem = new TabItem();
 			TextBlock textBlock = new TextBlock();
-			bool flag = false;
+			bool dialogAccepted = false;
 			Tuple<string, string, string, DateTime, DateTime> SelectedSubscription = null;
 			// The cancel flag is reset before each new tab, so a cancel left over from an earlier
 			// report does not stop this one.
@@ -636,14 +636,14 @@ namespace Azure_Management_Suite
 			try
 			{
 				AzureTabControl.Visibility = Visibility.Visible;
-				if (sender == "ActivityLogs")
+				if (category == "ActivityLogs")
 				{
-					// If the subscription dialog is cancelled, flag stays false and no tab is
+					// If the subscription dialog is cancelled, dialogAccepted stays false and no tab is
 					// added. The tab control is still made visible, even though it may be empty.
-					flag = ShowDialogForActivityReports(ref SelectedSubscription);
-					if (flag)
+					dialogAccepted = ShowDialogForActivityReports(ref SelectedSubscription);
+					if (dialogAccepted)
 					{
-						ActivityLogsViewer activityLogsViewer = new ActivityLogsViewer(sender, name);
+						ActivityLogsViewer activityLogsViewer = new ActivityLogsViewer(category, name);
 						activityLogsViewer.SelectedSubscription = SelectedSubscription;
 						tabItem.Content = activityLogsViewer;
 						tabItem.Tag = name;
@@ -657,13 +657,13 @@ namespace Azure_Management_Suite
 						AzureTabControl.SelectedIndex = 0;
 					}
 				}
-				else if (sender == "CostAnalysisReport")
+				else if (category == "CostAnalysisReport")
 				{
 					CostAnalysisInput SelectedCostDateRange = null;
-					flag = ShowDialogForCostAnalysisReports(ref SelectedCostDateRange);
-					if (flag)
+					dialogAccepted = ShowDialogForCostAnalysisReports(ref SelectedCostDateRange);
+					if (dialogAccepted)
 					{
-						CostAnalysisReport costAnalysisReport = new CostAnalysisReport(SelectedCostDateRange, sender, name);
+						CostAnalysisReport costAnalysisReport = new CostAnalysisReport(SelectedCostDateRange, category, name);
 						tabItem.Content = costAnalysisReport;
 						tabItem.Tag = name;
 						tabItem.Header = name + "          ";
@@ -675,7 +675,7 @@ namespace Azure_Management_Suite
 						costAnalysisReport.RunReport();
 					}
 				}
-				else if (sender == "Schedule")
+				else if (category == "Schedule")
 				{
 					ScheduleUI scheduleUI = new ScheduleUI();
 					tabItem.Content = scheduleUI;
@@ -685,7 +685,7 @@ namespace Azure_Management_Suite
 					AzureTabControl.Items.Insert(0, tabItem);
 					AzureTabControl.SelectedIndex = 0;
 				}
-				else if (sender == "ManageVM")
+				else if (category == "ManageVM")
 				{
 					ManageVMs manageVMs = new ManageVMs();
 					tabItem.Content = manageVMs;
@@ -696,7 +696,7 @@ namespace Azure_Management_Suite
 					AzureTabControl.SelectedIndex = 0;
 					manageVMs.CollectReport();
 				}
-				else if (sender == "ScheduleManager")
+				else if (category == "ScheduleManager")
 				{
 					ScheduleManagerUI scheduleManagerUI = new ScheduleManagerUI();
 					tabItem.Content = scheduleManagerUI;
@@ -706,7 +706,7 @@ namespace Azure_Management_Suite
 					AzureTabControl.Items.Insert(0, tabItem);
 					AzureTabControl.SelectedIndex = 0;
 				}
-				else if (sender == "ManageAccessControlList")
+				else if (category == "ManageAccessControlList")
 				{
 					ManageACL manageACL = new ManageACL();
 					tabItem.Content = manageACL;
@@ -717,9 +717,9 @@ namespace Azure_Management_Suite
 					AzureTabControl.SelectedIndex = 0;
 					manageACL.CollectReport();
 				}
-				else if (sender == "AccessControlList")
+				else if (category == "AccessControlList")
 				{
-					AccessControlList accessControlList = new AccessControlList(sender, name);
+					AccessControlList accessControlList = new AccessControlList(category, name);
 					tabItem.Content = accessControlList;
 					tabItem.Tag = name;
 					tabItem.Header = name + "          ";
@@ -730,7 +730,7 @@ namespace Azure_Management_Suite
 				}
 				else
 				{
-					ReportsWindow reportsWindow = new ReportsWindow(sender, name);
+					ReportsWindow reportsWindow = new ReportsWindow(category, name);
 					tabItem.Content = reportsWindow;
 					tabItem.Tag = name;
 					tabItem.Header = name + "          ";

@@ -23,11 +23,11 @@ namespace Azure_Management_Suite
     {
         private const string className = "ScheduleWindow - Azure Reports";
         /// <summary>
-        /// nextStepLabel is the total number of wizard steps and reportCount is the current 1-based
+        /// stepCount is the total number of wizard steps and currentStep is the current 1-based
         /// step. The Next button turns into Finish when the two are equal. The Access Control List
         /// report has six steps because of its extra resource page; every other report has five.
         /// </summary>
-        int nextStepLabel = 5, reportCount = 3;
+        int stepCount = 5, currentStep = 3;
         /// <summary>
         /// Pipe-separated month names taken from the months dialog or from the stored trigger. Null
         /// means no months were picked, and both the description and the trigger then treat it as
@@ -81,7 +81,7 @@ namespace Azure_Management_Suite
 
                 // Set to step 1 before the header is drawn, so the caption reads step 1 of the
                 // current total.
-                reportCount = 1;
+                currentStep = 1;
                 SetlabelNumber( );
                 SetHeaderToCurrentPage( );
 
@@ -588,17 +588,17 @@ namespace Azure_Management_Suite
 
                 if( objReportLists.ReportCategory == "AccessControlList" )
                 {
-                    nextStepLabel = 6;
+                    stepCount = 6;
                 }
                 else
                 {
-                    nextStepLabel = 5;
+                    stepCount = 5;
                 }
 
-                switch( reportCount )
+                switch( currentStep )
                 {
                     case 1:
-                        reportCount = 2;
+                        currentStep = 2;
                         if( objReportLists.ReportCategory == "CostAnalysisReport" )
                         {
                             // Only the cost report shows the date range and summarize controls on
@@ -614,7 +614,7 @@ namespace Azure_Management_Suite
                         break;
 
                     case 2:
-                        reportCount = 3;
+                        currentStep = 3;
                         if( objReportLists.ReportCategory == "AccessControlList" )
                         {
                             // Resources are collected once per window, so checked resources
@@ -645,7 +645,7 @@ namespace Azure_Management_Suite
                         break;
 
                     case 3:
-                        reportCount = 4;
+                        currentStep = 4;
                         if( objReportLists.ReportCategory == "AccessControlList" )
                         {
                             txtExportpath.Text = Product.CurrentPath( "Export", true );
@@ -659,7 +659,7 @@ namespace Azure_Management_Suite
                         break;
 
                     case 4:
-                        reportCount = 5;
+                        currentStep = 5;
                         if( objReportLists.ReportCategory == "AccessControlList" )
                         {
                             txtTaskName.Focus( );
@@ -684,7 +684,7 @@ namespace Azure_Management_Suite
                     case 5:
                         if( objReportLists.ReportCategory == "AccessControlList" )
                         {
-                            reportCount = 6;
+                            currentStep = 6;
                             lblConfigurationName.Content = this.txtTaskName.Text.Trim( );
 
                             banner.Text = GetScheduleDescription( );
@@ -746,21 +746,21 @@ namespace Azure_Management_Suite
         void MoveEditBack( )
         {
 
-            switch( reportCount )
+            switch( currentStep )
             {
                 case 1:
                     objReportLists.IsFocusable = true;
-                    reportCount = 1;
+                    currentStep = 1;
                     tabControl.SelectedIndex = 0;
                     break;
 
                 case 2:
-                    reportCount = 1;
+                    currentStep = 1;
                     tabControl.SelectedIndex = 0;
                     break;
 
                 case 3:
-                    reportCount = 2;
+                    currentStep = 2;
                     tabControl.SelectedIndex = 1;
                     break;
 
@@ -769,31 +769,31 @@ namespace Azure_Management_Suite
                     // name here picks out the same report as the category check in MoveNextTo.
                     if( objReportLists.ReportName == "Access Control List" )
                     {
-                        reportCount = 3;
+                        currentStep = 3;
                         tabControl.SelectedIndex = 2;
                     }
                     else
                    {
-                        reportCount = 3;                  
+                        currentStep = 3;                  
                         tabControl.SelectedIndex = 3;
                    }
                     break;
                 case 5:
                     if( objReportLists.ReportName == "Access Control List" )
                     {
-                        reportCount = 4;
+                        currentStep = 4;
                         tabControl.SelectedIndex = 3;
                     }
                     else
                     {
-                        reportCount = 4;
+                        currentStep = 4;
                         tabControl.SelectedIndex = 4;
                     }
                     break;
                 case 6:
                     if( objReportLists.ReportName == "Access Control List" )
                     {
-                        reportCount = 5;
+                        currentStep = 5;
                         tabControl.SelectedIndex = 4;
                     }
                     break;
@@ -936,12 +936,12 @@ namespace Azure_Management_Suite
 
         void UpdateTaskLabelAndNextButton( )
         {
-            if( nextStepLabel == reportCount )
+            if( stepCount == currentStep )
                 btnNext.Text = "_Finish";
             else
                 btnNext.Text = "_Next";
 
-            if( reportCount > 1 )
+            if( currentStep > 1 )
                 btnBack.IsEnabled = true;
             else
                 btnBack.IsEnabled = false;
@@ -1160,27 +1160,27 @@ namespace Azure_Management_Suite
                     labelcaption1.Text = "                Select the desired report to proceed. Only one report can be selected in this section.";
                     break;
                 case 1:
-                    labelcaption.Text = "Step " + reportCount + " of " + nextStepLabel + ": " + "Configure tenant settings";
+                    labelcaption.Text = "Step " + currentStep + " of " + stepCount + ": " + "Configure tenant settings";
                     labelcaption1.Text = "                Select a tenant to generate the report.";
                     break;
 
                 case 2:
-                    labelcaption.Text = "Step " + reportCount + " of " + nextStepLabel + ": " + "Resource Selcetion";
+                    labelcaption.Text = "Step " + currentStep + " of " + stepCount + ": " + "Resource Selcetion";
                     labelcaption1.Text = "                Select resources to generate the Access Control List report.";
                     break;
 
                 case 3:
-                    labelcaption.Text = "Step " + reportCount + " of " + nextStepLabel + ": " + "Delivery Options";
+                    labelcaption.Text = "Step " + currentStep + " of " + stepCount + ": " + "Delivery Options";
                     labelcaption1.Text = "                Select the report delivery options. You can Export and E-mail the reports using the options below. In case of export option, for each task, a sub-folder with the task name will be created under the specified export path. The selected report will be exported to a time-stamped folder in the format 'yyyy-mm-dd hh:mm:ss' under the task name folder.";
                     break;
                 
                 case 4:
-                    labelcaption.Text = "Step " + reportCount + " of " + nextStepLabel + ": " + "Schedule Settings";
+                    labelcaption.Text = "Step " + currentStep + " of " + stepCount + ": " + "Schedule Settings";
                     labelcaption1.Text = "                Enter a unique task name and specify its schedule settings.";
                     break;
 
                 case 5:
-                    labelcaption.Text = "Step " + reportCount + " of " + nextStepLabel + ": " + "Summary";
+                    labelcaption.Text = "Step " + currentStep + " of " + stepCount + ": " + "Summary";
                     labelcaption1.Text = "                Click Finish to save the task details.";
                     break;
                 
