@@ -756,7 +756,6 @@ namespace Azure_Management_Suite
         /// <param name="e">Routed Event Arguments</param>
         private void btnClearFilter_Click(object sender, RoutedEventArgs e)
         {
-            string s1 = "";
             SQLiteConnection objSQLiteConnection = new SQLiteConnection();
             string strquery = "";
             DataTable objdata = new DataTable();
@@ -764,8 +763,7 @@ namespace Azure_Management_Suite
             {
                 lstConditions.Items.Clear();
                 strWHERE = "";
-                s1 = QueryWithoutFilter();
-                DisplayValues(s1, strDatabasePath);
+                DisplayValues(QueryWithoutFilter(), strDatabasePath);
                 if (lstConditions.Items.Count == 0)
                 {
                     btnRemoveFilter.IsEnabled = false;
@@ -821,7 +819,7 @@ namespace Azure_Management_Suite
         /// <param name="e">Routed Event Arguments</param>
         private void btnApplyFilter_Click(object sender, RoutedEventArgs e)
         {
-            string s1 = "";
+            string strConditions = "";
             string strquery = "";
             try
             {
@@ -831,22 +829,22 @@ namespace Azure_Management_Suite
                 }
                 foreach (String strLine in lstConditions.Items)
                 {
-                    if (!(s1 == ""))
+                    if (!(strConditions == ""))
                     {
-                        s1 = s1 + " ";
+                        strConditions = strConditions + " ";
                     }
-                    s1 = s1 + strLine;
+                    strConditions = strConditions + strLine;
                 }
                 UpdateTableFilterCondition();
                 if (ReportName == "User Log on/off History" || ReportName == "Usage Timeline History" || ReportName == "Password Change Report")
                 {
-                    strquery = "SELECT " + strSelectedFields + " From " + TableName + " Where " + s1;
-                    strWHERE = " Where " + s1;
+                    strquery = "SELECT " + strSelectedFields + " From " + TableName + " Where " + strConditions;
+                    strWHERE = " Where " + strConditions;
                 }
                 else
                 {
-                    strquery = "SELECT " + strSelectedFields + " From " + TableName + " Where [Session Index] =" + sessionIndex + " AND (" + s1 + ")";
-                    strWHERE = " AND (" + s1 + ")";
+                    strquery = "SELECT " + strSelectedFields + " From " + TableName + " Where [Session Index] =" + sessionIndex + " AND (" + strConditions + ")";
+                    strWHERE = " AND (" + strConditions + ")";
                 }
                 DisplayValues(strquery, strDatabasePath);
                 btnClearFilter.IsEnabled = true;

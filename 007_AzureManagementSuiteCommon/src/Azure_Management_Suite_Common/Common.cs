@@ -850,7 +850,7 @@ namespace Azure_Management_Suite_Common
         {
             // Writes the header when the log file is missing or holds no lines, so every entry
             // follows a header.
-            bool flag = false;
+            bool writeHeader = false;
             string strPath = "";
             
             try
@@ -877,9 +877,9 @@ namespace Azure_Management_Suite_Common
                 // A file holding only blank lines still counts as non-empty and gets no header.
                 if (linesText.Length <= 0)
                 {
-                    flag = true;
+                    writeHeader = true;
                 }
-                if (flag)
+                if (writeHeader)
                 {
                     // Opening without append replaces the empty file with the header.
                     var fileStream = new StreamWriter(strPath);
