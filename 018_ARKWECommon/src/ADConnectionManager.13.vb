@@ -8,12 +8,12 @@ Partial Public Class ADConnectionManager
 
     Public Shared Function GetADDomainsEXWithSeperator(ByRef ATree As TreeView, ByRef ABOnlyDomains As Boolean, ByRef ABWithRoot As Boolean, ByRef AStr_SelPict As String, ByRef ABForced As Boolean) As Boolean
         On Error GoTo L1
-        Dim WS As Boolean
-        Dim CPt As Object, Rst As Object
-        Dim TN2 As New TreeNode
-        Dim TN3 As New TreeNode
+        Dim IsConnectionOpen As Boolean
+        Dim objConnection As Object, objRecordset As Object
+        Dim DomainNode As New TreeNode
+        Dim DomainsGroupNode As New TreeNode
         Dim FilePath As String
-        WS = False
+        IsConnectionOpen = False
         Dim LoadInfo As Boolean = False
         ' Always returns True. Failures are only logged, and L1 resumes at L0, so the recordset
         ' and connection are closed on every path.
@@ -40,72 +40,72 @@ Partial Public Class ADConnectionManager
         End If
         LoadADDomainList()
         If (BackEndDatabase = 0) Then
-            CPt = CreateObject("ADODB.Connection")
-            Rst = CreateObject("ADODB.Recordset")
+            objConnection = CreateObject("ADODB.Connection")
+            objRecordset = CreateObject("ADODB.Recordset")
             FilePath = "ARKMain.lst"
-            WS = OpenConnection(CPt, CurrentPath(FilePath, True))
+            IsConnectionOpen = OpenConnection(objConnection, CurrentPath(FilePath, True))
         ElseIf (BackEndDatabase = 1) Then
-            WS = OpenDBConnectionEx(CPt, GetSQLDBName)
+            IsConnectionOpen = OpenDBConnectionEx(objConnection, GetSQLDBName)
         End If
-        If (WS) Then
+        If (IsConnectionOpen) Then
             If (BackEndDatabase = 0) Then
-                LoadInfo = OpenRecordSet(Rst, "Select distinct * from tblADDomains", CPt, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                LoadInfo = OpenRecordSet(objRecordset, "Select distinct * from tblADDomains", objConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             ElseIf (BackEndDatabase = 1) Then
-                LoadInfo = OpenRecordsetEx(CPt, Rst, "Select distinct * from [" + tableName + "tblADDomains]")
+                LoadInfo = OpenRecordsetEx(objConnection, objRecordset, "Select distinct * from [" + tableName + "tblADDomains]")
             End If
             If (LoadInfo) Then
-                Do While Not Rst.EOF
+                Do While Not objRecordset.EOF
                     ' The "Domains" group node, keyed "Slash", is made on the first row only, so
                     ' an empty table adds no group. With ABWithRoot it goes under the first root
                     ' node, which must already exist.
-                    Dim strKey As String = CStr(Rst("DomainName").Value)
+                    Dim strKey As String = CStr(objRecordset("DomainName").Value)
                     If (Not ABOnlyDomains) AndAlso (ATree.FindForm.Name = "frmChooseComputers") Then strKey = "D" & strKey
                     If (ABWithRoot) Then
                         If (Not ATree.Nodes(0).Nodes.ContainsKey("Slash")) Then
-                            TN3 = ATree.Nodes(0).Nodes.Add("Slash", "Domains", AStr_SelPict, AStr_SelPict)
-                            TN3.ImageKey = "dots"
-                            TN3.SelectedImageKey = "dots"
-                            TN3.NodeFont = New Font("Tahoma", 8, FontStyle.Bold)
+                            DomainsGroupNode = ATree.Nodes(0).Nodes.Add("Slash", "Domains", AStr_SelPict, AStr_SelPict)
+                            DomainsGroupNode.ImageKey = "dots"
+                            DomainsGroupNode.SelectedImageKey = "dots"
+                            DomainsGroupNode.NodeFont = New Font("Tahoma", 8, FontStyle.Bold)
                             ' Setting Text again after a bold NodeFont makes the TreeView measure
                             ' the label again, so the bold text is not clipped.
-                            With TN3: .Text = .Text + "": End With
+                            With DomainsGroupNode: .Text = .Text + "": End With
                         End If
                         ' Domain names are node keys (with the "D" prefix on the chooser form), so a
                         ' repeated name adds no second node and its node is reused.
                         If (Not ATree.Nodes(0).Nodes("Slash").Nodes.ContainsKey(strKey)) Then
-                            TN2 = ATree.Nodes(0).Nodes("Slash").Nodes.Add(Rst("DomainName").Value, Rst("DomainName").Value, AStr_SelPict, AStr_SelPict)
+                            DomainNode = ATree.Nodes(0).Nodes("Slash").Nodes.Add(objRecordset("DomainName").Value, objRecordset("DomainName").Value, AStr_SelPict, AStr_SelPict)
                         Else
-                            TN2 = ATree.Nodes(0).Nodes("Slash").Nodes(strKey)
+                            DomainNode = ATree.Nodes(0).Nodes("Slash").Nodes(strKey)
                         End If
                     Else
                         If (Not ATree.Nodes.ContainsKey("Slash")) Then
-                            TN3 = ATree.Nodes.Add("Slash", "Domains", AStr_SelPict, AStr_SelPict)
-                            TN3.ImageKey = "dots"
-                            TN3.SelectedImageKey = "dots"
-                            TN3.NodeFont = New Font("Tahoma", 8, FontStyle.Bold)
-                            With TN3: .Text = .Text + "": End With
+                            DomainsGroupNode = ATree.Nodes.Add("Slash", "Domains", AStr_SelPict, AStr_SelPict)
+                            DomainsGroupNode.ImageKey = "dots"
+                            DomainsGroupNode.SelectedImageKey = "dots"
+                            DomainsGroupNode.NodeFont = New Font("Tahoma", 8, FontStyle.Bold)
+                            With DomainsGroupNode: .Text = .Text + "": End With
                         End If
                         If (Not ATree.Nodes("Slash").Nodes.ContainsKey(strKey)) Then
-                            TN2 = ATree.Nodes("Slash").Nodes.Add(Rst("DomainName").Value, Rst("DomainName").Value, AStr_SelPict, AStr_SelPict)
+                            DomainNode = ATree.Nodes("Slash").Nodes.Add(objRecordset("DomainName").Value, objRecordset("DomainName").Value, AStr_SelPict, AStr_SelPict)
                         Else
-                            TN2 = ATree.Nodes("Slash").Nodes(strKey)
+                            DomainNode = ATree.Nodes("Slash").Nodes(strKey)
                         End If
                     End If
                     If (Not ABOnlyDomains) Then
                         ' Each domain gets one placeholder child, and the check keeps a repeated
                         ' row from adding another.
-                        If (Not TN2.Nodes.ContainsKey("Searching computers...")) Then
-                            TN2.Nodes.Add("Searching computers...", "Searching computers...", "torch", "torch")
+                        If (Not DomainNode.Nodes.ContainsKey("Searching computers...")) Then
+                            DomainNode.Nodes.Add("Searching computers...", "Searching computers...", "torch", "torch")
                         End If
                         ' In frmChooseComputers the key gets a "D" prefix, e.g. domain CORP
                         ' becomes key "DCORP".
                         If (ATree.FindForm.Name = "frmChooseComputers") Then
-                            TN2.Name = "D" & TN2.Text
+                            DomainNode.Name = "D" & DomainNode.Text
                         End If
                     Else
-                        TN2.Name = TN2.Text
+                        DomainNode.Name = DomainNode.Text
                     End If
-                    Rst.MoveNext()
+                    objRecordset.MoveNext()
                 Loop
             End If
         End If
@@ -114,15 +114,15 @@ Partial Public Class ADConnectionManager
 L0:
 
         If (BackEndDatabase = 0) Then
-            CloseRecordset(Rst, True)
+            CloseRecordset(objRecordset, True)
         Else
-            CloseRecordsetEx(Rst)
+            CloseRecordsetEx(objRecordset)
         End If
 
         If (BackEndDatabase = 0) Then
-            CloseConnection(CPt)
+            CloseConnection(objConnection)
         Else
-            CloseDBConnectionEx(CPt)
+            CloseDBConnectionEx(objConnection)
         End If
 
         Exit Function

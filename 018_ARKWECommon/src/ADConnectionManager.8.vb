@@ -136,10 +136,10 @@ Partial Public Class ADConnectionManager
     ''' <param name="StrDomainName">domainname</param>
     ''' <remarks></remarks>
     Public Shared Sub SetPassWordChar(strProfileName As String, ByRef Password As String, StrDomainName As String)
-        Dim str1 As String = String.Empty
+        Dim strMaskedPassword As String = String.Empty
         Dim strpwd As String = String.Empty
         Dim strProfile As String = String.Empty
-        Dim objdr1 As DataRow
+        Dim objdrProfile As DataRow
         Dim chEach As Char
 
         Try
@@ -150,7 +150,7 @@ Partial Public Class ADConnectionManager
                 If ProfileManagment.IsProfileExists(strProfile) Then
                     strpwd = ProfileManagment.GetPasswordForProfile(strProfile)
                     For Each ch As Char In strpwd
-                        str1 = str1 & "*"
+                        strMaskedPassword = strMaskedPassword & "*"
                     Next
                 Else
                     ' Without a saved profile, the password is taken from column 2 of the temp
@@ -158,18 +158,18 @@ Partial Public Class ADConnectionManager
                     ' primary key for Contains and Find.
                     If TempProfileTable.Rows.Count > 0 Then
                         If TempProfileTable.Rows.Contains(StrDomainName) Then
-                            objdr1 = TempProfileTable.Rows.Find(StrDomainName)
-                            If objdr1 IsNot Nothing Then
-                                strpwd = objdr1(2).ToString
+                            objdrProfile = TempProfileTable.Rows.Find(StrDomainName)
+                            If objdrProfile IsNot Nothing Then
+                                strpwd = objdrProfile(2).ToString
                                 For Each chEach In strpwd
-                                    str1 = str1 & "*"
+                                    strMaskedPassword = strMaskedPassword & "*"
                                 Next
                             End If
                         End If
                     End If
                 End If
             End If
-            Password = str1
+            Password = strMaskedPassword
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "SetPassWordChar")

@@ -182,11 +182,11 @@ Public Class CustomExcelExport
     ''' value is written as a text cell, so numbers and dates appear as text.
     ''' </summary>
     Public Function AppendRecordSet(objRecordset As Object) As Boolean
-        Dim lastRow As Row
+        Dim productInfoSpacerRow As Row
         Dim currRow As Row
         Dim currCell As Cell
-        Dim lastCell As CellValue
-        Dim text1 As Row
+        Dim currCellValue As CellValue
+        Dim headerSpacerRow As Row
         Dim Sqlstr As System.Text.StringBuilder
         Dim HeaderName As String
         Dim HeaderText As String
@@ -203,17 +203,17 @@ Public Class CustomExcelExport
 
                 currCell = New Cell()
                 currCell.DataType = CellValues.String
-                lastCell = New CellValue()
-                CType(lastCell, CellValue).Text = "Admin Report Kit for Windows Enterprise v9.0 , " & DateTime.Now
-                CType(currCell, OpenXmlCompositeElement).Append(CType(lastCell, OpenXmlElement))
+                currCellValue = New CellValue()
+                currCellValue.Text = "Admin Report Kit for Windows Enterprise v9.0 , " & DateTime.Now
+                CType(currCell, OpenXmlCompositeElement).Append(CType(currCellValue, OpenXmlElement))
 
-                CType(Me.ExcelReportwriter, OpenXmlWriter).WriteElement(currCell)
+                Me.ExcelReportwriter.WriteElement(currCell)
                 '// We are now finished with the row, so write the end element.
                 Me.ExcelReportwriter.WriteEndElement()
 
                 ' Add a blank row for spacing.
-                lastRow = New Row()
-                Me.ExcelReportwriter.WriteStartElement(lastRow)
+                productInfoSpacerRow = New Row()
+                Me.ExcelReportwriter.WriteStartElement(productInfoSpacerRow)
                 Me.ExcelReportwriter.WriteEndElement()
             End If
 
@@ -228,18 +228,18 @@ Public Class CustomExcelExport
 
                     currCell = New Cell()
                     currCell.DataType = CellValues.String
-                    lastCell = New CellValue()
-                    CType(lastCell, CellValue).Text = HeaderName & ": " & HeaderText
-                    CType(currCell, OpenXmlCompositeElement).Append(CType(lastCell, OpenXmlElement))
+                    currCellValue = New CellValue()
+                    currCellValue.Text = HeaderName & ": " & HeaderText
+                    CType(currCell, OpenXmlCompositeElement).Append(CType(currCellValue, OpenXmlElement))
 
-                    CType(Me.ExcelReportwriter, OpenXmlWriter).WriteElement(currCell)
+                    Me.ExcelReportwriter.WriteElement(currCell)
                     '// We are now finished with the row, so write the end element.
                     Me.ExcelReportwriter.WriteEndElement()
                 Next
 
                 ' Add a blank row for spacing.
-                text1 = New Row()
-                Me.ExcelReportwriter.WriteStartElement(text1)
+                headerSpacerRow = New Row()
+                Me.ExcelReportwriter.WriteStartElement(headerSpacerRow)
                 Me.ExcelReportwriter.WriteEndElement()
             End If
 
@@ -257,11 +257,11 @@ Public Class CustomExcelExport
                 For Each objField As ADOR.Field In objRecordset.Fields
                     currCell = New Cell()
                     currCell.DataType = CellValues.String
-                    lastCell = New CellValue()
-                    CType(lastCell, CellValue).Text = objField.Name.ToString()
-                    CType(currCell, OpenXmlCompositeElement).Append(CType(lastCell, OpenXmlElement))
+                    currCellValue = New CellValue()
+                    currCellValue.Text = objField.Name.ToString()
+                    CType(currCell, OpenXmlCompositeElement).Append(CType(currCellValue, OpenXmlElement))
 
-                    CType(Me.ExcelReportwriter, OpenXmlWriter).WriteElement(currCell)
+                    Me.ExcelReportwriter.WriteElement(currCell)
                 Next
 
                 ' We are now finished with the row, so write the end element.
@@ -282,7 +282,7 @@ Public Class CustomExcelExport
 
                     currCell = New Cell()
                     currCell.DataType = CellValues.String
-                    lastCell = New CellValue()
+                    currCellValue = New CellValue()
                     If IsDBNull(objRecordset(objField.Name).Value.ToString) Then
                         Str.Length = 0
                         Str.Append("")
@@ -290,9 +290,9 @@ Public Class CustomExcelExport
                         Str.Append(objRecordset(objField.Name).Value.ToString())
                     End If
 
-                    CType(lastCell, CellValue).Text = Str.ToString()
-                    CType(currCell, OpenXmlCompositeElement).Append(CType(lastCell, OpenXmlElement))
-                    CType(Me.ExcelReportwriter, OpenXmlWriter).WriteElement(currCell)
+                    currCellValue.Text = Str.ToString()
+                    CType(currCell, OpenXmlCompositeElement).Append(CType(currCellValue, OpenXmlElement))
+                    Me.ExcelReportwriter.WriteElement(currCell)
                     ' Str is reused for every cell. Without this reset, the Append above would
                     ' join the text of consecutive cells.
                     Str.Length = 0
@@ -343,11 +343,11 @@ Public Class CustomExcelExport
                             For Each objField As ADOR.Field In objRecordset.Fields
                                 currCell = New Cell()
                                 currCell.DataType = CellValues.String
-                                lastCell = New CellValue()
-                                CType(lastCell, CellValue).Text = objField.Name.ToString()
-                                CType(currCell, OpenXmlCompositeElement).Append(CType(lastCell, OpenXmlElement))
+                                currCellValue = New CellValue()
+                                currCellValue.Text = objField.Name.ToString()
+                                CType(currCell, OpenXmlCompositeElement).Append(CType(currCellValue, OpenXmlElement))
 
-                                CType(Me.ExcelReportwriter, OpenXmlWriter).WriteElement(currCell)
+                                Me.ExcelReportwriter.WriteElement(currCell)
                             Next
 
                             ' We are now finished with the row, so write the end element.
@@ -547,12 +547,12 @@ Public Class CustomExcelExport
                         ' of input file and load
                         ' into an array
                         splitteditems = SplitCsvLine(sr.ReadLine())
-                        Dim zz As String
-                        For Each zz In splitteditems
+                        Dim cellText As String
+                        For Each cellText In splitteditems
                             currCell = New Cell()
                             currCell.DataType = CellValues.String
                             newCellValue = New CellValue()
-                            newCellValue.Text = zz
+                            newCellValue.Text = cellText
                             currCell.Append(newCellValue)
                             Writer.WriteElement(currCell)
                         Next
@@ -620,11 +620,11 @@ Public Class CustomExcelExport
     ''' The following Sub takes datagridview as argument, every thing else is similar to the above.
     ''' </summary>
     Public Function AppendDataFromGridView(ByVal grd As System.Windows.Forms.DataGridView) As Boolean
-        Dim lastRow As Row
+        Dim productInfoSpacerRow As Row
         Dim currRow As Row
         Dim currCell As Cell
-        Dim lastCell As CellValue
-        Dim text1 As Row
+        Dim currCellValue As CellValue
+        Dim headerSpacerRow As Row
         Dim Sqlstr As System.Text.StringBuilder
         Dim HeaderName As String
         Dim HeaderText As String
@@ -642,17 +642,17 @@ Public Class CustomExcelExport
 
                 currCell = New Cell()
                 currCell.DataType = CellValues.String
-                lastCell = New CellValue()
-                CType(lastCell, CellValue).Text = "Admin Report Kit for Windows Enterprise v9.0 , " & DateTime.Now
-                CType(currCell, OpenXmlCompositeElement).Append(CType(lastCell, OpenXmlElement))
+                currCellValue = New CellValue()
+                currCellValue.Text = "Admin Report Kit for Windows Enterprise v9.0 , " & DateTime.Now
+                CType(currCell, OpenXmlCompositeElement).Append(CType(currCellValue, OpenXmlElement))
 
-                CType(Me.ExcelReportwriter, OpenXmlWriter).WriteElement(currCell)
+                Me.ExcelReportwriter.WriteElement(currCell)
                 '// We are now finished with the row, so write the end element.
                 Me.ExcelReportwriter.WriteEndElement()
 
                 ' Add a blank row for spacing.
-                lastRow = New Row()
-                Me.ExcelReportwriter.WriteStartElement(lastRow)
+                productInfoSpacerRow = New Row()
+                Me.ExcelReportwriter.WriteStartElement(productInfoSpacerRow)
                 Me.ExcelReportwriter.WriteEndElement()
             End If
 
@@ -666,18 +666,18 @@ Public Class CustomExcelExport
 
                     currCell = New Cell()
                     currCell.DataType = CellValues.String
-                    lastCell = New CellValue()
-                    CType(lastCell, CellValue).Text = HeaderName & ": " & HeaderText
-                    CType(currCell, OpenXmlCompositeElement).Append(CType(lastCell, OpenXmlElement))
+                    currCellValue = New CellValue()
+                    currCellValue.Text = HeaderName & ": " & HeaderText
+                    CType(currCell, OpenXmlCompositeElement).Append(CType(currCellValue, OpenXmlElement))
 
-                    CType(Me.ExcelReportwriter, OpenXmlWriter).WriteElement(currCell)
+                    Me.ExcelReportwriter.WriteElement(currCell)
                     '// We are now finished with the row, so write the end element.
                     Me.ExcelReportwriter.WriteEndElement()
                 Next
 
                 ' Add a blank row for spacing.
-                text1 = New Row()
-                Me.ExcelReportwriter.WriteStartElement(text1)
+                headerSpacerRow = New Row()
+                Me.ExcelReportwriter.WriteStartElement(headerSpacerRow)
                 Me.ExcelReportwriter.WriteEndElement()
             End If
 
@@ -690,11 +690,11 @@ Public Class CustomExcelExport
                 For Each gridColumn As System.Windows.Forms.DataGridViewColumn In grd.Columns
                     currCell = New Cell()
                     currCell.DataType = CellValues.String
-                    lastCell = New CellValue()
-                    CType(lastCell, CellValue).Text = gridColumn.HeaderText.ToString()
-                    CType(currCell, OpenXmlCompositeElement).Append(CType(lastCell, OpenXmlElement))
+                    currCellValue = New CellValue()
+                    currCellValue.Text = gridColumn.HeaderText.ToString()
+                    CType(currCell, OpenXmlCompositeElement).Append(CType(currCellValue, OpenXmlElement))
 
-                    CType(Me.ExcelReportwriter, OpenXmlWriter).WriteElement(currCell)
+                    Me.ExcelReportwriter.WriteElement(currCell)
                 Next
 
                 ' We are now finished with the row, so write the end element.
@@ -713,7 +713,7 @@ Public Class CustomExcelExport
 
                         currCell = New Cell()
                         currCell.DataType = CellValues.String
-                        lastCell = New CellValue()
+                        currCellValue = New CellValue()
                         If gridRow.Cells(cellVal).Value Is Nothing OrElse IsDBNull(gridRow.Cells(cellVal).Value) Then
                             Str.Length = 0
                             Str.Append("")
@@ -721,9 +721,9 @@ Public Class CustomExcelExport
                             Str.Append(gridRow.Cells(cellVal).Value.ToString())
                         End If
 
-                        CType(lastCell, CellValue).Text = Str.ToString()
-                        CType(currCell, OpenXmlCompositeElement).Append(CType(lastCell, OpenXmlElement))
-                        CType(Me.ExcelReportwriter, OpenXmlWriter).WriteElement(currCell)
+                        currCellValue.Text = Str.ToString()
+                        CType(currCell, OpenXmlCompositeElement).Append(CType(currCellValue, OpenXmlElement))
+                        Me.ExcelReportwriter.WriteElement(currCell)
                         Str.Length = 0
                     Next ' gridcolumn
                     Me.AddedRowIndex = Me.AddedRowIndex + 1
@@ -753,11 +753,11 @@ Public Class CustomExcelExport
                                 For Each gridColumn As System.Windows.Forms.DataGridViewColumn In grd.Columns
                                     currCell = New Cell()
                                     currCell.DataType = CellValues.String
-                                    lastCell = New CellValue()
-                                    CType(lastCell, CellValue).Text = gridColumn.HeaderText.ToString()
-                                    CType(currCell, OpenXmlCompositeElement).Append(CType(lastCell, OpenXmlElement))
+                                    currCellValue = New CellValue()
+                                    currCellValue.Text = gridColumn.HeaderText.ToString()
+                                    CType(currCell, OpenXmlCompositeElement).Append(CType(currCellValue, OpenXmlElement))
 
-                                    CType(Me.ExcelReportwriter, OpenXmlWriter).WriteElement(currCell)
+                                    Me.ExcelReportwriter.WriteElement(currCell)
                                 Next
 
                                 ' We are now finished with the row, so write the end element.
@@ -792,11 +792,11 @@ Public Class CustomExcelExport
     ''' The following Function takes a datatable as argument, every thing else is similar to the above.
     ''' </summary>
     Public Function AppendDataFromDataTable(ByVal grd As System.Data.DataTable) As Boolean
-        Dim lastRow As Row
+        Dim productInfoSpacerRow As Row
         Dim currRow As Row
         Dim currCell As Cell
-        Dim lastCell As CellValue
-        Dim text1 As Row
+        Dim currCellValue As CellValue
+        Dim headerSpacerRow As Row
         Dim Sqlstr As System.Text.StringBuilder
         Dim HeaderName As String
         Dim HeaderText As String
@@ -814,17 +814,17 @@ Public Class CustomExcelExport
 
                 currCell = New Cell()
                 currCell.DataType = CellValues.String
-                lastCell = New CellValue()
-                CType(lastCell, CellValue).Text = "Admin Report Kit for Windows Enterprise v9.0 , " & DateTime.Now
-                CType(currCell, OpenXmlCompositeElement).Append(CType(lastCell, OpenXmlElement))
+                currCellValue = New CellValue()
+                currCellValue.Text = "Admin Report Kit for Windows Enterprise v9.0 , " & DateTime.Now
+                CType(currCell, OpenXmlCompositeElement).Append(CType(currCellValue, OpenXmlElement))
 
-                CType(Me.ExcelReportwriter, OpenXmlWriter).WriteElement(currCell)
+                Me.ExcelReportwriter.WriteElement(currCell)
                 '// We are now finished with the row, so write the end element.
                 Me.ExcelReportwriter.WriteEndElement()
 
                 ' Add a blank row for spacing.
-                lastRow = New Row()
-                Me.ExcelReportwriter.WriteStartElement(lastRow)
+                productInfoSpacerRow = New Row()
+                Me.ExcelReportwriter.WriteStartElement(productInfoSpacerRow)
                 Me.ExcelReportwriter.WriteEndElement()
             End If
 
@@ -838,18 +838,18 @@ Public Class CustomExcelExport
 
                     currCell = New Cell()
                     currCell.DataType = CellValues.String
-                    lastCell = New CellValue()
-                    CType(lastCell, CellValue).Text = HeaderName & ": " & HeaderText
-                    CType(currCell, OpenXmlCompositeElement).Append(CType(lastCell, OpenXmlElement))
+                    currCellValue = New CellValue()
+                    currCellValue.Text = HeaderName & ": " & HeaderText
+                    CType(currCell, OpenXmlCompositeElement).Append(CType(currCellValue, OpenXmlElement))
 
-                    CType(Me.ExcelReportwriter, OpenXmlWriter).WriteElement(currCell)
+                    Me.ExcelReportwriter.WriteElement(currCell)
                     '// We are now finished with the row, so write the end element.
                     Me.ExcelReportwriter.WriteEndElement()
                 Next
 
                 ' Add a blank row for spacing.
-                text1 = New Row()
-                Me.ExcelReportwriter.WriteStartElement(text1)
+                headerSpacerRow = New Row()
+                Me.ExcelReportwriter.WriteStartElement(headerSpacerRow)
                 Me.ExcelReportwriter.WriteEndElement()
             End If
 
@@ -862,11 +862,11 @@ Public Class CustomExcelExport
                 For Each gridColumn As System.Data.DataColumn In grd.Columns
                     currCell = New Cell()
                     currCell.DataType = CellValues.String
-                    lastCell = New CellValue()
-                    CType(lastCell, CellValue).Text = gridColumn.ColumnName.ToString()
-                    CType(currCell, OpenXmlCompositeElement).Append(CType(lastCell, OpenXmlElement))
+                    currCellValue = New CellValue()
+                    currCellValue.Text = gridColumn.ColumnName.ToString()
+                    CType(currCell, OpenXmlCompositeElement).Append(CType(currCellValue, OpenXmlElement))
 
-                    CType(Me.ExcelReportwriter, OpenXmlWriter).WriteElement(currCell)
+                    Me.ExcelReportwriter.WriteElement(currCell)
                 Next
 
                 ' We are now finished with the row, so write the end element.
@@ -884,7 +884,7 @@ Public Class CustomExcelExport
 
                         currCell = New Cell()
                         currCell.DataType = CellValues.String
-                        lastCell = New CellValue()
+                        currCellValue = New CellValue()
                         If IsDBNull(gridRow(cellVal).ToString()) Then
                             Str.Length = 0
                             Str.Append("")
@@ -894,9 +894,9 @@ Public Class CustomExcelExport
                             Str.Append(gridRow(cellVal).ToString())
                         End If
 
-                        CType(lastCell, CellValue).Text = Str.ToString()
-                        CType(currCell, OpenXmlCompositeElement).Append(CType(lastCell, OpenXmlElement))
-                        CType(Me.ExcelReportwriter, OpenXmlWriter).WriteElement(currCell)
+                        currCellValue.Text = Str.ToString()
+                        CType(currCell, OpenXmlCompositeElement).Append(CType(currCellValue, OpenXmlElement))
+                        Me.ExcelReportwriter.WriteElement(currCell)
                         Str.Length = 0
                     Next ' gridcolumn
                     Me.AddedRowIndex = Me.AddedRowIndex + 1
@@ -927,11 +927,11 @@ Public Class CustomExcelExport
                                 For Each gridColumn As System.Data.DataColumn In grd.Columns
                                     currCell = New Cell()
                                     currCell.DataType = CellValues.String
-                                    lastCell = New CellValue()
-                                    CType(lastCell, CellValue).Text = gridColumn.ColumnName.ToString()
-                                    CType(currCell, OpenXmlCompositeElement).Append(CType(lastCell, OpenXmlElement))
+                                    currCellValue = New CellValue()
+                                    currCellValue.Text = gridColumn.ColumnName.ToString()
+                                    CType(currCell, OpenXmlCompositeElement).Append(CType(currCellValue, OpenXmlElement))
 
-                                    CType(Me.ExcelReportwriter, OpenXmlWriter).WriteElement(currCell)
+                                    Me.ExcelReportwriter.WriteElement(currCell)
                                 Next
 
                                 ' We are now finished with the row, so write the end element.

@@ -665,7 +665,7 @@ Public Class frmEnumeration
         Dim ObjWbemLocator As Object
         Dim items As Object
         Dim callConnectServer As String = String.Empty
-        Dim Obj As Object
+        Dim objWMIService As Object
         Dim strpdcName As String = ""
         Dim strserverName As String
         Dim srvname As String
@@ -685,10 +685,10 @@ Public Class frmEnumeration
                 End If
             End If
 
-            Obj = ObjWbemLocator.ConnectServer(strserverName, "root\cimv2", strUserName, strPassword)
-            items = Obj.ExecQuery("Select * from Win32_Service")
-            Obj.Security_.ImpersonationLevel = ImpLevState2
-            Obj.Security_.AuthenticationLevel = AnnounceState
+            objWMIService = ObjWbemLocator.ConnectServer(strserverName, "root\cimv2", strUserName, strPassword)
+            items = objWMIService.ExecQuery("Select * from Win32_Service")
+            objWMIService.Security_.ImpersonationLevel = ImpLevState2
+            objWMIService.Security_.AuthenticationLevel = AnnounceState
             For Each objrec In items
                 ' Stops at the first service named Browser, so at most one line is logged.
                 If objrec.Name = "Browser" Then

@@ -1815,7 +1815,7 @@ L0:
         ' This function will retrieve the computers in the selected domain(s)
         ' Considers the SQL backend and active directory enumeration
 
-        ' 27-Oct-10 : Change done to fill only DCs added for ticket #1371
+        ' 27-Oct-10 : Change done to fill only DCs
         On Error GoTo L1
 
         Dim I As Short

@@ -15,102 +15,102 @@ Imports Pelvera.Windows.Application.UI
 
 Partial Public Class ADConnectionManager
 
-    Partial Friend Class n
-        Public pp As Integer
-        Public pq As Dictionary(Of String, String)
-        Public pr As String
-        Public ps As ProcessStatusUpdater
-        Public pt As Integer
+    Partial Friend Class DomainControllerPing
+        Public iCompletedCount As Integer
+        Public dictScanInfo As Dictionary(Of String, String)
+        Public strDomainName As String
+        Public statusUpdater As ProcessStatusUpdater
+        Public iTotalCount As Integer
 
         ''' <summary>
-        ''' Pings strDC, records it in pq as "DC" if it replies, and shows "pp of pt" progress. pp
+        ''' Pings strDC, records it in dictScanInfo as "DC" if it replies, and shows "iCompletedCount of iTotalCount" progress. iCompletedCount
         ''' advances exactly once on each path: reply, no reply or exception.
         ''' </summary>
-        Public Sub py(strDC As String)
+        Public Sub PingDomainController(strDC As String)
             Try
                 If Not IsNothing(processupdater.UpdaterUI) Then
                     ' Invoke is synchronous, so this thread waits until the UI thread has drawn
-                    ' the text, and the lambda reads pp and pt as they are now.
+                    ' the text, and the lambda reads iCompletedCount and iTotalCount as they are now.
                     If processupdater.UpdaterUI.InvokeRequired Then
-                        ps = New ProcessStatusUpdater(False)
-                        ' The lambda reads ps, a field, so it always sees the updater assigned
+                        statusUpdater = New ProcessStatusUpdater(False)
+                        ' The lambda reads statusUpdater, a field, so it always sees the updater assigned
                         ' here.
-                        ps = processupdater
+                        statusUpdater = processupdater
                         processupdater.UpdaterUI.Invoke(New Forms.MethodInvoker(Sub()
-                                                                                    ' With pp = 3, pt = 10, pr and strDC passed through
+                                                                                    ' With iCompletedCount = 3, iTotalCount = 10, strDomainName and strDC passed through
                                                                                     ' mGlob.Quotes, the first line reads "Loading
                                                                                     ' computer(s) 3 of 10 in the domain …", and the
                                                                                     ' second names the computer being pinged.
-                                                                                    ps.OnProcessStatusUpdate("Loading computer(s) " & pp & " of " & pt & " in the domain " & mGlob.Quotes(pr) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
+                                                                                    statusUpdater.OnProcessStatusUpdate("Loading computer(s) " & iCompletedCount & " of " & iTotalCount & " in the domain " & mGlob.Quotes(strDomainName) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
                                                                                 End Sub))
                     Else
-                        ' This update comes before pp moves, so the count shows computers already
+                        ' This update comes before iCompletedCount moves, so the count shows computers already
                         ' finished, not this one.
-                        processupdater.OnProcessStatusUpdate("Loading computer(s) " & pp & " of " & pt & " in the domain " & mGlob.Quotes(pr) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
+                        processupdater.OnProcessStatusUpdate("Loading computer(s) " & iCompletedCount & " of " & iTotalCount & " in the domain " & mGlob.Quotes(strDomainName) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
                     End If
                 Else
                     ' Without a UI control there is nothing to marshal to, so the update runs on
                     ' the calling thread.
-                    processupdater.OnProcessStatusUpdate("Loading computer(s) " & pp & " of " & pt & " in the domain " & mGlob.Quotes(pr) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
+                    processupdater.OnProcessStatusUpdate("Loading computer(s) " & iCompletedCount & " of " & iTotalCount & " in the domain " & mGlob.Quotes(strDomainName) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
                 End If
 
-                ' Any exception from the ping or from pq.Add goes to the Catch below, which still
+                ' Any exception from the ping or from dictScanInfo.Add goes to the Catch below, which still
                 ' counts this computer.
                 If My.Computer.Network.Ping(strDC) Then
-                    ' Add runs before pp += 1, so a strDC already in pq throws here before the
+                    ' Add runs before iCompletedCount += 1, so a strDC already in dictScanInfo throws here before the
                     ' count moves. The Catch then counts it once.
-                    pq.Add(strDC, "DC")
-                    pp += 1
+                    dictScanInfo.Add(strDC, "DC")
+                    iCompletedCount += 1
                     If Not IsNothing(processupdater.UpdaterUI) Then
                         If processupdater.UpdaterUI.InvokeRequired Then
-                            ps = New ProcessStatusUpdater(False)
-                            ps = processupdater
+                            statusUpdater = New ProcessStatusUpdater(False)
+                            statusUpdater = processupdater
                             processupdater.UpdaterUI.Invoke(New Forms.MethodInvoker(Sub()
-                                                                                        ps.OnProcessStatusUpdate("Loading computer(s) " & pp & " of " & pt & " in the domain " & mGlob.Quotes(pr) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
+                                                                                        statusUpdater.OnProcessStatusUpdate("Loading computer(s) " & iCompletedCount & " of " & iTotalCount & " in the domain " & mGlob.Quotes(strDomainName) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
                                                                                     End Sub))
                         Else
-                            processupdater.OnProcessStatusUpdate("Loading computer(s) " & pp & " of " & pt & " in the domain " & mGlob.Quotes(pr) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
+                            processupdater.OnProcessStatusUpdate("Loading computer(s) " & iCompletedCount & " of " & iTotalCount & " in the domain " & mGlob.Quotes(strDomainName) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
                         End If
                     Else
-                        processupdater.OnProcessStatusUpdate("Loading computer(s) " & pp & " of " & pt & " in the domain " & mGlob.Quotes(pr) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
+                        processupdater.OnProcessStatusUpdate("Loading computer(s) " & iCompletedCount & " of " & iTotalCount & " in the domain " & mGlob.Quotes(strDomainName) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
                     End If
                 Else
-                    ' A computer that does not reply is counted but left out of pq, so "pp of pt"
-                    ' can still reach pt.
-                    pp += 1
+                    ' A computer that does not reply is counted but left out of dictScanInfo, so "iCompletedCount of iTotalCount"
+                    ' can still reach iTotalCount.
+                    iCompletedCount += 1
                     If Not IsNothing(processupdater.UpdaterUI) Then
                         If processupdater.UpdaterUI.InvokeRequired Then
-                            ps = New ProcessStatusUpdater(False)
-                            ps = processupdater
+                            statusUpdater = New ProcessStatusUpdater(False)
+                            statusUpdater = processupdater
                             processupdater.UpdaterUI.Invoke(New Forms.MethodInvoker(Sub()
-                                                                                        ps.OnProcessStatusUpdate("Loading computer(s) " & pp & " of " & pt & " in the domain " & mGlob.Quotes(pr) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
+                                                                                        statusUpdater.OnProcessStatusUpdate("Loading computer(s) " & iCompletedCount & " of " & iTotalCount & " in the domain " & mGlob.Quotes(strDomainName) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
                                                                                     End Sub))
                         Else
-                            processupdater.OnProcessStatusUpdate("Loading computer(s) " & pp & " of " & pt & " in the domain " & mGlob.Quotes(pr) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
+                            processupdater.OnProcessStatusUpdate("Loading computer(s) " & iCompletedCount & " of " & iTotalCount & " in the domain " & mGlob.Quotes(strDomainName) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
                         End If
                     Else
-                        processupdater.OnProcessStatusUpdate("Loading computer(s) " & pp & " of " & pt & " in the domain " & mGlob.Quotes(pr) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
+                        processupdater.OnProcessStatusUpdate("Loading computer(s) " & iCompletedCount & " of " & iTotalCount & " in the domain " & mGlob.Quotes(strDomainName) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
                     End If
                 End If
             Catch ex As Exception
                 ' Every exception in the Try block writes this same "no longer available" message,
-                ' including a duplicate key from pq.Add.
-                mGlob.WriteToLog(ELogType.ERRORLOG, """" & strDC & """ is skipped because it is no longer available in network.", MODULE_NAME, "EnumerateComputersTreeNode for domain=" & pr)
+                ' including a duplicate key from dictScanInfo.Add.
+                mGlob.WriteToLog(ELogType.ERRORLOG, """" & strDC & """ is skipped because it is no longer available in network.", MODULE_NAME, "EnumerateComputersTreeNode for domain=" & strDomainName)
                 ' The count moves here as well, so a failed computer does not stall the progress
                 ' text.
-                pp += 1
+                iCompletedCount += 1
                 If Not IsNothing(processupdater.UpdaterUI) Then
                     If processupdater.UpdaterUI.InvokeRequired Then
-                        ps = New ProcessStatusUpdater(False)
-                        ps = processupdater
+                        statusUpdater = New ProcessStatusUpdater(False)
+                        statusUpdater = processupdater
                         processupdater.UpdaterUI.Invoke(New Forms.MethodInvoker(Sub()
-                                                                                    ps.OnProcessStatusUpdate("Loading computer(s) " & pp & " of " & pt & " in the domain " & mGlob.Quotes(pr) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
+                                                                                    statusUpdater.OnProcessStatusUpdate("Loading computer(s) " & iCompletedCount & " of " & iTotalCount & " in the domain " & mGlob.Quotes(strDomainName) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
                                                                                 End Sub))
                     Else
-                        processupdater.OnProcessStatusUpdate("Loading computer(s) " & pp & " of " & pt & " in the domain " & mGlob.Quotes(pr) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
+                        processupdater.OnProcessStatusUpdate("Loading computer(s) " & iCompletedCount & " of " & iTotalCount & " in the domain " & mGlob.Quotes(strDomainName) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
                     End If
                 Else
-                    processupdater.OnProcessStatusUpdate("Loading computer(s) " & pp & " of " & pt & " in the domain " & mGlob.Quotes(pr) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
+                    processupdater.OnProcessStatusUpdate("Loading computer(s) " & iCompletedCount & " of " & iTotalCount & " in the domain " & mGlob.Quotes(strDomainName) & vbCrLf & "Pinging computer " & mGlob.Quotes(strDC) & "...")
                 End If
             End Try
         End Sub

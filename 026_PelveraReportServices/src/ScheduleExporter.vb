@@ -157,8 +157,7 @@ Public Class ScheduleExporter
                 .StartReportProcessing()
             End With
         Catch ex As Exception
-            Dim errornumber As Integer = Err.Number
-            WriteToLog(errornumber.ToString(), ex.Message, strMethodName, "New")
+            WriteToLog(Err.Number.ToString(), ex.Message, strMethodName, "New")
         End Try
     End Sub
     ''' <summary>
@@ -182,8 +181,7 @@ L0:
         Try
             objCustomformat.EndReportProcessing(Legends)
         Catch ex As Exception
-            Dim errornumber As Integer = Err.Number
-            WriteToLog(errornumber.ToString(), ex.Message, strMethodName, "EndCustomExportprocess")
+            WriteToLog(Err.Number.ToString(), ex.Message, strMethodName, "EndCustomExportprocess")
         End Try
     End Sub
     'SQL
@@ -272,8 +270,7 @@ L0:
         Catch ex As Exception
             ' Failures are logged and swallowed, so the caller can carry on with further export
             ' calls on the same writer.
-            Dim errornumber As Integer = Err.Number
-            WriteToLog(errornumber.ToString(), ex.Message, strMethodName, "ScheduleReportExportSQL")
+            WriteToLog(Err.Number.ToString(), ex.Message, strMethodName, "ScheduleReportExportSQL")
         End Try
     End Sub
     'MDB
@@ -340,8 +337,7 @@ L0:
                 MyConnection.Close()
             End Try
         Catch ex As Exception
-            Dim errornumber As Integer = Err.Number
-            WriteToLog(errornumber.ToString(), ex.Message, strMethodName, "ScheduleReportExportMDB")
+            WriteToLog(Err.Number.ToString(), ex.Message, strMethodName, "ScheduleReportExportMDB")
         End Try
     End Sub
     'SQLite
@@ -410,8 +406,7 @@ L0:
                 MyConnection.Close()
             End Try
         Catch ex As Exception
-            Dim errornumber As Integer = Err.Number
-            WriteToLog(errornumber.ToString(), ex.Message, strMethodName, "ScheduleReportExportSQLite")
+            WriteToLog(Err.Number.ToString(), ex.Message, strMethodName, "ScheduleReportExportSQLite")
         End Try
     End Sub
 
