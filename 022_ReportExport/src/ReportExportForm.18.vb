@@ -71,9 +71,6 @@ Partial Class ReportExportForm
     ''' </summary>
     ''' <param name="reportname">as String</param>
     ''' <returns>as Boolean</returns>
-    ''' <remarks>
-    ''' Issue #52619
-    ''' </remarks>
     Public Function IsOnlyDomainReport(ByVal reportname As String) As Boolean
         Try
 
@@ -97,9 +94,6 @@ Partial Class ReportExportForm
     ''' </summary>
     ''' <param name="reportname"></param>
     ''' <returns></returns>
-    ''' <remarks>
-    ''' Issue#55066
-    ''' </remarks>
     Public Function ISCustomExport(ByVal reportname As String) As Boolean
         Try
             Select Case reportname
@@ -371,17 +365,17 @@ ErrHandler:
         Resume CleanUp
     End Sub
 
-    Public Sub ValidatePath(ByVal SharePath As String, ByRef FolderCount As UInt64, ByRef Stt As System.IO.StreamWriter)
+    Public Sub ValidatePath(ByVal SharePath As String, ByRef FolderCount As UInt64, ByRef swWriter As System.IO.StreamWriter)
         Try
-            Stt.WriteLine("Started at: " & Date.Now())
+            swWriter.WriteLine("Started at: " & Date.Now())
 
             ' FolderCount is not reset here, so the total written below includes whatever value
             ' the caller passed in.
-            TraverseDirectory(True, SharePath, Stt, FolderCount)
-            Stt.WriteLine("Ended at: " & Date.Now())
-            Stt.WriteLine("Total Folders: " & FolderCount)
+            TraverseDirectory(True, SharePath, swWriter, FolderCount)
+            swWriter.WriteLine("Ended at: " & Date.Now())
+            swWriter.WriteLine("Total Folders: " & FolderCount)
         Catch ex As Exception
-            ' Any failure, including a write to Stt, is shown to the user in a dialog and not
+            ' Any failure, including a write to swWriter, is shown to the user in a dialog and not
             ' logged.
             MessageBox.Show(ex.Message)
         Finally
@@ -389,7 +383,7 @@ ErrHandler:
         End Try
     End Sub
 
-    Public Sub TraverseDirectory(ByVal blnEnumSubFolder As Boolean, ByVal targetDirectory As String, ByRef Sr As System.IO.StreamWriter, ByRef FolderCount As UInt64)
+    Public Sub TraverseDirectory(ByVal blnEnumSubFolder As Boolean, ByVal targetDirectory As String, ByRef swWriter As System.IO.StreamWriter, ByRef FolderCount As UInt64)
         ' If GetDirectories fails, subfolders stays Nothing and this folder is skipped without a
         ' log entry.
         On Error Resume Next
@@ -404,12 +398,12 @@ ErrHandler:
                     ' FolderCount is passed ByRef through the recursion, so it totals all
                     ' descendants. The starting folder itself is neither counted nor validated.
                     FolderCount += 1
-                    ValidateFolderPathPermissions(singlefolderPath, Sr)
+                    ValidateFolderPathPermissions(singlefolderPath, swWriter)
 
                     If blnEnumSubFolder Then
                         ' The recursion goes one call deep per folder level, so very deep trees
                         ' give a deep call stack.
-                        TraverseDirectory(blnEnumSubFolder, singlefolderPath, Sr, FolderCount)
+                        TraverseDirectory(blnEnumSubFolder, singlefolderPath, swWriter, FolderCount)
                     End If
                 Else
                     ' An empty entry ends the scan of the remaining siblings.
@@ -419,7 +413,7 @@ ErrHandler:
                 ' Errors raised while handling a subfolder are written with that path, and the
                 ' loop moves on to the next sibling.
                 If Err.Number <> 0 Then
-                    Sr.WriteLine("Folder Path " & singlefolderPath & " resulted in error :" & Err.Description)
+                    swWriter.WriteLine("Folder Path " & singlefolderPath & " resulted in error :" & Err.Description)
                 End If
             Next
         End If

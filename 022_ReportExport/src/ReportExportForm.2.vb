@@ -135,23 +135,23 @@ Partial Class ReportExportForm
                         ReDim Preserve arrServersWinNT1(_hasDetailedOption - 1)
 
                         If RptName = "Report18" Then
-                            Dim w As String
-                            Dim priorParent1 As String
-                            Dim priorParent As String
+                            Dim strSrcName As String
+                            Dim strDomainName As String
+                            Dim strServerName As String
 
-                            w = Nothing
-                            priorParent1 = Nothing
-                            priorParent = Nothing
+                            strSrcName = Nothing
+                            strDomainName = Nothing
+                            strServerName = Nothing
 
 
-                            w = rsSchedule("Src Name").value
-                            w = w.Trim()
+                            strSrcName = rsSchedule("Src Name").value
+                            strSrcName = strSrcName.Trim()
                             ' The domain skips the first character and stops before the first
                             ' backslash. The server is everything after it, e.g. "XCORP\SRV01"
                             ' gives "CORP" and "SRV01".
-                            priorParent1 = w.Substring(1, w.IndexOf("\") - 1)
-                            priorParent = w.Substring(w.IndexOf("\") + 1)
-                            list2.Add(New With {.DomainName = priorParent1, .ServerName = priorParent, .UserName = "", .Password = ""})
+                            strDomainName = strSrcName.Substring(1, strSrcName.IndexOf("\") - 1)
+                            strServerName = strSrcName.Substring(strSrcName.IndexOf("\") + 1)
+                            list2.Add(New With {.DomainName = strDomainName, .ServerName = strServerName, .UserName = "", .Password = ""})
                         End If
 
 
@@ -318,16 +318,16 @@ Partial Class ReportExportForm
             If selectedPrinter <> "" Then PrintReport(.GStr_Tab, .GGrid)
             LblStatus.Text = "Emailing report..."
             If sendMail = "Y" Then
-                Dim bE As Boolean
+                Dim blnAttachReport As Boolean
                 If InStr(sUser, "\") = 0 Then
                     SubItem = sUser
                 Else
                     SubItem = Mid(sUser, InStr(sUser, "\") + 1)
                 End If
                 If attachReport = "Y" Then
-                    bE = True
+                    blnAttachReport = True
                 Else
-                    bE = False
+                    blnAttachReport = False
                 End If
                 Dim ProviderName As String
                 ProviderName = String.Empty
@@ -338,7 +338,7 @@ Partial Class ReportExportForm
                 End If
 
 
-                Call SendPowerMail(.Gstr_ExportPath, mailArg1, mailArg2, mailArg5, mailArg3, mailArg4, .Gstr_ExportFormat, bE, SubItem, .GStr_Tab, sqlStr, ProviderName, True, _exportFolder, False, Nothing)
+                Call SendPowerMail(.Gstr_ExportPath, mailArg1, mailArg2, mailArg5, mailArg3, mailArg4, .Gstr_ExportFormat, blnAttachReport, SubItem, .GStr_Tab, sqlStr, ProviderName, True, _exportFolder, False, Nothing)
             End If
             _progressControl.Increment()
 

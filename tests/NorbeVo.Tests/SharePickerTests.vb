@@ -1,4 +1,4 @@
-''' <summary>The share picker (a.ISIwn) opened the way frmShareProfile opens it to add servers' shares.</summary>
+''' <summary>The share picker (NorbeVo.frmEnterpriseWithShare) opened the way frmShareProfile opens it to add servers' shares.</summary>
 <Collection("NorbeVo")>
 Public Class SharePickerTests
 
@@ -28,11 +28,11 @@ Public Class SharePickerTests
     <Fact>
     Public Sub OpensAndCancelClosesIt()
         Using data As New DataFolder()
-            Dim picker As New a.ISIwn With {.gobjReportInfo = PermissionSearch()}
+            Dim picker As New NorbeVo.frmEnterpriseWithShare With {.gobjReportInfo = PermissionSearch()}
             ' Cancel once the form's own Activated handler (added first, so run first) has filled the tree.
             Dim activated As Boolean
             AddHandler picker.Activated, Sub() activated = True
-            DataFolder.WhenOpen(Of a.ISIwn)(Sub(f) f.cmdCancel.PerformClick(), Function() activated)
+            DataFolder.WhenOpen(Of NorbeVo.frmEnterpriseWithShare)(Sub(f) f.cmdCancel.PerformClick(), Function() activated)
             Assert.Equal(DialogResult.Cancel, picker.ShowDialog())
             ' Load read no saved host option for the report: the network tree option is on.
             Assert.True(picker.optScanOption0.Checked)
@@ -46,9 +46,9 @@ Public Class SharePickerTests
     <Fact>
     Public Sub OkWithoutReportInfoIsLoggedAndKeepsTheDialogOpen()
         Using data As New DataFolder()
-            Dim picker As New a.ISIwn With {.gobjReportInfo = PermissionSearch()}
+            Dim picker As New NorbeVo.frmEnterpriseWithShare With {.gobjReportInfo = PermissionSearch()}
             Dim result As DialogResult = DialogResult.Abort
-            DataFolder.WhenOpen(Of a.ISIwn)(Sub(f)
+            DataFolder.WhenOpen(Of NorbeVo.frmEnterpriseWithShare)(Sub(f)
                                                 Dim info As ARKWECommon.SearchInfo = f.gobjReportInfo
                                                 f.gobjReportInfo = Nothing
                                                 f.cmdOK.PerformClick()
@@ -67,7 +67,7 @@ Public Class SharePickerTests
     <Fact>
     Public Sub ADomainsScanOptionIsStoredOnceAndReplaced()
         Using data As New DataFolder()
-            Using picker As New a.ISIwn With {.gobjReportInfo = PermissionSearch()}
+            Using picker As New NorbeVo.frmEnterpriseWithShare With {.gobjReportInfo = PermissionSearch()}
                 picker.SetDomainScanOption("ARKWE", 0S, "Report277", "", True)
                 picker.SetDomainScanOption("ARKWE", 1S, "Report277", "", True)
             End Using
@@ -79,8 +79,8 @@ Public Class SharePickerTests
     <Fact>
     Public Sub ADomainsCheckedHostsReplaceItsStoredHostList()
         Using data As New DataFolder()
-            Using picker As New a.ISIwn With {.gobjReportInfo = PermissionSearch()}
-                Dim save As Reflection.MethodInfo = GetType(a.ISIwn).GetMethod("FillTreeWithDomains", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            Using picker As New NorbeVo.frmEnterpriseWithShare With {.gobjReportInfo = PermissionSearch()}
+                Dim save As Reflection.MethodInfo = GetType(NorbeVo.frmEnterpriseWithShare).GetMethod("FillTreeWithDomains", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
                 For Each hosts As String() In {New String() {"SRV01", "SRV02"}, New String() {"SRV03"}}
                     Dim col As New Collection
                     For Each host As String In hosts

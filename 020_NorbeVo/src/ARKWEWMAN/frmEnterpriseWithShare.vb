@@ -12,8 +12,8 @@ Imports ARKWEWMAN.mAccount
 Imports ARKWEWMAN.mDomains
 Imports ARKWEWMAN.mGroupPermission
 Imports System.Security.Principal
-Namespace a
-Partial Friend Class ISIwn
+Namespace NorbeVo
+Partial Friend Class frmEnterpriseWithShare
     Inherits System.Windows.Forms.Form
 
     Private Const msDefaultMsg = "View and select Shares and Folders available from computers displayed below."

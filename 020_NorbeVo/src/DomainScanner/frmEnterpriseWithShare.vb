@@ -1,8 +1,8 @@
 Imports SELLETOCommon
 Imports WelraTor
 
-Namespace a
-Partial Friend Class ISIwn
+Namespace NorbeVo
+Partial Friend Class frmEnterpriseWithShare
     Inherits System.Windows.Forms.Form
 
 
@@ -417,7 +417,7 @@ Partial Friend Class ISIwn
         mGlob.Processing = True
 
         If ADConnectionManager.EnumerationMode = ADEnumerationMode.WinNTNetEnumeration Then
-            hp(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
+            AddDomainComputersToTree(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
 
         ElseIf ADConnectionManager.EnumerationMode = ADEnumerationMode.ServerEnuM Then
             StrDomain = String.Empty

@@ -1,4 +1,4 @@
 Imports System.Runtime.CompilerServices
 
-' The share picker (a.ISIwn) is Friend; its tests reach it.
+' The share picker (NorbeVo.frmEnterpriseWithShare) is Friend; its tests reach it.
 <Assembly: InternalsVisibleTo("NorbeVo.Tests")>

@@ -33,7 +33,7 @@ Partial Public Class ScanProfile
         Try
             Dim strName As String = Trim(InputBox("Scan profile name:", "Scan Profile", strProfileName))
             If strName = String.Empty Then Return ScanProfileDialogResultEnum.spdrCancelButtonPressed
-            Dim objPicker As New a.ISIwn
+            Dim objPicker As New NorbeVo.frmEnterpriseWithShare
             objPicker.gobjReportInfo = New ARKWECommon.SearchInfo With {.ReportName = strName, .TempReportName = strName, .AllowDomainSelection = True, .MaximumServerSelection = -1, .IsSearchReport = True}
             If objPicker.ShowDialog() <> DialogResult.OK Then Return ScanProfileDialogResultEnum.spdrCancelButtonPressed
             ' Server nodes are keyed "D" & domain & "\" & host; the profile keeps "domain\host".

@@ -10,7 +10,7 @@ Partial Public Class frmAccLoadDlg
 #Region "constants"
 #End Region
 
-    Private LPt7p As Boolean
+    Private blnIgnoreNodeClicks As Boolean
 
     ''' <summary>
     ''' Short range. A change past 32767 or below -32768 raises an overflow, which On Error Resume
@@ -62,10 +62,10 @@ Partial Public Class frmAccLoadDlg
             ' This condition is simply Node.Checked. A checked domain node is unchecked after its
             ' search and then run through the click handler, so its image and ct follow.
             If Node.Checked AndAlso (Node.Checked Or Not Node.Checked) Then
-                LPt7p = False
+                blnIgnoreNodeClicks = False
                 Node.Checked = IIf(Node.Checked, False, True)
                 ' Checked is already False here, so the handler sees an unchecked node and does
-                ' not take the expand path again. LPt7p was cleared just above, so this call is
+                ' not take the expand path again. blnIgnoreNodeClicks was cleared just above, so this call is
                 ' not dropped by the handler's first exit.
                 tvwUserListServers_NodeMouseClick(tvwUserListServers, New TreeNodeMouseClickEventArgs(Node, MouseButtons.None, 0, 0, 0))
             End If
@@ -197,8 +197,8 @@ Partial Public Class frmAccLoadDlg
         ' Any error below goes on with the next statement. A failed Collect or list load still
         ' lets the image, parent and ct updates run.
         On Error Resume Next
-        ' While LPt7p is True every click is ignored, even synthetic ones.
-        If LPt7p Then
+        ' While blnIgnoreNodeClicks is True every click is ignored, even synthetic ones.
+        If blnIgnoreNodeClicks Then
             Exit Sub
         End If
 

@@ -172,7 +172,7 @@ Partial Public Class frmAccLoadDlg
         ATTreeView.Refresh()
         ' Redraw of the form is held until the LockWindowUpdate(0) call below. Keep the two paired
         ' on every path through this method.
-        HYMIw.LockWindowUpdate(ATTreeView.FindForm().Handle.ToInt32())
+        mGlob.LockWindowUpdate(ATTreeView.FindForm().Handle.ToInt32())
         Processing = True
         ' A forced fill starts from an empty tree. In that case GetDomainsEXWithSeperator also
         ' wipes the cached domain and server tables.
@@ -190,7 +190,7 @@ Partial Public Class frmAccLoadDlg
         End If
 
         Processing = False
-        HYMIw.LockWindowUpdate(0)
+        mGlob.LockWindowUpdate(0)
         Cursor.Current = Cursors.Default
     End Sub
 

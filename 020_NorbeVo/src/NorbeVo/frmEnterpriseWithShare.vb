@@ -1,7 +1,7 @@
 Imports SELLETOCommon.mVariables
 
-Namespace a
-Partial Friend Class ISIwn
+Namespace NorbeVo
+Partial Friend Class frmEnterpriseWithShare
     Inherits System.Windows.Forms.Form
     Private objDataHandler As WelraTor.DataHandler
 

@@ -1,7 +1,7 @@
 Imports SELLETOCommon
 Imports SELLETOCommon.mGlob
-Namespace a
-    Partial Friend Class ISIwn
+Namespace NorbeVo
+    Partial Friend Class frmEnterpriseWithShare
         Inherits System.Windows.Forms.Form
         'SCAN PROFILES
         Private bAnyNodeChecked As Boolean

@@ -411,7 +411,7 @@ ByVal AStr_Search As String) As Int16
         On Error Resume Next
 
         Dim objReportInfo As SearchInfo = New SearchInfo
-        Dim odlgResultDlg As a.ISIwn
+        Dim odlgResultDlg As NorbeVo.frmEnterpriseWithShare
         Dim drDialogResult As System.Windows.Forms.DialogResult
 
         mGlob.IsInputAlreadyGiven = True
@@ -424,7 +424,7 @@ ByVal AStr_Search As String) As Int16
         objReportInfo.IsSearchReport = True
         objReportInfo.EnumObjectType = CStr(1)
         'Create report output dialog
-        odlgResultDlg = New a.ISIwn
+        odlgResultDlg = New NorbeVo.frmEnterpriseWithShare
         odlgResultDlg.gobjReportInfo = objReportInfo
 
         drDialogResult = New System.Windows.Forms.DialogResult

@@ -1,6 +1,6 @@
 Namespace ARKWECommon
 ''' <summary>
-''' What the share picker (ISIwn) is asked to do, set by the dialog that opens it: which report the
+''' What the share picker (frmEnterpriseWithShare) is asked to do, set by the dialog that opens it: which report the
 ''' hosts are for, whether domains may be picked, and which hosts list ("Enum Object Type") the
 ''' selection is saved under.
 ''' </summary>

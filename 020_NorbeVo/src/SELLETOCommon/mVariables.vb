@@ -1,6 +1,6 @@
 Namespace ARKWECommon
 ''' <summary>
-''' The settings the share picker (ISIwn) and the profile dialogs keep about a report's hosts: where
+''' The settings the share picker (frmEnterpriseWithShare) and the profile dialogs keep about a report's hosts: where
 ''' the hosts come from, the kind of scan profile, and the back end and enumeration switches of
 ''' ADConnectionManager under the names these forms give them.
 ''' </summary>

@@ -1,7 +1,7 @@
 Imports SELLETOCommon
 
-Namespace a
-Partial Friend Class ISIwn
+Namespace NorbeVo
+Partial Friend Class frmEnterpriseWithShare
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
@@ -58,7 +58,7 @@ Partial Friend Class ISIwn
             oRs = CreateObject("ADODB.Recordset")
 
 
-            Opens = OpenConnection(oConn, yrSiD.DbName("DomainList"))
+            Opens = OpenConnection(oConn, objDbHandler.DbName("DomainList"))
             If Opens Then
                 ' A forward-only, read-only cursor is enough because the rows are read once, in
                 ' order.
@@ -66,7 +66,7 @@ Partial Friend Class ISIwn
             End If
 
         ElseIf ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.SQLServer Then
-            Opens = OpenDBConnectionEx(oConn, yrSiD.SingleSQLDbName("DomainList"))
+            Opens = OpenDBConnectionEx(oConn, objDbHandler.SingleSQLDbName("DomainList"))
             If Opens Then
                 RSOpens = OpenRecordsetEx(oConn, oRs, "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains]")
             End If

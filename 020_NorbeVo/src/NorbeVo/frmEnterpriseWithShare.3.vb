@@ -1,14 +1,14 @@
-Namespace a
-Partial Friend Class ISIwn
+Namespace NorbeVo
+Partial Friend Class frmEnterpriseWithShare
     Inherits System.Windows.Forms.Form
 
-    Private LPt7p As Boolean
+    Private blnIgnoreNodeClicks As Boolean
 
 	''' <summary>
-	''' This reads the tblSchedules rows whose STab equals [as] and marks the matching domains and
+	''' This reads the tblSchedules rows whose STab equals strReportName and marks the matching domains and
 	''' hosts in tvwEnterprise.
 	''' </summary>
-	Private Sub hg(ByRef o As Object, ByVal [as] As String, ByVal by As Boolean)
+	Private Sub SelectScheduledDomains(ByRef objTreeView As Object, ByVal strReportName As String, ByVal blnUseDomainScanOption As Boolean)
 		
 		' Any failing statement is skipped and the next one runs, so the LockWindowUpdate(0) and
 		' cursor reset at the end are still reached.
@@ -33,22 +33,22 @@ Partial Friend Class ISIwn
 		System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
 		' This is paired with LockWindowUpdate(0) at the end, so any new exit path must still pass
 		' through that call.
-		HYMIw.LockWindowUpdate(Handle.ToInt32)
+		mGlob.LockWindowUpdate(Handle.ToInt32)
 		
         'Open the Connection
         If ARKWECommon.ADConnectionManager.BackEndDatabase = TargetDatabase.AccessDatabase Then
             cnADO = CreateObject("ADODB.Connection")
-            tmpDBConn = ARKWECommon.mGlob.OpenConnection(cnADO, yrSiD.DbName("TempScheduleInfo"))
+            tmpDBConn = ARKWECommon.mGlob.OpenConnection(cnADO, objDbHandler.DbName("TempScheduleInfo"))
         Else
-            tmpDBConn = ARKWECommon.mGlob.OpenDBConnectionEx(cnADO, yrSiD.SingleSQLDbName("TempScheduleInfo"))
+            tmpDBConn = ARKWECommon.mGlob.OpenDBConnectionEx(cnADO, objDbHandler.SingleSQLDbName("TempScheduleInfo"))
             ' Only SQL Server needs the per-table prefix, so under Access it stays String.Empty.
-            ResTableName = yrSiD.GetTableResName("TempScheduleInfo")
+            ResTableName = objDbHandler.GetTableResName("TempScheduleInfo")
         End If
 
         If tmpDBConn = True Then
 
             'Get the recordset from the tblSchedules, depending upon the Source Table ID
-            sSQL = "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & ResTableName & "tblSchedules] where [STab] = " & HYMIw.Quotes([as])
+            sSQL = "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & ResTableName & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName)
             If (ARKWECommon.ADConnectionManager.BackEndDatabase = TargetDatabase.AccessDatabase) Then
                 rsADO = CreateObject("ADODB.Recordset")
                 bOpenRS = ARKWECommon.mGlob.OpenRecordSet(rsADO, sSQL, cnADO, ARKWECommon.mGlob.CursorTypeEnum.adOpenDynamic, ARKWECommon.mGlob.LockTypeEnum.adLockPessimistic, ARKWECommon.mGlob.CursorLocationEnum.adUseClient)
@@ -57,18 +57,18 @@ Partial Friend Class ISIwn
             End If
 
             If bOpenRS Then
-                LPt7p = False
+                blnIgnoreNodeClicks = False
                 ' Here we will loop thru the recordset
 
                 If Not rsADO.EOF() Then
-                    ' When by is False, GetDomainScanOption is not consulted and every row's Src
-                    ' Name goes to hf with True.
-                    If by = True Then
+                    ' When blnUseDomainScanOption is False, GetDomainScanOption is not consulted and every row's Src
+                    ' Name goes to FindOrAddDomainAndSelectNodeinTree with True.
+                    If blnUseDomainScanOption = True Then
                         Do While Not rsADO.EOF()
 
-                            ' A result of 0 passes the whole domain to hf. Any other value walks
+                            ' A result of 0 passes the whole domain to FindOrAddDomainAndSelectNodeinTree. Any other value walks
                             ' that domain's hosts from tblDomainSummaryHostsList one by one.
-                            nCount = GetDomainScanOption(rsADO("Src Name").value, [as], "", True)
+                            nCount = GetDomainScanOption(rsADO("Src Name").value, strReportName, "", True)
 
                             Select Case nCount
                                 Case 0
@@ -80,9 +80,9 @@ Partial Friend Class ISIwn
                                         rsADO1 = CreateObject("ADODB.Recordset")
                                         ' The Access query names the table directly, while the SQL
                                         ' Server query adds the same prefix as tblSchedules.
-                                        bOpenRS1 = ARKWECommon.mGlob.OpenRecordSet(rsADO1, "Select DomainName, [Host Name] from tblDomainSummaryHostsList where DomainName = " & HYMIw.Quotes(rsADO("Src Name").value), cnADO, ARKWECommon.mGlob.CursorTypeEnum.adOpenForwardOnly, ARKWECommon.mGlob.LockTypeEnum.adLockReadOnly, ARKWECommon.mGlob.CursorLocationEnum.adUseClient)
+                                        bOpenRS1 = ARKWECommon.mGlob.OpenRecordSet(rsADO1, "Select DomainName, [Host Name] from tblDomainSummaryHostsList where DomainName = " & mGlob.Quotes(rsADO("Src Name").value), cnADO, ARKWECommon.mGlob.CursorTypeEnum.adOpenForwardOnly, ARKWECommon.mGlob.LockTypeEnum.adLockReadOnly, ARKWECommon.mGlob.CursorLocationEnum.adUseClient)
                                     Else
-                                        bOpenRS1 = ARKWECommon.mGlob.OpenRecordsetEx(cnADO, rsADO1, "Select DomainName, [Host Name] from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & ResTableName & "tblDomainSummaryHostsList] where DomainName = " & HYMIw.Quotes(rsADO("Src Name").value))
+                                        bOpenRS1 = ARKWECommon.mGlob.OpenRecordsetEx(cnADO, rsADO1, "Select DomainName, [Host Name] from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & ResTableName & "tblDomainSummaryHostsList] where DomainName = " & mGlob.Quotes(rsADO("Src Name").value))
                                     End If
 
                                     If bOpenRS1 Then
@@ -95,7 +95,7 @@ Partial Friend Class ISIwn
 
                                             'Here, we will loop through the treeview control and look for the treenode
                                             sFindNode = Nothing
-                                            sFindNode = o.Nodes.Find(sKey, True)(0)
+                                            sFindNode = objTreeView.Nodes.Find(sKey, True)(0)
                                             If sFindNode IsNot Nothing Then
                                                 sFindNode.Checked = False
                                             Else
@@ -140,14 +140,14 @@ Partial Friend Class ISIwn
             End If
             ARKWECommon.mGlob.CloseConnection(cnADO)
         End If
-		HYMIw.LockWindowUpdate(0)
+		mGlob.LockWindowUpdate(0)
 		System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
 	End Sub
 	''' <summary>
 	''' Each schedule row's Src Name is used directly as a node key, and that node's Checked state
 	''' is flipped.
 	''' </summary>
-	Private Sub Scrvo(ByRef o As Object, ByRef [as] As String, ByRef by As Boolean)
+	Private Sub SelectScheduledHosts(ByRef objTreeView As Object, ByRef strReportName As String, ByRef blnUseDomainScanOption As Boolean)
 		
 		On Error Resume Next
 		
@@ -164,20 +164,20 @@ Partial Friend Class ISIwn
         ResTableName = String.Empty
 		
 		System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
-		HYMIw.LockWindowUpdate(Handle.ToInt32)
+		mGlob.LockWindowUpdate(Handle.ToInt32)
 		
         'Open the Connection
         If ARKWECommon.ADConnectionManager.BackEndDatabase = TargetDatabase.AccessDatabase Then
             cnADO = CreateObject("ADODB.Connection")
-            tmpDBConn = ARKWECommon.mGlob.OpenConnection(cnADO, yrSiD.DbName("TempScheduleInfo"))
+            tmpDBConn = ARKWECommon.mGlob.OpenConnection(cnADO, objDbHandler.DbName("TempScheduleInfo"))
         Else
-            tmpDBConn = ARKWECommon.mGlob.OpenDBConnectionEx(cnADO, yrSiD.SingleSQLDbName("TempScheduleInfo"))
-            ResTableName = yrSiD.GetTableResName("TempScheduleInfo")
+            tmpDBConn = ARKWECommon.mGlob.OpenDBConnectionEx(cnADO, objDbHandler.SingleSQLDbName("TempScheduleInfo"))
+            ResTableName = objDbHandler.GetTableResName("TempScheduleInfo")
         End If
 
         If tmpDBConn = True Then
             'Get the recordset from the tblSchedules, depending upon the Source Table ID
-            sSQL = "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & ResTableName & "tblSchedules] where [STab] = " & HYMIw.Quotes([as])
+            sSQL = "Select * from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & ResTableName & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName)
             If (ARKWECommon.ADConnectionManager.BackEndDatabase = TargetDatabase.AccessDatabase) Then
                 rsADO = CreateObject("ADODB.Recordset")
                 bOpenRS = ARKWECommon.mGlob.OpenRecordSet(rsADO, sSQL, cnADO, ARKWECommon.mGlob.CursorTypeEnum.adOpenDynamic, ARKWECommon.mGlob.LockTypeEnum.adLockPessimistic, ARKWECommon.mGlob.CursorLocationEnum.adUseClient)
@@ -186,7 +186,7 @@ Partial Friend Class ISIwn
             End If
 
             If bOpenRS Then
-                LPt7p = False
+                blnIgnoreNodeClicks = False
                 ' Here we will loop thru the recordset
 
                 If Not rsADO.EOF() Then
@@ -222,7 +222,7 @@ Partial Friend Class ISIwn
                 ARKWECommon.mGlob.CloseDBConnectionEx(cnADO)
             End If
         End If
-		HYMIw.LockWindowUpdate(0)
+		mGlob.LockWindowUpdate(0)
 		System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
 	End Sub
 End Class

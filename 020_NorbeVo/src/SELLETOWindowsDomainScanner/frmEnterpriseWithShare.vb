@@ -1,6 +1,6 @@
 Imports Microsoft.VisualBasic.Compatibility
-Namespace a
-Partial Friend Class ISIwn
+Namespace NorbeVo
+Partial Friend Class frmEnterpriseWithShare
     Inherits System.Windows.Forms.Form
 
     Private Sub DeleteSelectedReports(ByRef tvw As Object, ByRef DeleteICONS As Object, ByRef AllServers As Boolean, ByRef reportHostInputOpt As SELLETOCommon.mVariables.ReportHostInputOptionEnum, Optional ByVal szProfileName As String = "", Optional ByVal iScanProfType As SELLETOCommon.mVariables.ScanProfileTypeEnum = 0)
@@ -25,10 +25,10 @@ Partial Friend Class ISIwn
 
 		If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.mVariables.ADODBConnDB.ACCESS Then
 			cn = CreateObject("ADODB.Connection")
-			success = SELLETOCommon.mGlob.OpenConnection(cn, yrSiD.DbName("TempScheduleInfo"))
+			success = SELLETOCommon.mGlob.OpenConnection(cn, objDbHandler.DbName("TempScheduleInfo"))
 		ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.mVariables.ADODBConnDB.SQLCONNECTIONOBJECT Then
-			success = SELLETOCommon.mGlob.OpenDBConnectionEx(cn, yrSiD.SingleSQLDbName("TempScheduleInfo"))
-            reportTable = yrSiD.GetTableResName("TempScheduleInfo")
+			success = SELLETOCommon.mGlob.OpenDBConnectionEx(cn, objDbHandler.SingleSQLDbName("TempScheduleInfo"))
+            reportTable = objDbHandler.GetTableResName("TempScheduleInfo")
 		End If
 
 		' If no connection was opened, nothing is deleted. This includes a back end that matches
@@ -46,7 +46,7 @@ Partial Friend Class ISIwn
 			End If
 			' Old rows for this report are deleted before the selected sources are added again, so
 			' each run replaces the schedule rather than adding to it.
-			If inICON Then cn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName & reportTable & "tblSchedules] where [STab] = " & HYMIw.Quotes(strReportName), , CShort(128))
+			If inICON Then cn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName & reportTable & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName), , CShort(128))
             ' This runs for every report, even when inICON is False.
             SaveReportHostInputOption(strReportName, Nothing, True, reportHostInputOpt, szProfileName, iScanProfType)
 			'set recordset object for tblSchedules table
@@ -73,7 +73,7 @@ Partial Friend Class ISIwn
 					If inICON Then
 						' Empty names and the "No Servers/Workstations found" placeholder node are
 						' never stored. The placeholder check ignores case.
-						If Not HYMIw.ISEmpty(strTempReportName) And Not (strTempReportName.ToLower = "No Servers/Workstations found".ToLower) Then
+						If Not mGlob.ISEmpty(strTempReportName) And Not (strTempReportName.ToLower = "No Servers/Workstations found".ToLower) Then
 							rs.AddNew()
 							If AllServers Then
 								rs("Src Name") = strTempReportName
@@ -184,17 +184,17 @@ Partial Friend Class ISIwn
 
         If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.mVariables.ADODBConnDB.ACCESS Then
             cn = CreateObject("ADODB.Connection")
-            success = SELLETOCommon.mGlob.OpenConnection(cn, yrSiD.DbName("TempScheduleInfo"))
+            success = SELLETOCommon.mGlob.OpenConnection(cn, objDbHandler.DbName("TempScheduleInfo"))
         ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.mVariables.ADODBConnDB.SQLCONNECTIONOBJECT Then
-            success = SELLETOCommon.mGlob.OpenDBConnectionEx(cn, yrSiD.SingleSQLDbName("TempScheduleInfo"))
-            reportTable = yrSiD.GetTableResName("TempScheduleInfo")
+            success = SELLETOCommon.mGlob.OpenDBConnectionEx(cn, objDbHandler.SingleSQLDbName("TempScheduleInfo"))
+            reportTable = objDbHandler.GetTableResName("TempScheduleInfo")
         End If
         If Not success Then Exit Sub
 
         Try
         For cnt = 0 To tvw.Nodes.Count - 1
             strReportName = tvw.Nodes(cnt).Name
-            cn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName & reportTable & "tblSchedules] where [STab] = " & HYMIw.Quotes(strReportName), , CShort(128))
+            cn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName & reportTable & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName), , CShort(128))
             SaveReportHostInputOption(strReportName, Nothing, True, reportHostInputOpt, szProfileName, iScanProfType)
             'set recordset object for tblSchedules table
             If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.mVariables.ADODBConnDB.ACCESS Then
@@ -211,7 +211,7 @@ Partial Friend Class ISIwn
                     strTempReportName = DeleteICONS.Nodes(cnt1).Name
                     rptLevel = Mid(strTempReportName, InStr(strTempReportName, "\") + 1)
 
-                    If Not HYMIw.ISEmpty(strTempReportName) And Not (strTempReportName.ToLower = "No Servers/Workstations found".ToLower) Then
+                    If Not mGlob.ISEmpty(strTempReportName) And Not (strTempReportName.ToLower = "No Servers/Workstations found".ToLower) Then
                         rs.AddNew()
                         If AllServers Then
                             rs("Src Name") = strTempReportName

@@ -2,8 +2,8 @@ Imports System.DirectoryServices
 Imports System.Collections.Generic
 Imports SELLETOCommon
 
-Namespace a
-Partial Friend Class ISIwn
+Namespace NorbeVo
+Partial Friend Class frmEnterpriseWithShare
     Inherits System.Windows.Forms.Form
 
 #Region " Search and Select node from the treeview "
@@ -37,19 +37,19 @@ Partial Friend Class ISIwn
 
             cn = CreateObject("ADODB.Connection")
             If gobjReportInfo.IsSearchReport = False Then
-                blnInProcess = OpenConnection(cn, yrSiD.DbName("Reports"))
+                blnInProcess = OpenConnection(cn, objDbHandler.DbName("Reports"))
             Else
-                blnInProcess = OpenConnection(cn, yrSiD.DbName("TempScheduleInfo"))
+                blnInProcess = OpenConnection(cn, objDbHandler.DbName("TempScheduleInfo"))
             End If
 
         ElseIf SELLETOCommon.ADConnectionManager.BackEndDatabase = 1 Then
             ' SQL state
             If gobjReportInfo.IsSearchReport = False Then
-                blnInProcess = OpenDBConnectionEx(cn, yrSiD.SingleSQLDbName("Reports"))
-                strDBname = yrSiD.GetTableResName("Reports")
+                blnInProcess = OpenDBConnectionEx(cn, objDbHandler.SingleSQLDbName("Reports"))
+                strDBname = objDbHandler.GetTableResName("Reports")
             Else
-                blnInProcess = OpenDBConnectionEx(cn, yrSiD.SingleSQLDbName("TempScheduleInfo"))
-                strDBname = yrSiD.GetTableResName("TempScheduleInfo")
+                blnInProcess = OpenDBConnectionEx(cn, objDbHandler.SingleSQLDbName("TempScheduleInfo"))
+                strDBname = objDbHandler.GetTableResName("TempScheduleInfo")
             End If
 
         End If
@@ -134,9 +134,9 @@ Partial Friend Class ISIwn
         rs = Nothing
 
         Dim strDBname As String = String.Empty
-        If OpenDBConnectionEx(cn, yrSiD.SingleSQLDbName("TempScheduleInfo")) = True Then
+        If OpenDBConnectionEx(cn, objDbHandler.SingleSQLDbName("TempScheduleInfo")) = True Then
 
-            strDBname = yrSiD.GetTableResName("TempScheduleInfo")
+            strDBname = objDbHandler.GetTableResName("TempScheduleInfo")
 
             ' i is a Short, so a tree with more than 32767 top-level nodes overflows and goes to
             ' ErrHandler.
@@ -207,10 +207,10 @@ ErrHandler:
         If SELLETOCommon.ADConnectionManager.BackEndDatabase = 0 Then
 
             cn = CreateObject("ADODB.Connection")
-            blnInProcess = OpenConnection(cn, yrSiD.DbName("TempScheduleInfo"))
+            blnInProcess = OpenConnection(cn, objDbHandler.DbName("TempScheduleInfo"))
         Else
-            blnInProcess = OpenDBConnectionEx(cn, yrSiD.SingleSQLDbName("TempScheduleInfo"))
-            strDBname = yrSiD.GetTableResName("TempScheduleInfo")
+            blnInProcess = OpenDBConnectionEx(cn, objDbHandler.SingleSQLDbName("TempScheduleInfo"))
+            strDBname = objDbHandler.GetTableResName("TempScheduleInfo")
         End If
 
         If blnInProcess Then
@@ -226,7 +226,7 @@ ErrHandler:
 
             If blnRecordOpened = True Then
 
-                LPt7p = False
+                blnIgnoreNodeClicks = False
                 If Not rs.EOF Then
                     Do While Not rs.EOF
 

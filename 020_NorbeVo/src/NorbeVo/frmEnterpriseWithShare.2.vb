@@ -1,7 +1,7 @@
 Imports SELLETOCommon
 
-Namespace a
-Partial Friend Class ISIwn
+Namespace NorbeVo
+Partial Friend Class frmEnterpriseWithShare
     Inherits System.Windows.Forms.Form
 
     Private gb As Boolean
@@ -13,10 +13,10 @@ Partial Friend Class ISIwn
     ''' </summary>
     Public gobjReportInfo As SearchInfo
     ''' <summary>
-    ''' gc chooses the host source: SelectDirectly reads the trees, SelectFromRecentScanProfile
+    ''' enmHostInputOption chooses the host source: SelectDirectly reads the trees, SelectFromRecentScanProfile
     ''' reads the profile chosen in cboScanProfiles.
     ''' </summary>
-    Dim gc As SELLETOCommon.mVariables.ReportHostInputOptionEnum
+    Dim enmHostInputOption As SELLETOCommon.mVariables.ReportHostInputOptionEnum
 
     ''' <summary>
     ''' Validates the selection, builds the host tree for the report, then closes with OK. Each
@@ -33,10 +33,10 @@ Partial Friend Class ISIwn
 
             '//=====================================================================
             '//
-            '//      IS-IWS 5.0 ITEM 9 & 20 REPORT OPTIONS CHANGES    03 AUG 2005
+            '//      IS-IWS REPORT OPTIONS CHANGES    03 AUG 2005
             '//
 
-            If gc = mVariables.ReportHostInputOptionEnum.SelectDirectly Then
+            If enmHostInputOption = mVariables.ReportHostInputOptionEnum.SelectDirectly Then
                 ' Direct selection needs shares before anything is added. Exiting here leaves
                 ' tvwApplyToReports untouched and the dialog open.
                 If Me.IsEnterpriseNodeSelected() = False Then
@@ -61,21 +61,21 @@ Partial Friend Class ISIwn
                 ' In the limited version, this block only reads the profile text and never exits
                 ' early.
                 If (gobjReportInfo.IsPermissionsReport = False) Then
-                    If (gc = mVariables.ReportHostInputOptionEnum.SelectDirectly) Then
-                    ElseIf (gc = mVariables.ReportHostInputOptionEnum.SelectFromRecentScanProfile) Then
+                    If (enmHostInputOption = mVariables.ReportHostInputOptionEnum.SelectDirectly) Then
+                    ElseIf (enmHostInputOption = mVariables.ReportHostInputOptionEnum.SelectFromRecentScanProfile) Then
                         If (Me.cboScanProfiles.Items.Count > 0) Then
                             If (Me.cboScanProfiles.SelectedIndex > -1) Then
                                 strSelectedProfile = Me.cboScanProfiles.Text
                             End If
                         End If
                     End If
-                ElseIf (gc = mVariables.ReportHostInputOptionEnum.SelectDirectly) Then
+                ElseIf (enmHostInputOption = mVariables.ReportHostInputOptionEnum.SelectDirectly) Then
                     If CBool(gobjReportInfo.AllowDomainSelection) = False Then
                         If tvwEnterprise.SelectedNode IsNot Nothing Then
                             GoTo DoNotExit
                         End If
                     End If
-                ElseIf (gc = mVariables.ReportHostInputOptionEnum.SelectFromRecentScanProfile) Then
+                ElseIf (enmHostInputOption = mVariables.ReportHostInputOptionEnum.SelectFromRecentScanProfile) Then
                     If (Me.cboScanProfiles.Items.Count > 0) Then
                         If (Me.cboScanProfiles.SelectedIndex > -1) Then
                             strSelectedProfile = Me.cboScanProfiles.Text
@@ -103,10 +103,10 @@ DoNotExit:
 
             '//=====================================================================
             '//
-            '//      IS-IWS 5.0 ITEM 9 & 20 REPORT OPTIONS CHANGES    03 AUG 2005
+            '//      IS-IWS REPORT OPTIONS CHANGES    03 AUG 2005
             '//
 
-            If (gc = mVariables.ReportHostInputOptionEnum.SelectDirectly) Then
+            If (enmHostInputOption = mVariables.ReportHostInputOptionEnum.SelectDirectly) Then
                 If Me.IsEnterpriseNodeSelected() = False Then
                     '//
                     '//      Report must have a domain selected, if not then warn user.
@@ -126,14 +126,14 @@ DoNotExit:
             End If
 
             If (gobjReportInfo.IsDomainReport = True) Then
-                If (gc = mVariables.ReportHostInputOptionEnum.SelectDirectly) Then
+                If (enmHostInputOption = mVariables.ReportHostInputOptionEnum.SelectDirectly) Then
                     ' AddDomains returns False after its own message, so OK stops here. The report
                     ' root node added above stays in the tree.
                     If (AddDomains(Me.tvwApplyToReports, gobjReportInfo.IsDomainReport) = False) Then
                         Exit Sub
                     End If
-                    Call DeleteSelectedReports(Me.tvwApplyToReports, Me.tvwSelected, gobjReportInfo.IsStandardReport, gc)
-                ElseIf (gc = mVariables.ReportHostInputOptionEnum.SelectFromRecentScanProfile) Then
+                    Call DeleteSelectedReports(Me.tvwApplyToReports, Me.tvwSelected, gobjReportInfo.IsStandardReport, enmHostInputOption)
+                ElseIf (enmHostInputOption = mVariables.ReportHostInputOptionEnum.SelectFromRecentScanProfile) Then
                     If (CheckScanOptions(Me.tvwApplyToReports, gobjReportInfo.IsDomainReport) = False) Then
                         Exit Sub
                     End If
@@ -153,9 +153,9 @@ DoNotExit:
                             ' other back end leaves the tree unchanged, but the dialog still
                             ' closes with OK.
                             If (ADConnectionManager.BackEndDatabase = mVariables.BackEndDatabaseEnum.SQLServerDatabase) Then
-                                Call ApplyScanProfileToSelectedReportsSQL(Me.tvwApplyToReports, gc, strSelectedProfile, objProfileType)
+                                Call ApplyScanProfileToSelectedReportsSQL(Me.tvwApplyToReports, enmHostInputOption, strSelectedProfile, objProfileType)
                             ElseIf (ADConnectionManager.BackEndDatabase = mVariables.BackEndDatabaseEnum.AccessDatabase) Then
-                                Call ApplyScanProfileToSelectedReports(Me.tvwApplyToReports, gc, strSelectedProfile, objProfileType)
+                                Call ApplyScanProfileToSelectedReports(Me.tvwApplyToReports, enmHostInputOption, strSelectedProfile, objProfileType)
                             End If
                         End If
                     End If
@@ -164,9 +164,9 @@ DoNotExit:
             Else    '//      If report has permission effects along with domain effect or report with no domain effects
 
                 If gobjReportInfo.IsPermissionsReport = False Then
-                    If (gc = mVariables.ReportHostInputOptionEnum.SelectDirectly) Then
-                        Call DeleteSelectedProReports(Me.tvwApplyToReports, Me.tvwSelected, CBool(gobjReportInfo.IsStandardReport), gc)
-                    ElseIf (gc = mVariables.ReportHostInputOptionEnum.SelectFromRecentScanProfile) Then
+                    If (enmHostInputOption = mVariables.ReportHostInputOptionEnum.SelectDirectly) Then
+                        Call DeleteSelectedProReports(Me.tvwApplyToReports, Me.tvwSelected, CBool(gobjReportInfo.IsStandardReport), enmHostInputOption)
+                    ElseIf (enmHostInputOption = mVariables.ReportHostInputOptionEnum.SelectFromRecentScanProfile) Then
                         If (Me.cboScanProfiles.Items.Count > 0) Then
                             If (Me.cboScanProfiles.SelectedIndex > -1) Then
                                 strSelectedProfile = Me.cboScanProfiles.Text
@@ -175,9 +175,9 @@ DoNotExit:
                                     Exit Sub
                                 End If
                                 If (ADConnectionManager.BackEndDatabase = mVariables.BackEndDatabaseEnum.SQLServerDatabase) Then
-                                    Call ApplyScanProfileToSelectedReportsSQL(Me.tvwApplyToReports, gc, strSelectedProfile, objProfileType)
+                                    Call ApplyScanProfileToSelectedReportsSQL(Me.tvwApplyToReports, enmHostInputOption, strSelectedProfile, objProfileType)
                                 ElseIf (ADConnectionManager.BackEndDatabase = mVariables.BackEndDatabaseEnum.AccessDatabase) Then
-                                    Call ApplyScanProfileToSelectedReports(Me.tvwApplyToReports, gc, strSelectedProfile, objProfileType)
+                                    Call ApplyScanProfileToSelectedReports(Me.tvwApplyToReports, enmHostInputOption, strSelectedProfile, objProfileType)
                                 End If
                             End If
                         End If
@@ -190,7 +190,7 @@ DoNotExit:
 
                         ' Any input option other than a recent scan profile reads hosts straight
                         ' from tvwSelected.
-                        If (gc <> mVariables.ReportHostInputOptionEnum.SelectFromRecentScanProfile) Then
+                        If (enmHostInputOption <> mVariables.ReportHostInputOptionEnum.SelectFromRecentScanProfile) Then
                             Call SaveHostsForReportNodes(Me.tvwApplyToReports, Me.tvwSelected, gobjReportInfo.EnumObjectType)
                         Else
                             If (Me.cboScanProfiles.Items.Count > 0) Then
@@ -248,7 +248,7 @@ DoNotExit:
                                         ' never reached.
                                         For K As Integer = 0 To Me.tvwApplyToReports.Nodes.Count - 1
                                             strList1 = Me.tvwApplyToReports.Nodes(K).Name
-                                            Call SaveReportHostInputOption(strList1, Nothing, True, gc, strSelectedProfile, objProfileType)
+                                            Call SaveReportHostInputOption(strList1, Nothing, True, enmHostInputOption, strSelectedProfile, objProfileType)
                                         Next
 
                                     End If
@@ -256,7 +256,7 @@ DoNotExit:
                             End If
                         End If
                     Else                                                                '//by domain mode
-                        If (gc <> mVariables.ReportHostInputOptionEnum.SelectFromRecentScanProfile) Then
+                        If (enmHostInputOption <> mVariables.ReportHostInputOptionEnum.SelectFromRecentScanProfile) Then
                             ' Search reports are keyed by TempReportName, all others by
                             ' ReportName.
                             If (gobjReportInfo.IsSearchReport = True) Then
@@ -320,7 +320,7 @@ DoNotExit:
                                             ' By domain mode saves the permission host option
                                             ' against the report name, current step and search
                                             ' flag rather than a tree node name.
-                                            Call SavePermissionReportHostInputOption(gobjReportInfo.ReportName, gc, strSelectedProfile, objProfileType, gobjReportInfo.Currentstep, gobjReportInfo.IsSearchReport, gobjReportInfo.TempReportName)
+                                            Call SavePermissionReportHostInputOption(gobjReportInfo.ReportName, enmHostInputOption, strSelectedProfile, objProfileType, gobjReportInfo.Currentstep, gobjReportInfo.IsSearchReport, gobjReportInfo.TempReportName)
                                         End If
                                     End If
                                 End If

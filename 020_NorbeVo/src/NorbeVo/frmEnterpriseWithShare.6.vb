@@ -11,8 +11,8 @@ Imports ARKWECommon.mGlob.CursorLocationEnum
 Imports ARKWECommon.mGlob.LockTypeEnum
 Imports ARKWECommon.mGlob.CursorTypeEnum
 
-Namespace a
-Partial Friend Class ISIwn
+Namespace NorbeVo
+Partial Friend Class frmEnterpriseWithShare
     Inherits System.Windows.Forms.Form
 
 #Region "Methods"
@@ -227,5 +227,5 @@ Partial Friend Class ISIwn
 #End Region 'Add Nodes
 #End Region 'Methods
 
-End Class 'ISIwn
+End Class 'frmEnterpriseWithShare
 End Namespace

@@ -12,8 +12,8 @@ Imports Microsoft.VisualBasic.FileIO
 Imports System.Security
 Imports Microsoft.VisualBasic.Compatibility
 
-Namespace a
-Partial Friend Class ISIwn
+Namespace NorbeVo
+Partial Friend Class frmEnterpriseWithShare
     Inherits System.Windows.Forms.Form
 
     Public Sub SetDomainScanOption(ByRef strDomainName As String, ByRef iScanOption As Short, Optional ByVal strReport As String = "", Optional ByVal strTaskName As String = "", Optional ByVal blnFromSchedule As Boolean = False)
@@ -32,36 +32,36 @@ Partial Friend Class ISIwn
         If ADConnectionManager.BackEndDatabase = 0 Then
             If blnFromSchedule Then
                 strTableName = "tblDomainScanOption"
-                strDbName = yrSiD.DbName("TempScheduleInfo")
+                strDbName = objDbHandler.DbName("TempScheduleInfo")
             Else
                 strTableName = "tblDomainScanOption"
-                strDbName = yrSiD.DbName("Schedule")
+                strDbName = objDbHandler.DbName("Schedule")
             End If
         Else
             If blnFromSchedule Then
-                strResName = yrSiD.GetTableResName("TempScheduleInfo")
+                strResName = objDbHandler.GetTableResName("TempScheduleInfo")
                 ' For SQL Server the table name is bracketed and built from the shared tables
                 ' prefix plus the resource name. Access uses the plain table name inside the
                 ' chosen database file.
                 strTableName = "[" & ADConnectionManager.GetSQLTablesName & strResName & "tblDomainScanOption]"
-                strDbName = yrSiD.SingleSQLDbName("TempScheduleInfo")
+                strDbName = objDbHandler.SingleSQLDbName("TempScheduleInfo")
             Else
-                strResName = yrSiD.GetTableResName("Schedule")
+                strResName = objDbHandler.GetTableResName("Schedule")
                 strTableName = "[" & ADConnectionManager.GetSQLTablesName & strResName & "tblDomainScanOption]"
-                strDbName = yrSiD.SingleSQLDbName("Schedule")
+                strDbName = objDbHandler.SingleSQLDbName("Schedule")
             End If
         End If
 
         ' The existing row for this domain is deleted before one new row is inserted, so a domain
         ' keeps one scan option. A report or task name, when given, narrows the delete to that
         ' report or task.
-        strSQL = "Delete from " & strTableName & " where DomainName = " & HYMIw.Quotes(strDomainName)
+        strSQL = "Delete from " & strTableName & " where DomainName = " & mGlob.Quotes(strDomainName)
 
-        If Not HYMIw.ISEmpty(strReport) Then
-            strSQL = strSQL & " And [Report Name] = " & HYMIw.Quotes(strReport)
+        If Not mGlob.ISEmpty(strReport) Then
+            strSQL = strSQL & " And [Report Name] = " & mGlob.Quotes(strReport)
         End If
-        If Not HYMIw.ISEmpty(strTaskName) Then
-            strSQL = strSQL & " And [TaskName] = " & HYMIw.Quotes(strTaskName)
+        If Not mGlob.ISEmpty(strTaskName) Then
+            strSQL = strSQL & " And [TaskName] = " & mGlob.Quotes(strTaskName)
         End If
         If ADConnectionManager.BackEndDatabase = 0 Then
             objConnection = CreateObject("ADODB.Connection")
@@ -88,10 +88,10 @@ Partial Friend Class ISIwn
                 objRecordset("Scan Option") = iScanOption
                 ' Report Name and TaskName are written only when given, the same rule as the
                 ' delete filter above.
-                If Not HYMIw.ISEmpty(strReport) Then
+                If Not mGlob.ISEmpty(strReport) Then
                     objRecordset("Report Name") = strReport
                 End If
-                If Not HYMIw.ISEmpty(strTaskName) Then
+                If Not mGlob.ISEmpty(strTaskName) Then
                     objRecordset("TaskName") = strTaskName
                 End If
                 objRecordset.Update()
@@ -146,7 +146,7 @@ PROC_ERR:
         ATTreeView.Refresh()
         ' Window repaint stays locked until LockWindowUpdate(0) below, so nodes added by the
         ' enumerators are not drawn one at a time.
-        HYMIw.LockWindowUpdate(ATTreeView.FindForm.Handle.ToInt32)
+        mGlob.LockWindowUpdate(ATTreeView.FindForm.Handle.ToInt32)
 
         mGlob.Processing = True
 
@@ -158,7 +158,7 @@ PROC_ERR:
 
         ATTreeView.ImageList = Me.img16by16
         If ADConnectionManager.EnumerationMode = ADEnumerationMode.ADApi Then
-            xXNGP(ATTreeView, ABOnlyDomains, ABWithRoot, AStr_SelPict, AB_Forced)
+            AddDomainsToTree(ATTreeView, ABOnlyDomains, ABWithRoot, AStr_SelPict, AB_Forced)
         ElseIf ADConnectionManager.EnumerationMode = ADEnumerationMode.DirectoryEntry Then
             ADConnectionManager.GetADDomainsEX(ATTreeView, ABOnlyDomains, ABWithRoot, AStr_SelPict, AB_Forced)
         End If
@@ -173,14 +173,14 @@ PROC_ERR:
         End If
 
         mGlob.Processing = False
-        HYMIw.LockWindowUpdate(0)
+        mGlob.LockWindowUpdate(0)
         System.Windows.Forms.Cursor.Current = Cursors.Default
     End Sub
 
     Public Sub FillTreeWithComputersEXForShares(ByRef ATTreeView As System.Windows.Forms.TreeView, ByRef ANodeDomain As System.Windows.Forms.TreeNode, ByRef isWorkGroup As Boolean, Optional ByRef ABWithSelectedPicture As Boolean = True, Optional ByRef AStr_SelPict As String = "greencomputer", Optional ByRef AStr_DomainName As String = "", Optional ByRef ABWithRoot As Boolean = True)
         System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
         ATTreeView.Refresh()
-        HYMIw.LockWindowUpdate(ATTreeView.FindForm.Handle.ToInt32)
+        mGlob.LockWindowUpdate(ATTreeView.FindForm.Handle.ToInt32)
         mGlob.Processing = True
 
         Dim bWorkGroup As Boolean = False
@@ -225,7 +225,7 @@ PROC_ERR:
             Else
                 ' When no binding options exist, this domain's cached rows in tblADServers are
                 ' cleared before the nodes are rebuilt.
-                mGlob.Zap("tblADServers", CurrentPath("ARKMain.lst", True), "DomainName=" & HYMIw.Quotes(strDomainName))
+                mGlob.Zap("tblADServers", CurrentPath("ARKMain.lst", True), "DomainName=" & mGlob.Quotes(strDomainName))
                 AddNodesForShares(ATTreeView, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot)
                 ' AddNodesForShares marks a domain with no computers as domainerror. Its first
                 ' child becomes the "No Servers/Workstations found" entry.
@@ -250,7 +250,7 @@ PROC_ERR:
         ' Re-enables the form whichever enumeration path ran.
         ATTreeView.FindForm.Enabled = True
         mGlob.Processing = False
-        HYMIw.LockWindowUpdate(0)
+        mGlob.LockWindowUpdate(0)
         System.Windows.Forms.Cursor.Current = Cursors.Default
     End Sub
 

@@ -1,14 +1,14 @@
 Imports ARKWECommon
 
-Namespace a
-Partial Friend Class ISIwn
+Namespace NorbeVo
+Partial Friend Class frmEnterpriseWithShare
 Inherits System.Windows.Forms.Form
 
 	''' <summary>
 	''' Fills the tree with the computers stored for one domain, grouping them under "DC" (domain
 	''' controllers) and "WKC" (all other types). Errors are logged and not raised.
 	''' </summary>
-	Private Function hp(ByRef tvwComputers As System.Windows.Forms.TreeView, ByRef nodDomain As System.Windows.Forms.TreeNode, ByRef blnSelected As Boolean, ByRef strImageKey As String, Optional ByRef strDomainName As String = "", Optional ByRef blnUseNodeText As Boolean = True) As Boolean
+	Private Function AddDomainComputersToTree(ByRef tvwComputers As System.Windows.Forms.TreeView, ByRef nodDomain As System.Windows.Forms.TreeNode, ByRef blnSelected As Boolean, ByRef strImageKey As String, Optional ByRef strDomainName As String = "", Optional ByRef blnUseNodeText As Boolean = True) As Boolean
 		On Error GoTo ErrHandler
 		Dim blnFound As Boolean
 		Dim objConnection As Object = Nothing
@@ -37,7 +37,7 @@ Inherits System.Windows.Forms.Form
 		End If
 
 		' Set before any work, so the result stays True even when the error handler runs.
-		hp = True
+		AddDomainComputersToTree = True
 		Dim strServerType As String
 		Dim strServerTypeEx As String
 		' When no row exists yet for the domain, GetComputersInDomain runs against ARKMain.lst
@@ -188,5 +188,5 @@ ErrHandler:
 		GetComputerDomainNameUserNamePasswordList = ownDomainUserNamePassword
 	End Function
 
-End Class 'ISIwn
+End Class 'frmEnterpriseWithShare
 End Namespace

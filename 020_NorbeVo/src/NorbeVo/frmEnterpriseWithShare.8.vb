@@ -5,8 +5,8 @@ Imports VB = Microsoft.VisualBasic
 Imports System.DirectoryServices
 Imports WelraTor
 Imports ARKWECommon.ADConnectionManager
-Namespace a
-Partial Class ISIwn
+Namespace NorbeVo
+Partial Class frmEnterpriseWithShare
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
@@ -32,7 +32,7 @@ Partial Class ISIwn
         ATTreeView.Refresh()
         ' Redraw of the whole form stays frozen until LockWindowUpdate(0) below. Any exit added
         ' between these points must release it too.
-        HYMIw.LockWindowUpdate(ATTreeView.FindForm.Handle.ToInt32)
+        mGlob.LockWindowUpdate(ATTreeView.FindForm.Handle.ToInt32)
 
         aryProfiles = Nothing
         ARKWECommon.mGlob.Processing = True
@@ -120,7 +120,7 @@ Partial Class ISIwn
         ' Processing stays True for the whole fill and is reset here.
         ARKWECommon.mGlob.Processing = False
 
-        HYMIw.LockWindowUpdate(0)
+        mGlob.LockWindowUpdate(0)
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
 
     End Sub
@@ -129,7 +129,7 @@ Partial Class ISIwn
     ''' Adds one node per row of the domain table, loading the list first when the table is empty.
     ''' It always returns True, and errors go only to the log.
     ''' </summary>
-    Private Function xXNGP(ByRef TTreeView As TreeView, ByRef ABOnlyDomains As Boolean, ByRef ABWithRoot As Boolean, ByRef AStr_SelPict As String, ByRef ABForced As Boolean) As Boolean
+    Private Function AddDomainsToTree(ByRef TTreeView As TreeView, ByRef ABOnlyDomains As Boolean, ByRef ABWithRoot As Boolean, ByRef AStr_SelPict As String, ByRef ABForced As Boolean) As Boolean
         'Turn On Error Trap
         On Error GoTo LocalError
 
@@ -152,7 +152,7 @@ Partial Class ISIwn
 
         blnOkMaindb = False
         blnOkResultdb = False
-        xXNGP = True
+        AddDomainsToTree = True
 
         ' A forced refresh empties tblDomains and tblServers first. The HasData check below then
         ' finds no rows, so GetDomainList is run again before the table is read.
@@ -202,14 +202,14 @@ Partial Class ISIwn
             'Initializing the ADO Recordset Object
             ado_Rs = CreateObject("ADODB.Recordset")
 
-            blnOkMaindb = ARKWECommon.mGlob.OpenConnection(ado_Conn, yrSiD.DbName("DomainList"))
+            blnOkMaindb = ARKWECommon.mGlob.OpenConnection(ado_Conn, objDbHandler.DbName("DomainList"))
 
             If blnOkMaindb = True Then
                 'get Domain List from the Global DB
                 blnOkResultdb = ARKWECommon.mGlob.OpenRecordSet(ado_Rs, "Select * from [tblDomains]", ado_Conn, 0, 1, 3)
             End If
         ElseIf ARKWECommon.ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.SQLServer Then
-            blnOkMaindb = ARKWECommon.mGlob.OpenDBConnectionEx(ado_Conn, yrSiD.SingleSQLDbName("DomainList"))
+            blnOkMaindb = ARKWECommon.mGlob.OpenDBConnectionEx(ado_Conn, objDbHandler.SingleSQLDbName("DomainList"))
 
             If blnOkMaindb = True Then
                 'get Domain List from the Global DB
@@ -304,17 +304,17 @@ LocalError:
             'Save/Update the Schedule database for Name of the Report to generate
             'Setting file and db file and subkey name for INI file
             If blnFromSchedule = True Then
-                strADOdbase = yrSiD.DbName("TempScheduleInfo")
+                strADOdbase = objDbHandler.DbName("TempScheduleInfo")
             Else
-                strADOdbase = yrSiD.DbName("Schedule")
+                strADOdbase = objDbHandler.DbName("Schedule")
             End If
         Else
             If blnFromSchedule = True Then
-                strTableResName = yrSiD.GetTableResName("TempScheduleInfo")
-                strADOdbase = yrSiD.SingleSQLDbName("TempScheduleInfo")
+                strTableResName = objDbHandler.GetTableResName("TempScheduleInfo")
+                strADOdbase = objDbHandler.SingleSQLDbName("TempScheduleInfo")
             Else
-                strTableResName = yrSiD.GetTableResName("Schedule")
-                strADOdbase = yrSiD.SingleSQLDbName("Schedule")
+                strTableResName = objDbHandler.GetTableResName("Schedule")
+                strADOdbase = objDbHandler.SingleSQLDbName("Schedule")
             End If
         End If
 
@@ -323,13 +323,13 @@ LocalError:
         ' before tblReportHostInputSettings.
         strADODB = "[" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & strTableResName & "tblReportHostInputSettings]"
 
-        StrWhere = "[Report Name] = " & HYMIw.Quotes((strReportName))
+        StrWhere = "[Report Name] = " & mGlob.Quotes((strReportName))
 
         ' For a schedule with an empty task name, the filter matches the report's rows for any
         ' task. Outside a schedule, only rows whose TaskName is NULL are removed.
         If blnFromSchedule = True Then
-            If Not (HYMIw.ISEmpty((strTaskName))) Then
-                StrWhere = StrWhere & " And [TaskName] = " & HYMIw.Quotes((strTaskName))
+            If Not (mGlob.ISEmpty((strTaskName))) Then
+                StrWhere = StrWhere & " And [TaskName] = " & mGlob.Quotes((strTaskName))
             End If
         Else
             StrWhere = StrWhere & " AND [TaskName] IS NULL"
@@ -375,17 +375,17 @@ LocalError:
             'Save/Update the Schedule database for Name of the Report to generate
             'Setting file and db file and subkey name for INI file
             If blnFromSchedule = True Then
-                strADOdbase = yrSiD.DbName("TempScheduleInfo")
+                strADOdbase = objDbHandler.DbName("TempScheduleInfo")
             Else
-                strADOdbase = yrSiD.DbName("Schedule")
+                strADOdbase = objDbHandler.DbName("Schedule")
             End If
         Else
             If blnFromSchedule = True Then
-                strADOdbase = yrSiD.SingleSQLDbName("TempScheduleInfo")
-                strTableResName = yrSiD.GetTableResName("TempScheduleInfo")
+                strADOdbase = objDbHandler.SingleSQLDbName("TempScheduleInfo")
+                strTableResName = objDbHandler.GetTableResName("TempScheduleInfo")
             Else
-                strADOdbase = yrSiD.SingleSQLDbName("Schedule")
-                strTableResName = yrSiD.GetTableResName("Schedule")
+                strADOdbase = objDbHandler.SingleSQLDbName("Schedule")
+                strTableResName = objDbHandler.GetTableResName("Schedule")
             End If
 
         End If
@@ -393,10 +393,10 @@ LocalError:
         strADODB = "[" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & strTableResName & "tblReportHostInputSettings]"
         ' This delete has no "TaskName IS NULL" clause. With an empty task name it removes every
         ' row of the report, scheduled ones included.
-        strSQL = "Delete from " & strADODB & " WHERE [Report Name] = " & HYMIw.Quotes((strReportName))
+        strSQL = "Delete from " & strADODB & " WHERE [Report Name] = " & mGlob.Quotes((strReportName))
 
-        If Not (HYMIw.ISEmpty((strTaskName))) Then
-            strSQL = strSQL & " And [TaskName] = " & HYMIw.Quotes((strTaskName))
+        If Not (mGlob.ISEmpty((strTaskName))) Then
+            strSQL = strSQL & " And [TaskName] = " & mGlob.Quotes((strTaskName))
         End If
 
 
@@ -434,7 +434,7 @@ LocalError:
                 ado_Rs("Host Input Option") = HostInputOption
                 ' An empty task name leaves TaskName NULL, which is the value the non-schedule
                 ' filter matches.
-                If Not (HYMIw.ISEmpty((strTaskName))) Then
+                If Not (mGlob.ISEmpty((strTaskName))) Then
                     ado_Rs("TaskName") = strTaskName
                 End If
 

@@ -2,8 +2,8 @@ Imports ARKWECommon
 Imports Microsoft.VisualBasic.Compatibility
 Imports System.IO
 
-Namespace a
-Partial Friend Class ISIwn
+Namespace NorbeVo
+Partial Friend Class frmEnterpriseWithShare
 	Inherits System.Windows.Forms.Form
 	
 	''' <summary>
@@ -15,7 +15,7 @@ Partial Friend Class ISIwn
 		On Error GoTo ErrorHandler
 		
 		Dim bFound As Boolean
-		Dim p As Object = Nothing
+		Dim cn As Object = Nothing
 		Dim DCNode, ServerNode As TreeNode
 		Dim rs As Object = Nothing
 		Dim Value As Object
@@ -23,7 +23,7 @@ Partial Friend Class ISIwn
 		Dim i As Boolean
 		Dim domainModified As String
 		Dim sDomainFilter As String
-		Dim Path As String
+		Dim sQuery As String
 		If bStartFromSerial And Not DomainNode Is Nothing Then
 			domainModified = DomainNode.Text
 		Else
@@ -32,34 +32,34 @@ Partial Friend Class ISIwn
 		' Single quotes are doubled so the name can sit inside a SQL string literal, e.g. O'Neil
 		' becomes O''Neil.
 		sDomainFilter = Replace(domainModified, "'", "''")
-		Path = ""
+		sQuery = ""
 		rsZ = Nothing
 		Value = Nothing
 		bFound = False
 		i = False
 		If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-			Path = "Select * from [tblServers]"
+			sQuery = "Select * from [tblServers]"
 		ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then 
-			Path = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]"
+			sQuery = "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers]"
 		End If
 		GetComputersInDomainexForShares = True
 		
 		' If the table holds no row for this domain, the computers are collected first so the
 		' query below has rows to read.
-		If Not HasData(Path & " where DomainName='" & sDomainFilter & "'", IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access, mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
+		If Not HasData(sQuery & " where DomainName='" & sDomainFilter & "'", IIf(ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access, mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
 			ARKWECommon.Utilities.GetComputersInDomain(domainModified, mGlob.CurrentPath("ARKMain.lst", True))
 		End If
 		
 		If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-			p = CreateObject("ADODB.Connection")
+			cn = CreateObject("ADODB.Connection")
 			rs = CreateObject("ADODB.Recordset")
-			OpenConnection(p, mGlob.CurrentPath("ARKMain.lst", True))
-			OpenRecordSet(rs, "Select * from tblServers where DomainName='" & sDomainFilter & "'", p, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+			OpenConnection(cn, mGlob.CurrentPath("ARKMain.lst", True))
+			OpenRecordSet(rs, "Select * from tblServers where DomainName='" & sDomainFilter & "'", cn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
 		ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then 
 			' If this connection fails, rs stays Nothing, and reading rs.EOF below raises an error
 			' that the handler logs.
-			If OpenDBConnectionEx(p, ADConnectionManager.GetSQLDBName()) Then
-				OpenRecordsetEx(p, rs, "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers] where DomainName='" & sDomainFilter & "'")
+			If OpenDBConnectionEx(cn, ADConnectionManager.GetSQLDBName()) Then
+				OpenRecordsetEx(cn, rs, "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblServers] where DomainName='" & sDomainFilter & "'")
 			End If
 		End If
 		
@@ -193,10 +193,10 @@ Partial Friend Class ISIwn
 Cleanup: 
 		If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 			CloseRecordset(rs, True)
-			CloseConnection(p)
+			CloseConnection(cn)
 		Else
 			CloseRecordsetEx(rs)
-			CloseDBConnectionEx(p)
+			CloseDBConnectionEx(cn)
 		End If
 		Exit Function
 		

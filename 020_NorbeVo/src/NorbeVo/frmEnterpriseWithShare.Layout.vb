@@ -2,14 +2,14 @@ Imports VB = Microsoft.VisualBasic
 Imports Microsoft.Win32
 Imports SELLETOCommon.mGlob
 Imports SELLETOCommon.mVariables
-Namespace a
-Partial Friend Class ISIwn
+Namespace NorbeVo
+Partial Friend Class frmEnterpriseWithShare
 	Inherits System.Windows.Forms.Form
 
 #Region "Windows Form Designer generated code "
 	<System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
 		Me.yvjqFZ = New System.ComponentModel.Container
-		Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(ISIwn))
+		Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(frmEnterpriseWithShare))
 		Me.ToolTip1 = New System.Windows.Forms.ToolTip(yvjqFZ)
 		Me.cmdEditProfile = New System.Windows.Forms.Button
 		Me.cmdNewProfile = New System.Windows.Forms.Button
@@ -382,7 +382,7 @@ Partial Friend Class ISIwn
     Public WithEvents lblDescription As System.Windows.Forms.Label
 #End Region 
 	
-	Dim yrSiD As WelraTor.DataHandler
+	Dim objDbHandler As WelraTor.DataHandler
 	
     ''' <summary>
     ''' Only top-level nodes are processed. Each node's Name is the STab key, which is deleted and
@@ -401,7 +401,7 @@ Partial Friend Class ISIwn
         oRS = CreateObject("ADODB.Recordset")
 
         ' If the connection fails, no report is changed.
-        If Not OpenConnection(oCon, yrSiD.DbName("TempScheduleInfo")) Then GoTo EndProc
+        If Not OpenConnection(oCon, objDbHandler.DbName("TempScheduleInfo")) Then GoTo EndProc
 
 
         'Split the report file name

@@ -4,9 +4,9 @@ Imports SELLETOCommon
 Imports SELLETOCommon.mVariables
 
 
-Namespace a
+Namespace NorbeVo
 <Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
-Partial Friend Class ISIwn
+Partial Friend Class frmEnterpriseWithShare
 
     Inherits System.Windows.Forms.Form
 
@@ -55,9 +55,9 @@ Partial Friend Class ISIwn
     ''' </summary>
     <System.Diagnostics.DebuggerNonUserCode()> _
     Public Sub New()
-        ' The form's pieces name the one data handler yrSiD, objDataHandler, GObj_DataHandler
+        ' The form's pieces name the one data handler objDbHandler, objDataHandler, GObj_DataHandler
         ' and pSchedNow.
-        yrSiD = mobjDataHandler
+        objDbHandler = mobjDataHandler
         objDataHandler = mobjDataHandler
         GObj_DataHandler = mobjDataHandler
         pSchedNow = mobjDataHandler

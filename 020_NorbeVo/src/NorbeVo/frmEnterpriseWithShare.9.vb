@@ -2,8 +2,8 @@ Imports WelraTor
 Imports SELLETOCommon.mVariables
 Imports SELLETOCommon
 
-Namespace a
-Partial Friend Class ISIwn
+Namespace NorbeVo
+Partial Friend Class frmEnterpriseWithShare
     Inherits System.Windows.Forms.Form
     ''' <summary>
     ''' Clears the stored setting first, by report name or by TaskName for search reports. It writes
@@ -17,17 +17,17 @@ Partial Friend Class ISIwn
         ' base name.
         If ADConnectionManager.BackEndDatabase = BackEndDatabaseTypeEnum.Access Then
             If IsSearchReport = False Then
-                strDbDataSource = yrSiD.DbName("Reports")
+                strDbDataSource = objDbHandler.DbName("Reports")
             Else
-                strDbDataSource = yrSiD.DbName("TempScheduleInfo")
+                strDbDataSource = objDbHandler.DbName("TempScheduleInfo")
             End If
         Else
             If IsSearchReport = False Then
-                strDbDataSource = yrSiD.SingleSQLDbName("Reports")
-                strResName = yrSiD.GetTableResName("Reports")
+                strDbDataSource = objDbHandler.SingleSQLDbName("Reports")
+                strResName = objDbHandler.GetTableResName("Reports")
             Else
-                strDbDataSource = yrSiD.SingleSQLDbName("TempScheduleInfo")
-                strResName = yrSiD.GetTableResName("TempScheduleInfo")
+                strDbDataSource = objDbHandler.SingleSQLDbName("TempScheduleInfo")
+                strResName = objDbHandler.GetTableResName("TempScheduleInfo")
             End If
 
 
@@ -69,10 +69,10 @@ Partial Friend Class ISIwn
         Dim sSQL, strDbDataSource As String
         Dim strResName As String = String.Empty
         If ADConnectionManager.BackEndDatabase = BackEndDatabaseTypeEnum.Access Then
-            strDbDataSource = yrSiD.DbName("Reports")
+            strDbDataSource = objDbHandler.DbName("Reports")
         Else
-            strDbDataSource = yrSiD.SingleSQLDbName("Reports")
-            strResName = yrSiD.GetTableResName("Reports")
+            strDbDataSource = objDbHandler.SingleSQLDbName("Reports")
+            strResName = objDbHandler.GetTableResName("Reports")
 
         End If
         Dim strTableName As String = "[" + ADConnectionManager.GetSQLTablesName() + strResName + "tblReportHostInputSettings]"
@@ -299,18 +299,18 @@ errhandler:
         If ADConnectionManager.BackEndDatabase = BackEndDatabaseTypeEnum.Access Then
             ' blnFromSchedule picks the TempScheduleInfo store, otherwise the Schedule store.
             If blnFromSchedule Then
-                strDbDataSource = yrSiD.DbName("TempScheduleInfo")
+                strDbDataSource = objDbHandler.DbName("TempScheduleInfo")
             Else
-                strDbDataSource = yrSiD.DbName("Schedule")
+                strDbDataSource = objDbHandler.DbName("Schedule")
             End If
 
         Else
             If blnFromSchedule Then
-                strDbDataSource = yrSiD.SingleSQLDbName("TempScheduleInfo")
-                strResName = yrSiD.GetTableResName("TempScheduleInfo")
+                strDbDataSource = objDbHandler.SingleSQLDbName("TempScheduleInfo")
+                strResName = objDbHandler.GetTableResName("TempScheduleInfo")
             Else
-                strDbDataSource = yrSiD.SingleSQLDbName("Schedule")
-                strResName = yrSiD.GetTableResName("Schedule")
+                strDbDataSource = objDbHandler.SingleSQLDbName("Schedule")
+                strResName = objDbHandler.GetTableResName("Schedule")
             End If
 
         End If
@@ -390,10 +390,10 @@ Err_Handler:
         Dim strResName As String = String.Empty
 
         If ADConnectionManager.BackEndDatabase = BackEndDatabaseTypeEnum.Access Then
-            strDbDataSource = yrSiD.DbName("Reports")
+            strDbDataSource = objDbHandler.DbName("Reports")
         Else
-            strDbDataSource = yrSiD.SingleSQLDbName("Reports")
-            strResName = yrSiD.GetTableResName("Reports")
+            strDbDataSource = objDbHandler.SingleSQLDbName("Reports")
+            strResName = objDbHandler.GetTableResName("Reports")
         End If
         Dim strTableName As String = "[" + ADConnectionManager.GetSQLTablesName() + strResName + "tblReportHostInputSettings]"
         strSql = " WHERE [Report Name] = " & Quotes(strReportName)
@@ -461,20 +461,20 @@ Err_Handler:
         If ADConnectionManager.BackEndDatabase = BackEndDatabaseTypeEnum.Access Then
             If blnFromSchedule Then
                 strTableName = "tblDomainScanOption"
-                strDbDataSource = yrSiD.DbName("TempScheduleInfo")
+                strDbDataSource = objDbHandler.DbName("TempScheduleInfo")
             Else
                 strTableName = "tblDomainScanOption"
-                strDbDataSource = yrSiD.DbName("Schedule")
+                strDbDataSource = objDbHandler.DbName("Schedule")
             End If
         Else
             If blnFromSchedule Then
-                strResName = yrSiD.GetTableResName("TempScheduleInfo")
+                strResName = objDbHandler.GetTableResName("TempScheduleInfo")
                 strTableName = "[" + ADConnectionManager.GetSQLTablesName() + strResName + "tblDomainScanOption]"
-                strDbDataSource = yrSiD.SingleSQLDbName("TempScheduleInfo")
+                strDbDataSource = objDbHandler.SingleSQLDbName("TempScheduleInfo")
             Else
-                strResName = yrSiD.GetTableResName("Schedule")
+                strResName = objDbHandler.GetTableResName("Schedule")
                 strTableName = "[" + ADConnectionManager.GetSQLTablesName() + strResName + "tblDomainScanOption]"
-                strDbDataSource = yrSiD.SingleSQLDbName("Schedule")
+                strDbDataSource = objDbHandler.SingleSQLDbName("Schedule")
             End If
         End If
         strSql = " where DomainName = " & Quotes(strDomainName)
