@@ -99,7 +99,7 @@ Namespace Global.Hyper_V_Suite_Common
     End Enum
 End Namespace
 
-''' <summary>The back end and SQL Server sign-in under the names the start-up check (c.LTegk) gives them.</summary>
+''' <summary>The back end and SQL Server sign-in under the names the start-up check (frmSplash) gives them.</summary>
 Public Class PublicVariables
     Public Enum DataBaseType As Integer
         MDB = BackEndDatabaseKind.MDB

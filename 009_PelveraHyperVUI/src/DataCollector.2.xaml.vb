@@ -40,7 +40,7 @@ Partial Public Class DataCollector
     ''' PropertyGrid object to set the counter path thresold value
     ''' </summary>
     ''' <remarks></remarks>
-    Dim GloBPropData As New c.vJHqtZ
+    Dim GloBPropData As New DeliverySettings
     ''' <summary>
     ''' Variable for change host panel
     ''' </summary>

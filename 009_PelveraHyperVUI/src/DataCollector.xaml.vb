@@ -36,7 +36,7 @@ Partial Public Class DataCollector
     Private objScheduleInfo As New ScheduleInfo
     Private blnFlag As Boolean
     Public _lstReport As New List(Of String)
-    Dim wizError As c.vJHqtZ = New c.vJHqtZ
+    Dim wizError As DeliverySettings = New DeliverySettings
     ''' <summary>
     ''' Task Settings Object
     ''' </summary>

@@ -310,11 +310,11 @@ Partial Public Class VMSettingsReport
         If TypeOf ReportTabControl.SelectedItem.Content Is JobPanel Then
             For Each obj As Object In ReportTabControl.SelectedItem.content.content.children
                 If (obj).GetType.ToString = "System.Windows.Controls.StackPanel" Then
-                    For Each obj1 As Object In (obj).Children
-                        If obj1.GetType.ToString = "System.Windows.Controls.ToolBar" Then
-                            btnExport = CType(obj1.FindName("btnExport"), System.Windows.Controls.Button)
+                    For Each objChild As Object In (obj).Children
+                        If objChild.GetType.ToString = "System.Windows.Controls.ToolBar" Then
+                            btnExport = CType(objChild.FindName("btnExport"), System.Windows.Controls.Button)
 
-                            btnEmail = CType(obj1.FindName("btnEmail"), System.Windows.Controls.Button)
+                            btnEmail = CType(objChild.FindName("btnEmail"), System.Windows.Controls.Button)
 
                             ' This leaves only the inner loop, and the outer loop keeps scanning.
                             ' A later StackPanel that also has a ToolBar overwrites the buttons

@@ -15,7 +15,7 @@ Partial Public Class LiveReport
 
     Private xr As System.Windows.Threading.DispatcherTimer
     Private xs As Boolean
-    Private wj8SD As Double
+    Private ScheduleIntervalMs As Double
 
     Private Sub AddTaskNode(ByVal Node As TreeViewItem, ByVal strTaskName As String, ByVal strTaskStatus As String)
         Dim tviParentTask As New TreeViewItem
@@ -356,11 +356,11 @@ Partial Public Class LiveReport
                     End If
                 Next
 
-                Dim obj1 As New Hyper_V_Suite_Monitor_Analyzer.DataHandler
+                Dim objMonitorDataHandler As New Hyper_V_Suite_Monitor_Analyzer.DataHandler
                 Dim HostDict As New Dictionary(Of String, String)
                 Dim VMDict As New Dictionary(Of String, String)
 
-                mGloblive.GetSelectedHosts(IIf(ADConnectionManager.BackEndDatabase = 0, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), obj1.SingleSQLDbName("MonitorSchedule")), TaskName, HostDict, VMDict, strHostIsSelected)
+                mGloblive.GetSelectedHosts(IIf(ADConnectionManager.BackEndDatabase = 0, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst", True), objMonitorDataHandler.SingleSQLDbName("MonitorSchedule")), TaskName, HostDict, VMDict, strHostIsSelected)
                 DHost = New Dictionary(Of String, String)
                 DVM = New Dictionary(Of String, String)
 
@@ -495,7 +495,7 @@ Partial Public Class LiveReport
                         ' The Windows Forms interval is whole milliseconds, so the Double is
                         ' rounded to Integer. For example, 2500.4 gives 2500, and 2500.5 gives
                         ' 2500 because halves round to even.
-                        tmrUpdater.Interval = wj8SD
+                        tmrUpdater.Interval = ScheduleIntervalMs
                         tmrUpdater.Start()
 
                     End If

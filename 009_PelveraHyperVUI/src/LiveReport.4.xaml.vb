@@ -24,12 +24,12 @@ Partial Public Class LiveReport
                 cTabName = mGlob.GObj_Monitor_DataHandler.GetTableResName("DataCollector") & TaskName & "_"
             End If
             SelectfilterTime = Now
-            If udKQIZ = "Seconds" Then
-                filterTime = SelectfilterTime.AddSeconds(-eAv0D)
-            ElseIf udKQIZ = "Minutes" Then
-                filterTime = SelectfilterTime.AddMinutes(-eAv0D)
-            ElseIf udKQIZ = "Hours" Then
-                filterTime = SelectfilterTime.AddHours(-eAv0D)
+            If ScheduleUnit = "Seconds" Then
+                filterTime = SelectfilterTime.AddSeconds(-ScheduleInterval)
+            ElseIf ScheduleUnit = "Minutes" Then
+                filterTime = SelectfilterTime.AddMinutes(-ScheduleInterval)
+            ElseIf ScheduleUnit = "Hours" Then
+                filterTime = SelectfilterTime.AddHours(-ScheduleInterval)
             End If
 
             SelectMStr = ""
@@ -174,12 +174,12 @@ Partial Public Class LiveReport
                 cTabName = mGlob.GObj_Monitor_DataHandler.GetTableResName("DataCollector") & TaskName & "_"
             End If
             SelectfilterTime = Now
-            If udKQIZ = "Seconds" Then
-                filterTime = SelectfilterTime.AddSeconds(-eAv0D)
-            ElseIf udKQIZ = "Minutes" Then
-                filterTime = SelectfilterTime.AddMinutes(-eAv0D)
-            ElseIf udKQIZ = "Hours" Then
-                filterTime = SelectfilterTime.AddHours(-eAv0D)
+            If ScheduleUnit = "Seconds" Then
+                filterTime = SelectfilterTime.AddSeconds(-ScheduleInterval)
+            ElseIf ScheduleUnit = "Minutes" Then
+                filterTime = SelectfilterTime.AddMinutes(-ScheduleInterval)
+            ElseIf ScheduleUnit = "Hours" Then
+                filterTime = SelectfilterTime.AddHours(-ScheduleInterval)
             End If
 
             SelectMStr = ""

@@ -483,14 +483,14 @@ Partial Public Class LiveReport
         Try
             Me.txtTimeinterval.Visibility = System.Windows.Visibility.Visible
             Me.txtTaskStatus.Visibility = System.Windows.Visibility.Visible
-            ' Any unit other than "Minutes" or "Hours" leaves the suffix empty. Example: eAv0D =
+            ' Any unit other than "Minutes" or "Hours" leaves the suffix empty. Example: ScheduleInterval =
             ' 15 with "Minutes" shows "Time Interval: 15 Minute(s)".
-            If udKQIZ = "Minutes" Then
+            If ScheduleUnit = "Minutes" Then
                 value = "Minute(s)"
-            ElseIf udKQIZ = "Hours" Then
+            ElseIf ScheduleUnit = "Hours" Then
                 value = "Hour(s)"
             End If
-            Me.txtTimeinterval.Content = "Time Interval: " & eAv0D & " " & value
+            Me.txtTimeinterval.Content = "Time Interval: " & ScheduleInterval & " " & value
             ' A null or empty TaskStatus is shown as not running.
             If Not String.IsNullOrEmpty(TaskStatus) Then
                 Me.txtTaskStatus.Content = "Task Status: " & TaskStatus
@@ -509,13 +509,13 @@ Partial Public Class LiveReport
     Private Sub objBackGroundWorker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles objBackGroundWorker.DoWork
         Try
 
-            ' eAv0D and udKQIZ are used below by GetValueForTimePeriod and
+            ' ScheduleInterval and ScheduleUnit are used below by GetValueForTimePeriod and
             ' SetDescriptionForStatus, so this call comes first.
-            mGloblive.FindScheduleInterval(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst"), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), TaskName, eAv0D, udKQIZ)
+            mGloblive.FindScheduleInterval(IIf(Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0, Hyper_V_Suite_Common.mGlob.CurrentPath("ScheduleMonitor.lst"), mGlob.GObj_Monitor_DataHandler.SingleSQLDbName("MonitorSchedule")), TaskName, ScheduleInterval, ScheduleUnit)
 
-            recTimeInterval = eAv0D
-            recTimeUnit = udKQIZ
-            GetValueForTimePeriod(eAv0D, udKQIZ, wj8SD)
+            recTimeInterval = ScheduleInterval
+            recTimeUnit = ScheduleUnit
+            GetValueForTimePeriod(ScheduleInterval, ScheduleUnit, ScheduleIntervalMs)
             If DHost.Count > 0 Then
                 Me.Dispatcher.Invoke(Sub() Me.GridHost.Visibility = System.Windows.Visibility.Visible)
                 For Each strHostname As String In DHost.Keys

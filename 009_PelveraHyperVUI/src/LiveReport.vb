@@ -8,13 +8,13 @@ Partial Public Class LiveReport
     Inherits System.Windows.Controls.UserControl
 
     ''' <summary>
-    ''' Length of the look-back window, counted in the unit held in udKQIZ.
+    ''' Length of the look-back window, counted in the unit held in ScheduleUnit.
     ''' </summary>
-    Private eAv0D As Integer
+    Private ScheduleInterval As Integer
     ''' <summary>
     ''' Unit of the look-back window. Only "Seconds", "Minutes" and "Hours" are acted on.
     ''' </summary>
-    Private udKQIZ As String
+    Private ScheduleUnit As String
 
 #Region "Retrieving  Collector Metrics via Configured Counter Values"
     ''' <summary>
@@ -40,15 +40,15 @@ Partial Public Class LiveReport
             ' time window.
             Dim dCurrDate As DateTime = DateTime.Now
             Dim dDateMinusTime As DateTime
-            ' The window starts eAv0D units before now, in the unit named by udKQIZ. For example,
+            ' The window starts ScheduleInterval units before now, in the unit named by ScheduleUnit. For example,
             ' "Minutes" with 5 at 10:30:00 gives 10:25:00 to 10:30:00, and both ends are
             ' inclusive. Any other unit string leaves dDateMinusTime at the DateTime default.
-            If udKQIZ = "Seconds" Then
-                dDateMinusTime = dCurrDate.AddSeconds(-eAv0D)
-            ElseIf udKQIZ = "Minutes" Then
-                dDateMinusTime = dCurrDate.AddMinutes(-eAv0D)
-            ElseIf udKQIZ = "Hours" Then
-                dDateMinusTime = dCurrDate.AddHours(-eAv0D)
+            If ScheduleUnit = "Seconds" Then
+                dDateMinusTime = dCurrDate.AddSeconds(-ScheduleInterval)
+            ElseIf ScheduleUnit = "Minutes" Then
+                dDateMinusTime = dCurrDate.AddMinutes(-ScheduleInterval)
+            ElseIf ScheduleUnit = "Hours" Then
+                dDateMinusTime = dCurrDate.AddHours(-ScheduleInterval)
             End If
 
             Dim SelQuery As String = ""
@@ -218,12 +218,12 @@ Partial Public Class LiveReport
             Dim bConnSuccess As Boolean = False
             Dim dCurrDate As DateTime = DateTime.Now
             Dim dDateMinusTime As DateTime
-            If udKQIZ = "Seconds" Then
-                dDateMinusTime = dCurrDate.AddSeconds(-eAv0D)
-            ElseIf udKQIZ = "Minutes" Then
-                dDateMinusTime = dCurrDate.AddMinutes(-eAv0D)
-            ElseIf udKQIZ = "Hours" Then
-                dDateMinusTime = dCurrDate.AddHours(-eAv0D)
+            If ScheduleUnit = "Seconds" Then
+                dDateMinusTime = dCurrDate.AddSeconds(-ScheduleInterval)
+            ElseIf ScheduleUnit = "Minutes" Then
+                dDateMinusTime = dCurrDate.AddMinutes(-ScheduleInterval)
+            ElseIf ScheduleUnit = "Hours" Then
+                dDateMinusTime = dCurrDate.AddHours(-ScheduleInterval)
             End If
 
             Dim SelQuery As String = ""

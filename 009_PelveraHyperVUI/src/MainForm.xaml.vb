@@ -545,7 +545,7 @@ Partial Public Class MainForm
 
                 mGlob.FindEnumMode(System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), ADConnectionManager.EnumerationMode)
 
-                Dim mDacStatus As New c.LTegk
+                Dim mDacStatus As New frmSplash
                 mDacStatus.CheckMDAC()
                 WriteToLog(0, "", "", "")
 

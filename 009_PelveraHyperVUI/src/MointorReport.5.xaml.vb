@@ -244,9 +244,9 @@ Partial Public Class MointorReport
 
     End Class
 
-    Partial Friend Class gv
-        Public dkg As System.Windows.Controls.ListBox
-        Public dkh As MointorReport
+    Partial Friend Class ListBoxState
+        Public TargetListBox As System.Windows.Controls.ListBox
+        Public Owner As MointorReport
     End Class
 
 End Class

@@ -220,8 +220,7 @@ Public Class CounterReport
     ''' </summary>
     Public Property DataChecked() As Boolean
         Get
-            Dim m As Boolean = CBool(GetValue(_datachecked))
-            Return m
+            Return CBool(GetValue(_datachecked))
         End Get
         Set(ByVal value As Boolean)
             SetValue(_datachecked, value)

@@ -534,12 +534,12 @@ Partial Public Class PerformanceReports
         Dim Hostname As String = ""
         Dim check As New CheckBox
         ' The instance text and its host are read from the AccessText in the checkbox.
-        Dim text1 As AccessText
+        Dim instanceText As AccessText
         Try
             check = CType(e.OriginalSource, CheckBox)
-            text1 = CType(check.Content, AccessText)
-            instname = text1.Text
-            Hostname = text1.Tag
+            instanceText = CType(check.Content, AccessText)
+            instname = instanceText.Text
+            Hostname = instanceText.Tag
             If check.IsChecked Then
                 ' The pair is added only if it is not already in the set.
                 counterlist = instInstance.Where(Function(state) state.InstanceName = instname And state.HostName = Hostname).ToList
@@ -561,12 +561,12 @@ Partial Public Class PerformanceReports
         Dim instname As String = ""
         Dim Hostname As String = ""
         Dim check As New CheckBox
-        Dim text1 As AccessText
+        Dim instanceText As AccessText
         Try
             check = CType(e.OriginalSource, CheckBox)
-            text1 = CType(check.Content, AccessText)
-            instname = text1.Text
-            Hostname = text1.Tag
+            instanceText = CType(check.Content, AccessText)
+            instname = instanceText.Text
+            Hostname = instanceText.Tag
             ' Runs only when the box is really unchecked.
             If check.IsChecked = False Then
                 ' ToList takes a copy, so removing from instInstance inside the loop does not
@@ -629,8 +629,7 @@ Partial Public Class PerformanceReports
 #Region "Get Volum From Path"
     Private Function GetVolumeFromPath(ByVal HostName As String, ByVal VolumeName As String, ByVal NodePath As String) As Object
         ' For example, NodePath "X\" and TaskName "T1" give "X\T1_HyperVCollector.lst".
-        Dim lstPathData As String = NodePath & TaskName & "_HyperVCollector.lst"
-        Return lstPathData
+        Return NodePath & TaskName & "_HyperVCollector.lst"
     End Function
 #End Region
     Private Sub tcReport_SelectionChanged(ByVal sender As System.Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)

@@ -2019,7 +2019,7 @@ Class PgCounterSelection
             ' while matching table rows are removed.
             If lstCounters.SelectedItems.Count > 1 Then
                 For Each oRemoveCounter In lstCounters.SelectedItems
-                    objCounter = DirectCast(oRemoveCounter, CounterClass)
+                    objCounter = oRemoveCounter
                     RemoveFromSelection(objCounter)
                     SearchString = "HostName ='" & objCounter.HostName & "' AND CounterName ='" & objCounter.CounterName & "' AND CounterVariable = '" & objCounter.CounterVariable & "'"
                     CounterRow = CounterTable.Select(SearchString)

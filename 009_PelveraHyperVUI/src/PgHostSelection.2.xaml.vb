@@ -212,11 +212,11 @@ Partial Public Class PgHostSelection
                     akt.Remove(strToHost_Name)
 
                     If cboHostVM.Items.Count > 0 Then
-                        Dim civO As ComboBoxItem = CType(cboHostVM.Items(2), ComboBoxItem)
+                        Dim hostItem As ComboBoxItem = CType(cboHostVM.Items(2), ComboBoxItem)
                         ' Item 2 of cboHostVM is compared with the deleted host, ignoring
                         ' case. The host/VM combo and VM1 are cleared only when that item names
                         ' this host.
-                        If (String.Equals(strToHost_Name, civO.Content, StringComparison.InvariantCultureIgnoreCase)) Then
+                        If (String.Equals(strToHost_Name, hostItem.Content, StringComparison.InvariantCultureIgnoreCase)) Then
                             cboHostVM.Items.Clear()
                             VM1.Items.Clear()
                         End If
@@ -270,13 +270,13 @@ Partial Public Class PgHostSelection
                         CounterTable.Rows.Clear()
                     End If
                 End If
-                SelectedHost = CType(tempData, String)
+                SelectedHost = tempData
             Else
-                SelectedHost = CType(tempData, String)
+                SelectedHost = tempData
             End If
 
             ' On every path SelectedHost ends up as the clicked host's name.
-            SelectedHost = CType(tempData, String)
+            SelectedHost = tempData
 
             Call ADConnectionManager.GetBindingOptionsForHost(SelectedHost, False, Nothing)
             Call ADConnectionManager.GetBindingCredentials(SelectedHost, Username, Password, IsLocalCredential)

@@ -153,7 +153,7 @@ Partial Public Class PgHostSelection
 
     End Sub
     Private Sub btnCloseMessage_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        Dim str2 As String = ""
+        Dim strHostName As String = ""
         Try
             BrdError.Visibility = System.Windows.Visibility.Collapsed
             ' An empty ConnectedDomainList shows the error and adds nothing.
@@ -164,15 +164,15 @@ Partial Public Class PgHostSelection
             End If
 
             Dim pair As KeyValuePair(Of String, String())
-            Dim str3() As String
+            Dim strHostDetails() As String
 
             For Each pair In ConnectedDomainList
-                str2 = pair.Key
-                str3 = pair.Value
+                strHostName = pair.Key
+                strHostDetails = pair.Value
                 ' Each value array must have at least four entries, and entry 3 must parse as
                 ' "True" or "False"; otherwise the exception is swallowed and the remaining
                 ' domains are skipped.
-                AddHostIntoConnectionTable(str2, str3(1).ToString(), str3(2).ToString(), Boolean.Parse(str3(3).ToString), True)
+                AddHostIntoConnectionTable(strHostName, strHostDetails(1).ToString(), strHostDetails(2).ToString(), Boolean.Parse(strHostDetails(3).ToString), True)
                 ' The connection file is written inside the loop, so connections added before a
                 ' failing entry are already saved.
                 WriteExistingConnection(System.IO.Path.Combine(CurrentPath("Settings", True), "ConnectionDetails.xml"))

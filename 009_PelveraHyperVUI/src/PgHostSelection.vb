@@ -398,7 +398,7 @@ Partial Public Class PgHostSelection
                 If Not HostsCredentials.TryGetValue(strHostName, temp) OrElse temp Is Nothing Then
                     Continue For
                 End If
-                'CR#698-for Passwords with '|' char: the value is user|password|IsLocal, so the
+                'For passwords with '|' char: the value is user|password|IsLocal, so the
                 ' last field is dropped before the user is split from the password.
                 arruserNamePassword = temp.Substring(0, temp.LastIndexOf("|"c)).Split(New Char() {"|"c}, 2)
                 _credentials = New mGlob.StoreCredentials

@@ -7,14 +7,14 @@ Partial Public Class Reportswindow
     Inherits System.Windows.Controls.UserControl
 
 #Region "Class Level Declartions"
-    Dim r9WAvZ As List(Of String)
-    Dim bDYE1Z As Boolean
-    Dim bzk As TreeViewItem
-    Dim bzl As String
-    Dim q4xABZ As String
-    Dim AOE6WZ As String
-    Dim bzm As Boolean
-    Dim bzn As Boolean
+    Dim HostVMs As List(Of String)
+    Dim HasDomainBinding As Boolean
+    Dim ExpandedNode As TreeViewItem
+    Dim AddHostName As String
+    Dim AddHostUserName As String
+    Dim AddHostPassword As String
+    Dim AddHostLocalCredential As Boolean
+    Dim AddHostStoreProfile As Boolean
 #End Region
 
 #Region "Private Variables"
@@ -110,7 +110,7 @@ Partial Public Class Reportswindow
                 ' Modes other than 0 and 1 load nothing, but the node is still expanded.
                 If IsNothing(ScanProfileName) Then
                     If Hyper_V_Suite_Common.ADConnectionManager.EnumerationMode = 0 Then
-                        ' The ConnectDomain handler sets bDYE1Z to show whether binding
+                        ' The ConnectDomain handler sets HasDomainBinding to show whether binding
                         ' options exist for the domain.
                         objStatusUpdater.StartProcess(Nothing, "ConnectDomain", Nothing)
                         Mouse.OverrideCursor = Cursors.Wait
@@ -203,8 +203,8 @@ Partial Public Class Reportswindow
                     Me.Dispatcher.Invoke(New Action(AddressOf ManageProgPnl))
 
                     If Me.ValidateContextDetails = True Then
-                        If Hyper_V_Suite_Common.mGlob.IsHostingComputerSystem(bzl, q4xABZ, AOE6WZ, "", bzm) = True Then
-                            Me.AddHostIntoConnectionTable(bzl, q4xABZ, AOE6WZ, bzm, bzn)
+                        If Hyper_V_Suite_Common.mGlob.IsHostingComputerSystem(AddHostName, AddHostUserName, AddHostPassword, "", AddHostLocalCredential) = True Then
+                            Me.AddHostIntoConnectionTable(AddHostName, AddHostUserName, AddHostPassword, AddHostLocalCredential, AddHostStoreProfile)
                             ' The connection file is rewritten only after the host is
                             ' confirmed by IsHostingComputerSystem.
                             mGlob.WriteExistingConnection(System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"))
@@ -224,8 +224,8 @@ Partial Public Class Reportswindow
                     Me.Dispatcher.Invoke(New Action(AddressOf EditProgPnl))
 
                     If Me.ValidateContextDetails = True Then
-                        If Hyper_V_Suite_Common.mGlob.IsHostingComputerSystem(bzl, q4xABZ, AOE6WZ, "", bzm) = True Then
-                            Me.AddHostIntoConnectionTable(bzl, q4xABZ, AOE6WZ, bzm, bzn)
+                        If Hyper_V_Suite_Common.mGlob.IsHostingComputerSystem(AddHostName, AddHostUserName, AddHostPassword, "", AddHostLocalCredential) = True Then
+                            Me.AddHostIntoConnectionTable(AddHostName, AddHostUserName, AddHostPassword, AddHostLocalCredential, AddHostStoreProfile)
                             mGlob.WriteExistingConnection(System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"))
 
                         Else
@@ -239,7 +239,7 @@ Partial Public Class Reportswindow
                     LoadServers()
 
                 Case "LoadVMs"
-                    r9WAvZ = LoadVMs(Me.SelectedHost)
+                    HostVMs = LoadVMs(Me.SelectedHost)
 
                 Case "ConnectDomain"
 
@@ -248,14 +248,14 @@ Partial Public Class Reportswindow
                     If Hyper_V_Suite_Common.ADConnectionManager.GetBindingOptions(Me.SelectedDomain, False, Nothing) = True Then
                         Hyper_V_Suite_Common.ADConnectionManager.GetBindingCredentials(Me.SelectedDomain, Me.Username, Me.Password, Me.IsLocalCredential)
                         Hyper_V_Suite_Common.ADConnectionManager.IsLocalBinding = Me.IsLocalCredential
-                        bDYE1Z = True
+                        HasDomainBinding = True
                     Else
-                        bDYE1Z = False
+                        HasDomainBinding = False
                     End If
 
                 Case "GetHostsinDomainForBrowserService"
                     Me.Dispatcher.Invoke(New Action(AddressOf GetHostsinDomainForBrowserProgPnl))
-                    Me.GetHostsinDomainForBrowserService(Me.SelectedDomain, bzk, Username, Password, Me.IsLocalCredential)
+                    Me.GetHostsinDomainForBrowserService(Me.SelectedDomain, ExpandedNode, Username, Password, Me.IsLocalCredential)
 
             End Select
         Catch ex As Exception

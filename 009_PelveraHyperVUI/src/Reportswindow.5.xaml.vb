@@ -51,10 +51,10 @@ Partial Public Class Reportswindow
     Implements IActions
 
 #Region "Declarations"
-    Private UvJEz As List(Of String)
-    Private kSejyZ As GridViewColumnHeader
-    Private byw As ListSortDirection
-    Private bze As Dictionary(Of String, String)
+    Private BrowserDomains As List(Of String)
+    Private LastHeaderClicked As GridViewColumnHeader
+    Private LastDirection As ListSortDirection
+    Private DomainHosts As Dictionary(Of String, String)
 #End Region
 #Region "Events"
 
@@ -169,11 +169,11 @@ Partial Public Class Reportswindow
     ''' <remarks></remarks>
     Public Function LoadServers() As Dictionary(Of String, String)
         Try
-            GetComputerInDomainAD(bzk, SelectedDomain, "Computers", False)
-            ' BeginInvoke only queues ProcessDictionary, so bze is returned before
+            GetComputerInDomainAD(ExpandedNode, SelectedDomain, "Computers", False)
+            ' BeginInvoke only queues ProcessDictionary, so DomainHosts is returned before
             ' ProcessDictionary has run. If an exception is logged, the function returns Nothing.
             Me.Dispatcher.BeginInvoke(DirectCast(AddressOf ProcessDictionary, Action))
-            Return bze
+            Return DomainHosts
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, "VMSettingReport", "LoadServers")
         End Try
@@ -358,10 +358,10 @@ Partial Public Class Reportswindow
             If headerClicked.Role <> GridViewColumnHeaderRole.Padding Then
                 ' A newly clicked column starts ascending. Clicking the same column again flips
                 ' the direction.
-                If headerClicked IsNot kSejyZ Then
+                If headerClicked IsNot LastHeaderClicked Then
                     direction = ListSortDirection.Ascending
                 Else
-                    If byw = ListSortDirection.Ascending Then
+                    If LastDirection = ListSortDirection.Ascending Then
                         direction = ListSortDirection.Descending
                     Else
                         direction = ListSortDirection.Ascending
@@ -379,11 +379,11 @@ Partial Public Class Reportswindow
 
                 ' The arrow is cleared on the previous column so only one header shows a sort
                 ' arrow.
-                If kSejyZ IsNot Nothing AndAlso kSejyZ IsNot headerClicked Then
-                    kSejyZ.Column.HeaderTemplate = Nothing
+                If LastHeaderClicked IsNot Nothing AndAlso LastHeaderClicked IsNot headerClicked Then
+                    LastHeaderClicked.Column.HeaderTemplate = Nothing
                 End If
-                kSejyZ = headerClicked
-                byw = direction
+                LastHeaderClicked = headerClicked
+                LastDirection = direction
             End If
         End If
     End Sub
@@ -419,17 +419,17 @@ Partial Public Class Reportswindow
 #Region "Refresh Domain"
     Public Sub RefreshDomain()
         Dim LocalComputerName As String = Nothing
-        ' UvJEz is emptied before refilling. Only the NT4 mode fills it; Active mode fills
+        ' BrowserDomains is emptied before refilling. Only the NT4 mode fills it; Active mode fills
         ' objDomains. In any other mode both stay empty.
-        UvJEz.Clear()
+        BrowserDomains.Clear()
         Dim objDomains As New Dictionary(Of String, Boolean)
         If ADConnectionManager.EnumerationMode = EnumerationMode.UnderNT4Domain Then
-            GetDomainsForBrowserService(UvJEz, "computers", False)
+            GetDomainsForBrowserService(BrowserDomains, "computers", False)
         ElseIf ADConnectionManager.EnumerationMode = EnumerationMode.Active Then
             GetDomainsAD(objDomains, "computers", False)
         End If
 
-        FillTreeViewNodes(UvJEz, objDomains)
+        FillTreeViewNodes(BrowserDomains, objDomains)
         ' Cleared so every domain node is loaded again on its next expansion.
         AlreadyExpandedList.Clear()
     End Sub

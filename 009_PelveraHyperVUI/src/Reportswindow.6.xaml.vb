@@ -17,7 +17,7 @@ Imports Hyper_V_Suite_Common.ADConnectionManager
 Partial Public Class Reportswindow
     Inherits System.Windows.Controls.UserControl
 
-    Dim bzh As Dictionary(Of String, String)
+    Dim ConfiguredHosts As Dictionary(Of String, String)
     Dim iFyOIZ As New Dictionary(Of String, String())
 
     ''' <summary>
@@ -473,7 +473,7 @@ Partial Public Class Reportswindow
 
             Utilities.GetHostMachineInfo(hostName, userName, FQDN, hostMachineName)
             ' The host is added to the connection table only when the settings file exists or
-            ' could be created. It is added to bzh only after the connection table save succeeds.
+            ' could be created. It is added to ConfiguredHosts only after the connection table save succeeds.
             If CheckandCreateConnectionSettings(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"), hostName, 0, determineUsage, userName, usePremiseCheck, status) Then
                 If SaveInConnectionTable(Nothing, hostName, hostMachineName, 0, determineUsage, userName, usePremiseCheck, status, pwd, True, True) Then
                     Dim tempConnTable = ConnectionTable
@@ -483,14 +483,14 @@ Partial Public Class Reportswindow
                     ' The Dictionary key lookup is case-sensitive, so this loop also rejects a
                     ' host that differs only in case. For example, "HOST1" is not added when
                     ' "host1" is already a key.
-                    For Each entry In bzh.Keys
+                    For Each entry In ConfiguredHosts.Keys
                         If String.Equals(entry, hostName, StringComparison.InvariantCultureIgnoreCase) Then
                             isduplicated = True
                             Exit For
                         End If
                     Next
-                    If bzh.ContainsKey(hostName) = False AndAlso isduplicated = False Then
-                        bzh.Add(hostName, hostMachineName)
+                    If ConfiguredHosts.ContainsKey(hostName) = False AndAlso isduplicated = False Then
+                        ConfiguredHosts.Add(hostName, hostMachineName)
                     End If
                 End If
             End If
@@ -525,25 +525,25 @@ Partial Public Class Reportswindow
     End Function
 
     ''' <summary>
-    ''' When bzm is True, no checks run and the result is True. Otherwise the user name must be
+    ''' When AddHostLocalCredential is True, no checks run and the result is True. Otherwise the user name must be
     ''' non-empty and accepted by IsValidAccountName, and then the password must be non-empty. Each
     ''' failure shows one message and returns False.
     ''' </summary>
     Public Function ValidateContextDetails() As Boolean
         Dim blnValid As Boolean = False
         Try
-            If Not bzm Then
+            If Not AddHostLocalCredential Then
                 ' Exit Try jumps straight to the Return below, leaving blnValid False. Trim on a
                 ' Nothing name throws instead, which is logged and also returns False.
-                If String.IsNullOrEmpty(q4xABZ.Trim().ToString()) Then
+                If String.IsNullOrEmpty(AddHostUserName.Trim().ToString()) Then
                     MessageBox.Show("Enter a valid user name in domain\username format.", mVariables.GStr_MsgCap, MessageBoxButton.OK, MessageBoxImage.Error)
                     blnValid = False
                     Exit Try
                 End If
-                If Hyper_V_Suite_Common.mGlob.IsValidAccountName(q4xABZ.Trim().ToString()) = True Then
+                If Hyper_V_Suite_Common.mGlob.IsValidAccountName(AddHostUserName.Trim().ToString()) = True Then
                     blnValid = True
-                    If Not bzm Then
-                        If String.IsNullOrEmpty(AOE6WZ.Trim().ToString()) Then
+                    If Not AddHostLocalCredential Then
+                        If String.IsNullOrEmpty(AddHostPassword.Trim().ToString()) Then
                             MessageBox.Show("Password field cannot be empty.", mVariables.GStr_MsgCap, MessageBoxButton.OK, MessageBoxImage.Error)
                             blnValid = False
                             Exit Try
@@ -557,7 +557,7 @@ Partial Public Class Reportswindow
                     Exit Try
                 End If
                 ' Reached only when both the user name and password passed. This skips the
-                ' unconditional True set for the bzm case, although the result is the same.
+                ' unconditional True set for the AddHostLocalCredential case, although the result is the same.
                 Exit Try
             End If
             blnValid = True

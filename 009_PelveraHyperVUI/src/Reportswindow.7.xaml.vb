@@ -11,7 +11,7 @@ Partial Public Class Reportswindow
 
 #Region "Declaration"
 
-    Private bzo As Boolean
+    Private AddDomainOpened As Boolean
 
 #End Region
 
@@ -29,19 +29,19 @@ Partial Public Class Reportswindow
             ' Expanded is a routed event that bubbles up the tree, so OriginalSource is the
             ' node the user actually opened, which may be a child of the item that owns this
             ' handler.
-            bzk = CType(e.OriginalSource, TreeViewItem)
+            ExpandedNode = CType(e.OriginalSource, TreeViewItem)
             ' Each node loads its children only once, on its first expansion. Exit Sub inside
             ' the Try still runs the Finally, so the wait cursor is reset.
-            If Me.AlreadyExpandedList.Contains(bzk) = True Then
+            If Me.AlreadyExpandedList.Contains(ExpandedNode) = True Then
                 Exit Sub
             End If
-            Me.AlreadyExpandedList.Add(bzk)
+            Me.AlreadyExpandedList.Add(ExpandedNode)
             ' Only "Domain" and "HOST" tags load anything. Other tags, such as the "NoHost"
             ' placeholder, are still added to AlreadyExpandedList but do nothing else.
-            If bzk.Tag = "Domain" Then
+            If ExpandedNode.Tag = "Domain" Then
                 Try
-                    sp = bzk.Header
-                    bzk.Items.Clear()
+                    sp = ExpandedNode.Header
+                    ExpandedNode.Items.Clear()
 
                     For Each itm In sp.Children
                         Dim cmp As String
@@ -64,7 +64,7 @@ Partial Public Class Reportswindow
                                 Mouse.OverrideCursor = Nothing
                                 objStatusUpdater.StartProcess(Nothing, "GetHostsinDomainForBrowserService", Nothing)
                             Else
-                                bDYE1Z = False
+                                HasDomainBinding = False
                                 Mouse.OverrideCursor = Nothing
                             End If
                         ElseIf (ADConnectionManager.EnumerationMode = ADServerEnumType.Browser) Then
@@ -85,11 +85,11 @@ Partial Public Class Reportswindow
                                 Else
                                     Call Hyper_V_Suite_Common.mGlob.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "MainDBtblADServers]", ADConnectionManager.GetSQLDBName(), "DomainName=" & Hyper_V_Suite_Common.mGlob.Quotes(SelectedDomain))
                                 End If
-                                Call dlg02.AddNodesForAD(bzk, SelectedDomain, "Computers", False)
+                                Call dlg02.AddNodesForAD(ExpandedNode, SelectedDomain, "Computers", False)
                             End If
                         End If
                     Else
-                        Call mGlob.LoadHostComputersForScanProfile(bzk, ScanProfileName, SelectedDomain)
+                        Call mGlob.LoadHostComputersForScanProfile(ExpandedNode, ScanProfileName, SelectedDomain)
                     End If
 
 
@@ -102,7 +102,7 @@ Partial Public Class Reportswindow
                     ' An empty domain still gets one child. Its tag "NoHost" matches neither
                     ' branch above, so expanding it does nothing. Setting IsExpanded again
                     ' cannot reload this node, because it is already in AlreadyExpandedList.
-                    If bzk.Items.Count = 0 Then
+                    If ExpandedNode.Items.Count = 0 Then
                         sp = New StackPanel
                         sp.Orientation = Orientation.Horizontal
                         lbl = New TextBlock
@@ -115,8 +115,8 @@ Partial Public Class Reportswindow
                         teItem.Header = sp
                         teItem.Tag = "NoHost"
                         teItem.Margin = New Thickness(4)
-                        bzk.Items.Add(teItem)
-                        bzk.IsExpanded = True
+                        ExpandedNode.Items.Add(teItem)
+                        ExpandedNode.IsExpanded = True
                     End If
 
 
@@ -125,9 +125,9 @@ Partial Public Class Reportswindow
                         If itm.GetType.ToString = "System.Windows.Controls.Image" Then img = itm : itm.Source = New BitmapImage(New Uri("/Images/domain.png", UriKind.Relative)) : itm.Height = 15
                     Next
                 End Try
-            ElseIf bzk.Tag = "HOST" Then
-                sp = bzk.Header
-                bzk.Items.Clear()
+            ElseIf ExpandedNode.Tag = "HOST" Then
+                sp = ExpandedNode.Header
+                ExpandedNode.Items.Clear()
 
                 For Each itm In sp.Children
                     ' For host nodes, the TextBlock Tag holds the domain and its Text holds
@@ -136,8 +136,8 @@ Partial Public Class Reportswindow
 
                 Next
 
-                sp = bzk.Header
-                bzk.Items.Clear()
+                sp = ExpandedNode.Header
+                ExpandedNode.Items.Clear()
 
                 For Each itm In sp.Children
                     If itm.GetType.ToString = "System.Windows.Controls.TextBlock" Then lbl = itm : SelectedHost = lbl.Text
@@ -156,10 +156,10 @@ Partial Public Class Reportswindow
                 ' Otherwise the failure handler deals with the node.
                 If ADConnectionManager.GetBindingOptionsForHost(SelectedHost, False, Nothing) Then
                     objStatusUpdater.StartProcess(Nothing, "LoadVMs", Nothing)
-                    TreeParentNode = bzk
-                    InsertLanguageAttributes(bzk, r9WAvZ)
+                    TreeParentNode = ExpandedNode
+                    InsertLanguageAttributes(ExpandedNode, HostVMs)
                 Else
-                    HandleHostBindingFailure(bzk, r9WAvZ)
+                    HandleHostBindingFailure(ExpandedNode, HostVMs)
                 End If
 
             End If
@@ -181,12 +181,12 @@ Partial Public Class Reportswindow
             ' The inputs are copied into fields before the AddHost process starts, because the
             ' Finally clears the form as soon as StartProcess returns. Only an empty box is
             ' rejected above; trimming happens here.
-            bzl = addHostTextBox.Text.Trim()
-            q4xABZ = addAuthenticateComboBox.Text.ToString().Trim()
-            AOE6WZ = addAuthenticatePasswordBox.Password
-            bzm = addNameUseCheckBox.IsChecked
+            AddHostName = addHostTextBox.Text.Trim()
+            AddHostUserName = addAuthenticateComboBox.Text.ToString().Trim()
+            AddHostPassword = addAuthenticatePasswordBox.Password
+            AddHostLocalCredential = addNameUseCheckBox.IsChecked
 
-            bzn = AuthUseCheckBox.IsChecked
+            AddHostStoreProfile = AuthUseCheckBox.IsChecked
             objStatusUpdater.StartProcess(Nothing, "AddHost", Nothing)
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, "Reportswindow", "btnSav_Click")
@@ -309,7 +309,7 @@ Partial Public Class Reportswindow
                 mGlob.WriteExistingConnection(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"))
             Next
             ' The grid is refreshed once, after all hosts have been processed.
-            FillTreeViewNodes(bzh)
+            FillTreeViewNodes(ConfiguredHosts)
 
         Catch ex As Exception
         End Try
@@ -329,11 +329,11 @@ Partial Public Class Reportswindow
     Private Sub SwitchUserAuthCombo_SelectionChanged(ByVal a As Object, ByVal b As SelectionChangedEventArgs)
         Try
             ' Index 0 does nothing. Index 1 ticks a checkbox, which raises
-            ' SwitchUserCheckBox_Checked. bzo, set by btnAddDomain_Click, decides which
+            ' SwitchUserCheckBox_Checked. AddDomainOpened, set by btnAddDomain_Click, decides which
             ' checkbox is ticked.
             If SwitchUserAuthCombo.SelectedIndex = 0 Then Exit Sub
             If SwitchUserAuthCombo.SelectedIndex = 1 Then
-                If bzo Then
+                If AddDomainOpened Then
                     SwitchUserUseCheckBox.IsChecked = True
                 Else
                     SwitchUserCredCheckBox.IsChecked = True
@@ -428,7 +428,7 @@ Partial Public Class Reportswindow
 
         Try
             ' This makes index 1 of SwitchUserAuthCombo tick SwitchUserUseCheckBox.
-            bzo = True
+            AddDomainOpened = True
             scanProfileNameTextBox.Clear()
             TvBrowserStack.Visibility = System.Windows.Visibility.Collapsed
             addNameCheckBox.IsChecked = True

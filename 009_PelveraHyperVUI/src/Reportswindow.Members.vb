@@ -64,11 +64,11 @@ Partial Public Class Reportswindow
     End Sub
 
     Private Sub ManageProgPnl()
-        ShowProgress("Adding host '" & bzl & "'...")
+        ShowProgress("Adding host '" & AddHostName & "'...")
     End Sub
 
     Private Sub EditProgPnl()
-        ShowProgress("Updating host '" & bzl & "'...")
+        ShowProgress("Updating host '" & AddHostName & "'...")
     End Sub
 
     Private Sub ConnectDomainCheck()
@@ -83,17 +83,17 @@ Partial Public Class Reportswindow
     Private Sub IconActioned()
         StopProgress()
         popup.Visibility = Visibility.Collapsed
-        FillTreeViewNodes(bzh)
+        FillTreeViewNodes(ConfiguredHosts)
     End Sub
 
     Private Sub NotHyperVMachine()
         StopProgress()
-        lblError.Content = "'" & bzl & "' is not a Hyper-V host or cannot be reached with the given credentials."
+        lblError.Content = "'" & AddHostName & "' is not a Hyper-V host or cannot be reached with the given credentials."
     End Sub
 
     Private Sub EditHostNotHyperVMachine()
         StopProgress()
-        lblError.Content = "'" & bzl & "' is not a Hyper-V host; its details were not changed."
+        lblError.Content = "'" & AddHostName & "' is not a Hyper-V host; its details were not changed."
     End Sub
 
     Private Sub StopProgress()
@@ -102,10 +102,10 @@ Partial Public Class Reportswindow
         Mouse.OverrideCursor = Nothing
     End Sub
 
-    ''' <summary>The domain's hosts were read into bze: the wait ends and a domain with none is marked.</summary>
+    ''' <summary>The domain's hosts were read into DomainHosts: the wait ends and a domain with none is marked.</summary>
     Private Sub ProcessDictionary()
         Mouse.OverrideCursor = Nothing
-        If bzk IsNot Nothing Then Emptyhost(bzk)
+        If ExpandedNode IsNot Nothing Then Emptyhost(ExpandedNode)
     End Sub
 
     ''' <summary>

@@ -6,12 +6,12 @@ Imports Hyper_V_Suite_Controls
 Partial Public Class Reportswindow
     Inherits UserControl
 
-    Partial Friend Class hp
-        Public dny As TreeView
-        Public dnz As Reportswindow
+    Partial Friend Class NodeClickState
+        Public Tree As TreeView
+        Public Owner As Reportswindow
 
-        Public Sub doa()
-            dnz.NodeClicked(True, dnz.ReportDate, dnz.ReportStatus, True, dny)
+        Public Sub ClickNode()
+            Owner.NodeClicked(True, Owner.ReportDate, Owner.ReportStatus, True, Tree)
         End Sub
     End Class
 
@@ -24,33 +24,33 @@ Partial Public Class Reportswindow
         End Sub
     End Class
 
-    Friend Class hr
+    Friend Class ChildNodeState
         Public doe As Boolean
-        Public dof As TreeViewItem
+        Public Node As TreeViewItem
         Public dog As String
         Public doh As String
         Public doi As String
-        Public doj As Reportswindow
+        Public Owner As Reportswindow
 
-        Public Sub dok()
+        Public Sub RemoveFirstChild()
             ' Drops the first child node; RemoveAt(0) throws when the node has no items, so
             ' this must run only while one is present. Once none remain, cdy handles the
             ' emptied node.
-            dof.Items.RemoveAt(0)
-            If dof.Items.Count = 0 Then
-                doj.cdy(dof)
+            Node.Items.RemoveAt(0)
+            If Node.Items.Count = 0 Then
+                Owner.cdy(Node)
             End If
         End Sub
 
         Friend Class hs
             Public dol As String
-            Public dom As Reportswindow.hr
+            Public dom As Reportswindow.ChildNodeState
 
             ''' <summary>
             ''' Copies only dol and leaves dom as Nothing. A null source leaves both fields
             ''' empty.
             ''' </summary>
-            Public Sub New(ByVal other As Reportswindow.hr.hs)
+            Public Sub New(ByVal other As Reportswindow.ChildNodeState.hs)
                 If other IsNot Nothing Then
                     dol = other.dol
                 End If
@@ -58,47 +58,47 @@ Partial Public Class Reportswindow
         End Class
     End Class
 
-    Friend Class ht
-        Public doo As Boolean
-        Public dop As TreeViewItem
-        Public doq As String
-        Public dor As Reportswindow
+    Friend Class ADNodeState
+        Public LocalCredential As Boolean
+        Public Node As TreeViewItem
+        Public DomainName As String
+        Public Owner As Reportswindow
 
-        Public Sub dos()
-            dor.AddNodesForAD(dop, doq, doo)
+        Public Sub AddNodes()
+            Owner.AddNodesForAD(Node, DomainName, LocalCredential)
         End Sub
     End Class
 
-    Friend Class hu
-        Public dot As List(Of String)
-        Public dou As String
-        Public dov As Reportswindow
+    Friend Class VMListState
+        Public VMNames As List(Of String)
+        Public HostName As String
+        Public Owner As Reportswindow
 
-        Public Sub dow()
+        Public Sub ShowCollectingStatus()
             ' The host name appears in quotes, e.g. Collecting VM list for 'H1' Host...
-            dov.objStatusUpdater.OnProcessStatusUpdate("Collecting VM list for '" & dou & "' Host...")
+            Owner.objStatusUpdater.OnProcessStatusUpdate("Collecting VM list for '" & HostName & "' Host...")
         End Sub
 
-        Public Sub dox()
-            dov.ccv(dov.bzk, dot)
+        Public Sub AddVMNodes()
+            Owner.ccv(Owner.ExpandedNode, VMNames)
         End Sub
     End Class
 
-    Friend Class hx
-        Public doz As String
-        Public dpa As String
+    Friend Class HostColumnFilter
+        Public ColumnName As String
+        Public HostName As String
 
-        Public Function dpb(ByVal p As DataRow) As Boolean
-            ' And evaluates both sides for every row, so the doz column is read even for rows
-            ' of other hosts. A row passes only when its host equals dpa and its doz value is
+        Public Function HasValueForHost(ByVal p As DataRow) As Boolean
+            ' And evaluates both sides for every row, so the ColumnName column is read even for rows
+            ' of other hosts. A row passes only when its host equals HostName and its ColumnName value is
             ' not null.
-            Return p.Field(Of String)("Host Name") = dpa And p.Field(Of Double?)(doz).HasValue
+            Return p.Field(Of String)("Host Name") = HostName And p.Field(Of Double?)(ColumnName).HasValue
         End Function
 
-        Public Function dpc(ByVal p As DataRow) As Object
+        Public Function ToVMValue(ByVal p As DataRow) As Object
             ' Field(Of Double) fails on a null value, so apply this only to rows accepted by
-            ' dpb.
-            Return New With {.VMName = p.Field(Of String)("VM Name"), .CompareField = p.Field(Of Double)(doz)}
+            ' HasValueForHost.
+            Return New With {.VMName = p.Field(Of String)("VM Name"), .CompareField = p.Field(Of Double)(ColumnName)}
         End Function
     End Class
 
@@ -111,82 +111,82 @@ Partial Public Class Reportswindow
         End Sub
     End Class
 
-    Friend Class hz
-        Public dpg As Dictionary(Of String, Boolean)
-        Public dph As List(Of String)
-        Public dpi As Reportswindow
+    Friend Class DomainListState
+        Public ADDomains As Dictionary(Of String, Boolean)
+        Public BrowserDomains As List(Of String)
+        Public Owner As Reportswindow
 
-        Public Sub dpj()
-            mGlob.GetDomainsForBrowserService(dph, "computers", False)
+        Public Sub LoadBrowserServiceDomains()
+            mGlob.GetDomainsForBrowserService(BrowserDomains, "computers", False)
         End Sub
 
         ''' <summary>
-        ''' The Task argument is ignored, so dpl runs the same way whatever the task's outcome.
+        ''' The Task argument is ignored, so SetBrowserServiceMode runs the same way whatever the task's outcome.
         ''' </summary>
-        Public Sub dpk(ByVal a0 As Task)
-            dpl()
+        Public Sub OnBrowserServiceDomainsLoaded(ByVal a0 As Task)
+            SetBrowserServiceMode()
         End Sub
 
-        Public Sub dpl()
+        Public Sub SetBrowserServiceMode()
             ADConnectionManager.EnumerationMode = 0
             ' BeginInvoke queues the control changes on the dispatcher thread, since WPF
             ' elements may only be touched there, and returns without waiting.
-            dpi.Dispatcher.BeginInvoke(New Action(AddressOf dpm))
+            Owner.Dispatcher.BeginInvoke(New Action(AddressOf ShowBrowserServiceDomains))
         End Sub
 
-        Public Sub dpm()
-            ' Differs from dpq only here: eqf stays collapsed in mode 0 and is shown in mode
+        Public Sub ShowBrowserServiceDomains()
+            ' Differs from ShowADDomains only here: eqf stays collapsed in mode 0 and is shown in mode
             ' 1.
-            dpi.eqf.Visibility = Visibility.Collapsed
-            dpi.cds(dph, dpg)
-            dpi.eqs.Visibility = Visibility.Visible
-            dpi.eqr.Visibility = Visibility.Collapsed
+            Owner.eqf.Visibility = Visibility.Collapsed
+            Owner.cds(BrowserDomains, ADDomains)
+            Owner.eqs.Visibility = Visibility.Visible
+            Owner.eqr.Visibility = Visibility.Collapsed
         End Sub
 
-        Public Sub dpn()
-            mGlob.GetDomainsAD(dpg, "computers", False)
+        Public Sub LoadADDomains()
+            mGlob.GetDomainsAD(ADDomains, "computers", False)
         End Sub
 
-        Public Sub dpo(ByVal a0 As Task)
-            dpp()
+        Public Sub OnADDomainsLoaded(ByVal a0 As Task)
+            SetADMode()
         End Sub
 
-        Public Sub dpp()
+        Public Sub SetADMode()
             ADConnectionManager.EnumerationMode = 1
-            dpi.Dispatcher.BeginInvoke(New Action(AddressOf dpq))
+            Owner.Dispatcher.BeginInvoke(New Action(AddressOf ShowADDomains))
         End Sub
 
-        Public Sub dpq()
-            dpi.eqf.Visibility = Visibility.Visible
-            dpi.cds(dph, dpg)
-            dpi.eqs.Visibility = Visibility.Visible
-            dpi.eqr.Visibility = Visibility.Collapsed
+        Public Sub ShowADDomains()
+            Owner.eqf.Visibility = Visibility.Visible
+            Owner.cds(BrowserDomains, ADDomains)
+            Owner.eqs.Visibility = Visibility.Visible
+            Owner.eqr.Visibility = Visibility.Collapsed
         End Sub
     End Class
 
-    Friend Class ia
-        Public dpr As TextBlock
-        Public dps As TreeViewItem
-        Public dpt As SmallLoading
-        Public dpu As TreeViewItem
-        Public dpv As StackPanel
-        Public dpw As String
+    Friend Class LoadingNodeState
+        Public StatusText As TextBlock
+        Public ParentNode As TreeViewItem
+        Public Loading As SmallLoading
+        Public LoadingNode As TreeViewItem
+        Public HeaderPanel As StackPanel
+        Public DomainName As String
 
         ''' <summary>
-        ''' Adds a child to dps whose header shows the loading indicator, then the text naming
-        ''' dpw, side by side.
+        ''' Adds a child to ParentNode whose header shows the loading indicator, then the text naming
+        ''' DomainName, side by side.
         ''' </summary>
-        Public Sub dpx()
-            dpr = New TextBlock()
-            dpt = New SmallLoading()
-            dpv = New StackPanel()
-            dpu = New TreeViewItem()
-            dpv.Orientation = Orientation.Horizontal
-            dpr.Text = "Collecting Host list for " & dpw
-            dpv.Children.Add(dpt)
-            dpv.Children.Add(dpr)
-            dpu.Header = dpv
-            dps.Items.Add(dpu)
+        Public Sub AddLoadingNode()
+            StatusText = New TextBlock()
+            Loading = New SmallLoading()
+            HeaderPanel = New StackPanel()
+            LoadingNode = New TreeViewItem()
+            HeaderPanel.Orientation = Orientation.Horizontal
+            StatusText.Text = "Collecting Host list for " & DomainName
+            HeaderPanel.Children.Add(Loading)
+            HeaderPanel.Children.Add(StatusText)
+            LoadingNode.Header = HeaderPanel
+            ParentNode.Items.Add(LoadingNode)
         End Sub
     End Class
 
@@ -234,7 +234,7 @@ Partial Public Class Reportswindow
         Public dqo As Reportswindow
 
         Public Sub dqp()
-            dqo.ccn(dql, dqo.bzk, dqn, dqm, dqk)
+            dqo.ccn(dql, dqo.ExpandedNode, dqn, dqm, dqk)
         End Sub
     End Class
 

@@ -103,7 +103,7 @@ Partial Public Class Reportswindow
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
-        bzh = dictHosts
+        ConfiguredHosts = dictHosts
         lstHostConfig = dictHosts
         If String.IsNullOrEmpty(strReportName) = False Then
             mstr_ReportName = strReportName

@@ -33,8 +33,7 @@ Public Class ScheduledTask
     Public Property TaskType() As TaskTypeEnum
         Get
             ' Assigning to the property name sets the getter's return value.
-            Dim tt As TaskTypeEnum = m_eTaskType
-            TaskType = tt
+            TaskType = m_eTaskType
         End Get
         Set(ByVal value As TaskTypeEnum)
             m_eTaskType = value
@@ -43,8 +42,7 @@ Public Class ScheduledTask
 
     Public Property TaskName() As String
         Get
-            Dim tn As String = m_strTaskName
-            TaskName = tn
+            TaskName = m_strTaskName
         End Get
         Set(ByVal value As String)
             m_strTaskName = value
@@ -53,8 +51,7 @@ Public Class ScheduledTask
 
     Public Property TaskExportFormat() As String
         Get
-            Dim teft As String = m_strTaskExportFormat
-            TaskExportFormat = teft
+            TaskExportFormat = m_strTaskExportFormat
         End Get
         Set(ByVal value As String)
             m_strTaskExportFormat = value
@@ -64,8 +61,7 @@ Public Class ScheduledTask
     Public Property Mode() As String
 
         Get
-            Dim mde As String = m_strMode
-            Mode = mde
+            Mode = m_strMode
         End Get
         Set(ByVal value As String)
             m_strMode = value
@@ -74,8 +70,7 @@ Public Class ScheduledTask
 
     Public Property IsDirty() As Boolean
         Get
-            Dim idty As Boolean = m_blnDirty
-            IsDirty = idty
+            IsDirty = m_blnDirty
         End Get
         Set(ByVal value As Boolean)
             m_blnDirty = value
@@ -85,8 +80,7 @@ Public Class ScheduledTask
     Public Property TaskError() As Boolean
 
         Get
-            Dim teror As Boolean = m_blnTaskError
-            TaskError = teror
+            TaskError = m_blnTaskError
         End Get
         Set(ByVal value As Boolean)
             m_blnTaskError = value
@@ -96,8 +90,7 @@ Public Class ScheduledTask
     Public Property ExportReportNow() As Boolean
 
         Get
-            Dim importnow As Boolean = m_blnExportNow
-            ExportReportNow = importnow
+            ExportReportNow = m_blnExportNow
         End Get
         Set(ByVal value As Boolean)
             m_blnExportNow = value
@@ -106,8 +99,7 @@ Public Class ScheduledTask
 
     Public Property HasCustomData() As Boolean
         Get
-            Dim hascts As Boolean = m_blnCustomData
-            HasCustomData = hascts
+            HasCustomData = m_blnCustomData
         End Get
         Set(ByVal value As Boolean)
             m_blnCustomData = value
@@ -116,8 +108,7 @@ Public Class ScheduledTask
 
     Public Property HasReportRequiringUsersListSelection() As Boolean
         Get
-            Dim flag As Boolean = m_blnSelectUsers
-            HasReportRequiringUsersListSelection = flag
+            HasReportRequiringUsersListSelection = m_blnSelectUsers
         End Get
         Set(ByVal value As Boolean)
             m_blnSelectUsers = value
@@ -126,8 +117,7 @@ Public Class ScheduledTask
 
     Public Property HasReportRequiringSharesListSelection() As Boolean
         Get
-            Dim flag As Boolean = m_blnSelectShares
-            HasReportRequiringSharesListSelection = flag
+            HasReportRequiringSharesListSelection = m_blnSelectShares
         End Get
         Set(ByVal value As Boolean)
             m_blnSelectShares = value

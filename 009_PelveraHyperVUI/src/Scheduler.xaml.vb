@@ -13,7 +13,7 @@ Public Class Scheduler
     Private Const cModuleName As String = "Hyper-V_Suite-Main-frmScheduleSettings"
     Private mScheduleInfo As New ScheduleInfo
     Private blnDirty As Boolean
-    Private mDeliverySettings As New c.vJHqtZ
+    Private mDeliverySettings As New DeliverySettings
     Public gTaskSettings As New ScheduledTask
     Private frmMailSettings As New frmAdditionalMailSettings
     Private pgReports As New pgReportSelection
@@ -1251,7 +1251,7 @@ L1:
     ''' The mail fields are loaded only when e-mail delivery is checked. The export format item
     ''' is selected afterwards, and if no item matches, the earlier selection stays.
     ''' </summary>
-    Private Sub LoadDeliveryOptions(ByRef objSettings As c.vJHqtZ)
+    Private Sub LoadDeliveryOptions(ByRef objSettings As DeliverySettings)
         Me.pgDelivery.chkExport.IsChecked = IIf(objSettings.ExportReport = True, True, False)
         Me.pgDelivery.chkEmail.IsChecked = IIf(objSettings.EmailReport = True, True, False)
         If pgDelivery.chkEmail.IsChecked Then
@@ -1717,7 +1717,7 @@ L1:
     ''' The SMTP server and sender always come from the previously saved settings, not from the
     ''' mail dialog. The subject and body come from the module-level strings.
     ''' </summary>
-    Private Sub SaveDeliveryOptions(ByRef objSettings As c.vJHqtZ)
+    Private Sub SaveDeliveryOptions(ByRef objSettings As DeliverySettings)
         objSettings.ExportReport = Me.pgDelivery.chkExport.IsChecked
         objSettings.ExportPath = Me.pgDelivery.txtExportPath.Text.Trim
         objSettings.ExportFormat = Me.pgDelivery.cboExportType.Text.ToString

@@ -539,17 +539,17 @@ Public Class ToolsSettings
         Me.Dispatcher.Invoke(Sub()
                                  statusupdater.OnProcessStatusUpdate("Creating database...")
                              End Sub)
-        Dim Obj As New Hyper_V_Suite_Reporter_Analyzer.DataHandler
-        Dim obj1 As New Hyper_V_Suite_Monitor_Analyzer.DataHandler
+        Dim objReportDataHandler As New Hyper_V_Suite_Reporter_Analyzer.DataHandler
+        Dim objMonitorDataHandler As New Hyper_V_Suite_Monitor_Analyzer.DataHandler
         If ADConnectionManager.BackEndDatabase = BackendDatabases.SQLServer Then
             ' The database name is set from SQLDatabaseCreation before any table check runs.
             Hyper_V_Suite_Common.mGlob.VIRTUALIZATIONSQLDBNAME = Hyper_V_Suite_Common.mGlob.GetDBNameForSQL(ADConnectionManager.SQLDatabaseCreation)
-            Obj.CheckSQLDBTables("DomainList")
-            Obj.CheckSQLDBTables("DomainList")
-            Obj.CheckSQLDBTables("Filter")
-            Obj.CheckSQLDBTables("Schedule")
+            objReportDataHandler.CheckSQLDBTables("DomainList")
+            objReportDataHandler.CheckSQLDBTables("DomainList")
+            objReportDataHandler.CheckSQLDBTables("Filter")
+            objReportDataHandler.CheckSQLDBTables("Schedule")
             mGlob.GObj_DataHandler.CheckSQLDBTables("SavedProfiles")
-            obj1.CheckSQLDBTables("MonitorSchedule")
+            objMonitorDataHandler.CheckSQLDBTables("MonitorSchedule")
             Me.Dispatcher.Invoke(Sub()
                                      statusupdater.OnProcessStatusUpdate("Finishing database creation...")
                                  End Sub)
@@ -557,10 +557,10 @@ Public Class ToolsSettings
             ' MDB checks use CurrentPath with an empty name, not the "Settings" folder used for
             ' SQLServerDetails.xml.
             Dim module_name As String = ""
-            Obj.GStr_Path = Hyper_V_Suite_Common.mGlob.CurrentPath(module_name, True)
-            Obj.CheckDb("DomainList")
-            Obj.CheckDb("Filter")
-            Obj.CheckDb("Schedule")
+            objReportDataHandler.GStr_Path = Hyper_V_Suite_Common.mGlob.CurrentPath(module_name, True)
+            objReportDataHandler.CheckDb("DomainList")
+            objReportDataHandler.CheckDb("Filter")
+            objReportDataHandler.CheckDb("Schedule")
         End If
 
         ' This last message is sent for both back ends.

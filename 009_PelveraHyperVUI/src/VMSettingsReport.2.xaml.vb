@@ -228,10 +228,10 @@ Partial Public Class VMSettingsReport
             ' under its own names.
             strName = strHost
             strAdder = strUser_Name
-            q4xABZ = strUser_Name
-            AOE6WZ = strPassword
+            strContextUserName = strUser_Name
+            strContextPassword = strPassword
             blnLocalUse = chkbtnSendEmail
-            che = chkbtnSendEmail
+            blnContextLocalCredential = chkbtnSendEmail
             objStatusUpdater.StartProcess(Nothing, "AddHost", Nothing)
 
         Catch ex As Exception

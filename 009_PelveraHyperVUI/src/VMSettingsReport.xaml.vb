@@ -15,9 +15,9 @@ Partial Public Class VMSettingsReport
 
     Private cha As Dictionary(Of String, String)
     Private iFyOIZ As Dictionary(Of String, String())
-    Private q4xABZ As String
-    Private AOE6WZ As String
-    Private che As Boolean
+    Private strContextUserName As String
+    Private strContextPassword As String
+    Private blnContextLocalCredential As Boolean
 
     Public Function AddNodesForAD(ByRef ATTree As TreeViewItem, ByRef strDomainName As String, ByVal blnLocalCred As Boolean) As Object
 
@@ -427,20 +427,20 @@ Partial Public Class VMSettingsReport
 
         Dim blnReturnVal As Boolean = False
         Try
-            ' When che is True, the credential fields are not checked and the method returns
+            ' When blnContextLocalCredential is True, the credential fields are not checked and the method returns
             ' True.
-            If che = False Then
+            If blnContextLocalCredential = False Then
                 ' A user name that is only spaces counts as empty.
-                If String.IsNullOrEmpty(q4xABZ.Trim().ToString()) Then
+                If String.IsNullOrEmpty(strContextUserName.Trim().ToString()) Then
                     MessageBox.Show("Enter a valid user name in domain\username format.", "SELLETO", MessageBoxButton.OK, MessageBoxImage.Error)
                     blnReturnVal = False
                     Exit Try
-                ElseIf IsValidAccountName(q4xABZ.Trim().ToString()) Then
+                ElseIf IsValidAccountName(strContextUserName.Trim().ToString()) Then
                     blnReturnVal = True
-                    If che = False Then
+                    If blnContextLocalCredential = False Then
 
                         ' A password made only of spaces is rejected as empty.
-                        If String.IsNullOrEmpty(AOE6WZ.Trim().ToString()) Then
+                        If String.IsNullOrEmpty(strContextPassword.Trim().ToString()) Then
                             MessageBox.Show("Password field cannot be empty.", "SELLETO", MessageBoxButton.OK, MessageBoxImage.Error)
                             blnReturnVal = False
                             Exit Try

@@ -14,7 +14,7 @@ Partial Public Class Deletehost
     End Sub
     Private Sub btnClose_Click(sender As Object, e As System.Windows.RoutedEventArgs)
 
-        Dim flag As Boolean = False
+        Dim blnRemoveConfirmed As Boolean = False
         Dim objToRemove As TreeViewItem = Nothing
         Dim sblist As StackPanel
         Dim timvi As TreeViewItem
@@ -34,7 +34,7 @@ Partial Public Class Deletehost
                         Dim stxt As TextBlock = DirectCast(sblist.Children(1), TextBlock)
                         If String.Equals(ReportName, stxt.Text, StringComparison.InvariantCultureIgnoreCase) Then
                             If MessageBox.Show("Do you want to delete '" & ReportName & "' from the list?", mVariables.GStr_MsgCap, MessageBoxButton.YesNo, MessageBoxImage.Information) = MessageBoxResult.Yes Then
-                                flag = True
+                                blnRemoveConfirmed = True
                                 objToRemove = DirectCast(itm, TreeViewItem)
                             End If
                         End If
@@ -42,7 +42,7 @@ Partial Public Class Deletehost
                         Dim scbx As CheckBox = DirectCast(sblist.Children(1), CheckBox)
                         If String.Equals(ReportName, CStr(scbx.Content), StringComparison.InvariantCultureIgnoreCase) Then
                             If MessageBox.Show("Do you want to delete '" & ReportName & "' from the list?", mVariables.GStr_MsgCap, MessageBoxButton.YesNo, MessageBoxImage.Information) = MessageBoxResult.Yes Then
-                                flag = True
+                                blnRemoveConfirmed = True
                                 objToRemove = DirectCast(itm, TreeViewItem)
                             End If
                         End If
@@ -51,7 +51,7 @@ Partial Public Class Deletehost
                 ' Removal waits until after the loop because changing Items during For Each
                 ' throws. If several items match, each one asks, and only the last confirmed item
                 ' is removed.
-                If flag Then
+                If blnRemoveConfirmed Then
                     timvi.Items.Remove(objToRemove)
                 End If
             End If

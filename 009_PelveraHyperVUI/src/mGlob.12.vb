@@ -76,7 +76,7 @@ Partial Public Module mGlob
                     End If
                     ' ThApCo is True at this point, so this reduces to: the form was not
                     ' cancelled.
-                    If (Not CBool(ThApCo) OrElse (CBool(ThApCo) AndAlso .GFrm.IsCancelled)) = False Then
+                    If (Not ThApCo OrElse (ThApCo AndAlso .GFrm.IsCancelled)) = False Then
                         If ADConnectionManager.EnumerationMode = EnumerationModeOptions.Current Then
                             ' Doubling single quotes keeps a domain name containing ' inside the
                             ' SQL string literal.

@@ -9,7 +9,7 @@ Public Module mVariables
     Public IS_RESOURCE_DOMAIN As Boolean
     Public IS_RESOURCE_HOST As Boolean
     Public IS_RESOURCE_VM As Boolean
-    ''' <summary>The connection manager the UI makes at start (c.LTegk) and hands to the collectors.</summary>
+    ''' <summary>The connection manager the UI makes at start (frmSplash) and hands to the collectors.</summary>
     Public gobjConnectionMGR As Object
 
 

@@ -1,10 +1,9 @@
-Namespace Global.c
     ''' <summary>
     ''' A report task's delivery settings (export and e-mail) as the schedulers keep them in the
     ''' task's row: export path and format, e-mail addresses, subject, body, server and zipping.
     ''' IsDirty marks settings changed since they were last saved.
     ''' </summary>
-    Friend Class vJHqtZ
+    Friend Class DeliverySettings
         Public Property IsDirty As Boolean
         Public Property ExportReport As Boolean
         Public Property ExportPath As String
@@ -42,4 +41,3 @@ Namespace Global.c
             ISZIP = False
         End Sub
     End Class
-End Namespace

@@ -1,7 +1,6 @@
 Imports Pelvera.Hyper_V.UI
-Namespace Global.c
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
-Partial Class LTegk
+Partial Class frmSplash
     Inherits System.Windows.Forms.Form
 
     'Form overrides dispose to clean up the component list.
@@ -24,7 +23,7 @@ Partial Class LTegk
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.components = New System.ComponentModel.Container()
-        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(LTegk))
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(frmSplash))
         Me.Lbldbcheck = New System.Windows.Forms.Label()
         Me.PictureBox1 = New System.Windows.Forms.PictureBox()
         Me.imgLogo = New System.Windows.Forms.ImageList(Me.components)
@@ -86,4 +85,3 @@ Partial Class LTegk
     Friend WithEvents imgLogo As System.Windows.Forms.ImageList
     Private WithEvents Lbldbcheck As System.Windows.Forms.Label
 End Class
-End Namespace

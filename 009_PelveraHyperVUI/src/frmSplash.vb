@@ -1,7 +1,6 @@
 Imports Pelvera.Hyper_V.UI
 Imports Hyper_V_Suite_Common
-Namespace Global.c
-Partial Friend Class LTegk
+Partial Friend Class frmSplash
     Dim Gstr_DBName As String = ""
 
     <System.Diagnostics.DebuggerNonUserCode()> _
@@ -270,4 +269,3 @@ Partial Friend Class LTegk
     End Sub
 
 End Class
-End Namespace
