@@ -763,7 +763,6 @@ errHandler:
         'Perform any clean up code that you need to do here. 
         'This event comes back on the main thread.
         Dim o As Object = Nothing
-        Dim oGVSW As Object = Nothing
         Dim strComputer As String = String.Empty
 
         ' A run canceled before it started records no report status.

@@ -22,7 +22,7 @@ Partial Public Class BuiltinReports
 
 #Region "Variables declaration"
 
-    Dim kIOwh As String
+    Dim strADDomainName As String
 
     'Global variables
 
@@ -344,7 +344,7 @@ Partial Public Class BuiltinReports
 
                                 'Read the specified file and populates the dictionary and return the value
                                 mGlob.ReadExistingConnection(Path.Combine(mGlob.RetrieveDataFromConfiguration, "Settings", "ConnectionDetails.xml"))
-                                ADConnectionManager.EnumerateADComputersForDomain(kIOwh, mydictionary)
+                                ADConnectionManager.EnumerateADComputersForDomain(strADDomainName, mydictionary)
 
                                 ' An empty computer list only writes a log entry, and no shares
                                 ' are collected for this input.

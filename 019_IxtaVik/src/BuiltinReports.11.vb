@@ -80,7 +80,7 @@ Partial Public Class BuiltinReports
         Dim NIPermission As String = String.Empty
         Dim AllowDeny() As String
         Dim sidString As SecurityIdentifier
-        Dim objGroupAccount As String
+        Dim strGroupAccount As String
         Dim GrantedGroup As String
         Try
             Allowpermission = String.Empty
@@ -111,14 +111,14 @@ Partial Public Class BuiltinReports
             ' SecurityIdentifier throws ArgumentException for a string that isn't a valid SID. The
             ' Catch then logs it and writes no rows for this account.
             sidString = New SecurityIdentifier(SID)
-            objGroupAccount = String.Empty
+            strGroupAccount = String.Empty
             GrantedGroup = String.Empty
-            TranslateAccountSid(sidString, AssignedServerName, objGroupAccount, GrantedGroup)
+            TranslateAccountSid(sidString, AssignedServerName, strGroupAccount, GrantedGroup)
             ' An account resolved as "User" that IsMemberOfAdminstrator reports also gets Read
             ' Permissions and Change Permissions. Both names end in "#" so the string keeps its
             ' "#"-terminated format. The RemoveRepeatedPermissionsFromString that follows drops
             ' them again if they were already granted.
-            If GrantedGroup = "User" AndAlso IsMemberOfAdminstrator(objGroupAccount) = True Then
+            If GrantedGroup = "User" AndAlso IsMemberOfAdminstrator(strGroupAccount) = True Then
                 strTotalMemberPermission = strTotalMemberPermission & "Read Permissions#Change Permissions#"
             End If
             strTotalMemberPermission = RemoveRepeatedPermissionsFromString(strTotalMemberPermission)
@@ -129,12 +129,12 @@ Partial Public Class BuiltinReports
             ArrangePermissions(AllowDeny)
             ' Full control is written as a single row, and the individual rights are then skipped.
             If IsFullControl(AllowDeny) Then
-                StoreFolderSecurity(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, "Full control", "Account", "Effective permission", AppliesTo)
+                StoreFolderSecurity(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, strGroupAccount, "Full control", "Account", "Effective permission", AppliesTo)
                 Exit Try
             End If
             For i = 0 To AllowDeny.Length - 1
                 If AllowDeny(i) <> "" Then
-                    StoreFolderSecurity(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, AllowDeny(i), "Account", "Effective permission", AppliesTo)
+                    StoreFolderSecurity(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, strGroupAccount, AllowDeny(i), "Account", "Effective permission", AppliesTo)
                 End If
             Next
         Catch ex As Exception
@@ -151,7 +151,7 @@ Partial Public Class BuiltinReports
         Dim NIPermission As String = String.Empty
         Dim AllowDeny() As String
         Dim sidString As SecurityIdentifier
-        Dim objGroupAccount As String
+        Dim strGroupAccount As String
         Dim GrantedGroup As String
         Try
             ' The Try wraps the whole loop. An exception for one group, such as an invalid SID
@@ -181,24 +181,24 @@ Partial Public Class BuiltinReports
                     strTotalGroupPermission = strTotalGroupPermission & NIPermission
                     strTotalGroupPermission = RemoveRepeatedPermissionsFromString(strTotalGroupPermission)
                     sidString = New SecurityIdentifier(strGroupSID)
-                    objGroupAccount = String.Empty
+                    strGroupAccount = String.Empty
                     GrantedGroup = String.Empty
-                    TranslateAccountSid(sidString, AssignedServerName, objGroupAccount, GrantedGroup)
-                    If GrantedGroup = "User" AndAlso IsMemberOfAdminstrator(objGroupAccount) = True Then
+                    TranslateAccountSid(sidString, AssignedServerName, strGroupAccount, GrantedGroup)
+                    If GrantedGroup = "User" AndAlso IsMemberOfAdminstrator(strGroupAccount) = True Then
                         strTotalGroupPermission = strTotalGroupPermission & "Read Permissions#Change Permissions#"
                     End If
                     strTotalGroupPermission = RemoveRepeatedPermissionsFromString(strTotalGroupPermission)
                     AllowDeny = Split(strTotalGroupPermission, "#")
                     ArrangePermissions(AllowDeny)
                     If IsFullControl(AllowDeny) Then
-                        StoreFolderSecurity(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, "Full control", "Account", "Effective permission", "Explicitly assigned group")
+                        StoreFolderSecurity(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, strGroupAccount, "Full control", "Account", "Effective permission", "Explicitly assigned group")
                         ' A full-control group writes one row and moves on to the next group
                         ' without stopping the loop.
                         Continue For
                     End If
                     For i = 0 To AllowDeny.Length - 1
                         If AllowDeny(i) <> String.Empty Then
-                            StoreFolderSecurity(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, AllowDeny(i), "Account", "Effective permission", "Explicitly assigned group")
+                            StoreFolderSecurity(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, strGroupAccount, AllowDeny(i), "Account", "Effective permission", "Explicitly assigned group")
                         End If
                     Next
                 End If
@@ -302,7 +302,7 @@ Partial Public Class BuiltinReports
         Dim NIPermission As String = String.Empty
         Dim AllowDeny() As String
         Dim sidString As SecurityIdentifier
-        Dim objGroupAccount As String
+        Dim strGroupAccount As String
         Dim GrantedGroup As String
         Try
             Allowpermission = String.Empty
@@ -325,22 +325,22 @@ Partial Public Class BuiltinReports
             strTotalMemberPermission = strTotalMemberPermission & NIPermission
             strTotalMemberPermission = RemoveRepeatedPermissionsFromString(strTotalMemberPermission)
             sidString = New SecurityIdentifier(SID)
-            objGroupAccount = String.Empty
+            strGroupAccount = String.Empty
             GrantedGroup = String.Empty
-            TranslateAccountSid(sidString, AssignedServerName, objGroupAccount, GrantedGroup)
-            If GrantedGroup = "User" AndAlso IsMemberOfAdminstrator(objGroupAccount) = True Then
+            TranslateAccountSid(sidString, AssignedServerName, strGroupAccount, GrantedGroup)
+            If GrantedGroup = "User" AndAlso IsMemberOfAdminstrator(strGroupAccount) = True Then
                 strTotalMemberPermission = strTotalMemberPermission & "Read Permissions#Change Permissions#"
             End If
             strTotalMemberPermission = RemoveRepeatedPermissionsFromString(strTotalMemberPermission)
             AllowDeny = Split(strTotalMemberPermission, "#")
             ArrangePermissions(AllowDeny)
             If IsFullControl(AllowDeny) Then
-                StoreFileSecuirty(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, "Full control", "Account", "Effective permission", AppliesTo)
+                StoreFileSecuirty(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, strGroupAccount, "Full control", "Account", "Effective permission", AppliesTo)
                 Exit Try
             End If
             For i = 0 To AllowDeny.Length - 1
                 If AllowDeny(i) <> "" Then
-                    StoreFileSecuirty(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, AllowDeny(i), "Account", "Effective permission", AppliesTo)
+                    StoreFileSecuirty(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, strGroupAccount, AllowDeny(i), "Account", "Effective permission", AppliesTo)
                 End If
             Next
         Catch ex As Exception
@@ -360,7 +360,7 @@ Partial Public Class BuiltinReports
         Dim NIPermission As String = String.Empty
         Dim AllowDeny() As String
         Dim sidString As SecurityIdentifier
-        Dim objGroupAccount As String
+        Dim strGroupAccount As String
         Try
             ' Unlike the non-file variant, this loop has no dicUserSpecific filter, so every key
             ' in dicGroupMemberEffective is reported. There is also no administrator adjustment.
@@ -387,18 +387,18 @@ Partial Public Class BuiltinReports
                 strTotalGroupPermission = RemoveRepeatedPermissionsFromString(strTotalGroupPermission)
 
                 sidString = New SecurityIdentifier(strGroupSID)
-                objGroupAccount = String.Empty
-                TranslateAccountSidWithoutType(sidString.Value, AssignedServerName, objGroupAccount)
+                strGroupAccount = String.Empty
+                TranslateAccountSidWithoutType(sidString.Value, AssignedServerName, strGroupAccount)
 
                 AllowDeny = Split(strTotalGroupPermission, "#")
                 ArrangePermissions(AllowDeny)
                 If IsFullControl(AllowDeny) Then
-                    StoreFileSecuirty(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, "Full control", "Account", "Effective permission", "Explicitly assigned group")
+                    StoreFileSecuirty(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, strGroupAccount, "Full control", "Account", "Effective permission", "Explicitly assigned group")
                     Continue For
                 End If
                 For i = 0 To AllowDeny.Length - 1
                     If AllowDeny(i) <> "" Then
-                        StoreFileSecuirty(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, objGroupAccount, AllowDeny(i), "Account", "Effective permission", "Explicitly assigned group")
+                        StoreFileSecuirty(ModuleName, AssignedServerName, Resourcename, EntryTime, RecordID, strGroupAccount, AllowDeny(i), "Account", "Effective permission", "Explicitly assigned group")
                     End If
                 Next
             Next

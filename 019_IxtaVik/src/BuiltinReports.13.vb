@@ -714,9 +714,9 @@ Partial Public Class BuiltinReports
             Next
             ' Rows are written only after the whole ACL has been read. An exception on any ACE
             ' goes to the Catch, and nothing is written for this folder. A nonzero count in
-            ' en selects the row-by-row insert; otherwise all dictionaries go in
+            ' mSearchAccounts selects the row-by-row insert; otherwise all dictionaries go in
             ' one bulk call.
-            If en.Count > 0 Then
+            If mSearchAccounts.Count > 0 Then
                 SearchForSpecificUsersPermissionFromDictionary(users, Allowpermissions, Denypermissions, aliases, Localaphpermissions, Localadllpermissions, wellknown, Allowpermissionsni, DenypermissionsNI, strParentServerName, strParentFolderPath, strFolderPath, pSrcFolderName, pSubfolderAppliedOnly, TYPE_FOLDER)
             Else
                 SearchForSpecificUsersPermissionFromDictionaryForNiAcecontrolType(users, Allowpermissions, Denypermissions, aliases, Localaphpermissions, Localadllpermissions, wellknown, Allowpermissionsni, DenypermissionsNI, strParentServerName, strParentFolderPath, strFolderPath, pSrcFolderName, pSubfolderAppliedOnly, TYPE_FOLDER)

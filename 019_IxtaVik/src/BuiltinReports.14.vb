@@ -503,8 +503,8 @@ Partial Public Class BuiltinReports
             Next
 
             ' Both handlers receive the same nine dictionaries, the two tables, the folder details
-            ' and TYPE_FOLDER. Only the choice of handler depends on en.
-            If en.Count > 0 Then
+            ' and TYPE_FOLDER. Only the choice of handler depends on mSearchAccounts.
+            If mSearchAccounts.Count > 0 Then
                 SearchForSpecificUsersPermissionFromDictionary(AllUsers, _
                                                      DominUsers_LongDate, _
                                                      DominUsers_SplPerm, _

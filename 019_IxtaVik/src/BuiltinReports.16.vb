@@ -60,8 +60,8 @@ Partial Public Class BuiltinReports
                 strPermission_Special = String.Empty
                 blnFlagGroup = False
                 strMainPermission = InterpretAccesMaskEffectiveRights(objACL.FileSystemRights)
-                strPermission = CStr(strMainPermission)
-                strPermission_Special = CStr(strMainPermission)
+                strPermission = strMainPermission
+                strPermission_Special = strMainPermission
                 If objACL.AccessControlType = Security.AccessControl.AccessControlType.Allow Then
                     ' "Alias" and "Group" both count as groups. An account kind other than group,
                     ' "User" or "Well Known Sid" matches no branch, so that entry is left out of
@@ -279,10 +279,10 @@ Partial Public Class BuiltinReports
                 End If
 
             Next
-            ' en must already be set by SearchSharedFolderPermissions for the current share. A
+            ' mSearchAccounts must already be set by SearchSharedFolderPermissions for the current share. A
             ' non-empty selection sends the same dictionaries to the default share permissions
             ' report; otherwise they go to the built-in report builder.
-            If en.Count > 0 Then
+            If mSearchAccounts.Count > 0 Then
                 SearchForSpecificUsersPermissionFromDictionary(dctUsers, dctUser_MemberOf_MemberOfType, dctPrincipalsWithYesInheritance, dctGroups, dctPrincipalsWith_NO_Inheritance, dctPermissions_GroupsAndUsers, dctWellKnownSid, dctGroups_Users_WKS, dctPermissions_WellKnownSid, strServerName, strShareName, strFolderPath, strServerNameFromPath, strFolderNameFromPath, TYPE_FOLDER)
             Else
                 SearchAllItemsPermissionFromDictionary(dctUsers, dctUser_MemberOf_MemberOfType, dctPrincipalsWithYesInheritance, dctGroups, dctPrincipalsWith_NO_Inheritance, dctPermissions_GroupsAndUsers, dctWellKnownSid, dctGroups_Users_WKS, dctPermissions_WellKnownSid, strServerName, strShareName, strFolderPath, strServerNameFromPath, strFolderNameFromPath, TYPE_FOLDER)
@@ -511,9 +511,9 @@ Partial Public Class BuiltinReports
                     mstrCurrentUsersPassword = String.Empty
                 End If
                 ' The report selection is worked out again for every share.
-                ' SeperatePrincipalsFromAceListUsingDictionary reads en to choose its report
+                ' SeperatePrincipalsFromAceListUsingDictionary reads mSearchAccounts to choose its report
                 ' routine.
-                en = GetAccountsToSearch(ReportName)
+                mSearchAccounts = GetAccountsToSearch(ReportName)
 
                 ' The level value is converted with CLng, so each entry in varSubFolderlevelList
                 ' must be numeric.

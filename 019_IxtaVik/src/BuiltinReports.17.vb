@@ -134,7 +134,7 @@ Partial Public Class BuiltinReports
     End Sub
 
     ''' <summary>
-    ''' Walks every account in en and resolves it to a SID and back. For users, groups, aliases and
+    ''' Walks every account in mSearchAccounts and resolves it to a SID and back. For users, groups, aliases and
     ''' well-known SIDs that have entries on this item, it runs the permission search for that SID.
     ''' </summary>
     Private Sub SearchForSpecificUsersPermissionFromDictionary(ByRef userSidPermissionDict As Dictionary(Of String, String), ByRef userSidPermissionAdvancedDict As Dictionary(Of String, String), ByRef userSidPermissionAdvancedNIDict As Dictionary(Of String, String), ByRef grpSidPermissionDict As Dictionary(Of String, String), ByRef grpSidPermissionAdvancedDict As Dictionary(Of String, String), ByRef groupSidPermissionAdvancedNIDict As Dictionary(Of String, String), ByRef WellKnownSidPermissionDict As Dictionary(Of String, String), ByRef WellKnownSidPermissionAdvancedDict As Dictionary(Of String, String), ByRef WellKnownSidPermissionAdvancedNIDict As Dictionary(Of String, String), ByRef strFoldername As String, ByRef strShareFolderName As String, ByVal strFolderPath As String, ByVal strServerName As String, ByVal strParentPath As String, ByVal ItemObjectType As String)
@@ -155,7 +155,7 @@ Partial Public Class BuiltinReports
         Dim strAccount As String
         Dim Identity As SecurityIdentifier
         Try
-            For Each strKeyPrincipal In en.Keys ' Dictionary.Keys
+            For Each strKeyPrincipal In mSearchAccounts.Keys ' Dictionary.Keys
                 'Get the dictionary values
                 FinalSIDPrincipal = String.Empty
                 PrincipalobjectName = String.Empty
@@ -165,7 +165,7 @@ Partial Public Class BuiltinReports
                 strAccount = String.Empty
                 strAccount = strKeyPrincipal
 
-                en.TryGetValue(strKeyPrincipal, lstValue)
+                mSearchAccounts.TryGetValue(strKeyPrincipal, lstValue)
 
                 ' Both branches resolve the SID the same way, so IsInteractive does not change the
                 ' result here.
@@ -194,7 +194,7 @@ Partial Public Class BuiltinReports
 
                 If Not String.IsNullOrEmpty(FinalSIDPrincipal) Then
                     ' The SecurityIdentifier constructor throws on a string that is not in SID
-                    ' form. The Catch below then ends the loop, so the remaining accounts in en
+                    ' form. The Catch below then ends the loop, so the remaining accounts in mSearchAccounts
                     ' are not searched.
                     Identity = New SecurityIdentifier(FinalSIDPrincipal)
                     ' The name and type are only ever set by this call. When no SID was found they
@@ -284,7 +284,7 @@ Partial Public Class BuiltinReports
         Dim strAccount As String
         Dim Identity As SecurityIdentifier
         Try
-            For Each strKeyPrincipal In en.Keys ' Dictionary.Keys
+            For Each strKeyPrincipal In mSearchAccounts.Keys ' Dictionary.Keys
                 'Get the dictionary values
                 FinalSIDPrincipal = String.Empty
                 PrincipalobjectName = String.Empty
@@ -294,7 +294,7 @@ Partial Public Class BuiltinReports
                 strAccount = String.Empty
                 strAccount = strKeyPrincipal
 
-                en.TryGetValue(strKeyPrincipal, lstValue)
+                mSearchAccounts.TryGetValue(strKeyPrincipal, lstValue)
 
                 If IsInteractive <> "Y" Then
                     If lstValue.Count > 0 Then

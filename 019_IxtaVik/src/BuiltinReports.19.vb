@@ -349,7 +349,7 @@ Partial Public Class BuiltinReports
                     mstrCurrentUsersPassword = String.Empty
                 End If
                 'Set User searched account list
-                en = GetAccountsToSearch(ReportName)
+                mSearchAccounts = GetAccountsToSearch(ReportName)
 
                 'Search Advanced Permissions for each share with sub folders
                 SearchAdvancedPermissions(strPreviousShareServer, CStr(varShareFoldersList(i)), CBool(varEnumShareFolderslevel(i)), CLng(varSubFolderlevelList(i)), blnHideIdenticalPermissons, CStr(varShareDomainList(i)))

@@ -130,7 +130,7 @@ Partial Public Class BuiltinReports
         End Try
 
     End Sub
-    Private Sub FindSubFolderPermissions(ByVal lngDirPath As String, ByVal lngLevels As Long, ByRef CollArr As System.Collections.Generic.List(Of String))
+    Private Sub FindSubFolderPermissions(ByVal strDirPath As String, ByVal lngLevels As Long, ByRef CollArr As System.Collections.Generic.List(Of String))
         'This Function accepts main path,level and a list.
         'Function collects the subfolders of the path down to the given level and fills the list.
         Try
@@ -138,7 +138,7 @@ Partial Public Class BuiltinReports
             Dim NextDirs As New List(Of String)
             Dim A As Integer
             Dim newDir As List(Of String)
-            CurrentDirs.Add(lngDirPath)
+            CurrentDirs.Add(strDirPath)
             NextDirs = CurrentDirs
             For A = 0 To lngLevels - 1
                 ' The cancel flag is read from the processing dialog only at the start of each
@@ -238,9 +238,9 @@ ErrorHandler:
         'Function find out all subfolder's file and fill it to audit report lists.
         Dim bContinueLoop As Boolean = Nothing
         Dim bServerConnectionSuccess As Boolean = Nothing
-        Dim psailnfomrcm As ConnectionStatus
+        Dim enuConnectionStatus As ConnectionStatus
         Dim adWMIObj As Object = Nothing
-        Dim oSdProp As Object = Nothing
+        Dim objWMIService As Object = Nothing
         Dim adCollArr As New List(Of String)
         Dim objConnStatus As Object
         Dim strErrDesc As Object = Nothing
@@ -279,7 +279,7 @@ ErrorHandler:
                 WriteToLog(0, "Unable to find domain controller.The reported information may be incorrect", "Built-in Reports", "FindSubFilePermissions")
 
             End If
-            psailnfomrcm = ConnectionStatus.ConMGRConnectionStatusNotConnected
+            enuConnectionStatus = ConnectionStatus.ConMGRConnectionStatusNotConnected
             bContinueLoop = True
             ' Only interactive runs look up or prompt for credentials. Otherwise only the
             ' HasRights result is kept, in mblnHasAccessRights.
@@ -305,7 +305,7 @@ ErrorHandler:
 
                     ' A cancelled login skips the connection, and mblnIsConnected keeps its earlier value.
                     If Not (objConnStatus = ConnectionManagerPropertyIDs.ConMGRPropertyLoginCanceled) Then
-                        mblnIsConnected = ConnectToComputer(g_ConnectionManager, AssignedDomainName, AssignedDomainController, "root\cimv2", mstrCurrentUserName, mstrCurrentUsersPassword, oSdProp, bContinueLoop, MainWindowHandle, psailnfomrcm, bServerConnectionSuccess, strErrDesc)
+                        mblnIsConnected = ConnectToComputer(g_ConnectionManager, AssignedDomainName, AssignedDomainController, "root\cimv2", mstrCurrentUserName, mstrCurrentUsersPassword, objWMIService, bContinueLoop, MainWindowHandle, enuConnectionStatus, bServerConnectionSuccess, strErrDesc)
                         If bServerConnectionSuccess Then
                             If g_ConnectionManager.GetConnectionObject(AssignedDomainName, adWMIObj) Then
                                 ' After a successful connection, the fields are re-read so they
@@ -364,14 +364,14 @@ ErrorHandler:
         End Try
 
     End Sub
-    Private Sub FindSubFileLevelsPermissions(ByVal lngDirPath As String, ByVal lngLevels As Long, ByRef CollArr As System.Collections.Generic.List(Of String))
+    Private Sub FindSubFileLevelsPermissions(ByVal strDirPath As String, ByVal lngLevels As Long, ByRef CollArr As System.Collections.Generic.List(Of String))
         Try
             Dim CurrentDirs As New List(Of String)
             Dim NextDirs As New List(Of String)
             Dim A As Integer
             Dim newDir As List(Of String)
 
-            CurrentDirs.Add(lngDirPath)
+            CurrentDirs.Add(strDirPath)
             NextDirs = CurrentDirs
             ' The walk is breadth-first by level. With lngLevels 2 the list holds the root, then
             ' its direct subfolders and files, then the contents of each of those subfolders.
@@ -404,9 +404,9 @@ ErrorHandler:
         Dim bContinueLoop As Boolean = Nothing
         Dim bServerConnectionSuccess As Boolean = Nothing
         Dim strDomainNameFQDN As String
-        Dim psailnfomrcm As ConnectionStatus
+        Dim enuConnectionStatus As ConnectionStatus
         Dim adWMIObj As Object = Nothing
-        Dim oSdProp As Object = Nothing
+        Dim objWMIService As Object = Nothing
         Dim alCollArrtmp As New List(Of String)
         Dim objConnStatus As Object
         Dim strErrDesc As Object = Nothing
@@ -454,7 +454,7 @@ ErrorHandler:
 
                 End If
             End If
-            psailnfomrcm = ConnectionStatus.ConMGRConnectionStatusNotConnected
+            enuConnectionStatus = ConnectionStatus.ConMGRConnectionStatusNotConnected
             bContinueLoop = True
             If IsInteractive = "Y" Then
                 If Not String.IsNullOrEmpty(AssignedDomainName) Then
@@ -474,7 +474,7 @@ ErrorHandler:
                     End If
 
                     If Not (objConnStatus = ConnectionManagerPropertyIDs.ConMGRPropertyLoginCanceled) Then
-                        mblnIsConnected = ConnectToComputer(g_ConnectionManager, AssignedDomainName, AssignedDomainController, "root\cimv2", mstrCurrentUserName, mstrCurrentUsersPassword, oSdProp, bContinueLoop, MainWindowHandle, psailnfomrcm, bServerConnectionSuccess, strErrDesc)
+                        mblnIsConnected = ConnectToComputer(g_ConnectionManager, AssignedDomainName, AssignedDomainController, "root\cimv2", mstrCurrentUserName, mstrCurrentUsersPassword, objWMIService, bContinueLoop, MainWindowHandle, enuConnectionStatus, bServerConnectionSuccess, strErrDesc)
                         If bServerConnectionSuccess Then
                             If g_ConnectionManager.GetConnectionObject(AssignedDomainName, adWMIObj) Then
                                 mstrCurrentUserName = adWMIObj.GetInfo(ConnectionManagerPropertyIDs.ConMGRPropertyUserName)

@@ -620,10 +620,10 @@ Partial Public Class BuiltinReports
                 End If
             Next
 
-            ' en's count decides which merge runs. Both receive the same nine dictionaries, the
-            ' two ByRef inherited listings and the TYPE_FILE tag. If en has never been assigned,
+            ' mSearchAccounts's count decides which merge runs. Both receive the same nine dictionaries, the
+            ' two ByRef inherited listings and the TYPE_FILE tag. If mSearchAccounts has never been assigned,
             ' this line throws, and the Catch logs it instead of merging.
-            If en.Count > 0 Then
+            If mSearchAccounts.Count > 0 Then
                 SearchForSpecificUsersPermissionFromDictionary(UserPrincipalsWithACE, UserAllowPrincipalsWithACE, UserDenyPrincipalsWithACE, GroupPrincipalsWithACE, GroupAllowPrincipalsWithACE, GroupDenyPrincipalsWithACE, WellknownPrincipalsWithACE, WellknownAllowPrincipalsWithACE, WellknownDenyPrincipalsWithACE, InheritedBasicPermssions, InheritedAdvancedPermissions, strFolderPath, strShareName, strShareFolderName, TYPE_FILE)
             Else
                 SearchAllItemsPermissionFromDictionary(UserPrincipalsWithACE, UserAllowPrincipalsWithACE, UserDenyPrincipalsWithACE, GroupPrincipalsWithACE, GroupAllowPrincipalsWithACE, GroupDenyPrincipalsWithACE, WellknownPrincipalsWithACE, WellknownAllowPrincipalsWithACE, WellknownDenyPrincipalsWithACE, InheritedBasicPermssions, InheritedAdvancedPermissions, strFolderPath, strShareName, strShareFolderName, TYPE_FILE)

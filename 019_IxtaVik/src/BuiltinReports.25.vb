@@ -29,7 +29,7 @@ Partial Public Class BuiltinReports
         Try
             LocalGroupName = GroupName
             ' Both "/" and "\" are accepted as separators. "SRV/Admins" becomes "SRV\Admins", and
-            ' only the part after the first separator, "Admins", is passed to cJmiQ. For "a\b\c",
+            ' only the part after the first separator, "Admins", is passed to NetLocalGroupGetMembers. For "a\b\c",
             ' only "b" is kept.
             LocalGroupName = LocalGroupName.Replace("/", "\")
             sp = LocalGroupName.Split("\")
@@ -430,8 +430,8 @@ Partial Public Class BuiltinReports
                     mstrCurrentUsersPassword = String.Empty
 
                 End If
-                ' en is rebuilt from ReportName for every share before its folders are read.
-                en = GetAccountsToSearch(ReportName)
+                ' mSearchAccounts is rebuilt from ReportName for every share before its folders are read.
+                mSearchAccounts = GetAccountsToSearch(ReportName)
                 SearchSubFolderAuditPermissions(strServerName, CStr(varShareFoldersList(i)), CBool(varEnumShareFolderslevel(i)), CLng(varSubFolderlevelList(i)), blnHideIdenticalPermissons, CStr(varShareDomainList(i)))
 
             Next

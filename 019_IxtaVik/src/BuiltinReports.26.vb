@@ -647,10 +647,10 @@ Partial Public Class BuiltinReports
                     End If
                 End If
             Next
-            ' en must be assigned before this method runs; only its Count is read. A non-empty en
+            ' mSearchAccounts must be assigned before this method runs; only its Count is read. A non-empty mSearchAccounts
             ' routes the results to SearchForSpecificUsersAuditFromDictionary, and an empty one to
             ' GetAllItemsPermissionFromDictionary. Both take the same arguments in the same order.
-            If en.Count > 0 Then
+            If mSearchAccounts.Count > 0 Then
                 ' The nine dictionaries are passed as three groups of names plus two rights forms:
                 ' users, then groups, then well-known accounts. The sorter's parameter order must
                 ' stay in step with this call.

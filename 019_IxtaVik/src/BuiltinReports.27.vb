@@ -44,7 +44,7 @@ Partial Public Class BuiltinReports
             'Iterating through the EntityTypeName of the respective users who are eligible
             ' for an audit report
 
-            For Each strAccountKey As String In en.Keys
+            For Each strAccountKey As String In mSearchAccounts.Keys
                 Dim strSid As String = String.Empty
                 Dim strAccountName As String = String.Empty
                 Dim strExtraInfo As String = String.Empty
@@ -52,9 +52,9 @@ Partial Public Class BuiltinReports
                 Dim lstAccountInfo As New List(Of String)
                 Dim strKeyName As String = String.Empty
                 strKeyName = strAccountKey
-                ' The key comes from en.Keys, so this lookup finds an entry. Its first item is the
+                ' The key comes from mSearchAccounts.Keys, so this lookup finds an entry. Its first item is the
                 ' first place used to resolve the SID.
-                en.TryGetValue(strAccountKey, lstAccountInfo)
+                mSearchAccounts.TryGetValue(strAccountKey, lstAccountInfo)
                 ' Both branches resolve the SID in the same way, so IsInteractive does not change
                 ' the outcome of this step.
                 If IsInteractive <> "Y" Then 'sch3
@@ -160,7 +160,7 @@ Partial Public Class BuiltinReports
 
         Catch ex As Exception
             ' An exception raised for one account ends the whole loop, so the accounts after it in
-            ' en are not searched.
+            ' mSearchAccounts are not searched.
             WriteToLog(Err.Number, Err.Description, "Built-in Reports", "SearchAuditEntriesForPrincipalPermissions")
         Finally
             strTemp3 = Nothing

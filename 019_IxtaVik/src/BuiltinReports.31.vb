@@ -75,7 +75,7 @@ Partial Public Class BuiltinReports
                 End If
 
                 'Get the dictionary object of all the permission for the folder
-                en = GetAccountsToSearch(ReportName)
+                mSearchAccounts = GetAccountsToSearch(ReportName)
 
                 ' The level, sublevel and domain arrays are read at the same index as the share
                 ' list, so all four must stay in the same order. A value that CBool or CLng cannot

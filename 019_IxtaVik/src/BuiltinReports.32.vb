@@ -633,9 +633,9 @@ Partial Public Class BuiltinReports
                 End If
             Next
 
-            ' en holds the accounts to search that SearchShareFileAuditPermissions read. An empty
+            ' mSearchAccounts holds the accounts to search that SearchShareFileAuditPermissions read. An empty
             ' dictionary selects the plain report, not the compliance check.
-            If en.Count > 0 Then
+            If mSearchAccounts.Count > 0 Then
                 ' Both report calls take the same nine dictionaries in the same order, so the two
                 ' argument lists must be changed together. TYPE_FILE tells the receiver that the
                 ' entries come from a file or folder.

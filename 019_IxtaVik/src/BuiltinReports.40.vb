@@ -29,7 +29,7 @@ Partial Public Class BuiltinReports
         ' below skips the loop. Errors inside an iteration are logged at the end of that
         ' iteration.
         On Error Resume Next
-        Dim objDirInfo As String
+        Dim strDirPath As String
         Dim lstDirs As String()
 
         lstDirs = Directory.GetDirectories(targetDirectory)
@@ -45,19 +45,19 @@ Partial Public Class BuiltinReports
         End If
 
         If Not lstDirs Is Nothing Then
-            For Each objDirInfo In lstDirs
-                If Not String.IsNullOrEmpty(objDirInfo) Then
+            For Each strDirPath In lstDirs
+                If Not String.IsNullOrEmpty(strDirPath) Then
                     ' Once g_blnCancel is set, the remaining siblings at this level are skipped.
                     If Not g_blnCancel Then
                         ' ShowStatus runs before FindSubFolderPermissionsForNestedGroups, and both run before the folder's children are
                         ' visited, so a parent is always handled before its subfolders.
-                        ShowStatus(mstrCurrentFolderPath, Path.GetFileName(objDirInfo), String.Empty, False)
-                        FindSubFolderPermissionsForNestedGroups(StrServerName, objDirInfo, lbhidesamperm, AssignedDomainName)
+                        ShowStatus(mstrCurrentFolderPath, Path.GetFileName(strDirPath), String.Empty, False)
+                        FindSubFolderPermissionsForNestedGroups(StrServerName, strDirPath, lbhidesamperm, AssignedDomainName)
 
                         ' With blnEnumSubFolder set, recursion goes as deep as the folder nesting.
                         ' Without it, only the immediate children of targetDirectory are handled.
                         If blnEnumSubFolder Then
-                            TraverseDirectoryForNestedGroups(blnEnumSubFolder, objDirInfo, StrServerName, lbhidesamperm)
+                            TraverseDirectoryForNestedGroups(blnEnumSubFolder, strDirPath, StrServerName, lbhidesamperm)
                         End If
                     Else
                         Exit For

@@ -458,12 +458,12 @@ Partial Public Class BuiltinReports
             If (Not myGroup Is Nothing) Then
 
                 myGroup.RefreshCache(New String() {"primarygrouptoken"})
-                Dim objHolder As Integer = 0
+                Dim intGroupToken As Integer = 0
 
                 ' The last value wins. When the attribute is absent, the token stays 0.
                 For Each item In myGroup.Properties("primarygrouptoken")
-                    objHolder = item
-                    lngGroupToken = objHolder
+                    intGroupToken = item
+                    lngGroupToken = intGroupToken
                 Next
 
             End If
@@ -494,12 +494,12 @@ Partial Public Class BuiltinReports
 
                     ' Only primarygroupid is fetched, so the whole property cache is not loaded.
                     myGroup.RefreshCache(New String() {"primarygroupid"})
-                    Dim objHolder As Integer
+                    Dim intPrimaryGroupID As Integer
 
                     For Each item In myGroup.Properties("primarygroupid")
-                        objHolder = item
+                        intPrimaryGroupID = item
 
-                        lngGroupToken = objHolder
+                        lngGroupToken = intPrimaryGroupID
 
                     Next
 
@@ -639,11 +639,11 @@ Partial Public Class BuiltinReports
             If (Not myGroup Is Nothing) Then
 
                 myGroup.RefreshCache(New String() {"grouptype"})
-                Dim objHolder As Integer = 0
+                Dim intGroupToken As Integer = 0
 
                 For Each item In myGroup.Properties("grouptype")
-                    objHolder = item
-                    lngGroupToken = objHolder
+                    intGroupToken = item
+                    lngGroupToken = intGroupToken
                 Next
 
             End If

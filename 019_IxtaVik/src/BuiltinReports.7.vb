@@ -353,13 +353,13 @@ Partial Public Class BuiltinReports
                 End If
             Next
 
-            ' Report225 also lists the selected accounts (en) that have no rule on this file.
+            ' Report225 also lists the selected accounts (mSearchAccounts) that have no rule on this file.
             ' Such an account gets the marker "NEXP" and an empty "$AllowNI" entry, so it still
             ' shows up with no permissions.
             If Not ReportId = "Report225" Then
                 GetUsersEffectivePermissionFromDictionary_File(dicUsErNoInfo, dicUser, dicGroupNoInfo, dicGroup, dicBuiltinNoInfo, dicBuiltIn, pSharedFolderName, pFolderName, pfilepath)
             Else
-                For Each user As String In en.Keys
+                For Each user As String In mSearchAccounts.Keys
                     Dim userSid As String = String.Empty
                     Dim expandedNameName As String = String.Empty
                     Dim objectClass As String = String.Empty
@@ -367,7 +367,7 @@ Partial Public Class BuiltinReports
                     Dim listOfUsers As New List(Of String)
                     Dim uniqueUser As String = String.Empty
                     uniqueUser = user
-                    en.TryGetValue(user, listOfUsers)
+                    mSearchAccounts.TryGetValue(user, listOfUsers)
 
                     If IsInteractive <> "Y" Then
                         If listOfUsers.Count > 0 Then
@@ -393,7 +393,7 @@ Partial Public Class BuiltinReports
                     End If
                     If Not String.IsNullOrEmpty(userSid) Then
                         ' A SID string the constructor cannot parse throws here. The outer Catch
-                        ' then ends the loop, so no later account in en is added
+                        ' then ends the loop, so no later account in mSearchAccounts is added
                         ' for this file.
                         Dim oSid As New System.Security.Principal.SecurityIdentifier(userSid)
                         TranslateAccountSid(oSid, pRootLevel, expandedNameName, objectClass)

@@ -20,7 +20,7 @@ Partial Public Class BuiltinReports
 #Region "Private Variables"
     '' Declaration of Dictionaries
     ' Builtin Reports
-    Private en As Dictionary(Of String, List(Of String))
+    Private mSearchAccounts As Dictionary(Of String, List(Of String))
 #End Region
 
 #Region "Private SubProcedures"
@@ -296,7 +296,7 @@ Partial Public Class BuiltinReports
             If ReportId = "Report225" Then
                 ' Each key is a configured account name. The first item of its list is tried as
                 ' the machine to resolve it on, and serverName is the fallback.
-                For Each key In en.Keys
+                For Each key In mSearchAccounts.Keys
                     Dim accountSid As String = String.Empty
                     Dim strIdentityName As String = String.Empty
                     Dim strIdentityType As String = String.Empty
@@ -304,7 +304,7 @@ Partial Public Class BuiltinReports
                     Dim collectionList As List(Of String) = New List(Of String)()
                     Dim userAccount As String = String.Empty
                     userAccount = key
-                    en.TryGetValue(key, collectionList)
+                    mSearchAccounts.TryGetValue(key, collectionList)
                     If IsInteractive <> "Y" Then
                         ' An empty list leaves accountSid empty, so the account is only logged as
                         ' untranslated.

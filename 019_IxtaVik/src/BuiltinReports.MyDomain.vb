@@ -369,7 +369,7 @@ Partial Public Class BuiltinReports
                 End If
             Next
 
-            ' Only Report224 also adds the selected accounts (en), so they can appear in
+            ' Only Report224 also adds the selected accounts (mSearchAccounts), so they can appear in
             ' the report even with no rule on this folder.
             If ReportId <> "Report224" Then
                 GetUsersEffectivePermissionFromDictionary(mUserDicList, mDicUserPermission, mGroupDicList,
@@ -379,7 +379,7 @@ Partial Public Class BuiltinReports
                 Dim mSid As String
 
 
-                For Each mSid In en.Keys
+                For Each mSid In mSearchAccounts.Keys
                     Dim mgroupSid As String = String.Empty
                     Dim mAccountName As String = String.Empty
                     Dim mAccountType As String = String.Empty
@@ -396,7 +396,7 @@ Partial Public Class BuiltinReports
 
                     mOriginalAccountSid = mSid
 
-                    en.TryGetValue(mSid, mAceList)
+                    mSearchAccounts.TryGetValue(mSid, mAceList)
 
                     If IsInteractive <> "Y" Then
                         If mAceList.Count > 0 Then
@@ -436,7 +436,7 @@ Partial Public Class BuiltinReports
 
                     End If
                     ' The account is added only when the returned name, ignoring case, equals the
-                    ' original key from en. When the lookup failed,
+                    ' original key from mSearchAccounts. When the lookup failed,
                     ' mAccountName is empty and nothing is added.
                     If String.Compare(mOriginalAccountSid, mAccountName, True) = 0 Then
                         Select Case mAccountType

@@ -575,7 +575,7 @@ ErrorHandler:
                 End If
                 ' The dictionary is rebuilt for every entry after the reset above, replacing the
                 ' previous one.
-                en = GetSelectedAccounts()
+                mSearchAccounts = GetSelectedAccounts()
                 ' The four arrays are indexed in parallel and must hold at least as many entries
                 ' as the share list. A short array, or an element that CBool or CLng cannot
                 ' convert, throws here. The Catch then logs once and skips every remaining share.
@@ -602,7 +602,7 @@ ErrorHandler:
                     m_strConnectAsUserName = String.Empty
                     m_strConnectAsPassword = String.Empty
                 End If
-                en = GetSelectedAccounts()
+                mSearchAccounts = GetSelectedAccounts()
                 FindSubFilePermissionsForAudit(strServerName, CStr(varShareFoldersList(intIndex)), CBool(varEnumShareFolderslevel(intIndex)), CLng(varSubFolderlevelList(intIndex)), blnHideIdenticalPermissons, CStr(varShareDomainList(intIndex)))
             Next
         Catch ex As Exception

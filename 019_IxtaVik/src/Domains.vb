@@ -47,7 +47,7 @@ Public Class Domains
     ''' Late-bound connection manager set through ConnectionMGRObject; only
     ''' GetInstalledApplications_orginal calls into it.
     ''' </summary>
-    Private obj As Object
+    Private objConnMGR As Object
 
 #Region "enumerations"
     ''' <summary>
@@ -210,7 +210,7 @@ Public Class Domains
 #Region "Common Properties"
     Public WriteOnly Property ConnectionMGRObject() As Object
         Set(ByVal value As Object)
-            obj = value
+            objConnMGR = value
         End Set
     End Property
 
@@ -1294,7 +1294,7 @@ L1:
 
                             If blnRmtRegAvailable Then
 
-                                If obj.GetConnectionObject(strDomainNm, tempconnsrc) Then 'getting connection object
+                                If objConnMGR.GetConnectionObject(strDomainNm, tempconnsrc) Then 'getting connection object
                                     mstrUserName = tempconnsrc.GetInfo(ConMGRPropertyEnum.ConMGRPropertyUserName)
                                     mstrPassword = tempconnsrc.GetInfo(ConMGRPropertyEnum.ConMGRPropertyPassword)
 

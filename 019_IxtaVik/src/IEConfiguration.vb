@@ -144,10 +144,10 @@ CollectData_Error:
     ''' starts a scan; any other tab name skips straight to the status write.
     ''' </summary>
     Public Sub PrepareReport()
-        Dim lngTimeStamp As String, strRptCollectionStatus As String
+        Dim strReportDate As String, strRptCollectionStatus As String
 
         Try
-            lngTimeStamp = String.Empty
+            strReportDate = String.Empty
             objProcessingDlg.EnableCancelButton(False)
             objProcessingDlg.SetReportDescription("Preparing to collect report...")
 
@@ -192,8 +192,8 @@ CollectData_Error:
                 strRptCollectionStatus = "C"
             End If
 
-            lngTimeStamp = Format(Date.Now, "dd MMM, yyyy, hh:mm:ss tt")
-            ConnMgrUtilities.SetReportCollectionStatus(mstrDomainName, mstrHostName, mstrReportID, mstrTabName, mstrReportDBName, strRptCollectionStatus, "IEConfigurations", TimeStamp, lngTimeStamp)
+            strReportDate = Format(Date.Now, "dd MMM, yyyy, hh:mm:ss tt")
+            ConnMgrUtilities.SetReportCollectionStatus(mstrDomainName, mstrHostName, mstrReportID, mstrTabName, mstrReportDBName, strRptCollectionStatus, "IEConfigurations", TimeStamp, strReportDate)
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, mstrMODULENAME, "PrepareReport")
@@ -1745,7 +1745,7 @@ CollectData_Error:
     Private Sub mBackGroundWorker_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs)
         Dim objConnInfo = Nothing
         Dim objMultiConnInfo = Nothing
-        Dim lngTimeStamp As String = String.Empty
+        Dim strReportDate As String = String.Empty
         Dim strRptCollectionStatus As String
 
         ' When the worker reports cancellation, the dialog is closed and no collection status is
@@ -1767,8 +1767,8 @@ CollectData_Error:
             strRptCollectionStatus = "C"
         End If
 
-        lngTimeStamp = Format(Date.Now, "dd MMM, yyyy, hh:mm:ss tt")
-        ConnMgrUtilities.SetReportCollectionStatus(mstrDomainName, mstrHostName, mstrReportID, mstrTabName, mstrReportDBName, strRptCollectionStatus, "IEConfigurations", TimeStamp, lngTimeStamp)
+        strReportDate = Format(Date.Now, "dd MMM, yyyy, hh:mm:ss tt")
+        ConnMgrUtilities.SetReportCollectionStatus(mstrDomainName, mstrHostName, mstrReportID, mstrTabName, mstrReportDBName, strRptCollectionStatus, "IEConfigurations", TimeStamp, strReportDate)
     End Sub
 
 End Class

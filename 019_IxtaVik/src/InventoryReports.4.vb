@@ -47,7 +47,7 @@ Partial Public Class InventoryReports
 
         Dim dtInvSysSoft As DataTable
         Dim strOS As String
-        Dim strIndex As Integer
+        Dim intRowIndex As Integer
         Dim strIEVersion As String
         Dim strMSOfcVersion As String
         Dim varDataRow As Data.DataRow
@@ -108,7 +108,7 @@ Partial Public Class InventoryReports
                     'Collect IE Information.
                     CollectIEInformation(strHostName, strDomainName, strDatabaseName, lstIEVersion)
 
-                    strIndex = 0
+                    intRowIndex = 0
                     ' No rows means the OS pass produced nothing, so the IE entries start new rows
                     ' with an empty OS column.
                     If dtInvSysSoft.Rows.Count = 0 Then
@@ -119,12 +119,12 @@ Partial Public Class InventoryReports
                         ' This walks existing rows by index. An entry beyond the last row starts a
                         ' new row with an empty OS column.
                         For Each strIEVersion In lstIEVersion
-                            If strIndex < dtInvSysSoft.Rows.Count Then
-                                dtInvSysSoft.Rows(strIndex).Item(2) = strIEVersion
+                            If intRowIndex < dtInvSysSoft.Rows.Count Then
+                                dtInvSysSoft.Rows(intRowIndex).Item(2) = strIEVersion
                             Else
                                 dtInvSysSoft.Rows.Add(strHostName, "", strIEVersion)
                             End If
-                            strIndex = strIndex + 1
+                            intRowIndex = intRowIndex + 1
                         Next
                     End If
                 Else

@@ -11,9 +11,9 @@ Imports ARKWECommon.ADConnectionManager
 Partial Public Class InventoryReports
 	Inherits SELLETOCommon.DataCollectionBase
 
-    Dim oi As String
+    Dim strProfileName As String
 
-    Dim xW9ZbZ As Object
+    Dim objConnMGR As Object
     ''' <summary>
     ''' Builds the hardware summary for mstrDomainName: reads the computer list for the collect
     ''' mode, queries each computer and appends rows to tblHardwareSummary. Under On Error Resume
@@ -129,7 +129,7 @@ Partial Public Class InventoryReports
         strADOSortQuery = "DomainName = " & Quotes(mstrDomainName)
 
         ' Mode 0 reads either the selected-computers table or the AD table, mode 1 the domain host
-        ' list, and mode 2 the profile computer list narrowed to profile oi. Any other mode leaves
+        ' list, and mode 2 the profile computer list narrowed to profile strProfileName. Any other mode leaves
         ' oTable empty, so the query names no table.
         If intCollectMode = 0 Then
             If EnumMode = 0 Then
@@ -152,7 +152,7 @@ Partial Public Class InventoryReports
         ElseIf intCollectMode = 2 Then
             oSummaryDBName = strDatabaseName
             oTable = SELLETOCommon.mGlob.GetSQLTablesPrefixName("Inventory Summary", TimeStamp) & "tblProfileComputerList"
-            strADOSortQuery = strADOSortQuery & " AND [Profile Name] = " & Quotes(oi)
+            strADOSortQuery = strADOSortQuery & " AND [Profile Name] = " & Quotes(strProfileName)
         End If
 
 
@@ -219,7 +219,7 @@ Partial Public Class InventoryReports
 
                             objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, strSystemName))
 
-                            blnSuccessCode = ConnectToComputer(xW9ZbZ, strServerName, strSystemName, "root\cimv2", mstrUserName, mstrPassword, strADOLocalConnString, blnNoOne, mClientWndHandle, dbRetVal, blnIsDC, objerrinfo)
+                            blnSuccessCode = ConnectToComputer(objConnMGR, strServerName, strSystemName, "root\cimv2", mstrUserName, mstrPassword, strADOLocalConnString, blnNoOne, mClientWndHandle, dbRetVal, blnIsDC, objerrinfo)
 
                             If blnSuccessCode Then
 

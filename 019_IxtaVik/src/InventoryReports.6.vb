@@ -1,4 +1,3 @@
-Imports IxtaVik.b
 Imports ARKWECommon
 Imports System.IO
 Imports System.Data.OleDb
@@ -50,7 +49,7 @@ Partial Public Class InventoryReports
         Dim bIsWMIConnected As Boolean
         Dim bUseAuthentication As Boolean
         Dim bConnected As Boolean
-        Dim dwConnectionStatus As oBU8f.ConMGRConnectionStatus
+        Dim dwConnectionStatus As mDeclarations.ConMGRConnectionStatus
         Dim objWMIService As Object = Nothing
 
         Dim m_Connection1 As OleDbConnection = Nothing
@@ -65,7 +64,7 @@ Partial Public Class InventoryReports
             OpenSQLConnection(m_SQLConnection1, ADConnectionManager.GetSQLDBName())
         End If
 
-        If oBU8f.GetInputState() <> 0 Then System.Windows.Forms.Application.DoEvents()
+        If mDeclarations.GetInputState() <> 0 Then System.Windows.Forms.Application.DoEvents()
 
         objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", _
           mstrTabName, Quotes(mstrDomainName), vbNewLine, strHostName))

@@ -409,7 +409,6 @@ Partial Public Class InventoryReports
             End If
 
         End If
-        'JIRA-464, JIRA-739
         lBackEnd = Nothing
 
 

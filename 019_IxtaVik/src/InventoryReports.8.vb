@@ -8,7 +8,6 @@ Imports ARKWECommon.mGlob
 Imports ARKWECommon.clsADO
 Imports ARKWECommon.mDBTypeConversion
 Imports IxtaVik.mGeneral
-Imports b.HYMIw
 Imports System.Text.RegularExpressions
 Imports System.ServiceProcess
 
@@ -88,7 +87,7 @@ Partial Public Class InventoryReports
 
         objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbCrLf, strHostName))
 
-        blnConnected = ConnectToComputer(xW9ZbZ, strDomainName, strHostName, "root\cimv2", mstrUserName, mstrPassword, rsThisCollection, blnAccessible, mClientWndHandle, objConnectTo, blnExecuted, rsHostInfo)
+        blnConnected = ConnectToComputer(objConnMGR, strDomainName, strHostName, "root\cimv2", mstrUserName, mstrPassword, rsThisCollection, blnAccessible, mClientWndHandle, objConnectTo, blnExecuted, rsHostInfo)
 
         If blnConnected Then
 

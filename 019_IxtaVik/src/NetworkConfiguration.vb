@@ -851,12 +851,12 @@ LocalError:
         Dim IsMachinePinging As Boolean
         Dim bTmp As Boolean
         Dim lConnectionState As mDeclarations.ConMGRConnectionStatus
-        Dim strLastLogon As Date
+        Dim dtLastLogon As Date
         Dim iRetint As Integer
         Dim lngLong As Long
         Dim lngCosto As Integer
         Dim oWMIObject As Object
-        Dim rs1 As Object
+        Dim rsLoginProfiles As Object
         Dim oWbemObjectSet As Object = Nothing
         Dim oServerConnection As Object = Nothing
         Dim mConnection As Object = Nothing
@@ -956,14 +956,14 @@ LocalError:
                                 If WMIOpenObjectEx(strServerName, "root\cimv2", mstrUserName, mstrPassword, oWbemObjectSet, oWbemSizeObject) = True Then
 
                                     'Collect Data from WMI
-                                    rs1 = oWbemObjectSet.ExecQuery("SELECT * FROM Win32_NetworkLoginProfile")
+                                    rsLoginProfiles = oWbemObjectSet.ExecQuery("SELECT * FROM Win32_NetworkLoginProfile")
 
-                                    If Not rs1 Is Nothing Then
-                                        If rs1.Count > 0 Then
+                                    If Not rsLoginProfiles Is Nothing Then
+                                        If rsLoginProfiles.Count > 0 Then
 
 
                                             'Browse enumerator to get data
-                                            For Each oWMIObject In rs1
+                                            For Each oWMIObject In rsLoginProfiles
                                                 ' Checked for every profile, so a cancel stops
                                                 ' partway through a host's profile list.
                                                 mblnReportCollectionCanceled = objProcessingDlg.mblnCollectionCanceled
@@ -985,10 +985,10 @@ LocalError:
                                                         ' Uses the same 1601-01-01 marker as the DHCP lease
                                                         ' dates. The last logon column is left unset while
                                                         ' it still holds this value.
-                                                        strLastLogon = New Date(1601, 1, 1, 0, 0, 0)
+                                                        dtLastLogon = New Date(1601, 1, 1, 0, 0, 0)
                                                         Err.Clear()
                                                         If Not IsDBNull(oWMIObject.LastLogon) Then
-                                                            strLastLogon = modFunctions.WMIDateToString(oWMIObject.LastLogon)
+                                                            dtLastLogon = modFunctions.WMIDateToString(oWMIObject.LastLogon)
                                                         End If
                                                         If Err.Number <> 0 Then mGlob.WriteToLog(Err.Number, Err.Description, "NetworkConfiguration", "GetLoginProfiles - Last Logon to Computer")
 
@@ -999,8 +999,8 @@ LocalError:
                                                         oServerssRS1("Host Name") = strServerName
                                                         oServerssRS1("Account Name") = strProfileName
 
-                                                        If strLastLogon <> New Date(1601, 1, 1, 0, 0, 0) Then
-                                                            oServerssRS1("Last Logon to Computer") = strLastLogon
+                                                        If dtLastLogon <> New Date(1601, 1, 1, 0, 0, 0) Then
+                                                            oServerssRS1("Last Logon to Computer") = dtLastLogon
                                                         End If
 
 
@@ -1076,7 +1076,7 @@ LocalError:
 
         oWbemObjectSet = Nothing
         oWMIObject = Nothing
-        rs1 = Nothing
+        rsLoginProfiles = Nothing
 
         'Make sure all record sets are closed
         If Not oServerssRS1 Is Nothing Then
@@ -1141,7 +1141,7 @@ LocalError:
         Dim lngLong As Long
         Dim lngCosto As Integer
         Dim oWMIObject As Object
-        Dim rs1 As Object
+        Dim rsNetworkAdapters As Object
         Dim oWbemObjectSet As Object = Nothing
         Dim oServerConnection As Object = Nothing
         Dim mConnection As Object = Nothing
@@ -1242,14 +1242,14 @@ LocalError:
                                 If WMIOpenObjectEx(strServerName, "root\cimv2", mstrUserName, mstrPassword, oWbemObjectSet, oWbemSizeObject) = True Then
 
                                     'Collect Data from WMI
-                                    rs1 = oWbemObjectSet.ExecQuery("SELECT * FROM Win32_NetworkAdapter")
+                                    rsNetworkAdapters = oWbemObjectSet.ExecQuery("SELECT * FROM Win32_NetworkAdapter")
 
-                                    If Not rs1 Is Nothing Then
-                                        If rs1.Count > 0 Then
+                                    If Not rsNetworkAdapters Is Nothing Then
+                                        If rsNetworkAdapters.Count > 0 Then
 
 
                                             'Browse enumerator to get data
-                                            For Each oWMIObject In rs1
+                                            For Each oWMIObject In rsNetworkAdapters
                                                 mblnReportCollectionCanceled = objProcessingDlg.mblnCollectionCanceled
                                                 'Check for user interruption-since network adapters can be sampled with partial information user can cancel the data from this scan option
                                                 If Not mblnReportCollectionCanceled Then
@@ -1386,7 +1386,7 @@ LocalError:
 
         oWbemObjectSet = Nothing
         oWMIObject = Nothing
-        rs1 = Nothing
+        rsNetworkAdapters = Nothing
 
         'Make sure all record sets are closed
         If Not oServerssRS1 Is Nothing Then
@@ -1451,7 +1451,7 @@ LocalError:
         Dim lngLong As Long
         Dim lngCosto As Integer
         Dim oWMIObject As Object
-        Dim rs1 As Object
+        Dim rsNetworkProtocols As Object
         Dim oWbemObjectSet As Object = Nothing
         Dim oServerConnection As Object = Nothing
         Dim mConnection As Object = Nothing
@@ -1551,14 +1551,14 @@ LocalError:
                                 If WMIOpenObjectEx(strServerName, "root\cimv2", mstrUserName, mstrPassword, oWbemObjectSet, oWbemSizeObject) = True Then
 
                                     'Collect Data from WMI
-                                    rs1 = oWbemObjectSet.ExecQuery("SELECT * FROM Win32_NetworkProtocol")
+                                    rsNetworkProtocols = oWbemObjectSet.ExecQuery("SELECT * FROM Win32_NetworkProtocol")
 
-                                    If Not rs1 Is Nothing Then
-                                        If rs1.Count > 0 Then
+                                    If Not rsNetworkProtocols Is Nothing Then
+                                        If rsNetworkProtocols.Count > 0 Then
 
 
                                             'Browse enumerator to get data
-                                            For Each oWMIObject In rs1
+                                            For Each oWMIObject In rsNetworkProtocols
                                                 mblnReportCollectionCanceled = objProcessingDlg.mblnCollectionCanceled
                                                 'Check for user interruption-since network protocols can be sampled with partial information user can cancel the data from this scan option
                                                 If Not mblnReportCollectionCanceled Then
@@ -1676,7 +1676,7 @@ LocalError:
 
         oWbemObjectSet = Nothing
         oWMIObject = Nothing
-        rs1 = Nothing
+        rsNetworkProtocols = Nothing
 
         'Make sure all record sets are closed
         If Not oServerssRS1 Is Nothing Then

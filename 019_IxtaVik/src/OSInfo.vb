@@ -241,7 +241,7 @@ errHandler:
         Dim strTotalVirtualMemory As String
         Dim strVersion As String
         Dim lngTotalVirtualMemory As Double
-        Dim strInstallDate As Date
+        Dim dtInstallDate As Date
         Dim strCurrentBuildNumber As String
         Dim lngCount As Short
         Dim lngMaxPageArray As Short
@@ -253,7 +253,7 @@ errHandler:
         Dim strFilterBy As String
         Dim objResults As Object
         Dim lngPingTime As Long
-        Dim lngIsHostReady As Boolean
+        Dim blnIsHostReady As Boolean
         Dim vNull As Object
         Dim lngConnectionStatus As ConMGRConnectionStatus
         objWMIService = Nothing
@@ -351,9 +351,9 @@ errHandler:
                             strHostName = rsServersResults("Host Name").value
                             strDomainName = rsServersResults("DomainName").value
                             Call objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, strHostName))
-                            lngIsHostReady = IsHostPinging(strHostName, lngPingTime)
+                            blnIsHostReady = IsHostPinging(strHostName, lngPingTime)
 
-                            If lngIsHostReady Then
+                            If blnIsHostReady Then
                                 ' objResults is an output that carries the error of the last
                                 ' failed call. Clearing it for each host keeps an earlier host's
                                 ' error from being recorded against this one.
@@ -440,10 +440,10 @@ errHandler:
                                                     ' This is the marker for "no install date". It is
                                                     ' tested again before the row is written, so a
                                                     ' change here must be matched there.
-                                                    strInstallDate = #1/1/1601#
+                                                    dtInstallDate = #1/1/1601#
                                                     Err.Clear()
                                                     If Not IsDBNull(objOperatingObject.InstallDate) Then
-                                                        strInstallDate = WMIDateToString(objOperatingObject.InstallDate)
+                                                        dtInstallDate = WMIDateToString(objOperatingObject.InstallDate)
                                                     End If
                                                     If Err.Number <> 0 Then
                                                         WriteToLog(Err.Number, Err.Description, "OSInfo", "GetOSInfo-Installed Date")
@@ -533,8 +533,8 @@ errHandler:
                                                             ' or converted. Skipping the assignment leaves the
                                                             ' column at its default rather than storing the
                                                             ' marker as a real date.
-                                                            If CDate(strInstallDate) <> #1/1/1601# Then
-                                                                rsOsInfo("Installed Date") = CDate(strInstallDate)
+                                                            If dtInstallDate <> #1/1/1601# Then
+                                                                rsOsInfo("Installed Date") = dtInstallDate
                                                             End If
                                                             rsOsInfo("Service Pack") = strCSDVersion
                                                             rsOsInfo("Operating System") = strOsCaption
@@ -701,7 +701,7 @@ errHandler:
         Dim vNull As Object
         Dim lngMaxArray As Integer
         Dim lngPingTime As Long
-        Dim lngIsHostReady As Boolean
+        Dim blnIsHostReady As Boolean
         Dim lngConnectionStatus As ConMGRConnectionStatus
         objWMIService = Nothing
         objConnectionMGR = Nothing
@@ -785,9 +785,9 @@ errHandler:
                             strDomainName = rsServersResults("DomainName").value
 
                             Call objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, strHostName))
-                            lngIsHostReady = IsHostPinging(strHostName, lngPingTime)
+                            blnIsHostReady = IsHostPinging(strHostName, lngPingTime)
 
-                            If lngIsHostReady Then
+                            If blnIsHostReady Then
                                 ' This is cleared for each host, for the same reason as objResults
                                 ' in GetOsInfo.
                                 If Not IsNothing(objHotFixResults) Then objHotFixResults = Nothing
@@ -941,7 +941,7 @@ errHandler:
                                                         ' The same 1/1/1601 marker applies here: no date
                                                         ' leaves the column unset.
                                                         If dtInstalledDate <> #1/1/1601# Then
-                                                            rsHotFixInfo("Installed Date") = CDate(dtInstalledDate)
+                                                            rsHotFixInfo("Installed Date") = dtInstalledDate
                                                         End If
                                                         rsHotFixInfo("Description") = strDescription
                                                         rsHotFixInfo("Fix Comments") = strFixComments

@@ -1385,20 +1385,20 @@ ErrHandler:
 
                                                 Case CInt(RegistryValueKind.String)
 
-                                                    Dim objStrVal As String = Nothing
-                                                    objStrVal = rkSubKey1.GetValue(strSubKeyItem1)
-                                                    strValue = objStrVal
+                                                    Dim strStringValue As String = Nothing
+                                                    strStringValue = rkSubKey1.GetValue(strSubKeyItem1)
+                                                    strValue = strStringValue
 
                                                 Case CInt(RegistryValueKind.ExpandString)
 
                                                 Case CInt(RegistryValueKind.Binary)
-                                                    Dim objBinVal As String = Nothing
+                                                    Dim strBinaryValue As String = Nothing
                                                     Dim objHexData As Object = Nothing
                                                     objHexData = rkSubKey1.GetValue(strSubKeyItem1)
                                                     ' Gives hyphen-separated hex pairs such as
                                                     ' "01-00-00-00".
-                                                    objBinVal = BitConverter.ToString(objHexData)
-                                                    strValue = objBinVal
+                                                    strBinaryValue = BitConverter.ToString(objHexData)
+                                                    strValue = strBinaryValue
 
 
                                                 Case CInt(RegistryValueKind.DWord)

@@ -1016,7 +1016,7 @@ ErrorHandler:
                 If eNRS = 0 AndAlso csCount > 0 Then
                     Dim DestBufType As Type
                     Dim structSize As Integer
-                    Dim strBuf As Long
+                    Dim lngBufferAddress As Long
 
                     ' csLevel is fixed at 502, so DestBufType is always SHARE_INFO_502 and the
                     ' step size matches the structure read below.
@@ -1025,7 +1025,7 @@ ErrorHandler:
 
                     i = 0
 
-                    strBuf = csBufPtr.ToInt64
+                    lngBufferAddress = csBufPtr.ToInt64
 
                     ' And, not AndAlso, so both connections are attempted even when the first
                     ' fails. Rows are written only when both opened.
@@ -1056,8 +1056,8 @@ ErrorHandler:
                                 Exit While
                             End If
                             Dim pShare As IntPtr
-                            pShare = New IntPtr(strBuf)
-                            ' strBuf holds the buffer address and steps by structSize, so share i
+                            pShare = New IntPtr(lngBufferAddress)
+                            ' lngBufferAddress holds the buffer address and steps by structSize, so share i
                             ' is read at csBufPtr + i * structSize.
                             myShareInfo = CType(Marshal.PtrToStructure(pShare, GetType(SELLETOCommon.Utilities.SHARE_INFO_502)), SELLETOCommon.Utilities.SHARE_INFO_502)
 
@@ -1120,7 +1120,7 @@ ErrorHandler:
                             End If
 
                             i = i + 1
-                            strBuf = strBuf + structSize
+                            lngBufferAddress = lngBufferAddress + structSize
                         End While
                         mGlob.CloseDatabaseConnectionForInsert(DBReportRecordSecSet, DBSecurityConnection)
 
@@ -1209,7 +1209,7 @@ ErrorHandler:
             If eNRS = 0 AndAlso csCount > 0 Then
                 Dim DestBufType As Type
                 Dim structSize As Integer
-                Dim strBuf As Long
+                Dim lngBufferAddress As Long
 
                 qty = csCount
 
@@ -1220,7 +1220,7 @@ ErrorHandler:
 
                 i = 0
 
-                strBuf = csBufPtr.ToInt64
+                lngBufferAddress = csBufPtr.ToInt64
 
                 objProcessingDlg.SetReportDescription("Collecting " & gstrCollectionKey & " Information for " & mDataComUtil.Quotes(Comp_Name) & "...")
                 objProcessingDlg.SetProgress(objprgvalue, qty)
@@ -1234,7 +1234,7 @@ ErrorHandler:
                             Exit While
                         End If
                         Dim pShare As IntPtr
-                        pShare = New IntPtr(strBuf)
+                        pShare = New IntPtr(lngBufferAddress)
                         myShareInfo = CType(Marshal.PtrToStructure(pShare, GetType(SELLETOCommon.Utilities.SHARE_INFO_502)), SELLETOCommon.Utilities.SHARE_INFO_502)
                         objProcessingDlg.SetReportItemDescription("Processing item: " & "\\" & strServerName & "\" & myShareInfo.shi502_netname)
 
@@ -1283,7 +1283,7 @@ ErrorHandler:
 
                         objprgvalue = objprgvalue + 1
                         i = i + 1
-                        strBuf = strBuf + structSize
+                        lngBufferAddress = lngBufferAddress + structSize
                     End While
 
                     mGlob.CloseDatabaseConnectionForInsert(DBReportRecordSecSet, DBSecurityConnection)
@@ -1322,7 +1322,7 @@ ErrorHandler:
     ''' error gives False.
     ''' </summary>
     Private Function IsSpecialShare(ByVal strServerName As String, ByVal strShareName As String)
-        Dim bFlag As Boolean = False
+        Dim bIsSpecial As Boolean = False
 
         Dim csBufPtr As IntPtr = IntPtr.Zero
         Dim eNRS As Integer = 0
@@ -1333,7 +1333,7 @@ ErrorHandler:
             If eNRS = 0 Then
                 csShareInfo = DirectCast(Marshal.PtrToStructure(csBufPtr, GetType(SELLETOCommon.Utilities.SHARE_INFO_2)), SELLETOCommon.Utilities.SHARE_INFO_2)
                 If (csShareInfo.shi2_type = STYPE_SPECIAL) Then
-                    bFlag = True
+                    bIsSpecial = True
                 End If
             End If
         Catch ex As Exception
@@ -1344,7 +1344,7 @@ ErrorHandler:
             End If
         End Try
 
-        Return bFlag
+        Return bIsSpecial
     End Function
 
 #Region "SaveShareFolderForDomainsToDB"

@@ -632,7 +632,7 @@ Cont:
     End Sub
 
     Public Sub GetUserInfo(UserName As String)
-        Dim objResults As Integer = 0
+        Dim intResult As Integer = 0
         Dim intout As IntPtr = New IntPtr
         Dim psUsi As UserInfo.USER_INFO_3 = New UserInfo.USER_INFO_3
         Dim strSQL As String = String.Empty
@@ -647,8 +647,8 @@ Cont:
         Try
             ' Level 3 asks for a USER_INFO_3 structure. A non-zero return means the call failed,
             ' and the structure stays at its defaults.
-            objResults = UserInfo.NetUserGetInfo("\\" & mstrHostName, UserName, 3, intout)
-            If objResults = 0 Then
+            intResult = UserInfo.NetUserGetInfo("\\" & mstrHostName, UserName, 3, intout)
+            If intResult = 0 Then
                 psUsi = System.Runtime.InteropServices.Marshal.PtrToStructure(intout, GetType(UserInfo.USER_INFO_3))
             End If
             ' With no buffer there is nothing to free or store, so the method returns without
@@ -660,7 +660,7 @@ Cont:
             ' the string fields into managed strings, so the fields below remain readable.
             UserInfo.NetApiBufferFree(intout)
 
-            If objResults = 0 Then
+            If intResult = 0 Then
                 'if back end database is ms access
                 If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.ADConnectionManager.BackEndDatabaseType.Access Then
                     strSQL = "Select * from [tblUserMain] where 1=2"
