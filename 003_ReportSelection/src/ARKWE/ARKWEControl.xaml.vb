@@ -298,7 +298,7 @@ Namespace ARKWE
                         frmResourcesReportOptions.IsInputFromActionPane = True
 
                         ARKWECommon.mGlob.WriteToLog(Err.Number, "lstReportName - " & lstBoxtemp.ToString, strModule, "resources_SelectionChanged")
-                        ARKWECommon.mGlob.WriteToLog(Err.Number, "ReportKey - " & CType(oBuiltinReportSelectedInfo.ReportKey, String), strModule, "resources_SelectionChanged")
+                        ARKWECommon.mGlob.WriteToLog(Err.Number, "ReportKey - " & oBuiltinReportSelectedInfo.ReportKey, strModule, "resources_SelectionChanged")
 
                         ARKWECommon.mGlob.WriteToLog(Err.Number, "ShowDialog - Started", strModule, "resources_SelectionChanged")
                         frmResourcesReportOptions.ShowDialog()

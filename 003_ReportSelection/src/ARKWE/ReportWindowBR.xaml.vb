@@ -472,20 +472,20 @@ Partial Public Class ReportWindowBR
             Next
 
 
-            Dim str As String = String.Empty
-            str = sbrQuery.ToString()
+            Dim strUnionQuery As String = String.Empty
+            strUnionQuery = sbrQuery.ToString()
             ' " Union All " is 11 characters, so this strips the separator after the last
             ' statement: "q1 Union All q2 Union All " becomes "q1 Union All q2". If every folder
             ' entry was skipped, the builder is empty, Substring(0, -11) throws
             ' ArgumentOutOfRangeException, and the caller's Catch logs it.
-            strQueryforemail = str.Substring(0, str.Length - 11)
-            Dim objExportSettings As String = String.Empty
-            objExportSettings = strQueryforemail
+            strQueryforemail = strUnionQuery.Substring(0, strUnionQuery.Length - 11)
+            Dim strCombinedQuery As String = String.Empty
+            strCombinedQuery = strQueryforemail
 
-            emailReportQuery = objExportSettings
+            emailReportQuery = strCombinedQuery
             ' The combined query goes into SQLQueryList only. The non-permission branch adds the
             ' stored query to both SQLQueryListExpEmail and SQLQueryList.
-            InputExportSettings.SQLQueryList.Add(objExportSettings)
+            InputExportSettings.SQLQueryList.Add(strCombinedQuery)
         Else
             objreportMain.EnumMode = ADConnectionManager.EnumerationMode
             InputExportSettings.ReportGenerateDate = Selected_ReportGenerated

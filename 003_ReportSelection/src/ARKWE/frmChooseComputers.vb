@@ -94,22 +94,22 @@ Public Class frmChooseComputers
     End Sub
 
     Public Sub tvwEnterprise_AfterExpand(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.TreeViewEventArgs) Handles tvwEnterprise.AfterExpand
-        Dim he1 As TreeNode
-        he1 = eventArgs.Node
+        Dim ExpandedNode As TreeNode
+        ExpandedNode = eventArgs.Node
 
-        With he1
+        With ExpandedNode
             If .ImageKey = "net" Then Exit Sub
 
             ' A "torch" first child means the children are not loaded yet. Filling replaces it,
             ' and only then can saved picks be marked.
             If .FirstNode.ImageKey = "torch" Then
                 If GStr_SrcFrmName = "frmComparison1" Then
-                    DomainTreeBuilder.FillTreeWithComputers1(tvwEnterprise, he1, False, "greencomputer", "", True)
+                    DomainTreeBuilder.FillTreeWithComputers1(tvwEnterprise, ExpandedNode, False, "greencomputer", "", True)
                 Else
-                    DomainTreeBuilder.FillTreeWithComputers1(tvwEnterprise, he1, False, "uncheckednew", "", True)
+                    DomainTreeBuilder.FillTreeWithComputers1(tvwEnterprise, ExpandedNode, False, "uncheckednew", "", True)
 
                 End If
-                If .FirstNode.ImageKey <> "torch" Then MarkSelectedNodes(he1)
+                If .FirstNode.ImageKey <> "torch" Then MarkSelectedNodes(ExpandedNode)
                 System.Windows.Forms.Application.DoEvents()
             End If
         End With
@@ -189,7 +189,7 @@ Public Class frmChooseComputers
 
     End Sub
 
-    Private Sub MarkSelectedNodes(Optional ByRef he1 As TreeNode = Nothing)
+    Private Sub MarkSelectedNodes(Optional ByRef ParentNode As TreeNode = Nothing)
         Dim nod1 As TreeNode
 
         On Error Resume Next
@@ -197,7 +197,7 @@ Public Class frmChooseComputers
         nod1 = tvSel.Nodes.Item(0)
         Do
             ' InStr returns a position, and any nonzero value counts as a match.
-            If InStr(nod1.Name, he1.Text & "\") Then
+            If InStr(nod1.Name, ParentNode.Text & "\") Then
                 tvwEnterprise.Nodes.Find(nod1.Name, True)(0).ImageKey = "checkednew"
             End If
             nod1 = nod1.NextNode

@@ -229,7 +229,7 @@ ErrHandler:
 
     End Function
 
-    Private Sub EnumerateServerShares(ByVal SelComp As List(Of String), ByVal bls As Boolean)
+    Private Sub EnumerateServerShares(ByVal SelComp As List(Of String), ByVal blnIsRefresh As Boolean)
         Dim objENUM As WelraTor.Enumerator
         Dim objUserCreds As New List(Of ARKWECommon.DomainUserNameandPasswordInfo)
         Dim SelectedComputerName() As String = Nothing
@@ -263,8 +263,8 @@ ErrHandler:
                 End If
 
                 Dim strDomain As String = strDomainName
-                Dim flag As Boolean = False
-                ARKWECommon.ADConnectionManager.GetBindingOptions(strDomain, flag, Nothing)
+                Dim blnIsLocal As Boolean = False
+                ARKWECommon.ADConnectionManager.GetBindingOptions(strDomain, blnIsLocal, Nothing)
 
                 ' One credential entry is added per server, in the same order as SelComp, and that
                 ' list is what the enumerator receives.
@@ -280,8 +280,8 @@ ErrHandler:
             ElseIf (ARKWECommon.ADConnectionManager.BackEndDatabase = 1) Then
                 MainModule.GObj_DataHandler.CheckSQLDBTables("Enumerator")
             End If
-            ' bls carries the refresh flag through to the enumerator.
-            objENUM.CollectFolderWithDictionary(objUserCreds, bls)
+            ' blnIsRefresh carries the refresh flag through to the enumerator.
+            objENUM.CollectFolderWithDictionary(objUserCreds, blnIsRefresh)
         End If
         objENUM = Nothing
         SelectedComputerName = Nothing

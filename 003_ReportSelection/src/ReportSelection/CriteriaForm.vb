@@ -27,13 +27,13 @@ Friend Class CriteriaForm
 		
 		tvwCriteria1.Nodes.Clear()
 		
-		Dim obj As Object = New WelraTor.Reports
+		Dim objReports As Object = New WelraTor.Reports
 		
-		obj.GObj_DataHandler = GObj_DataHandler
+		objReports.GObj_DataHandler = GObj_DataHandler
 		GObj_DataHandler.GStr_Tab = "Reports-" & ReportName
-		txtReportName.Text = obj.GetReportName(gReportSettings.ReportName)
+		txtReportName.Text = objReports.GetReportName(gReportSettings.ReportName)
 		
-		criteria = obj.GetCriteria1.clone()
+		criteria = objReports.GetCriteria1.clone()
 		
 		If ReportName <> "Report18" Then
 			AdminGroupsOption.Visible = False
@@ -51,15 +51,15 @@ Friend Class CriteriaForm
 			
 		End If
 		
-		lblCriteria1.Text = obj.GetCriteria1Caption
+		lblCriteria1.Text = objReports.GetCriteria1Caption
 		
-		Dim bool_Renamed As Boolean = obj.IsCriteria2Required(ReportName)
+		Dim hasCriteria2 As Boolean = objReports.IsCriteria2Required(ReportName)
 		' The report number comes from the name, e.g. "Report18" gives 18. Below 100 uses
 		' tvwCriteria2, 101 to 299 uses tvwAccounts, and other numbers use neither.
 		Dim j As Short = CShort(Replace(ReportName, "Report", ""))
 		If j < 100 Then
 			EnableGroupList(False)
-			ShowCriteria2(bool_Renamed)
+			ShowCriteria2(hasCriteria2)
 		ElseIf j > 100 And j < 300 Then
 			ShowCriteria2(False)
 			EnableGroupList(True)
@@ -79,15 +79,15 @@ Friend Class CriteriaForm
 		
 		tvwNodes.Nodes.Clear()
 		
-		If bool_Renamed Then
-			criteria = obj.GetCriteria2.clone()
+		If hasCriteria2 Then
+			criteria = objReports.GetCriteria2.clone()
 			Dim i As Short
 			For i = 0 To UBound(criteria) Step 1
 				DescStr = LCase(criteria(i))
 				tvwNodes.Nodes.Add(DescStr, criteria(i))
 			Next 
-			fraCriteria2.Text = obj.GetCriteria2Caption
-			lblCriteria2.Text = obj.GetCriteria2Caption
+			fraCriteria2.Text = objReports.GetCriteria2Caption
+			lblCriteria2.Text = objReports.GetCriteria2Caption
 		End If
 		
 		If expandOK Then
@@ -340,29 +340,29 @@ Friend Class CriteriaForm
 		Dim criteria2 As Object = Nothing
 		Dim criteria1 As Object = Nothing
 		Dim tvwNodes As TreeView
-		Dim obj As Object
+		Dim objReports As Object
 		Dim accounts As Boolean
 		Dim length As Short
 		Dim descStr As String
 		
 		tvwNodes = Nothing
-		obj = Nothing
+		objReports = Nothing
 		
 		System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
 		
-		obj = New WelraTor.Reports
-		obj.GObj_DataHandler = GObj_DataHandler
+		objReports = New WelraTor.Reports
+		objReports.GObj_DataHandler = GObj_DataHandler
 		GObj_DataHandler.GStr_Tab = "Reports-" & ReportName
 		
 		
-		hasCriteria2 = obj.IsCriteria2Required(ReportName)
+		hasCriteria2 = objReports.IsCriteria2Required(ReportName)
 		If hasCriteria2 Then
 			DomainTreeBuilder.GetCriteriaSettings(ReportName, criteria1, criteria2)
 		Else
 			DomainTreeBuilder.GetCriteriaSettings(ReportName, criteria1, Nothing, "2")
 		End If
 		
-		obj = Nothing
+		objReports = Nothing
 		
 		For i = 0 To UBound(criteria1) Step 1
 			tvwCriteria1.Nodes.Item(LCase(Trim(criteria1(i)))).Checked = True

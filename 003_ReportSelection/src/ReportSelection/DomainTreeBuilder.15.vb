@@ -40,15 +40,15 @@ Partial Module DomainTreeBuilder
                 Case 2 'MONTHLY - Absolute date 
                     Dim strDateTime As String = String.Empty
                     Dim strMonthsSel As String = String.Empty
-                    Dim town As New List(Of String)
-                    Dim iloopCounter As String
-                    town = GetDefaultMonths()
+                    Dim lstDefaultMonths As New List(Of String)
+                    Dim strMonth As String
+                    lstDefaultMonths = GetDefaultMonths()
                     ' When no months are selected, all twelve are used, joined with a trailing
                     ' pipe, e.g. "January|February|...|December|". The result is written back to
                     ' e.m_varMonthsSel.
                     If e.m_varMonthsSel = Nothing Then
-                        For Each iloopCounter In town
-                            strMonthsSel = strMonthsSel & iloopCounter & "|"
+                        For Each strMonth In lstDefaultMonths
+                            strMonthsSel = strMonthsSel & strMonth & "|"
                         Next
                         e.m_varMonthsSel = strMonthsSel
                     End If
@@ -60,15 +60,15 @@ Partial Module DomainTreeBuilder
                 Case 3 'MONTHLY - Relative date
                     Dim strDateTime As String = String.Empty
                     Dim strMonthsSel As String = String.Empty
-                    Dim town As New List(Of String)
-                    Dim iloopCounter As String
+                    Dim lstDefaultMonths As New List(Of String)
+                    Dim strMonth As String
                     Dim wkDays As New List(Of String)
                     Dim wkParts As New List(Of String)
-                    town = GetDefaultMonths()
+                    lstDefaultMonths = GetDefaultMonths()
                     ' Same default as the absolute monthly case: all twelve months.
                     If e.m_varMonthsSel = Nothing Then
-                        For Each iloopCounter In town
-                            strMonthsSel = strMonthsSel & iloopCounter & "|"
+                        For Each strMonth In lstDefaultMonths
+                            strMonthsSel = strMonthsSel & strMonth & "|"
                         Next
                         e.m_varMonthsSel = strMonthsSel
                     End If
@@ -184,7 +184,7 @@ Partial Module DomainTreeBuilder
     Public Function IsTaskNameValid1(ByRef strTaskName As Object, Optional ByVal strMode As String = "Create") As Boolean
         On Error Resume Next
         Dim Task As Object
-        Dim bString As Object
+        Dim objJob As Object
         IsTaskNameValid1 = True
         ' Len gives 0 for Nothing as well as for an empty string, so both are rejected.
         If Len(strTaskName) = 0 Then
@@ -201,7 +201,7 @@ Partial Module DomainTreeBuilder
             End If
             ' The error state is cleared so that only the Job lookup below decides the result.
             Err.Clear()
-            bString = Task.Job(strTaskName)
+            objJob = Task.Job(strTaskName)
             ' When the Job lookup raises no error, a job with this name already exists.
             If Err.Number = 0 Then
                 IsTaskNameValid1 = False
@@ -210,7 +210,7 @@ Partial Module DomainTreeBuilder
             End If
         End If
         Task = Nothing
-        bString = Nothing
+        objJob = Nothing
     End Function
     Public Function IsTaskNameValid(ByRef strTaskName As Object, Optional ByVal strMode As String = "Create") As Boolean
         Dim ScheduledTasks As New ScheduleTaskSettings
@@ -239,7 +239,7 @@ Partial Module DomainTreeBuilder
 #End Region
 #Region "Check Taskname"
     Function CheckTaskName(ByRef strtaskname As Object) As Boolean
-        Dim res As Object, allres As Object, strres As String, Tnames() As Object, J As Object, s As String
+        Dim res As Object, objScheduler As Object, strres As String, Tnames() As Object, J As Object, s As String
         CheckTaskName = False
         res = New Object
         strres = String.Empty
@@ -247,9 +247,9 @@ Partial Module DomainTreeBuilder
             ' The result stays True unless a matching name is found. An exception is swallowed and
             ' also leaves it True.
             CheckTaskName = True
-            allres = CreateObject("ARKWEScheduleMgr.JobScheduler")
-            allres.ScheduleHandle = "ARKWEScheduleMgrLIB_1286"
-            Tnames = allres.GetTasks(res)
+            objScheduler = CreateObject("ARKWEScheduleMgr.JobScheduler")
+            objScheduler.ScheduleHandle = "ARKWEScheduleMgrLIB_1286"
+            Tnames = objScheduler.GetTasks(res)
             strres = strtaskname.ToString
             For Each J In Tnames
                 s = String.Empty
@@ -269,7 +269,7 @@ Partial Module DomainTreeBuilder
             Next
         Catch ex As Exception
         Finally
-            allres = Nothing
+            objScheduler = Nothing
         End Try
     End Function
 #End Region
@@ -299,7 +299,7 @@ Partial Module DomainTreeBuilder
 #Region "IsTaskExists"
     Public Function IsTaskExists(ByRef strTaskName As String) As Boolean
         On Error Resume Next
-        Dim Task As Object, bString As Object
+        Dim Task As Object, objJob As Object
         IsTaskExists = False
         ' An empty name returns False without creating the scheduler object.
         If Len(strTaskName) = 0 Then Exit Function
@@ -311,13 +311,13 @@ Partial Module DomainTreeBuilder
             Err.Clear()
         End If
         Err.Clear()
-        bString = Task.Job(strTaskName)
+        objJob = Task.Job(strTaskName)
         ' No error from the Job lookup means the task exists.
         If Err.Number = 0 Then
             IsTaskExists = True
         End If
         Task = Nothing
-        bString = Nothing
+        objJob = Nothing
     End Function
 #End Region
     ''' <summary>

@@ -126,22 +126,22 @@ Partial Module DomainTreeBuilder
     Public Function IsAlreadySelected_Compared(ByVal mainitem As String) As Boolean
         Dim xmlDS As DataSet = New DataSet("ComparedSelection")
         Dim strFilter As String = String.Empty
-        Dim flag As Boolean = False
+        Dim blnFound As Boolean = False
         Try
             xmlDS.ReadXml(IO.Path.Combine(My.Application.Info.DirectoryPath, "ComparedSelecteddetails.xml"))
             strFilter = "[mainitem]='" & Replace(mainitem, "'", "''") & "'"
             If xmlDS.Tables.Count > 0 Then
                 Dim dr1() As DataRow = xmlDS.Tables("Selecteddetails").Select(strFilter)
                 For Each dr2 As DataRow In dr1
-                    flag = True
+                    blnFound = True
                 Next
-                If flag = False Then
+                If blnFound = False Then
                     Return False
                 End If
             End If
             ' Returns False when the file has no tables or no row matches. If reading fails, the
             ' function falls through and returns the Boolean default, False.
-            Return flag
+            Return blnFound
         Catch ex As Exception
         End Try
     End Function

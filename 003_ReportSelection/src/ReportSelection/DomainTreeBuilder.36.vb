@@ -76,7 +76,7 @@ Optional ByVal ReportGeneratedDate As String = Nothing) As Boolean
                 End If
             End If
 
-            'Start - Date: 28 / Sept / 2015: Issue ID 4230 - Handle the Invalid input in report Name  
+            'Handle the Invalid input in report Name  
             If strReportName.Contains("/") Or strReportName.Contains("\") Or strReportName.Contains("|") Or _
    strReportName.Contains("<") Or strReportName.Contains(">") Or strReportName.Contains("*") Or strReportName.Contains("?") Or _
    strReportName.Contains(":") Or strReportName.Contains("""") Then
@@ -91,7 +91,6 @@ Optional ByVal ReportGeneratedDate As String = Nothing) As Boolean
                 strReportName = strReportName.Replace(":", "_")
                 strReportName = strReportName.Replace("""", "_")
             End If
-            'End - Date: 28 / Sept / 2015: Issue ID 4230
 
 
             Dim tsEmail As String = String.Empty
@@ -144,9 +143,7 @@ Optional ByVal ReportGeneratedDate As String = Nothing) As Boolean
             EmailReportViewerDataEXForPermissionData = False
         Finally
             LockWindowUpdate(0)
-            ''Changes done for Bug : 3365 , Thread : 101046 START
             objMail = Nothing
-            ''Changes done for Bug : 3365 , Thread : 101046 END
 
             'Release the memory for record sets
             rsAttachment = Nothing
@@ -296,10 +293,9 @@ L1:
             If String.IsNullOrEmpty(strTemp) OrElse iPos <= 0 OrElse iPos = (strTemp.Length - 1) Then
                 Exit Function
             End If
-            'Start - Date: 22 nd Sep 2015 : Issue ID 4313 - handle the invalid control character
+            'handle the invalid control character
             strDomain = strTemp.Substring(0, iPos)
             strAccount = strTemp.Substring(iPos + 1)
-            'End - Date: 22 nd Sep 2015 : Issue ID 4313
             If strDomain.EndsWith(Space(1)) OrElse strAccount.StartsWith(Space(1)) Then
                 Exit Function
             End If

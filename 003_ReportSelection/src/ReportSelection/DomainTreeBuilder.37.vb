@@ -430,7 +430,6 @@ Err_GoTo:
                 objConn = CreateObject("ADODB.Connection")
                 objRs = CreateObject("ADODB.Recordset")
                 If mGlob.OpenConnection(objConn, MainModule.GObj_DataHandler.DbName("Filter")) Then
-                    'VSSTAC-11306 & 11347
                     objConn.Execute("Update tblCustomPropertySettings set [Property Value] = '" & IIf(blnActionPaneAlertSetting, "Y", "N") & "' WHERE [Property Name] = 'ShowConfigPane'", , CShort(128))
                     mGlob.CloseConnection(objConn)
                     ' Finally still runs after Exit Sub, so its CloseRecordset and CloseConnection
@@ -439,7 +438,6 @@ Err_GoTo:
                 End If
             Else
                 If OpenDBConnectionEx(objConn, MainModule.GObj_DataHandler.SingleSQLDbName("Filter")) Then
-                    'VSSTAC-11306 & 11347
                     objConn.Execute("Update [" & ADConnectionManager.GetSQLTablesName() & MainModule.GObj_DataHandler.GetTableResName("Filter") & "tblCustomPropertySettings] set [Property Value] = '" & IIf(blnActionPaneAlertSetting, "Y", "N") & "' WHERE [Property Name] = 'ShowConfigPane'", , CShort(128))
                     CloseDBConnectionEx(objConn)
                     Exit Sub

@@ -315,46 +315,46 @@ ErrHandler:
 
     Public Sub SaveAccountsListSQL(ByRef objListView As ListView, ByVal strTaskName As String, ByVal strReportID As String, ByVal strHostName As String, ByVal strDBName As String)
         Dim i As Short
-        Dim d As Object = Nothing
-        Dim r As Object = Nothing
+        Dim objConn As Object = Nothing
+        Dim objRs As Object = Nothing
         Dim strSQL As String = String.Empty
         Try
             ' Existing rows for this report are deleted before the connection is opened. If
             ' opening fails, the report is left with no saved accounts.
             ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "BRtblAccountsList]", strDBName, "[ReportID] = " & Quotes(strReportID))
 
-            If OpenDBConnectionEx(d, strDBName) = True Then
+            If OpenDBConnectionEx(objConn, strDBName) = True Then
 
-                If mGlob.OpenRecordsetEx(d, r, _
+                If mGlob.OpenRecordsetEx(objConn, objRs, _
                     "Select * from [" & ADConnectionManager.GetSQLTablesName() & "BRtblAccountsList] where 1=2") = True Then
 
                     For i = 0 To objListView.Items.Count - 1
-                        r.AddNew()
+                        objRs.AddNew()
 
                         ' A blank or whitespace-only task name leaves TaskName unset on the new
                         ' row.
-                        If ISEmpty(VB.Trim(strTaskName)) = False Then r("TaskName").Value = strTaskName
-                        r("Server Name").Value = strHostName
+                        If ISEmpty(VB.Trim(strTaskName)) = False Then objRs("TaskName").Value = strTaskName
+                        objRs("Server Name").Value = strHostName
                         ' Writes one row per list item, using the item's Text as the account name.
                         ' An empty list saves nothing for this report.
-                        r("Account Name").Value = objListView.Items(i).Text
-                        r("ReportID").Value = strReportID
-                        r.Update()
+                        objRs("Account Name").Value = objListView.Items(i).Text
+                        objRs("ReportID").Value = strReportID
+                        objRs.Update()
 
                     Next
-                    Call CloseRecordsetEx(r)
+                    Call CloseRecordsetEx(objRs)
                 End If
 
-                Call CloseDBConnectionEx(d)
+                Call CloseDBConnectionEx(objConn)
 
             End If
 
         Catch excp As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, "ARKWE-Main-mGlob", "SaveAccountsListSQL")
-            Call CloseRecordsetEx(r)
-            Call CloseDBConnectionEx(d)
+            Call CloseRecordsetEx(objRs)
+            Call CloseDBConnectionEx(objConn)
         Finally
-            r = Nothing
+            objRs = Nothing
         End Try
 
     End Sub

@@ -267,7 +267,7 @@ Namespace ReportSelection
 
         End If
 
-        'Ticket No 22409,22410: after completing the export, the export process has to be closed
+        'After completing the export, the export process has to be closed
         objIntegrator.EndCustomExportprocess(objConnection, String.Empty)
         ' Success is set only after the export process is closed. Any exception earlier leaves it
         ' False.

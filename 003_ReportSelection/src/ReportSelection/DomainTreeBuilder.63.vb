@@ -163,7 +163,6 @@ Partial Module DomainTreeBuilder
                         Dim col As New Wpf.Controls.GridViewColumn
                         ' column Header Text 
 
-                        ' Bug: 22521, 22522, 22521:
                         Select Case objColumn.Caption
                             Case "DomainName"
                                 col.Header = "Domain Name"
@@ -412,9 +411,9 @@ Partial Module DomainTreeBuilder
     ''' Field order must stay left, top, right, bottom to match the Win32 RECT layout.
     ''' </summary>
     Public Structure ScreenRect
-        Dim Left_Renamed As Integer
+        Dim Left As Integer
         Dim Top As Integer
-        Dim Right_Renamed As Integer
+        Dim Right As Integer
         Dim Bottom As Integer
     End Structure
 

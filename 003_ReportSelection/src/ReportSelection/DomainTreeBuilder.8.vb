@@ -26,7 +26,7 @@ Namespace ReportSelection
             Dim sScanOption As Short
             Dim lngDelay As Long
             Dim lngWMIActionSelect As Integer
-            Dim obj As Object
+            Dim objCollector As Object
             Dim blnDCCheck As Boolean
             Dim blnServerCheck As Boolean
             Dim blnWorkstationCheck As Boolean
@@ -403,23 +403,23 @@ Namespace ReportSelection
                 ' "OSInfo" and "Events" gives "Event". GStr_Resource must be non-empty, because
                 ' Left with a length of -1 raises an error.
                 Dim strResource As String = Left(GObj_DataHandler.GStr_Resource, Len(GObj_DataHandler.GStr_Resource) - 1)
-                ' obj is late bound, so every member used below is resolved at run time. Each one
+                ' objCollector is late bound, so every member used below is resolved at run time. Each one
                 ' must exist on the object created for this resource; a missing member is a
                 ' run-time error, not a build error.
-                obj = CreateObjectForWelraTor(strResource)
-                obj.GObj_DataHandler = GObj_DataHandler
+                objCollector = CreateObjectForWelraTor(strResource)
+                objCollector.GObj_DataHandler = GObj_DataHandler
                 If (GObj_DataHandler.GStr_Resource = "Events") Then
                     ' CollectionKey is compared case-insensitively under the current culture. The
                     ' file name is handed to the object only when one was chosen.
                     If (GObj_DataHandler.CollectionKey().Equals("Saved Logs", StringComparison.CurrentCultureIgnoreCase)) Then
                         If (ISEmpty(strvaluetoTest) = False) Then
-                            obj.EventsSavedLogFileName = strvaluetoTest
+                            objCollector.EventsSavedLogFileName = strvaluetoTest
                         End If
                     End If
 
                     If GObj_DataHandler.GStr_Tab = "Events-Saved Logs" Then
                         If (blnReturn = True) Then
-                            blnIsFromSQLDB = obj.Collect(strCollectionKey, ABForced, strvaluetoTest, ReportGenerated)
+                            blnIsFromSQLDB = objCollector.Collect(strCollectionKey, ABForced, strvaluetoTest, ReportGenerated)
                         Else
                             ' The stored status stands in as the collection key. Setting
                             ' blnIsFromSQLDB to True makes the grid show the stored data without a
@@ -428,14 +428,14 @@ Namespace ReportSelection
                             blnIsFromSQLDB = True
                         End If
                     Else
-                        blnIsFromSQLDB = obj.Collect(strCollectionKey, ABForced, strvaluetoTest, ReportGenerated)
+                        blnIsFromSQLDB = objCollector.Collect(strCollectionKey, ABForced, strvaluetoTest, ReportGenerated)
                     End If
 
                 ElseIf (GObj_DataHandler.GStr_Resource = "Registrys") Then
 
                     'Registry
                     Dim DisplayType1 As String = GObj_DataHandler.ParentForm.DisplayType
-                    blnIsFromSQLDB = obj.Collect(strCollectionKey, ABForced, DisplayType1)
+                    blnIsFromSQLDB = objCollector.Collect(strCollectionKey, ABForced, DisplayType1)
 
                     'Resources section
                 ElseIf ((GObj_DataHandler.GStr_Resource = "Resources") And (GObj_DataHandler.GStr_Tab = "Resources-Folders" Or GObj_DataHandler.GStr_Tab = "Resources-Files")) Then
@@ -443,16 +443,16 @@ Namespace ReportSelection
                     ' These options are read from the shared FolderEnumerationForm.objForm after
                     ' objFolders was released. When stored results were found, no dialog ran in
                     ' this call, so the values are whatever objForm last held.
-                    obj.ListOfShares = FolderEnumerationForm.objForm.ListOfShares
-                    obj.ListOption = FolderEnumerationForm.objForm.ListOption
-                    obj.ListWhat = FolderEnumerationForm.objForm.ListWhat
-                    obj.Enumerate = FolderEnumerationForm.objForm.Enumerate
-                    obj.SubFolderLevel = FolderEnumerationForm.objForm.SubFolderLevel
-                    obj.HideIdenticalPermissions = FolderEnumerationForm.objForm.HideIdenticalPermissions
+                    objCollector.ListOfShares = FolderEnumerationForm.objForm.ListOfShares
+                    objCollector.ListOption = FolderEnumerationForm.objForm.ListOption
+                    objCollector.ListWhat = FolderEnumerationForm.objForm.ListWhat
+                    objCollector.Enumerate = FolderEnumerationForm.objForm.Enumerate
+                    objCollector.SubFolderLevel = FolderEnumerationForm.objForm.SubFolderLevel
+                    objCollector.HideIdenticalPermissions = FolderEnumerationForm.objForm.HideIdenticalPermissions
 
                     strCollectionKey = ""
                     If ADConnectionManager.BackEndDatabase = 1 Then
-                        obj.Gstr_TableTimeStamp = "Resource"
+                        objCollector.Gstr_TableTimeStamp = "Resource"
                     End If
 
                     blnIsFromSQLDB = True
@@ -460,30 +460,30 @@ Namespace ReportSelection
                     ' For folders and files, collection runs whether or not stored results were
                     ' found. ABForced reaches Collect unchanged on this path, because the folder
                     ' dialog does not touch it.
-                    If (IsNothing(obj) = False) Then
+                    If (IsNothing(objCollector) = False) Then
                         blnReturn = True
                     End If
                     If (blnReturn = True) Then
-                        blnIsFromSQLDB = obj.Collect(strCollectionKey, ABForced, ReportGenerated)
+                        blnIsFromSQLDB = objCollector.Collect(strCollectionKey, ABForced, ReportGenerated)
                     End If
 
                 ElseIf ((GObj_DataHandler.GStr_Resource = "Domains") And (GObj_DataHandler.GStr_Tab = "Domains-Summary" Or GObj_DataHandler.GStr_Tab = "Domains-Shares" Or GObj_DataHandler.GStr_Tab = "Domains-Applications" Or GObj_DataHandler.GStr_Tab = "Domains-Trust")) Then
-                    obj.ConnectionMGRObject = AppConstants.gobjConnectionMGR
+                    objCollector.ConnectionMGRObject = AppConstants.gobjConnectionMGR
                     sObjectDomainName = GObj_DataHandler.GStr_Domain
                     'get the object properties
                     If AppConstants.gobjConnectionMGR.getconnectionobject(sObjectDomainName, objConnection) Then
 
-                        obj.connectasusername = objConnection.getinfo(AppConstants.ConnectionProperty.ConMGRPropertyUserName)
-                        obj.connectasuserpassword = objConnection.getinfo(AppConstants.ConnectionProperty.ConMGRPropertyPassword)
+                        objCollector.connectasusername = objConnection.getinfo(AppConstants.ConnectionProperty.ConMGRPropertyUserName)
+                        objCollector.connectasuserpassword = objConnection.getinfo(AppConstants.ConnectionProperty.ConMGRPropertyPassword)
                         objConnection = Nothing
                     Else
 
-                        obj.connectasusername = Nothing
-                        obj.connectasuserpassword = Nothing
+                        objCollector.connectasusername = Nothing
+                        objCollector.connectasuserpassword = Nothing
 
                     End If
                     blnIsFromSQLDB = True
-                    obj.BackEndDatabase = ADConnectionManager.BackEndDatabase
+                    objCollector.BackEndDatabase = ADConnectionManager.BackEndDatabase
                     If (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory) Then
                         If (blnIsPinging = False) Then
                             If (sScanOption = 0) Then
@@ -513,10 +513,10 @@ Namespace ReportSelection
 
                     End If
 
-                    obj.EnumMode = ADConnectionManager.EnumerationMode
-                    obj.DC = blnDCCheck
-                    obj.Servers = blnServerCheck
-                    obj.Computers = blnWorkstationCheck
+                    objCollector.EnumMode = ADConnectionManager.EnumerationMode
+                    objCollector.DC = blnDCCheck
+                    objCollector.Servers = blnServerCheck
+                    objCollector.Computers = blnWorkstationCheck
                     blnIsFromSQLDB = True
                     If (blnReturn = True) Then
                         Dim sUserName As String = String.Empty
@@ -524,7 +524,7 @@ Namespace ReportSelection
                         ADConnectionManager.GetUserNamePasswordForDomain(sObjectDomainName, sUserName, sPassword)
                         ' Collect is given the credentials from GetUserNamePasswordForDomain,
                         ' separately from the connectasusername values set above.
-                        blnIsFromSQLDB = obj.Collect(sUserName, sPassword, strCollectionKey, ABForced, sScanOption, sScanProfileName, ReportGenerated)
+                        blnIsFromSQLDB = objCollector.Collect(sUserName, sPassword, strCollectionKey, ABForced, sScanOption, sScanProfileName, ReportGenerated)
                     Else
                         strCollectionKey = ReportStatus
                     End If
@@ -575,13 +575,13 @@ Namespace ReportSelection
                     End If
 
                 ElseIf ((GObj_DataHandler.GStr_Resource = "NetworkConfigurations" Or GObj_DataHandler.GStr_Resource = "OSInfos" Or GObj_DataHandler.GStr_Resource = "PrinterInfos" Or GObj_DataHandler.GStr_Resource = "HardwareInfos" Or GObj_DataHandler.GStr_Resource = "IEConfigurations" Or GObj_DataHandler.GStr_Resource = "DisplayConfigurations" Or GObj_DataHandler.GStr_Resource = "ComputerStatusInfos" Or GObj_DataHandler.GStr_Resource = "EnvironmentInfos" Or GObj_DataHandler.GStr_Resource = "Inventory Summary")) Then
-                    obj.ConnectionMGRObject = AppConstants.gobjConnectionMGR
+                    objCollector.ConnectionMGRObject = AppConstants.gobjConnectionMGR
                     sObjectDomainName = GObj_DataHandler.GStr_Domain
 
-                    obj.EnumMode = ADConnectionManager.EnumerationMode
-                    obj.DC = blnDCCheck
-                    obj.Servers = blnServerCheck
-                    obj.Computers = blnWorkstationCheck
+                    objCollector.EnumMode = ADConnectionManager.EnumerationMode
+                    objCollector.DC = blnDCCheck
+                    objCollector.Servers = blnServerCheck
+                    objCollector.Computers = blnWorkstationCheck
                     If (ADConnectionManager.EnumerationMode = mGlob.ServerEnumeration.ActiveDirectory) Then
                         If (blnIsPinging = False) Then
                             If (blnReturn = True) Then
@@ -631,20 +631,20 @@ Namespace ReportSelection
                         End If
                     End If
 
-                    ADConnectionManager.GetUserNamePasswordForDomain(sObjectDomainName, obj.ConnectAsUserName, obj.ConnectAsUserPassword)
+                    ADConnectionManager.GetUserNamePasswordForDomain(sObjectDomainName, objCollector.ConnectAsUserName, objCollector.ConnectAsUserPassword)
                     blnIsFromSQLDB = True
 
                     If (blnReturn = True) Then
                         ' lngWMIActionSelect is never assigned in this procedure, so Collect
                         ' always receives 0 for it.
-                        blnIsFromSQLDB = obj.Collect(strCollectionKey, ABForced, lngWMIActionSelect, sScanOption, sScanProfileName, ReportGenerated)
+                        blnIsFromSQLDB = objCollector.Collect(strCollectionKey, ABForced, lngWMIActionSelect, sScanOption, sScanProfileName, ReportGenerated)
                     Else
                         strCollectionKey = ReportStatus
                     End If
                 Else
                     ' Resources without a dedicated branch collect on every call, with no options
                     ' dialog and no stored-status check.
-                    blnIsFromSQLDB = obj.Collect(strCollectionKey, ABForced, ReportGenerated)
+                    blnIsFromSQLDB = objCollector.Collect(strCollectionKey, ABForced, ReportGenerated)
 
                 End If
             End If
@@ -661,19 +661,19 @@ Namespace ReportSelection
             If blnIsFromSQLDB Then
                 If (ADConnectionManager.BackEndDatabase = 0) Then
                     If (GObj_DataHandler.GStr_Tab = "Resources-Folders" Or GObj_DataHandler.GStr_Tab = "Resources-Files") Then
-                        FillDGridMDBEx(lstView, grdView, obj.Query, GObj_DataHandler.DbName("."), "", False, True, False, dsReport)
+                        FillDGridMDBEx(lstView, grdView, objCollector.Query, GObj_DataHandler.DbName("."), "", False, True, False, dsReport)
 
                     Else
-                        FillDGridMDBEx(lstView, grdView, obj.Query, GObj_DataHandler.DbName("."), "", False, True, False, dsReport)
+                        FillDGridMDBEx(lstView, grdView, objCollector.Query, GObj_DataHandler.DbName("."), "", False, True, False, dsReport)
                     End If
 
                 Else
 
                     If (GObj_DataHandler.GStr_Tab = "Resources-Folders" Or GObj_DataHandler.GStr_Tab = "Resources-Files") Then
-                        FillDGridSQLEX(lstView, grdView, obj.Query, GObj_DataHandler.DbName("."), "", False, True, False, dsReport)
+                        FillDGridSQLEX(lstView, grdView, objCollector.Query, GObj_DataHandler.DbName("."), "", False, True, False, dsReport)
 
                     Else
-                        FillDGridSQLEX(lstView, grdView, obj.Query, GObj_DataHandler.DbName("."), "", False, True, False, dsReport)
+                        FillDGridSQLEX(lstView, grdView, objCollector.Query, GObj_DataHandler.DbName("."), "", False, True, False, dsReport)
                     End If
                 End If
 
@@ -681,15 +681,15 @@ Namespace ReportSelection
                 ' the rows just shown. They are set only together with the grid fill, so they stay
                 ' in step with it.
                 ReportDate = ReportGenerated
-                ReportViewerSQLQuery = obj.Query
+                ReportViewerSQLQuery = objCollector.Query
 
                 ReportDBName = IIf(ADConnectionManager.BackEndDatabase = 0, GObj_DataHandler.DbName("."), GObj_DataHandler.SingleSQLDbName("."))
 
             End If
 
-            ' The handler reference is cleared on obj before obj itself is released.
-            obj.GObj_DataHandler = Nothing
-            obj = Nothing
+            ' The handler reference is cleared on objCollector before objCollector itself is released.
+            objCollector.GObj_DataHandler = Nothing
+            objCollector = Nothing
 
             Cursor.Current = Cursors.Default
 

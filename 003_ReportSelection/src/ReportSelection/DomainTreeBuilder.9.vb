@@ -29,106 +29,106 @@ Partial Module DomainTreeBuilder
         Dim strProfileName As String = ""
         Dim sDBName As String
         Dim GStr_Resource As String
-        Dim obj As DataHandler = MainModule.GObj_DataHandler
+        Dim objDataHandler As DataHandler = MainModule.GObj_DataHandler
 
         ' Without a report form there is no grid to fill; returning here happens before any window
         ' lock is taken.
-        If obj.ParentForm Is Nothing Then Exit Sub
+        If objDataHandler.ParentForm Is Nothing Then Exit Sub
 
         ' Removes the previous report's columns so they are not shown while the new data loads.
-        obj.ParentForm.Grd1.ColumnCount = 0
-        obj.ParentForm.Grd1.Refresh()
+        objDataHandler.ParentForm.Grd1.ColumnCount = 0
+        objDataHandler.ParentForm.Grd1.Refresh()
         ' Kept for the Policies collection, which takes the window handle.
-        lngHND = obj.ParentForm.Handle.ToInt32()
+        lngHND = objDataHandler.ParentForm.Handle.ToInt32()
 
         ' Stored results are looked up only when the caller did not ask for the dialog, and only
         ' for these tabs and resources.
-        If Not ShowDialog And (obj.GStr_Tab = "Resources-Folders" Or obj.GStr_Tab = "Resources-Files" Or obj.GStr_Tab = "Domains-Summary" Or obj.GStr_Tab = "Domains-Shares" Or obj.GStr_Tab = "Domains-Applications" Or obj.GStr_Resource = "NetworkConfigurations" Or obj.GStr_Resource = "OSInfos" Or obj.GStr_Resource = "PrinterInfos" Or obj.GStr_Resource = "HardwareInfos" Or obj.GStr_Resource = "IEConfigurations" Or obj.GStr_Resource = "DisplayConfigurations" Or obj.GStr_Resource = "ComputerStatusInfos" Or obj.GStr_Resource = "EnvironmentInfos") Then
-            If obj.GStr_Tab = "Resources-Folders" Then
+        If Not ShowDialog And (objDataHandler.GStr_Tab = "Resources-Folders" Or objDataHandler.GStr_Tab = "Resources-Files" Or objDataHandler.GStr_Tab = "Domains-Summary" Or objDataHandler.GStr_Tab = "Domains-Shares" Or objDataHandler.GStr_Tab = "Domains-Applications" Or objDataHandler.GStr_Resource = "NetworkConfigurations" Or objDataHandler.GStr_Resource = "OSInfos" Or objDataHandler.GStr_Resource = "PrinterInfos" Or objDataHandler.GStr_Resource = "HardwareInfos" Or objDataHandler.GStr_Resource = "IEConfigurations" Or objDataHandler.GStr_Resource = "DisplayConfigurations" Or objDataHandler.GStr_Resource = "ComputerStatusInfos" Or objDataHandler.GStr_Resource = "EnvironmentInfos") Then
+            If objDataHandler.GStr_Tab = "Resources-Folders" Then
                 Dim strReportStatusQuery As String = String.Empty, strReportDateQuery As String = String.Empty
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     ' Resource status rows are keyed by UNC host name, e.g. host SRV is stored as
                     ' \\SRV.
-                    strReportStatusQuery = "Select ReportStatus from tblStatus Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Folders")
-                    strReportDateQuery = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Folders")
+                    strReportStatusQuery = "Select ReportStatus from tblStatus Where Src=" & Quotes("\\" & objDataHandler.GStr_Host) & " And ReportName = " & Quotes("Folders")
+                    strReportDateQuery = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes("\\" & objDataHandler.GStr_Host) & " And ReportName = " & Quotes("Folders")
                 Else
-                    strReportStatusQuery = "Select ReportStatus from [" & ADConnectionManager.GetSQLTablesName() & "ResourcetblStatus] Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Folders")
-                    strReportDateQuery = "Select ReportStatus,ReportDate from [" & ADConnectionManager.GetSQLTablesName() & "ResourcetblStatus] Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Folders")
+                    strReportStatusQuery = "Select ReportStatus from [" & ADConnectionManager.GetSQLTablesName() & "ResourcetblStatus] Where Src=" & Quotes("\\" & objDataHandler.GStr_Host) & " And ReportName = " & Quotes("Folders")
+                    strReportDateQuery = "Select ReportStatus,ReportDate from [" & ADConnectionManager.GetSQLTablesName() & "ResourcetblStatus] Where Src=" & Quotes("\\" & objDataHandler.GStr_Host) & " And ReportName = " & Quotes("Folders")
                 End If
                 ' ShowDialog becomes True when no status row exists, which routes to the
                 ' collection dialog below. IIf evaluates both DbName and SingleSQLDbName before
                 ' picking one.
-                ShowDialog = Not HasData(strReportStatusQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")))
+                ShowDialog = Not HasData(strReportStatusQuery, IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, objDataHandler.DbName("Resources"), objDataHandler.SingleSQLDbName("Resources")))
                 If Not ShowDialog Then
-                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus) Else GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus)
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, objDataHandler.DbName("Resources"), objDataHandler.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus) Else GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, objDataHandler.DbName("Resources"), objDataHandler.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus)
                     ' Runs after the status read so it sees the stored ReportGenerated value.
                     MakeForcedRefresh(ReportGenerated, ShowDialog, ABForced)
                 End If
-            ElseIf obj.GStr_Tab = "Resources-Files" Then
+            ElseIf objDataHandler.GStr_Tab = "Resources-Files" Then
                 Dim strReportStatusQuery As String = String.Empty, strReportDateQuery As String = String.Empty
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
-                    strReportStatusQuery = "Select ReportStatus from tblStatus Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Files")
-                    strReportDateQuery = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Files")
+                    strReportStatusQuery = "Select ReportStatus from tblStatus Where Src=" & Quotes("\\" & objDataHandler.GStr_Host) & " And ReportName = " & Quotes("Files")
+                    strReportDateQuery = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes("\\" & objDataHandler.GStr_Host) & " And ReportName = " & Quotes("Files")
                 Else
-                    strReportStatusQuery = "Select ReportStatus from [" & ADConnectionManager.GetSQLTablesName() & "ResourcetblStatus] Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Files")
-                    strReportDateQuery = "Select ReportStatus,ReportDate from [" & ADConnectionManager.GetSQLTablesName() & "ResourcetblStatus] Where Src=" & Quotes("\\" & obj.GStr_Host) & " And ReportName = " & Quotes("Files")
+                    strReportStatusQuery = "Select ReportStatus from [" & ADConnectionManager.GetSQLTablesName() & "ResourcetblStatus] Where Src=" & Quotes("\\" & objDataHandler.GStr_Host) & " And ReportName = " & Quotes("Files")
+                    strReportDateQuery = "Select ReportStatus,ReportDate from [" & ADConnectionManager.GetSQLTablesName() & "ResourcetblStatus] Where Src=" & Quotes("\\" & objDataHandler.GStr_Host) & " And ReportName = " & Quotes("Files")
                 End If
-                ShowDialog = Not HasData(strReportStatusQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")))
+                ShowDialog = Not HasData(strReportStatusQuery, IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, objDataHandler.DbName("Resources"), objDataHandler.SingleSQLDbName("Resources")))
                 If Not ShowDialog Then
-                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus) Else GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Resources"), obj.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus)
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, objDataHandler.DbName("Resources"), objDataHandler.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus) Else GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, objDataHandler.DbName("Resources"), objDataHandler.SingleSQLDbName("Resources")), ReportGenerated, ReportStatus)
                     MakeForcedRefresh(ReportGenerated, ShowDialog, ABForced)
                 End If
-            ElseIf obj.GStr_Tab = "Domains-Summary" Or obj.GStr_Tab = "Domains-Shares" Or obj.GStr_Tab = "Domains-Applications" Then
+            ElseIf objDataHandler.GStr_Tab = "Domains-Summary" Or objDataHandler.GStr_Tab = "Domains-Shares" Or objDataHandler.GStr_Tab = "Domains-Applications" Then
                 ' Takes the text after the first dash, e.g. "Domains-Shares" has its dash at 8, so
                 ' Mid from 9 gives "Shares", the ReportName stored in the status table.
-                GStr_Resource = Mid(obj.GStr_Tab, InStr(obj.GStr_Tab, "-") + 1)
+                GStr_Resource = Mid(objDataHandler.GStr_Tab, InStr(objDataHandler.GStr_Tab, "-") + 1)
                 Dim strReportStatusQuery As String = String.Empty, strReportDateQuery As String = String.Empty
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
-                    strReportStatusQuery = "Select ReportStatus from tblStatus Where Src=" & Quotes(obj.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource)
-                    strReportDateQuery = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes(obj.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource)
+                    strReportStatusQuery = "Select ReportStatus from tblStatus Where Src=" & Quotes(objDataHandler.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource)
+                    strReportDateQuery = "Select ReportStatus,ReportDate from tblStatus Where Src=" & Quotes(objDataHandler.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource)
                 ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-                    strReportStatusQuery = "Select ReportStatus from [" & ADConnectionManager.GetSQLTablesName() & "StandardDomtblStatus] Where Src=" & Quotes(obj.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource)
-                    strReportDateQuery = "Select ReportStatus,ReportDate from [" & ADConnectionManager.GetSQLTablesName() & "StandardDomtblStatus] Where Src=" & Quotes(obj.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource)
+                    strReportStatusQuery = "Select ReportStatus from [" & ADConnectionManager.GetSQLTablesName() & "StandardDomtblStatus] Where Src=" & Quotes(objDataHandler.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource)
+                    strReportDateQuery = "Select ReportStatus,ReportDate from [" & ADConnectionManager.GetSQLTablesName() & "StandardDomtblStatus] Where Src=" & Quotes(objDataHandler.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource)
                 End If
-                ShowDialog = Not HasData(strReportStatusQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Domains"), obj.SingleSQLDbName("Domains")))
+                ShowDialog = Not HasData(strReportStatusQuery, IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, objDataHandler.DbName("Domains"), objDataHandler.SingleSQLDbName("Domains")))
                 If Not ShowDialog Then
-                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Domains"), obj.SingleSQLDbName("Domains")), ReportGenerated, ReportStatus) Else GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = 0, obj.DbName("Domains"), obj.SingleSQLDbName("Domains")), ReportGenerated, ReportStatus)
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, objDataHandler.DbName("Domains"), objDataHandler.SingleSQLDbName("Domains")), ReportGenerated, ReportStatus) Else GetReportStatusWithTableName(strReportDateQuery, IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, objDataHandler.DbName("Domains"), objDataHandler.SingleSQLDbName("Domains")), ReportGenerated, ReportStatus)
                     MakeForcedRefresh(ReportGenerated, ShowDialog, ABForced)
                 End If
-            ElseIf obj.GStr_Resource = "EnvironmentInfos" Then
-                GStr_Resource = Mid(obj.GStr_Tab, InStr(obj.GStr_Tab, "-") + 1)
-                ShowDialog = Not HasData("Select ReportStatus from [tblStatus] Where Src=" & Quotes(obj.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource), obj.DbName(obj.GStr_Resource))
+            ElseIf objDataHandler.GStr_Resource = "EnvironmentInfos" Then
+                GStr_Resource = Mid(objDataHandler.GStr_Tab, InStr(objDataHandler.GStr_Tab, "-") + 1)
+                ShowDialog = Not HasData("Select ReportStatus from [tblStatus] Where Src=" & Quotes(objDataHandler.GStr_Domain) & " And ReportName = " & Quotes(GStr_Resource), objDataHandler.DbName(objDataHandler.GStr_Resource))
             End If
         End If
 
-        If obj.GStr_Resource = "Events" And ShowDialog Then
-        ElseIf obj.GStr_Resource = "Resources" And ShowDialog Then
+        If objDataHandler.GStr_Resource = "Events" And ShowDialog Then
+        ElseIf objDataHandler.GStr_Resource = "Resources" And ShowDialog Then
 
-            If obj.GStr_Tab = "Resources-Folders" Or obj.GStr_Tab = "Resources-Files" Then
+            If objDataHandler.GStr_Tab = "Resources-Folders" Or objDataHandler.GStr_Tab = "Resources-Files" Then
                 cbo = New FolderEnumerationForm()
-                If obj.GStr_Tab = "Resources-Folders" Then
+                If objDataHandler.GStr_Tab = "Resources-Folders" Then
                     cbo.objectType = AppConstants.PermissionObjectType.ObjectTypeFolders
-                ElseIf obj.GStr_Tab = "Resources-Files" Then
+                ElseIf objDataHandler.GStr_Tab = "Resources-Files" Then
                     cbo.objectType = AppConstants.PermissionObjectType.ObjectTypeFiles
                 End If
-                cbo.DomainName = obj.GstrCustomDomainName
+                cbo.DomainName = objDataHandler.GstrCustomDomainName
                 ' LockWindowUpdate stops the form repainting; passing 0 releases the lock again.
-                LockWindowUpdate(obj.ParentForm.Handle.ToInt32())
+                LockWindowUpdate(objDataHandler.ParentForm.Handle.ToInt32())
                 cbo = Nothing
                 LockWindowUpdate(0)
-                obj.ParentForm.Refresh()
+                objDataHandler.ParentForm.Refresh()
                 ' Cancelling the dialog makes blnGo and ABForced False, so no collection runs.
-                blnGo = Not obj.ParentForm.IsCancelled : ABForced = Not obj.ParentForm.IsCancelled
+                blnGo = Not objDataHandler.ParentForm.IsCancelled : ABForced = Not objDataHandler.ParentForm.IsCancelled
             End If
 
-        ElseIf obj.GStr_Resource = "Domains" And ShowDialog Then
-            If obj.GStr_Tab = "Domains-Summary" Or obj.GStr_Tab = "Domains-Shares" Or obj.GStr_Tab = "Domains-Applications" Then
-                SelectHostsForm.GStrDomain = obj.GstrCustomDomainName
+        ElseIf objDataHandler.GStr_Resource = "Domains" And ShowDialog Then
+            If objDataHandler.GStr_Tab = "Domains-Summary" Or objDataHandler.GStr_Tab = "Domains-Shares" Or objDataHandler.GStr_Tab = "Domains-Applications" Then
+                SelectHostsForm.GStrDomain = objDataHandler.GstrCustomDomainName
                 ' A tab name without a dash is passed whole.
-                If obj.GStr_Tab.Contains("-") Then
-                    SelectHostsForm.DomainbasedTabName = Mid(obj.GStr_Tab, InStr(obj.GStr_Tab, "-") + 1)
+                If objDataHandler.GStr_Tab.Contains("-") Then
+                    SelectHostsForm.DomainbasedTabName = Mid(objDataHandler.GStr_Tab, InStr(objDataHandler.GStr_Tab, "-") + 1)
                 Else
-                    SelectHostsForm.DomainbasedTabName = obj.GStr_Tab
+                    SelectHostsForm.DomainbasedTabName = objDataHandler.GStr_Tab
                 End If
                 ' Modal; the scan choices are read only after the dialog closes.
                 SelectHostsForm.ShowDialog()
@@ -140,13 +140,13 @@ Partial Module DomainTreeBuilder
                 ' Dropping the default instance means the next call gets a fresh dialog with reset
                 ' values.
                 My.Forms.SelectHostsForm = Nothing : LockWindowUpdate(0)
-                obj.ParentForm.Refresh()
-                blnGo = Not obj.ParentForm.IsCancelled : ABForced = Not obj.ParentForm.IsCancelled
+                objDataHandler.ParentForm.Refresh()
+                blnGo = Not objDataHandler.ParentForm.IsCancelled : ABForced = Not objDataHandler.ParentForm.IsCancelled
             End If
-        ElseIf obj.GStr_Resource = "EnvironmentInfos" And ShowDialog Then
+        ElseIf objDataHandler.GStr_Resource = "EnvironmentInfos" And ShowDialog Then
         End If
         ' Painting stays locked during collection and is released before the grid is filled.
-        LockWindowUpdate(obj.ParentForm.Handle.ToInt32())
+        LockWindowUpdate(objDataHandler.ParentForm.Handle.ToInt32())
 
         Cursor.Current = Cursors.WaitCursor
         blnTBs = False
@@ -154,39 +154,39 @@ Partial Module DomainTreeBuilder
         Application.DoEvents()
         If Not blnTBs Then
             ' Domain reports use the domain; host reports have an empty domain and use the host.
-            strDBHost = IIf(Len(obj.GStr_Domain) = 0, obj.GStr_Host, obj.GStr_Domain)
+            strDBHost = IIf(Len(objDataHandler.GStr_Domain) = 0, objDataHandler.GStr_Host, objDataHandler.GStr_Domain)
             ' Drops the last character of the resource name, e.g. "Resources" gives "Resource",
             ' the name passed to CreateObjectForWelraTor.
-            strDBTable = Left(obj.GStr_Resource, Len(obj.GStr_Resource) - 1)
+            strDBTable = Left(objDataHandler.GStr_Resource, Len(objDataHandler.GStr_Resource) - 1)
 
             ' Removes the C, V and F flags from the previous run, before the result flags are
             ' appended again after collection.
-            obj.ParentForm.Tag = Replace(obj.ParentForm.Tag, "C", "")
-            obj.ParentForm.Tag = Replace(obj.ParentForm.Tag, "V", "")
-            obj.ParentForm.Tag = Replace(obj.ParentForm.Tag, "F", "")
+            objDataHandler.ParentForm.Tag = Replace(objDataHandler.ParentForm.Tag, "C", "")
+            objDataHandler.ParentForm.Tag = Replace(objDataHandler.ParentForm.Tag, "V", "")
+            objDataHandler.ParentForm.Tag = Replace(objDataHandler.ParentForm.Tag, "F", "")
             ' Late-bound, so the property names set below are resolved only at run time.
             objReporting = CreateObjectForWelraTor(strDBTable)
             ' Set on the shared handler before it is handed to the reporting object on the next
             ' line.
-            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then MainModule.GObj_DataHandler.Gstr_TableTimeStamp = SetTimeStamp(obj.GStr_Resource)
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then MainModule.GObj_DataHandler.Gstr_TableTimeStamp = SetTimeStamp(objDataHandler.GStr_Resource)
             objReporting.GObj_DataHandler = MainModule.GObj_DataHandler
 
-            If obj.GStr_Resource = "Events" Then
-            ElseIf obj.GStr_Resource = "Registrys" Then
-            ElseIf obj.GStr_Resource = "Resources" And (obj.GStr_Tab = "Resources-Folders" Or obj.GStr_Tab = "Resources-Files") Then
-                objReporting.ListOfShares = obj.ParentForm.ListOfShares
-                objReporting.ListOption = obj.ParentForm.ListOption
-                objReporting.ListWhat = obj.ParentForm.ListWhat
-                objReporting.Enumerate = obj.ParentForm.Enumerate
-                objReporting.SubFolderLevel = obj.ParentForm.SubFolderLevel
-                objReporting.HideIdenticalPermissions = obj.ParentForm.HideIdenticalPermissions
+            If objDataHandler.GStr_Resource = "Events" Then
+            ElseIf objDataHandler.GStr_Resource = "Registrys" Then
+            ElseIf objDataHandler.GStr_Resource = "Resources" And (objDataHandler.GStr_Tab = "Resources-Folders" Or objDataHandler.GStr_Tab = "Resources-Files") Then
+                objReporting.ListOfShares = objDataHandler.ParentForm.ListOfShares
+                objReporting.ListOption = objDataHandler.ParentForm.ListOption
+                objReporting.ListWhat = objDataHandler.ParentForm.ListWhat
+                objReporting.Enumerate = objDataHandler.ParentForm.Enumerate
+                objReporting.SubFolderLevel = objDataHandler.ParentForm.SubFolderLevel
+                objReporting.HideIdenticalPermissions = objDataHandler.ParentForm.HideIdenticalPermissions
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then objReporting.Gstr_TableTimeStamp = "Resource"
                 blnIsCmp = True
                 ' blnIsCmp is preset True so the grid is filled even without collecting; a
                 ' cancelled dialog only loads the stored collection date.
-                If blnGo Then blnIsCmp = objReporting.Collect(sCaption, ABForced, ReportGenerated) Else GetReportCollectionDate(obj.GStr_Tab, ReportGenerated, ReportStatus)
+                If blnGo Then blnIsCmp = objReporting.Collect(sCaption, ABForced, ReportGenerated) Else GetReportCollectionDate(objDataHandler.GStr_Tab, ReportGenerated, ReportStatus)
 
-            ElseIf obj.GStr_Resource = "Domains" And (obj.GStr_Tab = "Domains-Summary" Or obj.GStr_Tab = "Domains-Shares" Or obj.GStr_Tab = "Domains-Applications") Then
+            ElseIf objDataHandler.GStr_Resource = "Domains" And (objDataHandler.GStr_Tab = "Domains-Summary" Or objDataHandler.GStr_Tab = "Domains-Shares" Or objDataHandler.GStr_Tab = "Domains-Applications") Then
                 objReporting.ConnectionMGRObject = AppConstants.gobjConnectionMGR
                 strCustomDomain = MainModule.GObj_DataHandler.GStr_Domain
                 ' Stored credentials for the domain go to the reporting object; without a
@@ -206,10 +206,10 @@ Partial Module DomainTreeBuilder
                 ' saved first and enumMode becomes 1, so Collect below receives 1.
                 If ADConnectionManager.EnumerationMode = 1 Then
                     If enumMode = 0 Then
-                        If obj.GStr_Tab <> "Domains-Trust" Then
-                            If Not obj.ParentForm.IsCancelled Then
+                        If objDataHandler.GStr_Tab <> "Domains-Trust" Then
+                            If Not objDataHandler.ParentForm.IsCancelled Then
                                 If blnGo Then
-                                    ADConnectionManager.SaveComputerListForADEntireDomainScan(strCustomDomain, obj.DbName(obj.GStr_Resource), MainModule.GObj_DataHandler.SingleSQLDbName(obj.GStr_Resource), bln_DCCheck, bln_ServerCheck, bln_WSCheck)
+                                    ADConnectionManager.SaveComputerListForADEntireDomainScan(strCustomDomain, objDataHandler.DbName(objDataHandler.GStr_Resource), MainModule.GObj_DataHandler.SingleSQLDbName(objDataHandler.GStr_Resource), bln_DCCheck, bln_ServerCheck, bln_WSCheck)
                                     enumMode = 1
                                 End If
                             End If
@@ -228,12 +228,12 @@ Partial Module DomainTreeBuilder
                     ADConnectionManager.GetUserNamePasswordForDomain(strCustomDomain, strUserName, strPassword)
                     blnIsCmp = objReporting.Collect(strUserName, strPassword, sCaption, ABForced, enumMode, strProfileName, ReportGenerated)
                 Else
-                    GetReportCollectionDate(obj.GStr_Tab, ReportGenerated, ReportStatus)
+                    GetReportCollectionDate(objDataHandler.GStr_Tab, ReportGenerated, ReportStatus)
                 End If
                 ' A cancelled domain dialog with no saved server list for the domain removes that
                 ' domain's rows from every table of the tab, and its status row, so no partial
                 ' report remains.
-                If blnGo = False AndAlso obj.ParentForm.IsCancelled Then
+                If blnGo = False AndAlso objDataHandler.ParentForm.IsCancelled Then
                     Dim strSqlCmd As String = String.Empty
                     If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then strSqlCmd = ADConnectionManager.GetSQLTablesName() & "MainDB"
                     If ADConnectionManager.EnumerationMode = 1 Then
@@ -241,66 +241,66 @@ Partial Module DomainTreeBuilder
                         ' literal, e.g. a'b becomes 'a''b'. Rows here mean servers were already
                         ' saved for this domain, and then nothing is deleted.
                         If Not HasData("Select * from [" & ADConnectionManager.GetSQLTablesName() & strSqlCmd & "tblADServers] where DomainName='" & Replace(strCustomDomain, "'", "''") & "'", IIf(ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB, ARKWECommon.mGlob.CurrentPath("ARKMain.lst", True), ADConnectionManager.GetSQLDBName())) Then
-                            If obj.GStr_Tab <> "Domains-Trust" Then
+                            If objDataHandler.GStr_Tab <> "Domains-Trust" Then
                                 ' UBound is read once; GetTables is called again for each table
                                 ' name.
-                                For lngCount = 0 To UBound(GetTables(obj.GStr_Tab))
+                                For lngCount = 0 To UBound(GetTables(objDataHandler.GStr_Tab))
                                     If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
-                                        Zap(GetTables(obj.GStr_Tab)(lngCount), obj.DbName("."), "DomainName=" & Quotes(obj.GStr_Domain))
+                                        Zap(GetTables(objDataHandler.GStr_Tab)(lngCount), objDataHandler.DbName("."), "DomainName=" & Quotes(objDataHandler.GStr_Domain))
                                     Else
-                                        ZapSQLTable(GetTables(obj.GStr_Tab)(lngCount), obj.SingleSQLDbName("."), "DomainName=" & Quotes(obj.GStr_Domain))
+                                        ZapSQLTable(GetTables(objDataHandler.GStr_Tab)(lngCount), objDataHandler.SingleSQLDbName("."), "DomainName=" & Quotes(objDataHandler.GStr_Domain))
                                     End If
                                 Next lngCount
                                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
-                                    Zap("tblStatus", obj.DbName("."), "Src=" & Quotes(obj.GStr_Domain) & " And ReportName=" & Quotes(obj.CollectionKey()))
+                                    Zap("tblStatus", objDataHandler.DbName("."), "Src=" & Quotes(objDataHandler.GStr_Domain) & " And ReportName=" & Quotes(objDataHandler.CollectionKey()))
                                 Else
-                                    ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & obj.GetTableResName(".") & "tblStatus]", obj.SingleSQLDbName("."), "Src=" & Quotes(obj.GStr_Domain) & " And ReportName=" & Quotes(obj.CollectionKey()))
+                                    ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & objDataHandler.GetTableResName(".") & "tblStatus]", objDataHandler.SingleSQLDbName("."), "Src=" & Quotes(objDataHandler.GStr_Domain) & " And ReportName=" & Quotes(objDataHandler.CollectionKey()))
                                 End If
                             End If
                         End If
                     End If
                 End If
-            ElseIf obj.GStr_Resource = "Policies" Then
+            ElseIf objDataHandler.GStr_Resource = "Policies" Then
                 blnIsCmp = objReporting.Collect(sCaption, ABForced, lngHND)
-            ElseIf obj.GStr_Resource = "Resources" And Not (obj.GStr_Tab = "Resources-Folders" Or obj.GStr_Tab = "Resources-Files") Then
+            ElseIf objDataHandler.GStr_Resource = "Resources" And Not (objDataHandler.GStr_Tab = "Resources-Folders" Or objDataHandler.GStr_Tab = "Resources-Files") Then
                 sDBName = String.Empty
                 blnIsCmp = objReporting.Collect(sCaption, ABForced, ReportGenerated)
             End If
 
             ' Unlocked before the grid fills so the form can repaint the new data.
             LockWindowUpdate(0)
-            obj.ParentForm.BringToFront()
-            obj.ParentForm.Refresh()
+            objDataHandler.ParentForm.BringToFront()
+            objDataHandler.ParentForm.Refresh()
             Application.DoEvents()
 
             ' The grid, query and database name are updated only when collection reports success;
             ' the report date is set in either case.
             If blnIsCmp Then
-                If sCaption = "Canceled" Then obj.ParentForm.Tag = obj.ParentForm.Tag & "C"
-                If sCaption = "Done" Then obj.ParentForm.Tag = obj.ParentForm.Tag & "D"
-                If objReporting.IsCustomized Then obj.ParentForm.Tag = obj.ParentForm.Tag & "V"
-                If objReporting.IsFiltered Then obj.ParentForm.Tag = obj.ParentForm.Tag & "F"
+                If sCaption = "Canceled" Then objDataHandler.ParentForm.Tag = objDataHandler.ParentForm.Tag & "C"
+                If sCaption = "Done" Then objDataHandler.ParentForm.Tag = objDataHandler.ParentForm.Tag & "D"
+                If objReporting.IsCustomized Then objDataHandler.ParentForm.Tag = objDataHandler.ParentForm.Tag & "V"
+                If objReporting.IsFiltered Then objDataHandler.ParentForm.Tag = objDataHandler.ParentForm.Tag & "F"
 
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
-                    FillDGrid(obj.GGrid, objReporting.Query, obj.DbName("."), "", False, True)
+                    FillDGrid(objDataHandler.GGrid, objReporting.Query, objDataHandler.DbName("."), "", False, True)
                 ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-                    FillDGridSQL(obj.GGrid, objReporting.Query, obj.SingleSQLDbName("."), "", False, True)
+                    FillDGridSQL(objDataHandler.GGrid, objReporting.Query, objDataHandler.SingleSQLDbName("."), "", False, True)
                 End If
-                obj.ParentForm.ReportViewerSQLQuery = objReporting.Query
-                obj.ParentForm.ReportDBName = MainModule.GObj_DataHandler.DbName(".")
-                obj.ParentForm.ReportDate = ReportGenerated
+                objDataHandler.ParentForm.ReportViewerSQLQuery = objReporting.Query
+                objDataHandler.ParentForm.ReportDBName = MainModule.GObj_DataHandler.DbName(".")
+                objDataHandler.ParentForm.ReportDate = ReportGenerated
             End If
 
             objReporting.GObj_DataHandler = Nothing
             objReporting = Nothing
-            obj.ParentForm.Enabled = True
-            obj.ParentForm.ReportDate = ReportGenerated
-            If obj.GStr_Resource = "Events" Then obj.GStr_Host = sHost
+            objDataHandler.ParentForm.Enabled = True
+            objDataHandler.ParentForm.ReportDate = ReportGenerated
+            If objDataHandler.GStr_Resource = "Events" Then objDataHandler.GStr_Host = sHost
             Cursor.Current = Cursors.Default
             SetStatus()
             ' Clears only this local reference; the shared handler in MainModule stays, which is
             ' why the last line goes through MainModule.
-            obj = Nothing
+            objDataHandler = Nothing
         End If
         LockWindowUpdate(0)
         ' sHost is never reassigned after its empty start value, so every call leaves the

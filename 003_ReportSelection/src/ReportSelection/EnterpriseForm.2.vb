@@ -9,9 +9,6 @@ Namespace ReportSelection
 Partial Friend Class EnterpriseForm
 	Inherits System.Windows.Forms.Form
 	
-	'Bug#5672 fix
-	
-	'Bug#5242 fix
 	'This function updates the ScanProfile applied to the selected reports
 	Private Sub ApplyScanProfileToSelectedReports(ByRef pCurrentNode As System.Object, ByRef pCheckedOption As AppConstants.HostInputOption2, ByRef pScanProfileName As String, ByRef pScanProfileUpdation As AppConstants.ScanProfileType2)
         '******************************************************************************
@@ -75,7 +72,6 @@ ApplyScanProfileToSelectedReports_Err:
         '********end ApplyScanProfileToSelectedReports********
     End Sub
 	
-	'Bug#102738
 	Private Function ValidateScanProfileTargets(ByRef pCurrentNode As System.Object, ByRef pOptOptionIsChecked As Boolean) As Boolean
 		'******************************************************************************
 		'* Procedure: ValidateScanProfileTargets
@@ -193,7 +189,6 @@ ApplyScanProfileToSelectedReports_Err:
 		'* Description: Enterprise tab view looks better when reports are search reports
 		'******************************************************************************
 		
-		'Bug#5672/3 fix
 		If boolIsSearchReport = True AndAlso gobjReportInfo.OperationMode = False AndAlso (gobjReportInfo.ReportID = "Report222" Or gobjReportInfo.ReportID = "Report223" Or gobjReportInfo.ReportID = "Report224" Or gobjReportInfo.ReportID = "Report225") AndAlso gobjReportInfo.Currentstep = 2 Then
 			optScanOption0.Visible = False
 			optScanOption1.Visible = False
@@ -211,7 +206,7 @@ ApplyScanProfileToSelectedReports_Err:
 
         ' This check is separate from the one above, so Apply To is hidden for every search
         ' report.
-        If gobjReportInfo.IsSearchReport = True Then 'Bug#5671 fix
+        If gobjReportInfo.IsSearchReport = True Then
             cmdApplyTo.Visible = False 'Dont show Apply To command button for -trust and new search
         End If
     End Sub
@@ -227,9 +222,7 @@ ApplyScanProfileToSelectedReports_Err:
 	Private Sub ShowApplyToDialog(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdApplyTo.Click
         ' Both trees must be set before ShowDialog, which blocks until the dialog closes.
         frmApplyTo.gApplyToReportsTree = tvwApplyToReports
-        'Bug #5672/3 fix
         frmApplyTo.gSourceTree = gobjReportInfo.ReportsTreeview
-        'End Bug #5672/3 fix
         frmApplyTo.ShowDialog()
     End Sub
 	
@@ -278,7 +271,6 @@ ApplyScanProfileToSelectedReports_Err:
                         ' in and checked to match the domain before the children are read. The
                         ' domain is added alone only if it still has no children.
                         If pCurrentNode.FirstNode.ImageKey = "torch" Then
-                            'Bug#6073 fix
                             DomainTreeBuilder.FillTreeWithComputersForEnterPrise(tvwEnterprise, pCurrentNode, False, "unchecked", "", True)
                             DomainTreeBuilder.SetChildNodes(pCurrentNode, pCurrentNode.Checked)
                             If IsNothing(pCurrentNode.FirstNode) = True Then

@@ -82,7 +82,7 @@ Partial Friend Class EnterpriseForm
                 If ValidateScanProfileTargets(tvwApplyToReports, gobjReportInfo.IsDomainReport) = False Then Exit Sub
                 ' All three guards must pass: there are items, one is selected, and its item data
                 ' is not -1. Otherwise nothing is saved and the dialog still closes.
-                If cboScanProfiles.Items.Count > 0 Then 'fix for Issue ID:18123
+                If cboScanProfiles.Items.Count > 0 Then
                     If cboScanProfiles.SelectedIndex > -1 Then
                         If VB6.GetItemData(cboScanProfiles, cboScanProfiles.SelectedIndex) <> -1 Then
                             strCurProfile = VB6.GetItemString(cboScanProfiles, cboScanProfiles.SelectedIndex)
@@ -127,7 +127,7 @@ Partial Friend Class EnterpriseForm
                     ' SaveNodeSchedulesFromTrees instead.
                     SaveNodeSchedulesFromTrees(tvwApplyToReports, tvwSelected, gobjReportInfo.IsStandardReport, _hostInputOption, "", AppConstants.ScanProfileType2.spTypeUnknown)
                 ElseIf _hostInputOption = AppConstants.HostInputOption2.HostInputOptionFromScanProfile Then
-                    If cboScanProfiles.Items.Count > 0 Then 'fix for Issue ID:18123
+                    If cboScanProfiles.Items.Count > 0 Then
                         If cboScanProfiles.SelectedIndex > -1 Then
                             If VB6.GetItemData(cboScanProfiles, cboScanProfiles.SelectedIndex) <> -1 Then
                                 strCurProfile = VB6.GetItemString(cboScanProfiles, cboScanProfiles.SelectedIndex)
@@ -167,7 +167,7 @@ Partial Friend Class EnterpriseForm
                     If _hostInputOption <> AppConstants.HostInputOption2.HostInputOptionFromScanProfile Then
                         SaveHostInputOptions(tvwApplyToReports, tvwSelected, gobjReportInfo.EnumObjectType)
                     ElseIf _hostInputOption = AppConstants.HostInputOption2.HostInputOptionFromScanProfile Then
-                        If cboScanProfiles.Items.Count > 0 Then 'fix for Issue ID:18123
+                        If cboScanProfiles.Items.Count > 0 Then
                             If cboScanProfiles.SelectedIndex > -1 Then
                                 If VB6.GetItemData(cboScanProfiles, cboScanProfiles.SelectedIndex) <> -1 Then
                                     strCurProfile = VB6.GetItemString(cboScanProfiles, cboScanProfiles.SelectedIndex)
@@ -244,7 +244,7 @@ Partial Friend Class EnterpriseForm
                             SaveHostListForReport(tvwSelected, gobjReportInfo.EnumObjectType, gobjReportInfo.ReportName)
                         End If
                     ElseIf _hostInputOption = AppConstants.HostInputOption2.HostInputOptionFromScanProfile Then
-                        If cboScanProfiles.Items.Count > 0 Then 'fix for Issue ID:18123
+                        If cboScanProfiles.Items.Count > 0 Then
                             If cboScanProfiles.SelectedIndex > -1 Then
                                 If VB6.GetItemData(cboScanProfiles, cboScanProfiles.SelectedIndex) <> -1 Then
                                     strCurProfile = VB6.GetItemString(cboScanProfiles, cboScanProfiles.SelectedIndex)

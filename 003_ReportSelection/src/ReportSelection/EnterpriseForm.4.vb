@@ -231,26 +231,26 @@ Partial Friend Class EnterpriseForm
     End Function
 
     ''' <summary>
-    ''' flag is only ever set to True, never cleared, so callers must pass it in as False.
+    ''' blnFound is only ever set to True, never cleared, so callers must pass it in as False.
     ''' </summary>
-    Private Sub FindCheckedNode(ByVal node As System.Windows.Forms.TreeNode, ByRef flag As Boolean)
+    Private Sub FindCheckedNode(ByVal node As System.Windows.Forms.TreeNode, ByRef blnFound As Boolean)
         ' Purpose: Set the flag if found any checked child of the 'node' selected
         '          This is a recursive function
         ' Input: node - the node whose child is to be searched.
-        '        flag - Parameter used for output.
-        ' Output: Flag is set to TRUE when the child is found.
+        '        blnFound - Parameter used for output.
+        ' Output: blnFound is set to TRUE when the child is found.
 
         If node.Checked Then
-            flag = True
+            blnFound = True
             Exit Sub
         End If
         Dim cNode As System.Windows.Forms.TreeNode
         '_Get the first node
         For Each cNode In node.Nodes
             'Find the next marked name
-            FindCheckedNode(cNode, flag)
+            FindCheckedNode(cNode, blnFound)
             'If child is found, set the flag to TRUE
-            If flag Then Exit Sub
+            If blnFound Then Exit Sub
         Next
     End Sub
 

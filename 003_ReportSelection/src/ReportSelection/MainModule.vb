@@ -207,46 +207,46 @@ Namespace ReportSelection
         Public Function CheckOtherOcx() As String
             On Error Resume Next
             Dim iCtrR As Short
-            Dim sStr1 As String
-            Dim msflxgrd As Object
-            Dim sStr32 As String
-            Dim sStrName1 As String = String.Empty
+            Dim sSystem32Dir As String
+            Dim aOcxNames As Object
+            Dim sMissingFiles As String
+            Dim sWinDir As String = String.Empty
 
-            sStr32 = ""
-            msflxgrd = New Object() {"MSFLXGRD.OCX", "MSHFLXGD.OCX"}
+            sMissingFiles = ""
+            aOcxNames = New Object() {"MSFLXGRD.OCX", "MSHFLXGD.OCX"}
             CheckOtherOcx = ""
-            sStr32 = ""
+            sMissingFiles = ""
             ' The system Windows directory is tried first, and the SystemRoot variable is the
             ' fallback.
-            If GetSysWinDir(sStrName1) Then
-                sStr1 = sStrName1 & "\System32\"
+            If GetSysWinDir(sWinDir) Then
+                sSystem32Dir = sWinDir & "\System32\"
             Else
-                If GetEnvVariable("SystemRoot", sStrName1) Then
-                    Dim sStr2 As String
+                If GetEnvVariable("SystemRoot", sWinDir) Then
+                    Dim sTrimmedWinDir As String
 
-                    sStr2 = Trim(sStrName1)
-                    If Len(sStr2) = 0 Then
+                    sTrimmedWinDir = Trim(sWinDir)
+                    If Len(sTrimmedWinDir) = 0 Then
                         MsgBox("Unable to retrieve the Windows Directory for checking existence of Windows System files." & vbCrLf & _
                                 "ARKWE may not work properly.", MsgBoxStyle.Information, "ARKWE - Error")
                         Exit Function
                     End If
-                    sStr1 = sStrName1 & "\System32\"
+                    sSystem32Dir = sWinDir & "\System32\"
                 Else
                     ' When neither source gives a directory, the function returns an empty string
                     ' without a message.
                     Exit Function
                 End If
             End If
-            sStr32 = ""
-            For iCtrR = 0 To UBound(msflxgrd)
+            sMissingFiles = ""
+            For iCtrR = 0 To UBound(aOcxNames)
                 ' The attribute mask lets Dir$ also match read-only, hidden and system files. An
                 ' empty result means the file is absent.
-                If Len(Dir$(sStr1 & msflxgrd(iCtrR), vbReadOnly + vbHidden + vbSystem)) = 0 Then
-                    sStr32 = sStr32 & sStr1 & msflxgrd(iCtrR) & vbCrLf
+                If Len(Dir$(sSystem32Dir & aOcxNames(iCtrR), vbReadOnly + vbHidden + vbSystem)) = 0 Then
+                    sMissingFiles = sMissingFiles & sSystem32Dir & aOcxNames(iCtrR) & vbCrLf
                 End If
             Next
-            If Len(sStr32) > 0 Then
-                CheckOtherOcx = sStr32
+            If Len(sMissingFiles) > 0 Then
+                CheckOtherOcx = sMissingFiles
             End If
         End Function
 
@@ -435,7 +435,7 @@ L0:
             ' Sub below ends the sub early.
             On Error Resume Next
 
-            Dim f As Object = Nothing
+            Dim oConn As Object = Nothing
             Dim oRowlist As Object = Nothing
 
             'cheking export directory
@@ -479,7 +479,7 @@ L0:
                     ' The "where 1=2" query returns no rows and only proves the table is
                     ' reachable. On failure, Exit Sub skips HasPrinter, the GStr_Path assignment,
                     ' the CheckDb calls and the SQL table clearing.
-                    If Not DomainTreeBuilder.GetSQLRecordSet(f, oRowlist, ADConnectionManager.GetSQLDBName(), "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains] where 1=2") Then
+                    If Not DomainTreeBuilder.GetSQLRecordSet(oConn, oRowlist, ADConnectionManager.GetSQLDBName(), "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains] where 1=2") Then
                         'Failed to retrieve the SQL table info. So we are exiting
                         Exit Sub
                     End If
@@ -520,12 +520,12 @@ L0:
         End Sub
         Public Sub InitLog()
             On Error Resume Next
-            Dim bMf As Boolean
+            Dim bNewLogFile As Boolean
             Dim iNum As Short = FreeFile()
             'Open file
-            bMf = Len(Dir$(CurrentPath("ARKWEErrorLog.Log", True))) = 0
+            bNewLogFile = Len(Dir$(CurrentPath("ARKWEErrorLog.Log", True))) = 0
             FileOpen(iNum, CurrentPath("ARKWEErrorLog.Log", True), OpenMode.Append)
-            If bMf Then
+            If bNewLogFile Then
                 PrintLine(iNum, Space(24) & "Admin Report Kit for Windows Enterprise v9.0" & Space(1) & "Error Log")
                 PrintLine(iNum, "-----------------------------------------------------------------------------------------------------------")
                 PrintLine(iNum, "Copyright © 1999-2019 Pelvera Software Systems Private Limited. All Rights Reserved.")
@@ -786,7 +786,7 @@ L0:
         Public Sub InitializeForAppChanges()
             On Error Resume Next
 
-            Dim f As Object = Nothing
+            Dim oConn As Object = Nothing
             Dim oRowlist As Object = Nothing
 
             'cheking export directory
@@ -878,7 +878,7 @@ L0:
                     ' The "where 1=2" query returns no rows and only proves the table is
                     ' reachable. On failure, Exit Sub also skips the CheckDb calls, the SQL table
                     ' clearing and ReadExistingConnection below.
-                    If Not DomainTreeBuilder.GetSQLRecordSet(f, oRowlist, ADConnectionManager.GetSQLDBName(), "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains] where 1=2") Then
+                    If Not DomainTreeBuilder.GetSQLRecordSet(oConn, oRowlist, ADConnectionManager.GetSQLDBName(), "Select * from [" & ADConnectionManager.GetSQLTablesName() & "MainDBtblDomains] where 1=2") Then
                         'Failed to retrieve the SQL table info. So we are exiting
                         Exit Sub
                     End If

@@ -254,13 +254,11 @@ Partial Friend Class PermissionWizardForm
         UpdateCancelButtonState2(eventSender, eventArgs)
         UpdateCancelButtonState(eventSender, eventArgs)
 
-        'Fix-5509
         If ADConnectionManager.EnumerationMode = 1 And GroupRadio.Checked = True Then
             ToolbarButton.Enabled = True
         Else
             ToolbarButton.Enabled = False
         End If
-        'Fix-5509
 
     End Sub
 

@@ -182,7 +182,7 @@ Friend Class PoliciesForm
     Private Sub Form_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
         mflgFormLoad = True
         GDt_TreeLastRefresh = Now
-        Dim Pic1 As System.Drawing.Bitmap
+        Dim bmpPolicies As System.Drawing.Bitmap
         InitializeDataGridView(ResultsGrid, False)
 
         ' The banner shows only for a computer node ("greencomputer"). With no selection it stays
@@ -206,7 +206,7 @@ Friend Class PoliciesForm
             MainModule.GObj_DataHandler.CheckSQLDBTables(".")
         End If
 
-        Pic1 = CType(My.Forms.frmImageList.ImgToolBar.Images.Item("policies"), System.Drawing.Bitmap)
+        bmpPolicies = CType(My.Forms.frmImageList.ImgToolBar.Images.Item("policies"), System.Drawing.Bitmap)
         ' The start is PannelRes.Left from the designer, 178.
         GSin_OldPannelPosition = PannelRes.Left
 

@@ -348,11 +348,11 @@ Namespace ReportSelection
             ' possible.
             On Error Resume Next
 
-            Dim intLower2 As Short
-            Dim intUpper2 As Short
+            Dim intCriteria1Upper As Short
+            Dim intCriteria2Upper As Short
 
             Dim intPipePos As Short
-            Dim str2 As String
+            Dim strNodeText As String
             Dim intKeyPos As Short
 
             Dim RepInfo As New ReportExportSettings
@@ -365,13 +365,13 @@ Namespace ReportSelection
             ' report's rows are deleted and every element is written: a criteria1 array with
             ' UBound 3 gives four rows.
             If prvIsFirst Then
-                intLower2 = 0
-                intUpper2 = 0
+                intCriteria1Upper = 0
+                intCriteria2Upper = 0
             Else
-                intLower2 = UBound(cReportCriteria1)
+                intCriteria1Upper = UBound(cReportCriteria1)
 
                 If IsNothing(cReportCriteria2) = False Then
-                    intUpper2 = UBound(cReportCriteria2)
+                    intCriteria2Upper = UBound(cReportCriteria2)
                 End If
                 ' The third argument 128 is the ADO adExecuteNoRecords option, so no recordset is
                 ' built for the delete or insert statements in this method.
@@ -384,7 +384,7 @@ Namespace ReportSelection
             ' Rows are inserted only when none exist for the report. After the deletes above this
             ' is always the case; on the first save it stops a second copy of existing rows.
             If Not mGlob.HasData(sqlCrit1, cDb) Then
-                For intKeyPos = 0 To intLower2
+                For intKeyPos = 0 To intCriteria1Upper
                     cConnectionObj.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria1] ([ReportID], [Criteria1]) values(" & mGlob.Quotes(cReportName) & "," & mGlob.Quotes(cReportCriteria1(intKeyPos)) & ")", , 128S)
                 Next
             End If
@@ -400,7 +400,7 @@ Namespace ReportSelection
 
                     If Not mGlob.HasData(sqlCrit2, cDb) Then
 
-                        For intKeyPos = 0 To intUpper2
+                        For intKeyPos = 0 To intCriteria2Upper
                             cConnectionObj.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria2] ([ReportID],[Criteria2]) values(" & mGlob.Quotes(cReportName) & "," & mGlob.Quotes(cReportCriteria2(intKeyPos)) & ")", , 128S)
                         Next
                     End If
@@ -415,10 +415,10 @@ Namespace ReportSelection
                         ' Each custom list entry is "text|tag", split at the first pipe into
                         ' NodeText and NodeTag.
                         intPipePos = InStr(cCustomListCriteria2Arr(intKeyPos), "|")
-                        str2 = Mid(cCustomListCriteria2Arr(intKeyPos), 1, intPipePos - 1)
+                        strNodeText = Mid(cCustomListCriteria2Arr(intKeyPos), 1, intPipePos - 1)
                         Dim strNodeTag As String
                         strNodeTag = Mid(cCustomListCriteria2Arr(intKeyPos), intPipePos + 1)
-                        cConnectionObj.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & cTable & "tbltCustomList] ([ReportID],[NodeText],[NodeTag]) values(" & mGlob.Quotes(cReportName) & "," & mGlob.Quotes(str2) & "," & mGlob.Quotes(strNodeTag) & " )", , 128S)
+                        cConnectionObj.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & cTable & "tbltCustomList] ([ReportID],[NodeText],[NodeTag]) values(" & mGlob.Quotes(cReportName) & "," & mGlob.Quotes(strNodeText) & "," & mGlob.Quotes(strNodeTag) & " )", , 128S)
                     Next
 
                 End If

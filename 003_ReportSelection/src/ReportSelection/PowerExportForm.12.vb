@@ -205,32 +205,32 @@ Partial Friend Class PowerExportForm
             Case "Weekly"
                 Dim sdays As String
                 sdays = ""
-                Dim vda As Object
-                vda = GetWeekDayNames()
+                Dim vDayNames As Object
+                vDayNames = GetWeekDayNames()
 
-                If Not (IsNothing(vda)) Then
+                If Not (IsNothing(vDayNames)) Then
                     If (chkday0.CheckState = System.Windows.Forms.CheckState.Checked) Then
-                        sdays = sdays & (vda(0)) & " | "
+                        sdays = sdays & (vDayNames(0)) & " | "
                     End If
                     If (chkday1.CheckState = System.Windows.Forms.CheckState.Checked) Then
-                        sdays = sdays & (vda(1)) & " | "
+                        sdays = sdays & (vDayNames(1)) & " | "
                     End If
                     If (chkday2.CheckState = System.Windows.Forms.CheckState.Checked) Then
-                        sdays = sdays & (vda(2)) & " | "
+                        sdays = sdays & (vDayNames(2)) & " | "
                     End If
                     If (chkday3.CheckState = System.Windows.Forms.CheckState.Checked) Then
-                        sdays = sdays & (vda(3)) & " | "
+                        sdays = sdays & (vDayNames(3)) & " | "
                     End If
                     If (chkday4.CheckState = System.Windows.Forms.CheckState.Checked) Then
-                        sdays = sdays & (vda(4)) & " | "
+                        sdays = sdays & (vDayNames(4)) & " | "
                     End If
                     If (chkday5.CheckState = System.Windows.Forms.CheckState.Checked) Then
-                        sdays = sdays & (vda(5)) & " | "
+                        sdays = sdays & (vDayNames(5)) & " | "
                     End If
                     If (chkday6.CheckState = System.Windows.Forms.CheckState.Checked) Then
-                        sdays = sdays & (vda(6)) & " | "
+                        sdays = sdays & (vDayNames(6)) & " | "
                     End If
-                    vda = Nothing
+                    vDayNames = Nothing
                 End If
                 ' This drops the trailing " | " separator and upper-cases the rest, e.g. "Mon |
                 ' Thu | " becomes "MON | THU".
@@ -273,16 +273,16 @@ Partial Friend Class PowerExportForm
     End Function
 
     Private Function ValidateInput(ByVal strTaskName As String, ByVal strOpType As String) As Boolean
-        Dim bRet2, bRet1 As Boolean
+        Dim bValid, bNameValid As Boolean
         Dim strmsg As String
-        Dim vDays As String
-        bRet2 = False
-        bRet1 = False
+        Dim vScheduleType As String
+        bValid = False
+        bNameValid = False
 
         ' The task name is checked only for "Create"; other operations keep the existing name.
         If (strOpType = "Create") Then
-            bRet1 = IsTaskNameValid(strTaskName, strOpType)
-            If (Not bRet1) Then
+            bNameValid = IsTaskNameValid(strTaskName, strOpType)
+            If (Not bNameValid) Then
                 If (TxtTaskName.Enabled And TxtTaskName.Visible) Then
                     TxtTaskName.Focus()
                 End If
@@ -290,8 +290,8 @@ Partial Friend Class PowerExportForm
             End If
         End If
 
-        vDays = cboScheduleTask.Text
-        Select Case (vDays)
+        vScheduleType = cboScheduleTask.Text
+        Select Case (vScheduleType)
             Case "Monthly"
                 If (OptDay.Checked = True) Then
                     ' Only the day-of-month option is checked here; the ordinal-weekday option
@@ -315,12 +315,12 @@ Partial Friend Class PowerExportForm
                     GoTo LocalError
                 End If
         End Select
-        bRet2 = True
-        ValidateInput = bRet2
-' This label is reached both by falling through and by GoTo; bRet2 is True only on the
+        bValid = True
+        ValidateInput = bValid
+' This label is reached both by falling through and by GoTo; bValid is True only on the
 ' fall-through path.
 LocalError:
-        ValidateInput = bRet2
+        ValidateInput = bValid
     End Function
 
     Private Sub OnTreeNodeSelecting(ByRef Index As Short, ByVal sParent As System.Windows.Forms.TreeNode)

@@ -373,25 +373,25 @@ Partial Friend Class PowerExportForm
 
     ''' <summary>
     ''' Walks only the root-level nodes, starting at the first, and acts on the first one whose text
-    ''' equals str. The tree must have at least one root node. With selon False the node is
+    ''' equals strNodeText. The tree must have at least one root node. With blnUncheck False the node is
     ''' expanded; with True it is unchecked and the click handler reruns so Next reflects the
     ''' change.
     ''' </summary>
-    Private Sub ExpandOrCheckNode(ByRef str As String, Optional ByRef selon As Boolean = False)
-        Dim wrkstation As Boolean
-        Dim childnodes As TreeNode = ReportTreeView.Nodes.Item(0)
-        wrkstation = True
-        While wrkstation = True And childnodes IsNot Nothing
-            If childnodes.Text = str Then
-                If selon = False Then
-                    childnodes.Expand()
+    Private Sub ExpandOrCheckNode(ByRef strNodeText As String, Optional ByRef blnUncheck As Boolean = False)
+        Dim blnSearching As Boolean
+        Dim currentNode As TreeNode = ReportTreeView.Nodes.Item(0)
+        blnSearching = True
+        While blnSearching = True And currentNode IsNot Nothing
+            If currentNode.Text = strNodeText Then
+                If blnUncheck = False Then
+                    currentNode.Expand()
                 Else
-                    childnodes.Checked = False
-                    Call OnTreeNodeMouseClick(ReportTreeView, New System.Windows.Forms.TreeNodeMouseClickEventArgs(childnodes, System.Windows.Forms.MouseButtons.None, 0, 0, 0))
+                    currentNode.Checked = False
+                    Call OnTreeNodeMouseClick(ReportTreeView, New System.Windows.Forms.TreeNodeMouseClickEventArgs(currentNode, System.Windows.Forms.MouseButtons.None, 0, 0, 0))
                 End If
-                wrkstation = False
+                blnSearching = False
             End If
-            childnodes = childnodes.NextNode
+            currentNode = currentNode.NextNode
         End While
 
     End Sub

@@ -13,16 +13,16 @@ Partial Friend Class PowerExportForm
     ''' descended into.
     ''' </summary>
     Public Sub CollectSelectedShares(ByRef trvShareFolder As System.Windows.Forms.TreeView, ByVal blnIsCanelled As Boolean, ByVal blnCollect As Boolean)
-        Dim blnFound As Boolean
+        Dim blnIncludeSubFolders As Boolean
         Dim Level As Integer
         Dim objShareInfo As SharedFolderInfo
-        Dim aStr As String
+        Dim strNodeTag As String
         Dim objTreeNode As System.Windows.Forms.TreeNode
 
-        aStr = String.Empty
+        strNodeTag = String.Empty
         Dim tempInfo As String
         tempInfo = String.Empty
-        blnFound = False
+        blnIncludeSubFolders = False
         Level = 0
         ' Any exception, such as a missing ancestor or an unset _collectedFolders, ends the walk
         ' of the remaining roots. The error is logged from the Err object, which VB fills from the
@@ -40,7 +40,7 @@ Partial Friend Class PowerExportForm
                     If blnCollect = True And Not String.IsNullOrEmpty(tempInfo) AndAlso tempInfo = "#SHARE#" Then
                         objShareInfo = New SharedFolderInfo()
                         objShareInfo.SharedFolderName = objTreeNode.Text
-                        blnFound = objShareInfo.IncludeSubFolders
+                        blnIncludeSubFolders = objShareInfo.IncludeSubFolders
                         Level = objShareInfo.SubFolderLevel
                         ' Collection keys must be unique and Add throws on a repeat, so the first
                         ' node with a given text wins. Keys of Microsoft.VisualBasic.Collection
@@ -52,10 +52,10 @@ Partial Friend Class PowerExportForm
                     End If
                 End If
                 If objTreeNode.ImageKey = "checked1" And Not (objTreeNode.Tag = "server" Or objTreeNode.Tag = "scanserver") Then
-                    aStr = objTreeNode.Tag
-                    If blnIsCanelled = False And Not String.IsNullOrEmpty(aStr) AndAlso aStr.StartsWith("*$^&@") Then
+                    strNodeTag = objTreeNode.Tag
+                    If blnIsCanelled = False And Not String.IsNullOrEmpty(strNodeTag) AndAlso strNodeTag.StartsWith("*$^&@") Then
                         Dim tvNode As String
-                        tvNode = aStr.Replace("*$^&@", "").Trim()
+                        tvNode = strNodeTag.Replace("*$^&@", "").Trim()
                         ' The computer name comes from the grandparent, or from the
                         ' great-grandparent when the grandparent is tagged "WKC" or "DC". The node
                         ' must therefore sit at least two levels deep, three in the WKC/DC case,
@@ -81,14 +81,14 @@ Partial Friend Class PowerExportForm
     ''' _collectedFolders must already exist.
     ''' </summary>
     Public Sub SearchSharesSubNodes(ByRef PresentNode As System.Windows.Forms.TreeNode, ByVal blnIsCancelled As Boolean, ByVal blnCollect As Boolean)
-        Dim blnFound As Boolean
+        Dim blnIncludeSubFolders As Boolean
         Dim Level As Integer
         Dim objShareInfo As SharedFolderInfo
         Dim tempInfo As String
-        Dim aStr As String
-        aStr = String.Empty
+        Dim strNodeTag As String
+        strNodeTag = String.Empty
         tempInfo = String.Empty
-        blnFound = False
+        blnIncludeSubFolders = False
         Level = 0
         Try
             If Not PresentNode Is Nothing And PresentNode.ImageKey = "checked1" And Not (PresentNode.Tag = "server" Or PresentNode.Tag = "scanserver") Then
@@ -96,7 +96,7 @@ Partial Friend Class PowerExportForm
                 If blnCollect = True And Not String.IsNullOrEmpty(tempInfo) AndAlso tempInfo.StartsWith("*$^&@") Then
                     objShareInfo = New SharedFolderInfo()
                     objShareInfo.SharedFolderName = PresentNode.Text
-                    blnFound = objShareInfo.IncludeSubFolders
+                    blnIncludeSubFolders = objShareInfo.IncludeSubFolders
                     Level = objShareInfo.SubFolderLevel
                     If Not _collectedFolders.Contains(LCase(PresentNode.Text)) Then
                         _collectedFolders.Add(objShareInfo, LCase(PresentNode.Text))
@@ -105,10 +105,10 @@ Partial Friend Class PowerExportForm
                 End If
             End If
             If PresentNode.ImageKey = "checked1" And Not (PresentNode.Tag = "server" Or PresentNode.Tag = "scanserver") Then
-                aStr = PresentNode.Tag
+                strNodeTag = PresentNode.Tag
             End If
 
-            If blnIsCancelled = False And Not String.IsNullOrEmpty(aStr) AndAlso aStr.StartsWith("*$^&@") Then
+            If blnIsCancelled = False And Not String.IsNullOrEmpty(strNodeTag) AndAlso strNodeTag.StartsWith("*$^&@") Then
                 ' Same ancestor rule as for root nodes; a throw here ends only the walk of this
                 ' subtree, since each recursive call has its own Try.
                 If PresentNode.Parent.Parent.Tag = "WKC" OrElse PresentNode.Parent.Parent.Tag = "DC" Then
@@ -130,17 +130,17 @@ Partial Friend Class PowerExportForm
                         If blnCollect = True And objSubNode.ImageKey = "checked1" And Not String.IsNullOrEmpty(tempInfo) AndAlso tempInfo.StartsWith("*$^&@") Then
                             objShareInfo = New SharedFolderInfo()
                             objShareInfo.SharedFolderName = objSubNode.Text
-                            blnFound = objShareInfo.IncludeSubFolders
+                            blnIncludeSubFolders = objShareInfo.IncludeSubFolders
                             Level = objShareInfo.SubFolderLevel
                             If Not _collectedFolders.Contains(LCase(objSubNode.Text)) Then
                                 _collectedFolders.Add(objShareInfo, LCase(objSubNode.Text))
                             End If
                             objShareInfo = Nothing
                         End If
-                        aStr = String.Empty
+                        strNodeTag = String.Empty
                         If objSubNode.ImageKey = "checked1" And Not (objSubNode.Tag = "server" Or objSubNode.Tag = "scanserver") Then
-                            aStr = objSubNode.Tag
-                            If blnIsCancelled = False And Not String.IsNullOrEmpty(aStr) AndAlso aStr.StartsWith("*$^&@") Then
+                            strNodeTag = objSubNode.Tag
+                            If blnIsCancelled = False And Not String.IsNullOrEmpty(strNodeTag) AndAlso strNodeTag.StartsWith("*$^&@") Then
                                 If objSubNode.Parent.Parent.Tag = "WKC" OrElse objSubNode.Parent.Parent.Tag = "DC" Then
                                     AddSharedFolderToListView(Me.lvwFolders, objSubNode.Text, objSubNode.Parent.Parent.Parent.Text)
                                 Else
@@ -159,16 +159,16 @@ Partial Friend Class PowerExportForm
     End Sub
 
     Public Sub CollectSelectedShares23(ByRef trvShareFolder As System.Windows.Forms.TreeView, ByVal blnIsCanelled As Boolean, ByVal blnCollect As Boolean)
-        Dim blnFound As Boolean
+        Dim blnIncludeSubFolders As Boolean
         Dim Level As Integer
         Dim objShareInfo As SharedFolderInfo
-        Dim aStr As String
+        Dim strNodeTag As String
         Dim objTreeNode As System.Windows.Forms.TreeNode
 
-        aStr = String.Empty
+        strNodeTag = String.Empty
         Dim tempInfo As String
         tempInfo = String.Empty
-        blnFound = False
+        blnIncludeSubFolders = False
         Level = 0
         Try
             For Each objTreeNode In trvShareFolder.Nodes
@@ -180,7 +180,7 @@ Partial Friend Class PowerExportForm
                     If blnCollect = True And Not String.IsNullOrEmpty(tempInfo) AndAlso tempInfo = "#SHARE#" Then
                         objShareInfo = New SharedFolderInfo()
                         objShareInfo.SharedFolderName = objTreeNode.Text
-                        blnFound = objShareInfo.IncludeSubFolders
+                        blnIncludeSubFolders = objShareInfo.IncludeSubFolders
                         Level = objShareInfo.SubFolderLevel
                         If Not _collectedFolders.Contains(LCase(objTreeNode.Text)) Then
                             _collectedFolders.Add(objShareInfo, LCase(objTreeNode.Text))
@@ -189,10 +189,10 @@ Partial Friend Class PowerExportForm
                     End If
                 End If
                 If objTreeNode.ImageKey = "checked1" Then
-                    aStr = objTreeNode.Tag
-                    If blnIsCanelled = False And Not String.IsNullOrEmpty(aStr) AndAlso aStr.StartsWith("*$^&@") Then
+                    strNodeTag = objTreeNode.Tag
+                    If blnIsCanelled = False And Not String.IsNullOrEmpty(strNodeTag) AndAlso strNodeTag.StartsWith("*$^&@") Then
                         Dim tvNode As String
-                        tvNode = aStr.Replace("*$^&@", "").Trim()
+                        tvNode = strNodeTag.Replace("*$^&@", "").Trim()
                         If objTreeNode.Parent.Parent.Tag = "WKC" OrElse objTreeNode.Parent.Parent.Tag = "DC" Then
                             AddSharedFolderToListView(Me.lvwFolders, objTreeNode.Text, objTreeNode.Parent.Parent.Parent.Text)
                         Else
@@ -209,14 +209,14 @@ Partial Friend Class PowerExportForm
         End Try
     End Sub
     Public Sub SearchSharesSubNodes23(ByRef PresentNode As System.Windows.Forms.TreeNode, ByVal blnIsCancelled As Boolean, ByVal blnCollect As Boolean)
-        Dim blnFound As Boolean
+        Dim blnIncludeSubFolders As Boolean
         Dim Level As Integer
         Dim objShareInfo As SharedFolderInfo
         Dim tempInfo As String
-        Dim aStr As String
-        aStr = String.Empty
+        Dim strNodeTag As String
+        strNodeTag = String.Empty
         tempInfo = String.Empty
-        blnFound = False
+        blnIncludeSubFolders = False
         Level = 0
         Try
             If Not PresentNode Is Nothing And PresentNode.ImageKey = "checked1" Then
@@ -224,7 +224,7 @@ Partial Friend Class PowerExportForm
                 If blnCollect = True And Not String.IsNullOrEmpty(tempInfo) AndAlso tempInfo.StartsWith("*$^&@") Then
                     objShareInfo = New SharedFolderInfo()
                     objShareInfo.SharedFolderName = PresentNode.Text
-                    blnFound = objShareInfo.IncludeSubFolders
+                    blnIncludeSubFolders = objShareInfo.IncludeSubFolders
                     Level = objShareInfo.SubFolderLevel
                     If Not _collectedFolders.Contains(LCase(PresentNode.Text)) Then
                         _collectedFolders.Add(objShareInfo, LCase(PresentNode.Text))
@@ -233,10 +233,10 @@ Partial Friend Class PowerExportForm
                 End If
             End If
             If PresentNode.ImageKey = "checked1" Then
-                aStr = PresentNode.Tag
+                strNodeTag = PresentNode.Tag
             End If
 
-            If blnIsCancelled = False And Not String.IsNullOrEmpty(aStr) AndAlso aStr.StartsWith("*$^&@") Then
+            If blnIsCancelled = False And Not String.IsNullOrEmpty(strNodeTag) AndAlso strNodeTag.StartsWith("*$^&@") Then
                 If PresentNode.Parent.Parent.Tag = "WKC" OrElse PresentNode.Parent.Parent.Tag = "DC" Then
                     AddSharedFolderToListView(Me.lvwFolders, PresentNode.Text, PresentNode.Parent.Parent.Parent.Text)
                 Else
@@ -253,17 +253,17 @@ Partial Friend Class PowerExportForm
                         If blnCollect = True And objSubNode.ImageKey = "checked1" And Not String.IsNullOrEmpty(tempInfo) AndAlso tempInfo.StartsWith("*$^&@") Then
                             objShareInfo = New SharedFolderInfo()
                             objShareInfo.SharedFolderName = objSubNode.Text
-                            blnFound = objShareInfo.IncludeSubFolders
+                            blnIncludeSubFolders = objShareInfo.IncludeSubFolders
                             Level = objShareInfo.SubFolderLevel
                             If Not _collectedFolders.Contains(LCase(objSubNode.Text)) Then
                                 _collectedFolders.Add(objShareInfo, LCase(objSubNode.Text))
                             End If
                             objShareInfo = Nothing
                         End If
-                        aStr = String.Empty
+                        strNodeTag = String.Empty
                         If objSubNode.ImageKey = "checked1" Then
-                            aStr = objSubNode.Tag
-                            If blnIsCancelled = False And Not String.IsNullOrEmpty(aStr) AndAlso aStr.StartsWith("*$^&@") Then
+                            strNodeTag = objSubNode.Tag
+                            If blnIsCancelled = False And Not String.IsNullOrEmpty(strNodeTag) AndAlso strNodeTag.StartsWith("*$^&@") Then
                                 If objSubNode.Parent.Parent.Tag = "WKC" OrElse objSubNode.Parent.Parent.Tag = "DC" Then
                                     AddSharedFolderToListView(Me.lvwFolders, objSubNode.Text, objSubNode.Parent.Parent.Parent.Text)
                                 Else
@@ -347,10 +347,10 @@ Partial Friend Class PowerExportForm
     Public Sub CollectSelectedUsers1(ByRef trvShareFolder As System.Windows.Forms.TreeView, ByVal blnIsCanelled As Boolean, ByVal blnCollect As Boolean)
         Dim blnFound As Boolean
         Dim Level As Integer
-        Dim aStr As String
+        Dim strNodeTag As String
         Dim objTreeNode As System.Windows.Forms.TreeNode
 
-        aStr = String.Empty
+        strNodeTag = String.Empty
         Dim tempInfo As String
         tempInfo = String.Empty
         blnFound = False
@@ -358,7 +358,7 @@ Partial Friend Class PowerExportForm
         Try
             For Each objTreeNode In trvShareFolder.Nodes
                 If Not objTreeNode Is Nothing And objTreeNode.ImageKey = "checked1" Then
-                    aStr = objTreeNode.Tag
+                    strNodeTag = objTreeNode.Tag
                 End If
 
                 ' This variant judges selection by the Checked property rather than the image key,
@@ -383,10 +383,10 @@ Partial Friend Class PowerExportForm
     Public Sub CollectSelectedUsers(ByRef trvShareFolder As System.Windows.Forms.TreeView, ByVal blnIsCanelled As Boolean, ByVal blnCollect As Boolean)
         Dim blnFound As Boolean
         Dim Level As Integer
-        Dim aStr As String
+        Dim strNodeTag As String
         Dim objTreeNode As System.Windows.Forms.TreeNode
         Dim tvNode As String
-        aStr = String.Empty
+        strNodeTag = String.Empty
         Dim tempInfo As String
         tempInfo = String.Empty
         blnFound = False
@@ -394,7 +394,7 @@ Partial Friend Class PowerExportForm
         Try
             For Each objTreeNode In trvShareFolder.Nodes
                 If Not objTreeNode Is Nothing And objTreeNode.ImageKey = "checked1" And Not (objTreeNode.Tag = "server" Or objTreeNode.Tag = "scanserver") Then
-                    aStr = objTreeNode.Tag
+                    strNodeTag = objTreeNode.Tag
                 End If
                 If objTreeNode.ImageKey = "checked1" And Not (objTreeNode.Tag = "server" Or objTreeNode.Tag = "scanserver") Then
                     tempInfo = objTreeNode.Tag

@@ -191,14 +191,14 @@ Partial Friend Class PowerExportForm
         If Me.ToolTip1.Active = True Then
             Me.ToolTip1.Hide(DescriptionBox)
         End If
-        Dim Flag As Boolean
-        Flag = (ChkExport.CheckState = System.Windows.Forms.CheckState.Checked)
-        lblExportPath.Enabled = Flag
-        CmdBrowse.Enabled = Flag
-        txtExportPath.Enabled = Flag
+        Dim blnExportChecked As Boolean
+        blnExportChecked = (ChkExport.CheckState = System.Windows.Forms.CheckState.Checked)
+        lblExportPath.Enabled = blnExportChecked
+        CmdBrowse.Enabled = blnExportChecked
+        txtExportPath.Enabled = blnExportChecked
         ' The enabled box gets the Window colour and the disabled box gets the Control colour, so
         ' a disabled path looks greyed out.
-        txtExportPath.BackColor = System.Drawing.ColorTranslator.FromOle(CInt(IIf(Flag = True, System.Drawing.ColorTranslator.ToOle(System.Drawing.SystemColors.Window), System.Drawing.ColorTranslator.ToOle(System.Drawing.SystemColors.Control))))
+        txtExportPath.BackColor = System.Drawing.ColorTranslator.FromOle(CInt(IIf(blnExportChecked = True, System.Drawing.ColorTranslator.ToOle(System.Drawing.SystemColors.Window), System.Drawing.ColorTranslator.ToOle(System.Drawing.SystemColors.Control))))
     End Sub
     Private Sub OnPrintCheckChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles ChkPrint.CheckStateChanged
         ' This is a one-shot flag. The first print check change after it is set is swallowed and
@@ -210,13 +210,13 @@ Partial Friend Class PowerExportForm
         If Me.ToolTip1.Active = True Then
             Me.ToolTip1.Hide(DescriptionBox)
         End If
-        Dim Flag As Boolean
-        Flag = (ChkPrint.CheckState = System.Windows.Forms.CheckState.Checked)
-        lblPrinter.Enabled = Flag
-        cboPrinters.Enabled = Flag
+        Dim blnPrintChecked As Boolean
+        blnPrintChecked = (ChkPrint.CheckState = System.Windows.Forms.CheckState.Checked)
+        lblPrinter.Enabled = blnPrintChecked
+        cboPrinters.Enabled = blnPrintChecked
         ' This uses the same colour rule as the export path box: Window when enabled, Control when
         ' disabled.
-        cboPrinters.BackColor = System.Drawing.ColorTranslator.FromOle(CInt(IIf(Flag = True, System.Drawing.ColorTranslator.ToOle(System.Drawing.SystemColors.Window), System.Drawing.ColorTranslator.ToOle(System.Drawing.SystemColors.Control))))
+        cboPrinters.BackColor = System.Drawing.ColorTranslator.FromOle(CInt(IIf(blnPrintChecked = True, System.Drawing.ColorTranslator.ToOle(System.Drawing.SystemColors.Window), System.Drawing.ColorTranslator.ToOle(System.Drawing.SystemColors.Control))))
 
     End Sub
     Private Sub OnSelectAllFoldersChanged(ByVal eventSender As System.Object, ByVal eventArgs As EventArgs) Handles chkSelectAllFolders.CheckStateChanged

@@ -108,7 +108,7 @@ Partial Friend Class PowerExportForm
                 DomainTreeBuilder.MoveDataForTaskEx("Source", gTaskSettings)
 
                 Dim sSource As String = String.Empty
-                'BugId:0002333 : Ability to configure default backend DB
+                'Ability to configure default backend DB
                 Dim bCreateNewBackEndDB As Boolean = False
 
                 ' sSource stays empty for any backend other than Access or SQL Server. A new

@@ -47,25 +47,25 @@ Friend Class ReportHostsForm
 
     Private Sub CheckAppliedFileScanProfileinReport(ByRef DBname As String, ByRef taskname As String, ByRef IsSchduleTasks As Boolean, ByRef Rid As String, _
                                                ByRef IsOnlyDomainReport As Boolean, ByVal UsedModel As String)
-        Dim flag As Short
-        Dim abc As AppConstants.ScanProfileType2
+        Dim hostInputOption As Short
+        Dim profileType As AppConstants.ScanProfileType2
         Dim strheadertext As String = ""
         ' Scheduled reports are looked up by report ID alone. Saved reports also pass the task
         ' name.
         If IsSchduleTasks Then
-            flag = DomainTreeBuilder.GetReportHostInputOption(Rid, Nothing, IsSchduleTasks, strheadertext, abc)
+            hostInputOption = DomainTreeBuilder.GetReportHostInputOption(Rid, Nothing, IsSchduleTasks, strheadertext, profileType)
         Else
-            flag = DomainTreeBuilder.GetReportHostInputOption(Rid, taskname, IsSchduleTasks, strheadertext, abc)
+            hostInputOption = DomainTreeBuilder.GetReportHostInputOption(Rid, taskname, IsSchduleTasks, strheadertext, profileType)
         End If
         ' 0 means a plain host list and 1 means an applied scan profile. Any other value leaves
         ' the grid with the zero columns set in Load.
-        If flag = 0 Then
+        If hostInputOption = 0 Then
             ' Headers are set here. CheckOtherReportHostInputOptions later calls InitDataGrid
             ' without resetting headers, which only narrows the column count.
             Me.InitDataGrid(True, servnames, 2)
             CheckOtherReportHostInputOptions(DBname, taskname, Rid, IsOnlyDomainReport, UsedModel)
-        ElseIf flag = 1 Then
-            LoadAppliedScanProfileForReport(Rid, strheadertext, abc)
+        ElseIf hostInputOption = 1 Then
+            LoadAppliedScanProfileForReport(Rid, strheadertext, profileType)
         End If
     End Sub
 
@@ -269,7 +269,7 @@ errorHandel:
     Private Sub frmReportHosts_Activated(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Me.Activated
         Dim LoginUsed As Boolean
         Dim UserPermission As Boolean, SidInfo As Boolean
-        Dim obj As Object
+        Dim objReports As Object
         Dim UsedModel As String = String.Empty
 
         If gblnAtFormLoad = True Then Exit Sub
@@ -296,13 +296,13 @@ errorHandel:
         If gTaskType = DomainTreeBuilder.TaskType.TaskTypeBuiltin Then
             ' Late-bound under Option Strict Off, so member names here are checked only at run
             ' time.
-            obj = New WelraTor.Reports
-            obj.GObj_DataHandler = MainModule.GObj_DataHandler
+            objReports = New WelraTor.Reports
+            objReports.GObj_DataHandler = MainModule.GObj_DataHandler
             ' Writes shared state on MainModule.GObj_DataHandler. That value stays after this form
             ' closes.
             MainModule.GObj_DataHandler.GStr_Tab = gstrReportID
-            IsOnlyDomainReport = obj.IsOnlyDomainReport(gstrReportID)
-            obj = Nothing
+            IsOnlyDomainReport = objReports.IsOnlyDomainReport(gstrReportID)
+            objReports = Nothing
         End If
 
         '---For SMT-- Used temp table in case of schedule reports

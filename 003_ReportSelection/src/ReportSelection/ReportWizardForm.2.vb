@@ -91,13 +91,10 @@ Partial Friend Class ReportWizardForm
                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                         Call DomainTreeBuilder.ZapSQLTable("[" + ADConnectionManager.GetSQLTablesName() + "BRtblReportConfig]", ADConnectionManager.GetSQLDBName(), "[TaskName] is null")
                     End If
-                    'Change for Enhancement-1039 START
                     If ADConnectionManager.EnumerationMode = 0 Then
                         SaveReportSelections(_selectionInfo.ReportKey, xrptnumber < 300, Nothing)
                     End If
-                    'Change for Enhancement-1039 END
                 End If
-                'Added for Enhancement-1511 Start
                 If xrptnumber = 18 Then
                     ' Report 18 reads the tree through the extended routine and also records the
                     ' admin-group-only option.
@@ -107,7 +104,6 @@ Partial Friend Class ReportWizardForm
                 Else
                     GetTreeElements()
                 End If
-                'Added for Enhancement-1511 End
 
             End If
             cmdOK.Enabled = True
@@ -250,12 +246,10 @@ Partial Friend Class ReportWizardForm
                 CountCheckedNodes(Me.tvwCriteria2)
                 UpdateCancelButtonState()
 
-                'Added for Enhancement-001511 start
                 If xrptnumber = 18 Then
                     ' Report 18 may always advance, whatever the criteria counts above decided.
                     cmdCancel.Enabled = True
                 End If
-                'Added for Enhancement-001511 end
             ElseIf xrptnumber > 100 And xrptnumber < 200 Then
                 fraCriteria.Visible = False
                 fraReportSelection.Visible = False

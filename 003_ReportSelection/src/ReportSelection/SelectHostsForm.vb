@@ -540,7 +540,6 @@ ErrHandler:
 
             If Not blnCanceling Then
                 If shOption = 0 Or shOption = 1 Then
-                    'The corresponding bugid for the following code changes is ARKUS-8
                     Dim dbrptname As String = String.Empty
                     If ADConnectionManager.BackEndDatabase = 1 Then
                         dbrptname = "MainDB"
@@ -637,7 +636,6 @@ ErrHandler:
         bmpTemp = DirectCast(My.Forms.frmImageList.ImgToolBar.Images("domains"), Bitmap)
         Me.Icon = System.Drawing.Icon.FromHandle(bmpTemp.GetHicon())
 
-        'Fix Bug#11509
         If (GStrSrcTaskName = "" Or GStrSrcTaskName = "ExportPlus" Or GStrSrcTaskName = "PrintPlus") Then
             ' blnCanceling is False when no task is given or the task is ExportPlus or PrintPlus.
             ' Only in that case does the dialog check typed hosts against the server tables, write
@@ -836,7 +834,7 @@ ErrHandler:
         Try
             ' With KeyPreview set, the form sees keys first. This path runs only while OK is
             ' hidden; otherwise Enter in the text box is handled by txtComputer_KeyPress.
-            If cmdOK.Visible = False Then 'Added to not to consider ENTER key under scanProfile(BugId:9687)  
+            If cmdOK.Visible = False Then 'Added to not to consider ENTER key under scanProfile  
                 If eventArgs.KeyCode = Keys.Enter And txtComputer.Focused Then
                     If VB.Len(Trim(txtComputer.Text)) <> 0 Then
                         cmdAdd_Click(cmdAdd, New System.EventArgs)
@@ -963,7 +961,6 @@ ErrHandler:
         EnableOptions()
     End Sub
 
-    'Bug id: 8135 
     ''' <summary>
     ''' Loads all the servers in the specified domain 
     ''' </summary>
