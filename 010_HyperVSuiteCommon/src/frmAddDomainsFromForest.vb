@@ -530,7 +530,7 @@ Public Class frmAddDomainsFromForest
         Dim bRet As Boolean = False
         Dim objConn As Object = Nothing
         Dim objRs As Object = Nothing
-        Dim objRsCommor As Boolean = False
+        Dim blnRecordsetOpened As Boolean = False
         Dim strDomain As String
         Dim objTree As TreeNode = ATTree
         Try
@@ -551,11 +551,11 @@ Public Class frmAddDomainsFromForest
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     ' Single quotes are doubled to keep the domain name inside the SQL literal,
                     ' e.g. a'b becomes a''b.
-                    objRsCommor = OpenRecordSet(objRs, "Select distinct * from tblADServers where DomainName='" & Replace(strDomain, "'", "''") & "'", objConn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                    blnRecordsetOpened = OpenRecordSet(objRs, "Select distinct * from tblADServers where DomainName='" & Replace(strDomain, "'", "''") & "'", objConn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
                 Else
-                    objRsCommor = OpenRecordsetEx(objConn, objRs, "Select distinct * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblADServers] where DomainName='" & Replace(strDomain, "'", "''") & "'")
+                    blnRecordsetOpened = OpenRecordsetEx(objConn, objRs, "Select distinct * from [" & ADConnectionManager.GetSQLTablesName & "MainDBtblADServers] where DomainName='" & Replace(strDomain, "'", "''") & "'")
                 End If
-                If objRsCommor Then
+                If blnRecordsetOpened Then
                     While Not objRs.EOF
                         Dim strHostName As String = CStr(objRs("Host Name").value)
                         ' Both branches tag host nodes with DOM_ITEM. That tag decides whether

@@ -6,8 +6,8 @@ Imports System.Windows.Forms
 
 Partial Public Module mGlob
 
-    Private oIc8t As String
-    Private lh As String
+    Private mAppDataParentFolder As String
+    Private mOldAppDataFolderPath As String
 
     Public Sub WriteToLog(aErrorNumber As Integer, aErrorMessage As String, aObjectName As String, aFunctionName As String)
         On Error GoTo EH
@@ -215,12 +215,12 @@ EH:
 
             Else
                 Dim Sb As New StringBuilder(300)
-                Dim Nr As Integer = 46
+                Dim nFolder As Integer = 46
 
-                SHGetFolderPath(IntPtr.Zero, Nr, IntPtr.Zero, 0, Sb)
+                SHGetFolderPath(IntPtr.Zero, nFolder, IntPtr.Zero, 0, Sb)
 
-                ' The path is the text placed in Sb, then oIc8t, then the Hyper-V folder.
-                strCommonApplicationPath = IO.Path.Combine(Sb.ToString, oIc8t, APPDATA_FOLDER)
+                ' The path is the text placed in Sb, then mAppDataParentFolder, then the Hyper-V folder.
+                strCommonApplicationPath = IO.Path.Combine(Sb.ToString, mAppDataParentFolder, APPDATA_FOLDER)
 
             End If
 
@@ -286,7 +286,7 @@ EH:
                 blnIsPathChanged = True
                 If enmResult = DialogResult.OK Then
                     Dim blnMoveSettings As Boolean = oDialog.SettingsCopierConfirmationDialogResult = SettingsCopierConfirmationType.MoveSettings
-                    lh = oOldDir.FullName
+                    mOldAppDataFolderPath = oOldDir.FullName
                     CopyDirectoryRecursively(oOldDir, oNewDir, blnMoveSettings)
                 Else
                     ' On cancel, the new location gets an empty Settings folder instead of the old

@@ -60,7 +60,7 @@ Partial Public Module mGlob
     ''' <summary>
     ''' Passed as the source argument to WriteToLog by every error handler in this module.
     ''' </summary>
-    Const ky As String = "ARKWEHyper-V-Common-mGlob"
+    Const MODULE_NAME As String = "ARKWEHyper-V-Common-mGlob"
     ''' <summary>
     ''' Contains the VersionNumber of the product
     ''' </summary>
@@ -261,7 +261,7 @@ Partial Public Module mGlob
             End If
 
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, ky, "HasInvalidAccountNameChars")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "HasInvalidAccountNameChars")
         End Try
     End Function
     Public Function IsValidAccountName(ByVal strAccountName As String) As Boolean
@@ -305,7 +305,7 @@ Partial Public Module mGlob
             End If
 
         Catch oExcep As Exception
-            WriteToLog(Err.Number, Err.Description, ky, "IsValidAccountNamer")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "IsValidAccountNamer")
             IsValidAccountName = False
         End Try
 
@@ -328,7 +328,7 @@ Partial Public Module mGlob
             End With
 
         Catch ex As Exception
-            WriteToLog(Err.Number, Err.Description, ky, "ShowTip")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "ShowTip")
         End Try
     End Sub
 

@@ -303,7 +303,7 @@ PrepareReport_Error:
         Dim sComputerList As String
         Dim sComputerListTableName As String = ""
         Dim strSelectQuery As String
-        Dim iFlag As Integer
+        Dim iTotalCount As Integer
 
         Dim lRetVal As Long
         'Connection handle to the SQL server database
@@ -376,10 +376,10 @@ PrepareReport_Error:
 
             ' The count uses the same table and filter as strSelectQuery, so the progress
             ' maximum matches the rows the loop will read.
-            iFlag = mfunctions.GetRecordCount(sComputerListTableName, sDatabase, "Memory", sQuery)
-            objProcessingDlg.SetMaxProgressBarValue(iFlag)
+            iTotalCount = mfunctions.GetRecordCount(sComputerListTableName, sDatabase, "Memory", sQuery)
+            objProcessingDlg.SetMaxProgressBarValue(iTotalCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
-            objProcessingDlg.SetProgress(iProcessedCount, iFlag)
+            objProcessingDlg.SetProgress(iProcessedCount, iTotalCount)
 
             'Get the handle to the Server List recordset
             If ADConnectionManager.BackEndDatabase = 0 Then
@@ -564,7 +564,7 @@ PrepareReport_Error:
 
 NextRecord:
                                 iProcessedCount += 1
-                                objProcessingDlg.SetProgress(iProcessedCount, iFlag)
+                                objProcessingDlg.SetProgress(iProcessedCount, iTotalCount)
 
                                 'Move to next record
                                 lRecordsetInfo.MoveNext()
@@ -622,7 +622,7 @@ NextRecord:
         'Connection handle to the SQL server database
         Dim lngDBHandle As Object = Nothing
         Dim lRecordset As Object = Nothing
-        Dim iFlag As Integer = Nothing
+        Dim iTotalCount As Integer = Nothing
 
         Dim blnConncReopen As Boolean = False
         Dim blnRecordsetOpen As Boolean = False
@@ -677,7 +677,7 @@ NextRecord:
                     End If
                     lNameSpaceHandle.Connect()
                     ' If the scope does not connect, or the host is not a hosting system,
-                    ' iFlag stays 0 and dictVMList stays empty. The database is then opened
+                    ' iTotalCount stays 0 and dictVMList stays empty. The database is then opened
                     ' and closed with nothing written and no error recorded.
                     If lNameSpaceHandle.IsConnected Then
                         dictVMList = GetVMState(sHostName, mstrUserName, mstrPassword, sWindowsVersion, "", Nothing)
@@ -685,7 +685,7 @@ NextRecord:
                             ' The progress maximum counts every entry, including one keyed by
                             ' the host name. Progress also advances for that entry, so the bar
                             ' still reaches its maximum.
-                            iFlag = dictVMList.Count
+                            iTotalCount = dictVMList.Count
                         Else
                             ' A host that has no VMs ends the collection without writing an
                             ' error entry.
@@ -699,9 +699,9 @@ NextRecord:
                 Exit Sub
             End If
 
-            objProcessingDlg.SetMaxProgressBarValue(iFlag)
+            objProcessingDlg.SetMaxProgressBarValue(iTotalCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
-            objProcessingDlg.SetProgress(iProcessedCount, iFlag)
+            objProcessingDlg.SetProgress(iProcessedCount, iTotalCount)
 
             If ADConnectionManager.BackEndDatabase = 0 Then
 
@@ -790,7 +790,7 @@ NextRecord:
                                 End If
 
                                 iProcessedCount += 1
-                                objProcessingDlg.SetProgress(iProcessedCount, iFlag)
+                                objProcessingDlg.SetProgress(iProcessedCount, iTotalCount)
                             End If
                         Next
 
@@ -829,7 +829,7 @@ NextRecord:
         'Connection handle to the SQL server database
         Dim lngDBHandle As Object = Nothing
         Dim lRecordset As Object = Nothing
-        Dim iFlag As Integer = Nothing
+        Dim iTotalCount As Integer = Nothing
 
         Dim blnConncReopen As Boolean = False
         Dim blnRecordsetOpen As Boolean = False
@@ -888,7 +888,7 @@ NextRecord:
                         If dictVMList IsNot Nothing AndAlso dictVMList.Count > 0 Then
                             ' Only one VM is collected in this mode, so the progress maximum
                             ' is 1.
-                            iFlag = 1
+                            iTotalCount = 1
                         Else
                             Exit Sub
                         End If
@@ -903,9 +903,9 @@ NextRecord:
                 Exit Sub
             End If
 
-            objProcessingDlg.SetMaxProgressBarValue(iFlag)
+            objProcessingDlg.SetMaxProgressBarValue(iTotalCount)
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrVMName) & "...")
-            objProcessingDlg.SetProgress(iProcessedCount, iFlag)
+            objProcessingDlg.SetProgress(iProcessedCount, iTotalCount)
 
             If ADConnectionManager.BackEndDatabase = 0 Then
 
@@ -994,7 +994,7 @@ NextRecord:
 
                             ' Progress advances only when the row was written.
                             iProcessedCount += 1
-                            objProcessingDlg.SetProgress(iProcessedCount, iFlag)
+                            objProcessingDlg.SetProgress(iProcessedCount, iTotalCount)
                         End If
 
                     Catch ex As Exception

@@ -219,24 +219,24 @@ ErrHandler:
         End If
 
         '**************** Set the Report Collection Status *****************
-        Dim fReportStatus As String = "D"
+        Dim strReportStatus As String = "D"
         If mblnReportCollectionComplete = False Then
-            fReportStatus = "C"
+            strReportStatus = "C"
         End If
 
         ' The end time is written as text: two-digit day, abbreviated month, four-digit year and a
         ' 12-hour clock with an AM/PM designator. Month names and the designator follow the
         ' current culture.
-        Dim fEndTime As String = Format(Date.Now, "dd MMM, yyyy, hh:mm:ss tt")
+        Dim strEndTime As String = Format(Date.Now, "dd MMM, yyyy, hh:mm:ss tt")
 
         ' The status is keyed by the domain, host or VM name, depending on the resource. After a
         ' scheduled VM list, the host name is used here, not the last VM name.
         If IS_RESOURCE_DOMAIN Then
-            mDataCollection.SetReportCollectionStatus(mstrDomainName, mstrReportID, mstrTabName, mstrReportDBName, fReportStatus, "Networking", TimeStamp, fEndTime)
+            mDataCollection.SetReportCollectionStatus(mstrDomainName, mstrReportID, mstrTabName, mstrReportDBName, strReportStatus, "Networking", TimeStamp, strEndTime)
         ElseIf IS_RESOURCE_HOST Then
-            mDataCollection.SetReportCollectionStatus(mstrHostName, mstrReportID, mstrTabName, mstrReportDBName, fReportStatus, "Networking", TimeStamp, fEndTime)
+            mDataCollection.SetReportCollectionStatus(mstrHostName, mstrReportID, mstrTabName, mstrReportDBName, strReportStatus, "Networking", TimeStamp, strEndTime)
         ElseIf IS_RESOURCE_VM Then
-            mDataCollection.SetReportCollectionStatus(mstrVMName, mstrReportID, mstrTabName, mstrReportDBName, fReportStatus, "Networking", TimeStamp, fEndTime)
+            mDataCollection.SetReportCollectionStatus(mstrVMName, mstrReportID, mstrTabName, mstrReportDBName, strReportStatus, "Networking", TimeStamp, strEndTime)
         End If
         '*******************************************************************
 ResetCursor:

@@ -207,7 +207,7 @@ PROC_ERR:
         ' write, so no collection status is recorded for the run.
         On Error GoTo PROC_ERR
 
-        Dim blnADFlag As String = String.Empty
+        Dim strCollectionStatus As String = String.Empty
         Dim strVMName As String
         Dim strVMName1 As String
 
@@ -293,9 +293,9 @@ PROC_ERR:
         If mblnReportCollectionCanceled = False Then
             mblnReportCollectionComplete = True
         End If
-        blnADFlag = "D"
+        strCollectionStatus = "D"
         If mblnReportCollectionComplete = False Then
-            blnADFlag = "C"
+            strCollectionStatus = "C"
         End If
 
         Dim strLastCollDate As String
@@ -303,15 +303,15 @@ PROC_ERR:
         ' The stored text has a two-digit day, an abbreviated month, a four-digit year and a
         ' 12-hour time with an AM/PM designator. Month names and the designator follow the current
         ' culture.
-        strLastCollDate = CStr(Format(Date.Now, "dd MMM, yyyy, hh:mm:ss tt"))
+        strLastCollDate = Format(Date.Now, "dd MMM, yyyy, hh:mm:ss tt")
         ' The status is keyed by the domain, host or VM name, matching the resource kind collected
         ' above.
         If IS_RESOURCE_DOMAIN Then
-            modDataCollection.SetReportCollectionStatus(mstrDomainName, mstrReportID, mstrTabName, mstrReportDBName, blnADFlag, "Processor", TimeStamp, strLastCollDate)
+            modDataCollection.SetReportCollectionStatus(mstrDomainName, mstrReportID, mstrTabName, mstrReportDBName, strCollectionStatus, "Processor", TimeStamp, strLastCollDate)
         ElseIf IS_RESOURCE_HOST Then
-            modDataCollection.SetReportCollectionStatus(mstrHostName, mstrReportID, mstrTabName, mstrReportDBName, blnADFlag, "Processor", TimeStamp, strLastCollDate)
+            modDataCollection.SetReportCollectionStatus(mstrHostName, mstrReportID, mstrTabName, mstrReportDBName, strCollectionStatus, "Processor", TimeStamp, strLastCollDate)
         ElseIf IS_RESOURCE_VM Then
-            modDataCollection.SetReportCollectionStatus(mstrVMName, mstrReportID, mstrTabName, mstrReportDBName, blnADFlag, "Processor", TimeStamp, strLastCollDate)
+            modDataCollection.SetReportCollectionStatus(mstrVMName, mstrReportID, mstrTabName, mstrReportDBName, strCollectionStatus, "Processor", TimeStamp, strLastCollDate)
         End If
 
 PROC_EXIT:

@@ -116,7 +116,7 @@ Public Class VMSettingsInfo
         End Get
         Set(ByVal Value As String)
             mstrAppPath = Value
-            oBU8f.gstrAppPath = Value
+            mDeclarations.gstrAppPath = Value
         End Set
     End Property
 
@@ -235,15 +235,15 @@ L0:
                 If mVariables.IS_RESOURCE_HOST Then
                     Dim strCurrentOSVersion As String
 
-                    strCurrentOSVersion = HYMIw.GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
-                    mDicVMState = HYMIw.GetVMState(mstrHostName, mstrUserName, mstrPassword, strCurrentOSVersion, "", mstrVMList)
+                    strCurrentOSVersion = mfunctions.GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
+                    mDicVMState = mfunctions.GetVMState(mstrHostName, mstrUserName, mstrPassword, strCurrentOSVersion, "", mstrVMList)
 
 
                 ElseIf mVariables.IS_RESOURCE_VM Then
                     Dim stroperatingsystemversion As String
 
-                    stroperatingsystemversion = HYMIw.GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
-                    mDicVMState = HYMIw.GetVMState(mstrHostName, mstrUserName, mstrPassword, stroperatingsystemversion, mstrVMName, Nothing)
+                    stroperatingsystemversion = mfunctions.GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
+                    mDicVMState = mfunctions.GetVMState(mstrHostName, mstrUserName, mstrPassword, stroperatingsystemversion, mstrVMName, Nothing)
 
 
                 End If
@@ -254,15 +254,15 @@ L0:
                 If mVariables.IS_RESOURCE_HOST Then
                     Dim strCurrentOSVersion As String
 
-                    strCurrentOSVersion = HYMIw.GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
-                    mDicVMState = HYMIw.GetVMState(mstrHostName, mstrUserName, mstrPassword, strCurrentOSVersion, "", mstrVMList)
+                    strCurrentOSVersion = mfunctions.GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
+                    mDicVMState = mfunctions.GetVMState(mstrHostName, mstrUserName, mstrPassword, strCurrentOSVersion, "", mstrVMList)
 
 
                 ElseIf mVariables.IS_RESOURCE_VM Then
                     Dim stroperatingsystemversion As String
 
-                    stroperatingsystemversion = HYMIw.GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
-                    mDicVMState = HYMIw.GetVMState(mstrHostName, mstrUserName, mstrPassword, stroperatingsystemversion, mstrVMName, Nothing)
+                    stroperatingsystemversion = mfunctions.GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
+                    mDicVMState = mfunctions.GetVMState(mstrHostName, mstrUserName, mstrPassword, stroperatingsystemversion, mstrVMName, Nothing)
 
 
                 End If
@@ -282,12 +282,12 @@ L0:
         strCollectionEndTime = Format(DateTime.Now(), "dd MMM, yyyy, hh:mm:ss tt")
         ' The status is keyed by domain, host or VM name, depending on which resource flag is set.
         If mVariables.IS_RESOURCE_DOMAIN Then
-            HYMIw.SetReportCollectionStatus(mstrDomainName, mstrReportID, mstrTabName, mstrReportDBName, strCurrentStatus, "VMSettings", TimeStamp, strCollectionEndTime)
+            mfunctions.SetReportCollectionStatus(mstrDomainName, mstrReportID, mstrTabName, mstrReportDBName, strCurrentStatus, "VMSettings", TimeStamp, strCollectionEndTime)
         ElseIf mVariables.IS_RESOURCE_HOST Then
-            HYMIw.SetReportCollectionStatus(mstrHostName, mstrReportID, mstrTabName, mstrReportDBName, strCurrentStatus, "VMSettings", TimeStamp, strCollectionEndTime)
+            mfunctions.SetReportCollectionStatus(mstrHostName, mstrReportID, mstrTabName, mstrReportDBName, strCurrentStatus, "VMSettings", TimeStamp, strCollectionEndTime)
         ElseIf mVariables.IS_RESOURCE_VM Then
 
-            HYMIw.SetReportCollectionStatus(mstrVMName, mstrReportID, mstrTabName, mstrReportDBName, strCurrentStatus, "VMSettings", TimeStamp, strCollectionEndTime)
+            mfunctions.SetReportCollectionStatus(mstrVMName, mstrReportID, mstrTabName, mstrReportDBName, strCurrentStatus, "VMSettings", TimeStamp, strCollectionEndTime)
         End If
 L0:
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
@@ -325,8 +325,8 @@ L1:
             strHostName = mstrHostName
             strDomainName = mstrDomainName
 
-            If HYMIw.IsHostPinging(strHostName, lLngNetStatus) AndAlso HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) = True Then
-                strWindowsVersion = HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+            If mfunctions.IsHostPinging(strHostName, lLngNetStatus) AndAlso mfunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) = True Then
+                strWindowsVersion = mfunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                 ' Version prefixes 6.0 and 6.1 (Windows Server 2008 and 2008 R2) use the original
                 ' root\virtualization namespace. Every other version uses root\virtualization\v2.
                 ' Each section repeats this choice and opens its own scope.
@@ -515,24 +515,24 @@ L1:
     ''' and compares TableName with every ADOX table whose Type is "TABLE", which leaves out views
     ''' and system tables.
     ''' </summary>
-    Private Function IsNameExistsInMDB(ByVal msz As String, ByRef TableName As String) As Boolean
+    Private Function IsNameExistsInMDB(ByVal strDatabasePath As String, ByRef TableName As String) As Boolean
 
-        Dim objExl As Object
+        Dim objCatalog As Object
         Dim objTbl As Object
         Dim cnRequest As Object = Nothing
         Dim blnTableExists As Boolean = False
-        If Len(msz) = 0 Then
+        If Len(strDatabasePath) = 0 Then
             Exit Function
         End If
-        objExl = CreateObject("ADOX.Catalog")
+        objCatalog = CreateObject("ADOX.Catalog")
         objTbl = CreateObject("ADOX.Table")
         cnRequest = CreateObject("ADODB.Connection")
 
         'Open our database
-        cnRequest.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & msz)
-        objExl.ActiveConnection = cnRequest
+        cnRequest.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & strDatabasePath)
+        objCatalog.ActiveConnection = cnRequest
         'Enumerate all tables
-        For Each objTbl In objExl.Tables
+        For Each objTbl In objCatalog.Tables
             'Display only tables
             If objTbl.Type = "TABLE" Then
                 If (objTbl.Name = TableName) Then
@@ -541,7 +541,7 @@ L1:
             End If
 
         Next
-        objExl = Nothing
+        objCatalog = Nothing
         objTbl = Nothing
         mGlob.CloseConnection(cnRequest)
         cnRequest = Nothing
@@ -602,7 +602,7 @@ L1:
 
                 ' Processes queued window messages so the dialog and its cancel button stay
                 ' responsive between sections.
-                If oBU8f.GetInputState() <> 0 Then
+                If mDeclarations.GetInputState() <> 0 Then
                     System.Windows.Forms.Application.DoEvents()
                 End If
                 Dim objConnectionScope As ManagementScope = Nothing
@@ -612,9 +612,9 @@ L1:
                 objProcessingDlg.SetReportDescription("Collecting Memory Information for " & Quotes(strHostName) & Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
 
                 Dim lLngNetStatus As Long = 0
-                If HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
-                    If HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                        strWindowsVersion = HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                If mfunctions.IsHostPinging(strHostName, lLngNetStatus) Then
+                    If mfunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                        strWindowsVersion = mfunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                         If strWindowsVersion.StartsWith("6.0") Or strWindowsVersion.StartsWith("6.1") Then
                             objConnectionScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
                         Else
@@ -681,7 +681,7 @@ L1:
                                         strcharackers = ""
                                         strVMMemoryStatus = ""
                                         ullMemBuffer = 0
-                                        HYMIw.GetVMMemoryStatus(strHostName, strComputer, mstrUserName, mstrPassword, strVMMemoryStatus)
+                                        mfunctions.GetVMMemoryStatus(strHostName, strComputer, mstrUserName, mstrPassword, strVMMemoryStatus)
 
                                         VMSummaryInformation.GetMemoryInformation(strList, objConnectionScope, ullMaxSize, ullMinSize, uintStartupMemory, blnMemoryEnabled, uinmemoryBuffer, size7, strDynamicMemory)
 
@@ -789,10 +789,10 @@ L1:
                 Else
                     ' An unreachable host is recorded with the network status code instead of an
                     ' exception number.
-                    HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetCurrentStatusReport", "Memory", TimeStamp)
+                    mfunctions.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetCurrentStatusReport", "Memory", TimeStamp)
                 End If
             Catch ex As Exception
-                HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetCurrentStatusReport", "Memory", TimeStamp)
+                mfunctions.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetCurrentStatusReport", "Memory", TimeStamp)
             End Try
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "GetMemorySettingsReport")
@@ -835,7 +835,7 @@ L1:
             End If
             Try
 
-                If oBU8f.GetInputState() <> 0 Then
+                If mDeclarations.GetInputState() <> 0 Then
                     System.Windows.Forms.Application.DoEvents()
                 End If
                 Dim objConnectionScope As ManagementScope = Nothing
@@ -845,9 +845,9 @@ L1:
                 objProcessingDlg.SetReportDescription("Collecting Processor Information for " & Quotes(strHostName) & Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
 
                 Dim lLngNetStatus As Long = 0
-                If HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
-                    If HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                        strWindowsVersion = HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                If mfunctions.IsHostPinging(strHostName, lLngNetStatus) Then
+                    If mfunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                        strWindowsVersion = mfunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                         If strWindowsVersion.StartsWith("6.0") Or strWindowsVersion.StartsWith("6.1") Then
                             objConnectionScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
                         Else
@@ -909,7 +909,7 @@ L1:
                                         strState = ""
 
 
-                                        HYMIw.GetVMProcessorStatus(strHostName, strComputer, mstrUserName, mstrPassword, strState)
+                                        mfunctions.GetVMProcessorStatus(strHostName, strComputer, mstrUserName, mstrPassword, strState)
                                         ' Processor count, limit and reserve come only from
                                         ' running VMs, so stopped VMs show 0. Role,
                                         ' characteristics and clock speeds are read for every VM.
@@ -919,8 +919,8 @@ L1:
                                         End If
 
 
-                                        intnumberofnumanodes = HYMIw.GetNumberofNUMAnodes(strHostName, strComputer, mstrUserName, mstrPassword)
-                                        HYMIw.GetVMProcessorInfo(strHostName, strComputer, mstrUserName, mstrPassword, strComputerRole, strNumberofProcessor, strCharacture, strCurrentClockSpeed, strExternalclockSpeed)
+                                        intnumberofnumanodes = mfunctions.GetNumberofNUMAnodes(strHostName, strComputer, mstrUserName, mstrPassword)
+                                        mfunctions.GetVMProcessorInfo(strHostName, strComputer, mstrUserName, mstrPassword, strComputerRole, strNumberofProcessor, strCharacture, strCurrentClockSpeed, strExternalclockSpeed)
 
                                         If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Processor" Then
                                             mDTReportData.Rows(intcurrentrow1)(strComputer) = ""
@@ -988,10 +988,10 @@ L1:
 
                     End If
                 Else
-                    HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetProcessorSettingsReport", "VMSettings", TimeStamp)
+                    mfunctions.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetProcessorSettingsReport", "VMSettings", TimeStamp)
                 End If
             Catch ex As Exception
-                HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetProcessorSettingsReport", "VMSettings", TimeStamp)
+                mfunctions.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetProcessorSettingsReport", "VMSettings", TimeStamp)
             End Try
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "GetProcessorSettingsReport")
@@ -1018,7 +1018,7 @@ L1:
             End If
             Try
 
-                If oBU8f.GetInputState() <> 0 Then
+                If mDeclarations.GetInputState() <> 0 Then
                     System.Windows.Forms.Application.DoEvents()
                 End If
                 Dim objConnectionScope As ManagementScope = Nothing
@@ -1027,9 +1027,9 @@ L1:
                 objProcessingDlg.SetReportDescription("Collecting Networking Information for " & Quotes(strHostName) & Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
 
                 Dim lLngNetStatus As Long = 0
-                If HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
-                    If HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                        strWindowsVersion = HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                If mfunctions.IsHostPinging(strHostName, lLngNetStatus) Then
+                    If mfunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                        strWindowsVersion = mfunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                         If strWindowsVersion.StartsWith("6.0") Or strWindowsVersion.StartsWith("6.1") Then
                             objConnectionScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
 
@@ -1087,15 +1087,15 @@ L1:
                                                 If (ullNetworkFlag = True) Then
                                                     VMSummaryInformation.GetAdapterInformation(strComputer, objConnectionScope, strNetAdapterName)
                                                     VMSummaryInformation.GetVirtualSwitch(strComputer, objConnectionScope, strConnectionInfo, strAdapterType, strConnectionType)
-                                                    strIP4Address = HYMIw.GetVMIPAddress(strComputer, strHostName, mstrUserName, mstrPassword)
+                                                    strIP4Address = mfunctions.GetVMIPAddress(strComputer, strHostName, mstrUserName, mstrPassword)
                                                 Else
                                                     VMSummaryInformation.GetAdapterInformation(strComputer, objConnectionScope, strNetAdapterName)
                                                     VMSummaryInformation.GetVirtualSwitchForV(strComputer, objConnectionScope, strConnectionInfo, strConnectionType)
-                                                    strIP4Address = HYMIw.GetVMIPAddress(strComputer, strHostName, mstrUserName, mstrPassword)
-                                                    strAdapterType = HYMIw.GetVirtualSwitchType(strComputer, strHostName, mstrUserName, mstrPassword, strConnectionInfo)
+                                                    strIP4Address = mfunctions.GetVMIPAddress(strComputer, strHostName, mstrUserName, mstrPassword)
+                                                    strAdapterType = mfunctions.GetVirtualSwitchType(strComputer, strHostName, mstrUserName, mstrPassword, strConnectionInfo)
                                                 End If
                                             Catch ex As Exception
-                                                HYMIw.SetErrorInfo(strBookSQL, strComputer, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetNetworkingStatusReport", "Networking", TimeStamp)
+                                                mfunctions.SetErrorInfo(strBookSQL, strComputer, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetNetworkingStatusReport", "Networking", TimeStamp)
 
                                             End Try
 
@@ -1150,11 +1150,11 @@ L1:
 
                     End If
                 Else
-                    HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetNetworkingSettingsReport", "VMSettings", TimeStamp)
+                    mfunctions.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetNetworkingSettingsReport", "VMSettings", TimeStamp)
                 End If
 
             Catch ex As Exception
-                HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetNetworkingSettingsReport", "VMSettings", TimeStamp)
+                mfunctions.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetNetworkingSettingsReport", "VMSettings", TimeStamp)
             End Try
 
         Catch ex As Exception
@@ -1182,7 +1182,7 @@ L1:
             End If
             Try
 
-                If oBU8f.GetInputState() <> 0 Then
+                If mDeclarations.GetInputState() <> 0 Then
                     System.Windows.Forms.Application.DoEvents()
                 End If
                 Dim objConnectionScope As ManagementScope = Nothing
@@ -1191,8 +1191,8 @@ L1:
                 objProcessingDlg.SetReportDescription("Collecting Replication Information for " & Quotes(strHostName) & Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
 
                 Dim lLngNetStatus As Long = 0
-                If HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
-                    If HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                If mfunctions.IsHostPinging(strHostName, lLngNetStatus) Then
+                    If mfunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
                         ' Replication is always read from the v2 namespace, whatever the Windows
                         ' version. On hosts where that namespace cannot be reached, no replication
                         ' rows reach the database.
@@ -1258,8 +1258,8 @@ L1:
                                         ' state. A failure is logged with the VM name and leaves
                                         ' its cells empty.
                                         Try
-                                            HYMIw.GetReplicationInfo(strHostName, strComputer, mstrUserName, mstrPassword, strstatus, strreplicationHealth, strreplicationType, strreplicationKey)
-                                            HYMIw.GetReplicationSettings(strHostName, strComputer, mstrUserName, mstrPassword, strPrimaryServer, strReplicaServer)
+                                            mfunctions.GetReplicationInfo(strHostName, strComputer, mstrUserName, mstrPassword, strstatus, strreplicationHealth, strreplicationType, strreplicationKey)
+                                            mfunctions.GetReplicationSettings(strHostName, strComputer, mstrUserName, mstrPassword, strPrimaryServer, strReplicaServer)
 
                                         Catch ex As Exception
                                             WriteToLog(Err.Number, ex.Message & " Collecting data for " & strComputer, CLASS_NAME, "GetReplicationStatusReport")
@@ -1336,11 +1336,11 @@ L1:
 
                     End If
                 Else
-                    HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetReplicationSettingsReport", "VMSettings", TimeStamp)
+                    mfunctions.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetReplicationSettingsReport", "VMSettings", TimeStamp)
                 End If
 
             Catch ex As Exception
-                HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetReplicationSettingsReport", "VMSettings", TimeStamp)
+                mfunctions.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetReplicationSettingsReport", "VMSettings", TimeStamp)
             End Try
 
         Catch ex As Exception
@@ -1372,7 +1372,7 @@ L1:
                 mDTReportData.Rows.Add("Hard Disk")
             End If
             Try
-                If oBU8f.GetInputState() <> 0 Then
+                If mDeclarations.GetInputState() <> 0 Then
                     System.Windows.Forms.Application.DoEvents()
                 End If
                 Dim objConnectionScope As ManagementScope = Nothing
@@ -1381,9 +1381,9 @@ L1:
                 objProcessingDlg.SetReportDescription("Collecting HardDisk Information for " & Quotes(strHostName) & Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
 
                 Dim lLngNetStatus As Long = 0
-                If HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
-                    If HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                        strWindowsVersion = HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                If mfunctions.IsHostPinging(strHostName, lLngNetStatus) Then
+                    If mfunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                        strWindowsVersion = mfunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                         If strWindowsVersion.StartsWith("6.0") Or strWindowsVersion.StartsWith("6.1") Then
                             objConnectionScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
                             blnVhdxVersion = False
@@ -1628,10 +1628,10 @@ L1:
 
                     End If
                 Else
-                    HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetHardDiskSettingsReport", "VMSettings", TimeStamp)
+                    mfunctions.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetHardDiskSettingsReport", "VMSettings", TimeStamp)
                 End If
             Catch ex As Exception
-                HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetHardDiskSettingsReport", "VMSettings", TimeStamp)
+                mfunctions.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetHardDiskSettingsReport", "VMSettings", TimeStamp)
             End Try
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "GetHardDiskSettingsReport")
@@ -1657,7 +1657,7 @@ L1:
             End If
             Try
 
-                If oBU8f.GetInputState() <> 0 Then
+                If mDeclarations.GetInputState() <> 0 Then
                     System.Windows.Forms.Application.DoEvents()
                 End If
                 Dim objConnectionScope As ManagementScope = Nothing
@@ -1667,9 +1667,9 @@ L1:
                 objProcessingDlg.SetReportDescription("Collecting Integration Services Information for " & Quotes(strHostName) & Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
 
                 Dim lLngNetStatus As Long = 0
-                If HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
-                    If HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                        strWindowsVersion = HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                If mfunctions.IsHostPinging(strHostName, lLngNetStatus) Then
+                    If mfunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                        strWindowsVersion = mfunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                         If strWindowsVersion.StartsWith("6.0") Or strWindowsVersion.StartsWith("6.1") Then
                             objConnectionScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
                         Else
@@ -1718,7 +1718,7 @@ L1:
                                         ' VMs. Stopped VMs get "" in all five rows.
                                         If objDictionaryEntry.Value = "Running" Then
 
-                                            HYMIw.GetVMIntegerationServices(strHostName, strComputer, mstrUserName, mstrPassword, strOperatingSystemsDown, strtimesynchronization, strDataexchange, strHeartBeat, strVolume)
+                                            mfunctions.GetVMIntegerationServices(strHostName, strComputer, mstrUserName, mstrPassword, strOperatingSystemsDown, strtimesynchronization, strDataexchange, strHeartBeat, strVolume)
 
                                         End If
 
@@ -1775,10 +1775,10 @@ L1:
 
                     End If
                 Else
-                    HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetIntegrationServicesReport", "VMSettings", TimeStamp)
+                    mfunctions.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetIntegrationServicesReport", "VMSettings", TimeStamp)
                 End If
             Catch ex As Exception
-                HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetIntegrationServicesReport", "VMSettings", TimeStamp)
+                mfunctions.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetIntegrationServicesReport", "VMSettings", TimeStamp)
             End Try
             ' Final progress update. It runs even when the section above failed.
             objProcessingDlg.SetProgress(intCounter, intVMCount)
@@ -1806,7 +1806,7 @@ L1:
             End If
             Try
 
-                If oBU8f.GetInputState() <> 0 Then
+                If mDeclarations.GetInputState() <> 0 Then
                     System.Windows.Forms.Application.DoEvents()
                 End If
                 Dim objConnectionScope As ManagementScope = Nothing
@@ -1815,9 +1815,9 @@ L1:
                 objProcessingDlg.SetReportDescription("Collecting DVD Drive Information for " & Quotes(strHostName) & Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
 
                 Dim lLngNetStatus As Long = 0
-                If HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
-                    If HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                        strWindowsVersion = HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                If mfunctions.IsHostPinging(strHostName, lLngNetStatus) Then
+                    If mfunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                        strWindowsVersion = mfunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                         If strWindowsVersion.StartsWith("6.0") Or strWindowsVersion.StartsWith("6.1") Then
                             objConnectionScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
 
@@ -1875,7 +1875,7 @@ L1:
                                             End If
 
                                         Catch ex As Exception
-                                            HYMIw.SetErrorInfo(strBookSQL, strComputer, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetDVDDriveReport", "DVDDrive", TimeStamp)
+                                            mfunctions.SetErrorInfo(strBookSQL, strComputer, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetDVDDriveReport", "DVDDrive", TimeStamp)
                                         End Try
 
 
@@ -1926,10 +1926,10 @@ L1:
 
                     End If
                 Else
-                    HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetDVDDriveReport", "VMSettings", TimeStamp)
+                    mfunctions.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetDVDDriveReport", "VMSettings", TimeStamp)
                 End If
             Catch ex As Exception
-                HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetDVDDriveReport", "VMSettings", TimeStamp)
+                mfunctions.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetDVDDriveReport", "VMSettings", TimeStamp)
             End Try
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "GetDVDDriveReport")
@@ -1950,7 +1950,7 @@ L1:
             End If
             Try
 
-                If oBU8f.GetInputState() <> 0 Then
+                If mDeclarations.GetInputState() <> 0 Then
                     System.Windows.Forms.Application.DoEvents()
                 End If
                 Dim objConnectionScope As ManagementScope = Nothing
@@ -1960,9 +1960,9 @@ L1:
                 objProcessingDlg.SetReportDescription("Collecting Snapshots Information for " & Quotes(strHostName) & Space(1) & "in" & Space(1) & Quotes(mstrDomainName) & "...")
 
                 Dim lLngNetStatus As Long = 0
-                If HYMIw.IsHostPinging(strHostName, lLngNetStatus) Then
-                    If HYMIw.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
-                        strWindowsVersion = HYMIw.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                If mfunctions.IsHostPinging(strHostName, lLngNetStatus) Then
+                    If mfunctions.IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strDomainName) Then
+                        strWindowsVersion = mfunctions.GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
                         If strWindowsVersion.StartsWith("6.0") Or strWindowsVersion.StartsWith("6.1") Then
                             objConnectionScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
                         Else
@@ -1993,7 +1993,7 @@ L1:
                                         objProcessingDlg.SetProgress(intCounter, intVMCount)
                                         Dim arrSnapshots As ManagementBaseObject() = Nothing
                                         Dim intcurrentrow1 As Int32 = intcurrentRow
-                                        Dim strtotalsnapshots1 As String = ""
+                                        Dim strSnapshotNames As String = ""
                                         If Not mDTReportData.Columns.Contains(strSnapshotsHostName) Then mDTReportData.Columns.Add(strSnapshotsHostName, GetType(String))
 
                                         Try
@@ -2009,7 +2009,7 @@ L1:
                                                 ' ElementName holds each snapshot's display name.
                                                 ' The names are also joined with commas for the VM's
                                                 ' row in AllSettingTable.
-                                                strtotalsnapshots1 += arrStrVMsnapshots("ElementName") & ","
+                                                strSnapshotNames += arrStrVMsnapshots("ElementName") & ","
                                                 ' While the cursor is inside the existing rows, the
                                                 ' snapshot goes into the next row. Past the end, a
                                                 ' new row is appended first, and it has no
@@ -2065,7 +2065,7 @@ L1:
                                             If String.Equals(dicSnapshot.Key, strSnapshotsHostName) Then
                                                 ' TrimEnd removes the final comma. "a,b," becomes
                                                 ' "a,b", and a VM with no snapshots gets "".
-                                                AllSettingTable.Rows(dicSnapshot.Value)("Snapshots Name") = strtotalsnapshots1.TrimEnd(",")
+                                                AllSettingTable.Rows(dicSnapshot.Value)("Snapshots Name") = strSnapshotNames.TrimEnd(",")
                                                 Exit For
                                             End If
                                         Next
@@ -2082,10 +2082,10 @@ L1:
 
                     End If
                 Else
-                    HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetSnapshotsReport", "VMSettings", TimeStamp)
+                    mfunctions.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, CInt(lLngNetStatus), "Unable to Bind to computer", CLASS_NAME, "GetSnapshotsReport", "VMSettings", TimeStamp)
                 End If
             Catch ex As Exception
-                HYMIw.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetSnapshotsReport", "VMSettings", TimeStamp)
+                mfunctions.SetErrorInfo(strBookSQL, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, CLASS_NAME, "GetSnapshotsReport", "VMSettings", TimeStamp)
             End Try
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, CLASS_NAME, "GetSnapshotsReport")

@@ -22,10 +22,10 @@ Partial Public Class VMSnapshotsInfo
         Dim rsAllData As Object = Nothing
         Dim cnDB As Object = Nothing
         Dim cnHostList As Object = Nothing
-        Dim blnCnFlag As Boolean = False
-        Dim blnRsFlag As Boolean = False
-        Dim blnCnFlag2 As Boolean = False
-        Dim blnRsFlag2 As Boolean = False
+        Dim blnDBConnOpen As Boolean = False
+        Dim blnAllDataRsOpen As Boolean = False
+        Dim blnHostListConnOpen As Boolean = False
+        Dim blnSnapshotsRsOpen As Boolean = False
 
         Dim strVMName As String = String.Empty
         Dim strSnapshotDescription As String = String.Empty
@@ -112,7 +112,7 @@ Partial Public Class VMSnapshotsInfo
                 strTargetComputerName = prmTarget
                 strTabName = mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
                 ' The profile list table is filtered by profile name as well as by domain.
-                strCriteria = strCriteria & " AND [Profile Name] = " & mGlob.Quotes(el)
+                strCriteria = strCriteria & " AND [Profile Name] = " & mGlob.Quotes(mstrScanProfileName)
             End If
             strSnapshotsTableName = "SELECT * from " & strTabName & " WHERE " & strCriteria
 
@@ -125,30 +125,30 @@ Partial Public Class VMSnapshotsInfo
             objProcessingDlg.SetProgress(lngCtr, lngTotal)
 
             If ADConnectionManager.BackEndDatabase = 0 Then
-                blnCnFlag = OpenConnection(cnDB, prmTarget)
+                blnDBConnOpen = OpenConnection(cnDB, prmTarget)
                 ' "where 1=2" matches no rows. The recordset opens empty with the table's columns
                 ' and is used only to append records.
-                blnRsFlag = OpenRecordSet(rsAllData, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotAllInfo where 1=2", cnDB, 0, 3, 3)
+                blnAllDataRsOpen = OpenRecordSet(rsAllData, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotAllInfo where 1=2", cnDB, 0, 3, 3)
                 ' A second connection reads the host list, so its cursor stays open while records
                 ' are added through cnDB.
-                blnCnFlag2 = OpenConnection(cnHostList, prmTarget)
-                blnRsFlag2 = OpenRecordSet(rsSnapshots, strSnapshotsTableName, cnHostList, 0, 1, 3)
+                blnHostListConnOpen = OpenConnection(cnHostList, prmTarget)
+                blnSnapshotsRsOpen = OpenRecordSet(rsSnapshots, strSnapshotsTableName, cnHostList, 0, 1, 3)
             Else
-                blnCnFlag = OpenDBConnectionEx(cnDB, prmTarget)
-                blnRsFlag = OpenRecordsetEx(cnDB, rsAllData, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotAllInfo where 1=2")
+                blnDBConnOpen = OpenDBConnectionEx(cnDB, prmTarget)
+                blnAllDataRsOpen = OpenRecordsetEx(cnDB, rsAllData, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotAllInfo where 1=2")
 
-                blnCnFlag2 = OpenDBConnectionEx(cnHostList, prmTarget)
-                blnRsFlag2 = OpenRecordsetEx(cnHostList, rsSnapshots, strSnapshotsTableName)
+                blnHostListConnOpen = OpenDBConnectionEx(cnHostList, prmTarget)
+                blnSnapshotsRsOpen = OpenRecordsetEx(cnHostList, rsSnapshots, strSnapshotsTableName)
             End If
 
             ' Each close below runs only when its own open succeeded. The closes run in reverse
             ' order of opening: host recordset, host connection, result recordset, result
             ' connection.
-            If blnCnFlag = True Then
+            If blnDBConnOpen = True Then
 
-                If blnRsFlag = True Then
-                    If blnCnFlag2 = True Then
-                        If blnRsFlag2 = True Then
+                If blnAllDataRsOpen = True Then
+                    If blnHostListConnOpen = True Then
+                        If blnSnapshotsRsOpen = True Then
                             ' The cancel flag is checked once per host row. A host already being
                             ' processed runs to the end before the loop stops.
                             Do While (Not mblnReportCollectionCanceled) And (Not rsSnapshots.EOF)
@@ -208,11 +208,11 @@ Partial Public Class VMSnapshotsInfo
                                     ' Only a failed ping is recorded as "Unable to Bind to
                                     ' computer". A host that answers but fails the hosting check
                                     ' is skipped without any record.
-                                    If HyperVHelper.IsHostPinging(CStr(strHostList), i64PingReply) Then
+                                    If HyperVHelper.IsHostPinging(strHostList, i64PingReply) Then
 
-                                        If HyperVHelper.IsHostingComputerSystem(CStr(strHostList), mstrUserName, mstrPassword, CStr(strDomainName)) Then
-                                            strOSVersionInfo = HyperVHelper.GetWindowsVersion(CStr(strHostList), mstrUserName, mstrPassword)
-                                            strOSVersionInfo = HyperVHelper.GetWindowsVersion(CStr(strHostList), mstrUserName, mstrPassword)
+                                        If HyperVHelper.IsHostingComputerSystem(strHostList, mstrUserName, mstrPassword, strDomainName) Then
+                                            strOSVersionInfo = HyperVHelper.GetWindowsVersion(strHostList, mstrUserName, mstrPassword)
+                                            strOSVersionInfo = HyperVHelper.GetWindowsVersion(strHostList, mstrUserName, mstrPassword)
                                             ' Hosts reporting version 6.0 or 6.1 (Windows Server
                                             ' 2008 and 2008 R2) are queried through
                                             ' root\virtualization. All other hosts use
@@ -244,7 +244,7 @@ Partial Public Class VMSnapshotsInfo
                                                 ' state is stored with every record and decides
                                                 ' whether processor and integration details are
                                                 ' read.
-                                                VMStatus = HyperVHelper.GetVMState(CStr(strHostList), mstrUserName, mstrPassword, strOSVersionInfo, "", Nothing)
+                                                VMStatus = HyperVHelper.GetVMState(strHostList, mstrUserName, mstrPassword, strOSVersionInfo, "", Nothing)
 
                                                 If Not VMStatus Is Nothing Then
                                                     If VMStatus.Count > 0 Then
@@ -648,7 +648,7 @@ Partial Public Class VMSnapshotsInfo
                             Else
                                 CloseRecordsetEx(rsSnapshots)
                             End If
-                            blnRsFlag2 = False
+                            blnSnapshotsRsOpen = False
 
                         End If
 
@@ -657,7 +657,7 @@ Partial Public Class VMSnapshotsInfo
                         Else
                             CloseDBConnectionEx(cnHostList)
                         End If
-                        blnCnFlag2 = False
+                        blnHostListConnOpen = False
 
                     End If
                     If ADConnectionManager.BackEndDatabase = 0 Then
@@ -665,7 +665,7 @@ Partial Public Class VMSnapshotsInfo
                     Else
                         CloseRecordsetEx(rsAllData)
                     End If
-                    blnRsFlag = False
+                    blnAllDataRsOpen = False
 
                 End If
 
@@ -674,7 +674,7 @@ Partial Public Class VMSnapshotsInfo
                 Else
                     CloseDBConnectionEx(cnDB)
                 End If
-                blnCnFlag = False
+                blnDBConnOpen = False
 
             End If
 
@@ -683,28 +683,28 @@ Partial Public Class VMSnapshotsInfo
             ' recorded against any host.
             WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsAllInfo")
         Finally
-            If blnRsFlag2 = True Then
+            If blnSnapshotsRsOpen = True Then
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     CloseRecordset(rsSnapshots, True)
                 Else
                     CloseRecordsetEx(rsSnapshots)
                 End If
             End If
-            If blnCnFlag2 = True Then
+            If blnHostListConnOpen = True Then
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     CloseConnection(cnHostList)
                 Else
                     CloseDBConnectionEx(cnHostList)
                 End If
             End If
-            If blnRsFlag = True Then
+            If blnAllDataRsOpen = True Then
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     CloseRecordset(rsAllData, True)
                 Else
                     CloseRecordsetEx(rsAllData)
                 End If
             End If
-            If blnCnFlag = True Then
+            If blnDBConnOpen = True Then
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     CloseConnection(cnDB)
                 Else

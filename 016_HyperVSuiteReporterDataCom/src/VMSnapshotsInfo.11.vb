@@ -19,7 +19,7 @@ Partial Public Class VMSnapshotsInfo
         Dim adcConnection2 As Object = Nothing
         Dim adcConnection As Object = Nothing
         Dim blnConnSuccess As Boolean = False
-        Dim blnRs2FromOpen As Boolean = False
+        Dim blnSnapshotsInfoRSOpen As Boolean = False
         Dim objMgmtPath As ManagementPath = Nothing
         Dim objMgmtScope As ManagementScope = Nothing
         Dim VMsDic As Dictionary(Of String, String) = New Dictionary(Of String, String)
@@ -86,13 +86,13 @@ Partial Public Class VMSnapshotsInfo
                 blnConnSuccess = mGlob.OpenConnection(adcConnection, strConnectionString)
                 ' The condition 1=2 returns no rows, so the recordset carries only the table's
                 ' columns and is used purely for appending.
-                blnRs2FromOpen = mGlob.OpenRecordSet(adcRS2, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2", adcConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
+                blnSnapshotsInfoRSOpen = mGlob.OpenRecordSet(adcRS2, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2", adcConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
                 blnConnSuccess = mGlob.OpenDBConnectionEx(adcConnection, strConnectionString)
-                blnRs2FromOpen = mGlob.OpenRecordsetEx(adcConnection, adcRS2, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2")
+                blnSnapshotsInfoRSOpen = mGlob.OpenRecordsetEx(adcConnection, adcRS2, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2")
             End If
             If blnConnSuccess Then
-                If blnRs2FromOpen Then
+                If blnSnapshotsInfoRSOpen Then
                     Try
                         SnapshotDic = Nothing
                         objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbCrLf, HostName))

@@ -25,7 +25,7 @@ Partial Public Class VMSnapshotsInfo
         Dim lngCurrentRecord As Integer
         Dim lngHostsCount As Integer
 
-        Dim blnBooleanFlag As Boolean
+        Dim blnRecordsetOpen As Boolean
         Dim blnOutputSuccess As Boolean
         Dim strOutput As String
 
@@ -94,13 +94,13 @@ Partial Public Class VMSnapshotsInfo
                         If Not hshVMDetails Is Nothing AndAlso hshVMDetails.Count > 0 Then
                             lngHostsCount = hshVMDetails.Count
                         Else
-                            WriteToLog(Err.Number, "Unable to get VM for -" & CStr(strHostName), "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReportForHost")
+                            WriteToLog(Err.Number, "Unable to get VM for -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReportForHost")
                             Exit Sub
                         End If
                     End If
                 End If
             Else
-                WriteToLog(Err.Number, "Unable to Bind to computer -" & CStr(strHostName), "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReportForHost")
+                WriteToLog(Err.Number, "Unable to Bind to computer -" & strHostName, "DataCollection-VMSnapshotsInfo", "GetSnapshotsNetworkReportForHost")
                 Exit Sub
             End If
 
@@ -115,15 +115,15 @@ Partial Public Class VMSnapshotsInfo
                 blnOutputSuccess = OpenConnection(oConnection, pstrDBFilePath)
                 ' The "where 1=2" filter returns no rows, giving an empty recordset with the
                 ' table's columns that is used only for AddNew.
-                blnBooleanFlag = OpenRecordSet(oRecordSet, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2", oConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnRecordsetOpen = OpenRecordSet(oRecordSet, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2", oConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
                 blnOutputSuccess = OpenDBConnectionEx(oConnection, pstrDBFilePath)
-                blnBooleanFlag = OpenRecordsetEx(oConnection, oRecordSet, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2")
+                blnRecordsetOpen = OpenRecordsetEx(oConnection, oRecordSet, "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2")
             End If
 
             If blnOutputSuccess Then
 
-                If blnBooleanFlag Then
+                If blnRecordsetOpen Then
 
                     Try
 

@@ -17,7 +17,7 @@ Partial Public Class VMSnapshotsInfo
         Const sProcName As String = "GetSnapshotsManagementReportForHost"
 
         Dim intVMCount As Integer
-        Dim intVMCount3 As Integer = 0
+        Dim intVMsProcessed As Integer = 0
 
         Dim objConnection As Object = Nothing
         Dim objRecordSet As Object = Nothing
@@ -110,7 +110,7 @@ Partial Public Class VMSnapshotsInfo
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & _
                                               mGlob.Quotes(mstrHostName) & "...")
 
-            objProcessingDlg.SetProgress(intVMCount3, intVMCount)
+            objProcessingDlg.SetProgress(intVMsProcessed, intVMCount)
 
             Dim blnConnStatus As Boolean = False
             Dim blnRecordSetStatus As Boolean = False
@@ -233,8 +233,8 @@ Partial Public Class VMSnapshotsInfo
 
                             End If
 
-                            intVMCount3 += 1
-                            objProcessingDlg.SetProgress(intVMCount3, intVMCount)
+                            intVMsProcessed += 1
+                            objProcessingDlg.SetProgress(intVMsProcessed, intVMCount)
                         Next
                     Catch ex As System.Exception
                         ' An exception here stops the remaining VMs, but rows already updated stay

@@ -6,7 +6,7 @@ Partial Public Class VMSnapshotsInfo
     ''' <summary>
     ''' Holds the profile name that filters the host list when the profile set is chosen.
     ''' </summary>
-    Private el As String
+    Private mstrScanProfileName As String
 
 #Region "Sub to Obtain the Snapshots Information"
 
@@ -69,7 +69,7 @@ Partial Public Class VMSnapshotsInfo
                 strHostTableName = mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
                 ' Profiles add a second filter, so the host query and the row count must share
                 ' this clause.
-                mstrWhereClause = mstrWhereClause & " AND [Profile Name] = " & mGlob.Quotes(el)
+                mstrWhereClause = mstrWhereClause & " AND [Profile Name] = " & mGlob.Quotes(mstrScanProfileName)
             End If
             ' This query runs against the report database through the recordset calls, not against
             ' WMI.

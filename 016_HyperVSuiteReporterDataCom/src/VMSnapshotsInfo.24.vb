@@ -44,7 +44,7 @@ Partial Public Class VMSnapshotsInfo
       Dim PingStatus As Long = 0
       Dim iCount As UShort = 0
       Dim sColDetail As String = ""
-      Dim objcol1 As Management.ManagementBaseObject
+      Dim objSnapshotItem As Management.ManagementBaseObject
 
       Try
         strCurrentHost = mstrHostName
@@ -147,14 +147,14 @@ Partial Public Class VMSnapshotsInfo
                 sColDetail = ""
 
                 If Not IsNothing(arrQueryResult) Then
-                  For Each objcol1 In arrQueryResult
+                  For Each objSnapshotItem In arrQueryResult
                     objRecordset.AddNew()
                     objRecordset("DomainName") = strDomainName
                     objRecordset("Host Name") = strCurrentHost
                     objRecordset("VM Name") = strVMName
-                    objRecordset("Snapshot Name") = objcol1("ElementName")
+                    objRecordset("Snapshot Name") = objSnapshotItem("ElementName")
 
-                    strSnapshotName = objcol1("ElementName")
+                    strSnapshotName = objSnapshotItem("ElementName")
 
                     ' These are reset for each snapshot so values left by a previous snapshot
                     ' are never written to the next row.
@@ -283,7 +283,7 @@ Partial Public Class VMSnapshotsInfo
 
       Dim PingStatus As Long = 0
 
-      Dim objcol1 As Management.ManagementBaseObject
+      Dim objSnapshotItem As Management.ManagementBaseObject
       Dim dictLoggedUsers As Dictionary(Of String, LoggedOnUsersDetails)
 
       Try
@@ -374,7 +374,7 @@ Partial Public Class VMSnapshotsInfo
                 End Try
 
                 If Not IsNothing(arrQueryResult) Then
-                  For Each objcol1 In arrQueryResult
+                  For Each objSnapshotItem In arrQueryResult
                     strActionAutomaticStartAction = ""
                     strActionAutomaticStopAction = ""
                     ' The delay is reset for each snapshot so one snapshot's delay is not
@@ -387,8 +387,8 @@ Partial Public Class VMSnapshotsInfo
                     objRecordset("DomainName") = strDomainName
                     objRecordset("Host Name") = strCurrentHost
                     objRecordset("VM Name") = strVMname
-                    objRecordset("Snapshot Name") = objcol1("ElementName")
-                    strSnapShotName = objcol1("ElementName")
+                    objRecordset("Snapshot Name") = objSnapshotItem("ElementName")
+                    strSnapShotName = objSnapshotItem("ElementName")
 
                     ' The snapshot is looked up by its ElementName. strActionExtraSetting and
                     ' strNotes are filled by this call but not written to the recordset.

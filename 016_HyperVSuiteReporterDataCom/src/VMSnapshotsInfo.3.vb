@@ -77,7 +77,7 @@ Partial Public Class VMSnapshotsInfo
                 'If lDataSetCode is 2, then collect data related with servers defined per the profile name
                 arrComputerNames = strSQLiteDatabaseName
                 strUpdateSQL = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
-                strDomainName = strDomainName & " AND [Profile Name] = " & Quotes(el)
+                strDomainName = strDomainName & " AND [Profile Name] = " & Quotes(mstrScanProfileName)
             End If
             strSQL = "SELECT * from " & strUpdateSQL & " WHERE " & strDomainName
 

@@ -65,8 +65,8 @@ Partial Public Class VMSnapshotsInfo
             ElseIf intOption = 2 Then
                 strSelectedDatabase = strDatabaseName
                 strTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
-                ' The profile option also narrows the rows to the profile name held in el.
-                strWhereClause = strWhereClause + " AND [Profile Name] = " + Quotes(el)
+                ' The profile option also narrows the rows to the profile name held in mstrScanProfileName.
+                strWhereClause = strWhereClause + " AND [Profile Name] = " + Quotes(mstrScanProfileName)
             End If
             strSelectQuery = "SELECT * from " + strTableName + " WHERE " + strWhereClause
             ' The count uses the same table and where clause as the query, so the progress bar

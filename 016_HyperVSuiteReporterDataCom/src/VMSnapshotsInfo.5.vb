@@ -19,13 +19,13 @@ Partial Public Class VMSnapshotsInfo
         Dim strHostName As String
         Dim strDomainName As String
         Dim objActiveConnection As Object = Nothing
-        Dim objActiveConnection_1 As Object = Nothing
+        Dim objHostListConnection As Object = Nothing
         Dim objRecordSet As Object = Nothing
-        Dim objRecordSet_3 As Object = Nothing
+        Dim objHostListRecordSet As Object = Nothing
         Dim blnOpenDBConnection As Boolean = False
-        Dim blnOpenDBConnection_1 As Boolean = False
+        Dim blnOpenHostListConnection As Boolean = False
         Dim blnOpenRecordSet As Boolean = False
-        Dim blnOpenRecordSet_2 As Boolean = False
+        Dim blnOpenHostListRecordSet As Boolean = False
         Dim intNumber As Integer
         Dim mstrTableName As String = ""
         Dim strVirtualMachineName As String = String.Empty
@@ -44,7 +44,7 @@ Partial Public Class VMSnapshotsInfo
         Dim objSnapshots() As System.Management.ManagementBaseObject
         Dim strVirtualizationScopePath As String
         Dim objWMIManagementScope As ManagementScope
-        Dim objWMIManagementScope_5 As ManagementScope
+        Dim objSnapshotManagementScope As ManagementScope
         Dim objManagementPath As ManagementPath
         Dim strConnectionType As String
         Dim objInstance As ManagementBaseObject
@@ -77,8 +77,8 @@ Partial Public Class VMSnapshotsInfo
                 Case 2
                     strComputerList = strConnectionString
                     mstrTableName = mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
-                    ' The profile filter uses el as the profile name.
-                    strWhereClause = strWhereClause & " AND [Profile Name] = " & mGlob.Quotes(Me.el)
+                    ' The profile filter uses mstrScanProfileName as the profile name.
+                    strWhereClause = strWhereClause & " AND [Profile Name] = " & mGlob.Quotes(Me.mstrScanProfileName)
             End Select
 
             strSQL = "SELECT * from " & mstrTableName & " WHERE " & strWhereClause
@@ -99,22 +99,22 @@ Partial Public Class VMSnapshotsInfo
                 ' A second connection carries the read-only, forward-only host list, so
                 ' updates on the writer recordset run on a different connection from the host
                 ' list being walked.
-                blnOpenDBConnection_1 = OpenConnection(objActiveConnection_1, strConnectionString)
-                blnOpenRecordSet_2 = OpenRecordSet(objRecordSet_3, strSQL, objActiveConnection_1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                blnOpenHostListConnection = OpenConnection(objHostListConnection, strConnectionString)
+                blnOpenHostListRecordSet = OpenRecordSet(objHostListRecordSet, strSQL, objHostListConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
                 blnOpenDBConnection = OpenDBConnectionEx(objActiveConnection, strConnectionString)
                 blnOpenRecordSet = OpenRecordsetEx(objActiveConnection, objRecordSet, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotNetworkInfo where 1=2")
 
-                blnOpenDBConnection_1 = OpenDBConnectionEx(objActiveConnection_1, strConnectionString)
-                blnOpenRecordSet_2 = OpenRecordsetEx(objActiveConnection_1, objRecordSet_3, strSQL)
+                blnOpenHostListConnection = OpenDBConnectionEx(objHostListConnection, strConnectionString)
+                blnOpenHostListRecordSet = OpenRecordsetEx(objHostListConnection, objHostListRecordSet, strSQL)
             End If
 
             If blnOpenDBConnection Then
                 If blnOpenRecordSet Then
-                    If blnOpenDBConnection_1 Then
-                        If blnOpenRecordSet_2 Then
+                    If blnOpenHostListConnection Then
+                        If blnOpenHostListRecordSet Then
                             'Fill the recordset with the list of Computers
-                            Do While Not mblnReportCollectionCanceled And Not objRecordSet_3.EOF
+                            Do While Not mblnReportCollectionCanceled And Not objHostListRecordSet.EOF
                                 Try
                                     ' DoEvents runs only when input is pending. This keeps the
                                     ' progress dialog and its cancel action responsive without
@@ -126,13 +126,13 @@ Partial Public Class VMSnapshotsInfo
                                     ' These are reset for every host, so a host that fails
                                     ' early cannot reuse the previous host's scopes.
                                     objWMIManagementScope = Nothing
-                                    objWMIManagementScope_5 = Nothing
+                                    objSnapshotManagementScope = Nothing
                                     objManagementPath = Nothing
                                     dicLoggedOnUsers = Nothing
                                     ' All three source tables must provide "Host Name" and
                                     ' "Domain Name" columns.
-                                    strHostName = objRecordSet_3("Host Name").Value
-                                    strDomainName = objRecordSet_3("Domain Name").Value
+                                    strHostName = objHostListRecordSet("Host Name").Value
+                                    strDomainName = objHostListRecordSet("Domain Name").Value
 
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, strHostName))
 
@@ -223,19 +223,19 @@ Partial Public Class VMSnapshotsInfo
                                                                         ' lookups runs below.
                                                                         If strWinVer.StartsWith("6.0") Or strWinVer.StartsWith("6.1") Then
                                                                             strVirtualizationScopePath = "\\" & strHostName & "\root\virtualization"
-                                                                            objWMIManagementScope_5 = New Management.ManagementScope(strVirtualizationScopePath)
+                                                                            objSnapshotManagementScope = New Management.ManagementScope(strVirtualizationScopePath)
                                                                             blnIsWindows2012OrAbove = False
                                                                         Else
                                                                             strVirtualizationScopePath = "\\" & strHostName & "\root\virtualization\v2"
-                                                                            objWMIManagementScope_5 = New Management.ManagementScope(strVirtualizationScopePath)
+                                                                            objSnapshotManagementScope = New Management.ManagementScope(strVirtualizationScopePath)
                                                                             blnIsWindows2012OrAbove = True
                                                                         End If
 
                                                                         If (Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword)) And (Not strHostName.Equals(Environment.MachineName, StringComparison.CurrentCultureIgnoreCase)) Then
-                                                                            objWMIManagementScope_5.Options.Username = mstrUserName
-                                                                            objWMIManagementScope_5.Options.Password = mstrPassword
-                                                                            objWMIManagementScope_5.Options.EnablePrivileges = True
-                                                                            objWMIManagementScope_5.Options.Impersonation = Management.ImpersonationLevel.Impersonate
+                                                                            objSnapshotManagementScope.Options.Username = mstrUserName
+                                                                            objSnapshotManagementScope.Options.Password = mstrPassword
+                                                                            objSnapshotManagementScope.Options.EnablePrivileges = True
+                                                                            objSnapshotManagementScope.Options.Impersonation = Management.ImpersonationLevel.Impersonate
                                                                         End If
 
                                                                         ' These are cleared for every snapshot. A query that
@@ -257,20 +257,20 @@ Partial Public Class VMSnapshotsInfo
                                                                         If CDKey.Value = "Running" Then
 
                                                                             Try
-                                                                                objWMIManagementScope_5.Connect()
+                                                                                objSnapshotManagementScope.Connect()
                                                                                 If blnIsWindows2012OrAbove Then
-                                                                                    VMSummaryInformation.GetSnapshotNetworkAdapter(strSnapshotName, objWMIManagementScope_5, strAdapter)
-                                                                                    VMSummaryInformation.GetSnapShotNetworkAdvancedFeatures(strSnapshotName, objWMIManagementScope_5, strMACAddressSPoofing, strDHCPGuard, strRouterGuard, strPortMirroring, strNICTeaming)
+                                                                                    VMSummaryInformation.GetSnapshotNetworkAdapter(strSnapshotName, objSnapshotManagementScope, strAdapter)
+                                                                                    VMSummaryInformation.GetSnapShotNetworkAdvancedFeatures(strSnapshotName, objSnapshotManagementScope, strMACAddressSPoofing, strDHCPGuard, strRouterGuard, strPortMirroring, strNICTeaming)
                                                                                     ' The v2 switch lookup takes both the host scope and
                                                                                     ' the per-snapshot scope.
-                                                                                    VMSummaryInformation.GetSnapVirtualSwitch(strSnapshotName, objWMIManagementScope, objWMIManagementScope_5, strConnection, strConnectionType)
+                                                                                    VMSummaryInformation.GetSnapVirtualSwitch(strSnapshotName, objWMIManagementScope, objSnapshotManagementScope, strConnection, strConnectionType)
                                                                                 Else
-                                                                                    VMSummaryInformation.GetSnapshotNetworkAdapter(strSnapshotName, objWMIManagementScope_5, strAdapter)
-                                                                                    VMSummaryInformation.GetSnapShotNetworkAdvancedFeaturesV(strSnapshotName, objWMIManagementScope_5, strMACAddressSPoofing, strDHCPGuard, strRouterGuard, strPortMirroring, strNICTeaming)
+                                                                                    VMSummaryInformation.GetSnapshotNetworkAdapter(strSnapshotName, objSnapshotManagementScope, strAdapter)
+                                                                                    VMSummaryInformation.GetSnapShotNetworkAdvancedFeaturesV(strSnapshotName, objSnapshotManagementScope, strMACAddressSPoofing, strDHCPGuard, strRouterGuard, strPortMirroring, strNICTeaming)
                                                                                     ' This branch fills strVirtualSwitch rather than
                                                                                     ' strConnectionType, so Connection Type stays an
                                                                                     ' empty string for these hosts.
-                                                                                    VMSummaryInformation.GetVirtualSwitchForV(strSnapshotName, objWMIManagementScope_5, strConnection, strVirtualSwitch)
+                                                                                    VMSummaryInformation.GetVirtualSwitchForV(strSnapshotName, objSnapshotManagementScope, strConnection, strVirtualSwitch)
                                                                                 End If
                                                                             Catch ex As Exception
                                                                                 ' Any failure in the connection or the three lookups is logged against
@@ -338,21 +338,21 @@ Partial Public Class VMSnapshotsInfo
                                 ' the progress bar still reaches intNumber.
                                 intCounter = intCounter + 1
                                 objProcessingDlg.SetProgress(intCounter, intNumber)
-                                objRecordSet_3.MoveNext()
+                                objHostListRecordSet.MoveNext()
                             Loop
                             ' Resources close from the inside out: host list, its connection,
                             ' writer recordset, writer connection. Each one is closed only
                             ' when it and everything it depends on opened successfully.
                             If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
-                                CloseRecordset(objRecordSet_3, True)
+                                CloseRecordset(objHostListRecordSet, True)
                             Else
-                                CloseRecordsetEx(objRecordSet_3)
+                                CloseRecordsetEx(objHostListRecordSet)
                             End If
                         End If
                         If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
-                            CloseConnection(objActiveConnection_1)
+                            CloseConnection(objHostListConnection)
                         Else
-                            CloseDBConnectionEx(objActiveConnection_1)
+                            CloseDBConnectionEx(objHostListConnection)
                         End If
                     End If
                     If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
@@ -362,18 +362,18 @@ Partial Public Class VMSnapshotsInfo
                     End If
 
                 Else
-                    If blnOpenRecordSet_2 Then
+                    If blnOpenHostListRecordSet Then
                         If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
-                            CloseRecordset(objRecordSet_3, True)
+                            CloseRecordset(objHostListRecordSet, True)
                         Else
-                            CloseRecordsetEx(objRecordSet_3)
+                            CloseRecordsetEx(objHostListRecordSet)
                         End If
                     End If
-                    If blnOpenDBConnection_1 Then
+                    If blnOpenHostListConnection Then
                         If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
-                            CloseConnection(objActiveConnection_1)
+                            CloseConnection(objHostListConnection)
                         Else
-                            CloseDBConnectionEx(objActiveConnection_1)
+                            CloseDBConnectionEx(objHostListConnection)
                         End If
                     End If
                 End If
@@ -384,11 +384,11 @@ Partial Public Class VMSnapshotsInfo
                 End If
 
             End If
-            If blnOpenDBConnection_1 And Not blnOpenDBConnection Then
+            If blnOpenHostListConnection And Not blnOpenDBConnection Then
                 If ADConnectionManager.BackEndDatabase = BackEnd.Access Then
-                    CloseConnection(objActiveConnection_1)
+                    CloseConnection(objHostListConnection)
                 Else
-                    CloseDBConnectionEx(objActiveConnection_1)
+                    CloseDBConnectionEx(objHostListConnection)
                 End If
             End If
 

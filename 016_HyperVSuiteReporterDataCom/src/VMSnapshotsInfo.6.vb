@@ -91,7 +91,7 @@ Partial Public Class VMSnapshotsInfo
                 strSnapShotInfoTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
                 ' In profile mode the filter is narrowed to one profile. Both the count and the
                 ' select below inherit that narrower filter.
-                strDomainName = strDomainName & " AND [Profile Name] = " & Quotes(el)
+                strDomainName = strDomainName & " AND [Profile Name] = " & Quotes(mstrScanProfileName)
             End If
 
             strSelect = "SELECT * from " & strSnapShotInfoTableName & " WHERE " & strDomainName

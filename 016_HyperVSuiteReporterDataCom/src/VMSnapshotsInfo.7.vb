@@ -77,7 +77,7 @@ Partial Public Class VMSnapshotsInfo
             ElseIf isource = 2 Then
                 lstrSourceFile = AppDataSource
                 mstrSQL = mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
-                mstrSummaryCriteria = mstrSummaryCriteria & " AND [Profile Name] = " & mGlob.Quotes(el)
+                mstrSummaryCriteria = mstrSummaryCriteria & " AND [Profile Name] = " & mGlob.Quotes(mstrScanProfileName)
             End If
             Dim mSQLQuery As String = "SELECT * from " & mstrSQL & " WHERE " & mstrSummaryCriteria
             ' The count uses the same table and criteria as mSQLQuery, so the progress maximum

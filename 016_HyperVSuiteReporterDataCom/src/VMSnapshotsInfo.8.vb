@@ -27,16 +27,16 @@ Partial Public Class VMSnapshotsInfo
     Private Sub GetSnapshotsIntegrationReport(ByVal CollectionMode As Int16, ByVal BackendDB As String)
         Dim intProgress As Integer = 0
         Dim TargetDatabaseADOConn As Object = Nothing
-        Dim TargetDatabaseADOConn1 As Object = Nothing
+        Dim HostListADOConn As Object = Nothing
         Dim strADOQuery As String = ""
         Dim TargetDB_RS As Object = Nothing
-        Dim TargetDB_RS1 As Object = Nothing
+        Dim HostList_RS As Object = Nothing
         Dim strHostName As String = Nothing
         Dim strOutputFileName As String = Nothing
         Dim blnADOConnection As Boolean = False
-        Dim blnADOConnection1 As Boolean = False
+        Dim blnHostListADOConnection As Boolean = False
         Dim blnRecordSet As Boolean = False
-        Dim blnRecordSet1 As Boolean = False
+        Dim blnHostListRecordSet As Boolean = False
         Dim sql As String
         Dim dict As New Dictionary(Of String, String)
         Dim strVMName As String = String.Empty
@@ -60,7 +60,7 @@ Partial Public Class VMSnapshotsInfo
             strQuery = "DomainName = " & mGlob.Quotes(mstrDomainName)
             ' Mode 0 uses the server list, which is filled first from the domain when EnumMode is
             ' 0, or otherwise tblADServers. Mode 1 uses the domain summary hosts, and mode 2 uses
-            ' the computers of profile el.
+            ' the computers of profile mstrScanProfileName.
             Select Case CollectionMode
                 Case 0
                     If EnumMode = 0 Then
@@ -77,7 +77,7 @@ Partial Public Class VMSnapshotsInfo
                 Case 2
                     strOutputFileName = BackendDB
                     strADOQuery = mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
-                    strQuery = strQuery & " AND [Profile Name] = " & mGlob.Quotes(el)
+                    strQuery = strQuery & " AND [Profile Name] = " & mGlob.Quotes(mstrScanProfileName)
             End Select
             sql = String.Format("SELECT * from {0} WHERE {1}", strADOQuery, strQuery)
             ' The count uses the same table and filter as sql, so the progress bar maximum matches
@@ -96,21 +96,21 @@ Partial Public Class VMSnapshotsInfo
                 blnRecordSet = mGlob.OpenRecordSet(TargetDB_RS, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotIntegrationInfo" & " where 1=2", TargetDatabaseADOConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
                 ' A second connection carries the host-list cursor, which stays open while rows
                 ' are added through the first.
-                blnADOConnection1 = mGlob.OpenConnection(TargetDatabaseADOConn1, BackendDB)
-                blnRecordSet1 = mGlob.OpenRecordSet(TargetDB_RS1, sql, TargetDatabaseADOConn1, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
+                blnHostListADOConnection = mGlob.OpenConnection(HostListADOConn, BackendDB)
+                blnHostListRecordSet = mGlob.OpenRecordSet(HostList_RS, sql, HostListADOConn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
             Else
                 blnADOConnection = mGlob.OpenDBConnectionEx(TargetDatabaseADOConn, BackendDB)
                 blnRecordSet = mGlob.OpenRecordsetEx(TargetDatabaseADOConn, TargetDB_RS, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotIntegrationInfo" & " where 1=2")
-                blnADOConnection1 = mGlob.OpenDBConnectionEx(TargetDatabaseADOConn1, BackendDB)
-                blnRecordSet1 = mGlob.OpenRecordsetEx(TargetDatabaseADOConn1, TargetDB_RS1, sql)
+                blnHostListADOConnection = mGlob.OpenDBConnectionEx(HostListADOConn, BackendDB)
+                blnHostListRecordSet = mGlob.OpenRecordsetEx(HostListADOConn, HostList_RS, sql)
             End If
             If (blnADOConnection = True) Then
                 If blnRecordSet Then
-                    If (blnADOConnection1 = True) Then
-                        If blnRecordSet1 Then
+                    If (blnHostListADOConnection = True) Then
+                        If blnHostListRecordSet Then
                             ' Cancellation is checked once per host, so a host already in progress
                             ' always finishes before the loop stops.
-                            While (mblnReportCollectionCanceled = False And TargetDB_RS1.EOF = False)
+                            While (mblnReportCollectionCanceled = False And HostList_RS.EOF = False)
                                 Try
                                     ' DoEvents runs only when input is pending, which keeps the
                                     ' dialog responsive without pumping messages on every host.
@@ -122,8 +122,8 @@ Partial Public Class VMSnapshotsInfo
                                     scope = Nothing
                                     advancescope = Nothing
                                     advancedSettingList = Nothing
-                                    strHostName = CStr(TargetDB_RS1("Host Name").Value)
-                                    Dim strDomainName As String = CStr(TargetDB_RS1("Domain Name").Value)
+                                    strHostName = CStr(HostList_RS("Host Name").Value)
+                                    Dim strDomainName As String = CStr(HostList_RS("Domain Name").Value)
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, mGlob.Quotes(mstrDomainName), vbNewLine, strHostName))
                                     ' entrycount is reset for each host. It is passed to
                                     ' IsHostPinging and later written as the error number when the
@@ -253,17 +253,17 @@ Partial Public Class VMSnapshotsInfo
                                 ' retry the same row forever.
                                 intProgress += 1
                                 objProcessingDlg.SetProgress(intProgress, intRecordCount)
-                                TargetDB_RS1.MoveNext()
+                                HostList_RS.MoveNext()
                             End While
                             ' Each close runs only if its open succeeded. The read recordset and
                             ' its connection are closed before the insert recordset and its
                             ' connection.
-                            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.ACCESS Then mGlob.CloseRecordset(TargetDB_RS1, True) Else mGlob.CloseRecordsetEx(TargetDB_RS1)
+                            If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.ACCESS Then mGlob.CloseRecordset(HostList_RS, True) Else mGlob.CloseRecordsetEx(HostList_RS)
                         End If
                         If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.ACCESS Then
-                            mGlob.CloseConnection(TargetDatabaseADOConn1)
+                            mGlob.CloseConnection(HostListADOConn)
                         Else
-                            mGlob.CloseDBConnectionEx(TargetDatabaseADOConn1)
+                            mGlob.CloseDBConnectionEx(HostListADOConn)
                         End If
                     End If
                     If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.ACCESS Then mGlob.CloseRecordset(TargetDB_RS, True) Else mGlob.CloseRecordsetEx(TargetDB_RS)
@@ -274,11 +274,11 @@ Partial Public Class VMSnapshotsInfo
                     mGlob.CloseDBConnectionEx(TargetDatabaseADOConn)
                 End If
             End If
-            If blnADOConnection1 And Not (blnADOConnection And blnRecordSet) Then
+            If blnHostListADOConnection And Not (blnADOConnection And blnRecordSet) Then
                 If ADConnectionManager.BackEndDatabase = Hyper_V_Suite_Common.ADConnectionManager.DBType.ACCESS Then
-                    mGlob.CloseConnection(TargetDatabaseADOConn1)
+                    mGlob.CloseConnection(HostListADOConn)
                 Else
-                    mGlob.CloseDBConnectionEx(TargetDatabaseADOConn1)
+                    mGlob.CloseDBConnectionEx(HostListADOConn)
                 End If
             End If
         Catch exc As Exception

@@ -35,12 +35,12 @@ Partial Public Class VMSnapshotsInfo
         Dim ioVMSnapshotsInfoRS As Object = Nothing
         Dim ioConnection As Object = Nothing
         Dim ioRecordset As Object = Nothing
-        Dim ioConnection1 As Object = Nothing
-        Dim ioRecordset1 As Object = Nothing
+        Dim ioHostListConnection As Object = Nothing
+        Dim ioHostListRecordset As Object = Nothing
         Dim blnOpenConnection As Boolean
         Dim isOpenRecordset As Boolean
-        Dim blnOpenConnection1 As Boolean = False
-        Dim blnIsOpenRecordset1 As Boolean = False
+        Dim blnOpenHostListConnection As Boolean = False
+        Dim blnIsOpenHostListRecordset As Boolean = False
 
         Dim strOldHost As String
         Dim strSQLQuery As String
@@ -174,7 +174,7 @@ Partial Public Class VMSnapshotsInfo
 
                 strSummaryDBTableName = GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblProfileComputerList"
 
-                StrWhereSQL = StrWhereSQL & " AND [Profile Name] = " & Quotes(el)
+                StrWhereSQL = StrWhereSQL & " AND [Profile Name] = " & Quotes(mstrScanProfileName)
 
             End If
 
@@ -213,19 +213,19 @@ Partial Public Class VMSnapshotsInfo
 
                 ' A second connection reads the host list, so the forward-only read stays separate
                 ' from the inserts made on the first connection.
-                blnOpenConnection1 = OpenConnection(ioConnection1, strAlias)
+                blnOpenHostListConnection = OpenConnection(ioHostListConnection, strAlias)
 
-                blnIsOpenRecordset1 = OpenRecordSet(ioRecordset1, _
+                blnIsOpenHostListRecordset = OpenRecordSet(ioHostListRecordset, _
                                                     strDetailedReportSQL, _
-                                                    ioConnection1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                                                    ioHostListConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
 
                 blnOpenConnection = OpenDBConnectionEx(ioConnection, strAlias)
                 isOpenRecordset = OpenRecordsetEx(ioConnection, ioVMSnapshotsInfoRS, _
                                                   "select * from " & GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotManagementInfo where 1=2")
 
-                blnOpenConnection1 = OpenDBConnectionEx(ioConnection1, strAlias)
-                blnIsOpenRecordset1 = OpenRecordsetEx(ioConnection1, ioRecordset1, strDetailedReportSQL)
+                blnOpenHostListConnection = OpenDBConnectionEx(ioHostListConnection, strAlias)
+                blnIsOpenHostListRecordset = OpenRecordsetEx(ioHostListConnection, ioHostListRecordset, strDetailedReportSQL)
             End If
 
 
@@ -233,12 +233,12 @@ Partial Public Class VMSnapshotsInfo
             ' objects are closed before outer ones.
             If blnOpenConnection = True Then
                 If isOpenRecordset = True Then
-                    If blnOpenConnection1 = True Then
-                        If blnIsOpenRecordset1 = True Then
+                    If blnOpenHostListConnection = True Then
+                        If blnIsOpenHostListRecordset = True Then
 
                             ' The cancel flag is checked once per host. A host already in progress
                             ' is finished and its rows are kept.
-                            Do While (Not mblnReportCollectionCanceled) And (Not ioRecordset1.EOF)
+                            Do While (Not mblnReportCollectionCanceled) And (Not ioHostListRecordset.EOF)
                                 Try
 
                                     ' Messages are pumped only when input is waiting. This keeps
@@ -256,8 +256,8 @@ Partial Public Class VMSnapshotsInfo
                                     colVMSWmiObjects = Nothing
                                     LoggedOnUsers = Nothing
 
-                                    strHostName = ioRecordset1("Host Name").Value
-                                    strDomainName = ioRecordset1("Domain Name").Value
+                                    strHostName = ioHostListRecordset("Host Name").Value
+                                    strDomainName = ioHostListRecordset("Domain Name").Value
 
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", _
                                                                             mstrTabName, Quotes(mstrDomainName), vbCrLf, strHostName))
@@ -430,23 +430,23 @@ Partial Public Class VMSnapshotsInfo
 
                                 ' MoveNext comes last. Calling it earlier would make EOF stop the
                                 ' loop before the final host's progress is shown.
-                                ioRecordset1.MoveNext()
+                                ioHostListRecordset.MoveNext()
                             Loop
 
 
                             ' Release memory occupied by the object
                             If ADConnectionManager.BackEndDatabase = 0 Then
-                                Call CloseRecordset(ioRecordset1, True)
+                                Call CloseRecordset(ioHostListRecordset, True)
                             Else
-                                Call CloseRecordsetEx(ioRecordset1)
+                                Call CloseRecordsetEx(ioHostListRecordset)
                             End If
                         End If
 
                         ' Connection 1 is closed even when its recordset failed to open.
                         If ADConnectionManager.BackEndDatabase = 0 Then
-                            CloseConnection(ioConnection1)
+                            CloseConnection(ioHostListConnection)
                         Else
-                            CloseDBConnectionEx(ioConnection1)
+                            CloseDBConnectionEx(ioHostListConnection)
                         End If
                     End If
 
@@ -464,11 +464,11 @@ Partial Public Class VMSnapshotsInfo
                     CloseDBConnectionEx(ioConnection)
                 End If
             End If
-            If blnOpenConnection1 And Not (blnOpenConnection And isOpenRecordset) Then
+            If blnOpenHostListConnection And Not (blnOpenConnection And isOpenRecordset) Then
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    CloseConnection(ioConnection1)
+                    CloseConnection(ioHostListConnection)
                 Else
-                    CloseDBConnectionEx(ioConnection1)
+                    CloseDBConnectionEx(ioHostListConnection)
                 End If
             End If
 

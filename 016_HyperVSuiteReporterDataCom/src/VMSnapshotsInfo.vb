@@ -122,7 +122,7 @@ Partial Public Class VMSnapshotsInfo
         mstrReportDBName = strDatabaseName
         mstrResourceName = strResourceName
         mstrTabName = strTabName
-        el = strScanProfileName
+        mstrScanProfileName = strScanProfileName
         ' A new dialog is created on every call; WithEvents moves the cancel handler to this new
         ' instance.
         objProcessingDlg = New frmReportProcessingMsg

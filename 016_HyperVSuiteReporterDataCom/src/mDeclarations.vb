@@ -1,5 +1,5 @@
 ''' <summary>
-''' Declarations the collectors share (they reach them as modGlobal, mGeneral, oBU8f, ...).
+''' Declarations the collectors share (they reach them as modGlobal, mGeneral, ...).
 ''' </summary>
 Module mDeclarations
     ''' <summary>
