@@ -286,16 +286,16 @@ ErrHandler:
           Optional ByVal iScanOption As Int16 = 0, Optional ByVal strScanProfileName As String = "", Optional ByRef GeneratedDate As String = "") As Boolean
 
         Dim objDataCom As Hyper_V_Suite_Monitor_DataCom.VMMonitor
-        Dim flag As Boolean
+        Dim blnHasWindowHandle As Boolean
         Dim strDefDatabase As String = ""
         Dim strScheduleTable As String = ""
         Dim strDatabase As String = ""
         Dim strScheduleMonitor As String = ""
         On Error GoTo ErrHandler
         If lngWndHandle > 0 Then
-            flag = True
+            blnHasWindowHandle = True
         Else
-            flag = False
+            blnHasWindowHandle = False
         End If
         With MObj_DataHandler
             ' An empty or Nothing GStr_Resource falls back to the DataCollector database.

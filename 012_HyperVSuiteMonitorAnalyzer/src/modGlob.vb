@@ -519,7 +519,7 @@ ErrorHandler:
         Dim lobj_Conn As Object = Nothing, lobj_RS As Object = Nothing
         Dim lstr_SQLQuery As String
         Dim lstr_FilterCondition As String
-        Dim lstr_DBFullName As String = String.Empty
+        Dim lstr_TablePrefix As String = String.Empty
 
 
         With AObj_DataHandler
@@ -536,12 +536,12 @@ ErrorHandler:
                 OpenDBConnectionEx(lobj_Conn, ADConnectionManager.GetSQLDBName())
                 ' On SQL Server the tables carry this prefix. On Access the prefix stays empty, so
                 ' the bracketed name becomes just [tblFilter] inside HyperVInfo.src.
-                lstr_DBFullName = ADConnectionManager.GetSQLTablesName & "Info"
+                lstr_TablePrefix = ADConnectionManager.GetSQLTablesName & "Info"
             End If
 
             If lobj_Conn.State Then
 
-                lstr_SQLQuery = "Select * from [" & lstr_DBFullName & "tblFilter] Where RLevel=" & Quotes(.GStr_Resource) & " And STab=" & Quotes(.GStr_Tab)
+                lstr_SQLQuery = "Select * from [" & lstr_TablePrefix & "tblFilter] Where RLevel=" & Quotes(.GStr_Resource) & " And STab=" & Quotes(.GStr_Tab)
                 ' Get filter based on specified domain.
                 lstr_SQLQuery = lstr_SQLQuery & IIf(Len(.GStr_Domain) = 0, "", " And [Domain Name]=" & Quotes(.GStr_Domain))
 
@@ -607,12 +607,12 @@ ErrorHandler:
 
         Dim lobj_Conn As Object = Nothing, lobj_RS As Object = Nothing
         Dim lstr_SQLQuery As String
-        Dim lstr_FilterCondition As String
-        Dim lstr_DBFullName As String = String.Empty
+        Dim lstr_CustomFields As String
+        Dim lstr_TablePrefix As String = String.Empty
 
         With AObj_DataHandler
 
-            lstr_FilterCondition = ""
+            lstr_CustomFields = ""
 
             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
@@ -624,12 +624,12 @@ ErrorHandler:
                 OpenDBConnectionEx(lobj_Conn, ADConnectionManager.GetSQLDBName())
                 ' Same naming as GetFilter: prefixed table on SQL Server, plain [tblCustomview] in
                 ' HyperVInfo.src on Access.
-                lstr_DBFullName = ADConnectionManager.GetSQLTablesName & "Info"
+                lstr_TablePrefix = ADConnectionManager.GetSQLTablesName & "Info"
             End If
 
             If lobj_Conn.State Then
 
-                lstr_SQLQuery = "Select SFields from [" & lstr_DBFullName & "tblCustomview] Where RLevel=" & Quotes(.GStr_Resource) & " And STab=" & Quotes(.GStr_Tab)
+                lstr_SQLQuery = "Select SFields from [" & lstr_TablePrefix & "tblCustomview] Where RLevel=" & Quotes(.GStr_Resource) & " And STab=" & Quotes(.GStr_Tab)
                 '  Get custom fields based on specified domain.
                 lstr_SQLQuery = lstr_SQLQuery & IIf(Len(.GStr_Domain) = 0, "", " And [Domain Name]=" & Quotes(.GStr_Domain))
 
@@ -643,7 +643,7 @@ ErrorHandler:
                     If Not lobj_RS.EOF Then
                         ' Only the first matching row is read, and later rows are ignored. With no
                         ' row the result is an empty string.
-                        lstr_FilterCondition = lobj_RS("SFields").Value
+                        lstr_CustomFields = lobj_RS("SFields").Value
                     End If
 
                     lobj_RS.Close()
@@ -658,7 +658,7 @@ ErrorHandler:
         End With
 
 Cleanup:
-        GetCustom = lstr_FilterCondition
+        GetCustom = lstr_CustomFields
 
         If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
             CloseRecordset(lobj_RS)

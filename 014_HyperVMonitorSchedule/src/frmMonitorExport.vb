@@ -75,11 +75,11 @@ Public Class frmMonitorExport
         Dim blnIsDBCreatedNow As Boolean
         Dim IsSingleDB As Boolean
         Dim strTemp As String
-        If Not IO.Directory.Exists(Hyper_V_Suite_Common.mGlob.CurrentPath(CStr("Collector Tasks"), True)) Then
-            MkDir(Hyper_V_Suite_Common.mGlob.CurrentPath(CStr("Collector Tasks"), True))
+        If Not IO.Directory.Exists(Hyper_V_Suite_Common.mGlob.CurrentPath("Collector Tasks", True)) Then
+            MkDir(Hyper_V_Suite_Common.mGlob.CurrentPath("Collector Tasks", True))
         End If
 
-        strTaskFolderPath = Hyper_V_Suite_Common.mGlob.CurrentPath(CStr("Collector Tasks\" & mstr_SrcTask), True)
+        strTaskFolderPath = Hyper_V_Suite_Common.mGlob.CurrentPath("Collector Tasks\" & mstr_SrcTask, True)
         If Len(Dir(strTaskFolderPath, vbReadOnly + vbHidden + vbSystem + vbDirectory)) = 0 Then
             If Not objGlob.CreateFolder(strTaskFolderPath) Then
                 Exit Sub
@@ -675,7 +675,7 @@ Public Class frmMonitorExport
         Dim strReportTitle As New List(Of String)
         Dim tspDiff As TimeSpan = Nothing
 
-        Dim strTaskType As String = ""
+        Dim strTaskStatus As String = ""
         Dim tspElapsedTimeSpan As TimeSpan
         Dim tspInterval As TimeSpan
         Dim objService As Object = Nothing
@@ -689,8 +689,8 @@ Public Class frmMonitorExport
                 objFolder = objService.GetFolder("\")
                 objTask = objFolder.GetTask("\" & mstr_SrcTask)
 
-                strTaskType = GetTaskStatus(objTask.State.ToString())
-                If Not String.Equals(strTaskType, "Running", StringComparison.InvariantCultureIgnoreCase) Then
+                strTaskStatus = GetTaskStatus(objTask.State.ToString())
+                If Not String.Equals(strTaskStatus, "Running", StringComparison.InvariantCultureIgnoreCase) Then
                     Me.Close()
                 End If
 
@@ -731,14 +731,14 @@ Public Class frmMonitorExport
                                            0,
                                            True)
 
-                Dim strHostName As String = String.Empty
-                lstHost.TryGetValue(host, strHostName)
+                Dim strIncludeVMs As String = String.Empty
+                lstHost.TryGetValue(host, strIncludeVMs)
 
                 Dim blnIncludeVm As Boolean = False
                 '''Get the vm based on the setting of includeVM in module database.   
                 Dim lstVMFinal As New List(Of String)
                 myMonitor.ErrorLogFilePath = strTaskFolderPath & "\SELLETOHyperVErrorLog.Log"
-                If strHostName = "Y" Then
+                If strIncludeVMs = "Y" Then
                     blnIncludeVm = True
                     objGlob.GetSelectedHostVMS(IIf(objGlob.BackEndDatabase = DatabaseOption.MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
                                                "",
@@ -746,7 +746,7 @@ Public Class frmMonitorExport
                                           host,
                                           lstVMFinal)
 
-                ElseIf strHostName = "N" Then
+                ElseIf strIncludeVMs = "N" Then
                     blnIncludeVm = False
                     objGlob.GetSelectedHostVMS(IIf(objGlob.BackEndDatabase = DatabaseOption.MDB, CurrentPath("ScheduleMonitor.lst", True), mobj_DataHandler.SingleSQLDbName("MonitorSchedule")),
                                                "",
@@ -775,8 +775,8 @@ Public Class frmMonitorExport
 
                     myMonitor.GObj_DataHandler = mobj_DataHandler
 
-                    Dim str As String = String.Empty
-                    Dim strTitle As String = String.Empty
+                    Dim strStatus As String = String.Empty
+                    Dim strGeneratedDate As String = String.Empty
 
                     If LblStatus.InvokeRequired Then
                         LblStatus.Invoke(Sub()
@@ -788,7 +788,7 @@ Public Class frmMonitorExport
 
                     strVMMasterSummaryTitle = strReportname
                     Hyper_V_Suite_Common.mGlob.IsSchedule = True
-                    myMonitor.Collect(str,
+                    myMonitor.Collect(strStatus,
                                       True,
                                       0,
                                       host,
@@ -801,7 +801,7 @@ Public Class frmMonitorExport
                                       blnIncludeVm,
                                       mstr_SrcTask,
                                       ,
-                                      strTitle)
+                                      strGeneratedDate)
 
 
                 Next

@@ -892,7 +892,7 @@ PROC_ERR:
     End Sub
 
 
-    Public Sub FindScheduleInterval(ByVal strDatabaseName As String, ByVal strTaskName As String, ByRef strIntervals As Integer, ByRef strUnits As String)
+    Public Sub FindScheduleInterval(ByVal strDatabaseName As String, ByVal strTaskName As String, ByRef intInterval As Integer, ByRef strUnits As String)
 
         Dim objCnDatabase As Object = Nothing
         Dim Rst As Object = Nothing
@@ -923,7 +923,7 @@ PROC_ERR:
 
                 If blnIsRS = True Then
                     Do While Rst.EOF = False
-                        strIntervals = Rst("Interval").Value
+                        intInterval = Rst("Interval").Value
                         strUnits = Rst("Unit").Value
 
                         Rst.MoveNext()
@@ -970,7 +970,7 @@ PROC_ERR:
         Dim blnIsConnected As Boolean
         Dim objAccessCon As Object = Nothing
         Dim objAccessRs As Object = Nothing
-        Dim CI As CounterInstance
+        Dim objCounterInstance As CounterInstance
         blnIsConnected = False
         Dim strQry As String
         Dim blnIsTable As Boolean = False
@@ -1006,12 +1006,12 @@ PROC_ERR:
                         If Not lstCounterPath.Contains(objAccessRs("Counter Path").Value) Then
 
                             lstCounterPath.Add(objAccessRs("Counter Path").Value)
-                            CI = New CounterInstance
-                            CI.CounterPath = objAccessRs("Counter Path").Value
-                            CI.CounterCategory = objAccessRs("Counters").Value
-                            CI.CounterVariable = objAccessRs("Counter Variable").Value
-                            CI.CounterName = objAccessRs("Counter Name").value
-                            lstCounterInstance.Add(CI)
+                            objCounterInstance = New CounterInstance
+                            objCounterInstance.CounterPath = objAccessRs("Counter Path").Value
+                            objCounterInstance.CounterCategory = objAccessRs("Counters").Value
+                            objCounterInstance.CounterVariable = objAccessRs("Counter Variable").Value
+                            objCounterInstance.CounterName = objAccessRs("Counter Name").value
+                            lstCounterInstance.Add(objCounterInstance)
 
                             If Not dCounterCategory.ContainsKey(objAccessRs("Counter Name").Value) Then
                                 dCounterCategory.Add(objAccessRs("Counter Name").Value, objAccessRs("Counters").Value)

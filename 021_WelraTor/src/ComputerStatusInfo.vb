@@ -230,18 +230,18 @@ Tables_Err:
         'This function checks the existance of a report and according to the value of blnRefreshData calls a DCom to collect runtime data
         On Error GoTo Collect_Err
 
-        Dim oDC As IxtaVik.ComputerStatusInfo
+        Dim objCollector As IxtaVik.ComputerStatusInfo
         Dim ResName As String, CollKey As String, SQLDbName As String
 
         Dim lngIndx As Short
         Dim response As MsgBoxResult
-        Dim AccountAlreadyLoggedIn As Boolean
+        Dim blnHasWindow As Boolean
         Dim WindowParentHdl As Integer
 
-        WindowParentHdl = CInt(lngWndHandle)
+        WindowParentHdl = lngWndHandle
         ' A positive window handle marks an interactive session. Only then can the
         ' cancelled-collection prompt be shown.
-        If WindowParentHdl > 0 Then AccountAlreadyLoggedIn = True
+        If WindowParentHdl > 0 Then blnHasWindow = True
 
         With mvarGObj_DataHand
             '1b. Define Resource name, Collection key and table names
@@ -257,7 +257,7 @@ Tables_Err:
                 '3. If true, Attempt to collect data
             Else
                 'If report already exists, notify existance and return
-                strStatus = GetReportStatus(.GStr_Domain, CollKey, SQLDbName, AccountAlreadyLoggedIn, .GetTableResName(ResName), GeneratedDate, mvarGObj_DataHand.Gstr_TableTimeStamp)
+                strStatus = GetReportStatus(.GStr_Domain, CollKey, SQLDbName, blnHasWindow, .GetTableResName(ResName), GeneratedDate, mvarGObj_DataHand.Gstr_TableTimeStamp)
 
                 ' Error and Done both return the stored status without collecting again.
                 If strStatus = "Error" Then
@@ -267,7 +267,7 @@ Tables_Err:
                 ElseIf strStatus = "Cancelled" Then
 
                     'when the windows user has running with no credentials
-                    If AccountAlreadyLoggedIn = False Then Exit Function
+                    If blnHasWindow = False Then Exit Function
 
                     ' Yes falls through to deleting the old rows and then collecting. No keeps the
                     ' cancelled data and still returns True.
@@ -314,9 +314,9 @@ Tables_Err:
 
 StartCollect:
         '3. Data collection logic
-        oDC = New IxtaVik.ComputerStatusInfo
+        objCollector = New IxtaVik.ComputerStatusInfo
 
-        With oDC
+        With objCollector
             .AppPath = mvarGObj_DataHand.GStr_Path
             .DomainName = mvarGObj_DataHand.GStr_Domain
             .ConnectAsUser = ConnectAsUserName
@@ -337,9 +337,9 @@ StartCollect:
 ' The error handler resumes here, so strStatus is read again even when collection fails.
 CleanUp:
         On Error Resume Next
-        oDC = Nothing
+        objCollector = Nothing
 
-        strStatus = GetReportStatus(mvarGObj_DataHand.GStr_Domain, CollKey, SQLDbName, AccountAlreadyLoggedIn, mvarGObj_DataHand.GetTableResName(ResName), GeneratedDate, mvarGObj_DataHand.Gstr_TableTimeStamp)
+        strStatus = GetReportStatus(mvarGObj_DataHand.GStr_Domain, CollKey, SQLDbName, blnHasWindow, mvarGObj_DataHand.GetTableResName(ResName), GeneratedDate, mvarGObj_DataHand.Gstr_TableTimeStamp)
 
 
         Exit Function

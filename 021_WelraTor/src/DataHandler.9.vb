@@ -123,7 +123,7 @@ Partial Public Class DataHandler
         Dim mRow As Integer
         Dim mCol As Short
         Dim Maxi As Short()
-        Dim s1 As String
+        Dim Str_CellText As String
         Dim Str_Path As String 'Report File Name
         Dim file_Ref As Short 'To get the free file number
         ReDim Maxi(ParentForm.grd1.Cols - 1)
@@ -161,12 +161,12 @@ Partial Public Class DataHandler
 
                 For mCol = 1 To ParentForm.grd1.Cols - 1
                     ' Escapes < and > so cell text is shown and not read as markup.
-                    s1 = Replace(Replace(CStr(ParentForm.grd1.Get_TextMatrix(mRow, mCol)), "<", "&lt;"), ">", "&gt;")
-                    If s1 = "" Then
+                    Str_CellText = Replace(Replace(CStr(ParentForm.grd1.Get_TextMatrix(mRow, mCol)), "<", "&lt;"), ">", "&gt;")
+                    If Str_CellText = "" Then
                         ' An empty cell gets &nbsp; so it still renders.
-                        s1 = "&nbsp;"
+                        Str_CellText = "&nbsp;"
                     End If
-                    PrintLine(file_Ref, "       <Td style='background-color:White;'>" & s1 & "</Td>")
+                    PrintLine(file_Ref, "       <Td style='background-color:White;'>" & Str_CellText & "</Td>")
                 Next mCol
 
                 PrintLine(file_Ref, "       </Tr>")

@@ -246,20 +246,20 @@ ErrorHandler:
     ''' every path that reaches CleanUp.
     ''' </summary>
     Public Function Collect(ByRef strStatus As String, ByVal blnRefreshData As Boolean, ByRef lngWndHandle As Integer, Optional ByRef iScanOption As Short = 0, Optional ByVal strScanProfileName As String = "", Optional ByRef GeneratedDate As String = "") As Boolean
-        Dim blnUseMSXML As Boolean
+        Dim blnHasWindow As Boolean
         On Error GoTo ErrorHandler
         Dim iTable As Short
         Dim response As MsgBoxResult
-        Dim Connection As Object
+        Dim objCollector As Object
         Dim sCollectKey As String
         Dim sResource As String
         Dim sTmpFileName As String
-        ' A positive window handle means the MSXML status mode is used and the cancel prompt may
+        ' A positive window handle means the cancel prompt may
         ' be shown.
         If lngWndHandle > 0 Then
-            blnUseMSXML = True
+            blnHasWindow = True
         Else
-            blnUseMSXML = False
+            blnHasWindow = False
         End If
         With mDataHandler
             sResource = mDataHandler.GStr_Resource
@@ -273,7 +273,7 @@ ErrorHandler:
             If blnRefreshData = True Then
                 GoTo ReCollect
             Else
-                strStatus = GetReportStatus(.GStr_Domain, sCollectKey, sTmpFileName, blnUseMSXML, mDataHandler.GetTableResName(sResource), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
+                strStatus = GetReportStatus(.GStr_Domain, sCollectKey, sTmpFileName, blnHasWindow, mDataHandler.GetTableResName(sResource), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
                 If strStatus = "Error" Then
                     Exit Function
                 ElseIf strStatus = "Done" Then
@@ -281,7 +281,7 @@ ErrorHandler:
                 ElseIf strStatus = "Cancelled" Then
                     ' Without a window handle, a cancelled scan is left as it is and Collect
                     ' returns True.
-                    If blnUseMSXML = 0 Then
+                    If blnHasWindow = 0 Then
                         Exit Function
                     End If
                     ' The three button styles add up to 0 + 1 + 2 = 3, which is YesNoCancel, so
@@ -323,24 +323,24 @@ ReCollect:
 StartCollect:
             ' This is late-bound through Object, so the member names below are resolved only at
             ' run time.
-            Connection = New IxtaVik.DisplayConfiguration
-            Connection.Apppath = mDataHandler.GStr_Path
-            Connection.DomainName = mDataHandler.GStr_Domain
-            Connection.ConnectAsUser = Me.ConnectAsUserName
-            Connection.ConnectAsPassword = Me.ConnectAsUserPassword
-            Connection.ConnectionMGRObject = mConnectionMGRObject
-            Connection.ErrorLogFileName = mDataHandler.GStr_Path & "SELLETOErrorLog.Log"
-            Connection.EnumMode = EnumMode
-            Connection.DC = DomainControllers
-            Connection.Servers = Servers
-            Connection.Computers = Computers
-            Connection.TimeStamp = mDataHandler.Gstr_TableTimeStamp
-            Connection.CollectData(sCollectKey, sResource, sCollectKey, sTmpFileName, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
+            objCollector = New IxtaVik.DisplayConfiguration
+            objCollector.Apppath = mDataHandler.GStr_Path
+            objCollector.DomainName = mDataHandler.GStr_Domain
+            objCollector.ConnectAsUser = Me.ConnectAsUserName
+            objCollector.ConnectAsPassword = Me.ConnectAsUserPassword
+            objCollector.ConnectionMGRObject = mConnectionMGRObject
+            objCollector.ErrorLogFileName = mDataHandler.GStr_Path & "SELLETOErrorLog.Log"
+            objCollector.EnumMode = EnumMode
+            objCollector.DC = DomainControllers
+            objCollector.Servers = Servers
+            objCollector.Computers = Computers
+            objCollector.TimeStamp = mDataHandler.Gstr_TableTimeStamp
+            objCollector.CollectData(sCollectKey, sResource, sCollectKey, sTmpFileName, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
         End With
 CleanUp:
         On Error Resume Next
-        Connection = Nothing
-        strStatus = GetReportStatus((mDataHandler.GStr_Domain), sCollectKey, sTmpFileName, blnUseMSXML, mDataHandler.GetTableResName(sResource), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
+        objCollector = Nothing
+        strStatus = GetReportStatus((mDataHandler.GStr_Domain), sCollectKey, sTmpFileName, blnHasWindow, mDataHandler.GetTableResName(sResource), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
         Exit Function
 ErrorHandler:
         WriteToLog(Err.Number, Err.Description, "DisplayConfiguration", "Collect")

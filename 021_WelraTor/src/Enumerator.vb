@@ -6,7 +6,7 @@ Imports ARKWECommon
 Imports Utilities.DatabaseHelpers
 ''' <summary>
 ''' COM clients create this class by the ProgId below. Set GObj_DataHandler before calling any
-''' Collect method, because they all read from mRTBObj.
+''' Collect method, because they all read from mobjDataHandler.
 ''' </summary>
 <System.Runtime.InteropServices.ProgId("Enumerator_NET.Enumerator")> Public Class Enumerator
     Const GSTR_SECTION As String = "Enumerator"
@@ -19,12 +19,12 @@ Imports Utilities.DatabaseHelpers
     '
     'Local variables
     '
-    Private mRTBObj As DataHandler
+    Private mobjDataHandler As DataHandler
     ''' <summary>
     ''' This holds the connection manager. It is only passed on to ADObjectEnumeration in
     ''' CollectUsersAndGroups.
     ''' </summary>
-    Private mConnHWND As Object
+    Private mobjConnectionManager As Object
     Private mRptHWND As Integer
     '
     'Private functions
@@ -32,7 +32,7 @@ Imports Utilities.DatabaseHelpers
         Get
             Dim tmpArr() As String, strTmpTab As String
             '
-            With mRTBObj
+            With mobjDataHandler
                 '
                 strTmpTab = Replace(.GStr_Tab, "Reports-", "", 1, -1, CompareMethod.Binary)
                 '
@@ -75,14 +75,14 @@ Imports Utilities.DatabaseHelpers
     '
     Public WriteOnly Property ConnectionMGRObject() As Object
         Set(ByVal Value As Object)
-            mConnHWND = Value
+            mobjConnectionManager = Value
         End Set
     End Property
     '
     Public WriteOnly Property GObj_DataHandler() As Object
         Set(Value As Object)
             ' CType throws if the value is not a DataHandler.
-            mRTBObj = CType(Value, DataHandler)
+            mobjDataHandler = CType(Value, DataHandler)
         End Set
     End Property
     '
@@ -91,7 +91,7 @@ Imports Utilities.DatabaseHelpers
             ByRef varServersPasswords As Object, _
             ByVal ABForced As Boolean) As Boolean
         Dim lStr_Collectonkey As String
-        Dim lBn_Status As Short
+        Dim lInt_LastIndex As Short
         Dim j As Short, LoopIndex As Short
         Dim tmp As Object
         Dim lstrServerNames() As String
@@ -120,10 +120,10 @@ Imports Utilities.DatabaseHelpers
         StrServerNames = Nothing
         strReportStatus = String.Empty
         lStr_Collectonkey = String.Empty
-        With mRTBObj
+        With mobjDataHandler
             ' The result is set to True up front and never changed later.
             Collect = True
-            lBn_Status = -1
+            lInt_LastIndex = -1
             '
             '
             If ABForced Then
@@ -180,21 +180,21 @@ Imports Utilities.DatabaseHelpers
                 ' The query does not filter on ReportStatus, so a status row of any status counts
                 ' as already reported and the server is skipped.
                 If Not HasData(strSQL, lStr_DBName) Then
-                    lBn_Status = CShort(lBn_Status + 1S)
-                    ' lBn_Status is the last filled index, not a flag. A value of -1 means none
+                    lInt_LastIndex = lInt_LastIndex + 1S
+                    ' lInt_LastIndex is the last filled index, not a flag. A value of -1 means none
                     ' are queued, and 2 means three are queued. The three arrays grow together and
                     ' stay aligned by index.
-                    ReDim Preserve lstrServerNames(lBn_Status)
-                    ReDim Preserve lstrUserName(lBn_Status)
-                    ReDim Preserve lstrPassword(lBn_Status)
-                    lstrServerNames(lBn_Status) = CType(varServers(j), String)
-                    lstrUserName(lBn_Status) = CType(varServerUserNames(j), String)
-                    lstrPassword(lBn_Status) = CType(varServersPasswords(j), String)
+                    ReDim Preserve lstrServerNames(lInt_LastIndex)
+                    ReDim Preserve lstrUserName(lInt_LastIndex)
+                    ReDim Preserve lstrPassword(lInt_LastIndex)
+                    lstrServerNames(lInt_LastIndex) = CType(varServers(j), String)
+                    lstrUserName(lInt_LastIndex) = CType(varServerUserNames(j), String)
+                    lstrPassword(lInt_LastIndex) = CType(varServersPasswords(j), String)
                 End If
             Next
             ' When every server already has a status row, nothing is collected and no status is
             ' read.
-            If lBn_Status <> -1 Then
+            If lInt_LastIndex <> -1 Then
                 adCollect = New IxtaVik.Enumerator
                 For j = 0 To CShort(UBound(lstrServerNames))
                     '
@@ -210,7 +210,7 @@ Imports Utilities.DatabaseHelpers
                 ' The report status is read only for the first server collected.
                 Call GetReportStatusWithTableName("\\" & lstrServerNames(0), .CollectionKey, _
                                                   lStr_DBName, _
-                                                  (mRTBObj.GStr_Interactive = "Y"), _
+                                                  (mobjDataHandler.GStr_Interactive = "Y"), _
                                                   GetSQLTablesName() & "EnumerationtblError", _
                                                   "EnumerationtblStatus", strReportStatus)
                 lstrServerNames = Nothing
@@ -225,7 +225,7 @@ Imports Utilities.DatabaseHelpers
     Public Function CollectFolderWithDictionary(ByRef varServers As List(Of SELLETOCommon.DomainUserNameandPasswordInfo), _
         ByVal ABForced As Boolean) As Boolean
         Dim lStr_Collectonkey As String
-        Dim lBn_Status As Short
+        Dim lInt_LastIndex As Short
         Dim j As Short, LoopIndex As Short
         Dim tmp As Object
         Dim lstrServerNames() As String
@@ -246,11 +246,11 @@ Imports Utilities.DatabaseHelpers
         '
         Try
             '
-            With mRTBObj
+            With mobjDataHandler
                 ' Errors are caught and logged below, so this True is still the result after a
                 ' failure.
                 CollectFolderWithDictionary = True
-                lBn_Status = -1
+                lInt_LastIndex = -1
                 If ABForced Then
                     For Each csub As SELLETOCommon.DomainUserNameandPasswordInfo In varServers
                         strServerName = String.Empty
@@ -299,13 +299,13 @@ Imports Utilities.DatabaseHelpers
                     ' A status row of any ReportStatus means the server is treated as already
                     ' reported.
                     If Not HasData(strSQL, lStr_DBName) Then
-                        lBn_Status = CShort(lBn_Status + 1S)
-                        ReDim Preserve lstrServerNames(lBn_Status)
-                        lstrServerNames(lBn_Status) = (strServerName2)
+                        lInt_LastIndex = lInt_LastIndex + 1S
+                        ReDim Preserve lstrServerNames(lInt_LastIndex)
+                        lstrServerNames(lInt_LastIndex) = (strServerName2)
                     End If
                 Next
                 ' The -1 index means no server lacked a status row.
-                If lBn_Status <> -1 Then
+                If lInt_LastIndex <> -1 Then
                     adCollect = New IxtaVik.Enumerator
                     For Each csub3 As SELLETOCommon.DomainUserNameandPasswordInfo In varServers
                         If Array.IndexOf(lstrServerNames, csub3.ServerName) < 0 Then Continue For
@@ -328,7 +328,7 @@ Imports Utilities.DatabaseHelpers
                     ' the status table.
                     Call GetReportStatusWithTableName("\\" & lstrServerNames(0), .CollectionKey, _
                                                       lStr_DBName, _
-                                                      (mRTBObj.GStr_Interactive = "Y"), _
+                                                      (mobjDataHandler.GStr_Interactive = "Y"), _
                                                       GetSQLTablesName() & "EnumerationtblError", _
                                                       GetSQLTablesName() & "EnumerationtblStatus", strReportStatus)
                     lstrServerNames = Nothing
@@ -345,16 +345,16 @@ Imports Utilities.DatabaseHelpers
     Public Function CollectUsersAndGroups(ByRef strServerName As String, ByVal strDomainName As String, _
     ByVal strUserName As String, ByVal strPassword As String, _
             ByVal ABForced As Boolean) As Boolean
-        Dim lBn_Status As Short
+        Dim lInt_LastIndex As Short
         Dim AdObjectEnumerationCollectObj As IxtaVik.ADObjectEnumeration
         Dim lStr_DBName As String = String.Empty
         Dim strSQL As String = String.Empty
         Dim strReportStatus As String = String.Empty
         '
         '
-        With mRTBObj
+        With mobjDataHandler
             CollectUsersAndGroups = True
-            lBn_Status = -1
+            lInt_LastIndex = -1
             '
             '
             If ABForced Then
@@ -394,12 +394,12 @@ Imports Utilities.DatabaseHelpers
                 AdObjectEnumerationCollectObj = New IxtaVik.ADObjectEnumeration
                 ' The interactive setting is passed as the raw string, while the status call below
                 ' tests it against "Y".
-                AdObjectEnumerationCollectObj.IsInteractive = mRTBObj.GStr_Interactive
-                AdObjectEnumerationCollectObj.ErrorLogFileName = mRTBObj.GStr_Path & "SELLETOErrorLog.Log"
-                AdObjectEnumerationCollectObj.AppPath = mRTBObj.GStr_Path
+                AdObjectEnumerationCollectObj.IsInteractive = mobjDataHandler.GStr_Interactive
+                AdObjectEnumerationCollectObj.ErrorLogFileName = mobjDataHandler.GStr_Path & "SELLETOErrorLog.Log"
+                AdObjectEnumerationCollectObj.AppPath = mobjDataHandler.GStr_Path
                 ' The connection manager and window handle must be set beforehand through
                 ' ConnectionMGRObject and PermissionsReportFolderNameWindowHandle.
-                AdObjectEnumerationCollectObj.ConnectionMGRObject = mConnHWND
+                AdObjectEnumerationCollectObj.ConnectionMGRObject = mobjConnectionManager
                 AdObjectEnumerationCollectObj.MainWindowHandle = PermissionsReportFolderNameWindowHandle
                 Call AdObjectEnumerationCollectObj.CollectObjects(strServerName, strDomainName, strUserName, strPassword)
                 AdObjectEnumerationCollectObj = Nothing
@@ -407,7 +407,7 @@ Imports Utilities.DatabaseHelpers
             ' The status is read whether this call collected the data or an earlier run did.
             Call GetReportStatusWithTableName("\\" & strServerName, CStr_ENUM_TAB_USERGROUPS_DC, _
                                               lStr_DBName, _
-                                              (mRTBObj.GStr_Interactive = "Y"), _
+                                              (mobjDataHandler.GStr_Interactive = "Y"), _
                                               GetSQLTablesName() & "EnumerationtblError", _
                                               "EnumerationtblStatus", strReportStatus)
         End With

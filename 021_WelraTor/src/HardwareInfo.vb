@@ -7,7 +7,7 @@ Imports Utilities.DatabaseHelpers
 ''' </summary>
 <System.Runtime.InteropServices.ProgId("HardwareInfo_NET.HardwareInfo")> Public Class HardwareInfo
     '
-    Private Const Cc_this = "HardwareInfo"
+    Private Const MODULE_NAME = "HardwareInfo"
     '
     Private MGobj_DataHandler As DataHandler
     '
@@ -169,7 +169,7 @@ Private MEnumMode As Integer
             '
 Cleanup:
             ' On error the property returns Nothing, which concatenates as an empty string.
-            WriteToLog(Err.Number, Err.Description, Cc_this, "From")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "From")
             Exit Property
             '
         End Get
@@ -212,7 +212,7 @@ Cleanup:
             Exit Property
             '
 Cleanup:
-            WriteToLog(Err.Number, Err.Description, Cc_this, "Fields")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "Fields")
             Exit Property
             '
         End Get
@@ -259,7 +259,7 @@ Cleanup:
             Exit Property
             '
 Cleanup:
-            WriteToLog(Err.Number, Err.Description, Cc_this, "Tables")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "Tables")
             Exit Property
             '
         End Get
@@ -349,28 +349,28 @@ Cleanup:
         '
         On Error GoTo ErrorHandler
         '
-        Dim Lstr_DomainName As String
+        Dim Lstr_ResourceName As String
         Dim Lstr_ReportName As String
         Dim Lstr_ReportDB As String
-        Dim Lbln_Published As Boolean
+        Dim Lbln_HasWindow As Boolean
         Dim ii As Short
         Dim Lobj_DataCollection As Object
         Dim MKeysStatus As MsgBoxResult
 
-        ' A window handle of zero or less means an unpublished run, which never shows the
+        ' A window handle of zero or less means a run without a window, which never shows the
         ' Cancelled prompt and just returns.
         If lngWndHandle > 0 Then
-            Lbln_Published = True
+            Lbln_HasWindow = True
         Else
-            Lbln_Published = False
+            Lbln_HasWindow = False
         End If
         '
         With MGobj_DataHandler
 
-            Lstr_DomainName = .GStr_Resource
+            Lstr_ResourceName = .GStr_Resource
             Lstr_ReportName = .CollectionKey
             '
-            Lstr_ReportDB = IIf(BackEndDatabase = DataBaseType.Access, .DbName(Lstr_DomainName), .SingleSQLDbName(Lstr_DomainName))
+            Lstr_ReportDB = IIf(BackEndDatabase = DataBaseType.Access, .DbName(Lstr_ResourceName), .SingleSQLDbName(Lstr_ResourceName))
 
             ' Collect stays True on every path except Cancel at the prompt, including when an
             ' error is logged.
@@ -380,7 +380,7 @@ Cleanup:
                 '
             Else
                 ' Collection Status
-                strStatus = GetReportStatus(.GStr_Domain, Lstr_ReportName, Lstr_ReportDB, Lbln_Published, .GetTableResName("HardwareInfos"), GeneratedDate, MGobj_DataHandler.Gstr_TableTimeStamp)
+                strStatus = GetReportStatus(.GStr_Domain, Lstr_ReportName, Lstr_ReportDB, Lbln_HasWindow, .GetTableResName("HardwareInfos"), GeneratedDate, MGobj_DataHandler.Gstr_TableTimeStamp)
                 '
                 If strStatus = "Error" Then
                     '
@@ -393,7 +393,7 @@ Cleanup:
                     '
                 ElseIf strStatus = "Cancelled" Then
                     'We should display message and ask for refresh data.
-                    If Not Lbln_Published Then
+                    If Not Lbln_HasWindow Then
                         Exit Function
                     End If
                     '
@@ -455,7 +455,7 @@ LeaveFast:
                 ' If CollectData raises, the cursor is reset in Cleanup instead of on the next
                 ' line.
                 System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
-                .CollectData(Lstr_ReportName, Lstr_DomainName, Lstr_ReportName, Lstr_ReportDB, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
+                .CollectData(Lstr_ReportName, Lstr_ResourceName, Lstr_ReportName, Lstr_ReportDB, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
                 System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
             End With
             '
@@ -468,14 +468,14 @@ Cleanup:
         On Error Resume Next
         ' Collection Status
 
-        strStatus = GetReportStatus(MGobj_DataHandler.GStr_Domain, Lstr_ReportName, Lstr_ReportDB, Lbln_Published, MGobj_DataHandler.GetTableResName("HardwareInfos"), GeneratedDate, MGobj_DataHandler.Gstr_TableTimeStamp)
+        strStatus = GetReportStatus(MGobj_DataHandler.GStr_Domain, Lstr_ReportName, Lstr_ReportDB, Lbln_HasWindow, MGobj_DataHandler.GetTableResName("HardwareInfos"), GeneratedDate, MGobj_DataHandler.Gstr_TableTimeStamp)
         '
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
         ' Stops here so the success path does not fall into the error handler.
         Exit Function
         '
 ErrorHandler:
-        WriteToLog(Err.Number, Err.Description, Cc_this, "Collect")
+        WriteToLog(Err.Number, Err.Description, MODULE_NAME, "Collect")
         ' After logging, the status is still read again in Cleanup, so strStatus reflects whatever
         ' the collector left in the database.
         Resume Cleanup

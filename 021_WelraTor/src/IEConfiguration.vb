@@ -215,7 +215,7 @@ ErrorHandler:
     Public Function Collect(ByRef strStatus As String, ByVal blnRefreshData As Boolean, ByRef lngWndHandle As Integer, Optional ByRef iScanOption As Short = 0, Optional ByVal strScanProfileName As String = "", Optional ByRef GeneratedDate As String = "") As Boolean
         On Error GoTo ErrorHandler
 
-        Dim ScanMode As Boolean
+        Dim blnHasWindow As Boolean
         Dim shtAnswer As MsgBoxResult
         Dim oLogicObject As Object
         Dim strCollectionKey As String
@@ -224,9 +224,9 @@ ErrorHandler:
 
         ' A positive window handle means an interactive scan. Zero or negative means none.
         If lngWndHandle > 0 Then
-            ScanMode = True
+            blnHasWindow = True
         Else
-            ScanMode = False
+            blnHasWindow = False
         End If
         With GObj_DataHandler1
             CurrReportname = GObj_DataHandler1.GStr_Resource
@@ -241,7 +241,7 @@ ErrorHandler:
 CheckStatus:
             ' "Error" and "Done" return True without collecting. Any unlisted status collects
             ' without clearing old rows first.
-            strStatus = GetReportStatus(.GStr_Domain, strCollectionKey, StrDBName, ScanMode, .GetTableResName("IEConfigurations"), GeneratedDate, GObj_DataHandler1.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(.GStr_Domain, strCollectionKey, StrDBName, blnHasWindow, .GetTableResName("IEConfigurations"), GeneratedDate, GObj_DataHandler1.Gstr_TableTimeStamp)
             Select Case strStatus
                 Case "Error"
                     Exit Function
@@ -250,7 +250,7 @@ CheckStatus:
                 Case "Cancelled"
                     ' Only scan mode (a positive window handle) asks the user. Otherwise a
                     ' cancelled scan is left as it is.
-                    If ScanMode = True Then
+                    If blnHasWindow = True Then
                         shtAnswer = MsgBox("The previous data collection was canceled." & vbCrLf & "Do you want to refresh data?", MsgBoxStyle.Question + vbAbortRetryIgnore + MsgBoxStyle.OkCancel, "SELLETO")
                         ' Cancel returns False. No keeps the loaded data. Yes falls out of this
                         ' Select into ZapData, so old rows are cleared first. Any other answer
@@ -313,7 +313,7 @@ Exit_Label:
         oLogicObject = Nothing
         ' Re-reads the status after collection, and also after an error because the handler
         ' resumes here. The caller then sees the resulting state.
-        strStatus = GetReportStatus(GObj_DataHandler1.GStr_Domain, strCollectionKey, StrDBName, ScanMode, GObj_DataHandler1.GetTableResName("IEConfigurations"), GeneratedDate, GObj_DataHandler1.Gstr_TableTimeStamp)
+        strStatus = GetReportStatus(GObj_DataHandler1.GStr_Domain, strCollectionKey, StrDBName, blnHasWindow, GObj_DataHandler1.GetTableResName("IEConfigurations"), GeneratedDate, GObj_DataHandler1.Gstr_TableTimeStamp)
         Exit Function
 
 ErrorHandler:

@@ -9,7 +9,7 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 <ProgId("NetworkConfiguration_NET.NetworkConfiguration")> Public Class NetworkConfiguration
 
-    Private Const ml As String = "NetworkConfiguration"
+    Private Const MODULE_NAME As String = "NetworkConfiguration"
 
     Private mobjDataHandler As DataHandler
     Private mobjConnectionMgrObj As Object
@@ -149,7 +149,7 @@ Imports System.Runtime.InteropServices
 
 stdFrom_Error:
 
-            SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, ml, "From")
+            SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "From")
 
         End Get
 
@@ -189,7 +189,7 @@ stdFrom_Error:
 
 stdFields_Error:
 
-            SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, ml, "Fields")
+            SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "Fields")
 
         End Get
 
@@ -248,7 +248,7 @@ stdFields_Error:
 
 stdTables_Error:
 
-            SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, ml, "Tables")
+            SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "Tables")
 
         End Get
 
@@ -353,7 +353,7 @@ stdTables_Error:
             blnHasWindow = False
         End If
 
-        Dim lngReturnValue As Boolean
+        Dim blnReturnValue As Boolean
         Dim lngf As Short
         Dim iReturn As MsgBoxResult
         Dim objNetworkConfiguration As Object
@@ -362,7 +362,7 @@ stdTables_Error:
         Dim ScanProfilesDBFileName As String
         Dim strResName As String
 
-        Dim fx As DataHandler = mobjDataHandler
+        Dim objDataHandler As DataHandler = mobjDataHandler
 
         strResName = mobjDataHandler.GStr_Resource
         strTableTitle = mobjDataHandler.CollectionKey()
@@ -370,16 +370,16 @@ stdTables_Error:
         ' back end is.
         ScanProfilesDBFileName = CStr(IIf(SELLETOCommon.ADConnectionManager.BackEndDatabase = 0, mobjDataHandler.DbName(strResName), mobjDataHandler.SingleSQLDbName(strResName)))
 
-        lngReturnValue = True
+        blnReturnValue = True
 
         If blnRefreshData Then
             'Do nothing. Continue to collect data.
         Else
-            strStatus = Utilities.DatabaseHelpers.GetReportStatus(fx.GStr_Domain, _
+            strStatus = Utilities.DatabaseHelpers.GetReportStatus(objDataHandler.GStr_Domain, _
             strTableTitle, _
             ScanProfilesDBFileName, _
             blnHasWindow, _
-            fx.GetTableResName(Utilities.ReportConstants.RESOURCE_NAME_NETWORK_CONFIGURATION), _
+            objDataHandler.GetTableResName(Utilities.ReportConstants.RESOURCE_NAME_NETWORK_CONFIGURATION), _
             GeneratedDate, _
             mobjDataHandler.Gstr_TableTimeStamp)
 
@@ -388,11 +388,11 @@ stdTables_Error:
             Select Case strStatus
                 Case "Error", "Done"
                     'Display all information.
-                    Collect = lngReturnValue
+                    Collect = blnReturnValue
                     Exit Function
                 Case "Cancelled"
                     If Not blnHasWindow Then
-                        Collect = lngReturnValue
+                        Collect = blnReturnValue
                         Exit Function
                     End If
                     ' Yes falls through to clear the old rows and then scan. No keeps the stored
@@ -401,12 +401,12 @@ stdTables_Error:
                     & "Do you want to refresh data?", _
                     CType(MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, MsgBoxStyle), "SELLETO")
                     If iReturn = MsgBoxResult.Cancel Then 'Cancelled
-                        lngReturnValue = False
-                        Collect = lngReturnValue
+                        blnReturnValue = False
+                        Collect = blnReturnValue
                         Exit Function
                     ElseIf iReturn = MsgBoxResult.No Then 'No
                         'Continues to show data.
-                        Collect = lngReturnValue
+                        Collect = blnReturnValue
                         Exit Function
                     ElseIf iReturn = MsgBoxResult.Yes Then 'Yes
                         'Continue to collect new data.
@@ -426,24 +426,24 @@ stdTables_Error:
         ' domains in the same tables is kept.
         For lngf = 0 To CShort(UBound(Tables))
             If SELLETOCommon.ADConnectionManager.BackEndDatabase = 0 Then
-                Call Utilities.DatabaseHelpers.Zap(Tables(lngf), fx.DbName("."), "DomainName=" & Utilities.DatabaseHelpers.Quotes(fx.GStr_Domain))
+                Call Utilities.DatabaseHelpers.Zap(Tables(lngf), objDataHandler.DbName("."), "DomainName=" & Utilities.DatabaseHelpers.Quotes(objDataHandler.GStr_Domain))
             Else 'SQL
-                Call Utilities.DatabaseHelpers.ZapSQLTable(Tables(lngf), fx.SingleSQLDbName("."), "DomainName=" & Utilities.DatabaseHelpers.Quotes(fx.GStr_Domain))
+                Call Utilities.DatabaseHelpers.ZapSQLTable(Tables(lngf), objDataHandler.SingleSQLDbName("."), "DomainName=" & Utilities.DatabaseHelpers.Quotes(objDataHandler.GStr_Domain))
             End If
         Next lngf
 
         ' The status row is keyed by Src = domain and ReportName = CollectionKey. On SQL Server
         ' the status table carries the same timestamp prefix as the data tables.
         If SELLETOCommon.ADConnectionManager.BackEndDatabase = 0 Then
-            Call Utilities.DatabaseHelpers.Zap("tblStatus", fx.DbName("."), _
-            "Src=" & Utilities.DatabaseHelpers.Quotes(fx.GStr_Domain) & _
+            Call Utilities.DatabaseHelpers.Zap("tblStatus", objDataHandler.DbName("."), _
+            "Src=" & Utilities.DatabaseHelpers.Quotes(objDataHandler.GStr_Domain) & _
             " And ReportName=" & _
-            Utilities.DatabaseHelpers.Quotes(fx.CollectionKey()))
+            Utilities.DatabaseHelpers.Quotes(objDataHandler.CollectionKey()))
         Else 'SQL
-            Call Utilities.DatabaseHelpers.ZapSQLTable(SELLETOCommon.mGlob.GetSQLTablesPrefixName(Utilities.ReportConstants.RESOURCE_NAME_NETWORK_CONFIGURATION, mobjDataHandler.Gstr_TableTimeStamp) & "tblStatus", fx.SingleSQLDbName("."), _
-            "Src=" & Utilities.DatabaseHelpers.Quotes(fx.GStr_Domain) & _
+            Call Utilities.DatabaseHelpers.ZapSQLTable(SELLETOCommon.mGlob.GetSQLTablesPrefixName(Utilities.ReportConstants.RESOURCE_NAME_NETWORK_CONFIGURATION, mobjDataHandler.Gstr_TableTimeStamp) & "tblStatus", objDataHandler.SingleSQLDbName("."), _
+            "Src=" & Utilities.DatabaseHelpers.Quotes(objDataHandler.GStr_Domain) & _
             " And ReportName=" & _
-            Utilities.DatabaseHelpers.Quotes(fx.CollectionKey()))
+            Utilities.DatabaseHelpers.Quotes(objDataHandler.CollectionKey()))
         End If
 
 stdCollect_Start:
@@ -473,7 +473,7 @@ stdCollect_Start:
 
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
 
-        fx = Nothing
+        objDataHandler = Nothing
 
 ' Reached after a normal scan and also through Resume after any error. The status is read again so
 ' the caller sees the result of this run.
@@ -493,12 +493,12 @@ stdCollect_Done:
         ' The cursor is reset again here because an error during CollectData skips the reset
         ' above.
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
-        Collect = lngReturnValue
+        Collect = blnReturnValue
         Exit Function
 
 stdCollect_Error:
 
-        SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, ml, "Collect")
+        SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "Collect")
         ' Resume clears the error and continues at stdCollect_Done, so errors are only logged and
         ' never raised to the caller.
         Resume stdCollect_Done

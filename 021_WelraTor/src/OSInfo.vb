@@ -4,7 +4,7 @@ Imports Utilities
 
 <System.Runtime.InteropServices.ProgId("OSInfo_NET.OSInfo")> _
 Public Class OSInfo
-    Const SCKey As String = "OSInfo"
+    Const MODULE_NAME As String = "OSInfo"
     Private mDataHandler As DataHandler
     Private mConnectionMgr As Object
     Private mUserName As String
@@ -83,27 +83,27 @@ Public Class OSInfo
     Private ReadOnly Property sqlFrom() As String
         Get
             On Error GoTo err_
-            Dim objName As String
+            Dim strTabName As String
             ' Takes the text after the first "-" of the tab name, e.g. "X-Hot Fixes" gives "Hot
             ' Fixes". With no "-", InStr returns 0 and the whole name is used.
-            objName = Mid$(mDataHandler.GStr_Tab, InStr(mDataHandler.GStr_Tab, "-") + 1)
-            Dim t As String
-            Select Case objName
+            strTabName = Mid$(mDataHandler.GStr_Tab, InStr(mDataHandler.GStr_Tab, "-") + 1)
+            Dim strFrom As String
+            Select Case strTabName
                 Case "Operating System Configuration"
                     ' BackEndDatabase 0 uses the bare local table. Otherwise the name is qualified
                     ' with the SQL database and the timestamped "OSInfos" prefix.
                     If ADConnectionManager.BackEndDatabase = 0 Then _
-                        t = " From [tblOperatingSystemConfiguration]" Else _
-                        t = " From [" & ADConnectionManager.GetSQLDBName() & "].dbo.[" & mGlob.GetSQLTablesPrefixName("OSInfos", mDataHandler.Gstr_TableTimeStamp) & "tblOperatingSystemConfiguration]"
+                        strFrom = " From [tblOperatingSystemConfiguration]" Else _
+                        strFrom = " From [" & ADConnectionManager.GetSQLDBName() & "].dbo.[" & mGlob.GetSQLTablesPrefixName("OSInfos", mDataHandler.Gstr_TableTimeStamp) & "tblOperatingSystemConfiguration]"
                     ' The Where is always present, so Query can join any filter with " And ".
-                    t = t & " Where DomainName=" & DatabaseHelpers.Quotes(mDataHandler.GStr_Domain)
-                    Return t
+                    strFrom = strFrom & " Where DomainName=" & DatabaseHelpers.Quotes(mDataHandler.GStr_Domain)
+                    Return strFrom
                 Case "Hot Fixes"
                     If ADConnectionManager.BackEndDatabase = 0 Then _
-                        t = " From [tblHotFixes]" Else _
-                        t = " From [" & ADConnectionManager.GetSQLDBName() & "].dbo.[" & mGlob.GetSQLTablesPrefixName("OSInfos", mDataHandler.Gstr_TableTimeStamp) & "tblHotFixes]"
-                    t = t & " Where DomainName=" & DatabaseHelpers.Quotes(mDataHandler.GStr_Domain)
-                    Return t
+                        strFrom = " From [tblHotFixes]" Else _
+                        strFrom = " From [" & ADConnectionManager.GetSQLDBName() & "].dbo.[" & mGlob.GetSQLTablesPrefixName("OSInfos", mDataHandler.Gstr_TableTimeStamp) & "tblHotFixes]"
+                    strFrom = strFrom & " Where DomainName=" & DatabaseHelpers.Quotes(mDataHandler.GStr_Domain)
+                    Return strFrom
                 ' An unknown tab gives an empty From clause.
                 Case Else
                     Return ""
@@ -111,15 +111,15 @@ Public Class OSInfo
             Exit Property
 err_:
             ' After logging, the property returns an empty value.
-            WriteToLog(Err.Number, Err.Description, SCKey, "From")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "From")
         End Get
     End Property
     ReadOnly Property Fields() As String
         Get
             On Error GoTo err_
-            Dim objName As String
-            objName = Mid$(mDataHandler.GStr_Tab, InStr(mDataHandler.GStr_Tab, "-") + 1)
-            Select Case objName
+            Dim strTabName As String
+            strTabName = Mid$(mDataHandler.GStr_Tab, InStr(mDataHandler.GStr_Tab, "-") + 1)
+            Select Case strTabName
                 Case "Operating System Configuration"
                     Fields = "[Host Name], [Operating System], [Service Pack], [Version], [Product ID], [Build Type], [Total Virtual Memory (MB)], [Installed Date], [Time Zone], [Page File Location(s)]"
                 Case "Hot Fixes"
@@ -129,18 +129,18 @@ err_:
             End Select
             Exit Property
 err_:
-            WriteToLog(Err.Number, Err.Description, SCKey, "Fields")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "Fields")
         End Get
     End Property
     ReadOnly Property Tables() As String()
         Get
             On Error GoTo err_
-            Dim objName As String
+            Dim strTabName As String
             ' For an unknown tab arr stays Nothing. Clone then raises, the error is logged and
             ' Tables returns Nothing.
             Dim arr() As String = Nothing
-            objName = Mid$(mDataHandler.GStr_Tab, InStr(mDataHandler.GStr_Tab, "-") + 1)
-            Select Case objName
+            strTabName = Mid$(mDataHandler.GStr_Tab, InStr(mDataHandler.GStr_Tab, "-") + 1)
+            Select Case strTabName
                 Case "Operating System Configuration"
                     ReDim arr(0)
                     arr(0) = "[" & mGlob.GetSQLTablesPrefixName("OSInfos", mDataHandler.Gstr_TableTimeStamp) & "tblOperatingSystemConfiguration]"
@@ -151,7 +151,7 @@ err_:
             Tables = arr.Clone
             Exit Property
 err_:
-            WriteToLog(Err.Number, Err.Description, SCKey, "Tables")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "Tables")
         End Get
     End Property
     Private ReadOnly Property sqlCustom() As String
@@ -208,15 +208,15 @@ err_:
     End Property
     Public Function Collect(ByRef strStatus As String, ByVal blnRefreshData As Boolean, ByRef lngWndHandle As Integer, Optional ByRef iScanOption As Short = 0, Optional ByVal strScanProfileName As String = "", Optional ByRef GeneratedDate As String = "") As Boolean
         On Error GoTo err_
-        Dim blnQueryAD As Boolean
+        Dim blnHasWindow As Boolean
         ' A positive window handle marks an interactive run. Only then is the user asked about a
         ' cancelled collection.
         If lngWndHandle > 0 Then
-            blnQueryAD = True
+            blnHasWindow = True
         Else
-            blnQueryAD = False
+            blnHasWindow = False
         End If
-        Dim retStatus As Short
+        Dim intTableIndex As Short
         Dim ans As MsgBoxResult
         Dim objManaged As Object
         Dim dbName As String
@@ -236,7 +236,7 @@ err_:
             If blnRefreshData Then
                 GoTo LoadData
             End If
-            strStatus = DatabaseHelpers.GetReportStatus(.GStr_Domain, Key, dbName, blnQueryAD, .GetTableResName("OSInfos"), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
+            strStatus = DatabaseHelpers.GetReportStatus(.GStr_Domain, Key, dbName, blnHasWindow, .GetTableResName("OSInfos"), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
             Select Case strStatus
                 Case "Error"
                     Exit Function
@@ -244,7 +244,7 @@ err_:
                     Exit Function
                 Case "Cancelled"
                     ' A cancelled collection is left as it is when there is no window to ask in.
-                    If Not blnQueryAD Then Exit Function
+                    If Not blnHasWindow Then Exit Function
                     ans = MsgBox("The previous data collection was canceled." & vbNewLine & _
                                  "Do you want to refresh data?", vbQuestion + vbYesNoCancel, "SELLETO")
                     If ans = vbCancel Then
@@ -261,13 +261,13 @@ err_:
             End Select
 LoadData:
             ' Only this domain's rows are deleted. Other domains in the same tables are kept.
-            For retStatus = 0 To UBound(Tables)
+            For intTableIndex = 0 To UBound(Tables)
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    DatabaseHelpers.Zap(Tables(retStatus), .DbName("."), "DomainName=" & DatabaseHelpers.Quotes(.GStr_Domain))
+                    DatabaseHelpers.Zap(Tables(intTableIndex), .DbName("."), "DomainName=" & DatabaseHelpers.Quotes(.GStr_Domain))
                 Else
-                    DatabaseHelpers.ZapSQLTable(Tables(retStatus), .SingleSQLDbName("."), "DomainName=" & DatabaseHelpers.Quotes(.GStr_Domain))
+                    DatabaseHelpers.ZapSQLTable(Tables(intTableIndex), .SingleSQLDbName("."), "DomainName=" & DatabaseHelpers.Quotes(.GStr_Domain))
                 End If
-            Next retStatus
+            Next intTableIndex
             ' Removing the status row resets what GetReportStatus reports for this domain and
             ' report.
             If ADConnectionManager.BackEndDatabase = 0 Then
@@ -305,11 +305,11 @@ LoadDatafromDB:
         ' The status is read again after collecting or after an error, so strStatus shows the
         ' final state. The parentheses pass the domain as an expression, so a ByRef parameter
         ' cannot change it.
-        strStatus = DatabaseHelpers.GetReportStatus((mDataHandler.GStr_Domain), Key, dbName, blnQueryAD, mDataHandler.GetTableResName("OSInfos"), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
+        strStatus = DatabaseHelpers.GetReportStatus((mDataHandler.GStr_Domain), Key, dbName, blnHasWindow, mDataHandler.GetTableResName("OSInfos"), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
         Cursor.Current = Cursors.Default
         Exit Function
 err_:
-        WriteToLog(Err.Number, Err.Description, SCKey, "Collect")
+        WriteToLog(Err.Number, Err.Description, MODULE_NAME, "Collect")
         ' An error before the final status read ends at LoadDatafromDB, so the status is refreshed even after a failure.
         If blnFinalStatus Then
             Cursor.Current = Cursors.Default

@@ -49,7 +49,7 @@ Public Class Policie
     End Property
     ''' <summary>
     ''' These names must match GStr_Tab once the "Policies-" prefix is removed. Fields, Tables and
-    ''' TablesPrefix select their branch by exact string comparison.
+    ''' SqlFrom select their branch by exact string comparison.
     ''' </summary>
     Public ReadOnly Property Categories() As String()
         Get
@@ -66,100 +66,100 @@ Public Class Policie
     End Property
 
     ''' <summary>
-    ''' Despite its name, this returns the whole FROM and WHERE tail of a query. For tab
+    ''' This returns the whole FROM and WHERE tail of a query. For tab
     ''' "Policies-Password" on Access with host PC1 it gives " From tblPasswordPolicy Where [Host
     ''' Name]=" followed by the quoted "\\PC1". An unknown tab gives "", so the query has no FROM.
     ''' </summary>
-    Private ReadOnly Property TablesPrefix() As String
+    Private ReadOnly Property SqlFrom() As String
         Get
-            Dim s As String = String.Empty
+            Dim sTablesPrefix As String = String.Empty
 
             With objDataHandler
                 ' Only SQL Server table names carry the resource and timestamp prefix. Access
                 ' table names are used bare.
-                s = GetSQLTablesPrefixName(.GStr_Resource, .Gstr_TableTimeStamp)
-                Dim tb As String = Replace(.GStr_Tab, "Policies-", "")
-                If tb = "Password" Then
+                sTablesPrefix = GetSQLTablesPrefixName(.GStr_Resource, .Gstr_TableTimeStamp)
+                Dim sCategory As String = Replace(.GStr_Tab, "Policies-", "")
+                If sCategory = "Password" Then
                     If ADConnectionManager.BackEndDatabase = eBackEnd.Access Then
                         ' Host names are stored with a leading "\\", so the filter has to add it
                         ' too.
-                        TablesPrefix = " From tblPasswordPolicy" & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
+                        SqlFrom = " From tblPasswordPolicy" & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
                     Else
-                        TablesPrefix = " From " & "[" & ADConnectionManager.GetSQLDBName() & "]" & ".dbo.[" & s & "tblPasswordPolicy" & "]" _
+                        SqlFrom = " From " & "[" & ADConnectionManager.GetSQLDBName() & "]" & ".dbo.[" & sTablesPrefix & "tblPasswordPolicy" & "]" _
                             & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
                     End If
-                ElseIf tb = "Account Lockout" Then
+                ElseIf sCategory = "Account Lockout" Then
                     If ADConnectionManager.BackEndDatabase = eBackEnd.Access Then
-                        TablesPrefix = " From tblLockoutPolicy" & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
+                        SqlFrom = " From tblLockoutPolicy" & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
                     Else
-                        TablesPrefix = " From " & "[" & ADConnectionManager.GetSQLDBName() & "]" & ".dbo.[" & s & "tblLockoutPolicy" & "]" _
+                        SqlFrom = " From " & "[" & ADConnectionManager.GetSQLDBName() & "]" & ".dbo.[" & sTablesPrefix & "tblLockoutPolicy" & "]" _
                             & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
                     End If
-                ElseIf tb = "Audit" Then
+                ElseIf sCategory = "Audit" Then
                     If ADConnectionManager.BackEndDatabase = eBackEnd.Access Then
-                        TablesPrefix = " From tblAuditPolicy" & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
+                        SqlFrom = " From tblAuditPolicy" & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
                     Else
-                        TablesPrefix = " From " & "[" & ADConnectionManager.GetSQLDBName() & "]" & ".dbo.[" & s & "tblAuditPolicy" & "]" _
+                        SqlFrom = " From " & "[" & ADConnectionManager.GetSQLDBName() & "]" & ".dbo.[" & sTablesPrefix & "tblAuditPolicy" & "]" _
                             & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
                     End If
-                ElseIf tb = "User Rights Assignment" Then
+                ElseIf sCategory = "User Rights Assignment" Then
                     If ADConnectionManager.BackEndDatabase = eBackEnd.Access Then
-                        TablesPrefix = " From tblPrivileges" & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
+                        SqlFrom = " From tblPrivileges" & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
                     Else
-                        TablesPrefix = " From " & "[" & ADConnectionManager.GetSQLDBName() & "]" & ".dbo.[" & s & "tblPrivileges" & "]" _
+                        SqlFrom = " From " & "[" & ADConnectionManager.GetSQLDBName() & "]" & ".dbo.[" & sTablesPrefix & "tblPrivileges" & "]" _
                             & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
                     End If
-                ElseIf tb = "Security Options" Then
+                ElseIf sCategory = "Security Options" Then
                     If ADConnectionManager.BackEndDatabase = eBackEnd.Access Then
-                        TablesPrefix = " From tblSecPolicy" & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
+                        SqlFrom = " From tblSecPolicy" & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
                     Else
-                        TablesPrefix = " From " & "[" & ADConnectionManager.GetSQLDBName() & "]" & ".dbo.[" & s & "tblSecPolicy" & "]" _
+                        SqlFrom = " From " & "[" & ADConnectionManager.GetSQLDBName() & "]" & ".dbo.[" & sTablesPrefix & "tblSecPolicy" & "]" _
                             & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
                     End If
-                ElseIf tb = "IP Security" Then
+                ElseIf sCategory = "IP Security" Then
                     If ADConnectionManager.BackEndDatabase = eBackEnd.Access Then
-                        TablesPrefix = " From tblIpPolicy" & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
+                        SqlFrom = " From tblIpPolicy" & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
                     Else
-                        TablesPrefix = " From " & "[" & ADConnectionManager.GetSQLDBName() & "]" & ".dbo.[" & s & "tblIpPolicy" & "]" _
+                        SqlFrom = " From " & "[" & ADConnectionManager.GetSQLDBName() & "]" & ".dbo.[" & sTablesPrefix & "tblIpPolicy" & "]" _
                             & " Where [Host Name]=" & Quotes("\\" & .GStr_Host)
                     End If
                 Else
-                    TablesPrefix = ""
+                    SqlFrom = ""
                 End If
             End With
         End Get
     End Property
 
     ''' <summary>
-    ''' These column lists must match the columns of the table that Tables and TablesPrefix pick for
+    ''' These column lists must match the columns of the table that Tables and SqlFrom pick for
     ''' the same tab.
     ''' </summary>
     Public ReadOnly Property Fields() As String
         Get
             With objDataHandler
-                Dim s As String = Replace(.GStr_Tab, "Policies-", "")
-                If s = "Password" Then
+                Dim sCategory As String = Replace(.GStr_Tab, "Policies-", "")
+                If sCategory = "Password" Then
                     Fields = "[Enforce password history (passwords remembered)], " & _
                     "[Maximum password age (days)], " & _
                     "[Minimum password age (days)], " & _
                     "[Minimum password length (characters)], " & _
                     "[Password must meet complexity requirements], " & _
                     "[Store password using reversible encryption for all domain users]"
-                ElseIf s = "Account Lockout" Then
+                ElseIf sCategory = "Account Lockout" Then
                     Fields = "[Account lockout duration (minutes)], " & _
                     "[Account lockout threshold (invalid logon attempts)], " & _
                     "[Reset Account Lockout Counter After (minutes)]"
-                ElseIf s = "Audit" Then
+                ElseIf sCategory = "Audit" Then
                     Fields = "[Policy Name], " & _
                     "[Log Success], " & _
                     "[Log Failure]"
-                ElseIf s = "User Rights Assignment" Then
+                ElseIf sCategory = "User Rights Assignment" Then
                     Fields = "[Privilege], " & _
                     "[Account Name]"
-                ElseIf s = "Security Options" Then
+                ElseIf sCategory = "Security Options" Then
                     Fields = "[Policy Name], " & _
                     "[Value]"
-                ElseIf s = "IP Security" Then
+                ElseIf sCategory = "IP Security" Then
                     Fields = "[Policy Name], " & _
                     "[Description], " & _
                     "[Policy Assigned], " & _
@@ -172,39 +172,39 @@ Public Class Policie
     End Property
 
     ''' <summary>
-    ''' GStr_Tab must name one of the six categories. Otherwise s stays Nothing and Clone raises a
+    ''' GStr_Tab must name one of the six categories. Otherwise sTables stays Nothing and Clone raises a
     ''' NullReferenceException.
     ''' </summary>
     Public ReadOnly Property Tables() As String()
         Get
-            Dim s() As String = Nothing
+            Dim sTables() As String = Nothing
             Dim sTablesPrefix As String = String.Empty
 
             With objDataHandler
                 sTablesPrefix = GetSQLTablesPrefixName(.GStr_Resource, .Gstr_TableTimeStamp)
-                Dim tb As String = Replace(.GStr_Tab, "Policies-", "")
-                If tb = "Password" Then
-                    ReDim s(0)
-                    s(0) = "[" & sTablesPrefix & "tblPasswordPolicy" & "]"
-                ElseIf tb = "Account Lockout" Then
-                    ReDim s(0)
-                    s(0) = "[" & sTablesPrefix & "tblLockoutPolicy" & "]"
-                ElseIf tb = "Audit" Then
-                    ReDim s(0)
-                    s(0) = "[" & sTablesPrefix & "tblAuditPolicy" & "]"
-                ElseIf tb = "User Rights Assignment" Then
-                    ReDim s(0)
-                    s(0) = "[" & sTablesPrefix & "tblPrivileges" & "]"
-                ElseIf tb = "Security Options" Then
-                    ReDim s(0)
-                    s(0) = "[" & sTablesPrefix & "tblSecPolicy" & "]"
-                ElseIf tb = "IP Security" Then
-                    ReDim s(0)
-                    s(0) = "[" & sTablesPrefix & "tblIpPolicy" & "]"
+                Dim sCategory As String = Replace(.GStr_Tab, "Policies-", "")
+                If sCategory = "Password" Then
+                    ReDim sTables(0)
+                    sTables(0) = "[" & sTablesPrefix & "tblPasswordPolicy" & "]"
+                ElseIf sCategory = "Account Lockout" Then
+                    ReDim sTables(0)
+                    sTables(0) = "[" & sTablesPrefix & "tblLockoutPolicy" & "]"
+                ElseIf sCategory = "Audit" Then
+                    ReDim sTables(0)
+                    sTables(0) = "[" & sTablesPrefix & "tblAuditPolicy" & "]"
+                ElseIf sCategory = "User Rights Assignment" Then
+                    ReDim sTables(0)
+                    sTables(0) = "[" & sTablesPrefix & "tblPrivileges" & "]"
+                ElseIf sCategory = "Security Options" Then
+                    ReDim sTables(0)
+                    sTables(0) = "[" & sTablesPrefix & "tblSecPolicy" & "]"
+                ElseIf sCategory = "IP Security" Then
+                    ReDim sTables(0)
+                    sTables(0) = "[" & sTablesPrefix & "tblIpPolicy" & "]"
                 End If
             End With
             ' A copy is returned, so callers cannot change the array.
-            Return CType(s.Clone(), String())
+            Return CType(sTables.Clone(), String())
         End Get
     End Property
 
@@ -223,7 +223,7 @@ Public Class Policie
     Public ReadOnly Property DefaultQuery() As String
         Get
             ' Unlike Query, this omits DISTINCT and ignores any custom field list or filter.
-            DefaultQuery = "Select  " & Fields & TablesPrefix
+            DefaultQuery = "Select  " & Fields & SqlFrom
         End Get
     End Property
 
@@ -236,13 +236,12 @@ Public Class Policie
             End If
 
             Dim filterWhereClause As String = FilterQry
-            ' TablesPrefix already ends in a WHERE on the host, so a user filter can only be
+            ' SqlFrom already ends in a WHERE on the host, so a user filter can only be
             ' appended with " And ".
             If Len(filterWhereClause) <> 0 Then
                 filterWhereClause = " And " & filterWhereClause
             End If
-            Dim tSQL As String = "Select distinct " & fieldsQry & TablesPrefix & filterWhereClause
-            Return tSQL
+            Return "Select distinct " & fieldsQry & SqlFrom & filterWhereClause
         End Get
     End Property
 

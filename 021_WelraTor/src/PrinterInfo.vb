@@ -5,7 +5,7 @@ Imports Utilities
 Imports Utilities.DatabaseHelpers
 Imports System.Windows.Forms
 <System.Runtime.InteropServices.ProgId("PrinterInfo_NET.PrinterInfo")> Public Class PrinterInfo
-    Const gsCit = "PrinterInfo"
+    Const MODULE_NAME = "PrinterInfo"
     Private mobjDataHandler As DataHandler
     Private mobjConnectionMGR As Object
     Private mstrUserName As String
@@ -100,7 +100,7 @@ Imports System.Windows.Forms
             End Select
             Exit Property
 ErrHandler:
-            WriteToLog(Err.Number, Err.Description, gsCit, "From")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "From")
             Exit Property
         End Get
     End Property
@@ -116,7 +116,7 @@ ErrHandler:
             End Select
             Exit Property
 ErrHandler:
-            WriteToLog(Err.Number, Err.Description, gsCit, "Fields")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "Fields")
             Exit Property
         End Get
     End Property
@@ -133,7 +133,7 @@ ErrHandler:
             Tables = strTables.Clone
             Exit Property
 ErrHandler:
-            WriteToLog(Err.Number, Err.Description, gsCit, "Tables")
+            WriteToLog(Err.Number, Err.Description, MODULE_NAME, "Tables")
             Exit Property
         End Get
     End Property
@@ -272,7 +272,7 @@ CloseModule:
         Cursor.Current = Cursors.Default
         Exit Function
 ErrHandler:
-        WriteToLog(Err.Number, Err.Description, gsCit, "Collect")
+        WriteToLog(Err.Number, Err.Description, MODULE_NAME, "Collect")
         If blnClosing Then Resume Next
         Resume CloseModule
     End Function

@@ -23,11 +23,11 @@ Partial Public Class Reports
         Dim SearchFoldersReportClass As IxtaVik.BuiltinReports
         Dim strValue As String
         Dim fReportStatus As String
-        Dim s1() As String
-        Dim O6() As Object
-        Dim o1() As Object
+        Dim strTables() As String
+        Dim varIncludeSIDs() As Object
+        Dim varShareNames() As Object
         Dim ShareFolderDomainName() As Object
-        Dim o7() As Object
+        Dim varShareInstances() As Object
         IsShareNamesFromList = False
         SearchFoldersReportClass = New IxtaVik.BuiltinReports
         With _dataHandler
@@ -111,16 +111,16 @@ Partial Public Class Reports
                             ' not run and no status is written.
                             If varButtonClicked = DialogResult.Yes Then
                                 j = j + 1
-                                ' ReDim Preserve o1(j) makes j + 1 slots, so each array keeps one
-                                ' empty slot at the end. After two shares, o1 runs from 0 to 2 and
-                                ' o1(2) is Nothing. The four arrays are filled together, so one
+                                ' ReDim Preserve varShareNames(j) makes j + 1 slots, so each array keeps one
+                                ' empty slot at the end. After two shares, varShareNames runs from 0 to 2 and
+                                ' varShareNames(2) is Nothing. The four arrays are filled together, so one
                                 ' index means the same share in all of them.
-                                ReDim Preserve o1(j)
-                                o1(j - 1) = ShareFolderObject.ShareName
-                                ReDim Preserve O6(j)
-                                O6(j - 1) = blnIncludeSID
-                                ReDim Preserve o7(j)
-                                o7(j - 1) = ShareNameInstances
+                                ReDim Preserve varShareNames(j)
+                                varShareNames(j - 1) = ShareFolderObject.ShareName
+                                ReDim Preserve varIncludeSIDs(j)
+                                varIncludeSIDs(j - 1) = blnIncludeSID
+                                ReDim Preserve varShareInstances(j)
+                                varShareInstances(j - 1) = ShareNameInstances
                                 ReDim Preserve ShareFolderDomainName(j)
                                 ShareFolderDomainName(j - 1) = ShareFolderObject.DomainName
                             ElseIf varButtonClicked = DialogResult.No Then
@@ -129,12 +129,12 @@ Partial Public Class Reports
                                 Exit Sub
                             Else
                                 j = j + 1
-                                ReDim Preserve o1(j)
-                                o1(j - 1) = ShareFolderObject.ShareName
-                                ReDim Preserve O6(j)
-                                O6(j - 1) = blnIncludeSID
-                                ReDim Preserve o7(j)
-                                o7(j - 1) = ShareNameInstances
+                                ReDim Preserve varShareNames(j)
+                                varShareNames(j - 1) = ShareFolderObject.ShareName
+                                ReDim Preserve varIncludeSIDs(j)
+                                varIncludeSIDs(j - 1) = blnIncludeSID
+                                ReDim Preserve varShareInstances(j)
+                                varShareInstances(j - 1) = ShareNameInstances
                                 ReDim Preserve ShareFolderDomainName(j)
                                 ShareFolderDomainName(j - 1) = ShareFolderObject.DomainName
                             End If
@@ -147,9 +147,9 @@ Partial Public Class Reports
             If j > 0 Then
                 ' Only the first two table names are passed to the engine, so Tables must hold at
                 ' least two entries.
-                s1 = CType(Tables.Clone(), String())
+                strTables = CType(Tables.Clone(), String())
 
-                Me.RemoveReportSecurityEntries(strReportID, o1, IIf(ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess, .DbName("."), .SingleSQLDbName(".")))
+                Me.RemoveReportSecurityEntries(strReportID, varShareNames, IIf(ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess, .DbName("."), .SingleSQLDbName(".")))
 
                 ' The engine runs only when both flags are set. Status rows are written below
                 ' either way.
@@ -179,21 +179,21 @@ Partial Public Class Reports
                     SearchFoldersReportClass.TimeStampName = _dataHandler.Gstr_TableTimeStamp
                     ' IncludeFiles chooses between the folder audit and the file audit.
                     If AuditReportInfoSelection.IncludeFiles = False Then
-                        SearchFoldersReportClass.SearchSharedFolderAuditPermissions(o1, O6, o7, s1(0), s1(1), IsInclude, ShareFolderDomainName)
+                        SearchFoldersReportClass.SearchSharedFolderAuditPermissions(varShareNames, varIncludeSIDs, varShareInstances, strTables(0), strTables(1), IsInclude, ShareFolderDomainName)
                     Else
-                        SearchFoldersReportClass.SearchShareFileAuditPermissions(o1, O6, o7, s1(0), s1(1), IsInclude, ShareFolderDomainName)
+                        SearchFoldersReportClass.SearchShareFileAuditPermissions(varShareNames, varIncludeSIDs, varShareInstances, strTables(0), strTables(1), IsInclude, ShareFolderDomainName)
                     End If
 
                 End If
 
                 ' The blank check skips the empty last slot, because Trim(Nothing) gives "". The
-                ' loop only runs when j > 0, so o1 is always allocated here.
-                For n = 0 To UBound(o1)
+                ' loop only runs when j > 0, so varShareNames is always allocated here.
+                For n = 0 To UBound(varShareNames)
 
-                    If Trim(o1(n)) <> "" Then
+                    If Trim(varShareNames(n)) <> "" Then
                         ' Built in the same format as strValue above, so the status written here
                         ' matches the key used for the status lookup.
-                        fReportStatus = (o1(n)) & "|" & (O6(n)) & "|" & (o7(n)) & "|" & IsInclude
+                        fReportStatus = (varShareNames(n)) & "|" & (varIncludeSIDs(n)) & "|" & (varShareInstances(n)) & "|" & IsInclude
 
                         If Not _statusTextBox Is Nothing Then
                             ' strStatusText goes back to the caller even when the box is empty.
@@ -222,10 +222,10 @@ Partial Public Class Reports
             End If
         End With
 ExitProc:
-        o1 = Nothing
-        o7 = Nothing
-        O6 = Nothing
-        s1 = Nothing
+        varShareNames = Nothing
+        varShareInstances = Nothing
+        varIncludeSIDs = Nothing
+        strTables = Nothing
         Exit Sub
 
 ' Any error, including one raised in the message box or the engine, is logged here and ends the
@@ -249,12 +249,12 @@ Err_Handler:
         Dim strValue As String = String.Empty
         Dim DomainName As String = String.Empty
 
-        Dim s1() As String
+        Dim strTables() As String
         Dim j As Short, k As Short
-        Dim O7() As Object
-        Dim o1() As Object
-        Dim q() As Object
-        Dim o10() As Object
+        Dim varIncludeSIDs() As Object
+        Dim varShareNames() As Object
+        Dim varShareInstances() As Object
+        Dim varDomainNames() As Object
         With _dataHandler
             ' Clear the grid.
             .GGrid.ColumnCount = 0
@@ -269,14 +269,14 @@ Err_Handler:
                         Call Me.GetFolderOptionsForSharedFolder(varSharedFolders(k), IIf(ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess, .DbName("."), .SingleSQLDbName(".")), strReportID, blnIncludeSID, varMultipleShareNameInstances, DomainName)
                         strValue = varSharedFolders(k) & "|" & blnIncludeSID & "|" & varMultipleShareNameInstances & "|" & IsInclude
                         j = j + 1
-                        ReDim Preserve o1(j)
-                        o1(j - 1) = varSharedFolders(k)
-                        ReDim Preserve O7(j)
-                        O7(j - 1) = blnIncludeSID
-                        ReDim Preserve q(j)
-                        q(j - 1) = varMultipleShareNameInstances
-                        ReDim Preserve o10(j)
-                        o10(j - 1) = DomainName
+                        ReDim Preserve varShareNames(j)
+                        varShareNames(j - 1) = varSharedFolders(k)
+                        ReDim Preserve varIncludeSIDs(j)
+                        varIncludeSIDs(j - 1) = blnIncludeSID
+                        ReDim Preserve varShareInstances(j)
+                        varShareInstances(j - 1) = varMultipleShareNameInstances
+                        ReDim Preserve varDomainNames(j)
+                        varDomainNames(j - 1) = DomainName
                     End If
                 Next k
             End If
@@ -292,7 +292,7 @@ Err_Handler:
                 ValidationResourcesClass.ReportStatusWndHandle = PermissionsReportStatusWindowHandle
                 ValidationResourcesClass.FolderNameWndHandle = PermissionsReportFolderNameWindowHandle
                 ValidationResourcesClass.ReportCancelStatus = PermissionsReportCancelWindowHandle
-                s1 = CType(Tables.Clone(), String())
+                strTables = CType(Tables.Clone(), String())
 
                 ' ObjectTypeAll matches neither branch, so nothing is validated.
                 If ObjectType = ObjectTypeEnum.ObjectTypeFolders Then
@@ -319,7 +319,7 @@ Err_Handler:
                             ValidationRptClass.PermissionReportFolderTexboxORG_PowerExport = Me.PermissionReportFolderTexbox_PowerExport
                             ValidationRptClass.IsInteractive = "N"
                         End If
-                        ValidationRptClass.ValidateShareFolderPermissions(o1, O7, q, s1(0), s1(1), IsInclude, o10, ValidationStatus)
+                        ValidationRptClass.ValidateShareFolderPermissions(varShareNames, varIncludeSIDs, varShareInstances, strTables(0), strTables(1), IsInclude, varDomainNames, ValidationStatus)
                     End If
                 ElseIf ObjectType = ObjectTypeEnum.ObjectTypeFiles Then
                     ValidationRptClass = New IxtaVik.BuiltinReports
@@ -344,17 +344,17 @@ Err_Handler:
                         ValidationRptClass.PermissionReportFolderTexboxORG_PowerExport = Me.PermissionReportFolderTexbox_PowerExport
                     End If
 
-                    ValidationRptClass.ValidateShareFilePermissions(o1, O7, q, s1(0), s1(1), IsInclude, o10, ValidationStatus)
+                    ValidationRptClass.ValidateShareFilePermissions(varShareNames, varIncludeSIDs, varShareInstances, strTables(0), strTables(1), IsInclude, varDomainNames, ValidationStatus)
                 End If
 
             End If
         End With
 ExitProc:
 
-        o1 = Nothing
-        q = Nothing
-        O7 = Nothing
-        s1 = Nothing
+        varShareNames = Nothing
+        varShareInstances = Nothing
+        varIncludeSIDs = Nothing
+        strTables = Nothing
         Exit Sub
 
 Err_Handler:

@@ -13,7 +13,7 @@ Partial Public Class Reports
         ' Any failing statement is skipped and execution goes on with the next one, so a failed
         ' step reports no error to the caller. A failed collection step leaves status unwritten.
         On Error Resume Next
-        Dim V As DataHandler
+        Dim objDataHandler As DataHandler
         ' Short counters and indexes limit the server and domain lists to 32,767 entries.
         Dim j, i As Short
         Dim Servers, Domains As Short
@@ -26,10 +26,10 @@ Partial Public Class Reports
         Dim ServerName, strCollectionDate As String
         Dim oSegObj As Object
         Dim strTaskName, strServerName, strDomainName As String
-        V = _dataHandler
+        objDataHandler = _dataHandler
         ' This runs before any early exit, so every call leaves the grid with no columns,
         ' whichever report branch is taken.
-        V.GGrid.ColumnCount = 0
+        objDataHandler.GGrid.ColumnCount = 0
         Servers = 0
         Domains = 0
 
@@ -70,10 +70,10 @@ Partial Public Class Reports
                                     ' space plus the bare server name, narrowed by the report
                                     ' filter.
                                     ZapString = "[DomainName] = ' ' And [Server Name] = " & DatabaseHelpers.Quotes(Replace(ServerName, "\", "")) & BuildReportIdFilter(strReportID)
-                                    DatabaseHelpers.Zap(Tables(i), V.DbName("."), ZapString)
+                                    DatabaseHelpers.Zap(Tables(i), objDataHandler.DbName("."), ZapString)
                                     ' Status rows are matched by the server value as given, with
                                     ' any "\\" prefix, and by this exact report name.
-                                    DatabaseHelpers.Zap("tblStatus", V.DbName("."), "Src=" & DatabaseHelpers.Quotes(varServers(j)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
+                                    DatabaseHelpers.Zap("tblStatus", objDataHandler.DbName("."), "Src=" & DatabaseHelpers.Quotes(varServers(j)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                                 Next
                             End If
                         Next
@@ -82,8 +82,8 @@ Partial Public Class Reports
                         For j = 0 To UBound(varDomains)
                             If Trim(varDomains(j)) <> "" Then
                                 For i = 0 To UBound(Tables)
-                                    DatabaseHelpers.Zap(Tables(i), V.DbName("."), "[DomainName] = " & DatabaseHelpers.Quotes(varDomains(j)) & BuildReportIdFilter(strReportID))
-                                    DatabaseHelpers.Zap("tblStatus", V.DbName("."), "Src=" & DatabaseHelpers.Quotes(varDomains(j)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
+                                    DatabaseHelpers.Zap(Tables(i), objDataHandler.DbName("."), "[DomainName] = " & DatabaseHelpers.Quotes(varDomains(j)) & BuildReportIdFilter(strReportID))
+                                    DatabaseHelpers.Zap("tblStatus", objDataHandler.DbName("."), "Src=" & DatabaseHelpers.Quotes(varDomains(j)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                                 Next
                             End If
                         Next
@@ -130,7 +130,7 @@ Partial Public Class Reports
                 If Trim(varServers(j)) <> "" Then
                     If DatabaseHelpers.HasData("Select ReportStatus from tblStatus" & _
                         " Where Src=" & DatabaseHelpers.Quotes(varServers(j)) & _
-                        "And ReportName=" & DatabaseHelpers.Quotes(strReportID), V.DbName(".")) = False Then
+                        "And ReportName=" & DatabaseHelpers.Quotes(strReportID), objDataHandler.DbName(".")) = False Then
                         Servers = Servers + 1
                         ' The array is sized one past the count, so the last slot always stays
                         ' Nothing. For example, after two servers Server has indexes 0 to 2 and
@@ -164,7 +164,7 @@ Partial Public Class Reports
                         ' form the status is written under later.
                         If Not DatabaseHelpers.HasData("Select ReportStatus from tblStatus" & _
                             " Where Src=" & DatabaseHelpers.Quotes(strTaskName) & _
-                            "And ReportName=" & DatabaseHelpers.Quotes(strReportID), V.DbName(".")) Then
+                            "And ReportName=" & DatabaseHelpers.Quotes(strReportID), objDataHandler.DbName(".")) Then
                             ADServerGroupPhDominCollectionCount = ADServerGroupPhDominCollectionCount + 1
                             ' Both arrays grow together and stay index-aligned, each with one
                             ' trailing empty slot, as with Server.
@@ -184,7 +184,7 @@ Partial Public Class Reports
                 If Trim(varDomains(j)) <> "" Then
                     If DatabaseHelpers.HasData("Select ReportStatus from tblStatus" & _
                         " Where Src=" & DatabaseHelpers.Quotes(varDomains(j)) & _
-                        "And ReportName=" & DatabaseHelpers.Quotes(strReportID), V.DbName(".")) = False Then
+                        "And ReportName=" & DatabaseHelpers.Quotes(strReportID), objDataHandler.DbName(".")) = False Then
                         Domains = Domains + 1
                         ReDim Preserve Domain(Domains)
                         Domain(Domains - 1) = varDomains(j)
@@ -205,7 +205,7 @@ Partial Public Class Reports
                 oSegObj = CreateObject("NTFSSecurityAuditorRPT.ARKStandardReports")
                 oSegObj.WndHandle = WndHandle
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 If Not IsNothing(varDomains) And IsArray(varDomains) Then
                     oSegObj.GetTrustDetails(Domain)
                 End If
@@ -217,7 +217,7 @@ Partial Public Class Reports
                 oSegObj = CreateObject("NTFSSecurityAuditorRPT.ARKStandardReports")
                 oSegObj.WndHandle = WndHandle
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 If EnumMode = 1 Then
                     If (Not IsNothing(varServers) And IsArray(varServers)) Then
                         oSegObj.GetADHostInfo(ADServerGroupPhDominCollection, ADGroupPhDominCollection, False)
@@ -231,7 +231,7 @@ Partial Public Class Reports
                 oSegObj = CreateObject("NTFSSecurityAuditorRPT.ARKStandardReports")
                 oSegObj.WndHandle = WndHandle
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 If EnumMode = 1 Then
                     If (Not IsNothing(varServers) And IsArray(varServers)) Then
                         oSegObj.GetADOSType(ADServerGroupPhDominCollection, ADGroupPhDominCollection, False)
@@ -245,7 +245,7 @@ Partial Public Class Reports
                 oSegObj = CreateObject("NTFSSecurityAuditorRPT.ARKStandardReports")
                 oSegObj.WndHandle = WndHandle
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 If Not IsNothing(varDomains) And IsArray(varDomains) Then
                     oSegObj.GetDomainInfo(Domain)
                 End If
@@ -254,7 +254,7 @@ Partial Public Class Reports
                 oSegObj = CreateObject("NTFSSecurityAuditorRPT.ARKStandardReports")
                 oSegObj.WndHandle = WndHandle
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 If (EnumMode = 1) Then
                     If (Not IsNothing(varServers) And IsArray(varServers)) Then
                         oSegObj.GetADApplicationServers(ADServerGroupPhDominCollection, ADGroupPhDominCollection, False)
@@ -268,7 +268,7 @@ Partial Public Class Reports
                 oSegObj = CreateObject("NTFSSecurityAuditorRPT.ARKStandardReports")
                 oSegObj.WndHandle = WndHandle
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 If (EnumMode = 1) Then
                     If (Not IsNothing(varServers) And IsArray(varServers)) Then
                         oSegObj.GetADServiceInfo(ADServerGroupPhDominCollection, ADGroupPhDominCollection, False)
@@ -282,7 +282,7 @@ Partial Public Class Reports
                 oSegObj = CreateObject("NTFSSecurityAuditorRPT.ARKStandardReports")
                 oSegObj.WndHandle = WndHandle
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 If EnumMode = 1 Then
                     If (Not IsNothing(varServers) And IsArray(varServers)) Then
                         oSegObj.GetADAuditStatus(ADServerGroupPhDominCollection, ADGroupPhDominCollection, False)
@@ -298,7 +298,7 @@ Partial Public Class Reports
                 oSegObj.ProductName = "Admin Report Kit for Windows Enterprise v9.0"
                 oSegObj.ProductCopyright = "Copyright © 1999-2019 Pelvera Software Systems Private Limited. All Rights Reserved."
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 ' The UsersGroups component receives the report ID. Report9, Report11 and Report12
                 ' make the same call and differ only by this value.
                 oSegObj.ReportID = strReportID
@@ -318,7 +318,7 @@ Partial Public Class Reports
                 oSegObj.ProductName = "Admin Report Kit for Windows Enterprise v9.0"
                 oSegObj.ProductCopyright = "Copyright © 1999-2019 Pelvera Software Systems Private Limited. All Rights Reserved."
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 oSegObj.ReportID = strReportID
                 If (Not IsNothing(varServers) And IsArray(varServers)) Then
                     oSegObj.GetServerUsers(Server, False)
@@ -333,7 +333,7 @@ Partial Public Class Reports
                 oSegObj.ProductCopyright = "Copyright © 1999-2019 Pelvera Software Systems Private Limited. All Rights Reserved."
                 oSegObj.WndHandle = WndHandle
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 oSegObj.ReportID = strReportID
                 If (Not IsNothing(varServers) And IsArray(varServers)) Then
                     oSegObj.GetPasswordSettings(Server, False)
@@ -348,7 +348,7 @@ Partial Public Class Reports
                 oSegObj.ProductName = "Admin Report Kit for Windows Enterprise v9.0"
                 oSegObj.ProductCopyright = "Copyright © 1999-2019 Pelvera Software Systems Private Limited. All Rights Reserved."
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 oSegObj.ReportID = strReportID
                 If (Not IsNothing(varServers) And IsArray(varServers)) Then
                     oSegObj.GetServerGroups(Server, False)
@@ -363,7 +363,7 @@ Partial Public Class Reports
                 oSegObj.ProductName = "Admin Report Kit for Windows Enterprise v9.0"
                 oSegObj.ProductCopyright = "Copyright © 1999-2019 Pelvera Software Systems Private Limited. All Rights Reserved."
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 oSegObj.ReportID = strReportID
                 If (Not IsNothing(varServers) And IsArray(varServers)) Then
                     oSegObj.GetSplLogonUsers(Server, False)
@@ -378,7 +378,7 @@ Partial Public Class Reports
                 oSegObj.ProductCopyright = "Copyright © 1999-2019 Pelvera Software Systems Private Limited. All Rights Reserved."
                 oSegObj.WndHandle = WndHandle
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 oSegObj.ReportID = strReportID
                 If (Not IsNothing(varServers) And IsArray(varServers)) Then
                     oSegObj.GetLoggedOnUsers(Server, False)
@@ -391,7 +391,7 @@ Partial Public Class Reports
                 oSegObj = CreateObject("NTFSSecurityAuditorRPT.Resources")
                 oSegObj.WndHandle = WndHandle
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 If (Not IsNothing(varServers) And IsArray(varServers)) Then
                     oSegObj.GetPrinters(Server, False)
                 End If
@@ -403,7 +403,7 @@ Partial Public Class Reports
                 oSegObj = CreateObject("NTFSSecurityAuditorRPT.Resources")
                 oSegObj.WndHandle = WndHandle
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 If (Not IsNothing(varServers) And IsArray(varServers)) Then
                     oSegObj.GetDrives(Server, False)
                 End If
@@ -415,7 +415,7 @@ Partial Public Class Reports
                 oSegObj = CreateObject("NTFSSecurityAuditorRPT.Resources")
                 oSegObj.WndHandle = WndHandle
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 If (Not IsNothing(varServers) And IsArray(varServers)) Then
                     oSegObj.GetScheduledTasks(Server, False)
                 End If
@@ -429,7 +429,7 @@ Partial Public Class Reports
                 oSegObj.ProductName = "Admin Report Kit for Windows Enterprise v9.0"
                 oSegObj.ProductCopyright = "Copyright © 1999-2019 Pelvera Software Systems Private Limited. All Rights Reserved."
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 If (Not IsNothing(varServers) And IsArray(varServers)) Then
                     oSegObj.GetApplications(Server, False)
                 End If
@@ -443,7 +443,7 @@ Partial Public Class Reports
                 oSegObj.ProductName = "Admin Report Kit for Windows Enterprise v9.0"
                 oSegObj.ProductCopyright = "Copyright © 1999-2019 Pelvera Software Systems Private Limited. All Rights Reserved."
                 oSegObj.ErrorLogFileName = _dataHandler.GStr_Path & "ARKWEErrorLog.Log"
-                oSegObj.DBFileName = V.DbName(".")
+                oSegObj.DBFileName = objDataHandler.DbName(".")
                 If (Not IsNothing(varServers) And IsArray(varServers)) Then
                     oSegObj.GetPrivileges(Server, False)
                 End If
@@ -462,7 +462,7 @@ Partial Public Class Reports
                         If Trim(Server(j)) <> "" Then
                             ' The status target is the Access file on the Access back end,
                             ' otherwise the single SQL database name.
-                            WriteReportStatus(Server(j), strReportID, IIf(ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADDBAccessKit, V.DbName("."), V.SingleSQLDbName(".")), Nothing, Nothing)
+                            WriteReportStatus(Server(j), strReportID, IIf(ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADDBAccessKit, objDataHandler.DbName("."), objDataHandler.SingleSQLDbName(".")), Nothing, Nothing)
                         End If
                     Next
                 End If
@@ -471,7 +471,7 @@ Partial Public Class Reports
                 If Not strReportID = "Report114" Then
                     For j = 0 To Domains - 1
                         If Trim(Domain(j)) <> "" Then
-                            WriteReportStatus(Domain(j), strReportID, IIf(ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADDBAccessKit, V.DbName("."), V.SingleSQLDbName(".")), Nothing, Nothing)
+                            WriteReportStatus(Domain(j), strReportID, IIf(ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADDBAccessKit, objDataHandler.DbName("."), objDataHandler.SingleSQLDbName(".")), Nothing, Nothing)
                         End If
                     Next
                 End If
@@ -485,14 +485,14 @@ Partial Public Class Reports
                     If Not strReportID = "Report114" Then
                         For j = 0 To ADServerGroupPhDominCollectionCount - 1
                             If Trim(ADServerGroupPhDominCollection(j)) <> "" Then
-                                WriteReportStatus(ADServerGroupPhDominCollection(j), strReportID, IIf(ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADDBAccessKit, V.DbName("."), V.SingleSQLDbName(".")), Nothing, Nothing)
+                                WriteReportStatus(ADServerGroupPhDominCollection(j), strReportID, IIf(ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADDBAccessKit, objDataHandler.DbName("."), objDataHandler.SingleSQLDbName(".")), Nothing, Nothing)
                             End If
                         Next
                     End If
                 End If
                 For j = 0 To Domains - 1
                     If Trim(Domain(j)) <> "" Then
-                        WriteReportStatus(Domain(j), strReportID, IIf(ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADDBAccessKit, V.DbName("."), V.SingleSQLDbName(".")), Nothing, Nothing)
+                        WriteReportStatus(Domain(j), strReportID, IIf(ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADDBAccessKit, objDataHandler.DbName("."), objDataHandler.SingleSQLDbName(".")), Nothing, Nothing)
                     End If
                 Next
             Else
@@ -500,7 +500,7 @@ Partial Public Class Reports
                     If Not strReportID = "Report114" Then
                         For j = 0 To Servers - 1
                             If Trim(Server(j)) <> "" Then
-                                WriteReportStatus(Server(j), strReportID, IIf(ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADDBAccessKit, V.DbName("."), V.SingleSQLDbName(".")), Nothing, Nothing)
+                                WriteReportStatus(Server(j), strReportID, IIf(ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADDBAccessKit, objDataHandler.DbName("."), objDataHandler.SingleSQLDbName(".")), Nothing, Nothing)
                             End If
                         Next
                     End If
@@ -509,7 +509,7 @@ Partial Public Class Reports
                     If Not strReportID = "Report114" Then
                         For j = 0 To Domains - 1
                             If Trim(Domain(j)) <> "" Then
-                                WriteReportStatus(Domain(j), strReportID, IIf(ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADDBAccessKit, V.DbName("."), V.SingleSQLDbName(".")), Nothing, Nothing)
+                                WriteReportStatus(Domain(j), strReportID, IIf(ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADDBAccessKit, objDataHandler.DbName("."), objDataHandler.SingleSQLDbName(".")), Nothing, Nothing)
                             End If
                         Next
                     End If
@@ -518,7 +518,7 @@ Partial Public Class Reports
         End If
         ' References are cleared so the arrays and the data handler reference are released when
         ' the method ends.
-        V = Nothing
+        objDataHandler = Nothing
         Server = Nothing
         Domain = Nothing
         ADServerGroupPhDominCollection = Nothing

@@ -26,7 +26,7 @@ Partial Public Class Reports
         Dim strCriteria As String
         Dim strServer As String
         Dim strSQLServer As String
-        Dim X As Long
+        Dim RegisteredUserCount As Long
         Dim varRegisteredUsersName() As Object = Nothing
         Dim varRegisteredUsersDomain() As Object = Nothing
         Dim RegisteredUserName As String
@@ -160,7 +160,7 @@ Partial Public Class Reports
             ' empty, and the status lookup then runs with an empty Src.
             If EnumMode = 1 Then
                 If strReportID = "Report2" Or strReportID = "Report3" Or strReportID = "Report5" Or strReportID = "Report6" Or strReportID = "Report7" Then
-                    X = 0
+                    RegisteredUserCount = 0
                     ' This loop has no IsArray check of its own, so with varServers unset, UBound
                     ' fails and the error is skipped.
                     For I = 0 To UBound(varServers)
@@ -175,14 +175,14 @@ Partial Public Class Reports
                                 RegisteredUserDomain = Mid(ServerName, 1, InStr(ServerName, "\") - 1)
                             End If
                             If DatabaseHelpers.HasData("Select ReportStatus from tblStatus Where Src=" & DatabaseHelpers.Quotes(RegisteredUserName) & "And ReportName=" & DatabaseHelpers.Quotes(strReportID), .DbName(".")) = False Then
-                                X = X + 1
-                                ' X counts its own list, separate from ServerCount. Both arrays
+                                RegisteredUserCount = RegisteredUserCount + 1
+                                ' RegisteredUserCount counts its own list, separate from ServerCount. Both arrays
                                 ' are resized together, so each name index lines up with the
                                 ' domain at the same index, and one empty slot trails each.
-                                ReDim Preserve varRegisteredUsersName(X)
-                                ReDim Preserve varRegisteredUsersDomain(X)
-                                varRegisteredUsersName(X - 1) = RegisteredUserName
-                                varRegisteredUsersDomain(X - 1) = RegisteredUserDomain
+                                ReDim Preserve varRegisteredUsersName(RegisteredUserCount)
+                                ReDim Preserve varRegisteredUsersDomain(RegisteredUserCount)
+                                varRegisteredUsersName(RegisteredUserCount - 1) = RegisteredUserName
+                                varRegisteredUsersDomain(RegisteredUserCount - 1) = RegisteredUserDomain
                             End If
                         End If
                     Next
@@ -202,7 +202,7 @@ Partial Public Class Reports
             End If
 
             ' The method ends here when every server and domain already has a status row. The
-            ' EnumMode 1 list built above (count X) is not checked here.
+            ' EnumMode 1 list built above (count RegisteredUserCount) is not checked here.
             If ServerCount = 0 And DomainCount = 0 Then
                 Exit Sub
             End If
@@ -521,11 +521,11 @@ Partial Public Class Reports
             Else
                 ' For these reports in EnumMode 1, status is keyed by the "\\HOST" form, which
                 ' matches the lookup made while building the list. Domains get a status row by
-                ' name, as elsewhere. The loop bound is X, the size of the host list.
+                ' name, as elsewhere. The loop bound is RegisteredUserCount, the size of the host list.
                 If strReportID = "Report2" Or strReportID = "Report3" Or strReportID = "Report5" Or strReportID = "Report6" Or strReportID = "Report7" Then
-                    If X > 0 Then
+                    If RegisteredUserCount > 0 Then
                         If strReportID <> "Report114" Then
-                            For I = 0 To X - 1
+                            For I = 0 To RegisteredUserCount - 1
                                 If Not (Trim(varRegisteredUsersName(I)) = "") Then
                                     WriteReportStatus(varRegisteredUsersName(I), strReportID, IIf(ARKWECommon.ADConnectionManager.BackEndDatabase = 0, .DbName("."), .SingleSQLDbName(".")), Nothing, Nothing)
                                 End If

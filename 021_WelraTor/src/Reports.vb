@@ -552,19 +552,19 @@ Err_GetUNCFolderPathNameSQLCondition:
     ''' </summary>
     Public ReadOnly Property GetReportCategoryIDForReport(ByVal strReportID As String) As Short
         Get
-            Dim str As Short = 0 'If Permission Then 2 Else 1
+            Dim intCategoryID As Short = 0 'If Permission Then 2 Else 1
 
             ' Replace removes every occurrence of "Report", and CShort throws on a non-numeric or
             ' out-of-range remainder.
             Dim intReportIDNumeric As Short = CShort(Replace(strReportID, "Report", ""))
 
             If intReportIDNumeric > 200 And intReportIDNumeric < 300 Then
-                str = ReportCategory.ReportCategory_PERMISSIONS_REPORTS
+                intCategoryID = ReportCategory.ReportCategory_PERMISSIONS_REPORTS
             Else
-                str = ReportCategory.ReportCategory_DOMAIN_USER_RESOURCE_REPORTS
+                intCategoryID = ReportCategory.ReportCategory_DOMAIN_USER_RESOURCE_REPORTS
             End If
 
-            Return str
+            Return intCategoryID
         End Get
     End Property
 

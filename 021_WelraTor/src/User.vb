@@ -190,15 +190,15 @@ Public Class User
     ''' </summary>
     Public ReadOnly Property Query() As String
         Get
-            Dim f As String
-            Dim Flt As String
-            f = Custom
-            If Len(f) = 0 Then f = Fields
-            Flt = Filter
-            If Len(Flt) Then
-                Flt = " And " & Flt
+            Dim strFields As String
+            Dim strFilter As String
+            strFields = Custom
+            If Len(strFields) = 0 Then strFields = Fields
+            strFilter = Filter
+            If Len(strFilter) Then
+                strFilter = " And " & strFilter
             End If
-            Query = "Select distinct " & f & SqlFrom & Flt
+            Query = "Select distinct " & strFields & SqlFrom & strFilter
         End Get
     End Property
 
@@ -221,7 +221,7 @@ Public Class User
     ''' skipped and the stored rows are always cleared first.
     ''' </summary>
     Public Function Collect(ByRef AStr_Status As String, ByVal ABForced As Boolean, Optional ByRef ReportGeneratedDate As String = "") As Boolean
-        Dim NwsObj As IxtaVik.User
+        Dim objUserReport As IxtaVik.User
         Dim lngRes As MsgBoxResult
         Dim LngI As Short
         Dim colDomDCnt As List(Of String)
@@ -320,7 +320,7 @@ Cont:
             If mobjDataHandler.GStr_Interactive = "Y" Then
                 ADConnectionManager.GetUserNamePasswordForDomain(.GstrCustomDomainName, strUserName, strPassword)
             End If
-            NwsObj = New IxtaVik.User
+            objUserReport = New IxtaVik.User
             ' For the Privileges key no DC list is fetched. DomainDcNames is then Nothing and IsDC
             ' keeps whatever value it had before.
             If .CollectionKey <> "Privileges" Then
@@ -332,16 +332,16 @@ Cont:
                     .IsDC = False
                 End If
             End If
-            NwsObj.DomainDcNames = colDomDCnt
-            NwsObj.AppPath = mobjDataHandler.GStr_Path
-            NwsObj.IsInteractive = mobjDataHandler.GStr_Interactive
-            NwsObj.IsDc = mobjDataHandler.IsDC
-            NwsObj.TimeStamp = .Gstr_TableTimeStamp
-            NwsObj.ConnectAsUser = strUserName
-            NwsObj.ConnectAsPassword = strPassword
+            objUserReport.DomainDcNames = colDomDCnt
+            objUserReport.AppPath = mobjDataHandler.GStr_Path
+            objUserReport.IsInteractive = mobjDataHandler.GStr_Interactive
+            objUserReport.IsDc = mobjDataHandler.IsDC
+            objUserReport.TimeStamp = .Gstr_TableTimeStamp
+            objUserReport.ConnectAsUser = strUserName
+            objUserReport.ConnectAsPassword = strPassword
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
-            NwsObj.CollectData(.GStr_Host, .CollectionKey(), strDomainDBName, mobjDataHandler.GStr_Domain, .GStr_Tab)
-            NwsObj = Nothing
+            objUserReport.CollectData(.GStr_Host, .CollectionKey(), strDomainDBName, mobjDataHandler.GStr_Domain, .GStr_Tab)
+            objUserReport = Nothing
             ' The status is read again so the caller sees the outcome of this collection, not the
             ' one before it.
             If ADConnectionManager.BackEndDatabase = BackEndType.MSAccess Then
