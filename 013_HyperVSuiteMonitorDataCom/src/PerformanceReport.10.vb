@@ -129,17 +129,17 @@ Partial Public Class PerformanceReport
                         For Each strInstanceName In lstInstance
                             ValueExists = False
                             For Each crt In Counters.Keys
-                                Dim ce As String = crt
+                                Dim strColumnName As String = crt
                                 If crt.Contains(".") Then
                                     crt = crt.Replace(".", "")
                                 End If
-                                If ce.Contains(".") Or ce.Contains("\") Or ce.Contains("/") Then
-                                    ce = ce.Replace("\", " ")
-                                    ce = ce.Replace(".", " ")
-                                    ce = ce.Replace("/", " ")
+                                If strColumnName.Contains(".") Or strColumnName.Contains("\") Or strColumnName.Contains("/") Then
+                                    strColumnName = strColumnName.Replace("\", " ")
+                                    strColumnName = strColumnName.Replace(".", " ")
+                                    strColumnName = strColumnName.Replace("/", " ")
                                 End If
-                                If Not dtTable.Columns.Contains(ce) Then
-                                    dtTable.Columns.Add(ce, GetType(Double))
+                                If Not dtTable.Columns.Contains(strColumnName) Then
+                                    dtTable.Columns.Add(strColumnName, GetType(Double))
                                 End If
                                 dtRes = New DataTable
 
@@ -183,14 +183,14 @@ Partial Public Class PerformanceReport
                                             Dim strdate = dttStartDate.ToShortDateString
                                             Me.Valuelist.Add(New KeyValuePair(Of String, Double)(strdate, avgVal))
                                             If ProcessCount <= DBTopRows Then
-                                                dtTable.Rows(CInt(DBTopRows) - 1)(ce) = avgVal     ' assigning the average value
+                                                dtTable.Rows(CInt(DBTopRows) - 1)(strColumnName) = avgVal     ' assigning the average value
                                             Else
                                                 If IsFromVM Then
                                                     dtTable.Rows.Add(strHostName, strVmname, strInstanceName, strdate)
                                                 Else
                                                     dtTable.Rows.Add(strHostName, strInstanceName, strdate)
                                                 End If
-                                                dtTable.Rows(dtTable.Rows.Count - 1)(ce) = avgVal     ' assigning the average value
+                                                dtTable.Rows(dtTable.Rows.Count - 1)(strColumnName) = avgVal     ' assigning the average value
                                                 DBTopRows += 1
                                             End If
                                         End If
@@ -201,17 +201,17 @@ Partial Public Class PerformanceReport
                     Else
 
                         For Each crt In Counters.Keys
-                            Dim ce As String = crt
+                            Dim strColumnName As String = crt
                             If crt.Contains(".") Then
                                 crt = crt.Replace(".", "")
                             End If
-                            If ce.Contains(".") Or ce.Contains("\") Or ce.Contains("/") Then
-                                ce = ce.Replace("\", " ")
-                                ce = ce.Replace(".", " ")
-                                ce = ce.Replace("/", " ")
+                            If strColumnName.Contains(".") Or strColumnName.Contains("\") Or strColumnName.Contains("/") Then
+                                strColumnName = strColumnName.Replace("\", " ")
+                                strColumnName = strColumnName.Replace(".", " ")
+                                strColumnName = strColumnName.Replace("/", " ")
                             End If
-                            If Not dtTable.Columns.Contains(ce) Then
-                                dtTable.Columns.Add(ce, GetType(Double))
+                            If Not dtTable.Columns.Contains(strColumnName) Then
+                                dtTable.Columns.Add(strColumnName, GetType(Double))
                             End If
                             dtRes = New DataTable
                             If IsFromVM Then
@@ -249,14 +249,14 @@ Partial Public Class PerformanceReport
                                         Dim strStartDt = dttStartDate.ToShortDateString()
                                         Me.Valuelist.Add(New KeyValuePair(Of String, Double)(strStartDt, avgVaL))
                                         If ProcessCount <= DBTopRows Then
-                                            dtTable.Rows(CInt(DBTopRows) - 1)(ce) = avgVaL     ' assigning the average value
+                                            dtTable.Rows(CInt(DBTopRows) - 1)(strColumnName) = avgVaL     ' assigning the average value
                                         Else
                                             If IsFromVM Then
                                                 dtTable.Rows.Add(strHostName, strVmname, String.Empty, strStartDt)
                                             Else
                                                 dtTable.Rows.Add(strHostName, String.Empty, strStartDt)
                                             End If
-                                            dtTable.Rows(dtTable.Rows.Count - 1)(ce) = avgVaL     ' assigning the average value
+                                            dtTable.Rows(dtTable.Rows.Count - 1)(strColumnName) = avgVaL     ' assigning the average value
 
                                             DBTopRows += 1
                                         End If

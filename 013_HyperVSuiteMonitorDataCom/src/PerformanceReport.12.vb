@@ -151,34 +151,34 @@ Partial Public Class PerformanceReport
                             FillChartDataFromDB(datG, sQRY, HostName)
 
                             If datG.Rows.Count > 0 Then
-                                Dim COFFset As Integer = 0
+                                Dim intSampleOffset As Integer = 0
                                 For Each rRow As DataRow In datG.Rows
 
-                                    ' Null samples are skipped and do not move COFFset, so the
+                                    ' Null samples are skipped and do not move intSampleOffset, so the
                                     ' next non-null sample takes their row position.
                                     If IsDBNull(rRow.Item(0)) = False Then
 
-                                        COFFset = COFFset + 1
+                                        intSampleOffset = intSampleOffset + 1
                                         offSet = offSet + 1
 
                                         If istableexist = False Then
                                             istableexist = True
                                         End If
 
-                                        Dim syv As Double = CType(rRow.Item(0), Double)
+                                        Dim dblValue As Double = CType(rRow.Item(0), Double)
                                         Dim sTimeStrip As String = CType(rRow.Item(1), String)
                                         Dim datestring As String = curdate.ToShortDateString & "(" & sTimeStrip & ")"
                                         ' If an earlier counter already created a row at this
                                         ' position, only this counter's column is set there.
                                         ' Otherwise a new row is added carrying the time stamp,
                                         ' with this value in this counter's column.
-                                        If COFFset <= Count Then
-                                            datT.Rows(CurrRow + COFFset - 1).Item(sNewCounter) = syv
+                                        If intSampleOffset <= Count Then
+                                            datT.Rows(CurrRow + intSampleOffset - 1).Item(sNewCounter) = dblValue
                                         Else
                                             If IsFromVM Then
-                                                datT.Rows.Add(HostName, VMName, sIntance, sTimeStrip).Item(sNewCounter) = syv
+                                                datT.Rows.Add(HostName, VMName, sIntance, sTimeStrip).Item(sNewCounter) = dblValue
                                             Else
-                                                datT.Rows.Add(HostName, sIntance, sTimeStrip).Item(sNewCounter) = syv
+                                                datT.Rows.Add(HostName, sIntance, sTimeStrip).Item(sNewCounter) = dblValue
                                             End If
                                             Count = Count + 1
                                         End If
@@ -224,28 +224,28 @@ Partial Public Class PerformanceReport
                         FillChartDataFromDB(datG, sQRY, HostName)
 
                         If datG.Rows.Count > 0 Then
-                            Dim COFFset As Integer = 0
+                            Dim intSampleOffset As Integer = 0
                             For Each rRow As DataRow In datG.Rows
 
                                 If IsDBNull(rRow.Item(0)) = False Then
 
-                                    COFFset = COFFset + 1
+                                    intSampleOffset = intSampleOffset + 1
                                     offSet = offSet + 1
 
                                     If istableexist = False Then
                                         istableexist = True
                                     End If
 
-                                    Dim syv As Double = CType(rRow.Item(0), Double)
+                                    Dim dblValue As Double = CType(rRow.Item(0), Double)
                                     Dim sTimeStrip As String = CType(rRow.Item(1), String)
                                     Dim datestring As String = curdate.ToShortDateString & "(" & sTimeStrip & ")"
-                                    If COFFset <= Count Then
-                                        datT.Rows(CurrRow + COFFset - 1).Item(sNewCounter) = syv
+                                    If intSampleOffset <= Count Then
+                                        datT.Rows(CurrRow + intSampleOffset - 1).Item(sNewCounter) = dblValue
                                     Else
                                         If IsFromVM Then
-                                            datT.Rows.Add(HostName, VMName, "", sTimeStrip).Item(sNewCounter) = syv
+                                            datT.Rows.Add(HostName, VMName, "", sTimeStrip).Item(sNewCounter) = dblValue
                                         Else
-                                            datT.Rows.Add(HostName, "", sTimeStrip).Item(sNewCounter) = syv
+                                            datT.Rows.Add(HostName, "", sTimeStrip).Item(sNewCounter) = dblValue
                                         End If
                                         Count = Count + 1
                                     End If

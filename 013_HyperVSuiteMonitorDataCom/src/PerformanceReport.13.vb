@@ -40,7 +40,7 @@ Partial Public Class PerformanceReport
             Dim incvmhost As Boolean = False
             Dim InfoTable As New DataTable
             Dim j As Integer = 0
-            Dim Q As String = ""
+            Dim strQuery As String = ""
             Dim TblPerfo As New DataTable
             Dim CurrentHostName As String = String.Empty
             Dim CurrentVMName As String = String.Empty
@@ -118,19 +118,19 @@ Partial Public Class PerformanceReport
                                         ' Column and table names cannot be parameters, so they are
                                         ' joined into the text inside brackets. Filter values are
                                         ' passed as parameters.
-                                        Q = "Select AVG([" & strCounter & "]) AS TEST From  [" & MonthTable & "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Instance Name] = @InstanceName AND [Month] = @Month"
+                                        strQuery = "Select AVG([" & strCounter & "]) AS TEST From  [" & MonthTable & "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Instance Name] = @InstanceName AND [Month] = @Month"
                                     Else
-                                        Q = "Select AVG([" & strCounter & "]) AS TEST From  [" & MonthTable & "]  Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND [Month] = @Month"
+                                        strQuery = "Select AVG([" & strCounter & "]) AS TEST From  [" & MonthTable & "]  Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND [Month] = @Month"
                                     End If
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         Dim cnstring As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
-                                        Dim daOrginal As New OleDbDataAdapter(Q, cnstring)
+                                        Dim daOrginal As New OleDbDataAdapter(strQuery, cnstring)
                                         AddMonthParameters(daOrginal.SelectCommand, IsFromVM, CurrentHostName, CurrentVMName, InstanceItem.InstanceName, strMonth)
                                         Dim cbOriginal As New OleDbCommandBuilder(daOrginal)
                                         daOrginal.Fill(InfoTable)
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         mGlob.OpenSQLConnection(conPerfomance, ADConnectionManager.GetSQLDBName)
-                                        Dim cmdSQL As SqlClient.SqlCommand = New SqlClient.SqlCommand(Q, conPerfomance)
+                                        Dim cmdSQL As SqlClient.SqlCommand = New SqlClient.SqlCommand(strQuery, conPerfomance)
                                         AddMonthParameters(cmdSQL, IsFromVM, CurrentHostName, CurrentVMName, InstanceItem.InstanceName, strMonth)
                                         Dim daSQL As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(cmdSQL)
                                         Try
@@ -217,20 +217,20 @@ Partial Public Class PerformanceReport
                             InfoTable = New DataTable
 
                             If (IsFromVM = True) Then
-                                Q = "Select AVG([" & strCounter & "]) AS TEST From  [" & MonthTable & "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Instance Name] = @InstanceName AND [Month] = @Month"
+                                strQuery = "Select AVG([" & strCounter & "]) AS TEST From  [" & MonthTable & "]  Where [Host Name] = @HostName AND [VM Name] = @VMName AND [Instance Name] = @InstanceName AND [Month] = @Month"
                             Else
-                                Q = "Select AVG([" & strCounter & "]) AS TEST From  [" & MonthTable & "]  Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND [Month] = @Month"
+                                strQuery = "Select AVG([" & strCounter & "]) AS TEST From  [" & MonthTable & "]  Where [Host Name] = @HostName AND [Instance Name] = @InstanceName AND [Month] = @Month"
                             End If
 
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 Dim cnstring As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
-                                Dim daOrginal As New OleDbDataAdapter(Q, cnstring)
+                                Dim daOrginal As New OleDbDataAdapter(strQuery, cnstring)
                                 AddMonthParameters(daOrginal.SelectCommand, IsFromVM, CurrentHostName, CurrentVMName, "", strMonth)
                                 Dim cbOriginal As New OleDbCommandBuilder(daOrginal)
                                 daOrginal.Fill(InfoTable)
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 mGlob.OpenSQLConnection(conPerfomance, ADConnectionManager.GetSQLDBName)
-                                Dim cmdSQL As SqlClient.SqlCommand = New SqlClient.SqlCommand(Q, conPerfomance)
+                                Dim cmdSQL As SqlClient.SqlCommand = New SqlClient.SqlCommand(strQuery, conPerfomance)
                                 AddMonthParameters(cmdSQL, IsFromVM, CurrentHostName, CurrentVMName, "", strMonth)
                                 Dim daSQL As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(cmdSQL)
                                 Try

@@ -48,7 +48,7 @@ Partial Public Class PerformanceReport
             If DTSummarizeValues.Columns.Contains("Host Name") = False Then
                 DTSummarizeValues.Columns.Add("Host Name", GetType(System.String))
             End If
-            '1543:To fix Print week data incorrect when select from Host 
+            'To fix Print week data incorrect when select from Host 
             If IsFromVM = True Then
                 If DTSummarizeValues.Columns.Contains("VM Name") = False Then
                     DTSummarizeValues.Columns.Add("VM Name", GetType(System.String))
@@ -60,7 +60,7 @@ Partial Public Class PerformanceReport
             If DTSummarizeValues.Columns.Contains("Summarize(By Week)") = False Then
                 DTSummarizeValues.Columns.Add("Summarize(By Week)", GetType(System.String))
             End If
-            '1866 Aggregate Data filter and its display based on Hosts and VM should be based on Data selection
+            'Aggregate Data filter and its display based on Hosts and VM should be based on Data selection
             For Each objHostData In Dhostlst
                 If IsFromVM = True Then
                     VMName = objHostData.VMName
@@ -86,8 +86,8 @@ Partial Public Class PerformanceReport
                     objProcessingDlg.SetProgress(mIndex, mAggregateBy)
                     If Instancelst.Count > 0 Then
                         'we need to consider for all instance collected in the selected host/VM after re-indexing
-                        '1867: Print week data displayed incorrect when select VM
-                        '1629 Weekly/summarising data are not collected for host perfromance report
+                        'Print week data displayed incorrect when select VM
+                        'Weekly/summarising data are not collected for host perfromance report
                         For Each objCounter In Instancelst
                             ' An instance is taken when its host name matches the current entry
                             ' or, for VM data, its VM name matches.
@@ -98,20 +98,20 @@ Partial Public Class PerformanceReport
                                 blnDRExist = False
                                 For Each DCounter In Counters.Keys
                                     Dim countername As String = DCounter
-                                    '1506 : Month and year cannot be updated.
+                                    'Month and year cannot be updated.
                                     If countername.Contains(".") = True Or countername.Contains("\") = True Or countername.Contains("/") = True Then
                                         countername = countername.Replace(".", " ")
                                         countername = countername.Replace("\", " ")
                                         countername = countername.Replace("/", " ")
                                     End If
-                                    '1506 : Month and year cannot be updated.
+                                    'Month and year cannot be updated.
                                     If DTSummarizeValues.Columns.Contains(countername) = False Then
                                         DTSummarizeValues.Columns.Add(countername, GetType(System.Double))
                                     End If
                                     'Based on the Host Name (selected from the drop down list),accessing Host performance table
                                     'then filter the records in week performance table based on the selection like week,host name
                                     DTValues = New DataTable
-                                    '1643: when select VM based weekly data modified  
+                                    'when select VM based weekly data modified  
                                     If IsFromVM = True Then
                                         ' Table and column names are identifiers and cannot be
                                         ' bound as parameters, so they are concatenated in
@@ -168,7 +168,7 @@ Partial Public Class PerformanceReport
                                                 If dr <= pIndex Then
                                                     DTSummarizeValues.Rows(pIndex - 1).Item(countername) = limittime
                                                 Else
-                                                    '1543:To fix Print week data incorrect when select from Host 
+                                                    'To fix Print week data incorrect when select from Host 
                                                     If IsFromVM = True Then
                                                         ' Rows.Add is positional, so the average lands in
                                                         ' the first counter column. This holds because the
@@ -189,7 +189,7 @@ Partial Public Class PerformanceReport
                                                 If dr <= pIndex Then
                                                     DTSummarizeValues.Rows(pIndex - 1).Item(countername) = 0.0
                                                 Else
-                                                    '1543:To fix Print week data incorrect when select from Host 
+                                                    'To fix Print week data incorrect when select from Host 
                                                     If IsFromVM = True Then
                                                         DTSummarizeValues.Rows.Add(HostName, VMName, objCounter.InstanceName, wkno, 0.0)
                                                     Else
@@ -207,20 +207,20 @@ Partial Public Class PerformanceReport
 
                         For Each DCounter In Counters.Keys
                             Dim countername As String = DCounter
-                            '1506 : Month and year cannot be updated.
+                            'Month and year cannot be updated.
                             If countername.Contains(".") = True Or countername.Contains("\") = True Or countername.Contains("/") = True Then
                                 countername = countername.Replace(".", " ")
                                 countername = countername.Replace("\", " ")
                                 countername = countername.Replace("/", " ")
                             End If
-                            '1506 : Month and year cannot be updated.
+                            'Month and year cannot be updated.
                             If DTSummarizeValues.Columns.Contains(countername) = False Then
                                 DTSummarizeValues.Columns.Add(countername, GetType(System.Double))
                             End If
                             'Based on the Host Name (selected from the drop down list),accessing Host performance table
                             'then filter the records in week performance table based on the selection like week,host name
                             DTValues = New DataTable
-                            '1643: when select VM based weekly data modified
+                            'when select VM based weekly data modified
                             If IsFromVM = True Then
                                 ' This query uses the cleaned counter name, the same as the summary
                                 ' column.
@@ -262,7 +262,7 @@ Partial Public Class PerformanceReport
                                         If dr <= pIndex Then
                                             DTSummarizeValues.Rows(pIndex - 1).Item(countername) = limittime
                                         Else
-                                            '1543:To fix Print week data incorrect when select from Host 
+                                            'To fix Print week data incorrect when select from Host 
                                             If IsFromVM = True Then
                                                 DTSummarizeValues.Rows.Add(HostName, VMName, "", wkno, limittime)
                                             Else
@@ -278,7 +278,7 @@ Partial Public Class PerformanceReport
                                         If dr <= pIndex Then
                                             DTSummarizeValues.Rows(pIndex - 1).Item(countername) = 0.0
                                         Else
-                                            '1543:To fix Print week data incorrect when select from Host 
+                                            'To fix Print week data incorrect when select from Host 
                                             If IsFromVM = True Then
                                                 DTSummarizeValues.Rows.Add(HostName, VMName, "", wkno, 0.0)
                                             Else

@@ -33,7 +33,7 @@ Partial Public Class PerformanceReport
         Dim FoundCounterValue As Boolean = False
         Dim temphostname As String = String.Empty
         Dim HostTaskName As String = String.Empty
-        Dim VmName1 As String = String.Empty
+        Dim strVMName As String = String.Empty
         Try
             ' These names are sent as the [Weekday] filter, so they must match the stored text
             ' exactly. Their order also sets the order of the rows for each host.
@@ -65,10 +65,10 @@ Partial Public Class PerformanceReport
                 ' per weekday.
                 CardIndex = 0
                 If IsFromVM = True Then
-                    VmName1 = DataItem.VMName
+                    strVMName = DataItem.VMName
                     temphostname = DataItem.HostName
                     HostTaskName = DataItem.TaskName
-                    objProcessingDlg.SetReportDescription("Aggregating Day of Week summarize report for Selected VM " & Hyper_V_Suite_Common.mGlob.Quotes(CType(VmName1, Object)) & Space(1) & "in" & Space(1) & Hyper_V_Suite_Common.mGlob.Quotes(CType(temphostname, Object)) & "...")
+                    objProcessingDlg.SetReportDescription("Aggregating Day of Week summarize report for Selected VM " & Hyper_V_Suite_Common.mGlob.Quotes(CType(strVMName, Object)) & Space(1) & "in" & Space(1) & Hyper_V_Suite_Common.mGlob.Quotes(CType(temphostname, Object)) & "...")
                 Else
                     temphostname = DataItem.HostName
                     HostTaskName = DataItem.TaskName
@@ -87,7 +87,7 @@ Partial Public Class PerformanceReport
                             ' An instance is taken when either its host name or its VM name
                             ' matches, ignoring case.
                             If String.Equals(temphostname, Instance.HostName, StringComparison.InvariantCultureIgnoreCase) Or _
-                                     String.Equals(VmName1, Instance.VMName, StringComparison.InvariantCultureIgnoreCase) Then
+                                     String.Equals(strVMName, Instance.VMName, StringComparison.InvariantCultureIgnoreCase) Then
                                 ' Cleared again per instance, so each matching instance gets its
                                 ' own row for the day.
                                 FoundCounterValue = False
@@ -120,7 +120,7 @@ Partial Public Class PerformanceReport
                                     If ADConnectionManager.BackEndDatabase = 0 Then
                                         Dim strConnect As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
                                         objDataAdapter = New OleDbDataAdapter(WeekdayQuery, strConnect)
-                                        AddDayOfWeekParameters(objDataAdapter.SelectCommand, IsFromVM, temphostname, VmName1, Instance.InstanceName, dayorder)
+                                        AddDayOfWeekParameters(objDataAdapter.SelectCommand, IsFromVM, temphostname, strVMName, Instance.InstanceName, dayorder)
                                         Dim objDataCommandBuilder As New OleDbCommandBuilder(objDataAdapter)
                                         objDataAdapter.Fill(dt)
                                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
@@ -128,7 +128,7 @@ Partial Public Class PerformanceReport
                                         ' counter query.
                                         mGlob.OpenSQLConnection(SQLconn, ADConnectionManager.GetSQLDBName)
                                         sqlCmd = New SqlClient.SqlCommand(WeekdayQuery, SQLconn)
-                                        AddDayOfWeekParameters(sqlCmd, IsFromVM, temphostname, VmName1, Instance.InstanceName, dayorder)
+                                        AddDayOfWeekParameters(sqlCmd, IsFromVM, temphostname, strVMName, Instance.InstanceName, dayorder)
                                         SqlDataAdap = New SqlClient.SqlDataAdapter(sqlCmd)
                                         SqlDataAdap.Fill(dt)
                                         mGlob.CloseSQLConnection(SQLconn, False)
@@ -160,7 +160,7 @@ Partial Public Class PerformanceReport
                                                         ' The value goes by position into the first counter
                                                         ' column. It lands in the right column only when
                                                         ' this key is the first one in ObjCounters.
-                                                        objDataTable.Rows.Add(temphostname, VmName1, Instance.InstanceName, dayorder, (AverageValue))
+                                                        objDataTable.Rows.Add(temphostname, strVMName, Instance.InstanceName, dayorder, (AverageValue))
                                                     Else
                                                         objDataTable.Rows.Add(temphostname, Instance.InstanceName, dayorder, (AverageValue))
                                                     End If
@@ -175,7 +175,7 @@ Partial Public Class PerformanceReport
                                                     objDataTable.Rows(RowIndex - 1)(key) = 0.0
                                                 Else
                                                     If IsFromVM = True Then
-                                                        objDataTable.Rows.Add(temphostname, VmName1, Instance.InstanceName, dayorder, 0.0)
+                                                        objDataTable.Rows.Add(temphostname, strVMName, Instance.InstanceName, dayorder, 0.0)
                                                     Else
                                                         objDataTable.Rows.Add(temphostname, Instance.InstanceName, dayorder, 0.0)
                                                     End If
@@ -209,13 +209,13 @@ Partial Public Class PerformanceReport
                             If ADConnectionManager.BackEndDatabase = 0 Then
                                 Dim strConnect As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
                                 objDataAdapter = New OleDbDataAdapter(WeekdayQuery, strConnect)
-                                AddDayOfWeekParameters(objDataAdapter.SelectCommand, IsFromVM, temphostname, VmName1, "", dayorder)
+                                AddDayOfWeekParameters(objDataAdapter.SelectCommand, IsFromVM, temphostname, strVMName, "", dayorder)
                                 Dim objDataCommandBuilder As New OleDbCommandBuilder(objDataAdapter)
                                 objDataAdapter.Fill(dt)
                             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                                 mGlob.OpenSQLConnection(SQLconn, ADConnectionManager.GetSQLDBName)
                                 sqlCmd = New SqlClient.SqlCommand(WeekdayQuery, SQLconn)
-                                AddDayOfWeekParameters(sqlCmd, IsFromVM, temphostname, VmName1, "", dayorder)
+                                AddDayOfWeekParameters(sqlCmd, IsFromVM, temphostname, strVMName, "", dayorder)
                                 SqlDataAdap = New SqlClient.SqlDataAdapter(sqlCmd)
                                 SqlDataAdap.Fill(dt)
                                 mGlob.CloseSQLConnection(SQLconn, False)
@@ -237,7 +237,7 @@ Partial Public Class PerformanceReport
                                             objDataTable.Rows(RowIndex - 1)(key) = val
                                         Else
                                             If IsFromVM = True Then
-                                                objDataTable.Rows.Add(temphostname, VmName1, "", dayorder, (val))
+                                                objDataTable.Rows.Add(temphostname, strVMName, "", dayorder, (val))
                                             Else
                                                 objDataTable.Rows.Add(temphostname, "", dayorder, (val))
                                             End If
@@ -254,7 +254,7 @@ Partial Public Class PerformanceReport
                                             objDataTable.Rows(RowIndex - 1)(key) = avg
                                         Else
                                             If IsFromVM = True Then
-                                                objDataTable.Rows.Add(temphostname, VmName1, "", dayorder, (avg))
+                                                objDataTable.Rows.Add(temphostname, strVMName, "", dayorder, (avg))
                                             Else
                                                 objDataTable.Rows.Add(temphostname, "", dayorder, (avg))
                                             End If

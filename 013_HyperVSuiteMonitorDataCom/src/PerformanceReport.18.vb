@@ -25,19 +25,19 @@ Partial Public Class PerformanceReport
         Dim TaskName As String = String.Empty
         Dim VMName As String = String.Empty
         Dim strInstance As List(Of String) = Nothing
-        Dim iMinCtr1 As Integer
+        Dim iMinutes As Integer
         Dim VCounter As String
-        Dim VCounter2 As String
+        Dim strColumnName As String
         Dim dr As DataRow
         Dim value As Double
         Dim strtime2 As String
         Dim stime As String
         Try
-            iMinCtr1 = dtStartDate.Minute
-            dtStartDate = dtStartDate.AddMinutes(-iMinCtr1)
-            iMinCtr1 = dtEndDate.Minute
-            iMinCtr1 = (60 - iMinCtr1) Mod 60
-            dtEndDate = dtEndDate.AddMinutes(iMinCtr1)
+            iMinutes = dtStartDate.Minute
+            dtStartDate = dtStartDate.AddMinutes(-iMinutes)
+            iMinutes = dtEndDate.Minute
+            iMinutes = (60 - iMinutes) Mod 60
+            dtEndDate = dtEndDate.AddMinutes(iMinutes)
             iDim = DateDiff(DateInterval.Hour, dtStartDate, dtEndDate)
             dtTmpDate = dtStartDate
             Dim limit = iDim
@@ -107,14 +107,14 @@ Partial Public Class PerformanceReport
                     If strInstance.Count > 0 Then
                         For Each Instance In strInstance
                             For Each VCounter In Counters.Keys
-                                VCounter2 = VCounter
+                                strColumnName = VCounter
                                 If VCounter.Contains(".") Then
                                     VCounter = VCounter.Replace(".", "")
                                 End If
-                                If (VCounter2.Contains(".") Or VCounter2.Contains("\") Or VCounter2.Contains("/")) Then
-                                    VCounter2 = VCounter2.Replace(".", " ")
-                                    VCounter2 = VCounter2.Replace("\", " ")
-                                    VCounter2 = VCounter2.Replace("/", " ")
+                                If (strColumnName.Contains(".") Or strColumnName.Contains("\") Or strColumnName.Contains("/")) Then
+                                    strColumnName = strColumnName.Replace(".", " ")
+                                    strColumnName = strColumnName.Replace("\", " ")
+                                    strColumnName = strColumnName.Replace("/", " ")
                                 End If
                                 dtt = New System.Data.DataTable
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
@@ -132,7 +132,7 @@ Partial Public Class PerformanceReport
                                             If hoursCollect.Contains(strtime2) = False Then
                                                 hoursCollect.Add(strtime2)
                                             End If
-                                            StoreDayofHourPropertiesIntoDB(CSName, VMName, VCounter2, value, Instance, strtime2, PerformanceDB, strDayofFortnight, True)
+                                            StoreDayofHourPropertiesIntoDB(CSName, VMName, strColumnName, value, Instance, strtime2, PerformanceDB, strDayofFortnight, True)
                                         End If
                                     Next
                                 End If
@@ -140,14 +140,14 @@ Partial Public Class PerformanceReport
                         Next
                     Else
                         For Each VCounter In Counters.Keys
-                            VCounter2 = VCounter
+                            strColumnName = VCounter
                             If VCounter.Contains(".") Then
                                 VCounter = VCounter.Replace(".", "")
                             End If
-                            If (VCounter2.Contains(".") Or VCounter2.Contains("\") Or VCounter2.Contains("/")) Then
-                                VCounter2 = VCounter2.Replace(".", " ")
-                                VCounter2 = VCounter2.Replace("\", " ")
-                                VCounter2 = VCounter2.Replace("/", " ")
+                            If (strColumnName.Contains(".") Or strColumnName.Contains("\") Or strColumnName.Contains("/")) Then
+                                strColumnName = strColumnName.Replace(".", " ")
+                                strColumnName = strColumnName.Replace("\", " ")
+                                strColumnName = strColumnName.Replace("/", " ")
                             End If
                             dtt = New System.Data.DataTable
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
@@ -165,7 +165,7 @@ Partial Public Class PerformanceReport
                                         If hoursCollect.Contains(strtime2) = False Then
                                             hoursCollect.Add(strtime2)
                                         End If
-                                        StoreDayofHourPropertiesIntoDB(CSName, VMName, VCounter2, value, "", strtime2, PerformanceDB, strDayofFortnight, True)
+                                        StoreDayofHourPropertiesIntoDB(CSName, VMName, strColumnName, value, "", strtime2, PerformanceDB, strDayofFortnight, True)
                                     End If
                                 Next
                             End If

@@ -25,7 +25,7 @@ Partial Public Class PerformanceReport
         Dim strCounterPath As String = Nothing
         Dim StripCounterPath As String = Nothing
         Dim Housecounter As String = Nothing
-        Dim Bodycounter As String = Nothing
+        Dim strColumnDefs As String = Nothing
 
         Dim Strlogcounter As String = Nothing
         Dim DtCheck As Boolean = False
@@ -58,9 +58,9 @@ Partial Public Class PerformanceReport
                     hName = hName.Replace("/", " ")
                 End If
                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                    Bodycounter = Bodycounter & "[" & hName & "] Double,"
+                    strColumnDefs = strColumnDefs & "[" & hName & "] Double,"
                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                    Bodycounter = Bodycounter & "[" & hName & "] Float,"
+                    strColumnDefs = strColumnDefs & "[" & hName & "] Float,"
                 End If
             Next
 
@@ -72,13 +72,13 @@ Partial Public Class PerformanceReport
             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                 StripCounterPath = "tblPerformanceMontly"
 
-                Bodycounter = Bodycounter & "[Host Name] Text(255),[VM Name] Text(255),[Hard Disk Name] Text(255),[Month] Text(255)"
-                CreateTableForMDB(PerformanceDB, StripCounterPath, Bodycounter)
+                strColumnDefs = strColumnDefs & "[Host Name] Text(255),[VM Name] Text(255),[Hard Disk Name] Text(255),[Month] Text(255)"
+                CreateTableForMDB(PerformanceDB, StripCounterPath, strColumnDefs)
             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                 StripCounterPath = ADConnectionManager.GetSQLTablesName & "tblPerformanceMontly"
 
-                Bodycounter = Bodycounter & "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Hard Disk Name] nvarchar(255),[Month] nvarchar(255)"
-                CreateTableForSQL(PerformanceDB, StripCounterPath, Bodycounter)
+                strColumnDefs = strColumnDefs & "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Hard Disk Name] nvarchar(255),[Month] nvarchar(255)"
+                CreateTableForSQL(PerformanceDB, StripCounterPath, strColumnDefs)
             End If
             'Populate data from each host
             For Each o As PerformanceCollection In DHostlst
@@ -139,7 +139,7 @@ Partial Public Class PerformanceReport
                     Dim dtStartlog As DateTime = tempEndDate.AddDays(1)
 
                     If tempHardDiskName.Count > 0 Then
-                        For Each hdNa As String In tempHardDiskName
+                        For Each strHardDisk As String In tempHardDiskName
                             For Each hName As String In Counters.Keys
                                 Dim tempHn As String = hName
                                 If hName.Contains(".") Then
@@ -152,9 +152,9 @@ Partial Public Class PerformanceReport
                                 End If
                                 dtTable = New DataTable
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strSql = "Select AVG([" & hName & "]) AS TEST From  " & SelectTablename & " Where [Host Name] =" & mGlob.Quotes(tmpHostname) & " AND [VM Name]= " & mGlob.Quotes(tmpVMName) & " AND [Hard Disk Name] =" & mGlob.Quotes(hdNa) & " AND [Time Stamped Recorded] >= #" & sDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & eDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strSql = "Select AVG([" & hName & "]) AS TEST From  " & SelectTablename & " Where [Host Name] =" & mGlob.Quotes(tmpHostname) & " AND [VM Name]= " & mGlob.Quotes(tmpVMName) & " AND [Hard Disk Name] =" & mGlob.Quotes(strHardDisk) & " AND [Time Stamped Recorded] >= #" & sDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & eDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strSql = "Select AVG([" & hName & "]) AS TEST From  " & SelectTablename & " Where [Host Name] =" & mGlob.Quotes(tmpHostname) & " AND [VM Name]= " & mGlob.Quotes(tmpVMName) & " AND [Hard Disk Name] =" & mGlob.Quotes(hdNa) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(sDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(eDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strSql = "Select AVG([" & hName & "]) AS TEST From  " & SelectTablename & " Where [Host Name] =" & mGlob.Quotes(tmpHostname) & " AND [VM Name]= " & mGlob.Quotes(tmpVMName) & " AND [Hard Disk Name] =" & mGlob.Quotes(strHardDisk) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(sDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(eDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                                 FillChartDataFromDB(dtTable, strSql, HostName)
                                 If dtTable.Rows.Count > 0 Then
@@ -162,7 +162,7 @@ Partial Public Class PerformanceReport
                                         If Not IsDBNull((row(0))) Then
                                             Dim dbVal As Double = CDbl(row(0))
                                             Dim ProdDate As String = DayofMonth(dtStartPopulate.Month)
-                                            StoreMontlyPropertiesIntoDB(tmpHostname, tmpVMName, tempHn, dbVal, hdNa, ProdDate, PerformanceDB, StripCounterPath, True)
+                                            StoreMontlyPropertiesIntoDB(tmpHostname, tmpVMName, tempHn, dbVal, strHardDisk, ProdDate, PerformanceDB, StripCounterPath, True)
                                         End If
                                     Next
                                 End If

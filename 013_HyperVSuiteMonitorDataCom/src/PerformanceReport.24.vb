@@ -31,8 +31,8 @@ Partial Public Class PerformanceReport
         Dim strStartDate As Date = dtStartDate
         Dim strReportDate As String = ""
         Dim strText As String
-        Dim tbHVsum As New DataTable
-        Dim rowcount1 As Integer = 0
+        Dim dtDailySummary As New DataTable
+        Dim intRowsWithValue As Integer = 0
         Dim hasRecords As Boolean = False
         Dim HostName As String = String.Empty
         Dim GuestName As String = String.Empty
@@ -42,21 +42,21 @@ Partial Public Class PerformanceReport
         Dim arrHDName As New List(Of String)
 
         Try
-            If Not tbHVsum.Columns.Contains("Host Name") Then tbHVsum.Columns.Add("Host Name", GetType(String))
-            If IsFromVM Then If Not tbHVsum.Columns.Contains("VM Name") Then tbHVsum.Columns.Add("VM Name", GetType(String))
-            If Not tbHVsum.Columns.Contains("Hard Disk Name") Then tbHVsum.Columns.Add("Hard Disk Name", GetType(String))
-            If Not tbHVsum.Columns.Contains("Summarize(By Day)") Then tbHVsum.Columns.Add("Summarize(By Day)", GetType(String))
+            If Not dtDailySummary.Columns.Contains("Host Name") Then dtDailySummary.Columns.Add("Host Name", GetType(String))
+            If IsFromVM Then If Not dtDailySummary.Columns.Contains("VM Name") Then dtDailySummary.Columns.Add("VM Name", GetType(String))
+            If Not dtDailySummary.Columns.Contains("Hard Disk Name") Then dtDailySummary.Columns.Add("Hard Disk Name", GetType(String))
+            If Not dtDailySummary.Columns.Contains("Summarize(By Day)") Then dtDailySummary.Columns.Add("Summarize(By Day)", GetType(String))
             Dim nDays As Integer
 
             nDays = DateDiff(DateInterval.Day, dtStartDate, dtEndDate) 'To get No of days between dtStartdate & dtEndDate 
 
-            Dim StartProgValue1 As Integer = nDays
+            Dim intMaxProgress As Integer = nDays
 
             For Each IndividualHost In DHostlst
 
                 strStartDate = dtStartDate
 
-                Dim Progcounter1 As Integer = 0
+                Dim intProgress As Integer = 0
 
                 If (IsFromVM = True) Then
                     GuestName = IndividualHost.VMName
@@ -107,7 +107,7 @@ Partial Public Class PerformanceReport
                     End If
                 Next
 
-                objProcessingDlg.SetMaxProgressBarValue(StartProgValue1)
+                objProcessingDlg.SetMaxProgressBarValue(intMaxProgress)
                 For p = 0 To nDays
                     strEndDate = strStartDate.ToShortDateString & " 00:00:00"
                     strReportDate = strStartDate.ToShortDateString & " 23:59:59"
@@ -117,7 +117,7 @@ Partial Public Class PerformanceReport
                     Dim strStartDate1 = strStartDate.AddDays(1)
 
                     HasValue = False
-                    objProcessingDlg.SetProgress(Progcounter1, StartProgValue1)
+                    objProcessingDlg.SetProgress(intProgress, intMaxProgress)
 
                     If arrHDName.Count > 0 Then
 
@@ -128,17 +128,17 @@ Partial Public Class PerformanceReport
 
                             For Each key As String In Counters.Keys
 
-                                Dim Remvdots As String = key
+                                Dim strColumnName As String = key
 
                                 If key.Contains(".") Then key = key.Replace(".", "")
-                                If Remvdots.Contains(".") Or Remvdots.Contains("\") Or Remvdots.Contains("/") Then
-                                    Remvdots = Remvdots.Replace("\", " ")
-                                    Remvdots = Remvdots.Replace(".", " ")
-                                    Remvdots = Remvdots.Replace("/", " ")
+                                If strColumnName.Contains(".") Or strColumnName.Contains("\") Or strColumnName.Contains("/") Then
+                                    strColumnName = strColumnName.Replace("\", " ")
+                                    strColumnName = strColumnName.Replace(".", " ")
+                                    strColumnName = strColumnName.Replace("/", " ")
                                 End If
 
-                                If Not tbHVsum.Columns.Contains(Remvdots) Then
-                                    tbHVsum.Columns.Add(Remvdots, GetType(Double))
+                                If Not dtDailySummary.Columns.Contains(strColumnName) Then
+                                    dtDailySummary.Columns.Add(strColumnName, GetType(Double))
 
 
                                 End If
@@ -167,7 +167,7 @@ Partial Public Class PerformanceReport
                                         If Not IsDBNull(drRow(0)) Then
 
                                             If Not HasValue Then
-                                                rowcount1 += 1
+                                                intRowsWithValue += 1
                                                 HasValue = True
 
                                             End If
@@ -183,15 +183,15 @@ Partial Public Class PerformanceReport
                                             Valuelist.Add(New KeyValuePair(Of String, Double)(Recorddate, PerformanceValue))
 
 
-                                            If rowcount1 <= RowCount Then
-                                                tbHVsum.Rows(RowCount - 1)(Remvdots) = PerformanceValue
+                                            If intRowsWithValue <= RowCount Then
+                                                dtDailySummary.Rows(RowCount - 1)(strColumnName) = PerformanceValue
                                             Else
                                                 If IsFromVM Then
-                                                    tbHVsum.Rows.Add(HostName, GuestName, HardDiskname, Recorddate)
+                                                    dtDailySummary.Rows.Add(HostName, GuestName, HardDiskname, Recorddate)
                                                 Else
-                                                    tbHVsum.Rows.Add(HostName, HardDiskname, Recorddate)
+                                                    dtDailySummary.Rows.Add(HostName, HardDiskname, Recorddate)
                                                 End If
-                                                tbHVsum.Rows(RowCount)(Remvdots) = PerformanceValue
+                                                dtDailySummary.Rows(RowCount)(strColumnName) = PerformanceValue
 
                                                 RowCount = RowCount + 1
                                             End If
@@ -205,17 +205,17 @@ Partial Public Class PerformanceReport
 
                     Else
                         For Each key As String In Counters.Keys
-                            Dim Remvdots As String = key
+                            Dim strColumnName As String = key
 
                             If key.Contains(".") Then key = key.Replace(".", "")
-                            If Remvdots.Contains(".") Or Remvdots.Contains("\") Or Remvdots.Contains("/") Then
-                                Remvdots = Remvdots.Replace("\", " ")
-                                Remvdots = Remvdots.Replace(".", " ")
-                                Remvdots = Remvdots.Replace("/", " ")
+                            If strColumnName.Contains(".") Or strColumnName.Contains("\") Or strColumnName.Contains("/") Then
+                                strColumnName = strColumnName.Replace("\", " ")
+                                strColumnName = strColumnName.Replace(".", " ")
+                                strColumnName = strColumnName.Replace("/", " ")
                             End If
 
-                            If Not tbHVsum.Columns.Contains(Remvdots) Then
-                                tbHVsum.Columns.Add(Remvdots, GetType(Double))
+                            If Not dtDailySummary.Columns.Contains(strColumnName) Then
+                                dtDailySummary.Columns.Add(strColumnName, GetType(Double))
                             End If
                             DtHDName = New DataTable
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
@@ -229,7 +229,7 @@ Partial Public Class PerformanceReport
                                 For Each drRow As DataRow In DtHDName.Rows
                                     If Not IsDBNull(drRow(0)) Then
                                         If Not HasValue Then
-                                            rowcount1 += 1
+                                            intRowsWithValue += 1
                                             HasValue = True
 
                                         End If
@@ -245,15 +245,15 @@ Partial Public Class PerformanceReport
 
                                         Valuelist.Add(New KeyValuePair(Of String, Double)(Recorddate, PerformanceValue))
 
-                                        If rowcount1 <= RowCount Then
-                                            tbHVsum.Rows(RowCount - 1)(Remvdots) = PerformanceValue
+                                        If intRowsWithValue <= RowCount Then
+                                            dtDailySummary.Rows(RowCount - 1)(strColumnName) = PerformanceValue
                                         Else
                                             If IsFromVM Then
-                                                tbHVsum.Rows.Add(HostName, GuestName, "", Recorddate)
+                                                dtDailySummary.Rows.Add(HostName, GuestName, "", Recorddate)
                                             Else
-                                                tbHVsum.Rows.Add(HostName, "", Recorddate)
+                                                dtDailySummary.Rows.Add(HostName, "", Recorddate)
                                             End If
-                                            tbHVsum.Rows(RowCount)(Remvdots) = PerformanceValue
+                                            dtDailySummary.Rows(RowCount)(strColumnName) = PerformanceValue
                                             RowCount = RowCount + 1
 
                                         End If
@@ -264,11 +264,11 @@ Partial Public Class PerformanceReport
                         Next
                     End If
                     strStartDate = strStartDate1
-                    Progcounter1 += 1
+                    intProgress += 1
                 Next
             Next
 
-            FillVMSummaryDataTableinDB(tbHVsum, PerformanceDB, MainTableName)
+            FillVMSummaryDataTableinDB(dtDailySummary, PerformanceDB, MainTableName)
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "AggregateVMSummaryByDaily")

@@ -89,8 +89,8 @@ Partial Public Class PerformanceReport
                                 ' Reset for each instance, so each instance starts its own row
                                 ' within the week.
                                 FoundRecordCount = False
-                                For Each CounterName1 As String In Counters.Keys
-                                    Dim CounterName As String = CounterName1
+                                For Each strCounterKey As String In Counters.Keys
+                                    Dim CounterName As String = strCounterKey
                                     ' The summary column takes the counter name with ".", "\" and
                                     ' "/" turned into spaces, so "A.B" becomes column "A B".
                                     If CounterName.Contains(".") Or CounterName.Contains("\") Or CounterName.Contains("/") Then
@@ -189,8 +189,8 @@ Partial Public Class PerformanceReport
                             End If
                         Next
                     Else
-                        For Each CounterName1 As String In Counters.Keys
-                            Dim CounterName As String = CounterName1
+                        For Each strCounterKey As String In Counters.Keys
+                            Dim CounterName As String = strCounterKey
                             If CounterName.Contains(".") Or CounterName.Contains("\") Or CounterName.Contains("/") Then
                                 CounterName = CounterName.Replace(".", " ")
                                 CounterName = CounterName.Replace("\", " ")

@@ -13,7 +13,7 @@ Partial Public Class PerformanceReport
 #End Region
 
     Private Sub CollectHalfanHourofDay(ByVal MainTableName As String, ByVal strReport As String, ByVal IsFromVM As Boolean, ByVal DHostlst As List(Of PerformanceCollection))
-        Dim Strsql1 As String = ""
+        Dim strSourceTableName As String = ""
         Dim OLEObj As Object = Nothing
         Dim B2Ods As Object = Nothing
         Dim blnReportDbExists As Boolean = False
@@ -23,7 +23,7 @@ Partial Public Class PerformanceReport
         Dim intRecCount As Integer = 0
         Dim TmpQueryStr As String = ""
         Dim StartTimeEndTime As String = ""
-        Dim StrCtrList1 As String = ""
+        Dim strEndTimeText As String = ""
         Dim StrCtrList As String = ""
         Dim strTableName As String = ""
         Dim DHourlst As New List(Of String)
@@ -125,24 +125,24 @@ Partial Public Class PerformanceReport
 
                 Dim InstanceSql As String = ""
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    Strsql1 = DbTableName(strReport)
+                    strSourceTableName = DbTableName(strReport)
                     CollectDB = GetDBName(strTaskName, "DataCollector", mGlob.CurrentPath("", True))
                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                    Strsql1 = SQLTableName(strReport, strTaskName)
+                    strSourceTableName = SQLTableName(strReport, strTaskName)
                 End If
                 InstanceNamelst = New List(Of String)
                 If blnFromVM = True Then
                     If ADConnectionManager.BackEndDatabase = 0 Then
-                        InstanceSql = "Select Distinct [Instance Name]  From " & Strsql1 & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                        InstanceSql = "Select Distinct [Instance Name]  From " & strSourceTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                        InstanceSql = "Select Distinct [Instance Name]  From " & Strsql1 & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                        InstanceSql = "Select Distinct [Instance Name]  From " & strSourceTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
 
                     End If
                 Else
                     If ADConnectionManager.BackEndDatabase = 0 Then
-                        InstanceSql = "Select Distinct [Instance Name]  From " & Strsql1 & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                        InstanceSql = "Select Distinct [Instance Name]  From " & strSourceTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                        InstanceSql = "Select Distinct [Instance Name]  From " & Strsql1 & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                        InstanceSql = "Select Distinct [Instance Name]  From " & strSourceTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
 
                     End If
                 End If
@@ -204,19 +204,19 @@ Partial Public Class PerformanceReport
                                         ' The start bound is inclusive and the end bound is
                                         ' exclusive, so a sample stamped exactly on a boundary such
                                         ' as 09:30:00 is averaged into the 09:30-10:00 slot only.
-                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & Strsql1 & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & strSourceTableName & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & Strsql1 & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & strSourceTableName & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
                                     If ADConnectionManager.BackEndDatabase = 0 Then
-                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & Strsql1 & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & strSourceTableName & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & Strsql1 & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & strSourceTableName & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
 
-                                StrCtrList1 = dtTempEndTime.ToShortTimeString
+                                strEndTimeText = dtTempEndTime.ToShortTimeString
                                 FillChartDataFromDB(dt, TmpQueryStr, HostName)
                                 If dt.Rows.Count > 0 Then
                                     For Each dr As DataRow In dt.Rows
@@ -226,7 +226,7 @@ Partial Public Class PerformanceReport
                                         ' to DHourlst.
                                         If IsDBNull(dr(0)) = False Then
                                             Dim dvalue As Double = dr(0)
-                                            Dim tmpHalfanHourkey As String = StartTimeEndTime & "-" & StrCtrList1
+                                            Dim tmpHalfanHourkey As String = StartTimeEndTime & "-" & strEndTimeText
                                             ' DHourlst keeps each slot label once, in the order
                                             ' first seen across all hosts. Only slots that
                                             ' produced a value appear in it.
@@ -254,25 +254,25 @@ Partial Public Class PerformanceReport
                             dt = New DataTable
                             If IsFromVM = True Then
                                 If ADConnectionManager.BackEndDatabase = 0 Then
-                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & Strsql1 & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & strSourceTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & Strsql1 & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & strSourceTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
                                 If ADConnectionManager.BackEndDatabase = 0 Then
-                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & Strsql1 & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & strSourceTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & Strsql1 & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & strSourceTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             End If
 
-                            StrCtrList1 = dtTempEndTime.ToShortTimeString
+                            strEndTimeText = dtTempEndTime.ToShortTimeString
                             FillChartDataFromDB(dt, TmpQueryStr, HostName)
                             If dt.Rows.Count > 0 Then
                                 For Each dr As DataRow In dt.Rows
                                     If IsDBNull(dr(0)) = False Then
                                         Dim dvalue As Double = dr(0)
-                                        Dim tmpHalfanHourkey As String = StartTimeEndTime & "-" & StrCtrList1
+                                        Dim tmpHalfanHourkey As String = StartTimeEndTime & "-" & strEndTimeText
                                         If DHourlst.Contains(tmpHalfanHourkey) = False Then
                                             DHourlst.Add(tmpHalfanHourkey)
                                         End If

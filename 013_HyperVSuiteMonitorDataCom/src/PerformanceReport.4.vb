@@ -54,7 +54,7 @@ Partial Public Class PerformanceReport
             Dim cntDayHour As String = ""
 
 
-            '#18159 - Perfomance counter-Hour of Day is not displayed for counters with backslash
+            'Perfomance counter-Hour of Day is not displayed for counters with backslash
             For Each counterName As String In Counters.Keys
                 If counterName.Contains("\") Or counterName.Contains(".") Or counterName.Contains("/") Then
                     counterName = counterName.Replace("\", " ")
@@ -180,7 +180,7 @@ Partial Public Class PerformanceReport
                                     item = item.Replace(".", "")
                                 End If
 
-                                '#18159 - Perfomance counter-Hour of Day is not displayed for counters with backslash
+                                'Perfomance counter-Hour of Day is not displayed for counters with backslash
                                 If originalCounter.Contains(".") Or originalCounter.Contains("\") Or originalCounter.Contains("/") Then
                                     originalCounter = originalCounter.Replace(".", " ")
                                     originalCounter = originalCounter.Replace("\", " ")
@@ -239,7 +239,7 @@ Partial Public Class PerformanceReport
                             If item.Contains(".") Then
                                 item = item.Replace(".", "")
                             End If
-                            '#18159 - Perfomance counter-Hour of Day is not displayed for counters with backslash
+                            'Perfomance counter-Hour of Day is not displayed for counters with backslash
                             If originalCounter.Contains(".") Or originalCounter.Contains("\") Or originalCounter.Contains("/") Then
                                 originalCounter = originalCounter.Replace(".", " ")
                                 originalCounter = originalCounter.Replace("\", " ")

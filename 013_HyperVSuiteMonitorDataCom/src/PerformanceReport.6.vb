@@ -21,8 +21,8 @@ Partial Public Class PerformanceReport
         Dim dtChartData As New DataTable
         Dim NumDays As Integer = 0
         Try
-            For Each vldOue As Object In ObjCounters
-                Dim DOWCtrName As String = vldOue.Key
+            For Each counterEntry As Object In ObjCounters
+                Dim DOWCtrName As String = counterEntry.Key
                 If (DOWCtrName.Contains("\") Or DOWCtrName.Contains(".") Or DOWCtrName.Contains("/")) Then
                     DOWCtrName = DOWCtrName.Replace("\", " ")
                     DOWCtrName = DOWCtrName.Replace(".", " ")

@@ -125,12 +125,12 @@ Partial Public Class PerformanceReport
                                         ' query.
                                         Call OpenSQLConnection(SqlConn, ADConnectionManager.GetSQLDBName())
                                         Try
-                                            Using command1 As New SqlClient.SqlCommand(query, SqlConn)
-                                                command1.Parameters.AddWithValue("@HostName", If(HostName, String.Empty))
-                                                If IsFromVM Then command1.Parameters.AddWithValue("@VMName", If(VMName, String.Empty))
-                                                command1.Parameters.AddWithValue("@InstanceName", If(objInstLst.InstanceName, String.Empty))
-                                                command1.Parameters.AddWithValue("@HourDay", If(hour, String.Empty))
-                                                Using da As New SqlClient.SqlDataAdapter(command1)
+                                            Using cmdQuery As New SqlClient.SqlCommand(query, SqlConn)
+                                                cmdQuery.Parameters.AddWithValue("@HostName", If(HostName, String.Empty))
+                                                If IsFromVM Then cmdQuery.Parameters.AddWithValue("@VMName", If(VMName, String.Empty))
+                                                cmdQuery.Parameters.AddWithValue("@InstanceName", If(objInstLst.InstanceName, String.Empty))
+                                                cmdQuery.Parameters.AddWithValue("@HourDay", If(hour, String.Empty))
+                                                Using da As New SqlClient.SqlDataAdapter(cmdQuery)
                                                     da.Fill(dt)
                                                 End Using
                                             End Using
@@ -218,12 +218,12 @@ Partial Public Class PerformanceReport
                             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                                 Call OpenSQLConnection(SqlConn, ADConnectionManager.GetSQLDBName())
                                 Try
-                                    Dim command1 As New SqlClient.SqlCommand(query, SqlConn)
-                                    command1.Parameters.AddWithValue("@HostName", If(HostName, String.Empty))
-                                    If IsFromVM Then command1.Parameters.AddWithValue("@VMName", If(VMName, String.Empty))
-                                    command1.Parameters.AddWithValue("@InstanceName", String.Empty)
-                                    command1.Parameters.AddWithValue("@HourDay", If(hour, String.Empty))
-                                    Dim da As New SqlClient.SqlDataAdapter(command1)
+                                    Dim cmdQuery As New SqlClient.SqlCommand(query, SqlConn)
+                                    cmdQuery.Parameters.AddWithValue("@HostName", If(HostName, String.Empty))
+                                    If IsFromVM Then cmdQuery.Parameters.AddWithValue("@VMName", If(VMName, String.Empty))
+                                    cmdQuery.Parameters.AddWithValue("@InstanceName", String.Empty)
+                                    cmdQuery.Parameters.AddWithValue("@HourDay", If(hour, String.Empty))
+                                    Dim da As New SqlClient.SqlDataAdapter(cmdQuery)
                                     da.Fill(dt)
                                 Finally
                                     Call CloseSQLConnection(SqlConn, False)

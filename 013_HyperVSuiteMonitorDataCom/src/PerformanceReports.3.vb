@@ -66,7 +66,7 @@ Partial Public Class PerformanceReport
             End If
 
             For Each hList As PerformanceCollection In DHostlst
-                Dim recI As String = ""
+                Dim strHardDiskQuery As String = ""
                 ' The start of the range is reset for each host, so every host is read over
                 ' the same dtStartDate to dtEndDate window.
                 valtstampNewFrom = dtStartDate
@@ -98,12 +98,12 @@ Partial Public Class PerformanceReport
                     ' The desktop database needs #...# date literals, while SQL Server takes
                     ' quoted strings. The fixed 24-hour pattern keeps the text the same
                     ' whatever the machine's culture.
-                    recI = "Select Distinct [Hard Disk Name]  From " & tblVMSummary & " Where [Host Name] =" & mGlob.Quotes(sourceHost) & " AND [VM Name]= " & mGlob.Quotes(sourceVM) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                    strHardDiskQuery = "Select Distinct [Hard Disk Name]  From " & tblVMSummary & " Where [Host Name] =" & mGlob.Quotes(sourceHost) & " AND [VM Name]= " & mGlob.Quotes(sourceVM) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                    recI = "Select Distinct [Hard Disk Name]  From " & tblVMSummary & " Where [Host Name] =" & mGlob.Quotes(sourceHost) & " AND [VM Name]= " & mGlob.Quotes(sourceVM) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                    strHardDiskQuery = "Select Distinct [Hard Disk Name]  From " & tblVMSummary & " Where [Host Name] =" & mGlob.Quotes(sourceHost) & " AND [VM Name]= " & mGlob.Quotes(sourceVM) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
 
-                GetHardDiskNameFromDB(CollectDB, recI, alHardDisk)
+                GetHardDiskNameFromDB(CollectDB, strHardDiskQuery, alHardDisk)
 
                 ' Each disk is recorded once per VM and host in CounterInstance, even when
                 ' later hosts return it again.

@@ -67,7 +67,7 @@ Partial Public Class PerformanceReport
         Dim sqlcon As Object = Nothing
         Dim objCmd As OleDbCommandBuilder
         Dim sconstring As String
-        Dim da5 As SqlDataAdapter
+        Dim sqlAdapter As SqlDataAdapter
         Dim SQLcmd As SqlCommand
         Try
             ' Backend 0 reads the Access file in CollectDB and backend 1 reads SQL Server; any
@@ -84,9 +84,9 @@ Partial Public Class PerformanceReport
             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                 mGlob.OpenSQLConnection(sqlcon, ADConnectionManager.GetSQLDBName())
                 SQLcmd = New SqlCommand(strQuery, sqlcon)
-                da5 = New SqlDataAdapter(SQLcmd)
+                sqlAdapter = New SqlDataAdapter(SQLcmd)
                 dtTable = New DataTable
-                da5.Fill(dtTable)
+                sqlAdapter.Fill(dtTable)
                 mGlob.CloseSQLConnection(sqlcon, False)
             End If
         Catch ex As Exception
@@ -379,12 +379,12 @@ Partial Public Class PerformanceReport
         Dim sqlcmd As SqlCommand
         Dim blnUpdated As Boolean = False
         Dim strQuery As String = String.Empty
-        Dim Selcmament As String = String.Empty
+        Dim Selectstmt As String = String.Empty
         Dim Insertstmt As String = String.Empty
         Dim strfield As String = ""
         Dim strValu As String = ""
         Try
-            Selcmament = "SELECT * FROM [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName() & "].dbo.[" & MainTable & "] Where 1=2"
+            Selectstmt = "SELECT * FROM [" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName() & "].dbo.[" & MainTable & "] Where 1=2"
             If Hyper_V_Suite_Common.mGlob.OpenSQLConnection(sqlconnection, Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName()) Then
                 Dim dr As DataRow
                 For Each dr In objdata.Rows

@@ -30,16 +30,16 @@ Partial Public Class PerformanceReport
 
         Dim strInstanceList As List(Of String) = Nothing
         Try
-            For Each strcoupon In Counters.Keys
-                If strcoupon.Contains("\"c) Or strcoupon.Contains("."c) Or strcoupon.Contains("/"c) Then
-                    strcoupon = strcoupon.Replace("\"c, " "c)
-                    strcoupon = strcoupon.Replace("."c, " "c)
-                    strcoupon = strcoupon.Replace("/"c, " "c)
+            For Each strCounterKey In Counters.Keys
+                If strCounterKey.Contains("\"c) Or strCounterKey.Contains("."c) Or strCounterKey.Contains("/"c) Then
+                    strCounterKey = strCounterKey.Replace("\"c, " "c)
+                    strCounterKey = strCounterKey.Replace("."c, " "c)
+                    strCounterKey = strCounterKey.Replace("/"c, " "c)
                 End If
                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                    strColumns = strColumns & "[" & strcoupon & "] Double,"
+                    strColumns = strColumns & "[" & strCounterKey & "] Double,"
                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                    strColumns = strColumns & "[" & strcoupon & "] Float,"
+                    strColumns = strColumns & "[" & strCounterKey & "] Float,"
                 End If
             Next
             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
@@ -136,10 +136,10 @@ Partial Public Class PerformanceReport
                     Dim nextStDate As Date = StartDate.AddDays(1)
                     If strInstanceList.Count > 0 Then
                         For Each strInstance In strInstanceList
-                            For Each coupon In Counters.Keys
-                                Dim counterValue As String = coupon
-                                If coupon.Contains("."c) Then
-                                    coupon = coupon.Replace(".", "")
+                            For Each strCounterKey In Counters.Keys
+                                Dim counterValue As String = strCounterKey
+                                If strCounterKey.Contains("."c) Then
+                                    strCounterKey = strCounterKey.Replace(".", "")
                                 End If
                                 If counterValue.Contains("."c) Or counterValue.Contains("\"c) Or counterValue.Contains("/"c) Then
                                     counterValue = counterValue.Replace("."c, " "c)
@@ -149,15 +149,15 @@ Partial Public Class PerformanceReport
                                 dttableTemp = New DataTable()
                                 If IsFromVM Then
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                        strSql = "Select AVG([" & coupon & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes((strInstance)) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes((strInstance)) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                        strSql = "Select AVG([" & coupon & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes((strInstance)) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes((strInstance)) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                        strSql = "Select AVG([" & coupon & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes((strInstance)) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes((strInstance)) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                        strSql = "Select AVG([" & coupon & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes((strInstance)) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes((strInstance)) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
                                 FillChartDataFromDB(dttableTemp, strSql, HostName)
@@ -174,10 +174,10 @@ Partial Public Class PerformanceReport
                             Next
                         Next
                     Else
-                        For Each coupon In Counters.Keys
-                            Dim counterValue As String = coupon
-                            If coupon.Contains("."c) Then
-                                coupon = coupon.Replace(".", "")
+                        For Each strCounterKey In Counters.Keys
+                            Dim counterValue As String = strCounterKey
+                            If strCounterKey.Contains("."c) Then
+                                strCounterKey = strCounterKey.Replace(".", "")
                             End If
                             If counterValue.Contains("."c) Or counterValue.Contains("\"c) Or counterValue.Contains("/"c) Then
                                 counterValue = counterValue.Replace("."c, " "c)
@@ -187,15 +187,15 @@ Partial Public Class PerformanceReport
                             dttableTemp = New DataTable()
                             If IsFromVM Then
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strSql = "Select AVG([" & coupon & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strSql = "Select AVG([" & coupon & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strSql = "Select AVG([" & coupon & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strSql = "Select AVG([" & coupon & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             End If
                             FillChartDataFromDB(dttableTemp, strSql, HostName)

@@ -264,13 +264,13 @@ Partial Public Class VMMonitor
                                             objMonDataCollVM("VM Name") = VmName
 
                                             For Each key As String In dicMemoryUsage.Keys
-                                                Dim key1 As String = ""
-                                                dicMemoryUsage.TryGetValue(key, key1)
+                                                Dim strCategoryName As String = ""
+                                                dicMemoryUsage.TryGetValue(key, strCategoryName)
                                                 ' Case-sensitive comparison, so only counters whose
                                                 ' category equals the current one fill this row.
-                                                If String.Equals(counterCat, key1) Then
+                                                If String.Equals(counterCat, strCategoryName) Then
 
-                                                    pcNetwork_Per = New System.Diagnostics.PerformanceCounter(key1, key, arrName(iInstanceIndex), strHostName)
+                                                    pcNetwork_Per = New System.Diagnostics.PerformanceCounter(strCategoryName, key, arrName(iInstanceIndex), strHostName)
                                                     ' A zero from the first read of a fresh counter
                                                     ' prompts one more read, as rate counters need an
                                                     ' earlier sample.
@@ -401,11 +401,11 @@ Partial Public Class VMMonitor
                                             objMonDataCollVM("Instance Name") = arrInstanceNames(intCnt).ToString()
                                             objMonDataCollVM("VM Name") = VM
                                             For Each key As String In dicProcessorUsage.Keys
-                                                Dim key1 As String = ""
-                                                dicProcessorUsage.TryGetValue(key, key1)
+                                                Dim strCategoryName As String = ""
+                                                dicProcessorUsage.TryGetValue(key, strCategoryName)
                                                 ' Category comes from the dictionary value and
                                                 ' counter from the key.
-                                                pcNetwork_Per = New System.Diagnostics.PerformanceCounter(key1, key, arrInstanceNames(intCnt), strHostName)
+                                                pcNetwork_Per = New System.Diagnostics.PerformanceCounter(strCategoryName, key, arrInstanceNames(intCnt), strHostName)
                                                 ' A zero from the first read of a fresh counter
                                                 ' prompts one more read, as rate counters need an
                                                 ' earlier sample.
@@ -541,12 +541,12 @@ Partial Public Class VMMonitor
                                         objMonDataCollVM("VM Name") = VmName
                                         'For every instance there will be an entry in the table.
                                         For Each key As String In dicNetworkCategory.Keys
-                                            Dim key1 As String = ""
-                                            dicNetworkCategory.TryGetValue(key, key1)
+                                            Dim strCategoryName As String = ""
+                                            dicNetworkCategory.TryGetValue(key, strCategoryName)
                                             ' Category match here ignores case, unlike the memory
                                             ' collector.
-                                            If String.Equals(key1, counterCat, StringComparison.InvariantCultureIgnoreCase) Then
-                                                pcNetwork_Per = New System.Diagnostics.PerformanceCounter(key1, key, arrName(intICnt), strHostName)
+                                            If String.Equals(strCategoryName, counterCat, StringComparison.InvariantCultureIgnoreCase) Then
+                                                pcNetwork_Per = New System.Diagnostics.PerformanceCounter(strCategoryName, key, arrName(intICnt), strHostName)
                                                 ' A zero from the first read of a fresh counter
                                                 ' prompts one more read, as rate counters need an
                                                 ' earlier sample.

@@ -75,67 +75,67 @@ Partial Public Class DataHandler
     ''' Seeds default rows into tblTipSetting and tblCustomPropertySettings, but only when those
     ''' tables hold no rows at all.
     ''' </summary>
-    Private Sub DetachRecords(ByRef AObj_RS As Object)
+    Private Sub AddDefaultSettings(ByRef AObj_Cn As Object)
 
-        Dim i_Confirm As Object = Nothing
+        Dim lobj_RS As Object = Nothing
 
 
         If ADConnectionManager.BackEndDatabase = BackendDBType.AccessDB Then
-            i_Confirm = CreateObject("ADODB.Recordset")
-            i_Confirm.Open("Select * from [tblTipSetting]", AObj_RS, ADODB.CursorTypeEnum.adOpenForwardOnly, _
+            lobj_RS = CreateObject("ADODB.Recordset")
+            lobj_RS.Open("Select * from [tblTipSetting]", AObj_Cn, ADODB.CursorTypeEnum.adOpenForwardOnly, _
             ADODB.LockTypeEnum.adLockOptimistic)
         Else
-            mGlob.OpenRecordsetEx(AObj_RS, i_Confirm, "Select * from [tblTipSetting]")
+            mGlob.OpenRecordsetEx(AObj_Cn, lobj_RS, "Select * from [tblTipSetting]")
         End If
 
         ' EOF and BOF are both true only for an empty recordset.
-        If i_Confirm.EOF And i_Confirm.bof Then
+        If lobj_RS.EOF And lobj_RS.bof Then
             ' The insert has no column list, so tblTipSetting must have exactly one column. The
             ' 128 option is adExecuteNoRecords, so no recordset is built for the result.
-            AObj_RS.execute("insert into [tblTipSetting] values ('Y')", , CShort(128))
+            AObj_Cn.execute("insert into [tblTipSetting] values ('Y')", , CShort(128))
         End If
-        i_Confirm.Close()
+        lobj_RS.Close()
 
         'Added For Custom Property Pane
 
         If ADConnectionManager.BackEndDatabase = BackendDBType.AccessDB Then
             ' The Access branch reopens the same Recordset object created above, which is why it
             ' was closed first.
-            i_Confirm.Open("Select * from [tblCustomPropertySettings]", AObj_RS, ADODB.CursorTypeEnum.adOpenForwardOnly, _
+            lobj_RS.Open("Select * from [tblCustomPropertySettings]", AObj_Cn, ADODB.CursorTypeEnum.adOpenForwardOnly, _
             ADODB.LockTypeEnum.adLockOptimistic)
         Else
-            mGlob.OpenRecordsetEx(AObj_RS, i_Confirm, "Select * from tblCustomPropertySettings")
+            mGlob.OpenRecordsetEx(AObj_Cn, lobj_RS, "Select * from tblCustomPropertySettings")
         End If
 
-        If i_Confirm.EOF And i_Confirm.bof Then
+        If lobj_RS.EOF And lobj_RS.bof Then
             ' The values go in by position, so tblCustomPropertySettings must have exactly two
             ' columns in the order key, value.
-            AObj_RS.execute("insert into tblCustomPropertySettings values ('ShowActionPane','Y')", , CShort(128))
+            AObj_Cn.execute("insert into tblCustomPropertySettings values ('ShowActionPane','Y')", , CShort(128))
         End If
 
 
         ' These checks all read the state captured when the recordset was opened, and the inserts
         ' do not refresh it. An empty table gets all five default rows, and a table with any row
         ' gets none.
-        If i_Confirm.EOF And i_Confirm.bof Then
-            AObj_RS.execute("insert into tblCustomPropertySettings values ('AutoHideMode','Y')", , CShort(128))
+        If lobj_RS.EOF And lobj_RS.bof Then
+            AObj_Cn.execute("insert into tblCustomPropertySettings values ('AutoHideMode','Y')", , CShort(128))
         End If
 
-        If i_Confirm.EOF And i_Confirm.bof Then
-            AObj_RS.execute("insert into tblCustomPropertySettings values ('ActionPaneAlertMSG','Y')", , CShort(128))
+        If lobj_RS.EOF And lobj_RS.bof Then
+            AObj_Cn.execute("insert into tblCustomPropertySettings values ('ActionPaneAlertMSG','Y')", , CShort(128))
         End If
 
-        If i_Confirm.EOF And i_Confirm.bof Then
-            AObj_RS.execute("insert into tblCustomPropertySettings values ('ShowConfigPane','Y')", , CShort(128))
+        If lobj_RS.EOF And lobj_RS.bof Then
+            AObj_Cn.execute("insert into tblCustomPropertySettings values ('ShowConfigPane','Y')", , CShort(128))
         End If
 
-        If i_Confirm.EOF And i_Confirm.bof Then
-            AObj_RS.execute("insert into tblCustomPropertySettings values ('Startup','Y')", , CShort(128))
+        If lobj_RS.EOF And lobj_RS.bof Then
+            AObj_Cn.execute("insert into tblCustomPropertySettings values ('Startup','Y')", , CShort(128))
         End If
 
-        i_Confirm.Close()
+        lobj_RS.Close()
 
-        i_Confirm = Nothing
+        lobj_RS = Nothing
 
     End Sub
 

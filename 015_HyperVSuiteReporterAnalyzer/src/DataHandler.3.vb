@@ -4,7 +4,7 @@ Partial Public Class DataHandler
     Private Function IsTableExistSQL(ByVal DBFile As String, ByRef TabName As String) As Boolean
         Dim cat, Tbl As Object
         Dim objConn As Object = Nothing
-        Dim FieldFound As Boolean = False
+        Dim TableFound As Boolean = False
         ' An empty path returns False without creating any ADOX objects.
         If Len(DBFile) = 0 Then Exit Function
         cat = CreateObject("ADOX.Catalog")
@@ -16,7 +16,7 @@ Partial Public Class DataHandler
                 ' not reported.
                 If Tbl.Type = "TABLE" Then
                     If Tbl.Name = TabName Then
-                        FieldFound = True
+                        TableFound = True
                     End If
                 End If
             Next
@@ -25,7 +25,7 @@ Partial Public Class DataHandler
         End If
         CloseDBConnectionEx(objConn)
         objConn = Nothing
-        Return FieldFound
+        Return TableFound
     End Function
 
     Private Function IsColumnExistSQL(ByVal DBFile As String, ByRef TabName As String, _

@@ -63,9 +63,9 @@ Partial Public Class DataHandler
                         Case "Filter", "CustomView", "CustomReport", "Favorites", "Schedule"
                             ' Only these five categories return early, with the True set at the
                             ' start still in place. The file is left as found apart from whatever
-                            ' ChangeTable and DetachRecords do.
+                            ' ChangeTable and AddDefaultSettings do.
                             If Len(Trim(Dir(LStr_MDBName))) <> 0 Then
-                                Call DetachRecords(LDhDbCon)
+                                Call AddDefaultSettings(LDhDbCon)
                                 LDhDbCon.Close()
                                 LDhDbCon = Nothing
                                 Exit Function
@@ -137,7 +137,7 @@ Partial Public Class DataHandler
                 LDhDbCon.execute("Create Table [tblAccountsList]" & _
                                     "        ([TaskName] Text(255), ReportID Text(50), [Server Name] TEXT(255),  [Account Name] TEXT(255))", , 128S)
                 LDhDbCon.execute("Create table [tblReportHostInputSettings] (DomainName Text(255), [TaskName] Text(255), [Report Name] Text(55), [Host Input Option] Number, [Profile Name] Text(150), [Profile Type] Number)", , 128S)
-                Call DetachRecords(LDhDbCon)
+                Call AddDefaultSettings(LDhDbCon)
                 ' Up to seven key columns are kept per report. A report with an eighth key field
                 ' has no column to hold it.
                 LDhDbCon.execute("Create table [tblPrimaryKeyList] ([Report Name] Text(255),[Report Category] Text(255),[Key1] Text(255),[Key2] Text(255),[Key3] Text(255),[Key4] Text(255),[Key5] Text(255),[Key6] Text(255),[Key7] Text(255))", , 128S)

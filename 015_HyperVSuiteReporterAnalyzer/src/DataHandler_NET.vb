@@ -25,7 +25,7 @@ Imports Hyper_V_Suite_Common
     Private bDebug As Boolean
     Private sLogPath As String
     Private Const DEFAULT_COUNT As Short = 10
-    Private ieDam As Integer
+    Private iEnumMode As Integer
 #End Region
 
 #Region "Public Constants"
@@ -80,10 +80,10 @@ Imports Hyper_V_Suite_Common
 
     Public Property EnumMode() As Integer
         Get
-            EnumMode = ieDam
+            EnumMode = iEnumMode
         End Get
         Set(ByVal value As Integer)
-            ieDam = value
+            iEnumMode = value
         End Set
     End Property
 #End Region
@@ -94,67 +94,67 @@ Imports Hyper_V_Suite_Common
     ''' untouched.
     ''' </summary>
     Private Sub ChangeTable(ByRef sDBPath As String, ByRef sTable As String)
-        Dim cat As Object = Nothing
+        Dim objConn As Object = Nothing
         Try
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADBACKEND.ACCESS Then
-                cat = CreateObject("ADODB.Connection")
-                cat.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sDBPath)
+                objConn = CreateObject("ADODB.Connection")
+                objConn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sDBPath)
                 ' Both list types need the same IsHost columns and hosts table. Each check opens
                 ' its own connection beside the one held here.
                 If sTable = "DomainList" Then
                     If DoesTableExist(sDBPath, "tblADDomains") Then
                         If Not (DoesColumnExist(sDBPath, "tblADDomains", "IsHost")) Then
                             ' 128 is adExecuteNoRecords: the DDL returns no recordset.
-                            cat.execute("ALTER TABLE [tblADDomains] ADD COLUMN  [IsHost] Text(5)", , 128S)
+                            objConn.execute("ALTER TABLE [tblADDomains] ADD COLUMN  [IsHost] Text(5)", , 128S)
                         End If
                     End If
                     If DoesTableExist(sDBPath, "tblADServers") Then
                         If Not (DoesColumnExist(sDBPath, "tblADServers", "IsHost")) Then
-                            cat.execute("ALTER TABLE [tblADServers] ADD COLUMN  [IsHost] Text(5)", , 128S)
+                            objConn.execute("ALTER TABLE [tblADServers] ADD COLUMN  [IsHost] Text(5)", , 128S)
                         End If
                     End If
                     If Not DoesTableExist(sDBPath, "tblHosts") Then
                         ' The column name contains a space, so any query on it must bracket [Host
                         ' Name].
-                        cat.execute("Create Table [tblHosts] ([Host Name] Text(255),DomainName Text(255))", , 128S)
+                        objConn.execute("Create Table [tblHosts] ([Host Name] Text(255),DomainName Text(255))", , 128S)
                     End If
-                    cat.Close()
-                    cat = Nothing
+                    objConn.Close()
+                    objConn = Nothing
                 ElseIf sTable = "ServerList" Then
                     If DoesTableExist(sDBPath, "tblADDomains") Then
                         If Not (DoesColumnExist(sDBPath, "tblADDomains", "IsHost")) Then
-                            cat.execute("ALTER TABLE [tblADDomains] ADD COLUMN  [IsHost] Text(5)", , 128S)
+                            objConn.execute("ALTER TABLE [tblADDomains] ADD COLUMN  [IsHost] Text(5)", , 128S)
                         End If
                     End If
                     If DoesTableExist(sDBPath, "tblADServers") Then
                         If Not (DoesColumnExist(sDBPath, "tblADServers", "IsHost")) Then
-                            cat.execute("ALTER TABLE [tblADServers] ADD COLUMN  [IsHost] Text(5)", , 128S)
+                            objConn.execute("ALTER TABLE [tblADServers] ADD COLUMN  [IsHost] Text(5)", , 128S)
                         End If
                     End If
                     If Not DoesTableExist(sDBPath, "tblHosts") Then
-                        cat.execute("Create Table [tblHosts] ([Host Name] Text(255),DomainName Text(255))", , 128S)
+                        objConn.execute("Create Table [tblHosts] ([Host Name] Text(255),DomainName Text(255))", , 128S)
                     End If
-                    cat.Close()
-                    cat = Nothing
+                    objConn.Close()
+                    objConn = Nothing
                 ElseIf sTable = "Summary" Then
                     If DoesTableExist(sDBPath, "tblSummaryInfo") Then
                         If DoesColumnExist(sDBPath, "tblSummaryInfo", "[Notes]") Then
-                            cat.execute("alter Table [tblSummaryInfo] ALTER COLUMN [Notes] Text(255)", , 128S)
+                            objConn.execute("alter Table [tblSummaryInfo] ALTER COLUMN [Notes] Text(255)", , 128S)
                         End If
                     End If
-                    cat.Close()
-                    cat = Nothing
+                    objConn.Close()
+                    objConn = Nothing
                 End If
             End If
         Catch ex As Exception
             ' Failures are only logged. The caller gets no signal and the schema may be partly
             ' updated.
             Call WriteToLog(Err.Number, Err.Description, MODULE_NAME, "CheckNewTables")
-            If cat IsNot Nothing Then
-                If cat.State <> 0 Then
-                    cat.Close()
+            If objConn IsNot Nothing Then
+                If objConn.State <> 0 Then
+                    objConn.Close()
                 End If
-                cat = Nothing
+                objConn = Nothing
             End If
         End Try
 
@@ -163,7 +163,7 @@ Imports Hyper_V_Suite_Common
     Private Function DoesTableExist(ByVal sDBName As String, ByRef sTable As String) As Boolean
         Dim cat As Object
         Dim tbl As Object
-        Dim cat1 As Object = Nothing
+        Dim objConn As Object = Nothing
         Dim table As Object
         DoesTableExist = False
         ' An empty path returns False without opening anything.
@@ -172,9 +172,9 @@ Imports Hyper_V_Suite_Common
         End If
         cat = CreateObject("ADOX.Catalog")
         tbl = CreateObject("ADOX.Table")
-        cat1 = CreateObject("ADODB.Connection")
-        cat1.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sDBName)
-        cat.ActiveConnection = cat1
+        objConn = CreateObject("ADODB.Connection")
+        objConn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sDBName)
+        cat.ActiveConnection = objConn
         For Each table In cat.Tables
             ' Only plain tables count. Views and system tables never match. The loop scans every
             ' table even after a match.
@@ -186,14 +186,14 @@ Imports Hyper_V_Suite_Common
         Next
         cat = Nothing
         tbl = Nothing
-        Call CloseConnection(cat1)
-        cat1 = Nothing
+        Call CloseConnection(objConn)
+        objConn = Nothing
     End Function
 
     Private Function DoesColumnExist(ByVal strDBName As String, ByRef sTable As String, ByRef sColumn As String) As Boolean
         On Error GoTo Read_err
         Dim MyConn As Object = Nothing
-        Dim rs1 As Object = Nothing
+        Dim objRs As Object = Nothing
 
         ' Starts True, so an empty path under Access returns True without probing and no column
         ' gets added.
@@ -205,16 +205,16 @@ Imports Hyper_V_Suite_Common
         End If
 
         MyConn = CreateObject("ADODB.Connection")
-        rs1 = CreateObject("ADODB.Recordset")
+        objRs = CreateObject("ADODB.Recordset")
         MyConn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & strDBName)
 
         ' The select only probes for the column. Success means it exists. The name is pasted in
         ' unquoted, so callers bracket names that have spaces or are reserved, as with "[Notes]".
-        rs1.Open("Select " & sColumn & " from " & sTable, MyConn, 3, 2)
-        Call CloseRecordset(rs1, True)
+        objRs.Open("Select " & sColumn & " from " & sTable, MyConn, 3, 2)
+        Call CloseRecordset(objRs, True)
         Call CloseConnection(MyConn)
         MyConn = Nothing
-        rs1 = Nothing
+        objRs = Nothing
 
         Exit Function
 
@@ -226,11 +226,11 @@ Read_err:
             DoesColumnExist = False
         End If
 
-        If rs1 Is Nothing = False Then
-            If rs1.State <> 0 Then
-                rs1.Close()
+        If objRs Is Nothing = False Then
+            If objRs.State <> 0 Then
+                objRs.Close()
             End If
-            rs1 = Nothing
+            objRs = Nothing
         End If
 
         If MyConn Is Nothing = False Then

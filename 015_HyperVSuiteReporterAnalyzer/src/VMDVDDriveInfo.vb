@@ -273,14 +273,14 @@ gErr:
 
         Const C_SubModule = "Collect"
 
-        Dim blnFlag As Boolean
+        Dim blnInteractive As Boolean
 
         ' A positive window handle marks an interactive run. Only interactive runs show the
         ' refresh prompt after a cancelled collection.
         If lngWndHandle > 0 Then
-            blnFlag = True
+            blnInteractive = True
         Else
-            blnFlag = False
+            blnInteractive = False
         End If
 
         Dim strKey As String
@@ -306,9 +306,9 @@ gErr:
         ' The status is read here only for a host or a VM. For a domain, strStatus keeps whatever
         ' value the caller passed in.
         If IS_RESOURCE_HOST Then
-            strStatus = GetReportStatus(mobjConnection.GStr_Host, strKey, strDbName, blnFlag, mobjConnection.GetTableResName(strResource), GeneratedDate, mobjConnection.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(mobjConnection.GStr_Host, strKey, strDbName, blnInteractive, mobjConnection.GetTableResName(strResource), GeneratedDate, mobjConnection.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_VM Then
-            strStatus = GetReportStatus(mobjConnection.Gstr_VM, strKey, strDbName, blnFlag, mobjConnection.GetTableResName(strResource), GeneratedDate, mobjConnection.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(mobjConnection.Gstr_VM, strKey, strDbName, blnInteractive, mobjConnection.GetTableResName(strResource), GeneratedDate, mobjConnection.Gstr_TableTimeStamp)
         End If
 
         ' A finished collection is reused as it is. No rows are deleted and nothing is collected
@@ -319,7 +319,7 @@ gErr:
 
         If strStatus = "Canceled" Then
             ' A non-interactive run never prompts. It keeps the cancelled data and returns True.
-            If blnFlag = False Then
+            If blnInteractive = False Then
                 Exit Function
             End If
             Select Case MsgBox("The previous data collection was canceled." & vbCrLf & _
@@ -460,11 +460,11 @@ Exit_SuccessExit:
         On Error Resume Next
         objColHostInfo = Nothing
         If IS_RESOURCE_DOMAIN Then
-            strStatus = GetReportStatus((mobjConnection.GStr_Domain), strKey, strDbName, blnFlag, mobjConnection.GetTableResName(strResource), GeneratedDate, mobjConnection.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((mobjConnection.GStr_Domain), strKey, strDbName, blnInteractive, mobjConnection.GetTableResName(strResource), GeneratedDate, mobjConnection.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST Then
-            strStatus = GetReportStatus((mobjConnection.GStr_Host), strKey, strDbName, blnFlag, mobjConnection.GetTableResName(strResource), GeneratedDate, mobjConnection.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((mobjConnection.GStr_Host), strKey, strDbName, blnInteractive, mobjConnection.GetTableResName(strResource), GeneratedDate, mobjConnection.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_VM Then
-            strStatus = GetReportStatus((mobjConnection.Gstr_VM), strKey, strDbName, blnFlag, mobjConnection.GetTableResName(strResource), GeneratedDate, mobjConnection.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((mobjConnection.Gstr_VM), strKey, strDbName, blnInteractive, mobjConnection.GetTableResName(strResource), GeneratedDate, mobjConnection.Gstr_TableTimeStamp)
         End If
         Exit Function
 gErr:

@@ -58,12 +58,12 @@ Public Class VMHardDiskInfo
 	Private ReadOnly Property GStr_Tables() As String
 		Get
 			On Error GoTo Err_Tables
-			Dim objstr As String
+			Dim strTab As String
 			' Only the text after the first "-" of GStr_Tab picks the view, e.g.
 			' "VMHardDiskInfo-Summary" gives "Summary". With no "-", InStr returns 0 and the whole
 			' tab name is used.
-			objstr = Mid(GObj_Handler.GStr_Tab, InStr(GObj_Handler.GStr_Tab, "-") + 1)
-			Select Case objstr.Trim
+			strTab = Mid(GObj_Handler.GStr_Tab, InStr(GObj_Handler.GStr_Tab, "-") + 1)
+			Select Case strTab.Trim
 				Case "Summary"
 					' BackEndDatabase 0 uses the bare table name. Any other value uses the SQL
 					' Server database with dbo and the HardDisk prefix for this collection's
@@ -95,9 +95,9 @@ Err_Tables:
 
 		Get
 			On Error GoTo Err_Fields
-			Dim ObjStr As String
-			ObjStr = Mid(GObj_Handler.GStr_Tab, InStr(GObj_Handler.GStr_Tab, "-") + 1)
-			Select Case ObjStr.Trim
+			Dim strTab As String
+			strTab = Mid(GObj_Handler.GStr_Tab, InStr(GObj_Handler.GStr_Tab, "-") + 1)
+			Select Case strTab.Trim
 				Case "Summary"
 					Return "[Host Name], [VM Name], [State], [Hard Disk Name], [Format], [Type],  [Location], [Maximum Disk Size (GB)], [Current File Size (GB)], [Parent Path], [Status Recorded as on]"
 				Case "Permissions"
@@ -131,9 +131,9 @@ Err_Fields:
 		Get
 			On Error GoTo Err_Tables
 			Tables = Nothing
-			Dim objstr As String
-			objstr = Mid(GObj_Handler.GStr_Tab, InStr(GObj_Handler.GStr_Tab, "-") + 1)
-			Select Case objstr.Trim
+			Dim strTab As String
+			strTab = Mid(GObj_Handler.GStr_Tab, InStr(GObj_Handler.GStr_Tab, "-") + 1)
+			Select Case strTab.Trim
 				Case "Summary"
 					ReDim Preserve Tables(0)
 					Tables = New String() {"[" & mGlob.GetSQLTablesPrefixName("HardDisk", GObj_Handler.Gstr_TableTimeStamp) & "tblHardDiskInfo]"}
@@ -228,8 +228,8 @@ Err_Tables:
 	''' </summary>
 	Public ReadOnly Property IsFiltered() As Boolean
 		Get
-			Dim objstr1 As String = GetFilter(GObj_Handler)
-			If Len(Trim(objstr1)) Then
+			Dim strFilter As String = GetFilter(GObj_Handler)
+			If Len(Trim(strFilter)) Then
 				Return True
 			Else
 				Return False
@@ -238,8 +238,8 @@ Err_Tables:
 	End Property
 	Public ReadOnly Property IsCustomized() As Boolean
 		Get
-			Dim objstr1 As String = GetCustom(GObj_Handler)
-			If Len(Trim(objstr1)) Then
+			Dim strCustom As String = GetCustom(GObj_Handler)
+			If Len(Trim(strCustom)) Then
 				Return True
 			Else
 				Return False
@@ -254,23 +254,23 @@ Err_Tables:
 	Public Function Collect(ByRef strStatus As String, ByVal blnRefreshData As Boolean, ByRef lngWndHandle As Integer, Optional iScanOption As Int16 = 0, Optional strScanProfileName As String = "", Optional ByRef GeneratedDate As String = "") As Boolean
 		On Error GoTo Err_Handler
 		Dim ObjHardDiskInfo As Hyper_V_Suite_Reporter_DataCom.VMHardDiskInfo
-		Dim objConnection As String
+		Dim strDbName As String
 		Dim strTimestamp As String
 		Dim objReportName As String = "VMHardDiskInfo"
-		Dim objHostName As String
-		Dim objWith As Boolean
+		Dim strResource As String
+		Dim blnInteractive As Boolean
 		' A window handle above 0 marks an interactive run, which is the only case that can show
 		' the prompt.
 		If lngWndHandle > 0 Then
-			objWith = True
+			blnInteractive = True
 		Else
-			objWith = False
+			blnInteractive = False
 		End If
-		Dim varTemp As DataHandler = GObj_Handler
+		Dim objDataHandler As DataHandler = GObj_Handler
 		With GObj_Handler
-			objHostName = .GStr_Resource
+			strResource = .GStr_Resource
 			strTimestamp = .CollectionKey()
-			objConnection = IIf(ADConnectionManager.BackEndDatabase = 0, .DbName(objHostName), .SingleSQLDbName(objHostName))
+			strDbName = IIf(ADConnectionManager.BackEndDatabase = 0, .DbName(strResource), .SingleSQLDbName(strResource))
 		End With
 		Dim intCnt As Short
 		Collect = True
@@ -279,9 +279,9 @@ Err_Tables:
 		' Only host and VM scopes read the earlier status. For domain scope, strStatus stays as
 		' the caller passed it.
 		If mVariables.IS_RESOURCE_HOST Then
-			strStatus = GetReportStatus(GObj_Handler.GStr_Host, strTimestamp, objConnection, objWith, GObj_Handler.GetTableResName(objHostName), GeneratedDate, GObj_Handler.Gstr_TableTimeStamp)
+			strStatus = GetReportStatus(GObj_Handler.GStr_Host, strTimestamp, strDbName, blnInteractive, GObj_Handler.GetTableResName(strResource), GeneratedDate, GObj_Handler.Gstr_TableTimeStamp)
 		ElseIf mVariables.IS_RESOURCE_VM Then
-			strStatus = GetReportStatus(GObj_Handler.Gstr_VM, strTimestamp, objConnection, objWith, GObj_Handler.GetTableResName(objHostName), GeneratedDate, GObj_Handler.Gstr_TableTimeStamp)
+			strStatus = GetReportStatus(GObj_Handler.Gstr_VM, strTimestamp, strDbName, blnInteractive, GObj_Handler.GetTableResName(strResource), GeneratedDate, GObj_Handler.Gstr_TableTimeStamp)
 		End If
 
 		' A finished collection is reused, with no new scan.
@@ -291,7 +291,7 @@ Err_Tables:
 
 		If strStatus = "Canceled" Then
 			' Without a window the cancelled run is left as is and nothing is collected.
-			If Not objWith Then
+			If Not blnInteractive Then
 				Exit Function
 			End If
 			Dim Msgresult As MsgBoxResult
@@ -318,19 +318,19 @@ CONT_EXEC:
 		For intCnt = 0 To UBound(Tables)
 			If ADConnectionManager.BackEndDatabase = 0 Then
 				If mVariables.IS_RESOURCE_DOMAIN Then
-					Zap(Tables(intCnt), varTemp.DbName("."), "DomainName=" & Quotes(varTemp.GStr_Domain))
+					Zap(Tables(intCnt), objDataHandler.DbName("."), "DomainName=" & Quotes(objDataHandler.GStr_Domain))
 				ElseIf mVariables.IS_RESOURCE_HOST Then
-					Zap(Tables(intCnt), varTemp.DbName("."), "[Host Name]=" & Quotes(varTemp.GStr_Host))
+					Zap(Tables(intCnt), objDataHandler.DbName("."), "[Host Name]=" & Quotes(objDataHandler.GStr_Host))
 				ElseIf mVariables.IS_RESOURCE_VM Then
-					Zap(Tables(intCnt), varTemp.DbName("."), "[VM Name]=" & Quotes(varTemp.Gstr_VM))
+					Zap(Tables(intCnt), objDataHandler.DbName("."), "[VM Name]=" & Quotes(objDataHandler.Gstr_VM))
 				End If
 			Else
 				If mVariables.IS_RESOURCE_DOMAIN Then
-					ZapSQLTable(Tables(intCnt), varTemp.SingleSQLDbName("."), "DomainName=" & Quotes(varTemp.GStr_Domain))
+					ZapSQLTable(Tables(intCnt), objDataHandler.SingleSQLDbName("."), "DomainName=" & Quotes(objDataHandler.GStr_Domain))
 				ElseIf mVariables.IS_RESOURCE_HOST Then
-					ZapSQLTable(Tables(intCnt), varTemp.SingleSQLDbName("."), "[Host Name]=" & Quotes(varTemp.GStr_Host))
+					ZapSQLTable(Tables(intCnt), objDataHandler.SingleSQLDbName("."), "[Host Name]=" & Quotes(objDataHandler.GStr_Host))
 				ElseIf mVariables.IS_RESOURCE_VM Then
-					ZapSQLTable(Tables(intCnt), varTemp.SingleSQLDbName("."), "[VM Name]=" & Quotes(varTemp.Gstr_VM))
+					ZapSQLTable(Tables(intCnt), objDataHandler.SingleSQLDbName("."), "[VM Name]=" & Quotes(objDataHandler.Gstr_VM))
 				End If
 			End If
 		Next
@@ -338,19 +338,19 @@ CONT_EXEC:
 			If mVariables.IS_RESOURCE_DOMAIN Then
 				' Status rows are keyed by source name plus the collection key stored in
 				' ReportName.
-				Zap("tblStatus", varTemp.DbName("."), "Src=" & Quotes(varTemp.GStr_Domain) & " And ReportName=" & Quotes(varTemp.CollectionKey()))
+				Zap("tblStatus", objDataHandler.DbName("."), "Src=" & Quotes(objDataHandler.GStr_Domain) & " And ReportName=" & Quotes(objDataHandler.CollectionKey()))
 			ElseIf mVariables.IS_RESOURCE_HOST Then
-				Zap("tblStatus", varTemp.DbName("."), "Src=" & Quotes(varTemp.GStr_Host) & " And ReportName=" & Quotes(varTemp.CollectionKey()))
+				Zap("tblStatus", objDataHandler.DbName("."), "Src=" & Quotes(objDataHandler.GStr_Host) & " And ReportName=" & Quotes(objDataHandler.CollectionKey()))
 			ElseIf mVariables.IS_RESOURCE_VM Then
-				Zap("tblStatus", varTemp.DbName("."), "Src=" & Quotes(varTemp.Gstr_VM) & " And ReportName=" & Quotes(varTemp.CollectionKey()))
+				Zap("tblStatus", objDataHandler.DbName("."), "Src=" & Quotes(objDataHandler.Gstr_VM) & " And ReportName=" & Quotes(objDataHandler.CollectionKey()))
 			End If
 		Else
 			If mVariables.IS_RESOURCE_DOMAIN Then
-				ZapSQLTable(mGlob.GetSQLTablesPrefixName("HardDisk", GObj_Handler.Gstr_TableTimeStamp) & "tblStatus", varTemp.SingleSQLDbName("."), "Src=" & Quotes(varTemp.GStr_Domain) & " And ReportName=" & Quotes(varTemp.CollectionKey()))
+				ZapSQLTable(mGlob.GetSQLTablesPrefixName("HardDisk", GObj_Handler.Gstr_TableTimeStamp) & "tblStatus", objDataHandler.SingleSQLDbName("."), "Src=" & Quotes(objDataHandler.GStr_Domain) & " And ReportName=" & Quotes(objDataHandler.CollectionKey()))
 			ElseIf mVariables.IS_RESOURCE_HOST Then
-				ZapSQLTable(mGlob.GetSQLTablesPrefixName("HardDisk", GObj_Handler.Gstr_TableTimeStamp) & "tblStatus", varTemp.SingleSQLDbName("."), "Src=" & Quotes(varTemp.GStr_Host) & " And ReportName=" & Quotes(varTemp.CollectionKey()))
+				ZapSQLTable(mGlob.GetSQLTablesPrefixName("HardDisk", GObj_Handler.Gstr_TableTimeStamp) & "tblStatus", objDataHandler.SingleSQLDbName("."), "Src=" & Quotes(objDataHandler.GStr_Host) & " And ReportName=" & Quotes(objDataHandler.CollectionKey()))
 			ElseIf mVariables.IS_RESOURCE_VM Then
-				ZapSQLTable(mGlob.GetSQLTablesPrefixName("HardDisk", GObj_Handler.Gstr_TableTimeStamp) & "tblStatus", varTemp.SingleSQLDbName("."), "Src=" & Quotes(varTemp.Gstr_VM) & " And ReportName=" & Quotes(varTemp.CollectionKey()))
+				ZapSQLTable(mGlob.GetSQLTablesPrefixName("HardDisk", GObj_Handler.Gstr_TableTimeStamp) & "tblStatus", objDataHandler.SingleSQLDbName("."), "Src=" & Quotes(objDataHandler.Gstr_VM) & " And ReportName=" & Quotes(objDataHandler.CollectionKey()))
 			End If
 
 		End If
@@ -371,20 +371,20 @@ Cont_Collect:
 		ObjHardDiskInfo.ScheduleVMCollection = Me.mscheduleVMCollection
 		' The collector gets the same timestamp key, connection and report name that the status
 		' lookup below uses.
-		ObjHardDiskInfo.CollectData(strTimestamp, objHostName, strTimestamp, objConnection, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
+		ObjHardDiskInfo.CollectData(strTimestamp, strResource, strTimestamp, strDbName, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
 
-		varTemp = Nothing
+		objDataHandler = Nothing
 ' The error handler also resumes here, so the status is re-read even after a failure.
 Out_Collect:
 		On Error Resume Next
 		ObjHardDiskInfo = Nothing
 
 		If mVariables.IS_RESOURCE_DOMAIN Then
-			strStatus = GetReportStatus(GObj_Handler.GStr_Domain, strTimestamp, objConnection, objWith, GObj_Handler.GetTableResName(objHostName), GeneratedDate, GObj_Handler.Gstr_TableTimeStamp)
+			strStatus = GetReportStatus(GObj_Handler.GStr_Domain, strTimestamp, strDbName, blnInteractive, GObj_Handler.GetTableResName(strResource), GeneratedDate, GObj_Handler.Gstr_TableTimeStamp)
 		ElseIf mVariables.IS_RESOURCE_HOST Then
-			strStatus = GetReportStatus(GObj_Handler.GStr_Host, strTimestamp, objConnection, objWith, GObj_Handler.GetTableResName(objHostName), GeneratedDate, GObj_Handler.Gstr_TableTimeStamp)
+			strStatus = GetReportStatus(GObj_Handler.GStr_Host, strTimestamp, strDbName, blnInteractive, GObj_Handler.GetTableResName(strResource), GeneratedDate, GObj_Handler.Gstr_TableTimeStamp)
 		ElseIf mVariables.IS_RESOURCE_VM Then
-			strStatus = GetReportStatus(GObj_Handler.Gstr_VM, strTimestamp, objConnection, objWith, GObj_Handler.GetTableResName(objHostName), GeneratedDate, GObj_Handler.Gstr_TableTimeStamp)
+			strStatus = GetReportStatus(GObj_Handler.Gstr_VM, strTimestamp, strDbName, blnInteractive, GObj_Handler.GetTableResName(strResource), GeneratedDate, GObj_Handler.Gstr_TableTimeStamp)
 		End If
 		Exit Function
 Err_Handler:

@@ -290,7 +290,7 @@ errHandler:
         Dim MSource As DataHandler
         Dim lngRetval As MsgBoxResult
         Dim blnIsCancelled As Boolean
-        Dim IsModal As Boolean
+        Dim blnInteractive As Boolean
         Dim blnClearData As Boolean
         Dim blnInCleanUp As Boolean
 
@@ -308,9 +308,9 @@ errHandler:
         ' A positive window handle marks the run as interactive, and only interactive runs may
         ' show the prompt.
         If lngWndHandle > 0 Then
-            IsModal = True
+            blnInteractive = True
         Else
-            IsModal = False
+            blnInteractive = False
         End If
 
 
@@ -335,10 +335,10 @@ errHandler:
         If blnRefreshData = False Then
 
             If IS_RESOURCE_HOST Then
-                strStatus = GetReportStatus(MSource.GStr_Host, strCollectionKey, strTable, IsModal, MSource.GetTableResName(strCollectionSrc), GeneratedDate, MGobj_DataHandler.Gstr_TableTimeStamp)
+                strStatus = GetReportStatus(MSource.GStr_Host, strCollectionKey, strTable, blnInteractive, MSource.GetTableResName(strCollectionSrc), GeneratedDate, MGobj_DataHandler.Gstr_TableTimeStamp)
 
             ElseIf IS_RESOURCE_VM Then
-                strStatus = GetReportStatus(MSource.Gstr_VM, strCollectionKey, strTable, IsModal, MSource.GetTableResName(strCollectionSrc), GeneratedDate, MGobj_DataHandler.Gstr_TableTimeStamp)
+                strStatus = GetReportStatus(MSource.Gstr_VM, strCollectionKey, strTable, blnInteractive, MSource.GetTableResName(strCollectionSrc), GeneratedDate, MGobj_DataHandler.Gstr_TableTimeStamp)
 
             End If
 
@@ -349,7 +349,7 @@ errHandler:
             If strStatus = "Canceled" Then
                 ' A run without a window handle never prompts and leaves the cancelled data as it
                 ' is.
-                If Not IsModal Then Exit Function
+                If Not blnInteractive Then Exit Function
                 ' Cancel returns False. No keeps the partial data and returns True. Yes clears the
                 ' data and collects again.
                 lngRetval = MsgBox("The previous data collection was canceled." & vbCrLf & "Do you want to refresh data?", MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Question, GStr_MsgCap)
@@ -447,15 +447,15 @@ CleanUp:
         If IS_RESOURCE_DOMAIN Then
             ' The parentheses around the name argument pass a copy, so GetReportStatus cannot
             ' change the data handler's property even if it takes the value ByRef.
-            strStatus = GetReportStatus((MGobj_DataHandler.GStr_Domain), strCollectionKey, strTable, IsModal, MGobj_DataHandler.GetTableResName(strCollectionSrc), GeneratedDate, MGobj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((MGobj_DataHandler.GStr_Domain), strCollectionKey, strTable, blnInteractive, MGobj_DataHandler.GetTableResName(strCollectionSrc), GeneratedDate, MGobj_DataHandler.Gstr_TableTimeStamp)
 
             Exit Function
         ElseIf IS_RESOURCE_HOST Then
-            strStatus = GetReportStatus((MGobj_DataHandler.GStr_Host), strCollectionKey, strTable, IsModal, MGobj_DataHandler.GetTableResName(strCollectionSrc), GeneratedDate, MGobj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((MGobj_DataHandler.GStr_Host), strCollectionKey, strTable, blnInteractive, MGobj_DataHandler.GetTableResName(strCollectionSrc), GeneratedDate, MGobj_DataHandler.Gstr_TableTimeStamp)
 
             Exit Function
         ElseIf IS_RESOURCE_VM Then
-            strStatus = GetReportStatus((MGobj_DataHandler.Gstr_VM), strCollectionKey, strTable, IsModal, MGobj_DataHandler.GetTableResName(strCollectionSrc), GeneratedDate, MGobj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((MGobj_DataHandler.Gstr_VM), strCollectionKey, strTable, blnInteractive, MGobj_DataHandler.GetTableResName(strCollectionSrc), GeneratedDate, MGobj_DataHandler.Gstr_TableTimeStamp)
 
         End If
 

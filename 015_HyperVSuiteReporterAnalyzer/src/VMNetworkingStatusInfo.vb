@@ -290,7 +290,7 @@ Err_Handler:
 
         On Error GoTo Err_Handler
 
-        Dim blnSchRunNow As Boolean
+        Dim blnInteractive As Boolean
         Dim iCnt As Short
         Dim blnFinalRead As Boolean = False
 
@@ -298,9 +298,9 @@ Err_Handler:
         ' to every GetReportStatus call.
         If lngWndHandle > 0 Then
             'This part of the code will be executed, when the program is called from scheduler.
-            blnSchRunNow = True
+            blnInteractive = True
         Else
-            blnSchRunNow = False
+            blnInteractive = False
         End If
 
         Dim objDataHandler As DataHandler = mObj_DataHandler
@@ -318,9 +318,9 @@ Err_Handler:
         If blnRefreshData Then
         Else
             If IS_RESOURCE_HOST Then
-                strStatus = GetReportStatus(objDataHandler.GStr_Host, ReportKey, localDBName, blnSchRunNow, objDataHandler.GetTableResName(strResourceName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
+                strStatus = GetReportStatus(objDataHandler.GStr_Host, ReportKey, localDBName, blnInteractive, objDataHandler.GetTableResName(strResourceName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
             ElseIf IS_RESOURCE_VM Then
-                strStatus = GetReportStatus(objDataHandler.Gstr_VM, ReportKey, localDBName, blnSchRunNow, objDataHandler.GetTableResName(strResourceName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
+                strStatus = GetReportStatus(objDataHandler.Gstr_VM, ReportKey, localDBName, blnInteractive, objDataHandler.GetTableResName(strResourceName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
             End If
             ' "Done" returns True and keeps the existing data. Any status other than "Done" or
             ' "Canceled" skips the clearing and collects straight away.
@@ -329,7 +329,7 @@ Err_Handler:
             ElseIf strStatus = "Canceled" Then
                 ' When not run from the scheduler, a cancelled collection returns True without
                 ' collecting.
-                If Not blnSchRunNow Then
+                If Not blnInteractive Then
                     'Exit the Function..
                     Exit Function
                 Else
@@ -434,11 +434,11 @@ Loop1:
         ' Unlike the earlier check, this read also covers domain scope, so strStatus reflects this
         ' run for every scope.
         If IS_RESOURCE_DOMAIN Then
-            strStatus = GetReportStatus((mObj_DataHandler.GStr_Domain), ReportKey, localDBName, blnSchRunNow, mObj_DataHandler.GetTableResName(strResourceName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((mObj_DataHandler.GStr_Domain), ReportKey, localDBName, blnInteractive, mObj_DataHandler.GetTableResName(strResourceName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST Then
-            strStatus = GetReportStatus((mObj_DataHandler.GStr_Host), ReportKey, localDBName, blnSchRunNow, mObj_DataHandler.GetTableResName(strResourceName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((mObj_DataHandler.GStr_Host), ReportKey, localDBName, blnInteractive, mObj_DataHandler.GetTableResName(strResourceName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_VM Then
-            strStatus = GetReportStatus((mObj_DataHandler.Gstr_VM), ReportKey, localDBName, blnSchRunNow, mObj_DataHandler.GetTableResName(strResourceName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((mObj_DataHandler.Gstr_VM), ReportKey, localDBName, blnInteractive, mObj_DataHandler.GetTableResName(strResourceName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
         End If
         Exit Function
 Err_Handler:

@@ -275,12 +275,12 @@ ErrLabel:
 
     Public Function Collect(ByRef strStatus As String, ByVal blnRefreshData As Boolean, ByRef lngWndHandle As Integer, Optional ByVal iScanOption As Short = 0, Optional ByVal strScanProfileName As String = "", Optional ByRef GeneratedDate As String = "") As Boolean
         On Error GoTo ErrLabel2
-        Dim blnIsScheduled As Boolean
+        Dim blnInteractive As Boolean
         ' A handle above zero marks the run as scheduled.
         If lngWndHandle > 0 Then
-            blnIsScheduled = True
+            blnInteractive = True
         Else
-            blnIsScheduled = False
+            blnInteractive = False
         End If
         Dim blnCancel As Boolean
         Dim lngIndex As Short
@@ -302,16 +302,16 @@ ErrLabel:
                 ' In domain scope no status is read here, so the strStatus value passed in by the
                 ' caller decides the branch below.
                 If mVariables.IS_RESOURCE_HOST Then
-                    strStatus = GetReportStatus(.GStr_Host, strTable, strDBName, blnIsScheduled, .GetTableResName(strResource), GeneratedDate, mobjclsDataHandler.Gstr_TableTimeStamp)
+                    strStatus = GetReportStatus(.GStr_Host, strTable, strDBName, blnInteractive, .GetTableResName(strResource), GeneratedDate, mobjclsDataHandler.Gstr_TableTimeStamp)
                 ElseIf mVariables.IS_RESOURCE_VM Then
-                    strStatus = GetReportStatus(.Gstr_VM, strTable, strDBName, blnIsScheduled, .GetTableResName(strResource), GeneratedDate, mobjclsDataHandler.Gstr_TableTimeStamp)
+                    strStatus = GetReportStatus(.Gstr_VM, strTable, strDBName, blnInteractive, .GetTableResName(strResource), GeneratedDate, mobjclsDataHandler.Gstr_TableTimeStamp)
                 End If
                 If strStatus = "Done" Then
                     Return blnCancel
                 ElseIf strStatus = "Canceled" Then
                     ' An unscheduled run reuses data from a cancelled collection without asking.
                     ' The prompt appears only when lngWndHandle is above zero.
-                    If Not blnIsScheduled Then
+                    If Not blnInteractive Then
                         Return blnCancel
                     Else
                         ' AbortRetryIgnore (2) Or OkCancel (1) gives style 3, which is
@@ -398,17 +398,17 @@ ErrLabel1:
         If mVariables.IS_RESOURCE_DOMAIN Then
             ' The parentheses make VB pass a copy, so GetReportStatus cannot change the stored
             ' domain even if it takes the argument ByRef.
-            strStatus = GetReportStatus((mobjclsDataHandler.GStr_Domain), strTable, strDBName, blnIsScheduled, mobjclsDataHandler.GetTableResName(strResource), GeneratedDate, mobjclsDataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((mobjclsDataHandler.GStr_Domain), strTable, strDBName, blnInteractive, mobjclsDataHandler.GetTableResName(strResource), GeneratedDate, mobjclsDataHandler.Gstr_TableTimeStamp)
             Collect = blnCancel
             Exit Function
         End If
         If mVariables.IS_RESOURCE_HOST Then
-            strStatus = GetReportStatus((mobjclsDataHandler.GStr_Host), strTable, strDBName, blnIsScheduled, mobjclsDataHandler.GetTableResName(strResource), GeneratedDate, mobjclsDataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((mobjclsDataHandler.GStr_Host), strTable, strDBName, blnInteractive, mobjclsDataHandler.GetTableResName(strResource), GeneratedDate, mobjclsDataHandler.Gstr_TableTimeStamp)
             Collect = blnCancel
             Exit Function
         End If
         If mVariables.IS_RESOURCE_VM Then
-            strStatus = GetReportStatus((mobjclsDataHandler.Gstr_VM), strTable, strDBName, blnIsScheduled, mobjclsDataHandler.GetTableResName(strResource), GeneratedDate, mobjclsDataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((mobjclsDataHandler.Gstr_VM), strTable, strDBName, blnInteractive, mobjclsDataHandler.GetTableResName(strResource), GeneratedDate, mobjclsDataHandler.Gstr_TableTimeStamp)
         End If
         Collect = blnCancel
         Exit Function

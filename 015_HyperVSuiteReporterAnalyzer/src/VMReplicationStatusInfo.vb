@@ -9,7 +9,7 @@ Imports Hyper_V_Suite_Common.mVariables
 Public Class VMReplicationStatusInfo
 
 
-    Private Const mstr As String = "VMReplicationStatusInfo"
+    Private Const CLASS_NAME As String = "VMReplicationStatusInfo"
     Private mDataHandler As DataHandler
 
 #Region "Connection Manager Parameters"
@@ -86,7 +86,7 @@ Public Class VMReplicationStatusInfo
         Get
             On Error GoTo ErrHandler
             Dim lngPos As Integer
-            Dim iStr As String
+            Dim strTab As String
             Dim strTmp As String
 
 
@@ -94,11 +94,11 @@ Public Class VMReplicationStatusInfo
             ' Summary" finds "-" at 13, reads from 14 and trims to "Summary".
             lngPos = InStr(mDataHandler.GStr_Tab, "-") + 1
             strTmp = Mid$(mDataHandler.GStr_Tab, lngPos)
-            iStr = strTmp.Trim()
+            strTab = strTmp.Trim()
 
             ' For any other tab nothing is assigned and the property returns Nothing, which the
             ' string concatenations in the query builders treat as empty.
-            Select Case iStr
+            Select Case strTab
                 Case "Summary"
 
                     ' The SQL table is fully qualified and takes a prefix built from the table
@@ -118,7 +118,7 @@ Public Class VMReplicationStatusInfo
             ' Leaves before the handler so a normal run writes no log entry.
             Exit Property
 ErrHandler:
-            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, mstr, "From")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, CLASS_NAME, "From")
 
         End Get
     End Property
@@ -128,15 +128,15 @@ ErrHandler:
         Get
             On Error GoTo ErrHandler
             Dim lngPos As Integer
-            Dim iStr As String
+            Dim strTab As String
             Dim strTmp As String
 
 
             lngPos = InStr(mDataHandler.GStr_Tab, "-") + 1
             strTmp = Mid$(mDataHandler.GStr_Tab, lngPos)
-            iStr = strTmp.Trim()
+            strTab = strTmp.Trim()
 
-            Select Case iStr
+            Select Case strTab
                 Case "Summary"
 
                     Fields = "[Host Name], [VM Name], [State], [Replication Type], [Replication State], [Replication Health], " +
@@ -145,7 +145,7 @@ ErrHandler:
             End Select
             Exit Property
 ErrHandler:
-            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, mstr, "Fields")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, CLASS_NAME, "Fields")
 
         End Get
     End Property
@@ -155,16 +155,16 @@ ErrHandler:
             On Error GoTo errHandler
             Dim lngPos As Integer, _
                 strTmp As String, _
-                iStr As String
+                strTab As String
             ' For any tab other than Summary the array stays Nothing; Clone then raises, the
             ' handler logs it and Tables returns Nothing.
             Dim strReturn() As String = Nothing
 
             lngPos = InStr(mDataHandler.GStr_Tab, "-") + 1
             strTmp = Mid$(mDataHandler.GStr_Tab, lngPos)
-            iStr = strTmp.Trim()
+            strTab = strTmp.Trim()
 
-            Select Case iStr
+            Select Case strTab
                 Case "Summary"
 
                     ReDim strReturn(0)
@@ -176,7 +176,7 @@ ErrHandler:
             Tables = strReturn.Clone
             Exit Property
 errHandler:
-            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, mstr, "Tables")
+            Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, CLASS_NAME, "Tables")
             Exit Property
         End Get
     End Property
@@ -332,7 +332,7 @@ errHandler:
         Dim strReportLongName As String
         Dim strResName As String
         Dim strReportShortName As String
-        Dim res As Boolean
+        Dim blnInteractive As Boolean
         Dim rValue As Boolean
         Dim i As Short
         Dim msgResult As MsgBoxResult
@@ -341,10 +341,10 @@ errHandler:
 
         ' Only a caller with a window handle above zero can be asked about a cancelled collection.
         If lngWndHandle > 0 Then
-            res = True
+            blnInteractive = True
 
         Else
-            res = False
+            blnInteractive = False
         End If
         With mDataHandler
             strResName = .GStr_Resource
@@ -358,10 +358,10 @@ errHandler:
             ' value passed in decides the branch.
             If Not blnRefreshData Then
                 If IS_RESOURCE_HOST Then
-                    strStatus = GetReportStatus(.GStr_Host, strReportShortName, strReportLongName, res, mDataHandler.GetTableResName(strResName), _
+                    strStatus = GetReportStatus(.GStr_Host, strReportShortName, strReportLongName, blnInteractive, mDataHandler.GetTableResName(strResName), _
                                                 GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
                 ElseIf IS_RESOURCE_VM Then
-                    strStatus = GetReportStatus(.Gstr_VM, strReportShortName, strReportLongName, res, mDataHandler.GetTableResName(strResName), _
+                    strStatus = GetReportStatus(.Gstr_VM, strReportShortName, strReportLongName, blnInteractive, mDataHandler.GetTableResName(strResName), _
                                                 GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
                 End If
                 ' Finished data is reused as it is: nothing is deleted and nothing is collected.
@@ -369,7 +369,7 @@ errHandler:
                     Return rValue
                 ElseIf strStatus = "Canceled" Then
                     ' Without a window the cancelled data is kept and no prompt is shown.
-                    If Not res Then
+                    If Not blnInteractive Then
                         Return rValue
                     End If
                     ' Cancel returns False, No keeps the old data, and Yes falls through to delete
@@ -460,20 +460,20 @@ CleanUp:
         On Error Resume Next
         objRepDataCom = Nothing
         If IS_RESOURCE_DOMAIN = True Then
-            strStatus = GetReportStatus(mDataHandler.GStr_Domain, strReportShortName, strReportLongName, res, mDataHandler.GetTableResName(strResName), _
+            strStatus = GetReportStatus(mDataHandler.GStr_Domain, strReportShortName, strReportLongName, blnInteractive, mDataHandler.GetTableResName(strResName), _
                         GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST = True Then
-            strStatus = GetReportStatus(mDataHandler.GStr_Host, strReportShortName, strReportLongName, res, mDataHandler.GetTableResName(strResName), _
+            strStatus = GetReportStatus(mDataHandler.GStr_Host, strReportShortName, strReportLongName, blnInteractive, mDataHandler.GetTableResName(strResName), _
                         GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_VM = True Then
-            strStatus = GetReportStatus(mDataHandler.Gstr_VM, strReportShortName, strReportLongName, res, mDataHandler.GetTableResName(strResName), _
+            strStatus = GetReportStatus(mDataHandler.Gstr_VM, strReportShortName, strReportLongName, blnInteractive, mDataHandler.GetTableResName(strResName), _
                         GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
         End If
         Return rValue
 ' Logs the error and resumes at CleanUp; the result is whatever rValue held, which is True once
 ' the data handler has been read.
 ErrHandler:
-        Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, mstr, "Collect")
+        Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, Err.Description, CLASS_NAME, "Collect")
         Resume CleanUp
 
     End Function

@@ -9,18 +9,18 @@ Imports Hyper_V_Suite_Reporter_DataCom
 ''' so they only name the right table after a collection has run.
 ''' </summary>
 <System.Runtime.InteropServices.ProgId("VMSettingsInfo_NET.VMSettingsInfo")> Public Class VMSettingsInfo
-    Const cl As String = "VMSettingsInfo"
+    Const CLASS_NAME As String = "VMSettingsInfo"
     Private mDataHandler As DataHandler
 
     ''' <summary>
     ''' Holds the connection manager object from ConnectionMGRObject, which is passed to the
     ''' collector as is. It is not a user name.
     ''' </summary>
-    Private CUserName As Object
-    Private CUserName_Renamed As String
+    Private mConnectionMGRObject As Object
+    Private CUserName As String
     Private CPassword As String
 
-    Private nEnum As Integer
+    Private mEnumMode As Integer
     Private strHost As String
     Private mTable As DataTable
     Private mVMSchedule As List(Of String)
@@ -51,18 +51,18 @@ Imports Hyper_V_Suite_Reporter_DataCom
 
     Public Property EnumMode() As Integer
         Get
-            EnumMode = nEnum
+            EnumMode = mEnumMode
         End Get
         Set(value As Integer)
-            nEnum = value
+            mEnumMode = value
         End Set
     End Property
     Public Property ConnectAsUserName() As String
         Get
-            ConnectAsUserName = CUserName_Renamed
+            ConnectAsUserName = CUserName
         End Get
         Set(value As String)
-            CUserName_Renamed = value
+            CUserName = value
         End Set
     End Property
     Public Property ConnectAsUserPassword() As String
@@ -75,7 +75,7 @@ Imports Hyper_V_Suite_Reporter_DataCom
     End Property
     Public WriteOnly Property ConnectionMGRObject() As Object
         Set(value As Object)
-            CUserName = value
+            mConnectionMGRObject = value
         End Set
     End Property
     Public ReadOnly Property Categories() As String()
@@ -94,7 +94,7 @@ Imports Hyper_V_Suite_Reporter_DataCom
     ''' The tab name is the text after the first "-" in GStr_Tab. With no "-", InStr gives 0 and Mid
     ''' starts at 1, so the whole string is used.
     ''' </summary>
-    Private ReadOnly Property From_Renamed() As String
+    Private ReadOnly Property FromClause() As String
         Get
             On Error GoTo ErrorHandler
 
@@ -129,7 +129,7 @@ Imports Hyper_V_Suite_Reporter_DataCom
             End Select
             Exit Property
 ErrorHandler:
-            Call mGlob.WriteToLog(Err.Number, Err.Description, cl, "From")
+            Call mGlob.WriteToLog(Err.Number, Err.Description, CLASS_NAME, "From")
 
 
         End Get
@@ -155,7 +155,7 @@ ErrorHandler:
             End Select
             Exit Property
 ErrorHandler:
-            Call mGlob.WriteToLog(Err.Number, Err.Description, cl, "Fields")
+            Call mGlob.WriteToLog(Err.Number, Err.Description, CLASS_NAME, "Fields")
 
 
         End Get
@@ -177,7 +177,7 @@ ErrorHandler:
 
                 Case "VMSettings"
                     ReDim strTables(0)
-                    ' This is the same timestamp prefix that From_Renamed uses for the VMSettings
+                    ' This is the same timestamp prefix that FromClause uses for the VMSettings
                     ' tab.
                     strTables(0) = "[" & mGlob.GetSQLTablesPrefixName("VMSettings", mDataHandler.Gstr_TableTimeStamp) & "tblVMAllSettingInfo" & "]"
                 Case Else
@@ -187,40 +187,40 @@ ErrorHandler:
             Tables = strTables.Clone()
             Exit Property
 ErrorHandler:
-            Call mGlob.WriteToLog(Err.Number, Err.Description, cl, "Tables")
+            Call mGlob.WriteToLog(Err.Number, Err.Description, CLASS_NAME, "Tables")
 
 
         End Get
     End Property
-    Private ReadOnly Property CustomQuery_Renamed() As String
+    Private ReadOnly Property CustomFields() As String
         Get
-            CustomQuery_Renamed = GetCustom(mDataHandler)
+            CustomFields = GetCustom(mDataHandler)
         End Get
     End Property
 
-    Private ReadOnly Property GetFilter_Renamed() As String
+    Private ReadOnly Property FilterClause() As String
         Get
-            GetFilter_Renamed = GetFilter(mDataHandler)
+            FilterClause = GetFilter(mDataHandler)
         End Get
     End Property
 
     Public ReadOnly Property DefaultQuery() As String
         Get
-            DefaultQuery = "Select  " & Fields & From_Renamed
+            DefaultQuery = "Select  " & Fields & FromClause
         End Get
     End Property
     Public ReadOnly Property Query() As String
         Get
             Dim strFields As String, strFilter As String
-            strFields = CustomQuery_Renamed
+            strFields = CustomFields
             If Len(strFields) = 0 Then
                 strFields = Fields
             End If
-            strFilter = GetFilter_Renamed
+            strFilter = FilterClause
             If Len(strFilter) Then strFilter = " Where " & strFilter
             ' VMField holds the column list taken from the collector's Field after Collect, not
             ' the Fields value.
-            Query = "Select  " & VMField & From_Renamed & strFilter & "ORDER BY [S No]"
+            Query = "Select  " & VMField & FromClause & strFilter & "ORDER BY [S No]"
         End Get
     End Property
     Public ReadOnly Property QueryWithoutFilter() As String
@@ -235,13 +235,13 @@ ErrorHandler:
             ' Host and VM scopes add a name condition. Domain scope and no scope return all rows
             ' from the table.
             If IS_RESOURCE_DOMAIN Then
-                QueryWithoutFilter = "Select  " & strFields & From_Renamed & strFilter
+                QueryWithoutFilter = "Select  " & strFields & FromClause & strFilter
             ElseIf IS_RESOURCE_HOST Then
-                QueryWithoutFilter = "Select  " & strFields & From_Renamed & strFilter & " Where [Host Name]=" & Quotes(mDataHandler.GStrHost)
+                QueryWithoutFilter = "Select  " & strFields & FromClause & strFilter & " Where [Host Name]=" & Quotes(mDataHandler.GStrHost)
             ElseIf IS_RESOURCE_VM Then
-                QueryWithoutFilter = "Select  " & strFields & From_Renamed & strFilter & " Where [VM Name]=" & Quotes(mDataHandler.GstrVM)
+                QueryWithoutFilter = "Select  " & strFields & FromClause & strFilter & " Where [VM Name]=" & Quotes(mDataHandler.GstrVM)
             Else
-                QueryWithoutFilter = "Select  " & strFields & From_Renamed & strFilter
+                QueryWithoutFilter = "Select  " & strFields & FromClause & strFilter
             End If
         End Get
     End Property
@@ -261,9 +261,9 @@ ErrorHandler:
     Public Function Collect(ByRef strStatus As String, ByVal blnRefreshData As Boolean, ByRef lngWndHandle As Integer, Optional ByVal iScanOption As Short = 0, Optional ByVal strScanProfileName As String = "", Optional ByRef GeneratedDate As String = "") As Boolean
 
 
-        Dim obj As Hyper_V_Suite_Reporter_DataCom.VMSettingsInfo, vQuery As Object, vFilter As Object
+        Dim objSettingsInfo As Hyper_V_Suite_Reporter_DataCom.VMSettingsInfo, vQuery As Object, vFilter As Object
         Dim strCollectionKey As String, strDbName As String, strMachineName As String
-        Dim blnSourceisSQLDb As Boolean
+        Dim blnInteractive As Boolean
         Dim gvar As Boolean
 
         On Error GoTo ErrorHandler
@@ -271,9 +271,9 @@ ErrorHandler:
 
         ' A positive window handle marks the status source as SQL for GetReportStatus.
         If lngWndHandle > 0 Then
-            blnSourceisSQLDb = True
+            blnInteractive = True
         Else
-            blnSourceisSQLDb = False
+            blnInteractive = False
         End If
 
         With mDataHandler
@@ -290,9 +290,9 @@ ErrorHandler:
 
                 If IS_RESOURCE_HOST Then
 
-                    strStatus = GetReportStatus(.GStr_Host, strCollectionKey, strDbName, blnSourceisSQLDb, .GetTableResName(strMachineName), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
+                    strStatus = GetReportStatus(.GStr_Host, strCollectionKey, strDbName, blnInteractive, .GetTableResName(strMachineName), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
                 ElseIf IS_RESOURCE_VM Then
-                    strStatus = GetReportStatus(.Gstr_VM, strCollectionKey, strDbName, blnSourceisSQLDb, .GetTableResName(strMachineName), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
+                    strStatus = GetReportStatus(.Gstr_VM, strCollectionKey, strDbName, blnInteractive, .GetTableResName(strMachineName), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
                 End If
                 ' The earlier collection finished, so the stored data is reused and nothing is
                 ' collected.
@@ -301,7 +301,7 @@ ErrorHandler:
 
                 ElseIf strStatus = "Canceled" Then
                     ' A cancelled collection is only offered for refresh when the source is SQL.
-                    If blnSourceisSQLDb = False Then
+                    If blnInteractive = False Then
                         Return gvar
                     End If
 
@@ -381,19 +381,19 @@ ErrorHandler:
 
             End If
 StartCollection:
-            obj = New Hyper_V_Suite_Reporter_DataCom.VMSettingsInfo
-            With obj
+            objSettingsInfo = New Hyper_V_Suite_Reporter_DataCom.VMSettingsInfo
+            With objSettingsInfo
                 .AppPath = mDataHandler.GStr_Path
                 .DomainName = mDataHandler.GStr_Domain
                 .ConnectAsUser = ConnectAsUserName
                 .HostName = mDataHandler.GStr_Host
                 .VMName = mDataHandler.Gstr_VM
-                ' From_Renamed reads this value, so it must be set before any query property is
+                ' FromClause reads this value, so it must be set before any query property is
                 ' read.
                 strHost = mDataHandler.GStr_Host
 
                 .ConnectAsPassword = ConnectAsUserPassword
-                .ConnectionMGRObject = CUserName
+                .ConnectionMGRObject = mConnectionMGRObject
                 ' The log file goes in the application path given by GStr_Path.
                 .ErrorLogFileName = mDataHandler.GStr_Path & "SELLETOHyperVErrorLog.Log"
                 .EnumMode = Me.EnumMode
@@ -412,19 +412,19 @@ StartCollection:
 ' a collection attempt.
 PostProcessing:
         On Error Resume Next
-        obj = Nothing
+        objSettingsInfo = Nothing
         If IS_RESOURCE_DOMAIN Then
-            strStatus = GetReportStatus(CType(mDataHandler.GStr_Domain, String), strCollectionKey, strDbName, blnSourceisSQLDb, mDataHandler.GetTableResName(strMachineName), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(CType(mDataHandler.GStr_Domain, String), strCollectionKey, strDbName, blnInteractive, mDataHandler.GetTableResName(strMachineName), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
             Return gvar
         ElseIf IS_RESOURCE_HOST Then
-            strStatus = GetReportStatus(CType(mDataHandler.GStr_Host, String), strCollectionKey, strDbName, blnSourceisSQLDb, mDataHandler.GetTableResName(strMachineName), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(CType(mDataHandler.GStr_Host, String), strCollectionKey, strDbName, blnInteractive, mDataHandler.GetTableResName(strMachineName), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
             Return gvar
         ElseIf IS_RESOURCE_VM Then
-            strStatus = GetReportStatus(CType(mDataHandler.Gstr_VM, String), strCollectionKey, strDbName, blnSourceisSQLDb, mDataHandler.GetTableResName(strMachineName), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(CType(mDataHandler.Gstr_VM, String), strCollectionKey, strDbName, blnInteractive, mDataHandler.GetTableResName(strMachineName), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
         End If
         Return gvar
 ErrorHandler:
-        Call mGlob.WriteToLog(Err.Number, Err.Description, cl, "Collect")
+        Call mGlob.WriteToLog(Err.Number, Err.Description, CLASS_NAME, "Collect")
         ' Execution goes on at PostProcessing, so a failed collection still reports the stored
         ' status and returns gvar.
         Resume PostProcessing

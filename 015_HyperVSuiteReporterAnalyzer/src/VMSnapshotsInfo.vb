@@ -350,7 +350,7 @@ Err_Handler:
 
         Dim lngCount As Short
         Dim VmCurrSt As Hyper_V_Suite_Reporter_DataCom.VMSnapshotsInfo
-        Dim blnSecond As Boolean
+        Dim blnInteractive As Boolean
         Dim iAns As Microsoft.VisualBasic.MsgBoxResult
         Dim DbName As String
         Dim strReportName As String
@@ -359,9 +359,9 @@ Err_Handler:
         Dim StrVM As String
         Dim MgrObj As DataHandler
         If lngWndHandle > 0 Then
-            blnSecond = True
+            blnInteractive = True
         Else
-            blnSecond = False
+            blnInteractive = False
         End If
         MgrObj = mDataHandler
         Resource = mDataHandler.GStr_Resource
@@ -378,10 +378,10 @@ Err_Handler:
             ' value strStatus was passed in with.
             If IS_RESOURCE_HOST Then
                 strStatus = GetReportStatus(.GStr_Host, strReportName, _
-                                        DbName, blnSecond, .GetTableResName(Resource), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
+                                        DbName, blnInteractive, .GetTableResName(Resource), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
             ElseIf IS_RESOURCE_VM Then
                 strStatus = GetReportStatus(.Gstr_VM, strReportName, _
-                                        DbName, blnSecond, .GetTableResName(Resource), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
+                                        DbName, blnInteractive, .GetTableResName(Resource), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
 
             End If
         End With
@@ -390,7 +390,7 @@ Err_Handler:
             Exit Function
         ElseIf strStatus = "Canceled" Then
             ' On a first run a cancelled collection is kept as is, without asking.
-            If blnSecond = False Then
+            If blnInteractive = False Then
                 Collect = True
                 Exit Function
             End If
@@ -484,13 +484,13 @@ CleanUp:
         VmCurrSt = Nothing
         ' A domain's status is read only here, after collection.
         If IS_RESOURCE_DOMAIN Then
-            strStatus = GetReportStatus((mDataHandler.GStr_Domain), strReportName, DbName, blnSecond, mDataHandler.GetTableResName(Resource), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((mDataHandler.GStr_Domain), strReportName, DbName, blnInteractive, mDataHandler.GetTableResName(Resource), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
             Exit Function
         ElseIf IS_RESOURCE_HOST Then
-            strStatus = GetReportStatus((mDataHandler.GStr_Host), strReportName, DbName, blnSecond, mDataHandler.GetTableResName(Resource), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((mDataHandler.GStr_Host), strReportName, DbName, blnInteractive, mDataHandler.GetTableResName(Resource), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
             Exit Function
         ElseIf IS_RESOURCE_VM Then
-            strStatus = GetReportStatus((mDataHandler.Gstr_VM), strReportName, DbName, blnSecond, mDataHandler.GetTableResName(Resource), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((mDataHandler.Gstr_VM), strReportName, DbName, blnInteractive, mDataHandler.GetTableResName(Resource), GeneratedDate, mDataHandler.Gstr_TableTimeStamp)
         End If
         Exit Function
 Err_Handler:

@@ -263,15 +263,15 @@ ErrHandler:
         Dim strCollectionKeys As String
         Dim strDB As String
         Dim DataCollectionVmSummaryInfo As Hyper_V_Suite_Reporter_DataCom.VMSummaryInfo
-        Dim lblnThreadRunning As Boolean
+        Dim blnInteractive As Boolean
         Dim lblnReReadStarted As Boolean
 
         ' A positive window handle means collection runs on a thread with a window. Only then is
         ' the user asked about a cancelled run.
         If lngWndHandle > 0 Then
-            lblnThreadRunning = True
+            blnInteractive = True
         Else
-            lblnThreadRunning = False
+            blnInteractive = False
         End If
         With p_objDataHandler
             strResource = p_objDataHandler.GStr_Resource
@@ -284,15 +284,15 @@ ErrHandler:
                 ' Only host and VM are checked here. For a domain, strStatus keeps the value
                 ' passed in and its comparison decides the branch.
                 If IS_RESOURCE_HOST Then
-                    strStatus = GetReportStatus(p_objDataHandler.GStr_Host, strCollectionKeys, strDB, lblnThreadRunning, p_objDataHandler.GetTableResName(strResource), GeneratedDate, p_objDataHandler.Gstr_TableTimeStamp)
+                    strStatus = GetReportStatus(p_objDataHandler.GStr_Host, strCollectionKeys, strDB, blnInteractive, p_objDataHandler.GetTableResName(strResource), GeneratedDate, p_objDataHandler.Gstr_TableTimeStamp)
                 ElseIf IS_RESOURCE_VM Then
-                    strStatus = GetReportStatus(p_objDataHandler.Gstr_VM, strCollectionKeys, strDB, lblnThreadRunning, p_objDataHandler.GetTableResName(strResource), GeneratedDate, p_objDataHandler.Gstr_TableTimeStamp)
+                    strStatus = GetReportStatus(p_objDataHandler.Gstr_VM, strCollectionKeys, strDB, blnInteractive, p_objDataHandler.GetTableResName(strResource), GeneratedDate, p_objDataHandler.Gstr_TableTimeStamp)
                 End If
                 If strStatus = "Done" Then
                     Exit Function
                 ElseIf strStatus = "Canceled" Then
                     ' Without a window there is no prompt, and the cancelled data is kept.
-                    If lblnThreadRunning = False Then Exit Function
+                    If blnInteractive = False Then Exit Function
                     ' OKCancel (1) Or YesNoCancel (3) = 3, so the box shows Yes, No and Cancel.
                     ' Yes falls through to clearing and then collecting again.
                     Retry = MsgBox("The previous data collection was canceled." & vbCrLf & "Do you want to refresh data?", MsgBoxStyle.Question Or vbOKCancel Or vbYesNoCancel, GStr_MsgCap)
@@ -377,13 +377,13 @@ FatelError:
         lblnReReadStarted = True
         DataCollectionVmSummaryInfo = Nothing
         If IS_RESOURCE_DOMAIN Then
-            strStatus = GetReportStatus(p_objDataHandler.GStr_Domain, strCollectionKeys, strDB, lblnThreadRunning, p_objDataHandler.GetTableResName(strResource), GeneratedDate, p_objDataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(p_objDataHandler.GStr_Domain, strCollectionKeys, strDB, blnInteractive, p_objDataHandler.GetTableResName(strResource), GeneratedDate, p_objDataHandler.Gstr_TableTimeStamp)
             Exit Function
         ElseIf IS_RESOURCE_HOST Then
-            strStatus = GetReportStatus(p_objDataHandler.GStr_Host, strCollectionKeys, strDB, lblnThreadRunning, p_objDataHandler.GetTableResName(strResource), GeneratedDate, p_objDataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(p_objDataHandler.GStr_Host, strCollectionKeys, strDB, blnInteractive, p_objDataHandler.GetTableResName(strResource), GeneratedDate, p_objDataHandler.Gstr_TableTimeStamp)
             Exit Function
         ElseIf IS_RESOURCE_VM Then
-            strStatus = GetReportStatus(p_objDataHandler.Gstr_VM, strCollectionKeys, strDB, lblnThreadRunning, p_objDataHandler.GetTableResName(strResource), GeneratedDate, p_objDataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus(p_objDataHandler.Gstr_VM, strCollectionKeys, strDB, blnInteractive, p_objDataHandler.GetTableResName(strResource), GeneratedDate, p_objDataHandler.Gstr_TableTimeStamp)
         End If
         Exit Function
 ErrHandler:

@@ -130,14 +130,12 @@ ErrorHandler:
     End Property
     Private ReadOnly Property CustomSelection() As String
         Get
-            Dim sReturnValue As String = GetCustom(mObj_DataHandler)
-            Return sReturnValue
+            Return GetCustom(mObj_DataHandler)
         End Get
     End Property
     Private ReadOnly Property FilterText() As String
         Get
-            Dim sReturnValue As String = GetFilter(mObj_DataHandler)
-            Return sReturnValue
+            Return GetFilter(mObj_DataHandler)
         End Get
     End Property
     ''' <summary>
@@ -237,10 +235,10 @@ ErrorHandler:
     ''' </summary>
     Public Function Collect(ByRef strStatus As String, ByVal blnRefreshData As Boolean, ByRef lngWndHandle As Int32, Optional iScanOption As Short = 0, Optional strScanProfileName As String = "", Optional ByRef GeneratedDate As String = "") As Boolean
         On Error GoTo ErrorHandler
-        Dim blnSingleDbCollection As Boolean
+        Dim blnInteractive As Boolean
         ' A positive window handle marks a single database collection. Only then is the user asked
         ' about a cancelled run.
-        If lngWndHandle > 0 Then blnSingleDbCollection = True Else blnSingleDbCollection = False
+        If lngWndHandle > 0 Then blnInteractive = True Else blnInteractive = False
         Dim Ret As Boolean
         Dim blnReadingStatus As Boolean
         Dim i As Short
@@ -255,9 +253,9 @@ ErrorHandler:
             ' status is read here, so the strStatus passed in decides.
             If Not blnRefreshData Then
                 If IS_RESOURCE_HOST Then
-                    strStatus = GetReportStatus(.GStr_Host, strCollectionKey, strDbName, blnSingleDbCollection, .GetTableResName(strReportName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
+                    strStatus = GetReportStatus(.GStr_Host, strCollectionKey, strDbName, blnInteractive, .GetTableResName(strReportName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
                 ElseIf IS_RESOURCE_VM Then
-                    strStatus = GetReportStatus(.Gstr_VM, strCollectionKey, strDbName, blnSingleDbCollection, .GetTableResName(strReportName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
+                    strStatus = GetReportStatus(.Gstr_VM, strCollectionKey, strDbName, blnInteractive, .GetTableResName(strReportName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
                 End If
                 If strStatus = "Done" Then
                     Return Ret
@@ -266,7 +264,7 @@ ErrorHandler:
                     ' clear the old rows before collecting. Any other answer collects without
                     ' clearing.
                     Dim Ans As MsgBoxResult
-                    If Not blnSingleDbCollection Then
+                    If Not blnInteractive Then
 
                         Return Ret
                     Else
@@ -353,11 +351,11 @@ ExitHere:
         blnReadingStatus = True
         mObj_VMCurrentStatusInfo = Nothing
         If (IS_RESOURCE_DOMAIN) Then
-            strStatus = GetReportStatus((mObj_DataHandler.GStr_Domain), strCollectionKey, strDbName, blnSingleDbCollection, mObj_DataHandler.GetTableResName(strReportName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((mObj_DataHandler.GStr_Domain), strCollectionKey, strDbName, blnInteractive, mObj_DataHandler.GetTableResName(strReportName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
         ElseIf (IS_RESOURCE_HOST) Then
-            strStatus = GetReportStatus((mObj_DataHandler.GStr_Host), strCollectionKey, strDbName, blnSingleDbCollection, mObj_DataHandler.GetTableResName(strReportName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((mObj_DataHandler.GStr_Host), strCollectionKey, strDbName, blnInteractive, mObj_DataHandler.GetTableResName(strReportName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
         ElseIf (IS_RESOURCE_VM) Then
-            strStatus = GetReportStatus((mObj_DataHandler.Gstr_VM), strCollectionKey, strDbName, blnSingleDbCollection, mObj_DataHandler.GetTableResName(strReportName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((mObj_DataHandler.Gstr_VM), strCollectionKey, strDbName, blnInteractive, mObj_DataHandler.GetTableResName(strReportName), GeneratedDate, mObj_DataHandler.Gstr_TableTimeStamp)
         End If
 
 

@@ -35,8 +35,7 @@ Public Class VMMemoryStatusInfo
     End Property
     Public Property ConnectAsUserName() As String
         Get
-            Dim strConnectAsUserName As String = mstrConnectAsUserName
-            Return strConnectAsUserName
+            Return mstrConnectAsUserName
         End Get
         Set(ByVal value As String)
             mstrConnectAsUserName = value
@@ -44,8 +43,7 @@ Public Class VMMemoryStatusInfo
     End Property
     Public Property ConnectAsUserPassword() As String
         Get
-            Dim strConnectAsUserPassword As String = mstrConnectAsUserPassword
-            Return strConnectAsUserPassword
+            Return mstrConnectAsUserPassword
         End Get
         Set(ByVal value As String)
             mstrConnectAsUserPassword = value
@@ -257,13 +255,13 @@ Err_Renamed:
     Public Function Collect(ByRef strStatus As String, ByVal blnRefreshData As Boolean, ByRef lngWndHandle As Integer, Optional ByVal iScanOption As Short = 0, Optional ByVal strScanProfileName As String = "", Optional ByRef GeneratedDate As String = "") As Boolean
 
         On Error GoTo Err_Renamed
-        Dim blnLinkRef As Boolean
+        Dim blnInteractive As Boolean
         ' A positive window handle marks an interactive run. Only then is the user asked about a
         ' cancelled collection.
-        If lngWndHandle > 0 Then blnLinkRef = True Else blnLinkRef = False
+        If lngWndHandle > 0 Then blnInteractive = True Else blnInteractive = False
 
         Dim i As Short
-        Dim obj As Hyper_V_Suite_Reporter_DataCom.VMMemoryStatusInfo
+        Dim objMemoryStatusInfo As Hyper_V_Suite_Reporter_DataCom.VMMemoryStatusInfo
 
 
         Dim intRes As MsgBoxResult
@@ -287,16 +285,16 @@ Err_Renamed:
             Else            'Resource Status
                 ' For domain scope no status is read here, so strStatus keeps the caller's value.
                 If IS_RESOURCE_HOST Then
-                    strStatus = GetReportStatus(.GStr_Host, grkey, strDbName, blnLinkRef, .GetTableResName(strResName), GeneratedDate, m_DHndlr.Gstr_TableTimeStamp)
+                    strStatus = GetReportStatus(.GStr_Host, grkey, strDbName, blnInteractive, .GetTableResName(strResName), GeneratedDate, m_DHndlr.Gstr_TableTimeStamp)
                 ElseIf IS_RESOURCE_VM Then
-                    strStatus = GetReportStatus(.Gstr_VM, grkey, strDbName, blnLinkRef, .GetTableResName(strResName), GeneratedDate, m_DHndlr.Gstr_TableTimeStamp)
+                    strStatus = GetReportStatus(.Gstr_VM, grkey, strDbName, blnInteractive, .GetTableResName(strResName), GeneratedDate, m_DHndlr.Gstr_TableTimeStamp)
                 End If
                 ' "Done" reuses the stored data without collecting.
                 If strStatus = "Done" Then
                     Exit Function
                 ElseIf strStatus = "Canceled" Then
                     ' Without a window handle a cancelled run is left as it is.
-                    If blnLinkRef = False Then
+                    If blnInteractive = False Then
                         Exit Function
                     Else
                         ' OkCancel (1) Or AbortRetryIgnore (2) gives 3, which is YesNoCancel.
@@ -365,35 +363,35 @@ Err_Renamed:
             End If
 
 StartCollection:
-            obj = New Hyper_V_Suite_Reporter_DataCom.VMMemoryStatusInfo
-            obj.AppPath = m_DHndlr.GStr_Path
-            obj.DomainName = m_DHndlr.GStr_Domain
-            obj.HostName = m_DHndlr.GStr_Host
-            obj.VMName = m_DHndlr.Gstr_VM
-            obj.ConnectAsUser = ConnectAsUserName
-            obj.ConnectAsPassword = ConnectAsUserPassword
-            obj.ConnectionMGRObject = mobjManagementScope
+            objMemoryStatusInfo = New Hyper_V_Suite_Reporter_DataCom.VMMemoryStatusInfo
+            objMemoryStatusInfo.AppPath = m_DHndlr.GStr_Path
+            objMemoryStatusInfo.DomainName = m_DHndlr.GStr_Domain
+            objMemoryStatusInfo.HostName = m_DHndlr.GStr_Host
+            objMemoryStatusInfo.VMName = m_DHndlr.Gstr_VM
+            objMemoryStatusInfo.ConnectAsUser = ConnectAsUserName
+            objMemoryStatusInfo.ConnectAsPassword = ConnectAsUserPassword
+            objMemoryStatusInfo.ConnectionMGRObject = mobjManagementScope
             ' GStr_Path is joined directly to the file name, so it must end with a path separator.
-            obj.ErrorLogFileName = m_DHndlr.GStr_Path & "SELLETOHyperVErrorLog.Log"
-            obj.EnumMode = EnumMode
-            obj.TimeStamp = m_DHndlr.Gstr_TableTimeStamp
-            obj.ScheduleVMCollection = mstrScheduleVMCollection
+            objMemoryStatusInfo.ErrorLogFileName = m_DHndlr.GStr_Path & "SELLETOHyperVErrorLog.Log"
+            objMemoryStatusInfo.EnumMode = EnumMode
+            objMemoryStatusInfo.TimeStamp = m_DHndlr.Gstr_TableTimeStamp
+            objMemoryStatusInfo.ScheduleVMCollection = mstrScheduleVMCollection
             ' The same key is passed as both the first and third argument.
-            obj.CollectData(grkey, strResName, grkey, strDbName, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
+            objMemoryStatusInfo.CollectData(grkey, strResName, grkey, strDbName, iScanOption, blnRefreshData, lngWndHandle, strScanProfileName)
         End With
 
 Exit_Collect:
         On Error Resume Next
         ' The error handler also resumes here. The status is therefore re-read after a failed
         ' collection as well as after a successful one.
-        obj = Nothing
+        objMemoryStatusInfo = Nothing
 
         If IS_RESOURCE_DOMAIN Then
-            strStatus = GetReportStatus((m_DHndlr.GStr_Domain), grkey, strDbName, blnLinkRef, m_DHndlr.GetTableResName(strResName), GeneratedDate, m_DHndlr.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((m_DHndlr.GStr_Domain), grkey, strDbName, blnInteractive, m_DHndlr.GetTableResName(strResName), GeneratedDate, m_DHndlr.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_HOST Then
-            strStatus = GetReportStatus((m_DHndlr.GStr_Host), grkey, strDbName, blnLinkRef, m_DHndlr.GetTableResName(strResName), GeneratedDate, m_DHndlr.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((m_DHndlr.GStr_Host), grkey, strDbName, blnInteractive, m_DHndlr.GetTableResName(strResName), GeneratedDate, m_DHndlr.Gstr_TableTimeStamp)
         ElseIf IS_RESOURCE_VM Then
-            strStatus = GetReportStatus((m_DHndlr.Gstr_VM), grkey, strDbName, blnLinkRef, m_DHndlr.GetTableResName(strResName), GeneratedDate, m_DHndlr.Gstr_TableTimeStamp)
+            strStatus = GetReportStatus((m_DHndlr.Gstr_VM), grkey, strDbName, blnInteractive, m_DHndlr.GetTableResName(strResName), GeneratedDate, m_DHndlr.Gstr_TableTimeStamp)
         End If
         Exit Function
 Err_Renamed:

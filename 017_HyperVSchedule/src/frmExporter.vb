@@ -34,7 +34,7 @@ Public Class frmExporter
     Private dbFromScheduleDB As String
     Dim gOBJ_frmvssProg As VssProgressControl = Nothing
     Private ST_EXIT_AFTER_EXPORT As Boolean
-    Dim bln_ExportInDifferntXlSheets As Boolean
+    Dim blnExportSelected As Boolean
     Private strLogFileReportName As String
 
     'ST process has started
@@ -59,9 +59,9 @@ Public Class frmExporter
             blnCanContinue = True
         End If
 
-        Dim exportfilepath As String = String.Empty
+        Dim strBackEnd As String = String.Empty
         blnIsSingleDatabase = False
-        Dim blnMDBFound As Boolean
+        Dim blnIsWindows As Boolean
         Dim strSQLDatabase As String
         If Len(Dir(Hyper_V_Suite_Common.mGlob.CurrentPath("Schedules.XML", True))) = 0 Then
             mGlob.WriteToLogFile(Hyper_V_Suite_Common.mGlob.CurrentPath("ARKWEHyperVErrorLog.Log", True), 0, "Could not find the Schedule database information(XML).", "Schedule", "form_load", Nothing)
@@ -71,8 +71,8 @@ Public Class frmExporter
             ' An empty result means the task is missing from Schedules.XML, or the file could not
             ' be read, and the run stops. "MDB" selects the Jet backend; any other value selects
             ' SQL.
-            exportfilepath = FindTaskBackEndDB(Hyper_V_Suite_Common.mGlob.CurrentPath("Schedules.XML", True), strTaskName, blnIsSingleDatabase)
-            If String.IsNullOrEmpty(exportfilepath) Then
+            strBackEnd = FindTaskBackEndDB(Hyper_V_Suite_Common.mGlob.CurrentPath("Schedules.XML", True), strTaskName, blnIsSingleDatabase)
+            If String.IsNullOrEmpty(strBackEnd) Then
                 blnCanContinue = False
                 Exit Sub
             End If
@@ -83,8 +83,8 @@ Public Class frmExporter
             blnCanContinue = False
             Exit Sub
         Else
-            blnMDBFound = False
-            If exportfilepath = "MDB" Then
+            blnIsWindows = False
+            If strBackEnd = "MDB" Then
                 mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB
             Else
                 mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.SQL
@@ -96,12 +96,12 @@ Public Class frmExporter
                 Else
                     Hyper_V_Suite_Common.ADConnectionManager.SQLDatabaseCreation = Hyper_V_Suite_Common.mGlob.SQLDatabaseCreation.MultipleDB
                 End If
-                strSQLDatabase = mGlob.FindDatabase(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), blnMDBFound, mGlob.SQLServerName, mGlob.SQLServerUserName)
+                strSQLDatabase = mGlob.FindDatabase(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "SQLServerDetails.xml"), blnIsWindows, mGlob.SQLServerName, mGlob.SQLServerUserName)
 
-                ' When FindDatabase sets blnMDBFound, Windows authentication is used and no
+                ' When FindDatabase sets blnIsWindows, Windows authentication is used and no
                 ' password is looked up. Otherwise the profile password for the returned user name
                 ' is loaded.
-                If blnMDBFound = True Then
+                If blnIsWindows = True Then
                     mGlob.CurrentAuthMode = Hyper_V_Suite_Common.mGlob.AuthenticationMode.WindowsAuthentication
                     Hyper_V_Suite_Common.ADConnectionManager.CurrentAuthMode = 1
                 Else
@@ -241,7 +241,7 @@ ActivateError:
     Private Function FindTaskBackEndDB(ByVal ScheduleDBPath As String, ByVal TaskName As String, ByRef IsSingleDatabaseCreation As Boolean) As String
         Dim dsDatabaseDetails As DataSet
         Dim drDatabaseRow() As DataRow
-        Dim strExportFilePath As String = String.Empty
+        Dim strBackEnd As String = String.Empty
         dsDatabaseDetails = New DataSet("Schedules")
         Dim strTaskName1 As String = String.Empty
         Try
@@ -249,7 +249,7 @@ ActivateError:
             If System.IO.File.Exists(ScheduleDBPath) Then
                 dsDatabaseDetails.ReadXml(ScheduleDBPath)
             Else
-                Return strExportFilePath
+                Return strBackEnd
             End If
 
             If dsDatabaseDetails.Tables.Count > 0 Then
@@ -257,11 +257,11 @@ ActivateError:
                 ' logs it and an empty string is returned.
                 drDatabaseRow = dsDatabaseDetails.Tables("Database Details").Select("[TaskName]=" & Hyper_V_Suite_Common.mGlob.Quotes(strTaskName1))
             Else
-                Return strExportFilePath
+                Return strBackEnd
             End If
 
             For Each drow As DataRow In drDatabaseRow
-                strExportFilePath = drow("BackEnd").ToString
+                strBackEnd = drow("BackEnd").ToString
                 ' Files with only two columns lack IsSingleDatabaseSupported, so single-database
                 ' mode is treated as off.
                 If dsDatabaseDetails.Tables("Database Details").Columns.Count > 2 Then
@@ -276,18 +276,18 @@ ActivateError:
         Catch ex As Exception
             mGlob.WriteToLogFile(Hyper_V_Suite_Common.mGlob.CurrentPath("ARKWEHyperVErrorLog.Log", True), Err.Number, Err.Description, "Exporter", "FindTaskBackEndDB", "")
         End Try
-        Return strExportFilePath
+        Return strBackEnd
     End Function
 
     ''' <summary>
     ''' Deletes *.ark files in the folder. A file that cannot be deleted is logged and skipped. A
     ''' missing folder is logged.
     ''' </summary>
-    Private Sub DeleteTempDB(ByRef vntChildNodes As String)
+    Private Sub DeleteTempDB(ByRef strFolderPath As String)
         Dim StrFilePath As String
-        Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, vntChildNodes, Hyper_V_Suite_Common.mGlob.gstrModuleName, "DeleteTempDB")
+        Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, strFolderPath, Hyper_V_Suite_Common.mGlob.gstrModuleName, "DeleteTempDB")
         Try
-            For Each StrFilePath In IO.Directory.GetFiles(vntChildNodes, "*.ark")
+            For Each StrFilePath In IO.Directory.GetFiles(strFolderPath, "*.ark")
                 Try
                     If IO.File.Exists(StrFilePath) Then
                         IO.File.Delete(StrFilePath)
@@ -316,7 +316,7 @@ ActivateError:
         strTemp = ""
         ServerDomainName = Nothing
         vssDomains = Nothing
-        Dim strTab, strEmailAddress, isEmailNeeded, strFromAddress, strIsZipNeed, strBodyText, strSMTPServerName, strSubject, strToAddress As String
+        Dim strTab, strEmailSelected, strEmailFormat, strFromAddress, strIsZipNeed, strBodyText, strSMTPServerName, strSubject, strToAddress As String
 
         With gobj_DataHandler
             ' The task name becomes a subfolder. For example, "D:\Reports" and task "Nightly" give
@@ -379,9 +379,9 @@ ActivateError:
                 .Gstr_ExportFormat = objScheduleRS("Export Format").value
                 ' Only an exact "Y" turns on file export. The same rule applies to "Email" and "Is
                 ' Zip" below.
-                bln_ExportInDifferntXlSheets = IIf(objScheduleRS("Export").value = "Y", True, False)
-                strEmailAddress = objScheduleRS("Email").value
-                isEmailNeeded = objScheduleRS("Email Format").value
+                blnExportSelected = IIf(objScheduleRS("Export").value = "Y", True, False)
+                strEmailSelected = objScheduleRS("Email").value
+                strEmailFormat = objScheduleRS("Email Format").value
                 strToAddress = objScheduleRS("To Address").value
                 strFromAddress = objScheduleRS("From Address").value
                 strSubject = objScheduleRS("Mail Subject").value
@@ -392,7 +392,7 @@ ActivateError:
                 ' This eight-argument call binds to the private SendEmailSchedule Sub, not the
                 ' public Function of the same name. It collects, exports and mails every host of
                 ' the current row.
-                SendEmailSchedule(strEmailAddress, isEmailNeeded, strToAddress, strFromAddress, strSubject, strBodyText, strSMTPServerName, strIsZipNeed)
+                SendEmailSchedule(strEmailSelected, strEmailFormat, strToAddress, strFromAddress, strSubject, strBodyText, strSMTPServerName, strIsZipNeed)
 
                 ' MoveNext must stay after SendEmailSchedule, because that method and its helpers
                 ' read the current row's Report Name.
@@ -417,7 +417,7 @@ ActivateError:
     ''' Runs one schedule row. It opens the data connection, creates the collector for the row's
     ''' resource, then collects, exports and optionally mails each stored host.
     ''' </summary>
-    Private Sub SendEmailSchedule(ByVal str_ExportSelected As String, ByVal strEmailFormat As String, ByVal strToAddress As String, ByVal strFromAddress As String, ByVal strSubject As String, ByVal strBodyText As String, ByVal strSMTPServerName As String, ByVal strIsZipNeed As String)
+    Private Sub SendEmailSchedule(ByVal strEmailSelected As String, ByVal strEmailFormat As String, ByVal strToAddress As String, ByVal strFromAddress As String, ByVal strSubject As String, ByVal strBodyText As String, ByVal strSMTPServerName As String, ByVal strIsZipNeed As String)
         Dim objConn As Object = Nothing
         Dim objManager As Object
         Dim vssHosts As New Dictionary(Of String, String)
@@ -501,7 +501,7 @@ ActivateError:
                 objManager.Collect(strQueryOut, True, 0, , , strCollectOut)
 
                 LblStatus.Text = "Exporting report..."
-                If bln_ExportInDifferntXlSheets Then
+                If blnExportSelected Then
                     strExportDB = String.Empty
                     If mGlob.BackEndDatabase = Hyper_V_Suite_Common.mGlob.DatabaseOption.MDB Then
                         strExportDB = .DbName(".")
@@ -518,7 +518,7 @@ ActivateError:
                 End If
 
                 LblStatus.Text = "Emailing report..."
-                If str_ExportSelected = "Y" Then
+                If strEmailSelected = "Y" Then
                     If strIsZipNeed = "Y" Then
                         blnIsZip = True
                     Else
