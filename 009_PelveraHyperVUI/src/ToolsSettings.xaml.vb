@@ -186,7 +186,7 @@ Public Class ToolsSettings
 
             Try
                 ' Setting the index raises SelectionChanged, which calls ValidateEmailSettings
-                ' before eno and Yx0FcZ are filled from the saved settings further down. Both
+                ' before the page's TextBox1 and TextBox2 are filled from the saved settings further down. Both
                 ' fields are still empty at that point, so validation returns True without storing
                 ' anything, and the Database Settings page opens.
                 lstSettings.SelectedIndex = 0

@@ -16,7 +16,7 @@ Imports System.Runtime.InteropServices
 Imports System.Windows.Forms.TreeView
 Partial Public Class ADConnectionManager
 
-    Private Shared ksxi0Z As Boolean
+    Private Shared mblnServer As Boolean
 
     ''' <summary>
     ''' Reports through blnIsLocal whether the stored connection for a domain or forest is the logon
@@ -260,11 +260,11 @@ Partial Public Class ADConnectionManager
                 Case "LoadExistingConnections"
                     LoadPresentConnections(CommonGrid)
                 Case "enumerate"
-                    GetADComputersInDomain(UserName, Password, LocalBinding, AWPFTree, AWPFNodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot, ksxi0Z)
+                    GetADComputersInDomain(UserName, Password, LocalBinding, AWPFTree, AWPFNodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot, mblnServer)
                 Case "enumerateCombo"
                     GetADComputersInDomainForCombo(UserName, Password, LocalBinding, ANodeDomainName, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot, True)
                 Case "enumerateex"
-                    GetADComputersInDomainsEx(UserName, Password, LocalBinding, ATree, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot, ksxi0Z)
+                    GetADComputersInDomainsEx(UserName, Password, LocalBinding, ATree, ANodeDomain, ABWithSelectedPicture, AStr_SelPict, AStr_DomainName, ABWithRoot, mblnServer)
                 Case "AllDomains"
                     EnumerateADComputersForDomain(BuiltDomainName, bb)
                 Case "LDAPCONNECTION"

@@ -352,7 +352,7 @@ Partial Public Class BuiltinReports
 
         Try
             ' The lookup runs only with a connection manager, an IsInteractive value other than
-            ' "N", or yASZeZ set. Otherwise it is logged and an empty list is returned.
+            ' "N", or mblnHasAccessRights set. Otherwise it is logged and an empty list is returned.
             If g_ConnectionManager IsNot Nothing OrElse IsInteractive <> "N" OrElse mblnHasAccessRights Then
                 If g_blnCancel Then
                     Exit Try

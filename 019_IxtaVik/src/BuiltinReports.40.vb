@@ -247,7 +247,7 @@ Partial Public Class BuiltinReports
             Me.objProcessingDlg.CloseDialog()
 
             ' A run that did not set g_blnCancel always records "D". A run that did set it records "C",
-            ' unless k7rznZ was already True.
+            ' unless mblnReportCompleted was already True.
             If g_blnCancel = False Then
                 mblnReportCompleted = True
             End If

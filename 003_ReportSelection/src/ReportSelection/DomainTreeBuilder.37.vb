@@ -9,7 +9,7 @@ Imports NorbeVo
 Namespace ReportSelection
 Partial Module DomainTreeBuilder
 
-#Region "VSSTAC-6991 - Changes done to fix 2 hours delay"
+#Region "Changes done to fix 2 hours delay"
 
 #Region "Get record count in the table"
     ''' <summary>
