@@ -196,7 +196,7 @@ Partial Public Class DataCollector
                 If Not String.IsNullOrEmpty(sCreateCmd) Then
                     Dim quer As String = "ALTER TABLE [" & sTblname & "] ADD" & sCreateCmd & ""
                     ' 128 is adExecuteNoRecords: DDL returns no rows, so no recordset is built.
-                    objDao.execute("Alter Table [" & sTblname & "] Add" & sCreateCmd & "", , 128S)
+                    objDao.execute("Alter Table [" & sTblname & "] Add" & sCreateCmd & "", , adExecuteNoRecords)
                 End If
             Else
 
@@ -223,7 +223,7 @@ Partial Public Class DataCollector
                     sCreateCmd = sCreateCmd & "[" & sTemp & "] Double,"
                 Next
                 sCreateCmd = sCreateCmd.TrimEnd(",")
-                objDao.execute("Create Table [" & sTblname & "](" & sCreateCmd & ")", , 128S)
+                objDao.execute("Create Table [" & sTblname & "](" & sCreateCmd & ")", , adExecuteNoRecords)
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "Hyper-V_Suite-Main-DataCollector", "FormTableCreateQueryForMDB")

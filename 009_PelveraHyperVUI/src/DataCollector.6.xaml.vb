@@ -81,7 +81,7 @@ Partial Public Class DataCollector
                         Astr_SQLColumnName = Astr_SQLColumnName.TrimEnd(",")
                         ' 128 is ADO's adExecuteNoRecords option, so no recordset is built for the
                         ' DDL statement. Every new counter column is a Float.
-                        Acon_HyereV.execute("Alter Table [" & AstrTable_Name & "]  Add" & Astr_SQLColumnName & "", , CShort(128))
+                        Acon_HyereV.execute("Alter Table [" & AstrTable_Name & "]  Add" & Astr_SQLColumnName & "", , adExecuteNoRecords)
                     End If
                 Else
                     ' The fixed leading columns depend on the report family. Host tables carry
@@ -111,7 +111,7 @@ Partial Public Class DataCollector
                     ' The prefix always contributes at least its fixed columns, so the list is
                     ' never empty after the last comma is removed.
                     Astr_SQLColumnName = Astr_SQLColumnName.TrimEnd(",")
-                    Acon_HyereV.execute("Create Table [" & AstrTable_Name & "](" & Astr_SQLColumnName & ")", , CShort(128))
+                    Acon_HyereV.execute("Create Table [" & AstrTable_Name & "](" & Astr_SQLColumnName & ")", , adExecuteNoRecords)
                 End If
             End If
         Catch ex As Exception
@@ -307,7 +307,7 @@ Partial Public Class DataCollector
         On Error GoTo L0
         Dim Acon_Db As Object = CreateObject("ADODB.Connection")
         mGloblive.OpenConnection(Acon_Db, Astr_DbName)
-        Acon_Db.Execute("DROP TABLE[" & Astr_TableName & "]", , CShort(128))
+        Acon_Db.Execute("DROP TABLE[" & Astr_TableName & "]", , adExecuteNoRecords)
         CloseConnection(Acon_Db)
         Return True
 L0:
@@ -324,7 +324,7 @@ L0:
         Dim Acon_Db As Object = Nothing
         Try
             If OpenDBConnectionEx(Acon_Db, Astr_DbName) Then
-                Acon_Db.Execute("DROP TABLE " & Astr_TableName, , CShort(128))
+                Acon_Db.Execute("DROP TABLE " & Astr_TableName, , adExecuteNoRecords)
                 Abln_Result = True
             End If
         Catch ex As Exception

@@ -2514,7 +2514,7 @@ Partial Public Class PerformanceWindow
                     "Data Source=" & strSourceDBPath)
 
             ' 128 is adExecuteNoRecords, which tells ADO the statement returns no rows.
-            conAdo.execute("Create Table [" & strSqlTableName & "] (" & strSqlTableStructure & ")", Missing.Value, CShort(128))
+            conAdo.execute("Create Table [" & strSqlTableName & "] (" & strSqlTableStructure & ")", Missing.Value, adExecuteNoRecords)
 
 
         Catch ex As Exception
@@ -2542,7 +2542,7 @@ Partial Public Class PerformanceWindow
                 End If
 
 
-                ConnectionManager.Execute("Create Table " & strSqlTableName & "(" & strSqlTableStructure & ")", Missing.Value, CShort(128))
+                ConnectionManager.Execute("Create Table " & strSqlTableName & "(" & strSqlTableStructure & ")", Missing.Value, adExecuteNoRecords)
 
                 CloseDBConnectionEx(ConnectionManager)
 

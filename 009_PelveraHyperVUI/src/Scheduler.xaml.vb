@@ -1019,7 +1019,7 @@ Public Class Scheduler
                 CloseRecordset(objRecordset)
             Else
                 Dim strQuery As String = "Insert Into [" + ADConnectionManager.GetSQLTablesName + objSQLDB + "tblScheduleMain] Values (" & Quotes(strTaskName) & ")"
-                objConn.Execute("Insert Into [" + ADConnectionManager.GetSQLTablesName + objSQLDB + "tblScheduleMain] Values (" & Quotes(strTaskName) & ")", , 128S)
+                objConn.Execute("Insert Into [" + ADConnectionManager.GetSQLTablesName + objSQLDB + "tblScheduleMain] Values (" & Quotes(strTaskName) & ")", , adExecuteNoRecords)
             End If
             If ADConnectionManager.BackEndDatabase = 0 Then
                 CloseConnection(objConn)

@@ -81,7 +81,7 @@ Partial Public Module mGlob
                     ' The startup flag is stored as "Y" or "N". 128 is ADO's adExecuteNoRecords
                     ' option, so no recordset is built for the update.
                     strSql = "Update tblCustomPropertySettings set [Property Value] = '" & IIf(blnActionPaneAlertSetting, "Y", "N") & "' WHERE [Property Name] = 'Startup'"
-                    dbconne.Execute(strSql, , 128)
+                    dbconne.Execute(strSql, , adExecuteNoRecords)
                     Hyper_V_Suite_Common.mGlob.CloseConnection(dbconne)
                 End If
             Else
@@ -89,7 +89,7 @@ Partial Public Module mGlob
                     ' The SQL table name is built from the table prefix, the resource name for
                     ' "Filter" and the base table name.
                     strSql = "Update [" & GetSQLTablesName() & GObj_DataHandler.GetTableResName("Filter") & "tblCustomPropertySettings] set [Property Value] = '" & IIf(blnActionPaneAlertSetting, "Y", "N") & "' WHERE [Property Name] = 'Startup'"
-                    dbconne.Execute(strSql, , 128)
+                    dbconne.Execute(strSql, , adExecuteNoRecords)
                     Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(dbconne)
                 End If
             End If

@@ -187,7 +187,7 @@ PROC_ERR:
 		If blnConn Then
 			' The delete runs only when the recordset opened, so the old row is kept otherwise.
 			If blnOpen Then
-				objConn.Execute(strSql, , 128)
+				objConn.Execute(strSql, , adExecuteNoRecords)
 				objRec.AddNew()
 				objRec("DomainName") = strDomainName
 				objRec("Scan Option") = iScanOption
@@ -328,7 +328,7 @@ ProcERR:
 			End If
 		End If
 		If blnConn Then
-			objConn.Execute(strSql, , 128)
+			objConn.Execute(strSql, , adExecuteNoRecords)
 			If blnOpen Then
 				objRec.AddNew()
 				objRec("Report Name") = strReportName

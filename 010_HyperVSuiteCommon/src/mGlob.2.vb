@@ -290,7 +290,7 @@ L1:     WriteToLog(Err.Number, Err.Description, "mGlob", "HasData")
         ' astrCondition is appended after " Where " exactly as given, so an empty string deletes
         ' every row in the table. Any error jumps to L0, logs, and leaves Zap at its default of
         ' False.
-        objCn.Execute(("Delete from " & Astr_TableName) & IIf(Len(astrCondition) > 0, " Where " & astrCondition, ""), , CShort(128))
+        objCn.Execute(("Delete from " & Astr_TableName) & IIf(Len(astrCondition) > 0, " Where " & astrCondition, ""), , adExecuteNoRecords)
 
         CloseConnection(objCn)
         Zap = True

@@ -133,7 +133,7 @@ Partial Public Module mGlob
                 ' CShort(128) is ADO's adExecuteNoRecords, so no recordset is built for the
                 ' delete. The condition is appended as given, and an empty condition deletes every
                 ' row in the table.
-                objConnection.Execute("Delete from " & Astr_TableName & IIf(Len(astrCondition) > 0, " Where " & astrCondition, ""), , CShort(128))
+                objConnection.Execute("Delete from " & Astr_TableName & IIf(Len(astrCondition) > 0, " Where " & astrCondition, ""), , adExecuteNoRecords)
                 blnZapSQLTable = True
             End If
         Catch ex

@@ -393,7 +393,7 @@ ErrorHandler:
         OpenConnection(objConnection, Astr_DbName)
         ' Doubling "]" keeps the name inside the brackets. 128 is ADO's adExecuteNoRecords, since
         ' DROP returns no rows.
-        objConnection.Execute("DROP TABLE[" & Replace(Astr_TableName, "]", "]]") & "]", , 128S)
+        objConnection.Execute("DROP TABLE[" & Replace(Astr_TableName, "]", "]]") & "]", , adExecuteNoRecords)
         CloseConnection(objConnection)
         ZapTable = True
         Exit Function
@@ -416,7 +416,7 @@ CloseOnError:
         strQuery = String.Empty
         Try
             If OpenDBConnectionEx(objConnection, Astr_DbName) Then
-                objConnection.Execute("DROP TABLE [" & Replace(Astr_TableName, "]", "]]") & "]", , 128S)
+                objConnection.Execute("DROP TABLE [" & Replace(Astr_TableName, "]", "]]") & "]", , adExecuteNoRecords)
                 IsDropped = True
             End If
         Catch ex As Exception

@@ -140,17 +140,17 @@ Imports Hyper_V_Suite_Common
                         If Me.FieldExists(strDBName, "tblADDomains", "IsHost") = False Then
                             ' 128 is adExecuteNoRecords: the statement returns no rows, so ADO
                             ' builds no recordset for it.
-                            LObj_Cn.execute("ALTER TABLE [tblADDomains] ADD COLUMN  [IsHost] Text(5)", , 128S)
+                            LObj_Cn.execute("ALTER TABLE [tblADDomains] ADD COLUMN  [IsHost] Text(5)", , adExecuteNoRecords)
                         End If
                     End If
                     If Me.TableExists(strDBName, "tblADServers") Then
                         If Me.FieldExists(strDBName, "tblADServers", "IsHost") = False Then
-                            LObj_Cn.execute("ALTER TABLE [tblADServers] ADD COLUMN  [IsHost] Text(5)", , 128S)
+                            LObj_Cn.execute("ALTER TABLE [tblADServers] ADD COLUMN  [IsHost] Text(5)", , adExecuteNoRecords)
                         End If
                     End If
 
                     If Me.TableExists(strDBName, "tblHosts") = False Then
-                        LObj_Cn.execute("Create Table [tblHosts] ([Host Name] Text(255),[Domain Name] Text(255))", , 128S)
+                        LObj_Cn.execute("Create Table [tblHosts] ([Host Name] Text(255),[Domain Name] Text(255))", , adExecuteNoRecords)
                     End If
 
                     LObj_Cn.Close()
@@ -160,17 +160,17 @@ Imports Hyper_V_Suite_Common
                 If strResource = "ServerList" Then
                     If Me.TableExists(strDBName, "tblADDomains") Then
                         If Me.FieldExists(strDBName, "tblADDomains", "IsHost") = False Then
-                            LObj_Cn.execute("ALTER TABLE [tblADDomains] ADD COLUMN  [IsHost] Text(5)", , 128S)
+                            LObj_Cn.execute("ALTER TABLE [tblADDomains] ADD COLUMN  [IsHost] Text(5)", , adExecuteNoRecords)
                         End If
                     End If
                     If Me.TableExists(strDBName, "tblADServers") Then
                         If Me.FieldExists(strDBName, "tblADServers", "IsHost") = False Then
-                            LObj_Cn.execute("ALTER TABLE [tblADServers] ADD COLUMN  [IsHost] Text(5)", , 128S)
+                            LObj_Cn.execute("ALTER TABLE [tblADServers] ADD COLUMN  [IsHost] Text(5)", , adExecuteNoRecords)
                         End If
                     End If
 
                     If Me.TableExists(strDBName, "tblHosts") = False Then
-                        LObj_Cn.execute("Create Table [tblHosts] ([Host Name] Text(255),[Domain Name] Text(255))", , 128S)
+                        LObj_Cn.execute("Create Table [tblHosts] ([Host Name] Text(255),[Domain Name] Text(255))", , adExecuteNoRecords)
                     End If
 
                     LObj_Cn.Close()
@@ -460,9 +460,9 @@ L_ErrorHandler:
     ''' recordsets.
     ''' </summary>
     Public Sub MakeDefaultTables(ByRef AObj_Cn As Object)
-        AObj_Cn.execute("Create Table [tblError]  (Src Text(255), ReportName Text(255), ErrorNumber Long, ErrorItemName Text(255), ErrorMessage Memo)", , 128S)
-        AObj_Cn.execute("Create Table [tblStatus] (Src Text(255), ReportName Text(255), ReportStatus Text(2),[ReportDate] Text(100))", , 128S)
-        AObj_Cn.execute("Create Table [tblComparison] (Category Text(255), Property Text(255), Value1 Memo, Value2 Memo, Value3 Memo, Value4 Memo, Value5 Memo, Value6 Memo, Sno Integer)", , 128S)
+        AObj_Cn.execute("Create Table [tblError]  (Src Text(255), ReportName Text(255), ErrorNumber Long, ErrorItemName Text(255), ErrorMessage Memo)", , adExecuteNoRecords)
+        AObj_Cn.execute("Create Table [tblStatus] (Src Text(255), ReportName Text(255), ReportStatus Text(2),[ReportDate] Text(100))", , adExecuteNoRecords)
+        AObj_Cn.execute("Create Table [tblComparison] (Category Text(255), Property Text(255), Value1 Memo, Value2 Memo, Value3 Memo, Value4 Memo, Value5 Memo, Value6 Memo, Sno Integer)", , adExecuteNoRecords)
     End Sub
 #End Region
 
@@ -886,17 +886,17 @@ L_Exit:
     ''' </summary>
     Public Sub MakeDefaultSQLTablesWithRes(ByRef ObjSqlConnection As Object, ByVal stDBName As String, ByVal strResourceName As String)
         Try
-            ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & strResourceName & "tblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber bigint, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , 128S)
+            ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & strResourceName & "tblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber bigint, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , adExecuteNoRecords)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTablesWithRes")
         End Try
         Try
-            ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & strResourceName & "tblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , 128S)
+            ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & strResourceName & "tblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , adExecuteNoRecords)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTablesWithRes")
         End Try
         Try
-            ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & strResourceName & "tblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , 128S)
+            ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & strResourceName & "tblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , adExecuteNoRecords)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTablesWithRes")
         End Try

@@ -135,7 +135,7 @@ Partial Public Class PerformanceReport
             ' strValue is the column list placed inside the parentheses, for example "[Time]
             ' DateTime, [Value] Double". The table name is wrapped in brackets, so it must not
             ' carry brackets of its own.
-            con.execute("Create Table [" & strTableName & "] (" & strValue & ")", , 128S)
+            con.execute("Create Table [" & strTableName & "] (" & strValue & ")", , adExecuteNoRecords)
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MODULE_NAME, "CreateTableForMDB")
         Finally
@@ -159,7 +159,7 @@ Partial Public Class PerformanceReport
                     mGlob.ZapTableSQL(strTableName, DBFullPath)
                 End If
                 ' 128 is adExecuteNoRecords, as in CreateTableForMDB.
-                Lobj_Cn.Execute("Create Table [" & strTableName & "] (" & strFields & ")", , 128S)
+                Lobj_Cn.Execute("Create Table [" & strTableName & "] (" & strFields & ")", , adExecuteNoRecords)
                 Call mGlob.CloseDBConnectionEx(Lobj_Cn)
             End If
         Catch ex As Exception

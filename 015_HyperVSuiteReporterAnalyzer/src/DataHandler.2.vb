@@ -92,7 +92,7 @@ Partial Public Class DataHandler
         If lobj_RS.EOF And lobj_RS.bof Then
             ' The insert has no column list, so tblTipSetting must have exactly one column. The
             ' 128 option is adExecuteNoRecords, so no recordset is built for the result.
-            AObj_Cn.execute("insert into [tblTipSetting] values ('Y')", , CShort(128))
+            AObj_Cn.execute("insert into [tblTipSetting] values ('Y')", , adExecuteNoRecords)
         End If
         lobj_RS.Close()
 
@@ -110,7 +110,7 @@ Partial Public Class DataHandler
         If lobj_RS.EOF And lobj_RS.bof Then
             ' The values go in by position, so tblCustomPropertySettings must have exactly two
             ' columns in the order key, value.
-            AObj_Cn.execute("insert into tblCustomPropertySettings values ('ShowActionPane','Y')", , CShort(128))
+            AObj_Cn.execute("insert into tblCustomPropertySettings values ('ShowActionPane','Y')", , adExecuteNoRecords)
         End If
 
 
@@ -118,19 +118,19 @@ Partial Public Class DataHandler
         ' do not refresh it. An empty table gets all five default rows, and a table with any row
         ' gets none.
         If lobj_RS.EOF And lobj_RS.bof Then
-            AObj_Cn.execute("insert into tblCustomPropertySettings values ('AutoHideMode','Y')", , CShort(128))
+            AObj_Cn.execute("insert into tblCustomPropertySettings values ('AutoHideMode','Y')", , adExecuteNoRecords)
         End If
 
         If lobj_RS.EOF And lobj_RS.bof Then
-            AObj_Cn.execute("insert into tblCustomPropertySettings values ('ActionPaneAlertMSG','Y')", , CShort(128))
+            AObj_Cn.execute("insert into tblCustomPropertySettings values ('ActionPaneAlertMSG','Y')", , adExecuteNoRecords)
         End If
 
         If lobj_RS.EOF And lobj_RS.bof Then
-            AObj_Cn.execute("insert into tblCustomPropertySettings values ('ShowConfigPane','Y')", , CShort(128))
+            AObj_Cn.execute("insert into tblCustomPropertySettings values ('ShowConfigPane','Y')", , adExecuteNoRecords)
         End If
 
         If lobj_RS.EOF And lobj_RS.bof Then
-            AObj_Cn.execute("insert into tblCustomPropertySettings values ('Startup','Y')", , CShort(128))
+            AObj_Cn.execute("insert into tblCustomPropertySettings values ('Startup','Y')", , adExecuteNoRecords)
         End If
 
         lobj_RS.Close()
@@ -144,9 +144,9 @@ Partial Public Class DataHandler
     ''' characters.
     ''' </summary>
     Public Sub MakeDefaultTables(ByRef AObj_Cn As Object)
-        AObj_Cn.execute("Create Table [tblError]  (Src Text(255), ReportName Text(255), ErrorNumber Long, ErrorItemName Text(255), ErrorMessage Memo)", , CShort(128))
-        AObj_Cn.execute("Create Table [tblStatus] (Src Text(255), ReportName Text(255), ReportStatus Text(2),[ReportDate] Text(100))", , CShort(128))
-        AObj_Cn.execute("Create Table [tblComparison] (Category Text(255), Property Text(255), Value1 Memo, Value2 Memo, Value3 Memo, Value4 Memo, Value5 Memo, Value6 Memo, Sno Integer)", , CShort(128))
+        AObj_Cn.execute("Create Table [tblError]  (Src Text(255), ReportName Text(255), ErrorNumber Long, ErrorItemName Text(255), ErrorMessage Memo)", , adExecuteNoRecords)
+        AObj_Cn.execute("Create Table [tblStatus] (Src Text(255), ReportName Text(255), ReportStatus Text(2),[ReportDate] Text(100))", , adExecuteNoRecords)
+        AObj_Cn.execute("Create Table [tblComparison] (Category Text(255), Property Text(255), Value1 Memo, Value2 Memo, Value3 Memo, Value4 Memo, Value5 Memo, Value6 Memo, Sno Integer)", , adExecuteNoRecords)
     End Sub
 
     ''' <summary>
@@ -216,34 +216,34 @@ Partial Public Class DataHandler
                 ' unchanged.
                 If IsTableExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblADDomains") Then
                     If Not IsColumnExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblADDomains", "IsHost") Then
-                        cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblADDomains" & "] add [IsHost] nvarchar(5)", , CShort(128))
+                        cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblADDomains" & "] add [IsHost] nvarchar(5)", , adExecuteNoRecords)
                     End If
                 End If
                 If IsTableExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblADServers") Then
                     If Not IsColumnExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblADServers", "IsHost") Then
-                        cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblADServers" & "] add [IsHost] nvarchar(5)", , CShort(128))
+                        cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblADServers" & "] add [IsHost] nvarchar(5)", , adExecuteNoRecords)
                     End If
                 End If
                 ' tblHosts is created only when absent. Its column name contains a space and must
                 ' stay bracketed in queries.
                 If IsTableExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblHosts") = False Then
-                    cn.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblHosts" & "] ([Host Name] nvarchar(255),DomainName nvarchar(255))", , CShort(128))
+                    cn.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblHosts" & "] ([Host Name] nvarchar(255),DomainName nvarchar(255))", , adExecuteNoRecords)
                 End If
             End If
 
             If ATableName = "ServerList" Then
                 If IsTableExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblADDomains") Then
                     If Not IsColumnExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblADDomains", "IsHost") Then
-                        cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblADDomains" & "] add [IsHost] nvarchar(5)", , CShort(128))
+                        cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblADDomains" & "] add [IsHost] nvarchar(5)", , adExecuteNoRecords)
                     End If
                 End If
                 If IsTableExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblADServers") Then
                     If Not IsColumnExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblADServers", "IsHost") Then
-                        cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblADServers" & "] add [IsHost] nvarchar(5)", , CShort(128))
+                        cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblADServers" & "] add [IsHost] nvarchar(5)", , adExecuteNoRecords)
                     End If
                 End If
                 If IsTableExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblHosts") = False Then
-                    cn.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblHosts" & "] ([Host Name] nvarchar(255),DomainName nvarchar(255))", , CShort(128))
+                    cn.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblHosts" & "] ([Host Name] nvarchar(255),DomainName nvarchar(255))", , adExecuteNoRecords)
                 End If
             End If
 
@@ -252,12 +252,12 @@ Partial Public Class DataHandler
                     If IsColumnExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblSnapshotsACLInfo", "[Status Recorded as on]") Then
                         ' This runs whenever the column exists, whatever its current type, so the
                         ' ALTER repeats on every call.
-                        cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblSnapshotsACLInfo] ALTER COLUMN [Status Recorded as on] DateTime", , CShort(128))
+                        cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblSnapshotsACLInfo] ALTER COLUMN [Status Recorded as on] DateTime", , adExecuteNoRecords)
                     End If
                 End If
                 If IsTableExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblHardDiskACL") Then
                     If IsColumnExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblHardDiskACL", "[Status Recorded as on]") Then
-                        cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblHardDiskACL] ALTER COLUMN [Status Recorded as on] DateTime", , CShort(128))
+                        cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblHardDiskACL] ALTER COLUMN [Status Recorded as on] DateTime", , adExecuteNoRecords)
                     End If
                 End If
 
@@ -267,7 +267,7 @@ Partial Public Class DataHandler
             If ATableName = "HardDisk" Then
                 If IsTableExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblHardDiskACL") Then
                     If IsColumnExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblHardDiskACL", "[Status Recorded as on]") Then
-                        cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblHardDiskACL] ALTER COLUMN [Status Recorded as on] DateTime", , CShort(128))
+                        cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblHardDiskACL] ALTER COLUMN [Status Recorded as on] DateTime", , adExecuteNoRecords)
                     End If
                 End If
             End If
@@ -275,7 +275,7 @@ Partial Public Class DataHandler
             If ATableName = "Summary" Then
                 If IsTableExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblSummaryInfo") Then
                     If IsColumnExistSQL(AStr_DBName, ADConnectionManager.GetSQLTablesName & tblResName & "tblSummaryInfo", "[Notes]") Then
-                        cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblSummaryInfo] ALTER COLUMN [Notes] nvarchar(255)", , CShort(128))
+                        cn.execute("alter Table [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblSummaryInfo] ALTER COLUMN [Notes] nvarchar(255)", , adExecuteNoRecords)
                     End If
                 End If
             End If

@@ -123,13 +123,13 @@ Partial Public Class DataHandler
                             ' error if the table already exists. The Catch then logs it and the
                             ' rest of the block is skipped, and on the next run the block starts
                             ' again from its first statement.
-                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomains](DomainName nvarchar(255))", , 128)
-                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(255))", , 128)
+                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomains](DomainName nvarchar(255))", , adExecuteNoRecords)
+                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(255))", , adExecuteNoRecords)
                             ' [IsHost] is text of at most five characters. Whatever is written to
                             ' it must fit that length.
-                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADDomains](DomainName nvarchar(255),[Forest Name] nvarchar(100),[IsHost] nvarchar(5))", , 128)
-                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(255),[IsHost] nvarchar(5))", , 128)
-                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblHosts] ([Host Name] nvarchar(255),DomainName nvarchar(255))", , 128)
+                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADDomains](DomainName nvarchar(255),[Forest Name] nvarchar(100),[IsHost] nvarchar(5))", , adExecuteNoRecords)
+                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(255),[IsHost] nvarchar(5))", , adExecuteNoRecords)
+                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblHosts] ([Host Name] nvarchar(255),DomainName nvarchar(255))", , adExecuteNoRecords)
 
                         End If
 
@@ -148,12 +148,12 @@ Partial Public Class DataHandler
 
                             ' [Server Type] is nvarchar(15) here, while the DomainList/ServerList
                             ' copy of tblServers allows 255 characters.
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , 128)
-                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , adExecuteNoRecords)
+                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
                             ' tblADServers is narrow: 25 characters for DomainName and 65 for Host
                             ' Name. SQL Server rejects longer values with a truncation error.
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblVMDVDDriveInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100), [Controller] nvarchar(50), [Location] nvarchar(50), [Mounted Media] nvarchar(255), [Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblIntegerationServices] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100), [Operating system shutdown] nvarchar(50), [Time synchronization] nvarchar(50), [Data Exchange] nvarchar(50),  [Heartbeat] nvarchar(50), [Backup (Volume snapshot)] nvarchar(50), [Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblHardDiskInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100), [Hard Disk Name] nvarchar(255), [Format] nvarchar(20), [Type] nvarchar(20),  [Location] nvarchar(255), [Maximum Disk Size (GB)] FLOAT, [Current File Size (GB)] FLOAT, [Parent Path] nvarchar(255), [Status Recorded as on] DateTime)", 128)
@@ -161,7 +161,7 @@ Partial Public Class DataHandler
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotsInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100), [Snapshot Name] nvarchar(255), [Creation Time] nvarchar(50), [Snapshot Path] nvarchar(100), [Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotsACLInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(255), [Snapshot Name] nvarchar(255), [Snapshot Path] nvarchar(100), [User Name] nvarchar(255), [Access Type] nvarchar(10), [Permission] nvarchar(255), [Is Inherited] nvarchar(10), [Apply To] nvarchar(50) , [Status Recorded as on] DateTime)", 128)
 
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotMemoryInfo] (DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255), [Snapshot Name] nvarchar(255), [Startup Memory] nvarchar(50), [Dynamic Memory Enabled] nvarchar(50), [Minimum Memory] nvarchar(50), [Maximum Memory] nvarchar(50), [Memory Buffer] nvarchar(50), [Memory Weight] nvarchar(50), [Status Recorded as on] DateTime)", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotMemoryInfo] (DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255), [Snapshot Name] nvarchar(255), [Startup Memory] nvarchar(50), [Dynamic Memory Enabled] nvarchar(50), [Minimum Memory] nvarchar(50), [Maximum Memory] nvarchar(50), [Memory Buffer] nvarchar(50), [Memory Weight] nvarchar(50), [Status Recorded as on] DateTime)", , adExecuteNoRecords)
                             ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotNetworkInfo] (DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255), [Snapshot Name] nvarchar(255), [Adapter] nvarchar(255), [Connection] nvarchar(255), [Connection Type] nvarchar(50), [MAC Address Spoofing] nvarchar(50), [DHCP Guard] nvarchar(50), [Router Guard] nvarchar(50), [Port Mirroring Mode] nvarchar(100) ,[NIC Teaming] nvarchar(50) , [Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotReplicationInfo] (DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Snapshot Name] nvarchar(255),[Replication Type] nvarchar(100), [Replication State] nvarchar(100), [Replication Health] nvarchar(100), [Current Primary Server] nvarchar(100), [Current Replica Server]  nvarchar(100), [Last synchronized at]  nvarchar(100), [Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotProcessorInfo] (DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255), [Snapshot Name] nvarchar(255), [Number of Processors]  nvarchar(50), [Virtual machine reserve (Percentage)] nvarchar(20), [Virtual machine limit (Percentage)] nvarchar(20), [Relative weight] nvarchar(20), [Status Recorded as on] DateTime)", 128)
@@ -170,7 +170,7 @@ Partial Public Class DataHandler
 
                             ' The four nvarchar(max) columns hold whole blocks of snapshot
                             ' settings as one text value per snapshot row.
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotAllInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [Snapshot Name] nvarchar(255), [State] nvarchar(100) , [Memory] nvarchar(max), [Processor] nvarchar(max), [Integration Services] nvarchar(max), [Management Actions] nvarchar(max), [Status Recorded as on] DateTime)", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotAllInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [Snapshot Name] nvarchar(255), [State] nvarchar(100) , [Memory] nvarchar(max), [Processor] nvarchar(max), [Integration Services] nvarchar(max), [Management Actions] nvarchar(max), [Status Recorded as on] DateTime)", , adExecuteNoRecords)
 
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblReplicationInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100),  [Replication Type] nvarchar(100), [Replication State] nvarchar(100), [Replication Health] nvarchar(100), [Current Primary Server] nvarchar(100), [Current Replica Server]  nvarchar(100), [Last synchronized at]  nvarchar(100), [Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblVMNetworkingStatus] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100),  [Adapter] nvarchar(255), [Connection] nvarchar(255), [Connection Type] nvarchar(50), [IP Addresses] nvarchar(255), [Status] nvarchar(50),  [Status Recorded as on] DateTime)", 128)
@@ -195,111 +195,111 @@ Partial Public Class DataHandler
                             ' [Export] holds one character, and [Email], [Email Format] and [Is
                             ' Zip] at most six. Flags saved for a scheduled report must fit those
                             ' lengths or the insert fails.
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblScheduledReports]  ([TaskName] nvarchar(255), [Report Name] nvarchar(55), [Export] nvarchar(1), [Export Path] nvarchar(255), [Export Format] nvarchar(25), [File Name] nvarchar(255), [Report Title] nvarchar(255),[Email] nvarchar(6),[Email Format] nvarchar(6),[To Address] nvarchar(max),[From Address] nvarchar(max),[Mail Subject] nvarchar(255),[Mail Body] nvarchar(max),[SMTP Server] nvarchar(50),[Is Zip] nvarchar(6),[Display Name] nvarchar(max))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblScheduledReports]  ([TaskName] nvarchar(255), [Report Name] nvarchar(55), [Export] nvarchar(1), [Export Path] nvarchar(255), [Export Format] nvarchar(25), [File Name] nvarchar(255), [Report Title] nvarchar(255),[Email] nvarchar(6),[Email Format] nvarchar(6),[To Address] nvarchar(max),[From Address] nvarchar(max),[Mail Subject] nvarchar(255),[Mail Body] nvarchar(max),[SMTP Server] nvarchar(50),[Is Zip] nvarchar(6),[Display Name] nvarchar(max))", , adExecuteNoRecords)
                         End If
 
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblSchedules") = False Then
                             ' [Host Input Option] is the only numeric column in tblSchedules. The
                             ' other schedule fields, including [RLevel] and [STab], are stored as
                             ' text.
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSchedules]     ([TaskName] nvarchar(255), [Src Name] nvarchar(255), [RLevel] nvarchar(25), [STab] nvarchar(50), [Option] nvarchar(50), [Host Input Option] Integer)", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSchedules]     ([TaskName] nvarchar(255), [Src Name] nvarchar(255), [RLevel] nvarchar(25), [STab] nvarchar(50), [Option] nvarchar(50), [Host Input Option] Integer)", , adExecuteNoRecords)
                         End If
 
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblScheduleTaskDetails") = False Then
                             ' [IsHostResource] and [IsScanProfile] are text flags of at most five
                             ' characters.
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblScheduleTaskDetails] ([TaskName] nvarchar(255), [Report Name] nvarchar(100),DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [IsHostResource] nvarchar(5), [IsScanProfile] nvarchar(5))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblScheduleTaskDetails] ([TaskName] nvarchar(255), [Report Name] nvarchar(100),DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [IsHostResource] nvarchar(5), [IsScanProfile] nvarchar(5))", , adExecuteNoRecords)
                         End If
 
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblSelectedHosts") = False Then
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSelectedHosts] ([TaskName] nvarchar(255), [Report Name] nvarchar(100),[Host Name] nvarchar(255))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSelectedHosts] ([TaskName] nvarchar(255), [Report Name] nvarchar(100),[Host Name] nvarchar(255))", , adExecuteNoRecords)
                         End If
 
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblScanProfile") = False Then
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblScanProfile] ([TaskName] nvarchar(255), [Report Name] nvarchar(100),[ScanProfileName] nvarchar(255))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblScanProfile] ([TaskName] nvarchar(255), [Report Name] nvarchar(100),[ScanProfileName] nvarchar(255))", , adExecuteNoRecords)
                         End If
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblScheduleMain") = False Then
                             ' tblScheduleMain holds only task names. The other schedule tables
                             ' repeat [TaskName] in each row and key their rows on it.
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblScheduleMain]  ([TaskName] nvarchar(255))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblScheduleMain]  ([TaskName] nvarchar(255))", , adExecuteNoRecords)
                         End If
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblHostsCredential") = False Then
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblHostsCredential] ([TaskName] nvarchar(255), [Report Name] nvarchar(100),DomainName nvarchar(255),[User Name] nvarchar(255),[Password] nvarchar(255), [IsLocal] nvarchar(2))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblHostsCredential] ([TaskName] nvarchar(255), [Report Name] nvarchar(100),DomainName nvarchar(255),[User Name] nvarchar(255),[Password] nvarchar(255), [IsLocal] nvarchar(2))", , adExecuteNoRecords)
                         End If
 
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblFilter") = False Then
                             ' [Sno] is stored as an integer, and the filter conditions themselves
                             ' go into one nvarchar(max) column per row.
-                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblFilter]([RLevel] nvarchar(255), DomainName nvarchar(255), [Host Name] nvarchar(255), [STab] nvarchar(255), [Sno] Integer, [Conditions] nvarchar(max))", , 128)
+                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblFilter]([RLevel] nvarchar(255), DomainName nvarchar(255), [Host Name] nvarchar(255), [STab] nvarchar(255), [Sno] Integer, [Conditions] nvarchar(max))", , adExecuteNoRecords)
                         End If
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblCustomView") = False Then
                             ' The chosen fields of a custom view are kept as one nvarchar(max)
                             ' text value, [SFields], for each level, domain, host and tab.
-                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblCustomView] ([RLevel] nvarchar(255), DomainName nvarchar(255), [Host Name] nvarchar(255), [STab] nvarchar(255), [SFields] nvarchar(max) )", , 128)
+                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblCustomView] ([RLevel] nvarchar(255), DomainName nvarchar(255), [Host Name] nvarchar(255), [STab] nvarchar(255), [SFields] nvarchar(max) )", , adExecuteNoRecords)
                         End If
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblFavorites") = False Then
                             ' tblFavorites allows only 25 characters for both DomainName and [Host
                             ' Name].
-                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblFavorites](DomainName nvarchar(25), [Host Name] nvarchar(25))", , 128)
+                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblFavorites](DomainName nvarchar(25), [Host Name] nvarchar(25))", , adExecuteNoRecords)
                         End If
 
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblTipSetting") = False Then
                             ' [ShowTips] is a single character.
-                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblTipSetting] ([ShowTips] nvarchar(1))", , 128)
+                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblTipSetting] ([ShowTips] nvarchar(1))", , adExecuteNoRecords)
                         End If
 
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblUsefulKeys") = False Then
-                            ADSCon.Execute("create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblUsefulKeys] ([Key Name] nvarchar(255))", , 128)
+                            ADSCon.Execute("create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblUsefulKeys] ([Key Name] nvarchar(255))", , adExecuteNoRecords)
                         End If
 
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblCustomPropertySettings") = False Then
                             ' Property names and values are limited to 50 characters each.
-                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblCustomPropertySettings]       ([Property Name] nvarchar(50), [Property Value] nvarchar(50))", , 128)
+                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblCustomPropertySettings]       ([Property Name] nvarchar(50), [Property Value] nvarchar(50))", , adExecuteNoRecords)
                         End If
 
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblCriteria1") = False Then
                             ' tblCriteria1 and tblCriteria2 share the same layout except for the
                             ' name of the criteria column.
-                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblCriteria1] ([TaskName] nvarchar(255), [ReportID] nvarchar(50), [Criteria1] nvarchar (255))", , 128)
+                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblCriteria1] ([TaskName] nvarchar(255), [ReportID] nvarchar(50), [Criteria1] nvarchar (255))", , adExecuteNoRecords)
                         End If
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblCriteria2") = False Then
-                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblCriteria2] ([TaskName] nvarchar(255), [ReportID] nvarchar(50), [Criteria2] nvarchar (255))", , 128)
+                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblCriteria2] ([TaskName] nvarchar(255), [ReportID] nvarchar(50), [Criteria2] nvarchar (255))", , adExecuteNoRecords)
                         End If
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tbltCustomList") = False Then
-                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tbltCustomList] ([TaskName] nvarchar(255), [ReportID] nvarchar(50), [Nodenvarchar] nvarchar (255), [NodeTag] nvarchar(50))", , 128)
+                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tbltCustomList] ([TaskName] nvarchar(255), [ReportID] nvarchar(50), [Nodenvarchar] nvarchar (255), [NodeTag] nvarchar(50))", , adExecuteNoRecords)
                         End If
                         'ADS - changes begin
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomSummaryHostsList") = False Then
                             ' tblDomSummaryHostsList and tblDomainSummaryHostsList are separate
                             ' tables with different columns. This one is keyed by [TaskName] and
                             ' allows 25 characters for the domain and host.
-                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomSummaryHostsList] ([TaskName] nvarchar(255),DomainName nvarchar(25), [Host Name] nvarchar(25))", , 128)
+                            ADSCon.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomSummaryHostsList] ([TaskName] nvarchar(255),DomainName nvarchar(25), [Host Name] nvarchar(25))", , adExecuteNoRecords)
                         End If
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomScanOption") = False Then
-                            ADSCon.Execute("Create Table   [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomScanOption] ([TaskName] nvarchar(255),DomainName nvarchar(25), [Option Number] Integer)", , 128)
+                            ADSCon.Execute("Create Table   [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomScanOption] ([TaskName] nvarchar(255),DomainName nvarchar(25), [Option Number] Integer)", , adExecuteNoRecords)
                         End If
                         'ADS- changes end
 
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList") = False Then
-                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] ([TaskName] nvarchar(255), [Report Name] nvarchar(80),DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
+                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] ([TaskName] nvarchar(255), [Report Name] nvarchar(80),DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
                         End If
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainScanOption") = False Then
-                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainScanOption] ([TaskName] nvarchar(255), [Report Name] nvarchar(80), DomainName nvarchar(255), [Scan Option] Integer)", , 128)
+                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainScanOption] ([TaskName] nvarchar(255), [Report Name] nvarchar(80), DomainName nvarchar(255), [Scan Option] Integer)", , adExecuteNoRecords)
                         End If
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblHostsListForObjectEnum") = False Then
                             ' [HostOption] and [ProfileName] record how the host list for object
                             ' enumeration was picked, per task and report.
-                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblHostsListForObjectEnum]     ([TaskName] nvarchar(255), [Host Name] nvarchar(255), [Report Name] nvarchar(50), [Enum Object Type] nvarchar(40),[HostOption] Integer,[ProfileName] nvarchar(255))", , 128)
+                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblHostsListForObjectEnum]     ([TaskName] nvarchar(255), [Host Name] nvarchar(255), [Report Name] nvarchar(50), [Enum Object Type] nvarchar(40),[HostOption] Integer,[ProfileName] nvarchar(255))", , adExecuteNoRecords)
                         End If
                         'ADS- changes begin
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblSharedFoldersList") = False Then
                             ' [Include subFolders] is a bit column. It is the only boolean typed
                             ' as bit among these settings tables, while the other flags are short
                             ' text.
-                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSharedFoldersList] ([TaskName] nvarchar(255), [ReportID] nvarchar(50), [Server Name] nvarchar(255),  [Folder Path] nvarchar(255), [Folder Level] Integer, [Include subFolders] bit,DomainName nvarchar(255))", , 128)
+                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSharedFoldersList] ([TaskName] nvarchar(255), [ReportID] nvarchar(50), [Server Name] nvarchar(255),  [Folder Path] nvarchar(255), [Folder Level] Integer, [Include subFolders] bit,DomainName nvarchar(255))", , adExecuteNoRecords)
                         End If
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblAccountsList") = False Then
-                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblAccountsList]([TaskName] nvarchar(255), [ReportID] nvarchar(50), [Server Name] nvarchar(255),  [Account Name] nvarchar(255))", , 128)
+                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblAccountsList]([TaskName] nvarchar(255), [ReportID] nvarchar(50), [Server Name] nvarchar(255),  [Account Name] nvarchar(255))", , adExecuteNoRecords)
                         End If
                         'ADS- changes end
 
@@ -307,15 +307,15 @@ Partial Public Class DataHandler
                             ' [Host Input Option] and [Profile Type] are integers. [Profile Name]
                             ' is capped at 150 characters, the same as in the saved profile
                             ' tables.
-                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblReportHostInputSettings] (DomainName nvarchar(255), [TaskName] nvarchar(255), [Report Name] nvarchar(55), [Host Input Option] Integer, [Profile Name] nvarchar(150), [Profile Type] Integer)", , 128)
+                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblReportHostInputSettings] (DomainName nvarchar(255), [TaskName] nvarchar(255), [Report Name] nvarchar(55), [Host Input Option] Integer, [Profile Name] nvarchar(150), [Profile Type] Integer)", , adExecuteNoRecords)
                         End If
 
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblConfigSettings") = False Then
-                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblConfigSettings] ([Server Name] nvarchar(255),[Email Address] nvarchar(255))", , 128)
+                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblConfigSettings] ([Server Name] nvarchar(255),[Email Address] nvarchar(255))", , adExecuteNoRecords)
                         End If
 
                         If SQLTableExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName & "tblHostsCredential") = False Then
-                            ADCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblHostsCredential] ([TaskName] nvarchar(255), [Report Name] nvarchar(100),[Host Name] nvarchar(255),[User Name] nvarchar(255),[Password] nvarchar(255))", , 128)
+                            ADCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblHostsCredential] ([TaskName] nvarchar(255), [Report Name] nvarchar(100),[Host Name] nvarchar(255),[User Name] nvarchar(255),[Password] nvarchar(255))", , adExecuteNoRecords)
                         End If
 
                         ' This runs only when the marker name is still reported absent after all
@@ -330,18 +330,18 @@ Partial Public Class DataHandler
                         ' tblADServers.
                         If TblExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName) = False Then
                             MakeDefaultSQLTablesWithRes(ADSCon, lStrDsnName, lStrResName)
-                            ADSCon.Execute("Create Table   [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummary] (DomainName nvarchar(255), [Host Name] nvarchar(255), [Attribute] nvarchar(255))", , 128)
-                            ADSCon.Execute("Create Table   [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
+                            ADSCon.Execute("Create Table   [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummary] (DomainName nvarchar(255), [Host Name] nvarchar(255), [Attribute] nvarchar(255))", , adExecuteNoRecords)
+                            ADSCon.Execute("Create Table   [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
                             ' This tblServers uses the 25 and 65 character limits, narrower than
                             ' the 255-character copies in the per-report areas.
-                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , 128)
-                            ADSCon.Execute("Create Table   [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
+                            ADSCon.Execute("Create Table  [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
+                            ADSCon.Execute("Create Table   [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
                         End If
                     Case "EvalSettings"
                         If TblExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName) = False Then
                             ' Only one table for this area. DomainName is limited to 32
                             ' characters.
-                            ADSCon.Execute("Create Table   [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblEvalInfo] (DomainName nvarchar(32), [Domain DNS Name] nvarchar(255))", , 128)
+                            ADSCon.Execute("Create Table   [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblEvalInfo] (DomainName nvarchar(32), [Domain DNS Name] nvarchar(255))", , adExecuteNoRecords)
                         End If
 
                     Case "CurrentStatus"
@@ -355,12 +355,12 @@ Partial Public Class DataHandler
                             ' tblServers, tblDomainSummaryHostsList and tblProfileComputerList are
                             ' defined with the same columns in every per-report area, so code
                             ' reading them can rely on one layout across those data files.
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , 128)
-                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , adExecuteNoRecords)
+                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
 
                             MakeDefaultSQLTablesWithRes(ADSCon, lStrDsnName, lStrResName)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
 
                         End If
 
@@ -370,23 +370,23 @@ Partial Public Class DataHandler
                         If TblExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName) = False Then
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblVMDVDDriveInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100), [Controller] nvarchar(50), [Location] nvarchar(50), [Mounted Media] nvarchar(255), [Status Recorded as on] DateTime)", 128)
 
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , 128)
-                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , adExecuteNoRecords)
+                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
 
                             MakeDefaultSQLTablesWithRes(ADSCon, lStrDsnName, lStrResName)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
 
                         End If
 
                     Case "IntegrationServices"
                         If TblExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName) = False Then
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblIntegerationServices] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100), [Operating system shutdown] nvarchar(50), [Time synchronization] nvarchar(50), [Data Exchange] nvarchar(50),  [Heartbeat] nvarchar(50), [Backup (Volume snapshot)] nvarchar(50), [Status Recorded as on] DateTime)", 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , 128)
-                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , adExecuteNoRecords)
+                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
                             MakeDefaultSQLTablesWithRes(ADSCon, lStrDsnName, lStrResName)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
 
                     ' HardDisk also passes through the clean-up branch at the top, because it is
@@ -396,12 +396,12 @@ Partial Public Class DataHandler
                         If TblExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName) = False Then
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblHardDiskInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100), [Hard Disk Name] nvarchar(255), [Format] nvarchar(20), [Type] nvarchar(20),  [Location] nvarchar(255), [Maximum Disk Size (GB)] FLOAT, [Current File Size (GB)] FLOAT, [Parent Path] nvarchar(255), [Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblHardDiskACL] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(50),[Hard Disk Name] nvarchar(255), [Location] nvarchar(255), [User Name] nvarchar(255), [Access Type] nvarchar(255), [Permission] nvarchar(255), [Is Inherited] nvarchar(10), [Apply To] nvarchar(50) , [Status Recorded as on] DateTime)", 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , 128)
-                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , adExecuteNoRecords)
+                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
 
                             MakeDefaultSQLTablesWithRes(ADSCon, lStrDsnName, lStrResName)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
                     Case "Snapshots"
                         If TblExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName) = False Then
@@ -410,11 +410,11 @@ Partial Public Class DataHandler
                             ' characters, unlike the 255 in tblHardDiskACL.
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotsInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100), [Snapshot Name] nvarchar(255), [Creation Time] nvarchar(50), [Snapshot Path] nvarchar(100), [Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotsACLInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(255), [Snapshot Name] nvarchar(255), [Snapshot Path] nvarchar(100), [User Name] nvarchar(255), [Access Type] nvarchar(10), [Permission] nvarchar(255), [Is Inherited] nvarchar(10), [Apply To] nvarchar(50) , [Status Recorded as on] DateTime)", 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , 128)
-                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , adExecuteNoRecords)
+                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
 
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotMemoryInfo] (DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255), [Snapshot Name] nvarchar(255), [Startup Memory] nvarchar(50), [Dynamic Memory Enabled] nvarchar(50), [Minimum Memory] nvarchar(50), [Maximum Memory] nvarchar(50), [Memory Buffer] nvarchar(50), [Memory Weight] nvarchar(50), [Status Recorded as on] DateTime)", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotMemoryInfo] (DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255), [Snapshot Name] nvarchar(255), [Startup Memory] nvarchar(50), [Dynamic Memory Enabled] nvarchar(50), [Minimum Memory] nvarchar(50), [Maximum Memory] nvarchar(50), [Memory Buffer] nvarchar(50), [Memory Weight] nvarchar(50), [Status Recorded as on] DateTime)", , adExecuteNoRecords)
                             ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotNetworkInfo] (DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255), [Snapshot Name] nvarchar(255), [Adapter] nvarchar(255), [Connection] nvarchar(255), [Connection Type] nvarchar(50), [MAC Address Spoofing] nvarchar(50), [DHCP Guard] nvarchar(50), [Router Guard] nvarchar(50), [Port Mirroring Mode] nvarchar(100) ,[NIC Teaming] nvarchar(50) , [Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotReplicationInfo] (DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Snapshot Name] nvarchar(255),[Replication Type] nvarchar(100), [Replication State] nvarchar(100), [Replication Health] nvarchar(100), [Current Primary Server] nvarchar(100), [Current Replica Server]  nvarchar(100), [Last synchronized at]  nvarchar(100), [Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotProcessorInfo] (DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255), [Snapshot Name] nvarchar(255), [Number of Processors]  nvarchar(50), [Virtual machine reserve (Percentage)] nvarchar(20), [Virtual machine limit (Percentage)] nvarchar(20), [Relative weight] nvarchar(20), [Status Recorded as on] DateTime)", 128)
@@ -423,41 +423,41 @@ Partial Public Class DataHandler
                             ' tblSnapshotAllInfo gathers the per-snapshot settings into
                             ' nvarchar(max) text columns, next to the separate per-topic snapshot
                             ' tables created just above.
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotAllInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [Snapshot Name] nvarchar(255), [State] nvarchar(100) , [Memory] nvarchar(max), [Processor] nvarchar(max), [Integration Services] nvarchar(max), [Management Actions] nvarchar(max), [Status Recorded as on] DateTime)", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotAllInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [Snapshot Name] nvarchar(255), [State] nvarchar(100) , [Memory] nvarchar(max), [Processor] nvarchar(max), [Integration Services] nvarchar(max), [Management Actions] nvarchar(max), [Status Recorded as on] DateTime)", , adExecuteNoRecords)
 
                             MakeDefaultSQLTablesWithRes(ADSCon, lStrDsnName, lStrResName)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
                     Case "Replication"
                         If TblExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName) = False Then
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblReplicationInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100),  [Replication Type] nvarchar(100), [Replication State] nvarchar(100), [Replication Health] nvarchar(100), [Current Primary Server] nvarchar(100), [Current Replica Server]  nvarchar(100), [Last synchronized at]  nvarchar(100), [Status Recorded as on] DateTime)", 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , 128)
-                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , adExecuteNoRecords)
+                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
 
                             MakeDefaultSQLTablesWithRes(ADSCon, lStrDsnName, lStrResName)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
                     Case "Networking"
                         If TblExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName) = False Then
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblVMNetworkingStatus] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100),  [Adapter] nvarchar(255), [Connection] nvarchar(255), [Connection Type] nvarchar(50), [IP Addresses] nvarchar(255), [Status] nvarchar(50),  [Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblAdvancedFeatures] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [MAC address spoofing] nvarchar(20), [DHCP guard] nvarchar(20), [Router guard] nvarchar(20), [Mirroring Mode] nvarchar(50), [NIC Teaming] nvarchar(20), [Status Recorded as on] DateTime)", 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , 128)
-                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , adExecuteNoRecords)
+                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
 
                             MakeDefaultSQLTablesWithRes(ADSCon, lStrDsnName, lStrResName)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
                     Case "Memory"
                         If TblExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName) = False Then
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblMemoryStatus] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100), [Startup Memory (MB)] FLOAT, [Dynamic Memory Enabled] nvarchar(10),[Minimum Memory (MB)] FLOAT, [Maximum Memory (MB)] FLOAT, [Assigned Memory (MB)] FLOAT, [Memory Demand (MB)] FLOAT, [Status] nvarchar(50), [Memory Buffer (%)] FLOAT, [Memory Weight] FLOAT, [Status Recorded as on] DateTime)", 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , 128)
-                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , adExecuteNoRecords)
+                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
 
                             MakeDefaultSQLTablesWithRes(ADSCon, lStrDsnName, lStrResName)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
                     ' Summary is also in the first list, so when its data file existed,
                     ' CheckResourceTables has already run for it before this point.
@@ -465,12 +465,12 @@ Partial Public Class DataHandler
                         If TblExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName) = False Then
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSummaryInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255),[State] nvarchar(100), [Created Date] nvarchar(50), [Clustered] nvarchar(50), [Notes] nvarchar(255),[Heartbeat] nvarchar(50),[Number of Processors] nvarchar(50), [Guest Operating System] nvarchar(50), [DNS Name] nvarchar(255), [Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblManagementInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255),[State] nvarchar(100), [Automatic Start Action] nvarchar(100), [Automatic Start Delay] nvarchar(100), [Automatic Stop Action] nvarchar(100),[Smart Paging File Location] nvarchar(255),[Snapshot File Location] nvarchar(255), [System Type] nvarchar(255), [Status Recorded as on] DateTime)", 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , 128)
-                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , adExecuteNoRecords)
+                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
 
                             MakeDefaultSQLTablesWithRes(ADSCon, lStrDsnName, lStrResName)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
                     Case "Processor"
                         If TblExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName) = False Then
@@ -479,12 +479,12 @@ Partial Public Class DataHandler
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProcessorInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255),[State] nvarchar(100), [Number of Processors]  nvarchar(50), [Role] nvarchar(30), [Characteristics] nvarchar(20), [Status] nvarchar(50), [LoadPercentage] nvarchar(20), [CurrentClockSpeed] nvarchar(20), [ExternalBusClockSpeed] nvarchar(20),  [Virtual machine reserve (Percentage)] nvarchar(20), [Virtual machine limit (Percentage)] nvarchar(20), [Relative weight] nvarchar(20), [Number of NUMA nodes] nvarchar(50), [Number of Sockets] nvarchar(50),[Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblNUMATopology] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255),[State] nvarchar(100), [MaxProcessorsPerNumaNode] nvarchar(30), [MaxNumaNodesPerSocket] nvarchar(30), [MaxMemoryPerNumaNode] nvarchar(30),[Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblConfiguration] (DomainName nvarchar(255),[Host Name] nvarchar(255), [VM Name] nvarchar(255),[State] nvarchar(100), [Number of Processors]  nvarchar(50),[Number of NUMA nodes] nvarchar(50), [Number of Sockets] nvarchar(50), [Processor Compatibility] nvarchar(30),[Status Recorded as on] DateTime)", 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , 128)
-                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , adExecuteNoRecords)
+                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
 
                             MakeDefaultSQLTablesWithRes(ADSCon, lStrDsnName, lStrResName)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
 
                     ' VMSettings has no report table of its own. It gets only the shared host
@@ -492,12 +492,12 @@ Partial Public Class DataHandler
                     Case "VMSettings"
                         If TblExists(ADSCon, ADConnectionManager.GetSQLTablesName + lStrResName) = False Then
 
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , 128)
-                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblServers](DomainName nvarchar(255), [Host Name] nvarchar(255), [Server Type] nvarchar(15))", , adExecuteNoRecords)
+                            ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblDomainSummaryHostsList] (DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblProfileComputerList] ([Profile Name] nvarchar(150), [Profile Type] Integer, DomainName nvarchar(255), [Host Name] nvarchar(255))", , adExecuteNoRecords)
 
                             MakeDefaultSQLTablesWithRes(ADSCon, lStrDsnName, lStrResName)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblADServers] (DomainName nvarchar(25), [Host Name] nvarchar(65), [Server Type] nvarchar(15))", , adExecuteNoRecords)
                         End If
 
                     Case "SavedProfiles"
@@ -521,7 +521,7 @@ Partial Public Class DataHandler
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblIntegerationServices] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100), [Operating system shutdown] nvarchar(50), [Time synchronization] nvarchar(50), [Data Exchange] nvarchar(50),  [Heartbeat] nvarchar(50), [Backup (Volume snapshot)] nvarchar(50), [Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblHardDiskInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100), [Hard Disk Name] nvarchar(255), [Format] nvarchar(20), [Type] nvarchar(20),  [Location] nvarchar(255), [Maximum Disk Size] nvarchar(20), [Current File Size] nvarchar(20),  [Parent Path] nvarchar(255), [Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotsInfo] (DomainName nvarchar(255), [Host Name] nvarchar(255), [VM Name] nvarchar(255), [State] nvarchar(100), [Snapshot Name] nvarchar(255), [Creation Time] nvarchar(50), [Snapshot Path] nvarchar(100), [Status Recorded as on] DateTime)", 128)
-                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotMemoryInfo] (DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255), [Snapshot Name] nvarchar(255), [Startup Memory] nvarchar(50), [Dynamic Memory Enabled] nvarchar(50), [Minimum Memory] nvarchar(50), [Maximum Memory] nvarchar(50), [Memory Buffer] nvarchar(50), [Memory Weight] nvarchar(50), [Status Recorded as on] DateTime)", , 128)
+                            ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotMemoryInfo] (DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255), [Snapshot Name] nvarchar(255), [Startup Memory] nvarchar(50), [Dynamic Memory Enabled] nvarchar(50), [Minimum Memory] nvarchar(50), [Maximum Memory] nvarchar(50), [Memory Buffer] nvarchar(50), [Memory Weight] nvarchar(50), [Status Recorded as on] DateTime)", , adExecuteNoRecords)
                             ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotNetworkInfo] (DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255), [Snapshot Name] nvarchar(255), [Adapter] nvarchar(255), [Connection] nvarchar(255), [Connection Type] nvarchar(50), [MAC Address Spoofing] nvarchar(50), [DHCP Guard] nvarchar(50), [Router Guard] nvarchar(50), [Port Mirroring Mode] nvarchar(100) ,[NIC Teaming] nvarchar(50) , [Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotReplicationInfo] (DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Snapshot Name] nvarchar(255),[Replication Type] nvarchar(100), [Replication State] nvarchar(100), [Replication Health] nvarchar(100), [Current Primary Server] nvarchar(100), [Current Replica Server]  nvarchar(100), [Last synchronized at]  nvarchar(100), [Status Recorded as on] DateTime)", 128)
                             ADSCon.execute("Create Table [" & ADConnectionManager.GetSQLTablesName + lStrResName & "tblSnapshotProcessorInfo] (DomainName nvarchar(255),[Host Name] nvarchar(255),[VM Name] nvarchar(255), [Snapshot Name] nvarchar(255), [Number of Processors]  nvarchar(50), [Virtual machine reserve (Percentage)] nvarchar(20), [Virtual machine limit (Percentage)] nvarchar(20), [Relative weight] nvarchar(20), [Status Recorded as on] DateTime)", 128)

@@ -68,17 +68,17 @@ Partial Public Class DataHandler
             ' Create Table fails if the table already exists. Each statement has its own Catch,
             ' so if tblError exists, tblStatus and tblComparison are still attempted. 128 is ADO's
             ' adExecuteNoRecords option, since these statements return no rows.
-            ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & strResourceName & "tblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber bigint, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , 128S)
+            ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & strResourceName & "tblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber bigint, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , adExecuteNoRecords)
         Catch exx
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTablesWithRes")
         End Try
         Try
-            ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & strResourceName & "tblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , 128S)
+            ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & strResourceName & "tblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , adExecuteNoRecords)
         Catch exx
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTablesWithRes")
         End Try
         Try
-            ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & strResourceName & "tblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , 128S)
+            ObjSqlConnection.Execute("Create Table [" & ADConnectionManager.GetSQLTablesName() & strResourceName & "tblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , adExecuteNoRecords)
 
         Catch exx
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTablesWithRes")
@@ -152,7 +152,7 @@ Partial Public Class DataHandler
         ' EOF and BOF both true means the query returned no rows, so the single default row is
         ' seeded only into an empty table.
         If objrs.EOF And objrs.bof Then
-            rs.execute("insert into [" & ADConnectionManager.GetSQLTablesName() & stResourceName & "tblTipSetting] values ('Y')", , 128S)
+            rs.execute("insert into [" & ADConnectionManager.GetSQLTablesName() & stResourceName & "tblTipSetting] values ('Y')", , adExecuteNoRecords)
         End If
         objrs.Close()
         If ADConnectionManager.BackEndDatabase = DatabaseType.MSAccess Then
@@ -165,19 +165,19 @@ Partial Public Class DataHandler
         ' objrs is not requeried between these inserts, so an empty table receives all five
         ' default rows, and a table with any row receives none.
         If objrs.EOF And objrs.bof Then
-            rs.execute("insert into [" & ADConnectionManager.GetSQLTablesName() & stResourceName & "tblCustomPropertySettings] values ('ShowActionPane','Y')", , 128S)
+            rs.execute("insert into [" & ADConnectionManager.GetSQLTablesName() & stResourceName & "tblCustomPropertySettings] values ('ShowActionPane','Y')", , adExecuteNoRecords)
         End If
         If objrs.EOF And objrs.bof Then
-            rs.execute("insert into [" & ADConnectionManager.GetSQLTablesName() & stResourceName & "tblCustomPropertySettings] values ('AutoHideMode','Y')", , 128S)
+            rs.execute("insert into [" & ADConnectionManager.GetSQLTablesName() & stResourceName & "tblCustomPropertySettings] values ('AutoHideMode','Y')", , adExecuteNoRecords)
         End If
         If objrs.EOF And objrs.bof Then
-            rs.execute("insert into [" & ADConnectionManager.GetSQLTablesName() & stResourceName & "tblCustomPropertySettings] values ('ActionPaneAlertMSG','Y')", , 128S)
+            rs.execute("insert into [" & ADConnectionManager.GetSQLTablesName() & stResourceName & "tblCustomPropertySettings] values ('ActionPaneAlertMSG','Y')", , adExecuteNoRecords)
         End If
         If objrs.EOF And objrs.bof Then
-            rs.execute("insert into [" & ADConnectionManager.GetSQLTablesName() & stResourceName & "tblCustomPropertySettings] values ('ShowConfigPane','Y')", , 128S)
+            rs.execute("insert into [" & ADConnectionManager.GetSQLTablesName() & stResourceName & "tblCustomPropertySettings] values ('ShowConfigPane','Y')", , adExecuteNoRecords)
         End If
         If objrs.EOF And objrs.bof Then
-            rs.execute("insert into [" & ADConnectionManager.GetSQLTablesName() & stResourceName & "tblCustomPropertySettings] values ('Startup','Y')", , 128S)
+            rs.execute("insert into [" & ADConnectionManager.GetSQLTablesName() & stResourceName & "tblCustomPropertySettings] values ('Startup','Y')", , adExecuteNoRecords)
         End If
         objrs.Close()
         objrs = Nothing

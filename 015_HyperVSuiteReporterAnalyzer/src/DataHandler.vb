@@ -112,7 +112,7 @@ Partial Public Class DataHandler
                                  "     (DomainName Text(25), [Host Name] Text(25))", , 128S)
                 LDhDbCon.execute("Create Table [tblScheduleMast]" & _
                                  "  ([TaskName] Text(255), [Src Name] Text(255), [Export] Text(1), [Export Path] Text(255), [Export Format] Text(25), [Print] Text(1), [Printer] Text(255), [File Name] Text(255), [Report Title] Text(255),[Email] text(6),[Email Format] text(6),[To Address] memo,[From Address] memo,[Mail Subject] Text(255),[Mail Body] memo,[SMTP Server] text(50),[Is Zip] text(6),[Display Name] memo)", , 128S)
-                LDhDbCon.execute("Create Table [tblTipSetting] ([ShowTips] Text(1))", , 128S)
+                LDhDbCon.execute("Create Table [tblTipSetting] ([ShowTips] Text(1))", , adExecuteNoRecords)
                 LDhDbCon.execute("Create Table [tblCustomPropertySettings]" & _
                                  "       ([Property Name] Text(50), [Property Value] Text(50))", , 128S)
                 LDhDbCon.execute("create table [tblUsefulKeys]" & _
@@ -130,23 +130,23 @@ Partial Public Class DataHandler
                 ' These names differ only slightly from tblDomSummaryHostsList and
                 ' tblDomScanOption above, but they are separate tables. This pair also carries
                 ' [Report Name] and allows 255-character domain and host names.
-                LDhDbCon.execute("Create table tblDomainSummaryHostsList ([TaskName] Text(255), [Report Name] Text(80),DomainName Text(255), [Host Name] Text(255))", , 128S)
-                LDhDbCon.execute("Create table tblDomainScanOption ([TaskName] Text(255), [Report Name] Text(80), DomainName Text(255), [Scan Option] Integer)", , 128S)
+                LDhDbCon.execute("Create table tblDomainSummaryHostsList ([TaskName] Text(255), [Report Name] Text(80),DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create table tblDomainScanOption ([TaskName] Text(255), [Report Name] Text(80), DomainName Text(255), [Scan Option] Integer)", , adExecuteNoRecords)
                 LDhDbCon.execute("Create Table [tblHostsListForObjectEnum]" & _
                                     "     ([TaskName] Text(255), [Host Name] Text(255), [Report Name] Text(50), [Enum Object Type] Text(40),[HostOption] Number,[ProfileName] text(255))", , 128S)
                 LDhDbCon.execute("Create Table [tblAccountsList]" & _
                                     "        ([TaskName] Text(255), ReportID Text(50), [Server Name] TEXT(255),  [Account Name] TEXT(255))", , 128S)
-                LDhDbCon.execute("Create table [tblReportHostInputSettings] (DomainName Text(255), [TaskName] Text(255), [Report Name] Text(55), [Host Input Option] Number, [Profile Name] Text(150), [Profile Type] Number)", , 128S)
+                LDhDbCon.execute("Create table [tblReportHostInputSettings] (DomainName Text(255), [TaskName] Text(255), [Report Name] Text(55), [Host Input Option] Number, [Profile Name] Text(150), [Profile Type] Number)", , adExecuteNoRecords)
                 Call AddDefaultSettings(LDhDbCon)
                 ' Up to seven key columns are kept per report. A report with an eighth key field
                 ' has no column to hold it.
-                LDhDbCon.execute("Create table [tblPrimaryKeyList] ([Report Name] Text(255),[Report Category] Text(255),[Key1] Text(255),[Key2] Text(255),[Key3] Text(255),[Key4] Text(255),[Key5] Text(255),[Key6] Text(255),[Key7] Text(255))", , 128S)
-                LDhDbCon.execute("Create table [tblArchiveList] ([ArchiveName] Text(255),[ReportName] Text(255),[ServerReportName] Text(255),[ExportPath] Text(255),[ReportCategory] Text(255),[ArchivedDate] Text(255),[ArchivedTime] Text(255))", , 128S)
+                LDhDbCon.execute("Create table [tblPrimaryKeyList] ([Report Name] Text(255),[Report Category] Text(255),[Key1] Text(255),[Key2] Text(255),[Key3] Text(255),[Key4] Text(255),[Key5] Text(255),[Key6] Text(255),[Key7] Text(255))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create table [tblArchiveList] ([ArchiveName] Text(255),[ReportName] Text(255),[ServerReportName] Text(255),[ExportPath] Text(255),[ReportCategory] Text(255),[ArchivedDate] Text(255),[ArchivedTime] Text(255))", , adExecuteNoRecords)
 
-                LDhDbCon.execute("Create table [tblArchiveHistory] ([ArchiveName] Text(255),[ServerReportName] Text(255),[ExportPath] Text(255),[ReportName] Text(255),[ReportCategory] Text(255))", , 128S)
+                LDhDbCon.execute("Create table [tblArchiveHistory] ([ArchiveName] Text(255),[ServerReportName] Text(255),[ExportPath] Text(255),[ReportName] Text(255),[ReportCategory] Text(255))", , adExecuteNoRecords)
 
 
-                LDhDbCon.execute("Create table [tblConfigSettings] ([Server Name] Text(255),[Email Address] Text(255))", , 128S)
+                LDhDbCon.execute("Create table [tblConfigSettings] ([Server Name] Text(255),[Email Address] Text(255))", , adExecuteNoRecords)
 
                 LDhDbCon.execute("Create Table [tblScheduledReports]" & _
                                    "  ([TaskName] Text(255), [Report Name] Text(55), [Export] Text(1), [Export Path] Text(255), [Export Format] Text(25), [File Name] Text(255), [Report Title] Text(255),[Email] text(6),[Email Format] text(6),[To Address] memo,[From Address] memo,[Mail Subject] Text(255),[Mail Body] memo,[SMTP Server] text(50),[Is Zip] text(6),[Display Name] memo,[CanValidate] Text(6),[SkipCollection] Text(6),[ValdSMTPServer] Text(50),[ValdMailBody] memo,[ValdMailSubject] Text(255),[ValdFromAddress] memo,[ValdToAddress] memo)", , 128S)
@@ -175,29 +175,29 @@ Partial Public Class DataHandler
                                     "       ([Domain Name] Text(25),[Forest Name] Text(100),[IsHost] Text(5))", , 128S)
                 LDhDbCon.execute("Create Table [tblADServers]" & _
                                     "       ([Domain Name] Text(25), [Host Name] Text(65), [Server Type] Text(15), [IsHost] Text(5))", , 128S)
-                LDhDbCon.execute("Create Table [tblHosts] ([Host Name] Text(255),[Domain Name] Text(255))", , 128S)
+                LDhDbCon.execute("Create Table [tblHosts] ([Host Name] Text(255),[Domain Name] Text(255))", , adExecuteNoRecords)
             Case "Domains"
                 ' In this category MakeDefaultTables runs before the category's own tables, and no
                 ' tblADServers is created.
                 Call MakeDefaultTables(LDhDbCon)
-                LDhDbCon.execute("Create Table [tblDomainSummary] (DomainName Text(255), [Host Name] Text(255), [Attribute] Text(255))", , 128S)
-                LDhDbCon.execute("Create table tblDomainSummaryHostsList (DomainName Text(255), [Host Name] Text(255))", , 128S)
+                LDhDbCon.execute("Create Table [tblDomainSummary] (DomainName Text(255), [Host Name] Text(255), [Attribute] Text(255))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create table tblDomainSummaryHostsList (DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
                 LDhDbCon.execute("Create Table [tblServers]" & _
                                     "       (DomainName Text(25), [Host Name] Text(65), [Server Type] Text(15))", , 128S)
-                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , 128S)
+                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
 
             Case "EvalSettings"
-                LDhDbCon.execute("Create Table [tblEvalInfo] (DomainName Text(32), [Domain DNS Name] Text(255))", , 128S)
-                LDhDbCon.execute("Create Table [tblEvalComputerInfo] (DomainName Text(255), [Server Name] Text(255))", , 128S)
+                LDhDbCon.execute("Create Table [tblEvalInfo] (DomainName Text(32), [Domain DNS Name] Text(255))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create Table [tblEvalComputerInfo] (DomainName Text(255), [Server Name] Text(255))", , adExecuteNoRecords)
 
             Case "CurrentStatus"
                 ' Every status table ends with [Status Recorded as on], a Date column, so rows
                 ' from repeated collections of the same host and VM can be told apart by when they
                 ' were taken.
                 LDhDbCon.execute("Create table [tblCurrentStatus] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(255), [CPU Usage (%)] Double, [Memory Usage (MB)] Double, [Up Time] Text(100), [Currently Logged on User] Text(100), [User Logged on Since] Text(100),  [Replication Health] Text(255), [Status Recorded as on] Date)", 128S)
-                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , 128S)
-                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , 128S)
-                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , 128S)
+                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
                 ' MakeDefaultTables runs after the category's own tables and before tblADServers.
                 ' The same order holds in every report category from here to VMSettings. Each of
                 ' those files also carries its own tblServers, tblDomainSummaryHostsList and
@@ -208,17 +208,17 @@ Partial Public Class DataHandler
 
             Case "DVDDrive"
                 LDhDbCon.execute("Create table [tblVMDVDDriveInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(255), [Controller] Text(50), [Location] Text(50), [Mounted Media] Text(255), [Status Recorded as on] Date)", 128S)
-                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , 128S)
-                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , 128S)
-                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , 128S)
+                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
                 Call MakeDefaultTables(LDhDbCon)
                 LDhDbCon.execute("Create Table [tblADServers]" & _
                                     "       (DomainName Text(25), [Host Name] Text(65), [Server Type] Text(15))", , 128S)
             Case "IntegrationServices"
                 LDhDbCon.execute("Create table [tblIntegerationServices] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(255), [Operating system shutdown] Text(50), [Time synchronization] Text(50), [Data Exchange] Text(50),  [Heartbeat] Text(50), [Backup (Volume snapshot)] Text(50), [Status Recorded as on] Date)", 128S)
-                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , 128S)
-                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , 128S)
-                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , 128S)
+                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
                 Call MakeDefaultTables(LDhDbCon)
                 LDhDbCon.execute("Create Table [tblADServers]" & _
                                     "       (DomainName Text(25), [Host Name] Text(65), [Server Type] Text(15))", , 128S)
@@ -227,25 +227,25 @@ Partial Public Class DataHandler
                 ' keeps its decimal part, while the other disk fields stay text.
                 LDhDbCon.execute("Create table [tblHardDiskInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(50), [Hard Disk Name] Text(255), [Format] Text(20), [Type] Text(20), [Location] Text(255), [Maximum Disk Size (GB)] Double, [Current File Size (GB)] Double, [Parent Path] Text(255), [Status Recorded as on] Date)", 128S)
                 LDhDbCon.execute("Create table [tblHardDiskACL] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(50),[Hard Disk Name] Text(255), [Location] Text(255), [User Name] Text(255), [Access Type] Text(10), [Permission] Text(255), [Is Inherited] Text(10), [Apply To] Text(50) , [Status Recorded as on] Date)", 128S)
-                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , 128S)
-                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , 128S)
-                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , 128S)
+                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
                 Call MakeDefaultTables(LDhDbCon)
                 LDhDbCon.execute("Create Table [tblADServers]" & _
                                     "       (DomainName Text(25), [Host Name] Text(65), [Server Type] Text(15))", , 128S)
             Case "Snapshots"
                 LDhDbCon.execute("Create table [tblSnapshotsInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(255), [Snapshot Name] Text(255), [Creation Time] Text(50), [Snapshot Path] Text(100), [Status Recorded as on] Date)", 128S)
                 LDhDbCon.execute("Create table [tblSnapshotsACLInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(255), [Snapshot Name] Text(255), [Snapshot Path] Text(100), [User Name] Text(255), [Access Type] Text(10), [Permission] Text(255), [Is Inherited] Text(10), [Apply To] Text(50) , [Status Recorded as on] Date)", 128S)
-                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , 128S)
-                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , 128S)
-                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , 128S)
-                LDhDbCon.execute("Create Table [tblSnapshotMemoryInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255),[Snapshot Name] Text(255), [Startup Memory] Text(50), [Dynamic Memory Enabled] Text(50),[Minimum Memory] Text(50), [Maximum Memory] Text(50), [Memory Buffer] Text(50), [Memory Weight] Text(50), [Status Recorded as on] Date)", , 128S)
+                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create Table [tblSnapshotMemoryInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255),[Snapshot Name] Text(255), [Startup Memory] Text(50), [Dynamic Memory Enabled] Text(50),[Minimum Memory] Text(50), [Maximum Memory] Text(50), [Memory Buffer] Text(50), [Memory Weight] Text(50), [Status Recorded as on] Date)", , adExecuteNoRecords)
                 LDhDbCon.execute("Create Table [tblSnapshotNetworkInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255),[Snapshot Name] Text(255),[Adapter] Text(255), [Connection] Text(255), [Connection Type] Text(50), [MAC Address Spoofing] Text(50) , [DHCP Guard] Text(50) , [Router Guard] Text(50) , [Port Mirroring Mode] Text(100), [NIC Teaming] Text(50), [Status Recorded as on] Date)", 128S)
                 LDhDbCon.execute("Create Table [tblSnapshotReplicationInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [Snapshot Name] Text(255),[Replication Type] Text(100), [Replication State] Text(100), [Replication Health] Text(100), [Current Primary Server] Text(100), [Current Replica Server] Text(100), [Last synchronized at] Text(100), [Status Recorded as on] Date)", 128S)
                 LDhDbCon.execute("Create Table [tblSnapshotProcessorInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [Snapshot Name] Text(255),[Number of Processors] Text(50), [Virtual machine reserve (Percentage)] Text(20), [Virtual machine limit (Percentage)] Text(20), [Relative weight] Text(20), [Status Recorded as on] Date)", 128S)
                 LDhDbCon.execute("Create Table [tblSnapshotIntegrationInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [Snapshot Name] Text(255),[Operating system shutdown] Text(50), [Time synchronization] Text(50), [Data Exchange] Text(50),  [Heartbeat] Text(50), [Backup (Volume snapshot)] Text(50), [Status Recorded as on] Date)", 128S)
-                LDhDbCon.execute("Create Table [tblSnapshotManagementInfo] (DomainName Text(255), [Host Name] Text(255) , [VM Name] Text(255), [Snapshot Name] Text(255),[Automatic Start Action] Text(100), [Automatic Start Delay] Text(100), [Automatic Stop Action] Text(100),[Smart Paging File Location] Text(255), [System Type] Text(255), [Status Recorded as on] Date)", , 128S)
-                LDhDbCon.execute("Create Table [tblSnapshotAllInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(255), [Snapshot Name] Text(255), [Memory] memo, [Processor] memo,[Integration Services] memo,[Management Actions] memo,[Status Recorded as on] Date)", , 128S)
+                LDhDbCon.execute("Create Table [tblSnapshotManagementInfo] (DomainName Text(255), [Host Name] Text(255) , [VM Name] Text(255), [Snapshot Name] Text(255),[Automatic Start Action] Text(100), [Automatic Start Delay] Text(100), [Automatic Stop Action] Text(100),[Smart Paging File Location] Text(255), [System Type] Text(255), [Status Recorded as on] Date)", , adExecuteNoRecords)
+                LDhDbCon.execute("Create Table [tblSnapshotAllInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(255), [Snapshot Name] Text(255), [Memory] memo, [Processor] memo,[Integration Services] memo,[Management Actions] memo,[Status Recorded as on] Date)", , adExecuteNoRecords)
 
                 Call MakeDefaultTables(LDhDbCon)
                 LDhDbCon.execute("Create Table [tblADServers]" & _
@@ -254,9 +254,9 @@ Partial Public Class DataHandler
 
             Case "Replication"
                 LDhDbCon.execute("Create table [tblReplicationInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(100), [Replication Type] Text(100), [Replication State] Text(100), [Replication Health] Text(100), [Current Primary Server] Text(100), [Current Replica Server] Text(100), [Last synchronized at] Text(100), [Status Recorded as on] Date)", 128S)
-                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , 128S)
-                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , 128S)
-                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , 128S)
+                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
                 Call MakeDefaultTables(LDhDbCon)
                 LDhDbCon.execute("Create Table [tblADServers]" & _
                                 "       (DomainName Text(25), [Host Name] Text(65), [Server Type] Text(15))", , 128S)
@@ -264,9 +264,9 @@ Partial Public Class DataHandler
             Case "Networking"
                 LDhDbCon.execute("Create table [tblVMNetworkingStatus] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(255), [Adapter] Text(255), [Connection] Text(255), [Connection Type] Text(50), [IP Addresses] Text(255), [Status] Text(50), [Status Recorded as on] Date)", 128S)
                 LDhDbCon.execute("Create table [tblAdvancedFeatures] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [MAC address spoofing] Text(20), [DHCP guard] Text(20), [Router guard] Text(20), [Mirroring Mode] Text(50), [NIC Teaming] Text(20), [Status Recorded as on] Date)", 128S)
-                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , 128S)
-                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , 128S)
-                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , 128S)
+                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
                 Call MakeDefaultTables(LDhDbCon)
                 LDhDbCon.execute("Create Table [tblADServers]" & _
                                     "       (DomainName Text(25), [Host Name] Text(65), [Server Type] Text(15))", , 128S)
@@ -276,9 +276,9 @@ Partial Public Class DataHandler
                 ' percent, so they can be compared or summed without converting text. State and
                 ' status stay text.
                 LDhDbCon.execute("Create table [tblMemoryStatus] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(255), [Startup Memory (MB)] DOUBLE, [Dynamic Memory Enabled] Text(10),[Minimum Memory (MB)] DOUBLE, [Maximum Memory (MB)] DOUBLE, [Assigned Memory (MB)] DOUBLE, [Memory Demand (MB)] DOUBLE, [Status] Text(50), [Memory Buffer (%)] DOUBLE, [Memory Weight] DOUBLE, [Status Recorded as on] Date)", 128S)
-                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , 128S)
-                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , 128S)
-                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , 128S)
+                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
                 Call MakeDefaultTables(LDhDbCon)
                 LDhDbCon.execute("Create Table [tblADServers]" & _
                                     "       (DomainName Text(25), [Host Name] Text(65), [Server Type] Text(15))", , 128S)
@@ -286,9 +286,9 @@ Partial Public Class DataHandler
             Case "Summary"
                 LDhDbCon.execute("Create table [tblSummaryInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255),[State] Text(255), [Created Date] Text(50), [Clustered] Text(50), [Notes] Text(255),[Heartbeat] Text(50),[Number of Processors] Text(50), [Guest Operating System] Text(50), [DNS Name] Text(255),[Status Recorded as on] Date)", 128S)
                 LDhDbCon.execute("Create table [tblManagementInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255),[State] Text(255), [Automatic Start Action] Text(100), [Automatic Start Delay] Text(100), [Automatic Stop Action] Text(100),[Smart Paging File Location] Text(255),[Snapshot File Location] Text(255), [System Type] Text(255), [Status Recorded as on] Date)", 128S)
-                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , 128S)
-                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , 128S)
-                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , 128S)
+                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
                 Call MakeDefaultTables(LDhDbCon)
                 LDhDbCon.execute("Create Table [tblADServers]" & _
                                     "       (DomainName Text(25), [Host Name] Text(65), [Server Type] Text(15))", , 128S)
@@ -296,9 +296,9 @@ Partial Public Class DataHandler
                 LDhDbCon.execute("Create table [tblProcessorInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255),[State] Text(255), [Number of Processors] Text(50), [Role] Text(30), [Characteristics] Text(20), [Status] Text(50), [LoadPercentage] Text(20), [CurrentClockSpeed] Text(20), [ExternalBusClockSpeed] Text(20),  [Virtual machine reserve (Percentage)] Text(20), [Virtual machine limit (Percentage)] Text(20), [Relative weight] Text(20), [Number of NUMA nodes] Text(50), [Number of Sockets] Text(50),[Status Recorded as on] Date)", 128S)
                 LDhDbCon.execute("Create table [tblNUMATopology] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255),[State] Text(255), [MaxProcessorsPerNumaNode] Text(30), [MaxNumaNodesPerSocket] Text(30), [MaxMemoryPerNumaNode] Text(30),[Status Recorded as on] Date)", 128S)
                 LDhDbCon.execute("Create table [tblConfiguration] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(255),[Number of Processors] Text(50), [Number of NUMA nodes] Text(50), [Number of Sockets] Text(50), [Processor Compatibility] Text(30),[Status Recorded as on] Date)", 128S)
-                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , 128S)
-                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , 128S)
-                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , 128S)
+                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
                 Call MakeDefaultTables(LDhDbCon)
                 LDhDbCon.execute("Create Table [tblADServers]" & _
                                     "       (DomainName Text(25), [Host Name] Text(65), [Server Type] Text(15))", , 128S)
@@ -306,9 +306,9 @@ Partial Public Class DataHandler
             ' VMSettings has no data table of its own. Only the shared host-list tables, the
             ' MakeDefaultTables set and tblADServers are created.
             Case "VMSettings"
-                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , 128S)
-                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , 128S)
-                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , 128S)
+                LDhDbCon.execute("Create Table [tblServers](DomainName Text(255), [Host Name] Text(255), [Server Type] Text(15))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create table [tblDomainSummaryHostsList] (DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
+                LDhDbCon.execute("Create Table [tblProfileComputerList] ([Profile Name] Text(150), [Profile Type] Number, DomainName Text(255), [Host Name] Text(255))", , adExecuteNoRecords)
                 Call MakeDefaultTables(LDhDbCon)
                 LDhDbCon.execute("Create Table [tblADServers]" & _
                                     "       (DomainName Text(25), [Host Name] Text(65), [Server Type] Text(15))", , 128S)
@@ -329,12 +329,12 @@ Partial Public Class DataHandler
                 LDhDbCon.execute("Create table [tblIntegerationServices] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(255), [Operating system shutdown] Text(50), [Time synchronization] Text(50), [Data Exchange] Text(50),  [Heartbeat] Text(50), [Backup (Volume snapshot)] Text(50), [Status Recorded as on] Date)", 128S)
                 LDhDbCon.execute("Create table [tblHardDiskInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(255), [Hard Disk Name] Text(255), [Format] Text(20), [Type] Text(20), [Location] Text(255), [Maximum Disk Size (GB)] Double, [Current File Size (GB)] Double, [Parent Path] Text(255), [Status Recorded as on] Date)", 128S)
                 LDhDbCon.execute("Create table [tblSnapshotsInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(255), [Snapshot Name] Text(255), [Creation Time] Text(50), [Snapshot Path] Text(100), [Status Recorded as on] Date)", 128S)
-                LDhDbCon.execute("Create Table [tblSnapshotMemoryInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255),[Snapshot Name] Text(255), [Startup Memory] Text(50), [Dynamic Memory Enabled] Text(50),[Minimum Memory] Text(50), [Maximum Memory] Text(50), [Memory Buffer] Text(50), [Memory Weight] Text(50), [Status Recorded as on] Date)", , 128S)
+                LDhDbCon.execute("Create Table [tblSnapshotMemoryInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255),[Snapshot Name] Text(255), [Startup Memory] Text(50), [Dynamic Memory Enabled] Text(50),[Minimum Memory] Text(50), [Maximum Memory] Text(50), [Memory Buffer] Text(50), [Memory Weight] Text(50), [Status Recorded as on] Date)", , adExecuteNoRecords)
                 LDhDbCon.execute("Create Table [tblSnapshotNetworkInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255),[Snapshot Name] Text(255),[Adapter] Text(255), [Connection] Text(255), [Connection Type] Text(50), [MAC Address Spoofing] Text(50) , [DHCP Guard] Text(50) , [Router Guard] Text(50) , [Port Mirroring Mode] Text(100), [NIC Teaming] Text(50), [Status Recorded as on] Date)", 128S)
                 LDhDbCon.execute("Create Table [tblSnapshotReplicationInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [Snapshot Name] Text(255),[Replication Type] Text(100), [Replication State] Text(100), [Replication Health] Text(100), [Current Primary Server] Text(100), [Current Replica Server] Text(100), [Last synchronized at] Text(100), [Status Recorded as on] Date)", 128S)
                 LDhDbCon.execute("Create Table [tblSnapshotProcessorInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [Snapshot Name] Text(255),[Number of Processors] Text(50), [Virtual machine reserve (Percentage)] Text(20), [Virtual machine limit (Percentage)] Text(20), [Relative weight] Text(20), [Status Recorded as on] Date)", 128S)
                 LDhDbCon.execute("Create Table [tblSnapshotIntegrationInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [Snapshot Name] Text(255),[Operating system shutdown] Text(50), [Time synchronization] Text(50), [Data Exchange] Text(50),  [Heartbeat] Text(50), [Backup (Volume snapshot)] Text(50), [Status Recorded as on] Date)", 128S)
-                LDhDbCon.execute("Create Table [tblSnapshotManagementInfo] (DomainName Text(255), [Host Name] Text(255) , [VM Name] Text(255), [Snapshot Name] Text(255),[Automatic Start Action] Text(100), [Automatic Start Delay] Text(100), [Automatic Stop Action] Text(100),[Smart Paging File Location] Text(255), [System Type] Text(255), [Status Recorded as on] Date)", , 128S)
+                LDhDbCon.execute("Create Table [tblSnapshotManagementInfo] (DomainName Text(255), [Host Name] Text(255) , [VM Name] Text(255), [Snapshot Name] Text(255),[Automatic Start Action] Text(100), [Automatic Start Delay] Text(100), [Automatic Stop Action] Text(100),[Smart Paging File Location] Text(255), [System Type] Text(255), [Status Recorded as on] Date)", , adExecuteNoRecords)
                 LDhDbCon.execute("Create table [tblReplicationInfo] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(100), [Replication Type] Text(100), [Replication State] Text(100), [Replication Health] Text(100), [Current Primary Server] Text(100), [Current Replica Server] Text(100), [Last synchronized at] Text(100), [Status Recorded as on] Date)", 128S)
                 LDhDbCon.execute("Create table [tblVMNetworkingStatus] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [State] Text(255), [Adapter] Text(255), [Connection] Text(255), [Connection Type] Text(50), [IP Addresses] Text(255), [Status] Text(50), [Status Recorded as on] Date)", 128S)
                 LDhDbCon.execute("Create table [tblAdvancedFeatures] (DomainName Text(255), [Host Name] Text(255), [VM Name] Text(255), [MAC address spoofing] Text(20), [DHCP guard] Text(20), [Router guard] Text(20), [Mirroring Mode] Text(50), [NIC Teaming] Text(20), [Status Recorded as on] Date)", 128S)

@@ -105,41 +105,41 @@ Imports Hyper_V_Suite_Common
                     If DoesTableExist(sDBPath, "tblADDomains") Then
                         If Not (DoesColumnExist(sDBPath, "tblADDomains", "IsHost")) Then
                             ' 128 is adExecuteNoRecords: the DDL returns no recordset.
-                            objConn.execute("ALTER TABLE [tblADDomains] ADD COLUMN  [IsHost] Text(5)", , 128S)
+                            objConn.execute("ALTER TABLE [tblADDomains] ADD COLUMN  [IsHost] Text(5)", , adExecuteNoRecords)
                         End If
                     End If
                     If DoesTableExist(sDBPath, "tblADServers") Then
                         If Not (DoesColumnExist(sDBPath, "tblADServers", "IsHost")) Then
-                            objConn.execute("ALTER TABLE [tblADServers] ADD COLUMN  [IsHost] Text(5)", , 128S)
+                            objConn.execute("ALTER TABLE [tblADServers] ADD COLUMN  [IsHost] Text(5)", , adExecuteNoRecords)
                         End If
                     End If
                     If Not DoesTableExist(sDBPath, "tblHosts") Then
                         ' The column name contains a space, so any query on it must bracket [Host
                         ' Name].
-                        objConn.execute("Create Table [tblHosts] ([Host Name] Text(255),DomainName Text(255))", , 128S)
+                        objConn.execute("Create Table [tblHosts] ([Host Name] Text(255),DomainName Text(255))", , adExecuteNoRecords)
                     End If
                     objConn.Close()
                     objConn = Nothing
                 ElseIf sTable = "ServerList" Then
                     If DoesTableExist(sDBPath, "tblADDomains") Then
                         If Not (DoesColumnExist(sDBPath, "tblADDomains", "IsHost")) Then
-                            objConn.execute("ALTER TABLE [tblADDomains] ADD COLUMN  [IsHost] Text(5)", , 128S)
+                            objConn.execute("ALTER TABLE [tblADDomains] ADD COLUMN  [IsHost] Text(5)", , adExecuteNoRecords)
                         End If
                     End If
                     If DoesTableExist(sDBPath, "tblADServers") Then
                         If Not (DoesColumnExist(sDBPath, "tblADServers", "IsHost")) Then
-                            objConn.execute("ALTER TABLE [tblADServers] ADD COLUMN  [IsHost] Text(5)", , 128S)
+                            objConn.execute("ALTER TABLE [tblADServers] ADD COLUMN  [IsHost] Text(5)", , adExecuteNoRecords)
                         End If
                     End If
                     If Not DoesTableExist(sDBPath, "tblHosts") Then
-                        objConn.execute("Create Table [tblHosts] ([Host Name] Text(255),DomainName Text(255))", , 128S)
+                        objConn.execute("Create Table [tblHosts] ([Host Name] Text(255),DomainName Text(255))", , adExecuteNoRecords)
                     End If
                     objConn.Close()
                     objConn = Nothing
                 ElseIf sTable = "Summary" Then
                     If DoesTableExist(sDBPath, "tblSummaryInfo") Then
                         If DoesColumnExist(sDBPath, "tblSummaryInfo", "[Notes]") Then
-                            objConn.execute("alter Table [tblSummaryInfo] ALTER COLUMN [Notes] Text(255)", , 128S)
+                            objConn.execute("alter Table [tblSummaryInfo] ALTER COLUMN [Notes] Text(255)", , adExecuteNoRecords)
                         End If
                     End If
                     objConn.Close()

@@ -1734,14 +1734,14 @@ closeDatabaseConn:
                 objStatusDBCon = CreateObject("ADODB.Connection")
                 objStatusDBCon.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & vDatabaseName)
                 strReportName = vReportName
-                objStatusDBCon.Execute("insert into tblstatus ([Src], [ReportName], [ReportStatus],[ReportDate]) values('" & EscapeSqlText(vSrcName) & "','" & EscapeSqlText(strReportName) & "','" & EscapeSqlText(vStatus) & "','" & EscapeSqlText(vTime) & "')", , 128S)
+                objStatusDBCon.Execute("insert into tblstatus ([Src], [ReportName], [ReportStatus],[ReportDate]) values('" & EscapeSqlText(vSrcName) & "','" & EscapeSqlText(strReportName) & "','" & EscapeSqlText(vStatus) & "','" & EscapeSqlText(vTime) & "')", , adExecuteNoRecords)
                 objStatusDBCon.Close()
                 objStatusDBCon = Nothing
                 Return
             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.enumBackEndDatabase.MSSQL Then
                 If OpenDBConnectionEx(objStatusDBCon, vDatabaseName) = True Then
                     strReportName = vReportName
-                    objStatusDBCon.Execute("insert into [" & ADConnectionManager.GetSQLTablesName() & TableTimeStamp & "tblstatus] ([Src], [ReportName], [ReportStatus],[ReportDate]) values('" & EscapeSqlText(vSrcName) & "','" & EscapeSqlText(strReportName) & "','" & EscapeSqlText(vStatus) & "','" & EscapeSqlText(vTime) & "')", , 128S)
+                    objStatusDBCon.Execute("insert into [" & ADConnectionManager.GetSQLTablesName() & TableTimeStamp & "tblstatus] ([Src], [ReportName], [ReportStatus],[ReportDate]) values('" & EscapeSqlText(vSrcName) & "','" & EscapeSqlText(strReportName) & "','" & EscapeSqlText(vStatus) & "','" & EscapeSqlText(vTime) & "')", , adExecuteNoRecords)
                     CloseDBConnectionEx(objStatusDBCon)
                 End If
             End If

@@ -167,7 +167,7 @@ Partial Public Class BuiltinReports
                 ' Every value has its single quotes doubled before it goes into the SQL text, e.g.
                 ' Bob's becomes Bob''s. The first parameter is written to Src as text. Option 128
                 ' is adExecuteNoRecords, because the insert returns no rows.
-                objDBConn.Execute("insert into tblstatus ([Src], [ReportName], [ReportStatus],[ReportDate]) values('" & Replace(CStr(objADOConn), "'", "''") & "','" & Replace(mstrReportName, "'", "''") & "','" & Replace(StrReportStatus, "'", "''") & "','" & Replace(StrReportDate, "'", "''") & "')", , 128S)
+                objDBConn.Execute("insert into tblstatus ([Src], [ReportName], [ReportStatus],[ReportDate]) values('" & Replace(CStr(objADOConn), "'", "''") & "','" & Replace(mstrReportName, "'", "''") & "','" & Replace(StrReportStatus, "'", "''") & "','" & Replace(StrReportDate, "'", "''") & "')", , adExecuteNoRecords)
 
                 objDBConn.Close()
                 objDBConn = Nothing
@@ -179,7 +179,7 @@ Partial Public Class BuiltinReports
                         mstrReportName = StrTableName
                         ' The table name is GetSQLTablesName() followed by "BR", e.g. prefix "X"
                         ' gives [XBRtblstatus].
-                        objDBConn.Execute("insert into [" & GetSQLTablesName() & "BR" & "tblstatus] ([Src], [ReportName], [ReportStatus],[ReportDate]) values('" & Replace(CStr(objADOConn), "'", "''") & "','" & Replace(mstrReportName, "'", "''") & "','" & Replace(StrReportStatus, "'", "''") & "','" & Replace(StrReportDate, "'", "''") & "')", , 128S)
+                        objDBConn.Execute("insert into [" & GetSQLTablesName() & "BR" & "tblstatus] ([Src], [ReportName], [ReportStatus],[ReportDate]) values('" & Replace(CStr(objADOConn), "'", "''") & "','" & Replace(mstrReportName, "'", "''") & "','" & Replace(StrReportStatus, "'", "''") & "','" & Replace(StrReportDate, "'", "''") & "')", , adExecuteNoRecords)
 
                         CloseDBConnectionEx(objDBConn)
                     End If

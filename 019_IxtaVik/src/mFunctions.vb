@@ -329,13 +329,13 @@ ErrHandler:
             blnStatus = OpenConnection(objCon, strReportDBName)
             If blnStatus = True Then
                 ' 128 is adExecuteNoRecords: the insert builds no recordset.
-                objCon.Execute("Insert into tblStatus ([Src], [ReportName], [ReportStatus],[ReportDate]) Values(" & Quotes(strHost) & "," & Quotes(strReportName) & "," & Quotes(strStatus) & "," & Quotes(strReportDate) & ")",, 128S)
+                objCon.Execute("Insert into tblStatus ([Src], [ReportName], [ReportStatus],[ReportDate]) Values(" & Quotes(strHost) & "," & Quotes(strReportName) & "," & Quotes(strStatus) & "," & Quotes(strReportDate) & ")",, adExecuteNoRecords)
                 CloseConnection(objCon)
             End If
         Else
             blnStatus = OpenDBConnectionEx(objCon, strReportDBName)
             If blnStatus = True Then
-                objCon.Execute("Insert into [" & GetSQLTablesPrefixName(ReportName, TimeStamp) & "tblStatus] ([Src], [ReportName], [ReportStatus],[ReportDate])" & " Values(" & Quotes(strHost) & "," & Quotes(strReportName) & "," & Quotes(strStatus) & "," & Quotes(strReportDate) & ")",, 128S)
+                objCon.Execute("Insert into [" & GetSQLTablesPrefixName(ReportName, TimeStamp) & "tblStatus] ([Src], [ReportName], [ReportStatus],[ReportDate])" & " Values(" & Quotes(strHost) & "," & Quotes(strReportName) & "," & Quotes(strStatus) & "," & Quotes(strReportDate) & ")",, adExecuteNoRecords)
                 CloseDBConnectionEx(objCon)
             End If
         End If
@@ -376,14 +376,14 @@ ErrHandler:
         If ADConnectionManager.BackEndDatabase = 0 Then
             objCon = CreateObject("ADODB.Connection")
             If OpenConnection(objCon, strReportDBName) Then
-                objCon.Execute("Insert into tblStatus ([Src], [ReportName], [ReportStatus],[ReportDate]) Values(" & Quotes(strHostName) & "," & Quotes(strReportName) & "," & Quotes(strStatus) & "," & Quotes(strDate) & ")",, 128S)
+                objCon.Execute("Insert into tblStatus ([Src], [ReportName], [ReportStatus],[ReportDate]) Values(" & Quotes(strHostName) & "," & Quotes(strReportName) & "," & Quotes(strStatus) & "," & Quotes(strDate) & ")",, adExecuteNoRecords)
                 CloseConnection(objCon)
             End If
         Else
             If OpenDBConnectionEx(objCon, strReportDBName) Then
                 ' A Nothing strResName adds no text, so the table name becomes the
                 ' GetSQLTablesName prefix followed directly by "tblStatus".
-                objCon.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & strResName & "tblStatus] ([Src], [ReportName], [ReportStatus],[ReportDate])" & " Values(" & Quotes(strHostName) & "," & Quotes(strReportName) & "," & Quotes(strStatus) & "," & Quotes(strDate) & ")",, 128S)
+                objCon.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & strResName & "tblStatus] ([Src], [ReportName], [ReportStatus],[ReportDate])" & " Values(" & Quotes(strHostName) & "," & Quotes(strReportName) & "," & Quotes(strStatus) & "," & Quotes(strDate) & ")",, adExecuteNoRecords)
                 CloseDBConnectionEx(objCon)
             End If
 
@@ -420,14 +420,14 @@ ErrHandler:
         If ADConnectionManager.BackEndDatabase = 0 Then
             objCon = CreateObject("ADODB.Connection")
             If OpenConnection(objCon, strReportDBName) Then
-                objCon.Execute("Insert into tblStatus ([Src], [ReportName], [ReportStatus]) Values(" & Quotes(strHostName) & "," & Quotes(strReportName) & "," & Quotes(strStatus) & ")",, 128S)
+                objCon.Execute("Insert into tblStatus ([Src], [ReportName], [ReportStatus]) Values(" & Quotes(strHostName) & "," & Quotes(strReportName) & "," & Quotes(strStatus) & ")",, adExecuteNoRecords)
                 CloseConnection(objCon)
             End If
         Else
             If OpenDBConnectionEx(objCon, strReportDBName) Then
                 ' On the non-zero back end this writes to EnumerationtblStatus, not tblStatus.
                 ' Neither branch sets ReportDate.
-                objCon.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & "EnumerationtblStatus] ([Src], [ReportName], [ReportStatus])" & " Values(" & Quotes(strHostName) & "," & Quotes(strReportName) & "," & Quotes(strStatus) & ")",, 128S)
+                objCon.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & "EnumerationtblStatus] ([Src], [ReportName], [ReportStatus])" & " Values(" & Quotes(strHostName) & "," & Quotes(strReportName) & "," & Quotes(strStatus) & ")",, adExecuteNoRecords)
                 CloseDBConnectionEx(objCon)
             End If
 

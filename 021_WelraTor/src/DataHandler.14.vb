@@ -61,24 +61,24 @@ Partial Public Class DataHandler
                 ' Each insert gives its values by position with no column list, so they depend on
                 ' the column order of tblPrimaryKeyList. Option 128 is adExecuteNoRecords, so no
                 ' recordset is returned.
-                cmd.execute("insert into tblPrimaryKeyList values ('Domains-Shares','Standard','Host Name','Share Name','Path','User Name','Security','','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('Shares and Resources-Shares','Server','Share Name','Path','','','','','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('Shares and Resources-Current Sessions','Server','Client','User','','','','','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('Shares and Resources-Open Files','Server','Share Name','Folder or File Path','Folder or File Name','','','','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('Shares and Resources-Others','Server','Resource Name','','','','','','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('Shares and Resources-Printers','Server','Printer Name','Share Name','','','','','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('List of permissions for specific users and groups on folders','Built-in','Folderpath','b','c','d','','','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('List of permissions for folders','Built-in','Folderpath','','','','','','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('List of all permissions for folders (Inherited & Explicit)','Built-in','Folderpath','b','c','d','','','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('List of permissions for specific users and groups on files','Built-in','Folder or File Path','b','c','d','','','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('List of permissions for files','Built-in','Folder or File Path','','','','','','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('List of effective permissions for users and groups on folders','Built-in','Folder Path','Sub-Folders','Owner','User/Group Name','Type (Inherited & Explicit)','Effective Permissions','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('List of effective permissions for users and groups on files','Built-in','Folder or File Path','','','','','','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('List of effective permissions for specific users and groups on folders','Built-in','Folder Path','Sub-Folders','Owner','User/Group Name','Type (Inherited & Explicit)','Effective Permissions','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('List of effective permissions for specific users and groups on files','Built-in','Folder or File Path','Folder or File Name','Folder or File Type','Owner','User/Group Name','Type (Inherited & Explicit)','Effective Permissions','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('List of Shares','Built-in','Domain or Server','Share Name','','','','','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('List of Shares with permissions','Built-in','Domain or Server','Share Name','','','','','','','','')", , 128)
-                cmd.execute("insert into tblPrimaryKeyList values ('List of printers','Built-in','Domain or Server','Printer Name','c','d','','','','','','')", , 128)
+                cmd.execute("insert into tblPrimaryKeyList values ('Domains-Shares','Standard','Host Name','Share Name','Path','User Name','Security','','','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('Shares and Resources-Shares','Server','Share Name','Path','','','','','','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('Shares and Resources-Current Sessions','Server','Client','User','','','','','','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('Shares and Resources-Open Files','Server','Share Name','Folder or File Path','Folder or File Name','','','','','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('Shares and Resources-Others','Server','Resource Name','','','','','','','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('Shares and Resources-Printers','Server','Printer Name','Share Name','','','','','','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('List of permissions for specific users and groups on folders','Built-in','Folderpath','b','c','d','','','','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('List of permissions for folders','Built-in','Folderpath','','','','','','','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('List of all permissions for folders (Inherited & Explicit)','Built-in','Folderpath','b','c','d','','','','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('List of permissions for specific users and groups on files','Built-in','Folder or File Path','b','c','d','','','','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('List of permissions for files','Built-in','Folder or File Path','','','','','','','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('List of effective permissions for users and groups on folders','Built-in','Folder Path','Sub-Folders','Owner','User/Group Name','Type (Inherited & Explicit)','Effective Permissions','','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('List of effective permissions for users and groups on files','Built-in','Folder or File Path','','','','','','','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('List of effective permissions for specific users and groups on folders','Built-in','Folder Path','Sub-Folders','Owner','User/Group Name','Type (Inherited & Explicit)','Effective Permissions','','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('List of effective permissions for specific users and groups on files','Built-in','Folder or File Path','Folder or File Name','Folder or File Type','Owner','User/Group Name','Type (Inherited & Explicit)','Effective Permissions','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('List of Shares','Built-in','Domain or Server','Share Name','','','','','','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('List of Shares with permissions','Built-in','Domain or Server','Share Name','','','','','','','','')", , adExecuteNoRecords)
+                cmd.execute("insert into tblPrimaryKeyList values ('List of printers','Built-in','Domain or Server','Printer Name','c','d','','','','','','')", , adExecuteNoRecords)
             End If
         End With
         Finally
@@ -92,17 +92,17 @@ Partial Public Class DataHandler
     ''' </summary>
     Public Sub MakeDefaultSQLTables(ByRef ObjSqlConnection As Object, ByVal stDBName As String)
         Try
-            ObjSqlConnection.Execute("Create Table [tblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber bigint, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , 128)
+            ObjSqlConnection.Execute("Create Table [tblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber bigint, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , adExecuteNoRecords)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTables")
         End Try
         Try
-            ObjSqlConnection.Execute("Create Table [tblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , 128)
+            ObjSqlConnection.Execute("Create Table [tblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , adExecuteNoRecords)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTables")
         End Try
         Try
-            ObjSqlConnection.Execute("Create Table [tblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , 128)
+            ObjSqlConnection.Execute("Create Table [tblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , adExecuteNoRecords)
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, MODULE_NAME, "MakeDefaultSQLTables")

@@ -42,7 +42,7 @@ Partial Public Class DataHandler
                 Quotes("Domains-Summary") & _
                 ")"
             ' 128 is the ADO adExecuteNoRecords option, since the insert returns no rows.
-            tmpConn.execute(strSQL, , 128)
+            tmpConn.execute(strSQL, , adExecuteNoRecords)
             tmpRs.MoveNext()
         Loop
         tmpRs.Close()
@@ -81,7 +81,7 @@ Partial Public Class DataHandler
             End If
             ' strSQL stays Nothing for a skipped row, and Len(Nothing) is 0, so nothing runs.
             If Len(strSQL) > 0 Then
-                tmpConn.execute(strSQL, , 128)
+                tmpConn.execute(strSQL, , adExecuteNoRecords)
             End If
             tmpRs.MoveNext()
         Loop
@@ -99,7 +99,7 @@ Partial Public Class DataHandler
                     Quotes("Domains-Summary") & ", " & _
                     Quotes(tmpRs("TaskName").Value) & _
                     ")"
-                tmpConn.execute(strSQL, , 128)
+                tmpConn.execute(strSQL, , adExecuteNoRecords)
             End If
             tmpRs.MoveNext()
         Loop
@@ -138,7 +138,7 @@ errHandler:
                         Quotes(tmpRs("Host Name").Value) & ", " & _
                         Quotes("Domains-Summary") & _
                         ")"
-                    tmpConn.execute(strSQL, , 128)
+                    tmpConn.execute(strSQL, , adExecuteNoRecords)
                     tmpRs.MoveNext()
                 Loop
                 tmpRs.Close()
@@ -160,7 +160,7 @@ errHandler:
                             Quotes("Domains-Summary") & ", " & _
                             Quotes(tmpRs("TaskName").Value) & _
                             ")"
-                        tmpConn.execute(strSQL, , 128)
+                        tmpConn.execute(strSQL, , adExecuteNoRecords)
                     End If
                     tmpRs.MoveNext()
                 Loop

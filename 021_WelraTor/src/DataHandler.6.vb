@@ -24,7 +24,7 @@ Partial Public Class DataHandler
         ' EOF and BOF are both true only when the query returned no rows.
         If rs.EOF And rs.bof Then
             ' 128 is adExecuteNoRecords, so ADO builds no recordset for the insert.
-            cn.execute("insert into [tblTipSetting] values ('Y')", , 128S)
+            cn.execute("insert into [tblTipSetting] values ('Y')", , adExecuteNoRecords)
         End If
         rs.close()
 
@@ -38,22 +38,22 @@ Partial Public Class DataHandler
         ' All five checks read the same recordset opened before any insert, so either all five
         ' rows are added or none.
         If rs.EOF And rs.bof Then
-            cn.execute("insert into tblCustomPropertySettings values ('ShowActionPane','Y')", , 128S)
+            cn.execute("insert into tblCustomPropertySettings values ('ShowActionPane','Y')", , adExecuteNoRecords)
         End If
 
         If rs.EOF And rs.bof Then
-            cn.execute("insert into tblCustomPropertySettings values ('AutoHideMode','Y')", , 128S)
+            cn.execute("insert into tblCustomPropertySettings values ('AutoHideMode','Y')", , adExecuteNoRecords)
         End If
 
         If rs.EOF And rs.bof Then
-            cn.execute("insert into tblCustomPropertySettings values ('ActionPaneAlertMSG','Y')", , 128S)
+            cn.execute("insert into tblCustomPropertySettings values ('ActionPaneAlertMSG','Y')", , adExecuteNoRecords)
         End If
 
         If rs.EOF And rs.bof Then
-            cn.execute("insert into tblCustomPropertySettings values ('ShowConfigPane','Y')", , 128S)
+            cn.execute("insert into tblCustomPropertySettings values ('ShowConfigPane','Y')", , adExecuteNoRecords)
         End If
         If rs.EOF And rs.bof Then
-            cn.execute("insert into tblCustomPropertySettings values ('Startup','Y')", , 128S)
+            cn.execute("insert into tblCustomPropertySettings values ('Startup','Y')", , adExecuteNoRecords)
         End If
         rs.close()
         rs = Nothing

@@ -196,7 +196,7 @@ Private Function ExportToMdb() As Boolean
         Obj_MDBConnect.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & MStrAccessFile)
 
         If Obj_MDBConnect.State Then
-            Obj_MDBConnect.execute(MStrSQL, , CShort(128))
+            Obj_MDBConnect.execute(MStrSQL, , adExecuteNoRecords)
         End If
     End If
 L0:

@@ -14,16 +14,16 @@ Partial Public Class DataHandler
             'creating table to store error log
             If ObjectExists(ObjSqlConnection, mGlob.GetSQLTablesPrefixName(ResourceName, TimeStampName) & "tblError") = False Then
                 ' Option 128 tells ADO the statement returns no records.
-                ObjSqlConnection.Execute("Create Table [" & mGlob.GetSQLTablesPrefixName(ResourceName, TimeStampName) & "tblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber bigint, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , 128S)
+                ObjSqlConnection.Execute("Create Table [" & mGlob.GetSQLTablesPrefixName(ResourceName, TimeStampName) & "tblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber bigint, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , adExecuteNoRecords)
             End If
 
             'creating table to store Report Execution Status
             If ObjectExists(ObjSqlConnection, mGlob.GetSQLTablesPrefixName(ResourceName, TimeStampName) & "tblStatus") = False Then
-                ObjSqlConnection.Execute("Create Table [" & mGlob.GetSQLTablesPrefixName(ResourceName, TimeStampName) & "tblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , 128S)
+                ObjSqlConnection.Execute("Create Table [" & mGlob.GetSQLTablesPrefixName(ResourceName, TimeStampName) & "tblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , adExecuteNoRecords)
             End If
 
             If ObjectExists(ObjSqlConnection, mGlob.GetSQLTablesPrefixName(ResourceName, TimeStampName) & "tblComparison") = False Then
-                ObjSqlConnection.Execute("Create Table [" & mGlob.GetSQLTablesPrefixName(ResourceName, TimeStampName) & "tblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , 128S)
+                ObjSqlConnection.Execute("Create Table [" & mGlob.GetSQLTablesPrefixName(ResourceName, TimeStampName) & "tblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , adExecuteNoRecords)
             End If
 
         Catch ex As Exception

@@ -317,7 +317,7 @@ ErrorHandler:
             If OpenConnection(ADOCn, strDBName) Then
 
                 'This Query is used to set the Report Status
-                ADOCn.Execute("insert into tblstatus ([Folder Path], [ReportName], [ReportStatus],[CurrentWindowHandle],[ReportDate])  values('" & Replace(strFolderPath, "'", "''") & "','" & Replace(strReportName, "'", "''") & "','" & Replace(strStatus, "'", "''") & "','" & Replace(strCurrentWindowHandle, "'", "''") & "'," & Quotes(ReportDate) & ")", , 128S)
+                ADOCn.Execute("insert into tblstatus ([Folder Path], [ReportName], [ReportStatus],[CurrentWindowHandle],[ReportDate])  values('" & Replace(strFolderPath, "'", "''") & "','" & Replace(strReportName, "'", "''") & "','" & Replace(strStatus, "'", "''") & "','" & Replace(strCurrentWindowHandle, "'", "''") & "'," & Quotes(ReportDate) & ")", , adExecuteNoRecords)
                 CloseConnection(ADOCn)
 
             End If
@@ -326,7 +326,7 @@ ErrorHandler:
             If OpenDBConnectionEx(ADOCn, strDBName) Then
                 ' Same insert as the Access branch, aimed at the prefixed and timestamped status
                 ' table.
-                ADOCn.Execute("insert into [" & GetSQLTablesName() & _dataHandler.Gstr_TableTimeStamp & "tblstatus] ([Folder Path], [ReportName], [ReportStatus],[CurrentWindowHandle],[ReportDate])  values('" & Replace(strFolderPath, "'", "''") & "','" & Replace(strReportName, "'", "''") & "','" & Replace(strStatus, "'", "''") & "','" & Replace(strCurrentWindowHandle, "'", "''") & "'," & Quotes(ReportDate) & ")", , 128S)
+                ADOCn.Execute("insert into [" & GetSQLTablesName() & _dataHandler.Gstr_TableTimeStamp & "tblstatus] ([Folder Path], [ReportName], [ReportStatus],[CurrentWindowHandle],[ReportDate])  values('" & Replace(strFolderPath, "'", "''") & "','" & Replace(strReportName, "'", "''") & "','" & Replace(strStatus, "'", "''") & "','" & Replace(strCurrentWindowHandle, "'", "''") & "'," & Quotes(ReportDate) & ")", , adExecuteNoRecords)
                 CloseDBConnectionEx(ADOCn)
             End If
         End If

@@ -310,7 +310,7 @@ L1:
                 If OpenConnection(mdbCats, strDBPath) Then
 
                     'CreateNew Table for the report based on the String
-                    mdbCats.execute(Str_QueryString, , 128S)
+                    mdbCats.execute(Str_QueryString, , adExecuteNoRecords)
 
                     ''Select Data from source table to add in destination Table in MDB
 

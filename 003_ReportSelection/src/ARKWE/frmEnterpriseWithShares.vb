@@ -38,7 +38,7 @@ Partial Public Class frmEnterpriseWithShares
                     ' after the insert below; it is deleted only once the recordset is open, so a tab
                     ' whose recordset does not open keeps its row. Option 128 runs the statement
                     ' without returning records.
-                    rcnTempScheduleInfo.Execute("Delete from tblSchedules where [STab] = " & Quotes(strScheduleName), , 128)
+                    rcnTempScheduleInfo.Execute("Delete from tblSchedules where [STab] = " & Quotes(strScheduleName), , adExecuteNoRecords)
                     'Update the record
                     rstTempSchedules.AddNew()
                     ' The "1=2" query opens an empty recordset used only for AddNew. It is closed
@@ -389,7 +389,7 @@ Errhand:
         ' recordset did not. The saved list is replaced, not merged.
         If (booConnected = True) Then
             'Delete all the rows for the domain
-            rcnReportInfo.Execute("Delete from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & strTableExtn & "tblDomainSummaryHostsList] where DomainName = " & Quotes(pstrDomainName), , 128)
+            rcnReportInfo.Execute("Delete from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & strTableExtn & "tblDomainSummaryHostsList] where DomainName = " & Quotes(pstrDomainName), , adExecuteNoRecords)
             If (rsopen = True) Then
                 ' Removing item 1 after each insert empties the caller's collection. The
                 ' collection is left untouched only when the recordset did not open.

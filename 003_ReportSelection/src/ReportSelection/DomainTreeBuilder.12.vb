@@ -145,11 +145,11 @@ ErrHandler:
             If OpenConnection(lConn, GObj_DataHandler.DbName("Filter")) Then
                 ' The update has no WHERE clause, so every row in tblTipSetting gets the same
                 ' value. &H80 is adExecuteNoRecords, so no recordset is built.
-                lConn.Execute("Update [tblTipSetting] set ShowTips = '" & IIf(blnTipSetting = True, "Y", "N") & "'", , &H80S)
+                lConn.Execute("Update [tblTipSetting] set ShowTips = '" & IIf(blnTipSetting = True, "Y", "N") & "'", , adExecuteNoRecords)
                 CloseConnection(lConn)
             End If
         ElseIf OpenDBConnectionEx(lConn, GObj_DataHandler.SingleSQLDbName("Filter")) Then
-            lConn.Execute("Update [" & GetSQLTablesName() & GObj_DataHandler.GetTableResName("Filter") & "tblTipSetting] set ShowTips = '" & IIf(blnTipSetting = True, "Y", "N") & "'", , &H80S)
+            lConn.Execute("Update [" & GetSQLTablesName() & GObj_DataHandler.GetTableResName("Filter") & "tblTipSetting] set ShowTips = '" & IIf(blnTipSetting = True, "Y", "N") & "'", , adExecuteNoRecords)
             CloseDBConnectionEx(lConn)
         End If
 CloseObjects:
@@ -228,7 +228,7 @@ ErrHandler:
             ' The delete runs before the insert, so the call replaces earlier rows for the same
             ' key. If the recordset did not open, the old rows are still deleted and no row is
             ' written.
-            lConn.Execute(strSQL, , &H80S)
+            lConn.Execute(strSQL, , adExecuteNoRecords)
 
             If blnRecordset Then
                 lRs.AddNew()

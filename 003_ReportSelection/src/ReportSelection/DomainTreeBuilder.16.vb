@@ -48,14 +48,14 @@ Partial Module DomainTreeBuilder
                     ' 128 is ADO's adExecuteNoRecords, so no recordset is built for the delete.
                     ' This runs before the source is read, so a failed read still leaves the
                     ' destination cleared.
-                    ConnDestination.Execute("Delete from " & strReportTable, , 128S)
+                    ConnDestination.Execute("Delete from " & strReportTable, , adExecuteNoRecords)
                 Else
                     ' Any other type reads every source row and deletes only the destination rows
                     ' of the named task.
                     strTempTable = "tblScheduledReports"
                     strReportTable = strTempTable
                     strSQL = "Select * from " & strTempTable
-                    ConnDestination.Execute("Delete from " & strReportTable & " Where [TaskName] =" & Quotes(strTaskName), , 128S)
+                    ConnDestination.Execute("Delete from " & strReportTable & " Where [TaskName] =" & Quotes(strTaskName), , adExecuteNoRecords)
                 End If
 
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then

@@ -30,12 +30,12 @@ Namespace ReportSelection
                         selectSql = "Select * from " & scheduleTable & " Where [TaskName] = " & Quotes(taskName)
                         ' 128 is adExecuteNoRecords, which tells ADO the statement returns no
                         ' rows.
-                        targetConnection.Execute("Delete from " & scheduleTarget, , 128S)
+                        targetConnection.Execute("Delete from " & scheduleTarget, , adExecuteNoRecords)
                     Else
                         scheduleTable = "tblSchedules"
                         scheduleTarget = scheduleTable
                         selectSql = "Select * from " & scheduleTable
-                        targetConnection.Execute("Delete from " & scheduleTarget & " Where [TaskName] =" & Quotes(taskName), , 128S)
+                        targetConnection.Execute("Delete from " & scheduleTarget & " Where [TaskName] =" & Quotes(taskName), , adExecuteNoRecords)
                     End If
                     If mGlob.OpenRecordSet(list, selectSql, sourceConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient) Then
                         Do While Not list.EOF
@@ -76,8 +76,8 @@ Namespace ReportSelection
                             hostsListTarget = hostsListTable
                             selectSql = "Select * from " & scanOptionTable & " Where [TaskName] = " & Quotes(taskName)
                             hostsSelectSql = "Select * from " & hostsListTable & " Where [TaskName] = " & Quotes(taskName)
-                            targetConnection.Execute("Delete from " & scanOptionTarget, , 128S)
-                            targetConnection.Execute("Delete from " & hostsListTarget, , 128S)
+                            targetConnection.Execute("Delete from " & scanOptionTarget, , adExecuteNoRecords)
+                            targetConnection.Execute("Delete from " & hostsListTarget, , adExecuteNoRecords)
                         Else
                             scanOptionTable = "tblDomainScanOption"
                             scanOptionTarget = scanOptionTable
@@ -85,8 +85,8 @@ Namespace ReportSelection
                             hostsListTarget = hostsListTable
                             selectSql = "Select * from " & scanOptionTable
                             hostsSelectSql = "Select * from " & hostsListTable
-                            targetConnection.Execute("Delete from " & scanOptionTarget & " Where [TaskName] =" & Quotes(taskName), , 128S)
-                            targetConnection.Execute("Delete from " & hostsListTarget & " Where [TaskName] =" & Quotes(taskName), , 128S)
+                            targetConnection.Execute("Delete from " & scanOptionTarget & " Where [TaskName] =" & Quotes(taskName), , adExecuteNoRecords)
+                            targetConnection.Execute("Delete from " & hostsListTarget & " Where [TaskName] =" & Quotes(taskName), , adExecuteNoRecords)
                         End If
                         If mGlob.OpenRecordSet(list, selectSql, sourceConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient) Then
                             Do While Not list.EOF
@@ -115,12 +115,12 @@ Namespace ReportSelection
                             hostInputTable = "tblReportHostInputSettings"
                             hostInputTarget = "tblReportHostInputSettings"
                             hostInputSql = "SELECT * FROM " & hostInputTable & " WHERE [TaskName] = " & Quotes(taskName)
-                            targetConnection.Execute("DELETE FROM " & hostInputTarget, , 128S)
+                            targetConnection.Execute("DELETE FROM " & hostInputTarget, , adExecuteNoRecords)
                         Else
                             hostInputTable = "tblReportHostInputSettings"
                             hostInputTarget = "tblReportHostInputSettings"
                             hostInputSql = "SELECT * FROM " & hostInputTable
-                            targetConnection.Execute("DELETE FROM " & hostInputTarget & " WHERE [TaskName] =" & Quotes(taskName), , 128S)
+                            targetConnection.Execute("DELETE FROM " & hostInputTarget & " WHERE [TaskName] =" & Quotes(taskName), , adExecuteNoRecords)
                         End If
                         If mGlob.OpenRecordSet(list, hostInputSql, sourceConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient) Then
                             Do While Not list.EOF

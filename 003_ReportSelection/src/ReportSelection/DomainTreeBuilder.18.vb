@@ -47,10 +47,10 @@ Partial Module DomainTreeBuilder
                     strHostsSql = "Select * from " & starGroupMembersTable & " Where [TaskName] = " & Quotes(strTaskName)
                     strOptionsSql = "SELECT * FROM " & starReportTable & " WHERE [TaskName] = " & Quotes(strTaskName)
                     ' 128 is ADO adExecuteNoRecords, so the delete returns no recordset.
-                    cnTarget.Execute("Delete from " & starSearchTable1, , 128S)
-                    cnTarget.Execute("Delete from " & starSearchTable, , 128S)
-                    cnTarget.Execute("Delete from " & starGroupMembersTable, , 128S)
-                    cnTarget.Execute("DELETE FROM " & starReportTable & "", , 128S)
+                    cnTarget.Execute("Delete from " & starSearchTable1, , adExecuteNoRecords)
+                    cnTarget.Execute("Delete from " & starSearchTable, , adExecuteNoRecords)
+                    cnTarget.Execute("Delete from " & starGroupMembersTable, , adExecuteNoRecords)
+                    cnTarget.Execute("DELETE FROM " & starReportTable & "", , adExecuteNoRecords)
                 Else
                     strAccountsSql = "Select * from " & starSearchTable1
                     strFoldersSql = "Select * from " & starSearchTable
@@ -58,10 +58,10 @@ Partial Module DomainTreeBuilder
                     strOptionsSql = "SELECT * FROM " & starReportTable & ""
                     ' The named task's rows are deleted before the inserts, so copying the same
                     ' task twice does not double its rows.
-                    If blnCopyAccounts Then cnTarget.Execute("Delete from " & starSearchTable1 & " Where [TaskName] =" & Quotes(strTaskName), , 128S)
-                    If blnCopyFolders Then cnTarget.Execute("Delete from " & starSearchTable & " Where [TaskName] =" & Quotes(strTaskName), , 128S)
-                    cnTarget.Execute("Delete from " & starGroupMembersTable & " Where [TaskName] =" & Quotes(strTaskName), , 128S)
-                    cnTarget.Execute("DELETE FROM " & starReportTable & " WHERE [TaskName] = " & Quotes(strTaskName) & "", , 128S)
+                    If blnCopyAccounts Then cnTarget.Execute("Delete from " & starSearchTable1 & " Where [TaskName] =" & Quotes(strTaskName), , adExecuteNoRecords)
+                    If blnCopyFolders Then cnTarget.Execute("Delete from " & starSearchTable & " Where [TaskName] =" & Quotes(strTaskName), , adExecuteNoRecords)
+                    cnTarget.Execute("Delete from " & starGroupMembersTable & " Where [TaskName] =" & Quotes(strTaskName), , adExecuteNoRecords)
+                    cnTarget.Execute("DELETE FROM " & starReportTable & " WHERE [TaskName] = " & Quotes(strTaskName) & "", , adExecuteNoRecords)
                 End If
 
                 If OpenRecordSet(rsSource, strOptionsSql, cnSource, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient) Then

@@ -50,8 +50,8 @@ Partial Module DomainTreeBuilder
                     r_strSQL = "Select * from " & r_tblCriteria1 & " Where [TaskName] = " & Quotes(TaskName)
                     s_strSQL = "Select * from " & r_tblcriteria2 & " Where [TaskName] = " & Quotes(TaskName)
                     ' 128 is adExecuteNoRecords, so ADO builds no recordset for the delete.
-                    TempConn.Execute("Delete from " & s_tblCriteria1, , 128S)
-                    TempConn.Execute("Delete from " & s_tblcriteria2, , 128S)
+                    TempConn.Execute("Delete from " & s_tblCriteria1, , adExecuteNoRecords)
+                    TempConn.Execute("Delete from " & s_tblcriteria2, , adExecuteNoRecords)
                 Else
                     r_tblCriteria1 = "tblCriteria1"
                     s_tblCriteria1 = r_tblCriteria1
@@ -60,8 +60,8 @@ Partial Module DomainTreeBuilder
 
                     r_strSQL = "Select * from " & r_tblCriteria1
                     s_strSQL = "Select * from " & r_tblcriteria2
-                    TempConn.Execute("Delete from " & s_tblCriteria1 & " Where [TaskName] =" & Quotes(TaskName), , 128S)
-                    TempConn.Execute("Delete from " & s_tblcriteria2 & " Where [TaskName] =" & Quotes(TaskName), , 128S)
+                    TempConn.Execute("Delete from " & s_tblCriteria1 & " Where [TaskName] =" & Quotes(TaskName), , adExecuteNoRecords)
+                    TempConn.Execute("Delete from " & s_tblcriteria2 & " Where [TaskName] =" & Quotes(TaskName), , adExecuteNoRecords)
                 End If
 
                 If OpenRecordSet(CriteriaRst, r_strSQL, DestinationConn) Then
@@ -147,13 +147,13 @@ Handle_Err:
                     s_tbltCustomList = tbltCustomList
 
                     r_strSQL = "Select * from " & tbltCustomList & " Where [TaskName] = " & Quotes("Task")
-                    TempConn.Execute("Delete from " & s_tbltCustomList, , 128S)
+                    TempConn.Execute("Delete from " & s_tbltCustomList, , adExecuteNoRecords)
                 Else
                     tbltCustomList = "tbltCustomList"
                     s_tbltCustomList = tbltCustomList
 
                     r_strSQL = "Select * from " & tbltCustomList
-                    TempConn.Execute("Delete from " & s_tbltCustomList & " Where [TaskName] =" & Quotes("Task"), , 128S)
+                    TempConn.Execute("Delete from " & s_tbltCustomList & " Where [TaskName] =" & Quotes("Task"), , adExecuteNoRecords)
                 End If
 
                 If OpenRecordSet(CustomListRst, r_strSQL, DestinationConn) Then

@@ -96,9 +96,9 @@ Partial Module DomainTreeBuilder
                     strSID = CStr(IIf(blnIncludeSID, "Y", "N"))
 
                     If BackEndDatabase = 0 Then
-                        objConn.Execute("DELETE FROM [tblFolderPermReportLevelOptions] WHERE [ReportID] = " & Quotes(strReportID), , 128)
+                        objConn.Execute("DELETE FROM [tblFolderPermReportLevelOptions] WHERE [ReportID] = " & Quotes(strReportID), , adExecuteNoRecords)
                     Else
-                        objConn.Execute("DELETE FROM [" & GetSQLTablesName() & strResName & "tblFolderPermReportLevelOptions] WHERE [ReportID] = " & Quotes(strReportID), , 128)
+                        objConn.Execute("DELETE FROM [" & GetSQLTablesName() & strResName & "tblFolderPermReportLevelOptions] WHERE [ReportID] = " & Quotes(strReportID), , adExecuteNoRecords)
                     End If
 
                     objRs.AddNew()

@@ -285,7 +285,7 @@ ErrorHandler:
             ' the new row as well. 128 is ADO's adExecuteNoRecords, so no recordset is built for
             ' the DELETE.
             If (blnSuccess) Then
-                cn.Execute(strSQLDelete, , 128)
+                cn.Execute(strSQLDelete, , adExecuteNoRecords)
                 rsSettings.AddNew
                 rsSettings("Report Name") = strReportName
                 rsSettings("Host Input Option") = HostInputOption

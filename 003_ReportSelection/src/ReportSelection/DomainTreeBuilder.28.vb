@@ -91,14 +91,14 @@ Partial Module DomainTreeBuilder
                 If mGlob.OpenConnection(objConn, GObj_DataHandler.DbName("Filter")) Then
                     ' 128 is ADO's adExecuteNoRecords option, so no recordset is built for the
                     ' UPDATE. The flag is stored as "Y" or "N".
-                    objConn.Execute("Update tblCustomPropertySettings set [Property Value] = '" & IIf(blnActionPaneAlertSetting, "Y", "N") & "' WHERE [Property Name] = 'ActionPaneAlertMSG'", , 128S)
+                    objConn.Execute("Update tblCustomPropertySettings set [Property Value] = '" & IIf(blnActionPaneAlertSetting, "Y", "N") & "' WHERE [Property Name] = 'ActionPaneAlertMSG'", , adExecuteNoRecords)
                     mGlob.CloseConnection(objConn)
                 End If
             Else
                 If OpenDBConnectionEx(objConn, GObj_DataHandler.SingleSQLDbName("Filter")) Then
                     ' The SQL table name here puts the GetTableResName("Filter") segment between
                     ' the prefix and the table name.
-                    objConn.Execute("Update [" & ADConnectionManager.GetSQLTablesName() & GObj_DataHandler.GetTableResName("Filter") & "tblCustomPropertySettings] set [Property Value] = '" & IIf(blnActionPaneAlertSetting, "Y", "N") & "' WHERE [Property Name] = 'ActionPaneAlertMSG'", , 128S)
+                    objConn.Execute("Update [" & ADConnectionManager.GetSQLTablesName() & GObj_DataHandler.GetTableResName("Filter") & "tblCustomPropertySettings] set [Property Value] = '" & IIf(blnActionPaneAlertSetting, "Y", "N") & "' WHERE [Property Name] = 'ActionPaneAlertMSG'", , adExecuteNoRecords)
                     CloseDBConnectionEx(objConn)
                 End If
             End If
@@ -120,14 +120,14 @@ Partial Module DomainTreeBuilder
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objConn = CreateObject("ADODB.Connection")
                 If mGlob.OpenConnection(objConn, GObj_DataHandler.DbName("Filter")) Then
-                    objConn.Execute("Update tblCustomPropertySettings set [Property Value] = '" & IIf(blnShowActionPaneSetting, "Y", "N") & "' WHERE [Property Name] = 'ShowActionPane'", , 128S)
+                    objConn.Execute("Update tblCustomPropertySettings set [Property Value] = '" & IIf(blnShowActionPaneSetting, "Y", "N") & "' WHERE [Property Name] = 'ShowActionPane'", , adExecuteNoRecords)
                     mGlob.CloseConnection(objConn)
                 End If
             Else
                 If OpenDBConnectionEx(objConn, GObj_DataHandler.SingleSQLDbName("Filter")) Then
                     ' The SQL table name here uses the literal "Info" segment between the prefix
                     ' and the table name.
-                    objConn.Execute("Update [" & ADConnectionManager.GetSQLTablesName() & "Info" & "tblCustomPropertySettings] set [Property Value] = '" & IIf(blnShowActionPaneSetting, "Y", "N") & "' WHERE [Property Name] = 'ShowActionPane'", , 128S)
+                    objConn.Execute("Update [" & ADConnectionManager.GetSQLTablesName() & "Info" & "tblCustomPropertySettings] set [Property Value] = '" & IIf(blnShowActionPaneSetting, "Y", "N") & "' WHERE [Property Name] = 'ShowActionPane'", , adExecuteNoRecords)
                     CloseDBConnectionEx(objConn)
                 End If
             End If
@@ -149,13 +149,13 @@ Partial Module DomainTreeBuilder
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 objConn = CreateObject("ADODB.Connection")
                 If mGlob.OpenConnection(objConn, GObj_DataHandler.DbName("Filter")) Then
-                    objConn.Execute("Update tblCustomPropertySettings set [Property Value] = '" & IIf(blnAutoHideModeSetting, "Y", "N") & "' WHERE [Property Name] = 'AutoHideMode'", , 128S)
+                    objConn.Execute("Update tblCustomPropertySettings set [Property Value] = '" & IIf(blnAutoHideModeSetting, "Y", "N") & "' WHERE [Property Name] = 'AutoHideMode'", , adExecuteNoRecords)
                     mGlob.CloseConnection(objConn)
                 End If
             Else
                 Dim resName As String = GObj_DataHandler.GetTableResName("Filter")
                 If OpenDBConnectionEx(objConn, GObj_DataHandler.SingleSQLDbName("Filter")) Then
-                    objConn.Execute("Update [" & ADConnectionManager.GetSQLTablesName() & resName & "tblCustomPropertySettings] set [Property Value] = '" & IIf(blnAutoHideModeSetting, "Y", "N") & "' WHERE [Property Name] = 'AutoHideMode'", , 128S)
+                    objConn.Execute("Update [" & ADConnectionManager.GetSQLTablesName() & resName & "tblCustomPropertySettings] set [Property Value] = '" & IIf(blnAutoHideModeSetting, "Y", "N") & "' WHERE [Property Name] = 'AutoHideMode'", , adExecuteNoRecords)
                     CloseDBConnectionEx(objConn)
                 End If
             End If

@@ -319,7 +319,7 @@ L1:
         If blnResult Then
             ' 128 is the ADO option for a command that returns no rows, so no recordset is built
             ' for the delete.
-            cnn.Execute(strQuery, , 128S) 'Execute statement that should not return records
+            cnn.Execute(strQuery, , adExecuteNoRecords) 'Execute statement that should not return records
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                 rs = VB.CreateObject("ADODB.Recordset")
                 ' WHERE 1=2 matches no rows but gives an updatable recordset with the table's

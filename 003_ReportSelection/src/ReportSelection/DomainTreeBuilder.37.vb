@@ -430,7 +430,7 @@ Err_GoTo:
                 objConn = CreateObject("ADODB.Connection")
                 objRs = CreateObject("ADODB.Recordset")
                 If mGlob.OpenConnection(objConn, MainModule.GObj_DataHandler.DbName("Filter")) Then
-                    objConn.Execute("Update tblCustomPropertySettings set [Property Value] = '" & IIf(blnActionPaneAlertSetting, "Y", "N") & "' WHERE [Property Name] = 'ShowConfigPane'", , CShort(128))
+                    objConn.Execute("Update tblCustomPropertySettings set [Property Value] = '" & IIf(blnActionPaneAlertSetting, "Y", "N") & "' WHERE [Property Name] = 'ShowConfigPane'", , adExecuteNoRecords)
                     mGlob.CloseConnection(objConn)
                     ' Finally still runs after Exit Sub, so its CloseRecordset and CloseConnection
                     ' calls are reached on every path.
@@ -438,7 +438,7 @@ Err_GoTo:
                 End If
             Else
                 If OpenDBConnectionEx(objConn, MainModule.GObj_DataHandler.SingleSQLDbName("Filter")) Then
-                    objConn.Execute("Update [" & ADConnectionManager.GetSQLTablesName() & MainModule.GObj_DataHandler.GetTableResName("Filter") & "tblCustomPropertySettings] set [Property Value] = '" & IIf(blnActionPaneAlertSetting, "Y", "N") & "' WHERE [Property Name] = 'ShowConfigPane'", , CShort(128))
+                    objConn.Execute("Update [" & ADConnectionManager.GetSQLTablesName() & MainModule.GObj_DataHandler.GetTableResName("Filter") & "tblCustomPropertySettings] set [Property Value] = '" & IIf(blnActionPaneAlertSetting, "Y", "N") & "' WHERE [Property Name] = 'ShowConfigPane'", , adExecuteNoRecords)
                     CloseDBConnectionEx(objConn)
                     Exit Sub
                 End If

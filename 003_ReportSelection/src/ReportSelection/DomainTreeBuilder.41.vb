@@ -37,12 +37,12 @@ Partial Module DomainTreeBuilder
                     strTableName = "[" & ADConnectionManager.GetSQLTablesName() & "InfotblScheduledReports]"
                     strQuery1 = strTableName
                     strQuery = "Select * from " & strTableName & " Where [TaskName] = " & Quotes(asTaskName)
-                    dbCon1.Execute("Delete from " & strQuery1, , 128S)
+                    dbCon1.Execute("Delete from " & strQuery1, , adExecuteNoRecords)
                 Else
                     strTableName = "[" & ADConnectionManager.GetSQLTablesName() & "InfotblScheduledReports]"
                     strQuery1 = strTableName
                     strQuery = "Select * from " & strTableName
-                    dbCon1.Execute("Delete from " & strQuery1 & " Where [TaskName] =" & Quotes(asTaskName), , 128S)
+                    dbCon1.Execute("Delete from " & strQuery1 & " Where [TaskName] =" & Quotes(asTaskName), , adExecuteNoRecords)
                 End If
                 IsOk = OpenRecordsetEx(dbCon, Rs1, strQuery)
                 If IsOk = True Then

@@ -43,7 +43,7 @@ Partial Module DomainTreeBuilder
                     selectQuery = "Select * from " & scheduleTable & " Where [TaskName] = " & Quotes(taskName)
                     ' The whole table is cleared, not just this task's rows, so afterwards the
                     ' target holds only what the select below returns.
-                    targetConnection.Execute("Delete from " & scheduleTargetTable, , &H80S)
+                    targetConnection.Execute("Delete from " & scheduleTargetTable, , adExecuteNoRecords)
                 Else
                     scheduleTable = "[" & ADConnectionManager.GetSQLTablesName() & "InfotblSchedules]"
                     scheduleTargetTable = scheduleTable
@@ -51,7 +51,7 @@ Partial Module DomainTreeBuilder
                     selectQuery = "Select * from " & scheduleTable
                     ' The delete must come before the inserts. The inserts stamp rows with this
                     ' same task name, so a later delete would remove them.
-                    targetConnection.Execute("Delete from " & scheduleTargetTable & " Where [TaskName] =" & Quotes(taskName), , &H80S)
+                    targetConnection.Execute("Delete from " & scheduleTargetTable & " Where [TaskName] =" & Quotes(taskName), , adExecuteNoRecords)
                 End If
 
                 If OpenRecordsetEx(sourceConnection, recordset, selectQuery) Then
@@ -91,8 +91,8 @@ Partial Module DomainTreeBuilder
                         selectQuery = "Select * from " & scanOptionTable & " Where [TaskName] = " & Quotes(taskName)
                         hostsListQuery = "Select * from " & hostsListTable & " Where [TaskName] = " & Quotes(taskName)
                         ' Both tables are emptied before either is refilled.
-                        targetConnection.Execute("Delete from " & scanOptionTargetTable, , &H80S)
-                        targetConnection.Execute("Delete from " & hostsListTargetTable, , &H80S)
+                        targetConnection.Execute("Delete from " & scanOptionTargetTable, , adExecuteNoRecords)
+                        targetConnection.Execute("Delete from " & hostsListTargetTable, , adExecuteNoRecords)
                     Else
                         scanOptionTable = "[" & ADConnectionManager.GetSQLTablesName() & "InfotblDomainScanOption]"
                         scanOptionTargetTable = scanOptionTable
@@ -102,8 +102,8 @@ Partial Module DomainTreeBuilder
                         selectQuery = "Select * from " & scanOptionTable
                         hostsListQuery = "Select * from " & hostsListTable
 
-                        targetConnection.Execute("Delete from " & scanOptionTargetTable & " Where [TaskName] =" & Quotes(taskName), , &H80S)
-                        targetConnection.Execute("Delete from " & hostsListTargetTable & " Where [TaskName] =" & Quotes(taskName), , &H80S)
+                        targetConnection.Execute("Delete from " & scanOptionTargetTable & " Where [TaskName] =" & Quotes(taskName), , adExecuteNoRecords)
+                        targetConnection.Execute("Delete from " & hostsListTargetTable & " Where [TaskName] =" & Quotes(taskName), , adExecuteNoRecords)
                     End If
                     If OpenRecordsetEx(sourceConnection, recordset, selectQuery) Then
                         While Not recordset.EOF
@@ -132,12 +132,12 @@ Partial Module DomainTreeBuilder
                         hostInputQuery = "SELECT * FROM " & hostInputTable & " WHERE [TaskName] = " & Quotes(taskName)
                         ' As with the schedule rows, "Temp" clears the whole table, not just this
                         ' task's rows.
-                        targetConnection.Execute("DELETE FROM " & hostInputTargetTable, , &H80S)
+                        targetConnection.Execute("DELETE FROM " & hostInputTargetTable, , adExecuteNoRecords)
                     Else
                         hostInputTable = "[" & ADConnectionManager.GetSQLTablesName() & "InfotblReportHostInputSettings]"
                         hostInputTargetTable = "[" & ADConnectionManager.GetSQLTablesName() & "InfotblReportHostInputSettings]"
                         hostInputQuery = "SELECT * FROM " & hostInputTable
-                        targetConnection.Execute("DELETE FROM " & hostInputTargetTable & " WHERE [TaskName] =" & Quotes(taskName), , &H80S)
+                        targetConnection.Execute("DELETE FROM " & hostInputTargetTable & " WHERE [TaskName] =" & Quotes(taskName), , adExecuteNoRecords)
                     End If
 
                     If OpenRecordsetEx(sourceConnection, recordset, hostInputQuery) Then

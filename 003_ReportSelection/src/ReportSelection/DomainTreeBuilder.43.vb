@@ -40,8 +40,8 @@ Partial Module DomainTreeBuilder
                     criteria2Query = ("Select * from " & criteria2Table & " Where [TaskName] = " & Quotes(taskName))
                     ' Option 128 is ADO's adExecuteNoRecords. The target is cleared before any
                     ' source row is read, inside a transaction that a later failure rolls back.
-                    targetConnection.Execute("Delete from " & criteria1Table, , 128)
-                    targetConnection.Execute("Delete from " & tableName, , 128)
+                    targetConnection.Execute("Delete from " & criteria1Table, , adExecuteNoRecords)
+                    targetConnection.Execute("Delete from " & tableName, , adExecuteNoRecords)
                 Else
                     tableName = "[" & ADConnectionManager.GetSQLTablesName() & "InfotblCriteria1]"
                     criteria1Table = tableName
@@ -49,8 +49,8 @@ Partial Module DomainTreeBuilder
                     tableName = criteria2Table
                     criteria1Query = ("Select * from " & criteria1Table)
                     criteria2Query = ("Select * from " & criteria2Table)
-                    targetConnection.Execute("Delete from " & criteria1Table & " Where [TaskName] =" & Quotes(taskName), , 128)
-                    targetConnection.Execute("Delete from " & tableName & " Where [TaskName] =" & Quotes(taskName), , 128)
+                    targetConnection.Execute("Delete from " & criteria1Table & " Where [TaskName] =" & Quotes(taskName), , adExecuteNoRecords)
+                    targetConnection.Execute("Delete from " & tableName & " Where [TaskName] =" & Quotes(taskName), , adExecuteNoRecords)
                 End If
                 If OpenRecordsetEx(sourceConnection, recordset, criteria1Query) Then
                     While (Not recordset.EOF)
@@ -129,12 +129,12 @@ Error_Handler:
                     tableName = "[" & ADConnectionManager.GetSQLTablesName() & "InfotbltCustomList]"
                     targetTable = tableName
                     selectQuery = ("Select * from " & tableName & " Where [TaskName] = " & Quotes("Task"))
-                    targetConnection.Execute("Delete from " & targetTable, , 128)
+                    targetConnection.Execute("Delete from " & targetTable, , adExecuteNoRecords)
                 Else
                     tableName = "[" & ADConnectionManager.GetSQLTablesName() & "InfotbltCustomList]"
                     targetTable = tableName
                     selectQuery = ("Select * from " & tableName)
-                    targetConnection.Execute("Delete from " & targetTable & " Where [TaskName] =" & Quotes("Task"), , 128)
+                    targetConnection.Execute("Delete from " & targetTable & " Where [TaskName] =" & Quotes("Task"), , adExecuteNoRecords)
                 End If
                 If OpenRecordsetEx(sourceConnection, recordset, selectQuery) Then
                     While (Not recordset.EOF)

@@ -40,19 +40,19 @@ Partial Module DomainTreeBuilder
                     strFolderPermSQL = "SELECT * FROM " & strSQLTable_OnlyForSharedFoldersReport & " WHERE [TaskName] = " & Quotes(strTaskName)
                     ' 128 is the ADO adExecuteNoRecords option, so no recordset is built for these
                     ' statements.
-                    conn1.Execute("Delete from " & strSQLTable, , 128)
-                    conn1.Execute("Delete from " & strSQLTableSharedFolders, , 128)
-                    conn1.Execute("Delete from " & strSQLTableHostEnumInfo, , 128)
-                    conn1.Execute("DELETE FROM " & strSQLTable_OnlyForSharedFoldersReport, , 128)
+                    conn1.Execute("Delete from " & strSQLTable, , adExecuteNoRecords)
+                    conn1.Execute("Delete from " & strSQLTableSharedFolders, , adExecuteNoRecords)
+                    conn1.Execute("Delete from " & strSQLTableHostEnumInfo, , adExecuteNoRecords)
+                    conn1.Execute("DELETE FROM " & strSQLTable_OnlyForSharedFoldersReport, , adExecuteNoRecords)
                 Else
                     strAccountsSQL = "Select * from " & strSQLTable
                     strSharedFolderSQL = "Select * from " & strSQLTableSharedFolders
                     strHostsSQL = "Select * from " & strSQLTableHostEnumInfo
                     strFolderPermSQL = "SELECT * FROM " & strSQLTable_OnlyForSharedFoldersReport
-                    conn1.Execute("Delete from " & strSQLTable & " Where [TaskName] =" & Quotes(strTaskName), , 128)
-                    conn1.Execute("Delete from " & strSQLTableSharedFolders & " Where [TaskName] =" & Quotes(strTaskName), , 128)
-                    conn1.Execute("Delete from " & strSQLTableHostEnumInfo & " Where [TaskName] =" & Quotes(strTaskName), , 128)
-                    conn1.Execute("DELETE FROM " & strSQLTable_OnlyForSharedFoldersReport & " WHERE [TaskName] = " & Quotes(strTaskName), , 128)
+                    conn1.Execute("Delete from " & strSQLTable & " Where [TaskName] =" & Quotes(strTaskName), , adExecuteNoRecords)
+                    conn1.Execute("Delete from " & strSQLTableSharedFolders & " Where [TaskName] =" & Quotes(strTaskName), , adExecuteNoRecords)
+                    conn1.Execute("Delete from " & strSQLTableHostEnumInfo & " Where [TaskName] =" & Quotes(strTaskName), , adExecuteNoRecords)
+                    conn1.Execute("DELETE FROM " & strSQLTable_OnlyForSharedFoldersReport & " WHERE [TaskName] = " & Quotes(strTaskName), , adExecuteNoRecords)
                 End If
                 ' The same rs variable is reused by every section below. Each section closes it
                 ' before the next one reopens it.

@@ -17,14 +17,14 @@ Partial Module DomainTreeBuilder
                 If OpenConnection(cnMain, MainModule.GObj_DataHandler.DbName("Filter")) Then
                     ' Option 128 is ADO's adExecuteNoRecords, so no recordset is built for the
                     ' update. The flag is stored as 'Y' or 'N'.
-                    cnMain.Execute("Update tblCustomPropertySettings set [Property Value] = '" & IIf(blnActionPaneAlertSetting, "Y", "N") & "' WHERE [Property Name] = 'Startup'", , 128)
+                    cnMain.Execute("Update tblCustomPropertySettings set [Property Value] = '" & IIf(blnActionPaneAlertSetting, "Y", "N") & "' WHERE [Property Name] = 'Startup'", , adExecuteNoRecords)
                     CloseConnection(cnMain)
                 End If
             Else
                 If OpenDBConnectionEx(cnMain, MainModule.GObj_DataHandler.SingleSQLDbName("Filter")) Then
                     ' The SQL Server table name is the table prefix, then the resource name for
                     ' "Filter", then tblCustomPropertySettings.
-                    cnMain.Execute("Update [" & ADConnectionManager.GetSQLTablesName & MainModule.GObj_DataHandler.GetTableResName("Filter") & "tblCustomPropertySettings] set [Property Value] = '" & IIf(blnActionPaneAlertSetting, "Y", "N") & "' WHERE [Property Name] = 'Startup'", , 128)
+                    cnMain.Execute("Update [" & ADConnectionManager.GetSQLTablesName & MainModule.GObj_DataHandler.GetTableResName("Filter") & "tblCustomPropertySettings] set [Property Value] = '" & IIf(blnActionPaneAlertSetting, "Y", "N") & "' WHERE [Property Name] = 'Startup'", , adExecuteNoRecords)
                     CloseDBConnectionEx(cnMain)
                 End If
             End If

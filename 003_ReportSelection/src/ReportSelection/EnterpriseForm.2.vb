@@ -40,7 +40,7 @@ Partial Friend Class EnterpriseForm
                     ' applying a profile again leaves one row per tab; it runs only once the
                     ' recordset is open, so a tab whose recordset does not open keeps its row. 128
                     ' is ADO's adExecuteNoRecords, since the delete returns no rows.
-                    obj_com.Execute("Delete from tblSchedules where [STab] = " & mGlob.Quotes(strSelectedReportTabName), , 128S)
+                    obj_com.Execute("Delete from tblSchedules where [STab] = " & mGlob.Quotes(strSelectedReportTabName), , adExecuteNoRecords)
                     obj_rs.AddNew()
 
                     obj_rs("Src Name") = pScanProfileName
@@ -399,7 +399,7 @@ ApplyScanProfileToSelectedReports_Err:
 		If bolConnected Then
 			' This delete runs even if the recordset did not open. In that case the domain is left
 			' with no stored hosts.
-			obj_com.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTableResName & "tblDomainSummaryHostsList] where DomainName = " & mGlob.Quotes(pDomainName), , 128S)
+			obj_com.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTableResName & "tblDomainSummaryHostsList] where DomainName = " & mGlob.Quotes(pDomainName), , adExecuteNoRecords)
 			If bolRecordsetOpened Then
 				' The Collection is 1-based and is emptied as it is written, so the caller's
 				' collection is empty afterwards.
@@ -453,7 +453,7 @@ ApplyScanProfileToSelectedReports_Err:
 		End If
 		
 		If bolConnected Then
-			obj_com.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTableResName & "tblDomainSummaryHostsList] where DomainName = " & mGlob.Quotes(pDomainName), , 128S)
+			obj_com.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTableResName & "tblDomainSummaryHostsList] where DomainName = " & mGlob.Quotes(pDomainName), , adExecuteNoRecords)
 			If bolRecordsetOpened Then
 				' One row with an empty host name is written for each list entry, and the caller's
 				' list is emptied.

@@ -50,7 +50,7 @@ Partial Friend Class EnterpriseForm
                     ' 128 is the ADO adExecuteNoRecords option, so the delete builds no recordset.
                     ' strTableResName is only set for the SQL Server backend and stays empty on
                     ' Access.
-                    objConnection.Execute("Delete from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName & strTableResName & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName), , CShort(128))
+                    objConnection.Execute("Delete from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName & strTableResName & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName), , adExecuteNoRecords)
                 End If
 
                 DomainTreeBuilder.SaveReportHostInputOption(strReportName, Nothing, True, hostInputOption, scanProfileName, profileType)
@@ -152,7 +152,7 @@ Partial Friend Class EnterpriseForm
 
                 ' Runs for every report, so the table always ends up holding only the hosts passed
                 ' in this call.
-                objConnection.Execute("Delete from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName & strTableResName & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName), , CShort(128))
+                objConnection.Execute("Delete from [" & ARKWECommon.ADConnectionManager.GetSQLTablesName & strTableResName & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName), , adExecuteNoRecords)
                 DomainTreeBuilder.SaveReportHostInputOption(strReportName, Nothing, True, hostInputOption, scanProfileName, profileType)
 
                 If ARKWECommon.ADConnectionManager.BackEndDatabase = 0 Then

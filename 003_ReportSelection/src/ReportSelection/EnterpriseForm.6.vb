@@ -134,7 +134,7 @@ Partial Friend Class EnterpriseForm
                 ' Existing rows for this report and object type are deleted first, so saving again
                 ' replaces the list instead of adding duplicates. 128 is adExecuteNoRecords, so no
                 ' recordset is built for the delete.
-                objConnection.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(strReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strEnumObjectType), , 128S)
+                objConnection.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(strReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strEnumObjectType), , adExecuteNoRecords)
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     objRecordset = VB.CreateObject("ADODB.Recordset")
                     ' The 1=2 filter returns no rows. The recordset is opened only to get the
@@ -206,7 +206,7 @@ Partial Friend Class EnterpriseForm
             For intReportIndex = 0 To objReports.Nodes.Count - 1
                 strReportName = objReports.Nodes(intReportIndex).name
 
-                objConnection.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(strReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strEnumObjectType), , 128S)
+                objConnection.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTablePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(strReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strEnumObjectType), , adExecuteNoRecords)
 
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     objRecordset = VB.CreateObject("ADODB.Recordset")

@@ -49,11 +49,11 @@ Partial Friend Class EnterpriseForm
                 ' so the stored list becomes the current selection. With no child nodes, the table
                 ' is left with no hosts for this tab. The value 128 is the ADO adExecuteNoRecords
                 ' option, so the delete builds no recordset.
-                objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(strTempReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strSTab), , CShort(128))
+                objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(strTempReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strSTab), , adExecuteNoRecords)
             Else
                 ' Search tasks are keyed by TaskName (the temporary report name), not by Report
                 ' Name. The rows added below still carry both values.
-                objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [TaskName] = " & mGlob.Quotes(gobjReportInfo.TempReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strSTab), , CShort(128))
+                objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [TaskName] = " & mGlob.Quotes(gobjReportInfo.TempReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strSTab), , adExecuteNoRecords)
             End If
 
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
@@ -140,9 +140,9 @@ Partial Friend Class EnterpriseForm
             If gobjReportInfo.IsSearchReport = False Then
                 ' As in SaveHostListForReport, the existing rows for this report or task and tab
                 ' are removed before the list is rewritten. An empty list therefore clears them.
-                objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(strTempReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strSTab), , CShort(128))
+                objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(strTempReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strSTab), , adExecuteNoRecords)
             Else
-                objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [TaskName] = " & mGlob.Quotes(gobjReportInfo.TempReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strSTab), , CShort(128))
+                objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblHostsListForObjectEnum] where [TaskName] = " & mGlob.Quotes(gobjReportInfo.TempReportName) & " and [Enum Object Type] = " & mGlob.Quotes(strSTab), , adExecuteNoRecords)
             End If
 
             If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
@@ -201,7 +201,7 @@ Partial Friend Class EnterpriseForm
                     strReportName = .Name
 
                     '1. Delete the Existing record for Report Name
-                    objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName), , CShort(128))
+                    objCnReports.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strTablePrefix & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName), , adExecuteNoRecords)
 
                     '3. Save report setting for existing / newly created report
                     DomainTreeBuilder.SetReportHostInputOption(strReportName, Nothing, True, objEOrsHost, strHostName, lngPermScanOption)

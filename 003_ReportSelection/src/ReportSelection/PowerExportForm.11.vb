@@ -375,8 +375,8 @@ Namespace ReportSelection
                 End If
                 ' The third argument 128 is the ADO adExecuteNoRecords option, so no recordset is
                 ' built for the delete or insert statements in this method.
-                cConnectionObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria1] where [ReportID] = " & mGlob.Quotes(cReportName), , 128S)
-                cConnectionObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria2] where [ReportID] = " & mGlob.Quotes(cReportName), , 128S)
+                cConnectionObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria1] where [ReportID] = " & mGlob.Quotes(cReportName), , adExecuteNoRecords)
+                cConnectionObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria2] where [ReportID] = " & mGlob.Quotes(cReportName), , adExecuteNoRecords)
             End If
             Dim sqlCrit1 As String = "Select [Criteria1] from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria1] where ReportID = " & mGlob.Quotes(cReportName)
             Dim cDb As String = IIf(ADConnectionManager.BackEndDatabase = 0, MainModule.GObj_DataHandler.DbName("TempScheduleInfo"), MainModule.GObj_DataHandler.SingleSQLDbName("TempScheduleInfo"))
@@ -385,7 +385,7 @@ Namespace ReportSelection
             ' is always the case; on the first save it stops a second copy of existing rows.
             If Not mGlob.HasData(sqlCrit1, cDb) Then
                 For intKeyPos = 0 To intCriteria1Upper
-                    cConnectionObj.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria1] ([ReportID], [Criteria1]) values(" & mGlob.Quotes(cReportName) & "," & mGlob.Quotes(cReportCriteria1(intKeyPos)) & ")", , 128S)
+                    cConnectionObj.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria1] ([ReportID], [Criteria1]) values(" & mGlob.Quotes(cReportName) & "," & mGlob.Quotes(cReportCriteria1(intKeyPos)) & ")", , adExecuteNoRecords)
                 Next
             End If
 
@@ -401,7 +401,7 @@ Namespace ReportSelection
                     If Not mGlob.HasData(sqlCrit2, cDb) Then
 
                         For intKeyPos = 0 To intCriteria2Upper
-                            cConnectionObj.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria2] ([ReportID],[Criteria2]) values(" & mGlob.Quotes(cReportName) & "," & mGlob.Quotes(cReportCriteria2(intKeyPos)) & ")", , 128S)
+                            cConnectionObj.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & cTable & "tblCriteria2] ([ReportID],[Criteria2]) values(" & mGlob.Quotes(cReportName) & "," & mGlob.Quotes(cReportCriteria2(intKeyPos)) & ")", , adExecuteNoRecords)
                         Next
                     End If
                 End If
@@ -409,7 +409,7 @@ Namespace ReportSelection
 
             If (IsNothing(cCustomListCriteria2Arr) = False) Then
                 If (cCustomListCriteria2Arr(0) <> "") Then
-                    cConnectionObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tbltCustomList] where ReportID = " & mGlob.Quotes(cReportName), , 128S)
+                    cConnectionObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & cTable & "tbltCustomList] where ReportID = " & mGlob.Quotes(cReportName), , adExecuteNoRecords)
 
                     For intKeyPos = 0 To UBound(cCustomListCriteria2Arr)
                         ' Each custom list entry is "text|tag", split at the first pipe into
@@ -418,7 +418,7 @@ Namespace ReportSelection
                         strNodeText = Mid(cCustomListCriteria2Arr(intKeyPos), 1, intPipePos - 1)
                         Dim strNodeTag As String
                         strNodeTag = Mid(cCustomListCriteria2Arr(intKeyPos), intPipePos + 1)
-                        cConnectionObj.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & cTable & "tbltCustomList] ([ReportID],[NodeText],[NodeTag]) values(" & mGlob.Quotes(cReportName) & "," & mGlob.Quotes(strNodeText) & "," & mGlob.Quotes(strNodeTag) & " )", , 128S)
+                        cConnectionObj.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName() & cTable & "tbltCustomList] ([ReportID],[NodeText],[NodeTag]) values(" & mGlob.Quotes(cReportName) & "," & mGlob.Quotes(strNodeText) & "," & mGlob.Quotes(strNodeTag) & " )", , adExecuteNoRecords)
                     Next
 
                 End If

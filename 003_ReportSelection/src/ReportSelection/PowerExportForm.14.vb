@@ -41,32 +41,32 @@ Partial Friend Class PowerExportForm
             If Not mGlob.ISEmpty(strTaskName) Then
                 ' 128 is the ADO option adExecuteNoRecords, so no recordset is built for these
                 ' deletes.
-                colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblScheduledReports] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and  [Report Name] not in (" & strRep & ")", , 128S)
+                colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblScheduledReports] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and  [Report Name] not in (" & strRep & ")", , adExecuteNoRecords)
                 ' tblSchedules keys reports by [STab], matched against the same list of names.
-                colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblSchedules] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and [STab] not in (" & strRep & ")", , 128S)
+                colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblSchedules] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and [STab] not in (" & strRep & ")", , adExecuteNoRecords)
             Else
-                colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblScheduledReports] where [Report Name] not in (" & strRep & ")", , 128S)
-                colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblSchedules] where [STab] not in (" & strRep & ")", , 128S)
+                colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblScheduledReports] where [Report Name] not in (" & strRep & ")", , adExecuteNoRecords)
+                colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblSchedules] where [STab] not in (" & strRep & ")", , adExecuteNoRecords)
             End If
             ' Each call purges one pair of tables: scan options and hosts list, or the two
             ' criteria tables.
             If blnScanOptions Then
                 If Not mGlob.ISEmpty(strTaskName) Then
-                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblDomainScanOption] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and [Report Name] not in (" & strRep & ")", , 128S)
-                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblDomainSummaryHostsList] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and [Report Name] not in (" & strRep & ")", , 128S)
+                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblDomainScanOption] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and [Report Name] not in (" & strRep & ")", , adExecuteNoRecords)
+                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblDomainSummaryHostsList] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and [Report Name] not in (" & strRep & ")", , adExecuteNoRecords)
                 Else
-                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblDomainScanOption] where [Report Name] not in (" & strRep & ")", , 128S)
-                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblDomainSummaryHostsList] where [Report Name] not in (" & strRep & ")", , 128S)
+                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblDomainScanOption] where [Report Name] not in (" & strRep & ")", , adExecuteNoRecords)
+                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblDomainSummaryHostsList] where [Report Name] not in (" & strRep & ")", , adExecuteNoRecords)
                 End If
             Else
                 If Not mGlob.ISEmpty(strTaskName) Then
                     ' The criteria tables are matched on [ReportID] against the same quoted list
                     ' of list items.
-                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblCriteria1] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and [ReportID] not in (" & strRep & ")", , 128S)
-                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblCriteria2] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and [ReportID] not in (" & strRep & ")", , 128S)
+                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblCriteria1] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and [ReportID] not in (" & strRep & ")", , adExecuteNoRecords)
+                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblCriteria2] where [TaskName] = " & mGlob.Quotes(strTaskName) & " and [ReportID] not in (" & strRep & ")", , adExecuteNoRecords)
                 Else
-                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblCriteria1] where [ReportID] not in (" & strRep & ")", , 128S)
-                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblCriteria2] where [ReportID] not in (" & strRep & ")", , 128S)
+                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblCriteria1] where [ReportID] not in (" & strRep & ")", , adExecuteNoRecords)
+                    colDBObj.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strTblName & "tblCriteria2] where [ReportID] not in (" & strRep & ")", , adExecuteNoRecords)
                 End If
             End If
             ' The connection is closed with the helper that matches the backend it was opened for.

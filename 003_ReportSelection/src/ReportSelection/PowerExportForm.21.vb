@@ -364,7 +364,7 @@ Partial Friend Class PowerExportForm
         End If
         If Result Then
             'This is used to avoid problem while restoring the scheduled jobs
-            objCmd.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strconstr & "tblHostsListForObjectEnum] where [Report Name] = " & Quotes(sRptname) & " and [Enum Object Type] = " & Quotes(ObjectEnumType), , 128S)
+            objCmd.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & strconstr & "tblHostsListForObjectEnum] where [Report Name] = " & Quotes(sRptname) & " and [Enum Object Type] = " & Quotes(ObjectEnumType), , adExecuteNoRecords)
             If ADConnectionManager.BackEndDatabase = 0 Then
                 objTmpRs = CreateObject("ADODB.Recordset")
                 ' The "where 1=2" clause returns no rows but does return the table's columns,

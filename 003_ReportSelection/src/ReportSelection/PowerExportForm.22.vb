@@ -299,7 +299,7 @@ Partial Friend Class PowerExportForm
                 ' Option value 128 is ADO's adExecuteNoRecords, so the delete returns no
                 ' recordset. The delete and the insert below are separate statements, so if the
                 ' insert fails, no row is left for this report and object type.
-                objAdoDBConnection.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strNamePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(strReportdName) & " and [Enum Object Type] = " & mGlob.Quotes(objSelectedEnumObjectType), , CShort(128))
+                objAdoDBConnection.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName & strNamePrefix & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(strReportdName) & " and [Enum Object Type] = " & mGlob.Quotes(objSelectedEnumObjectType), , adExecuteNoRecords)
                 If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
                     'Open RecordSet
                     oRs = CreateObject("ADODB.Recordset")

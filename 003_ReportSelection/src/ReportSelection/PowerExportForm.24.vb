@@ -68,7 +68,7 @@ Partial Friend Class PowerExportForm
             ' Existing rows for this report and object type are deleted first, so the inserts
             ' below replace the saved hosts instead of adding to them. 128 is ADO's
             ' adExecuteNoRecords, so no recordset is built for the delete.
-            Conn.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & TableName & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(ReportData) & " and [Enum Object Type] = " & mGlob.Quotes(EnumObjectType), , 128S)
+            Conn.Execute("Delete from [" & ADConnectionManager.GetSQLTablesName() & TableName & "tblHostsListForObjectEnum] where [Report Name] = " & mGlob.Quotes(ReportData) & " and [Enum Object Type] = " & mGlob.Quotes(EnumObjectType), , adExecuteNoRecords)
 
             For Each selDC In SelectedDC.Keys
                 ReportData = ReportName

@@ -354,7 +354,7 @@ Partial Friend Class PowerExportForm
 			objCommand.Parameters.Append(objCommand.CreateParameter("TaskName", 202, 1, Math.Max(1, Len(e_TaskName)), e_TaskName))
 			objCommand.Parameters.Append(objCommand.CreateParameter("TaskType", 202, 1, Len(lTaskType), lTaskType))
 			' 128 is adExecuteNoRecords, because the insert returns no rows.
-			objCommand.Execute(, , 128)
+			objCommand.Execute(, , adExecuteNoRecords)
 
 			' Control then falls into ExitHandler, which also calls the close helpers. That path
 			' is reached as well when the connection never opened or objConnection is Nothing.

@@ -203,7 +203,7 @@ Friend Class SelectHostsForm
                             If cnntDB.state Then
                                 ' Option 128 is adExecuteNoRecords. The insert returns no
                                 ' recordset.
-                                cnntDB.Execute("Insert into tblDomainSummaryHostsList (DomainName,[Host Name]) values (" & Quotes(domainname) & "," & Quotes(hostdetail) & ")", , 128S)
+                                cnntDB.Execute("Insert into tblDomainSummaryHostsList (DomainName,[Host Name]) values (" & Quotes(domainname) & "," & Quotes(hostdetail) & ")", , adExecuteNoRecords)
                             End If
                         End If
                     Next i
@@ -892,7 +892,7 @@ ErrHandler:
 
                         If Not blnCanceling Then
                             If cnntDB.state Then
-                                cnntDB.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblDomainSummaryHostsList] (DomainName,[Host Name]) values (" & Quotes(domainname) & "," & Quotes(hostdetail) & ")", , 128S)
+                                cnntDB.Execute("Insert into [" & ADConnectionManager.GetSQLTablesName & tblResName & "tblDomainSummaryHostsList] (DomainName,[Host Name]) values (" & Quotes(domainname) & "," & Quotes(hostdetail) & ")", , adExecuteNoRecords)
                             End If
                         End If
                     Next i

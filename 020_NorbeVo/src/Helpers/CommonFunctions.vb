@@ -46,7 +46,7 @@ Public Module CommonFunctions
         Dim objCn As Object = Nothing
         Try
             If Not ARKWECommon.mGlob.OpenDBConnectionEx(objCn, "master") Then Return False
-            objCn.Execute("CREATE DATABASE [" & Replace(strDatabaseName, "]", "]]") & "]", , 128)
+            objCn.Execute("CREATE DATABASE [" & Replace(strDatabaseName, "]", "]]") & "]", , adExecuteNoRecords)
             Return True
         Catch ex As Exception
             WriteToLogFile(strLogFile, Err.Number, ex.Message, "CommonFunctions", "CreateSQLDatabase")

@@ -329,14 +329,14 @@ Public Class ShareProfile
                             ' The five tables are created in order on one connection. If any
                             ' statement raises, the Catch sets the result to False even though
                             ' earlier tables remain in the file.
-                            objDatabaseConnection.execute("Create Table [tblAllAccounts] (DomainName Text(255),[Server Name] Text(255), [Account Name] Text(255), [Account Type] Text(25),[Account SID] Text(255))", , 128S)
+                            objDatabaseConnection.execute("Create Table [tblAllAccounts] (DomainName Text(255),[Server Name] Text(255), [Account Name] Text(255), [Account Type] Text(25),[Account SID] Text(255))", , adExecuteNoRecords)
                       
-                            objDatabaseConnection.execute("Create Table [tblShares]      (DomainName Text(255), [Server Name] Text(255), [Share Name] Text(255), [Share Path] Text(255))", , 128S)
+                            objDatabaseConnection.execute("Create Table [tblShares]      (DomainName Text(255), [Server Name] Text(255), [Share Name] Text(255), [Share Path] Text(255))", , adExecuteNoRecords)
                             
-                            objDatabaseConnection.execute("Create Table [tblError]  (Src Text(255), ReportName Text(255), ErrorNumber Long, ErrorItemName Text(255), ErrorMessage Memo)", , 128S)
+                            objDatabaseConnection.execute("Create Table [tblError]  (Src Text(255), ReportName Text(255), ErrorNumber Long, ErrorItemName Text(255), ErrorMessage Memo)", , adExecuteNoRecords)
                       
-                            objDatabaseConnection.execute("Create Table [tblStatus] (Src Text(255), ReportName Text(255), ReportStatus Text(2),[ReportDate] Text(100))", , 128S)
-                            objDatabaseConnection.execute("Create Table [tblComparison] (Category Text(255), Property Text(255), Value1 Memo, Value2 Memo, Value3 Memo, Value4 Memo, Value5 Memo, Value6 Memo, Sno Integer)", , 128S)
+                            objDatabaseConnection.execute("Create Table [tblStatus] (Src Text(255), ReportName Text(255), ReportStatus Text(2),[ReportDate] Text(100))", , adExecuteNoRecords)
+                            objDatabaseConnection.execute("Create Table [tblComparison] (Category Text(255), Property Text(255), Value1 Memo, Value2 Memo, Value3 Memo, Value4 Memo, Value5 Memo, Value6 Memo, Sno Integer)", , adExecuteNoRecords)
                     
                             
                             bCreateSuccess = True
@@ -351,14 +351,14 @@ Public Class ShareProfile
                 If Not Helpers.CommonFunctions.CheckSQLExistence(strDatabasePath, mErrorLogFile) Then
                     If Helpers.CommonFunctions.CreateSQLDatabase(strDatabasePath, mErrorLogFile) Then
                         If SELLETOCommon.mGlob.OpenDBConnectionEx(objDatabaseConnection, strDatabasePath) Then
-                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblAllAccounts] (DomainName nvarchar(255),[Server Name] nvarchar(255), [Account Name] nvarchar(255), [Account Type] nvarchar(25),[Account SID] nvarchar(255))"), , 128S)
+                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblAllAccounts] (DomainName nvarchar(255),[Server Name] nvarchar(255), [Account Name] nvarchar(255), [Account Type] nvarchar(25),[Account SID] nvarchar(255))"), , adExecuteNoRecords)
 
-                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblShares](DomainName nvarchar(255), [Server Name] nvarchar(255), [Share Name] nvarchar(255), [Share Path] nvarchar(255))"), , 128S)
+                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblShares](DomainName nvarchar(255), [Server Name] nvarchar(255), [Share Name] nvarchar(255), [Share Path] nvarchar(255))"), , adExecuteNoRecords)
 
-                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber Integer, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))"), , 128S)
+                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber Integer, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))"), , adExecuteNoRecords)
 
-                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))"), , 128S)
-                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)"), , 128S)
+                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))"), , adExecuteNoRecords)
+                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)"), , adExecuteNoRecords)
 
                             bCreateSuccess = True
                             SELLETOCommon.mGlob.CloseDBConnectionEx(objDatabaseConnection)
@@ -369,14 +369,14 @@ Public Class ShareProfile
                         ' Only EnumerationtblAllAccounts is checked. If it exists, the other four
                         ' tables are taken as present and none are created.
                         If Not Helpers.CommonFunctions.ResourceTableExistsSQL(objDatabaseConnection, String.Concat(SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblAllAccounts"), mErrorLogFile) Then
-                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblAllAccounts] (DomainName nvarchar(255),[Server Name] nvarchar(255), [Account Name] nvarchar(255), [Account Type] nvarchar(25),[Account SID] nvarchar(255))"), , 128S)
+                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblAllAccounts] (DomainName nvarchar(255),[Server Name] nvarchar(255), [Account Name] nvarchar(255), [Account Type] nvarchar(25),[Account SID] nvarchar(255))"), , adExecuteNoRecords)
 
-                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblShares](DomainName nvarchar(255), [Server Name] nvarchar(255), [Share Name] nvarchar(255), [Share Path] nvarchar(255))"), , 128S)
+                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblShares](DomainName nvarchar(255), [Server Name] nvarchar(255), [Share Name] nvarchar(255), [Share Path] nvarchar(255))"), , adExecuteNoRecords)
 
-                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber Integer, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))"), , 128S)
+                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber Integer, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))"), , adExecuteNoRecords)
 
-                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))"), , 128S)
-                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)"), , 128S)
+                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))"), , adExecuteNoRecords)
+                            objDatabaseConnection.execute(String.Concat("Create Table [", SELLETOCommon.ADConnectionManager.GetSQLTablesName, "EnumerationtblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)"), , adExecuteNoRecords)
 
                             SELLETOCommon.mGlob.CloseDBConnectionEx(objDatabaseConnection)
                         End If

@@ -398,11 +398,11 @@ Public Class UserProfile
                     ' Open an instance of connection as we will use it heavily for multiple purposes.
                     If OpenConnection(cnAccess, strDBFileName) Then
                         'Create the table if it's not already created in the database.
-                        cnAccess.execute("Create Table [tblAllAccounts] (DomainName Text(255),[Server Name] Text(255), [Account Name] Text(255), [Account Type] Text(25),[Account SID] Text(255))", , 128S)
-                        cnAccess.execute("Create Table [tblShares]      (DomainName Text(255), [Server Name] Text(255), [Share Name] Text(255), [Share Path] Text(255))", , 128S)
-                        cnAccess.execute("Create Table [tblError]  (Src Text(255), ReportName Text(255), ErrorNumber Long, ErrorItemName Text(255), ErrorMessage Memo)", , 128S)
-                        cnAccess.execute("Create Table [tblStatus] (Src Text(255), ReportName Text(255), ReportStatus Text(2),[ReportDate] Text(100))", , 128S)
-                        cnAccess.execute("Create Table [tblComparison] (Category Text(255), Property Text(255), Value1 Memo, Value2 Memo, Value3 Memo, Value4 Memo, Value5 Memo, Value6 Memo, Sno Integer)", , 128S)
+                        cnAccess.execute("Create Table [tblAllAccounts] (DomainName Text(255),[Server Name] Text(255), [Account Name] Text(255), [Account Type] Text(25),[Account SID] Text(255))", , adExecuteNoRecords)
+                        cnAccess.execute("Create Table [tblShares]      (DomainName Text(255), [Server Name] Text(255), [Share Name] Text(255), [Share Path] Text(255))", , adExecuteNoRecords)
+                        cnAccess.execute("Create Table [tblError]  (Src Text(255), ReportName Text(255), ErrorNumber Long, ErrorItemName Text(255), ErrorMessage Memo)", , adExecuteNoRecords)
+                        cnAccess.execute("Create Table [tblStatus] (Src Text(255), ReportName Text(255), ReportStatus Text(2),[ReportDate] Text(100))", , adExecuteNoRecords)
+                        cnAccess.execute("Create Table [tblComparison] (Category Text(255), Property Text(255), Value1 Memo, Value2 Memo, Value3 Memo, Value4 Memo, Value5 Memo, Value6 Memo, Sno Integer)", , adExecuteNoRecords)
 
                         bDBExists = True
                     End If
@@ -419,13 +419,13 @@ Public Class UserProfile
                             ' The 128 passed as the options argument of Execute, here and in the
                             ' Access branch, is ADO's adExecuteNoRecords, so no recordset is built
                             ' for these DDL statements.
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts] (DomainName nvarchar(255),[Server Name] nvarchar(255), [Account Name] nvarchar(255), [Account Type] nvarchar(25),[Account SID] nvarchar(255))", , 128S)
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblShares](DomainName nvarchar(255), [Server Name] nvarchar(255), [Share Name] nvarchar(255), [Share Path] nvarchar(255))", , 128S)
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber Integer, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , 128S)
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , 128S)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts] (DomainName nvarchar(255),[Server Name] nvarchar(255), [Account Name] nvarchar(255), [Account Type] nvarchar(25),[Account SID] nvarchar(255))", , adExecuteNoRecords)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblShares](DomainName nvarchar(255), [Server Name] nvarchar(255), [Share Name] nvarchar(255), [Share Path] nvarchar(255))", , adExecuteNoRecords)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber Integer, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , adExecuteNoRecords)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , adExecuteNoRecords)
                             ' The Value columns and ErrorMessage hold long text, Memo in Access,
                             ' so they are nvarchar(max) rather than a fixed length.
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , 128S)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , adExecuteNoRecords)
                             bDBExists = True
                             CloseDBConnectionEx(cnAccess)
                         End If
@@ -435,11 +435,11 @@ Public Class UserProfile
                     If OpenDBConnectionEx(cnAccess, strDBFileName) Then
                         Dim strTableName As String = ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts"
                         If Helpers.CommonFunctions.ResourceTableExistsSQL(cnAccess, strTableName, mstrErrorLogFileName) = False Then
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts] (DomainName nvarchar(255),[Server Name] nvarchar(255), [Account Name] nvarchar(255), [Account Type] nvarchar(25),[Account SID] nvarchar(255))", , 128S)
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblShares](DomainName nvarchar(255), [Server Name] nvarchar(255), [Share Name] nvarchar(255), [Share Path] nvarchar(255))", , 128S)
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber Integer, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , 128S)
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , 128S)
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , 128S)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts] (DomainName nvarchar(255),[Server Name] nvarchar(255), [Account Name] nvarchar(255), [Account Type] nvarchar(25),[Account SID] nvarchar(255))", , adExecuteNoRecords)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblShares](DomainName nvarchar(255), [Server Name] nvarchar(255), [Share Name] nvarchar(255), [Share Path] nvarchar(255))", , adExecuteNoRecords)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber Integer, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , adExecuteNoRecords)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2),[ReportDate] nvarchar(100))", , adExecuteNoRecords)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , adExecuteNoRecords)
                             CloseDBConnectionEx(cnAccess)
                         End If
                         bDBExists = True
@@ -489,17 +489,17 @@ Public Class UserProfile
                     'Open an instance of connection as we will use it heavily for multiple purposes.
                     If OpenConnection(cnAccess, strDBFileName) Then
                         'Create the tables if it is not already created in the database.
-                        cnAccess.execute("Create Table [tblAllAccounts] (DomainName Text(255),[Server Name] Text(255), [Account Name] Text(255), [Account Type] Text(25),[Account SID] Text(255))", , 128S)
-                        cnAccess.execute("Create Table [tblShares]      (DomainName Text(255), [Server Name] Text(255), [Share Name] Text(255), [Share Path] Text(255))", , 128S)
-                        cnAccess.execute("Create Table [tblError]  (Src Text(255), ReportName Text(255), ErrorNumber Long, ErrorItemName Text(255), ErrorMessage Memo)", , 128S)
+                        cnAccess.execute("Create Table [tblAllAccounts] (DomainName Text(255),[Server Name] Text(255), [Account Name] Text(255), [Account Type] Text(25),[Account SID] Text(255))", , adExecuteNoRecords)
+                        cnAccess.execute("Create Table [tblShares]      (DomainName Text(255), [Server Name] Text(255), [Share Name] Text(255), [Share Path] Text(255))", , adExecuteNoRecords)
+                        cnAccess.execute("Create Table [tblError]  (Src Text(255), ReportName Text(255), ErrorNumber Long, ErrorItemName Text(255), ErrorMessage Memo)", , adExecuteNoRecords)
                         ' This tblStatus has no ReportDate column, unlike the one in
                         ' CreateAccountEnumerationDatabase. On SQL both methods use the same
                         ' Enumeration-prefixed table names and both probe
                         ' EnumerationtblAllAccounts. Whichever runs first against a database
                         ' therefore fixes the EnumerationtblStatus layout, and the other then
                         ' creates nothing.
-                        cnAccess.execute("Create Table [tblStatus] (Src Text(255), ReportName Text(255), ReportStatus Text(2))", , 128S)
-                        cnAccess.execute("Create Table [tblComparison] (Category Text(255), Property Text(255), Value1 Memo, Value2 Memo, Value3 Memo, Value4 Memo, Value5 Memo, Value6 Memo, Sno Integer)", , 128S)
+                        cnAccess.execute("Create Table [tblStatus] (Src Text(255), ReportName Text(255), ReportStatus Text(2))", , adExecuteNoRecords)
+                        cnAccess.execute("Create Table [tblComparison] (Category Text(255), Property Text(255), Value1 Memo, Value2 Memo, Value3 Memo, Value4 Memo, Value5 Memo, Value6 Memo, Sno Integer)", , adExecuteNoRecords)
                         bDBExists = True
                     End If
                     CloseConnection(cnAccess)
@@ -511,11 +511,11 @@ Public Class UserProfile
                 If Helpers.CommonFunctions.CheckSQLExistence(strDBFileName, mstrErrorLogFileName) = False Then  'Create the new database
                     If Helpers.CommonFunctions.CreateSQLDatabase(strDBFileName, mstrErrorLogFileName) Then
                         If OpenDBConnectionEx(cnAccess, strDBFileName) Then
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts] (DomainName nvarchar(255),[Server Name] nvarchar(255), [Account Name] nvarchar(255), [Account Type] nvarchar(25),[Account SID] nvarchar(255))", , 128S)
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblShares](DomainName nvarchar(255), [Server Name] nvarchar(255), [Share Name] nvarchar(255), [Share Path] nvarchar(255))", , 128S)
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber Integer, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , 128S)
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2))", , 128S)
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , 128S)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts] (DomainName nvarchar(255),[Server Name] nvarchar(255), [Account Name] nvarchar(255), [Account Type] nvarchar(25),[Account SID] nvarchar(255))", , adExecuteNoRecords)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblShares](DomainName nvarchar(255), [Server Name] nvarchar(255), [Share Name] nvarchar(255), [Share Path] nvarchar(255))", , adExecuteNoRecords)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber Integer, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , adExecuteNoRecords)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2))", , adExecuteNoRecords)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , adExecuteNoRecords)
                             bDBExists = True
                             CloseDBConnectionEx(cnAccess)
                         End If
@@ -525,11 +525,11 @@ Public Class UserProfile
                     If OpenDBConnectionEx(cnAccess, strDBFileName) Then
                         Dim strTableName As String = ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts"
                         If Helpers.CommonFunctions.ResourceTableExistsSQL(cnAccess, strTableName, mstrErrorLogFileName) = False Then
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts] (DomainName nvarchar(255),[Server Name] nvarchar(255), [Account Name] nvarchar(255), [Account Type] nvarchar(25),[Account SID] nvarchar(255))", , 128S)
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblShares](DomainName nvarchar(255), [Server Name] nvarchar(255), [Share Name] nvarchar(255), [Share Path] nvarchar(255))", , 128S)
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber Integer, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , 128S)
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2))", , 128S)
-                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , 128S)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblAllAccounts] (DomainName nvarchar(255),[Server Name] nvarchar(255), [Account Name] nvarchar(255), [Account Type] nvarchar(25),[Account SID] nvarchar(255))", , adExecuteNoRecords)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblShares](DomainName nvarchar(255), [Server Name] nvarchar(255), [Share Name] nvarchar(255), [Share Path] nvarchar(255))", , adExecuteNoRecords)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblError]  (Src nvarchar(255), ReportName nvarchar(255), ErrorNumber Integer, ErrorItemName nvarchar(255), ErrorMessage nvarchar(max))", , adExecuteNoRecords)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblStatus] (Src nvarchar(255), ReportName nvarchar(255), ReportStatus nvarchar(2))", , adExecuteNoRecords)
+                            cnAccess.execute("Create Table [" & ADConnectionManager.GetSQLTablesName & "EnumerationtblComparison] (Category nvarchar(255), Property nvarchar(255), Value1 nvarchar(max), Value2 nvarchar(max), Value3 nvarchar(max), Value4 nvarchar(max), Value5 nvarchar(max), Value6 nvarchar(max), Sno Integer)", , adExecuteNoRecords)
                             CloseDBConnectionEx(cnAccess)
                         End If
                         bDBExists = True

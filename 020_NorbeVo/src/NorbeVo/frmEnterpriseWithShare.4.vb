@@ -145,7 +145,7 @@ Partial Friend Class frmEnterpriseWithShare
 
                 ' Each top-level node keeps one schedule row. Its old row is removed before the
                 ' new one is added.
-                cn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & strDBname & "tblSchedules] where [STab] = " & Quotes(strNode), , CShort(128))
+                cn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & strDBname & "tblSchedules] where [STab] = " & Quotes(strNode), , adExecuteNoRecords)
 
                 SetReportHostInputOption(strNode, Nothing, True, enmReportInputOption, strScanProfName, enmProfileType)
 

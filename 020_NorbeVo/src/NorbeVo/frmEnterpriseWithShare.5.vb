@@ -81,7 +81,7 @@ Partial Friend Class frmEnterpriseWithShare
 
         If bConnected Then
             ' 128 is ADO's adExecuteNoRecords; the delete returns no rows.
-            objConnection.Execute(strSQL, , 128S)
+            objConnection.Execute(strSQL, , adExecuteNoRecords)
             If bRecordsetOpened Then
                 objRecordset.AddNew()
                 objRecordset("DomainName") = strDomainName

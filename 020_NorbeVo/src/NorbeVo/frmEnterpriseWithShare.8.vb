@@ -424,7 +424,7 @@ LocalError:
         'Zap the Scan Db table List
         If blnOk = True Then
             'empty the table
-            ado_Con.Execute(strSQL, , 128S)
+            ado_Con.Execute(strSQL, , adExecuteNoRecords)
 
             ' The row is written only if the empty recordset opened. Otherwise the delete above
             ' still runs.

@@ -91,7 +91,7 @@ Partial Friend Class frmEnterpriseWithShare
         End If
         ' 128 is adExecuteNoRecords, so the delete builds no recordset. Deleting first keeps
         ' repeated saves from adding a second row for the same report.
-        oConnection.Execute(sSQL, , 128S)
+        oConnection.Execute(sSQL, , adExecuteNoRecords)
         If ADConnectionManager.BackEndDatabase = BackEndDatabaseTypeEnum.Access Then
             oRecordset = CreateObject("ADODB.Recordset")
             ' WHERE 1=2 matches no row, so this opens an empty updatable recordset with the

@@ -417,7 +417,7 @@ Partial Friend Class frmEnterpriseWithShare
             ' whose recordset does not open keeps its row.
             If OpenRecordSet(oRS, "SELECT * FROM tblSchedules WHERE 1=2", oCon) Then
                 'Delete the selected reports information from tblSchedules
-                oCon.Execute("Delete from tblSchedules where [STab] = " & Quotes(strSiriFileName), , 128S)
+                oCon.Execute("Delete from tblSchedules where [STab] = " & Quotes(strSiriFileName), , adExecuteNoRecords)
                 oRS.AddNew()
                 oRS("Src Name") = SchTabValue
                 If strSiriFileName.Contains("-") Then

@@ -44,7 +44,7 @@ Partial Friend Class frmEnterpriseWithShare
                 ' The delete runs before the recordset is opened. If the open then fails, this
                 ' report keeps no host rows for this object type. 128 is the ADO
                 ' adExecuteNoRecords option, because no rows are read back.
-                objConn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & tableName & "tblHostsListForObjectEnum] where [Report Name] = " & Quotes(strReportName) & " and [Enum Object Type] = " & Quotes(strObjType), , CShort(128))
+                objConn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & tableName & "tblHostsListForObjectEnum] where [Report Name] = " & Quotes(strReportName) & " and [Enum Object Type] = " & Quotes(strObjType), , adExecuteNoRecords)
                 If SELLETOCommon.ADConnectionManager.BackEndDatabase = BackEndDBType.ACCESS_DB Then
                     objRS = CreateObject("ADODB.Recordset")
                     ' The 1=2 filter returns an empty recordset that only carries the table's
@@ -131,7 +131,7 @@ Partial Friend Class frmEnterpriseWithShare
                 Dim strReportName As String = objTreeIn.Nodes(intCtr).name
                 ' The old rows are deleted before the recordset is opened, so a failed open leaves
                 ' the report with no rows for this type.
-                objConn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & tableName & "tblHostsListForObjectEnum] where [Report Name] = " & Quotes(strReportName) & " and [Enum Object Type] = " & Quotes(strObjType), , CShort(128))
+                objConn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & tableName & "tblHostsListForObjectEnum] where [Report Name] = " & Quotes(strReportName) & " and [Enum Object Type] = " & Quotes(strObjType), , adExecuteNoRecords)
                 If SELLETOCommon.ADConnectionManager.BackEndDatabase = BackEndDBType.ACCESS_DB Then
                     objRS = CreateObject("ADODB.Recordset")
                     blnRSOpen = SELLETOCommon.mGlob.OpenRecordSet(objRS, "Select * from tblHostsListForObjectEnum where 1=2", objConn, SELLETOCommon.mGlob.CursorTypeEnum.adOpenForwardOnly,
@@ -255,11 +255,11 @@ L1:     SELLETOCommon.mGlob.WriteToLog(Err.Number, Err.Description, "NTFSSecurit
             strReport = strReportName
 
             If Not gobjReportInfo.IsSearchReport Then
-                objConn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & tableName & "tblHostsListForObjectEnum] where [Report Name] = " & Quotes(strReport) & " and [Enum Object Type] = " & Quotes(strObjType), , CShort(128))
+                objConn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & tableName & "tblHostsListForObjectEnum] where [Report Name] = " & Quotes(strReport) & " and [Enum Object Type] = " & Quotes(strObjType), , adExecuteNoRecords)
             Else
                 ' Search reports keep their rows in the TempScheduleInfo store keyed by TaskName,
                 ' so the old rows are matched on TaskName here instead of Report Name.
-                objConn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & tableName & "tblHostsListForObjectEnum] where [TaskName] = " & Quotes(gobjReportInfo.TempReportName) & " and [Enum Object Type] = " & Quotes(strObjType), , CShort(128))
+                objConn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName() & tableName & "tblHostsListForObjectEnum] where [TaskName] = " & Quotes(gobjReportInfo.TempReportName) & " and [Enum Object Type] = " & Quotes(strObjType), , adExecuteNoRecords)
             End If
 
             If SELLETOCommon.ADConnectionManager.BackEndDatabase = BackEndDBType.ACCESS_DB Then

@@ -285,7 +285,7 @@ Namespace NorbeVo
                 ' would fail without Math.Max.
                 cmdDelete.Parameters.Append(cmdDelete.CreateParameter("DomainName", 202, 1, Math.Max(1, Len(sDname)), sDname))
                 ' 128 is adExecuteNoRecords; the delete returns no rows to read.
-                cmdDelete.Execute(, , CShort(128))
+                cmdDelete.Execute(, , adExecuteNoRecords)
                 cmdDelete = Nothing
                 If (check = True) Then
                     ' The loop empties HostNamesCol, which is ByRef, so the caller's collection is

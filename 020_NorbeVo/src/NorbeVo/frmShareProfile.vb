@@ -1155,9 +1155,9 @@ ErrorHandler:
 
         If blnConnectionSucess Then
             If ADConnectionManager.BackEndDatabase = BackEndDatabaseEnum.ACCESS Then
-                cnADOConn.Execute("DELETE FROM [tblShareSavedProfileDetails] WHERE [Profile Name] = " & Quotes(strProfileName), , CShort(128))
+                cnADOConn.Execute("DELETE FROM [tblShareSavedProfileDetails] WHERE [Profile Name] = " & Quotes(strProfileName), , adExecuteNoRecords)
             Else
-                cnADOConn.Execute("DELETE FROM [" & ADConnectionManager.GetSQLTablesName() & "SCPRSHAREtblShareSavedProfileDetails] WHERE [Profile Name] = " & Quotes(strProfileName), , CShort(128))
+                cnADOConn.Execute("DELETE FROM [" & ADConnectionManager.GetSQLTablesName() & "SCPRSHAREtblShareSavedProfileDetails] WHERE [Profile Name] = " & Quotes(strProfileName), , adExecuteNoRecords)
 
             End If
         End If

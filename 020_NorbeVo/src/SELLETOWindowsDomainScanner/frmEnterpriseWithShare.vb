@@ -46,7 +46,7 @@ Partial Friend Class frmEnterpriseWithShare
 			End If
 			' Old rows for this report are deleted before the selected sources are added again, so
 			' each run replaces the schedule rather than adding to it.
-			If inICON Then cn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName & reportTable & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName), , CShort(128))
+			If inICON Then cn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName & reportTable & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName), , adExecuteNoRecords)
             ' This runs for every report, even when inICON is False.
             SaveReportHostInputOption(strReportName, Nothing, True, reportHostInputOpt, szProfileName, iScanProfType)
 			'set recordset object for tblSchedules table
@@ -194,7 +194,7 @@ Partial Friend Class frmEnterpriseWithShare
         Try
         For cnt = 0 To tvw.Nodes.Count - 1
             strReportName = tvw.Nodes(cnt).Name
-            cn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName & reportTable & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName), , CShort(128))
+            cn.Execute("Delete from [" & SELLETOCommon.ADConnectionManager.GetSQLTablesName & reportTable & "tblSchedules] where [STab] = " & mGlob.Quotes(strReportName), , adExecuteNoRecords)
             SaveReportHostInputOption(strReportName, Nothing, True, reportHostInputOpt, szProfileName, iScanProfType)
             'set recordset object for tblSchedules table
             If SELLETOCommon.ADConnectionManager.BackEndDatabase = SELLETOCommon.mVariables.ADODBConnDB.ACCESS Then
