@@ -243,11 +243,11 @@ ErrorHandler:
             Dim strActSQLTable As String
             Dim objRS As Object = Nothing
             Dim objConnection As Object = Nothing
-            Dim objConnection1 As Object = Nothing
+            Dim objADComputersConnection As Object = Nothing
             Dim rsADComputers As Object = Nothing
             Dim strDomainName As String
             Dim blnConnectionExists As Boolean
-            Dim blnConnectionExists1 As Boolean
+            Dim blnADComputersConnectionExists As Boolean
             Dim blnRSADComputersOpend As Boolean
             Dim blnRSObjectOpend As Boolean
             Dim iCount As Integer
@@ -320,18 +320,18 @@ ErrorHandler:
                     ' data.
                     blnRSObjectOpend = mGlob.OpenRecordSet(objRS, "select * from " & mGlob.GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblIntegerationServices where 1=2", objConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
                     'Open second database connection to avoid cursor fall back
-                    blnConnectionExists1 = mGlob.OpenConnection(objConnection1, strdatabase)
-                    blnRSADComputersOpend = mGlob.OpenRecordSet(rsADComputers, strSQLCmd, objConnection1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                    blnADComputersConnectionExists = mGlob.OpenConnection(objADComputersConnection, strdatabase)
+                    blnRSADComputersOpend = mGlob.OpenRecordSet(rsADComputers, strSQLCmd, objADComputersConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
                 Else
                     blnConnectionExists = mGlob.OpenDBConnectionEx(objConnection, strdatabase)
                     blnRSObjectOpend = mGlob.OpenRecordsetEx(objConnection, objRS, "select * from " & mGlob.GetSQLTablesPrefixName("IntegrationServices", TimeStamp) & "tblIntegerationServices where 1=2")
-                    blnConnectionExists1 = mGlob.OpenDBConnectionEx(objConnection1, strdatabase)
-                    blnRSADComputersOpend = mGlob.OpenRecordsetEx(objConnection1, rsADComputers, strSQLCmd)
+                    blnADComputersConnectionExists = mGlob.OpenDBConnectionEx(objADComputersConnection, strdatabase)
+                    blnRSADComputersOpend = mGlob.OpenRecordsetEx(objADComputersConnection, rsADComputers, strSQLCmd)
                 End If
 
                 If blnConnectionExists Then
                     If blnRSObjectOpend Then
-                        If blnConnectionExists1 Then
+                        If blnADComputersConnectionExists Then
                             If blnRSADComputersOpend Then
                                 ' Cancellation is checked before each host, so the host in
                                 ' progress always finishes before the loop stops.
@@ -469,9 +469,9 @@ nxtprocess:
                                 End If
                             End If
                             If ADConnectionManager.BackEndDatabase = eBackEndDB.Access Then
-                                mGlob.CloseConnection(objConnection1)
+                                mGlob.CloseConnection(objADComputersConnection)
                             Else
-                                mGlob.CloseDBConnectionEx(objConnection1)
+                                mGlob.CloseDBConnectionEx(objADComputersConnection)
                             End If
                         End If
 
@@ -488,11 +488,11 @@ nxtprocess:
                                 mGlob.CloseRecordsetEx(rsADComputers)
                             End If
                         End If
-                        If blnConnectionExists1 Then
+                        If blnADComputersConnectionExists Then
                             If ADConnectionManager.BackEndDatabase = eBackEndDB.Access Then
-                                mGlob.CloseConnection(objConnection1)
+                                mGlob.CloseConnection(objADComputersConnection)
                             Else
-                                mGlob.CloseDBConnectionEx(objConnection1)
+                                mGlob.CloseDBConnectionEx(objADComputersConnection)
                             End If
                         End If
                     End If

@@ -280,8 +280,7 @@ ErrHandler:
         Dim strSQLServersList As String
         Dim strDBServersList As String = ""
         Dim strWherePart As String = ""
-        Dim nRetval As Object
-        Dim nRetval1 As Object
+        Dim connDest As Object
         Dim ConnectString As String
         Dim bDestDBHasData As Boolean = False
         Dim bDestRSHasData As Boolean = False
@@ -289,19 +288,16 @@ ErrHandler:
         Dim connServerList As Object  'ADODB.Connection
         Dim bServerRSHasData As Boolean = False
         Dim bServerDBHasData As Boolean = False
-        Dim connDB As Object
         Dim records As Object
 
         nCurrentRecord = 0
         recServerList = Nothing
         connServerList = Nothing
-        nRetval = Nothing
-        nRetval1 = Nothing
+        connDest = Nothing
         records = Nothing
         bServerRSHasData = False
         bServerDBHasData = False
         ConnectString = ""
-        connDB = Nothing
 
         Dim HostName As String
         Dim domain As String
@@ -318,13 +314,12 @@ ErrHandler:
         Dim remoteIPCheckTimeOut As Long
 
         Dim vmStates As New Dictionary(Of String, String)
-        Dim vmName1 As String = String.Empty
         Dim vmAdapter As String = String.Empty
         Dim vmVirtualswitch As String = String.Empty
-        Dim vmStates1 As String = String.Empty
+        Dim vmStatus As String = String.Empty
         Dim vmSwitchType As String = String.Empty
         Dim vmIPAddress As String = String.Empty
-        Dim retval2 As Boolean = False
+        Dim bSetNothing As Boolean = False
 
         Dim IsDestinationConn As String = String.Empty
         Dim conMGRTimeOut As Boolean
@@ -378,23 +373,23 @@ ErrHandler:
             ' family that opened it.
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
                 'Open a connection & recordset to the destination database
-                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenConnection(nRetval, strDBName)
+                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenConnection(connDest, strDBName)
                 ' The "where 1=2" filter returns no rows. The recordset exists only to carry the
                 ' table's columns for AddNew and Update, so nothing already in the table is read
                 ' or changed.
-                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordSet(records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2", nRetval, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordSet(records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2", connDest, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
 
                 'Open a connection & recordset to the Server lists either tblServers or tblADServer
-                bServerDBHasData = Hyper_V_Suite_Common.mGlob.OpenConnection(nRetval1, strDBName)
-                bServerRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordSet(recServerList, strSQLServersList, nRetval1, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                bServerDBHasData = Hyper_V_Suite_Common.mGlob.OpenConnection(connServerList, strDBName)
+                bServerRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordSet(recServerList, strSQLServersList, connServerList, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
             Else
                 'Open a connection & recordset to the destination database
-                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(nRetval, strDBName)
-                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(nRetval, records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2")
+                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(connDest, strDBName)
+                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(connDest, records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2")
 
                 'Open a connection & recordset to the Server lists either tblServers or tblADServer
-                bServerDBHasData = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(nRetval1, strDBName)
-                bServerRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(nRetval1, recServerList, strSQLServersList)
+                bServerDBHasData = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(connServerList, strDBName)
+                bServerRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(connServerList, recServerList, strSQLServersList)
             End If
 
             ' Each handle is closed only when its open succeeded. Closing runs from the inside
@@ -490,12 +485,12 @@ ErrHandler:
 
                                                 If vmStates IsNot Nothing AndAlso vmStates.Count > 0 Then
                                                     For Each oKVP As KeyValuePair(Of String, String) In vmStates
-                                                        vmName1 = oKVP.Key
+                                                        curVMName = oKVP.Key
                                                         ' An entry keyed by the host's own name is skipped,
                                                         ' compared case-insensitively, so the host is never
                                                         ' written as a VM. Every other entry gets exactly
                                                         ' one row, whatever its state.
-                                                        If Not String.Equals(vmName1, HostName, StringComparison.InvariantCultureIgnoreCase) Then
+                                                        If Not String.Equals(curVMName, HostName, StringComparison.InvariantCultureIgnoreCase) Then
                                                             ' There is no per-VM Catch around the row writes
                                                             ' here. If an assignment or Update throws, the
                                                             ' host-level Catch records it and the remaining VMs
@@ -509,7 +504,7 @@ ErrHandler:
                                                             ' adapter, switch, status or addresses.
                                                             vmAdapter = ""
                                                             vmVirtualswitch = ""
-                                                            vmStates1 = ""
+                                                            vmStatus = ""
                                                             vmIPAddress = ""
                                                             vmSwitchType = ""
 
@@ -520,29 +515,29 @@ ErrHandler:
                                                             If (oKVP.Value = "Running") Then
                                                                 Try
                                                                     If (isR2CIMVersion = True) Then
-                                                                        VMSummaryInformation.GetAdapterInformation(vmName1, scopeNS, vmAdapter)
-                                                                        VMSummaryInformation.GetVirtualSwitch(vmName1, scopeNS, vmVirtualswitch, vmSwitchType, vmStates1)
+                                                                        VMSummaryInformation.GetAdapterInformation(curVMName, scopeNS, vmAdapter)
+                                                                        VMSummaryInformation.GetVirtualSwitch(curVMName, scopeNS, vmVirtualswitch, vmSwitchType, vmStatus)
                                                                         ' The IP address lookup also goes by host name and
                                                                         ' credentials rather than through scopeNS.
-                                                                        vmIPAddress = mDataCollection.GetVMIPAddress(vmName1, HostName, mstrUserName, mstrPassword)
+                                                                        vmIPAddress = mDataCollection.GetVMIPAddress(curVMName, HostName, mstrUserName, mstrPassword)
                                                                     Else
-                                                                        VMSummaryInformation.GetAdapterInformation(vmName1, scopeNS, vmAdapter)
+                                                                        VMSummaryInformation.GetAdapterInformation(curVMName, scopeNS, vmAdapter)
                                                                         ' On the v1 namespace the switch helper returns no
                                                                         ' switch type, so it is looked up separately using
                                                                         ' the switch name just found.
-                                                                        VMSummaryInformation.GetVirtualSwitchForV(vmName1, scopeNS, vmVirtualswitch, vmStates1)
-                                                                        vmIPAddress = mDataCollection.GetVMIPAddress(vmName1, HostName, mstrUserName, mstrPassword)
-                                                                        vmSwitchType = mDataCollection.GetVirtualSwitchType(vmName1, HostName, mstrUserName, mstrPassword, vmVirtualswitch)
+                                                                        VMSummaryInformation.GetVirtualSwitchForV(curVMName, scopeNS, vmVirtualswitch, vmStatus)
+                                                                        vmIPAddress = mDataCollection.GetVMIPAddress(curVMName, HostName, mstrUserName, mstrPassword)
+                                                                        vmSwitchType = mDataCollection.GetVirtualSwitchType(curVMName, HostName, mstrUserName, mstrPassword, vmVirtualswitch)
                                                                     End If
                                                                 Catch ex As Exception
                                                                     ' A helper failure is recorded against the VM name,
                                                                     ' not the host. The row is still written below with
                                                                     ' whatever values were filled before the failure.
-                                                                    mDataCollection.SetErrorInfo(strDBName, vmName1, mstrTabName, mstrTabName, Err.Number, Err.Description, css, "GetNetworkingStatusReport", "Networking", TimeStamp)
+                                                                    mDataCollection.SetErrorInfo(strDBName, curVMName, mstrTabName, mstrTabName, Err.Number, Err.Description, css, "GetNetworkingStatusReport", "Networking", TimeStamp)
                                                                 End Try
                                                             End If
                                                             records("Host Name") = HostName
-                                                            records("VM Name") = vmName1
+                                                            records("VM Name") = curVMName
                                                             records("State") = oKVP.Value
                                                             records("Adapter") = vmAdapter
                                                             records("Connection") = vmVirtualswitch
@@ -556,7 +551,7 @@ ErrHandler:
 
                                                             records("IP Addresses") = vmIPAddress
 
-                                                            records("Status") = vmStates1
+                                                            records("Status") = vmStatus
 
                                                             records("Status Recorded as on") = DateTime.Now
                                                             records.Update()
@@ -586,8 +581,8 @@ ErrHandler:
                             End While
 
                             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                                retval2 = True
-                                Hyper_V_Suite_Common.mGlob.CloseRecordset(recServerList, retval2)
+                                bSetNothing = True
+                                Hyper_V_Suite_Common.mGlob.CloseRecordset(recServerList, bSetNothing)
 
                             Else
                                 Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(recServerList)
@@ -597,18 +592,18 @@ ErrHandler:
                         End If
 
                         If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                            Hyper_V_Suite_Common.mGlob.CloseConnection(nRetval1)
+                            Hyper_V_Suite_Common.mGlob.CloseConnection(connServerList)
 
                         Else
-                            Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(nRetval1)
+                            Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(connServerList)
 
                         End If
 
                     End If
 
                     If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                        retval2 = True
-                        Hyper_V_Suite_Common.mGlob.CloseRecordset(records, retval2)
+                        bSetNothing = True
+                        Hyper_V_Suite_Common.mGlob.CloseRecordset(records, bSetNothing)
 
                     Else
                         Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(records)
@@ -617,14 +612,14 @@ ErrHandler:
                 End If
 
                 If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                    Hyper_V_Suite_Common.mGlob.CloseConnection(nRetval)
+                    Hyper_V_Suite_Common.mGlob.CloseConnection(connDest)
                 Else
-                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(nRetval)
+                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(connDest)
                 End If
 
             End If
             If Not (bDestDBHasData And bDestRSHasData) Then
-                CloseServerList(recServerList, nRetval1, bServerDBHasData, bServerRSHasData)
+                CloseServerList(recServerList, connServerList, bServerDBHasData, bServerRSHasData)
             End If
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, ex.Message, css, "GetNetworkingStatusReport")
@@ -651,8 +646,7 @@ ErrHandler:
         Dim strSQLServersList As String
         Dim strDBServersList As String
         Dim strWherePart As String = ""
-        Dim nRetval As Object
-        Dim nRetval1 As Object
+        Dim connDest As Object
         Dim ConnectString As String
         Dim bDestDBHasData As Boolean = False
 
@@ -661,19 +655,16 @@ ErrHandler:
         Dim connServerList As Object  'ADODB.Connection
         Dim bServerRSHasData As Boolean = False
         Dim bServerDBHasData As Boolean = False
-        Dim connDB As Object
         Dim records As Object
 
         nCurrentRecord = 0
         recServerList = Nothing
         connServerList = Nothing
-        nRetval = Nothing
-        nRetval1 = Nothing
+        connDest = Nothing
         records = Nothing
         bServerRSHasData = False
         bServerDBHasData = False
         ConnectString = ""
-        connDB = Nothing
 
         Dim HostName As String
         Dim domain As String
@@ -691,13 +682,12 @@ ErrHandler:
 
 
         Dim vmStates As New Dictionary(Of String, String)
-        Dim vmName1 As String = String.Empty
         Dim vmAdapter As String = String.Empty
         Dim vmVirtualswitch As String = String.Empty
-        Dim vmStates1 As String = String.Empty
+        Dim vmStatus As String = String.Empty
         Dim vmSwitchType As String = String.Empty
         Dim vmIPAddress As String = String.Empty
-        Dim retval2 As Boolean = False
+        Dim bSetNothing As Boolean = False
 
 
         Dim IsDestinationConn As String = String.Empty
@@ -776,12 +766,12 @@ ErrHandler:
 
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
                 'Open a connection & recordset to the destination database
-                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenConnection(nRetval, strDBName)
-                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordSet(records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2", nRetval, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenConnection(connDest, strDBName)
+                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordSet(records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2", connDest, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
             Else
                 'Open a connection & recordset to the destination database
-                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(nRetval, strDBName)
-                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(nRetval, records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2")
+                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(connDest, strDBName)
+                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(connDest, records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2")
             End If
 
             If bDestDBHasData Then
@@ -798,40 +788,40 @@ ErrHandler:
                             ' After cancellation, the remaining entries are passed over without
                             ' being queried, but progress still advances for each one.
                             If Not mblnReportCollectionCanceled Then
-                                vmName1 = oKVP.Key
+                                curVMName = oKVP.Key
                                 Try
-                                    If Not String.Equals(vmName1, HostName, StringComparison.InvariantCultureIgnoreCase) Then
+                                    If Not String.Equals(curVMName, HostName, StringComparison.InvariantCultureIgnoreCase) Then
                                         records.AddNew()
                                         records("DomainName") = domain
                                         vmAdapter = ""
                                         vmVirtualswitch = ""
-                                        vmStates1 = ""
+                                        vmStatus = ""
                                         vmIPAddress = ""
                                         vmSwitchType = ""
 
                                         If (oKVP.Value = "Running") Then
                                             Try
                                                 If (isR2CIMVersion = True) Then
-                                                    VMSummaryInformation.GetAdapterInformation(vmName1, scopeNS, vmAdapter)
-                                                    VMSummaryInformation.GetVirtualSwitch(vmName1, scopeNS, vmVirtualswitch, vmSwitchType, vmStates1)
-                                                    vmIPAddress = mDataCollection.GetVMIPAddress(vmName1, HostName, mstrUserName, mstrPassword)
+                                                    VMSummaryInformation.GetAdapterInformation(curVMName, scopeNS, vmAdapter)
+                                                    VMSummaryInformation.GetVirtualSwitch(curVMName, scopeNS, vmVirtualswitch, vmSwitchType, vmStatus)
+                                                    vmIPAddress = mDataCollection.GetVMIPAddress(curVMName, HostName, mstrUserName, mstrPassword)
                                                 Else
-                                                    VMSummaryInformation.GetAdapterInformation(vmName1, scopeNS, vmAdapter)
-                                                    VMSummaryInformation.GetVirtualSwitchForV(vmName1, scopeNS, vmVirtualswitch, vmStates1)
-                                                    vmIPAddress = mDataCollection.GetVMIPAddress(vmName1, HostName, mstrUserName, mstrPassword)
+                                                    VMSummaryInformation.GetAdapterInformation(curVMName, scopeNS, vmAdapter)
+                                                    VMSummaryInformation.GetVirtualSwitchForV(curVMName, scopeNS, vmVirtualswitch, vmStatus)
+                                                    vmIPAddress = mDataCollection.GetVMIPAddress(curVMName, HostName, mstrUserName, mstrPassword)
                                                     ' On the v1 namespace the switch helper returns no
                                                     ' switch type, so it is looked up separately using
                                                     ' the switch name just found.
-                                                    vmSwitchType = mDataCollection.GetVirtualSwitchType(vmName1, HostName, mstrUserName, mstrPassword, vmVirtualswitch)
+                                                    vmSwitchType = mDataCollection.GetVirtualSwitchType(curVMName, HostName, mstrUserName, mstrPassword, vmVirtualswitch)
                                                 End If
                                             Catch ex As Exception
-                                                mDataCollection.SetErrorInfo(strDBName, vmName1, mstrTabName, mstrTabName, Err.Number, Err.Description, css, "GetNetworkingStatusReportForHost", "Networking", TimeStamp)
+                                                mDataCollection.SetErrorInfo(strDBName, curVMName, mstrTabName, mstrTabName, Err.Number, Err.Description, css, "GetNetworkingStatusReportForHost", "Networking", TimeStamp)
 
                                             End Try
                                         End If
 
                                         records("Host Name") = HostName
-                                        records("VM Name") = vmName1
+                                        records("VM Name") = curVMName
                                         records("State") = oKVP.Value
                                         records("Adapter") = vmAdapter
                                         records("Connection") = vmVirtualswitch
@@ -840,7 +830,7 @@ ErrHandler:
                                         End If
 
                                         records("IP Addresses") = vmIPAddress
-                                        records("Status") = vmStates1
+                                        records("Status") = vmStatus
 
                                         records("Status Recorded as on") = DateTime.Now
 
@@ -868,8 +858,8 @@ ErrHandler:
                     End Try
 
                     If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                        retval2 = True
-                        Hyper_V_Suite_Common.mGlob.CloseRecordset(records, retval2)
+                        bSetNothing = True
+                        Hyper_V_Suite_Common.mGlob.CloseRecordset(records, bSetNothing)
 
                     Else
                         Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(records)
@@ -879,9 +869,9 @@ ErrHandler:
                 End If
 
                 If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                    Hyper_V_Suite_Common.mGlob.CloseConnection(nRetval)
+                    Hyper_V_Suite_Common.mGlob.CloseConnection(connDest)
                 Else
-                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(nRetval)
+                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(connDest)
                 End If
 
             End If
@@ -912,8 +902,7 @@ ErrHandler:
         Dim strSQLServersList As String
         Dim strDBServersList As String
         Dim strWherePart As String = ""
-        Dim nRetval As Object
-        Dim nRetval1 As Object
+        Dim connDest As Object
         Dim ConnectString As String
         Dim bDestDBHasData As Boolean = False
 
@@ -922,19 +911,16 @@ ErrHandler:
         Dim connServerList As Object  'ADODB.Connection
         Dim bServerRSHasData As Boolean = False
         Dim bServerDBHasData As Boolean = False
-        Dim connDB As Object
         Dim records As Object
 
         nCurrentRecord = 0
         recServerList = Nothing
         connServerList = Nothing
-        nRetval = Nothing
-        nRetval1 = Nothing
+        connDest = Nothing
         records = Nothing
         bServerRSHasData = False
         bServerDBHasData = False
         ConnectString = ""
-        connDB = Nothing
 
         Dim HostName As String
         Dim domain As String
@@ -953,10 +939,10 @@ ErrHandler:
         Dim vmStates As New Dictionary(Of String, String)
         Dim vmAdapter As String = String.Empty
         Dim vmVirtualswitch As String = String.Empty
-        Dim vmStates1 As String = String.Empty
+        Dim vmStatus As String = String.Empty
         Dim vmSwitchType As String = String.Empty
         Dim vmIPAddress As String = String.Empty
-        Dim retval2 As Boolean = False
+        Dim bSetNothing As Boolean = False
 
 
         Dim IsDestinationConn As String = String.Empty
@@ -1029,12 +1015,12 @@ ErrHandler:
 
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
                 'Open a connection & recordset to the destination database
-                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenConnection(nRetval, strDBName)
-                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordSet(records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2", nRetval, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenConnection(connDest, strDBName)
+                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordSet(records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2", connDest, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
             Else
                 'Open a connection & recordset to the destination database
-                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(nRetval, strDBName)
-                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(nRetval, records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2")
+                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(connDest, strDBName)
+                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(connDest, records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblVMNetworkingStatus where 1=2")
             End If
 
             If bDestDBHasData Then
@@ -1056,7 +1042,7 @@ ErrHandler:
                             records("DomainName") = domain
                             vmAdapter = ""
                             vmVirtualswitch = ""
-                            vmStates1 = ""
+                            vmStatus = ""
                             vmIPAddress = ""
                             vmSwitchType = ""
 
@@ -1067,11 +1053,11 @@ ErrHandler:
                                 Try
                                     If (isR2CIMVersion = True) Then
                                         VMSummaryInformation.GetAdapterInformation(curVMName, scopeNS, vmAdapter)
-                                        VMSummaryInformation.GetVirtualSwitch(curVMName, scopeNS, vmVirtualswitch, vmSwitchType, vmStates1)
+                                        VMSummaryInformation.GetVirtualSwitch(curVMName, scopeNS, vmVirtualswitch, vmSwitchType, vmStatus)
                                         vmIPAddress = mDataCollection.GetVMIPAddress(curVMName, HostName, mstrUserName, mstrPassword)
                                     Else
                                         VMSummaryInformation.GetAdapterInformation(curVMName, scopeNS, vmAdapter)
-                                        VMSummaryInformation.GetVirtualSwitchForV(curVMName, scopeNS, vmVirtualswitch, vmStates1)
+                                        VMSummaryInformation.GetVirtualSwitchForV(curVMName, scopeNS, vmVirtualswitch, vmStatus)
                                         vmIPAddress = mDataCollection.GetVMIPAddress(curVMName, HostName, mstrUserName, mstrPassword)
                                         vmSwitchType = mDataCollection.GetVirtualSwitchType(curVMName, HostName, mstrUserName, mstrPassword, vmVirtualswitch)
                                     End If
@@ -1089,7 +1075,7 @@ ErrHandler:
                                 records("Connection Type") = vmSwitchType
                             End If
                             records("IP Addresses") = vmIPAddress
-                            records("Status") = vmStates1
+                            records("Status") = vmStatus
 
                             records("Status Recorded as on") = DateTime.Now
                             records.Update()
@@ -1104,8 +1090,8 @@ ErrHandler:
                     End Try
 
                     If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                        retval2 = True
-                        Hyper_V_Suite_Common.mGlob.CloseRecordset(records, retval2)
+                        bSetNothing = True
+                        Hyper_V_Suite_Common.mGlob.CloseRecordset(records, bSetNothing)
 
                     Else
                         Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(records)
@@ -1115,9 +1101,9 @@ ErrHandler:
                 End If
 
                 If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                    Hyper_V_Suite_Common.mGlob.CloseConnection(nRetval)
+                    Hyper_V_Suite_Common.mGlob.CloseConnection(connDest)
                 Else
-                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(nRetval)
+                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(connDest)
                 End If
 
             End If
@@ -1148,8 +1134,7 @@ ErrHandler:
         Dim strSQLServersList As String
         Dim strDBServersList As String = ""
         Dim strWherePart As String = ""
-        Dim nRetval As Object
-        Dim nRetval1 As Object
+        Dim connDest As Object
         Dim ConnectString As String
         Dim bDestDBHasData As Boolean = False
         Dim bDestRSHasData As Boolean = False
@@ -1157,19 +1142,16 @@ ErrHandler:
         Dim connServerList As Object  'ADODB.Connection
         Dim bServerRSHasData As Boolean = False
         Dim bServerDBHasData As Boolean = False
-        Dim connDB As Object
         Dim records As Object
 
         nCurrentRecord = 0
         recServerList = Nothing
         connServerList = Nothing
-        nRetval = Nothing
-        nRetval1 = Nothing
+        connDest = Nothing
         records = Nothing
         bServerRSHasData = False
         bServerDBHasData = False
         ConnectString = ""
-        connDB = Nothing
 
         Dim HostName As String
         Dim domain As String
@@ -1191,8 +1173,7 @@ ErrHandler:
         Dim routerguard As String = String.Empty
         Dim mirrorMode As String = String.Empty
         Dim nicteam As String = String.Empty
-        Dim retval2 As Boolean = False
-        Dim vmName1 As String = String.Empty
+        Dim bSetNothing As Boolean = False
 
         Dim IsDestinationConn As String = String.Empty
         Dim conMGRTimeOut As Boolean
@@ -1235,23 +1216,23 @@ ErrHandler:
 
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
                 'Open a connection & recordset to the destination database
-                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenConnection(nRetval, strDBName)
+                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenConnection(connDest, strDBName)
                 ' The empty-schema recordset targets tblAdvancedFeatures rather than
                 ' tblVMNetworkingStatus. The rest of the open and close sequence matches the
                 ' Summary method.
-                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordSet(records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2", nRetval, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordSet(records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2", connDest, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
 
                 'Open a connection & recordset to the Server lists either tblServers or tblADServer
-                bServerDBHasData = Hyper_V_Suite_Common.mGlob.OpenConnection(nRetval1, strDBName)
-                bServerRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordSet(recServerList, strSQLServersList, nRetval1, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                bServerDBHasData = Hyper_V_Suite_Common.mGlob.OpenConnection(connServerList, strDBName)
+                bServerRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordSet(recServerList, strSQLServersList, connServerList, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockReadOnly, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
             Else
                 'Open a connection & recordset to the destination database
-                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(nRetval, strDBName)
-                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(nRetval, records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2")
+                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(connDest, strDBName)
+                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(connDest, records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2")
 
                 'Open a connection & recordset to the Server lists either tblServers or tblADServer
-                bServerDBHasData = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(nRetval1, strDBName)
-                bServerRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(nRetval1, recServerList, strSQLServersList)
+                bServerDBHasData = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(connServerList, strDBName)
+                bServerRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(connServerList, recServerList, strSQLServersList)
             End If 'BACKENDDATABSE
 
             If bDestDBHasData Then
@@ -1304,11 +1285,11 @@ ErrHandler:
                                                 vmStates = mDataCollection.GetVMState(HostName, mstrUserName, mstrPassword, strCIMVersion, "", Nothing)
                                                 If vmStates IsNot Nothing AndAlso vmStates.Count > 0 Then
                                                     For Each oKVP As KeyValuePair(Of String, String) In vmStates
-                                                        vmName1 = oKVP.Key
+                                                        curVMName = oKVP.Key
                                                         ' Unlike Summary, feature settings are read for
                                                         ' every VM whatever its state, because the query
                                                         ' does not depend on the VM running.
-                                                        If Not String.Equals(vmName1, HostName, StringComparison.InvariantCultureIgnoreCase) Then
+                                                        If Not String.Equals(curVMName, HostName, StringComparison.InvariantCultureIgnoreCase) Then
                                                             records.AddNew()
                                                             records("DomainName") = domain
                                                             macSpoof = ""
@@ -1322,16 +1303,16 @@ ErrHandler:
                                                             Try
 
                                                                 If (isR2CIMVersion = True) Then
-                                                                    VMSummaryInformation.GetAdapterFeatureSettings(vmName1, scopeNS, macSpoof, dhcpguard, routerguard, mirrorMode, nicteam)
+                                                                    VMSummaryInformation.GetAdapterFeatureSettings(curVMName, scopeNS, macSpoof, dhcpguard, routerguard, mirrorMode, nicteam)
                                                                 Else
-                                                                    VMSummaryInformation.GetAdapterFeatureSettingsForV(vmName1, scopeNS, macSpoof, dhcpguard, routerguard, mirrorMode, nicteam)
+                                                                    VMSummaryInformation.GetAdapterFeatureSettingsForV(curVMName, scopeNS, macSpoof, dhcpguard, routerguard, mirrorMode, nicteam)
                                                                 End If
                                                             Catch ex As Exception
-                                                                mDataCollection.SetErrorInfo(strDBName, vmName1, mstrTabName, mstrTabName, Err.Number, Err.Description, css, "GetNetworkAdapterAdvancedFeature", "Networking", TimeStamp)
+                                                                mDataCollection.SetErrorInfo(strDBName, curVMName, mstrTabName, mstrTabName, Err.Number, Err.Description, css, "GetNetworkAdapterAdvancedFeature", "Networking", TimeStamp)
                                                             End Try
 
                                                             records("Host Name") = HostName
-                                                            records("VM Name") = vmName1
+                                                            records("VM Name") = curVMName
                                                             records("MAC address spoofing") = macSpoof
                                                             records("DHCP guard") = dhcpguard
                                                             records("Router guard") = routerguard
@@ -1356,8 +1337,8 @@ ErrHandler:
                             End While
 
                             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                                retval2 = True
-                                Hyper_V_Suite_Common.mGlob.CloseRecordset(recServerList, retval2)
+                                bSetNothing = True
+                                Hyper_V_Suite_Common.mGlob.CloseRecordset(recServerList, bSetNothing)
 
                             Else
                                 Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(recServerList)
@@ -1367,18 +1348,18 @@ ErrHandler:
                         End If
 
                         If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                            Hyper_V_Suite_Common.mGlob.CloseConnection(nRetval1)
+                            Hyper_V_Suite_Common.mGlob.CloseConnection(connServerList)
 
                         Else
-                            Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(nRetval1)
+                            Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(connServerList)
 
                         End If
 
                     End If
 
                     If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                        retval2 = True
-                        Hyper_V_Suite_Common.mGlob.CloseRecordset(records, retval2)
+                        bSetNothing = True
+                        Hyper_V_Suite_Common.mGlob.CloseRecordset(records, bSetNothing)
 
                     Else
                         Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(records)
@@ -1388,16 +1369,16 @@ ErrHandler:
                 End If
 
                 If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                    Hyper_V_Suite_Common.mGlob.CloseConnection(nRetval)
+                    Hyper_V_Suite_Common.mGlob.CloseConnection(connDest)
 
                 Else
-                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(nRetval)
+                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(connDest)
 
                 End If
 
             End If
             If Not (bDestDBHasData And bDestRSHasData) Then
-                CloseServerList(recServerList, nRetval1, bServerDBHasData, bServerRSHasData)
+                CloseServerList(recServerList, connServerList, bServerDBHasData, bServerRSHasData)
             End If
 
         Catch ex As Exception
@@ -1426,8 +1407,7 @@ ErrHandler:
         Dim strSQLServersList As String
         Dim strDBServersList As String
         Dim strWherePart As String = ""
-        Dim nRetval As Object
-        Dim nRetval1 As Object
+        Dim connDest As Object
         Dim ConnectString As String
         Dim bDestDBHasData As Boolean = False
 
@@ -1436,19 +1416,16 @@ ErrHandler:
         Dim connServerList As Object  'ADODB.Connection
         Dim bServerRSHasData As Boolean = False
         Dim bServerDBHasData As Boolean = False
-        Dim connDB As Object
         Dim records As Object
 
         nCurrentRecord = 0
         recServerList = Nothing
         connServerList = Nothing
-        nRetval = Nothing
-        nRetval1 = Nothing
+        connDest = Nothing
         records = Nothing
         bServerRSHasData = False
         bServerDBHasData = False
         ConnectString = ""
-        connDB = Nothing
 
         Dim HostName As String
         Dim domain As String
@@ -1465,13 +1442,12 @@ ErrHandler:
         Dim remoteIPCheckTimeOut As Long
 
         Dim vmStates As New Dictionary(Of String, String)
-        Dim vmName1 As String = String.Empty
         Dim macSpoof As String = String.Empty
         Dim dhcpguard As String = String.Empty
         Dim routerguard As String = String.Empty
         Dim mirrorMode As String = String.Empty
         Dim nicteam As String = String.Empty
-        Dim retval2 As Boolean = False
+        Dim bSetNothing As Boolean = False
 
 
         Dim IsDestinationConn As String = String.Empty
@@ -1538,12 +1514,12 @@ ErrHandler:
 
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
                 'Open a connection & recordset to the destination database
-                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenConnection(nRetval, strDBName)
-                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordSet(records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2", nRetval, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenConnection(connDest, strDBName)
+                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordSet(records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2", connDest, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
             Else
                 'Open a connection & recordset to the destination database
-                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(nRetval, strDBName)
-                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(nRetval, records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2")
+                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(connDest, strDBName)
+                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(connDest, records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2")
             End If
 
             If bDestDBHasData Then
@@ -1560,8 +1536,8 @@ ErrHandler:
                         For Each oKVP As KeyValuePair(Of String, String) In vmStates
                             If mGeneral.GetInputState() <> 0 Then System.Windows.Forms.Application.DoEvents()
                             If Not mblnReportCollectionCanceled Then
-                                vmName1 = oKVP.Key
-                                If Not String.Equals(vmName1, HostName, StringComparison.InvariantCultureIgnoreCase) Then
+                                curVMName = oKVP.Key
+                                If Not String.Equals(curVMName, HostName, StringComparison.InvariantCultureIgnoreCase) Then
                                     records.AddNew()
                                     records("DomainName") = domain
                                     macSpoof = ""
@@ -1572,16 +1548,16 @@ ErrHandler:
                                     Try
 
                                         If (isR2CIMVersion = True) Then
-                                            VMSummaryInformation.GetAdapterFeatureSettings(vmName1, scopeNS, macSpoof, dhcpguard, routerguard, mirrorMode, nicteam)
+                                            VMSummaryInformation.GetAdapterFeatureSettings(curVMName, scopeNS, macSpoof, dhcpguard, routerguard, mirrorMode, nicteam)
                                         Else
-                                            VMSummaryInformation.GetAdapterFeatureSettingsForV(vmName1, scopeNS, macSpoof, dhcpguard, routerguard, mirrorMode, nicteam)
+                                            VMSummaryInformation.GetAdapterFeatureSettingsForV(curVMName, scopeNS, macSpoof, dhcpguard, routerguard, mirrorMode, nicteam)
                                         End If
                                     Catch ex As Exception
-                                        mDataCollection.SetErrorInfo(strDBName, vmName1, mstrTabName, mstrTabName, Err.Number, Err.Description, css, "GetNetworkAdapterAdvancedFeature", "Networking", TimeStamp)
+                                        mDataCollection.SetErrorInfo(strDBName, curVMName, mstrTabName, mstrTabName, Err.Number, Err.Description, css, "GetNetworkAdapterAdvancedFeature", "Networking", TimeStamp)
                                     End Try
 
                                     records("Host Name") = HostName
-                                    records("VM Name") = vmName1
+                                    records("VM Name") = curVMName
                                     records("MAC address spoofing") = macSpoof
                                     records("DHCP guard") = dhcpguard
                                     records("Router guard") = routerguard
@@ -1602,8 +1578,8 @@ ErrHandler:
                     End Try
 
                     If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                        retval2 = True
-                        Hyper_V_Suite_Common.mGlob.CloseRecordset(records, retval2)
+                        bSetNothing = True
+                        Hyper_V_Suite_Common.mGlob.CloseRecordset(records, bSetNothing)
 
                     Else
                         Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(records)
@@ -1613,10 +1589,10 @@ ErrHandler:
                 End If
 
                 If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                    Hyper_V_Suite_Common.mGlob.CloseConnection(nRetval)
+                    Hyper_V_Suite_Common.mGlob.CloseConnection(connDest)
 
                 Else
-                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(nRetval)
+                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(connDest)
 
                 End If
 
@@ -1648,8 +1624,7 @@ ErrHandler:
         Dim strSQLServersList As String
         Dim strDBServersList As String
         Dim strWherePart As String = ""
-        Dim nRetval As Object
-        Dim nRetval1 As Object
+        Dim connDest As Object
         Dim ConnectString As String
         Dim bDestDBHasData As Boolean = False
 
@@ -1658,19 +1633,16 @@ ErrHandler:
         Dim connServerList As Object  'ADODB.Connection
         Dim bServerRSHasData As Boolean = False
         Dim bServerDBHasData As Boolean = False
-        Dim connDB As Object
         Dim records As Object
 
         nCurrentRecord = 0
         recServerList = Nothing
         connServerList = Nothing
-        nRetval = Nothing
-        nRetval1 = Nothing
+        connDest = Nothing
         records = Nothing
         bServerRSHasData = False
         bServerDBHasData = False
         ConnectString = ""
-        connDB = Nothing
 
         Dim HostName As String
         Dim domain As String
@@ -1692,7 +1664,7 @@ ErrHandler:
         Dim routerguard As String = String.Empty
         Dim mirrorMode As String = String.Empty
         Dim nicteam As String = String.Empty
-        Dim retval2 As Boolean = False
+        Dim bSetNothing As Boolean = False
 
 
         Dim IsDestinationConn As String = String.Empty
@@ -1762,12 +1734,12 @@ ErrHandler:
 
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
                 'Open a connection & recordset to the destination database
-                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenConnection(nRetval, strDBName)
-                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordSet(records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2", nRetval, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
+                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenConnection(connDest, strDBName)
+                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordSet(records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2", connDest, Hyper_V_Suite_Common.mGlob.CursorTypeEnum.adOpenForwardOnly, Hyper_V_Suite_Common.mGlob.LockTypeEnum.adLockOptimistic, Hyper_V_Suite_Common.mGlob.CursorLocationEnum.adUseClient)
             Else
                 'Open a connection & recordset to the destination database
-                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(nRetval, strDBName)
-                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(nRetval, records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2")
+                bDestDBHasData = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(connDest, strDBName)
+                bDestRSHasData = Hyper_V_Suite_Common.mGlob.OpenRecordsetEx(connDest, records, "select * from " & Hyper_V_Suite_Common.mGlob.GetSQLTablesPrefixName("Networking", TimeStamp) & "tblAdvancedFeatures where 1=2")
             End If
 
             If bDestDBHasData Then
@@ -1818,8 +1790,8 @@ ErrHandler:
                     End Try
 
                     If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                        retval2 = True
-                        Hyper_V_Suite_Common.mGlob.CloseRecordset(records, retval2)
+                        bSetNothing = True
+                        Hyper_V_Suite_Common.mGlob.CloseRecordset(records, bSetNothing)
 
                     Else
                         Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(records)
@@ -1829,10 +1801,10 @@ ErrHandler:
                 End If
 
                 If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                    Hyper_V_Suite_Common.mGlob.CloseConnection(nRetval)
+                    Hyper_V_Suite_Common.mGlob.CloseConnection(connDest)
 
                 Else
-                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(nRetval)
+                    Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(connDest)
 
                 End If
 
@@ -1847,20 +1819,20 @@ ErrHandler:
     ''' <summary>
     ''' Closes the server list recordset and connection when their opens succeeded.
     ''' </summary>
-    Private Sub CloseServerList(ByRef recServerList As Object, ByRef nRetval1 As Object, ByVal bServerDBHasData As Boolean, ByVal bServerRSHasData As Boolean)
-        Dim retval2 As Boolean = True
+    Private Sub CloseServerList(ByRef recServerList As Object, ByRef connServerList As Object, ByVal bServerDBHasData As Boolean, ByVal bServerRSHasData As Boolean)
+        Dim bSetNothing As Boolean = True
         If bServerDBHasData Then
             If bServerRSHasData Then
                 If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                    Hyper_V_Suite_Common.mGlob.CloseRecordset(recServerList, retval2)
+                    Hyper_V_Suite_Common.mGlob.CloseRecordset(recServerList, bSetNothing)
                 Else
                     Hyper_V_Suite_Common.mGlob.CloseRecordsetEx(recServerList)
                 End If
             End If
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = DBLocationEnum.LocationAccess Then
-                Hyper_V_Suite_Common.mGlob.CloseConnection(nRetval1)
+                Hyper_V_Suite_Common.mGlob.CloseConnection(connServerList)
             Else
-                Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(nRetval1)
+                Hyper_V_Suite_Common.mGlob.CloseDBConnectionEx(connServerList)
             End If
         End If
     End Sub

@@ -209,7 +209,6 @@ PROC_ERR:
 
         Dim strCollectionStatus As String = String.Empty
         Dim strVMName As String
-        Dim strVMName1 As String
 
         ' Display status bar
         objProcessingDlg.EnableCancelButton(True)
@@ -270,8 +269,8 @@ PROC_ERR:
                     ' It is possible that the user has not selected an Active Directory COmponent
                     If Not IsNothing(listVMCollection) Then
                         If listVMCollection.Count >= 1 Then
-                            For Each strVMName1 In listVMCollection
-                                mstrVMName = strVMName1
+                            For Each strVMName In listVMCollection
+                                mstrVMName = strVMName
                                 GetProcessorConfigurationForVM(mstrReportDBName)
                             Next
                         Else
@@ -344,10 +343,10 @@ PROC_ERR:
         Try
             Dim i As Integer
             Dim iEndCount As Integer
-            Dim ADODBconn1 As Object = Nothing
-            Dim ADODBrs1 As Object = Nothing 'Recordset
-            Dim ADODBconn2 As Object = Nothing
-            Dim ADODBrs2 As Object = Nothing
+            Dim ADODBconnProcessorInfo As Object = Nothing
+            Dim ADODBrsProcessorInfo As Object = Nothing 'Recordset
+            Dim ADODBconnHostList As Object = Nothing
+            Dim ADODBrsHostList As Object = Nothing
             Dim objObject As Object = Nothing
             Dim blnRecordsetOpened As Boolean = False
             Dim blnConnectionOpened As Boolean = False
@@ -360,7 +359,6 @@ PROC_ERR:
             Dim strHostName As String = String.Empty
             Dim vmName As String = String.Empty
             Dim strSQLStmt As String
-            Dim strTableName1 As String
             Dim TableName As String = String.Empty
             Dim strGuestOSVersion As String
             Dim strVMState As String
@@ -391,7 +389,6 @@ PROC_ERR:
             Dim strExternalBusClockspeed As String = String.Empty
 
             Dim IScanComputerSystemProperties As System.Management.ManagementScope
-            Dim objscope1 As ManagementPath
             Dim objKeyVMState As KeyValuePair(Of String, String)
 
             objConnection = ConnectionStatus.ConMGRConnectionStatusNotConnected
@@ -405,19 +402,15 @@ PROC_ERR:
                     ' Any other EnumMode reads tblADServers as it already stands.
                     If EnumMode = 0 Then
                         GetComputersInDomain(mstrDomainName, strDatabaseName, "Processor", TimeStamp)
-                        strTableName1 = strDatabaseName
                         TableName = GetSQLTablesPrefixName("Processor", TimeStamp) & "tblServers"
                     Else
-                        strTableName1 = strDatabaseName
                         TableName = GetSQLTablesPrefixName("Processor", TimeStamp) & "tblADServers"
                     End If
 
                 Case 1 ' Selected Domain summary hosts
-                    strTableName1 = strDatabaseName
                     TableName = GetSQLTablesPrefixName("Processor", TimeStamp) & "tblDomainSummaryHostsList"
 
                 Case 2 ' All Resources in the Scan Profile
-                    strTableName1 = strDatabaseName
                     TableName = GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProfileComputerList"
                     strFilter = strFilter & " AND [Profile Name] = " & Quotes(mScheduleName)
             End Select
@@ -434,23 +427,23 @@ PROC_ERR:
             ' BackEndDatabase 0 uses the ADO helpers with a client-side cursor. Any other value
             ' goes through the Ex helpers. Both paths run the same two queries.
             If ADConnectionManager.BackEndDatabase = 0 Then
-                blnConnectionOpened = OpenConnection(ADODBconn1, strDatabaseName)
+                blnConnectionOpened = OpenConnection(ADODBconnProcessorInfo, strDatabaseName)
                 ' The WHERE 1=2 clause returns no rows. The recordset is opened only to get the
                 ' table's columns for AddNew, so existing rows are never loaded and each Update
                 ' appends a new row.
-                blnRecordsetOpened = OpenRecordSet(ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProcessorInfo where 1=2", ADODBconn1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnRecordsetOpened = OpenRecordSet(ADODBrsProcessorInfo, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProcessorInfo where 1=2", ADODBconnProcessorInfo, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
-                blnConnectionOpen = OpenConnection(ADODBconn2, strDatabaseName)
+                blnConnectionOpen = OpenConnection(ADODBconnHostList, strDatabaseName)
                 ' A second connection holds the read-only host list, so the host cursor and the
-                ' insert recordset on ADODBconn1 stay independent while rows are added inside the
+                ' insert recordset on ADODBconnProcessorInfo stay independent while rows are added inside the
                 ' loop.
-                blnRecordsetOpen = OpenRecordSet(ADODBrs2, strSQLStmt, ADODBconn2, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                blnRecordsetOpen = OpenRecordSet(ADODBrsHostList, strSQLStmt, ADODBconnHostList, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
-                blnConnectionOpened = OpenDBConnectionEx(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordsetEx(ADODBconn1, ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProcessorInfo where 1=2")
+                blnConnectionOpened = OpenDBConnectionEx(ADODBconnProcessorInfo, strDatabaseName)
+                blnRecordsetOpened = OpenRecordsetEx(ADODBconnProcessorInfo, ADODBrsProcessorInfo, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProcessorInfo where 1=2")
 
-                blnConnectionOpen = OpenDBConnectionEx(ADODBconn2, strDatabaseName)
-                blnRecordsetOpen = OpenRecordsetEx(ADODBconn2, ADODBrs2, strSQLStmt)
+                blnConnectionOpen = OpenDBConnectionEx(ADODBconnHostList, strDatabaseName)
+                blnRecordsetOpen = OpenRecordsetEx(ADODBconnHostList, ADODBrsHostList, strSQLStmt)
             End If
 
             ' The closes are nested to match the opens. Each recordset or connection is closed
@@ -464,7 +457,7 @@ PROC_ERR:
                             ' The cancel flag is checked once per host row, so a cancel takes
                             ' effect only after the current host's WMI queries and inserts finish.
                             ' Hosts already written stay in the table.
-                            While Not mblnReportCollectionCanceled And Not ADODBrs2.EOF
+                            While Not mblnReportCollectionCanceled And Not ADODBrsHostList.EOF
 
                                 Try
                                     ' Pending messages are pumped only when input is waiting, so
@@ -477,11 +470,10 @@ PROC_ERR:
                                     End If
 
                                     IScanComputerSystemProperties = Nothing
-                                    objscope1 = Nothing
 
 
-                                    strHostName = ADODBrs2("Host Name").Value
-                                    strConnectAsDomain = ADODBrs2("Domain Name").Value
+                                    strHostName = ADODBrsHostList("Host Name").Value
+                                    strConnectAsDomain = ADODBrsHostList("Domain Name").Value
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, strHostName))
                                     ' The ping status code filled in here is what SetErrorInfo
                                     ' records as the error number when the host does not answer.
@@ -531,8 +523,8 @@ PROC_ERR:
                                                     ' like the host itself. That entry is skipped,
                                                     ' case-insensitively, so only guest VMs get rows.
                                                     If String.Equals(vmName, strHostName, StringComparison.InvariantCultureIgnoreCase) = False Then
-                                                        ADODBrs1.AddNew()
-                                                        ADODBrs1("DomainName") = strConnectAsDomain
+                                                        ADODBrsProcessorInfo.AddNew()
+                                                        ADODBrsProcessorInfo("DomainName") = strConnectAsDomain
                                                         ' GetSummaryInformation takes an array of VM names.
                                                         ' A one-element array holding just this VM limits
                                                         ' the query to it.
@@ -579,34 +571,34 @@ PROC_ERR:
                                                         iNumberOfNumaNode = GetNumberofNUMAnodes(strHostName, vmName, mstrUserName, mstrPassword)
                                                         GetVMProcessorInfo(strHostName, vmName, mstrUserName, mstrPassword, strArchitecture, strProcessorFeatures, strCharacteristics, strCurrentClockspeed, strExternalBusClockspeed)
 
-                                                        ADODBrs1("Host Name") = strHostName
-                                                        ADODBrs1("VM Name") = vmName
-                                                        ADODBrs1("State") = objKeyVMState.Value
+                                                        ADODBrsProcessorInfo("Host Name") = strHostName
+                                                        ADODBrsProcessorInfo("VM Name") = vmName
+                                                        ADODBrsProcessorInfo("State") = objKeyVMState.Value
 
                                                         If objKeyVMState.Value = "Running" Then
 
                                                             ' The "Number of Processors" column takes the
                                                             ' logical-processor count, not
                                                             ' iCurrentNumberOfProcessors.
-                                                            ADODBrs1("Number of Processors") = iCurrentNumberOfLogicalProcessors.ToString()
-                                                            ADODBrs1("Role") = strArchitecture
-                                                            ADODBrs1("Characteristics") = strCharacteristics
-                                                            ADODBrs1("Status") = strVMState
-                                                            ADODBrs1("CurrentClockSpeed") = strCurrentClockspeed
-                                                            ADODBrs1("ExternalBusClockSpeed") = strExternalBusClockspeed
-                                                            ADODBrs1("LoadPercentage") = strProcessorFeatures
-                                                            ADODBrs1("Virtual machine limit (Percentage)") = ivmReserve.ToString()
-                                                            ADODBrs1("Virtual machine reserve (Percentage)") = ivmLimit.ToString()
-                                                            ADODBrs1("Relative weight") = iRelativeWeight.ToString()
-                                                            ADODBrs1("Number of NUMA nodes") = iNumberOfNumaNode.ToString()
+                                                            ADODBrsProcessorInfo("Number of Processors") = iCurrentNumberOfLogicalProcessors.ToString()
+                                                            ADODBrsProcessorInfo("Role") = strArchitecture
+                                                            ADODBrsProcessorInfo("Characteristics") = strCharacteristics
+                                                            ADODBrsProcessorInfo("Status") = strVMState
+                                                            ADODBrsProcessorInfo("CurrentClockSpeed") = strCurrentClockspeed
+                                                            ADODBrsProcessorInfo("ExternalBusClockSpeed") = strExternalBusClockspeed
+                                                            ADODBrsProcessorInfo("LoadPercentage") = strProcessorFeatures
+                                                            ADODBrsProcessorInfo("Virtual machine limit (Percentage)") = ivmReserve.ToString()
+                                                            ADODBrsProcessorInfo("Virtual machine reserve (Percentage)") = ivmLimit.ToString()
+                                                            ADODBrsProcessorInfo("Relative weight") = iRelativeWeight.ToString()
+                                                            ADODBrsProcessorInfo("Number of NUMA nodes") = iNumberOfNumaNode.ToString()
 
-                                                            ADODBrs1("Number of Sockets") = iNumberOfSockets.ToString()
+                                                            ADODBrsProcessorInfo("Number of Sockets") = iNumberOfSockets.ToString()
 
                                                         End If
 
-                                                        ADODBrs1("Status Recorded as on") = Date.Now
+                                                        ADODBrsProcessorInfo("Status Recorded as on") = Date.Now
 
-                                                        ADODBrs1.Update()
+                                                        ADODBrsProcessorInfo.Update()
                                                     End If
                                                 Next
 
@@ -629,42 +621,42 @@ PROC_NEXT:
                                 objProcessingDlg.SetProgress(i, iEndCount)
 
 
-                                ADODBrs2.MoveNext()
+                                ADODBrsHostList.MoveNext()
 
                             End While
                             If ADConnectionManager.BackEndDatabase = 0 Then
                                 blnRecordsetOpen = True
-                                CloseRecordset(ADODBrs2, blnRecordsetOpen)
+                                CloseRecordset(ADODBrsHostList, blnRecordsetOpen)
                             Else
-                                CloseRecordsetEx(ADODBrs2)
+                                CloseRecordsetEx(ADODBrsHostList)
                             End If
                         End If
                         If ADConnectionManager.BackEndDatabase = 0 Then
-                            CloseConnection(ADODBconn2)
+                            CloseConnection(ADODBconnHostList)
                         Else
-                            CloseDBConnectionEx(ADODBconn2)
+                            CloseDBConnectionEx(ADODBconnHostList)
                         End If
 
                     End If
                     If ADConnectionManager.BackEndDatabase = 0 Then
                         blnRecordsetOpened = True
-                        CloseRecordset(ADODBrs1, blnRecordsetOpened)
+                        CloseRecordset(ADODBrsProcessorInfo, blnRecordsetOpened)
                     Else
-                        CloseRecordsetEx(ADODBrs1)
+                        CloseRecordsetEx(ADODBrsProcessorInfo)
                     End If
                 End If
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    CloseConnection(ADODBconn1)
+                    CloseConnection(ADODBconnProcessorInfo)
                 Else
-                    CloseDBConnectionEx(ADODBconn1)
+                    CloseDBConnectionEx(ADODBconnProcessorInfo)
                 End If
             End If
 
             If blnConnectionOpen = True And Not (blnConnectionOpened = True And blnRecordsetOpened = True) Then
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    CloseConnection(ADODBconn2)
+                    CloseConnection(ADODBconnHostList)
                 Else
-                    CloseDBConnectionEx(ADODBconn2)
+                    CloseDBConnectionEx(ADODBconnHostList)
                 End If
             End If
 
@@ -681,9 +673,8 @@ PROC_NEXT:
         Try
             Dim iStartCount As Integer
             Dim iEndCount As Integer
-            Dim ADODBconn1 As Object = Nothing
-            Dim ADODBrs1 As Object = Nothing 'Recordset
-            Dim ADODBconn2 As Object = Nothing
+            Dim ADODBconnProcessorInfo As Object = Nothing
+            Dim ADODBrsProcessorInfo As Object = Nothing 'Recordset
             Dim blnRecordsetOpened As Boolean = False
             Dim blnConnectionOpened As Boolean = False
             Dim blnRecordsetOpen As Boolean = False
@@ -691,7 +682,7 @@ PROC_NEXT:
 
             Dim objConnection As ConnectionStatus
             Dim strConnectAsDomain As String
-            Dim strHostName1 As String
+            Dim strHostName As String
             Dim vmName As String = String.Empty
             Dim strGuestOSVersion As String
             Dim strVMState As String
@@ -722,30 +713,28 @@ PROC_NEXT:
             Dim strExternalBusClockspeed As String = String.Empty
 
             Dim IScanComputerSystemProperties As System.Management.ManagementScope
-            Dim objscope1 As ManagementPath
             Dim objKeyVMState As KeyValuePair(Of String, String)
 
             objConnection = ConnectionStatus.ConMGRConnectionStatusNotConnected
             IScanComputerSystemProperties = Nothing
-            objscope1 = Nothing
 
 
-            strHostName1 = mstrHostName
+            strHostName = mstrHostName
             strConnectAsDomain = mstrDomainName
             Dim objStatus As Long = Nothing
-            If Not IsHostPinging(strHostName1, objStatus) Then
-                SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, objStatus, "Unable to Bind to computer", THIS_CLASS_NAME, "GetProcessorReportForHost", "Processor", TimeStamp)
+            If Not IsHostPinging(strHostName, objStatus) Then
+                SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, objStatus, "Unable to Bind to computer", THIS_CLASS_NAME, "GetProcessorReportForHost", "Processor", TimeStamp)
                 Exit Sub
             End If
-            If IsHostingComputerSystem(strHostName1, mstrUserName, mstrPassword, strConnectAsDomain) Then
+            If IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strConnectAsDomain) Then
                 strGuestOSVersion = GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
 
                 If strGuestOSVersion.StartsWith("6.0") Or strGuestOSVersion.StartsWith("6.1") Then
-                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName1 & "\root\virtualization")
+                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization")
                 Else
-                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName1 & "\root\virtualization\v2")
+                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization\v2")
                 End If
-                If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not strHostName1.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
+                If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not strHostName.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
                     IScanComputerSystemProperties.Options.Username = mstrUserName
                     IScanComputerSystemProperties.Options.Password = mstrPassword
                 End If
@@ -776,11 +765,11 @@ PROC_NEXT:
 
 
             If ADConnectionManager.BackEndDatabase = 0 Then
-                blnConnectionOpened = OpenConnection(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordSet(ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProcessorInfo where 1=2", ADODBconn1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnConnectionOpened = OpenConnection(ADODBconnProcessorInfo, strDatabaseName)
+                blnRecordsetOpened = OpenRecordSet(ADODBrsProcessorInfo, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProcessorInfo where 1=2", ADODBconnProcessorInfo, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
-                blnConnectionOpened = OpenDBConnectionEx(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordsetEx(ADODBconn1, ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProcessorInfo where 1=2")
+                blnConnectionOpened = OpenDBConnectionEx(ADODBconnProcessorInfo, strDatabaseName)
+                blnRecordsetOpened = OpenRecordsetEx(ADODBconnProcessorInfo, ADODBrsProcessorInfo, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProcessorInfo where 1=2")
             End If
 
             If blnConnectionOpened = True Then
@@ -800,9 +789,9 @@ PROC_NEXT:
                             If mblnReportCollectionCanceled = False Then
                                 vmName = objKeyVMState.Key
 
-                                If String.Equals(vmName, strHostName1, StringComparison.InvariantCultureIgnoreCase) = False Then
-                                    ADODBrs1.AddNew()
-                                    ADODBrs1("DomainName") = strConnectAsDomain
+                                If String.Equals(vmName, strHostName, StringComparison.InvariantCultureIgnoreCase) = False Then
+                                    ADODBrsProcessorInfo.AddNew()
+                                    ADODBrsProcessorInfo("DomainName") = strConnectAsDomain
                                     ReDim strGuestOSArray(0)
                                     strGuestOSArray(0) = vmName
                                     strProcessorCompatibility = ""
@@ -822,7 +811,7 @@ PROC_NEXT:
                                     iNumberOfSockets = 0
                                     strVMState = ""
 
-                                    GetVMProcessorStatus(strHostName1, vmName, mstrUserName, mstrPassword, strVMState)
+                                    GetVMProcessorStatus(strHostName, vmName, mstrUserName, mstrPassword, strVMState)
 
 
                                     ' GuestOS holding data 
@@ -832,33 +821,33 @@ PROC_NEXT:
                                         VMSummaryInformation.GetProcessorInformation(strGuestOSArray(0), IScanComputerSystemProperties, ivmReserve, ivmLimit, iRelativeWeight, iNumberOfSockets, blnInterruptRemapping)
 
                                     End If
-                                    iNumberOfNumaNode = GetNumberofNUMAnodes(strHostName1, vmName, mstrUserName, mstrPassword)
-                                    GetVMProcessorInfo(strHostName1, vmName, mstrUserName, mstrPassword, strArchitecture, strProcessorFeatures, strCharacteristics, strCurrentClockspeed, strExternalBusClockspeed)
+                                    iNumberOfNumaNode = GetNumberofNUMAnodes(strHostName, vmName, mstrUserName, mstrPassword)
+                                    GetVMProcessorInfo(strHostName, vmName, mstrUserName, mstrPassword, strArchitecture, strProcessorFeatures, strCharacteristics, strCurrentClockspeed, strExternalBusClockspeed)
 
-                                    ADODBrs1("Host Name") = strHostName1
-                                    ADODBrs1("VM Name") = vmName
-                                    ADODBrs1("State") = objKeyVMState.Value
+                                    ADODBrsProcessorInfo("Host Name") = strHostName
+                                    ADODBrsProcessorInfo("VM Name") = vmName
+                                    ADODBrsProcessorInfo("State") = objKeyVMState.Value
 
                                     If objKeyVMState.Value = "Running" Then
 
-                                        ADODBrs1("Number of Processors") = iCurrentNumberOfLogicalProcessors.ToString()
-                                        ADODBrs1("Role") = strArchitecture
-                                        ADODBrs1("Characteristics") = strCharacteristics
-                                        ADODBrs1("Status") = strVMState
-                                        ADODBrs1("CurrentClockSpeed") = strCurrentClockspeed
-                                        ADODBrs1("ExternalBusClockSpeed") = strExternalBusClockspeed
-                                        ADODBrs1("LoadPercentage") = strProcessorFeatures
-                                        ADODBrs1("Virtual machine limit (Percentage)") = ivmReserve.ToString()
-                                        ADODBrs1("Virtual machine reserve (Percentage)") = ivmLimit.ToString()
-                                        ADODBrs1("Relative weight") = iRelativeWeight.ToString()
-                                        ADODBrs1("Number of NUMA nodes") = iNumberOfNumaNode.ToString()
-                                        ADODBrs1("Number of Sockets") = iNumberOfSockets.ToString()
+                                        ADODBrsProcessorInfo("Number of Processors") = iCurrentNumberOfLogicalProcessors.ToString()
+                                        ADODBrsProcessorInfo("Role") = strArchitecture
+                                        ADODBrsProcessorInfo("Characteristics") = strCharacteristics
+                                        ADODBrsProcessorInfo("Status") = strVMState
+                                        ADODBrsProcessorInfo("CurrentClockSpeed") = strCurrentClockspeed
+                                        ADODBrsProcessorInfo("ExternalBusClockSpeed") = strExternalBusClockspeed
+                                        ADODBrsProcessorInfo("LoadPercentage") = strProcessorFeatures
+                                        ADODBrsProcessorInfo("Virtual machine limit (Percentage)") = ivmReserve.ToString()
+                                        ADODBrsProcessorInfo("Virtual machine reserve (Percentage)") = ivmLimit.ToString()
+                                        ADODBrsProcessorInfo("Relative weight") = iRelativeWeight.ToString()
+                                        ADODBrsProcessorInfo("Number of NUMA nodes") = iNumberOfNumaNode.ToString()
+                                        ADODBrsProcessorInfo("Number of Sockets") = iNumberOfSockets.ToString()
 
 
                                     End If
-                                    ADODBrs1("Status Recorded as on") = Date.Now
+                                    ADODBrsProcessorInfo("Status Recorded as on") = Date.Now
 
-                                    ADODBrs1.Update()
+                                    ADODBrsProcessorInfo.Update()
                                 End If
                             End If
                             iStartCount = iStartCount + 1
@@ -867,21 +856,21 @@ PROC_NEXT:
 
                         Next
                     Catch ex As Exception
-                        SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, Err.Number, Err.Description, THIS_CLASS_NAME, "GetProcessorReportForHost", "Processor", TimeStamp)
+                        SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, THIS_CLASS_NAME, "GetProcessorReportForHost", "Processor", TimeStamp)
                     End Try
 
                     If ADConnectionManager.BackEndDatabase = 0 Then
                         blnRecordsetOpened = True
-                        CloseRecordset(ADODBrs1, blnRecordsetOpened)
+                        CloseRecordset(ADODBrsProcessorInfo, blnRecordsetOpened)
                     Else
-                        CloseRecordsetEx(ADODBrs1)
+                        CloseRecordsetEx(ADODBrsProcessorInfo)
                     End If
 
                 End If
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    CloseConnection(ADODBconn1)
+                    CloseConnection(ADODBconnProcessorInfo)
                 Else
-                    CloseDBConnectionEx(ADODBconn1)
+                    CloseDBConnectionEx(ADODBconnProcessorInfo)
                 End If
             End If
 
@@ -899,9 +888,8 @@ PROC_NEXT:
         Try
             Dim iStartCount As Integer
             Dim iEndCount As Integer
-            Dim ADODBconn1 As Object = Nothing
-            Dim ADODBrs1 As Object = Nothing 'Recordset
-            Dim ADODBconn2 As Object = Nothing
+            Dim ADODBconnProcessorInfo As Object = Nothing
+            Dim ADODBrsProcessorInfo As Object = Nothing 'Recordset
             Dim blnRecordsetOpened As Boolean = False
             Dim blnConnectionOpened As Boolean = False
             Dim blnRecordsetOpen As Boolean = False
@@ -909,7 +897,7 @@ PROC_NEXT:
 
             Dim objConnection As ConnectionStatus
             Dim strConnectAsDomain As String
-            Dim strHostName1 As String
+            Dim strHostName As String
             Dim strGuestOSVersion As String
             Dim strVMState As String
             Dim dcVM_VMState As New Dictionary(Of String, String)
@@ -939,29 +927,27 @@ PROC_NEXT:
             Dim strExternalBusClockspeed As String = String.Empty
 
             Dim IScanComputerSystemProperties As System.Management.ManagementScope
-            Dim objscope1 As ManagementPath
 
             objConnection = ConnectionStatus.ConMGRConnectionStatusNotConnected
             IScanComputerSystemProperties = Nothing
-            objscope1 = Nothing
 
 
-            strHostName1 = mstrHostName
+            strHostName = mstrHostName
             strConnectAsDomain = mstrDomainName
             Dim objStatus As Long = Nothing
-            If Not IsHostPinging(strHostName1, objStatus) Then
-                SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, objStatus, "Unable to Bind to computer", THIS_CLASS_NAME, "GetProcessorReportForVM", "Processor", TimeStamp)
+            If Not IsHostPinging(strHostName, objStatus) Then
+                SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, objStatus, "Unable to Bind to computer", THIS_CLASS_NAME, "GetProcessorReportForVM", "Processor", TimeStamp)
                 Exit Sub
             End If
-            If IsHostingComputerSystem(strHostName1, mstrUserName, mstrPassword, strConnectAsDomain) Then
+            If IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strConnectAsDomain) Then
                 strGuestOSVersion = GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
 
                 If strGuestOSVersion.StartsWith("6.0") Or strGuestOSVersion.StartsWith("6.1") Then
-                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName1 & "\root\virtualization")
+                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization")
                 Else
-                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName1 & "\root\virtualization\v2")
+                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization\v2")
                 End If
-                If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not strHostName1.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
+                If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not strHostName.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
                     IScanComputerSystemProperties.Options.Username = mstrUserName
                     IScanComputerSystemProperties.Options.Password = mstrPassword
                 End If
@@ -976,7 +962,7 @@ PROC_NEXT:
                         Exit Sub
                     End If
                 Else
-                    SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, Err.Number, "Unable to connect to the WMI namespace", THIS_CLASS_NAME, "GetProcessorReportForVM", "Processor", TimeStamp)
+                    SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, "Unable to connect to the WMI namespace", THIS_CLASS_NAME, "GetProcessorReportForVM", "Processor", TimeStamp)
                     Exit Sub
 
                 End If
@@ -989,11 +975,11 @@ PROC_NEXT:
 
 
             If ADConnectionManager.BackEndDatabase = 0 Then
-                blnConnectionOpened = OpenConnection(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordSet(ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProcessorInfo where 1=2", ADODBconn1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnConnectionOpened = OpenConnection(ADODBconnProcessorInfo, strDatabaseName)
+                blnRecordsetOpened = OpenRecordSet(ADODBrsProcessorInfo, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProcessorInfo where 1=2", ADODBconnProcessorInfo, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
-                blnConnectionOpened = OpenDBConnectionEx(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordsetEx(ADODBconn1, ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProcessorInfo where 1=2")
+                blnConnectionOpened = OpenDBConnectionEx(ADODBconnProcessorInfo, strDatabaseName)
+                blnRecordsetOpened = OpenRecordsetEx(ADODBconnProcessorInfo, ADODBrsProcessorInfo, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProcessorInfo where 1=2")
             End If
 
             If blnConnectionOpened = True Then
@@ -1008,11 +994,11 @@ PROC_NEXT:
 
                         ' This comparison with the host name is case-sensitive, unlike the
                         ' case-insensitive checks in the host-wide loops.
-                        If Not String.Equals(mstrVMName, strHostName1) And mblnReportCollectionCanceled = False Then
+                        If Not String.Equals(mstrVMName, strHostName) And mblnReportCollectionCanceled = False Then
 
 
-                            ADODBrs1.AddNew()
-                            ADODBrs1("DomainName") = strConnectAsDomain
+                            ADODBrsProcessorInfo.AddNew()
+                            ADODBrsProcessorInfo("DomainName") = strConnectAsDomain
                             ReDim strGuestOSArray(0)
                             strGuestOSArray(0) = mstrVMName
                             strProcessorCompatibility = ""
@@ -1032,7 +1018,7 @@ PROC_NEXT:
                             iNumberOfSockets = 0
                             strVMState = ""
 
-                            GetVMProcessorStatus(strHostName1, mstrVMName, mstrUserName, mstrPassword, strVMState)
+                            GetVMProcessorStatus(strHostName, mstrVMName, mstrUserName, mstrPassword, strVMState)
 
                             ' GuestOS holding data
                             If dcVM_VMState(mstrVMName).ToString = "Running" Then
@@ -1041,33 +1027,33 @@ PROC_NEXT:
                                 VMSummaryInformation.GetProcessorInformation(strGuestOSArray(0), IScanComputerSystemProperties, ivmReserve, ivmLimit, iRelativeWeight, iNumberOfSockets, blnInterruptRemapping)
 
                             End If
-                            iNumberOfNumaNode = GetNumberofNUMAnodes(strHostName1, mstrVMName, mstrUserName, mstrPassword)
-                            GetVMProcessorInfo(strHostName1, mstrVMName, mstrUserName, mstrPassword, strArchitecture, strProcessorFeatures, strCharacteristics, strCurrentClockspeed, strExternalBusClockspeed)
+                            iNumberOfNumaNode = GetNumberofNUMAnodes(strHostName, mstrVMName, mstrUserName, mstrPassword)
+                            GetVMProcessorInfo(strHostName, mstrVMName, mstrUserName, mstrPassword, strArchitecture, strProcessorFeatures, strCharacteristics, strCurrentClockspeed, strExternalBusClockspeed)
 
-                            ADODBrs1("Host Name") = strHostName1
-                            ADODBrs1("VM Name") = mstrVMName
-                            ADODBrs1("State") = dcVM_VMState(mstrVMName).ToString
+                            ADODBrsProcessorInfo("Host Name") = strHostName
+                            ADODBrsProcessorInfo("VM Name") = mstrVMName
+                            ADODBrsProcessorInfo("State") = dcVM_VMState(mstrVMName).ToString
 
                             If dcVM_VMState(mstrVMName).ToString = "Running" Then
 
-                                ADODBrs1("Number of Processors") = iCurrentNumberOfLogicalProcessors.ToString()
-                                ADODBrs1("Role") = strArchitecture
-                                ADODBrs1("Characteristics") = strCharacteristics
-                                ADODBrs1("Status") = strVMState
-                                ADODBrs1("CurrentClockSpeed") = strCurrentClockspeed
-                                ADODBrs1("ExternalBusClockSpeed") = strExternalBusClockspeed
-                                ADODBrs1("LoadPercentage") = strProcessorFeatures
-                                ADODBrs1("Virtual machine limit (Percentage)") = ivmReserve.ToString()
-                                ADODBrs1("Virtual machine reserve (Percentage)") = ivmLimit.ToString()
-                                ADODBrs1("Relative weight") = iRelativeWeight.ToString()
-                                ADODBrs1("Number of NUMA nodes") = iNumberOfNumaNode.ToString()
-                                ADODBrs1("Number of Sockets") = iNumberOfSockets.ToString()
+                                ADODBrsProcessorInfo("Number of Processors") = iCurrentNumberOfLogicalProcessors.ToString()
+                                ADODBrsProcessorInfo("Role") = strArchitecture
+                                ADODBrsProcessorInfo("Characteristics") = strCharacteristics
+                                ADODBrsProcessorInfo("Status") = strVMState
+                                ADODBrsProcessorInfo("CurrentClockSpeed") = strCurrentClockspeed
+                                ADODBrsProcessorInfo("ExternalBusClockSpeed") = strExternalBusClockspeed
+                                ADODBrsProcessorInfo("LoadPercentage") = strProcessorFeatures
+                                ADODBrsProcessorInfo("Virtual machine limit (Percentage)") = ivmReserve.ToString()
+                                ADODBrsProcessorInfo("Virtual machine reserve (Percentage)") = ivmLimit.ToString()
+                                ADODBrsProcessorInfo("Relative weight") = iRelativeWeight.ToString()
+                                ADODBrsProcessorInfo("Number of NUMA nodes") = iNumberOfNumaNode.ToString()
+                                ADODBrsProcessorInfo("Number of Sockets") = iNumberOfSockets.ToString()
 
 
                             End If
-                            ADODBrs1("Status Recorded as on") = Date.Now
+                            ADODBrsProcessorInfo("Status Recorded as on") = Date.Now
 
-                            ADODBrs1.Update()
+                            ADODBrsProcessorInfo.Update()
                             ' Progress moves only when a row was written. If the VM is skipped or
                             ' canceled, the bar stays at 0.
                             iStartCount = iStartCount + 1
@@ -1075,21 +1061,21 @@ PROC_NEXT:
                         End If
 
                     Catch ex As Exception
-                        SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, Err.Number, Err.Description, THIS_CLASS_NAME, "GetProcessorReportForVM", "Processor", TimeStamp)
+                        SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, THIS_CLASS_NAME, "GetProcessorReportForVM", "Processor", TimeStamp)
                     End Try
 
                     If ADConnectionManager.BackEndDatabase = 0 Then
                         blnRecordsetOpened = True
-                        CloseRecordset(ADODBrs1, blnRecordsetOpened)
+                        CloseRecordset(ADODBrsProcessorInfo, blnRecordsetOpened)
                     Else
-                        CloseRecordsetEx(ADODBrs1)
+                        CloseRecordsetEx(ADODBrsProcessorInfo)
                     End If
 
                 End If
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    CloseConnection(ADODBconn1)
+                    CloseConnection(ADODBconnProcessorInfo)
                 Else
-                    CloseDBConnectionEx(ADODBconn1)
+                    CloseDBConnectionEx(ADODBconnProcessorInfo)
                 End If
             End If
 
@@ -1108,10 +1094,10 @@ PROC_NEXT:
         Try
             Dim i As Integer
             Dim iEndCount As Integer
-            Dim ADODBconn1 As Object = Nothing
-            Dim ADODBrs1 As Object = Nothing 'Recordset
-            Dim ADODBconn2 As Object = Nothing
-            Dim ADODBrs2 As Object = Nothing
+            Dim ADODBconnNUMATopology As Object = Nothing
+            Dim ADODBrsNUMATopology As Object = Nothing 'Recordset
+            Dim ADODBconnHostList As Object = Nothing
+            Dim ADODBrsHostList As Object = Nothing
             Dim objObject As Object = Nothing
             Dim blnRecordsetOpened As Boolean = False
             Dim blnConnectionOpened As Boolean = False
@@ -1121,7 +1107,6 @@ PROC_NEXT:
             Dim objConnection As ConnectionStatus
             Dim strFilter As String
             Dim strConnectAsDomain As String
-            Dim strTableName1 As String
             Dim strTableName As String = ""
             Dim strHostName As String = String.Empty
             Dim strVMName As String = String.Empty
@@ -1137,7 +1122,6 @@ PROC_NEXT:
             Dim strNumaSocket As UInt64 = 0
 
             Dim IScanComputerSystemProperties As System.Management.ManagementScope
-            Dim objscope1 As ManagementPath
             Dim objKeyVMState As KeyValuePair(Of String, String)
 
             objConnection = ConnectionStatus.ConMGRConnectionStatusNotConnected
@@ -1147,19 +1131,15 @@ PROC_NEXT:
                 Case 0 ' All Resources in the Domain
                     If EnumMode = 0 Then
                         GetComputersInDomain(mstrDomainName, strDatabaseName, "Processor", TimeStamp)
-                        strTableName1 = strDatabaseName
                         strTableName = GetSQLTablesPrefixName("Processor", TimeStamp) & "tblServers"
                     Else
-                        strTableName1 = strDatabaseName
                         strTableName = GetSQLTablesPrefixName("Processor", TimeStamp) & "tblADServers"
                     End If
 
                 Case 1 ' Selected Domain summary hosts
-                    strTableName1 = strDatabaseName
                     strTableName = GetSQLTablesPrefixName("Processor", TimeStamp) & "tblDomainSummaryHostsList"
 
                 Case 2 ' All Resources in the Scan Profile
-                    strTableName1 = strDatabaseName
                     strTableName = GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProfileComputerList"
                     strFilter = strFilter & " AND [Profile Name] = " & Quotes(mScheduleName)
             End Select
@@ -1170,17 +1150,17 @@ PROC_NEXT:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(i, iEndCount)
             If ADConnectionManager.BackEndDatabase = 0 Then
-                blnConnectionOpened = OpenConnection(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordSet(ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2", ADODBconn1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnConnectionOpened = OpenConnection(ADODBconnNUMATopology, strDatabaseName)
+                blnRecordsetOpened = OpenRecordSet(ADODBrsNUMATopology, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2", ADODBconnNUMATopology, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
-                blnConnectionOpen = OpenConnection(ADODBconn2, strDatabaseName)
-                blnRecordsetOpen = OpenRecordSet(ADODBrs2, strSQLStmt, ADODBconn2, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                blnConnectionOpen = OpenConnection(ADODBconnHostList, strDatabaseName)
+                blnRecordsetOpen = OpenRecordSet(ADODBrsHostList, strSQLStmt, ADODBconnHostList, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
-                blnConnectionOpened = OpenDBConnectionEx(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordsetEx(ADODBconn1, ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2")
+                blnConnectionOpened = OpenDBConnectionEx(ADODBconnNUMATopology, strDatabaseName)
+                blnRecordsetOpened = OpenRecordsetEx(ADODBconnNUMATopology, ADODBrsNUMATopology, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2")
 
-                blnConnectionOpen = OpenDBConnectionEx(ADODBconn2, strDatabaseName)
-                blnRecordsetOpen = OpenRecordsetEx(ADODBconn2, ADODBrs2, strSQLStmt)
+                blnConnectionOpen = OpenDBConnectionEx(ADODBconnHostList, strDatabaseName)
+                blnRecordsetOpen = OpenRecordsetEx(ADODBconnHostList, ADODBrsHostList, strSQLStmt)
 
             End If
 
@@ -1189,7 +1169,7 @@ PROC_NEXT:
                     If blnConnectionOpen = True Then
                         If blnRecordsetOpen = True Then
 
-                            While Not mblnReportCollectionCanceled And Not ADODBrs2.EOF
+                            While Not mblnReportCollectionCanceled And Not ADODBrsHostList.EOF
 
                                 Try
                                     If GetInputState() <> 0 Then
@@ -1197,9 +1177,8 @@ PROC_NEXT:
                                     End If
 
                                     IScanComputerSystemProperties = Nothing
-                                    objscope1 = Nothing
-                                    strHostName = ADODBrs2("Host Name").Value
-                                    strConnectAsDomain = ADODBrs2("Domain Name").Value
+                                    strHostName = ADODBrsHostList("Host Name").Value
+                                    strConnectAsDomain = ADODBrsHostList("Domain Name").Value
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, strHostName))
                                     Dim objStatus As Long = Nothing
                                     If Not IsHostPinging(strHostName, objStatus) Then
@@ -1234,8 +1213,8 @@ PROC_NEXT:
                                                 For Each objKeyVMState In dcVM_VMState
                                                     strVMName = objKeyVMState.Key
                                                     If String.Equals(strVMName, strHostName, StringComparison.InvariantCultureIgnoreCase) = False Then
-                                                        ADODBrs1.AddNew()
-                                                        ADODBrs1("DomainName") = strConnectAsDomain
+                                                        ADODBrsNUMATopology.AddNew()
+                                                        ADODBrsNUMATopology("DomainName") = strConnectAsDomain
                                                         ReDim strGuestOSArray(0)
                                                         strGuestOSArray(0) = strVMName
 
@@ -1254,21 +1233,21 @@ PROC_NEXT:
                                                         VMSummaryInformation.GetMaxMemoyForNUMA(strVMName, IScanComputerSystemProperties, strMaxMemoryforNumaNumber)
 
 
-                                                        ADODBrs1("Host Name") = strHostName
-                                                        ADODBrs1("VM Name") = strVMName
-                                                        ADODBrs1("State") = objKeyVMState.Value
+                                                        ADODBrsNUMATopology("Host Name") = strHostName
+                                                        ADODBrsNUMATopology("VM Name") = strVMName
+                                                        ADODBrsNUMATopology("State") = objKeyVMState.Value
 
-                                                        ADODBrs1("MaxNumaNodesPerSocket") = strNumaSourceSocket
-                                                        ADODBrs1("MaxProcessorsPerNumaNode") = strNumaSocket
+                                                        ADODBrsNUMATopology("MaxNumaNodesPerSocket") = strNumaSourceSocket
+                                                        ADODBrsNUMATopology("MaxProcessorsPerNumaNode") = strNumaSocket
                                                         If Not String.IsNullOrWhiteSpace(strMaxMemoryforNumaNumber) Then
                                                             ' The memory limit is stored as text with a unit.
                                                             ' For example, 2048 is written as "2048 MB".
-                                                            ADODBrs1("MaxMemoryPerNumaNode") = strMaxMemoryforNumaNumber.ToString() & " MB"
+                                                            ADODBrsNUMATopology("MaxMemoryPerNumaNode") = strMaxMemoryforNumaNumber.ToString() & " MB"
 
                                                         End If
-                                                        ADODBrs1("Status Recorded as on") = Date.Now
+                                                        ADODBrsNUMATopology("Status Recorded as on") = Date.Now
 
-                                                        ADODBrs1.Update()
+                                                        ADODBrsNUMATopology.Update()
                                                     End If
                                                 Next
 
@@ -1289,34 +1268,34 @@ PROC_NEXT:
                                 objProcessingDlg.SetProgress(i, iEndCount)
 
 
-                                ADODBrs2.MoveNext()
+                                ADODBrsHostList.MoveNext()
 
                             End While
                             If ADConnectionManager.BackEndDatabase = 0 Then
                                 blnRecordsetOpen = True
-                                CloseRecordset(ADODBrs2, blnRecordsetOpen)
+                                CloseRecordset(ADODBrsHostList, blnRecordsetOpen)
                             Else
-                                CloseRecordsetEx(ADODBrs2)
+                                CloseRecordsetEx(ADODBrsHostList)
                             End If
                         End If
                         If ADConnectionManager.BackEndDatabase = 0 Then
-                            CloseConnection(ADODBconn2)
+                            CloseConnection(ADODBconnHostList)
                         Else
-                            CloseDBConnectionEx(ADODBconn2)
+                            CloseDBConnectionEx(ADODBconnHostList)
                         End If
 
                     End If
                     If ADConnectionManager.BackEndDatabase = 0 Then
                         blnRecordsetOpened = True
-                        CloseRecordset(ADODBrs1, blnRecordsetOpened)
+                        CloseRecordset(ADODBrsNUMATopology, blnRecordsetOpened)
                     Else
-                        CloseRecordsetEx(ADODBrs1)
+                        CloseRecordsetEx(ADODBrsNUMATopology)
                     End If
                 End If
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    CloseConnection(ADODBconn1)
+                    CloseConnection(ADODBconnNUMATopology)
                 Else
-                    CloseDBConnectionEx(ADODBconn1)
+                    CloseDBConnectionEx(ADODBconnNUMATopology)
                 End If
             End If
 
@@ -1332,9 +1311,8 @@ PROC_NEXT:
         Try
             Dim iStartCount As Integer
             Dim iEndCount As Integer
-            Dim ADODBconn1 As Object = Nothing
-            Dim ADODBrs1 As Object = Nothing 'Recordset
-            Dim ADODBconn2 As Object = Nothing
+            Dim ADODBconnNUMATopology As Object = Nothing
+            Dim ADODBrsNUMATopology As Object = Nothing 'Recordset
             Dim blnRecordsetOpened As Boolean = False
             Dim blnConnectionOpened As Boolean = False
             Dim blnRecordsetOpen As Boolean = False
@@ -1342,7 +1320,7 @@ PROC_NEXT:
 
             Dim objConnection As ConnectionStatus
             Dim strConnectAsDomain As String
-            Dim strHostName1 As String
+            Dim strHostName As String
             Dim strVMName As String = String.Empty
             Dim strGuestOSVersion As String
             Dim dcVM_VMState As New Dictionary(Of String, String)
@@ -1355,30 +1333,28 @@ PROC_NEXT:
             Dim strNumaSocket As UInt64 = 0
 
             Dim IScanComputerSystemProperties As System.Management.ManagementScope
-            Dim objscope1 As ManagementPath
             Dim objKeyVMState As KeyValuePair(Of String, String)
 
             objConnection = ConnectionStatus.ConMGRConnectionStatusNotConnected
             IScanComputerSystemProperties = Nothing
-            objscope1 = Nothing
 
 
-            strHostName1 = mstrHostName
+            strHostName = mstrHostName
             strConnectAsDomain = mstrDomainName
             Dim objStatus As Long = Nothing
-            If Not IsHostPinging(strHostName1, objStatus) Then
-                SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, objStatus, "Unable to Bind to computer", THIS_CLASS_NAME, "GetNUMATopologyForHost", "Processor", TimeStamp)
+            If Not IsHostPinging(strHostName, objStatus) Then
+                SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, objStatus, "Unable to Bind to computer", THIS_CLASS_NAME, "GetNUMATopologyForHost", "Processor", TimeStamp)
                 Exit Sub
             End If
-            If IsHostingComputerSystem(strHostName1, mstrUserName, mstrPassword, strConnectAsDomain) Then
-                strGuestOSVersion = GetWindowsVersion(strHostName1, mstrUserName, mstrPassword)
+            If IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strConnectAsDomain) Then
+                strGuestOSVersion = GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
 
                 If strGuestOSVersion.StartsWith("6.0") Or strGuestOSVersion.StartsWith("6.1") Then
-                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName1 & "\root\virtualization")
+                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization")
                 Else
-                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName1 & "\root\virtualization\v2")
+                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization\v2")
                 End If
-                If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not strHostName1.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
+                If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not strHostName.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
                     IScanComputerSystemProperties.Options.Username = mstrUserName
                     IScanComputerSystemProperties.Options.Password = mstrPassword
                 End If
@@ -1393,8 +1369,8 @@ PROC_NEXT:
                 If IScanComputerSystemProperties.IsConnected = True Then
                     ' The version is read a second time after connecting, and that value is what
                     ' GetVMState receives.
-                    strGuestOSVersion = GetWindowsVersion(strHostName1, mstrUserName, mstrPassword)
-                    dcVM_VMState = GetVMState(strHostName1, mstrUserName, mstrPassword, strGuestOSVersion, "", Nothing)
+                    strGuestOSVersion = GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                    dcVM_VMState = GetVMState(strHostName, mstrUserName, mstrPassword, strGuestOSVersion, "", Nothing)
                     If Not dcVM_VMState Is Nothing AndAlso dcVM_VMState.Count > 0 Then
                         iEndCount = dcVM_VMState.Count()
                         ' Display status bar
@@ -1410,11 +1386,11 @@ PROC_NEXT:
             objProcessingDlg.SetProgress(iStartCount, iEndCount)
 
             If ADConnectionManager.BackEndDatabase = 0 Then
-                blnConnectionOpened = OpenConnection(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordSet(ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2", ADODBconn1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnConnectionOpened = OpenConnection(ADODBconnNUMATopology, strDatabaseName)
+                blnRecordsetOpened = OpenRecordSet(ADODBrsNUMATopology, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2", ADODBconnNUMATopology, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
-                blnConnectionOpened = OpenDBConnectionEx(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordsetEx(ADODBconn1, ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2")
+                blnConnectionOpened = OpenDBConnectionEx(ADODBconnNUMATopology, strDatabaseName)
+                blnRecordsetOpened = OpenRecordsetEx(ADODBconnNUMATopology, ADODBrsNUMATopology, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2")
             End If
 
             If blnConnectionOpened = True Then
@@ -1429,11 +1405,11 @@ PROC_NEXT:
                             If GetInputState() <> 0 Then System.Windows.Forms.Application.DoEvents()
                             If mblnReportCollectionCanceled = False Then
                                 strVMName = objKeyVMState.Key
-                                If String.Equals(strVMName, strHostName1, StringComparison.InvariantCultureIgnoreCase) = False Then
+                                If String.Equals(strVMName, strHostName, StringComparison.InvariantCultureIgnoreCase) = False Then
 
 
-                                    ADODBrs1.AddNew()
-                                    ADODBrs1("DomainName") = strConnectAsDomain
+                                    ADODBrsNUMATopology.AddNew()
+                                    ADODBrsNUMATopology("DomainName") = strConnectAsDomain
                                     ReDim strGuestOSArray(0)
                                     strGuestOSArray(0) = strVMName
                                     'NUMA Toplogy Initialization
@@ -1445,20 +1421,20 @@ PROC_NEXT:
 
                                     VMSummaryInformation.GetNUMATopology(strVMName, IScanComputerSystemProperties, strNumaSourceSocket, strNumaSocket)
                                     VMSummaryInformation.GetMaxMemoyForNUMA(strVMName, IScanComputerSystemProperties, strMaxMemoryforNumaNumber)
-                                    ADODBrs1("Host Name") = strHostName1
-                                    ADODBrs1("VM Name") = strVMName
-                                    ADODBrs1("State") = objKeyVMState.Value
+                                    ADODBrsNUMATopology("Host Name") = strHostName
+                                    ADODBrsNUMATopology("VM Name") = strVMName
+                                    ADODBrsNUMATopology("State") = objKeyVMState.Value
 
-                                    ADODBrs1("MaxNumaNodesPerSocket") = strNumaSourceSocket
-                                    ADODBrs1("MaxProcessorsPerNumaNode") = strNumaSocket
+                                    ADODBrsNUMATopology("MaxNumaNodesPerSocket") = strNumaSourceSocket
+                                    ADODBrsNUMATopology("MaxProcessorsPerNumaNode") = strNumaSocket
                                     If Not String.IsNullOrWhiteSpace(strMaxMemoryforNumaNumber) Then
-                                        ADODBrs1("MaxMemoryPerNumaNode") = strMaxMemoryforNumaNumber.ToString() & " MB"
+                                        ADODBrsNUMATopology("MaxMemoryPerNumaNode") = strMaxMemoryforNumaNumber.ToString() & " MB"
 
                                     End If
 
-                                    ADODBrs1("Status Recorded as on") = Date.Now
+                                    ADODBrsNUMATopology("Status Recorded as on") = Date.Now
 
-                                    ADODBrs1.Update()
+                                    ADODBrsNUMATopology.Update()
 
 
                                 End If
@@ -1472,23 +1448,23 @@ PROC_NEXT:
 
                         Next
                     Catch ex As Exception
-                        SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, Err.Number, Err.Description, THIS_CLASS_NAME, "GetNUMATopologyForHost", "Processor", TimeStamp)
+                        SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, THIS_CLASS_NAME, "GetNUMATopologyForHost", "Processor", TimeStamp)
 
                     End Try
 
                     If ADConnectionManager.BackEndDatabase = 0 Then
                         blnRecordsetOpened = True
-                        CloseRecordset(ADODBrs1, blnRecordsetOpened)
+                        CloseRecordset(ADODBrsNUMATopology, blnRecordsetOpened)
                     Else
-                        CloseRecordsetEx(ADODBrs1)
+                        CloseRecordsetEx(ADODBrsNUMATopology)
                     End If
 
                 End If
 
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    CloseConnection(ADODBconn1)
+                    CloseConnection(ADODBconnNUMATopology)
                 Else
-                    CloseDBConnectionEx(ADODBconn1)
+                    CloseDBConnectionEx(ADODBconnNUMATopology)
                 End If
             End If
         Catch ex As Exception
@@ -1504,9 +1480,8 @@ PROC_NEXT:
         Try
             Dim iStartCount As Integer
             Dim iEndCount As Integer
-            Dim ADODBconn1 As Object = Nothing
-            Dim ADODBrs1 As Object = Nothing 'Recordset
-            Dim ADODBconn2 As Object = Nothing
+            Dim ADODBconnNUMATopology As Object = Nothing
+            Dim ADODBrsNUMATopology As Object = Nothing 'Recordset
             Dim blnRecordsetOpened As Boolean = False
             Dim blnConnectionOpened As Boolean = False
             Dim blnRecordsetOpen As Boolean = False
@@ -1514,7 +1489,7 @@ PROC_NEXT:
 
             Dim objConnection As ConnectionStatus
             Dim strConnectAsDomain As String
-            Dim strHostName1 As String
+            Dim strHostName As String
             Dim strGuestOSVersion As String
             Dim dcVM_VMState As New Dictionary(Of String, String)
             Dim dcL As New Dictionary(Of String, UInt64)
@@ -1526,28 +1501,26 @@ PROC_NEXT:
             Dim strNumaSocket As UInt64 = 0
 
             Dim IScanComputerSystemProperties As System.Management.ManagementScope
-            Dim objscope1 As ManagementPath
 
             objConnection = ConnectionStatus.ConMGRConnectionStatusNotConnected
             IScanComputerSystemProperties = Nothing
-            objscope1 = Nothing
 
-            strHostName1 = mstrHostName
+            strHostName = mstrHostName
             strConnectAsDomain = mstrDomainName
             Dim objStatus As Long = Nothing
-            If Not IsHostPinging(strHostName1, objStatus) Then
-                SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, objStatus, "Unable to Bind to computer", THIS_CLASS_NAME, "GetNUMATopologyForVM", "Processor", TimeStamp)
+            If Not IsHostPinging(strHostName, objStatus) Then
+                SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, objStatus, "Unable to Bind to computer", THIS_CLASS_NAME, "GetNUMATopologyForVM", "Processor", TimeStamp)
                 Exit Sub
             End If
-            If IsHostingComputerSystem(strHostName1, mstrUserName, mstrPassword, strConnectAsDomain) Then
-                strGuestOSVersion = GetWindowsVersion(strHostName1, mstrUserName, mstrPassword)
+            If IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strConnectAsDomain) Then
+                strGuestOSVersion = GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
 
                 If strGuestOSVersion.StartsWith("6.0") Or strGuestOSVersion.StartsWith("6.1") Then
-                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName1 & "\root\virtualization")
+                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization")
                 Else
-                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName1 & "\root\virtualization\v2")
+                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization\v2")
                 End If
-                If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not strHostName1.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
+                If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not strHostName.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
                     IScanComputerSystemProperties.Options.Username = mstrUserName
                     IScanComputerSystemProperties.Options.Password = mstrPassword
                 End If
@@ -1559,8 +1532,8 @@ PROC_NEXT:
                     WriteToLog(Err.Number, ex.Message, THIS_CLASS_NAME, "GetNUMATopologyForVM")
                 End Try
                 If IScanComputerSystemProperties.IsConnected = True Then
-                    strGuestOSVersion = GetWindowsVersion(strHostName1, mstrUserName, mstrPassword)
-                    dcVM_VMState = GetVMState(strHostName1, mstrUserName, mstrPassword, strGuestOSVersion, "", Nothing)
+                    strGuestOSVersion = GetWindowsVersion(strHostName, mstrUserName, mstrPassword)
+                    dcVM_VMState = GetVMState(strHostName, mstrUserName, mstrPassword, strGuestOSVersion, "", Nothing)
                     If Not dcVM_VMState Is Nothing AndAlso dcVM_VMState.Count > 0 Then
                         iEndCount = 1
                         ' Display status bar
@@ -1568,7 +1541,7 @@ PROC_NEXT:
                         Exit Sub
                     End If
                 Else
-                    SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, Err.Number, "Unable to connect to the WMI namespace", THIS_CLASS_NAME, "GetNUMATopologyForVM", "Processor", TimeStamp)
+                    SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, "Unable to connect to the WMI namespace", THIS_CLASS_NAME, "GetNUMATopologyForVM", "Processor", TimeStamp)
                     Exit Sub
 
                 End If
@@ -1580,11 +1553,11 @@ PROC_NEXT:
             objProcessingDlg.SetProgress(iStartCount, iEndCount)
 
             If ADConnectionManager.BackEndDatabase = 0 Then
-                blnConnectionOpened = OpenConnection(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordSet(ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2", ADODBconn1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnConnectionOpened = OpenConnection(ADODBconnNUMATopology, strDatabaseName)
+                blnRecordsetOpened = OpenRecordSet(ADODBrsNUMATopology, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2", ADODBconnNUMATopology, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
-                blnConnectionOpened = OpenDBConnectionEx(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordsetEx(ADODBconn1, ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2")
+                blnConnectionOpened = OpenDBConnectionEx(ADODBconnNUMATopology, strDatabaseName)
+                blnRecordsetOpened = OpenRecordsetEx(ADODBconnNUMATopology, ADODBrsNUMATopology, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblNUMATopology where 1=2")
             End If
 
             If blnConnectionOpened = True Then
@@ -1596,11 +1569,11 @@ PROC_NEXT:
                         objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrHostName), vbNewLine, mstrVMName))
 
                         ' This host-name comparison is case-sensitive.
-                        If Not String.Equals(mstrVMName, strHostName1) And mblnReportCollectionCanceled = False Then
+                        If Not String.Equals(mstrVMName, strHostName) And mblnReportCollectionCanceled = False Then
 
 
-                            ADODBrs1.AddNew()
-                            ADODBrs1("DomainName") = strConnectAsDomain
+                            ADODBrsNUMATopology.AddNew()
+                            ADODBrsNUMATopology("DomainName") = strConnectAsDomain
                             ReDim strGuestOSArray(0)
                             strGuestOSArray(0) = mstrVMName
 
@@ -1615,42 +1588,42 @@ PROC_NEXT:
                             VMSummaryInformation.GetNUMATopology(mstrVMName, IScanComputerSystemProperties, strNumaSourceSocket, strNumaSocket)
                             VMSummaryInformation.GetMaxMemoyForNUMA(mstrVMName, IScanComputerSystemProperties, strMaxMemoryforNumaNumber)
 
-                            ADODBrs1("Host Name") = strHostName1
-                            ADODBrs1("VM Name") = mstrVMName
+                            ADODBrsNUMATopology("Host Name") = strHostName
+                            ADODBrsNUMATopology("VM Name") = mstrVMName
                             ' A VM name missing from dcVM_VMState makes this lookup throw. The
                             ' Catch below records it, and Update is skipped.
-                            ADODBrs1("State") = dcVM_VMState(mstrVMName).ToString
+                            ADODBrsNUMATopology("State") = dcVM_VMState(mstrVMName).ToString
 
-                            ADODBrs1("MaxNumaNodesPerSocket") = strNumaSourceSocket
-                            ADODBrs1("MaxProcessorsPerNumaNode") = strNumaSocket
+                            ADODBrsNUMATopology("MaxNumaNodesPerSocket") = strNumaSourceSocket
+                            ADODBrsNUMATopology("MaxProcessorsPerNumaNode") = strNumaSocket
 
                             If Not String.IsNullOrWhiteSpace(strMaxMemoryforNumaNumber) Then
-                                ADODBrs1("MaxMemoryPerNumaNode") = strMaxMemoryforNumaNumber.ToString() & " MB"
+                                ADODBrsNUMATopology("MaxMemoryPerNumaNode") = strMaxMemoryforNumaNumber.ToString() & " MB"
 
                             End If
-                            ADODBrs1("Status Recorded as on") = Date.Now
+                            ADODBrsNUMATopology("Status Recorded as on") = Date.Now
 
-                            ADODBrs1.Update()
+                            ADODBrsNUMATopology.Update()
                             iStartCount = iStartCount + 1
                             objProcessingDlg.SetProgress(iStartCount, iEndCount)
                         End If
 
                     Catch ex As Exception
-                        SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, Err.Number, Err.Description, THIS_CLASS_NAME, "GetNUMATopologyForVM", "Processor", TimeStamp)
+                        SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, THIS_CLASS_NAME, "GetNUMATopologyForVM", "Processor", TimeStamp)
                     End Try
 
                     If ADConnectionManager.BackEndDatabase = 0 Then
                         blnRecordsetOpened = True
-                        CloseRecordset(ADODBrs1, blnRecordsetOpened)
+                        CloseRecordset(ADODBrsNUMATopology, blnRecordsetOpened)
                     Else
-                        CloseRecordsetEx(ADODBrs1)
+                        CloseRecordsetEx(ADODBrsNUMATopology)
                     End If
 
                 End If
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    CloseConnection(ADODBconn1)
+                    CloseConnection(ADODBconnNUMATopology)
                 Else
-                    CloseDBConnectionEx(ADODBconn1)
+                    CloseDBConnectionEx(ADODBconnNUMATopology)
                 End If
             End If
 
@@ -1670,10 +1643,10 @@ PROC_NEXT:
         Try
             Dim i As Integer
             Dim iEndCount As Integer
-            Dim ADODBconn1 As Object = Nothing
-            Dim ADODBrs1 As Object = Nothing 'Recordset
-            Dim ADODBconn2 As Object = Nothing
-            Dim ADODBrs2 As Object = Nothing
+            Dim ADODBconnConfiguration As Object = Nothing
+            Dim ADODBrsConfiguration As Object = Nothing 'Recordset
+            Dim ADODBconnHostList As Object = Nothing
+            Dim ADODBrsHostList As Object = Nothing
             Dim objObject As Object = Nothing
             Dim blnRecordsetOpened As Boolean = False
             Dim blnConnectionOpened As Boolean = False
@@ -1686,7 +1659,6 @@ PROC_NEXT:
             Dim strHostName As String = String.Empty
             Dim strVMName As String = String.Empty
             Dim strSQLStmt As String
-            Dim strTableName1 As String
             Dim TableName As String = String.Empty
             Dim strGuestOSVersion As String
             Dim dcVM_VMState As New Dictionary(Of String, String)
@@ -1716,7 +1688,6 @@ PROC_NEXT:
             Dim strExternalBusClockspeed As String = String.Empty
 
             Dim IScanComputerSystemProperties As System.Management.ManagementScope
-            Dim objscope1 As ManagementPath
             Dim objKeyVMState As KeyValuePair(Of String, String)
 
             objConnection = ConnectionStatus.ConMGRConnectionStatusNotConnected
@@ -1726,19 +1697,15 @@ PROC_NEXT:
                 Case 0 ' All Resources in the Domain
                     If EnumMode = 0 Then
                         GetComputersInDomain(mstrDomainName, strDatabaseName, "Processor", TimeStamp)
-                        strTableName1 = strDatabaseName
                         TableName = GetSQLTablesPrefixName("Processor", TimeStamp) & "tblServers"
                     Else
-                        strTableName1 = strDatabaseName
                         TableName = GetSQLTablesPrefixName("Processor", TimeStamp) & "tblADServers"
                     End If
 
                 Case 1 ' Selected Domain summary hosts
-                    strTableName1 = strDatabaseName
                     TableName = GetSQLTablesPrefixName("Processor", TimeStamp) & "tblDomainSummaryHostsList"
 
                 Case 2 ' All Resources in the Scan Profile
-                    strTableName1 = strDatabaseName
                     TableName = GetSQLTablesPrefixName("Processor", TimeStamp) & "tblProfileComputerList"
                     strFilter = strFilter & " AND [Profile Name] = " & Quotes(mScheduleName)
             End Select
@@ -1750,35 +1717,34 @@ PROC_NEXT:
             objProcessingDlg.SetReportDescription("Collecting " & mstrTabName & " Information for " & Quotes(mstrDomainName) & "...")
             objProcessingDlg.SetProgress(i, iEndCount)
             If ADConnectionManager.BackEndDatabase = 0 Then
-                blnConnectionOpened = OpenConnection(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordSet(ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2", ADODBconn1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnConnectionOpened = OpenConnection(ADODBconnConfiguration, strDatabaseName)
+                blnRecordsetOpened = OpenRecordSet(ADODBrsConfiguration, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2", ADODBconnConfiguration, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
 
-                blnConnectionOpen = OpenConnection(ADODBconn2, strDatabaseName)
-                blnRecordsetOpen = OpenRecordSet(ADODBrs2, strSQLStmt, ADODBconn2, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
+                blnConnectionOpen = OpenConnection(ADODBconnHostList, strDatabaseName)
+                blnRecordsetOpen = OpenRecordSet(ADODBrsHostList, strSQLStmt, ADODBconnHostList, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient)
             Else
-                blnConnectionOpened = OpenDBConnectionEx(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordsetEx(ADODBconn1, ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2")
+                blnConnectionOpened = OpenDBConnectionEx(ADODBconnConfiguration, strDatabaseName)
+                blnRecordsetOpened = OpenRecordsetEx(ADODBconnConfiguration, ADODBrsConfiguration, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2")
 
-                blnConnectionOpen = OpenDBConnectionEx(ADODBconn2, strDatabaseName)
-                blnRecordsetOpen = OpenRecordsetEx(ADODBconn2, ADODBrs2, strSQLStmt)
+                blnConnectionOpen = OpenDBConnectionEx(ADODBconnHostList, strDatabaseName)
+                blnRecordsetOpen = OpenRecordsetEx(ADODBconnHostList, ADODBrsHostList, strSQLStmt)
             End If
 
             If blnConnectionOpened = True Then
                 If blnRecordsetOpened = True Then
                     If blnConnectionOpen = True Then
                         If blnRecordsetOpen = True Then
-                            While Not mblnReportCollectionCanceled And Not ADODBrs2.EOF
+                            While Not mblnReportCollectionCanceled And Not ADODBrsHostList.EOF
                                 Try
                                     If GetInputState() <> 0 Then
                                         System.Windows.Forms.Application.DoEvents()
                                     End If
 
                                     IScanComputerSystemProperties = Nothing
-                                    objscope1 = Nothing
 
 
-                                    strHostName = ADODBrs2("Host Name").Value
-                                    strConnectAsDomain = ADODBrs2("Domain Name").Value
+                                    strHostName = ADODBrsHostList("Host Name").Value
+                                    strConnectAsDomain = ADODBrsHostList("Domain Name").Value
                                     objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrDomainName), vbNewLine, strHostName))
                                     Dim objStatus As Long = Nothing
                                     If Not IsHostPinging(strHostName, objStatus) Then
@@ -1816,8 +1782,8 @@ PROC_NEXT:
                                                     If String.Equals(strVMName, strHostName, StringComparison.InvariantCultureIgnoreCase) = False Then
 
 
-                                                        ADODBrs1.AddNew()
-                                                        ADODBrs1("DomainName") = strConnectAsDomain
+                                                        ADODBrsConfiguration.AddNew()
+                                                        ADODBrsConfiguration("DomainName") = strConnectAsDomain
                                                         ReDim strGuestOSArray(0)
                                                         strGuestOSArray(0) = strVMName
                                                         strProcessorCompatibility = ""
@@ -1850,27 +1816,27 @@ PROC_NEXT:
                                                         iNumberOfNumaNode = GetNumberofNUMAnodes(strHostName, strVMName, mstrUserName, mstrPassword)
                                                         GetVMProcessorInfo(strHostName, strVMName, mstrUserName, mstrPassword, strArchitecture, strProcessorFeatures, strCharacteristics, strCurrentClockspeed, strExternalBusClockspeed)
 
-                                                        ADODBrs1("Host Name") = strHostName
-                                                        ADODBrs1("VM Name") = strVMName
-                                                        ADODBrs1("State") = objKeyVMState.Value
+                                                        ADODBrsConfiguration("Host Name") = strHostName
+                                                        ADODBrsConfiguration("VM Name") = strVMName
+                                                        ADODBrsConfiguration("State") = objKeyVMState.Value
 
                                                         ' These columns are written for every VM state. For
                                                         ' a VM whose queries returned nothing they hold the
                                                         ' zeros set above.
-                                                        ADODBrs1("Number of Processors") = iCurrentNumberOfLogicalProcessors.ToString()
-                                                        ADODBrs1("Number of NUMA nodes") = iNumberOfNumaNode.ToString()
-                                                        ADODBrs1("Number of Sockets") = iNumberOfSockets.ToString()
+                                                        ADODBrsConfiguration("Number of Processors") = iCurrentNumberOfLogicalProcessors.ToString()
+                                                        ADODBrsConfiguration("Number of NUMA nodes") = iNumberOfNumaNode.ToString()
+                                                        ADODBrsConfiguration("Number of Sockets") = iNumberOfSockets.ToString()
                                                         ' The text written is "Enabled" or "Disabled", taken
                                                         ' from the flag GetProcessorInformation sets.
                                                         If blnInterruptRemapping Then
-                                                            ADODBrs1("Processor Compatibility") = "Enabled"
+                                                            ADODBrsConfiguration("Processor Compatibility") = "Enabled"
                                                         Else
-                                                            ADODBrs1("Processor Compatibility") = "Disabled"
+                                                            ADODBrsConfiguration("Processor Compatibility") = "Disabled"
                                                         End If
 
-                                                        ADODBrs1("Status Recorded as on") = Date.Now
+                                                        ADODBrsConfiguration("Status Recorded as on") = Date.Now
 
-                                                        ADODBrs1.Update()
+                                                        ADODBrsConfiguration.Update()
                                                     End If
                                                 Next
 
@@ -1890,34 +1856,34 @@ PROC_NEXT:
                                 objProcessingDlg.SetProgress(i, iEndCount)
 
 
-                                ADODBrs2.MoveNext()
+                                ADODBrsHostList.MoveNext()
 
                             End While
                             If ADConnectionManager.BackEndDatabase = 0 Then
                                 blnRecordsetOpen = True
-                                CloseRecordset(ADODBrs2, blnRecordsetOpen)
+                                CloseRecordset(ADODBrsHostList, blnRecordsetOpen)
                             Else
-                                CloseRecordsetEx(ADODBrs2)
+                                CloseRecordsetEx(ADODBrsHostList)
                             End If
                         End If
                         If ADConnectionManager.BackEndDatabase = 0 Then
-                            CloseConnection(ADODBconn2)
+                            CloseConnection(ADODBconnHostList)
                         Else
-                            CloseDBConnectionEx(ADODBconn2)
+                            CloseDBConnectionEx(ADODBconnHostList)
                         End If
 
                     End If
                     If ADConnectionManager.BackEndDatabase = 0 Then
                         blnRecordsetOpened = True
-                        CloseRecordset(ADODBrs1, blnRecordsetOpened)
+                        CloseRecordset(ADODBrsConfiguration, blnRecordsetOpened)
                     Else
-                        CloseRecordsetEx(ADODBrs1)
+                        CloseRecordsetEx(ADODBrsConfiguration)
                     End If
                 End If
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    CloseConnection(ADODBconn1)
+                    CloseConnection(ADODBconnConfiguration)
                 Else
-                    CloseDBConnectionEx(ADODBconn1)
+                    CloseDBConnectionEx(ADODBconnConfiguration)
                 End If
             End If
 
@@ -1933,9 +1899,8 @@ PROC_NEXT:
         Try
             Dim iStartCount As Integer
             Dim iEndCount As Integer
-            Dim ADODBconn1 As Object = Nothing
-            Dim ADODBrs1 As Object = Nothing 'Recordset
-            Dim ADODBconn2 As Object = Nothing
+            Dim ADODBconnConfiguration As Object = Nothing
+            Dim ADODBrsConfiguration As Object = Nothing 'Recordset
             Dim blnRecordsetOpened As Boolean = False
             Dim blnConnectionOpened As Boolean = False
             Dim blnRecordsetOpen As Boolean = False
@@ -1943,7 +1908,7 @@ PROC_NEXT:
 
             Dim objConnection As ConnectionStatus
             Dim strConnectAsDomain As String
-            Dim strHostName1 As String
+            Dim strHostName As String
             Dim strVMName As String = String.Empty
             Dim strGuestOSVersion As String
             Dim dcVM_VMState As New Dictionary(Of String, String)
@@ -1973,30 +1938,28 @@ PROC_NEXT:
             Dim strExternalBusClockspeed As String = String.Empty
 
             Dim IScanComputerSystemProperties As System.Management.ManagementScope
-            Dim objscope1 As ManagementPath
             Dim objKeyVMState As KeyValuePair(Of String, String)
 
             objConnection = ConnectionStatus.ConMGRConnectionStatusNotConnected
             IScanComputerSystemProperties = Nothing
-            objscope1 = Nothing
 
 
-            strHostName1 = mstrHostName
+            strHostName = mstrHostName
             strConnectAsDomain = mstrDomainName
             Dim objStatus As Long = Nothing
-            If Not IsHostPinging(strHostName1, objStatus) Then
-                SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, objStatus, "Unable to Bind to computer", THIS_CLASS_NAME, "GetProcessorConfigurationForHost", "Processor", TimeStamp)
+            If Not IsHostPinging(strHostName, objStatus) Then
+                SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, objStatus, "Unable to Bind to computer", THIS_CLASS_NAME, "GetProcessorConfigurationForHost", "Processor", TimeStamp)
                 Exit Sub
             End If
-            If IsHostingComputerSystem(strHostName1, mstrUserName, mstrPassword, strConnectAsDomain) Then
+            If IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strConnectAsDomain) Then
                 strGuestOSVersion = GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
 
                 If strGuestOSVersion.StartsWith("6.0") Or strGuestOSVersion.StartsWith("6.1") Then
-                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName1 & "\root\virtualization")
+                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization")
                 Else
-                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName1 & "\root\virtualization\v2")
+                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization\v2")
                 End If
-                If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not strHostName1.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
+                If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not strHostName.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
                     IScanComputerSystemProperties.Options.Username = mstrUserName
                     IScanComputerSystemProperties.Options.Password = mstrPassword
                 End If
@@ -2019,11 +1982,11 @@ PROC_NEXT:
 
 
             If ADConnectionManager.BackEndDatabase = 0 Then
-                blnConnectionOpened = OpenConnection(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordSet(ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2", ADODBconn1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnConnectionOpened = OpenConnection(ADODBconnConfiguration, strDatabaseName)
+                blnRecordsetOpened = OpenRecordSet(ADODBrsConfiguration, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2", ADODBconnConfiguration, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
-                blnConnectionOpened = OpenDBConnectionEx(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordsetEx(ADODBconn1, ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2")
+                blnConnectionOpened = OpenDBConnectionEx(ADODBconnConfiguration, strDatabaseName)
+                blnRecordsetOpened = OpenRecordsetEx(ADODBconnConfiguration, ADODBrsConfiguration, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2")
             End If
 
             If blnConnectionOpened = True Then
@@ -2039,9 +2002,9 @@ PROC_NEXT:
                             If mblnReportCollectionCanceled = False Then
                                 strVMName = objKeyVMState.Key
 
-                                If String.Equals(strVMName, strHostName1, StringComparison.InvariantCultureIgnoreCase) = False Then
-                                    ADODBrs1.AddNew()
-                                    ADODBrs1("DomainName") = strConnectAsDomain
+                                If String.Equals(strVMName, strHostName, StringComparison.InvariantCultureIgnoreCase) = False Then
+                                    ADODBrsConfiguration.AddNew()
+                                    ADODBrsConfiguration("DomainName") = strConnectAsDomain
                                     ReDim strGuestOSArray(0)
                                     strGuestOSArray(0) = strVMName
                                     strProcessorCompatibility = ""
@@ -2069,26 +2032,26 @@ PROC_NEXT:
 
                                     End Try
 
-                                    iNumberOfNumaNode = GetNumberofNUMAnodes(strHostName1, strVMName, mstrUserName, mstrPassword)
-                                    GetVMProcessorInfo(strHostName1, strVMName, mstrUserName, mstrPassword, strArchitecture, strProcessorFeatures, strCharacteristics, strCurrentClockspeed, strExternalBusClockspeed)
+                                    iNumberOfNumaNode = GetNumberofNUMAnodes(strHostName, strVMName, mstrUserName, mstrPassword)
+                                    GetVMProcessorInfo(strHostName, strVMName, mstrUserName, mstrPassword, strArchitecture, strProcessorFeatures, strCharacteristics, strCurrentClockspeed, strExternalBusClockspeed)
 
 
-                                    ADODBrs1("Host Name") = strHostName1
-                                    ADODBrs1("VM Name") = strVMName
-                                    ADODBrs1("State") = objKeyVMState.Value
+                                    ADODBrsConfiguration("Host Name") = strHostName
+                                    ADODBrsConfiguration("VM Name") = strVMName
+                                    ADODBrsConfiguration("State") = objKeyVMState.Value
 
-                                    ADODBrs1("Number of Processors") = iCurrentNumberOfLogicalProcessors.ToString()
-                                    ADODBrs1("Number of NUMA nodes") = iNumberOfNumaNode.ToString()
-                                    ADODBrs1("Number of Sockets") = iNumberOfSockets.ToString()
+                                    ADODBrsConfiguration("Number of Processors") = iCurrentNumberOfLogicalProcessors.ToString()
+                                    ADODBrsConfiguration("Number of NUMA nodes") = iNumberOfNumaNode.ToString()
+                                    ADODBrsConfiguration("Number of Sockets") = iNumberOfSockets.ToString()
                                     If blnInterruptRemapping Then
-                                        ADODBrs1("Processor Compatibility") = "Enabled"
+                                        ADODBrsConfiguration("Processor Compatibility") = "Enabled"
                                     Else
-                                        ADODBrs1("Processor Compatibility") = "Disabled"
+                                        ADODBrsConfiguration("Processor Compatibility") = "Disabled"
                                     End If
 
-                                    ADODBrs1("Status Recorded as on") = Date.Now
+                                    ADODBrsConfiguration("Status Recorded as on") = Date.Now
 
-                                    ADODBrs1.Update()
+                                    ADODBrsConfiguration.Update()
                                 End If
                             End If
                             ' Progress advances once per dictionary entry, including the skipped
@@ -2099,22 +2062,22 @@ PROC_NEXT:
 
                         Next
                     Catch ex As Exception
-                        SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, Err.Number, Err.Description, THIS_CLASS_NAME, "GetProcessorConfigurationForHost", "Processor", TimeStamp)
+                        SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, THIS_CLASS_NAME, "GetProcessorConfigurationForHost", "Processor", TimeStamp)
                     End Try
 
 
                     If ADConnectionManager.BackEndDatabase = 0 Then
                         blnRecordsetOpened = True
-                        CloseRecordset(ADODBrs1, blnRecordsetOpened)
+                        CloseRecordset(ADODBrsConfiguration, blnRecordsetOpened)
                     Else
-                        CloseRecordsetEx(ADODBrs1)
+                        CloseRecordsetEx(ADODBrsConfiguration)
                     End If
 
                 End If
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    CloseConnection(ADODBconn1)
+                    CloseConnection(ADODBconnConfiguration)
                 Else
-                    CloseDBConnectionEx(ADODBconn1)
+                    CloseDBConnectionEx(ADODBconnConfiguration)
                 End If
             End If
 
@@ -2132,9 +2095,8 @@ PROC_NEXT:
         Try
             Dim iStartCount As Integer
             Dim iEndCount As Integer
-            Dim ADODBconn1 As Object = Nothing
-            Dim ADODBrs1 As Object = Nothing 'Recordset
-            Dim ADODBconn2 As Object = Nothing
+            Dim ADODBconnConfiguration As Object = Nothing
+            Dim ADODBrsConfiguration As Object = Nothing 'Recordset
             Dim blnRecordsetOpened As Boolean = False
             Dim blnConnectionOpened As Boolean = False
             Dim blnRecordsetOpen As Boolean = False
@@ -2142,7 +2104,7 @@ PROC_NEXT:
 
             Dim objConnection As ConnectionStatus
             Dim strConnectAsDomain As String
-            Dim strHostName1 As String
+            Dim strHostName As String
             Dim strGuestOSVersion As String
             Dim dcVM_VMState As New Dictionary(Of String, String)
             Dim dcL As New Dictionary(Of String, UInt64)
@@ -2171,29 +2133,27 @@ PROC_NEXT:
             Dim strExternalBusClockspeed As String = String.Empty
 
             Dim IScanComputerSystemProperties As System.Management.ManagementScope
-            Dim objscope1 As ManagementPath
 
             objConnection = ConnectionStatus.ConMGRConnectionStatusNotConnected
             IScanComputerSystemProperties = Nothing
-            objscope1 = Nothing
 
 
-            strHostName1 = mstrHostName
+            strHostName = mstrHostName
             strConnectAsDomain = mstrDomainName
             Dim objStatus As Long = Nothing
-            If Not IsHostPinging(strHostName1, objStatus) Then
-                SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, objStatus, "Unable to Bind to computer", THIS_CLASS_NAME, "GetProcessorConfigurationForVM", "Processor", TimeStamp)
+            If Not IsHostPinging(strHostName, objStatus) Then
+                SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, objStatus, "Unable to Bind to computer", THIS_CLASS_NAME, "GetProcessorConfigurationForVM", "Processor", TimeStamp)
                 Exit Sub
             End If
-            If IsHostingComputerSystem(strHostName1, mstrUserName, mstrPassword, strConnectAsDomain) Then
+            If IsHostingComputerSystem(strHostName, mstrUserName, mstrPassword, strConnectAsDomain) Then
                 strGuestOSVersion = GetWindowsVersion(mstrHostName, mstrUserName, mstrPassword)
 
                 If strGuestOSVersion.StartsWith("6.0") Or strGuestOSVersion.StartsWith("6.1") Then
-                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName1 & "\root\virtualization")
+                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization")
                 Else
-                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName1 & "\root\virtualization\v2")
+                    IScanComputerSystemProperties = New System.Management.ManagementScope("\\" & strHostName & "\root\virtualization\v2")
                 End If
-                If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not strHostName1.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
+                If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not strHostName.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
                     IScanComputerSystemProperties.Options.Username = mstrUserName
                     IScanComputerSystemProperties.Options.Password = mstrPassword
                 End If
@@ -2207,7 +2167,7 @@ PROC_NEXT:
                         Exit Sub
                     End If
                 Else
-                    SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, Err.Number, "Unable to connect to the WMI namespace", THIS_CLASS_NAME, "GetProcessorConfigurationForVM", "Processor", TimeStamp)
+                    SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, "Unable to connect to the WMI namespace", THIS_CLASS_NAME, "GetProcessorConfigurationForVM", "Processor", TimeStamp)
                     Exit Sub
 
                 End If
@@ -2220,11 +2180,11 @@ PROC_NEXT:
 
 
             If ADConnectionManager.BackEndDatabase = 0 Then
-                blnConnectionOpened = OpenConnection(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordSet(ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2", ADODBconn1, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
+                blnConnectionOpened = OpenConnection(ADODBconnConfiguration, strDatabaseName)
+                blnRecordsetOpened = OpenRecordSet(ADODBrsConfiguration, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2", ADODBconnConfiguration, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockOptimistic, CursorLocationEnum.adUseClient)
             Else
-                blnConnectionOpened = OpenDBConnectionEx(ADODBconn1, strDatabaseName)
-                blnRecordsetOpened = OpenRecordsetEx(ADODBconn1, ADODBrs1, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2")
+                blnConnectionOpened = OpenDBConnectionEx(ADODBconnConfiguration, strDatabaseName)
+                blnRecordsetOpened = OpenRecordsetEx(ADODBconnConfiguration, ADODBrsConfiguration, "select * from " & GetSQLTablesPrefixName("Processor", TimeStamp) & "tblConfiguration where 1=2")
             End If
 
             If blnConnectionOpened = True Then
@@ -2236,11 +2196,11 @@ PROC_NEXT:
                         objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", mstrTabName, Quotes(mstrHostName), vbNewLine, mstrVMName))
 
                         ' This host-name comparison is case-sensitive.
-                        If Not String.Equals(mstrVMName, strHostName1) And mblnReportCollectionCanceled = False Then
+                        If Not String.Equals(mstrVMName, strHostName) And mblnReportCollectionCanceled = False Then
 
 
-                            ADODBrs1.AddNew()
-                            ADODBrs1("DomainName") = strConnectAsDomain
+                            ADODBrsConfiguration.AddNew()
+                            ADODBrsConfiguration("DomainName") = strConnectAsDomain
                             ReDim strGuestOSArray(0)
                             strGuestOSArray(0) = mstrVMName
                             strProcessorCompatibility = ""
@@ -2270,48 +2230,48 @@ PROC_NEXT:
                             End Try
 
 
-                            iNumberOfNumaNode = GetNumberofNUMAnodes(strHostName1, mstrVMName, mstrUserName, mstrPassword)
+                            iNumberOfNumaNode = GetNumberofNUMAnodes(strHostName, mstrVMName, mstrUserName, mstrPassword)
 
-                            GetVMProcessorInfo(strHostName1, mstrVMName, mstrUserName, mstrPassword, strArchitecture, strProcessorFeatures, strCharacteristics, strCurrentClockspeed, strExternalBusClockspeed)
+                            GetVMProcessorInfo(strHostName, mstrVMName, mstrUserName, mstrPassword, strArchitecture, strProcessorFeatures, strCharacteristics, strCurrentClockspeed, strExternalBusClockspeed)
 
-                            ADODBrs1("Host Name") = strHostName1
-                            ADODBrs1("VM Name") = mstrVMName
+                            ADODBrsConfiguration("Host Name") = strHostName
+                            ADODBrsConfiguration("VM Name") = mstrVMName
                             ' This lookup throws when mstrVMName is not in the host's VM
                             ' dictionary. The Catch below records it, and Update is skipped.
-                            ADODBrs1("State") = dcVM_VMState(mstrVMName).ToString
+                            ADODBrsConfiguration("State") = dcVM_VMState(mstrVMName).ToString
 
-                            ADODBrs1("Number of Processors") = iCurrentNumberOfLogicalProcessors.ToString()
-                            ADODBrs1("Number of NUMA nodes") = iNumberOfNumaNode.ToString()
-                            ADODBrs1("Number of Sockets") = iNumberOfSockets.ToString()
+                            ADODBrsConfiguration("Number of Processors") = iCurrentNumberOfLogicalProcessors.ToString()
+                            ADODBrsConfiguration("Number of NUMA nodes") = iNumberOfNumaNode.ToString()
+                            ADODBrsConfiguration("Number of Sockets") = iNumberOfSockets.ToString()
                             If blnInterruptRemapping Then
-                                ADODBrs1("Processor Compatibility") = "Enabled"
+                                ADODBrsConfiguration("Processor Compatibility") = "Enabled"
                             Else
-                                ADODBrs1("Processor Compatibility") = "Disabled"
+                                ADODBrsConfiguration("Processor Compatibility") = "Disabled"
                             End If
 
-                            ADODBrs1("Status Recorded as on") = Date.Now
+                            ADODBrsConfiguration("Status Recorded as on") = Date.Now
 
-                            ADODBrs1.Update()
+                            ADODBrsConfiguration.Update()
                             iStartCount = iStartCount + 1
                             objProcessingDlg.SetProgress(iStartCount, iEndCount)
                         End If
 
                     Catch ex As Exception
-                        SetErrorInfo(strDatabaseName, strHostName1, mstrTabName, mstrTabName, Err.Number, Err.Description, THIS_CLASS_NAME, "GetProcessorConfigurationForVM", "Processor", TimeStamp)
+                        SetErrorInfo(strDatabaseName, strHostName, mstrTabName, mstrTabName, Err.Number, Err.Description, THIS_CLASS_NAME, "GetProcessorConfigurationForVM", "Processor", TimeStamp)
                     End Try
 
                     If ADConnectionManager.BackEndDatabase = 0 Then
                         blnRecordsetOpened = True
-                        CloseRecordset(ADODBrs1, blnRecordsetOpened)
+                        CloseRecordset(ADODBrsConfiguration, blnRecordsetOpened)
                     Else
-                        CloseRecordsetEx(ADODBrs1)
+                        CloseRecordsetEx(ADODBrsConfiguration)
                     End If
 
                 End If
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    CloseConnection(ADODBconn1)
+                    CloseConnection(ADODBconnConfiguration)
                 Else
-                    CloseDBConnectionEx(ADODBconn1)
+                    CloseDBConnectionEx(ADODBconnConfiguration)
                 End If
             End If
 

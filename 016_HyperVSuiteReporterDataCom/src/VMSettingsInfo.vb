@@ -586,7 +586,7 @@ L1:
         Dim ullMinSize As ULong = 0
         Dim uintStartupMemory As ULong = 0
         Dim blnMemoryEnabled As Boolean
-        Dim size7 As UInt32 = 0
+        Dim uintMemoryWeight As UInt32 = 0
         Dim uinmemoryBuffer As UInt32 = 0
         Dim strDynamicMemory As String = String.Empty
         Dim strcharackers As String = String.Empty
@@ -653,7 +653,7 @@ L1:
 
                                         objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", "Memory", Quotes(strHostName), vbNewLine, strComputer))
                                         objProcessingDlg.SetProgress(intCounter, intVMCount)
-                                        Dim intcurrentrow1 As Int32 = 0
+                                        Dim intRowCursor As Int32 = 0
                                         If Not mDTReportData.Columns.Contains(strComputer) Then mDTReportData.Columns.Add(strComputer, GetType(String))
                                         ' strList always holds just this VM's name, which is the
                                         ' form the summary calls expect.
@@ -675,7 +675,7 @@ L1:
                                         ullMinSize = 0
                                         uintStartupMemory = 0
                                         blnMemoryEnabled = False
-                                        size7 = 0
+                                        uintMemoryWeight = 0
                                         uinmemoryBuffer = 0
                                         strDynamicMemory = ""
                                         strcharackers = ""
@@ -683,7 +683,7 @@ L1:
                                         ullMemBuffer = 0
                                         mfunctions.GetVMMemoryStatus(strHostName, strComputer, mstrUserName, mstrPassword, strVMMemoryStatus)
 
-                                        VMSummaryInformation.GetMemoryInformation(strList, objConnectionScope, ullMaxSize, ullMinSize, uintStartupMemory, blnMemoryEnabled, uinmemoryBuffer, size7, strDynamicMemory)
+                                        VMSummaryInformation.GetMemoryInformation(strList, objConnectionScope, ullMaxSize, ullMinSize, uintStartupMemory, blnMemoryEnabled, uinmemoryBuffer, uintMemoryWeight, strDynamicMemory)
 
                                         ' Assigned memory and the value used for demand are read
                                         ' only for running VMs. Startup, minimum, maximum, buffer
@@ -716,46 +716,46 @@ L1:
                                         ' Rows.Add calls above. If one label does not match, the
                                         ' cursor stops moving and every later cell in this column
                                         ' stays empty.
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Memory" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = " "
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Memory" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = " "
+                                            intRowCursor += 1
                                         End If
 
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Startup Memory (MB)" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = uintStartupMemory
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Startup Memory (MB)" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = uintStartupMemory
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Dynamic Memory Enabled" Then
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Dynamic Memory Enabled" Then
                                             ' Stored as "True" or "False".
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = blnMemoryEnabled.ToString
-                                            intcurrentrow1 += 1
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = blnMemoryEnabled.ToString
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Minimum Memory (MB)" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = ullMinSize
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Minimum Memory (MB)" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = ullMinSize
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Maximum Memory (MB)" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = ullMaxSize
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Maximum Memory (MB)" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = ullMaxSize
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Assigned Memory (MB)" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strCurentSize
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Assigned Memory (MB)" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strCurentSize
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Memory Buffer (%)" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = uinmemoryBuffer
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Memory Buffer (%)" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = uinmemoryBuffer
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Memory Demand (MB)" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = ullMemBuffer
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Memory Demand (MB)" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = ullMemBuffer
+                                            intRowCursor += 1
                                         End If
 
                                         ' Copies the same values into this VM's row of
@@ -886,7 +886,7 @@ L1:
                                         objProcessingDlg.SetProgress(intCounter, intVMCount)
                                         ' Every VM column starts at the header row, so all VMs
                                         ' share the same attribute rows.
-                                        Dim intcurrentrow1 As Int32 = intcurrentRow
+                                        Dim intRowCursor As Int32 = intcurrentRow
                                         If Not mDTReportData.Columns.Contains(strComputer) Then mDTReportData.Columns.Add(strComputer, GetType(String))
                                         Erase strList
                                         strList = {strComputer}
@@ -922,44 +922,44 @@ L1:
                                         intnumberofnumanodes = mfunctions.GetNumberofNUMAnodes(strHostName, strComputer, mstrUserName, mstrPassword)
                                         mfunctions.GetVMProcessorInfo(strHostName, strComputer, mstrUserName, mstrPassword, strComputerRole, strNumberofProcessor, strCharacture, strCurrentClockSpeed, strExternalclockSpeed)
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Processor" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = ""
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Processor" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = ""
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Number of Processors" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = shortNoOfProcessors
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Number of Processors" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = shortNoOfProcessors
+                                            intRowCursor += 1
                                         End If
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Number of Processors" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = shortNoOfProcessors
-                                            intcurrentrow1 += 1
-                                        End If
-
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Role" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strComputerRole
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Number of Processors" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = shortNoOfProcessors
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Characteristics" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strCharacture
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Role" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strComputerRole
+                                            intRowCursor += 1
                                         End If
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Current Clock Speed" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strCurrentClockSpeed
-                                            intcurrentrow1 += 1
+
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Characteristics" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strCharacture
+                                            intRowCursor += 1
                                         End If
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "External Bus Clock Speed" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strExternalclockSpeed
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Current Clock Speed" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strCurrentClockSpeed
+                                            intRowCursor += 1
                                         End If
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Virtual machine limit (Percentage)" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = ullProcessorlimit.ToString
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "External Bus Clock Speed" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strExternalclockSpeed
+                                            intRowCursor += 1
                                         End If
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Virtual machine reserve (Percentage)" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = ullProcessorreserve.ToString
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Virtual machine limit (Percentage)" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = ullProcessorlimit.ToString
+                                            intRowCursor += 1
+                                        End If
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Virtual machine reserve (Percentage)" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = ullProcessorreserve.ToString
+                                            intRowCursor += 1
                                         End If
 
                                         For Each dicsnapshot As KeyValuePair(Of String, Int32) In mDicSnapshot
@@ -1065,7 +1065,7 @@ L1:
                                         objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", "Networking", Quotes(strHostName), vbNewLine, strComputer))
                                         objProcessingDlg.SetProgress(intCounter, intVMCount)
 
-                                        Dim intcurrentrow1 As Int32 = intcurrentRow
+                                        Dim intRowCursor As Int32 = intcurrentRow
 
                                         If Not mDTReportData.Columns.Contains(strComputer) Then mDTReportData.Columns.Add(strComputer, GetType(String))
                                         strNetAdapterName = ""
@@ -1100,30 +1100,30 @@ L1:
                                             End Try
 
                                         End If
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Network" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = ""
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Network" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = ""
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Adapter" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strNetAdapterName
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Adapter" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strNetAdapterName
+                                            intRowCursor += 1
                                         End If
 
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Connection" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strConnectionInfo
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Connection" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strConnectionInfo
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Connection Type" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strAdapterType
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Connection Type" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strAdapterType
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "IP Addresses" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strIP4Address
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "IP Addresses" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strIP4Address
+                                            intRowCursor += 1
                                         End If
 
                                         For Each dicSnapshot As KeyValuePair(Of String, Int32) In mDicSnapshot
@@ -1245,7 +1245,7 @@ L1:
                                     If Not String.Equals(strComputer, strHostName, StringComparison.InvariantCultureIgnoreCase) Then
                                         objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", "Replication", Quotes(strHostName), vbNewLine, strComputer))
                                         objProcessingDlg.SetProgress(intCounter, intVMCount)
-                                        Dim intcurrentrow1 As Int32 = intcurrentRow
+                                        Dim intRowCursor As Int32 = intcurrentRow
 
                                         If Not mDTReportData.Columns.Contains(strComputer) Then mDTReportData.Columns.Add(strComputer, GetType(String))
                                         strreplicationHealth = String.Empty
@@ -1266,31 +1266,31 @@ L1:
                                         End Try
 
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Replication" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = " "
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Replication" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = " "
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Replication Type" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strreplicationType
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Replication Type" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strreplicationType
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Replication State" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strstatus
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Replication State" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strstatus
+                                            intRowCursor += 1
                                         End If
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Replication Health" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strreplicationHealth
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Replication Health" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strreplicationHealth
+                                            intRowCursor += 1
                                         End If
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Current Primary Server" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strPrimaryServer
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Current Primary Server" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strPrimaryServer
+                                            intRowCursor += 1
                                         End If
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Current Replica Server" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strReplicaServer
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Current Replica Server" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strReplicaServer
+                                            intRowCursor += 1
                                         End If
 
 
@@ -1420,7 +1420,7 @@ L1:
                                         If Not String.Equals(strComputer, strHostName, StringComparison.InvariantCultureIgnoreCase) Then
                                             objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", "HardDisk", Quotes(strHostName), vbNewLine, strComputer))
                                             objProcessingDlg.SetProgress(intCounter, intVMCount)
-                                            Dim intcurrentrow1 As Int32 = intcurrentRow
+                                            Dim intRowCursor As Int32 = intcurrentRow
 
 
                                             If Not mDTReportData.Columns.Contains(strComputer) Then mDTReportData.Columns.Add(strComputer, GetType(String))
@@ -1459,7 +1459,7 @@ L1:
                                                     ' disk appends rows 8 to 14, and a third disk
                                                     ' appends rows 15 to 21. Blocks already appended are
                                                     ' reused by later VMs.
-                                                    If strArraydriver.Count > 1 AndAlso intcurrentrow1 >= mDTReportData.Rows.Count Then
+                                                    If strArraydriver.Count > 1 AndAlso intRowCursor >= mDTReportData.Rows.Count Then
                                                         mDTReportData.Rows.Add("Hard Disk Name")
                                                         mDTReportData.Rows.Add("Format")
                                                         mDTReportData.Rows.Add("Type")
@@ -1482,52 +1482,52 @@ L1:
                                                     ' factor of 1024 would overflow.
                                                     strHardDiskMaximumSize &= CStr(lngMaximumDisk / (1024 * 1024 * 1024)) & ","
                                                     strHardDiskcurrentSize &= CStr(lngCurrentFilesize / (1024 * 1024 * 1024)) & ","
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Hard Disk" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strComputer) = " "
-                                                        intcurrentrow1 += 1
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Hard Disk" Then
+                                                        mDTReportData.Rows(intRowCursor)(strComputer) = " "
+                                                        intRowCursor += 1
                                                     End If
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Hard Disk Name" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strComputer) = strDiskName
-                                                        intcurrentrow1 += 1
-                                                    End If
-
-
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Format" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strComputer) = strDiskFormat
-                                                        intcurrentrow1 += 1
-                                                    End If
-
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Type" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strComputer) = strDiskType
-                                                        intcurrentrow1 += 1
-                                                    End If
-
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Location" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strComputer) = strDiskLocation
-                                                        intcurrentrow1 += 1
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Hard Disk Name" Then
+                                                        mDTReportData.Rows(intRowCursor)(strComputer) = strDiskName
+                                                        intRowCursor += 1
                                                     End If
 
 
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Parent Path" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strComputer) = strDiskParent
-                                                        intcurrentrow1 += 1
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Format" Then
+                                                        mDTReportData.Rows(intRowCursor)(strComputer) = strDiskFormat
+                                                        intRowCursor += 1
                                                     End If
 
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Maximum Disk Size (GB)" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strComputer) = lngMaximumDisk / (1024 * 1024 * 1024)
-                                                        intcurrentrow1 += 1
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Type" Then
+                                                        mDTReportData.Rows(intRowCursor)(strComputer) = strDiskType
+                                                        intRowCursor += 1
+                                                    End If
+
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Location" Then
+                                                        mDTReportData.Rows(intRowCursor)(strComputer) = strDiskLocation
+                                                        intRowCursor += 1
                                                     End If
 
 
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Current File Size (GB)" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strComputer) = lngCurrentFilesize / (1024 * 1024 * 1024)
-                                                        intcurrentrow1 += 1
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Parent Path" Then
+                                                        mDTReportData.Rows(intRowCursor)(strComputer) = strDiskParent
+                                                        intRowCursor += 1
+                                                    End If
+
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Maximum Disk Size (GB)" Then
+                                                        mDTReportData.Rows(intRowCursor)(strComputer) = lngMaximumDisk / (1024 * 1024 * 1024)
+                                                        intRowCursor += 1
+                                                    End If
+
+
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Current File Size (GB)" Then
+                                                        mDTReportData.Rows(intRowCursor)(strComputer) = lngCurrentFilesize / (1024 * 1024 * 1024)
+                                                        intRowCursor += 1
                                                     End If
                                                 Next
                                             Else
                                                 VMSummaryInformation.GetVirtualHardDiskPathforV(strComputer, objConnectionScope, strArraydriver)
                                                 For Each virtualdrive As String In strArraydriver
-                                                    If strArraydriver.Count > 1 AndAlso intcurrentrow1 >= mDTReportData.Rows.Count Then
+                                                    If strArraydriver.Count > 1 AndAlso intRowCursor >= mDTReportData.Rows.Count Then
                                                         mDTReportData.Rows.Add("Hard Disk Name")
                                                         mDTReportData.Rows.Add("Format")
                                                         mDTReportData.Rows.Add("Type")
@@ -1545,46 +1545,46 @@ L1:
                                                     strHardDiskParent &= strDiskParent & ","
                                                     strHardDiskMaximumSize &= CStr(lngMaximumDisk / (1024 * 1024 * 1024)) & ","
                                                     strHardDiskcurrentSize &= CStr(lngCurrentFilesize / (1024 * 1024 * 1024)) & ","
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Hard Disk" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strComputer) = " "
-                                                        intcurrentrow1 += 1
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Hard Disk" Then
+                                                        mDTReportData.Rows(intRowCursor)(strComputer) = " "
+                                                        intRowCursor += 1
                                                     End If
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Hard Disk Name" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strComputer) = strDiskName
-                                                        intcurrentrow1 += 1
-                                                    End If
-
-
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Format" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strComputer) = strDiskFormat
-                                                        intcurrentrow1 += 1
-                                                    End If
-
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Type" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strComputer) = strDiskType
-                                                        intcurrentrow1 += 1
-                                                    End If
-
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Location" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strComputer) = strDiskLocation
-                                                        intcurrentrow1 += 1
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Hard Disk Name" Then
+                                                        mDTReportData.Rows(intRowCursor)(strComputer) = strDiskName
+                                                        intRowCursor += 1
                                                     End If
 
 
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Parent Path" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strComputer) = strDiskParent
-                                                        intcurrentrow1 += 1
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Format" Then
+                                                        mDTReportData.Rows(intRowCursor)(strComputer) = strDiskFormat
+                                                        intRowCursor += 1
                                                     End If
 
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Maximum Disk Size (GB)" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strComputer) = lngMaximumDisk / (1024 * 1024 * 1024)
-                                                        intcurrentrow1 += 1
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Type" Then
+                                                        mDTReportData.Rows(intRowCursor)(strComputer) = strDiskType
+                                                        intRowCursor += 1
+                                                    End If
+
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Location" Then
+                                                        mDTReportData.Rows(intRowCursor)(strComputer) = strDiskLocation
+                                                        intRowCursor += 1
                                                     End If
 
 
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Current File Size (GB)" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strComputer) = lngCurrentFilesize / (1024 * 1024 * 1024)
-                                                        intcurrentrow1 += 1
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Parent Path" Then
+                                                        mDTReportData.Rows(intRowCursor)(strComputer) = strDiskParent
+                                                        intRowCursor += 1
+                                                    End If
+
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Maximum Disk Size (GB)" Then
+                                                        mDTReportData.Rows(intRowCursor)(strComputer) = lngMaximumDisk / (1024 * 1024 * 1024)
+                                                        intRowCursor += 1
+                                                    End If
+
+
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Current File Size (GB)" Then
+                                                        mDTReportData.Rows(intRowCursor)(strComputer) = lngCurrentFilesize / (1024 * 1024 * 1024)
+                                                        intRowCursor += 1
                                                     End If
                                                 Next
 
@@ -1703,7 +1703,7 @@ L1:
 
                                         objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", "Integration Services", Quotes(strHostName), vbNewLine, strComputer))
                                         objProcessingDlg.SetProgress(intCounter, intVMCount)
-                                        Dim intcurrentrow1 As Int32 = intcurrentRow
+                                        Dim intRowCursor As Int32 = intcurrentRow
 
 
                                         If Not mDTReportData.Columns.Contains(strComputer) Then mDTReportData.Columns.Add(strComputer, GetType(String))
@@ -1722,34 +1722,34 @@ L1:
 
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Integration Services" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = " "
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Integration Services" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = " "
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Operating system shutdown" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strOperatingSystemsDown
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Operating system shutdown" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strOperatingSystemsDown
+                                            intRowCursor += 1
                                         End If
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Time synchronization" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strtimesynchronization
-                                            intcurrentrow1 += 1
-                                        End If
-
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Data Exchange" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strDataexchange
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Time synchronization" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strtimesynchronization
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Heartbeat" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strHeartBeat
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Data Exchange" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strDataexchange
+                                            intRowCursor += 1
+                                        End If
+
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Heartbeat" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strHeartBeat
+                                            intRowCursor += 1
                                         End If
 
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Backup (Volume snapshot)" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strVolume
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Backup (Volume snapshot)" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strVolume
+                                            intRowCursor += 1
                                         End If
 
                                         For Each dicSnapshot As KeyValuePair(Of String, Int32) In mDicSnapshot
@@ -1855,7 +1855,7 @@ L1:
 
                                         objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", "DVD Drive", Quotes(strHostName), vbNewLine, strComputer))
                                         objProcessingDlg.SetProgress(intCounter, intVMCount)
-                                        Dim intcurrentrow1 As Int32 = intcurrentRow
+                                        Dim intRowCursor As Int32 = intcurrentRow
 
 
                                         If Not mDTReportData.Columns.Contains(strComputer) Then mDTReportData.Columns.Add(strComputer, GetType(String))
@@ -1879,23 +1879,23 @@ L1:
                                         End Try
 
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "DVD Drives" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = " "
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "DVD Drives" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = " "
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Mounted Media" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strMountedMedia
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Mounted Media" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strMountedMedia
+                                            intRowCursor += 1
                                         End If
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Controller" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strDVDDriveContoller
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Controller" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strDVDDriveContoller
+                                            intRowCursor += 1
                                         End If
 
-                                        If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "Location" Then
-                                            mDTReportData.Rows(intcurrentrow1)(strComputer) = strDVDDriveLocation
-                                            intcurrentrow1 += 1
+                                        If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "Location" Then
+                                            mDTReportData.Rows(intRowCursor)(strComputer) = strDVDDriveLocation
+                                            intRowCursor += 1
                                         End If
 
 
@@ -1992,7 +1992,7 @@ L1:
                                         objProcessingDlg.SetReportDescription(String.Format("Collecting {0} Information for {1}... {2}Processing: {3}", "SnapShots", Quotes(strHostName), vbNewLine, strSnapshotsHostName))
                                         objProcessingDlg.SetProgress(intCounter, intVMCount)
                                         Dim arrSnapshots As ManagementBaseObject() = Nothing
-                                        Dim intcurrentrow1 As Int32 = intcurrentRow
+                                        Dim intRowCursor As Int32 = intcurrentRow
                                         Dim strSnapshotNames As String = ""
                                         If Not mDTReportData.Columns.Contains(strSnapshotsHostName) Then mDTReportData.Columns.Add(strSnapshotsHostName, GetType(String))
 
@@ -2016,23 +2016,23 @@ L1:
                                                 ' Attributes label. The first VM with N snapshots
                                                 ' grows the table to N + 1 rows, and later VMs reuse
                                                 ' those rows.
-                                                If intcurrentrow1 < mDTReportData.Rows.Count Then
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "SnapShots" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strSnapshotsHostName) = " "
-                                                        intcurrentrow1 += 1
+                                                If intRowCursor < mDTReportData.Rows.Count Then
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "SnapShots" Then
+                                                        mDTReportData.Rows(intRowCursor)(strSnapshotsHostName) = " "
+                                                        intRowCursor += 1
                                                     End If
-                                                    mDTReportData.Rows(intcurrentrow1)(strSnapshotsHostName) = arrStrVMsnapshots("ElementName")
-                                                    intcurrentrow1 += 1
+                                                    mDTReportData.Rows(intRowCursor)(strSnapshotsHostName) = arrStrVMsnapshots("ElementName")
+                                                    intRowCursor += 1
                                                 Else
                                                     ' The appended row becomes the cursor row. Its
                                                     ' Attributes cell is DBNull and is stored as "".
                                                     mDTReportData.Rows.Add()
-                                                    If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "SnapShots" Then
-                                                        mDTReportData.Rows(intcurrentrow1)(strSnapshotsHostName) = " "
-                                                        intcurrentrow1 += 1
+                                                    If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "SnapShots" Then
+                                                        mDTReportData.Rows(intRowCursor)(strSnapshotsHostName) = " "
+                                                        intRowCursor += 1
                                                     End If
-                                                    mDTReportData.Rows(intcurrentrow1)(strSnapshotsHostName) = arrStrVMsnapshots("ElementName")
-                                                    intcurrentrow1 += 1
+                                                    mDTReportData.Rows(intRowCursor)(strSnapshotsHostName) = arrStrVMsnapshots("ElementName")
+                                                    intRowCursor += 1
 
                                                 End If
 
@@ -2042,21 +2042,21 @@ L1:
                                             ' still gets its header cell and one "" cell. The same
                                             ' cursor rules apply, so its column lines up with the
                                             ' others.
-                                            If intcurrentrow1 < mDTReportData.Rows.Count Then
-                                                If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "SnapShots" Then
-                                                    mDTReportData.Rows(intcurrentrow1)(strSnapshotsHostName) = " "
-                                                    intcurrentrow1 += 1
+                                            If intRowCursor < mDTReportData.Rows.Count Then
+                                                If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "SnapShots" Then
+                                                    mDTReportData.Rows(intRowCursor)(strSnapshotsHostName) = " "
+                                                    intRowCursor += 1
                                                 End If
-                                                mDTReportData.Rows(intcurrentrow1)(strSnapshotsHostName) = ""
-                                                intcurrentrow1 += 1
+                                                mDTReportData.Rows(intRowCursor)(strSnapshotsHostName) = ""
+                                                intRowCursor += 1
                                             Else
                                                 mDTReportData.Rows.Add()
-                                                If mDTReportData.Rows(intcurrentrow1)("Attributes").ToString = "SnapShots" Then
-                                                    mDTReportData.Rows(intcurrentrow1)(strSnapshotsHostName) = " "
-                                                    intcurrentrow1 += 1
+                                                If mDTReportData.Rows(intRowCursor)("Attributes").ToString = "SnapShots" Then
+                                                    mDTReportData.Rows(intRowCursor)(strSnapshotsHostName) = " "
+                                                    intRowCursor += 1
                                                 End If
-                                                mDTReportData.Rows(intcurrentrow1)(strSnapshotsHostName) = ""
-                                                intcurrentrow1 += 1
+                                                mDTReportData.Rows(intRowCursor)(strSnapshotsHostName) = ""
+                                                intRowCursor += 1
 
                                             End If
                                         End If

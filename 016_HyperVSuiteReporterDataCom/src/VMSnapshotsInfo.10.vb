@@ -70,7 +70,7 @@ Partial Public Class VMSnapshotsInfo
 
         Dim dtSnapshotsTable As DataTable = New DataTable
 
-        Dim dr1 As DataRow
+        Dim drSnapshot As DataRow
 
         Dim lngIdx As Integer = 0
         Dim strTabName As String = ""
@@ -82,7 +82,7 @@ Partial Public Class VMSnapshotsInfo
         Dim strTimeOfLastConfigurationChange As String = String.Empty
 
         Dim scope As Management.ManagementScope
-        Dim scope2 As Management.ManagementScope
+        Dim scopeManagementActions As Management.ManagementScope
         Dim objPath As ManagementPath
         Dim objNPath As String() = Nothing
         Dim i64PingReply As Long
@@ -194,7 +194,7 @@ Partial Public Class VMSnapshotsInfo
 
                                     scope = Nothing
                                     objPath = Nothing
-                                    scope2 = Nothing
+                                    scopeManagementActions = Nothing
                                     objLoggedOnUsers = Nothing
 
                                     ' Each row's own domain name is used in the hosting check and
@@ -318,22 +318,22 @@ Partial Public Class VMSnapshotsInfo
                                                                             ' snapshot. Any
                                                                             ' failure here is swallowed, and the action values
                                                                             ' stay as reset above.
-                                                                            scope2 = New Management.ManagementScope(scope.Path.Path)
+                                                                            scopeManagementActions = New Management.ManagementScope(scope.Path.Path)
                                                                             ' Here credentials are set for every remote host,
                                                                             ' without the non-empty test used for the first
                                                                             ' scope. The local machine is excluded in both
                                                                             ' cases.
                                                                             If Not strHostList.Equals(System.Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
-                                                                                scope2.Options.Username = (mstrUserName)
-                                                                                scope2.Options.Password = (mstrPassword)
+                                                                                scopeManagementActions.Options.Username = (mstrUserName)
+                                                                                scopeManagementActions.Options.Password = (mstrPassword)
                                                                             End If
-                                                                            scope2.Connect()
+                                                                            scopeManagementActions.Connect()
 
-                                                                            If scope2.IsConnected() = True Then
+                                                                            If scopeManagementActions.IsConnected() = True Then
                                                                                 If strOSVersionInfo.StartsWith("6.0") Or strOSVersionInfo.StartsWith("6.1") Then
-                                                                                    VMSummaryInformation.GetSnapshotManagementActionsForV(strSnapshotName, scope2, strAutomaticStartupAction, udtAutomaticStartupDelay, strAutomaticRecoveryAction, strSmartPagingFileLocation, strAutomaticShutdownAction, strSuspendDataLocation)
+                                                                                    VMSummaryInformation.GetSnapshotManagementActionsForV(strSnapshotName, scopeManagementActions, strAutomaticStartupAction, udtAutomaticStartupDelay, strAutomaticRecoveryAction, strSmartPagingFileLocation, strAutomaticShutdownAction, strSuspendDataLocation)
                                                                                 Else
-                                                                                    VMSummaryInformation.GetSnapshotManagementActions(strSnapshotName, scope2, strAutomaticStartupAction, udtAutomaticStartupDelay, strAutomaticRecoveryAction, strSmartPagingFileLocation, strAutomaticShutdownAction, strSuspendDataLocation)
+                                                                                    VMSummaryInformation.GetSnapshotManagementActions(strSnapshotName, scopeManagementActions, strAutomaticStartupAction, udtAutomaticStartupDelay, strAutomaticRecoveryAction, strSmartPagingFileLocation, strAutomaticShutdownAction, strSuspendDataLocation)
                                                                                 End If
                                                                             End If
 
@@ -558,7 +558,7 @@ Partial Public Class VMSnapshotsInfo
                                                                         End If
 
                                                                         'records count, stating the datatable has to process
-                                                                        For Each dr1 In dtSnapshotsTable.Rows
+                                                                        For Each drSnapshot In dtSnapshotsTable.Rows
                                                                             ' One database record is written per table row. The
                                                                             ' identity columns come from the loop variables, not
                                                                             ' the table, so only row 0 needs them. The recordset
@@ -572,10 +572,10 @@ Partial Public Class VMSnapshotsInfo
                                                                             rsAllData("VM Name") = strVMName
                                                                             rsAllData("State") = item.Value
                                                                             rsAllData("Snapshot Name") = objHostVMI("ElementName")
-                                                                            rsAllData("Memory") = dr1.Item(4).ToString
-                                                                            rsAllData("Processor") = dr1.Item(5).ToString
-                                                                            rsAllData("Integration Services") = dr1.Item(6).ToString
-                                                                            rsAllData("Management Actions") = dr1.Item(7).ToString
+                                                                            rsAllData("Memory") = drSnapshot.Item(4).ToString
+                                                                            rsAllData("Processor") = drSnapshot.Item(5).ToString
+                                                                            rsAllData("Integration Services") = drSnapshot.Item(6).ToString
+                                                                            rsAllData("Management Actions") = drSnapshot.Item(7).ToString
                                                                             rsAllData("Status Recorded as on") = DateTime.Now 'Date and time
                                                                             rsAllData.Update()
                                                                         Next

@@ -14,9 +14,7 @@ Partial Public Class VMSnapshotsInfo
     ''' blank checkpoint fields when a machine has none or its query failed.
     ''' </summary>
     Private Sub GetSnapshotsReportForHost(ByVal strConnectionString As String)
-        Dim adcRS2 As Object = Nothing
-        Dim adcRS As Object = Nothing
-        Dim adcConnection2 As Object = Nothing
+        Dim adcSnapshotsInfoRS As Object = Nothing
         Dim adcConnection As Object = Nothing
         Dim blnConnSuccess As Boolean = False
         Dim blnSnapshotsInfoRSOpen As Boolean = False
@@ -86,10 +84,10 @@ Partial Public Class VMSnapshotsInfo
                 blnConnSuccess = mGlob.OpenConnection(adcConnection, strConnectionString)
                 ' The condition 1=2 returns no rows, so the recordset carries only the table's
                 ' columns and is used purely for appending.
-                blnSnapshotsInfoRSOpen = mGlob.OpenRecordSet(adcRS2, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2", adcConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
+                blnSnapshotsInfoRSOpen = mGlob.OpenRecordSet(adcSnapshotsInfoRS, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2", adcConnection, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockOptimistic, mGlob.CursorLocationEnum.adUseClient)
             Else
                 blnConnSuccess = mGlob.OpenDBConnectionEx(adcConnection, strConnectionString)
-                blnSnapshotsInfoRSOpen = mGlob.OpenRecordsetEx(adcConnection, adcRS2, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2")
+                blnSnapshotsInfoRSOpen = mGlob.OpenRecordsetEx(adcConnection, adcSnapshotsInfoRS, "select * from " & mGlob.GetSQLTablesPrefixName("Snapshots", TimeStamp) & "tblSnapshotsInfo where 1=2")
             End If
             If blnConnSuccess Then
                 If blnSnapshotsInfoRSOpen Then
@@ -118,41 +116,41 @@ Partial Public Class VMSnapshotsInfo
                                 If Not IsNothing(compObjects) Then
                                     For j = 0 To compObjects.Length - 1
                                         CompObj = compObjects(j)
-                                        adcRS2.AddNew()
-                                        adcRS2("DomainName") = DomainName
-                                        adcRS2("Host Name") = HostName
-                                        adcRS2("VM Name") = VMName
-                                        adcRS2("State") = VM.Value
-                                        adcRS2("Snapshot Name") = CompObj("ElementName")
+                                        adcSnapshotsInfoRS.AddNew()
+                                        adcSnapshotsInfoRS("DomainName") = DomainName
+                                        adcSnapshotsInfoRS("Host Name") = HostName
+                                        adcSnapshotsInfoRS("VM Name") = VMName
+                                        adcSnapshotsInfoRS("State") = VM.Value
+                                        adcSnapshotsInfoRS("Snapshot Name") = CompObj("ElementName")
                                         ' A missing creation time, or one that converts to the
                                         ' 1/1/1601 epoch, is stored as an empty string.
                                         If String.IsNullOrWhiteSpace(CompObj("CreationTime")) Or (HyperVHelper.WMIDateToString(CompObj("CreationTime")) = "#1/1/1601#") Then
-                                            adcRS2("Creation Time") = ""
+                                            adcSnapshotsInfoRS("Creation Time") = ""
                                         Else
-                                            adcRS2("Creation Time") = HyperVHelper.WMIDateToString(CompObj("CreationTime"))
+                                            adcSnapshotsInfoRS("Creation Time") = HyperVHelper.WMIDateToString(CompObj("CreationTime"))
                                         End If
                                         If WithinClusterOrDomain Then
                                             VMSummaryInformation.GetVMSnapshotRootForV2(VMName, objMgmtScope, VMConfigPath)
                                         Else
                                             VMSummaryInformation.GetVMSnapshotRoot(VMName, objMgmtScope, VMConfigPath)
                                         End If
-                                        adcRS2("Snapshot Path") = VMConfigPath
+                                        adcSnapshotsInfoRS("Snapshot Path") = VMConfigPath
                                         ' Each row gets its own recording time, so rows from one
                                         ' run can differ slightly.
-                                        adcRS2("Status Recorded as on") = Date.Now()
-                                        adcRS2.Update()
+                                        adcSnapshotsInfoRS("Status Recorded as on") = Date.Now()
+                                        adcSnapshotsInfoRS.Update()
                                     Next
                                 Else
-                                    adcRS2.AddNew()
-                                    adcRS2("DomainName") = DomainName
-                                    adcRS2("Host Name") = HostName
-                                    adcRS2("VM Name") = VMName
-                                    adcRS2("State") = VM.Value
-                                    adcRS2("Snapshot Name") = ""
-                                    adcRS2("Creation Time") = ""
-                                    adcRS2("Snapshot Path") = ""
-                                    adcRS2("Status Recorded as on") = Date.Now()
-                                    adcRS2.Update()
+                                    adcSnapshotsInfoRS.AddNew()
+                                    adcSnapshotsInfoRS("DomainName") = DomainName
+                                    adcSnapshotsInfoRS("Host Name") = HostName
+                                    adcSnapshotsInfoRS("VM Name") = VMName
+                                    adcSnapshotsInfoRS("State") = VM.Value
+                                    adcSnapshotsInfoRS("Snapshot Name") = ""
+                                    adcSnapshotsInfoRS("Creation Time") = ""
+                                    adcSnapshotsInfoRS("Snapshot Path") = ""
+                                    adcSnapshotsInfoRS("Status Recorded as on") = Date.Now()
+                                    adcSnapshotsInfoRS.Update()
                                 End If
                             End If
                             ' The counter advances for every dictionary entry, including the
@@ -165,7 +163,7 @@ Partial Public Class VMSnapshotsInfo
                         ' updated stay written.
                         WriteToLog(Err.Number, ex.Message, "DataCollection-VMSnapshotsInfo", "GetSnapshotsReportForHost")
                     End Try
-                    If (BackEndDatabase = 0) Then mGlob.CloseRecordset(adcRS2, True) Else mGlob.CloseRecordsetEx(adcRS2)
+                    If (BackEndDatabase = 0) Then mGlob.CloseRecordset(adcSnapshotsInfoRS, True) Else mGlob.CloseRecordsetEx(adcSnapshotsInfoRS)
                 End If
                 If (BackEndDatabase = 0) Then mGlob.CloseConnection(adcConnection) Else mGlob.CloseDBConnectionEx(adcConnection)
             End If
@@ -174,7 +172,7 @@ Partial Public Class VMSnapshotsInfo
         Finally
             ' Closing runs again here so the recordset and connection are released on every exit
             ' path, including the early returns.
-            If (BackEndDatabase = 0) Then mGlob.CloseRecordset(adcRS2, True) Else mGlob.CloseRecordsetEx(adcRS2)
+            If (BackEndDatabase = 0) Then mGlob.CloseRecordset(adcSnapshotsInfoRS, True) Else mGlob.CloseRecordsetEx(adcSnapshotsInfoRS)
             If (BackEndDatabase = 0) Then mGlob.CloseConnection(adcConnection) Else mGlob.CloseDBConnectionEx(adcConnection)
         End Try
     End Sub

@@ -35,13 +35,13 @@ Partial Public Class VMSnapshotsInfo
     Dim strSubscription As String = String.Empty
     Dim strSnapshotName() As String = Nothing
     Dim strProcessorName As String = String.Empty
-    Dim strVMName2 As String = String.Empty
+    Dim strUpTime As String = String.Empty
     Dim strHostName As String = String.Empty
     Dim intNumberOfProcessors As Integer = 0
     Dim intNoOfActiveProcessors As UInt16 = 0
     Dim intNoOfInactiveProcessors As UInt16 = 0
     Dim iPercentageDone As UInt16 = 0
-    Dim strVMName1 As String = String.Empty
+    Dim strMemoryAvailable As String = String.Empty
     Dim strCurrentVMName As String = String.Empty
     Dim strInstanceName As String = String.Empty
     Dim strProcessorLoad As String = String.Empty
@@ -180,14 +180,14 @@ Partial Public Class VMSnapshotsInfo
                     strProcessorLoad = ""
                     strProcNumber = ""
                     strProcessorName = ""
-                    strVMName2 = ""
+                    strUpTime = ""
                     strSubscription = ""
                     intNumberOfProcessors = 0
                     intNoOfActiveProcessors = 0
                     intNoOfInactiveProcessors = 0
                     iPercentageDone = 0
                     strHostName = ""
-                    strVMName1 = ""
+                    strMemoryAvailable = ""
                     ulngVMLimit = 0
                     ulngVMReserve = 0
                     intWeight = 0
@@ -195,7 +195,7 @@ Partial Public Class VMSnapshotsInfo
                     ' Processor columns are filled only when the machine's state string is exactly
                     ' "Running"; otherwise they stay unset for this row.
                     If VMInfo.Value = "Running" Then
-                      VMSummaryInformation.GetSnapshotProcessInfo(strSnapshotName, objHostScope, strVMName2, strSubscription, strProcessorName, strHostName, strVMName1, strProcessorLoad, intNumberOfProcessors, intNoOfActiveProcessors, iPercentageDone, strProcNumber)
+                      VMSummaryInformation.GetSnapshotProcessInfo(strSnapshotName, objHostScope, strUpTime, strSubscription, strProcessorName, strHostName, strMemoryAvailable, strProcessorLoad, intNumberOfProcessors, intNoOfActiveProcessors, iPercentageDone, strProcNumber)
                       VMSummaryInformation.GetSnapShotProcessorInformation(strSnapshotName(0), objHostScope, ulngVMLimit, ulngVMReserve, intWeight)
 
                       ' The column takes the active processor count, not intNumberOfProcessors.

@@ -46,7 +46,6 @@ Partial Public Class VMSnapshotsInfo
 
         Dim objscope As ManagementScope = Nothing
         Dim managObj As ManagementPath = Nothing
-        Dim objscope2 As ManagementScope = Nothing
 
 
         Try
@@ -56,7 +55,6 @@ Partial Public Class VMSnapshotsInfo
 
             objscope = Nothing
             managObj = Nothing
-            objscope2 = Nothing
 
             Dim intPingCount As Long
 

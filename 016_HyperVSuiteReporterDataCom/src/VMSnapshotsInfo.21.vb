@@ -26,7 +26,7 @@ Partial Public Class VMSnapshotsInfo
         Dim strSnapshotName As String
         Dim objSnapShotcol As ManagementBaseObject()
         Dim strVirtualSystemIdentifiers As String
-        Dim colSnapshotNetworkAdapter1 As String
+        Dim colSnapshotNetworkAdapter As String
         Dim objNewScope As ManagementScope
 
         Dim blnIsV2 As Boolean
@@ -50,7 +50,7 @@ Partial Public Class VMSnapshotsInfo
 
         Try
 
-            Dim objScope1 As ManagementScope = Nothing
+            Dim objHostScope As ManagementScope = Nothing
             objNewScope = Nothing
 
             Dim objPath As ManagementPath
@@ -77,12 +77,12 @@ Partial Public Class VMSnapshotsInfo
                     If strWinVerForVM.StartsWith("6.0") Or strWinVerForVM.StartsWith("6.1") Then
 
                         ' VMM: For Windows Server 2008 Hyper-V
-                        objScope1 = New ManagementScope("\\" & strHostName & "\root\virtualization")
+                        objHostScope = New ManagementScope("\\" & strHostName & "\root\virtualization")
 
                         blnIsV2 = False
                     Else
                         ' VMM: for Windows Server 8 Beta Hyper-V
-                        objScope1 = New ManagementScope("\\" & strHostName & "\root\virtualization\v2")
+                        objHostScope = New ManagementScope("\\" & strHostName & "\root\virtualization\v2")
                         blnIsV2 = True
 
                     End If
@@ -93,14 +93,14 @@ Partial Public Class VMSnapshotsInfo
                     ' same test guards the per-snapshot scope below.
                     If Not String.IsNullOrEmpty(mstrUserName) And Not String.IsNullOrEmpty(mstrPassword) And Not strHostName.Equals(Environment.MachineName, StringComparison.CurrentCultureIgnoreCase) Then
 
-                        objScope1.Options.Username = mstrUserName
-                        objScope1.Options.Password = mstrPassword
+                        objHostScope.Options.Username = mstrUserName
+                        objHostScope.Options.Password = mstrPassword
 
                     End If
-                    objScope1.Connect()
+                    objHostScope.Connect()
                     ' If the scope does not connect, there is
                     ' no early return. The steps below still run, with a total of 0.
-                    If objScope1.IsConnected Then
+                    If objHostScope.IsConnected Then
                         objVMLastKnownInfo = clsWMIHelper.GetVMState(strHostName, mstrUserName, mstrPassword, strWinVerForVM, "", Nothing)
                         'Total number of VM
                         If objVMLastKnownInfo IsNot Nothing AndAlso objVMLastKnownInfo.Count > 0 Then
@@ -171,7 +171,7 @@ Partial Public Class VMSnapshotsInfo
                                 ' An exception here is logged and leaves objSnapShotcol as
                                 ' Nothing. That sends the VM to the placeholder row in the Else
                                 ' branch.
-                                VMSummaryInformation.GetSnapshotsInformation(strVMName, objScope1, objSnapShotcol)
+                                VMSummaryInformation.GetSnapshotsInformation(strVMName, objHostScope, objSnapShotcol)
 
 
                             Catch ex As Exception
@@ -181,7 +181,7 @@ Partial Public Class VMSnapshotsInfo
 
                             If Not IsNothing(objSnapShotcol) Then
 
-                                colSnapshotNetworkAdapter1 = ""
+                                colSnapshotNetworkAdapter = ""
                                 For Each objSnapshot As ManagementBaseObject In objSnapShotcol
 
                                     strSnapshotName = ""
@@ -196,7 +196,7 @@ Partial Public Class VMSnapshotsInfo
 
                                     ' A new scope is built for every snapshot by the same version
                                     ' test. On remote hosts it also enables privileges and
-                                    ' impersonation, which objScope1 does not set.
+                                    ' impersonation, which objHostScope does not set.
                                     If strWinVerForVM.StartsWith("6.0") Or strWinVerForVM.StartsWith("6.1") Then
 
                                         ' VMM: For Windows Server 2008 Hyper-V
@@ -224,7 +224,7 @@ Partial Public Class VMSnapshotsInfo
                                     ' These are reset for every snapshot. Without the reset, a
                                     ' failed query or a VM that is not running would carry the
                                     ' previous snapshot's values into this row.
-                                    colSnapshotNetworkAdapter1 = ""
+                                    colSnapshotNetworkAdapter = ""
                                     StrAdapter = ""
                                     strconntype = ""
                                     objGroupConMI = ""
@@ -241,16 +241,16 @@ Partial Public Class VMSnapshotsInfo
                                         Try
                                             If blnIsV2 Then
 
-                                                VMSummaryInformation.GetSnapshotNetworkAdapter(strSnapshotName, objNewScope, colSnapshotNetworkAdapter1)
+                                                VMSummaryInformation.GetSnapshotNetworkAdapter(strSnapshotName, objNewScope, colSnapshotNetworkAdapter)
                                                 VMSummaryInformation.GetSnapShotNetworkAdvancedFeatures(strSnapshotName, objNewScope, colMACAddressSpoofing, colDHCPGuard, colRouterGuard, colPortMirroringMode, colNICTeaming)
                                                 ' The v2 switch lookup takes both scopes and fills
                                                 ' the connection type. The v1 path fills
                                                 ' objGroupConMI instead, so strconntype stays empty
                                                 ' for v1 hosts.
-                                                VMSummaryInformation.GetSnapVirtualSwitch(strSnapshotName, objScope1, objNewScope, StrAdapter, strconntype)
+                                                VMSummaryInformation.GetSnapVirtualSwitch(strSnapshotName, objHostScope, objNewScope, StrAdapter, strconntype)
 
                                             Else
-                                                VMSummaryInformation.GetSnapshotNetworkAdapter(strSnapshotName, objNewScope, colSnapshotNetworkAdapter1)
+                                                VMSummaryInformation.GetSnapshotNetworkAdapter(strSnapshotName, objNewScope, colSnapshotNetworkAdapter)
                                                 VMSummaryInformation.GetSnapShotNetworkAdvancedFeaturesV(strSnapshotName, objNewScope, colMACAddressSpoofing, colDHCPGuard, colRouterGuard, colPortMirroringMode, colNICTeaming)
                                                 VMSummaryInformation.GetVirtualSwitchForV(strSnapshotName, objNewScope, StrAdapter, objGroupConMI)
 
@@ -263,7 +263,7 @@ Partial Public Class VMSnapshotsInfo
                                         End Try
                                     End If
 
-                                    objSelRecordSet("Adapter") = colSnapshotNetworkAdapter1
+                                    objSelRecordSet("Adapter") = colSnapshotNetworkAdapter
                                     objSelRecordSet("Connection") = StrAdapter
                                     ' Connection Type is assigned only when a connection name was
                                     ' found. Otherwise the column is left unset.

@@ -1361,11 +1361,11 @@ ErrHandler1:
             ' namespace.
             Dim strWindowsVersion As String = String.Empty
             Dim strOperatingSystem As String = String.Empty
-            Dim objWMIService, Result, objItem, Err1 As Object
+            Dim objWMIService, Result, objItem, varErrorInfo As Object
             Try
-                ' On a failed connect, Err1 comes back as a two-element array holding the HRESULT
+                ' On a failed connect, varErrorInfo comes back as a two-element array holding the HRESULT
                 ' and then the description. It is logged only in that case.
-                If WMIOpenObjectEx(strHostName, "root\cimv2", strUserName, strPassword, objWMIService, Err1) = True Then
+                If WMIOpenObjectEx(strHostName, "root\cimv2", strUserName, strPassword, objWMIService, varErrorInfo) = True Then
                     Result = objWMIService.ExecQuery("SELECT * FROM Win32_OperatingSystem")
 
                     If Result Is Nothing Then
@@ -1388,8 +1388,8 @@ ErrHandler1:
                         End If
                     End If
                 Else
-                    If Not IsNothing(Err1) Then
-                        Hyper_V_Suite_Common.mGlob.WriteToLog(CInt(Err1(0)), Err1(1) & vbTab & "Connect to computer", CLS_NAME, NameOf(GetWindowsVersion))
+                    If Not IsNothing(varErrorInfo) Then
+                        Hyper_V_Suite_Common.mGlob.WriteToLog(CInt(varErrorInfo(0)), varErrorInfo(1) & vbTab & "Connect to computer", CLS_NAME, NameOf(GetWindowsVersion))
                     End If
                 End If
 Cleanup:
@@ -1397,7 +1397,7 @@ Cleanup:
 
             Finally
                 objWMIService = Nothing
-                Err1 = Nothing
+                varErrorInfo = Nothing
                 Result = Nothing
             End Try
             Return strWindowsVersion
