@@ -128,10 +128,10 @@ Partial Public Class PerformanceReport
                     If lstInstance.Count > 0 Then
                         For Each strInstanceName In lstInstance
                             ValueExists = False
-                            For Each crt In Counters.Keys
-                                Dim strColumnName As String = crt
-                                If crt.Contains(".") Then
-                                    crt = crt.Replace(".", "")
+                            For Each strDbColumnName In Counters.Keys
+                                Dim strColumnName As String = strDbColumnName
+                                If strDbColumnName.Contains(".") Then
+                                    strDbColumnName = strDbColumnName.Replace(".", "")
                                 End If
                                 If strColumnName.Contains(".") Or strColumnName.Contains("\") Or strColumnName.Contains("/") Then
                                     strColumnName = strColumnName.Replace("\", " ")
@@ -147,23 +147,23 @@ Partial Public Class PerformanceReport
 
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
-                                        strQuery = "Select AVG([" & crt & "]) AS TEST From  " & strTableName & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
+                                        strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
                                                        " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInstanceName) & " AND [Time Stamped Recorded] >= #" &
                                                         dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
 
-                                        strQuery = "Select AVG([" & crt & "]) AS TEST From  " & strTableName & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
+                                        strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
                                                         " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInstanceName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
-                                        strQuery = "Select AVG([" & crt & "]) AS TEST From  " & strTableName & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInstanceName) & " AND [Time Stamped Recorded] >= #" &
+                                        strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInstanceName) & " AND [Time Stamped Recorded] >= #" &
                                                         dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
 
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
 
-                                        strQuery = "Select AVG([" & crt & "]) AS TEST From " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) &
+                                        strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) &
                                                    " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInstanceName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss")) &
                                                    " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
@@ -200,10 +200,10 @@ Partial Public Class PerformanceReport
                         Next
                     Else
 
-                        For Each crt In Counters.Keys
-                            Dim strColumnName As String = crt
-                            If crt.Contains(".") Then
-                                crt = crt.Replace(".", "")
+                        For Each strDbColumnName In Counters.Keys
+                            Dim strColumnName As String = strDbColumnName
+                            If strDbColumnName.Contains(".") Then
+                                strDbColumnName = strDbColumnName.Replace(".", "")
                             End If
                             If strColumnName.Contains(".") Or strColumnName.Contains("\") Or strColumnName.Contains("/") Then
                                 strColumnName = strColumnName.Replace("\", " ")
@@ -217,20 +217,20 @@ Partial Public Class PerformanceReport
                             If IsFromVM Then
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
-                                    strQuery = "Select AVG([" & crt & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
+                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
                                                    " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" &
                                                     dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strQuery = "Select AVG([" & crt & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
+                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
                                                    " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss")) &
                                                      " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strQuery = "Select AVG([" & crt & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) &
+                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) &
                                                " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strQuery = "Select AVG([" & crt & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) &
+                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) &
                                                " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss")) &
                                                " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If

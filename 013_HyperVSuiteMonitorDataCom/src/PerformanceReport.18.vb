@@ -26,7 +26,7 @@ Partial Public Class PerformanceReport
         Dim VMName As String = String.Empty
         Dim strInstance As List(Of String) = Nothing
         Dim iMinutes As Integer
-        Dim VCounter As String
+        Dim strDbColumnName As String
         Dim strColumnName As String
         Dim dr As DataRow
         Dim value As Double
@@ -106,10 +106,10 @@ Partial Public Class PerformanceReport
                     objProcessingDlg.SetProgress(daycounter, limit)
                     If strInstance.Count > 0 Then
                         For Each Instance In strInstance
-                            For Each VCounter In Counters.Keys
-                                strColumnName = VCounter
-                                If VCounter.Contains(".") Then
-                                    VCounter = VCounter.Replace(".", "")
+                            For Each strDbColumnName In Counters.Keys
+                                strColumnName = strDbColumnName
+                                If strDbColumnName.Contains(".") Then
+                                    strDbColumnName = strDbColumnName.Replace(".", "")
                                 End If
                                 If (strColumnName.Contains(".") Or strColumnName.Contains("\") Or strColumnName.Contains("/")) Then
                                     strColumnName = strColumnName.Replace(".", " ")
@@ -118,9 +118,9 @@ Partial Public Class PerformanceReport
                                 End If
                                 dtt = New System.Data.DataTable
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strQuery = "Select AVG([" & VCounter & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Hard Disk Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= #" & dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & strEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Hard Disk Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= #" & dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & strEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strQuery = "Select AVG([" & VCounter & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Hard Disk Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Hyper_V_Suite_Common.mGlob.Quotes(strEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Hard Disk Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Hyper_V_Suite_Common.mGlob.Quotes(strEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                                 stime = strEndDate.ToShortTimeString
                                 FillChartDataFromDB(dtt, strQuery, HostName)
@@ -139,10 +139,10 @@ Partial Public Class PerformanceReport
                             Next
                         Next
                     Else
-                        For Each VCounter In Counters.Keys
-                            strColumnName = VCounter
-                            If VCounter.Contains(".") Then
-                                VCounter = VCounter.Replace(".", "")
+                        For Each strDbColumnName In Counters.Keys
+                            strColumnName = strDbColumnName
+                            If strDbColumnName.Contains(".") Then
+                                strDbColumnName = strDbColumnName.Replace(".", "")
                             End If
                             If (strColumnName.Contains(".") Or strColumnName.Contains("\") Or strColumnName.Contains("/")) Then
                                 strColumnName = strColumnName.Replace(".", " ")
@@ -151,9 +151,9 @@ Partial Public Class PerformanceReport
                             End If
                             dtt = New System.Data.DataTable
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                strQuery = "Select AVG([" & VCounter & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & strEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & strEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                strQuery = "Select AVG([" & VCounter & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Hyper_V_Suite_Common.mGlob.Quotes(strEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Hyper_V_Suite_Common.mGlob.Quotes(strEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                             stime = strEndDate.ToShortTimeString
                             FillChartDataFromDB(dtt, strQuery, HostName)

@@ -85,7 +85,7 @@ Partial Public Class PerformanceReport
                 If mblnReportCollectionCanceled Then Exit For
                 tmpStartDate = dtStartDate
                 Dim CounterCnt As Integer = 0
-                Dim TmpStartDate1 As Date
+                Dim tmpEndDate As Date
 
                 If IsFromVM Then
                     VMName = objCollect.VMName
@@ -161,7 +161,7 @@ Partial Public Class PerformanceReport
                 For cnt As Integer = 1 To (DateDiff * 4)
                     If mblnReportCollectionCanceled Then Exit For
                     strCounterTmstamp = tmpStartDate.ToShortTimeString
-                    TmpStartDate1 = tmpStartDate.AddMinutes(15)
+                    tmpEndDate = tmpStartDate.AddMinutes(15)
 
                     objProcessingDlg.SetProgress(CounterCnt, ProgCount)
 
@@ -188,14 +188,14 @@ Partial Public Class PerformanceReport
                                         mGlob.Quotes(VMName) & " AND [Instance Name] =" & _
                                         Quotes(iInstancekey) & " AND [Time Stamped Recorded] >= #" & _
                                         tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & _
-                                        TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From  " & TableName & _
                                         "  Where [Host Name] =" & Quotes(HostNameCollection) & " AND [VM Name]= " & _
                                         mGlob.Quotes(VMName) & " AND [Instance Name] =" & _
                                         Quotes(iInstancekey) & " AND [Time Stamped Recorded] >= " & _
                                         Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & _
-                                        Quotes(TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
 
                                 Else
@@ -204,17 +204,17 @@ Partial Public Class PerformanceReport
                                     "  Where [Host Name] =" & Quotes(HostNameCollection) & " AND [Instance Name] =" & _
                                     Quotes(iInstancekey) & " AND [Time Stamped Recorded] >= #" & _
                                     tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & _
-                                    TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
                                     "  Where [Host Name] =" & Quotes(HostNameCollection) & " AND [Instance Name] =" & _
                                     Quotes(iInstancekey) & " AND [Time Stamped Recorded] >= " & _
                                     Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & _
-                                    Quotes(TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
 
-                                strCounterValues = TmpStartDate1.ToShortTimeString
+                                strCounterValues = tmpEndDate.ToShortTimeString
 
                                 FillChartDataFromDB(PerformanceDt, strTimeRange, HostName)
                                 If PerformanceDt.Rows.Count > 0 Then
@@ -231,7 +231,7 @@ Partial Public Class PerformanceReport
                                 End If
                             Next
                         Next
-                        tmpStartDate = TmpStartDate1
+                        tmpStartDate = tmpEndDate
                         CounterCnt += 1
                         Continue For
                     End If
@@ -259,14 +259,14 @@ Partial Public Class PerformanceReport
                                mGlob.Quotes(VMName) & " AND [Instance Name] =" & _
                                Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & _
                                tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & _
-                               TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                               tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
                                " Where [Host Name] =" & Quotes(HostNameCollection) & " AND [VM Name]= " & _
                                mGlob.Quotes(VMName) & " AND [Instance Name] =" & _
                                Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & _
                                Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & _
-                               Quotes(TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                               Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                         Else
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
@@ -274,17 +274,17 @@ Partial Public Class PerformanceReport
                                       " Where [Host Name] =" & Quotes(HostNameCollection) & " AND [Instance Name] =" & _
                                       Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & _
                                       tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & _
-                                      TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                      tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
                                       " Where [Host Name] =" & Quotes(HostNameCollection) & " AND [Instance Name] =" & _
                                       Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & _
                                       Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & _
-                                      Quotes(TmpStartDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                      Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                         End If
 
-                        strCounterValues = TmpStartDate1.ToShortTimeString
+                        strCounterValues = tmpEndDate.ToShortTimeString
 
                         FillChartDataFromDB(PerformanceDt, strTimeRange, HostName)
                         If PerformanceDt.Rows.Count > 0 Then
@@ -302,7 +302,7 @@ Partial Public Class PerformanceReport
                         End If
                     Next
 
-                    tmpStartDate = TmpStartDate1
+                    tmpStartDate = tmpEndDate
                     CounterCnt += 1
                 Next
             Next

@@ -79,19 +79,19 @@ Partial Public Class PerformanceReport
                                 DiskCounter = False
                                 Dim Counter As String
                                 For Each Counter In Me.Counters.Keys
-                                    Dim BracketCounter As String = Counter
+                                    Dim CounterColumn As String = Counter
 
-                                    If (BracketCounter.Contains(".") Or BracketCounter.Contains("\") Or BracketCounter.Contains("/")) Then
-                                        BracketCounter = BracketCounter.Replace(".", " ")
-                                        BracketCounter = BracketCounter.Replace("\", " ")
-                                        BracketCounter = BracketCounter.Replace("/", " ")
+                                    If (CounterColumn.Contains(".") Or CounterColumn.Contains("\") Or CounterColumn.Contains("/")) Then
+                                        CounterColumn = CounterColumn.Replace(".", " ")
+                                        CounterColumn = CounterColumn.Replace("\", " ")
+                                        CounterColumn = CounterColumn.Replace("/", " ")
                                     End If
 
-                                    If Not HostDT.Columns.Contains(BracketCounter) Then
-                                        HostDT.Columns.Add(BracketCounter, GetType(Double))
+                                    If Not HostDT.Columns.Contains(CounterColumn) Then
+                                        HostDT.Columns.Add(CounterColumn, GetType(Double))
                                     End If
                                     objRS = New DataTable
-                                    strSQL = "Select AVG([" & BracketCounter & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = " & mGlob.Quotes(HostName) & " AND [VM Name] = " & mGlob.Quotes(VMName) & " AND [Hard Disk Name] = " & mGlob.Quotes(Instance.InstanceName) & " AND  [FifteenMinutesofDay] =" & mGlob.Quotes(FifeteenMinutes) & ""
+                                    strSQL = "Select AVG([" & CounterColumn & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = " & mGlob.Quotes(HostName) & " AND [VM Name] = " & mGlob.Quotes(VMName) & " AND [Hard Disk Name] = " & mGlob.Quotes(Instance.InstanceName) & " AND  [FifteenMinutesofDay] =" & mGlob.Quotes(FifeteenMinutes) & ""
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         Dim strConn As String
                                         strConn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
@@ -122,7 +122,7 @@ Partial Public Class PerformanceReport
                                                 Dim Value As Double = drOrgFill.Item(0)
                                                 Me.Valuelist.Add(New KeyValuePair(Of String, Double)(FifeteenMinutes, Value))
                                                 If rcdCnt <= AddNewRow Then
-                                                    HostDT.Rows(AddNewRow - 1).Item(BracketCounter) = Value
+                                                    HostDT.Rows(AddNewRow - 1).Item(CounterColumn) = Value
                                                 Else
                                                     If IsFromVM = True Then
                                                         HostDT.Rows.Add(HostName, VMName, Instance.InstanceName, FifeteenMinutes, Value)
@@ -140,19 +140,19 @@ Partial Public Class PerformanceReport
                     Else
                         Dim Counter As String
                         For Each Counter In Me.Counters.Keys
-                            Dim BracketCounter As String = Counter
+                            Dim CounterColumn As String = Counter
 
-                            If (BracketCounter.Contains(".") Or BracketCounter.Contains("\") Or BracketCounter.Contains("/")) Then
-                                BracketCounter = BracketCounter.Replace(".", " ")
-                                BracketCounter = BracketCounter.Replace("\", " ")
-                                BracketCounter = BracketCounter.Replace("/", " ")
+                            If (CounterColumn.Contains(".") Or CounterColumn.Contains("\") Or CounterColumn.Contains("/")) Then
+                                CounterColumn = CounterColumn.Replace(".", " ")
+                                CounterColumn = CounterColumn.Replace("\", " ")
+                                CounterColumn = CounterColumn.Replace("/", " ")
                             End If
 
-                            If Not HostDT.Columns.Contains(BracketCounter) Then
-                                HostDT.Columns.Add(BracketCounter, GetType(Double))
+                            If Not HostDT.Columns.Contains(CounterColumn) Then
+                                HostDT.Columns.Add(CounterColumn, GetType(Double))
                             End If
                             objRS = New DataTable
-                            strSQL = "Select AVG([" & BracketCounter & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = " & mGlob.Quotes(HostName) & " AND [VM Name] = " & mGlob.Quotes(VMName) & " AND  [FifteenMinutesofDay] =" & mGlob.Quotes(FifeteenMinutes) & ""
+                            strSQL = "Select AVG([" & CounterColumn & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = " & mGlob.Quotes(HostName) & " AND [VM Name] = " & mGlob.Quotes(VMName) & " AND  [FifteenMinutesofDay] =" & mGlob.Quotes(FifeteenMinutes) & ""
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 Dim strConn As String
                                 strConn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
@@ -183,7 +183,7 @@ Partial Public Class PerformanceReport
                                         Dim Value As Double = drOrgFill.Item(0)
                                         Me.Valuelist.Add(New KeyValuePair(Of String, Double)(FifeteenMinutes, Value))
                                         If rcdCnt <= AddNewRow Then
-                                            HostDT.Rows(AddNewRow - 1).Item(BracketCounter) = Value
+                                            HostDT.Rows(AddNewRow - 1).Item(CounterColumn) = Value
                                         Else
                                             If IsFromVM = True Then
                                                 HostDT.Rows.Add(HostName, VMName, "", FifeteenMinutes, Value)
@@ -262,19 +262,19 @@ Partial Public Class PerformanceReport
                                 DiskCounter = False
                                 Dim Counter As String
                                 For Each Counter In Me.Counters.Keys
-                                    Dim BracketCounter As String = Counter
+                                    Dim CounterColumn As String = Counter
 
-                                    If (BracketCounter.Contains(".") Or BracketCounter.Contains("\") Or BracketCounter.Contains("/")) Then
-                                        BracketCounter = BracketCounter.Replace(".", " ")
-                                        BracketCounter = BracketCounter.Replace("\", " ")
-                                        BracketCounter = BracketCounter.Replace("/", " ")
+                                    If (CounterColumn.Contains(".") Or CounterColumn.Contains("\") Or CounterColumn.Contains("/")) Then
+                                        CounterColumn = CounterColumn.Replace(".", " ")
+                                        CounterColumn = CounterColumn.Replace("\", " ")
+                                        CounterColumn = CounterColumn.Replace("/", " ")
                                     End If
 
-                                    If Not HostDT.Columns.Contains(BracketCounter) Then
-                                        HostDT.Columns.Add(BracketCounter, GetType(Double))
+                                    If Not HostDT.Columns.Contains(CounterColumn) Then
+                                        HostDT.Columns.Add(CounterColumn, GetType(Double))
                                     End If
                                     objRS = New DataTable
-                                    strSQL = "Select AVG([" & BracketCounter & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = " & mGlob.Quotes(HostName) & " AND [VM Name] = " & mGlob.Quotes(VMName) & " AND [Hard Disk Name] = " & mGlob.Quotes(Instance.InstanceName) & " AND  [HalfanHour] =" & mGlob.Quotes(halfhour) & ""
+                                    strSQL = "Select AVG([" & CounterColumn & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = " & mGlob.Quotes(HostName) & " AND [VM Name] = " & mGlob.Quotes(VMName) & " AND [Hard Disk Name] = " & mGlob.Quotes(Instance.InstanceName) & " AND  [HalfanHour] =" & mGlob.Quotes(halfhour) & ""
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         Dim strConn As String
                                         strConn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
@@ -305,7 +305,7 @@ Partial Public Class PerformanceReport
                                                 Dim Value As Double = drOrgFill.Item(0)
                                                 Me.Valuelist.Add(New KeyValuePair(Of String, Double)(halfhour, Value))
                                                 If rcdCnt <= AddNewRow Then
-                                                    HostDT.Rows(AddNewRow - 1).Item(BracketCounter) = Value
+                                                    HostDT.Rows(AddNewRow - 1).Item(CounterColumn) = Value
                                                 Else
                                                     If IsFromVM = True Then
                                                         HostDT.Rows.Add(HostName, VMName, Instance.InstanceName, halfhour, Value)
@@ -323,20 +323,20 @@ Partial Public Class PerformanceReport
                     Else
                         Dim Counter As String
                         For Each Counter In Me.Counters.Keys
-                            Dim BracketCounter As String = Counter
+                            Dim CounterColumn As String = Counter
 
-                            If (BracketCounter.Contains(".") Or BracketCounter.Contains("\") Or BracketCounter.Contains("/")) Then
-                                BracketCounter = BracketCounter.Replace(".", " ")
-                                BracketCounter = BracketCounter.Replace("\", " ")
-                                BracketCounter = BracketCounter.Replace("/", " ")
+                            If (CounterColumn.Contains(".") Or CounterColumn.Contains("\") Or CounterColumn.Contains("/")) Then
+                                CounterColumn = CounterColumn.Replace(".", " ")
+                                CounterColumn = CounterColumn.Replace("\", " ")
+                                CounterColumn = CounterColumn.Replace("/", " ")
                             End If
 
-                            If Not HostDT.Columns.Contains(BracketCounter) Then
-                                HostDT.Columns.Add(BracketCounter, GetType(Double))
+                            If Not HostDT.Columns.Contains(CounterColumn) Then
+                                HostDT.Columns.Add(CounterColumn, GetType(Double))
                             End If
                             objRS = New DataTable
 
-                            strSQL = "Select AVG([" & BracketCounter & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = " & mGlob.Quotes(HostName) & " AND [VM Name] = " & mGlob.Quotes(VMName) & " AND [Hard Disk Name] = " & mGlob.Quotes(String.Empty) & " AND  [HalfanHour] =" & mGlob.Quotes(halfhour) & ""
+                            strSQL = "Select AVG([" & CounterColumn & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = " & mGlob.Quotes(HostName) & " AND [VM Name] = " & mGlob.Quotes(VMName) & " AND [Hard Disk Name] = " & mGlob.Quotes(String.Empty) & " AND  [HalfanHour] =" & mGlob.Quotes(halfhour) & ""
 
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 Dim strConn As String
@@ -368,7 +368,7 @@ Partial Public Class PerformanceReport
                                         Dim Value As Double = drOrgFill.Item(0)
                                         Me.Valuelist.Add(New KeyValuePair(Of String, Double)(halfhour, Value))
                                         If rcdCnt <= AddNewRow Then
-                                            HostDT.Rows(AddNewRow - 1).Item(BracketCounter) = Value
+                                            HostDT.Rows(AddNewRow - 1).Item(CounterColumn) = Value
                                         Else
                                             If IsFromVM = True Then
                                                 HostDT.Rows.Add(HostName, VMName, "", halfhour, Value)

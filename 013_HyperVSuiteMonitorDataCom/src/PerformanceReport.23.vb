@@ -18,7 +18,7 @@ Partial Public Class PerformanceReport
         Dim blnValueExist As Boolean = False
         Dim blnIstanceExist As Boolean = False
         Dim strInstanceName As String = String.Empty
-        Dim DNeeded As Integer = 0
+        Dim iHourCount As Integer = 0
         Dim CounterCollection As New DataTable
         Dim iCounter As Integer = 0
         Dim iTmp As Integer
@@ -54,7 +54,7 @@ Partial Public Class PerformanceReport
             End If
 
             'Calculate the Time Differece between start and End date
-            DNeeded = DateDiff(DateInterval.Hour, dtStartDate, dtEndDate)
+            iHourCount = DateDiff(DateInterval.Hour, dtStartDate, dtEndDate)
             For Each objHostInfo As PerformanceCollection In DHostlst
                 iTmp = 0
                 If IsFromVM Then
@@ -69,7 +69,7 @@ Partial Public Class PerformanceReport
                     strInstanceName = objHostInfo.TaskName
                     objProcessingDlg.SetReportDescription("Collecting Hourly Report for Selected Host " & mGlob.Quotes(strHostname) & Space(1) & "...")
                 End If
-                iCounter = DNeeded
+                iCounter = iHourCount
                 objProcessingDlg.SetMaxProgressBarValue(iCounter)
                 ' The window and progress restart for each host or VM in DHostlst. The report rows
                 ' and Valuelist keep accumulating across all of them.
@@ -103,7 +103,7 @@ Partial Public Class PerformanceReport
                         End If
                     End If
                 Next
-                For i As Integer = 1 To DNeeded
+                For i As Integer = 1 To iHourCount
                     blnIstanceExist = False
                     strtime = DTstart.ToShortTimeString
                     DCurrentdate = DTstart.AddHours(1)

@@ -42,7 +42,7 @@ Partial Public Class PerformanceReport
         Dim intProgress As Integer
 
         Dim dtTime As DateTime = dtStartDate
-        Dim strquery1 As String = ""
+        Dim strInstanceQuery As String = ""
         Dim strValue As String = ""
         Dim strQueryMonth As String = ""
         Dim strGetDate As String = ""
@@ -109,7 +109,7 @@ Partial Public Class PerformanceReport
                     objProcessingDlg.SetReportDescription("Collecting Monthly Report for Selected Host " & Quotes(HostNameMontly) & Space(1) & "...")
                 End If
 
-                strquery1 = ""
+                strInstanceQuery = ""
                 ' Get the right DB table to collect data from
                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                     strDBName = DbTableName(strReport)
@@ -122,30 +122,30 @@ Partial Public Class PerformanceReport
                 instancelst = New List(Of String)
                 If blnFromVM Then
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                        strquery1 = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =" & Quotes(HostNameMontly) &
+                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =" & Quotes(HostNameMontly) &
                        " AND [VM Name]= " & Quotes(VMNameMontly) & " AND [Time Stamped Recorded] >= #" & _
                        dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" &
                        dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                        strquery1 = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =" & Quotes(HostNameMontly) &
+                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =" & Quotes(HostNameMontly) &
                        " AND [VM Name]= " & Quotes(VMNameMontly) & " AND [Time Stamped Recorded] >= " &
                        Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" &
                         Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                        strquery1 = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =" & Quotes(HostNameMontly) &
+                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =" & Quotes(HostNameMontly) &
                        " AND [Counter Category]= " & Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & _
                        dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" &
                        dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                        strquery1 = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =" & Quotes(HostNameMontly) &
+                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =" & Quotes(HostNameMontly) &
                        " AND [Counter Category]= " & Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " &
                        Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" &
                         Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 End If
-                GetCounterInstanceFromDB(CollectDB, strquery1, instancelst)
+                GetCounterInstanceFromDB(CollectDB, strInstanceQuery, instancelst)
                 For Each strinstance As String In instancelst
                     If IsInstanceExist(strinstance, VMNameMontly, HostNameMontly) = False Then
                         If blnFromVM Then

@@ -61,10 +61,10 @@ Partial Public Class PerformanceReport
                     objProcessingDlg.SetReportDescription("Aggregating Every 15 minutes of the day summarize report for Host " & Quotes(strHOST) & Space(1) & "...")
                 End If
 
-                Dim nFMTotal As Integer = lstfifteenMinutes.Count
-                objProcessingDlg.SetMaxProgressBarValue(nFMTotal)
+                Dim nFifteenMinutesTotal As Integer = lstfifteenMinutes.Count
+                objProcessingDlg.SetMaxProgressBarValue(nFifteenMinutesTotal)
                 For Each strfifteenMinutes As String In lstfifteenMinutes
-                    objProcessingDlg.SetProgress(nindexFifMinOfDay, nFMTotal)
+                    objProcessingDlg.SetProgress(nindexFifMinOfDay, nFifteenMinutesTotal)
                     ' istrue marks whether the current slot and instance already has a row, so
                     ' SummarizeCount rises at most once per slot and instance.
                     istrue = False

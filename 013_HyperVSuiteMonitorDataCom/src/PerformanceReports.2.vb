@@ -24,8 +24,8 @@ Partial Public Class PerformanceReport
             Dim HostName As String = String.Empty
             Dim TaskName As String = String.Empty
             Dim VMName As String = String.Empty
-            Dim Cal As Globalization.Calendar
-            Dim Cul As System.Globalization.DateTimeFormatInfo
+            Dim CurrentCalendar As Globalization.Calendar
+            Dim DateFormatInfo As System.Globalization.DateTimeFormatInfo
             For Each CounterName As String In Counters.Keys
                 If CounterName.Contains("\") Or CounterName.Contains(".") Or CounterName.Contains("/") Then
                     CounterName = CounterName.Replace("\", " ")
@@ -47,8 +47,8 @@ Partial Public Class PerformanceReport
                 TableFields &= "[Host Name] nvarchar(255),[VM Name] nvarchar(255),[Hard Disk Name] nvarchar(255),[Week] nvarchar(255)"
                 CreateTableForSQL(PerformanceDB, tblPerformance, TableFields)
             End If
-            Cul = DateTimeFormatInfo.CurrentInfo
-            Cal = Cul.Calendar()
+            DateFormatInfo = DateTimeFormatInfo.CurrentInfo
+            CurrentCalendar = DateFormatInfo.Calendar()
 
             intDaysCnt = DateDiff(DateInterval.Day, dtStartDate, dtEndDate)
             intDaysCntPB = intDaysCnt
@@ -69,19 +69,19 @@ Partial Public Class PerformanceReport
 
             Dim WeekNumber As Integer
 
-            Dim pfCol1 As PerformanceCollection
-            For Each pfCol1 In DHostlst
+            Dim PerformanceColl As PerformanceCollection
+            For Each PerformanceColl In DHostlst
                 If mblnReportCollectionCanceled Then Exit For
                 CurrentDate = dtStartDate
                 objProcessingDlg.SetMaxProgressBarValue(intDaysCntPB)
                 If IsFromVM Then
-                    VMName = pfCol1.VMName
-                    HostName = pfCol1.HostName
-                    TaskName = pfCol1.TaskName
+                    VMName = PerformanceColl.VMName
+                    HostName = PerformanceColl.HostName
+                    TaskName = PerformanceColl.TaskName
                     objProcessingDlg.SetReportDescription("Collecting Weekly summarize report for VM " & Quotes(VMName) & Space(1) & "in" & Space(1) & Quotes(HostName) & "...")
                 Else
-                    HostName = pfCol1.HostName
-                    TaskName = pfCol1.TaskName
+                    HostName = PerformanceColl.HostName
+                    TaskName = PerformanceColl.TaskName
                     objProcessingDlg.SetReportDescription("Collecting Weekly summarize report for Host " & Quotes(HostName) & Space(1) & "...")
                 End If
 
@@ -131,7 +131,7 @@ Partial Public Class PerformanceReport
                 For col = 0 To intDaysCnt
                     If mblnReportCollectionCanceled Then Exit For
                     'for cal weekname
-                    WeekNumber = Cal.GetWeekOfYear(CurrentDate, Cul.CalendarWeekRule, System.DayOfWeek.Sunday)
+                    WeekNumber = CurrentCalendar.GetWeekOfYear(CurrentDate, DateFormatInfo.CalendarWeekRule, System.DayOfWeek.Sunday)
                     objProcessingDlg.SetProgress(idxProgressBar, intDaysCntPB)
                     EndDate = CurrentDate.ToShortDateString() & " 00:00:00"
                     EndDatePrev = CurrentDate.ToShortDateString() & " 23:59:59"

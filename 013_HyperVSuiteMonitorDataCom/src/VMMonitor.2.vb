@@ -72,15 +72,15 @@ Partial Public Class VMMonitor
 
                         'Get the instance names for the logical disks in the host storage
                         Dim pcCompCluster As System.Diagnostics.PerformanceCounterCategory = New System.Diagnostics.PerformanceCounterCategory("LogicalDisk", strHostName)
-                        Dim istNames() As String = pcCompCluster.GetInstanceNames()
+                        Dim strInstanceNames() As String = pcCompCluster.GetInstanceNames()
                         Dim arlNWList As New ArrayList
                         Dim intCnt As Integer
 
                         ' A category without instances yields no rows.
-                        If istNames.Length = 0 Then
+                        If strInstanceNames.Length = 0 Then
                             arlNWList.AddRange(pcCompCluster.GetCounters())
                         Else
-                            For intCnt = 0 To istNames.Length - 1
+                            For intCnt = 0 To strInstanceNames.Length - 1
                                 Dim pcNetwork_Per As System.Diagnostics.PerformanceCounter = Nothing
                                 Dim ValueFloat As Single = 0
                                 ' With no configured counters, no row is added for this instance.
@@ -90,14 +90,14 @@ Partial Public Class VMMonitor
 
                                     objLoggerInfo("Domain Name") = strDomainName
                                     objLoggerInfo("Host Name") = strHostName
-                                    objLoggerInfo("Instance Name") = istNames(intCnt).ToString()
+                                    objLoggerInfo("Instance Name") = strInstanceNames(intCnt).ToString()
                                     For Each key As String In dicHostStorage.Keys
                                         Dim CounterName As String = ""
                                         dicHostStorage.TryGetValue(key, CounterName)
                                         ' Argument order is category, counter, instance, machine,
                                         ' so the dictionary value is passed as the category and
                                         ' the key as the counter.
-                                        pcNetwork_Per = New System.Diagnostics.PerformanceCounter(CounterName, key, istNames(intCnt), strHostName)
+                                        pcNetwork_Per = New System.Diagnostics.PerformanceCounter(CounterName, key, strInstanceNames(intCnt), strHostName)
                                         ' Rate counters have no earlier sample on a fresh
                                         ' PerformanceCounter, so the first NextValue returns 0,
                                         ' and a zero prompts one more read. A counter that is

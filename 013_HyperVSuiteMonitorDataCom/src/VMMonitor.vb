@@ -365,21 +365,21 @@ ErrorHandler:
                                         ' ends the whole method; rows already saved with Update
                                         ' stay in the table.
                                         Dim pcstring = pc.Split("|")
-                                        Dim pca As PerformanceCounter = Nothing
+                                        Dim objCounter As PerformanceCounter = Nothing
                                         Dim gettingValue As Single = 0.0
                                         Dim FieldName As String = ""
                                         ' Only counters whose category matches the current one,
                                         ' ignoring case, are read into this row. Columns for other
                                         ' categories stay unset in it.
                                         If (String.Equals(str, pcstring(1).ToString(), StringComparison.InvariantCultureIgnoreCase)) Then
-                                            pca = New PerformanceCounter(pcstring(1).ToString(), pcstring(0).ToString(), objValue(iInstanceCount), strHostName)
-                                            gettingValue = pca.NextValue()
+                                            objCounter = New PerformanceCounter(pcstring(1).ToString(), pcstring(0).ToString(), objValue(iInstanceCount), strHostName)
+                                            gettingValue = objCounter.NextValue()
                                             If (gettingValue = 0.0) Then
                                                 'If value is 0 then again trying to fetch a new value because counter is returing 0 at first go
                                                 System.Threading.Thread.Sleep(50)
-                                                gettingValue = pca.NextValue()
+                                                gettingValue = objCounter.NextValue()
                                             End If
-                                            pca.Dispose()
+                                            objCounter.Dispose()
                                             FieldName = pcstring(0).ToString().Replace(".", "")
                                             If (FieldName.Contains(".")) Then
                                                 FieldName = FieldName.Replace(".", "")
