@@ -52,7 +52,7 @@ Public Class CollectorInfo
     ''' <summary>
     ''' Restores every field to its default so one instance can be reused for another task.
     ''' </summary>
-    Public Sub Reset_Renamed()
+    Public Sub ResetToDefaults()
 
         m_strTaskName = ""
         m_varMonthsSel = Nothing
@@ -83,11 +83,11 @@ Public Class CollectorInfo
 #Region " Class Initialize "
 
     Private Sub ClassInitialize()
-        Reset_Renamed()
+        ResetToDefaults()
     End Sub
 
     ''' <summary>
-    ''' A new instance starts with the same defaults Reset_Renamed restores.
+    ''' A new instance starts with the same defaults ResetToDefaults restores.
     ''' </summary>
     Public Sub New()
         MyBase.New()

@@ -141,7 +141,7 @@ Public Class ScheduledTask
 End Class
 
 ''' <summary>
-''' Plain field bag for a task's full schedule; New calls Reset_Renamed, so every field starts at
+''' Plain field bag for a task's full schedule; New calls ResetToDefaults, so every field starts at
 ''' the values set there.
 ''' </summary>
 Public Class ScheduleInfo
@@ -149,14 +149,14 @@ Public Class ScheduleInfo
     Public m_strTaskName As String
     Public m_varMonthsSel As Object 'It is an object as we may get the value as null in vbcomobject
     ''' <summary>
-    ''' DateTime despite the str prefix; Reset_Renamed sets it to the current local time.
+    ''' DateTime despite the str prefix; ResetToDefaults sets it to the current local time.
     ''' </summary>
     Public m_strStartDate As DateTime
     Public m_blnEndDate As Boolean
     Public m_strEndDate As DateTime
     Public m_blnRepeat As Boolean
     ''' <summary>
-    ''' Object fields can hold Nothing; Reset_Renamed leaves them Nothing.
+    ''' Object fields can hold Nothing; ResetToDefaults leaves them Nothing.
     ''' </summary>
     Public m_varRepeatCnt As Object
     Public m_varRepeatDur As Object
@@ -173,7 +173,7 @@ Public Class ScheduleInfo
     Public m_strTaskParameters As String
     Public m_stoptaskifstillRunning As Boolean
 
-    Public Sub Reset_Renamed()
+    Public Sub ResetToDefaults()
 
         ' Strings reset to empty rather than Nothing, so they can be read without a null check.
         m_strTaskName = ""
@@ -200,7 +200,7 @@ Public Class ScheduleInfo
         m_stoptaskifstillRunning = False
     End Sub
     Private Sub InitProperties()
-        Reset_Renamed()
+        ResetToDefaults()
     End Sub
 
     Public Sub New()

@@ -42,7 +42,7 @@ Partial Public Module mGlob
         Dim vDATA As Object
         Dim licenseInfo As CommonProject.LicenseInfo = New CommonProject.LicenseInfo
         Dim mailer As Pelvera.DirectoryServices.Mailer
-        Dim strReportName_Renamed As String = ""
+        Dim strSafeReportName As String = ""
         Dim b_Reports As Boolean
         Dim sender As String()
         Dim setstringcolumns As String = String.Empty
@@ -61,7 +61,7 @@ Partial Public Module mGlob
             '***************************
             'End of the check license type
 
-            strReportName_Renamed = strReportName
+            strSafeReportName = strReportName
             ' An empty query leaves through Finally without showing a dialog. The licence check
             ' above has already run by then.
             If ISEmpty(strQuery) Then Exit Try
@@ -71,16 +71,16 @@ Partial Public Module mGlob
             ' Replaces path and wildcard characters with underscores, so the name handed to the
             ' mailer carries none of the characters Windows forbids in file names. Each "<" and
             ' each ">" is replaced on its own.
-            If strReportName_Renamed.Contains("/") Or strReportName_Renamed.Contains("\") Or strReportName_Renamed.Contains("|") Or strReportName_Renamed.Contains("<") Or strReportName_Renamed.Contains(">") Or strReportName_Renamed.Contains("*") Or strReportName_Renamed.Contains("?") Or strReportName_Renamed.Contains(":") Or strReportName_Renamed.Contains("""") Then
-                strReportName_Renamed = strReportName_Renamed.Replace("/", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace("\", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace("|", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace("<", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace(">", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace("*", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace("?", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace(":", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace("""", "_")
+            If strSafeReportName.Contains("/") Or strSafeReportName.Contains("\") Or strSafeReportName.Contains("|") Or strSafeReportName.Contains("<") Or strSafeReportName.Contains(">") Or strSafeReportName.Contains("*") Or strSafeReportName.Contains("?") Or strSafeReportName.Contains(":") Or strSafeReportName.Contains("""") Then
+                strSafeReportName = strSafeReportName.Replace("/", "_")
+                strSafeReportName = strSafeReportName.Replace("\", "_")
+                strSafeReportName = strSafeReportName.Replace("|", "_")
+                strSafeReportName = strSafeReportName.Replace("<", "_")
+                strSafeReportName = strSafeReportName.Replace(">", "_")
+                strSafeReportName = strSafeReportName.Replace("*", "_")
+                strSafeReportName = strSafeReportName.Replace("?", "_")
+                strSafeReportName = strSafeReportName.Replace(":", "_")
+                strSafeReportName = strSafeReportName.Replace("""", "_")
             End If
             Call GetPreviousSettings(setstringcolumns, strtopcount)
             '****************
@@ -101,7 +101,7 @@ Partial Public Module mGlob
             Dim AppName As String = "Admin Report Kit for Windows Enterprise"
             Dim ProductCodeInternal As String = "ARKWE"
             Dim strProductVersion As String = "9.0"
-            Dim strTempReport As String = strReportName_Renamed
+            Dim strTempReport As String = strSafeReportName
             Dim strErrorLogLabel As String = ""
             Dim strErrorpath As String = CurrentPath(strErrorLogLabel, True)
             Dim strErrorLogFileNewRep As String = "ARKWEHyperVErrorLog.Log"
@@ -110,10 +110,10 @@ Partial Public Module mGlob
             ' By now ':' and '/' are already underscores, so only '=' still changes here. For
             ' example "A=B" becomes "A-B" in the header line, while the mailer was built with
             ' "A=B".
-            strReportName_Renamed = strReportName_Renamed.Replace(":", "-")
-            strReportName_Renamed = strReportName_Renamed.Replace("/", "-")
-            strReportName_Renamed = strReportName_Renamed.Replace("=", "-")
-            mailer.AddReportHeader("Report Name", strReportName_Renamed)
+            strSafeReportName = strSafeReportName.Replace(":", "-")
+            strSafeReportName = strSafeReportName.Replace("/", "-")
+            strSafeReportName = strSafeReportName.Replace("=", "-")
+            mailer.AddReportHeader("Report Name", strSafeReportName)
             ' The date line is added only when a date was supplied, and the same holds for each of
             ' the name lines below.
             If Not String.IsNullOrEmpty(ReportGeneratedDate) Then
@@ -315,7 +315,7 @@ Partial Public Module mGlob
         Dim Ssid As Object
         Dim vDATA As Object
         Dim mailer As Pelvera.DirectoryServices.Mailer
-        Dim strReportName_Renamed As String = ""
+        Dim strSafeReportName As String = ""
         Dim b_Reports As Boolean
         Dim sender As String()
         Dim setstringcolumns As String = String.Empty
@@ -332,7 +332,7 @@ Partial Public Module mGlob
             '***************************
             'End of the check license type
 
-            strReportName_Renamed = strReportName
+            strSafeReportName = strReportName
             ' An empty query skips the dialog and goes straight to Finally.
             If ISEmpty(strQuery) Then Exit Try
             System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
@@ -340,23 +340,23 @@ Partial Public Module mGlob
 
             ' Same character replacement as for reports, applied before the name is given to the
             ' mailer.
-            If strReportName_Renamed.Contains("/") Or strReportName_Renamed.Contains("\") Or strReportName_Renamed.Contains("|") Or strReportName_Renamed.Contains("<") Or strReportName_Renamed.Contains(">") Or strReportName_Renamed.Contains("*") Or strReportName_Renamed.Contains("?") Or strReportName_Renamed.Contains(":") Or strReportName_Renamed.Contains("""") Then
-                strReportName_Renamed = strReportName_Renamed.Replace("/", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace("\", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace("|", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace("<", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace(">", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace("*", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace("?", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace(":", "_")
-                strReportName_Renamed = strReportName_Renamed.Replace("""", "_")
+            If strSafeReportName.Contains("/") Or strSafeReportName.Contains("\") Or strSafeReportName.Contains("|") Or strSafeReportName.Contains("<") Or strSafeReportName.Contains(">") Or strSafeReportName.Contains("*") Or strSafeReportName.Contains("?") Or strSafeReportName.Contains(":") Or strSafeReportName.Contains("""") Then
+                strSafeReportName = strSafeReportName.Replace("/", "_")
+                strSafeReportName = strSafeReportName.Replace("\", "_")
+                strSafeReportName = strSafeReportName.Replace("|", "_")
+                strSafeReportName = strSafeReportName.Replace("<", "_")
+                strSafeReportName = strSafeReportName.Replace(">", "_")
+                strSafeReportName = strSafeReportName.Replace("*", "_")
+                strSafeReportName = strSafeReportName.Replace("?", "_")
+                strSafeReportName = strSafeReportName.Replace(":", "_")
+                strSafeReportName = strSafeReportName.Replace("""", "_")
             End If
             Call GetPreviousSettings(setstringcolumns, strtopcount)
 
             Dim AppName As String = "Admin Report Kit for Windows Enterprise"
             Dim ProductCodeInternal As String = "ARKWE"
             Dim strProductVersion As String = "9.0"
-            Dim strTempReport As String = strReportName_Renamed
+            Dim strTempReport As String = strSafeReportName
             Dim strErrorLogLabel As String = ""
             Dim strErrorpath As String = CurrentPath(strErrorLogLabel, True)
             Dim strErrorLogFileNewRep As String = "ARKWEHyperVErrorLog.Log"
@@ -365,12 +365,12 @@ Partial Public Module mGlob
             ' The record limit here is gstrAnalyzerRecordLimit, not the WindowsEvalLimit mapping
             ' used for reports. No CheckEval call precedes the evaluation check in this method.
             mailer = New Pelvera.DirectoryServices.Mailer(AppName, ProductCodeInternal, strProductVersion, strTempReport, strErrorpath, strErrorPathNew, booEvalVersion, gstrAnalyzerRecordLimit, setstringcolumns, strtopcount)
-            strReportName_Renamed = strReportName_Renamed.Replace(":", "-")
-            strReportName_Renamed = strReportName_Renamed.Replace("/", "-")
-            strReportName_Renamed = strReportName_Renamed.Replace("=", "-")
+            strSafeReportName = strSafeReportName.Replace(":", "-")
+            strSafeReportName = strSafeReportName.Replace("/", "-")
+            strSafeReportName = strSafeReportName.Replace("=", "-")
             ' The analyzer variant labels its headers "Summarize Report Name", "Host Name" and "VM
             ' Name" instead of the report labels.
-            mailer.AddReportHeader("Summarize Report Name ", strReportName_Renamed)
+            mailer.AddReportHeader("Summarize Report Name ", strSafeReportName)
             If Not String.IsNullOrEmpty(ReportGeneratedDate) Then
                 mailer.AddReportHeader("Generated on", ReportGeneratedDate)
             End If

@@ -126,9 +126,9 @@ Partial Public Module mGlob
     ''' Field order is left, top, right, bottom, as in the Win32 RECT that APPBARDATA embeds.
     ''' </summary>
     Structure RECT
-        Dim Left_Renamed As Integer
+        Dim LeftEdge As Integer
         Dim Top As Integer
-        Dim Right_Renamed As Integer
+        Dim RightEdge As Integer
         Dim Bottom As Integer
     End Structure
 

@@ -190,7 +190,7 @@ ErrorHandler:
         End Get
     End Property
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub SetInitialState()
         blnDialogLoaded = False
         ' The cancel button state starts as enabled and visible.
         blnCancelButtonEnabled = True
@@ -198,7 +198,7 @@ ErrorHandler:
     End Sub
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        SetInitialState()
     End Sub
     Private Sub objProgressDlg_OnCancelClicked() Handles objProgressDlg.OnCancelClicked
         If (Not objProgressDlg Is Nothing) Then

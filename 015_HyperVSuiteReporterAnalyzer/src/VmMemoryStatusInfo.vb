@@ -72,7 +72,7 @@ Public Class VMMemoryStatusInfo
     End Property
     Private ReadOnly Property SQLStatement() As String
         Get
-            On Error GoTo Err_Renamed
+            On Error GoTo ErrorHandler
             Dim strSQLStatement As String = ""
 
             Dim strInfo As String
@@ -95,14 +95,14 @@ Public Class VMMemoryStatusInfo
             ' An unmatched tab returns an empty string. Only a raised error reaches the handler
             ' and returns Nothing.
             Return strSQLStatement
-Err_Renamed:
+ErrorHandler:
             WriteToLog(Err.Number, Err.Description, cstrModule, "From")
             Return Nothing
         End Get
     End Property
     Public ReadOnly Property Fields() As String
         Get
-            On Error GoTo Err_Renamed
+            On Error GoTo ErrorHandler
             Dim strFields As String = ""
 
             Dim strInfo As String
@@ -115,14 +115,14 @@ Err_Renamed:
             End Select
 
             Return strFields
-Err_Renamed:
+ErrorHandler:
             WriteToLog(Err.Number, Err.Description, cstrModule, "Fields")
             Return Nothing
         End Get
     End Property
     Public ReadOnly Property Tables() As String()
         Get
-            On Error GoTo Err_Renamed
+            On Error GoTo ErrorHandler
             Dim strTables As String() = Nothing
 
             Dim strInfo As String
@@ -135,7 +135,7 @@ Err_Renamed:
 
             ' For any tab other than Summary the handler logs and Nothing is returned.
             Return strTables.Clone()
-Err_Renamed:
+ErrorHandler:
             WriteToLog(Err.Number, Err.Description, cstrModule, "Tables")
             Return strTables
         End Get
@@ -254,7 +254,7 @@ Err_Renamed:
     End Property
     Public Function Collect(ByRef strStatus As String, ByVal blnRefreshData As Boolean, ByRef lngWndHandle As Integer, Optional ByVal iScanOption As Short = 0, Optional ByVal strScanProfileName As String = "", Optional ByRef GeneratedDate As String = "") As Boolean
 
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         Dim blnInteractive As Boolean
         ' A positive window handle marks an interactive run. Only then is the user asked about a
         ' cancelled collection.
@@ -394,7 +394,7 @@ Exit_Collect:
             strStatus = GetReportStatus((m_DHndlr.Gstr_VM), grkey, strDbName, blnInteractive, m_DHndlr.GetTableResName(strResName), GeneratedDate, m_DHndlr.Gstr_TableTimeStamp)
         End If
         Exit Function
-Err_Renamed:
+ErrorHandler:
         WriteToLog(Err.Number, Err.Description, cstrModule, "Collect")
         Resume Exit_Collect
     End Function

@@ -188,7 +188,7 @@
         Err.Clear()
     End Function
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub CreateConnectionCollection()
         'instantiate the connection manager collection object
         If (mcolConnectionManager Is Nothing) Then
             mcolConnectionManager = New Collection
@@ -200,10 +200,10 @@
     ''' </summary>
     Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        CreateConnectionCollection()
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub ReleaseConnectionCollection()
         'clean up the object which should only be invoked
         'when the last reference to it has been released
         'No need to handle disconnect here, since the connection

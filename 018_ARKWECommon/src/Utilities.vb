@@ -1286,7 +1286,7 @@ ByVal ResumeHandle As IntPtr) As Integer
         Dim blnIsSuccessful As Boolean = False
         Dim strErrorMessage As String = String.Empty
         Dim wkstaInfo As WKSTA_INFO_100
-        Dim lErrorCode_Renamed As Integer
+        Dim lErrorCode As Integer
 
         Try
             Dim Nameptr As IntPtr = IntPtr.Zero
@@ -1297,7 +1297,7 @@ ByVal ResumeHandle As IntPtr) As Integer
             If ReturnValue = 5 Then
                 ' The session result is not checked here. The second NetWkstaGetInfo call shows
                 ' whether the session worked.
-                EstablishSessionForWorkGroup(ServerName, UserName, PassWord, lErrorCode_Renamed)
+                EstablishSessionForWorkGroup(ServerName, UserName, PassWord, lErrorCode)
                 ReturnValue = NetWkstaGetInfo(ServerName, 100, Nameptr)
             End If
 
@@ -1324,8 +1324,8 @@ ByVal ResumeHandle As IntPtr) As Integer
             '------------------------------------------------------------------
             If ReturnValue = 0 Then
                 ' This runs after every success, also when the first call needed no session. The
-                ' cancel result only lands in lErrorCode_Renamed.
-                RemoveSession(ServerName, lErrorCode_Renamed)
+                ' cancel result only lands in lErrorCode.
+                RemoveSession(ServerName, lErrorCode)
             End If
 
             If Nameptr <> IntPtr.Zero Then
@@ -1348,23 +1348,23 @@ ByVal ResumeHandle As IntPtr) As Integer
     ''' not used.
     ''' </summary>
     Public Shared Sub EstablishSessionForWorkGroup(ByVal ServerName As String, ByVal UserName As String, ByVal Password As String, ByRef lErrorCode As Integer, Optional ByVal WindowHandle As Long = 0)
-        Dim lErrorCode_Renamed As Integer
+        Dim lWNetResult As Integer
         Try
             Dim NW As New NETRESOURCE
             Dim ID$ = ""
             ID = "\\" & ServerName & "\" & "IPC$"
             ' Any existing IPC$ connection to the server is dropped first, because Windows refuses
             ' a second connection to the same server under different credentials.
-            lErrorCode_Renamed = WNetCancelConnection2(ID, 0, False)
+            lWNetResult = WNetCancelConnection2(ID, 0, False)
             ' Only dwType and lpRemoteName are filled. The rest stays zero or Nothing, which suits
             ' a connection without a local device name.
             NW.dwType = 0 'ResourceType.RESOURCETYPE_ANY
             NW.lpRemoteName = ID
-            lErrorCode_Renamed = WNetAddConnection2(NW, Password, UserName, CONNECT_UPDATE_PROFILE)
+            lWNetResult = WNetAddConnection2(NW, Password, UserName, CONNECT_UPDATE_PROFILE)
         Catch ex As Exception
-            lErrorCode_Renamed = -1
+            lWNetResult = -1
         End Try
-        lErrorCode = lErrorCode_Renamed
+        lErrorCode = lWNetResult
     End Sub
 
 
@@ -1388,14 +1388,14 @@ ByVal ResumeHandle As IntPtr) As Integer
 
         Dim lngRtn As Boolean = False
         Dim wkstaInfo As WKSTA_INFO_100
-        Dim lErrorCode_Renamed As Integer
+        Dim lErrorCode As Integer
 
         Dim Nameptr As IntPtr = IntPtr.Zero
         Dim ReturnValue As Integer
         ReturnValue = NetWkstaGetInfo(ServerName, 100, Nameptr)
         If ReturnValue = 5 Then
             If blnEstablishSession Then
-                EstablishSession(ServerName, UserName, Password, lErrorCode_Renamed)
+                EstablishSession(ServerName, UserName, Password, lErrorCode)
                 ReturnValue = NetWkstaGetInfo(ServerName, 100, Nameptr)
             End If
         End If
@@ -1420,7 +1420,7 @@ ByVal ResumeHandle As IntPtr) As Integer
         '------------------------------------------------------------------
         If ReturnValue = 0 Then
             If blnIsQuickSessionEstablish Then
-                RemoveSession(ServerName, lErrorCode_Renamed)
+                RemoveSession(ServerName, lErrorCode)
             End If
         End If
 
@@ -1490,14 +1490,14 @@ ByVal ResumeHandle As IntPtr) As Integer
     ''' </summary>
     Public Shared Sub EstablishSession(ByVal ServerName As String, ByVal UserName As String, ByVal Password As String, ByRef lErrorCode As Integer, Optional ByVal WindowHandle As Long = 0)
 
-        Dim lErrorCode_Renamed As Integer
+        Dim lWNetResult As Integer
         Try
 
             Dim NW As New NETRESOURCE
             NW = New NETRESOURCE
             Dim ID$ = ""
             ID = "\\" & ServerName & "\" & "IPC$"
-            lErrorCode_Renamed = WNetCancelConnection2(ID, 0, False)
+            lWNetResult = WNetCancelConnection2(ID, 0, False)
             NW.dwScope = 2 'ResourceScope.RESOURCE_GLOBALNET
             NW.dwType = 0 'ResourceType.RESOURCETYPE_ANY
             NW.dwDisplayType = 2 'ResourceDisplayType.RESOURCEDISPLAYTYPE_SERVER
@@ -1509,12 +1509,12 @@ ByVal ResumeHandle As IntPtr) As Integer
 
             ' &H8 Or &H1 is CONNECT_INTERACTIVE Or CONNECT_UPDATE_PROFILE, with no owner window
             ' (0).
-            lErrorCode_Renamed = WNetAddConnection3(0, NW, Password, UserName, &H8 Or &H1)
+            lWNetResult = WNetAddConnection3(0, NW, Password, UserName, &H8 Or &H1)
 
         Catch ex As Exception
-            lErrorCode_Renamed = -1
+            lWNetResult = -1
         End Try
-        lErrorCode = lErrorCode_Renamed
+        lErrorCode = lWNetResult
     End Sub
 
     ''' <summary>
@@ -1522,15 +1522,15 @@ ByVal ResumeHandle As IntPtr) As Integer
     ''' or -1 on an exception.
     ''' </summary>
     Public Shared Sub RemoveSession(ByVal ServerName As String, ByRef lErrorCode As Integer)
-        Dim lErrorCode_Renamed As Integer
+        Dim lWNetResult As Integer
         Try
             Dim ID$ = ""
             ID = "\\" & ServerName & "\" & "IPC$"
-            lErrorCode_Renamed = WNetCancelConnection2(ID, 0, False)
+            lWNetResult = WNetCancelConnection2(ID, 0, False)
         Catch ex As Exception
-            lErrorCode_Renamed = -1
+            lWNetResult = -1
         End Try
-        lErrorCode = lErrorCode_Renamed
+        lErrorCode = lWNetResult
     End Sub
 
 #Region "WindowAPI for Connecting to remote compute which show Dialog Box"
@@ -1578,13 +1578,13 @@ ByVal ResumeHandle As IntPtr) As Integer
     ''' connection.
     ''' </summary>
     Public Shared Sub EstablishSessionEX(ByVal ServerName As String, ByVal UserName As String, ByVal Password As String, ByRef lErrorCode As Integer, Optional ByVal WindowHandle As Long = 0)
-        Dim lErrorCode_Renamed As Integer
+        Dim lWNetResult As Integer
         Try
             Dim NW As New NETRESOURCE
             NW = New NETRESOURCE
             Dim ID$ = ""
             ID = "\\" & ServerName & "\" & "IPC$"
-            lErrorCode_Renamed = WNetCancelConnection2(ID, 0, False)
+            lWNetResult = WNetCancelConnection2(ID, 0, False)
             NW.dwScope = 2 'ResourceScope.RESOURCE_GLOBALNET
             NW.dwType = 0 'ResourceType.RESOURCETYPE_ANY
             NW.dwDisplayType = 2 'ResourceDisplayType.RESOURCEDISPLAYTYPE_SERVER
@@ -1596,12 +1596,12 @@ ByVal ResumeHandle As IntPtr) As Integer
             ' Nothing for both user name and password makes the call use the current logon's
             ' credentials, and &H8 (CONNECT_INTERACTIVE) lets the system interact with the user
             ' for authentication.
-            lErrorCode_Renamed = WNetAddConnection3(handle, NW, Nothing, Nothing, &H8 Or &H1)
+            lWNetResult = WNetAddConnection3(handle, NW, Nothing, Nothing, &H8 Or &H1)
             WriteToLog(0, "WNetAddConnection3 Executed", "", "EstablishSessionEx")
         Catch ex As Exception
-            lErrorCode_Renamed = -1
+            lWNetResult = -1
         End Try
-        lErrorCode = lErrorCode_Renamed
+        lErrorCode = lWNetResult
     End Sub
 
 
@@ -2762,7 +2762,7 @@ ByVal ResumeHandle As IntPtr) As Integer
         Dim lblnIsSuccessful As Boolean = False
         Dim strErrorMessage As String = String.Empty
         Dim wkstaInfo As WKSTA_INFO_100
-        Dim lErrorCode_Renamed As Integer
+        Dim lErrorCode As Integer
         Dim rtn As Integer
         Dim NameptrComputer As IntPtr
 
@@ -2774,7 +2774,7 @@ ByVal ResumeHandle As IntPtr) As Integer
                 If blnEstablishSession Then
                     ' EstablishSessionEX does not pass UserName and Password on, so the session
                     ' uses the current credentials.
-                    EstablishSessionEX(ServerName, UserName, Password, lErrorCode_Renamed)
+                    EstablishSessionEX(ServerName, UserName, Password, lErrorCode)
                     rtn = NetWkstaGetInfo(ServerName, 100, NameptrComputer)
                 End If
             End If
@@ -2806,7 +2806,7 @@ ByVal ResumeHandle As IntPtr) As Integer
             If rtn = 0 Then
                 ' This runs after every success, also when the first call needed no session. The
                 ' cancel result is not checked.
-                RemoveSession(ServerName, lErrorCode_Renamed)
+                RemoveSession(ServerName, lErrorCode)
             End If
 
             If NameptrComputer <> IntPtr.Zero Then
@@ -3173,7 +3173,7 @@ ByVal ResumeHandle As IntPtr) As Integer
     ''' </summary>
     Public Shared Sub GetSharesInComputer(ByVal DatabaseName As String, ByVal Query As String, ByVal ServerName As String, ByVal strUserName As String, ByVal strPassword As String, ByVal WindowHandle As Long)
 
-        Dim lErrorCode_Renamed As Integer
+        Dim lErrorCode As Integer
         Dim level As Integer = 502
         ' Share types for NetShareEnum by byref of SHARE_INFO_1 type
         '  STYPE_DISKTREE    SHARE_INFO_1
@@ -3190,7 +3190,7 @@ ByVal ResumeHandle As IntPtr) As Integer
             ' A session is opened only when both a user name and a password are given. Otherwise
             ' the enumeration runs as the current user.
             If Not (String.IsNullOrEmpty(strUserName)) AndAlso Not (String.IsNullOrEmpty(strPassword)) Then
-                Utilities.EstablishSession(ServerName, strUserName, strPassword, lErrorCode_Renamed, WindowHandle)
+                Utilities.EstablishSession(ServerName, strUserName, strPassword, lErrorCode, WindowHandle)
 
             End If
 
@@ -3258,7 +3258,7 @@ ByVal ResumeHandle As IntPtr) As Integer
             If IntPtr.Zero <> nim Then NetApiBufferFree(nim)
             ' RemoveSession runs on every path, including when no session was opened above. Its
             ' result is not checked.
-            RemoveSession(ServerName, lErrorCode_Renamed)
+            RemoveSession(ServerName, lErrorCode)
         End Try
 
 

@@ -3238,9 +3238,9 @@ L1:
     ''' Field order Left, Top, Right, Bottom must match the Win32 RECT that APPBARDATA embeds.
     ''' </summary>
     Public Structure RECT
-        Public Left_Renamed As Integer
+        Public LeftEdge As Integer
         Public Top As Integer
-        Public Right_Renamed As Integer
+        Public RightEdge As Integer
         Public Bottom As Integer
     End Structure
 

@@ -108,7 +108,7 @@ Partial Public Class BuiltinReports
         Dim retval As Integer
         Dim iter As Integer
         Dim StructSize As Integer = 0
-        Dim structure_Renamed As LOCALGROUP_USERS_INFO_0
+        Dim groupInfo As LOCALGROUP_USERS_INFO_0
         Dim found As Boolean = False
         Try
             retval = NetUserGetLocalGroups(Servername, username, 0, 1, bufptr, 1024, nEntries, total)
@@ -128,13 +128,13 @@ Partial Public Class BuiltinReports
                         End If
                         For iter = 0 To nEntries - 1
                             Dim someptr As New IntPtr(bufptr.ToInt64() + StructSize)
-                            structure_Renamed = CType(Marshal.PtrToStructure(someptr, GetType(LOCALGROUP_USERS_INFO_0)), LOCALGROUP_USERS_INFO_0)
+                            groupInfo = CType(Marshal.PtrToStructure(someptr, GetType(LOCALGROUP_USERS_INFO_0)), LOCALGROUP_USERS_INFO_0)
                             StructSize += Marshal.SizeOf(GetType(LOCALGROUP_USERS_INFO_0))
                             If tempgroupname = "Users" Then
                                 found = True
                                 Exit For
                             End If
-                            If String.Equals(structure_Renamed.GroupName, tempgroupname) Then
+                            If String.Equals(groupInfo.GroupName, tempgroupname) Then
                                 found = True
                                 Exit For
                             End If
@@ -156,14 +156,14 @@ Partial Public Class BuiltinReports
                     End If
                     For iter = 0 To nEntries - 1
                         Dim someptr As New IntPtr(bufptr.ToInt64() + StructSize)
-                        structure_Renamed = CType(Marshal.PtrToStructure(someptr, GetType(LOCALGROUP_USERS_INFO_0)), LOCALGROUP_USERS_INFO_0)
+                        groupInfo = CType(Marshal.PtrToStructure(someptr, GetType(LOCALGROUP_USERS_INFO_0)), LOCALGROUP_USERS_INFO_0)
                         StructSize += Marshal.SizeOf(GetType(LOCALGROUP_USERS_INFO_0))
 
                         If tempgroupname = "Users" Then
                             found = True
                             Exit For
                         End If
-                        If String.Equals(structure_Renamed.GroupName, tempgroupname) Then
+                        If String.Equals(groupInfo.GroupName, tempgroupname) Then
                             found = True
                             Exit For
                         End If

@@ -4,7 +4,7 @@ Option Explicit On
 Partial Public Class DataHandler
 
     Private Function QueryJetTable(ByVal databasePath As String, ByRef tableName As String, ByRef fieldList As String) As Boolean
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         Dim db As Object
         Dim rs As Object
         Dim WorkForList As Boolean
@@ -28,7 +28,7 @@ Partial Public Class DataHandler
         Exit Function
 
 
-Err_Renamed:
+ErrorHandler:
 
         ' Only this error code turns the result False; any other failure keeps the True set
         ' earlier.

@@ -8,10 +8,10 @@ Partial Public Class DataHandler
     ''' failure. Count is passed through to DbNameWithCount, so it decides which file path is used.
     ''' </summary>
     Public Function CheckDbWithCount(ByVal AStr_Resource As String, ByVal Count As Integer) As Boolean
-        ' Every runtime error goes to Err_Renamed, which resumes at the next statement. A failing
+        ' Every runtime error goes to ErrorHandler, which resumes at the next statement. A failing
         ' Open, Execute or helper call therefore never stops the function and never changes its
         ' result on its own.
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
         'checks for the Database
         Dim conn As Object
         Dim ooDb As String
@@ -437,7 +437,7 @@ Partial Public Class DataHandler
 ' Resume Next skips whichever statement raised. When a Create Table fails because the table
 ' already exists, only that table is skipped, and the remaining statements in the branch still
 ' run.
-Err_Renamed:
+ErrorHandler:
         Resume Next
 
     End Function
