@@ -253,8 +253,8 @@ Partial Public Class LiveWindow
         ' OriginalSource is the checkbox, even though the handler is attached to it.
         objCheckBox = e.OriginalSource
         strHostName = objCheckBox.Content
-        Dim HostDetails() As String = objCheckBox.Tag
         Try
+            Dim HostDetails() As String = objCheckBox.Tag
             If objCheckBox.IsChecked Then
                 ' A host checked again is not added twice, because Add would throw on the
                 ' duplicate key.

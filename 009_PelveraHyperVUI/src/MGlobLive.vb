@@ -705,9 +705,8 @@ LoadLoop:
 ErrHandle:
         OpenConnection = False
         WriteToLog(Err.Number, Err.Description, "mGlobLive", "OpenConnection")
-        ' Any error is logged and control goes back to LoadLoop, which resets the result to False
-        ' and tries the same provider and path again with the same connection object.
-        Resume LoadLoop
+        ' Any error is logged and the connection is reported as not opened.
+        Exit Function
     End Function
 #End Region
 

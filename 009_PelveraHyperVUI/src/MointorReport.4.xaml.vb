@@ -87,10 +87,10 @@ Partial Public Class MointorReport
                           Where (Instance.chkSelected = "True" Or Instance.chkSelected = "False")).ToList
 
             For Each ins As CounterInstance In objInstanceS
-                ' The condition depends only on ins, so the query returns either all of TempList
-                ' or nothing.
+                ' The reports of this instance, matched by name without regard to case, are shown
+                ' when it is ticked and collapsed when it is not.
                 Dim ReportLists = From state In home.TempList
-                                  Where ins.chkSelected = True Or ISEmpty(ins.InstanceName)
+                                  Where String.Equals(state.InstanceName, ins.InstanceName, StringComparison.InvariantCultureIgnoreCase)
                 For Each item As Object In ReportLists
                     If ins.chkSelected = True Or ISEmpty(ins.InstanceName) Then
                         item.ListBoxItemVisibility = "Visible"

@@ -243,7 +243,7 @@ Partial Public Class MointorReport
     End Sub
 
     Private Sub HostCounterListViewColumns()
-        Dim objgridview As GridView
+        Dim objgridview As New GridView
         Dim TemplateColumn As DataTemplate
 
         Try

@@ -3192,13 +3192,21 @@ Partial Public Class PerformanceWindow
 
                 For Each entry In lstHost
 
-                    If ADConnectionManager.BackEndDatabase = BaseBackEnd.Access Then
+                    Dim lstMessages As New List(Of String)
 
-                        StoreMinandMaxDateTime(strDB, "tblPerformanceDateTime", entry.TaskName, dtMinDate, dtMaxDate)
+                    GetMinAndMaxDateTime(entry.TaskName, dtMinDate, dtMaxDate, lstMessages)
 
-                    ElseIf ADConnectionManager.BackEndDatabase = BaseBackEnd.SQL Then
+                    If lstMessages.Count = 0 Then
 
-                        StoreMinandMaxDateTimeInSQL(strDB, "[" & ADConnectionManager.GetSQLTablesName() & "tblPerformanceDateTime]", entry.TaskName, dtMinDate, dtMaxDate)
+                        If ADConnectionManager.BackEndDatabase = BaseBackEnd.Access Then
+
+                            StoreMinandMaxDateTime(strDB, "tblPerformanceDateTime", entry.TaskName, dtMinDate, dtMaxDate)
+
+                        ElseIf ADConnectionManager.BackEndDatabase = BaseBackEnd.SQL Then
+
+                            StoreMinandMaxDateTimeInSQL(strDB, "[" & ADConnectionManager.GetSQLTablesName() & "tblPerformanceDateTime]", entry.TaskName, dtMinDate, dtMaxDate)
+
+                        End If
 
                     End If
 
@@ -3212,13 +3220,21 @@ Partial Public Class PerformanceWindow
 
                 For Each entry In lstVM
 
-                    If ADConnectionManager.BackEndDatabase = BaseBackEnd.Access Then
+                    Dim lstMessages As New List(Of String)
 
-                        StoreMinandMaxDateTime(strDB, "tblPerformanceDateTime", entry.TaskName, dtMinDate, dtMaxDate)
+                    GetMinAndMaxDateTime(entry.TaskName, dtMinDate, dtMaxDate, lstMessages)
 
-                    ElseIf ADConnectionManager.BackEndDatabase = BaseBackEnd.SQL Then
+                    If lstMessages.Count = 0 Then
 
-                        StoreMinandMaxDateTimeInSQL(strDB, "[" & ADConnectionManager.GetSQLTablesName() & "tblPerformanceDateTime]", entry.TaskName, dtMinDate, dtMaxDate)
+                        If ADConnectionManager.BackEndDatabase = BaseBackEnd.Access Then
+
+                            StoreMinandMaxDateTime(strDB, "tblPerformanceDateTime", entry.TaskName, dtMinDate, dtMaxDate)
+
+                        ElseIf ADConnectionManager.BackEndDatabase = BaseBackEnd.SQL Then
+
+                            StoreMinandMaxDateTimeInSQL(strDB, "[" & ADConnectionManager.GetSQLTablesName() & "tblPerformanceDateTime]", entry.TaskName, dtMinDate, dtMaxDate)
+
+                        End If
 
                     End If
 
