@@ -126,4 +126,38 @@ Public Class DialogTests
         Assert.Equal(0, messages)
         Assert.False(info.m_blnRepeat)
     End Sub
+
+    ''' <summary>The Find dialog with its current-progress label shown keeps both labels inside the dialog.</summary>
+    <Fact>
+    Public Sub TheFindDialogShowsItsProgressLabels()
+        Using dialog As New ARKWE.frmFindProgressDialog()
+            dialog.gProcessingInfo = New ARKWE.FindProcessingDialog With {.CallBackProcedureName = "", .CurrentProgressLabelVisible = True}
+            dialog.Show()
+            dialog.Width += 10
+            Assert.InRange(dialog.lblOverallProcessDescription.Top, 0, dialog.ClientSize.Height - 1)
+            Assert.InRange(dialog.lblCurrentProcessDescription.Top, 0, dialog.ClientSize.Height - 1)
+        End Using
+    End Sub
+
+    ''' <summary>Showing a report (here one with nothing to collect) leaves the host it was shown for selected.</summary>
+    <Fact>
+    Public Sub ShowingAReportKeepsTheSelectedHost()
+        Using data As New DataFolder(), report As New Form(), closer As New Timer With {.Interval = 200}
+            AddHandler closer.Tick, Sub()
+                                        For Each open As Form In Application.OpenForms
+                                            If open IsNot report Then open.Close() : Exit For
+                                        Next
+                                    End Sub
+            Dim handler As WelraTor.DataHandler = MainModule.GObj_DataHandler
+            handler.ParentForm = report : handler.GStr_Resource = "Nones" : handler.GStr_Tab = "Nones-None" : handler.GStr_Host = "FS01"
+            Try
+                closer.Start()
+                DomainTreeBuilder.ShowReport(False, False, "", "")
+            Finally
+                closer.Stop()
+                handler.ParentForm = Nothing
+            End Try
+            Assert.Equal("FS01", handler.GStr_Host)
+        End Using
+    End Sub
 End Class

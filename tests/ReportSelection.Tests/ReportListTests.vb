@@ -176,6 +176,17 @@ Public Class ReportListTests
         End Using
     End Sub
 
+    ''' <summary>A right-click on the report wizard's domain/server tree sets its advanced mode; a left-click clears it.</summary>
+    <Fact>
+    Public Sub ARightClickOnTheWizardsTreeSetsAdvancedMode()
+        Using wizard As New ReportWizardForm()
+            DataFolder.Invoke(wizard, "OnServerMouseDown", wizard.tvwDomServers, New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
+            Assert.True(CBool(DataFolder.Get(wizard, "_isAdvancedMode")))
+            DataFolder.Invoke(wizard, "OnServerMouseDown", wizard.tvwDomServers, New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+            Assert.False(CBool(DataFolder.Get(wizard, "_isAdvancedMode")))
+        End Using
+    End Sub
+
     Private Shared Function TestScalar(ByVal database As String, ByVal sql As String) As Object
         Dim cn As Object = CreateObject("ADODB.Connection")
         cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & database)

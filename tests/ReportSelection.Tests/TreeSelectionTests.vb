@@ -45,4 +45,40 @@ Public Class TreeSelectionTests
             End Using
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Shares read again for a server whose share nodes are already in the share dialog's tree (a
+    ''' rescan) keep their shared-folder entries.
+    ''' </summary>
+    <Fact>
+    Public Sub ReloadedSharesKeepTheirSharedFolderInfo()
+        Using data As New DataFolder()
+            MainModule.GObj_DataHandler.CheckDb("Enumerator")
+            Dim db As String = MainModule.GObj_DataHandler.DbName("Enumerator")
+            Dim cn As Object = CreateObject("ADODB.Connection")
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & db)
+            cn.Execute("Insert into tblShares (DomainName,[Server Name],[Share Name],[Share Path]) values ('xARKWE', '\\FS01', 'Data', 'Data')")
+            cn.Close()
+            Using form As New ARKWE.frmEnterpriseWithShares()
+                form.colSharedFoldersInfo = New Collection()
+                Dim server As New TreeNode("FS01")
+                For pass As Integer = 1 To 2
+                    DataFolder.Invoke(form, "LoadSharesFromDatabase", New List(Of String) From {"ARKWE\FS01"}, server, db, "", True, False)
+                Next
+                Assert.Equal(1, server.Nodes.Count)
+                Assert.Equal(1, form.colSharedFoldersInfo.Count)
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>Each host category of the filter tree lists its own reports (Users and Groups, Shares and Resources too).</summary>
+    <Fact>
+    Public Sub EveryHostCategoryListsItsOwnReports()
+        Using data As New DataFolder()
+            Dim tree As New TreeView()
+            DomainTreeBuilder.LoadCategories(tree, False)
+            Assert.Equal(New String() {"Shares"}, tree.Nodes("Shares and Resources").Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text).ToArray())
+            Assert.Contains(tree.Nodes("Users and Groups").Nodes.Cast(Of TreeNode)(), Function(n) n.Text = "Group-Members")
+        End Using
+    End Sub
 End Class

@@ -400,9 +400,9 @@ ErrHandler:
 
             If Len(strTempQueryList) Then
                 If strTempQueryList.EndsWith(",") Then strTempQueryList = strTempQueryList.Remove(Len(strTempQueryList) - 1, 1)
-                ' The collection is rebuilt on every load, so it only holds shares read for this
-                ' call's servers.
-                colSharedFoldersInfo = New Collection
+                ' The collection is kept across loads, so shares whose nodes are already in the
+                ' tree (a rescan) keep their entries.
+                If colSharedFoldersInfo Is Nothing Then colSharedFoldersInfo = New Collection
                 ' Backend 0 is the file database and 1 is SQL Server. Any other value loads
                 ' nothing. The recordsets are late bound, which relies on Option Strict Off.
                 If (ARKWECommon.ADConnectionManager.BackEndDatabase = 0) Then

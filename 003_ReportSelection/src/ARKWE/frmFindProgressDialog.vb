@@ -1,3 +1,5 @@
+Imports Microsoft.VisualBasic.Compatibility
+
 Namespace ARKWE
 Public Class frmFindProgressDialog
     Public gProcessingInfo As FindProcessingDialog
@@ -68,10 +70,10 @@ Public Class frmFindProgressDialog
         mCurrentProgressLabelVisible = gProcessingInfo.CurrentProgressLabelVisible
         ' Labels are moved only when the current label is shown.
         If mCurrentProgressLabelVisible = True Then
-            Me.lblOverallProcessDescription.Top = 120
-            Me.lblCurrentProcessDescription.Top = 780
-            Me.lblOverallProcessDescription.Height = 585
-            Me.lblCurrentProcessDescription.Height = 555
+            Me.lblOverallProcessDescription.Top = CInt(VB6.TwipsToPixelsY(120))
+            Me.lblCurrentProcessDescription.Top = CInt(VB6.TwipsToPixelsY(780))
+            Me.lblOverallProcessDescription.Height = CInt(VB6.TwipsToPixelsY(585))
+            Me.lblCurrentProcessDescription.Height = CInt(VB6.TwipsToPixelsY(555))
         End If
     End Sub
 

@@ -62,8 +62,16 @@ Err_Zap:
             lvar_Category = GObj_DataHandler.ExportPlusCategories(AB_ForDomain)
             For K = 0 To UBound(lvar_Category)
                 ' Dropping the last character turns a plural category name into its object name,
-                ' for example "SystemInfos" becomes "SystemInfo".
-                lobj_Category = CreateObjectForWelraTor(lvar_Category(K).Substring(0, Len(lvar_Category(K)) - 1))
+                ' for example "SystemInfos" becomes "SystemInfo". The two host categories that do
+                ' not follow that rule are named explicitly, as in LoadCategoriesEx.
+                Select Case True
+                    Case lvar_Category(K) = "Users and Groups"
+                        lobj_Category = CreateObjectForWelraTor("User")
+                    Case lvar_Category(K) = "Shares and Resources"
+                        lobj_Category = CreateObjectForWelraTor("Resource")
+                    Case Else
+                        lobj_Category = CreateObjectForWelraTor(lvar_Category(K).Substring(0, Len(lvar_Category(K)) - 1))
+                End Select
                 lstr_CategoryName = lvar_Category(K)
                 If lvar_Category(K) = "SystemInfos" Then
                     lstr_CategoryName = "System Info"

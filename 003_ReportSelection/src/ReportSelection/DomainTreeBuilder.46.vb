@@ -51,6 +51,9 @@ Partial Module DomainTreeBuilder
                         ReportGet = objRecordSet.Fields("Type").value.ToString
                         UserProfileName = objRecordSet.Fields("UserProfile").value.ToString
                         iInheritanceMode = objRecordSet.Fields("Inheritance Mode").value.ToString
+                        UserGet = objRecordSet.Fields("User").value.ToString
+                        LocalGroupGet = objRecordSet.Fields("LocalGroup").value.ToString
+                        GlobalGroupGet = objRecordSet.Fields("GlobalGroup").value.ToString
 
                         blnIsAllUsers = IIf(ReportGet = "Y", True, False)
                         User = IIf(UserGet = "Y", True, False)

@@ -38,7 +38,7 @@ Partial Module DomainTreeBuilder
 
         strModule = ""
         strLogName = ""
-        hostName = ""
+        hostName = GObj_DataHandler.GStr_Host
         objCollect = Nothing
         strScanProfileName = ""
         wEvents = Nothing
@@ -662,8 +662,7 @@ Partial Module DomainTreeBuilder
 ' lock.
 ExitProc:
         LockWindowUpdate(0)
-        ' hostName keeps the empty value set at the start, so every exit through here leaves
-        ' GStr_Host empty.
+        ' hostName holds the host read at the start, so every exit through here puts it back.
         GObj_DataHandler.GStr_Host = hostName
     End Sub
 End Module

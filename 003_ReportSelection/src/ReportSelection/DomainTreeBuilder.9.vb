@@ -112,8 +112,10 @@ Partial Module DomainTreeBuilder
                     cbo.objectType = AppConstants.PermissionObjectType.ObjectTypeFiles
                 End If
                 cbo.DomainName = objDataHandler.GstrCustomDomainName
+                cbo.ServerName = objDataHandler.GStrHost
                 ' LockWindowUpdate stops the form repainting; passing 0 releases the lock again.
                 LockWindowUpdate(objDataHandler.ParentForm.Handle.ToInt32())
+                cbo.ShowDialog()
                 cbo = Nothing
                 LockWindowUpdate(0)
                 objDataHandler.ParentForm.Refresh()

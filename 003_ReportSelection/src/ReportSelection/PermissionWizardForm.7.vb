@@ -29,7 +29,7 @@ Partial Friend Class PermissionWizardForm
             ' them in that form: "SRV01" is looked up as "\\SRV01".
             strSQLAllDCAccounts = "Select [Account Name],[Account Type],[Server Name] from [tblDCAllAccounts] where [Server Name] = " & mGlob.Quotes("\\" & strServerName)
         ElseIf ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
-            strSQLAllDCAccounts = "Select [Account Name],[Account Type],[Server Name] from [" & ADConnectionManager.GetSQLTablesName() & strDBName & "].dbo.[EnumerationtblDCAllAccounts] where [Server Name] = " & mGlob.Quotes("\\" & strServerName)
+            strSQLAllDCAccounts = "Select [Account Name],[Account Type],[Server Name] from [" & strDBName & "].dbo.[" & ADConnectionManager.GetSQLTablesName() & "EnumerationtblDCAllAccounts] where [Server Name] = " & mGlob.Quotes("\\" & strServerName)
         End If
 
         If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then

@@ -499,7 +499,7 @@ Namespace ReportSelection
             Dim ModifierKeys As Short = CShort(System.Windows.Forms.Control.ModifierKeys \ 65536)
             Dim X As Single = e.X, Y As Single = e.Y
 
-            _isAdvancedMode = Button = System.Windows.Forms.MouseButtons.Right
+            _isAdvancedMode = Button = 2
 
         End Sub
 
