@@ -102,12 +102,11 @@ namespace Azure_Management_Suite_Collection
                                         sqlQuery.Append(sqlQry);
                                         policyName = SAP.Key;
                                         accessPermission = SAP.Value.Permissions.ToString();
-                                        // Both casts turn a nullable time into DateTimeOffset. A
-                                        // policy without a start or expiry time makes the cast
-                                        // throw, and the outer catch then ends the whole
-                                        // collection for the rest of the subscription.
-                                        startTime = (DateTimeOffset)SAP.Value.SharedAccessStartTime;
-                                        expiryTime = (DateTimeOffset)SAP.Value.SharedAccessExpiryTime;
+                                        // A policy without a start time is stored with MinValue
+                                        // and one without an expiry time with MaxValue, as the
+                                        // resource manager accounts' policies are.
+                                        startTime = SAP.Value.SharedAccessStartTime ?? DateTimeOffset.MinValue;
+                                        expiryTime = SAP.Value.SharedAccessExpiryTime ?? DateTimeOffset.MaxValue;
                                         // The ten values line up with Fields in order: account,
                                         // container, public access, policy name, permissions,
                                         // local start, local expiry, an empty eighth column,

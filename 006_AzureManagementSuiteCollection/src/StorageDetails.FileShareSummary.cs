@@ -97,8 +97,8 @@ namespace Azure_Management_Suite_Collection
                     {
 
                         int iShareFilesCount = 0;
-                        // Size is kept as an int, so a share whose total bytes exceed
-                        // Int32.MaxValue cannot be represented here.
+                        // Despite the names, ProcessDirectory counts directories into the first
+                        // counter and files into this one ([Directory Count], [File Count]).
                         int iShareFilesSize = 0;
                         // Properties such as Quota are only filled after FetchAttributes; without
                         // it Quota would read as having no value.

@@ -72,12 +72,12 @@ namespace Azure_Management_Suite_Collection
                                                 eventData.EventTimestamp <= objDeploymentExtended.Properties.Timestamp &&
                                                 eventData.ResourceId == objDeploymentOperation.Properties.TargetResource.Id);
                                             var Azureevents = await GetEventsForResourceProvider(filter, kvpSubscription.Key, accessToken);
-                                            var evnt = Azureevents[0];
+                                            var evnt = Azureevents.FirstOrDefault();
                                             strQuery.Append("Insert Into " + TableName + "(" + Fields + ",[Deployment Name],[Status Recorded as on])"
                                             + " Values (");
                                             var strAppend = ReplaceQuoteSqlite(objRole.RoleName) + "," + ReplaceQuoteSqlite(objRoleInstance.PowerState.ToString()) + "," + ReplaceQuoteSqlite("Classic Model") + "," + ReplaceQuoteSqlite(strUserName) +
                                             "," + ReplaceQuoteSqlite(objDeploymentExtended.Properties.ProvisioningState.ToString()) +
-                                            "," + ReplaceQuoteSqlite(evnt.Caller) + "," + ReplaceQuoteSqlite(objDeploymentExtended.Properties.Timestamp.ToString("yyyy-MM-dd HH:mm:ss")) + "," + ReplaceQuoteSqlite(service.Item2) + "," + ReplaceQuoteSqlite(kvpSubscription.Value)
+                                            "," + ReplaceQuoteSqlite(evnt?.Caller) + "," + ReplaceQuoteSqlite(objDeploymentExtended.Properties.Timestamp.ToString("yyyy-MM-dd HH:mm:ss")) + "," + ReplaceQuoteSqlite(service.Item2) + "," + ReplaceQuoteSqlite(kvpSubscription.Value)
                                             + "," + ReplaceQuoteSqlite(kvpSubscription.Key) + "," + ReplaceQuoteSqlite(objDeploymentExtended.Name);
 
                                             strQuery.Append(strAppend + strACaption + ")");

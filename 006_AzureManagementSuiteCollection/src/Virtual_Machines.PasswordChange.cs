@@ -110,10 +110,9 @@ namespace Azure_Management_Suite_Collection
                             // Hereafter, we get Logs:
                             List<Microsoft.Azure.Insights.Models.EventData> lstActivityLogs = await GetEventsForResourceProvider(strFilterString, kvpSubscription.Key, accessToken);
                             // The log query is limited to this extension's resource id and the
-                            // hour ending at the deployment timestamp; an empty result throws
-                            // here, which the outer catch logs and which stops every remaining
-                            // virtual machine and subscription row.
-                            Microsoft.Azure.Insights.Models.EventData dt = lstActivityLogs[0];
+                            // hour ending at the deployment timestamp; with no event found the
+                            // row is still written, its caller left empty.
+                            Microsoft.Azure.Insights.Models.EventData dt = lstActivityLogs.FirstOrDefault();
 
                             string whereClause1 = string.Format(SQLMapping,
                              ReplaceQuoteSqlite(vmobj.Name),
@@ -121,7 +120,7 @@ namespace Azure_Management_Suite_Collection
                              ReplaceQuoteSqlite("Resource Model"),
                              ReplaceQuoteSqlite(userName),
                              ReplaceQuoteSqlite(deploy.Properties.ProvisioningState),
-                             ReplaceQuoteSqlite(dt.Caller),
+                             ReplaceQuoteSqlite(dt?.Caller),
                              ReplaceQuoteSqlite(deploy.Properties.Timestamp.ToString("yyyy-MM-dd HH:mm:ss")),
                              ReplaceQuoteSqlite(strResourceGroup),
                              ReplaceQuoteSqlite(kvpSubscription.Value),

@@ -295,21 +295,22 @@ namespace Azure_Management_Suite_Collection
                 strMACaddress = networkInterface.MacAddress;
                 isIPForwardingEnabled = networkInterface.EnableIPForwarding;
                 isAcceleratedNetworkingEnabled = networkInterface.EnableAcceleratedNetworking;
-                // The security group name is taken from its resource id, so an interface with no
-                // security group ends in the catch and produces no rows.
-                nsgNetworkSecurityGroupName = GetDetailsFromID("networkSecurityGroups", networkInterface.NetworkSecurityGroup.Id);
+                // The security group name is taken from its resource id; an interface with no
+                // security group gets an empty name.
+                nsgNetworkSecurityGroupName = GetDetailsFromID("networkSecurityGroups", networkInterface.NetworkSecurityGroup?.Id);
                 foreach (NetworkInterfaceIPConfiguration ip in networkInterface.IpConfigurations.ToList())
                 {
                     string privateIPAddress = ip.PrivateIPAddress;
                     var privateIPAddressVersion = ip.PrivateIPAddressVersion;
                     var publicIPAddress = ip.PublicIPAddress;
                     string pipResName = "";
-                    pipResName = GetDetailsFromID("publicIPAddresses", publicIPAddress.Id);
+                    pipResName = GetDetailsFromID("publicIPAddresses", publicIPAddress?.Id);
                     // The public address is looked up by name in the VM's resource group. This
-                    // assumes the address lives in that same group.
-                    publicIPAddress = networkClient.PublicIPAddresses.Get(resourceGroupName, pipResName);
-                    var publicIPAllocationMethod = publicIPAddress.PublicIPAddressVersion;
-                    var publicIPAddressVersion = publicIPAddress.IpAddress;
+                    // assumes the address lives in that same group. A configuration with no
+                    // public address gets an empty one.
+                    if (publicIPAddress != null) publicIPAddress = networkClient.PublicIPAddresses.Get(resourceGroupName, pipResName);
+                    var publicIPAllocationMethod = publicIPAddress?.PublicIPAddressVersion;
+                    var publicIPAddressVersion = publicIPAddress?.IpAddress;
 
                     var subnet = ip.Subnet;
                     var privateIPAllocationMethod = subnet.AddressPrefix;
@@ -395,9 +396,8 @@ namespace Azure_Management_Suite_Collection
         }
 
         /// <summary>
-        /// osCount starts at 0. When count is also 0, a row is appended and count becomes 1, but
-        /// the fields are then written to row index 1 because osCount is incremented first. When
-        /// count is not 0, no row is added and row 0 is filled in.
+        /// osCount starts at 0. When count is also 0 (no image row), a row is appended, filled in
+        /// and count becomes 1. When count is not 0, no row is added and row 0 is filled in.
         /// </summary>
         private void GetOSDiskInformation(ref int count, VMClassicDetails v, StorageProfile storageProfile)
         {
@@ -422,7 +422,6 @@ namespace Azure_Management_Suite_Collection
                 {
                     myDT.Rows.Add(v.subscriptionName, v.subscriptionId, v.ResourceGroupName, v.VMName, v.VMStatus);
                     count = count + 1;
-                    osCount++;
                     myDT.Rows[osCount]["OS Disk Name"] = osDiskName;
                     myDT.Rows[osCount]["OS Creation Option"] = createOption.ToString();
                     // Column lookup by name is case-insensitive in DataTable, so "Os Type" reaches
@@ -438,6 +437,7 @@ namespace Azure_Management_Suite_Collection
                         myDT.Rows[osCount]["Encryption Settings"] = diskEncryption.DiskEncryptionKey.SourceVault.Id;
 
                     }
+                    osCount++;
                 }
                 else
                 {
@@ -464,10 +464,9 @@ namespace Azure_Management_Suite_Collection
         }
 
         /// <summary>
-        /// index follows the same pattern as the OS disk. A row is appended only while index equals
-        /// count, and after that writes go to row index in the order of the data disks. With count
-        /// 0 and two disks, the first disk adds row 0 but writes to row 1, and the second disk also
-        /// writes to row 1.
+        /// index follows the same pattern as the OS disk. A disk whose index reaches count gets a
+        /// row appended; the others fill in the rows already there, in the order of the data
+        /// disks.
         /// </summary>
         private void GetDataDiskInformation(ref int count, VMClassicDetails p, StorageProfile storageProfile)
         {
@@ -498,7 +497,6 @@ namespace Azure_Management_Suite_Collection
                     {
                         myDT.Rows.Add(p.subscriptionName, p.subscriptionId, p.ResourceGroupName, p.VMName, p.VMStatus);
                         count = count + 1;
-                        index++;
                         myDT.Rows[index]["Disk Name"] = diskName;
                         myDT.Rows[index]["Creation Option"] = createOption;
                         // "VHD Uri" reaches the "Vhd URI" column because column names are matched
@@ -506,7 +504,7 @@ namespace Azure_Management_Suite_Collection
                         myDT.Rows[index]["VHD Uri"] = vhdUri;
                         myDT.Rows[index]["Disk Size (GB)"] = diskSizeGB.ToString();
                         myDT.Rows[index]["Caching"] = caching.ToString();
-
+                        index++;
                     }
                     else
                     {

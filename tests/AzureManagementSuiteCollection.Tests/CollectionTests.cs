@@ -110,6 +110,7 @@ namespace AzureManagementSuiteCollection.Tests
         [Theory]
         [InlineData("VMs Configuration Report", "Summary", "web01")]
         [InlineData("VMs Configuration Report", "Network", "nic-web01")]
+        [InlineData("VMs Configuration Report", "Network", "nic-web02")]
         [InlineData("VMs Configuration Report", "Storage", "web01_OsDisk")]
         [InlineData("List of VMs", "", "sql01")]
         [InlineData("Access Control Lists", "", "Contributor")]

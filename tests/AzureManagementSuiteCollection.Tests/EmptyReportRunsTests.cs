@@ -10,6 +10,7 @@ using System.Threading.Tasks;
 using Azure_Management_Suite_Analyzer;
 using Azure_Management_Suite_Common;
 using Microsoft.IdentityModel.Clients.ActiveDirectory;
+using Newtonsoft.Json.Linq;
 using Xunit;
 
 namespace AzureManagementSuiteCollection.Tests
@@ -73,6 +74,35 @@ namespace AzureManagementSuiteCollection.Tests
             }
         }
 
+        // A copy of the stand-in answering from its data file as edited, with its storage
+        // services, on ports of its own, for the duration of the steps given.
+        async Task WithEditedStandIn(Action<JObject> edit, Func<Task> steps)
+        {
+            string data = Path.Combine(root, "standin-data");
+            Directory.CreateDirectory(data);
+            JObject tenant = JObject.Parse(File.ReadAllText(Source("stubs/azure/data/tenant.json")));
+            edit(tenant);
+            File.WriteAllText(Path.Combine(data, "tenant.json"), tenant.ToString());
+            ProcessStartInfo start = new ProcessStartInfo("python3", Source("stubs/azure/server.py") + " --port 44341 --storage-port 44342 --data " + data + " --state " + Path.Combine(Path.GetTempPath(), "azure-standin")) { UseShellExecute = false, RedirectStandardOutput = true };
+            using (Process standIn = Process.Start(start))
+            {
+                standIn.StandardOutput.ReadLine();
+                Environment.SetEnvironmentVariable(AzureSdkStandIn.Endpoints.Setting, "https://localhost:44341/");
+                Environment.SetEnvironmentVariable(AzureSdkStandIn.Endpoints.StorageSetting, "http://127.0.0.1:44342/");
+                try
+                {
+                    SignIn();
+                    await steps();
+                }
+                finally
+                {
+                    Environment.SetEnvironmentVariable(AzureSdkStandIn.Endpoints.Setting, null);
+                    Environment.SetEnvironmentVariable(AzureSdkStandIn.Endpoints.StorageSetting, null);
+                    standIn.Kill();
+                }
+            }
+        }
+
         // A VM listed on an earlier page is not taken as removed, and a removed VM's deployment on
         // a later page is.
         [Fact]
@@ -92,6 +122,67 @@ namespace AzureManagementSuiteCollection.Tests
             SignIn();
             DataRow row = Assert.Single(await VirtualMachines("Password Change Report"));
             Assert.Equal(new object[] { "web01", "contosoadmin", "admin@contoso.onmicrosoft.com" }, new[] { row["VM Name"], row["Target Account Name"], row["Change made by"] });
+        }
+
+        // A password reset whose activity log holds no event of it (web01's, and one on
+        // classicvm01, whose deployment has no event) is still reported, with no caller.
+        [Fact]
+        public Task PasswordResetWithoutAnEventIsReported()
+        {
+            return WithEditedStandIn(tenant =>
+            {
+                JObject s = (JObject)tenant["subscriptions"][0];
+                s["events"].Where(e => ((string)e["resourceId"] ?? "").EndsWith("/extensions/enablevmaccess")).ToList().ForEach(e => e.Remove());
+                s["resources"].Single(r => (string)r["name"] == "classicvm01")["properties"]["extensions"].Last.AddAfterSelf(JObject.Parse("{extension:'VMAccessAgent',parameters:{Public:{UserName:'classicadmin'}}}"));
+                JObject reset = (JObject)s["deployments"].Single(d => (string)d["name"] == "web01-resetpassword").DeepClone();
+                reset["id"] = ((string)reset["id"]).Replace("rg-web", "contoso-classic").Replace("web01-resetpassword", "classicvm01-reset");
+                reset["name"] = "classicvm01-reset";
+                reset["_operations"][0]["properties"]["targetResource"]["id"] = "/subscriptions/" + Subscription + "/resourceGroups/contoso-classic/providers/Microsoft.ClassicCompute/virtualMachines/classicvm01/extensions/VMAccessAgent";
+                ((JArray)s["deployments"]).Add(reset);
+            }, async () =>
+            {
+                DataRow row = Assert.Single(await VirtualMachines("Password Change Report"));
+                Assert.Equal(new object[] { "web01", "contosoadmin", "" }, new[] { row["VM Name"], row["Target Account Name"], row["Change made by"] });
+                string db = Database("GroupVM");
+                VirtualMachineReports report = new VirtualMachineReports { ReportName = "Password Change Report", ReportCategory = "GroupVM", DatabaseName = db };
+                AuthenticationContext context = new AuthenticationContext(AzureSdkStandIn.Endpoints.Authority(Tenant), false, new FileCache(Product.CurrentPath("Token", true) + "\\" + Tenant + ".dat"));
+                string token = (await context.AcquireTokenAsync("https://management.core.windows.net/", ClientId, new UserPasswordCredential("admin@" + Tenant, "Stand-in#1"))).AccessToken;
+                await new Azure_Management_Suite_Collection.Virtual_Machines { DatabaseName = db, TableName = report.TableName, Fields = report.Fields }.GetClassicVMPassowrd(token, new System.Collections.Generic.KeyValuePair<string, string>(Subscription, "Contoso Production"));
+                row = Rows(db, report.Query).Single(r => (string)r["VM Name"] == "classicvm01");
+                Assert.Equal(new object[] { "classicadmin", "" }, new[] { row["Target Account Name"], row["Change made by"] });
+            });
+        }
+
+        // A classic container's access policy with neither a start nor an expiry time.
+        [Fact]
+        public Task AccessPolicyWithoutTimesIsCollected()
+        {
+            return WithEditedStandIn(tenant =>
+            {
+                JObject account = (JObject)tenant["subscriptions"][0]["classic"]["storageServices"].Single(a => (string)a["Name"] == "contosoclassic01");
+                ((JArray)account["_storage"]["containers"][0]["policies"]).Add(JObject.Parse("{id:'open-ended',permission:'r'}"));
+            }, async () =>
+            {
+                string db = Database("StorageAccounts");
+                Storage report = new Storage { ClientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, ReportName = "Blobs SAS", DatabaseName = db };
+                await report.CollectReport();
+                Assert.Contains(Rows(db, report.Query), r => (string)r["Policy Name"] == "open-ended");
+            });
+        }
+
+        // A VM with a second data disk, which gets a row of its own on the Storage tab.
+        [Fact]
+        public Task EveryDataDiskIsCollected()
+        {
+            return WithEditedStandIn(tenant =>
+            {
+                JArray disks = (JArray)tenant["subscriptions"][0]["resources"].Single(r => (string)r["name"] == "web01")["properties"]["storageProfile"]["dataDisks"];
+                disks.Add(JObject.Parse("{lun:1,name:'web01_DataDisk_1',caching:'None',createOption:'Empty',diskSizeGB:64}"));
+            }, async () =>
+            {
+                DataRow[] rows = await VirtualMachines("VMs Configuration Report", "Storage");
+                Assert.Equal(new[] { "web01_DataDisk_0", "web01_DataDisk_1" }, rows.Where(r => (string)r["VM Name"] == "web01").Select(r => r["Disk Name"] as string));
+            });
         }
 
         // web01's boot diagnostics account lies in another resource group; its event log table
