@@ -82,29 +82,29 @@ Partial Public Class PerformanceReport
                 lstInstance = New List(Of String)()
                 If blnFromVM Then
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                        strQuery = "Select Distinct [Instance Name] " & " From " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " &
-                                Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
+                        strQuery = "Select Distinct [Instance Name] " & " From " & strTableName & " Where [Host Name] =? AND [VM Name]= " &
+                                "?" &
                                 " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                        strQuery = "Select Distinct [Instance Name] " & " From " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " &
-                                   Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
+                        strQuery = "Select Distinct [Instance Name] " & " From " & strTableName & " Where [Host Name] =? AND [VM Name]= " &
+                                   "?" &
                                    " AND [Time Stamped Recorded] >=" & Hyper_V_Suite_Common.mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Hyper_V_Suite_Common.mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
 
                 Else
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                        strQuery = "Select Distinct [Instance Name] " & " From " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [Counter Category]= " &
+                        strQuery = "Select Distinct [Instance Name] " & " From " & strTableName & " Where [Host Name] =? AND [Counter Category]= " &
                                 Hyper_V_Suite_Common.mGlob.Quotes(SelectedCounterCategory) &
                                 " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                        strQuery = "Select Distinct [Instance Name] " & " From " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [Counter Category]= " &
+                        strQuery = "Select Distinct [Instance Name] " & " From " & strTableName & " Where [Host Name] =? AND [Counter Category]= " &
                                    Hyper_V_Suite_Common.mGlob.Quotes(SelectedCounterCategory) &
                                    " AND [Time Stamped Recorded] >=" & Hyper_V_Suite_Common.mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Hyper_V_Suite_Common.mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
 
                     End If
                 End If
 
-                GetCounterInstanceFromDB(Me.CollectDB, strQuery, lstInstance)
+                GetCounterInstanceFromDB(Me.CollectDB, strQuery, lstInstance, If(blnFromVM, {strHostName, strVmname}, {strHostName}))
                 For Each strInstanceName In lstInstance
                     If Not IsInstanceExist(strInstanceName, strVmname, strHostName) Then
                         If blnFromVM Then
@@ -147,29 +147,29 @@ Partial Public Class PerformanceReport
 
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
-                                        strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
-                                                       " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInstanceName) & " AND [Time Stamped Recorded] >= #" &
+                                        strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & "  Where [Host Name] =@P0 AND [VM Name]= @P1" &
+                                                       " AND [Instance Name] =@P2 AND [Time Stamped Recorded] >= #" &
                                                         dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
 
-                                        strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
-                                                        " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInstanceName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & "  Where [Host Name] =@P0 AND [VM Name]= @P1" &
+                                                        " AND [Instance Name] =@P2 AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
-                                        strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & "  Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInstanceName) & " AND [Time Stamped Recorded] >= #" &
+                                        strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & "  Where [Host Name] =@P0 AND [Instance Name] =@P1 AND [Time Stamped Recorded] >= #" &
                                                         dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
 
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
 
-                                        strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) &
-                                                   " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strInstanceName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss")) &
+                                        strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From " & strTableName & " Where [Host Name] =@P0" &
+                                                   " AND [Instance Name] =@P1 AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss")) &
                                                    " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
 
-                                FillChartDataFromDB(dtRes, strQuery, strHostName)
+                                FillChartDataFromDB(dtRes, strQuery, strHostName, If(IsFromVM, {strHostName, strVmname, strInstanceName}, {strHostName, strInstanceName}))
                                 If dtRes.Rows.Count > 0 Then
                                     For Each dr As DataRow In dtRes.Rows
                                         If Not IsDBNull(dr.Item(0)) Then
@@ -217,26 +217,26 @@ Partial Public Class PerformanceReport
                             If IsFromVM Then
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
-                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
+                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & " Where [Host Name] =@P0 AND [VM Name]= @P1" &
                                                    " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" &
                                                     dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(strVmname) &
+                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & " Where [Host Name] =@P0 AND [VM Name]= @P1" &
                                                    " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss")) &
                                                      " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) &
+                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & " Where [Host Name] =@P0" &
                                                " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(strHostName) &
+                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & strTableName & " Where [Host Name] =@P0" &
                                                " AND [Instance Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dttStartdate1.ToString("yyyy-MM-dd HH:mm:ss")) &
                                                " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dttEndDate1.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
 
                             End If
-                            FillChartDataFromDB(dtRes, strQuery, strHostName)
+                            FillChartDataFromDB(dtRes, strQuery, strHostName, If(IsFromVM, {strHostName, strVmname}, {strHostName}))
                             If dtRes.Rows.Count > 0 Then
                                 For Each dr As DataRow In dtRes.Rows
                                     If Not IsDBNull(dr.Item(0)) Then

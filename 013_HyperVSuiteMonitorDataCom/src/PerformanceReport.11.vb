@@ -105,15 +105,15 @@ Partial Public Class PerformanceReport
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         SQLCounterInstance = "Select Distinct [Instance Name] " & _
                                                    " From " & strTableName & _
-                                                   " Where [Host Name] =" & Quotes(strHostName) & _
-                                                   " AND [VM Name]= " & Quotes(strVMName) & _
+                                                   " Where [Host Name] =?" & _
+                                                   " AND [VM Name]= ?" & _
                                                    " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# " & _
                                                    "AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         SQLCounterInstance = "Select Distinct [Instance Name] " & _
                                                    " From " & strTableName & _
-                                                   " Where [Host Name] =" & Quotes(strHostName) & _
-                                                   " AND [VM Name]= " & Quotes(strVMName) & _
+                                                   " Where [Host Name] =?" & _
+                                                   " AND [VM Name]= ?" & _
                                                    " AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " " & _
                                                    "AND [Time Stamped Recorded] <=" & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
@@ -121,21 +121,21 @@ Partial Public Class PerformanceReport
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         SQLCounterInstance = "Select Distinct [Instance Name] " & _
                                                    " From " & strTableName & _
-                                                   " Where [Host Name] =" & Quotes(strHostName) & _
+                                                   " Where [Host Name] =?" & _
                                                    " AND [Counter Category]= " & Quotes(SelectedCounterCategory) & _
                                                    " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# " & _
                                                    "AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         SQLCounterInstance = "Select Distinct [Instance Name] " & _
                                                      " From " & strTableName & _
-                                                     " Where [Host Name] =" & Quotes(strHostName) & _
+                                                     " Where [Host Name] =?" & _
                                                      " AND [Counter Category]= " & Quotes(SelectedCounterCategory) & _
                                                      " AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " " & _
                                                      "AND [Time Stamped Recorded] <= " & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 End If
 
-                GetCounterInstanceFromDB(CollectDB, SQLCounterInstance, lstInstance)
+                GetCounterInstanceFromDB(CollectDB, SQLCounterInstance, lstInstance, If(blnFromVM, {strHostName, strVMName}, {strHostName}))
 
                 For Each itemI In lstInstance
                     If IsInstanceExist(itemI, strVMName, strHostName) = False Then
@@ -180,17 +180,17 @@ Partial Public Class PerformanceReport
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strAGCounterValue = "Select AVG([" & items & "]) AS TEST " & _
                                             "From  " & strTableName & _
-                                            " Where [Host Name] =" & Quotes(strHostName) & _
-                                            " AND [VM Name] =" & Quotes(strVMName) & _
-                                             " AND [Instance Name] = " & Quotes(itemI) & _
+                                            " Where [Host Name] =@P0" & _
+                                            " AND [VM Name] =@P1" & _
+                                             " AND [Instance Name] = @P2" & _
                                             " AND [Time Stamped Recorded] >= #" & dtinner.ToString("yyyy-MM-dd HH:mm:ss") & "# " & _
                                             "AND [Time Stamped Recorded] <= #" & dtestimestamp.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strAGCounterValue = "Select AVG([" & items & "]) AS TEST " & _
                                             "From  " & strTableName & _
-                                            " Where [Host Name] =" & Quotes(strHostName) & _
-                                            " AND [VM Name] =" & Quotes(strVMName) & _
-                                             " AND [Instance Name] = " & Quotes(itemI) & _
+                                            " Where [Host Name] =@P0" & _
+                                            " AND [VM Name] =@P1" & _
+                                             " AND [Instance Name] = @P2" & _
                                             " AND [Time Stamped Recorded] >= " & Quotes(dtinner.ToString("yyyy-MM-dd HH:mm:ss")) & " " & _
                                             "AND [Time Stamped Recorded] <= " & Quotes(dtestimestamp.ToString("yyyy-MM-dd HH:mm:ss")) & ""
 
@@ -199,15 +199,15 @@ Partial Public Class PerformanceReport
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strAGCounterValue = "Select AVG([" & items & "]) AS TEST " & _
                                             "From  " & strTableName & _
-                                            " Where [Host Name] =" & Quotes(strHostName) & _
-                                             " AND [Instance Name] = " & Quotes(itemI) & _
+                                            " Where [Host Name] =@P0" & _
+                                             " AND [Instance Name] = @P1" & _
                                             " AND [Time Stamped Recorded] >= #" & dtinner.ToString("yyyy-MM-dd HH:mm:ss") & "# " & _
                                             "AND [Time Stamped Recorded] <= #" & dtestimestamp.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strAGCounterValue = "Select AVG([" & items & "]) AS TEST " & _
                                             "From  " & strTableName & _
-                                            " Where [Host Name] =" & Quotes(strHostName) & _
-                                             " AND [Instance Name] = " & Quotes(itemI) & _
+                                            " Where [Host Name] =@P0" & _
+                                             " AND [Instance Name] = @P1" & _
                                             " AND [Time Stamped Recorded] >= " & Quotes(dtinner.ToString("yyyy-MM-dd HH:mm:ss")) & " " & _
                                             "AND [Time Stamped Recorded] <= " & Quotes(dtestimestamp.ToString("yyyy-MM-dd HH:mm:ss")) & ""
 
@@ -215,7 +215,7 @@ Partial Public Class PerformanceReport
                                 End If
 
                                 strEndtime = dtestimestamp.ToShortTimeString
-                                FillChartDataFromDB(dtReportCounter, strAGCounterValue, HostName)
+                                FillChartDataFromDB(dtReportCounter, strAGCounterValue, HostName, If(IsFromVM, {strHostName, strVMName, itemI}, {strHostName, itemI}))
 
                                 If dtReportCounter.Rows.Count > 0 Then
                                     For Each IItem As DataRow In dtReportCounter.Rows
@@ -270,16 +270,16 @@ Partial Public Class PerformanceReport
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strAGCounterValue = "Select AVG([" & itemI & "]) AS TEST " & _
                                         "From  " & strTableName & _
-                                        " Where [Host Name] =" & Quotes(strHostName) & _
-                                        " AND [VM Name] =" & Quotes(strVMName) & _
+                                        " Where [Host Name] =@P0" & _
+                                        " AND [VM Name] =@P1" & _
                                          " AND [Instance Name] = " & Quotes(String.Empty) & _
                                         " AND [Time Stamped Recorded] >= #" & dtinner.ToString("yyyy-MM-dd HH:mm:ss") & "# " & _
                                         "AND [Time Stamped Recorded] <= #" & dtestimestamp.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strAGCounterValue = "Select AVG([" & itemI & "]) AS TEST " & _
                                         "From  " & strTableName & _
-                                        " Where [Host Name] =" & Quotes(strHostName) & _
-                                        " AND [VM Name] =" & Quotes(strVMName) & _
+                                        " Where [Host Name] =@P0" & _
+                                        " AND [VM Name] =@P1" & _
                                          " AND [Instance Name] = " & Quotes(String.Empty) & _
                                         " AND [Time Stamped Recorded] >= " & Quotes(dtinner.ToString("yyyy-MM-dd HH:mm:ss")) & " " & _
                                         "AND [Time Stamped Recorded] <= " & Quotes(dtestimestamp.ToString("yyyy-MM-dd HH:mm:ss")) & ""
@@ -289,14 +289,14 @@ Partial Public Class PerformanceReport
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strAGCounterValue = "Select AVG([" & itemI & "]) AS TEST " & _
                                         "From  " & strTableName & _
-                                        " Where [Host Name] =" & Quotes(strHostName) & _
+                                        " Where [Host Name] =@P0" & _
                                          " AND [Instance Name] = " & Quotes(String.Empty) & _
                                         " AND [Time Stamped Recorded] >= #" & dtinner.ToString("yyyy-MM-dd HH:mm:ss") & "# " & _
                                         "AND [Time Stamped Recorded] <= #" & dtestimestamp.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strAGCounterValue = "Select AVG([" & itemI & "]) AS TEST " & _
                                         "From  " & strTableName & _
-                                        " Where [Host Name] =" & Quotes(strHostName) & _
+                                        " Where [Host Name] =@P0" & _
                                          " AND [Instance Name] = " & Quotes(String.Empty) & _
                                         " AND [Time Stamped Recorded] >= " & Quotes(dtinner.ToString("yyyy-MM-dd HH:mm:ss")) & " " & _
                                         "AND [Time Stamped Recorded] <= " & Quotes(dtestimestamp.ToString("yyyy-MM-dd HH:mm:ss")) & ""
@@ -306,7 +306,7 @@ Partial Public Class PerformanceReport
                             End If
 
                             strEndtime = dtestimestamp.ToShortTimeString
-                            FillChartDataFromDB(dtReportCounter, strAGCounterValue, HostName)
+                            FillChartDataFromDB(dtReportCounter, strAGCounterValue, HostName, If(IsFromVM, {strHostName, strVMName}, {strHostName}))
                             If dtReportCounter.Rows.Count > 0 Then
                                 For Each IItem As DataRow In dtReportCounter.Rows
                                     If IsDBNull(IItem(0)) = False Then

@@ -83,19 +83,19 @@ Partial Public Class PerformanceReport
                     If BackEndDatabase = BackEndDatabaseType.Access Then
                         ' Access needs date literals wrapped in #. SQL Server gets a quoted
                         ' yyyy-MM-dd HH:mm:ss string. Both bounds are inclusive.
-                        sQuery = "Select Distinct [Instance Name]  From " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                        sQuery = "Select Distinct [Instance Name]  From " & sKEY & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf BackEndDatabase = BackEndDatabaseType.SQLServer Then
-                        sQuery = "Select Distinct [Instance Name]  From " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                        sQuery = "Select Distinct [Instance Name]  From " & sKEY & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
                     If BackEndDatabase = BackEndDatabaseType.Access Then
-                        sQuery = "Select Distinct [Instance Name]  From " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [Counter Category]= " & Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                        sQuery = "Select Distinct [Instance Name]  From " & sKEY & " Where [Host Name] =? AND [Counter Category]= " & Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf BackEndDatabase = BackEndDatabaseType.SQLServer Then
-                        sQuery = "Select Distinct [Instance Name]  From " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [Counter Category]= " & Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                        sQuery = "Select Distinct [Instance Name]  From " & sKEY & " Where [Host Name] =? AND [Counter Category]= " & Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 End If
 
-                GetCounterInstanceFromDB(CollectDB, sQuery, InstanceNameList)
+                GetCounterInstanceFromDB(CollectDB, sQuery, InstanceNameList, If(blnFromVM, {HostName, VMName}, {HostName}))
                 ' Instances not yet known are recorded. VM entries carry VMName and host entries
                 ' carry HostName.
                 For Each dr In InstanceNameList
@@ -137,18 +137,18 @@ Partial Public Class PerformanceReport
                             datG = New DataTable
                             If IsFromVM Then
                                 If BackEndDatabase = BackEndDatabaseType.Access Then
-                                    sQRY = "Select Distinct [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Instance Name] =" & Quotes(sIntance) & " AND [Time Stamped Recorded] >= #" & curdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & enddate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    sQRY = "Select Distinct [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Instance Name] =@P2 AND [Time Stamped Recorded] >= #" & curdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & enddate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf BackEndDatabase = BackEndDatabaseType.SQLServer Then
-                                    sQRY = "Select Distinct [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Instance Name] =" & Quotes(sIntance) & " AND [Time Stamped Recorded] >= " & Quotes(curdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(enddate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    sQRY = "Select Distinct [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Instance Name] =@P2 AND [Time Stamped Recorded] >= " & Quotes(curdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(enddate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
                                 If BackEndDatabase = BackEndDatabaseType.Access Then
-                                    sQRY = "Select Distinct [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [Instance Name] =" & Quotes(sIntance) & " AND [Time Stamped Recorded] >= #" & curdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & enddate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    sQRY = "Select Distinct [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =@P0 AND [Instance Name] =@P1 AND [Time Stamped Recorded] >= #" & curdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & enddate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf BackEndDatabase = BackEndDatabaseType.SQLServer Then
-                                    sQRY = "Select Distinct [" & vObject & "],[Time Stamped Recorded] From  " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [Instance Name] =" & Quotes(sIntance) & " AND [Time Stamped Recorded] >=" & Quotes(curdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(enddate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    sQRY = "Select Distinct [" & vObject & "],[Time Stamped Recorded] From  " & sKEY & " Where [Host Name] =@P0 AND [Instance Name] =@P1 AND [Time Stamped Recorded] >=" & Quotes(curdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(enddate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             End If
-                            FillChartDataFromDB(datG, sQRY, HostName)
+                            FillChartDataFromDB(datG, sQRY, HostName, If(IsFromVM, {HostName, VMName, sIntance}, {HostName, sIntance}))
 
                             If datG.Rows.Count > 0 Then
                                 Dim intSampleOffset As Integer = 0
@@ -210,18 +210,18 @@ Partial Public Class PerformanceReport
                             If BackEndDatabase = BackEndDatabaseType.Access Then
                                 ' This query has no Distinct, unlike the per-instance query, so
                                 ' duplicate time stamps each produce their own row.
-                                sQRY = "Select [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & curdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & enddate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                sQRY = "Select [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & curdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & enddate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf BackEndDatabase = BackEndDatabaseType.SQLServer Then
-                                sQRY = "Select [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(VMName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & Quotes(curdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(enddate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                sQRY = "Select [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & Quotes(curdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(enddate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                         Else
                             If BackEndDatabase = BackEndDatabaseType.Access Then
-                                sQRY = "Select [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & curdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & enddate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                sQRY = "Select [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =@P0 AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & curdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & enddate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf BackEndDatabase = BackEndDatabaseType.SQLServer Then
-                                sQRY = "Select [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =" & Quotes(HostName) & " AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >=" & Quotes(curdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(enddate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                sQRY = "Select [" & vObject & "],[Time Stamped Recorded]  From  " & sKEY & " Where [Host Name] =@P0 AND [Instance Name] =" & Quotes(String.Empty) & " AND [Time Stamped Recorded] >=" & Quotes(curdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(enddate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                         End If
-                        FillChartDataFromDB(datG, sQRY, HostName)
+                        FillChartDataFromDB(datG, sQRY, HostName, If(IsFromVM, {HostName, VMName}, {HostName}))
 
                         If datG.Rows.Count > 0 Then
                             Dim intSampleOffset As Integer = 0

@@ -82,11 +82,11 @@ Partial Public Class PerformanceReport
                 End If
                 HDList = New List(Of String)
                 If ADConnectionManager.BackEndDatabase = 0 Then
-                    InstanceSelect = "Select Distinct [Hard Disk Name]  From " & strInstanceTableName & " " & "Where [Host Name] =" & Quotes(NicName) & " AND [VM Name]= " & Quotes(VMHDName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                    InstanceSelect = "Select Distinct [Hard Disk Name]  From " & strInstanceTableName & " " & "Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                    InstanceSelect = "Select Distinct [Hard Disk Name]  From " & strInstanceTableName & " " & "Where [Host Name] =" & Quotes(NicName) & " AND [VM Name]= " & Quotes(VMHDName) & " AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                    InstanceSelect = "Select Distinct [Hard Disk Name]  From " & strInstanceTableName & " " & "Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
-                GetHardDiskNameFromDB(CollectDB, InstanceSelect, HDList)
+                GetHardDiskNameFromDB(CollectDB, InstanceSelect, HDList, NicName, VMHDName)
                 For Each HD In HDList
                     If IsInstanceExist(HD, VMHDName, NicName) = False Then
                         If blnFromVM = True Then
@@ -115,12 +115,12 @@ Partial Public Class PerformanceReport
                                 End If
                                 dtReport = New DataTable
                                 If ADConnectionManager.BackEndDatabase = 0 Then
-                                    selectCommand = "Select AVG([" & VMHD & "]) AS TEST From  " & strInstanceTableName & " " & "Where [Host Name] =" & Quotes(NicName) & " AND [VM Name]= " & Quotes(VMHDName) & " AND [Hard Disk Name] =" & Quotes(counterHD) & " AND [Time Stamped Recorded] >= #" & startDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & endDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    selectCommand = "Select AVG([" & VMHD & "]) AS TEST From  " & strInstanceTableName & " " & "Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Hard Disk Name] =@P2 AND [Time Stamped Recorded] >= #" & startDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & endDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                    selectCommand = "Select AVG([" & VMHD & "]) AS TEST From  " & strInstanceTableName & " " & "Where [Host Name] =" & Quotes(NicName) & " AND [VM Name]= " & Quotes(VMHDName) & " AND [Hard Disk Name] =" & Quotes(counterHD) & " AND [Time Stamped Recorded] >= " & Quotes(startDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(endDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    selectCommand = "Select AVG([" & VMHD & "]) AS TEST From  " & strInstanceTableName & " " & "Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Hard Disk Name] =@P2 AND [Time Stamped Recorded] >= " & Quotes(startDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(endDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                                 ValueText = endDate.ToShortTimeString()
-                                FillChartDataFromDB(dtReport, selectCommand, HostName)
+                                FillChartDataFromDB(dtReport, selectCommand, HostName, NicName, VMHDName, counterHD)
                                 If dtReport.Rows.Count > 0 Then
                                     For Each row As DataRow In dtReport.Rows
                                         If IsDBNull(row(0)) = False Then
@@ -149,12 +149,12 @@ Partial Public Class PerformanceReport
 
                             dtReport = New DataTable
                             If ADConnectionManager.BackEndDatabase = 0 Then
-                                selectCommand = "Select AVG([" & VMHD & "]) AS TEST From  " & strInstanceTableName & " " & "Where [Host Name] =" & Quotes(NicName) & " AND [VM Name]= " & Quotes(VMHDName) & " AND [Time Stamped Recorded] >= #" & startDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & endDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                selectCommand = "Select AVG([" & VMHD & "]) AS TEST From  " & strInstanceTableName & " " & "Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Time Stamped Recorded] >= #" & startDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & endDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                selectCommand = "Select AVG([" & VMHD & "]) AS TEST From  " & strInstanceTableName & " " & "Where [Host Name] =" & Quotes(NicName) & " AND [VM Name]= " & Quotes(VMHDName) & " AND [Time Stamped Recorded] >= " & Quotes(startDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(endDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                selectCommand = "Select AVG([" & VMHD & "]) AS TEST From  " & strInstanceTableName & " " & "Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Time Stamped Recorded] >= " & Quotes(startDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(endDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                             ValueText = endDate.ToShortTimeString()
-                            FillChartDataFromDB(dtReport, selectCommand, HostName)
+                            FillChartDataFromDB(dtReport, selectCommand, HostName, NicName, VMHDName)
                             If dtReport.Rows.Count > 0 Then
                                 For Each row As DataRow In dtReport.Rows
 

@@ -112,12 +112,12 @@ Partial Public Class PerformanceReport
                 strHardDisks = New List(Of String)
 
                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                    strCounterQuery = "Select Distinct [Hard Disk Name]  From " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) + " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                    strCounterQuery = "Select Distinct [Hard Disk Name]  From " & sPerfTable & " Where [Host Name] =" + "? AND [VM Name]= " + "?" + " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                    strCounterQuery = "Select Distinct [Hard Disk Name]  From " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) + " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                    strCounterQuery = "Select Distinct [Hard Disk Name]  From " & sPerfTable & " Where [Host Name] =" + "? AND [VM Name]= " + "?" + " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
 
-                GetHardDiskNameFromDB(CollectDB, strCounterQuery, strHardDisks)
+                GetHardDiskNameFromDB(CollectDB, strCounterQuery, strHardDisks, strHostName, strResourceName)
 
                 For Each strHDName In strHardDisks
                     If Not IsInstanceExist(strHDName, strResourceName, strHostName) Then
@@ -155,13 +155,13 @@ Partial Public Class PerformanceReport
                                 DataTempcol = New DataTable()
 
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) & " AND [Hard Disk Name] =" & mGlob.Quotes(strHardDiskNames) & " AND [Time Stamped Recorded] >= #" & tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + "@P0 AND [VM Name]= " + "@P1 AND [Hard Disk Name] =@P2 AND [Time Stamped Recorded] >= #" & tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) & " AND [Hard Disk Name] =" & mGlob.Quotes(strHardDiskNames) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + "@P0 AND [VM Name]= " + "@P1 AND [Hard Disk Name] =@P2 AND [Time Stamped Recorded] >= " & mGlob.Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
 
                                 strEndTimeStampped = tmpEndDate.ToShortTimeString()
-                                FillChartDataFromDB(DataTempcol, strQuery, HostName)
+                                FillChartDataFromDB(DataTempcol, strQuery, HostName, strHostName, strResourceName, strHardDiskNames)
 
                                 If DataTempcol.Rows.Count > 0 Then
                                     For Each Drow As DataRow In DataTempcol.Rows
@@ -194,13 +194,13 @@ Partial Public Class PerformanceReport
                             DataTempcol = New DataTable()
 
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) & " AND [Time Stamped Recorded] >= #" & tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + "@P0 AND [VM Name]= " + "@P1 AND [Time Stamped Recorded] >= #" & tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + mGlob.Quotes(strHostName) & " AND [VM Name]= " + mGlob.Quotes(strResourceName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                strQuery = "Select AVG([" & key + "]) AS TEST From  " & sPerfTable & " Where [Host Name] =" + "@P0 AND [VM Name]= " + "@P1 AND [Time Stamped Recorded] >= " & mGlob.Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
 
                             strEndTimeStampped = tmpEndDate.ToShortTimeString()
-                            FillChartDataFromDB(DataTempcol, strQuery, HostName)
+                            FillChartDataFromDB(DataTempcol, strQuery, HostName, strHostName, strResourceName)
                             If DataTempcol.Rows.Count > 0 Then
                                 For Each Drow As DataRow In DataTempcol.Rows
                                     If Not IsDBNull(Drow(0)) Then

@@ -88,11 +88,11 @@ Partial Public Class PerformanceReport
                 End If
                 strInstance = New List(Of String)
                 If (ADConnectionManager.BackEndDatabase = 0) Then
-                    quer = "Select Distinct [Hard Disk Name]  From " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                    quer = "Select Distinct [Hard Disk Name]  From " & MainTableNameO & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                 ElseIf (ADConnectionManager.BackEndDatabase = 1) Then
-                    quer = "Select Distinct [Hard Disk Name]  From " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                    quer = "Select Distinct [Hard Disk Name]  From " & MainTableNameO & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Hyper_V_Suite_Common.mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
-                GetHardDiskNameFromDB(CollectDB, quer, strInstance)
+                GetHardDiskNameFromDB(CollectDB, quer, strInstance, CSName, VMName)
 
                 For Each instance1 In strInstance
                     If Not IsInstanceExist(instance1, VMName, CSName) Then
@@ -118,12 +118,12 @@ Partial Public Class PerformanceReport
                                 End If
                                 dtt = New System.Data.DataTable
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Hard Disk Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= #" & dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & strEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Hard Disk Name] =@P2 AND [Time Stamped Recorded] >= #" & dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & strEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Hard Disk Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(Instance) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Hyper_V_Suite_Common.mGlob.Quotes(strEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Hard Disk Name] =@P2 AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Hyper_V_Suite_Common.mGlob.Quotes(strEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                                 stime = strEndDate.ToShortTimeString
-                                FillChartDataFromDB(dtt, strQuery, HostName)
+                                FillChartDataFromDB(dtt, strQuery, HostName, CSName, VMName, Instance)
                                 If dtt.Rows.Count > 0 Then
                                     For Each dr In dtt.Rows
                                         If IsDBNull(dr(0)) = False Then
@@ -151,12 +151,12 @@ Partial Public Class PerformanceReport
                             End If
                             dtt = New System.Data.DataTable
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & strEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Time Stamped Recorded] >= #" & dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & strEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =" & Hyper_V_Suite_Common.mGlob.Quotes(CSName) & " AND [VM Name]= " & Hyper_V_Suite_Common.mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Hyper_V_Suite_Common.mGlob.Quotes(strEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                strQuery = "Select AVG([" & strDbColumnName & "]) AS TEST From  " & MainTableNameO & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Time Stamped Recorded] >= " & Hyper_V_Suite_Common.mGlob.Quotes(dtTmpDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Hyper_V_Suite_Common.mGlob.Quotes(strEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                             stime = strEndDate.ToShortTimeString
-                            FillChartDataFromDB(dtt, strQuery, HostName)
+                            FillChartDataFromDB(dtt, strQuery, HostName, CSName, VMName)
                             If dtt.Rows.Count > 0 Then
                                 For Each dr In dtt.Rows
                                     If IsDBNull(dr(0)) = False Then

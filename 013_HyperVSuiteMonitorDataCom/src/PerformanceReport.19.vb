@@ -109,11 +109,11 @@ Partial Public Class PerformanceReport
                 tempHardDiskName = New List(Of String)
                 '-----------------Get Hard Disk Name---------------------
                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                    ConStr = "Select Distinct [Hard Disk Name]  From " & SelectTablename & " Where [Host Name] =" & mGlob.Quotes(tmpHostname) & " AND [VM Name]= " & mGlob.Quotes(tmpVMName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                    ConStr = "Select Distinct [Hard Disk Name]  From " & SelectTablename & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                    ConStr = "Select Distinct [Hard Disk Name]  From " & SelectTablename & " Where [Host Name] =" & mGlob.Quotes(tmpHostname) & " AND [VM Name]= " & mGlob.Quotes(tmpVMName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                    ConStr = "Select Distinct [Hard Disk Name]  From " & SelectTablename & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
-                GetHardDiskNameFromDB(CollectDB, ConStr, tempHardDiskName)
+                GetHardDiskNameFromDB(CollectDB, ConStr, tempHardDiskName, tmpHostname, tmpVMName)
                 For Each hdname As String In tempHardDiskName
                     If Not IsInstanceExist(hdname, tmpVMName, tmpHostname) Then
                         If blnFromVM Then
@@ -152,11 +152,11 @@ Partial Public Class PerformanceReport
                                 End If
                                 dtTable = New DataTable
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strSql = "Select AVG([" & hName & "]) AS TEST From  " & SelectTablename & " Where [Host Name] =" & mGlob.Quotes(tmpHostname) & " AND [VM Name]= " & mGlob.Quotes(tmpVMName) & " AND [Hard Disk Name] =" & mGlob.Quotes(strHardDisk) & " AND [Time Stamped Recorded] >= #" & sDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & eDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strSql = "Select AVG([" & hName & "]) AS TEST From  " & SelectTablename & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Hard Disk Name] =@P2 AND [Time Stamped Recorded] >= #" & sDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & eDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strSql = "Select AVG([" & hName & "]) AS TEST From  " & SelectTablename & " Where [Host Name] =" & mGlob.Quotes(tmpHostname) & " AND [VM Name]= " & mGlob.Quotes(tmpVMName) & " AND [Hard Disk Name] =" & mGlob.Quotes(strHardDisk) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(sDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(eDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strSql = "Select AVG([" & hName & "]) AS TEST From  " & SelectTablename & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Hard Disk Name] =@P2 AND [Time Stamped Recorded] >= " & mGlob.Quotes(sDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(eDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
-                                FillChartDataFromDB(dtTable, strSql, HostName)
+                                FillChartDataFromDB(dtTable, strSql, HostName, tmpHostname, tmpVMName, strHardDisk)
                                 If dtTable.Rows.Count > 0 Then
                                     For Each row As DataRow In dtTable.Rows
                                         If Not IsDBNull((row(0))) Then
@@ -185,11 +185,11 @@ Partial Public Class PerformanceReport
                         End If
                         dtTable = New DataTable
                         If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                            strSql = "Select AVG([" & hName & "]) AS TEST From  " & SelectTablename & " Where [Host Name] =" & mGlob.Quotes(tmpHostname) & " AND [VM Name]= " & mGlob.Quotes(tmpVMName) & " AND [Time Stamped Recorded] >= #" & sDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & eDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                            strSql = "Select AVG([" & hName & "]) AS TEST From  " & SelectTablename & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Time Stamped Recorded] >= #" & sDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & eDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                         ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                            strSql = "Select AVG([" & hName & "]) AS TEST From  " & SelectTablename & " Where [Host Name] =" & mGlob.Quotes(tmpHostname) & " AND [VM Name]= " & mGlob.Quotes(tmpVMName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(sDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(eDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                            strSql = "Select AVG([" & hName & "]) AS TEST From  " & SelectTablename & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Time Stamped Recorded] >= " & mGlob.Quotes(sDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(eDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                         End If
-                        FillChartDataFromDB(dtTable, strSql, HostName)
+                        FillChartDataFromDB(dtTable, strSql, HostName, tmpHostname, tmpVMName)
                         If dtTable.Rows.Count > 0 Then
                             For Each row As DataRow In dtTable.Rows
                                 If Not IsDBNull((row(0))) Then

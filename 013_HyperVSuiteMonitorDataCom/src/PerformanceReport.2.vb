@@ -119,34 +119,34 @@ Partial Public Class PerformanceReport
                 If blnFromVM Then
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         FilterCondition = "Select Distinct [Instance Name]  From " & TableName & " Where [Host Name] =" & _
-                                      mGlob.Quotes(HostNameCollection) & " AND [VM Name]= " & _
-                                      mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & _
+                                      "? AND [VM Name]= " & _
+                                      "? AND [Time Stamped Recorded] >= #" & _
                                       dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _
                                       dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         FilterCondition = "Select Distinct [Instance Name]  From " & TableName & " Where [Host Name] =" & _
-                                      mGlob.Quotes(HostNameCollection) & " AND [VM Name]= " & _
-                                      mGlob.Quotes(VMName) & " AND [Time Stamped Recorded] >= " & _
+                                      "? AND [VM Name]= " & _
+                                      "? AND [Time Stamped Recorded] >= " & _
                                       mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & _
                                       mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                         FilterCondition = "Select Distinct [Instance Name]  From " & TableName & " Where [Host Name] =" & _
-                                      mGlob.Quotes(HostNameCollection) & " AND [Counter Category]= " & _
+                                      "? AND [Counter Category]= " & _
                                       mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & _
                                       dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _
                                       dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                         FilterCondition = "Select Distinct [Instance Name]  From " & TableName & " Where [Host Name] =" & _
-                                      mGlob.Quotes(HostNameCollection) & " AND [Counter Category]= " & _
+                                      "? AND [Counter Category]= " & _
                                       mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & _
                                       mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & _
                                       mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 End If
 
-                GetCounterInstanceFromDB(CollectDB, FilterCondition, lstInstances)
+                GetCounterInstanceFromDB(CollectDB, FilterCondition, lstInstances, If(blnFromVM, {HostNameCollection, VMName}, {HostNameCollection}))
 
                 For Each iInstance As String In lstInstances
                     If Not IsInstanceExist(iInstance, VMName, HostNameCollection) Then
@@ -184,16 +184,16 @@ Partial Public Class PerformanceReport
                                 If IsFromVM Then
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
-                                        "  Where [Host Name] =" & Quotes(HostNameCollection) & " AND [VM Name]= " & _
-                                        mGlob.Quotes(VMName) & " AND [Instance Name] =" & _
-                                        Quotes(iInstancekey) & " AND [Time Stamped Recorded] >= #" & _
+                                        "  Where [Host Name] =@P0 AND [VM Name]= " & _
+                                        "@P1 AND [Instance Name] =" & _
+                                        "@P2 AND [Time Stamped Recorded] >= #" & _
                                         tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & _
                                         tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From  " & TableName & _
-                                        "  Where [Host Name] =" & Quotes(HostNameCollection) & " AND [VM Name]= " & _
-                                        mGlob.Quotes(VMName) & " AND [Instance Name] =" & _
-                                        Quotes(iInstancekey) & " AND [Time Stamped Recorded] >= " & _
+                                        "  Where [Host Name] =@P0 AND [VM Name]= " & _
+                                        "@P1 AND [Instance Name] =" & _
+                                        "@P2 AND [Time Stamped Recorded] >= " & _
                                         Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & _
                                         Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
@@ -201,14 +201,14 @@ Partial Public Class PerformanceReport
                                 Else
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
-                                    "  Where [Host Name] =" & Quotes(HostNameCollection) & " AND [Instance Name] =" & _
-                                    Quotes(iInstancekey) & " AND [Time Stamped Recorded] >= #" & _
+                                    "  Where [Host Name] =@P0 AND [Instance Name] =" & _
+                                    "@P1 AND [Time Stamped Recorded] >= #" & _
                                     tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & _
                                     tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
-                                    "  Where [Host Name] =" & Quotes(HostNameCollection) & " AND [Instance Name] =" & _
-                                    Quotes(iInstancekey) & " AND [Time Stamped Recorded] >= " & _
+                                    "  Where [Host Name] =@P0 AND [Instance Name] =" & _
+                                    "@P1 AND [Time Stamped Recorded] >= " & _
                                     Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & _
                                     Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
@@ -216,7 +216,7 @@ Partial Public Class PerformanceReport
 
                                 strCounterValues = tmpEndDate.ToShortTimeString
 
-                                FillChartDataFromDB(PerformanceDt, strTimeRange, HostName)
+                                FillChartDataFromDB(PerformanceDt, strTimeRange, HostName, If(IsFromVM, {HostNameCollection, VMName, iInstancekey}, {HostNameCollection, iInstancekey}))
                                 If PerformanceDt.Rows.Count > 0 Then
                                     For Each pDr As DataRow In PerformanceDt.Rows
                                         If Not IsDBNull(pDr.Item(0)) Then
@@ -255,15 +255,15 @@ Partial Public Class PerformanceReport
                         If IsFromVM Then
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
-                               " Where [Host Name] =" & Quotes(HostNameCollection) & " AND [VM Name]= " & _
-                               mGlob.Quotes(VMName) & " AND [Instance Name] =" & _
+                               " Where [Host Name] =@P0 AND [VM Name]= " & _
+                               "@P1 AND [Instance Name] =" & _
                                Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & _
                                tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & _
                                tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
-                               " Where [Host Name] =" & Quotes(HostNameCollection) & " AND [VM Name]= " & _
-                               mGlob.Quotes(VMName) & " AND [Instance Name] =" & _
+                               " Where [Host Name] =@P0 AND [VM Name]= " & _
+                               "@P1 AND [Instance Name] =" & _
                                Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & _
                                Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & _
                                Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
@@ -271,13 +271,13 @@ Partial Public Class PerformanceReport
                         Else
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
-                                      " Where [Host Name] =" & Quotes(HostNameCollection) & " AND [Instance Name] =" & _
+                                      " Where [Host Name] =@P0 AND [Instance Name] =" & _
                                       Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & _
                                       tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & _
                                       tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 strTimeRange = "Select AVG([" & varCounterKey & "]) AS TEST From " & TableName & _
-                                      " Where [Host Name] =" & Quotes(HostNameCollection) & " AND [Instance Name] =" & _
+                                      " Where [Host Name] =@P0 AND [Instance Name] =" & _
                                       Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & _
                                       Quotes(tmpStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & _
                                       Quotes(tmpEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
@@ -286,7 +286,7 @@ Partial Public Class PerformanceReport
 
                         strCounterValues = tmpEndDate.ToShortTimeString
 
-                        FillChartDataFromDB(PerformanceDt, strTimeRange, HostName)
+                        FillChartDataFromDB(PerformanceDt, strTimeRange, HostName, If(IsFromVM, {HostNameCollection, VMName}, {HostNameCollection}))
                         If PerformanceDt.Rows.Count > 0 Then
                             For Each pDr As DataRow In PerformanceDt.Rows
 

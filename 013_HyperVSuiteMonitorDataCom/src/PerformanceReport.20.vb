@@ -96,13 +96,13 @@ Partial Public Class PerformanceReport
                 DayOfWeekList = New List(Of String)
 
                 If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
-                    strExistCheckCommand = "Select Distinct [Hard Disk Name]  From " + TableName + " Where [Host Name] =" + Quotes(strHostName) + _
-                                " AND [VM Name]= " + Quotes(strVMName) + " AND [Time Stamped Recorded] >= #" + dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] <= #" + dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") + "#"
+                    strExistCheckCommand = "Select Distinct [Hard Disk Name]  From " + TableName + " Where [Host Name] =" + "?" + _
+                                " AND [VM Name]= " + "?" + " AND [Time Stamped Recorded] >= #" + dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] <= #" + dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") + "#"
                 ElseIf (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer) Then
-                    strExistCheckCommand = "Select Distinct [Hard Disk Name]  From " + TableName + " Where [Host Name] =" + Quotes(strHostName) + _
-                                " AND [VM Name]= " + Quotes(strVMName) + " AND [Time Stamped Recorded] >= " + Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) + "AND [Time Stamped Recorded] <= " + Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) + ""
+                    strExistCheckCommand = "Select Distinct [Hard Disk Name]  From " + TableName + " Where [Host Name] =" + "?" + _
+                                " AND [VM Name]= " + "?" + " AND [Time Stamped Recorded] >= " + Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) + "AND [Time Stamped Recorded] <= " + Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) + ""
                 End If
-                GetHardDiskNameFromDB(CollectDB, strExistCheckCommand, DayOfWeekList)
+                GetHardDiskNameFromDB(CollectDB, strExistCheckCommand, DayOfWeekList, strHostName, strVMName)
 
                 For Each InstanceName As String In DayOfWeekList
                     If Not IsInstanceExist(InstanceName, strVMName, strHostName) = True Then
@@ -148,11 +148,11 @@ Partial Public Class PerformanceReport
                                 dtTable = New DataTable
 
                                 If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
-                                    strWhereClause = "Select AVG([" + basecounter + "]) AS TEST From  " + TableName + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Hard Disk Name] =" + Quotes(strHardDiskName) + " AND [Time Stamped Recorded] >= #" + dtStartTime.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] <= #" + dtEndTime.ToString("yyyy-MM-dd HH:mm:ss") + "#"
+                                    strWhereClause = "Select AVG([" + basecounter + "]) AS TEST From  " + TableName + " Where [Host Name] =" + "@P0" + " AND [VM Name]= " + "@P1" + " AND [Hard Disk Name] =" + "@P2" + " AND [Time Stamped Recorded] >= #" + dtStartTime.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] <= #" + dtEndTime.ToString("yyyy-MM-dd HH:mm:ss") + "#"
                                 ElseIf (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer) Then
-                                    strWhereClause = "Select AVG([" + basecounter + "]) AS TEST From  " + TableName + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Hard Disk Name] =" + Quotes(strHardDiskName) + " AND [Time Stamped Recorded] >= " + Quotes(dtStartTime.ToString("yyyy-MM-dd HH:mm:ss")) + " AND [Time Stamped Recorded] <= " + Quotes(dtEndTime.ToString("yyyy-MM-dd HH:mm:ss")) + ""
+                                    strWhereClause = "Select AVG([" + basecounter + "]) AS TEST From  " + TableName + " Where [Host Name] =" + "@P0" + " AND [VM Name]= " + "@P1" + " AND [Hard Disk Name] =" + "@P2" + " AND [Time Stamped Recorded] >= " + Quotes(dtStartTime.ToString("yyyy-MM-dd HH:mm:ss")) + " AND [Time Stamped Recorded] <= " + Quotes(dtEndTime.ToString("yyyy-MM-dd HH:mm:ss")) + ""
                                 End If
-                                FillChartDataFromDB(dtTable, strWhereClause, strHostName)
+                                FillChartDataFromDB(dtTable, strWhereClause, strHostName, strHostName, strVMName, strHardDiskName)
 
                                 If dtTable.Rows.Count > 0 Then
                                     For Each objRow In dtTable.Rows
@@ -180,11 +180,11 @@ Partial Public Class PerformanceReport
 
                             dtTable = New DataTable
                             If (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
-                                strWhereClause = "Select AVG([" + strCounter + "]) AS TEST From  " + TableName + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Time Stamped Recorded] >= #" + dtStartTime.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] <= #" + dtEndTime.ToString("yyyy-MM-dd HH:mm:ss") + "#"
+                                strWhereClause = "Select AVG([" + strCounter + "]) AS TEST From  " + TableName + " Where [Host Name] =" + "@P0" + " AND [VM Name]= " + "@P1" + " AND [Time Stamped Recorded] >= #" + dtStartTime.ToString("yyyy-MM-dd HH:mm:ss") + "# AND [Time Stamped Recorded] <= #" + dtEndTime.ToString("yyyy-MM-dd HH:mm:ss") + "#"
                             ElseIf (ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer) Then
-                                strWhereClause = "Select AVG([" + strCounter + "]) AS TEST From  " + TableName + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Time Stamped Recorded] >= " + Quotes(dtStartTime.ToString("yyyy-MM-dd HH:mm:ss")) + " AND [Time Stamped Recorded] <= " + Quotes(dtEndTime.ToString("yyyy-MM-dd HH:mm:ss")) + ""
+                                strWhereClause = "Select AVG([" + strCounter + "]) AS TEST From  " + TableName + " Where [Host Name] =" + "@P0" + " AND [VM Name]= " + "@P1" + " AND [Time Stamped Recorded] >= " + Quotes(dtStartTime.ToString("yyyy-MM-dd HH:mm:ss")) + " AND [Time Stamped Recorded] <= " + Quotes(dtEndTime.ToString("yyyy-MM-dd HH:mm:ss")) + ""
                             End If
-                            FillChartDataFromDB(dtTable, strWhereClause, strHostName)
+                            FillChartDataFromDB(dtTable, strWhereClause, strHostName, strHostName, strVMName)
 
                             If dtTable.Rows.Count > 0 Then
                                 For Each ObjDatarow In dtTable.Rows

@@ -91,7 +91,7 @@ Partial Public Class PerformanceReport
                                         HostDT.Columns.Add(CounterColumn, GetType(Double))
                                     End If
                                     objRS = New DataTable
-                                    strSQL = "Select AVG([" & CounterColumn & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = " & mGlob.Quotes(HostName) & " AND [VM Name] = " & mGlob.Quotes(VMName) & " AND [Hard Disk Name] = " & mGlob.Quotes(Instance.InstanceName) & " AND  [FifteenMinutesofDay] =" & mGlob.Quotes(FifeteenMinutes) & ""
+                                    strSQL = "Select AVG([" & CounterColumn & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = @P0 AND [VM Name] = @P1 AND [Hard Disk Name] = @P2 AND  [FifteenMinutesofDay] =" & mGlob.Quotes(FifeteenMinutes) & ""
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         Dim strConn As String
                                         strConn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
@@ -100,12 +100,14 @@ Partial Public Class PerformanceReport
                                         Dim cmdmore As OleDbCommandBuilder
 
                                         objds = New OleDbDataAdapter(strSQL, strConn)
+                                        AddQueryParameters(objds.SelectCommand, HostName, VMName, Instance.InstanceName)
                                         cmdmore = New OleDbCommandBuilder(objds)
                                         objds.Fill(objRS)
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         mGlob.OpenSQLConnection(dbConn, ADConnectionManager.GetSQLDBName)
 
                                         Dim objmore As New SqlCommand(strSQL, dbConn)
+                                        AddQueryParameters(objmore, HostName, VMName, Instance.InstanceName)
                                         Dim objda As New SqlDataAdapter(objmore)
                                         objda.Fill(objRS)
                                         mGlob.CloseSQLConnection(dbConn, False)
@@ -152,7 +154,7 @@ Partial Public Class PerformanceReport
                                 HostDT.Columns.Add(CounterColumn, GetType(Double))
                             End If
                             objRS = New DataTable
-                            strSQL = "Select AVG([" & CounterColumn & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = " & mGlob.Quotes(HostName) & " AND [VM Name] = " & mGlob.Quotes(VMName) & " AND  [FifteenMinutesofDay] =" & mGlob.Quotes(FifeteenMinutes) & ""
+                            strSQL = "Select AVG([" & CounterColumn & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = @P0 AND [VM Name] = @P1 AND  [FifteenMinutesofDay] =" & mGlob.Quotes(FifeteenMinutes) & ""
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 Dim strConn As String
                                 strConn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
@@ -161,12 +163,14 @@ Partial Public Class PerformanceReport
                                 Dim cmdmore As OleDbCommandBuilder
 
                                 objds = New OleDbDataAdapter(strSQL, strConn)
+                                AddQueryParameters(objds.SelectCommand, HostName, VMName)
                                 cmdmore = New OleDbCommandBuilder(objds)
                                 objds.Fill(objRS)
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 mGlob.OpenSQLConnection(dbConn, ADConnectionManager.GetSQLDBName)
 
                                 Dim objmore As New SqlCommand(strSQL, dbConn)
+                                AddQueryParameters(objmore, HostName, VMName)
                                 Dim objda As New SqlDataAdapter(objmore)
                                 objda.Fill(objRS)
                                 mGlob.CloseSQLConnection(dbConn, False)
@@ -274,7 +278,7 @@ Partial Public Class PerformanceReport
                                         HostDT.Columns.Add(CounterColumn, GetType(Double))
                                     End If
                                     objRS = New DataTable
-                                    strSQL = "Select AVG([" & CounterColumn & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = " & mGlob.Quotes(HostName) & " AND [VM Name] = " & mGlob.Quotes(VMName) & " AND [Hard Disk Name] = " & mGlob.Quotes(Instance.InstanceName) & " AND  [HalfanHour] =" & mGlob.Quotes(halfhour) & ""
+                                    strSQL = "Select AVG([" & CounterColumn & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = @P0 AND [VM Name] = @P1 AND [Hard Disk Name] = @P2 AND  [HalfanHour] =" & mGlob.Quotes(halfhour) & ""
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         Dim strConn As String
                                         strConn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & PerformanceDB
@@ -283,12 +287,14 @@ Partial Public Class PerformanceReport
                                         Dim cmdmore As OleDbCommandBuilder
 
                                         objds = New OleDbDataAdapter(strSQL, strConn)
+                                        AddQueryParameters(objds.SelectCommand, HostName, VMName, Instance.InstanceName)
                                         cmdmore = New OleDbCommandBuilder(objds)
                                         objds.Fill(objRS)
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         mGlob.OpenSQLConnection(dbConn, ADConnectionManager.GetSQLDBName)
 
                                         Dim objmore As New SqlCommand(strSQL, dbConn)
+                                        AddQueryParameters(objmore, HostName, VMName, Instance.InstanceName)
                                         Dim objda As New SqlDataAdapter(objmore)
                                         objda.Fill(objRS)
                                         mGlob.CloseSQLConnection(dbConn, False)
@@ -336,7 +342,7 @@ Partial Public Class PerformanceReport
                             End If
                             objRS = New DataTable
 
-                            strSQL = "Select AVG([" & CounterColumn & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = " & mGlob.Quotes(HostName) & " AND [VM Name] = " & mGlob.Quotes(VMName) & " AND [Hard Disk Name] = " & mGlob.Quotes(String.Empty) & " AND  [HalfanHour] =" & mGlob.Quotes(halfhour) & ""
+                            strSQL = "Select AVG([" & CounterColumn & "]) AS TEST From  [" & hourofday & "]  Where [Host Name] = @P0 AND [VM Name] = @P1 AND [Hard Disk Name] = " & mGlob.Quotes(String.Empty) & " AND  [HalfanHour] =" & mGlob.Quotes(halfhour) & ""
 
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 Dim strConn As String
@@ -346,12 +352,14 @@ Partial Public Class PerformanceReport
                                 Dim cmdmore As OleDbCommandBuilder
 
                                 objds = New OleDbDataAdapter(strSQL, strConn)
+                                AddQueryParameters(objds.SelectCommand, HostName, VMName)
                                 cmdmore = New OleDbCommandBuilder(objds)
                                 objds.Fill(objRS)
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                 mGlob.OpenSQLConnection(dbConn, ADConnectionManager.GetSQLDBName)
 
                                 Dim objmore As New SqlCommand(strSQL, dbConn)
+                                AddQueryParameters(objmore, HostName, VMName)
                                 Dim objda As New SqlDataAdapter(objmore)
                                 objda.Fill(objRS)
                                 mGlob.CloseSQLConnection(dbConn, False)

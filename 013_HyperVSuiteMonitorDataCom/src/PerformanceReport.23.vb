@@ -87,11 +87,11 @@ Partial Public Class PerformanceReport
                 If ADConnectionManager.BackEndDatabase = 0 Then
                     ' Backend 0 takes date literals in # delimiters, while backend 1 takes them as
                     ' quoted strings. Both queries cover the whole range, inclusive at both ends.
-                    strSQL = "Select Distinct [Hard Disk Name]  From " & strTable & " Where [Host Name] =" & mGlob.Quotes((strHostname)) & " AND [VM Name]= " & mGlob.Quotes((strVMName)) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                    strSQL = "Select Distinct [Hard Disk Name]  From " & strTable & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                    strSQL = "Select Distinct [Hard Disk Name]  From " & strTable & " Where [Host Name] =" & mGlob.Quotes((strHostname)) & " AND [VM Name]= " & mGlob.Quotes((strVMName)) & " AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                    strSQL = "Select Distinct [Hard Disk Name]  From " & strTable & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
-                GetHardDiskNameFromDB(CollectDB, strSQL, CounterInstancelst)
+                GetHardDiskNameFromDB(CollectDB, strSQL, CounterInstancelst, strHostname, strVMName)
                 For Each ctemp As String In CounterInstancelst
                     ' Each disk is registered in CounterInstance once per VM or host, so later
                     ' passes over the same disk add no duplicates.
@@ -135,13 +135,13 @@ Partial Public Class PerformanceReport
 
                                     ' The hour window includes its start and excludes its end. A
                                     ' sample stamped exactly on the hour falls into one bucket.
-                                    strSQL = "Select AVG([" & dckey & "]) AS TEST From " & strTable & " Where [Host Name] =" & mGlob.Quotes((strHostname)) & " AND [VM Name]= " & mGlob.Quotes((strVMName)) & " AND [Hard Disk Name] =" & Quotes(ctemp) & " AND [Time Stamped Recorded] >= #" & DTstart.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & DCurrentdate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strSQL = "Select AVG([" & dckey & "]) AS TEST From " & strTable & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Hard Disk Name] =@P2 AND [Time Stamped Recorded] >= #" & DTstart.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & DCurrentdate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
 
                                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                    strSQL = "Select AVG([" & dckey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes((strHostname)) & " AND [VM Name]= " & mGlob.Quotes((strVMName)) & " AND [Hard Disk Name] =" & Quotes(ctemp) & " AND [Time Stamped Recorded] >= " & Quotes(DTstart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(DCurrentdate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strSQL = "Select AVG([" & dckey & "]) AS TEST From  " & strTable & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Hard Disk Name] =@P2 AND [Time Stamped Recorded] >= " & Quotes(DTstart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(DCurrentdate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                                 strDateTime = DCurrentdate.ToShortTimeString
-                                FillChartDataFromDB(CounterCollection, strSQL, HostName)
+                                FillChartDataFromDB(CounterCollection, strSQL, HostName, strHostname, strVMName, ctemp)
                                 If CounterCollection.Rows.Count > 0 Then
                                     For Each dr As DataRow In CounterCollection.Rows
                                         ' AVG returns NULL when the window has no rows. Such a
@@ -204,12 +204,12 @@ Partial Public Class PerformanceReport
                             End If
                             CounterCollection = New DataTable
                             If ADConnectionManager.BackEndDatabase = 0 Then
-                                strSQL = "Select AVG([" & dckey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes((strHostname)) & " AND [VM Name]= " & mGlob.Quotes((strVMName)) & " AND [Time Stamped Recorded] >= #" & DTstart.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & DCurrentdate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                strSQL = "Select AVG([" & dckey & "]) AS TEST From  " & strTable & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Time Stamped Recorded] >= #" & DTstart.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & DCurrentdate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                strSQL = "Select AVG([" & dckey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes((strHostname)) & " AND [VM Name]= " & mGlob.Quotes((strVMName)) & " AND [Time Stamped Recorded] >= " & Quotes(DTstart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(DCurrentdate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                strSQL = "Select AVG([" & dckey & "]) AS TEST From  " & strTable & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Time Stamped Recorded] >= " & Quotes(DTstart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(DCurrentdate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                             strDateTime = DCurrentdate.ToShortTimeString
-                            FillChartDataFromDB(CounterCollection, strSQL, HostName)
+                            FillChartDataFromDB(CounterCollection, strSQL, HostName, strHostname, strVMName)
 
                             If CounterCollection.Rows.Count > 0 Then
                                 For Each dr As DataRow In CounterCollection.Rows

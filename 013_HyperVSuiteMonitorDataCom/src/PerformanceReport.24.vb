@@ -83,19 +83,19 @@ Partial Public Class PerformanceReport
                 arrHDName = New List(Of String)
                 If blnFromVM = True Then
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                        strText = "Select Distinct [Hard Disk Name]  From " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(GuestName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                        strText = "Select Distinct [Hard Disk Name]  From " & strNewTableName & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                        strText = "Select Distinct [Hard Disk Name]  From " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(GuestName) & " AND [Time Stamped Recorded] >=" & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                        strText = "Select Distinct [Hard Disk Name]  From " & strNewTableName & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >=" & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                        strText = "Select Distinct [Hard Disk Name]  From " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                        strText = "Select Distinct [Hard Disk Name]  From " & strNewTableName & " Where [Host Name] =? AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                        strText = "Select Distinct [Hard Disk Name]  From " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [Time Stamped Recorded] >=" & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                        strText = "Select Distinct [Hard Disk Name]  From " & strNewTableName & " Where [Host Name] =? AND [Time Stamped Recorded] >=" & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 End If
 
-                GetHardDiskNameFromDB(CollectDB, strText, arrHDName)
+                GetHardDiskNameFromDB(CollectDB, strText, arrHDName, If(blnFromVM = True, {HostName, GuestName}, {HostName}))
 
                 For Each HardDiskname As String In arrHDName
                     If Not (IsInstanceExist(HardDiskname, GuestName, HostName)) Then
@@ -146,22 +146,22 @@ Partial Public Class PerformanceReport
                                 If IsFromVM Then
 
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                        strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(GuestName) & " AND [Hard Disk Name] =" & Quotes(HardDiskname) & " AND [Time Stamped Recorded] >= #" & strStarttime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & strEndtime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Hard Disk Name] =@P2 AND [Time Stamped Recorded] >= #" & strStarttime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & strEndtime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                        strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(GuestName) & " AND [Hard Disk Name] =" & Quotes(HardDiskname) & " AND [Time Stamped Recorded] >= " & Quotes(strStarttime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(strEndtime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Hard Disk Name] =@P2 AND [Time Stamped Recorded] >= " & Quotes(strStarttime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(strEndtime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
-                                        strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [Hard Disk Name] =" & Quotes(HardDiskname) & " AND [Time Stamped Recorded] >= #" & strStarttime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & strEndtime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =@P0 AND [Hard Disk Name] =@P1 AND [Time Stamped Recorded] >= #" & strStarttime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & strEndtime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
 
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
 
-                                        strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [Hard Disk Name] =" & Quotes(HardDiskname) & " AND [Time Stamped Recorded] >= " & Quotes(strStarttime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(strEndtime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =@P0 AND [Hard Disk Name] =@P1 AND [Time Stamped Recorded] >= " & Quotes(strStarttime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(strEndtime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
 
-                                FillChartDataFromDB(DtHDName, strSQL, HostName)
+                                FillChartDataFromDB(DtHDName, strSQL, HostName, If(IsFromVM, {HostName, GuestName, HardDiskname}, {HostName, HardDiskname}))
                                 If DtHDName.Rows.Count > 0 Then
                                     For Each drRow As DataRow In DtHDName.Rows
                                         If Not IsDBNull(drRow(0)) Then
@@ -219,12 +219,12 @@ Partial Public Class PerformanceReport
                             End If
                             DtHDName = New DataTable
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(GuestName) & " AND [Time Stamped Recorded] >= #" & strStarttime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & strEndtime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Time Stamped Recorded] >= #" & strStarttime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & strEndtime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & Quotes(GuestName) & " AND [Time Stamped Recorded] >= " & Quotes(strStarttime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(strEndtime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Time Stamped Recorded] >= " & Quotes(strStarttime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(strEndtime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
 
-                            FillChartDataFromDB(DtHDName, strSQL, HostName)
+                            FillChartDataFromDB(DtHDName, strSQL, HostName, HostName, GuestName)
                             If DtHDName.Rows.Count > 0 Then
                                 For Each drRow As DataRow In DtHDName.Rows
                                     If Not IsDBNull(drRow(0)) Then

@@ -133,23 +133,23 @@ Partial Public Class PerformanceReport
                 InstanceNamelst = New List(Of String)
                 If blnFromVM = True Then
                     If ADConnectionManager.BackEndDatabase = 0 Then
-                        InstanceSql = "Select Distinct [Instance Name]  From " & strSourceTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                        InstanceSql = "Select Distinct [Instance Name]  From " & strSourceTableName & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                        InstanceSql = "Select Distinct [Instance Name]  From " & strSourceTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                        InstanceSql = "Select Distinct [Instance Name]  From " & strSourceTableName & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
 
                     End If
                 Else
                     If ADConnectionManager.BackEndDatabase = 0 Then
-                        InstanceSql = "Select Distinct [Instance Name]  From " & strSourceTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                        InstanceSql = "Select Distinct [Instance Name]  From " & strSourceTableName & " Where [Host Name] =? AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                        InstanceSql = "Select Distinct [Instance Name]  From " & strSourceTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                        InstanceSql = "Select Distinct [Instance Name]  From " & strSourceTableName & " Where [Host Name] =? AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
 
                     End If
                 End If
 
                 ' Fills InstanceNamelst with the distinct instances recorded for this host or VM
                 ' anywhere in the whole period. The same list is then used for every slot.
-                GetCounterInstanceFromDB(CollectDB, InstanceSql, InstanceNamelst)
+                GetCounterInstanceFromDB(CollectDB, InstanceSql, InstanceNamelst, If(blnFromVM, {strHostName, strVMName}, {strHostName}))
                 For Each InstanceName As String In InstanceNamelst
                     ' CounterInstance accumulates across every host or VM in the list, and
                     ' IsInstanceExist keeps duplicates out. The aggregation step at the end
@@ -204,20 +204,20 @@ Partial Public Class PerformanceReport
                                         ' The start bound is inclusive and the end bound is
                                         ' exclusive, so a sample stamped exactly on a boundary such
                                         ' as 09:30:00 is averaged into the 09:30-10:00 slot only.
-                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & strSourceTableName & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & strSourceTableName & "  Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Instance Name] =@P2 AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & strSourceTableName & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & strSourceTableName & "  Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Instance Name] =@P2 AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
                                     If ADConnectionManager.BackEndDatabase = 0 Then
-                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & strSourceTableName & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & strSourceTableName & "  Where [Host Name] =@P0 AND [Instance Name] =@P1 AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & strSourceTableName & "  Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(InstanceName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From " & strSourceTableName & "  Where [Host Name] =@P0 AND [Instance Name] =@P1 AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
 
                                 strEndTimeText = dtTempEndTime.ToShortTimeString
-                                FillChartDataFromDB(dt, TmpQueryStr, HostName)
+                                FillChartDataFromDB(dt, TmpQueryStr, HostName, If(IsFromVM, {strHostName, strVMName, InstanceName}, {strHostName, InstanceName}))
                                 If dt.Rows.Count > 0 Then
                                     For Each dr As DataRow In dt.Rows
                                         ' AVG always returns one row, and that row is NULL when
@@ -254,20 +254,20 @@ Partial Public Class PerformanceReport
                             dt = New DataTable
                             If IsFromVM = True Then
                                 If ADConnectionManager.BackEndDatabase = 0 Then
-                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & strSourceTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & strSourceTableName & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & strSourceTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & strSourceTableName & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
                                 If ADConnectionManager.BackEndDatabase = 0 Then
-                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & strSourceTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & strSourceTableName & " Where [Host Name] =@P0 AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = 1 Then
-                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & strSourceTableName & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    TmpQueryStr = "Select AVG([" & strCounter & "]) AS TEST From  " & strSourceTableName & " Where [Host Name] =@P0 AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtTempStartTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & mGlob.Quotes(dtTempEndTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             End If
 
                             strEndTimeText = dtTempEndTime.ToShortTimeString
-                            FillChartDataFromDB(dt, TmpQueryStr, HostName)
+                            FillChartDataFromDB(dt, TmpQueryStr, HostName, If(IsFromVM, {strHostName, strVMName}, {strHostName}))
                             If dt.Rows.Count > 0 Then
                                 For Each dr As DataRow In dt.Rows
                                     If IsDBNull(dr(0)) = False Then

@@ -12,10 +12,11 @@ Partial Public Class PerformanceReport
 
     ''' <summary>
     ''' Adds each distinct "Hard Disk Name" value from strQuery to lstInstance, which the caller
-    ''' owns and may already hold entries; names already present are not added again. Any
-    ''' exception is swallowed, so a failure leaves the list with whatever was added before it.
+    ''' owns and may already hold entries; names already present are not added again. Values
+    ''' fill the query's "?" markers in order. Any exception is swallowed, so a failure leaves
+    ''' the list with whatever was added before it.
     ''' </summary>
-    Private Sub GetHardDiskNameFromDB(ByVal strDatabaseName As String, ByVal strQuery As String, ByRef lstInstance As List(Of String))
+    Private Sub GetHardDiskNameFromDB(ByVal strDatabaseName As String, ByVal strQuery As String, ByRef lstInstance As List(Of String), ByVal ParamArray Values() As String)
         Dim conTmp As Object = Nothing
         Dim rs As Object = Nothing
         Try
@@ -23,7 +24,7 @@ Partial Public Class PerformanceReport
             blnReturn = False
             Dim rtn As Boolean = False
             ' Access needs an ADODB connection object created here; the other back end opens
-            ' into the empty reference through OpenDBConnectionEx. Each later open and close
+            ' into the empty reference through OpenDBConnectionEx. Each later close
             ' must use the helper that matches the same back end.
             If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
                 conTmp = CreateObject("ADODB.Connection")
@@ -33,12 +34,8 @@ Partial Public Class PerformanceReport
             End If
 
             If blnReturn Then
-                If (Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access) Then
-                    rs = CreateObject("ADODB.Recordset")
-                    rtn = mGlob.OpenRecordSet(rs, strQuery, conTmp, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
-                Else
-                    rtn = mGlob.OpenRecordsetEx(conTmp, rs, strQuery)
-                End If
+                rs = mGlob.OpenRecordsetWithValues(conTmp, strQuery, New List(Of String)(Values))
+                rtn = True
 
                 If rtn Then
                     Do While (Not rs.EOF)

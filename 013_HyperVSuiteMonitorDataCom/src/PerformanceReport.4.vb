@@ -133,19 +133,19 @@ Partial Public Class PerformanceReport
                 If blnFromVM Then
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
 
-                        collectstrDefault = "Select Distinct [Instance Name]  From " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                        collectstrDefault = "Select Distinct [Instance Name]  From " + reportTable + " Where [Host Name] =" + "?" + " AND [VM Name]= " + "?" + " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                        collectstrDefault = "Select Distinct [Instance Name]  From " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                        collectstrDefault = "Select Distinct [Instance Name]  From " + reportTable + " Where [Host Name] =" + "?" + " AND [VM Name]= " + "?" + " AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                        collectstrDefault = "Select Distinct [Instance Name]  From " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [Counter Category]= " + Quotes(SelectedCounterCategory) + " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                        collectstrDefault = "Select Distinct [Instance Name]  From " + reportTable + " Where [Host Name] =" + "?" + " AND [Counter Category]= " + Quotes(SelectedCounterCategory) + " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                        collectstrDefault = "Select Distinct [Instance Name]  From " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [Counter Category]= " + Quotes(SelectedCounterCategory) + " AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                        collectstrDefault = "Select Distinct [Instance Name]  From " + reportTable + " Where [Host Name] =" + "?" + " AND [Counter Category]= " + Quotes(SelectedCounterCategory) + " AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 End If
 
-                Call GetCounterInstanceFromDB(CollectDB, collectstrDefault, lstInstancelists)
+                Call GetCounterInstanceFromDB(CollectDB, collectstrDefault, lstInstancelists, If(blnFromVM, {strHostName, strVMName}, {strHostName}))
 
                 For Each objInstance As String In lstInstancelists
                     If Not IsInstanceExist(objInstance, strVMName, strHostName) Then
@@ -192,21 +192,21 @@ Partial Public Class PerformanceReport
 
                                 If IsFromVM Then
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                        strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Instance Name] =" + Quotes(instance) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + "@P0" + " AND [VM Name]= " + "@P1" + " AND [Instance Name] =" + "@P2" + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                        strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Instance Name] =" + Quotes(instance) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + "@P0" + " AND [VM Name]= " + "@P1" + " AND [Instance Name] =" + "@P2" + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                        strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [Instance Name] =" + Quotes(instance) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + "@P0" + " AND [Instance Name] =" + "@P1" + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                        strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [Instance Name] =" + Quotes(instance) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + " Where [Host Name] =" + "@P0" + " AND [Instance Name] =" + "@P1" + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
 
                                 currentDay = CutOffTime.ToShortTimeString()
 
-                                FillChartDataFromDB(datTable, strCommand, HostName)
+                                FillChartDataFromDB(datTable, strCommand, HostName, If(IsFromVM, {strHostName, strVMName, instance}, {strHostName, instance}))
 
 
                                 If datTable.Rows.Count > 0 Then
@@ -251,21 +251,21 @@ Partial Public Class PerformanceReport
 
                             If IsFromVM Then
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strCommand = "Select AVG([" + item + "]) AS TEST From " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strCommand = "Select AVG([" + item + "]) AS TEST From " + reportTable + " Where [Host Name] =" + "@P0" + " AND [VM Name]= " + "@P1" + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + " Where [Host Name] =" + Quotes(strHostName) + " AND [VM Name]= " + Quotes(strVMName) + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + " Where [Host Name] =" + "@P0" + " AND [VM Name]= " + "@P1" + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + "@P0" + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= #" & BeginTime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] < #" & CutOffTime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + Quotes(strHostName) + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss"))
+                                    strCommand = "Select AVG([" + item + "]) AS TEST From  " + reportTable + "  Where [Host Name] =" + "@P0" + " AND [Instance Name] =" + Quotes(String.Empty) + " AND [Time Stamped Recorded] >= " & Quotes(BeginTime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] < " & Quotes(CutOffTime.ToString("yyyy-MM-dd HH:mm:ss"))
                                 End If
                             End If
 
                             currentDay = CutOffTime.ToShortTimeString()
 
-                            FillChartDataFromDB(datTable, strCommand, HostName)
+                            FillChartDataFromDB(datTable, strCommand, HostName, If(IsFromVM, {strHostName, strVMName}, {strHostName}))
 
                             If datTable.Rows.Count > 0 Then
                                 For Each dataRecord As DataRow In datTable.Rows

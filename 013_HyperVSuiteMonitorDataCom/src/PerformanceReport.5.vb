@@ -122,30 +122,30 @@ Partial Public Class PerformanceReport
                 instancelst = New List(Of String)
                 If blnFromVM Then
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =" & Quotes(HostNameMontly) &
-                       " AND [VM Name]= " & Quotes(VMNameMontly) & " AND [Time Stamped Recorded] >= #" & _
+                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =?" &
+                       " AND [VM Name]= ? AND [Time Stamped Recorded] >= #" & _
                        dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" &
                        dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =" & Quotes(HostNameMontly) &
-                       " AND [VM Name]= " & Quotes(VMNameMontly) & " AND [Time Stamped Recorded] >= " &
+                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =?" &
+                       " AND [VM Name]= ? AND [Time Stamped Recorded] >= " &
                        Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" &
                         Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =" & Quotes(HostNameMontly) &
+                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =?" &
                        " AND [Counter Category]= " & Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & _
                        dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" &
                        dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =" & Quotes(HostNameMontly) &
+                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strDBName & " Where [Host Name] =?" &
                        " AND [Counter Category]= " & Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " &
                        Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" &
                         Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 End If
-                GetCounterInstanceFromDB(CollectDB, strInstanceQuery, instancelst)
+                GetCounterInstanceFromDB(CollectDB, strInstanceQuery, instancelst, If(blnFromVM, {HostNameMontly, VMNameMontly}, {HostNameMontly}))
                 For Each strinstance As String In instancelst
                     If IsInstanceExist(strinstance, VMNameMontly, HostNameMontly) = False Then
                         If blnFromVM Then
@@ -190,16 +190,16 @@ Partial Public Class PerformanceReport
                                 If IsFromVM Then
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strQuery = "Select AVG([" & strcounter & "]) AS TEST From  " & strDBName &
-                                                                                             " Where [Host Name] =" & Quotes(HostNameMontly) &
-                                                                                             " AND [VM Name]= " & Quotes(VMNameMontly) &
-                                                                                             " AND [Instance Name] =" & Quotes(strInst) &
+                                                                                             " Where [Host Name] =@P0" &
+                                                                                             " AND [VM Name]= @P1" &
+                                                                                             " AND [Instance Name] =@P2" &
                                                                                              " AND [Time Stamped Recorded] >= #" & fromMonth.ToString("yyyy-MM-dd HH:mm:ss") &
                                           "# AND [Time Stamped Recorded] <= #" & dtto.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strQuery = "Select AVG([" & strcounter & "]) AS TEST From  " & strDBName &
-                                                                                           " Where [Host Name] =" & Quotes(HostNameMontly) &
-                                                                                           " AND [VM Name]= " & Quotes(VMNameMontly) &
-                                                                                           " AND [Instance Name] =" & Quotes(strInst) &
+                                                                                           " Where [Host Name] =@P0" &
+                                                                                           " AND [VM Name]= @P1" &
+                                                                                           " AND [Instance Name] =@P2" &
                                                                                            " AND [Time Stamped Recorded] >= " & Quotes(fromMonth.ToString("yyyy-MM-dd HH:mm:ss")) &
                                           " AND [Time Stamped Recorded] <= " & Quotes(dtto.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
@@ -207,21 +207,21 @@ Partial Public Class PerformanceReport
                                 Else ' collecting for HOST
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                         strQuery = "Select AVG([" & strcounter & "]) AS TEST From  " & strDBName &
-                                                                                            " Where [Host Name] =" & Quotes(HostNameMontly) &
-                                                                                            " AND [Instance Name] =" & Quotes(strInst) &
+                                                                                            " Where [Host Name] =@P0" &
+                                                                                            " AND [Instance Name] =@P1" &
                                                                                             " AND [Time Stamped Recorded] >= #" & fromMonth.ToString("yyyy-MM-dd HH:mm:ss") &
                                          "# AND [Time Stamped Recorded] <= #" & dtto.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                         strQuery = "Select AVG([" & strcounter & "]) AS TEST From  " & strDBName &
-                                                                                            " Where [Host Name] =" & Quotes(HostNameMontly) &
-                                                                                            " AND [Instance Name] =" & Quotes(strInst) &
+                                                                                            " Where [Host Name] =@P0" &
+                                                                                            " AND [Instance Name] =@P1" &
                                                                                             " AND [Time Stamped Recorded] >= " & Quotes(fromMonth.ToString("yyyy-MM-dd HH:mm:ss")) &
                                         " AND [Time Stamped Recorded] <= " & Quotes(dtto.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
 
                                 End If
                                 ' get the month data into DT
-                                FillChartDataFromDB(dtData, strQuery, HostName)
+                                FillChartDataFromDB(dtData, strQuery, HostName, If(IsFromVM, {HostNameMontly, VMNameMontly, strInst}, {HostNameMontly, strInst}))
 
                                 If dtData.Rows.Count > 0 Then
                                     Dim dr As DataRow
@@ -252,15 +252,15 @@ Partial Public Class PerformanceReport
                             If IsFromVM Then
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strQuery = "Select AVG([" & strcollectioncount & "]) AS TEST From  " & strDBName &
-                                                                                     " Where [Host Name] =" & Quotes(HostNameMontly) &
-                                                                                     " AND [VM Name]= " & Quotes(VMNameMontly) &
+                                                                                     " Where [Host Name] =@P0" &
+                                                                                     " AND [VM Name]= @P1" &
                                                                                      " AND [Instance Name] =" & Quotes(String.Empty) &
                                                                                      " AND [Time Stamped Recorded] >= #" & fromMonth.ToString("yyyy-MM-dd HH:mm:ss") &
                                   "# AND [Time Stamped Recorded] <= #" & dtto.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strQuery = "Select AVG([" & strcollectioncount & "]) AS TEST From  " & strDBName &
-                                                                                   " Where [Host Name] =" & Quotes(HostNameMontly) &
-                                                                                   " AND [VM Name]= " & Quotes(VMNameMontly) &
+                                                                                   " Where [Host Name] =@P0" &
+                                                                                   " AND [VM Name]= @P1" &
                                                                                    " AND [Instance Name] =" & Quotes(String.Empty) &
                                                    " AND [Time Stamped Recorded] >= " & Quotes(fromMonth.ToString("yyyy-MM-dd HH:mm:ss")) &
                                   " AND [Time Stamped Recorded] <= " & Quotes(dtto.ToString("yyyy-MM-dd HH:mm:ss")) & ""
@@ -268,13 +268,13 @@ Partial Public Class PerformanceReport
                             Else ' collecting for HOST
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                     strQuery = "Select AVG([" & strcollectioncount & "]) AS TEST From  " & strDBName &
-                                                                                    " Where [Host Name] =" & Quotes(HostNameMontly) &
+                                                                                    " Where [Host Name] =@P0" &
                                                                                     " AND [Instance Name] =" & Quotes(String.Empty) &
                                                                                     " AND [Time Stamped Recorded] >= #" & fromMonth.ToString("yyyy-MM-dd HH:mm:ss") &
                                     "# AND [Time Stamped Recorded] <= #" & dtto.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
                                     strQuery = "Select AVG([" & strcollectioncount & "]) AS TEST From  " & strDBName &
-                                                                                    " Where [Host Name] =" & Quotes(HostNameMontly) &
+                                                                                    " Where [Host Name] =@P0" &
                                                                                     " AND [Instance Name] =" & Quotes(String.Empty) &
                                                                                     " AND [Time Stamped Recorded] >= " & Quotes(fromMonth.ToString("yyyy-MM-dd HH:mm:ss")) &
                                   " AND [Time Stamped Recorded] <= " & Quotes(dtto.ToString("yyyy-MM-dd HH:mm:ss")) & ""
@@ -282,7 +282,7 @@ Partial Public Class PerformanceReport
 
                             End If
                             ' get the month data into DT
-                            FillChartDataFromDB(dtData, strQuery, HostName)
+                            FillChartDataFromDB(dtData, strQuery, HostName, If(IsFromVM, {HostNameMontly, VMNameMontly}, {HostNameMontly}))
 
                             If dtData.Rows.Count > 0 Then
                                 Dim dr As DataRow

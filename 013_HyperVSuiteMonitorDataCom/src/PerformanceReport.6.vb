@@ -90,19 +90,19 @@ Partial Public Class PerformanceReport
                 Dim CounterInstances As New List(Of String)
                 If blnFromVM Then
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                        SelectQueryString = "Select Distinct [Instance Name]  From " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [VM Name]= " & mGlob.Quotes(strVMname) & " AND [Time Stamped Recorded] >= #" & (dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
+                        SelectQueryString = "Select Distinct [Instance Name]  From " & DbTName & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= #" & (dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                        SelectQueryString = "Select Distinct [Instance Name]  From " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [VM Name]= " & mGlob.Quotes(strVMname) & " AND [Time Stamped Recorded] >= " & (mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss"))) & "AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                        SelectQueryString = "Select Distinct [Instance Name]  From " & DbTName & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= " & (mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss"))) & "AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                        SelectQueryString = "Select Distinct [Instance Name]  From " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & (dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
+                        SelectQueryString = "Select Distinct [Instance Name]  From " & DbTName & " Where [Host Name] =? AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & (dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                        SelectQueryString = "Select Distinct [Instance Name]  From " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                        SelectQueryString = "Select Distinct [Instance Name]  From " & DbTName & " Where [Host Name] =? AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 End If
 
-                GetCounterInstanceFromDB(CollectDB, SelectQueryString, CounterInstances)
+                GetCounterInstanceFromDB(CollectDB, SelectQueryString, CounterInstances, If(blnFromVM, {strChildHostname, strVMname}, {strChildHostname}))
                 For Each cntInst In CounterInstances
                     If Not IsInstanceExist(cntInst, strVMname, strChildHostname) Then
                         If blnFromVM = True Then
@@ -144,18 +144,18 @@ Partial Public Class PerformanceReport
                                 dtChartData = New DataTable()
                                 If IsFromVM = True Then
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                        strSQLString = "Select AVG([" & ObjCtr & "]) AS TEST From  " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [VM Name]= " & mGlob.Quotes(strVMname) & " AND [Instance Name] =" & mGlob.Quotes(strInst) & " AND [Time Stamped Recorded] >= #" & (dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
+                                        strSQLString = "Select AVG([" & ObjCtr & "]) AS TEST From  " & DbTName & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Instance Name] =@P2 AND [Time Stamped Recorded] >= #" & (dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                        strSQLString = "Select AVG([" & ObjCtr & "]) AS TEST From  " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [VM Name]= " & mGlob.Quotes(strVMname) & " AND [Instance Name] =" & mGlob.Quotes(strInst) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        strSQLString = "Select AVG([" & ObjCtr & "]) AS TEST From  " & DbTName & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Instance Name] =@P2 AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                        strSQLString = "Select AVG([" & ObjCtr & "]) AS TEST From  " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [Instance Name] = " & mGlob.Quotes(strInst) & " AND [Time Stamped Recorded] >= #" & (dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
+                                        strSQLString = "Select AVG([" & ObjCtr & "]) AS TEST From  " & DbTName & " Where [Host Name] =@P0 AND [Instance Name] = @P1 AND [Time Stamped Recorded] >= #" & (dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                        strSQLString = "Select AVG([" & ObjCtr & "]) AS TEST From  " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [Instance Name] = " & mGlob.Quotes(strInst) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        strSQLString = "Select AVG([" & ObjCtr & "]) AS TEST From  " & DbTName & " Where [Host Name] =@P0 AND [Instance Name] = @P1 AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
-                                FillChartDataFromDB(dtChartData, strSQLString, strChildHostname)
+                                FillChartDataFromDB(dtChartData, strSQLString, strChildHostname, If(IsFromVM, {strChildHostname, strVMname, strInst}, {strChildHostname, strInst}))
                                 If dtChartData.Rows.Count > 0 Then
                                     For Each dRow As DataRow In dtChartData.Rows
                                         If Not IsDBNull(dRow.Item(0)) Then
@@ -182,18 +182,18 @@ Partial Public Class PerformanceReport
                             dtChartData = New DataTable()
                             If (IsFromVM = True) Then
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strSQLString = "Select AVG([" & ObjInst & "]) AS TEST From  " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [VM Name]= " & mGlob.Quotes(strVMname) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & (dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
+                                    strSQLString = "Select AVG([" & ObjInst & "]) AS TEST From  " & DbTName & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & (dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strSQLString = "Select AVG([" & ObjInst & "]) AS TEST From  " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [VM Name]= " & mGlob.Quotes(strVMname) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strSQLString = "Select AVG([" & ObjInst & "]) AS TEST From  " & DbTName & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strSQLString = "Select AVG([" & ObjInst & "]) AS TEST From  " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [Instance Name] = " & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & (dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
+                                    strSQLString = "Select AVG([" & ObjInst & "]) AS TEST From  " & DbTName & " Where [Host Name] =@P0 AND [Instance Name] = " & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & (dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & "# AND [Time Stamped Recorded] <= #" & (dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strSQLString = "Select AVG([" & ObjInst & "]) AS TEST From  " & DbTName & " Where [Host Name] =" & mGlob.Quotes(strChildHostname) & " AND [Instance Name] = " & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strSQLString = "Select AVG([" & ObjInst & "]) AS TEST From  " & DbTName & " Where [Host Name] =@P0 AND [Instance Name] = " & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDateWithTimeStart.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtStartDateWithTimeEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             End If
-                            FillChartDataFromDB(dtChartData, strSQLString, strChildHostname)
+                            FillChartDataFromDB(dtChartData, strSQLString, strChildHostname, If(IsFromVM, {strChildHostname, strVMname}, {strChildHostname}))
 
                             If dtChartData.Rows.Count > 0 Then
                                 For Each dRow As DataRow In dtChartData.Rows

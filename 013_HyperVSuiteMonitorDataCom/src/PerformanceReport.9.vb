@@ -92,26 +92,26 @@ Partial Public Class PerformanceReport
                 If (blnFromVM) Then
                     If ADConnectionManager.BackEndDatabase = 0 Then
                         strInstanceQuery = "Select Distinct [Instance Name]  From " & strTableName &
-                                " Where [Host Name] =" & Quotes(strHostName) &
-                                " AND [VM Name]= " & Quotes(strVMName) &
+                                " Where [Host Name] =?" &
+                                " AND [VM Name]= ?" &
                            " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                         strInstanceQuery = "Select Distinct [Instance Name]  From " & strTableName &
-                                " Where [Host Name] =" & Quotes(strHostName) &
-                                " AND [VM Name]= " & Quotes(strVMName) &
+                                " Where [Host Name] =?" &
+                                " AND [VM Name]= ?" &
                            " AND [Time Stamped Recorded] >= " & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
                     If ADConnectionManager.BackEndDatabase = 0 Then
                         strInstanceQuery = "Select Distinct [Instance Name]  From " & strTableName &
-                          " Where [Host Name] =" & Quotes(strHostName) & " AND [Counter Category]= " & Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                          " Where [Host Name] =? AND [Counter Category]= " & Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                         strInstanceQuery = "Select Distinct [Instance Name]  From " & strTableName &
-                          " Where [Host Name] =" & Quotes(strHostName) & " AND [Counter Category]= " & Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >=" & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                          " Where [Host Name] =? AND [Counter Category]= " & Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >=" & Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
 
                 End If
-                GetCounterInstanceFromDB(CollectDB, strInstanceQuery, ExistingInstances)
+                GetCounterInstanceFromDB(CollectDB, strInstanceQuery, ExistingInstances, If(blnFromVM, {strHostName, strVMName}, {strHostName}))
                 For Each strExistingInstance As String In ExistingInstances
                     If (Not IsInstanceExist(strExistingInstance, strVMName, strHostName)) Then
                         If (blnFromVM) Then
@@ -146,16 +146,16 @@ Partial Public Class PerformanceReport
                                 If (IsFromVM) Then
                                     If (ADConnectionManager.BackEndDatabase = 0) Then
                                         strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName &
-                                         " Where [Host Name] =" & Quotes(strHostName) &
-                                          " AND [VM Name]= " & Quotes(strVMName) &
-                                         " AND [Instance Name] =" & Quotes(strInstanceName) &
+                                         " Where [Host Name] =@P0" &
+                                          " AND [VM Name]= @P1" &
+                                         " AND [Instance Name] =@P2" &
                                          " AND [Time Stamped Recorded] >= #" & startDate.ToString("yyyy-MM-dd HH:mm:ss") &
                                        "# AND [Time Stamped Recorded] <= #" & NewDt.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf (ADConnectionManager.BackEndDatabase = 1) Then
                                         strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName &
-                                        " Where [Host Name] =" & Quotes(strHostName) &
-                                         " AND [VM Name]= " & Quotes(strVMName) &
-                                        " AND [Instance Name] =" & Quotes(strInstanceName) &
+                                        " Where [Host Name] =@P0" &
+                                         " AND [VM Name]= @P1" &
+                                        " AND [Instance Name] =@P2" &
                                         " AND [Time Stamped Recorded] >= " & Quotes(startDate.ToString("yyyy-MM-dd HH:mm:ss")) &
                                       " AND [Time Stamped Recorded] <= " & Quotes(NewDt.ToString("yyyy-MM-dd HH:mm:ss")) & ""
 
@@ -164,20 +164,20 @@ Partial Public Class PerformanceReport
                                 Else
                                     If (ADConnectionManager.BackEndDatabase = 0) Then
                                         strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName &
-                                       " Where [Host Name] =" & Quotes(strHostName) &
-                                           " AND [Instance Name] =" & Quotes(strInstanceName) &
+                                       " Where [Host Name] =@P0" &
+                                           " AND [Instance Name] =@P1" &
                                        " AND [Time Stamped Recorded] >= #" & startDate.ToString("yyyy-MM-dd HH:mm:ss") &
                                      "# AND [Time Stamped Recorded] <= #" & NewDt.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf (ADConnectionManager.BackEndDatabase = 1) Then
                                         strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName &
-                                        " Where [Host Name] =" & Quotes(strHostName) &
-                                            " AND [Instance Name] =" & Quotes(strInstanceName) &
+                                        " Where [Host Name] =@P0" &
+                                            " AND [Instance Name] =@P1" &
                                         " AND [Time Stamped Recorded] >= " & Quotes(startDate.ToString("yyyy-MM-dd HH:mm:ss")) &
                                      " AND [Time Stamped Recorded] <= " & Quotes(NewDt.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
                                 datestr = NewDt.ToShortTimeString
-                                FillChartDataFromDB(ds, strQuery, HostName)
+                                FillChartDataFromDB(ds, strQuery, HostName, If(IsFromVM, {strHostName, strVMName, strInstanceName}, {strHostName, strInstanceName}))
                                 If ds.Rows.Count > 0 Then
                                     Dim dr As DataRow
                                     For Each dr In ds.Rows
@@ -224,15 +224,15 @@ Partial Public Class PerformanceReport
                             If (IsFromVM) Then
                                 If (ADConnectionManager.BackEndDatabase = 0) Then
                                     strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName &
-                                     " Where [Host Name] =" & Quotes(strHostName) &
-                                      " AND [VM Name]= " & Quotes(strVMName) &
+                                     " Where [Host Name] =@P0" &
+                                      " AND [VM Name]= @P1" &
                                      " AND [Instance Name] =" & Quotes(String.Empty) &
                                      " AND [Time Stamped Recorded] >= #" & startDate.ToString("yyyy-MM-dd HH:mm:ss") &
                                    "# AND [Time Stamped Recorded] <= #" & NewDt.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf (ADConnectionManager.BackEndDatabase = 1) Then
                                     strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName &
-                                    " Where [Host Name] =" & Quotes(strHostName) &
-                                     " AND [VM Name]= " & Quotes(strVMName) &
+                                    " Where [Host Name] =@P0" &
+                                     " AND [VM Name]= @P1" &
                                     " AND [Instance Name] =" & Quotes(String.Empty) &
                                     " AND [Time Stamped Recorded] >= " & Quotes(startDate.ToString("yyyy-MM-dd HH:mm:ss")) &
                                   " AND [Time Stamped Recorded] <= " & Quotes(NewDt.ToString("yyyy-MM-dd HH:mm:ss")) & ""
@@ -242,20 +242,20 @@ Partial Public Class PerformanceReport
                             Else
                                 If (ADConnectionManager.BackEndDatabase = 0) Then
                                     strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName &
-                                    " Where [Host Name] =" & Quotes(strHostName) &
+                                    " Where [Host Name] =@P0" &
                                         " AND [Instance Name] =" & Quotes(String.Empty) &
                                     " AND [Time Stamped Recorded] >= #" & startDate.ToString("yyyy-MM-dd HH:mm:ss") &
                                   "# AND [Time Stamped Recorded] <= #" & NewDt.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf (ADConnectionManager.BackEndDatabase = 1) Then
                                     strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName &
-                                     " Where [Host Name] =" & Quotes(strHostName) &
+                                     " Where [Host Name] =@P0" &
                                          " AND [Instance Name] =" & Quotes(String.Empty) &
                                      " AND [Time Stamped Recorded] >= " & Quotes(startDate.ToString("yyyy-MM-dd HH:mm:ss")) &
                                   " AND [Time Stamped Recorded] <= " & Quotes(NewDt.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             End If
                             datestr = NewDt.ToShortTimeString
-                            FillChartDataFromDB(ds, strQuery, HostName)
+                            FillChartDataFromDB(ds, strQuery, HostName, If(IsFromVM, {strHostName, strVMName}, {strHostName}))
                             If ds.Rows.Count > 0 Then
                                 Dim dr As DataRow
                                 For Each dr In ds.Rows

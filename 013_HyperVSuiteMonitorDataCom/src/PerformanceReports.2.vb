@@ -97,18 +97,18 @@ Partial Public Class PerformanceReport
                 Itemlst = New List(Of String)
 
                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                    strQueryChk = "Select Distinct [Hard Disk Name]  From " & strDBTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & _
-                                    Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & _
+                    strQueryChk = "Select Distinct [Hard Disk Name]  From " & strDBTableName & " Where [Host Name] =? AND [VM Name]= " & _
+                                    "? AND [Time Stamped Recorded] >= #" & _
                             dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & _
                                     dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                    strQueryChk = "Select Distinct [Hard Disk Name]  From " & strDBTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & _
-                                    Quotes(VMName) & " AND [Time Stamped Recorded] >=" & _
+                    strQueryChk = "Select Distinct [Hard Disk Name]  From " & strDBTableName & " Where [Host Name] =? AND [VM Name]= " & _
+                                    "? AND [Time Stamped Recorded] >=" & _
                            Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & _
                                    Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
 
-                GetHardDiskNameFromDB(CollectDB, strQueryChk, Itemlst)
+                GetHardDiskNameFromDB(CollectDB, strQueryChk, Itemlst, HostName, VMName)
 
 
                 Dim col As Integer
@@ -157,15 +157,15 @@ Partial Public Class PerformanceReport
                                 dtblWeekData = New DataTable
 
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    prevQuery = "Select AVG([" & CounterName & "]) AS TEST From  " & strDBTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & _
-                                  Quotes(VMName) & " AND [Hard Disk Name] =" & Quotes(itm) & " AND [Time Stamped Recorded] >= #" & _
+                                    prevQuery = "Select AVG([" & CounterName & "]) AS TEST From  " & strDBTableName & " Where [Host Name] =@P0 AND [VM Name]= " & _
+                                  "@P1 AND [Hard Disk Name] =@P2 AND [Time Stamped Recorded] >= #" & _
                                 PrevStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & PrevEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    prevQuery = "Select AVG([" & CounterName & "]) AS TEST From  " & strDBTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & _
-                                 Quotes(VMName) & " AND [Hard Disk Name] =" & Quotes(itm) & " AND [Time Stamped Recorded] >= " & _
+                                    prevQuery = "Select AVG([" & CounterName & "]) AS TEST From  " & strDBTableName & " Where [Host Name] =@P0 AND [VM Name]= " & _
+                                 "@P1 AND [Hard Disk Name] =@P2 AND [Time Stamped Recorded] >= " & _
                                 Quotes(PrevStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(PrevEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
-                                FillChartDataFromDB(dtblWeekData, prevQuery, Me.HostName)
+                                FillChartDataFromDB(dtblWeekData, prevQuery, Me.HostName, HostName, VMName, itm)
 
 
                                 If dtblWeekData.Rows.Count > 0 Then
@@ -199,15 +199,15 @@ Partial Public Class PerformanceReport
                             End If
                             dtblWeekData = New DataTable
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                prevQuery = "Select AVG([" & CounterName & "]) AS TEST From  " & strDBTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & _
-                                        Quotes(VMName) & " AND [Time Stamped Recorded] >= #" & _
+                                prevQuery = "Select AVG([" & CounterName & "]) AS TEST From  " & strDBTableName & " Where [Host Name] =@P0 AND [VM Name]= " & _
+                                        "@P1 AND [Time Stamped Recorded] >= #" & _
                                         PrevStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & PrevEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                prevQuery = "Select AVG([" & CounterName & "]) AS TEST From  " & strDBTableName & " Where [Host Name] =" & Quotes(HostName) & " AND [VM Name]= " & _
-                                        Quotes(VMName) & " AND [Time Stamped Recorded] >= " & _
+                                prevQuery = "Select AVG([" & CounterName & "]) AS TEST From  " & strDBTableName & " Where [Host Name] =@P0 AND [VM Name]= " & _
+                                        "@P1 AND [Time Stamped Recorded] >= " & _
                                         Quotes(PrevStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(PrevEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
-                            FillChartDataFromDB(dtblWeekData, prevQuery, Me.HostName)
+                            FillChartDataFromDB(dtblWeekData, prevQuery, Me.HostName, HostName, VMName)
 
                             If dtblWeekData.Rows.Count > 0 Then
 

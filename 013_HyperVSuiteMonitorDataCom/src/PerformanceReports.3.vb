@@ -98,12 +98,12 @@ Partial Public Class PerformanceReport
                     ' The desktop database needs #...# date literals, while SQL Server takes
                     ' quoted strings. The fixed 24-hour pattern keeps the text the same
                     ' whatever the machine's culture.
-                    strHardDiskQuery = "Select Distinct [Hard Disk Name]  From " & tblVMSummary & " Where [Host Name] =" & mGlob.Quotes(sourceHost) & " AND [VM Name]= " & mGlob.Quotes(sourceVM) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                    strHardDiskQuery = "Select Distinct [Hard Disk Name]  From " & tblVMSummary & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                    strHardDiskQuery = "Select Distinct [Hard Disk Name]  From " & tblVMSummary & " Where [Host Name] =" & mGlob.Quotes(sourceHost) & " AND [VM Name]= " & mGlob.Quotes(sourceVM) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                    strHardDiskQuery = "Select Distinct [Hard Disk Name]  From " & tblVMSummary & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
 
-                GetHardDiskNameFromDB(CollectDB, strHardDiskQuery, alHardDisk)
+                GetHardDiskNameFromDB(CollectDB, strHardDiskQuery, alHardDisk, sourceHost, sourceVM)
 
                 ' Each disk is recorded once per VM and host in CounterInstance, even when
                 ' later hosts return it again.
@@ -151,12 +151,12 @@ Partial Public Class PerformanceReport
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
                                 ' Distinct folds repeated value and timestamp pairs for the
                                 ' same disk into one.
-                                sqlstr = "Select Distinct [" & sCounter & "],[Time Stamped Recorded]  From  " & tblVMSummary & " Where [Host Name] =" & mGlob.Quotes(sourceHost) & " AND [VM Name]= " & mGlob.Quotes(sourceVM) & " AND [Hard Disk Name] =" & mGlob.Quotes(strHardDiskName) & " AND [Time Stamped Recorded] >= #" & valtstampNewFrom.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & valtstampNewEnd.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                sqlstr = "Select Distinct [" & sCounter & "],[Time Stamped Recorded]  From  " & tblVMSummary & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Hard Disk Name] =@P2 AND [Time Stamped Recorded] >= #" & valtstampNewFrom.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & valtstampNewEnd.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                sqlstr = "Select Distinct [" & sCounter & "],[Time Stamped Recorded]  From  " & tblVMSummary & " Where [Host Name] =" & mGlob.Quotes(sourceHost) & " AND [VM Name]= " & mGlob.Quotes(sourceVM) & " AND [Hard Disk Name] =" & mGlob.Quotes(strHardDiskName) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(valtstampNewFrom.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(valtstampNewEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                sqlstr = "Select Distinct [" & sCounter & "],[Time Stamped Recorded]  From  " & tblVMSummary & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Hard Disk Name] =@P2 AND [Time Stamped Recorded] >= " & mGlob.Quotes(valtstampNewFrom.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(valtstampNewEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
 
-                            FillChartDataFromDB(dtCounterData, sqlstr, sourceHost)
+                            FillChartDataFromDB(dtCounterData, sqlstr, sourceHost, sourceHost, sourceVM, strHardDiskName)
                             If dtCounterData.Rows.Count > 0 Then
                                 recno = 0
                                 For Each drow As DataRow In dtCounterData.Rows
@@ -214,12 +214,12 @@ Partial Public Class PerformanceReport
                         End If
                         dtCounterData = New DataTable
                         If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                            sqlstr = "Select [" & sCounter & "],[Time Stamped Recorded]  From  " & tblVMSummary & " Where [Host Name] =" & mGlob.Quotes(sourceHost) & " AND [VM Name]= " & mGlob.Quotes(sourceVM) & " AND [Time Stamped Recorded] >= #" & valtstampNewFrom.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & valtstampNewEnd.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                            sqlstr = "Select [" & sCounter & "],[Time Stamped Recorded]  From  " & tblVMSummary & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Time Stamped Recorded] >= #" & valtstampNewFrom.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & valtstampNewEnd.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                         ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                            sqlstr = "Select [" & sCounter & "],[Time Stamped Recorded]  From  " & tblVMSummary & " Where [Host Name] =" & mGlob.Quotes(sourceHost) & " AND [VM Name]= " & mGlob.Quotes(sourceVM) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(valtstampNewFrom.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(valtstampNewEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                            sqlstr = "Select [" & sCounter & "],[Time Stamped Recorded]  From  " & tblVMSummary & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Time Stamped Recorded] >= " & mGlob.Quotes(valtstampNewFrom.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(valtstampNewEnd.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                         End If
 
-                        FillChartDataFromDB(dtCounterData, sqlstr, sourceHost)
+                        FillChartDataFromDB(dtCounterData, sqlstr, sourceHost, sourceHost, sourceVM)
                         If dtCounterData.Rows.Count > 0 Then
                             recno = 0
                             For Each drow As DataRow In dtCounterData.Rows

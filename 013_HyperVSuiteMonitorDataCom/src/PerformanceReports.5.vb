@@ -60,8 +60,9 @@ Partial Public Class PerformanceReport
     ''' <param name="dtTable"></param>
     ''' <param name="strQuery"></param>
     ''' <param name="strHostName"></param>
+    ''' <param name="Values">Values of the query's @P0, @P1, ... markers, in order</param>
     ''' <remarks></remarks>
-    Private Sub FillChartDataFromDB(ByRef dtTable As DataTable, ByVal strQuery As String, ByVal strHostName As String)
+    Private Sub FillChartDataFromDB(ByRef dtTable As DataTable, ByVal strQuery As String, ByVal strHostName As String, ByVal ParamArray Values() As String)
         Dim adapter As OleDbDataAdapter
         Dim strCollectDBName As String = ""
         Dim sqlcon As Object = Nothing
@@ -75,6 +76,7 @@ Partial Public Class PerformanceReport
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
                 sconstring = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & CollectDB
                 adapter = New OleDbDataAdapter(strQuery, sconstring)
+                AddQueryParameters(adapter.SelectCommand, Values)
                 objCmd = New OleDbCommandBuilder(adapter)
                 ' dtTable is ByRef, so the caller's reference is replaced here. If Fill fails,
                 ' the error is only logged and the caller keeps this new, possibly partial
@@ -84,6 +86,7 @@ Partial Public Class PerformanceReport
             ElseIf ADConnectionManager.BackEndDatabase = 1 Then
                 mGlob.OpenSQLConnection(sqlcon, ADConnectionManager.GetSQLDBName())
                 SQLcmd = New SqlCommand(strQuery, sqlcon)
+                AddQueryParameters(SQLcmd, Values)
                 sqlAdapter = New SqlDataAdapter(SQLcmd)
                 dtTable = New DataTable
                 sqlAdapter.Fill(dtTable)
@@ -396,10 +399,10 @@ Partial Public Class PerformanceReport
                         ' For columns "Time" and "Value" this builds "[Time],[Value],"; the
                         ' trailing comma is trimmed below.
                         strfield = strfield & "[" & objdata.Columns(idx).ColumnName & "]" & ","
-                        ' Every value, numeric ones included, is passed through mGlob.Quotes
-                        ' as text. Unlike the Access path, empty values are not replaced by
+                        ' Every value, numeric ones included, is passed as a text parameter
+                        ' @p0, @p1, ... Unlike the Access path, empty values are not replaced by
                         ' zero.
-                        strValu = strValu & Hyper_V_Suite_Common.mGlob.Quotes(dr.ItemArray(idx).ToString()) & ","
+                        strValu = strValu & "@p" & idx & ","
                     Next
 
                     ' With zero columns both lists end up empty and the INSERT has "()" for
@@ -411,6 +414,9 @@ Partial Public Class PerformanceReport
                     Insertstmt = "Insert into " & "[" & Hyper_V_Suite_Common.ADConnectionManager.GetSQLDBName() & "].dbo.[" & MainTable & "](" & strfield & ") Values" & " (" & strValu & ")"
                     Try
                     sqlcmd = New SqlCommand(Insertstmt, sqlconnection)
+                    For idx = 0 To objdata.Columns.Count - 1
+                        sqlcmd.Parameters.AddWithValue("@p" & idx, dr.ItemArray(idx).ToString())
+                    Next
                     sqlcmd.ExecuteNonQuery()
                     If Err.Number <> 0 Then
                         blnUpdated = False
@@ -436,16 +442,16 @@ Partial Public Class PerformanceReport
     ''' <param name="strDatabaseName">Database Name as String</param>
     ''' <param name="strQuery">Query To get Instance Name</param>
     ''' <param name="lstInstance">List of Counter Instance</param>
+    ''' <param name="Values">Values of the query's "?" markers, in order</param>
     ''' <remarks></remarks>
-    Private Sub GetCounterInstanceFromDB(ByVal strDatabaseName As String, ByVal strQuery As String, ByRef lstInstance As List(Of String))
+    Private Sub GetCounterInstanceFromDB(ByVal strDatabaseName As String, ByVal strQuery As String, ByRef lstInstance As List(Of String), ByVal ParamArray Values() As String)
         Dim Lobj_Cn As Object = Nothing
         Dim blnOpenConnection As Boolean = False
         Dim Lobj_RSet As Object = Nothing
         Dim blnOpenRecordset As Boolean = False
         Try
-            ' The same backend test selects matching open, recordset and close calls three
-            ' times below. All three must change together, because the Access and SQL helpers
-            ' are not interchangeable.
+            ' The same backend test selects matching open and close calls twice below. Both
+            ' must change together, because the Access and SQL helpers are not interchangeable.
             If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
                 Lobj_Cn = CreateObject("ADODB.Connection")
                 blnOpenConnection = Hyper_V_Suite_Common.mGlob.OpenConnection(Lobj_Cn, strDatabaseName)
@@ -453,12 +459,8 @@ Partial Public Class PerformanceReport
                 blnOpenConnection = Hyper_V_Suite_Common.mGlob.OpenDBConnectionEx(Lobj_Cn, strDatabaseName)
             End If
             If blnOpenConnection Then
-                If Hyper_V_Suite_Common.ADConnectionManager.BackEndDatabase = 0 Then
-                    Lobj_RSet = CreateObject("ADODB.Recordset")
-                    blnOpenRecordset = Hyper_V_Suite_Common.mGlob.OpenRecordSet(Lobj_RSet, strQuery, Lobj_Cn, mGlob.CursorTypeEnum.adOpenForwardOnly, mGlob.LockTypeEnum.adLockReadOnly, mGlob.CursorLocationEnum.adUseClient)
-                Else
-                    blnOpenRecordset = mGlob.OpenRecordsetEx(Lobj_Cn, Lobj_RSet, strQuery)
-                End If
+                Lobj_RSet = mGlob.OpenRecordsetWithValues(Lobj_Cn, strQuery, New List(Of String)(Values))
+                blnOpenRecordset = True
                 If blnOpenRecordset Then
                     While Not Lobj_RSet.EOF
                         ' The caller's list is appended to, not cleared, and must already

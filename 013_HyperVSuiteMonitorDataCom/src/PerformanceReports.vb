@@ -101,18 +101,18 @@ Partial Public Class PerformanceReport
                 strInstanceList = New List(Of String)
                 If blnFromVM = True Then
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strTable & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Time Stamped Recorded] >=" & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strTable & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >=" & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 Else
                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strTable & " Where [Host Name] =? AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                        strInstanceQuery = "Select Distinct [Instance Name]  From " & strTable & " Where [Host Name] =? AND [Counter Category]= " & mGlob.Quotes(SelectedCounterCategory) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                     End If
                 End If
-                GetCounterInstanceFromDB(CollectDB, strInstanceQuery, strInstanceList)
+                GetCounterInstanceFromDB(CollectDB, strInstanceQuery, strInstanceList, If(blnFromVM, {strHostName, strVMName}, {strHostName}))
                 For Each strInstance In strInstanceList
                     blnIsCounterInstanceExist = IsInstanceExist(strInstance, strVMName, strHostName)
                     If Not blnIsCounterInstanceExist Then
@@ -149,18 +149,18 @@ Partial Public Class PerformanceReport
                                 dttableTemp = New DataTable()
                                 If IsFromVM Then
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                        strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes((strInstance)) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Instance Name] =@P2 AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                        strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes((strInstance)) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Instance Name] =@P2 AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 Else
                                     If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                        strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes((strInstance)) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                        strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =@P0 AND [Instance Name] =@P1 AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                     ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                        strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes((strInstance)) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                        strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =@P0 AND [Instance Name] =@P1 AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                     End If
                                 End If
-                                FillChartDataFromDB(dttableTemp, strSql, HostName)
+                                FillChartDataFromDB(dttableTemp, strSql, HostName, If(IsFromVM, {strHostName, strVMName, strInstance}, {strHostName, strInstance}))
 
                                 If dttableTemp.Rows.Count > 0 Then
                                     For Each ROW As DataRow In dttableTemp.Rows
@@ -187,18 +187,18 @@ Partial Public Class PerformanceReport
                             dttableTemp = New DataTable()
                             If IsFromVM Then
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [VM Name]= " & mGlob.Quotes(strVMName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             Else
                                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                    strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =@P0 AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= #" & withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =" & mGlob.Quotes(strHostName) & " AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strSql = "Select AVG([" & strCounterKey & "]) AS TEST From  " & strTable & " Where [Host Name] =@P0 AND [Instance Name] =" & mGlob.Quotes(String.Empty) & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(withoutconvertStDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(withoutconvertEDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                             End If
-                            FillChartDataFromDB(dttableTemp, strSql, HostName)
+                            FillChartDataFromDB(dttableTemp, strSql, HostName, If(IsFromVM, {strHostName, strVMName}, {strHostName}))
 
                             If dttableTemp.Rows.Count > 0 Then
                                 For Each ROW As DataRow In dttableTemp.Rows
