@@ -397,6 +397,8 @@ ErrorHandler:
                     End If
 
                 End If
+
+                CloseSQLConnection(lobj_SQLConnection, False)
             End If
 
         Catch ex As Exception
