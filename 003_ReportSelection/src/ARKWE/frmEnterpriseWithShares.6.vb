@@ -43,8 +43,8 @@ Partial Public Class frmEnterpriseWithShares
 
             If booResult Then
 
-                ' The counter is a Short, so more than 32767 nodes raises an overflow. The empty
-                ' Catch then ends the method without any log entry.
+                ' The counter is a Short, so more than 32767 nodes raises an overflow. The Catch
+                ' hands it on to the caller, which logs it and leaves the dialog open.
                 For intLoop = 0 To trvComputers.Nodes.Count - 1
                     strReportName = trvComputers.Nodes(intLoop).name
 
@@ -97,13 +97,14 @@ Partial Public Class frmEnterpriseWithShares
                 Next intLoop
             End If
         Catch
+            Throw
         End Try
     End Sub
 
     ''' <summary>
     ''' This works like RebuildHostListFromNodes, but the hosts come from strServerList. An empty
-    ''' list only clears each report's rows, and a Nothing list makes For Each fail, which the empty
-    ''' Catch hides.
+    ''' list only clears each report's rows, and a Nothing list makes For Each fail, which the Catch
+    ''' hands on to the caller.
     ''' </summary>
     Private Sub SaveHostListForReport(ByRef trvComputers As Object, ByRef strEnumObjectType As String, ByRef strServerList As List(Of String))
         'Thios functioin is used to add the information in tblhostsListForobjectEnum table using TreeView Arguments.
@@ -171,6 +172,7 @@ Partial Public Class frmEnterpriseWithShares
                 SaveReportHostInputOption(strReportName, Nothing, True, AppConstants.HostInputOption2.HostInputOptionFromNetwork, Nothing, CType(0, AppConstants.ScanProfileType2))
             End If
         Catch
+            Throw
         End Try
     End Sub
 
