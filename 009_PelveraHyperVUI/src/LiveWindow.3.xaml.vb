@@ -173,14 +173,25 @@ Partial Public Class LiveWindow
 
                 End If
 
-                ' Network checkboxes are never pre-checked from lstCounterCategory; every box
-                ' here starts unchecked.
                 For Each kvp As KeyValuePair(Of String, String) In NetworkObjectused
 
                     Dim StackP As New StackPanel
                     StackP.Orientation = Orientation.Horizontal
 
                     Dim Counters As New CheckBox
+
+                    Try
+                        Dim exists As Object = (From a In lstCounterCategory Where a.HostName = strHostName _
+                                                                  And a.CounterCategory = categoryName _
+                                                                  And a.Attributes = "Host Network" _
+                                                                  And a.CounterName = kvp.Key).ToList
+
+                        If exists.count > 0 Then
+                            Counters.IsChecked = True
+                        End If
+                    Catch ex As Exception
+                        WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetPerformanceCOunterForHost-Checked")
+                    End Try
 
                     AddHandler Counters.Checked, AddressOf Me.Counter_Checked
                     AddHandler Counters.Unchecked, AddressOf Me.Counter_Unchecked

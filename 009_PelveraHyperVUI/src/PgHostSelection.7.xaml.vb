@@ -79,7 +79,7 @@ Partial Public Class PgHostSelection
                     ' This lookup has no local Try. A failure here is caught by the outer handler,
                     ' which ends the list at this counter.
                     If lstCounterCategory.Count > 0 Then
-                        Dim xx = (From ct In lstCounterCategory Where ct.CounterName = counter.CounterName).ToList()
+                        Dim xx = (From ct In lstCounterCategory Where ct.CounterCategory = category AndAlso ct.CounterName = counter.CounterName).ToList()
                         If xx.Count > 0 Then
                             chk.IsChecked = True
                         End If
@@ -117,12 +117,17 @@ Partial Public Class PgHostSelection
                     Next
                 End If
 
-                ' Unlike the other branches, network boxes are never pre-ticked from
-                ' lstCounterCategory.
                 For Each kvp As KeyValuePair(Of String, String) In nicDic
                     Dim sp As New StackPanel
                     sp.Orientation = System.Windows.Controls.Orientation.Horizontal
                     Dim chk As New CheckBox
+                    Try
+                        Dim xx = (From ct In lstCounterCategory Where ct.CounterCategory = "Network Interface" AndAlso ct.CounterName = kvp.Key).ToList()
+                        If xx.count > 0 Then
+                            chk.IsChecked = True
+                        End If
+                    Catch ex As Exception
+                    End Try
                     AddHandler chk.Checked, AddressOf chkAutoAdded_OnChecked
                     AddHandler chk.Unchecked, AddressOf chkAutoAdded_OnUnchecked
                     chk.Margin = New Thickness(4)
@@ -160,7 +165,7 @@ Partial Public Class PgHostSelection
                     sp.Orientation = System.Windows.Controls.Orientation.Horizontal
                     Dim chk As New CheckBox
                     Try
-                        Dim xx = (From ct In lstCounterCategory Where ct.CounterName = kvp.Key).ToList()
+                        Dim xx = (From ct In lstCounterCategory Where ct.CounterCategory = "LogicalDisk" AndAlso ct.CounterName = kvp.Key).ToList()
                         If xx.count > 0 Then
                             chk.IsChecked = True
                         End If

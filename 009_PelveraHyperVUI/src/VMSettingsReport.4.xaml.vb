@@ -122,11 +122,11 @@ Partial Public Class VMSettingsReport
                         ' other mode nothing is enumerated.
                         If (ADConnectionManager.EnumerationMode = ADEnumerationMode.Domain) Then
                             tskHosts = Task.Factory.StartNew(Sub()
-                                                                 MarkNoHost(nodHost)
+                                                                 Me.Dispatcher.Invoke(New Action(Sub() MarkNoHost(nodHost)))
                                                              End Sub)
                         ElseIf (ADConnectionManager.EnumerationMode = ADEnumerationMode.Computers) Then
                             tskHosts = Task.Factory.StartNew(Sub()
-                                                                 MarkNoHost(nodHost)
+                                                                 Me.Dispatcher.Invoke(New Action(Sub() MarkNoHost(nodHost)))
                                                              End Sub)
                         End If
                     Else

@@ -76,7 +76,7 @@ Partial Public Class WCounterSelection
     ''' <summary>List to store already expanded tree nodes</summary>
     Public AlreadyExpandedList As New List(Of TreeViewItem)
 
-    ''' <summary>Dictionary to store the Host Counters Name and Description</summary>
+    ''' <summary>Dictionary to store the Host Counters, keyed "category|counter name", with the box's tag as value</summary>
     Public HostCounters As New Dictionary(Of String, String)
 
     ''' <summary>Dictionary of hosts passed to the Apply To form</summary>
@@ -539,7 +539,7 @@ Partial Public Class WCounterSelection
                     ' counter already in HostCounters does not raise chkHostCounter_Checked or
                     ' change the description box. Every builder in this class keeps this
                     ' order.
-                    If HostCounters.ContainsKey(key) Then
+                    If HostCounters.ContainsKey(strCounterType & "|" & key) Then
                         chkItem.IsChecked = True
                     End If
 
@@ -567,7 +567,7 @@ Partial Public Class WCounterSelection
                     tmp11 = New StackPanel
                     tmp11.Orientation = Orientation.Horizontal
                     chkItem = New CheckBox
-                    If HostCounters.ContainsKey(key.Key) Then
+                    If HostCounters.ContainsKey("Hyper-V Hypervisor Virtual Processor|" & key.Key) Then
                         chkItem.IsChecked = True
                     End If
 
@@ -592,7 +592,7 @@ Partial Public Class WCounterSelection
                     tmp11 = New StackPanel
                     tmp11.Orientation = Orientation.Horizontal
                     chkItem = New CheckBox
-                    If HostCounters.ContainsKey(key.Key) Then
+                    If HostCounters.ContainsKey("Hyper-V Virtual Network Adapter|" & key.Key) Then
                         chkItem.IsChecked = True
                     End If
 
@@ -616,7 +616,7 @@ Partial Public Class WCounterSelection
                     tmp11 = New StackPanel
                     tmp11.Orientation = Orientation.Horizontal
                     chkItem = New CheckBox
-                    If HostCounters.ContainsKey(key.Key) Then
+                    If HostCounters.ContainsKey("Hyper-V Virtual Storage Device|" & key.Key) Then
                         chkItem.IsChecked = True
                     End If
 
@@ -663,7 +663,7 @@ Partial Public Class WCounterSelection
                     tmp11 = New StackPanel
                     tmp11.Orientation = Orientation.Horizontal
                     chkItem = New CheckBox
-                    If HostCounters.ContainsKey(key.Key) Then
+                    If HostCounters.ContainsKey("Memory|" & key.Key) Then
                         chkItem.IsChecked = True
                     End If
 
@@ -693,7 +693,7 @@ Partial Public Class WCounterSelection
                     tmp11 = New StackPanel
                     tmp11.Orientation = Orientation.Horizontal
                     chkItem = New CheckBox
-                    If HostCounters.ContainsKey(key.Key) Then
+                    If HostCounters.ContainsKey("Processor|" & key.Key) Then
                         chkItem.IsChecked = True
                     End If
 
@@ -719,7 +719,7 @@ Partial Public Class WCounterSelection
                     tmp11 = New StackPanel
                     tmp11.Orientation = Orientation.Horizontal
                     chkItem = New CheckBox
-                    If HostCounters.ContainsKey(key.Key) Then
+                    If HostCounters.ContainsKey("Network Interface|" & key.Key) Then
                         chkItem.IsChecked = True
                     End If
 
@@ -738,9 +738,8 @@ Partial Public Class WCounterSelection
             ElseIf strCounterCategory = "LogicalDisk" Then
                 Dim FirstDictionary As New Dictionary(Of String, String)
                 FirstDictionary.Add("% Free Space", "% Free Space is the percentage of total usable space on the selected logical disk drive that was free.")
-                ' "% Idle Time" is also in the Processor list. Because HostCounters is keyed
-                ' by name only, both boxes share one entry. A box built while the name is
-                ' selected starts checked, and unchecking either box removes the shared entry.
+                ' "% Idle Time" is also in the Processor list. HostCounters is keyed by
+                ' category and name, so each box keeps its own entry.
                 FirstDictionary.Add("% Idle Time", "% Idle Time reports the percentage of time during the sample interval that the disk was idle.")
                 FirstDictionary.Add("Avg. Disk sec/Read", "Avg. Disk sec/Read is the average time, in seconds, of a read of data from the disk.")
                 FirstDictionary.Add("Avg. Disk sec/Write", "Avg. Disk sec/Write is the average time, in seconds, of a write of data to the disk.")
@@ -749,7 +748,7 @@ Partial Public Class WCounterSelection
                     tmp11 = New StackPanel
                     tmp11.Orientation = Orientation.Horizontal
                     chkItem = New CheckBox
-                    If HostCounters.ContainsKey(key.Key) Then
+                    If HostCounters.ContainsKey("LogicalDisk|" & key.Key) Then
                         chkItem.IsChecked = True
                     End If
                     AddHandler chkItem.Checked, AddressOf chkHostCounter_Checked
@@ -795,7 +794,7 @@ Partial Public Class WCounterSelection
                     tmp11 = New StackPanel
                     tmp11.Orientation = Orientation.Horizontal
                     chkItem = New CheckBox
-                    If HostCounters.ContainsKey(objHostCounter.CounterName) Then
+                    If HostCounters.ContainsKey("Memory|" & objHostCounter.CounterName) Then
                         chkItem.IsChecked = True
                     End If
                     AddHandler chkItem.Checked, AddressOf chkHostCounter_Checked
@@ -827,7 +826,7 @@ Partial Public Class WCounterSelection
                     tmp11 = New StackPanel
                     tmp11.Orientation = Orientation.Horizontal
                     chkItem = New CheckBox
-                    If HostCounters.ContainsKey(objHostCounter.CounterName) Then
+                    If HostCounters.ContainsKey("Processor|" & objHostCounter.CounterName) Then
                         chkItem.IsChecked = True
                     End If
                     AddHandler chkItem.Checked, AddressOf chkHostCounter_Checked
@@ -866,7 +865,7 @@ Partial Public Class WCounterSelection
                     tmp11 = New StackPanel
                     tmp11.Orientation = Orientation.Horizontal
                     chkItem = New CheckBox
-                    If HostCounters.ContainsKey(key.Key) Then
+                    If HostCounters.ContainsKey("Network Interface|" & key.Key) Then
                         chkItem.IsChecked = True
                     End If
                     AddHandler chkItem.Checked, AddressOf chkHostCounter_Checked
@@ -905,7 +904,7 @@ Partial Public Class WCounterSelection
                     tmp11 = New StackPanel
                     tmp11.Orientation = Orientation.Horizontal
                     chkItem = New CheckBox
-                    If HostCounters.ContainsKey(key.Key) Then
+                    If HostCounters.ContainsKey("LogicalDisk|" & key.Key) Then
                         chkItem.IsChecked = True
                     End If
                     AddHandler chkItem.Checked, AddressOf chkHostCounter_Checked
@@ -989,7 +988,7 @@ Partial Public Class WCounterSelection
                 tmp11.Orientation = Orientation.Horizontal
                 chkItem = New CheckBox
 
-                If HostCounters.ContainsKey(key.Key) Then
+                If HostCounters.ContainsKey(strCounterCategory & "|" & key.Key) Then
                     chkItem.IsChecked = True
                 End If
                 AddHandler chkItem.Checked, AddressOf chkHostCounter_Checked
@@ -1058,7 +1057,7 @@ Partial Public Class WCounterSelection
                 tmp11 = New StackPanel
                 tmp11.Orientation = Orientation.Horizontal
                 chkItem = New CheckBox
-                If HostCounters.ContainsKey(key.Key) Then
+                If HostCounters.ContainsKey(strCounterCategory & "|" & key.Key) Then
                     chkItem.IsChecked = True
                 End If
                 AddHandler chkItem.Checked, AddressOf chkHostCounter_Checked
@@ -1116,7 +1115,7 @@ Partial Public Class WCounterSelection
                 tmp11.Orientation = Orientation.Horizontal
                 chkItem = New CheckBox
 
-                If HostCounters.ContainsKey(key.Key) Then
+                If HostCounters.ContainsKey(strCounterCategory & "|" & key.Key) Then
                     chkItem.IsChecked = True
                 End If
                 AddHandler chkItem.Checked, AddressOf chkHostCounter_Checked
@@ -1171,7 +1170,7 @@ Partial Public Class WCounterSelection
                 tmp11.Orientation = Orientation.Horizontal
                 chkItem = New CheckBox
 
-                If HostCounters.ContainsKey(key.Key) Then
+                If HostCounters.ContainsKey(strCounterCategory & "|" & key.Key) Then
                     chkItem.IsChecked = True
                 End If
                 AddHandler chkItem.Checked, AddressOf chkHostCounter_Checked
@@ -1217,11 +1216,10 @@ Partial Public Class WCounterSelection
         strCounterValue = CStr(chkClickedCheckbox.Content)
 
         If chkClickedCheckbox.IsChecked.GetValueOrDefault() = True Then
-            ' The key is the counter name alone, and the value is the whole tag. If the same
-            ' name was already selected from another category, the earlier tag is kept,
-            ' although this box's description is still shown.
-            If Not HostCounters.ContainsKey(CStr(chkClickedCheckbox.Content)) Then
-                HostCounters.Add(strCounterValue, strSelectedTag)
+            ' The key is "category|counter name", and the value is the whole tag, so the same
+            ' name under two categories is kept as two entries.
+            If Not HostCounters.ContainsKey(lstCounter(0) & "|" & strCounterValue) Then
+                HostCounters.Add(lstCounter(0) & "|" & strCounterValue, strSelectedTag)
             End If
             ' Only the text between the third and any fourth "|" is shown. For example, a tag
             ' "Memory|S|Host Memory|A|B" shows "A".
@@ -1230,8 +1228,7 @@ Partial Public Class WCounterSelection
     End Sub
 
     ''' <summary>
-    ''' Removes the counter by name and clears the description. This also drops the selection
-    ''' for any other box with the same name.
+    ''' Removes the counter by category and name and clears the description.
     ''' </summary>
     Private Sub chkHostCounter_UnChecked(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim chkClickedCheckbox As New CheckBox
@@ -1243,8 +1240,8 @@ Partial Public Class WCounterSelection
         strCounterValue = CStr(chkClickedCheckbox.Content)
 
         If chkClickedCheckbox.IsChecked = False Then
-            If HostCounters.ContainsKey(CStr(chkClickedCheckbox.Content)) Then
-                HostCounters.Remove(strCounterValue)
+            If HostCounters.ContainsKey(strSelectedTag.Split("|"c)(0) & "|" & strCounterValue) Then
+                HostCounters.Remove(strSelectedTag.Split("|"c)(0) & "|" & strCounterValue)
             End If
             txtDescription.Text = ""
         End If

@@ -178,11 +178,11 @@ Public Class pgMonitorSelection
                 dtrCounter = CounterTable.Select(strfilter)
                 If dtrCounter.Length > 0 Then
                     For Each drrCounter As DataRow In dtrCounter
-                        ' Each key is the CounterVariable, and each value is
-                        ' "CounterName|HostName|Attributes", which the listview methods split back
-                        ' apart. A duplicate CounterVariable makes Add throw. The catch logs it,
-                        ' and the counters added before it stay in the dictionary.
-                        lstCounter.Add(drrCounter("CounterVariable").ToString, drrCounter("CounterName").ToString & "|" & drrCounter("HostName").ToString & "|" & drrCounter("Attributes").ToString)
+                        ' Each key is "CounterName|CounterVariable", as WCounterSelection keys its
+                        ' boxes, and each value is "CounterName|HostName|Attributes", which the
+                        ' listview methods split back apart. A duplicate key makes Add throw. The
+                        ' catch logs it, and the counters added before it stay in the dictionary.
+                        lstCounter.Add(drrCounter("CounterName").ToString & "|" & drrCounter("CounterVariable").ToString, drrCounter("CounterName").ToString & "|" & drrCounter("HostName").ToString & "|" & drrCounter("Attributes").ToString)
                     Next
                 End If
             End If
@@ -203,7 +203,7 @@ Public Class pgMonitorSelection
                 dtrCounter = CounterTable.Select(strfilter)
                 If dtrCounter.Length > 0 Then
                     For Each drrCounter As DataRow In dtrCounter
-                        lstCounter.Add(drrCounter("CounterVariable").ToString, drrCounter("CounterName").ToString & "|" & drrCounter("HostName").ToString & "|" & drrCounter("Attributes").ToString)
+                        lstCounter.Add(drrCounter("CounterName").ToString & "|" & drrCounter("CounterVariable").ToString, drrCounter("CounterName").ToString & "|" & drrCounter("HostName").ToString & "|" & drrCounter("Attributes").ToString)
                     Next
                 End If
             End If
@@ -419,8 +419,8 @@ Public Class pgMonitorSelection
                     strCounterCaption = strCounter.Split("|"c)
                     ' Rows.Add is positional, so CounterTable's columns must be in the order
                     ' HostName, VMName, CounterName, CounterVariable, Attributes. The value
-                    ' "CPU|HV01|x" under key "k1" becomes the row ("HV01", "", "CPU", "k1", "x").
-                    CounterTable.Rows.Add(strCounterCaption(1), "", strCounterCaption(0), CounterID, strCounterCaption(2))
+                    ' "CPU|HV01|x" under key "CPU|k1" becomes the row ("HV01", "", "CPU", "k1", "x").
+                    CounterTable.Rows.Add(strCounterCaption(1), "", strCounterCaption(0), CounterID.Substring(strCounterCaption(0).Length + 1), strCounterCaption(2))
                 Next
                 strfilter = "HostName ='" & Host & "' AND VMName ='" & String.Empty & "'"
                 dtrPerfCounter = CounterTable.Select(strfilter)
@@ -497,7 +497,7 @@ Public Class pgMonitorSelection
                     strCounterCaption = strCounter.Split("|"c)
                     ' VMName is set to the VM argument, while HostName still comes from the dialog
                     ' value.
-                    CounterTable.Rows.Add(strCounterCaption(1), VM, strCounterCaption(0), CounterID, strCounterCaption(2))
+                    CounterTable.Rows.Add(strCounterCaption(1), VM, strCounterCaption(0), CounterID.Substring(strCounterCaption(0).Length + 1), strCounterCaption(2))
                 Next
                 strfilter = "HostName ='" & Me.SelectedHost & "' AND VMName ='" & VM.Replace("'", "''") & "'"
                 dtrPerfCounter = CounterTable.Select(strfilter)
