@@ -52,6 +52,30 @@ Public Class ProfileTests
         End Using
     End Sub
 
+    ''' <summary>A second import whose file dialog is cancelled reads no file.</summary>
+    <Fact>
+    Public Sub ACancelledImportReadsNoFile()
+        Using data As New DataFolder()
+            Dim list As String = Path.Combine(data.UserData, "shares.txt")
+            File.WriteAllText(list, "\\fs01\finance")
+            Dim count As Integer = -1
+            DataFolder.WhenOpen(Of frmShareProfile)(Sub(f)
+                                                        ' The file of an earlier import.
+                                                        GetType(frmShareProfile).GetField("mstrFilePath", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(f, list)
+                                                        ' Cancels the file dialog (and any window opened after it).
+                                                        Dim closer As New Timer With {.Interval = 100}
+                                                        AddHandler closer.Tick, Sub() If Form.ActiveForm IsNot Nothing AndAlso Form.ActiveForm IsNot f Then Form.ActiveForm.Close()
+                                                        closer.Start()
+                                                        f.cmdImportFolderUNCPathFromFile.PerformClick()
+                                                        closer.Stop()
+                                                        count = f.lvwFolders.Items.Count
+                                                        f.Close()
+                                                    End Sub)
+            NewShareDialog(data).ShowDialog()
+            Assert.Equal(0, count)
+        End Using
+    End Sub
+
     Private Shared Function Accounts(ByVal data As DataFolder) As UserProfile
         Return New UserProfile With {.AppPath = data.UserData, .ErrorLogFileName = Path.Combine(data.UserData, "ARKWEErrorLog.Log")}
     End Function

@@ -25,6 +25,14 @@ Public Class SharePickerTests
         Return result
     End Function
 
+    ''' <summary>Runs a statement on one of the data folder's stores.</summary>
+    Private Shared Sub Execute(ByVal store As String, ByVal sql As String)
+        Dim cn As Object = CreateObject("ADODB.Connection")
+        cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & New WelraTor.DataHandler().DbName(store))
+        cn.Execute(sql)
+        cn.Close()
+    End Sub
+
     <Fact>
     Public Sub OpensAndCancelClosesIt()
         Using data As New DataFolder()
@@ -40,6 +48,19 @@ Public Class SharePickerTests
             ' list is read through NetAPI, which cannot run here and is logged.
             Assert.Equal({"Scan Profiles (Computers)"}, picker.tvwEnterprise.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
             Assert.Contains("GetDomainList", data.Log)
+        End Using
+    End Sub
+
+    ''' <summary>A domain already in the domain list is drawn in the tree.</summary>
+    <Fact>
+    Public Sub AListedDomainIsDrawnInTheTree()
+        Using data As New DataFolder()
+            Call New WelraTor.DataHandler With {.GStr_Path = data.UserData & "\"}.CheckDb("DomainList")
+            Execute("DomainList", "Insert into tblDomains (DomainName) values ('ARKWE')")
+            Using picker As New NorbeVo.frmEnterpriseWithShare With {.gobjReportInfo = PermissionSearch()}
+                picker.FillTreeWithDomainsEX(picker.tvwEnterprise, False, False, "unchecked", False)
+                Assert.True(picker.tvwEnterprise.Nodes.ContainsKey("ARKWE"))
+            End Using
         End Using
     End Sub
 
@@ -90,6 +111,22 @@ Public Class SharePickerTests
                 Next
             End Using
             Assert.Equal({"SRV03"}, TempScheduleRows("Select [Host Name] from [tblDomainSummaryHostsList] where DomainName = 'ARKWE'"))
+        End Using
+    End Sub
+
+    ''' <summary>A scheduled domain scanned host by host checks its stored hosts in the tree.</summary>
+    <Fact>
+    Public Sub AScheduledDomainChecksItsStoredHosts()
+        Using data As New DataFolder()
+            Using picker As New NorbeVo.frmEnterpriseWithShare With {.gobjReportInfo = PermissionSearch()}
+                Dim host As TreeNode = picker.tvwEnterprise.Nodes.Add("ARKWE", "ARKWE").Nodes.Add("DARKWE\SRV01", "SRV01")
+                picker.SetDomainScanOption("ARKWE", 1S, "Report277", "", True)
+                Execute("TempScheduleInfo", "Insert into tblDomainSummaryHostsList (DomainName, [Host Name]) values ('ARKWE', 'SRV01')")
+                Execute("TempScheduleInfo", "Insert into tblSchedules ([Src Name], [STab]) values ('ARKWE', 'Report277')")
+                Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+                GetType(NorbeVo.frmEnterpriseWithShare).GetMethod("SelectScheduledDomains", flags).Invoke(picker, New Object() {picker.tvwEnterprise, "Report277", True})
+                Assert.True(host.Checked)
+            End Using
         End Using
     End Sub
 End Class

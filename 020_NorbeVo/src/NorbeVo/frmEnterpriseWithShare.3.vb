@@ -91,7 +91,7 @@ Partial Friend Class frmEnterpriseWithShare
                                         Do While Not rsADO1.EOF()
                                             ' Keys take the form "D" & domain & "\" & host, and
                                             ' Find(key, True) searches every level of the tree.
-                                            sKey = "D" & rsADO1("Domain Name").value & "\" & rsADO1("Host Name").value
+                                            sKey = "D" & rsADO1("DomainName").value & "\" & rsADO1("Host Name").value
 
                                             'Here, we will loop through the treeview control and look for the treenode
                                             sFindNode = Nothing
@@ -99,7 +99,7 @@ Partial Friend Class frmEnterpriseWithShare
                                             If sFindNode IsNot Nothing Then
                                                 sFindNode.Checked = False
                                             Else
-                                                Call FindOrAddDomainAndSelectNodeinTree(rsADO1("Domain Name").value, False)
+                                                Call FindOrAddDomainAndSelectNodeinTree(rsADO1("DomainName").value, False)
                                             End If
 
                                             ' change this domain's and domain name's checked status

@@ -229,23 +229,23 @@ Partial Class frmEnterpriseWithShare
                         If ABWithRoot = True Then
                             'COMMON- please see if -Scan Windows Domain option was selected previously (it does remember last selected option during reopen)..-if yes.. expand the provided list (domains)
 
-                            If Not TTreeView.Nodes(0).Nodes.ContainsKey(ado_Rs("Domain Name").Value) Then
-                                subF_Dom = TTreeView.Nodes(0).Nodes.Add(ado_Rs("Domain Name").Value, ado_Rs("Domain Name").Value, AStr_SelPict, AStr_SelPict)
+                            If Not TTreeView.Nodes(0).Nodes.ContainsKey(ado_Rs("DomainName").Value) Then
+                                subF_Dom = TTreeView.Nodes(0).Nodes.Add(ado_Rs("DomainName").Value, ado_Rs("DomainName").Value, AStr_SelPict, AStr_SelPict)
 
                             Else
-                                subF_Dom = TTreeView.Nodes(0).Nodes(CStr(ado_Rs("Domain Name").Value))
+                                subF_Dom = TTreeView.Nodes(0).Nodes(CStr(ado_Rs("DomainName").Value))
                             End If
                         Else
 
-                            If Not TTreeView.Nodes.ContainsKey(ado_Rs("Domain Name").Value) Then
-                                subF_Dom = TTreeView.Nodes.Add("", ado_Rs("Domain Name").Value, AStr_SelPict, AStr_SelPict)
+                            If Not TTreeView.Nodes.ContainsKey(ado_Rs("DomainName").Value) Then
+                                subF_Dom = TTreeView.Nodes.Add("", ado_Rs("DomainName").Value, AStr_SelPict, AStr_SelPict)
                             End If
                         End If
                     Else
-                        If Not TTreeView.Nodes.ContainsKey(ado_Rs("Domain Name").Value) Then
-                            subF_Dom = TTreeView.Nodes.Add(ado_Rs("Domain Name").Value, ado_Rs("Domain Name").Value, AStr_SelPict, AStr_SelPict)
+                        If Not TTreeView.Nodes.ContainsKey(ado_Rs("DomainName").Value) Then
+                            subF_Dom = TTreeView.Nodes.Add(ado_Rs("DomainName").Value, ado_Rs("DomainName").Value, AStr_SelPict, AStr_SelPict)
                         Else
-                            subF_Dom = TTreeView.Nodes(CStr(ado_Rs("Domain Name").Value))
+                            subF_Dom = TTreeView.Nodes(CStr(ado_Rs("DomainName").Value))
                         End If
                     End If
 

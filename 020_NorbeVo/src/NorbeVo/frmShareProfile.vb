@@ -772,8 +772,8 @@ ByVal AStr_Search As String) As Int16
         dlgOpenFileDialog.Filter = "Text Documents (*.txt)|*.txt"
 
         'If the user selects a file store the file path and name in a variable...
+        mstrFilePath = String.Empty
         If dlgOpenFileDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
-            mstrFilePath = String.Empty
             mstrFilePath = dlgOpenFileDialog.FileName
         End If
 
