@@ -236,6 +236,7 @@ PrepareReport_Resume:
         Exit Sub
 PrepareReport_Error:
         WriteToLog(Err.Number, Err.Description, mstrModuleName, "PrepareReport")
+        objProcessingDlg.CloseDialog()
         Resume PrepareReport_Resume
     End Sub
 

@@ -251,10 +251,11 @@ ErrHand:
 ExitHere:
         System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
         Exit Sub
-' On error the remaining steps, including the status update, are skipped and only a log entry is
-' written.
+' On error the remaining steps, including the status update, are skipped; a log entry is written
+' and the dialog is closed.
 ErrHand:
         WriteToLog(Err.Number, Err.Description, mstrModuleName, "PrepareReport")
+        objProcessingDlg.CloseDialog()
         Resume ExitHere
     End Sub
 

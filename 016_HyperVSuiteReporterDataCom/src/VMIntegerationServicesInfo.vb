@@ -226,6 +226,7 @@ ExitProcedure:
             Exit Sub
 ErrorHandler:
             WriteToLog(Err.Number, Err.Description, mstrModuleName, mstrMethodName)
+            objProcessingDlg.CloseDialog()
             ' Any error before this point skips the status write and goes straight to the cursor
             ' reset.
             Resume ExitProcedure

@@ -281,6 +281,7 @@ Cleanup:
 PrepareReport_Error:
 
         WriteToLog(Err.Number, Err.Description, SIT_SUB, "PrepareReport")
+        objProcessingDlg.CloseDialog()
         ' Errors are logged and execution resumes at Cleanup, so the status for the run is not
         ' written when an error occurs before it.
         Resume Cleanup

@@ -245,8 +245,9 @@ ResetCursor:
         Exit Sub
 ErrHandler:
         mGlob.WriteToLog(Err.Number, Err.Description, css, "PrepareReport")
-        ' An error before this point skips the dialog close and the status write that had not yet
-        ' run. Resume clears the error and continues at ResetCursor.
+        ' An error before this point skips the status write that had not yet run; the dialog is
+        ' still closed. Resume clears the error and continues at ResetCursor.
+        objProcessingDlg.CloseDialog()
         Resume ResetCursor
 
     End Sub

@@ -319,6 +319,7 @@ PROC_EXIT:
         Exit Sub
 PROC_ERR:
         WriteToLog(Err.Number, Err.Description, THIS_CLASS_NAME, "PrepareReport")
+        objProcessingDlg.CloseDialog()
         Resume PROC_EXIT
     End Sub
 

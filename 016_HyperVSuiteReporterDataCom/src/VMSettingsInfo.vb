@@ -294,6 +294,7 @@ L0:
         Exit Sub
 L1:
         WriteToLog(Err.Number, Err.Description, CLASS_NAME, "PrepareReport")
+        objProcessingDlg.CloseDialog()
         Resume L0
     End Sub
     ''' <summary>

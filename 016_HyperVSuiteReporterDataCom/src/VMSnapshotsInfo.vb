@@ -384,6 +384,8 @@ CleanUp:
         Exit Sub
 FatalError:
         Call WriteToLog(Err.Number, Err.Description, components, "PrepareReport")
+        ' An error skips the close above; the modal dialog must still close so CollectData returns.
+        objProcessingDlg.CloseDialog()
         Resume CleanUp
     End Sub
 

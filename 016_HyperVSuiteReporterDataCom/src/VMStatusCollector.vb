@@ -157,6 +157,7 @@ ErrHand:
         Exit Sub
 ErrHand:
         WriteToLog(Err.Number, Err.Description, ModuleName, "PrepareReport")
+        objProcessingDlg.CloseDialog()
     End Sub
 
     Private Sub objProcessingDlg_onReportCollectionCanceled() Handles objProcessingDlg.onReportCollectionCanceled

@@ -65,6 +65,14 @@ Public Class CollectorTests
         End Using
     End Sub
 
+    ''' <summary>mfunctions.GetReplicationDetails gives WEB01's replication state (3), not its NUMA node count (1).</summary>
+    <Fact>
+    Public Sub ReplicationDetailsOfAVMGiveItsReplicationState()
+        Dim args As Object() = {ThisHost, "WEB01", "", "", ""}
+        GetType(VMSummaryInfo).Assembly.GetType("ARKWE_Hyper_V_reporter.DataCom.mfunctions").GetMethod("GetReplicationDetails").Invoke(Nothing, args)
+        Assert.Equal("3", args(4))
+    End Sub
+
     <Fact>
     Public Sub MemoryOfAHost()
         Using db As New ReportDatabase("Memory")

@@ -522,7 +522,7 @@ ErrHandler1:
                 If objCol.Count <> 0 Then
                     For Each oObj As ManagementObject In oClass.GetInstances()
                         If String.Equals(oObj("ElementName").ToString, strVMName, StringComparison.InvariantCultureIgnoreCase) Then
-                            ReplicationState = oObj("NumberOfNumaNodes").ToString
+                            ReplicationState = oObj("ReplicationState").ToString
                             Exit For
                         End If
                     Next
