@@ -31,9 +31,6 @@ Partial Public Class BuiltinReports
     ' YES goes with the inherited rows and NO with the not-inherited rows in every call to
     ' StoreSearchPermissionsCompacted1.
     ' </summary>
-    ' <summary>
-    ' Passed as an outcome label in place of FAILURE_ONLY by one call in the failure branch.
-    ' </summary>
 
 #Region " NTFS, Printer, Registry Audit Reports"
 
@@ -303,8 +300,14 @@ Partial Public Class BuiltinReports
                                                               ExtraFailPerms,
                                                               ExtraFailIniPerms)
                 End If
-                ' Key suffix is "$ALL", and the collected rights are handed on tagged ALL.
+                ' Key suffix is "$ALL", and the collected rights are handed on tagged ALL. The
+                ' failure lists are reused, so they are emptied first: the failure rights are not
+                ' reported again under the All label.
                 If IsAll Then
+                    FailPerms.Clear()
+                    FailIniPerms.Clear()
+                    ExtraFailPerms.Clear()
+                    ExtraFailIniPerms.Clear()
                     If ExistingBasicPermDict.ContainsKey(SearchObjectSID + ALL) Then
                         ExistingBasicPermDict.TryGetValue(SearchObjectSID + ALL, _tempallowPerms)
                         Dim _files As New List(Of String)
@@ -611,7 +614,7 @@ Partial Public Class BuiltinReports
                                                                        PresentBaseInheritedPermissions,
                                                                        PresentBaseNotInheritedPermissions,
                                                                        strCurrentSID,
-                                                                       DENY_ONLY, YES,
+                                                                       FAILURE_ONLY, YES,
                                                                        ObjectType,
                                                                        "I",
                                                                        PresentBaseInheritedExtraPermisions,

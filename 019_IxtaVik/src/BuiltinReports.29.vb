@@ -131,8 +131,8 @@ Partial Public Class BuiltinReports
                     End If
 
                 Case FAILURE
-                    If HoldingAdvancePerms.ContainsKey(strCurrentSID & DENY) Then
-                        HoldingAdvancePerms.TryGetValue(strCurrentSID & DENY, HoldingPerm)
+                    If HoldingAdvancePerms.ContainsKey(strCurrentSID & FAILURE) Then
+                        HoldingAdvancePerms.TryGetValue(strCurrentSID & FAILURE, HoldingPerm)
 
                         If Not String.IsNullOrEmpty(HoldingPerm) Then
                             Me.SearchForAllEqualityPermissions(Me.AdvancedPermissions, strCurrentSID, HoldingPerm, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions)
@@ -453,7 +453,7 @@ Partial Public Class BuiltinReports
                     ' the block above printed nothing.
                     If IsInherited = True Or IsAllInheritance = True Then
                         If PresentBaseInheritedPermissions.Count > 0 AndAlso PrintBaseInheritedFailure = False Then
-                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
+                            StoreSearchPermissionsCompacted1(Username, strShareName, strShareFolderName, strFolderPath, strServerName, EqualityBaseInheritedSuccessAdvancedPermissions, EqualityBaseInheritedFailureAdvancedPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, FAILURE_ONLY, YES, ObjectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, True)
                         End If
                     End If
 

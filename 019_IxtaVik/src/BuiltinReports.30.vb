@@ -246,17 +246,12 @@ Partial Public Class BuiltinReports
                         End If
                     End If
 
-                    ' Unlike the allow branch, the deny fallbacks run only when IsBasic is True.
-                    ' With IsBasic False, deny basic rights reach the report only through the
-                    ' advanced writes above, which need a non-empty $Deny or $DenyNI entry.
-                    If IsBasic Then
-                        If blnInheritedFlag Or blnMorePresentPerms Then
-                            If PresentBaseInheritedPermissions.Count > 0 Then
-                                ' Both writes that set a flag require IsBasic False, so inside
-                                ' this block the flag is always False and never blocks a write.
-                                If Not AllowedInheritedFlag Then
-                                    StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
-                                End If
+                    ' As in the allow branch, the deny fallbacks run whatever the value of IsBasic
+                    ' and write the basic deny rights when no advanced row was written.
+                    If blnInheritedFlag Or blnMorePresentPerms Then
+                        If PresentBaseInheritedPermissions.Count > 0 Then
+                            If Not AllowedInheritedFlag Then
+                                StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, YES, ItemObejectType, "I", PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                             End If
                         End If
                     End If
@@ -278,17 +273,12 @@ Partial Public Class BuiltinReports
                             End If
                         End If
                     End If
-                    If IsBasic Then
-                        If blnNotInheritedFlag Or blnMorePresentPerms Then
-                            If PresentBaseNotInheritedPermissions.Count > 0 Then
-                                ' This guard reads AllowedInheritedFlag, which, as above, is
-                                ' always False inside an IsBasic block.
-                                If Not AllowedInheritedFlag Then
-                                    StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
-                                End If
+                    If blnNotInheritedFlag Or blnMorePresentPerms Then
+                        If PresentBaseNotInheritedPermissions.Count > 0 Then
+                            If Not AllowedNonInheritedFlag Then
+                                StoreSearchPermissionsCompacted1(strUsername, strShareName, strShareFolderName, strFolderPath, strServerName, lstAdanvancedFSPermissions, lstAvailableAdvancedFSPermissions, PresentBaseInheritedPermissions, PresentBaseNotInheritedPermissions, strCurrentSID, DENY_ONLY, NO, ItemObejectType, NOTINHERITED, PresentBaseInheritedExtraPermisions, PresentBaseNotInheritedExtraPermisions, False)
                             End If
                         End If
-
                     End If
 
             End Select
@@ -397,7 +387,7 @@ Partial Public Class BuiltinReports
     End Function
     ''' <summary>
     ''' Item version of the advanced pass, with the same rule: at most one inherited row and one
-    ''' explicit row per call. Unlike SearchForAllAdvancedPermissions1, both deny fallbacks run
+    ''' explicit row per call. As in SearchForAllAdvancedPermissions1, both deny fallbacks run
     ''' whatever the value of IsBasic.
     ''' </summary>
     Public Function SearchAllItemsForAllAdvancedPermissions(ByVal PresentBaseInheritedPermissions As List(Of String), ByVal PresentBaseNotInheritedPermissions As List(Of String), ByRef HoldingAdvancePerms As Dictionary(Of String, String), ByVal Username As String, ByVal strFolderPath As String, ByVal strCurrentSID As String, ByVal InheritanceType As String, ByVal strShareName As String, ByVal strShareFolderName As String, ByVal strServerName As String, ByVal ObjectType As String, ByVal PresentBaseInheritedExtraPermisions As List(Of String), ByVal PresentBaseNotInheritedExtraPermisions As List(Of String), ByVal IsBasic As Boolean) As Boolean

@@ -102,8 +102,17 @@ ErrorHandler:
                                                                       objProgressDlg.lblCurrentProcessDescription.Refresh()
                                                                   End If
                                                               End Sub)
-                    Else
-                        objProgressDlg.lblCurrentProcessDescription.Text = ""
+                    ElseIf mblnDialogVisible Then
+                        ' Already on the UI thread (the job runs in the dialog's Activated
+                        ' handler): the same update, made directly.
+                        Dim lngCurrent As Integer = Math.Round((lngCompleted * 100) / lngTotal)
+                        objProgressDlg.pbrProgress.Value = lngCurrent
+                        If mlngCurrentProgressBarPercentage <> lngCurrent Then
+                            mlngCurrentProgressBarPercentage = lngCurrent
+                            objProgressDlg.Text = Space(1) & lngCurrent & "% Completed"
+                        End If
+                        objProgressDlg.lblCurrentProcessDescription.Text = "Finished " & lngCompleted & " of " & lngTotal
+                        objProgressDlg.lblCurrentProcessDescription.Refresh()
                     End If
                 End If
             End If

@@ -19,6 +19,16 @@ Public Class PermissionReportTests
             .ValidatorInfo = New ValidatorStreamInfo With {.OpenStream = New StreamWriter(Path.Combine(data.Root, "Progress.txt"))}}
     End Function
 
+    ''' <summary>The report set up as Report, writing its permission rows to the folder security
+    ''' table of a fresh PowerSearch.dat (returned in db), with all inheritance and audit outcomes.</summary>
+    Private Shared Function SecurityReport(ByVal data As DataFolder, ByRef db As String) As BuiltinReports
+        db = data.NewDatabase("PowerSearch.dat", "Create Table [tblSecurity] (TaskName Text(255), [Host Name] Text(255), SecShareName Text(255), [SecFolder/FileName] Text(255), [SecFolder/FilePath] Text(255), [User/Group Name] Text(255), Permissions Memo, [Additional Permissions] Memo, [Extra Permissions] Memo, [Special Permissions] Memo, [Special Extra Permissions] Memo, SID Text(255), [Access Control Type] Text(50), Inherited Text(10), [Object Type] Text(50))")
+        Dim rpt As BuiltinReports = Report(data)
+        rpt.FolderSecurityTable = "tblSecurity"
+        rpt.AuditReportInfoSelection = New AuditInfoSelection()
+        Return rpt
+    End Function
+
     <Fact>
     Public Sub FolderReportVisitsEveryFolderOfTheShare()
         Using data As New DataFolder()
@@ -90,6 +100,40 @@ Public Class PermissionReportTests
             Dim present As New List(Of String)
             rpt.SearchForAllEqualityPermissions(New List(Of String), "S-1-1-0", "", present, New List(Of String))
             Assert.Equal({"Full Control"}, present)
+        End Using
+    End Sub
+
+    ''' <summary>An inherited failure audit entry, with both Failure and All selected, gives one Failure row and no All row.</summary>
+    <Fact>
+    Public Sub FailureAuditRightsAreReportedOnceUnderFailure()
+        Using data As New DataFolder()
+            Dim db As String = Nothing
+            Dim rpt As BuiltinReports = SecurityReport(data, db)
+            rpt.BasicPermissions = New List(Of String) From {"Read"}
+            rpt.SearchAllItemsForAuditPrincipalPermissions(New Dictionary(Of String, String) From {{"S-1-1-0$Failure", "Read"}}, New Dictionary(Of String, String), False, True, "S-1-1-0", "Everyone", data.Root, "share", "folder", "localhost", "Folder", True)
+            Assert.Equal({"Failure|Yes"}, DataFolder.Rows(db, "Select [Access Control Type], Inherited from tblSecurity"))
+        End Using
+    End Sub
+
+    ''' <summary>An inherited failure audit entry held only as an advanced right is read from its "$Failure" key.</summary>
+    <Fact>
+    Public Sub InheritedAdvancedFailureAuditEntryIsReported()
+        Using data As New DataFolder()
+            Dim db As String = Nothing
+            Dim rpt As BuiltinReports = SecurityReport(data, db)
+            rpt.SearchForAuditAllAdvancedPermissions(New List(Of String), New List(Of String), New Dictionary(Of String, String) From {{"S-1-1-0$Failure", "Traverse Folder"}}, "Everyone", data.Root, "S-1-1-0", BuiltinReports.FAILURE, "share", "folder", "localhost", "Folder", New List(Of String), New List(Of String))
+            Assert.Equal({"Failure|Yes"}, DataFolder.Rows(db, "Select [Access Control Type], Inherited from tblSecurity"))
+        End Using
+    End Sub
+
+    ''' <summary>In the advanced mode a basic deny right with no advanced entry is still reported, as an allow right is.</summary>
+    <Fact>
+    Public Sub BasicDenyRightWithoutAdvancedEntryIsReported()
+        Using data As New DataFolder()
+            Dim db As String = Nothing
+            Dim rpt As BuiltinReports = SecurityReport(data, db)
+            rpt.SearchForAllAdvancedPermissions1(New List(Of String) From {"Read"}, New List(Of String), New Dictionary(Of String, String), "Everyone", data.Root, "S-1-1-0", BuiltinReports.DENY_ONLY, "share", "folder", "localhost", "Folder", New List(Of String), New List(Of String), False)
+            Assert.Equal({"Deny|Yes"}, DataFolder.Rows(db, "Select [Access Control Type], Inherited from tblSecurity"))
         End Using
     End Sub
 End Class

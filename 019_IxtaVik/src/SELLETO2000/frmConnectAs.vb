@@ -108,10 +108,16 @@ Friend Class frmConnectAs
             ' While this is True, FormClosing refuses any close during the connection attempt.
             m_blnOKBtnPressCaught = True
 
-            ' The user name and password are stored only when the connection opens.
+            ' The user name and password are stored only when the connection opens. A failed
+            ' connection (already reported by OpenLDAPConnectionEx) keeps the dialog open and
+            ' sets no status.
             If OpenLDAPConnectionEx(strHostName, strUserName, strPassword) Then
                 m_objConnectAsObj.SetInfo(ConMGRProperty.ConMGRPropertyUserName, strUserName)
                 m_objConnectAsObj.SetInfo(ConMGRProperty.ConMGRPropertyPassword, strPassword)
+            Else
+                Cursor.Current = System.Windows.Forms.Cursors.Default
+                m_blnOKBtnPressCaught = False
+                Exit Sub
             End If
         Else
             MsgBox("Host name cannot be empty.", MsgBoxStyle.Exclamation, "SELLETO")
