@@ -284,7 +284,8 @@ Partial Public Class Reports
                                 strCrit = "[DomainName] = " & _
                                   DatabaseHelpers.Quotes(Replace(varServers(loCtr), "\", "")) & BuildReportIdFilter(strReportID)
                                 DatabaseHelpers.ZapSQLTable(Tables(lTbl), ADConnectionManager.GetSQLDBName(), strCrit)
-                                DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "BRtblStatus]", ADConnectionManager.GetSQLDBName(), "Src=" & DatabaseHelpers.Quotes(varServers(loCtr)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
+                                ' The status row goes from where WriteReportStatus puts it.
+                                DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & Me._dataHandler.Gstr_TableTimeStamp & "tblstatus]", Me._dataHandler.SingleSQLDbName("."), "Src=" & DatabaseHelpers.Quotes(varServers(loCtr)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                             Next
                         End If
                     Next

@@ -26,7 +26,15 @@ Partial Public Class Reports
         Dim ServerName, strCollectionDate As String
         Dim oSegObj As Object
         Dim strTaskName, strServerName, strDomainName As String
+        ' Status rows are looked up and cleared where WriteReportStatus puts them: tblStatus in
+        ' DbName for Access, the prefixed status table in SingleSQLDbName otherwise.
+        Dim StatusDb, StatusTable As String
         objDataHandler = _dataHandler
+        If ADConnectionManager.BackEndDatabase = ADBackendDBEnumEX.ADDBAccessKit Then
+            StatusDb = objDataHandler.DbName(".") : StatusTable = "tblStatus"
+        Else
+            StatusDb = objDataHandler.SingleSQLDbName(".") : StatusTable = "[" & ADConnectionManager.GetSQLTablesName() & objDataHandler.Gstr_TableTimeStamp & "tblstatus]"
+        End If
         ' This runs before any early exit, so every call leaves the grid with no columns,
         ' whichever report branch is taken.
         objDataHandler.GGrid.ColumnCount = 0
@@ -101,8 +109,8 @@ Partial Public Class Reports
                                     ZapString = "[DomainName] = ' ' And [Server Name] = " & DatabaseHelpers.Quotes(Replace(strServerName, "\", "")) & BuildReportIdFilter(strReportID)
                                     DatabaseHelpers.ZapSQLTable(Tables(i), ADConnectionManager.GetSQLDBName(), ZapString)
                                     ' The SQL status table name is the configured table prefix
-                                    ' followed by BRtblStatus.
-                                    DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName() & "BRtblStatus]", ADConnectionManager.GetSQLDBName(), "Src=" & DatabaseHelpers.Quotes(varServers(j)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
+                                    ' followed by the table timestamp (BR) and tblstatus.
+                                    DatabaseHelpers.ZapSQLTable(StatusTable, StatusDb, "Src=" & DatabaseHelpers.Quotes(varServers(j)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                                 Next
                             End If
                         Next
@@ -128,9 +136,9 @@ Partial Public Class Reports
         ElseIf (Not IsNothing(varServers) And IsArray(varServers)) Then
             For j = 0 To UBound(varServers)
                 If Trim(varServers(j)) <> "" Then
-                    If DatabaseHelpers.HasData("Select ReportStatus from tblStatus" & _
+                    If DatabaseHelpers.HasData("Select ReportStatus from " & StatusTable & _
                         " Where Src=" & DatabaseHelpers.Quotes(varServers(j)) & _
-                        "And ReportName=" & DatabaseHelpers.Quotes(strReportID), objDataHandler.DbName(".")) = False Then
+                        "And ReportName=" & DatabaseHelpers.Quotes(strReportID), StatusDb) = False Then
                         Servers = Servers + 1
                         ' The array is sized one past the count, so the last slot always stays
                         ' Nothing. For example, after two servers Server has indexes 0 to 2 and
@@ -162,9 +170,9 @@ Partial Public Class Reports
                         End If
                         ' The status check uses the "\\"-prefixed task name, which is the same
                         ' form the status is written under later.
-                        If Not DatabaseHelpers.HasData("Select ReportStatus from tblStatus" & _
+                        If Not DatabaseHelpers.HasData("Select ReportStatus from " & StatusTable & _
                             " Where Src=" & DatabaseHelpers.Quotes(strTaskName) & _
-                            "And ReportName=" & DatabaseHelpers.Quotes(strReportID), objDataHandler.DbName(".")) Then
+                            "And ReportName=" & DatabaseHelpers.Quotes(strReportID), StatusDb) Then
                             ADServerGroupPhDominCollectionCount = ADServerGroupPhDominCollectionCount + 1
                             ' Both arrays grow together and stay index-aligned, each with one
                             ' trailing empty slot, as with Server.
@@ -182,9 +190,9 @@ Partial Public Class Reports
         If Not IsNothing(varDomains) And IsArray(varDomains) Then
             For j = 0 To UBound(varDomains)
                 If Trim(varDomains(j)) <> "" Then
-                    If DatabaseHelpers.HasData("Select ReportStatus from tblStatus" & _
+                    If DatabaseHelpers.HasData("Select ReportStatus from " & StatusTable & _
                         " Where Src=" & DatabaseHelpers.Quotes(varDomains(j)) & _
-                        "And ReportName=" & DatabaseHelpers.Quotes(strReportID), objDataHandler.DbName(".")) = False Then
+                        "And ReportName=" & DatabaseHelpers.Quotes(strReportID), StatusDb) = False Then
                         Domains = Domains + 1
                         ReDim Preserve Domain(Domains)
                         Domain(Domains - 1) = varDomains(j)

@@ -33,6 +33,10 @@ Partial Public Class Reports
         Dim RegisteredUserDomain As String
 
         Dim ReportDate As String
+        ' Status rows are looked up and cleared where WriteReportStatus puts them: tblStatus in
+        ' DbName for back end 0, the prefixed status table in SingleSQLDbName otherwise.
+        Dim StatusDb As String
+        Dim StatusTable As String
 
         With _dataHandler
             ' Clearing the grid columns comes before every early exit, so all paths leave the grid
@@ -41,6 +45,11 @@ Partial Public Class Reports
 
             ServerCount = 0
             DomainCount = 0
+            If ARKWECommon.ADConnectionManager.BackEndDatabase = 0 Then
+                StatusDb = .DbName(".") : StatusTable = "tblStatus"
+            Else
+                StatusDb = .SingleSQLDbName(".") : StatusTable = "[" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & .Gstr_TableTimeStamp & "tblstatus]"
+            End If
 
             ' Shared-folder permission reports are handed off before any clearing here. ABForced
             ' is passed on, and the folder or file object type is chosen by report ID.
@@ -108,7 +117,7 @@ Partial Public Class Reports
                                         End If
                                         strCriteria = "[DomainName] = ' ' And [Server Name] = " & DatabaseHelpers.Quotes(Replace(strSQLServer, "\", "")) & BuildReportIdFilter(strReportID)
                                         DatabaseHelpers.ZapSQLTable(Tables(Y), ARKWECommon.ADConnectionManager.GetSQLDBName(), strCriteria)
-                                        DatabaseHelpers.ZapSQLTable("[" & ARKWECommon.ADConnectionManager.GetSQLTablesName() & "BRtblStatus]", ARKWECommon.ADConnectionManager.GetSQLDBName(), "Src=" & DatabaseHelpers.Quotes(varServers(I)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
+                                        DatabaseHelpers.ZapSQLTable(StatusTable, StatusDb, "Src=" & DatabaseHelpers.Quotes(varServers(I)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                                     Next
                                 End If
                             Next
@@ -139,10 +148,10 @@ Partial Public Class Reports
             If Not (IsNothing(varServers)) And (IsArray(varServers)) Then
                 For I = 0 To UBound(varServers)
                     If Not (Trim(varServers(I)) = "") Then
-                        ' A server is collected only if tblStatus has no row for it under this
-                        ' exact report ID. Sources that were already collected are skipped unless
-                        ' a forced run removed their status rows first.
-                        If DatabaseHelpers.HasData("Select ReportStatus from tblStatus Where Src=" & DatabaseHelpers.Quotes(varServers(I)) & "And ReportName=" & DatabaseHelpers.Quotes(strReportID), .DbName(".")) = False Then
+                        ' A server is collected only if the status table has no row for it under
+                        ' this exact report ID. Sources that were already collected are skipped
+                        ' unless a forced run removed their status rows first.
+                        If DatabaseHelpers.HasData("Select ReportStatus from " & StatusTable & " Where Src=" & DatabaseHelpers.Quotes(varServers(I)) & "And ReportName=" & DatabaseHelpers.Quotes(strReportID), StatusDb) = False Then
                             ServerCount = ServerCount + 1
                             ' ReDim gives ServerCount + 1 slots, so one empty slot always trails.
                             ' Two servers give an upper bound of 2, with names in 0 and 1 and
@@ -174,7 +183,7 @@ Partial Public Class Reports
                                 RegisteredUserName = "\\" & RegisteredUserName
                                 RegisteredUserDomain = Mid(ServerName, 1, InStr(ServerName, "\") - 1)
                             End If
-                            If DatabaseHelpers.HasData("Select ReportStatus from tblStatus Where Src=" & DatabaseHelpers.Quotes(RegisteredUserName) & "And ReportName=" & DatabaseHelpers.Quotes(strReportID), .DbName(".")) = False Then
+                            If DatabaseHelpers.HasData("Select ReportStatus from " & StatusTable & " Where Src=" & DatabaseHelpers.Quotes(RegisteredUserName) & "And ReportName=" & DatabaseHelpers.Quotes(strReportID), StatusDb) = False Then
                                 RegisteredUserCount = RegisteredUserCount + 1
                                 ' RegisteredUserCount counts its own list, separate from ServerCount. Both arrays
                                 ' are resized together, so each name index lines up with the
@@ -192,7 +201,7 @@ Partial Public Class Reports
             If Not (IsNothing(varDomains)) And (IsArray(varDomains)) Then
                 For I = 0 To UBound(varDomains)
                     If Not (Trim(varDomains(I)) = "") Then
-                        If DatabaseHelpers.HasData("Select ReportStatus from tblStatus Where Src=" & DatabaseHelpers.Quotes(varDomains(I)) & "And ReportName=" & DatabaseHelpers.Quotes(strReportID), .DbName(".")) = False Then
+                        If DatabaseHelpers.HasData("Select ReportStatus from " & StatusTable & " Where Src=" & DatabaseHelpers.Quotes(varDomains(I)) & "And ReportName=" & DatabaseHelpers.Quotes(strReportID), StatusDb) = False Then
                             DomainCount = DomainCount + 1
                             ReDim Preserve varDomainNames(DomainCount)
                             varDomainNames(DomainCount - 1) = varDomains(I)

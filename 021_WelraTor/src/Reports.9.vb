@@ -206,9 +206,13 @@ Partial Public Class Reports
                                 End If
 
 
-                                ' Only 214 and 224 also receive the inheritance CSV values.
+                                ' 214 and 224 are collected directly; 211 and 222 go through
+                                ' CollectPermissions, which runs the walk its tab name chooses.
                                 If ReportID = "Report214" Or ReportID = "Report224" Then
                                     mBuiltinReport.GetShareFolderPermissions(mVarFilters, ShareFolderPermissions, ShareInheritancePermissions, mTables(0), mTables(1), IsBuiltinReport, IsInheritenceEnabled)
+                                ElseIf ReportID = "Report211" Or ReportID = "Report222" Then
+                                    mBuiltinReport.mstrTabName = ReportID
+                                    mBuiltinReport.CollectPermissions(mVarFilters, ShareFolderPermissions, ShareInheritancePermissions, mTables(0), mTables(1), IsBuiltinReport, IsInheritenceEnabled)
                                 End If
 
 
@@ -243,7 +247,10 @@ Partial Public Class Reports
                                 mBuiltinReport.GetShareFilePermissions(mVarFilters, ShareFolderPermissions, ShareInheritancePermissions, mTables(0), mTables(1), IsBuiltinReport, IsInheritenceEnabled)
 
                             ElseIf ReportID = "Report212" Or ReportID = "Report223" Then
-                                mBuiltinReport.GetSharePermisisonsForFiles(mVarFilters, ShareFolderPermissions, ShareInheritancePermissions, mTables(0), mTables(1), IsBuiltinReport, IsInheritenceEnabled)
+                                ' These go through CollectPermissions, which sets up the processing
+                                ' dialog the file walk reads and runs it for its tab name.
+                                mBuiltinReport.mstrTabName = ReportID
+                                mBuiltinReport.CollectPermissions(mVarFilters, ShareFolderPermissions, ShareInheritancePermissions, mTables(0), mTables(1), IsBuiltinReport, IsInheritenceEnabled)
 
                             End If
 

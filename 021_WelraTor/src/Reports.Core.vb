@@ -50,6 +50,14 @@ Partial Public Class Reports
 
             Dim strFilter As String
 
+            ' Status rows are looked up and cleared where WriteReportStatus puts them: tblStatus in
+            ' DbName for Access, the prefixed status table in SingleSQLDbName otherwise.
+            Dim StatusDb As String, StatusTable As String
+            If ADConnectionManager.BackEndDatabase = EnumDBType.AccessDB Then
+                StatusDb = objHandler.DbName(".") : StatusTable = "tblStatus"
+            Else
+                StatusDb = objHandler.SingleSQLDbName(".") : StatusTable = "[" & ADConnectionManager.GetSQLTablesName & objHandler.Gstr_TableTimeStamp & "tblstatus]"
+            End If
 
             ' Report114 is never cleared here. ProcessReportGroups handles it separately, and the
             ' method returns before the pending-source checks.
@@ -126,10 +134,9 @@ Partial Public Class Reports
                                         DatabaseHelpers.ZapSQLTable(Tables(tableIdx), ADConnectionManager.GetSQLDBName, strFilter)
 
                                         ' The SQL back end keeps status in one table whose name is
-                                        ' the configured prefix followed by BRtblStatus. The
-                                        ' brackets let the combined name go into the statement as
-                                        ' one identifier.
-                                        DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "BRtblStatus]", ADConnectionManager.GetSQLDBName, "Src=" & DatabaseHelpers.Quotes(varServers(i)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
+                                        ' the configured prefix followed by the table timestamp
+                                        ' (BR) and tblstatus, in SingleSQLDbName.
+                                        DatabaseHelpers.ZapSQLTable(StatusTable, StatusDb, "Src=" & DatabaseHelpers.Quotes(varServers(i)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                                     Next tableIdx
                                 End If
                             Next i
@@ -140,7 +147,7 @@ Partial Public Class Reports
                                     For tableIdx = 0 To UBound((Tables))
                                         strFilter = "DomainName = " & DatabaseHelpers.Quotes(varDomains(i)) & BuildReportIdFilter(strReportID)
                                         DatabaseHelpers.ZapSQLTable(Tables(tableIdx), ADConnectionManager.GetSQLDBName, strFilter)
-                                        DatabaseHelpers.ZapSQLTable("[" & ADConnectionManager.GetSQLTablesName & "BRtblStatus]", ADConnectionManager.GetSQLDBName, "Src=" & DatabaseHelpers.Quotes(varDomains(i)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
+                                        DatabaseHelpers.ZapSQLTable(StatusTable, StatusDb, "Src=" & DatabaseHelpers.Quotes(varDomains(i)) & " And ReportName=" & DatabaseHelpers.Quotes(strReportID))
                                     Next tableIdx
                                 End If
                             Next i
@@ -165,15 +172,15 @@ Partial Public Class Reports
                 StartSharedFolderCollection(strReportID, WndHandle, dateT, varDomains, varServers, varDomainsUserName, VarDomainPassword, varServerUserName, VarServerPassword)
                 Exit Sub
             End If
-            ' A server is pending when tblStatus has no row for it under this exact report name.
+            ' A server is pending when the status table has no row for it under this exact report name.
             If Not IsNothing(varServers) And IsArray(varServers) Then
                 For i = 0 To UBound(varServers)
                     If Trim(varServers(i)) <> "" Then
                         ' Here the report name must match exactly, as it does when clearing. A
                         ' source with any status row for this report is treated
                         ' as done and left out.
-                        SqlStr = "Select ReportStatus from tblStatus Where Src=" & DatabaseHelpers.Quotes(varServers(i)) & "And ReportName=" & DatabaseHelpers.Quotes(strReportID)
-                        If DatabaseHelpers.HasData(SqlStr, objHandler.DbName(".")) = False Then
+                        SqlStr = "Select ReportStatus from " & StatusTable & " Where Src=" & DatabaseHelpers.Quotes(varServers(i)) & "And ReportName=" & DatabaseHelpers.Quotes(strReportID)
+                        If DatabaseHelpers.HasData(SqlStr, StatusDb) = False Then
                             serverCount = serverCount + 1
                             ' ReDim Preserve with the new count as upper bound leaves one spare
                             ' slot at the end. After two pending servers the array has three
@@ -212,8 +219,8 @@ Partial Public Class Reports
                             ' Standard mode looks up status by the "\\HOST" display name. That is
                             ' the same key written for these reports at the end, so a server
                             ' already recorded under it is not collected again.
-                            Snptstr = "Select ReportStatus from tblStatus Where Src=" & DatabaseHelpers.Quotes(DispName) & "And ReportName=" & DatabaseHelpers.Quotes(strReportID)
-                            If DatabaseHelpers.HasData(Snptstr, objHandler.DbName(".")) = False Then
+                            Snptstr = "Select ReportStatus from " & StatusTable & " Where Src=" & DatabaseHelpers.Quotes(DispName) & "And ReportName=" & DatabaseHelpers.Quotes(strReportID)
+                            If DatabaseHelpers.HasData(Snptstr, StatusDb) = False Then
                                 k = k + 1
                                 ' The two arrays grow together, so index n of lupline and index n
                                 ' of rupline describe the same server. Like the other lists, they
@@ -230,8 +237,8 @@ Partial Public Class Reports
             If Not IsNothing(varDomains) And IsArray(varDomains) Then
                 For i = 0 To UBound(varDomains)
                     If Trim(varDomains(i)) <> "" Then
-                        SqlStr = "Select ReportStatus from tblStatus Where Src=" & DatabaseHelpers.Quotes(varDomains(i)) & "And ReportName=" & DatabaseHelpers.Quotes(strReportID)
-                        If DatabaseHelpers.HasData(SqlStr, objHandler.DbName(".")) = False Then
+                        SqlStr = "Select ReportStatus from " & StatusTable & " Where Src=" & DatabaseHelpers.Quotes(varDomains(i)) & "And ReportName=" & DatabaseHelpers.Quotes(strReportID)
+                        If DatabaseHelpers.HasData(SqlStr, StatusDb) = False Then
                             domainCount = domainCount + 1
                             ReDim Preserve DomainName(domainCount)
                             DomainName(domainCount - 1) = varDomains(i)

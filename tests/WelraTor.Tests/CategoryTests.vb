@@ -74,4 +74,22 @@ Public Class CategoryTests
         Assert.True("Done" = status, mFolder.Log)
         Assert.Equal(3, CInt(TestFolder.Scalar(mHandler.DbName("."), "Select Count(*) from (" & report.Query & ")")))
     End Sub
+
+    ''' <summary>
+    ''' Folder permissions of the built-in collector (Report211), collected by the engine's file
+    ''' routine (private, reached by reflection): the queued folder is walked before it is marked
+    ''' done (Mono reads no NTFS ACLs, so each folder's read is logged).
+    ''' </summary>
+    <Fact>
+    Public Sub BuiltinFolderPermissionsWalkTheFolder()
+        mHandler.GStr_Resource = "Reports"
+        mHandler.GStr_Tab = "Reports-Report211"
+        mHandler.GGrid = New System.Windows.Forms.DataGridView()
+        Assert.True(mHandler.CheckDb("Reports"))
+        Dim args() As Object = {"Report211", 0, False, Reports.ObjectTypeEnum.ObjectTypeFolders, New Object() {mFolder.Root, Nothing}, Nothing}
+
+        GetType(Reports).GetMethod("CollectSharedFilePermissions", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(New Reports With {.GObj_DataHandler = mHandler}, args)
+
+        Assert.True(mFolder.Log.Contains("GetFolderObjectPermissions"), mFolder.Log)
+    End Sub
 End Class
