@@ -223,8 +223,10 @@ Partial Public Class PerformanceReport
             If Not HostDT.Columns.Contains("Host Name") Then
                 HostDT.Columns.Add("Host Name", GetType(String))
             End If
-            If Not HostDT.Columns.Contains("VM Name") Then
-                HostDT.Columns.Add("VM Name", GetType(String))
+            If IsFromVM = True Then
+                If Not HostDT.Columns.Contains("VM Name") Then
+                    HostDT.Columns.Add("VM Name", GetType(String))
+                End If
             End If
 
             If Not HostDT.Columns.Contains("Hard Disk Name") Then

@@ -219,12 +219,12 @@ Partial Public Class PerformanceReport
                             End If
                             DtHDName = New DataTable
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Time Stamped Recorded] >= #" & strStarttime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & strEndtime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =@P0" & If(IsFromVM, " AND [VM Name]= @P1", "") & " AND [Time Stamped Recorded] >= #" & strStarttime.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & strEndtime.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =@P0 AND [VM Name]= @P1 AND [Time Stamped Recorded] >= " & Quotes(strStarttime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(strEndtime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                strSQL = "Select AVG([" & key & "]) AS TEST From  " & strNewTableName & " Where [Host Name] =@P0" & If(IsFromVM, " AND [VM Name]= @P1", "") & " AND [Time Stamped Recorded] >= " & Quotes(strStarttime.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & Quotes(strEndtime.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
 
-                            FillChartDataFromDB(DtHDName, strSQL, HostName, HostName, GuestName)
+                            FillChartDataFromDB(DtHDName, strSQL, HostName, If(IsFromVM, {HostName, GuestName}, {HostName}))
                             If DtHDName.Rows.Count > 0 Then
                                 For Each drRow As DataRow In DtHDName.Rows
                                     If Not IsDBNull(drRow(0)) Then

@@ -61,7 +61,7 @@ Partial Public Class PerformanceReport
                 dtTargetTable.Columns.Add("Host Name", GetType(String))
 
             End If
-            If dtTargetTable.Columns.Contains("VM Name") = False Then
+            If IsFromVM = True AndAlso dtTargetTable.Columns.Contains("VM Name") = False Then
                 dtTargetTable.Columns.Add("VM Name", GetType(String))
 
             End If
@@ -105,11 +105,11 @@ Partial Public Class PerformanceReport
                 ' again.
                 lsInstanceList = New List(Of String)
                 If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                    strQueryHostInstanceCount = "Select Distinct [Hard Disk Name]  From " & strTableName & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                    strQueryHostInstanceCount = "Select Distinct [Hard Disk Name]  From " & strTableName & " Where [Host Name] =?" & If(IsFromVM, " AND [VM Name]= ?", "") & " AND [Time Stamped Recorded] >= #" & dtStartDate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & dtEndDate.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                    strQueryHostInstanceCount = "Select Distinct [Hard Disk Name]  From " & strTableName & " Where [Host Name] =? AND [VM Name]= ? AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                    strQueryHostInstanceCount = "Select Distinct [Hard Disk Name]  From " & strTableName & " Where [Host Name] =?" & If(IsFromVM, " AND [VM Name]= ?", "") & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <=" & mGlob.Quotes(dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                 End If
-                GetHardDiskNameFromDB(CollectDB, strQueryHostInstanceCount, lsInstanceList, strHostName, strVMName)
+                GetHardDiskNameFromDB(CollectDB, strQueryHostInstanceCount, lsInstanceList, If(IsFromVM, {strHostName, strVMName}, {strHostName}))
                 For Each InstanceName As String In lsInstanceList
                     ' Disks not yet registered are added to CounterInstance so each one is
                     ' listed once.
@@ -162,12 +162,12 @@ Partial Public Class PerformanceReport
                                     ' stamped exactly on a half-hour boundary is averaged into
                                     ' both adjacent slots. The SQLExpress branch delimits
                                     ' dates with # and the SQL branch quotes them.
-                                    strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName & " Where [Host Name] =@P0 AND [VM Name] =@P1 AND [Hard Disk Name] = @P2 AND [Time Stamped Recorded] >= #" & strstartdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & NextDay.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                    strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName & " Where [Host Name] =@P0" & If(IsFromVM, " AND [VM Name] =@P1 AND [Hard Disk Name] = @P2", " AND [Hard Disk Name] = @P1") & " AND [Time Stamped Recorded] >= #" & strstartdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & NextDay.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                                 ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                    strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName & " Where [Host Name] =@P0 AND [VM Name] =@P1 AND [Hard Disk Name] = @P2 AND [Time Stamped Recorded] >= " & mGlob.Quotes(strstartdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(NextDay.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                    strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName & " Where [Host Name] =@P0" & If(IsFromVM, " AND [VM Name] =@P1 AND [Hard Disk Name] = @P2", " AND [Hard Disk Name] = @P1") & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(strstartdate.ToString("yyyy-MM-dd HH:mm:ss")) & " AND [Time Stamped Recorded] <= " & mGlob.Quotes(NextDay.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                                 End If
                                 strQueryEndtimeshortdate = NextDay.ToShortTimeString
-                                FillChartDataFromDB(dtchartdata, strQuery, HostName, strHostName, strVMName, strInstance)
+                                FillChartDataFromDB(dtchartdata, strQuery, HostName, If(IsFromVM, {strHostName, strVMName, strInstance}, {strHostName, strInstance}))
                                 If dtchartdata.Rows.Count > 0 Then
 
                                     For Each dr As DataRow In dtchartdata.Rows
@@ -241,12 +241,12 @@ Partial Public Class PerformanceReport
                             End If
                             dtchartdata = New DataTable
                             If ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.Access Then
-                                strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName & " Where [Host Name] =@P0 AND [VM Name] =@P1 AND [Time Stamped Recorded] >= #" & strstartdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & NextDay.ToString("yyyy-MM-dd HH:mm:ss") & "#"
+                                strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName & " Where [Host Name] =@P0" & If(IsFromVM, " AND [VM Name] =@P1", "") & " AND [Time Stamped Recorded] >= #" & strstartdate.ToString("yyyy-MM-dd HH:mm:ss") & "# AND [Time Stamped Recorded] <= #" & NextDay.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             ElseIf ADConnectionManager.BackEndDatabase = ADConnectionManager.BackEndDatabaseType.SQLServer Then
-                                strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName & " Where [Host Name] =@P0 AND [VM Name] =@P1 AND [Time Stamped Recorded] >= " & mGlob.Quotes(strstartdate.ToString("yyyy-MM-dd HH:mm:ss")) & "AND [Time Stamped Recorded] <= " & mGlob.Quotes(NextDay.ToString("yyyy-MM-dd HH:mm:ss")) & ""
+                                strQuery = "Select AVG([" & key & "]) AS TEST From  " & strTableName & " Where [Host Name] =@P0" & If(IsFromVM, " AND [VM Name] =@P1", "") & " AND [Time Stamped Recorded] >= " & mGlob.Quotes(strstartdate.ToString("yyyy-MM-dd HH:mm:ss")) & "AND [Time Stamped Recorded] <= " & mGlob.Quotes(NextDay.ToString("yyyy-MM-dd HH:mm:ss")) & ""
                             End If
                             strQueryEndtimeshortdate = NextDay.ToShortTimeString
-                            FillChartDataFromDB(dtchartdata, strQuery, HostName, strHostName, strVMName)
+                            FillChartDataFromDB(dtchartdata, strQuery, HostName, If(IsFromVM, {strHostName, strVMName}, {strHostName}))
                             If dtchartdata.Rows.Count > 0 Then
                                 For Each dr As DataRow In dtchartdata.Rows
                                     If Not IsDBNull(dr.Item(0)) Then
