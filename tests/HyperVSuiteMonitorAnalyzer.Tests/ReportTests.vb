@@ -140,6 +140,25 @@ Public Class ReportTests
     End Sub
 
     <Fact>
+    Public Sub AHostsHalfHourVMSummaryPutsEachDiskReadingInItsColumns()
+        Using data As New DataFolder
+            data.Execute(data.Database("DataCollector", "Nightly"), "Create Table [tblVMSummaryMonitor] ([Host Name] Text(255),[VM Name] Text(255),[Hard Disk Name] Text(255),[Time Stamped Recorded] DateTime,[CPU Usage %] Double)",
+                         "insert into tblVMSummaryMonitor values ('HV01','WEB01','web.vhdx',#2026-12-03 09:05:00#,40)")
+            Dim file As String = data.Database("PerformanceReports")
+            data.Execute(file, "Create Table [tblHostSummary] ([Host Name] Text(255),[Hard Disk Name] Text(255),[Summarize(Every Half Hourly)] Text(255),[CPU Usage %] Double)")
+            ' The data layer's host aggregation (no caller reaches it), with the fields CollectData sets.
+            Dim perf As New Hyper_V_Suite_Monitor_DataCom.PerformanceReport With {.HostName = "HV01", .CounterInstance = New List(Of CounterInstance), .Valuelist = New List(Of KeyValuePair(Of String, Double)),
+                .Counters = New Dictionary(Of String, String) From {{"CPU Usage %", "VM Summary"}}}
+            Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+            For Each field In {Tuple.Create("dtStartDate", CObj(#12/3/2026 9:00:00 AM#)), Tuple.Create("dtEndDate", CObj(#12/3/2026 10:00:00 AM#)), Tuple.Create("PerformanceDB", CObj(file)), Tuple.Create("_objProcessingDlg", CObj(New IxtaVik.ProcessingDialog))}
+                perf.GetType().GetField(field.Item1, flags).SetValue(perf, field.Item2)
+            Next
+            perf.GetType().GetMethod("AggregateVMSummaryByhalfanHour", flags).Invoke(perf, {"VM Summary", "", "", False, "tblHostSummary", New List(Of PerformanceCollection) From {New PerformanceCollection With {.HostName = "HV01", .TaskName = "Nightly"}}})
+            Assert.Equal({"HV01|web.vhdx|12/03/2026(09:00-09:30)|40"}, data.Rows(file, "select * from [tblHostSummary]").Select(Function(r) r("Host Name") & "|" & r("Hard Disk Name") & "|" & r("Summarize(Every Half Hourly)") & "|" & r("CPU Usage %")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ANewReportSettingsFileHoldsTheTipFlagAndTheDefaultProperties()
         Using data As New DataFolder
             Dim file As String = data.Database("Filter")
