@@ -28,6 +28,7 @@ namespace ADODB
     public class Connection
     {
         internal SqliteConnection Db;
+        private bool inTrans;
 
         public string ConnectionString { get; set; } = "";
         public string Provider { get; set; } = "MSDASQL";
@@ -128,6 +129,24 @@ namespace ADODB
             if (Db == null) throw AdoErrors.Closed();
             Db.Close();
             Db = null;
+            inTrans = false;
+        }
+
+        /// <summary>Starts a transaction: the statements and row updates on this connection until CommitTrans or RollbackTrans run in it.</summary>
+        public int BeginTrans() { RunPlain("BEGIN"); inTrans = true; return 1; }
+
+        public void CommitTrans() { RunPlain("COMMIT"); inTrans = false; }
+
+        public void RollbackTrans() { RunPlain("ROLLBACK"); inTrans = false; }
+
+        private void RunPlain(string sql)
+        {
+            if (Db == null) throw AdoErrors.Unusable();
+            try
+            {
+                using (var cmd = Db.CreateCommand()) { cmd.CommandText = sql; cmd.ExecuteNonQuery(); }
+            }
+            catch (SqliteException ex) { throw AdoErrors.FromSqlite(ex); }
         }
 
         public Recordset Execute(string CommandText, [Optional] ref object RecordsAffected, int Options = -1)
@@ -160,7 +179,7 @@ namespace ADODB
                 string table = null;
                 if (into != null && updatable && statements.Count == 1)
                     statements[0] = JetSql.WithRowid(statements[0], out table) ?? statements[0];
-                if (statements.Count > 1) tx = Db.BeginTransaction();
+                if (statements.Count > 1 && !inTrans) tx = Db.BeginTransaction();
                 int affected = 0;
                 foreach (string statement in statements)
                 {

@@ -82,6 +82,48 @@ Public Class PowerExportTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The schedule page of a domain and server task (step 5), reached again with a schedule
+    ''' already picked, keeps the schedule settings made on it before.
+    ''' </summary>
+    <Fact>
+    Public Sub TheDomainAndServerSchedulePageKeepsThePickedSchedule()
+        Using data As New DataFolder()
+            Using form As New PowerExportForm()
+                Dim schedule As New ScheduleSettings With {.m_blnRepeat = True}
+                DataFolder.Set(form, "_scheduleSettings", schedule)
+                form.cboScheduleTask.SelectedIndex = 0
+                DataFolder.Set(form, "IsDomainMode", True)
+                DataFolder.Set(form, "IsServerMode", True)
+                DataFolder.Set(form, "_currentStep", 5S)
+                DataFolder.Set(form, "_totalSteps", 6S)
+                DataFolder.Invoke(form, "NavigateNext")
+                Assert.Same(schedule, DataFolder.Get(form, "_scheduleSettings"))
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Saving a permissions task whose copy fails on a row of the wizard's (a host with no report
+    ''' name) keeps the task's hosts saved before.
+    ''' </summary>
+    <Fact>
+    Public Sub AFailedPermissionsTaskSaveKeepsItsSavedHosts()
+        Using data As New DataFolder()
+            Dim cn As Object = CreateObject("ADODB.Connection")
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & MainModule.GObj_DataHandler.DbName("Schedule"))
+            cn.Execute("Insert into tblHostsListForObjectEnum ([TaskName],[Host Name],[Report Name],[Enum Object Type]) values ('Audit', 'HV01', 'Report211', 'Computer')")
+            cn.Close()
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & MainModule.GObj_DataHandler.DbName("TempScheduleInfo"))
+            cn.Execute("Insert into tblHostsListForObjectEnum ([TaskName],[Host Name],[Enum Object Type]) values ('Audit', 'HV02', 'Computer')")
+            cn.Close()
+            DomainTreeBuilder.MoveDataForTaskEx("Source", New TaskSettings With {.TaskName = "Audit", .TaskType = DomainTreeBuilder.TaskType.TaskTypeBuiltin, .ScheduledReportCategory = PowerExportForm.ReportCategory.BuiltinReportCategory_PERMISSIONS_REPORTS})
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & MainModule.GObj_DataHandler.DbName("Schedule"))
+            Assert.Equal("HV01", cn.Execute("Select [Host Name] from tblHostsListForObjectEnum Where [TaskName] = 'Audit'")("Host Name").Value)
+            cn.Close()
+        End Using
+    End Sub
+
     ''' <summary>The wizard of a new built-in domain task, its settings moved into the temporary task as the wizard starts them.</summary>
     Private Shared Function NewDomainTaskForm() As PowerExportForm
         Dim settings As New ExportTaskSettings With {.Mode = "Create", .TaskType = DomainTreeBuilder.TaskType.TaskTypeBuiltin, .ScheduledReportCategory = PowerExportForm.ReportCategory.BuiltinReportCategory_DOMAIN_USER_RESOURCE_REPORTS}

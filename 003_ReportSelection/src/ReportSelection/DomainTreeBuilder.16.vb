@@ -25,6 +25,7 @@ Partial Module DomainTreeBuilder
         Dim bolIsConnSourceOpened As Boolean = False
         Dim bolIsConnDestinationOpened As Boolean = False
         Dim bolIsOpened As Boolean = False
+        Dim blnInTrans As Boolean = False
 
         ' Connections are opened only for an Access back end. For any other back end both flags
         ' stay False and the method goes straight to CleanUp with nothing open.
@@ -38,6 +39,10 @@ Partial Module DomainTreeBuilder
 
         If bolIsConnSourceOpened = True Then
             If bolIsConnDestinationOpened = True Then
+                ' The delete and the copy run in one transaction, so a failure leaves the
+                ' destination as it was.
+                ConnDestination.BeginTrans()
+                blnInTrans = True
 
                 ' "Temp" reads only the named task's rows from the source but empties the whole
                 ' destination table.
@@ -46,8 +51,7 @@ Partial Module DomainTreeBuilder
                     strReportTable = strTempTable
                     strSQL = "Select * from " & strTempTable & " Where [TaskName] = " & Quotes(strTaskName)
                     ' 128 is ADO's adExecuteNoRecords, so no recordset is built for the delete.
-                    ' This runs before the source is read, so a failed read still leaves the
-                    ' destination cleared.
+                    ' A failed read rolls the delete back.
                     ConnDestination.Execute("Delete from " & strReportTable, , adExecuteNoRecords)
                 Else
                     ' Any other type reads every source row and deletes only the destination rows
@@ -165,6 +169,8 @@ Partial Module DomainTreeBuilder
 
                 ' The source is closed here only when the destination opened. Otherwise CleanUp
                 ' closes it.
+                ConnDestination.CommitTrans()
+                blnInTrans = False
                 CloseConnection(ConnSource)
             End If
             CloseConnection(ConnDestination)
@@ -188,6 +194,7 @@ ErrH:
         ' The logged routine name differs from this method's name, so search the log by that
         ' string.
         WriteToLog(Err.Number, Err.Description, "mGlob", "MoveExportInfoOfReportsForTask")
+        If blnInTrans Then blnInTrans = False : ConnDestination.RollbackTrans()
         Resume CleanUp
     End Sub
 

@@ -14,12 +14,17 @@ Namespace ReportSelection
             On Error GoTo SaveFailed
             Dim targetConnection As Object
             Dim list As Object = Nothing
+            Dim inTransaction As Boolean = False
             Dim sourceConnection As Object = CreateObject("ADODB.Connection")
             targetConnection = CreateObject("ADODB.Connection")
             list = CreateObject("ADODB.Recordset")
             ' If the source connection fails to open, the target is never opened or changed.
             If mGlob.OpenConnection(sourceConnection, sourceConnectionString) Then
                 If mGlob.OpenConnection(targetConnection, targetConnectionString) Then
+                    ' The deletes and the copy run in one transaction, so a failure leaves the
+                    ' target as it was.
+                    targetConnection.BeginTrans()
+                    inTransaction = True
                     Dim selectSql, scheduleTable, scheduleTarget As String
                     ' For "Temp", the whole target table is emptied and only the named task's
                     ' source rows are copied. For any other type, only the named task's target
@@ -134,6 +139,8 @@ Namespace ReportSelection
                     End If
                     ' The target is closed only if it was opened, and always before the source
                     ' connection.
+                    targetConnection.CommitTrans()
+                    inTransaction = False
                     mGlob.CloseConnection(targetConnection)
                 End If
                 mGlob.CloseConnection(sourceConnection)
@@ -147,6 +154,7 @@ CleanUp:
 SaveFailed:
             mGlob.WriteToLog(Err.Number, Err.Description, "mGlob", "SaveTaskSettings")
             mGlob.CloseRecordset(list, True)
+            If inTransaction Then inTransaction = False : targetConnection.RollbackTrans()
             mGlob.CloseConnection(targetConnection)
             mGlob.CloseConnection(sourceConnection)
             Resume CleanUp

@@ -18,6 +18,7 @@ Partial Module DomainTreeBuilder
         ' and failure.
         On Error GoTo ProcError
         Dim cnSource As Object, cnTarget As Object, rsSource As Object, rsTarget As Object
+        Dim blnInTrans As Boolean = False
         cnSource = Nothing
         cnTarget = Nothing
         rsSource = Nothing
@@ -33,6 +34,10 @@ Partial Module DomainTreeBuilder
         If OpenConnection(cnSource, strSourceDb) Then
 
             If OpenConnection(cnTarget, strTargetDb) Then
+                ' The deletes and the copy run in one transaction, so a failure leaves the target
+                ' as it was.
+                cnTarget.BeginTrans()
+                blnInTrans = True
                 starSearchTable1 = "tblAccountsList"
                 starSearchTable = "tblSharedFoldersList"
                 starGroupMembersTable = "tblHostsListForObjectEnum"
@@ -176,6 +181,8 @@ Partial Module DomainTreeBuilder
 
                 ' Each connection is closed here on success. EndPart still checks every object for
                 ' Nothing before closing it again.
+                cnTarget.CommitTrans()
+                blnInTrans = False
                 CloseConnection(cnTarget)
             End If
             CloseConnection(cnSource)
@@ -190,6 +197,7 @@ ProcError:
         ' Entries are logged under "mGlob" and "MoveSettingsInfoOfPermissionsReportForTask", so
         ' search the log by those names.
         WriteToLog(Err.Number, Err.Description, "mGlob", "MoveSettingsInfoOfPermissionsReportForTask")
+        If blnInTrans Then blnInTrans = False : cnTarget.RollbackTrans()
         ' Resume clears the error before the cleanup, so the caller never sees a failure raised.
         Resume EndPart
     End Sub

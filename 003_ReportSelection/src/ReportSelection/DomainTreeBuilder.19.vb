@@ -22,6 +22,7 @@ Partial Module DomainTreeBuilder
         Dim CriteriaRst As Object
         Dim DestinationConn As Object = CreateObject("ADODB.Connection")
         Dim TempConn As Object = CreateObject("ADODB.Connection")
+        Dim blnInTrans As Boolean = False
 
         CriteriaRst = CreateObject("ADODB.Recordset")
 
@@ -30,6 +31,10 @@ Partial Module DomainTreeBuilder
         ' from the first database into the second.
         If OpenConnection(DestinationConn, strTempConnectString) Then
             If OpenConnection(TempConn, strDestConnectString) Then
+                ' The delete and the copy run in one transaction, so a failure leaves the target
+                ' as it was.
+                TempConn.BeginTrans()
+                blnInTrans = True
 
                 Dim r_tblCriteria1 As String
                 Dim r_tblcriteria2 As String
@@ -92,6 +97,8 @@ Partial Module DomainTreeBuilder
 
                     CloseRecordset(CriteriaRst, True)
                 End If
+                TempConn.CommitTrans()
+                blnInTrans = False
                 CloseConnection(TempConn)
             End If
             CloseConnection(DestinationConn)
@@ -113,8 +120,9 @@ ErrHandler:
         Exit Sub
 Handle_Err:
         WriteToLog(Err.Number, Err.Description, "mGlob", "MoveCriteriaInfoOfReportsForTask")
-        ' The error is logged and cleared, and nothing is raised to the caller. Rows inserted
-        ' before the failure stay in the target.
+        If blnInTrans Then blnInTrans = False : TempConn.RollbackTrans()
+        ' The error is logged and cleared, and nothing is raised to the caller. The target is
+        ' left as it was.
         Resume ErrHandler
     End Sub
 
@@ -130,11 +138,16 @@ Handle_Err:
         Dim CustomListRst As Object
         Dim DestinationConn As Object = CreateObject("ADODB.Connection")
         Dim TempConn As Object = CreateObject("ADODB.Connection")
+        Dim blnInTrans As Boolean = False
 
         CustomListRst = CreateObject("ADODB.Recordset")
 
         If OpenConnection(DestinationConn, strTempConnectString) Then
             If OpenConnection(TempConn, strDestConnectString) Then
+                ' The delete and the copy run in one transaction, so a failure leaves the target
+                ' as it was.
+                TempConn.BeginTrans()
+                blnInTrans = True
 
                 Dim tbltCustomList As String
                 Dim s_tbltCustomList As String
@@ -169,6 +182,8 @@ Handle_Err:
                     CloseRecordset(CustomListRst, True)
                 End If
 
+                TempConn.CommitTrans()
+                blnInTrans = False
                 CloseConnection(TempConn)
             End If
             CloseConnection(DestinationConn)
@@ -188,6 +203,7 @@ ErrHandler:
         Exit Sub
 Handle_Err:
         WriteToLog(Err.Number, Err.Description, "mGlob", "MoveCustomDataForTask")
+        If blnInTrans Then blnInTrans = False : TempConn.RollbackTrans()
         Resume ErrHandler
     End Sub
 

@@ -71,9 +71,9 @@ Namespace ReportSelection
             If GetSavedProfiles(arrProfileInfo) Then
 
                 If arrProfileInfo Is Nothing Then
-                    ' Needs the SCANROOTSlash header, which exists only when ShowLine is True now
-                    ' or was True in an earlier call.
-                    If Not ATTreeView.Nodes("SCANROOTSlash").Nodes.ContainsKey("SCANROOTempty") Then
+                    ' Goes under the SCANROOTSlash header, which exists only when ShowLine is True
+                    ' now or was True in an earlier call. Without the header nothing is added.
+                    If ATTreeView.Nodes.ContainsKey("SCANROOTSlash") AndAlso Not ATTreeView.Nodes("SCANROOTSlash").Nodes.ContainsKey("SCANROOTempty") Then
                         ATTreeView.Nodes("SCANROOTSlash").Nodes.Add("SCANROOTempty", "<No Profile found. Configure using Scan Profiles Manager.>")
                         ATTreeView.Nodes("SCANROOTSlash").Nodes("SCANROOTempty").ImageKey = "dots"
                         ATTreeView.Nodes("SCANROOTSlash").Nodes("SCANROOTempty").SelectedImageKey = "dots"
@@ -145,7 +145,7 @@ Namespace ReportSelection
                 Next ' End for profile count
             Else
                 If arrProfileInfo Is Nothing Then
-                    If Not ATTreeView.Nodes("SCANROOTSlash").Nodes.ContainsKey("SCANROOTempty") Then
+                    If ATTreeView.Nodes.ContainsKey("SCANROOTSlash") AndAlso Not ATTreeView.Nodes("SCANROOTSlash").Nodes.ContainsKey("SCANROOTempty") Then
                         ATTreeView.Nodes("SCANROOTSlash").Nodes.Add("SCANROOTempty", "<No Profile found. Configure using Scan Profiles Manager.>")
                         ATTreeView.Nodes("SCANROOTSlash").Nodes("SCANROOTempty").ImageKey = "dots"
                         ATTreeView.Nodes("SCANROOTSlash").Nodes("SCANROOTempty").SelectedImageKey = "dots"

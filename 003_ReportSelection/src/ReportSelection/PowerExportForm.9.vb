@@ -263,8 +263,8 @@ Partial Friend Class PowerExportForm
                     RequiresDeliveryValidation = True
 
                 Else
-                    ' The schedule is rebuilt only when no schedule is picked in cboScheduleTask.
-                    ' In step 5, _scheduleSettings is replaced even when one is picked.
+                    ' The schedule is rebuilt only when no schedule is picked in cboScheduleTask,
+                    ' here and in step 5.
                     If cboScheduleTask.SelectedIndex = -1 Then
                         _scheduleSettings = New ScheduleSettings()
                         If gTaskSettings.Mode = "Create" Then
@@ -284,8 +284,8 @@ Partial Friend Class PowerExportForm
 
             Case 5 'schedule time page or summary page
                 If Me.IsDomainMode = True And Me.IsServerMode = True Then
-                    _scheduleSettings = New ScheduleSettings()
                     If cboScheduleTask.SelectedIndex = -1 Then
+                        _scheduleSettings = New ScheduleSettings()
                         If gTaskSettings.Mode = "Create" Then
                             LoadDefaultSchedule(_scheduleSettings)
                         Else
