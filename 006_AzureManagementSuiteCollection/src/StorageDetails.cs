@@ -90,8 +90,8 @@ namespace Azure_Management_Suite_Collection
             // Each phase bumps its counter before doing its work, so a counter records that the
             // phase started, not that it succeeded.
             defCont.SubscriptionDiskV += 1;
-            // The VM credential is initialized once, before the loop, so every _WarDictionary
-            // entry uses the same compute client.
+            // The VM credential is initialized here, and again for each _WarDictionary entry in
+            // GetOSDisks, so each entry's disks come from its own subscription.
             await _CredentialVMOne.CloudInitializer();
             foreach (KeyValuePair<string, string> kvpSubscriptionId in _WarDictionary)
             {
@@ -99,8 +99,8 @@ namespace Azure_Management_Suite_Collection
             }
 
             defCont.SubscriptionStorageV += 1;
-            // The storage credential is initialized again here, before the storage-account loop.
-            // Each per-subscription call relies on the client it sets up.
+            // The storage credential is initialized again here, before the storage-account loop,
+            // and for each subscription in GetStorageAccounts, so each lists its own accounts.
             await _CredentialStorageOne.CloudInitializer();
             foreach (KeyValuePair<string, string> kvpSubscriptionId in _WarDictionary)
             {
@@ -892,8 +892,10 @@ namespace Azure_Management_Suite_Collection
 
             try
             {
-                // The list comes from the compute client set up by the VM credential. Only the
-                // subscription name on each row comes from kvpSubscriptionId.
+                // The list comes from the VM credential's compute client, set up for this
+                // subscription, whose name each row carries.
+                _CredentialVMOne.SubscriptionId = kvpSubscriptionId.Key;
+                await _CredentialVMOne.CloudInitializer();
                 IEnumerable<Microsoft.Azure.Management.Compute.Models.Disk> coll = await _CredentialVMOne.computeManagementClient.Disks.ListAsync();
                 // With no disks, nothing is written for this subscription.
                 if (coll.Count<Microsoft.Azure.Management.Compute.Models.Disk>() > 0)
@@ -1025,6 +1027,8 @@ namespace Azure_Management_Suite_Collection
 
             // This method has no catch of its own, so any exception here stops the loop and passes
             // to StorageWCON.
+            _CredentialStorageOne.SubscriptionId = kvpSubscriptionId.Key;
+            await _CredentialStorageOne.CloudInitializer();
             IEnumerable<Microsoft.Azure.Management.Storage.Models.StorageAccount> storageCollection = await _CredentialStorageOne.storageManagementClient.StorageAccounts.ListAsync();
             if ((storageCollection.Count<Microsoft.Azure.Management.Storage.Models.StorageAccount>()) > 0)
             {

@@ -182,19 +182,12 @@ namespace Azure_Management_Suite_Collection
 
                         if (!ReferenceEquals(tmpParentObj, null))
                         {
-                            // Outputs is taken as flat JSON text: braces and quotes are stripped,
-                            // then the value of the second comma-separated "key:value" pair is
-                            // returned. Example: {"a":"x","os":"Linux"} becomes a:x,os:Linux, so
-                            // st[1] is os:Linux and the result is Linux. Fewer than two pairs, or
-                            // a value containing a comma or colon, throws or picks the wrong
-                            // piece.
+                            // Outputs is the deployment's JSON of its outputs, each
+                            // {"type":...,"value":...}; the value of the first output is returned.
+                            // Example: {"os":{"type":"String","value":"Linux"}} gives Linux. A
+                            // deployment without outputs throws and is logged below.
                             string str = deployment.Properties.Outputs;
-                            str = str.Replace("{", "");
-                            str = str.Replace("}", "");
-                            str = str.Replace("\"", "");
-                            string[] st = str.Split(',');
-                            string[] sta = st[1].Split(':');
-                            str = sta[1].ToString();
+                            str = JObject.Parse(str).Properties().First().Value["value"].ToString();
                             str = str.Trim();
                             return str;
                         }

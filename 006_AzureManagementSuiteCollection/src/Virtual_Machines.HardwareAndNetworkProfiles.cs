@@ -147,7 +147,7 @@ namespace Azure_Management_Suite_Collection
 
                         }
 
-                        // Strips the single trailing comma added inside the loop.
+                        // Strips the single trailing comma added above or inside the loop.
                         output1 = output1.TrimEnd(',');
 
 
