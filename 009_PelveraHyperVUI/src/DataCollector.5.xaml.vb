@@ -27,8 +27,7 @@ Partial Public Class DataCollector
 #End Region
 
     ''' <summary>
-    ''' Fills and saves the task settings. Any error is logged, not raised, and the settings object
-    ''' is returned anyway, possibly unsaved.
+    ''' Fills and saves the task settings. Any error is logged, not raised, and Nothing is returned.
     ''' </summary>
     Private Function CreateSchedule(ByVal stName As String, ByVal strUser As String, ByVal strPwd As String) As ScheduleTaskSettings
         Dim ostTask As Object
@@ -156,6 +155,7 @@ Partial Public Class DataCollector
             ost.SaveScheduleSettings()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, "ScheduleCreation", "CreateSchedule")
+            ost = Nothing
         End Try
         Return ost
     End Function

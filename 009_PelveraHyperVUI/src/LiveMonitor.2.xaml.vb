@@ -342,6 +342,7 @@ Partial Public Class LiveWindow
 
 
             If counters.Count <> 0 Then
+                tvCounterNew.RemoveHandler(System.Windows.Controls.TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                 tvCounterNew.AddHandler(System.Windows.Controls.TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                 For Each item In counters
                     ' Category names become performance-counter category names: Network
@@ -441,6 +442,7 @@ Partial Public Class LiveWindow
 
         ' The handler is attached before Favorites is expanded below, so the Expanded event
         ' raised by that expansion reaches OnVMExpaned.
+        tvCounterNew.RemoveHandler(System.Windows.Controls.TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
         tvCounterNew.AddHandler(System.Windows.Controls.TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
         tvCounterNew.Items.Clear()
         Dim workTextBlock As New System.Windows.Controls.TextBlock
@@ -470,6 +472,7 @@ Partial Public Class LiveWindow
         Dim childItem As System.Windows.Controls.TreeViewItem = Nothing
         Dim objParentItem As New System.Windows.Controls.TreeViewItem()
 
+        tvCounterNew.RemoveHandler(System.Windows.Controls.TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
         tvCounterNew.AddHandler(System.Windows.Controls.TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
         tvCounterNew.Items.Clear()
         Dim workTextBlock As New System.Windows.Controls.TextBlock
@@ -502,6 +505,7 @@ Partial Public Class LiveWindow
         Try
             If counters.Count <> 0 Then
 
+                tvCounterNew.RemoveHandler(System.Windows.Controls.TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                 tvCounterNew.AddHandler(System.Windows.Controls.TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
                 For Each item In counters
                     Dim workTextBlock As New System.Windows.Controls.TextBlock

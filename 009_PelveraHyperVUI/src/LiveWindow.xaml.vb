@@ -28,6 +28,7 @@ Partial Public Class LiveWindow
         summaryNode = New TreeViewItem()
         ' ExpandedEvent is routed, so this one handler on the tree receives the expansion of every
         ' nested item, with that item in e.OriginalSource.
+        tvCounterNew.RemoveHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
         tvCounterNew.AddHandler(TreeViewItem.ExpandedEvent, New RoutedEventHandler(AddressOf ParentNode_Expanded))
         Dim header As New TextBlock()
         header.Text = "VM Summary"

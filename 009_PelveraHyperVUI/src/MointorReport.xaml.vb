@@ -281,6 +281,7 @@ Partial Public Class MointorReport
             gvColumn.CellTemplate = TemplateColumn
             gvColumn.Width = 450
             objgridview.Columns.Add(gvColumn)
+            Counterlist.View = objgridview
 
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, animationType, "LoadHostColumnsIntoListView")
@@ -334,6 +335,7 @@ Partial Public Class MointorReport
             gvColumn.CellTemplate = TemplateColumn
             gvColumn.Width = 450
             objgridview.Columns.Add(gvColumn)
+            Counterlist.View = objgridview
         Catch ex As Exception
             Hyper_V_Suite_Common.mGlob.WriteToLog(Err.Number, ex.Message, animationType, "LoadVMColumnsIntoListView")
         End Try

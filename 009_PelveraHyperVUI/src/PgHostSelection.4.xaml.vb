@@ -311,6 +311,9 @@ Partial Public Class PgHostSelection
                         SelectedDomain = objTextBlock.Text
                     End If
                 Next
+                ' The worker tasks below take this node and domain, not the shared fields, which a
+                ' later expansion may change before a task starts.
+                Dim objDomainNode As TreeViewItem = tvwNewNodeToBeAdded, strDomain As String = SelectedDomain
 
                 If ADConnectionManager.EnumerationMode = EnumerationMode.ADwise Then
                     System.Windows.Input.Mouse.OverrideCursor = System.Windows.Input.Cursors.Wait
@@ -325,9 +328,7 @@ Partial Public Class PgHostSelection
                         Return
                     End If
                     System.Windows.Input.Mouse.OverrideCursor = Nothing
-                    ' The lambda reads the field when the task runs, so it uses whichever node was
-                    ' assigned last, not necessarily this one.
-                    tskHostEnumeration = Task.Factory.StartNew(Sub() HostEnumerationInActiveDirectory(tvwNewNodeToBeAdded, SelectedDomain))
+                    tskHostEnumeration = Task.Factory.StartNew(Sub() HostEnumerationInActiveDirectory(objDomainNode, strDomain))
                 ElseIf ADConnectionManager.EnumerationMode = EnumerationMode.Browserwise Then
                     If ADConnectionManager.GetBindingOptions(SelectedDomain, False, Nothing) Then
                         System.Windows.Input.Mouse.OverrideCursor = Nothing
@@ -338,7 +339,7 @@ Partial Public Class PgHostSelection
                         Return
                     End If
                     System.Windows.Input.Mouse.OverrideCursor = Nothing
-                    tskHostEnumeration = Task.Factory.StartNew(Sub() HostEnumerationInBrowser(tvwNewNodeToBeAdded, SelectedDomain))
+                    tskHostEnumeration = Task.Factory.StartNew(Sub() HostEnumerationInBrowser(objDomainNode, strDomain))
                 End If
             End If
             Return
@@ -500,11 +501,31 @@ Partial Public Class PgHostSelection
                 End If
             End If
 
+            ' A lambda cannot capture a ByRef parameter, so the node is copied to a local.
+            Dim tvDomainNode As TreeViewItem = objNode
             ' If neither backend value matched, Rs_Bro is still Nothing and this late-bound call
             ' throws, which is logged below.
             While Not Rs_Bro.EOF
                 Dim tmpHostName As String = Rs_Bro("Host Name").Value
                 Me.Dispatcher.BeginInvoke(New Action(Sub() mtdPassValueToPopup()))
+                ' Each host is added as AddNodesForAD adds one: a checkbox named by the host.
+                Me.Dispatcher.BeginInvoke(New Action(Sub()
+                                                         Dim chkImgStack As New StackPanel
+                                                         chkImgStack.Orientation = Orientation.Horizontal
+                                                         Dim newchildnode As New CheckBox
+                                                         newchildnode.Height = 15
+                                                         AddHandler newchildnode.Checked, AddressOf Host_Checked
+                                                         AddHandler newchildnode.Unchecked, AddressOf Host_UnChecked
+                                                         newchildnode.Content = tmpHostName
+                                                         newchildnode.Margin = New Thickness(5, 0, 0, 0)
+                                                         newchildnode.Tag = New String() {tmpDomainName, strUserName, strPassword, CStr(IsLocal)}
+                                                         chkImgStack.Children.Add(newchildnode)
+                                                         Dim ChildFoldernode As New TreeViewItem
+                                                         ChildFoldernode.Header = chkImgStack
+                                                         ChildFoldernode.Tag = "HOST"
+                                                         ChildFoldernode.Margin = New Thickness(4)
+                                                         tvDomainNode.Items.Add(ChildFoldernode)
+                                                     End Sub))
                 Rs_Bro.MoveNext()
 
             End While

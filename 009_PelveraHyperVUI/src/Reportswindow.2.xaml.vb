@@ -220,13 +220,15 @@ Partial Public Class Reportswindow
 
                 Case "EdiHost"
 
-                    ' Unlike adding a host, a successful edit does not call IconActioned.
+                    ' Unlike adding a host, a successful edit does not call IconActioned; it only
+                    ' stops the progress panel.
                     Me.Dispatcher.Invoke(New Action(AddressOf EditProgPnl))
 
                     If Me.ValidateContextDetails = True Then
                         If Hyper_V_Suite_Common.mGlob.IsHostingComputerSystem(AddHostName, AddHostUserName, AddHostPassword, "", AddHostLocalCredential) = True Then
                             Me.AddHostIntoConnectionTable(AddHostName, AddHostUserName, AddHostPassword, AddHostLocalCredential, AddHostStoreProfile)
                             mGlob.WriteExistingConnection(System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"))
+                            Me.Dispatcher.Invoke(New Action(AddressOf StopProgress))
 
                         Else
 

@@ -306,7 +306,7 @@ Partial Public Class VMSettingsReport
                         If Hyper_V_Suite_Common.mGlob.IsHostingComputerSystem(strName, strAdder, strPassword, "", blnLocalUse) Then
                             If QueryForHostDetails(strName, strAdder, strPassword, blnLocalUse, True) Then
                                 mGlob.WriteExistingConnection(System.IO.Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"))
-
+                                DirectCast(Me, ContentControl).Dispatcher.Invoke(New Action(AddressOf HideProgress))
                             End If
                         Else
                             DirectCast(Me, ContentControl).Dispatcher.Invoke(New Action(AddressOf StopEdiHost))

@@ -226,6 +226,7 @@ Partial Public Class pgDomainSelection
                             AddHostIntoConnectionTable(HostName, HostUserName, HostPassword, IsLocalCredentials, IsUseHostCred)
 
                             mGlob.WriteExistingConnection(Path.Combine(Hyper_V_Suite_Common.mGlob.CurrentPath("Settings", True), "ConnectionDetails.xml"))
+                            Me.Dispatcher.Invoke(New Action(AddressOf AddHostDisableStatusBar))
                         Else
                             Me.Dispatcher.Invoke(New Action(AddressOf EditHostShowErrMsg))
                         End If

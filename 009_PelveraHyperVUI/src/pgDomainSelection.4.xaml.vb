@@ -327,6 +327,9 @@ Partial Public Class pgDomainSelection
                         SelectedDomain = text.Text
                     End If
                 Next
+                ' The worker tasks below take this node and domain, not the shared fields, which a
+                ' later expansion may change before a task starts.
+                Dim objDomainNode As TreeViewItem = objHostNodeClick, strDomain As String = SelectedDomain
                 If ADConnectionManager.EnumerationMode = EnumerationModeType.BrowserService Then
                     Mouse.OverrideCursor = Cursors.Wait
                     Dim ivalue As Boolean = False
@@ -343,7 +346,7 @@ Partial Public Class pgDomainSelection
                         Mouse.OverrideCursor = Nothing
                         ' Enumeration runs on a worker thread. Any tree changes made from it
                         ' must go through the Dispatcher, as LoadServersInAD does.
-                        taskEnumeration = Task.Factory.StartNew(Sub() Call HostEnumerationInBrowserService(objHostNodeClick, SelectedDomain))
+                        taskEnumeration = Task.Factory.StartNew(Sub() Call HostEnumerationInBrowserService(objDomainNode, strDomain))
                     End If
                 ElseIf ADConnectionManager.EnumerationMode = EnumerationModeType.ActiveDirectory Then
                     Dim ivalue As Boolean = False
@@ -356,7 +359,7 @@ Partial Public Class pgDomainSelection
                         Exit Sub
                     Else
                         Mouse.OverrideCursor = Nothing
-                        taskEnumeration = Task.Factory.StartNew(Sub() Call HostEnumerationInActiveDirectory(objHostNodeClick, SelectedDomain))
+                        taskEnumeration = Task.Factory.StartNew(Sub() Call HostEnumerationInActiveDirectory(objDomainNode, strDomain))
                     End If
                 End If
             End If
