@@ -101,7 +101,7 @@ Partial Public Class DataHandler
 
                         strFileName = rstResult("Src Name").Value
                         strTaskName = rstResult("TaskName").Value
-                        strTableName = rstResult("STab").Value
+                        strTableName = Nvl(rstResult("STab").Value, "")
 
                         strDomainName = Nvl(strTableName, "")
 
@@ -166,7 +166,7 @@ Partial Public Class DataHandler
 
                 objConn.execute("Update [" & GetSQLTablesname() & strAppID & "tblSchedules] set [Option] = " & Quotes("Selected") & " where [Option] is not null", , adExecuteNoRecords)
                 objConn.execute("Update [" & GetSQLTablesname() & strAppID & "tblSchedules] Set [Rlevel] = " & Quotes("Reports") & " Where [Option] is not null", , adExecuteNoRecords)
-                objConn.execute("Update [" & GetSQLTablesname() & strAppID & "tblSchedules] Set [Src Name] = 'D' & [Src Name] Where [Option] is null and [RLevel] <> 'Domains'", , adExecuteNoRecords)
+                objConn.execute("Update [" & GetSQLTablesname() & strAppID & "tblSchedules] Set [Src Name] = 'D' + [Src Name] Where [Option] is null and [RLevel] <> 'Domains'", , adExecuteNoRecords)
 
                 objConn.Close()
             End If
@@ -184,7 +184,7 @@ Partial Public Class DataHandler
             objConn = Nothing
             srvConnection = Nothing
 
-            Exit Sub
+            Throw
         End Try
 
     End Sub
