@@ -31,6 +31,7 @@ Partial Friend Class ReportExportForm
 
         Dim exportFolder As String
         Dim reportInfo As New Reports
+        Dim reportError As Exception = Nothing
         With _dataHandler
             exportFolder = _recordset("Export Path").value & "\" & _taskName
             ' MkDir raises an error when the task folder already exists; Err.Clear discards it so
@@ -94,6 +95,9 @@ Partial Friend Class ReportExportForm
 
 
                 GenerateReport(_recordset("Email").value, _recordset("Email Format").value, _recordset("To Address").value, _recordset("From Address").value, _recordset("Mail Subject").value, _recordset("Mail Body").value, _recordset("SMTP Server").value, _recordset("Is Zip").value)
+                ' As in ExportReports, a failed report is kept and its error goes to OnFormActivated
+                ' once the remaining rows have run.
+                If Err.Number <> 0 Then reportError = Err.GetException()
 
                 ' This removes the temporary .ark files, including TempPermissionForPrint.ark used
                 ' for mailing. If there are none, Kill raises an error, which is ignored.
@@ -141,6 +145,8 @@ Partial Friend Class ReportExportForm
                 _recordset.MoveNext
             End While
             DropTaskSQLTables_test(_dataHandler.SingleSQLDbName("."))
+            On Error GoTo 0
+            If reportError IsNot Nothing Then Throw reportError
         End With
 
     End Sub
@@ -168,7 +174,9 @@ Partial Friend Class ReportExportForm
 
     Private Sub GenerateReport(ByVal email As String, ByVal emailFormat As String, ByVal toAddress As String, ByVal fromAddress As String, ByVal mailSubject As String, ByVal mailBody As String, ByVal smtpServer As String, ByVal isZip As String)
 
-        On Error Resume Next
+        ' A failed copy of the task's lists ends the report before it is collected, exported and
+        ' mailed, and the error goes to RunExportTask.
+        On Error GoTo 0
 
         Dim sharesRequired As Boolean
         Dim usersRequired As Boolean
@@ -285,8 +293,8 @@ Partial Friend Class ReportExportForm
     End Sub
 
     ''' <summary>
-    ''' This has no error handler, so an error here ends the method and GenerateReport resumes at
-    ''' the statement after the call.
+    ''' This has no error handler, so an error here ends the method and goes on through
+    ''' GenerateReport to RunExportTask.
     ''' </summary>
     Private Sub CopyAccountsList()
 

@@ -5,9 +5,9 @@ Partial Class ReportExportForm
 
 
     Private Sub RunReport(ByVal sendMail As String, ByVal reportArg As String, ByVal mailArg1 As String, ByVal mailArg2 As String, ByVal mailArg3 As String, ByVal mailArg4 As String, ByVal mailArg5 As String, ByVal attachReport As String)
-        ' With On Error Resume Next any failing statement is skipped and the next one runs, so a
-        ' failed open, query or insert does not stop the export or the email.
-        On Error Resume Next
+        ' A failed open, query or insert ends the report before the export and the email, and the
+        ' error goes to ExportReports.
+        On Error GoTo 0
         Dim criteriaRequired As Boolean
         Dim IntSeq As Short
         Dim flg As Boolean

@@ -12,9 +12,9 @@ Partial Friend Class ReportExportForm
     Inherits System.Windows.Forms.Form
 
     Private Sub GenerateReport(ByVal mailRequired As String, ByVal mailOption As String, ByVal mailFrom As String, ByVal mailTo As String, ByVal mailCc As String, ByVal mailBcc As String, ByVal mailSubject As String, ByVal sendAsPdf As String, ByVal profileName As String, ByVal profileType As ScheduleModule.ScanProfileType, ByVal inputOption As ScheduleModule.HostInputOption)
-        ' With On Error Resume Next, a failing statement does not stop the method; the following
-        ' steps run with whatever state is left.
-        On Error Resume Next
+        ' As in RunReport, a failing statement ends the report before the export and the email, and
+        ' the error goes to ExportReports.
+        On Error GoTo 0
         Dim criteriaRequired As Boolean
         Dim recordIndex As Short
         Dim printerFound As Boolean

@@ -10,6 +10,7 @@ Partial Class ReportExportForm
         Dim report As WelraTor.Reports
         Dim taskExportPath As String
         Dim scanProfileType As ScheduleModule.ScanProfileType
+        Dim reportError As Exception = Nothing
 
         Dim scanProfileName As String = ""
 
@@ -81,6 +82,9 @@ Partial Class ReportExportForm
                 ElseIf hostOption = 1 Then
                     GenerateReport(_recordset("Email").value, _recordset("Email Format").value, _recordset("To Address").value, _recordset("From Address").value, _recordset("Mail Subject").value, _recordset("Mail Body").value, _recordset("SMTP Server").value, _recordset("Is Zip").value, scanProfileName, scanProfileType, ScheduleModule.HostInputOption.HostInputOptionFromScanProfile)
                 End If
+                ' A failed report is kept; the remaining reports still run, and the error then goes
+                ' to OnFormActivated, which logs the run as failed.
+                If Err.Number <> 0 Then reportError = Err.GetException()
 
                 ' If no .ark file matches, Kill raises an error, and execution carries on to the
                 ' next line.
@@ -96,7 +100,8 @@ Partial Class ReportExportForm
             Loop
 
             Me.DropTaskSQLTables_test(_dataHandler.SingleSQLDbName("."))
-
+            On Error GoTo 0
+            If reportError IsNot Nothing Then Throw reportError
         End With
     End Sub
 End Class

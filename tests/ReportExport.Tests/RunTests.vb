@@ -32,6 +32,59 @@ Public Class RunTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A report whose criteria cannot be read (the query fails: its table is missing) is neither
+    ''' exported nor mailed, by either generator (host input option 0 or 1), and the run is logged as failed.
+    ''' </summary>
+    <Theory>
+    <InlineData(0)>
+    <InlineData(1)>
+    Public Sub FailedQueryStopsTheReportAndFailsTheRun(ByVal hostInputOption As Integer)
+        Using s As New Scenario()
+            Dim subject As String = "Users " & Guid.NewGuid().ToString("N")
+            s.AddTask("Users", "Built-in", "Report9")
+            s.Execute("Insert Into tblSchedules ([TaskName], [Src Name], [RLevel], [STab]) Values ('Users', 'arkwe.test', 'Domain', 'Report9')",
+                      "Insert Into tblReportHostInputSettings ([TaskName], [Report Name], [Host Input Option], [Profile Name], [Profile Type]) Values ('Users', 'Report9', " & hostInputOption & ", 'Lab', 0)",
+                      "Update tblScheduledReports Set [Email] = 'Y', [To Address] = 'ops@arkwe.test', [From Address] = 'reports@arkwe.test', [Mail Subject] = " & Scenario.Q(subject) & ", [SMTP Server] = '127.0.0.1:2525'",
+                      "Drop Table tblCriteria1")
+            s.Run("Users")
+            Assert.Empty(Directory.GetFiles(s.RunFolder("Users"), "*.CSV"))
+            Assert.Null(MailWithSubject(subject))
+            Assert.Contains("Schedule Failed - Users - ", s.Log)
+        End Using
+    End Sub
+
+    ''' <summary>A run folder that cannot be made (the export path lies under a file) fails the run instead of ending it as done.</summary>
+    <Fact>
+    Public Sub RunFolderThatCannotBeMadeFailsTheRun()
+        Using s As New Scenario()
+            File.WriteAllText(Path.Combine(s.Root, "file"), "")
+            s.AddTask("Weekly DCs", "Built-in", "Report4")
+            s.Execute("Insert Into tblSchedules ([TaskName], [Src Name], [RLevel], [STab]) Values ('Weekly DCs', 'arkwe.test', 'Domain', 'Report4')",
+                      "Update tblScheduledReports Set [Export Path] = " & Scenario.Q(Path.Combine(s.Root, "file", "Exports")))
+            s.Run("Weekly DCs")
+            Assert.Contains("Schedule Failed - Weekly DCs - ", s.Log)
+            Assert.DoesNotContain("Schedule End", s.Log)
+        End Using
+    End Sub
+
+    ''' <summary>A permission report for chosen accounts whose account list cannot be read is neither exported nor mailed, and the run is logged as failed.</summary>
+    <Fact>
+    Public Sub PermissionReportWhoseAccountsCannotBeReadFailsTheRun()
+        Using s As New Scenario()
+            Dim subject As String = "Account perms " & Guid.NewGuid().ToString("N")
+            s.AddTask("Account perms", "Built-in", "Report222")
+            s.Execute("Update tblScheduledReports Set [Email] = 'Y', [To Address] = 'ops@arkwe.test', [From Address] = 'reports@arkwe.test', [Mail Subject] = " & Scenario.Q(subject) & ", [SMTP Server] = '127.0.0.1:2525'",
+                      "Insert Into tblSharedFoldersList ([TaskName], [ReportID], [Server Name], [Folder Path], [Folder Level], [Include subFolders], DomainName) Values ('Account perms', 'Report222', 'HV01', " & Scenario.Q(s.Root) & ", 0, False, 'arkwe.test')",
+                      "Insert Into tblFolderPermReportLevelOptions ([TaskName], [ReportID], [Hide Identical Permissions], [Include Membership], [Include SID]) Values ('Account perms', 'Report222', 'N', 'N', 'N')",
+                      "Drop Table tblAccountsList")
+            s.Run("Account perms")
+            Assert.Empty(Directory.GetFiles(s.RunFolder("Account perms"), "*.CSV"))
+            Assert.Null(MailWithSubject(subject))
+            Assert.Contains("Schedule Failed - Account perms - ", s.Log)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub PrinterThatIsNotInstalledSkipsTheReport()
         Using s As New Scenario()
