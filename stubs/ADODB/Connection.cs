@@ -133,21 +133,11 @@ namespace ADODB
         }
 
         /// <summary>Starts a transaction: the statements and row updates on this connection until CommitTrans or RollbackTrans run in it.</summary>
-        public int BeginTrans() { RunPlain("BEGIN"); inTrans = true; return 1; }
+        public int BeginTrans() { Run("BEGIN", null, null, false); inTrans = true; return 1; }
 
-        public void CommitTrans() { RunPlain("COMMIT"); inTrans = false; }
+        public void CommitTrans() { Run("COMMIT", null, null, false); inTrans = false; }
 
-        public void RollbackTrans() { RunPlain("ROLLBACK"); inTrans = false; }
-
-        private void RunPlain(string sql)
-        {
-            if (Db == null) throw AdoErrors.Unusable();
-            try
-            {
-                using (var cmd = Db.CreateCommand()) { cmd.CommandText = sql; cmd.ExecuteNonQuery(); }
-            }
-            catch (SqliteException ex) { throw AdoErrors.FromSqlite(ex); }
-        }
+        public void RollbackTrans() { Run("ROLLBACK", null, null, false); inTrans = false; }
 
         public Recordset Execute(string CommandText, [Optional] ref object RecordsAffected, int Options = -1)
         {
