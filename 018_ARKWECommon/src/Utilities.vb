@@ -1637,7 +1637,7 @@ ByVal ResumeHandle As IntPtr) As Integer
         Return strDcName
     End Function
 #End Region
-    Protected Shared Sub LookUpShares(ByVal Computer As String, ByVal Collection As ShareCollection)
+    Protected Shared Sub LookUpShares(ByVal Computer As String, ByRef Collection As ShareCollection)
 
         Dim level As Integer = 2
         ' Share types for NetShareEnum by byref of SHARE_INFO_1 type
