@@ -52,6 +52,26 @@ Public Class ProfileTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A changed profile whose new share the store refuses (a path longer than the Share Path column,
+    ''' 255 characters, which the stand-in store enforces through a check) keeps the dialog open.
+    ''' </summary>
+    <Fact>
+    Public Sub AChangedProfileThatIsNotSavedKeepsTheDialogOpen()
+        Using data As New DataFolder()
+            Dim info As ShareProfileInfo = NewShareDialog(data).ShareInfo
+            Dim cn As Object = CreateObject("ADODB.Connection")
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & info.DatabasePath)
+            cn.Execute("Drop Table [tblShareSavedProfileDetails]")
+            cn.Execute("Create table [tblShareSavedProfileDetails] ([Profile Name] Text(150), [Share Path] Text(255), DomainName text(255), Check (Len([Share Path]) <= 255))")
+            cn.Execute("Insert into [tblShareSavedProfileDetails] values ('Finance', '\\fs01\finance', 'ARKWE')")
+            cn.Close()
+            Using manager As New frmShareProfileManager(info)
+                Assert.Equal(DialogResult.None, SaveShares(manager.OpenProfile("Finance"), "Finance", "\\fs01\" & New String("f"c, 300)))
+            End Using
+        End Using
+    End Sub
+
     ''' <summary>A second import whose file dialog is cancelled reads no file.</summary>
     <Fact>
     Public Sub ACancelledImportReadsNoFile()

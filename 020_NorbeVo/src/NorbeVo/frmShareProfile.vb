@@ -989,7 +989,7 @@ ErrorHandler:
     ''' ValidateInputs runs first so a rejected dialog changes nothing. Then every row saved under
     ''' the name is deleted and the list is inserted again, which is how modify mode replaces a
     ''' profile without duplicate rows. Setting DialogResult closes the modal dialog; when
-    ''' validation fails the dialog stays open.
+    ''' validation or the save fails the dialog stays open.
     ''' </summary>
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
         Dim objShareDomainCollection As List(Of ShareDomainWrapper) = New List(Of ShareDomainWrapper)
@@ -999,8 +999,7 @@ ErrorHandler:
                 ShareInfo.ProfileName = txtProfileName.Text.Trim
                 DeleteSavedProfile(ShareInfo.ProfileName, ShareInfo.DatabasePath, ShareInfo.ErrorLogFile)
                 objShareDomainCollection = CollectShareFolders(lvwFolders)
-                SaveProfileInDB(ShareInfo, objShareDomainCollection)
-                DialogResult = DialogResult.OK
+                If SaveProfileInDB(ShareInfo, objShareDomainCollection) Then DialogResult = DialogResult.OK
             End If
         Catch ex As Exception
             mGlob.WriteToLog(Err.Number, Err.Description, MODULE_NAME, "cmdOK_Click")
