@@ -41,8 +41,8 @@ Partial Public Class VMSettingsReport
             If AlreadyExpandedList.Contains(chkDomain) Then
                 Exit Sub 'ignore the close of menuitem
             End If
-            ' The node is recorded before loading starts. A node whose load throws is still
-            ' treated as expanded, and expanding it again does not reload it.
+            ' The node is recorded before loading starts. A domain node whose load throws is
+            ' taken off the list again and the error is logged, so expanding it again reloads it.
             AlreadyExpandedList.Add(chkDomain)
             'Expand Domain Node
             If chkDomain.Tag = "Domain" Then
@@ -143,6 +143,7 @@ Partial Public Class VMSettingsReport
                     ' below.
                     Exit Sub
                 Catch ex As Exception
+                    AlreadyExpandedList.Remove(chkDomain)
                     For Each stkpnlItem In stkpnlDomain.Children
                         If stkpnlItem.GetType().ToString = "System.Windows.Controls.Image" Then
                             imgDomainTC = CType(stkpnlItem, Image)
@@ -150,7 +151,7 @@ Partial Public Class VMSettingsReport
                             stkpnlItem.Height = 15
                         End If
                     Next
-                    Exit Sub
+                    Throw
                 End Try
             End If
 
