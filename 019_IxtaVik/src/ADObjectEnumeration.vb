@@ -24,6 +24,8 @@ Public Class ADObjectEnumeration
     Private pintPassCount As Integer
     Private mBlnCollectionCanceled As Boolean
     Private mBlnCollectionComplete As Boolean
+    ' Set when the bind, the search or the database open fails; the run then records no status.
+    Private mBlnCollectionFailed As Boolean
     Private WithEvents objProcessingDlg As ProcessingDialog 'Processing data dialog object
     Private pstrIsInteractive As String = String.Empty
     Private pblnHasRights As Boolean = False
@@ -365,7 +367,8 @@ errHandler:
     End Sub
     ''' <summary>
     ''' On Error Resume Next skips any failing statement and goes on, so a failed LDAP bind or
-    ''' database open leaves no rows instead of raising an error.
+    ''' database open leaves no rows instead of raising an error; it is logged and marks the run
+    ''' failed, so no status is recorded for it.
     ''' </summary>
     Public Function EnumerateGroups(ByVal mstrHostName As String, ByVal strDataBaseName As String, ByVal strDomainName As String) As Boolean
         'Purpose : To enumerate the groups of the directory
@@ -438,6 +441,10 @@ errHandler:
         ' Each search result opens and closes its own connection and recordset. Cancellation is
         ' checked before every result and again for every property.
         Dim colGroupResults As SearchResultCollection = SearchADObjects.FindAll
+        If colGroupResults Is Nothing Then
+            WriteToLog(Err.Number, Err.Description, TPL_CLASS_NAME, "EnumerateGroups")
+            mBlnCollectionFailed = True
+        End If
         For Each SearchResult In colGroupResults
 
             ' The cancel state is read from the dialog's mblnCollectionCanceled field, not from
@@ -523,6 +530,7 @@ errHandler:
                     End If
                     CloseRecordset(adoRecordSet, True)
                 End If
+                If Not (blnOpenConnection And blnOpenRecordset) Then mBlnCollectionFailed = True
                 CloseConnection(adoDatabase)
             Else
                 Exit For
@@ -611,6 +619,10 @@ errHandler:
         objProcessingDlg.EnableCancelButton(True)
 
         Dim colUserResults As SearchResultCollection = SearchADObjects.FindAll
+        If colUserResults Is Nothing Then
+            WriteToLog(Err.Number, Err.Description, TPL_CLASS_NAME, "EnumerateUsers")
+            mBlnCollectionFailed = True
+        End If
         For Each SearchResult In colUserResults
             mBlnCollectionCanceled = objProcessingDlg.mblnCollectionCanceled
             If mBlnCollectionCanceled = False Then
@@ -680,6 +692,7 @@ errHandler:
                     End If
                     CloseRecordset(adoRecordSet, True)
                 End If
+                If Not (blnOpenConnection And blnOpenRecordset) Then mBlnCollectionFailed = True
                 CloseConnection(adoDatabase)
             Else
                 Exit For
@@ -774,11 +787,11 @@ errHandler:
                 mBlnCollectionComplete = True
             End If
             ' "D" is stored when the run finished without cancellation, and "C" when the user
-            ' canceled during collection.
+            ' canceled during collection. A failed run stores none, so a later run collects again.
             Dim strStatus As String = "D"
             If mBlnCollectionComplete = False Then strStatus = "C"
             ' The "\\" prefix matches the "Server Name" value written for each account row.
-            SetReportStatusForEnumeration("\\" & pstrHostName, "", TPL_REPORT_NAME, IIf(BackEndDatabase = ConnectionDatabases.ConnDatabaseAccess, CurrentPath("Enumeration.ark", True), GetSQLDBName()), strStatus)
+            If Not mBlnCollectionFailed Then SetReportStatusForEnumeration("\\" & pstrHostName, "", TPL_REPORT_NAME, IIf(BackEndDatabase = ConnectionDatabases.ConnDatabaseAccess, CurrentPath("Enumeration.ark", True), GetSQLDBName()), strStatus)
         End If
         objProcessingDlg.EnableCancelButton(False)
     End Sub

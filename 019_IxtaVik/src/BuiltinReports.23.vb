@@ -224,12 +224,12 @@ Partial Public Class BuiltinReports
                         'Store permissions in the existing table
                         StoreFolderSecurityProperties(g_strFolderSecurityTable, AssignedServerName, strShareFolderName,
                                strSubFolderName, strFolderPath, strAccountName, strPermissionType, strReputationScore, strInheritedFrom, strSubAccountType, strType,
-                               objAuthorizationRuleCol.IdentityReference.ToString, sbMemberName.ToString())
+                               strADMemberSID, sbMemberName.ToString())
                     Else
                         'Store permissions in the existing table
                         StoreFolderSecurityProperties(g_strFolderSecurityTable, AssignedServerName, strShareFolderName,
                                strSubFolderName, strFolderPath, strAccountName, strPermissionType, strReputationScore, strInheritedFrom, strSubAccountType, strType,
-                               objAuthorizationRuleCol.IdentityReference.ToString, sbMemberName.ToString())
+                               strADMemberSID, sbMemberName.ToString())
                     End If
                 Else
                     ' InterpretAccessMaskBasicRights returned a "#"-separated list, and each non-empty piece
@@ -255,14 +255,14 @@ Partial Public Class BuiltinReports
                                 StoreFolderSecurityProperties(g_strFolderSecurityTable, AssignedServerName, strShareFolderName,
                         strSubFolderName, strFolderPath, strAccountName, temporaryString,
                         strReputationScore, strInheritedFrom, strSubAccountType, strType,
-                               objAuthorizationRuleCol.IdentityReference.ToString, sbMemberName.ToString())
+                               strADMemberSID, sbMemberName.ToString())
                             Else
 
                                 'Store permissions in the existing table
                                 StoreFolderSecurityProperties(g_strFolderSecurityTable, AssignedServerName, strShareFolderName,
                         strSubFolderName, strFolderPath, strAccountName, temporaryString,
                         strReputationScore, strInheritedFrom, strSubAccountType, strType,
-                               objAuthorizationRuleCol.IdentityReference.ToString, sbMemberName.ToString())
+                               strADMemberSID, sbMemberName.ToString())
 
                             End If
                         End If

@@ -142,7 +142,7 @@ Partial Public Class BuiltinReports
 
                 If AllPermsFlag = False Then
                     If IsResourceReport = False Then
-                        StoreFileSecurity(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strPermissionByAdvanced, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
+                        StoreFileSecurity(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strPermissionByAdvanced, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, strlstUsersDCgrp, strlstUsersDCgrp1.ToString)
                     Else
                         StoreBasicFileSecuirty(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strPermissionByAdvanced, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
                     End If
@@ -154,7 +154,7 @@ Partial Public Class BuiltinReports
                     For Each strListName As String In strArrayListNames
                         If Not String.IsNullOrEmpty(strListName) Then
                             If IsResourceReport = False Then
-                                StoreFileSecurity(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strListName, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
+                                StoreFileSecurity(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strListName, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, strlstUsersDCgrp, strlstUsersDCgrp1.ToString)
                             Else
                                 StoreBasicFileSecuirty(g_strFolderSecurityTable, AssignedServerName, LogicalPath, FolderName, strActualPath, strResourceOwner, strListName, strIsInherited, strAppliesTo, strPrincipalType, strAccessType, AuthorizationRule.IdentityReference.ToString, strlstUsersDCgrp1.ToString)
                             End If

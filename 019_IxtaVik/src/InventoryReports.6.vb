@@ -225,6 +225,8 @@ Partial Public Class InventoryReports
 
             Next
 
+            CloseOLEDBConnection(m_Connection1)
+            If m_SQLConnection1 IsNot Nothing Then CloseSQLConnection(m_SQLConnection1)
             Exit Sub
         End If
 
@@ -233,6 +235,8 @@ Partial Public Class InventoryReports
               "InventoryReports", "GetBIOSProps", "HardwareInfos", TimeStamp)
             m_InParameters = Nothing
         End If
+        CloseOLEDBConnection(m_Connection1)
+        If m_SQLConnection1 IsNot Nothing Then CloseSQLConnection(m_SQLConnection1)
     End Sub
 
 End Class

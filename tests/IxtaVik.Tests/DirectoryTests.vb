@@ -77,6 +77,21 @@ Public Class DirectoryTests
         End Using
     End Sub
 
+    ''' <summary>A refused bind is logged, and the run records no status, so that a later run collects again.</summary>
+    <Fact>
+    Public Sub AccountEnumerationWithAWrongPasswordRecordsNoStatus()
+        Using data As New DataFolder()
+            Dim db As String = data.NewDatabase(Path.Combine("ARKWE 9.x", "Enumeration.ark"),
+                "Create Table [tblDCAllAccounts] (DomainName Text(255),[Server Name] Text(255), [Account Name] memo, [Account Type] Text(25),[Account SID] Text(255))")
+            Dim enumeration As New ADObjectEnumeration With {.IsInteractive = "Y", .AppPath = data.Root}
+            ActivateDialogWhenShown()
+            enumeration.CollectObjects("DC01", "ARKWE", Admin, "Wrong.Password")
+            Assert.Empty(DataFolder.Rows(db, "Select * from tblStatus"))
+            Assert.Contains(data.LogLines, Function(l) l.Contains("ADObjectEnumeration-EnumerateGroups"))
+            Assert.Contains(data.LogLines, Function(l) l.Contains("ADObjectEnumeration-EnumerateUsers"))
+        End Using
+    End Sub
+
     Private Shared Sub CollectDomain(ByVal data As DataFolder, ByVal db As String, ByVal key As String)
         Dim collector As New Domains With {.AppPath = data.Root, .DomainName = "ARKWE", .HostName = "DC01", .ConnectAsUser = Admin,
                                            .ConnectAsPassword = Password, .IsInteractive = True}
