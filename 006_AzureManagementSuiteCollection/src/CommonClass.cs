@@ -309,14 +309,14 @@ namespace Azure_Management_Suite_Collection
             List<KeyValuePair<string, string>> sps = new List<KeyValuePair<string, string>>();
             try
             {
-                // Despite the method name, this pages through directory applications and returns
-                // their object ids and display names.
-                IPagedCollection<IApplication> pagedApplications = await activeDirectoryClient.Applications.ExecuteAsync();
+                // Pages through the directory's service principals and returns their object ids,
+                // the principal ids role assignments take, and display names.
+                IPagedCollection<IServicePrincipal> pagedApplications = await activeDirectoryClient.ServicePrincipals.ExecuteAsync();
 
                 bool morePages;
                 do
                 {
-                    foreach (IApplication application in pagedApplications.CurrentPage)
+                    foreach (IServicePrincipal application in pagedApplications.CurrentPage)
                     { sps.Add(new KeyValuePair<string, string>(application.ObjectId, application.DisplayName)); }
                     morePages = pagedApplications.MorePagesAvailable;
                     if (morePages) { pagedApplications = await pagedApplications.GetNextPageAsync(); }

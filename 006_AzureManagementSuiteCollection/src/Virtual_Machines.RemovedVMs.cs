@@ -176,11 +176,12 @@ namespace Azure_Management_Suite_Collection
                 foreach (var objDeployeInfo in objDeployExtendedInfo)
                 {
                     strQuery.Clear();
-                    String strPatameter = ((Microsoft.Azure.Management.Resources.Models.DeploymentProperties)objDeployeInfo.Properties).Parameters.ToString();
+                    String strPatameter = (((Microsoft.Azure.Management.Resources.Models.DeploymentProperties)objDeployeInfo.Properties).Parameters ?? "").ToString();
                     // The deployment parameters are read as text: everything from the first
-                    // "virtualMachineName" onward, then the first {...} object after it. If the
-                    // name is absent, IndexOf returns -1 and Substring throws, which ends the
-                    // whole loop through the catch below, so later deployments are not checked.
+                    // "virtualMachineName" onward, then the first {...} object after it. A
+                    // deployment without that name (or without parameters) is not of a machine
+                    // and is skipped.
+                    if (strPatameter.IndexOf("virtualMachineName") < 0) continue;
                     string sub = strPatameter.Substring(strPatameter.IndexOf("virtualMachineName")).ToString();
                     int index = sub.IndexOf('}') - sub.IndexOf('{');
                     // The length is the distance from '{' to the next '}', so the closing brace is

@@ -252,9 +252,9 @@ namespace Azure_Management_Suite_Collection
 
                                                 Publisher = virtualMachineVMImage.PublisherName ?? "";
                                                 Offer = virtualMachineVMImage.OSDiskConfiguration.OperatingSystem ?? "";
-                                                strVMCollectionResult = strVMCollectionResult + ReplaceQuoteSqlite(Offer) + ",";
-                                                strVMCollectionResult = strVMCollectionResult + ReplaceQuoteSqlite(Publisher) + ",";
-                                                strVMCollectionResult = strVMCollectionResult + ReplaceQuoteSqlite(Offer) + ",";
+                                                strVMCollectionResult = strVMCollectionResult + Offer + ",";
+                                                strVMCollectionResult = strVMCollectionResult + Publisher + ",";
+                                                strVMCollectionResult = strVMCollectionResult + Offer + ",";
 
 
                                                 if (string.IsNullOrEmpty(imageName) == false)
@@ -262,7 +262,7 @@ namespace Azure_Management_Suite_Collection
                                                     VirtualMachineOSImageListResponse objResult = await serviceManagementClient.VirtualMachineOSImages.ListAsync(cToken);
                                                     VirtualMachineOSImageListResponse.VirtualMachineOSImage objVMImage = objResult.Images.Single(P => P.Name == objRole.OSVirtualHardDisk.SourceImageName);
 
-                                                    strVMCollectionResult = strVMCollectionResult + ReplaceQuoteSqlite(Offer) + ",";
+                                                    strVMCollectionResult = strVMCollectionResult + Offer + ",";
 
                                                 }
 
@@ -290,9 +290,9 @@ namespace Azure_Management_Suite_Collection
                                     // comma, so splitting "A,B,C," gives four elements, the last
                                     // one empty.
                                     String[] strArrCollectedValues = strVMCollectionResult.Split(',');
-                                    // The columns follow the order of Fields. This list has eight
-                                    // values, while the current-model insert has nine.
-                                    String strCatVMValues = string.Format("{0},{1},{2},{3},{4},{5},{6},{7}", ReplaceQuoteSqlite(strArrCollectedValues[0] ?? ""), ReplaceQuoteSqlite((strArrCollectedValues[2] + '-' + strArrCollectedValues[3]) ?? ""), ReplaceQuoteSqlite(strArrCollectedValues[1] ?? ""), ReplaceQuoteSqlite(serviceName.Item2), ReplaceQuoteSqlite(strSubscriptionId.Key), ReplaceQuoteSqlite(strSubscriptionId.Value), ReplaceQuoteSqlite(deployment.Name ?? ""), ReplaceQuoteSqlite(deployment.DeploymentSlot.ToString() ?? ""));
+                                    // The nine values follow the order of Fields, as in the
+                                    // current-model insert.
+                                    String strCatVMValues = string.Format("{0},{1},{2},{3},{4},{5},{6},{7},{8}", ReplaceQuoteSqlite(deployment.Name ?? ""), ReplaceQuoteSqlite(deployment.Status.ToString()), ReplaceQuoteSqlite(serviceDetailsResult.Properties.Location), ReplaceQuoteSqlite(strArrCollectedValues[1] ?? ""), ReplaceQuoteSqlite(strArrCollectedValues[0] ?? ""), ReplaceQuoteSqlite((strArrCollectedValues[2] + '-' + strArrCollectedValues[3]) ?? ""), ReplaceQuoteSqlite(serviceName.Item2), ReplaceQuoteSqlite(strSubscriptionId.Value), ReplaceQuoteSqlite(strSubscriptionId.Key));
                                     sbQueryBuilder.Append(strCatVMValues + strGeneratedon + ")");
                                     ExecuteQuery(sbQueryBuilder.ToString(), sender, "GetclassicResourceGroupCategories");
 

@@ -116,6 +116,26 @@ namespace AzureManagementSuiteCollection.Tests
             });
         }
 
+        // Deployments of other resources, one with parameters and one without, listed before
+        // app03's.
+        [Fact]
+        public Task RemovedVMAfterADeploymentOfAnotherResourceIsFound()
+        {
+            return WithEditedStandIn(tenant =>
+            {
+                JArray deployments = (JArray)tenant["subscriptions"][0]["deployments"];
+                foreach (string name in new[] { "storage-deployment", "empty-deployment" })
+                {
+                    JObject other = (JObject)deployments.Single(d => (string)d["name"] == "web02-deployment").DeepClone();
+                    other["id"] = ((string)other["id"]).Replace("web02-deployment", name);
+                    other["name"] = name;
+                    other["properties"]["parameters"] = JObject.Parse("{storageAccountName:{type:'String',value:'contosostore'}}");
+                    if (name == "empty-deployment") ((JObject)other["properties"]).Remove("parameters");
+                    deployments.AddFirst(other);
+                }
+            }, async () => Assert.Equal("app03", Assert.Single(await VirtualMachines("Removed VMs"))["VM Name"]));
+        }
+
         [Fact]
         public async Task PasswordResetOfAVMIsReported()
         {

@@ -74,5 +74,14 @@ namespace AzureManagementSuiteCollection.Tests
             await report.CollectReport();
             Assert.True(Read(db, report.Query).Rows.Cast<DataRow>().Any(r => r.ItemArray.Contains(expected)), Log);
         }
+
+        // classicvm01's deployment, made from a platform image, gets its row in the report's columns.
+        [Fact]
+        public async Task CategoryOfAClassicVMIsCollected()
+        {
+            SignIn();
+            DataRow row = (await VirtualMachines("List Categories of VM")).Single(r => (string)r["VM Name"] == "classicvm01");
+            Assert.Equal(new object[] { "East US", "Microsoft Windows Server Group", "contoso-classic", Subscription }, new[] { row["Location"], row["Publisher Name"], row["Resource Group Name"], row["Subscription Id"] });
+        }
     }
 }

@@ -41,6 +41,17 @@ namespace AzureManagementSuiteCollection.Tests
             Assert.Contains(roles.lstRoles, r => r.RoleID.Value == "/subscriptions/" + Development + "/providers/Microsoft.Authorization/roleDefinitions/acdd72a7-3385-48ef-bd42-f606fba81ae7");
         }
 
+        // The application's service principal is offered with its own object id, the one a role
+        // assignment takes.
+        [Fact]
+        public async Task ServicePrincipalIsOfferedWithItsOwnId()
+        {
+            SignIn();
+            ManageACLCollection accounts = new ManageACLCollection { clientId = ClientId, redirectClientUri = Redirect, strTenantName = Tenant, strACLCollectionReportName = "RolesAndUsers", objTreeViewItemCollection = await ResourceGroupNode("rg-data") };
+            await accounts.CollectReport();
+            Assert.Equal("c3000000-0000-4000-8000-000000000001", accounts.lstUsersandGroups.Single(a => a.IconUri == "/Images/application.png").AccountID);
+        }
+
         // The stand-in paging its lists by 2: contoso-classic is the third resource group, sql01
         // the third VM.
         [Fact]
