@@ -117,7 +117,8 @@ Partial Friend Class ReportExportForm
                 Short_Count = 0
                 RsCriteria = CreateObject("ADODB.Recordset")
                 RsCriteria.Open("Select Criteria2 from tblCriteria2 where TaskName =" & Quotes(_taskName) & " and ReportID = " & Quotes(_recordset("Report Name").value), _connection, 2, 3)
-                Do While Not RsCriteria.EOF
+                ' A criteria query that failed to open (State 0) collects no criteria row.
+                Do While RsCriteria.State = 1 AndAlso Not RsCriteria.EOF
                     ReDim Str_CriteriaList(0)
                     ' The first two characters are a type prefix. A prefix of ".." keeps the value
                     ' whole. Otherwise the text before the first backslash is dropped:

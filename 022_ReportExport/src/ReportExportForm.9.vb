@@ -69,7 +69,9 @@ Partial Friend Class ReportExportForm
             ScheduleModule.OpenRecordsetEx_WithLocation(_connection, Rec_Schedules, "Select * from [" & ADConnectionManager.GetSQLTablesName & "InfotblSchedules] Where LOWER(TaskName)=" & ScheduleModule.Quotes(LCase(strTaskName)) & " And  [STab]=" & ScheduleModule.Quotes(strTab), ScheduleModule.CursorLocation.adUseClient)
         End If
 
-        ' If no row matches, nothing is collected, exported or mailed.
+        ' If no row matches, or the schedule query failed to open, nothing is collected, exported
+        ' or mailed.
+        If Rec_Schedules Is Nothing OrElse Rec_Schedules.State <> 1 Then Exit Sub
         Do While Not Rec_Schedules.EOF
             LblStatus.Text = "Collecting..."
             'To get the Collection Parameters

@@ -112,6 +112,17 @@ Public Class RunTests
         End Using
     End Sub
 
+    ''' <summary>An inventory task whose schedule rows cannot be read (the query fails: its table is missing) ends.</summary>
+    <Fact>
+    Public Sub InventoryTaskWhoseSchedulesCannotBeReadEnds()
+        Using s As New Scenario()
+            s.AddTask("Domain inventory", "Inventory", "Domains-Domains")
+            s.Execute("Drop Table tblSchedules")
+            Dim run = Task.Run(Sub() s.Run("Domain inventory"))
+            Assert.True(run.Wait(TimeSpan.FromSeconds(60)), "the run did not end")
+        End Using
+    End Sub
+
     <Fact>
     Public Sub PermissionTaskExportsThroughTheScheduleExporter()
         Using s As New Scenario()
