@@ -152,7 +152,7 @@ Partial Module DomainTreeBuilder
             Dim vResult As Object
 
             Dim sLayers As String
-            Dim sTables() As String = Nothing
+            Dim sTables() As String = {}
 
             sLayers = String.Empty
 
@@ -160,8 +160,7 @@ Partial Module DomainTreeBuilder
                 sLayers = "StandardDom"
             End If
 
-            ' "Domains-Summary" is the only name handled; any other name leaves sTables as
-            ' Nothing.
+            ' "Domains-Summary" is the only name handled; any other name leaves sTables empty.
             Select Case tabname
                 Case "Domains-Summary"
                     ReDim sTables(0)
@@ -262,9 +261,9 @@ Partial Module DomainTreeBuilder
 
         Try
 
-            ' Only the stand-alone back end opens a connection; other back ends return False and
+            ' Only the SQL Server back end opens a connection; other back ends return False and
             ' leave objConnectionObject unchanged.
-            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.MDB Then
+            If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then
 
                 ' An auth mode other than 0 or 1 leaves strConnection empty, so Open throws and
                 ' the error is logged with False returned.

@@ -493,7 +493,7 @@ Partial Module DomainTreeBuilder
                 If (Not blnCollect) AndAlso GObj_DataHandler.ParentForm.IsCancelled Then
                     strParam3 = String.Empty
                     If ADConnectionManager.BackEndDatabase = 1 Then
-                        strParam3 = ADConnectionManager.GetSQLTablesName() & "MainDB"
+                        strParam3 = "MainDB"
                     End If
                     If ADConnectionManager.EnumerationMode = 1 Then
                         ' Doubling single quotes keeps the domain inside the SQL literal, so

@@ -237,7 +237,7 @@ Partial Module DomainTreeBuilder
                 ' report remains.
                 If blnGo = False AndAlso objDataHandler.ParentForm.IsCancelled Then
                     Dim strSqlCmd As String = String.Empty
-                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then strSqlCmd = ADConnectionManager.GetSQLTablesName() & "MainDB"
+                    If ADConnectionManager.BackEndDatabase = DomainTreeBuilder.DatabaseType.SQL Then strSqlCmd = "MainDB"
                     If ADConnectionManager.EnumerationMode = 1 Then
                         ' Single quotes in the domain are doubled so the name stays one SQL
                         ' literal, e.g. a'b becomes 'a''b'. Rows here mean servers were already
