@@ -103,11 +103,11 @@ Partial Public Class PerformanceReport
                         For Each row In objdata.Rows
                             rs.AddNew()
                             For k = 0 To objdata.Columns.Count - 1
-                                ' Every value is written as its string form, so a DBNull
-                                ' becomes an empty string.
+                                ' Every value is written as its string form. A DBNull is left
+                                ' unset (Null), as an empty string does not go into a number column.
                                 ColumnValue = row.ItemArray(k).ToString()
                                 ' Column names in objdata must match columns of MainTable.
-                                rs(objdata.Columns(k).ColumnName) = ColumnValue
+                                If Not IsDBNull(row(k)) Then rs(objdata.Columns(k).ColumnName) = ColumnValue
                             Next
                             If Err.Number <> 0 Then
                                 retVal = False

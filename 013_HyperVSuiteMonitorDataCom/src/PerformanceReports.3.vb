@@ -45,8 +45,7 @@ Partial Public Class PerformanceReport
 
         Try
             ' Rows.Add below fills columns by position, so these fixed columns must be created
-            ' first and in this order. The first counter value then lands in the column right
-            ' after "Summarize(Raw Data)".
+            ' first and in this order. Each counter value is then set in its own column by name.
             If Not perfDt.Columns.Contains("Host Name") Then
                 perfDt.Columns.Add("Host Name", GetType(String))
             End If
@@ -180,9 +179,9 @@ Partial Public Class PerformanceReport
                                             perfDt.Rows(firstRow + recno - 1)(sCounterformatted) = CDbl(dbval)
                                         Else
                                             If IsFromVM Then
-                                                perfDt.Rows.Add(sourceHost, sourceVM, strHardDiskName, dbvaltstamp, CDbl(dbval))
+                                                perfDt.Rows.Add(sourceHost, sourceVM, strHardDiskName, dbvaltstamp).Item(sCounterformatted) = CDbl(dbval)
                                             Else
-                                                perfDt.Rows.Add(sourceHost, strHardDiskName, dbvaltstamp, CDbl(dbval))
+                                                perfDt.Rows.Add(sourceHost, strHardDiskName, dbvaltstamp).Item(sCounterformatted) = CDbl(dbval)
                                             End If
                                             index += 1
                                         End If
@@ -238,9 +237,9 @@ Partial Public Class PerformanceReport
                                         perfDt.Rows(firstRow + recno - 1)(sCounterformatted) = CDbl(dbval)
                                     Else
                                         If IsFromVM Then
-                                            perfDt.Rows.Add(sourceHost, sourceVM, "", dbvaltstamp, CDbl(dbval))
+                                            perfDt.Rows.Add(sourceHost, sourceVM, "", dbvaltstamp).Item(sCounterformatted) = CDbl(dbval)
                                         Else
-                                            perfDt.Rows.Add(sourceHost, "", dbvaltstamp, CDbl(dbval))
+                                            perfDt.Rows.Add(sourceHost, "", dbvaltstamp).Item(sCounterformatted) = CDbl(dbval)
                                         End If
                                         index += 1
                                     End If

@@ -1,8 +1,8 @@
 Imports Hyper_V_Suite_Common
 
 ''' <summary>
-''' The collector's own rules: the task's tables are made once and kept, and logs that need
-''' relog (not on this machine) import nothing.
+''' The collector's own rules: the task's tables are made once and kept, logs that need relog
+''' (not on this machine) import nothing, and a raw VM summary keeps each counter in its column.
 ''' </summary>
 Public Class CollectorTests
 
@@ -18,10 +18,10 @@ Public Class CollectorTests
         Return root
     End Function
 
-    Private Shared Function Count(ByVal file As String, ByVal table As String) As Integer
+    Private Shared Function Count(ByVal file As String, ByVal table As String, Optional ByVal where As String = "") As Integer
         Dim cn As Object = CreateObject("ADODB.Connection")
         cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & file)
-        Dim rs As Object = cn.Execute("select count(*) from [" & table & "]")
+        Dim rs As Object = cn.Execute("select count(*) from [" & table & "]" & where)
         Count = CInt(rs.Fields(0).Value)
         cn.Close()
     End Function
@@ -37,6 +37,35 @@ Public Class CollectorTests
                                                          New List(Of String) From {"CPU Usage %"})
             Next
             Assert.Equal(4, Count(mGlob.CurrentPath("Hourly_HyperVCollector.lst", True), "tblVMSummaryMonitor"))
+        Finally
+            Directory.Delete(root, True)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Raw VM summary of one disk: the second counter has a reading where the first has none,
+    ''' and that reading stays in the second counter's column.
+    ''' </summary>
+    <Fact>
+    Public Sub ALaterCounterWithMoreReadingsKeepsThemInItsOwnColumn()
+        Dim root As String = NewDataFolder()
+        Try
+            Dim collector As String = mGlob.CurrentPath("Raw_HyperVCollector.lst", True)
+            Dim reports As String = mGlob.CurrentPath("MonitorPerfReport.ark", True)
+            CreateObject("ADOX.Catalog").Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & collector)
+            CreateObject("ADOX.Catalog").Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & reports)
+            Dim cn As Object = CreateObject("ADODB.Connection")
+            cn.Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & collector)
+            cn.Execute("Create Table [tblVMSummaryMonitor] ([Host Name] Text(255),[VM Name] Text(255),[Hard Disk Name] Text(255),[CPU Usage %] Double,[Memory Demand (MB)] Double,[Time Stamped Recorded] DateTime)")
+            cn.Execute("insert into tblVMSummaryMonitor values ('HV01','WEB01','web01.vhdx',5,512,#2026-12-03 09:05:00#)")
+            cn.Execute("insert into tblVMSummaryMonitor values ('HV01','WEB01','web01.vhdx',Null,640,#2026-12-03 09:20:00#)")
+            cn.Close()
+            Dim perf As New PerformanceReport With {.ISFromVM = True,
+                .Counters = New Dictionary(Of String, String) From {{"CPU Usage %", "VM Summary"}, {"Memory Demand (MB)", "VM Summary"}},
+                .lstVM = New List(Of PerformanceCollection) From {New PerformanceCollection With {.HostName = "HV01", .VMName = "WEB01", .TaskName = "Raw"}}}
+            perf.CollectData("VM Summary", "", "", "Do Not Summarize", reports, collector, #12/1/2026#, #12/6/2026#)
+            ' The 09:20 row holds 640 as Memory Demand and no CPU Usage.
+            Assert.Equal(1, Count(reports, "tblVMSummarySummarize", " where [Memory Demand (MB)] = 640 and [CPU Usage %] is null"))
         Finally
             Directory.Delete(root, True)
         End Try
