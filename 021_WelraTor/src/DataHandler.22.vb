@@ -4,17 +4,19 @@ Option Explicit On
 Partial Public Class DataHandler
     ''' <summary>
     ''' Makes sure the database file for one resource exists and has its tables. Returns True when
-    ''' the file was kept or the creation pass ran. Returns False only when CreateMDB reports
-    ''' failure. Count is passed through to DbNameWithCount, so it decides which file path is used.
+    ''' the file was kept or the creation pass ran without an error. Returns False when CreateMDB
+    ''' reports failure or any step raised an error. Count is passed through to DbNameWithCount, so
+    ''' it decides which file path is used.
     ''' </summary>
     Public Function CheckDbWithCount(ByVal AStr_Resource As String, ByVal Count As Integer) As Boolean
         ' Every runtime error goes to ErrorHandler, which resumes at the next statement. A failing
-        ' Open, Execute or helper call therefore never stops the function and never changes its
-        ' result on its own.
+        ' Open, Execute or helper call therefore never stops the function, but makes it return
+        ' False.
         On Error GoTo ErrorHandler
         'checks for the Database
         Dim conn As Object
         Dim ooDb As String
+        Dim blnFailed As Boolean
 
         ' "." stands for the current resource held in GStr_Resource. It is resolved before the
         ' name is used to build the path or choose tables.
@@ -71,7 +73,7 @@ Partial Public Class DataHandler
                                 conn = Nothing
 
                                 'database is there so no need to create OLd TABLES
-                                CheckDbWithCount = True
+                                CheckDbWithCount = Not blnFailed
                                 Exit Function
                             End If
                     End Select
@@ -81,7 +83,8 @@ Partial Public Class DataHandler
         End Select
 
 
-        ' From here until the end, the only path that returns False is a failed CreateMDB.
+        ' From here until the end, False is returned for a failed CreateMDB or any step that
+        ' raised an error.
         CheckDbWithCount = False
 
 
@@ -199,11 +202,10 @@ Partial Public Class DataHandler
                 Call EnsureDefaultSettings(conn)
 
                 'Archive tables
-                conn.execute("Create table [tblPrimaryKeyList] ([Report Name] Text(255),[Report Category] Text(255),[Key1] Text(255),[Key2] Text(255),[Key3] Text(255),[Key4] Text(255),[Key5] Text(255),[Key6] Text(255),[Key7] Text(255))", , 128S)
-                ' Seeding happens right after tblPrimaryKeyList is created. This copy has only
-                ' Key1 to Key7, while the "Archive" copy has Key1 to Key10. SeedPrimaryKeyList
-                ' runs against both, so anything it writes has to fit seven keys for this file to
-                ' receive it.
+                conn.execute("Create table [tblPrimaryKeyList] ([Report Name] Text(255),[Report Category] Text(255),[Key1] Text(255),[Key2] Text(255),[Key3] Text(255),[Key4] Text(255),[Key5] Text(255),[Key6] Text(255),[Key7] Text(255),[Key8] Text(255),[Key9] Text(255),[Key10] Text(255))", , 128S)
+                ' Seeding happens right after tblPrimaryKeyList is created. This copy, like the
+                ' "Archive" copy, has Key1 to Key10, the ten key slots of every row that
+                ' SeedPrimaryKeyList writes into both.
                 Call SeedPrimaryKeyList(conn)
                 conn.execute("Create table [tblArchiveList] ([ArchiveName] Text(255),[ReportName] Text(255),[ServerReportName] Text(255),[ExportPath] Text(255),[ReportCategory] Text(255),[ArchivedDate] Text(255),[ArchivedTime] Text(255))", , 128S)
                 ' Unlike the "Archive" layout, this tblArchiveHistory uses [ArchiveName] and has
@@ -429,15 +431,16 @@ Partial Public Class DataHandler
         conn.Close()
 
 
-        ' True means the creation pass finished. It does not prove that every table was created,
-        ' because failed statements were skipped silently.
-        CheckDbWithCount = True
+        ' True means the creation pass finished and every statement in it succeeded.
+        CheckDbWithCount = Not blnFailed
 
         Exit Function
 ' Resume Next skips whichever statement raised. When a Create Table fails because the table
 ' already exists, only that table is skipped, and the remaining statements in the branch still
-' run.
+' run; the function then returns False.
 ErrorHandler:
+        blnFailed = True
+        CheckDbWithCount = False
         Resume Next
 
     End Function

@@ -3,14 +3,16 @@ Partial Public Class DataHandler
     ''You want to check everything about your resource
     Public Function CheckDb(Optional ByVal AStr_Resource As String = ".") As Boolean
 
-        ' All errors go to ErrHandler, which skips the failing statement and carries on. AcnDB is
-        ' a late-bound Object, so a misspelled ADO member or a wrong argument also shows up only
-        ' at run time and is skipped the same way. The Jet 4.0 OLE DB provider used below exists
-        ' only as a 32-bit component, so this code needs a 32-bit process.
+        ' All errors go to ErrHandler, which skips the failing statement, carries on and makes the
+        ' function return False. AcnDB is a late-bound Object, so a misspelled ADO member or a
+        ' wrong argument also shows up only at run time and is handled the same way. The Jet 4.0
+        ' OLE DB provider used below exists only as a 32-bit component, so this code needs a
+        ' 32-bit process.
         On Error GoTo ErrHandler
 
         ''Variables Initialized
         Dim strDataBase As String
+        Dim blnFailed As Boolean
 
         ''Store the functionality of adoconnection
         Dim AcnDB As Object
@@ -79,7 +81,7 @@ Partial Public Class DataHandler
         End Select
 
         ' Set to False before CreateMDB so that a False from CreateMDB makes the function return
-        ' False. It is set back to True only after table creation has run.
+        ' False. It is set back to True only after table creation has run without an error.
         CheckDb = False
 
         ''calling the function to create the MDB database
@@ -212,11 +214,11 @@ Partial Public Class DataHandler
                 EnsureDefaultSettings(AcnDB)
 
                 ' primary key functionality
-                Call AcnDB.execute("Create table [tblPrimaryKeyList] ([Report Name] Text(255),[Report Category] Text(255),[Key1] Text(255),[Key2] Text(255),[Key3] Text(255),[Key4] Text(255),[Key5] Text(255),[Key6] Text(255),[Key7] Text(255))", , 128)
+                Call AcnDB.execute("Create table [tblPrimaryKeyList] ([Report Name] Text(255),[Report Category] Text(255),[Key1] Text(255),[Key2] Text(255),[Key3] Text(255),[Key4] Text(255),[Key5] Text(255),[Key6] Text(255),[Key7] Text(255),[Key8] Text(255),[Key9] Text(255),[Key10] Text(255))", , 128)
 
                 ' Must follow the Create table just above, since it works on tblPrimaryKeyList.
-                ' This version has Key1 to Key7, while the Archive database version has Key1 to
-                ' Key10. SeedPrimaryKeyList is called on both.
+                ' This version, like the Archive database version, has Key1 to Key10, the ten
+                ' key slots of every row that SeedPrimaryKeyList writes. It is called on both.
                 SeedPrimaryKeyList(AcnDB)
 
                 Call AcnDB.execute("Create table [tblArchiveList] ([ArchiveName] Text(255),[ReportName] Text(255),[ServerReportName] Text(255),[ExportPath] Text(255),[ReportCategory] Text(255),[ArchivedDate] Text(255),[ArchivedTime] Text(255))", , 128)
@@ -488,8 +490,8 @@ Partial Public Class DataHandler
                 ' space, and [Exported Date] and [Source Name] are extra.
                 Call AcnDB.execute("Create table [tblArchiveHistory] ([Archive Name] Text(255),[ServerReportName] Text(255),[ExportPath] Text(255),[ReportName] Text(255),[ReportCategory] Text(255),[Exported Date] text(255),[Source Name] text(255))", , 128)
 
-                ' Runs after tblPrimaryKeyList exists in this file, which here has ten key columns
-                ' against seven in the settings database.
+                ' Runs after tblPrimaryKeyList exists in this file, which here has ten key columns,
+                ' as in the settings database.
                 SeedPrimaryKeyList(AcnDB)
 
             ' The per-host modules from here to ComputerStatusInfos follow one pattern: the report
@@ -725,7 +727,7 @@ Partial Public Class DataHandler
         AcnDB.Close()
 
         ''If there is no problem in setting the value, then go to end of the function
-        CheckDb = True
+        CheckDb = Not blnFailed
 
         ' Keeps the normal path out of ErrHandler, because Resume Next reached without an active
         ' error raises a new error.
@@ -733,10 +735,11 @@ Partial Public Class DataHandler
 
     ' Every runtime error lands here, whether from Open, from a late-bound call, or from a Create
     ' Table on a table that already exists. Execution resumes at the statement after the one that
-    ' failed. Nothing is recorded, and CheckDb is still set to True at the end, so True only means
-    ' the steps ran through, not that each table was made.
+    ' failed, and the function returns False, so True means that every step succeeded.
     ErrHandler:
         ''Resume the next after assigning
+        blnFailed = True
+        CheckDb = False
         Resume Next
 
     End Function

@@ -100,9 +100,15 @@ Partial Public Class DataHandler
                 End If
             Next mCol
             ' If any field of the row failed, the whole row is cancelled rather than saved in
-            ' part. Each failure has already been logged.
+            ' part. Each failure has already been logged. A row that the table refuses on Update
+            ' is logged and cancelled the same way, so the next row starts clean.
             If ErrFound = False Then
                 rs1.Update()
+                If Err.Number <> 0 Then
+                    Call mGlob.WriteToLog(Err.Number, Err.Description, "DataHandler", GStr_Tab + "- ExportAsMDB")
+                    rs1.CancelUpdate()
+                    Err.Clear()
+                End If
             Else
                 rs1.CancelUpdate()
             End If

@@ -30,6 +30,7 @@ Public Class DataHandlerTests
         Dim db As String = mHandler.DbName("Filter")
         Assert.Equal("Y", TestFolder.Scalar(db, "Select ShowTips from tblTipSetting"))
         Assert.Equal(5, CInt(TestFolder.Scalar(db, "Select Count(*) from tblCustomPropertySettings")))
+        Assert.Equal("Host Name", TestFolder.Scalar(db, "Select Key1 from tblPrimaryKeyList where [Report Name] = 'Domains-Summary'"))
     End Sub
 
     <Fact>
@@ -38,6 +39,13 @@ Public Class DataHandlerTests
 
         Dim db As String = mHandler.DbName("Services")
         Assert.Equal(0, CInt(TestFolder.Scalar(db, "Select Count(*) from tblStatus")))
+    End Sub
+
+    <Fact>
+    Public Sub CheckDbFailsOnASettingsFileThatCannotBeOpened()
+        File.WriteAllText(mHandler.DbName("Filter"), "not a database")
+        Assert.False(mHandler.CheckDb("Filter"))
+        Assert.False(mHandler.CheckDbWithCount("Filter", 0))
     End Sub
 
     ''' <summary>

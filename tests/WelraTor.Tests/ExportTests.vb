@@ -84,4 +84,17 @@ Public Class ExportTests
         Assert.Equal("Stopped", TestFolder.Scalar(db, "Select State from [tblServices] where [Service Name] = 'W32Time' And [Host Name] = 'PC01'"))
         Assert.Equal(2, CInt(TestFolder.Scalar(db, "Select Count(*) from [tblServices]")))
     End Sub
+
+    ''' <summary>A row that the table refuses is left out, and the rows after it are still saved.</summary>
+    <Fact>
+    Public Sub MdbKeepsTheRowsAfterARefusedRow()
+        mHandler.Gstr_ExportFormat = "MDB"
+        Assert.True(mHandler.OpenExport())
+        Dim db As String = Path.Combine(mFolder.Root, "services.MDB")
+        TestFolder.Execute(db, "Create Unique Index ixName On [tblServices] ([Service Name])", "Insert into [tblServices] Values ('PC01', 'Spooler', 'Running')")
+
+        Assert.True(mHandler.Export(True))
+
+        Assert.Equal("Stopped", TestFolder.Scalar(db, "Select State from [tblServices] where [Service Name] = 'W32Time'"))
+    End Sub
 End Class
